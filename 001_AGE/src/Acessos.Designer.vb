@@ -1,0 +1,44 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Class Acessos
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()>
+    Private Sub InitializeComponent()
+        SuspendLayout()
+        ' 
+        ' Acessos
+        ' 
+        AutoScaleMode = AutoScaleMode.None
+        BackgroundImageLayout = ImageLayout.None
+        ClientSize = New Size(205, 134)
+        Cursor = Cursors.Default
+        DoubleBuffered = True
+        Font = New Font("Microsoft Sans Serif", 10F)
+        FormBorderStyle = FormBorderStyle.None
+        KeyPreview = True
+        Margin = New Padding(4)
+        Name = "Acessos"
+        StartPosition = FormStartPosition.Manual
+        Text = "Acessos"
+        ResumeLayout(False)
+    End Sub
+
+End Class

@@ -1,0 +1,190 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Class CRBaixa
+    Inherits System.Windows.Forms.Form
+
+    'Descartar substituições de formulário para limpar a lista de componentes.
+    <System.Diagnostics.DebuggerNonUserCode()>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Exigido pelo Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'OBSERVAÇÃO: o procedimento a seguir é exigido pelo Windows Form Designer
+    'Pode ser modificado usando o Windows Form Designer.  
+    'Não o modifique usando o editor de códigos.
+    <System.Diagnostics.DebuggerStepThrough()>
+    Private Sub InitializeComponent()
+        Dim DataGridViewCellStyle1 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
+        Dim DataGridViewCellStyle2 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
+        Dim DataGridViewCellStyle3 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
+        Dim DataGridViewCellStyle4 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
+        Dim DataGridViewCellStyle5 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(CRBaixa))
+        Me.lbClose = New System.Windows.Forms.Label()
+        Me.fgBrowse = New System.Windows.Forms.DataGridView()
+        Me.LineFocus = New System.Windows.Forms.Label()
+        Me.lbCaption = New System.Windows.Forms.Label()
+        Me.VisualFind = New System.Windows.Forms.Label()
+        Me.cmdBaixar = New AGEForms.AGEButton()
+        CType(Me.fgBrowse, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.SuspendLayout()
+        '
+        'lbClose
+        '
+        Me.lbClose.BackColor = System.Drawing.Color.Transparent
+        Me.lbClose.Cursor = System.Windows.Forms.Cursors.Hand
+        Me.lbClose.Location = New System.Drawing.Point(544, 2)
+        Me.lbClose.Margin = New System.Windows.Forms.Padding(2, 0, 2, 0)
+        Me.lbClose.Name = "lbClose"
+        Me.lbClose.Size = New System.Drawing.Size(26, 30)
+        Me.lbClose.TabIndex = 0
+        '
+        'fgBrowse
+        '
+        Me.fgBrowse.AllowUserToAddRows = False
+        Me.fgBrowse.AllowUserToResizeColumns = False
+        Me.fgBrowse.AllowUserToResizeRows = False
+        DataGridViewCellStyle1.BackColor = System.Drawing.Color.Red
+        DataGridViewCellStyle1.ForeColor = System.Drawing.Color.Black
+        DataGridViewCellStyle1.SelectionBackColor = System.Drawing.Color.Red
+        DataGridViewCellStyle1.SelectionForeColor = System.Drawing.Color.White
+        Me.fgBrowse.AlternatingRowsDefaultCellStyle = DataGridViewCellStyle1
+        Me.fgBrowse.BackgroundColor = System.Drawing.Color.White
+        Me.fgBrowse.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D
+        Me.fgBrowse.CausesValidation = False
+        Me.fgBrowse.ColumnHeadersBorderStyle = System.Windows.Forms.DataGridViewHeaderBorderStyle.[Single]
+        DataGridViewCellStyle2.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
+        DataGridViewCellStyle2.BackColor = System.Drawing.Color.Red
+        DataGridViewCellStyle2.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!)
+        DataGridViewCellStyle2.ForeColor = System.Drawing.SystemColors.WindowText
+        DataGridViewCellStyle2.SelectionBackColor = System.Drawing.SystemColors.Highlight
+        DataGridViewCellStyle2.SelectionForeColor = System.Drawing.SystemColors.HighlightText
+        DataGridViewCellStyle2.WrapMode = System.Windows.Forms.DataGridViewTriState.[True]
+        Me.fgBrowse.ColumnHeadersDefaultCellStyle = DataGridViewCellStyle2
+        Me.fgBrowse.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.DisableResizing
+        DataGridViewCellStyle3.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
+        DataGridViewCellStyle3.BackColor = System.Drawing.Color.White
+        DataGridViewCellStyle3.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!)
+        DataGridViewCellStyle3.ForeColor = System.Drawing.Color.Black
+        DataGridViewCellStyle3.SelectionBackColor = System.Drawing.Color.Salmon
+        DataGridViewCellStyle3.SelectionForeColor = System.Drawing.Color.Black
+        DataGridViewCellStyle3.WrapMode = System.Windows.Forms.DataGridViewTriState.[False]
+        Me.fgBrowse.DefaultCellStyle = DataGridViewCellStyle3
+        Me.fgBrowse.EditMode = System.Windows.Forms.DataGridViewEditMode.EditProgrammatically
+        Me.fgBrowse.GridColor = System.Drawing.SystemColors.Control
+        Me.fgBrowse.Location = New System.Drawing.Point(12, 24)
+        Me.fgBrowse.Name = "fgBrowse"
+        Me.fgBrowse.ReadOnly = True
+        Me.fgBrowse.RowHeadersBorderStyle = System.Windows.Forms.DataGridViewHeaderBorderStyle.None
+        DataGridViewCellStyle4.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
+        DataGridViewCellStyle4.BackColor = System.Drawing.Color.Red
+        DataGridViewCellStyle4.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!)
+        DataGridViewCellStyle4.ForeColor = System.Drawing.SystemColors.WindowText
+        DataGridViewCellStyle4.SelectionBackColor = System.Drawing.SystemColors.Highlight
+        DataGridViewCellStyle4.SelectionForeColor = System.Drawing.SystemColors.HighlightText
+        DataGridViewCellStyle4.WrapMode = System.Windows.Forms.DataGridViewTriState.[True]
+        Me.fgBrowse.RowHeadersDefaultCellStyle = DataGridViewCellStyle4
+        Me.fgBrowse.RowHeadersVisible = False
+        Me.fgBrowse.RowHeadersWidthSizeMode = System.Windows.Forms.DataGridViewRowHeadersWidthSizeMode.DisableResizing
+        DataGridViewCellStyle5.BackColor = System.Drawing.Color.White
+        DataGridViewCellStyle5.ForeColor = System.Drawing.Color.Black
+        DataGridViewCellStyle5.SelectionBackColor = System.Drawing.Color.Salmon
+        DataGridViewCellStyle5.SelectionForeColor = System.Drawing.Color.Black
+        Me.fgBrowse.RowsDefaultCellStyle = DataGridViewCellStyle5
+        Me.fgBrowse.RowTemplate.DefaultCellStyle.BackColor = System.Drawing.Color.White
+        Me.fgBrowse.RowTemplate.DefaultCellStyle.ForeColor = System.Drawing.Color.Black
+        Me.fgBrowse.RowTemplate.DefaultCellStyle.SelectionBackColor = System.Drawing.Color.Salmon
+        Me.fgBrowse.RowTemplate.DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
+        Me.fgBrowse.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect
+        Me.fgBrowse.Size = New System.Drawing.Size(223, 135)
+        Me.fgBrowse.StandardTab = True
+        Me.fgBrowse.TabIndex = 0
+        Me.fgBrowse.Tag = "2"
+        Me.fgBrowse.Visible = False
+        '
+        'LineFocus
+        '
+        Me.LineFocus.BackColor = System.Drawing.Color.Red
+        Me.LineFocus.ForeColor = System.Drawing.Color.Black
+        Me.LineFocus.Location = New System.Drawing.Point(83, 162)
+        Me.LineFocus.Name = "LineFocus"
+        Me.LineFocus.Size = New System.Drawing.Size(126, 1)
+        Me.LineFocus.TabIndex = 0
+        Me.LineFocus.Visible = False
+        '
+        'lbCaption
+        '
+        Me.lbCaption.BackColor = System.Drawing.Color.Transparent
+        Me.lbCaption.Location = New System.Drawing.Point(3, 2)
+        Me.lbCaption.Margin = New System.Windows.Forms.Padding(2, 0, 2, 0)
+        Me.lbCaption.Name = "lbCaption"
+        Me.lbCaption.Size = New System.Drawing.Size(409, 30)
+        Me.lbCaption.TabIndex = 0
+        '
+        'VisualFind
+        '
+        Me.VisualFind.BackColor = System.Drawing.Color.White
+        Me.VisualFind.Cursor = System.Windows.Forms.Cursors.Hand
+        Me.VisualFind.Image = CType(resources.GetObject("VisualFind.Image"), System.Drawing.Image)
+        Me.VisualFind.Location = New System.Drawing.Point(495, 9)
+        Me.VisualFind.Margin = New System.Windows.Forms.Padding(4, 0, 4, 0)
+        Me.VisualFind.Name = "VisualFind"
+        Me.VisualFind.Size = New System.Drawing.Size(20, 18)
+        Me.VisualFind.TabIndex = 0
+        Me.VisualFind.Visible = False
+        '
+        'cmdBaixar
+        '
+        Me.cmdBaixar.BackColor = System.Drawing.Color.Transparent
+        Me.cmdBaixar.Cursor = System.Windows.Forms.Cursors.Hand
+        Me.cmdBaixar.Enabled = False
+        Me.cmdBaixar.FlatAppearance.BorderColor = System.Drawing.SystemColors.Control
+        Me.cmdBaixar.FlatAppearance.BorderSize = 0
+        Me.cmdBaixar.FlatAppearance.MouseDownBackColor = System.Drawing.SystemColors.Control
+        Me.cmdBaixar.FlatAppearance.MouseOverBackColor = System.Drawing.SystemColors.Control
+        Me.cmdBaixar.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.cmdBaixar.Image = CType(resources.GetObject("cmdBaixar.Image"), System.Drawing.Image)
+        Me.cmdBaixar.Location = New System.Drawing.Point(339, 282)
+        Me.cmdBaixar.Name = "cmdBaixar"
+        Me.cmdBaixar.Size = New System.Drawing.Size(194, 47)
+        Me.cmdBaixar.TabIndex = 0
+        Me.cmdBaixar.UseVisualStyleBackColor = False
+        '
+        'CRBaixa
+        '
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.ClientSize = New System.Drawing.Size(573, 338)
+        Me.Controls.Add(Me.VisualFind)
+        Me.Controls.Add(Me.cmdBaixar)
+        Me.Controls.Add(Me.fgBrowse)
+        Me.Controls.Add(Me.LineFocus)
+        Me.Controls.Add(Me.lbClose)
+        Me.Controls.Add(Me.lbCaption)
+        Me.Cursor = System.Windows.Forms.Cursors.Default
+        Me.DoubleBuffered = True
+        Me.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
+        Me.KeyPreview = True
+        Me.Name = "CRBaixa"
+        Me.Text = "Recebimento - Baixa"
+        CType(Me.fgBrowse, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.ResumeLayout(False)
+
+    End Sub
+
+    Friend WithEvents lbClose As Label
+    Friend WithEvents fgBrowse As DataGridView
+    Friend WithEvents LineFocus As Label
+    Friend WithEvents lbCaption As Label
+    Friend WithEvents cmdBaixar As Global.AGE.AGEForms.AGEButton
+    Friend WithEvents VisualFind As Label
+End Class

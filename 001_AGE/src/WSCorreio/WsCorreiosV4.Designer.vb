@@ -1,0 +1,207 @@
+Imports System.ComponentModel
+Imports System.Xml.Serialization
+
+Namespace WSCorreio
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.9032.0"),  _
+     System.SerializableAttribute(),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://cliente.bean.master.sigep.bsb.correios.com.br/")>  _
+    Partial Public Class SQLException
+        Inherits Object
+        Implements System.ComponentModel.INotifyPropertyChanged
+        
+        Private errorCodeField As Integer
+        
+        Private errorCodeFieldSpecified As Boolean
+        
+        Private sQLStateField As String
+        
+        Private messageField As String
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Order:=0, Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property errorCode() As Integer
+            Get
+                Return Me.errorCodeField
+            End Get
+            Set
+                Me.errorCodeField = value
+                Me.RaisePropertyChanged("errorCode")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlIgnoreAttribute()>  _
+        Public Property errorCodeSpecified() As Boolean
+            Get
+                Return Me.errorCodeFieldSpecified
+            End Get
+            Set
+                Me.errorCodeFieldSpecified = value
+                Me.RaisePropertyChanged("errorCodeSpecified")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Order:=1, Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property sQLState() As String
+            Get
+                Return Me.sQLStateField
+            End Get
+            Set
+                Me.sQLStateField = value
+                Me.RaisePropertyChanged("sQLState")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Order:=2, Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property message() As String
+            Get
+                Return Me.messageField
+            End Get
+            Set
+                Me.messageField = value
+                Me.RaisePropertyChanged("message")
+            End Set
+        End Property
+        
+        Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+        
+        Protected Sub RaisePropertyChanged(ByVal propertyName As String)
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propertyName))
+        End Sub
+    End Class
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.9032.0"),  _
+     System.SerializableAttribute(),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://cliente.bean.master.sigep.bsb.correios.com.br/")>  _
+    Partial Public Class servicoAdicionalXML
+        Inherits Object
+        Implements System.ComponentModel.INotifyPropertyChanged
+        
+        Private categoriaField As String
+        
+        Private codigoField As String
+        
+        Private descricaoField As String
+        
+        Private maximoValorDeclaradoField As Double
+        
+        Private maximoValorDeclaradoFieldSpecified As Boolean
+        
+        Private minimoValorDeclaradoField As Double
+        
+        Private minimoValorDeclaradoFieldSpecified As Boolean
+        
+        Private siglaField As String
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Order:=0, Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property categoria() As String
+            Get
+                Return Me.categoriaField
+            End Get
+            Set
+                Me.categoriaField = value
+                Me.RaisePropertyChanged("categoria")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Order:=1, Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property codigo() As String
+            Get
+                Return Me.codigoField
+            End Get
+            Set
+                Me.codigoField = value
+                Me.RaisePropertyChanged("codigo")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Order:=2, Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property descricao() As String
+            Get
+                Return Me.descricaoField
+            End Get
+            Set
+                Me.descricaoField = value
+                Me.RaisePropertyChanged("descricao")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Order:=3, Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property maximoValorDeclarado() As Double
+            Get
+                Return Me.maximoValorDeclaradoField
+            End Get
+            Set
+                Me.maximoValorDeclaradoField = value
+                Me.RaisePropertyChanged("maximoValorDeclarado")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlIgnoreAttribute()>  _
+        Public Property maximoValorDeclaradoSpecified() As Boolean
+            Get
+                Return Me.maximoValorDeclaradoFieldSpecified
+            End Get
+            Set
+                Me.maximoValorDeclaradoFieldSpecified = value
+                Me.RaisePropertyChanged("maximoValorDeclaradoSpecified")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Order:=4, Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property minimoValorDeclarado() As Double
+            Get
+                Return Me.minimoValorDeclaradoField
+            End Get
+            Set
+                Me.minimoValorDeclaradoField = value
+                Me.RaisePropertyChanged("minimoValorDeclarado")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlIgnoreAttribute()>  _
+        Public Property minimoValorDeclaradoSpecified() As Boolean
+            Get
+                Return Me.minimoValorDeclaradoFieldSpecified
+            End Get
+            Set
+                Me.minimoValorDeclaradoFieldSpecified = value
+                Me.RaisePropertyChanged("minimoValorDeclaradoSpecified")
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Order:=5, Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property sigla() As String
+            Get
+                Return Me.siglaField
+            End Get
+            Set
+                Me.siglaField = value
+                Me.RaisePropertyChanged("sigla")
+            End Set
+        End Property
+        
+        Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+        
+        Protected Sub RaisePropertyChanged(ByVal propertyName As String)
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propertyName))
+        End Sub
+    End Class
+    
+End Namespace
