@@ -1,4 +1,4 @@
-using GaldenixComps;
+using FragsComps;
 using System;
 using System.ComponentModel;
 using System.Drawing;

@@ -7,6 +7,7 @@ using System.Windows.Forms;
 using System.Collections;
 using System.Collections.Generic;
 using Galdenix;
+using Label = System.Windows.Forms.Label;
 using System.Text.RegularExpressions;
 using FragsComps;
 using ETL;

@@ -1,4 +1,3 @@
-using FragsCheck;
 using ETL;
 using Galdenix;
 using System;
