@@ -187,7 +187,7 @@ Public Class Banco
         Me.Controls("CEP").Text = ""
         Return ok
     End Function
-    Private Function ShowEditControl(sender As Label) As Boolean
+    Private Function ShowEditControl(sender As Control) As Boolean
         Dim clsEdit As New EditControl With {
             .ShowInTaskbar = False
         }

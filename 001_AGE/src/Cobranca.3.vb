@@ -6,7 +6,6 @@ Imports FragsChk
 Partial Public Class Cobranca
     Inherits System.Windows.Forms.Form
 
-    Dim Compromisso As (Codigo As Decimal, Dia As Integer, Status As String)
 
     Private Function TrocarContas(sender As Galdenix.Button) As Boolean
         If (From T As TextBox In sender.Parent.Controls.OfType(Of TextBox)() Where OForm.XETag.Attribute(T, "insert") = ".pc." Select T).ToList.All(Function(X) X.Text = "") Then

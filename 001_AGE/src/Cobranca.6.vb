@@ -6,7 +6,6 @@ Imports ACBrLib.Core.Boleto
 Partial Public Class Cobranca
     Inherits System.Windows.Forms.Form
 
-    Dim Compromisso As (Valor As Decimal, RowPosition As Integer, RowID As String)
 
 #Region "Subs & Functions"
     ''' <summary>
@@ -443,7 +442,7 @@ Partial Public Class Cobranca
             vForm.Select()
             FormsMetodo("CancelInput", vForm)
             vForm.Controls("ReceberNr").Focus()
-            FormsMetodo("GetReceber", vForm, Compromisso.Valor, Compromisso.RowPosition)
+            FormsMetodo("GetReceber", vForm, Compromisso.Valor, Compromisso.Parcela)
             ' Registers RefazPesquisa on this window handle so the list reloads after the payment.
             FormsMetodo("SetRelationCaller", vForm, Me.Handle, "RefazPesquisa", "")
             AGEControls.PositionForm(Me.Handle, vForm.Handle)

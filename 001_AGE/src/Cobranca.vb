@@ -65,7 +65,6 @@ Partial Public Class Cobranca
     ''' <summary>
     ''' Unassigned, this tuple holds zero for Valor and Nr and Nothing for Titulo.
     ''' </summary>
-    Dim Compromisso As (Valor As Decimal, Nr As Integer, Titulo As String)
     Dim isMouseDown As Boolean = False
     Dim mouseOffset As Point
     Private nRowChange As Integer

@@ -5,7 +5,6 @@ Imports MeGrid
 Partial Public Class CotacaoCompra
     Inherits System.Windows.Forms.Form
 
-    Private dialogForms As (IntPtr, String, String)
     ''' <summary>
     ''' Builds one INSERT from the header TextBoxes tagged "pv-" plus the grid columns tagged "PI.",
     ''' then runs it once per item inside the caller's transaction. A returned count of 0 with a

@@ -54,7 +54,6 @@ Partial Class CotacaoCompra
     End Sub
 
     Public Event UpdateCompleted As UpdateHandler 'Update Event 
-    Private dialogForms As (HwndCall As IntPtr, APl As String, NameForm As String)
 
     Private Noticia As New ErrorProvider
     Private ColorFollow As Color = Color.Black

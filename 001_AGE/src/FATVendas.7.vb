@@ -7,7 +7,6 @@ Imports Newtonsoft.Json
 Partial Public Class FATVendas
     Inherits System.Windows.Forms.Form
 
-    Dim parametros As (Boolean, Boolean)
     ''' <summary>
     ''' Returns True only when no grid row is left red after this pass. It returns False straight
     ''' away if there is no connection, or if NF-e setup fails when ehNFe is 1.

@@ -73,7 +73,6 @@ Partial Public Class FATVendas
     Private Noticia As New ErrorProvider
     Private drAcesso As DataRow
     Private clsAcesso As New Acessocls
-    Private parametros As (msgauto As Boolean, msgPrint As Boolean)
     Private Tip As New ToolTip
     Private FirstDataSource As Integer = 0
     Private LastCol As Integer = 0

@@ -272,7 +272,7 @@ Partial Public Class GestaoVendas
             Return True
         End If
 
-        Dim xeGrid As New XElement(XElement.Parse(DirectCast(Controls("GridStyle"), Label).Tag))
+        Dim xeGrid As New XElement(XElement.Parse(DirectCast(Controls("GridStyle"), Control).Tag))
 
         Using OBrowse As New ETL.ETLBrowse
             OBrowse.ShowInTaskbar = False

@@ -25,7 +25,7 @@ Public Class PVLote
     Dim bind As BindingSource
     Private clsForm As New AGEForm
     Private clsCtrls As New FormControls
-    Private clsKeyb As New KeyBoard
+    Private clsKeyb As New AGEForms.KeyBoard
     Private clsAcesso As Acessocls
     Private clsRotina As New QSQL.UserApl
     Private clsDGV As New DGV

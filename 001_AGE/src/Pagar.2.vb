@@ -6,7 +6,6 @@ Partial Public Class Pagar
 
 #Region "Declares"
 
-    Private dialogForms As (nHwnd As IntPtr, sName As String, sMtd As String) 'captura XML caller NodeSelemented
     '
 #Region "Classes"
 #End Region
@@ -131,7 +130,7 @@ Partial Public Class Pagar
         ' the standalone form is disposed here.
         If Not Me.Modal Then Me.Dispose()
         ' nHwnd is set only in Load when modal, so a zero handle means the screen ran standalone.
-        If dialogForms.nHwnd = Nothing Then Funcs.ExitForm()
+        If dialogForms.Hwnd = Nothing Then Funcs.ExitForm()
     End Sub
 #End Region
 
@@ -150,11 +149,11 @@ Partial Public Class Pagar
         InitDefault() : GetContasPadrao() 'Recupera nas tabelas
         If Me.Modal Then
             With Me.Owner
-                dialogForms.nHwnd = Me.Owner.Handle
+                dialogForms.Hwnd = Me.Owner.Handle
                 ' Owner.Tag must be XML carrying callback, subject and afterload attributes.
                 xeCaller = New XElement(XElement.Parse(.Tag.ToString()))
-                dialogForms.sMtd = xeCaller.@callback
-                dialogForms.sName = xeCaller.@subject
+                dialogForms.CallBack = xeCaller.@callback
+                dialogForms.Nome = xeCaller.@subject
                 ' Only non-public instance methods are searched, ignoring case. A public afterload
                 ' method is never found and the dialog closes.
                 Dim SubsMethod As MethodInfo = Me.Owner.GetType().GetMethod(xeCaller.@afterload, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase Or BindingFlags.InvokeMethod)
@@ -162,7 +161,7 @@ Partial Public Class Pagar
                     ' The owner's afterload gets this form's handle. Its result, converted to
                     ' Boolean, decides whether the save button shows.
                     cmdGravar.Visible = CBool(SubsMethod.Invoke(Me.Owner, New Object() {Me.Handle}))
-                    Select Case dialogForms.sName
+                    Select Case dialogForms.Nome
                         Case "Acordo"
                             CalcDTPrimeira() : CalcTaxaDoc()
                             ' Requires a control named ComprovanteSerie, since Controls returns
@@ -172,7 +171,7 @@ Partial Public Class Pagar
                             CalcDTPrimeira() : CalcTaxaDoc()
                             Me.Controls("ComprovanteSerie").Focus()
                     End Select
-                    Me.PositionForm(dialogForms.nHwnd)
+                    Me.PositionForm(dialogForms.Hwnd)
                 Else
                     MessageBox.Show(String.Format("Método {0}, não encontrado", xeCaller.@afterload), Me.Text, MessageBoxButtons.OK)
                     Me.Close()

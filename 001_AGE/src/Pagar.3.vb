@@ -9,7 +9,6 @@ Imports Newtonsoft.Json
 Partial Public Class Pagar
     Inherits System.Windows.Forms.Form
 
-    Dim dialogForms As (IntPtr, String, String)
 
     Private Sub FGrade_RowEnter(sender As Object, e As DataGridViewCellEventArgs) Handles FGrade.RowEnter
         Dim boEnableCmd As Boolean

@@ -3,7 +3,6 @@ Imports System.Data.SqlClient
 Partial Public Class Pagar
     Inherits System.Windows.Forms.Form
 
-    Dim dialogForms As (nHandle As IntPtr, seller As String, buyer As String)
 
     Private Function preContas(sender As TextBox, elem As XElement) As Boolean
         Dim vldMethode As Boolean
@@ -357,10 +356,10 @@ Partial Public Class Pagar
         ' nCancel is above 0 only when a commit happened, because every rollback path leaves it at
         ' 0.
         If nCancel > 0 Then
-            CancelInput(dialogForms.nHandle = IntPtr.Zero)
+            CancelInput(dialogForms.Hwnd = IntPtr.Zero)
             ' A non-zero nHandle sends control back through ReturnCaller after the input is
             ' cancelled.
-            If Not dialogForms.nHandle = IntPtr.Zero Then
+            If Not dialogForms.Hwnd = IntPtr.Zero Then
                 ReturnCaller()
             End If
         End If

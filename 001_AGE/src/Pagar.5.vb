@@ -3,7 +3,6 @@ Imports System.Data.SqlClient
 Partial Public Class Pagar
     Inherits System.Windows.Forms.Form
 
-    Private dialogForms As (FormReturn As IntPtr, message As String, caption As String)
 
     Private Function BaixarTitulos(F As Form) As Boolean
         Dim Tarifa As Decimal = CDec(OForm.XETag.Text(F.Controls("Tarifa")))
@@ -422,8 +421,8 @@ end", szSQL, szWhere)
                 If UPDateForm > 0 Then
                     ' Input is cancelled only when no calling form is waiting. Otherwise control
                     ' returns to the caller.
-                    CancelInput(Me.dialogForms.FormReturn = IntPtr.Zero)
-                    If Not Me.dialogForms.FormReturn = IntPtr.Zero Then ReturnCaller()
+                    CancelInput(Me.dialogForms.Hwnd = IntPtr.Zero)
+                    If Not Me.dialogForms.Hwnd = IntPtr.Zero Then ReturnCaller()
                 End If
         End Select
     End Function

@@ -46,7 +46,6 @@ Partial Public Class Pagar
     Private mouseOffset As Point
     Private nRowItens As Integer = 1
     Private nRowChange As Integer
-    Private dialogForms As (Handle As IntPtr, FormName As String, NameMenu As String)
     Private xeCaller As XElement
     Private ModoInsert As Integer = 0
     Private ColorTip As Color = Color.Red

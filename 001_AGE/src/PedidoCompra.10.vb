@@ -15,7 +15,6 @@ Partial Public Class PedidoCompra
 
     Public Delegate Sub UpdateHandler(Hwnd As IntPtr, Trans As SqlClient.SqlTransaction, ByRef res As (ausentes As Integer, maxrow As String, msg As String))
 
-    Dim dialogForms As (Handle As IntPtr, Tittle As String, Message As String)
 
     Private Function EscTransporte(sender As TextBox, dgr As DataGridViewRow) As Boolean
         Dim xe As New XElement(XElement.Parse(sender.Tag))
@@ -82,9 +81,9 @@ Partial Public Class PedidoCompra
 #Region "Funçoes do Formulário"
 
     Private Sub GetPedido(Hwnd As IntPtr)
-        dialogForms.Handle = IntPtr.Zero
-        dialogForms.Tittle = CStr(CInt(Hwnd))
-        dialogForms.Message = "Response"
+        dialogForms.hnd = IntPtr.Zero
+        dialogForms.ownerHnd = CStr(CInt(Hwnd))
+        dialogForms.method = "Response"
 
         ' A failed read empties the order number.
         If Not OForm.Funcs.ReadTable(Controls("PedidoNr")) Then

@@ -9,7 +9,6 @@ Partial Public Class PedidoCompra
     Private components As System.ComponentModel.IContainer
 
     Public Event UpdateCompleted As UpdateHandler
-    Dim dialogForms As (hCall As IntPtr, sForm As String, callKey As String)
     Private Noticia As ErrorProvider = New ErrorProvider
     Dim ColorFollow As Color = Color.Black
     Dim ColorStop As Color = Color.Red

@@ -12,7 +12,6 @@ Imports LandeDor.ep
 
 Partial Public Class PedidoVenda
     Inherits Form
-    Private dialogForms As (Hwnd As IntPtr, formName As String, form As String)
     Public Delegate Sub UpdateHandler(Hwnd As IntPtr, Trans As SqlTransaction, ByRef res As (int As Integer, cmsg As String, Form As String))
     Private Function CreatePedido(Hwnd As IntPtr, Itens As DataGridView, qtdeCol As String) As (int As Integer, cmsg As String, Form As String)
         Dim res As (int As Integer, cmsg As String, Form As String) = (0, "", "")

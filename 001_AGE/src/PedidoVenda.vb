@@ -62,7 +62,6 @@ Partial Public Class PedidoVenda
     Dim drAcesso As DataRow
     Dim ItensRows As Integer = 25
     Dim nRowItens As Integer = 1
-    Dim dialogForms As (IntPtr, String, String)
     Dim ColQtde As Integer
     Dim ColorTip As Color = Color.Red
     Dim ColorText As Color

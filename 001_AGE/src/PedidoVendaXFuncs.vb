@@ -4,7 +4,6 @@ Imports ACBrLib.MDFe
 Partial Public Class PedidoVenda
     Inherits System.Windows.Forms.Form
 
-    Private dialogForms As (Fh As IntPtr, Title As String, Msg As String)
 
     Private Function InsertSaldo(Trans As SqlClient.SqlTransaction) As (wReturn As Boolean, Msg As String)
         Dim Ret As (Inst As Integer, Msg As String) = (0, "")
@@ -375,7 +374,7 @@ Partial Public Class PedidoVenda
     Private Sub CancelInput(foco As Boolean)                        'Cancel, Novo e Inicializar
         Cursor.Current = Cursors.Default
         ' A zero handle marks that no dialog is attached.
-        dialogForms.Fh = IntPtr.Zero
+        dialogForms.Hwnd = IntPtr.Zero
 
         ' This is read before the grid and controls are reset, and its handlers are restored at
         ' the end.

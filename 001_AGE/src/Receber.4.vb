@@ -9,7 +9,6 @@ Imports AGE.Financeira
 Partial Public Class Receber
     Inherits System.Windows.Forms.Form
 
-    Dim dialogForms As (nHandle As IntPtr, PartIDAux As String, FuncEspecial As String)
 
 #Region "TRATA OBJETOS"
 
@@ -58,8 +57,8 @@ Partial Public Class Receber
             If nRetorno > 0 Then
                 ' When opened from a caller (nHandle set), control returns to it instead of a
                 ' plain reset.
-                CancelInput(dialogForms.nHandle = IntPtr.Zero)
-                If Not dialogForms.nHandle = IntPtr.Zero Then ReturnCaller()
+                CancelInput(dialogForms.Hwnd = IntPtr.Zero)
+                If Not dialogForms.Hwnd = IntPtr.Zero Then ReturnCaller()
             End If
 
         End With

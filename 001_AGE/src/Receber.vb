@@ -43,7 +43,6 @@ Partial Public Class Receber
     Private ColorText As Color = Keyb.BoxText.ColorFore
     Private drAcesso As DataRow
     Private HwndCall As IntPtr
-    Private dialogForms As (IntPtr, String, String)
 
     Private xeCaller As XElement 'Dados do Solicitante
     Private clsTables As New PopTables

@@ -1,4 +1,4 @@
-Imports System.Data.SqlClient
+﻿Imports System.Data.SqlClient
 Imports MeGrid.Grid
 Imports ETL
 Imports ETL.Models
@@ -9,14 +9,7 @@ Imports LandeDor
 Partial Public Class Romaneios
     Inherits Form
 
-    Dim FGrade As MeGrid.Grid,
-        dgHeader As MeGrid.Grid,
-        FGProduto As MeGrid.Grid, HDGProduto As MeGrid.Grid,
-        dtPedidos As DataTable,
-        dtProdutos As DataTable
-
-    Dim clsPesquisa As AGERomaneio,
-        Status As StatusRomaneio
+    Dim FGrade As MeGrid.Grid
 
     ''' <summary>
     ''' Removal is refused when the manifest is released or would be left with no orders; the user

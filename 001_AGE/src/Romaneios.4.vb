@@ -5,7 +5,6 @@ Partial Public Class Romaneios
   Inherits Form
 #Region "Inicialização dos procedimentos do Frame"
 
-  Private WColProduto As Integer
 #End Region
 #Region "Controles do Procedimento"
 #Region "Grade de Controles"

@@ -11,7 +11,6 @@ Imports Newtonsoft.Json
 Partial Public Class Romaneios
     Inherits System.Windows.Forms.Form
 
-    Dim xeExcel As XElement
 
     Private Sub FGrade_DataBindingComplete(sender As Object, e As DataGridViewBindingCompleteEventArgs)
         'Rotina que marca em vermelho as previsões de entrega em atraso

@@ -80,7 +80,7 @@ Public Class UFS
         tbs.First.Focus()
     End Sub
     Private Function ShowBrowse(sender As Control) As Boolean
-        Dim stStyle = New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag))
+        Dim stStyle = New XElement(XElement.Parse(CType(Controls("GridStyle"), Control).Tag))
         Dim ibg As New ETL.ETLBrowse
         ibg.ShowInTaskbar = False
         ibg.ShowBrowse(sender, stStyle, Nothing)
