@@ -29,20 +29,47 @@ Module AGEDeclares
     Public mdiTopClient As Integer
 
     ''' <summary>
-    ''' "A" aliases marshal strings as ANSI; characters outside the system code page are lost.
+    ''' The window calls reach the program's own windows through their controls, so they work where there is no user32.
     ''' </summary>
-    Public Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As String) As Integer
-    Public Declare Sub ReleaseCapture Lib "user32" ()
-    Public Declare Function PutFocus Lib "user32" Alias "SetFocus" (ByVal hwnd As IntPtr) As Long
-    Public Declare Function SetWindowText Lib "user32" Alias "SetWindowTextA" (ByVal hwnd As IntPtr, ByVal lpString As String) As Long
+    Public Function SendMessage(ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As String) As Integer
+        Dim c As Control = Control.FromHandle(hwnd)
+        If c Is Nothing Then Return 0
+        Dim m As Message = Message.Create(hwnd, wMsg, New IntPtr(wParam), New IntPtr(CLng(Val(lParam))))
+        Dim args() As Object = {m}
+        GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(c, args)
+        Return CType(args(0), Message).Result.ToInt32
+    End Function
+    Public Sub ReleaseCapture()
+        If Form.ActiveForm IsNot Nothing Then Form.ActiveForm.Capture = False
+    End Sub
+    Public Function PutFocus(ByVal hwnd As IntPtr) As Long
+        Dim c As Control = Control.FromHandle(hwnd)
+        Return If(c IsNot Nothing AndAlso c.Focus(), 1, 0)
+    End Function
+    Public Function SetWindowText(ByVal hwnd As IntPtr, ByVal lpString As String) As Long
+        Dim c As Control = Control.FromHandle(hwnd)
+        If c Is Nothing Then Return 0
+        c.Text = lpString
+        Return 1
+    End Function
 
     Public Declare Function ConsisteInscricaoEstadual Lib "DllInscE32.dll" (ByVal Insc As String, ByVal UF As String) As Integer
 
     ''' <summary>
     ''' nMaxCount counts the terminating null, so size the buffer to GetWindowTextLength plus one.
     ''' </summary>
-    Public Declare Function GetWindowText Lib "user32.dll" Alias "GetWindowTextA" (ByVal hWnd As IntPtr, ByVal prmstrString As StringBuilder, ByVal nMaxCount As Integer) As Long
-    Public Declare Function GetWindowTextLength Lib "user32.dll" Alias "GetWindowTextLengthA" (hWnd As IntPtr) As Long
+    Public Function GetWindowText(ByVal hWnd As IntPtr, ByVal prmstrString As StringBuilder, ByVal nMaxCount As Integer) As Long
+        Dim t As String = Left(GetWindowTextString(hWnd), nMaxCount - 1)
+        prmstrString.Append(t)
+        Return t.Length
+    End Function
+    Public Function GetWindowTextLength(hWnd As IntPtr) As Long
+        Return GetWindowTextString(hWnd).Length
+    End Function
+    Private Function GetWindowTextString(hWnd As IntPtr) As String
+        Dim c As Control = Control.FromHandle(hWnd)
+        Return If(c Is Nothing, "", c.Text)
+    End Function
 
     ''' <summary>
     ''' One instance shared by every screen, with its settings kept in memory instead of a file.

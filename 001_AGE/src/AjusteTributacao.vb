@@ -83,7 +83,7 @@ Public Class AjusteTributacao
         Me.BackgroundImage = Nothing
         MenuBotoes(0, 0, 0, 0, 0, 0)
         MyBase.Dispose()
-        ExitForm()
+        OForm.Funcs.ExitForm()
     End Sub
 
     ''' <summary>

@@ -139,7 +139,7 @@ Public Class ApuraComissao
         ' after the grids are filled again.
         FGrade.EnterLeave = False
         dgHeader.EnterLeave = False
-        LoadMoment(Me, True)
+        OForm.ext.LoadMoment(Me, True)
         dtPesquisa.DefaultView.RowFilter = ""
         dtPesquisa.Clear()
         CType(FGrade, DataGridView).DataSource = Nothing

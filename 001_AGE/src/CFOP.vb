@@ -41,8 +41,8 @@ Partial Public Class CFOP
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
         ' key is shared state: each keystroke resets it, and the Enter/Tab path below sets it to
-        ' vbKeyReturn while the Leave and Validating handlers run.
-        key = 0
+        ' Keys.Return while the Leave and Validating handlers run.
+        Mula.key = 0
         ' Keys in this function-key range go to TeclasAcao and are swallowed.
         Select Case (keyData > Keys.F1) And (keyData < Keys.F1 + 9)
             Case True
@@ -56,7 +56,7 @@ Partial Public Class CFOP
         End Select
         Select Case keyData = Keys.Shift + Keys.Back + Keys.LButton
             Case True
-                key = vbKeyTab
+                Mula.key = Keys.Tab
                 Return MyBase.ProcessCmdKey(msg, keyData)
         End Select
         Dim ctrl As Control = Control.FromHandle(msg.HWnd)
@@ -69,7 +69,7 @@ Partial Public Class CFOP
                     Case Keys.Tab, Keys.Return
                         Select Case txbl.Multiline
                             Case False
-                                key = vbKeyReturn
+                                Mula.key = Keys.Return
                                 ' Single-line boxes move on with Tab or Enter. In multiline boxes
                                 ' these keys reach the base handler at the end.
                                 ctrl.Parent.SelectNextControl(txbl, True, True, False, True)
@@ -141,9 +141,9 @@ Partial Public Class CFOP
 
         Dim dtRow As DataTable = RetDataTable(xSql, Nothing, Nothing, 0, False, False)
         If Not (dtRow Is Nothing) Then
-            dtxRowToControls(Me, dtRow.Rows(0))
+            Aplicacao.dtxRowToControls(Me, dtRow.Rows(0))
             VDSTEst(CType(Me.Controls.Item("RST"), CheckBox).Checked)
-        ElseIf key <> -10 Then
+        ElseIf Mula.key <> -10 Then
             Dim Iti As Integer = Me.Controls("Codigo").TabIndex, Itf As Integer = xmlForm.ChildNodes.Count - 1
             ' Controls are picked by TabIndex, so a control's tab order decides whether it is
             ' cleared.
@@ -153,7 +153,7 @@ Partial Public Class CFOP
             VDSTEst(CType(Me.Controls.Item("RST"), CheckBox).Checked)
         End If
         dtRow = Nothing : xSql = ""
-        key = 0
+        Mula.key = 0
     End Sub
 
     Private Sub CFOP_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
@@ -187,7 +187,7 @@ Partial Public Class CFOP
         ' Handlers run in order: the MDI menu buttons are set to zero before the form is disposed
         ' and ExitForm runs.
         MyBase.Dispose()
-        ExitForm()
+        OForm.Funcs.ExitForm()
     End Sub
 
     Private Function FormAcessos() As Boolean
@@ -406,7 +406,7 @@ Partial Public Class CFOP
         Select Case xData.Attributes("relation").InnerText <> ""
             Case True
                 Dim xArray As Xml.XmlNodeList = xmlForm.SelectNodes("//row[@relation='" + xData.Attributes("relation").InnerText + "']")
-                NodesMeClear(Me.Controls, xArray)
+                NodesMeClear(Me.Controls, xArray, {})
             Case False
                 sender.Text = ""
                 sender.Tag = ""
@@ -514,13 +514,13 @@ Partial Public Class CFOP
 
     Private Function VDUPDate() As Boolean
         VDUPDate = True
-        Sucesso = True
+        Mula.Sucesso = True
         ' Moving focus makes the field being edited run its Leave and Validating handlers before
         ' the checks. Sucesso is read after that, then set back to True for the next save.
         Call FocoControls("Origem")
 
-        If Not Sucesso Then
-            Sucesso = True : VDUPDate = False : Exit Function
+        If Not Mula.Sucesso Then
+            Mula.Sucesso = True : VDUPDate = False : Exit Function
         End If
         If Not CheckBDConect() Then
             VDUPDate = False : Exit Function
@@ -581,7 +581,7 @@ Partial Public Class CFOP
         ' The date is stored as a short date string in the current culture.
         dr.Item("Atualizado") = Now.ToShortDateString
 
-        xSql = TableToSqlEdit(dr, "cfop")
+        xSql = TableToSqlEdit(dr, "cfop", {})
         ' The key is appended as the last condition, so TableToSqlEdit's output must end where a
         ' condition can follow. CDec throws if the CFOP text is not numeric.
         xSql = xSql + String.Format("CFOP={0}", CDec(Me.Controls.Item("CFOP").Text))
@@ -607,7 +607,7 @@ Partial Public Class CFOP
     Private Function InserirForm() As Integer
         ' -10 in the shared key tells GETCFOP to keep the user's input when no record matches, so
         ' this call only checks for a duplicate. GETCFOP resets key to 0 when it finishes.
-        key = -10
+        Mula.key = -10
         Call GETCFOP(CType(Me.Controls.Item("Movimento"), TextBox))
         ' A match loads the existing record into the form and returns 1, not 0, so the caller
         ' treats a duplicate as handled.
@@ -715,23 +715,23 @@ Partial Public Class CFOP
         ' off is cleared.
         Select Case Me.Controls("CSTR").Text.ToLower
             Case "cst"
-                EnableCtrlsArray(Me, {"CSTICMS", "DCSTICMS", "lbCSTICMS"})
+                EnableCtrlsArray(Me, {"CSTICMS", "DCSTICMS", "lbCSTICMS"}, True)
                 EnableCtrlsArray(Me, {"CSOSN", "DCSOSN", "lbCSOSN"}, False)
                 ClearCtrlsArray(Me.Controls, {"CSOSN", "DCSOSN"})
             Case "csosn"
                 Select Case Me.Controls("MovimentoNr").Text
                     Case "0", "2"
-                        EnableCtrlsArray(Me, {"CSTICMS", "DCSTICMS", "lbCSTICMS"})
-                        EnableCtrlsArray(Me, {"CSOSN", "DCSOSN", "lbCSOSN"})
+                        EnableCtrlsArray(Me, {"CSTICMS", "DCSTICMS", "lbCSTICMS"}, True)
+                        EnableCtrlsArray(Me, {"CSOSN", "DCSOSN", "lbCSOSN"}, True)
                         ClearCtrlsArray(Me.Controls, {"CSOSN", "DCSOSN"})
                     Case Else
-                        EnableCtrlsArray(Me, {"CSOSN", "DCSOSN", "lbCSOSN"})
+                        EnableCtrlsArray(Me, {"CSOSN", "DCSOSN", "lbCSOSN"}, True)
                         EnableCtrlsArray(Me, {"CSTICMS", "DCSTICMS", "lbCSTICMS"}, False)
                         ClearCtrlsArray(Me.Controls, {"CSTICMS", "DCSTICMS"})
                 End Select
             Case Else
-                EnableCtrlsArray(Me, {"CSTICMS", "DCSTICMS", "lbCSTICMS"})
-                EnableCtrlsArray(Me, {"CSOSN", "DCSOSN", "lbCSOSN"})
+                EnableCtrlsArray(Me, {"CSTICMS", "DCSTICMS", "lbCSTICMS"}, True)
+                EnableCtrlsArray(Me, {"CSOSN", "DCSOSN", "lbCSOSN"}, True)
                 ClearCtrlsArray(Me.Controls, {"CSOSN", "DCSOSN"})
         End Select
     End Function

@@ -41,7 +41,7 @@ Partial Public Class Cobranca
             End If
 
             If (True = (EmpresasQTD > 1)) Then
-                MessageBox.Show("Para emissão de boletos, todos os títulos selecionados devem pertencer a mesma empresa.", Me.Text, vbOKOnly, vbInformation)
+                MessageBox.Show("Para emissão de boletos, todos os títulos selecionados devem pertencer a mesma empresa.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Exit Function
             End If
 
@@ -63,10 +63,10 @@ Partial Public Class Cobranca
             If Not varA Then
                 If (Bnot > 1) Then
                     MessageBox.Show("Existem " & Bnot & " títulos com boleto emitido por outro banco." & vbCr & vbCr _
-                        & "Será necessário efetuar o cancelamento desses boletos antes de uma nova emissão.", Me.Text, vbOKOnly, vbInformation)
+                        & "Será necessário efetuar o cancelamento desses boletos antes de uma nova emissão.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Else
                     MessageBox.Show("Existe " & Bnot & " título com boleto emitido por outro banco." & vbCr & vbCr _
-                        & "Será necessário efetuar o cancelamento desse boleto antes de uma nova emissão.", Me.Text, vbOKOnly, vbInformation)
+                        & "Será necessário efetuar o cancelamento desse boleto antes de uma nova emissão.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 End If
                 Exit Function
             End If
@@ -440,7 +440,7 @@ Partial Public Class Cobranca
             ' opens in plain payment mode.
             Me.Tag = "<row />"
             vForm.Select()
-            FormsMetodo("CancelInput", vForm)
+            FormsMetodo("CancelInput", vForm, True)
             vForm.Controls("ReceberNr").Focus()
             FormsMetodo("GetReceber", vForm, Compromisso.Valor, Compromisso.Parcela)
             ' Registers RefazPesquisa on this window handle so the list reloads after the payment.

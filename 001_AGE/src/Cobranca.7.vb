@@ -2,6 +2,7 @@ Imports LandeDor
 
 Partial Public Class Cobranca
     Inherits System.Windows.Forms.Form
+    Private Const vbJanuary1 As FirstWeekOfYear = FirstWeekOfYear.Jan1 'VB6: primeira semana = a que contém 1º de janeiro
 
     Private Sub cmdBaixarS_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdBaixarS.Click
         ' With no selection, or with neither key column present, nothing happens except clearing

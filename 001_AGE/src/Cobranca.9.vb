@@ -161,7 +161,7 @@ Partial Public Class Cobranca
         Close()
     End Sub
 
-    Private Function FormsMetodo(Metodo As String, ByVal F As Form, ByVal obj() As Object) As Boolean
+    Private Function FormsMetodo(Metodo As String, ByVal F As Form, ParamArray obj() As Object) As Boolean
         Dim ret As Boolean = True
         Try
             ' Only non-public instance methods are matched, and case is ignored.

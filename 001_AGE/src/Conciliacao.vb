@@ -1356,7 +1356,7 @@ Public Class Conciliacao
     Private Function SetComps() As Boolean
         Dim lRet As Boolean = False
         If DBSQL.Funcs.CheckConnect Then
-            Dim vNull As String = AUTIOSQL.CurDecimal(1)
+            AUTIOSQL.CurDecimal(1)
             Dim sMsg As String = ""
             Using cmd As New SqlCommand("select OperacaoTP from OperacaoBancaria where Operacao='Estorno Crédito'", ETL.Global.SQLConnect)
                 Using dr As SqlDataReader = cmd.ExecuteReader

@@ -112,7 +112,7 @@ Public Class ContratoVenda
                     ' In a single-line box, Tab and Enter both move to the next tab stop, wrapping
                     ' at the end. Multiline boxes fall through to the default handling.
                     If tbctrl.Multiline = 0 Then
-                        key = Keys.Enter
+                        Mula.key = Keys.Enter
                         ctrl.Parent.SelectNextControl(tbctrl, True, True, False, True)
                         Return True
                     End If
@@ -142,11 +142,11 @@ Public Class ContratoVenda
             If bTBFilhos Then
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
-                        key = Keys.Enter
+                        Mula.key = Keys.Enter
                         Dim curGrid As DataGridView = DirectCast(ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         ' Tab and Enter in a grid cell go to CellTabEnter, which picks the next
                         ' cell, instead of the grid's own move.
-                        Sucesso = clsDGV.CellTabEnter(curGrid.CurrentCell, New System.Windows.Forms.KeyEventArgs(keyData))
+                        Mula.Sucesso = clsDGV.CellTabEnter(curGrid.CurrentCell, New System.Windows.Forms.KeyEventArgs(keyData))
                         Return True
 
                     Case Keys.F10 And Num.Brw
@@ -154,8 +154,8 @@ Public Class ContratoVenda
                         clsDGV.CellBrowse(curGrid, New System.Windows.Forms.KeyEventArgs(keyData))
                         Return True
                     Case Else
-                        Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(ctrl, TextBox), New System.Windows.Forms.KeyEventArgs(keyData))
-                        Return IIf(Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(ctrl, TextBox), New System.Windows.Forms.KeyEventArgs(keyData))
+                        Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
             Else
                 bTBFilhos = (curType = GetType(DataGridView))
@@ -179,8 +179,8 @@ Public Class ContratoVenda
                         ' key is -27 only after fgBrowse_PreviewKeyDown returns focus to the cell
                         ' on Tab. The next key reaching the grid is swallowed once and the flag is
                         ' reset.
-                        If bESC = (key = -27) Then
-                            key = 0
+                        If bESC = (Mula.key = -27) Then
+                            Mula.key = 0
                             Return True
                         End If
                     End If
@@ -454,7 +454,7 @@ Public Class ContratoVenda
                                 smQuery = clsValue.ReplaceCtrlString(Me.Controls, mcBuffer(0), mcBuffer(1), 1, ":")
                                 smQuery = clsDGV.ReplaceCellsString(FGrade.CurrentRow, smQuery, mcBuffer(1), 1, ":")
 
-                                var = ""
+                                Mula.var = ""
                                 ' var is the shared error text. It is cleared first, and a
                                 ' non-empty value after the delete is treated as failure.
                                 Using tran As SqlTransaction = SQLConnect.BeginTransaction
@@ -477,7 +477,7 @@ Public Class ContratoVenda
 
                                         moInsertSql(smQuery, tran, Nothing)
 
-                                        If var = "" Then
+                                        If Mula.var = "" Then
                                             tran.Commit()
                                             ' The dtItens row and the grid row are removed
                                             ' together so the n - 2 mapping stays intact for the
@@ -492,12 +492,12 @@ Public Class ContratoVenda
                                     Else
                                         ' Leaving the Using block without Commit disposes the
                                         ' transaction, which rolls it back.
-                                        var = "Já existe quantidade planejada e/ou faturada deste Produto." & vbCr & vbCr & "Não será possível efetuar exclusão!"
+                                        Mula.var = "Já existe quantidade planejada e/ou faturada deste Produto." & vbCr & vbCr & "Não será possível efetuar exclusão!"
                                     End If
                                 End Using
-                                If var <> "" Then
-                                    MessageBox.Show(var, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
-                                    var = ""
+                                If Mula.var <> "" Then
+                                    MessageBox.Show(Mula.var, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+                                    Mula.var = ""
                                 End If
                                 FGrade.Focus()
                             End If
@@ -779,12 +779,12 @@ Public Class ContratoVenda
                 ' Tab and Shift+Tab leave the list without a choice: the editing text goes back to
                 ' the cell's value.
                 GRD.EditingControl.Text = GRD.CurrentCell.Value
-                key = Keys.Escape
+                Mula.key = Keys.Escape
                 If e.KeyData = Keys.Tab Then
                     GRD.EditingControl.Focus()
                     ' Only Tab returns focus to the cell; -27 makes ProcessCmdKey swallow the next
                     ' key on the grid.
-                    key = -27
+                    Mula.key = -27
                 End If
             End If
 
@@ -997,9 +997,9 @@ Public Class ContratoVenda
 
         End Select
 
-        If var <> "" Then
-            MessageBox.Show(var, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
-            var = ""
+        If Mula.var <> "" Then
+            MessageBox.Show(Mula.var, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+            Mula.var = ""
         End If
 
         ' On failure the product grid is shown again at the Codigo column. On success the form is
@@ -1091,7 +1091,7 @@ Public Class ContratoVenda
             Select Case True
 
                 Case dtContratoIO Is Nothing
-                    var = IIf(var <> "", var, "Contrato não encontrado.")
+                    Mula.var = IIf(Mula.var <> "", Mula.var, "Contrato não encontrado.")
                 Case Else
 
                     Dim drContrato As DataRow = dtContratoIO.Rows(0)
@@ -1127,7 +1127,7 @@ Public Class ContratoVenda
 
                         Dim nItem As Integer = 1
                         Dim nRow As Integer = nRowItens
-                        var = ""
+                        Mula.var = ""
 
                         ' Items are renumbered 1, 2, 3... in dtItens order. Each one is updated by
                         ' Serie, ContratoNr and Item, and inserted when the update touches no row.
@@ -1143,16 +1143,16 @@ Public Class ContratoVenda
 
 
                             sSQL = TableToSqlEdit(drItem, "ContratoVItem", {"Serie", "ContratoNr", "Item"})
-                            If moInsertSql(sSQL, trans, Nothing) = 0 And var = "" Then
+                            If moInsertSql(sSQL, trans, Nothing) = 0 And Mula.var = "" Then
                                 sSQL = TableToSqlInsert(drItem, "ContratoVItem")
-                                If moInsertSql(sSQL, trans, Nothing) = 0 And var <> "" Then
-                                    var = "Não foi possível Inserir Produto.: " & drI.Item("Produto").ToString
+                                If moInsertSql(sSQL, trans, Nothing) = 0 And Mula.var <> "" Then
+                                    Mula.var = "Não foi possível Inserir Produto.: " & drI.Item("Produto").ToString
                                     Exit For
                                 Else
-                                    If var <> "" Then Exit For
+                                    If Mula.var <> "" Then Exit For
                                 End If
                             Else
-                                If var <> "" Then Exit For
+                                If Mula.var <> "" Then Exit For
                             End If
 
                             nItem += 1
@@ -1161,14 +1161,14 @@ Public Class ContratoVenda
 
                         ' Item numbers from nItem up belong to a longer, older list and are
                         ' deleted: with 5 stored items and 3 on screen, items 4 and 5 go.
-                        If var = "" Then
+                        If Mula.var = "" Then
                             sSQL = "Delete From ContratoVItem Where " &
                                    "Serie='" & Me.Controls("Serie").Text.Replace("'", "''") & "' " &
                                    "And ContratoNr=" & DBNumber(Me.Controls("ContratoNr").Text) &
                                    " And Item>=" & nItem
                             moInsertSql(sSQL, trans, Nothing)
 
-                            If var = "" Then
+                            If Mula.var = "" Then
                                 trans.Commit()
                             Else
                                 trans.Rollback()
@@ -1179,23 +1179,23 @@ Public Class ContratoVenda
 
                     Else
                         trans.Rollback()
-                        var = IIf(var <> "", var, "Não foi possível Editar o Pedido")
+                        Mula.var = IIf(Mula.var <> "", Mula.var, "Não foi possível Editar o Pedido")
                     End If
 
                     ' Any error text turns the result into 0, even when the header update
                     ' succeeded.
-                    EditForm = IIf(var = "", EditForm, 0)
+                    EditForm = IIf(Mula.var = "", EditForm, 0)
 
             End Select
 
         End Using
 
         ' The error is shown and cleared here, so UPDateForm finds var empty afterwards.
-        If var <> "" Then
-            MessageBox.Show(var, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+        If Mula.var <> "" Then
+            MessageBox.Show(Mula.var, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
             EditForm = 0
         End If
-        var = ""
+        Mula.var = ""
 
     End Function
 
@@ -1236,16 +1236,16 @@ Public Class ContratoVenda
                 ' The number goes into ContratoNr before PopBufferIO so the header row picks it
                 ' up.
                 Me.Controls("ContratoNr").Text = tSerie
-                var = ""
-                var = PopBufferIO(drContrato)
-                If var = "" Then
+                Mula.var = ""
+                Mula.var = PopBufferIO(drContrato)
+                If Mula.var = "" Then
 
                     drContrato.Item("UserCad") = EPC.UserNr
                     drContrato.Item("Cadastrado") = Now.ToString("dd/MM/yyyy HH:mm:ss.fff")
                     Dim sSQL As String = TableToSqlInsert(drContrato, "ContratoVenda")
                     If moInsertSql(sSQL, trans, Nothing) > 0 Then
                         Dim nItem As Integer = 1
-                        var = ""
+                        Mula.var = ""
                         For Each drI As DataRow In dtItens.Rows
                             ' Items with Qtde 0 or less are skipped and numbering stays
                             ' contiguous: quantities 5, 0, 3 become items 1 and 2.
@@ -1260,9 +1260,9 @@ Public Class ContratoVenda
                                 drItem.Item("Item") = nItem
 
                                 sSQL = TableToSqlInsert(drItem, "ContratoVItem")
-                                If moInsertSql(sSQL, trans, Nothing) = 0 Or var <> "" Then
-                                    If var = "" Then
-                                        var = "Não foi possível Inserir Produto.: " & drI.Item("Produto").ToString
+                                If moInsertSql(sSQL, trans, Nothing) = 0 Or Mula.var <> "" Then
+                                    If Mula.var = "" Then
+                                        Mula.var = "Não foi possível Inserir Produto.: " & drI.Item("Produto").ToString
                                     End If
                                     Exit For
                                 Else
@@ -1271,7 +1271,7 @@ Public Class ContratoVenda
                             End If
                         Next
 
-                        If var = "" Then
+                        If Mula.var = "" Then
                             trans.Commit()
                             InsertForm = 1
                         Else
@@ -1279,23 +1279,23 @@ Public Class ContratoVenda
                             ' ContratoNr is emptied on rollback so the next save is again treated
                             ' as an insert.
                             Me.Controls("ContratoNr").Text = ""
-                            MessageBox.Show(var, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+                            MessageBox.Show(Mula.var, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                         End If
                     Else
                         trans.Rollback()
                         Me.Controls("ContratoNr").Text = ""
-                        MessageBox.Show(IIf(var <> "", var, "Não foi possível Inserir o Contrato"), Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+                        MessageBox.Show(IIf(Mula.var <> "", Mula.var, "Não foi possível Inserir o Contrato"), Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                     End If
 
                 Else
                     trans.Rollback()
                     Me.Controls("ContratoNr").Text = ""
-                    MessageBox.Show(var, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+                    MessageBox.Show(Mula.var, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                 End If
             End If
 
         End Using
-        var = ""
+        Mula.var = ""
 
     End Function
 
@@ -1786,13 +1786,13 @@ Public Class ContratoVenda
         With Me.fgBrowse
             ' argReport carries the report and its parameters separated by a tab, and is cleared
             ' once the report is built.
-            argReport = .CurrentRow.Cells("report").FormattedValue & vbTab & .CurrentRow.Cells("params").FormattedValue
+            Mula.argReport = .CurrentRow.Cells("report").FormattedValue & vbTab & .CurrentRow.Cells("params").FormattedValue
         End With
         Cursor.Current = Cursors.WaitCursor
 
         FReport.MontarReport(Me.Controls, Nothing, "", 1, "")
 
-        argReport = ""
+        Mula.argReport = ""
         FReport.Dispose()
 
     End Sub
@@ -1949,8 +1949,8 @@ Public Class ContratoVenda
                 cmdIniciar.Enabled = False
                 ButtonGrade(cmdProdutos, New EventArgs)
             Else
-                MessageBox.Show(IIf(var = "", "Não foi possível gravar Inicio.", var), Text, MessageBoxButtons.OK, MessageBoxIcon.None)
-                var = ""
+                MessageBox.Show(IIf(Mula.var = "", "Não foi possível gravar Inicio.", Mula.var), Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+                Mula.var = ""
                 ' On failure Inicio is emptied again so the screen matches the database.
                 Me.Controls("Inicio").Text = ""
             End If
@@ -1987,8 +1987,8 @@ Public Class ContratoVenda
                 cmdEncerrar.Enabled = False
                 ButtonGrade(cmdProdutos, New EventArgs)
             Else
-                MessageBox.Show(IIf(var = "", "Não foi possível gravar Encerramento.", var), Text, MessageBoxButtons.OK, MessageBoxIcon.None)
-                var = ""
+                MessageBox.Show(IIf(Mula.var = "", "Não foi possível gravar Encerramento.", Mula.var), Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+                Mula.var = ""
                 Me.Controls("Termino").Text = ""
             End If
         End If
@@ -2000,9 +2000,9 @@ Public Class ContratoVenda
 
         ' Here argReport carries four tab-separated fields: report, parameters, HGrade text and
         ' header.
-        argReport = drCurrent.Cells("Report").FormattedValue & vbTab & drCurrent.Cells("Params").FormattedValue & vbTab & Me.Controls("HGrade").Text & vbTab & drCurrent.Cells("Header").FormattedValue
+        Mula.argReport = drCurrent.Cells("Report").FormattedValue & vbTab & drCurrent.Cells("Params").FormattedValue & vbTab & Me.Controls("HGrade").Text & vbTab & drCurrent.Cells("Header").FormattedValue
         FReport.ShowDialog(Me)
-        argReport = ""
+        Mula.argReport = ""
         Cursor.Current = Cursors.Default
 
     End Sub
@@ -2077,10 +2077,10 @@ Public Class ContratoVenda
 
     Private Function EscReport(ByVal sender As Control, ByVal dgr As DataGridViewRow) As Boolean
         Cursor.Current = Cursors.WaitCursor
-        argReport = dgr.Cells("Report").FormattedValue & vbTab & dgr.Cells("Params").FormattedValue
+        Mula.argReport = dgr.Cells("Report").FormattedValue & vbTab & dgr.Cells("Params").FormattedValue
         ' argReport is set before the report is built and cleared right after.
         FReport.MontarReport(Me.Controls, dgr, "", 1, "")
-        argReport = ""
+        Mula.argReport = ""
         FReport.Dispose()
         Cursor.Current = Cursors.Default
         Return True

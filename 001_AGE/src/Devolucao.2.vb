@@ -226,7 +226,7 @@ Partial Public Class Devolucao
 
         ' ".nfe." does not contain ".nf.", so a column tagged only for NFe stays closed to other
         ' documents and the reverse.
-        Return (Not XECol.Attribute(
+        Return (Not OGrid.XECol.Attribute(
             dgrv.DataGridView.CurrentCell.OwningColumn, "relation").Contains(strRelation))
 
     End Function
@@ -316,7 +316,7 @@ Partial Public Class Devolucao
 
         ClearRelation(sender)
 
-        LoadMoment(Me, True)
+        OForm.ext.LoadMoment(Me, True)
 
         InitPadroes()
         InitDefault()
@@ -358,7 +358,7 @@ Partial Public Class Devolucao
         Noticia.Clear()
         TTipForm.RemoveAll()
 
-        LoadMoment(Me, True)
+        OForm.ext.LoadMoment(Me, True)
 
         clsPerson.PedidoSaldo = False
         clsPerson.ModoInsert = 0
@@ -534,7 +534,7 @@ Partial Public Class Devolucao
     End Function
     Private Function PosPedidoNr(sender As TextBox, dt As DataTable) As Boolean
         Noticia.Clear()
-        LoadMoment(Me, True)
+        OForm.ext.LoadMoment(Me, True)
         For Each pnl As Panel In Me.Controls.OfType(Of Panel)
             ClearControls(pnl.Controls.OfType(Of Control))
         Next

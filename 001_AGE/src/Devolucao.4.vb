@@ -264,7 +264,7 @@ Partial Public Class Devolucao
                 VDActiveControl = OForm.Funcs.VDActiveControl(ActiveControl)
                 If VDActiveControl Then
                     Noticia.SetError(ActiveControl, "")
-                Else : ActiveControl.Text = Attribute(ActiveControl, "tag")
+                Else : ActiveControl.Text = OForm.XETag.Attribute(ActiveControl, "tag")
                 End If
             Case Else
         End Select
@@ -281,8 +281,8 @@ Partial Public Class Devolucao
         Dim isNoticia As Boolean = (strNoticia <> "")
         ' The PedidoNr leave handler is switched off while validation moves the focus around, and
         ' it is restored on the way out.
-        Dim xCall As String = Attribute(Controls("PedidoNr"), "callleave")
-        SetAttribute(Controls("PedidoNr"), "callleave", "")
+        Dim xCall As String = OForm.XETag.Attribute(Controls("PedidoNr"), "callleave")
+        OForm.XETag.SetAttribute(Controls("PedidoNr"), "callleave", "")
         ' The checks run in order and the first failure stops the rest; the entry is accepted only
         ' when every check passes.
         Select Case True
@@ -312,7 +312,7 @@ Partial Public Class Devolucao
             Case Else
                 VDDataEntry = True
         End Select
-        SetAttribute(Controls("PedidoNr"), "callleave", xCall)
+        OForm.XETag.SetAttribute(Controls("PedidoNr"), "callleave", xCall)
         Cursor = Windows.Forms.Cursors.Default
     End Function
 
@@ -367,11 +367,11 @@ Partial Public Class Devolucao
         ' Text boxes on the form and on the dkEntrega panel with nullvalue "0" are required. Only
         ' the first empty one is reported and focused.
         Dim TT As TextBox = (From X As TextBox In Controls.OfType(Of TextBox).Concat(PA.Controls.OfType(Of TextBox))
-                             Where Attribute(X, "nullvalue") = "0" And X.Text = ""
+                             Where OForm.XETag.Attribute(X, "nullvalue") = "0" And X.Text = ""
                              Select X).FirstOrDefault
         ExistNullValue = Not TT Is Nothing
         If ExistNullValue Then
-            MessageBox.Show("Necessário informar.", Caption(TT), MessageBoxButtons.OK, MessageBoxIcon.None)
+            MessageBox.Show("Necessário informar.", OForm.XETag.Caption(TT), MessageBoxButtons.OK, MessageBoxIcon.None)
             FocoControl(TT, panelAcionadores)
         End If
     End Function

@@ -123,11 +123,11 @@ Partial Public Class FATVendas
     End Sub
     '2
     Private Function EscComprovante(sender As System.Windows.Forms.Control, dgr As DataGridViewRow) As Boolean
-        For Each T As Control In Me.Controls.OfType(Of TextBox).SelectCtrls("notify", False, "H.")
+        For Each T As Control In OForm.Controls.SelectCtrls(Me.Controls.OfType(Of TextBox), "notify", False, "H.")
             T.Enabled = True
         Next
         Dim xE As New XElement(XElement.Parse(sender.Tag.ToString))
-        Dim enabledCtrls = Me.Controls.OfType(Of Control).SelectCtrls("relation", True, xE.@relation)
+        Dim enabledCtrls = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", True, xE.@relation)
         OForm.Funcs.DROfControls(enabledCtrls, dgr.DataBoundItem.Row)
         dtComprovante = New DataTable
         ' Clone copies only the schema, so the table holds just the imported row. FATRegras reads
@@ -145,7 +145,7 @@ Partial Public Class FATVendas
     '5
     Private Function EscPVenda(sender As System.Windows.Forms.Control, dgr As DataGridViewRow) As Boolean
         Dim xE As New XElement(XElement.Parse(sender.Tag.ToString))
-        Dim enabledCtrls = Me.Controls.OfType(Of Control).SelectCtrls("relation", True, xE.@relation)
+        Dim enabledCtrls = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", True, xE.@relation)
 
         OForm.Funcs.DROfControls(enabledCtrls, dgr.DataBoundItem.Row)
         Dim enc As Boolean = OForm.Funcs.ReadTable(Controls("PVendaNr"))
@@ -234,7 +234,7 @@ Partial Public Class FATVendas
         Cursor = Cursors.WaitCursor
 
         Dim xE As New XElement(XElement.Parse(sender.Tag.ToString))
-        Dim enabledCtrls = Me.Controls.OfType(Of Control).SelectCtrls("relation", True, xE.@relation)
+        Dim enabledCtrls = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", True, xE.@relation)
 
         OForm.Funcs.DROfControls(enabledCtrls, dgr.DataBoundItem.Row)
 
@@ -331,7 +331,7 @@ Partial Public Class FATVendas
         End If
 
         If dtPedido.Rows.Count > 0 Then
-            Dim ctrlNF = Me.Controls.OfType(Of Control).SelectCtrls("notify", True, "nf.")
+            Dim ctrlNF = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "notify", True, "nf.")
             For Each c As Control In ctrlNF
                 c.Enabled = True
             Next
@@ -488,7 +488,7 @@ Partial Public Class FATVendas
     '8
     Private Function EscRomaneio(sender As System.Windows.Forms.Control, dgr As DataGridViewRow) As Boolean
         Dim xE As New XElement(XElement.Parse(sender.Tag.ToString))
-        Dim enabledCtrls = Me.Controls.OfType(Of Control).SelectCtrls("relation", True, xE.@relation)
+        Dim enabledCtrls = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", True, xE.@relation)
         OForm.Funcs.DROfControls(enabledCtrls, dgr.DataBoundItem.Row)
         Dim enc As Boolean = OForm.Funcs.ReadTable(Controls("Romaneio"))
         Return enc

@@ -194,7 +194,7 @@ Partial Public Class FATVendas
         Select Case cStat
             Case 100, 105, 110, 150
             Case Else
-                VDTBSefazmsg(cStat.ToString, Motivo, 1)
+                AGEDFe.VDTBSefazmsg(cStat.ToString, Motivo, 1)
                 cStat = 0
         End Select
         Return [Enum].Parse(GetType(Retorno), cStat).ToString.Replace("_", " ")

@@ -57,7 +57,7 @@ Public Class FechBancario
 
     Private Sub FechBancario_Activated(sender As Object, e As EventArgs) Handles MyBase.Activated
         AGEMDI.DDE.Text = Handle
-        Aplicacao.MenuBotoes(nN:=0, bI:=0, bA:=1, bE:=0, bX:=0, bL:=0)
+        Aplicacao.MenuBotoes(0, 0, 1, 0, 0, 0)
     End Sub
 
     Private Sub FechBancario_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
@@ -65,9 +65,9 @@ Public Class FechBancario
         Noticia.Clear()
         Me.BackgroundImage = Nothing : clsAcesso = Nothing
         dtDados.Rows.Clear() : dtDados.Dispose()
-        Aplicacao.MenuBotoes(nN:=0, bI:=0, bA:=0, bE:=0, bX:=0, bL:=0)
+        Aplicacao.MenuBotoes(0, 0, 0, 0, 0, 0)
         MyBase.Dispose()
-        ExitForm()
+        OForm.Funcs.ExitForm()
     End Sub
 
     Private Function FormAcessos() As Boolean

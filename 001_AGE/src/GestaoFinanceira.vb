@@ -256,7 +256,7 @@ Partial Public Class GestaoFinanceira
         Me.BackgroundImage = Nothing
         MenuBotoes(0, 0, 0, 0, 0, 0)
         MyBase.Dispose()
-        ExitForm()
+        OForm.Funcs.ExitForm()
     End Sub
 
     Private Function FormAcessos() As Boolean
@@ -276,7 +276,7 @@ Partial Public Class GestaoFinanceira
 
             If SetComps() Then
 
-                ClassInit(clsPesquisa)
+                OForm.ext.ClassInit(clsPesquisa)
 
                 FGrade = CType(Me.Controls.Find("FGrade", True).FirstOrDefault, Grid)
 
@@ -284,7 +284,7 @@ Partial Public Class GestaoFinanceira
                 AddHandler dgHeader.KeyDown, AddressOf DG_KeyDown
                 AddHandler dgHeader.LostFocus, AddressOf DG_LostFocus
                 AddHandler dgHeader.ColumnAdded, AddressOf dgHeader_ColumnAdded
-                GetSetGridSyncDown(Me.Controls("Result"))
+                GridHelper.GetSetGridSyncDown(Me.Controls("Result"))
 
                 ' The handlers are attached before BuscaSaldo runs, so any columns it adds also
                 ' get the weight of 1.

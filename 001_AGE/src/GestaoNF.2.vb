@@ -275,7 +275,7 @@ Partial Public Class GestaoNF
             ' With no RowFilter every row is counted; with a filter only the rows visible in the
             ' view are counted.
             If dtPesquisa.DefaultView.RowFilter = "" Then
-                Dim query = From row As DataRow In dtPesquisa Select row(CDistinc.Name) Distinct
+                Dim query = From dr As DataRow In dtPesquisa Select dr(CDistinc.Name) Distinct
                 obGrade.Rows(Row).Cells(CDistinc.Name).Value = query.Count
             Else
                 Dim query = dtPesquisa.DefaultView.ToTable(True, CDistinc.Name).AsEnumerable().Distinct()

@@ -168,9 +168,7 @@ Partial Public Class GestaoNF
             ' The insert also needs @Cadastrado and @UserCad. They are not added below, so they
             ' must come from these selected controls.
             Dim Ctrls As IEnumerable(Of Control) = Me.Controls("Dialog").Controls.OfType(Of TextBox)
-            With Me.OForm
-                Ctrls = .Controls.SelectCtrls(Ctrls, "insert", False, {"u-"})
-            End With
+            Ctrls = OForm.Controls.SelectCtrls(Ctrls, "insert", False, {"u-"})
             Call DBSQL.Funcs.CtrlsParameters(Ctrls, ctrlParameters, False)
 
             With DGR

@@ -96,7 +96,7 @@ Partial Public Class GestaoVendas
         clsPesquisa = Newtonsoft.Json.JsonConvert.DeserializeObject(Of AGEPesquisa)(dtQuery.Rows(0)("JSONParam").ToString, New Newtonsoft.Json.JsonSerializerSettings With {
                                                                                  .NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore
                                                                                  })
-        ClassInit(clsPesquisa)
+        OForm.ext.ClassInit(clsPesquisa)
         dtQuery.Clear()
         If EPC.UserNr = -1000 Then
             TTForm.SetToolTip(HGrade, clsPesquisa.layout & "-" & nPesquisa)

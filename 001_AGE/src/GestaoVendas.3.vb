@@ -290,7 +290,7 @@ Partial Public Class GestaoVendas
         Cursor = Cursors.WaitCursor
 
         'convert report newparam
-        argReport = String.Format("{0}{1}{2}{3}{4}", dgr.Cells("Report").FormattedValue, vbTab, dgr.Cells("Params").FormattedValue, vbTab, Controls("Result").Controls("Tools").Controls("HGrade").Text)
+        Mula.argReport = String.Format("{0}{1}{2}{3}{4}", dgr.Cells("Report").FormattedValue, vbTab, dgr.Cells("Params").FormattedValue, vbTab, Controls("Result").Controls("Tools").Controls("HGrade").Text)
         Tag = "grid"
         FReport.MontarReport(Controls, FGrade.CurrentRow, "", 1, "")
 

@@ -153,7 +153,7 @@ Partial Public Class GestaoVendas
         Controls("Header").Controls("PVendaNr").Focus()
         FGrade.EnterLeave = False
         dgHeader.EnterLeave = False
-        LoadMoment(Me, True)
+        OForm.ext.LoadMoment(Me, True)
         dtPesquisa.DefaultView.RowFilter = ""
         dtPesquisa.Clear()
         FGrade.DataSource = Nothing
@@ -224,7 +224,7 @@ Partial Public Class GestaoVendas
             Me.Close()
             Exit Sub
         End If
-        ClassInit(Me.clsPesquisa)
+        OForm.ext.ClassInit(Me.clsPesquisa)
         ' The grids are found anywhere in the control tree. If one is missing, the AddHandler
         ' calls below throw.
         FGrade = Me.Controls.Find("dgDados", True).FirstOrDefault
@@ -243,7 +243,7 @@ Partial Public Class GestaoVendas
 
         HGrade = Me.Controls.Find("HGrade", True).FirstOrDefault
         ' Stores the starting height of the header's parent as its defaultvalue.
-        SetAttribute(HGrade, "defaultvalue", CStr(HGrade.Parent.Height))
+        OForm.XETag.SetAttribute(HGrade, "defaultvalue", CStr(HGrade.Parent.Height))
 
         With Me.Controls("Dialog").Controls("Pesquisas")
             For Each Xctrl As CheckedListBox In .Controls.OfType(Of CheckedListBox)
@@ -297,7 +297,7 @@ Partial Public Class GestaoVendas
         Dim xeTitle As New XElement(XElement.Parse(Sender.Tag))
         With Me.Controls("Dialog")
             For Each xeAttr As System.Xml.Linq.XAttribute In xeTitle.Elements("Clear").Attributes()
-                LoadMoment(.Controls(xeAttr.Name.ToString), True)
+                OForm.ext.LoadMoment(.Controls(xeAttr.Name.ToString), True)
             Next
         End With
         Return True
@@ -380,7 +380,7 @@ Partial Public Class GestaoVendas
         Dim nFormat As Double = 0.00
         Dim CrFilter As String = ""
         ' Takes every TextBox, Label or Check whose Tag has a non-empty qnumber.
-        Dim lstCtrls As IEnumerable(Of Control) = ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Label", "Check"}, "qnumber", {""}, "<>")
+        Dim lstCtrls As IEnumerable(Of Control) = OForm.XETag.ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Label", "Check"}, "qnumber", {""}, "<>")
         For Each ctrl As Control In lstCtrls
             Dim xeTag As XElement = XElement.Parse(ctrl.Tag)
             Select Case True
@@ -420,7 +420,7 @@ Partial Public Class GestaoVendas
     End Function
 
     Private Sub ResetPesquisa()
-        LoadMoment(Me, False)
+        OForm.ext.LoadMoment(Me, False)
         HGrade.Text = Me.Text
         If Not dtPesquisa Is Nothing Then dtPesquisa.Rows.Clear()
         dgHeader.Rows.Clear()
@@ -433,9 +433,9 @@ Partial Public Class GestaoVendas
 
     Private Sub VisiblePanels(notify As String)
         ' Only visible panels whose relation matches notify are cleared and then hidden.
-        Dim ListPanels As IEnumerable(Of Control) = Me.Controls("Result").Controls.OfType(Of Panel).SelectCtrls("relation", False, {notify})
+        Dim ListPanels As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls("Result").Controls.OfType(Of Panel), "relation", False, {notify})
         For Each Xctrl As Panel In ListPanels.Where(Function(X) X.Visible)
-            Xctrl.Controls.OfType(Of Control).ClearControls
+            OForm.Controls.ClearControls(Xctrl.Controls.OfType(Of Control))
             Xctrl.Visible = False
         Next
     End Sub

@@ -64,7 +64,7 @@ Public Class Incentivos
             Select Case keyData
                 Case Keys.Enter, Keys.Tab
                     If txt.Multiline = False Then
-                        AGEDeclares.Mula.key = vbKeyReturn
+                        AGEDeclares.Mula.key = Keys.Return
                         Control.FromHandle(msg.HWnd).Parent.SelectNextControl(Control.FromHandle(msg.HWnd), True, True, False, True)
                         Return True
                     End If
@@ -117,7 +117,7 @@ Public Class Incentivos
             End Select
             Return CBool(IIf(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
         ElseIf tipo Is GetType(System.Windows.Forms.CheckBox) Then
-            If keyData = vbKeyReturn Then
+            If keyData = Keys.Return Then
                 Control.FromHandle(msg.HWnd).Parent.SelectNextControl(Control.FromHandle(msg.HWnd), True, True, False, True)
                 Return True
             End If
@@ -184,7 +184,7 @@ Public Class Incentivos
         If Node.Attributes("relation").InnerText <> "" Then
             Dim nodelist As XmlNodeList = _
             xmlForm.SelectNodes("//row[@relation='" & Node.Attributes("relation").InnerText & "']")
-            Aplicacao.NodesMeClear(Me.Controls, nodelist)
+            Aplicacao.NodesMeClear(Me.Controls, nodelist, {})
         Else
             sender.Text = ""
             sender.Tag = ""

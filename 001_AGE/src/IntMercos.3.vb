@@ -54,7 +54,6 @@ Partial Public Class IntMercos
 
         Dim lparam As New List(Of SqlClient.SqlParameter)
 
-        Dim Cmd As SqlClient.SqlCommand
 
         Dim prmPVendaNr As SqlClient.SqlParameter
 

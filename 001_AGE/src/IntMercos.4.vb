@@ -63,7 +63,7 @@ Partial Public Class IntMercos
         ' thrown exception reaches the caller wrapped in an AggregateException. That is why the
         ' callers log InnerException.Message when there is one.
         Dim requestTask = Task.Run(Async Function()
-                                       Dim content = New StringContent(jsonString, Text.Encoding.UTF8, "application/json")
+                                       Dim content = New StringContent(jsonString, System.Text.Encoding.UTF8, "application/json")
                                        Dim result = Await client.PostAsync("https://app.mercos.com/api/v1/clientes/", content)
                                        If result.IsSuccessStatusCode Then
                                            Dim StrJson As String = result.Content.ReadAsStringAsync().Result

@@ -401,4 +401,33 @@ Partial Public Class IntMercos
         Dim MeusPedidosID As String = result.Headers.GetValues("MeusPedidosID").First
         Return UpCustomIntegrado(MeusPedidosID)
     End Function
+    ''' <summary>
+    ''' The moment a request starts (IntegrationAPIHttpAsync logs a failure with the time it took).
+    ''' </summary>
+    Private ReadOnly Property StartDate As Date
+        Get
+            Return Now
+        End Get
+    End Property
+    ''' <summary>
+    ''' Posts a new custom field or status; 429 and 504 wait 5 seconds and try again, three attempts at most. On success
+    ''' each handler of dico gets the response and their results together are returned; a failure is logged and gives False.
+    ''' </summary>
+    Private Async Function NovoCustomizadoHttpAsync(client As HttpClient, url As String, jsonString As String, dico As Dictionary(Of HttpResponseMessage, PosPostPut)) As Task(Of Boolean)
+        Dim resp As HttpResponseMessage = Nothing
+        For tentativa As Integer = 1 To 3
+            resp = Await client.PostAsync(url, New StringContent(jsonString, System.Text.Encoding.UTF8, "application/json"))
+            If resp.StatusCode <> CType(429, Net.HttpStatusCode) And resp.StatusCode <> Net.HttpStatusCode.GatewayTimeout Then Exit For
+            If tentativa < 3 Then Await Task.Delay(5000)
+        Next
+        If Not resp.IsSuccessStatusCode Then
+            DGCodes.AGESaveLog($"{Name}-NovoCustomizado", MercosErrosGet(resp).msg, jsonString)
+            Return False
+        End If
+        Dim ret As Boolean = True
+        For Each pos As PosPostPut In dico.Values
+            ret = pos(resp) And ret
+        Next
+        Return ret
+    End Function
 End Class

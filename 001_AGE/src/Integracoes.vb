@@ -87,7 +87,7 @@ Public Class Integracoes
             Me.Close()
         Else
 
-            ClassInit(clsPesquisa)
+            OForm.ext.ClassInit(clsPesquisa)
 
             FGrade = Me.Controls.Find("FGrade", True).FirstOrDefault
             dgHeader = Me.Controls.Find("dgHeader", True).FirstOrDefault
@@ -189,7 +189,7 @@ Public Class Integracoes
 
     Private Sub MomentoCarga()
 
-        Dim entryCtrls As IEnumerable(Of Control) = ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Check", "CheckedListBox"}, "fix", {"0"}, "[")
+        Dim entryCtrls As IEnumerable(Of Control) = OForm.XETag.ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Check", "CheckedListBox"}, "fix", {"0"}, "[")
         ClearControls(entryCtrls)
         For Each ctr As Control In entryCtrls
             ' Every entry control's tag must be XML with "v" and "e" attributes readable as
@@ -404,7 +404,7 @@ Public Class Integracoes
         Ctrls = CreateListControl(AGEDeclares.dtTeclado.Rows(0).Item("Componentes").ToString)
 
         'Recebe Header+Componentes do SQL Client para Classe AGEClasse
-        ClassInit(clsPesquisa)
+        OForm.ext.ClassInit(clsPesquisa)
 
         ' Null values are ignored, so null JSON entries leave the defaults of the new instance in
         ' place.
@@ -606,7 +606,7 @@ Public Class Integracoes
     End Sub
     Private Sub SpanColumns(dg As MeGrid.Grid, dgh As MeGrid.Grid)
 
-        Dim jl As XElement = OpenXElement(clsPesquisa.layout, ETL.Global.PathXML)
+        Dim jl As XElement = OForm.Controls.OpenXElement(clsPesquisa.layout, ETL.Global.PathXML)
         Dim iCols As Integer = dtPesquisa.Columns.Count - 1
         Dim nCorner As XElement = jl.Element("Corner")
 
@@ -952,7 +952,7 @@ Public Class Integracoes
     Private Sub SetUSer()
 
         For Each UserD As String In {"UsuarioNr", "UserCad", "UserAlt"}
-            SetAttribute(Me.Controls("Dialog").Controls(UserD), "defaultvalue", ETL.Global.keyUserNr.ToString)
+            OForm.XETag.SetAttribute(Me.Controls("Dialog").Controls(UserD), "defaultvalue", ETL.Global.keyUserNr.ToString)
         Next
 
         For Each Cad As String In {"Cadastrado", "Atualizado"}

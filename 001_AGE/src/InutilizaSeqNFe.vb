@@ -83,7 +83,7 @@ Public Class InutilizaSeqNFe
 
         End If
 
-        Me.Controls("UsuarioNr").Text = UserNr
+        Me.Controls("UsuarioNr").Text = EPC.UserNr
 
         Return Retorno
 
@@ -119,7 +119,7 @@ Public Class InutilizaSeqNFe
         My.Computer.Clipboard.Clear()
         Aplicacao.MenuBotoes(0, 0, 0, 0, 0, 0)
         MyBase.Dispose()
-        ExitForm()
+        OForm.Funcs.ExitForm()
     End Sub
     Private Sub InutilizaSeqNFe_Load(sender As Object, e As EventArgs) Handles Me.Load
         If Not XESeletor(Me.Controls, Me.Name.ToString) Then
@@ -136,7 +136,7 @@ Public Class InutilizaSeqNFe
         AddHandler dgDados.DataError, AddressOf DG_DataError
 
         Dim userApl As New QSQL.UserApl
-        userApl.GetAcesso(APLNr, Me.Name, UserNr, clsAcesso)
+        userApl.GetAcesso(APLcls.APLNr, Me.Name, EPC.UserNr, clsAcesso)
 
 
         GetAcessos()
@@ -252,6 +252,10 @@ Public Class InutilizaSeqNFe
 
         Return True
 
+    End Function
+    ''' <summary>The element named eGet (Get, Ins…) of the XML held in a control's Tag.</summary>
+    Private Function XDataSource(tag As Object, eGet As String) As XElement
+        Return XElement.Parse(CStr(tag)).Element(eGet)
     End Function
     Private Function InsDoc(sender As Galdenix.Button) As Boolean
         ' The justification must be at least 15 characters. This is checked before anything is
@@ -462,7 +466,7 @@ Public Class InutilizaSeqNFe
     End Sub
 
 
-    Private Function NFeConfig(ACNFe As ACBrNFe) As Boolean
+    Private Function NFeConfig(ByRef ACNFe As ACBrNFe) As Boolean
 
         NFeConfig = True
 
@@ -571,7 +575,7 @@ Public Class InutilizaSeqNFe
         If T Is GetType(TextBox) Then
             ' The handlers are detached so that leave and validation logic don't run while the
             ' form closes.
-            RemoveHandler Me.ActiveControl.Leave, AddressOf TextLeave
+            RemoveHandler Me.ActiveControl.Leave, AddressOf OForm.Funcs.TextLeave
             RemoveHandler Me.ActiveControl.Validating, AddressOf TextValidating
             RemoveHandler Me.ActiveControl.Validated, AddressOf TextValidated
 

@@ -50,7 +50,7 @@ Partial Public Class MDFe
                 End If
                 SetInsStatus()
                 Dim oAcesso As New QSQL.UserApl
-                oAcesso.GetAcesso(AGEClass.APLcls.APLNr, Name, Aplicacao.UserNr, clsAcesso)
+                oAcesso.GetAcesso(AGEClass.APLcls.APLNr, Name, EPC.UserNr, clsAcesso)
             End If
         End If
         Return lRet

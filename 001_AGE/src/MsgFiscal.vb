@@ -338,7 +338,7 @@ Public Class MSGFiscal
     End Sub
 
     Private Sub MSGFiscal_DoubleClick(sender As Object, e As EventArgs) Handles Me.DoubleClick
-        If Debugger.IsAttached AndAlso Mula.prgActive = 0 Then My.Forms.Programador.DDE.Text = Me.Name & "," & Me.Name & ","
+        If Debugger.IsAttached AndAlso Mula.prgActive = 0 Then ETL.Programador.DDE.Text = Me.Name & "," & Me.Name & ","
     End Sub
 
     Private Sub fgBrowse_CellEnter(sender As Object, e As DataGridViewCellEventArgs) Handles fgBrowse.CellEnter

@@ -364,7 +364,7 @@ Public Class OperacaoEventos
             If node.Attributes("relation").InnerText <> "" Then
                 ' Clears every field sharing this relation, not just the clicked box.
                 Dim nodes As XmlNodeList = xmlForm.SelectNodes("//row[@relation='" & node.Attributes("relation").InnerText & "']")
-                Call NodesMeClear(Controls, nodes)
+                Call NodesMeClear(Controls, nodes, New Object() {})
             Else
                 sender.Text = ""
                 sender.Tag = ""
@@ -391,7 +391,7 @@ Public Class OperacaoEventos
         Controls("Movimento").Focus()
         ' Rows whose notify contains 9 keep their values across a reset.
         Dim nodes As XmlNodeList = xmlForm.SelectNodes("//row[not(contains(@notify,'9'))]")
-        Call NodesMeClear(Controls, nodes)
+        Call NodesMeClear(Controls, nodes, New Object() {})
         Call InitFinalidade()
         Controls("UsuarioNr").Text = EPC.UserNr
     End Sub
@@ -401,7 +401,7 @@ Public Class OperacaoEventos
         Dim nodes As XmlNodeList = xmlForm.SelectNodes("//row[@vbtype='checkbox']")
         ' All checkboxes are enabled first. Those tied to the current movement number are then
         ' cleared and disabled below.
-        Call NodesMeEnabled(Controls, nodes, True, New Object() {})
+        Call NodesMeEnabled(Controls, nodes, True, New Object() {}, New Object() {})
         ' Movement 0 or 1 defaults to purpose 1 with CDPerfil nullvalue 0. Movement 3 defaults to
         ' purpose 4 with nullvalue 1. Any other movement looks for purpose 0.
         Select Case Controls("MovimentoNr").Text
@@ -418,8 +418,8 @@ Public Class OperacaoEventos
         End Select
         ' notify is matched as a substring, so movement 1 also matches a notify of 10.
         nodes = xmlForm.SelectNodes("//row[contains(@notify,'" & Controls("MovimentoNr").Text & "')]")
-        Call NodesMeClear(Controls, nodes)
-        Call NodesMeEnabled(Controls, nodes, False, New Object() {})
+        Call NodesMeClear(Controls, nodes, New Object() {})
+        Call NodesMeEnabled(Controls, nodes, False, New Object() {}, New Object() {})
         For i As Integer = 0 To clsFinalidade.Count - 1
             If clsFinalidade(i).FinalidadeNr = vlFinalidade Then
                 Controls("Finalidade").Text = clsFinalidade(i).Finalidade
@@ -650,7 +650,7 @@ Public Class OperacaoEventos
 
     Private Sub EscMovimento(ByVal sender As TextBox)
         Dim nodes As XmlNodeList = xmlForm.SelectNodes("//row[not(contains(@notify,'9'))]")
-        Call NodesMeClear(Controls, nodes)
+        Call NodesMeClear(Controls, nodes, New Object() {})
         Call InitFinalidade()
     End Sub
 
@@ -660,18 +660,18 @@ Public Class OperacaoEventos
         ' Rows marked .rg. are enabled only for purpose 1 or 4.
         Dim vtEnabled As Boolean = Controls("finalidadeNr").Text = "1" Or Controls("finalidadeNr").Text = "4"
         Dim nodes As XmlNodeList = xmlForm.SelectNodes("//row[contains(@notify,'.rg.')]")
-        Call NodesMeClear(Controls, nodes)
-        Call NodesMeEnabled(Controls, nodes, vtEnabled, New Object() {})
+        Call NodesMeClear(Controls, nodes, New Object() {})
+        Call NodesMeEnabled(Controls, nodes, vtEnabled, New Object() {}, New Object() {})
         nodes = xmlForm.SelectNodes("//row[contains(@notify,'" & Controls("MovimentoNr").Text & "')]")
-        Call NodesMeClear(Controls, nodes)
-        Call NodesMeEnabled(Controls, nodes, False, New Object() {})
+        Call NodesMeClear(Controls, nodes, New Object() {})
+        Call NodesMeEnabled(Controls, nodes, False, New Object() {}, New Object() {})
         Dim nodeControl As XmlNode = xmlForm.ChildNodes(Controls("CDPerfil").TabIndex - 1)
         ' CDPerfil's nullvalue is 0 for purpose 1 and 1 for any other purpose.
         nodeControl.Attributes("nullvalue").Value = If(Controls("finalidadeNr").Text = "1", 0, 1)
         nodes = xmlForm.SelectNodes("//row[contains(@relation,'perfil')]")
-        Call NodesMeClear(Controls, nodes)
+        Call NodesMeClear(Controls, nodes, New Object() {})
         ' Perfil-related fields are usable only for purpose 1.
-        Call NodesMeEnabled(Controls, nodes, If(Controls("finalidadeNr").Text = "1", 1, 0), New Object() {})
+        Call NodesMeEnabled(Controls, nodes, If(Controls("finalidadeNr").Text = "1", 1, 0), New Object() {}, New Object() {})
     End Sub
 
 

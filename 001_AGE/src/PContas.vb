@@ -254,7 +254,7 @@ Public Class PContas
         If "03".Contains(nodeText.Attributes("lock").InnerText) Then
             If nodeText.Attributes("relation").InnerText <> "" Then
                 Dim xmlNodes = Me.xmlForm.SelectNodes("//row[@relation='" + nodeText.Attributes("relation").InnerText + "']")
-                AGEForms.Aplicacao.NodesMeClear(Me.Controls, xmlNodes)
+                Aplicacao.NodesMeClear(Me.Controls, xmlNodes, {})
             Else
                 sender.Text = ""
                 sender.Tag = ""

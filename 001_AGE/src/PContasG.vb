@@ -246,7 +246,7 @@ Public Class PContasG
         If Not "03".Contains(xmlNode.Attributes("lock").InnerText) Then Exit Sub
         If xmlNode.Attributes("relation").InnerText <> "" Then
             Dim nList As XmlNodeList = xmlForm.SelectNodes("//row[@relation='" & xmlNode.Attributes("relation").InnerText & "']")
-            NodesMeClear(Me.Controls, nList)
+            NodesMeClear(Me.Controls, nList, {})
         Else
             sender.Text = ""
             sender.Tag = ""

@@ -113,7 +113,7 @@ Partial Public Class Pagar
     Private Sub Pagar_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         AGEMDI.DDE.Text = CInt(Me.Handle)
         ' As a dialog the toolbar buttons are cleared.
-        If Not Me.Modal Then Aplicacao.MenuBotoes(clsAcesso.Gravar, 1, 1, clsAcesso.Excluir, False, clsAcesso.Gravar) Else Aplicacao.MenuBotoes()
+        If Not Me.Modal Then Aplicacao.MenuBotoes(clsAcesso.Gravar, 1, 1, clsAcesso.Excluir, False, clsAcesso.Gravar) Else Aplicacao.MenuBotoes(0, 0, 0, 0, 0, 0)
         AUTIOSQL.SetCurDecimal(1)
     End Sub
     Private Sub Pagar_DoubleClick(sender As Object, e As EventArgs) Handles Me.DoubleClick
@@ -125,7 +125,7 @@ Partial Public Class Pagar
         drAcesso = Nothing : dtPagar = Nothing : dtTitulos = Nothing : dtPlano = Nothing
         clsTables = Nothing : clsAcesso = Nothing : clsDGV = Nothing : clsRotina = Nothing
         clsForm = Nothing : clsKeyb = Nothing : clsCtrls = Nothing
-        Aplicacao.MenuBotoes()
+        Aplicacao.MenuBotoes(0, 0, 0, 0, 0, 0)
         ' A dialog shown modally stays alive after closing so its caller can still read it. Only
         ' the standalone form is disposed here.
         If Not Me.Modal Then Me.Dispose()

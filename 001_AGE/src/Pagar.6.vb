@@ -51,7 +51,7 @@ Partial Public Class Pagar
         Dim vSels As String() = {"", ""}
         Dim vCtrls = clsForm.SelectCtrls(Me.Controls, "insert", {"P.", "PK"})
 
-        var = ""
+        Mula.var = ""
         Using SQLTran As SqlClient.SqlTransaction = SQLConnect.BeginTransaction
             Dim LcPagarNr As String = Contadores(0, "Pagar", 0, 1, SQLTran)
             If Not IsNumeric(LcPagarNr) Then
@@ -80,24 +80,24 @@ Partial Public Class Pagar
 
                         InserirForm = DGCodes.moInsertSql(vSql, SQLTran, Nothing)
                         If InserirForm = 0 Then
-                            If var = "" Then var = "Não foi possível gravar Título(s)."
+                            If Mula.var = "" Then Mula.var = "Não foi possível gravar Título(s)."
                             Exit Do
                         End If
                         slin = slin + 1
                     Loop
                 End With
             Else
-                If var = "" Then var = "Não foi possível gravar Comprovante."
+                If Mula.var = "" Then Mula.var = "Não foi possível gravar Comprovante."
             End If
 
             If InserirForm = 0 Then
                 SQLTran.Rollback()
 
-                vError.vEMsg = var
+                vError.vEMsg = Mula.var
 
                 Me.Controls.Item("PagarNr").Text = ""
 
-                var = ""
+                Mula.var = ""
             Else
                 If Me.Modal = False Then
                     SQLTran.Commit()
@@ -112,7 +112,7 @@ Partial Public Class Pagar
                             SQLTran.Rollback()
                             MessageBox.Show(String.Format("Método {0}, não encontrado", xeCaller.@afterupdate), Me.Text, MessageBoxButtons.OK)
                             Me.Controls.Item("PagarNr").Text = ""
-                            var = ""
+                            Mula.var = ""
                             InserirForm = 0
                         End If
                     Catch ex As Exception
@@ -144,7 +144,7 @@ FinalizaView:
         vSels(0) = clsForm.ControlsUpdate(vCtrls, 2)
         vSels(1) = clsForm.ControlsWhere(vCtrlsWhere, 0)
 
-        var = ""
+        Mula.var = ""
 
         Using SQLTran As SqlClient.SqlTransaction = SQLConnect.BeginTransaction
             Dim vSql As String = "UPDate Pagar Set " & vSels(0) & " where " & vSels(1)
@@ -161,7 +161,7 @@ FinalizaView:
 
                         EditarForm = DGCodes.moInsertSql(vSql & vWheres, SQLTran, Nothing)
                         If EditarForm = 0 Then
-                            If var = "" Then var = "Não foi possível editar Título(s)."
+                            If Mula.var = "" Then Mula.var = "Não foi possível editar Título(s)."
 
                             Exit Do
                         End If
@@ -169,13 +169,13 @@ FinalizaView:
                     Loop
                 End With
             Else
-                If var = "" Then var = "Não foi possível editar Comprovante."
+                If Mula.var = "" Then Mula.var = "Não foi possível editar Comprovante."
             End If
 
             If EditarForm = 0 Then
                 SQLTran.Rollback()
-                MessageBox.Show(var, Me.Text, MessageBoxButtons.OK)
-                var = ""
+                MessageBox.Show(Mula.var, Me.Text, MessageBoxButtons.OK)
+                Mula.var = ""
             Else
                 SQLTran.Commit()
 
@@ -195,7 +195,7 @@ FinalizaView:
         vSels(0) = clsForm.ControlsUpdate(vCtrls, 1)
         vSels(1) = clsForm.ControlsWhere(vCtrlsWhere, 0)
 
-        var = ""
+        Mula.var = ""
 
         Using SQLTran As SqlClient.SqlTransaction = SQLConnect.BeginTransaction
             Dim vSql As String = "UPDate Pagar Set " & vSels(0) & " where " & vSels(1)
@@ -204,7 +204,7 @@ FinalizaView:
                 'Deletar Titulo
                 vSql = "Delete From PGTitulos Where PagarNr=" & Aplicacao.DBNumber(Me.Controls.Item("PagarNr").Text)
                 DGCodes.moInsertSql(vSql, SQLTran, Nothing)
-                If var = "" Then
+                If Mula.var = "" Then
                     Dim columns As IEnumerable(Of DataGridViewColumn) = clsDGV.SelectCols(FGrade, "insert", {"PT.", "PTK"})
 
                     With FGrade
@@ -215,7 +215,7 @@ FinalizaView:
 
                             EditarTrocaPlano = DGCodes.moInsertSql(vSql, SQLTran, Nothing)
                             If EditarTrocaPlano = 0 Then
-                                If var = "" Then var = "Não foi possível gravar Título(s)."
+                                If Mula.var = "" Then Mula.var = "Não foi possível gravar Título(s)."
                                 Exit Do
                             End If
                             slin = slin + 1
@@ -225,13 +225,13 @@ FinalizaView:
                     EditarTrocaPlano = 0
                 End If
             Else
-                If var = "" Then var = "Não foi possível editar Comprovante."
+                If Mula.var = "" Then Mula.var = "Não foi possível editar Comprovante."
             End If
 
             If EditarTrocaPlano = 0 Then
                 SQLTran.Rollback()
-                MessageBox.Show(var, Me.Text, MessageBoxButtons.OK)
-                var = ""
+                MessageBox.Show(Mula.var, Me.Text, MessageBoxButtons.OK)
+                Mula.var = ""
             Else
                 SQLTran.Commit()
 

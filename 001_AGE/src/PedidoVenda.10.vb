@@ -12,6 +12,7 @@ Imports LandeDor.ep
 
 Partial Public Class PedidoVenda
     Inherits Form
+    Private Const NL As String = vbCrLf
     Public Delegate Sub UpdateHandler(Hwnd As IntPtr, Trans As SqlTransaction, ByRef res As (int As Integer, cmsg As String, Form As String))
     Private Function CreatePedido(Hwnd As IntPtr, Itens As DataGridView, qtdeCol As String) As (int As Integer, cmsg As String, Form As String)
         Dim res As (int As Integer, cmsg As String, Form As String) = (0, "", "")

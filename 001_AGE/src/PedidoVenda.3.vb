@@ -165,7 +165,7 @@ Partial Public Class PedidoVenda
 
         ' nAcre starts at zero and goes through the commission rule before the discount check
         ' receives it.
-        Fiscal.ComissaoItemRegra(Row, dtAdqui.Rows(0), dtEventos.Rows(0), nAcre)
+        Fiscal.ComissaoItemRegra(Row, dtAdqui.Rows(0), dtEventos.Rows(0), nAcre, 0, 0)
 
         xret = Fiscal.DescontoItem(Row, "Qtde", nDescEntrada, nAcre, clsPerson.VMC, 1)
         If xret Then

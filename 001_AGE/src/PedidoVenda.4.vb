@@ -21,7 +21,7 @@ Partial Public Class PedidoVenda
         Dim RetFalse = True
         ' The status is padded to three digits before the lookup, so 5 becomes "005" and 100
         ' stays "100".
-        Dim isFaturado As Boolean = Global.AGENFe.CreateInStatus.Contains(String.Format("{0:000}", CDec(OForm.XETag.Text(Controls("ComprovanteStatus")))))
+        Dim isFaturado As Boolean = AGE.AGENFe.CreateInStatus.Contains(String.Format("{0:000}", CDec(OForm.XETag.Text(Controls("ComprovanteStatus")))))
         Dim nameQry = "", Err = ""
 
         Select Case True
@@ -89,7 +89,7 @@ Partial Public Class PedidoVenda
             ' The date is checked against the access key only when DocNFE is "1"; any other
             ' document is accepted as is.
             If .Controls("DocNFE").Text <> "1" Then Return True
-            Dim vReturn = CompareNFeData(.Controls("DocChave").Text, sender.Text)
+            Dim vReturn = Pedidos.CompareNFeData(.Controls("DocChave").Text, sender.Text)
             If vReturn.Item2 <> "" Then MessageBox.Show(vReturn.Item2, Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return vReturn.Item1
         End With

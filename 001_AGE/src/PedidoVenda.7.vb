@@ -66,7 +66,7 @@ Partial Public Class PedidoVenda
     End Sub
     Private Function PosPedidoNr(sender As TextBox, dt As DataTable) As Boolean
         Noticia.Clear()
-        LoadMoment(Me, True)
+        OForm.ext.LoadMoment(Me, True)
         For Each ctrPanel In Controls.OfType(Of Panel)()
             ClearControls(ctrPanel.Controls.OfType(Of Control))
         Next

@@ -285,7 +285,7 @@ IsNull(DescontoLimite,100) DescontoLimite,0 ADesconto From TabelaPrecoItem Where
             Next rwItens
             ' Prices change the item totals, so freight is apportioned again before the grid is
             ' summed and the order total is recalculated.
-            If RatearFrete() Then RecalItens()
+            If RatearFrete(0) Then RecalItens()
             OGrid.Funcs.SumRowsCols(FGrade, dtItens, nRowItens - 1)
             CalcValorPedido()
             dt.Clear()
@@ -299,7 +299,7 @@ IsNull(DescontoLimite,100) DescontoLimite,0 ADesconto From TabelaPrecoItem Where
         ' The delivery forecast is filled only when it is empty and an issue date exists. It is
         ' set to the issue date plus DiasEntrega. The tag records it as the current value.
         If Me.Controls("EmitidoEm").Text <> "" And sender.Text = "" Then
-            sender.Text = ClearString(DateAdd(DateInterval.Day, clsPerson.DiasEntrega, Me.Controls("EmitidoEm").Text), "/")
+            sender.Text = ClearString(DateAdd(DateInterval.Day, clsPerson.DiasEntrega, CDate(Me.Controls("EmitidoEm").Text)), "/")
             Dim sTag As New XElement(XElement.Parse(sender.Tag))
             sTag.@tag = sender.Text
             sender.Tag = sTag.ToString

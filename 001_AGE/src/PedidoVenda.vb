@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports AGEDeclares
-Imports B = AUTIOSQL
-Imports A = AGEControls
+Imports B = AGE.AUTIOSQL
+Imports A = AGE.AGEControls
 Imports DB = DBSQL.Funcs
 
 <Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>

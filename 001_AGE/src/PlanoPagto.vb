@@ -453,7 +453,7 @@ Public Class PlanoPagto
                 dtGrade.AcceptChanges()
                 ResetLastCol("Juros")
                 If IDWW > 0 Then
-                    Dim MEBody As New MEPlanoPagto
+                    Dim MEBody As New Mercos.MEPlanoPagto
                     With MEBody
                         .nome = Me.Controls("Plano").Text.Replace("'", "''")
                         .valor_minimo = 0

@@ -126,10 +126,10 @@ else Begin
         Dim query As String()
 
         query = clsGetTable.GetFormQuery(Name, xElem.@get, xElem.@getcodigo)
-        Dim xSql As String = clsValue.ReplaceCtrlString(Controls, query(0), query(1))
+        Dim xSql As String = clsValue.ReplaceCtrlString(Controls, query(0), query(1), 1, ":")
         Dim dt As DataTable
         Dim rOk As Boolean
-        dt = clsGetTable.DTReturn(xSql, , SQLConnect, False, False, rOk)
+        dt = clsGetTable.DTReturn(xSql, Nothing, SQLConnect, False, False, rOk)
         If rOk Then
             dtrowTodgrow(dt.Rows(0), FGrade.Rows(nRow))
             RecalLinha(FGrade.Rows(nRow))

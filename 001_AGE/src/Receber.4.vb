@@ -115,7 +115,7 @@ Partial Public Class Receber
 
         ' var holds only the first failure message, because each branch sets it only while it is
         ' still empty.
-        var = ""
+        Mula.var = ""
         Using SQLTrasact As SqlClient.SqlTransaction = SQLConnect.BeginTransaction
 
             Dim mNumber As String = Contadores(0, "Receber", 0, 1, SQLTrasact)
@@ -145,22 +145,22 @@ Partial Public Class Receber
                         ' One failed instalment stops the loop and leaves nRetorno 0, which rolls
                         ' back the header too.
                         If nRetorno = 0 Then
-                            If var = "" Then var = "Não foi possível gravar Título(s)."
+                            If Mula.var = "" Then Mula.var = "Não foi possível gravar Título(s)."
                             Exit Do
                         End If
                         i += 1
                     Loop
                 End With
             Else
-                If var = "" Then var = "Não foi possível gravar Comprovante."
+                If Mula.var = "" Then Mula.var = "Não foi possível gravar Comprovante."
             End If
 
             If nRetorno = 0 Then
                 SQLTrasact.Rollback()
-                MessageBox.Show(var, Text, MessageBoxButtons.OK)
+                MessageBox.Show(Mula.var, Text, MessageBoxButtons.OK)
                 ' The number is cleared so the next save inserts again rather than editing.
                 Me.Controls("ReceberNr").Text = ""
-                var = ""
+                Mula.var = ""
             Else
                 ' When modal, the transaction is handed to the caller still open and nothing here
                 ' commits it. The caller's method must commit it, or disposal at End Using rolls
@@ -180,7 +180,7 @@ Partial Public Class Receber
                             SQLTrasact.Rollback()
                             MessageBox.Show(String.Format("Método {0}, não encontrado", xeCaller.@afterupdate), Text, MessageBoxButtons.OK)
                             Me.Controls("ReceberNr").Text = ""
-                            var = ""
+                            Mula.var = ""
                             nRetorno = 0
                         End If
                     Catch ex As Exception
@@ -208,7 +208,7 @@ Partial Public Class Receber
         ctxt(0) = clsForm.ControlsUpdate(cCtrls, 2)
         ctxt(1) = clsForm.ControlsWhere(aCtrls, 0)
 
-        var = ""
+        Mula.var = ""
         Using SQLTrasact As SqlClient.SqlTransaction = SQLConnect.BeginTransaction
 
             Dim cSql As String = "UPDate Receber Set " + ctxt(0) + " where " + ctxt(1)
@@ -226,20 +226,20 @@ Partial Public Class Receber
                         Dim cSqlWhr = " Where " + clsDGV.CellsSqlWhere(.Rows.Item(i), aCols)
                         nRetorno = moInsertSql(cSqlRet + cSqlWhr, SQLTrasact, Nothing)
                         If nRetorno = 0 Then
-                            If var = "" Then var = "Não foi possível editar Título(s)."
+                            If Mula.var = "" Then Mula.var = "Não foi possível editar Título(s)."
                             Exit Do
                         End If
                         i += 1
                     Loop
                 End With
             Else
-                If var = "" Then var = "Não foi possível editar Comprovante."
+                If Mula.var = "" Then Mula.var = "Não foi possível editar Comprovante."
             End If
 
             If nRetorno = 0 Then
                 SQLTrasact.Rollback()
-                MessageBox.Show(var, Text, MessageBoxButtons.OK)
-                var = ""
+                MessageBox.Show(Mula.var, Text, MessageBoxButtons.OK)
+                Mula.var = ""
             Else
                 SQLTrasact.Commit()
             End If
@@ -259,7 +259,7 @@ Partial Public Class Receber
         ctxt(0) = clsForm.ControlsUpdate(cCtrls, 1)
         ctxt(1) = clsForm.ControlsWhere(aCtrls, 0)
 
-        var = ""
+        Mula.var = ""
         Using SQLTrasact As SqlClient.SqlTransaction = SQLConnect.BeginTransaction
 
             Dim cSql As String = "UPDate Receber Set " + ctxt(0) + " where " + ctxt(1)
@@ -270,7 +270,7 @@ Partial Public Class Receber
                 Dim cSqlDel As String = "Delete From RCTitulos Where ReceberNr=" + Aplicacao.DBNumber(Me.Controls("ReceberNr").Text)
                 moInsertSql(cSqlDel, SQLTrasact, Nothing)
 
-                If var = "" Then
+                If Mula.var = "" Then
                     Dim cCols = clsDGV.SelectCols(FGrade, "insert", {"RT.", "RTK"})
                     With FGrade
                         Dim i As Int32 = nRowItens
@@ -279,7 +279,7 @@ Partial Public Class Receber
                             Dim xSql As String = "Insert Into RCTitulos " + clsDGV.CellSqlIns(.Rows.Item(i), cCols, 1)
                             nRetorno = moInsertSql(xSql, SQLTrasact, Nothing)
                             If nRetorno = 0 Then
-                                If var = "" Then var = "Não foi possível gravar Título(s)."
+                                If Mula.var = "" Then Mula.var = "Não foi possível gravar Título(s)."
                                 Exit Do
                             End If
                             i += 1
@@ -289,13 +289,13 @@ Partial Public Class Receber
                     nRetorno = 0
                 End If
             Else
-                If var = "" Then var = "Não foi possível editar Comprovante."
+                If Mula.var = "" Then Mula.var = "Não foi possível editar Comprovante."
             End If
 
             If nRetorno = 0 Then
                 SQLTrasact.Rollback()
-                MessageBox.Show(var, Text, MessageBoxButtons.OK)
-                var = ""
+                MessageBox.Show(Mula.var, Text, MessageBoxButtons.OK)
+                Mula.var = ""
             Else
                 SQLTrasact.Commit()
             End If

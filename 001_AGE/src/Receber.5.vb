@@ -256,7 +256,7 @@ from rctitulos PGT Inner Join Receber PG on PG.ReceberNr=PGT.ReceberNr where Aco
             Dim nTitulos As Integer = (From dr As DataRow In dtInfo Where Not IsDBNull(dr.Item("TituloNr")) AndAlso dr.Item("TituloNr") IsNot Nothing).Count
             Dim nValor As Decimal = (From dr As DataRow In dtInfo Select Convert.ToDecimal(dr.Item("Valor"))).Sum 'rev. 05-02-2022
             Dim xeGrid As XElement = New XElement(XElement.Parse(.Tag.ToString))
-            Funcs.XERowColumns(CType(F.Controls("dgDados"), DataGridView), xeGrid.Element("Columns"), 0, 1)
+            OGrid.Funcs.XERowColumns(CType(F.Controls("dgDados"), DataGridView), xeGrid.Element("Columns"), 0, 1)
             CType(F.Controls("dgDados"), DataGridView).Columns("TituloNr").HeaderText = String.Format("{0} Título(s)", nTitulos)
             ' The total is appended to the existing header with two decimals in the current
             ' culture.

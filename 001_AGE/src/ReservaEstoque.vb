@@ -1377,7 +1377,7 @@ Public Class ReservaEstoque
         MenuBotoes(0, 0, 0, 0, 0, 0)
         MyBase.Dispose()
 
-        ExitForm()
+        OForm.Funcs.ExitForm()
 
     End Sub
 

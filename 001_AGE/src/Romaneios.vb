@@ -164,8 +164,8 @@ Partial Public Class Romaneios
         HDGProduto.Parent.Controls("BorderHeader").BackColor = DefaultBackColor
 
         HGrade = Me.Controls.Find("HGrade", True).FirstOrDefault
-        SetAttribute(HGrade, "defaultvalue", HGrade.Parent.Height)
-        HGrade.Text = Attribute(HGrade, "caption")
+        OForm.XETag.SetAttribute(HGrade, "defaultvalue", HGrade.Parent.Height)
+        HGrade.Text = OForm.XETag.Attribute(HGrade, "caption")
         HProdutos = Me.Controls.Find("HProduto", True).FirstOrDefault
 
         ToolTips = New ToolTip With {.AutoPopDelay = 5000, .InitialDelay = 1000, .ReshowDelay = 500, .ShowAlways = True}
@@ -210,7 +210,7 @@ Partial Public Class Romaneios
 
     Private Function FormAcessos() As Boolean
         Dim uApl As New QSQL.UserApl
-        drAcesso = uApl.GetAcesso(APLNr, Me.Name, EPC.UserNr, clsAcesso)
+        drAcesso = uApl.GetAcesso(APLcls.APLNr, Me.Name, EPC.UserNr, clsAcesso)
         ' And evaluates both sides, so clsAcesso must be set even when no access row is returned.
         Return Not drAcesso Is Nothing And clsAcesso.Ler > 0
     End Function
@@ -224,7 +224,7 @@ Partial Public Class Romaneios
         Dim n as Double = 0.00, ctrName = "", AddQuery As String
         Dim DialogCtrl = Me.Controls("Header").Controls.OfType(Of Control) _
                         .Concat(Me.Controls("Dialog").Controls.OfType(Of Control)), _
-                         Controls = (From Ctr In DialogCtrl Where Val(Attribute(Ctr, "qnumber")) > 0 Order By Ctr.Parent.TabIndex, Ctr.TabIndex)
+                         Controls = (From Ctr In DialogCtrl Where Val(OForm.XETag.Attribute(Ctr, "qnumber")) > 0 Order By Ctr.Parent.TabIndex, Ctr.TabIndex)
         For Each Ctr As Control In Controls
             ' A control with qnumber above 0 must hold parsable XML in its Tag.
             Dim qnumber = XElement.Parse(Ctr.Tag)
@@ -290,7 +290,7 @@ Partial Public Class Romaneios
     Private Function PosRomaneio(sender As TextBox, dt As DataTable) As Boolean
         Dim DialogCtrl = Me.Controls("Header").Controls.OfType(Of Control) _
                         .Concat(Me.Controls("PFooter").Controls.OfType(Of Control)), _
-                         Controls = (From Ctr In DialogCtrl Where Val(Attribute(Ctr, "qnumber")) > 0).OrderBy(Function(Ctr) Ctr.TabIndex)
+                         Controls = (From Ctr In DialogCtrl Where Val(OForm.XETag.Attribute(Ctr, "qnumber")) > 0).OrderBy(Function(Ctr) Ctr.TabIndex)
 
         Noticia.Clear()
         OForm.ext.LoadMoment(Me, True)
@@ -303,7 +303,7 @@ Partial Public Class Romaneios
         dtProdutos.Rows.Clear()
 
         Dim DialogCT = Me.Controls("Dialog")
-        HGrade.Text = Attribute(HGrade, "caption")
+        HGrade.Text = OForm.XETag.Attribute(HGrade, "caption")
         Pesquisar(DialogCT.Controls("cmdPesquisar"))
         ' With no orders, Status keeps its earlier values.
         If dtPedidos Is Nothing OrElse dtPedidos.Rows.Count = 0 Then Return True
@@ -314,13 +314,13 @@ Partial Public Class Romaneios
         Status.Embarcado = dt.Rows(0)("DTEmbarque").ToString() <> ""
 
         Dim PFooter As Control = Me.Controls("PFooter")
-        SetAttribute(Me.Controls("ChapaVeiculo"), "nullvalue", PFooter.Controls("NExigePlaca").Text)
+        OForm.XETag.SetAttribute(Me.Controls("ChapaVeiculo"), "nullvalue", PFooter.Controls("NExigePlaca").Text)
         Return True
     End Function
 
     Private Function PosTransportadora(sender As TextBox) As Boolean
         Dim PFooter As Control = Me.Controls("PFooter")
-        SetAttribute(PFooter.Controls("ChapaVeiculo"), "nullvalue", PFooter.Controls("NExigePlaca").Text)
+        OForm.XETag.SetAttribute(PFooter.Controls("ChapaVeiculo"), "nullvalue", PFooter.Controls("NExigePlaca").Text)
         Return True
     End Function
 
@@ -336,7 +336,7 @@ Partial Public Class Romaneios
     End Sub
 
     Private Function LeaveRomaneio(sender As TextBox) As Boolean
-        Dim Tag As String = Attribute(sender, "tag")
+        Dim Tag As String = OForm.XETag.Attribute(sender, "tag")
         If Tag = "" Then Return True
         OForm.ext.LoadMoment(Me, True)
         Return True
@@ -383,7 +383,7 @@ Partial Public Class Romaneios
         EditControl.ShowForm(sender, "")
         ' The dialog reports success through the sender's "return" attribute, matched as lowercase
         ' "true" only.
-        Return (Attribute(sender, "return") = "true")
+        Return (OForm.XETag.Attribute(sender, "return") = "true")
     End Function
 
     Private Function InfoPedidoAvulso(F As Form) As Boolean

@@ -269,7 +269,7 @@ Public Class SEFAZEventos
 
         ' The update is tried first, and the insert runs only when no row matched the key. Both
         ' run in one transaction, which is committed only when a row was written.
-        Using sqlTrans As SqlClient.SqlTransaction = Global.AGE.ETL.Global.SQLConnect.BeginTransaction
+        Using sqlTrans As SqlClient.SqlTransaction = Global.ETL.Global.SQLConnect.BeginTransaction
 
             Sql = AUTIOSQL.FormSqlUpdate(Me, vColInsert, vColWhere, 0)
 

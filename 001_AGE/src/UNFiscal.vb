@@ -218,7 +218,7 @@ Public Class UNFiscal
             boRet = xmlForm IsNot Nothing
             If boRet Then
                 XmlInitControls(Me, xmlForm.ChildNodes, 1, 0, 0)
-                With AGEClass.DGVGreen
+                With New AGEClass.DGVGreen
                     Dim FTemp As Font = .Font
                     .Font = Me.Font
                     GradeStyle(FGrade, "Green")

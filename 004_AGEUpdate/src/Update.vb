@@ -15,6 +15,7 @@ Public Class Update
         End If
 
         Dim myProcess() As Process = Process.GetProcessesByName("age")
+        If myProcess.Length = 0 AndAlso IO.Directory.Exists("/proc") Then myProcess = Process.GetProcesses().Where(Function(p) IO.File.Exists("/proc/" & p.Id & "/cmdline") AndAlso IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Split(ChrW(0)).Any(Function(a) IO.Path.GetFileName(a.Replace("\", "/")).ToLower = "age.exe")).ToArray
         If myProcess.Length > 0 Then
             myProcess(0).Kill()
         End If
@@ -29,10 +30,10 @@ Public Class Update
             System.IO.File.Delete(PathTemp & "\" & FileName)
         End If
 
-        If DownFTP("ftp://updates.example", FileName, PathTemp, 1) Then
+        If DownFTP(My.Settings.FTPUrl, FileName, PathTemp, 1) Then
             If ExtractZIP(PathTemp & "\" & FileName, PathTarget) Then
                 MessageBox.Show("Atualização Concluída.", "AGE Update", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                Process.Start(Application.StartupPath & "\" & App)
+                Process.Start(IO.Path.Combine(Application.StartupPath, App))
                 Me.Close()
             Else
                 MessageBox.Show("Não foi possível atualizar sistema.", "AGE Update", MessageBoxButtons.OK, MessageBoxIcon.None)
@@ -57,8 +58,8 @@ Public Class Update
             arquivoPuxado = Arquivo
 
             Dim ReqFTP As System.Net.FtpWebRequest
-            user = "update@updates.example"
-            senha = "PASSWORD_PLACEHOLDER"
+            user = My.Settings.FTPUser
+            senha = My.Settings.FTPSenha
 
             ReqFTP = System.Net.FtpWebRequest.Create(New Uri(URL & "/" & arquivoPuxado))
 
@@ -92,7 +93,7 @@ Public Class Update
         Catch ex As Net.WebException
             DownFTP = 0
             If msg = 1 Then
-                If ex.Response IsNot Nothing Then
+                If ex.Response IsNot Nothing AndAlso ex.Status = Net.WebExceptionStatus.ProtocolError Then
                     MessageBox.Show(CType(ex.Response, System.Net.FtpWebResponse).StatusDescription)
                 Else
                     MessageBox.Show(ex.Message)

@@ -1,5 +1,3 @@
-Imports AGE
-Namespace Global.BRARINOR
 Partial Class Pagar
     Inherits System.Windows.Forms.Form
 
@@ -27,16 +25,16 @@ Partial Class Pagar
         Me.brVisoes = New System.Windows.Forms.Label()
         Me.VisualFind = New System.Windows.Forms.Label()
         Me.lbCancelado = New System.Windows.Forms.Label()
-        Me.cmdGravar = New BRARINOR.BRARINORForms.BRARINORButton()
-        Me.Gravar = New BRARINOR.BRARINORForms.BRARINORButton()
-        Me.cmdAbater = New BRARINOR.BRARINORForms.BRARINORButton()
-        Me.cmdGerar = New BRARINOR.BRARINORForms.BRARINORButton()
-        Me.cmdTrocaPlano = New BRARINOR.BRARINORForms.BRARINORButton()
-        Me.cmdabatimento = New BRARINOR.BRARINORForms.BRARINORButton()
-        Me.cmdBaixarS = New BRARINOR.BRARINORForms.BRARINORButton()
-        Me.cmdPago = New BRARINOR.BRARINORForms.BRARINORButton()
-        Me.cmdPagadoria = New BRARINOR.BRARINORForms.BRARINORButton()
-        Me.cmdComercial = New BRARINOR.BRARINORForms.BRARINORButton()
+        Me.cmdGravar = New AGE.AGEForms.AGEButton()
+        Me.Gravar = New AGE.AGEForms.AGEButton()
+        Me.cmdAbater = New AGE.AGEForms.AGEButton()
+        Me.cmdGerar = New AGE.AGEForms.AGEButton()
+        Me.cmdTrocaPlano = New AGE.AGEForms.AGEButton()
+        Me.cmdabatimento = New AGE.AGEForms.AGEButton()
+        Me.cmdBaixarS = New AGE.AGEForms.AGEButton()
+        Me.cmdPago = New AGE.AGEForms.AGEButton()
+        Me.cmdPagadoria = New AGE.AGEForms.AGEButton()
+        Me.cmdComercial = New AGE.AGEForms.AGEButton()
         Me.lbTitulosRef = New System.Windows.Forms.Label()
         CType(Me.fgBrowse, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.FGrade, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -458,24 +456,4 @@ Partial Class Pagar
         Me.ResumeLayout(False)
 
     End Sub
-    Friend WithEvents fgBrowse As DataGridView
-    Friend WithEvents FGrade As DataGridView
-    Friend WithEvents lbClose As Label
-    Friend WithEvents LineFocus As Label
-    Friend WithEvents lbCaption As Label
-    Friend WithEvents brVisoes As Label
-    Friend WithEvents cmdTrocaPlano As BRARINORForms.BRARINORButton
-    Friend WithEvents cmdabatimento As BRARINORForms.BRARINORButton
-    Friend WithEvents cmdBaixarS As BRARINORForms.BRARINORButton
-    Friend WithEvents cmdPago As BRARINORForms.BRARINORButton
-    Friend WithEvents cmdPagadoria As BRARINORForms.BRARINORButton
-    Friend WithEvents cmdComercial As BRARINORForms.BRARINORButton
-    Friend WithEvents cmdAbater As BRARINORForms.BRARINORButton
-    Friend WithEvents cmdGerar As BRARINORForms.BRARINORButton
-    Friend WithEvents VisualFind As Label
-    Friend WithEvents Gravar As BRARINORForms.BRARINORButton
-    Friend WithEvents lbCancelado As Label
-    Friend WithEvents cmdGravar As BRARINORForms.BRARINORButton
-    Friend WithEvents lbTitulosRef As Label
 End Class
-End Namespace
