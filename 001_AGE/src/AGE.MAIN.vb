@@ -337,7 +337,7 @@ Partial Public Class AGEMDI
             Dim exeInfo As System.IO.FileInfo = New System.IO.FileInfo(entryAssembly.Location)
             Dim dateCreated As DateTime = exeInfo.LastWriteTime
             Try
-                Dim vRet As String = Me.GetDownLoadString("https://updates.example/age/ageversion31.txt")
+                Dim vRet As String = Me.GetDownLoadString(My.Settings.URLVersao)
                 aVdDates = vRet.Split(CChar(";"))
                 ' GetDownLoadString returns "" on failure, so the version check is skipped and
                 ' startup continues.
@@ -350,7 +350,7 @@ Partial Public Class AGEMDI
                         ' 1900-01-31 shows as 31. Answering No reaches End, which stops the
                         ' process at once without raising FormClosed.
                         If MsgBox(String.Format("Necessário atualizar sua versão para utilizar o sistema!{0}" & vbCrLf & "Versão Atual: {1} - Nova Versão: {2}{3}{4}" & vbCrLf & "Deseja iniciar a atualização?", New Object() {vbCr, DateDiff(DateInterval.Day, CDate("1900-01-01"), dateCreated) + 1, DateDiff(DateInterval.Day, CDate("1900-01-01"), CDate(aVdDates(0))) + 1, vbCr, vbCr}), MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Atualização Crítica") = MsgBoxResult.Yes Then
-                            Process.Start(Application.StartupPath & "\ageupdate.exe")
+                            Process.Start(IO.Path.Combine(Application.StartupPath, "ageupdate.exe"))
                             Me.Close()
                         Else
                             End
@@ -493,7 +493,7 @@ Partial Public Class AGEMDI
     ''' </summary>
     Private Sub Downloaded()
         If File.Exists(Application.StartupPath & "\AGEUpdate.exe") Then
-            Process.Start(Application.StartupPath & "\AGEUpdate.exe")
+            Process.Start(IO.Path.Combine(Application.StartupPath, "AGEUpdate.exe"))
         Else
             Cursor.Current = Cursors.Default
             MsgBox(String.Format("Não foi possivel efetuar download da atualização.{0}Tente efetuar a atualização novamente!", CChar(vbCr)), CType(MsgBoxStyle.Information + MsgBoxStyle.OkOnly, MsgBoxStyle), "AGE - Atualização")
@@ -571,7 +571,7 @@ Partial Public Class AGEMDI
 
             Exit Sub
         End If
-        Process.Start(Application.StartupPath & "\ageupdate.exe")
+        Process.Start(IO.Path.Combine(Application.StartupPath, "ageupdate.exe"))
         Me.Close()
     End Sub
     Private Function GetDownLoadString(ByVal URL As String) As String

@@ -7,7 +7,7 @@ Imports MeGrid
 Imports Newtonsoft.Json.Linq
 Imports DBSQL
 Imports CtrlCtrl = System.Windows.Forms.Control
-Imports CtrlCheck = Frags.Check
+Imports CtrlCheck = Galdenix.Check
 Imports Office = Microsoft.Office
 Imports System.Runtime.InteropServices
 Public Class AGEControls

@@ -77,6 +77,10 @@ Module AGEDeclares
     Public ACBoleto As New ACBrLib.Boleto.ACBrBoleto("[Memory]")
     Public loginVendedor As Integer = 0
     Public loginNomeCurto As String = ""
+    ''' <summary>
+    ''' What Mula.var holds before CallFunctions fills it with the key material.
+    ''' </summary>
+    Public AGECOManus As String = ""
 
     ''' <summary>
     ''' Zero-based Substring offsets and lengths into the 44-digit NF-e key: year 2-3, month 4-5,

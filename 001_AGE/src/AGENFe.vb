@@ -331,15 +331,15 @@ Public Class AGENFe
             Dim cls = New ProdutoNFe
             ' The generic mapping runs first so that DETItem and DETIPI overwrite the properties
             ' they set, such as cProd, NCM and vIPI.
-            EAGEForms.AGEForm.XEDRClass(cls, dri, XENFe.Element("Item"))
+            AGEForms.AGEForm.XEDRClass(cls, dri, XENFe.Element("Item"))
             DETItem(dri, cls, CPDanfe, Finalidade)
 
-            EAGEForms.AGEForm.XEDRClass(cls.IPI, dri, XENFe.Element("IPI"))
+            AGEForms.AGEForm.XEDRClass(cls.IPI, dri, XENFe.Element("IPI"))
             DETIPI(dri, cls.IPI, cls, Finalidade)
 
-            EAGEForms.AGEForm.XEDRClass(cls.PIS, dri, XENFe.Element("PIS"))
-            EAGEForms.AGEForm.XEDRClass(cls.COFINS, dri, XENFe.Element("COFINS"))
-            EAGEForms.AGEForm.XEDRClass(cls.ICMS, dri, XENFe.Element("ICMS"))
+            AGEForms.AGEForm.XEDRClass(cls.PIS, dri, XENFe.Element("PIS"))
+            AGEForms.AGEForm.XEDRClass(cls.COFINS, dri, XENFe.Element("COFINS"))
+            AGEForms.AGEForm.XEDRClass(cls.ICMS, dri, XENFe.Element("ICMS"))
             Dim CST As String = "CST" & dri("CSTICMS").ToString
             ' This picks the ICMS routine by name. A CSTICMS of "00" calls Tributo.CST00 and reads
             ' the XENFe element "CST00". Any new code needs both a Sub with that name and a
@@ -353,7 +353,7 @@ Public Class AGENFe
 
             If Not String.IsNullOrEmpty(dri("cProdANVISA").ToString) Then
                 Dim med As New MedicamentoNFe
-                EAGEForms.AGEForm.XEDRClass(med, dri, XENFe.Element("Anvisa"))
+                AGEForms.AGEForm.XEDRClass(med, dri, XENFe.Element("Anvisa"))
                 cls.Medicamento.Add(med)
             End If
 
@@ -604,71 +604,71 @@ Public Class AGENFe
     ''' </summary>
     Public Class Tributo
         Shared Sub CST00(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST10(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST20(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST30(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST40(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST41(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST50(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST51(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST60(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST70(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST90(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST101(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST102(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST103(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST300(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST400(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
 
         Shared Sub CST201(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST202(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST203(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST500(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub CST900(cls As ICMSProdutoNFe, dri As DataRow, xe As XElement)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
         End Sub
         Shared Sub ICMSPartilha(cls As ICMSUFDESTNFe, dri As DataRow, xe As XElement, DIFAL As Integer)
-            EAGEForms.AGEForm.XEDRClass(cls, dri, xe)
+            AGEForms.AGEForm.XEDRClass(cls, dri, xe)
             ' After the generic mapping, the interstate share always takes the DIFAL argument.
             cls.pICMSInterPart = DIFAL
         End Sub

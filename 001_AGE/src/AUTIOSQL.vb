@@ -209,7 +209,7 @@ GLB4:               Select Case strval <> ""
                             strval = "Null"
                     End Select
                 Case "checkbox"
-                    strval = CStr(System.Math.Abs(CType(Frms.Controls.Item(strctrl), CheckBox).Checked))
+                    strval = CStr(System.Math.Abs(CInt(CType(Frms.Controls.Item(strctrl), CheckBox).Checked)))
                 Case "listbox"
                     strval = CStr(CType(Frms.Controls.Item(strctrl), ListBox).SelectedIndex)
             End Select
@@ -311,7 +311,7 @@ DDT2:               Select Case strval <> ""
                             strval = "Null"
                     End Select
                 Case "checkbox"
-                    strval = CStr(Math.Abs(CType(Frms.Controls.Item(strctrl), CheckBox).Checked))
+                    strval = CStr(Math.Abs(CInt(CType(Frms.Controls.Item(strctrl), CheckBox).Checked)))
                 Case "listbox"
                     strval = CStr(CType(Frms.Controls.Item(strctrl), ListBox).SelectedIndex)
             End Select
@@ -389,7 +389,7 @@ DDT3:               Select Case strval <> ""
                             strval = "Null"
                     End Select
                 Case "checkbox"
-                    strval = CStr(Math.Abs(CType(Frms.Controls.Item(strctrl), CheckBox).Checked))
+                    strval = CStr(Math.Abs(CInt(CType(Frms.Controls.Item(strctrl), CheckBox).Checked)))
                 Case "listbox"
                     strval = CStr(CType(Frms.Controls.Item(strctrl), ListBox).SelectedIndex)
             End Select
@@ -898,7 +898,7 @@ DDT3:               Select Case strval <> ""
 
                     ElseIf TypeOf ct Is CheckBox Then
 
-                        dtRow(stre) = Math.Abs(CType(ct, CheckBox).Checked)
+                        dtRow(stre) = Math.Abs(CInt(CType(ct, CheckBox).Checked))
 
                     ElseIf TypeOf ct Is ListBox Then
 
@@ -1325,7 +1325,7 @@ DDT3:               Select Case strval <> ""
 
                     Case TypeOf wcon Is CheckBox
 
-                        sql = Replace(sql, ":" + wcon.Name + ":", CStr(Math.Abs(CType(wcon, CheckBox).Checked)), , , CompareMethod.Text)
+                        sql = Replace(sql, ":" + wcon.Name + ":", CStr(Math.Abs(CInt(CType(wcon, CheckBox).Checked))), , , CompareMethod.Text)
 
                     Case TypeOf wcon Is Label
 

@@ -464,5 +464,11 @@ Partial Module Aplicacao
         Return IIf(boRet = True, dtDestino, Nothing)
 
     End Function
+    ''' <summary>
+    ''' Like, ignoring case: "abc*" matches "ABCDE".
+    ''' </summary>
+    Private Function CompareStrings(Texto As String, Padrao As String) As Boolean
+        Return Texto.ToUpper Like Padrao.ToUpper
+    End Function
 
 End Module

@@ -38,12 +38,12 @@ Partial Module Aplicacao
                         ' Prefixing today's date lets IsDate reject impossible times such as
                         ' "25:00". This function only sets Sucesso to False and never back to
                         ' True.
-                        If IsDate(Now.ToShortDateString & " " & Valor) = False Then Valor = "" : Sucesso = False
+                        If IsDate(Now.ToShortDateString & " " & Valor) = False Then Valor = "" : Mula.Sucesso = False
                     Case "hh:mm:ss"
                         ' Example: "93015" becomes "093015", then "09:30:15".
                         Valor = New String("0", 6 - Valor.Length) & Valor
                         Valor = String.Format("{0}:{1}:{2}", Valor.Substring(0, 2), Valor.Substring(2, 2), Valor.Substring(4, 2))
-                        If IsDate(Now.ToShortDateString & " " & Valor) = False Then Valor = "" : Sucesso = False
+                        If IsDate(Now.ToShortDateString & " " & Valor) = False Then Valor = "" : Mula.Sucesso = False
                     Case "00000-000"
                         Valor = Valor.Replace("-", "")
                         Try
@@ -77,7 +77,7 @@ Partial Module Aplicacao
                         ' mask. A Nothing provider means the current culture.
                         Valor=CDate( Date.ParseExact(Valor, Formato.Replace("/", ""), Nothing).ToString(Formato)).ToString(Formato)
                     Catch ex As Exception
-                        Sucesso = False
+                        Mula.Sucesso = False
                         Valor = ""
                     End Try
                 End If
@@ -100,7 +100,7 @@ Partial Module Aplicacao
                                 Valor = d.ToString(vFormat(0)) & " " & Now.ToString("HH:mm:ss")
                         End Select
                     Catch ex As Exception
-                        Sucesso = False
+                        Mula.Sucesso = False
                         Valor = ""
                     End Try
                 Else
@@ -119,7 +119,7 @@ Partial Module Aplicacao
                         ElseIf Valor.Length = 11 Then
                             Valor = String.Format("{0}.{1}.{2}-{3}", Valor.Substring(0, 3), Valor.Substring(3, 3), Valor.Substring(6, 3), Valor.Substring(9, 2))
                         Else
-                            Valor = "" : Sucesso = False
+                            Valor = "" : Mula.Sucesso = False
                         End If
                     Case "cnpj"
                         If Valor.Length = 14 Then
@@ -127,13 +127,13 @@ Partial Module Aplicacao
                                 Valor.Substring(0, 2), Valor.Substring(2, 3), Valor.Substring(5, 3),
                                 Valor.Substring(8, 4), Valor.Substring(12, 2))
                         Else
-                            Valor = "" : Sucesso = False
+                            Valor = "" : Mula.Sucesso = False
                         End If
                     Case "cpf"
                         If Valor.Length = 11 Then
                             Valor = String.Format("{0}.{1}.{2}-{3}", Valor.Substring(0, 3), Valor.Substring(3, 3), Valor.Substring(6, 3), Valor.Substring(9, 2))
                         Else
-                            Valor = "" : Sucesso = False
+                            Valor = "" : Mula.Sucesso = False
                         End If
                     Case "ncm"
                         ' Example: "12345678" gives "1234.56.78". Shorter input is returned
@@ -349,5 +349,9 @@ Partial Module Aplicacao
             .Controls("Anexo").Enabled = nIntegridade
         End With
     End Sub
+    Public Enum MNOnOff
+        Off = 0
+        [On] = 1
+    End Enum
 
 End Module

@@ -316,7 +316,7 @@ Partial Module Aplicacao
             If Mula.prgActive = 1 Then
                 Try
                     Mula.var = sender.Name
-                    Programador.Controls("DDE").Text = "findcontrol"
+                    Programador.DDE.Text = "findcontrol"
                     Mula.var = ""
                 Catch ex As Exception
                 End Try

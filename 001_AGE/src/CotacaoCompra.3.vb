@@ -419,3 +419,11 @@ Partial Public Class CotacaoCompra
         Return Params
     End Function
 End Class
+
+Module StringMatch
+    ''' <summary>True when the text matches the regular expression (used to pick controls by their Tag).</summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function IsMatch(ByVal s As String, ByVal pattern As String) As Boolean
+        Return Text.RegularExpressions.Regex.IsMatch(s, pattern)
+    End Function
+End Module

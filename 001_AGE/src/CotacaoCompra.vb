@@ -78,7 +78,7 @@ Partial Class CotacaoCompra
     Private clsLoteMinimo As New LoteMinimo
     Private clsAcesso As Acessocls
     Private clsPerson As New PVPerson
-    Private clsGrupo As New EComercial.CFOPGrupo
+    Private clsGrupo As New Comercial.CFOPGrupo
     Private TTipForm As New ToolTip
     Private FGrade As MeGrid.Grid
     Private fgDocs As MeGrid.Grid

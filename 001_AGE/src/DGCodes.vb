@@ -1266,7 +1266,7 @@ Module DGCodes
             Cmd.Dispose()
         End Try
     End Function
-    Sub AGESaveLog(ByVal SLocal As String, ByVal Message As String, ByVal Sql As String)
+    Sub AGESaveLog(ByVal SLocal As String, ByVal Message As String, Optional ByVal Sql As String = "")
         Dim strXml As String, xmlDoc As XmlDocument
         Try
             strXml = Application.StartupPath & "\AGELog.xml"

@@ -60,7 +60,7 @@ Public Class Dashboard
         MenuBotoes(0, 0, 0, 0, 0, 0)
         AGEMDI.Controls("Header").Controls("cmdDashboard").Enabled = True
         Me.Dispose()
-        ExitForm()
+        OForm.Funcs.ExitForm()
     End Sub
 
     Private Sub Dashboard_Load(sender As Object, e As EventArgs) Handles Me.Load
@@ -265,7 +265,7 @@ Public Class Dashboard
             PChart.Visible = True
             Return True
         End If
-        Dim XEChart As XElement = OpenXElement(XMLChart, ETL.Global.PathXML)
+        Dim XEChart As XElement = OForm.Controls.OpenXElement(XMLChart, ETL.Global.PathXML)
         If XEChart Is Nothing Then Return False
         dsChart = New DataSet
         ' Four slots, indexes 0 to 3, so at most four charts can have a Get element.

@@ -20,6 +20,7 @@ Public Class Desmontagem
     Protected Overrides ReadOnly Property CreateParams As CreateParams
         Get
             Dim cp As CreateParams = MyBase.CreateParams
+            Const WS_EX_COMPOSITED As Integer = &H2000000
             ' WS_EX_COMPOSITED double-buffers painting of the window and its children, which
             ' reduces flicker.
             cp.ExStyle = cp.ExStyle Or WS_EX_COMPOSITED

@@ -74,7 +74,7 @@ Partial Public Class Devolucao
 #Region "Declares"
     Private Noticia As New ErrorProvider()
     Private clsPerson As New AGE.Comercial.PVPerson
-    Private clsGrupo As New AGE.EComercial.CFOPGrupo
+    Private clsGrupo As New AGE.Comercial.CFOPGrupo
     Private TTipForm As New ToolTip With {.IsBalloon = True}
     Private FGrade As MeGrid.Grid
     Private fgDocs As MeGrid.Grid

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Text.RegularExpressions
 Imports System.Reflection
 Imports System.Xml
-Imports AGE.EComercial
+Imports AGE.Comercial
 Imports AGE.Aplicacao
 Imports AGE.AGEForms
 Imports AGE.AGEGrid

@@ -45,7 +45,7 @@ Partial Public Class FATVendas
             ACNotaFiscal = Nothing
             Exit Function
         Else
-            EAGEForms.AGEForm.XEDRClass(ACNFe.Config.Emissor, dtEmpresa.Rows(0), XNFe.Element("Emissor"))
+            AGEForms.AGEForm.XEDRClass(ACNFe.Config.Emissor, dtEmpresa.Rows(0), XNFe.Element("Emissor"))
             ACNFe.Config.DFe.VerificarValidade = False
             ' Stored certificate bytes are passed as base64 PFX. Without them, the serial number
             ' of NFeCert is used, so NFeCert must be set or this line throws.
@@ -163,46 +163,46 @@ Partial Public Class FATVendas
             Next
 
             ACNotaFiscal = New NotaFiscal
-            EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Identificacao, DR, XNFe.Element("IDE"))
+            AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Identificacao, DR, XNFe.Element("IDE"))
             DETIdentificacao(DR, CDate(Me.Controls("dhEmi").Text))
-            EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Emitente, dtEmpresa.Rows(0), XNFe.Element("Emitente"))
-            EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.InfIntermed, DR, XNFe.Element("Intermediario"))
+            AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Emitente, dtEmpresa.Rows(0), XNFe.Element("Emitente"))
+            AGEForms.AGEForm.XEDRClass(ACNotaFiscal.InfIntermed, DR, XNFe.Element("Intermediario"))
             ' Movement 2 uses the company's own data as the recipient.
             If Not (DR("MovimentoNr") = 2) Then
-                EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Destinatario, DR, XNFe.Element("Destinatario"))
+                AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Destinatario, DR, XNFe.Element("Destinatario"))
                 DETDestinatario(DR)
             Else
-                EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Destinatario, dtEmpresa.Rows(0), XNFe.Element("EDestinatario"))
+                AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Destinatario, dtEmpresa.Rows(0), XNFe.Element("EDestinatario"))
                 DETDestinatario(dtEmpresa.Rows(0))
             End If
             If DR("Destino") = 3 Then
-                EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Exporta, DR, XNFe.Element("Exporta"))
+                AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Exporta, DR, XNFe.Element("Exporta"))
             End If
             ' The delivery block is added only when the delivery street code or number differs
             ' from the recipient's.
             If Not (DR("CodLogc") = DR("ECodLog")) Or Not (DR("Numeroc") = DR("ENumero")) Then
-                EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Entrega, DR, XNFe.Element("Entrega"))
+                AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Entrega, DR, XNFe.Element("Entrega"))
             End If
-            EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Transportador, DR, XNFe.Element("Frete"))
+            AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Transportador, DR, XNFe.Element("Frete"))
             ' The carrier block is added only when a carrier is set and its CNPJ/CPF is not the
             ' company's own. It refines the freight data mapped just above.
             If Not IsDBNull(DR("TransportadoraNr")) And Not DR("TRCNPJCPF") = dtEmpresa.Rows(0)("CNPJ") Then
-                EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Transportador, DR, XNFe.Element("Transportador"))
+                AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Transportador, DR, XNFe.Element("Transportador"))
                 DETTransportador(DR)
             End If
 
             Dim Vol As New VolumeNFe
-            EAGEForms.AGEForm.XEDRClass(Vol, DR, XNFe.Element("Volume"))
+            AGEForms.AGEForm.XEDRClass(Vol, DR, XNFe.Element("Volume"))
             ACNotaFiscal.Volumes.Add(Vol)
             If Not IsDBNull(DR("RCodLog")) Then
-                EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Retirada, DR, XNFe.Element("Retirada"))
+                AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Retirada, DR, XNFe.Element("Retirada"))
             End If
 
-            EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Compra, DR, XNFe.Element("Compra"))
-            EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Fatura, DR, XNFe.Element("Fatura"))
+            AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Compra, DR, XNFe.Element("Compra"))
+            AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Fatura, DR, XNFe.Element("Fatura"))
 
             Dim ipg As New PagamentoNFe
-            EAGEForms.AGEForm.XEDRClass(ipg, DR, XNFe.Element("Pagamento"))
+            AGEForms.AGEForm.XEDRClass(ipg, DR, XNFe.Element("Pagamento"))
             ACNotaFiscal.Pagamentos.Add(ipg)
 
 
@@ -215,7 +215,7 @@ Partial Public Class FATVendas
                     Dim iDup As Integer = 1
                     For Each rw As DataRow In dtTitulos.Rows
                         Dim ides As New DuplicataNFe With {.nDup = iDup.ToString("000")}
-                        EAGEForms.AGEForm.XEDRClass(ides, rw, XNFe.Element("Duplicata"))
+                        AGEForms.AGEForm.XEDRClass(ides, rw, XNFe.Element("Duplicata"))
                         ACNotaFiscal.Duplicatas.Add(ides)
                         iDup += 1
                     Next
@@ -249,7 +249,7 @@ Partial Public Class FATVendas
             dtLote.Rows.Clear()
             ' Totals must be recalculated before the Total mapping and DETTotal read them.
             CalcTotalRowPedido(DR)
-            EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.Total, DR, XNFe.Element("Total"))
+            AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Total, DR, XNFe.Element("Total"))
             DETTotal(DR)
             ACNotaFiscal.DadosAdicionais.infCpl = DR("msgfiscal").ToString
             If DR("qDocRef") > 0 Then
@@ -257,10 +257,10 @@ Partial Public Class FATVendas
             End If
             If dtEmpresa.Rows(0)("ContadorNFe") = 1 Then
                 Dim e = New AutXML
-                EAGEForms.AGEForm.XEDRClass(e, dtEmpresa.Rows(0), XNFe.Element("AutXML"))
+                AGEForms.AGEForm.XEDRClass(e, dtEmpresa.Rows(0), XNFe.Element("AutXML"))
                 ACNotaFiscal.AutXML.Add(e)
             End If
-            EAGEForms.AGEForm.XEDRClass(ACNotaFiscal.InfRespTec, DR, XNFe.Element("Responsavel"))
+            AGEForms.AGEForm.XEDRClass(ACNotaFiscal.InfRespTec, DR, XNFe.Element("Responsavel"))
 
             ACNFe.CarregarNFe(ACNotaFiscal)
             ' nfc grows only for invoices actually loaded, so it stays aligned with the
@@ -328,7 +328,7 @@ Partial Public Class FATVendas
         End Using
         For Each row As DataRow In dt.Rows
             Dim nfir As New NFRef
-            EAGEForms.AGEForm.XEDRClass(nfir, row, e)
+            AGEForms.AGEForm.XEDRClass(nfir, row, e)
             ACNotaFiscal.Identificacao.NFref.Add(nfir)
         Next
     End Sub
@@ -339,10 +339,10 @@ Partial Public Class FATVendas
             .dhEmi = dhEmi
             .dhSaiEnt = CDate(dsai)
             ' The type is the movement number modulo 2: movement 1 gives 1 and movement 2 gives 0.
-            .tpNF = EAGEForms.AGEForm.SetProp(.GetType().GetProperty("tpNF"), dr("MovimentoNr") Mod 2, XElement.Parse("<row />"))
+            .tpNF = AGEForms.AGEForm.SetProp(.GetType().GetProperty("tpNF"), dr("MovimentoNr") Mod 2, XElement.Parse("<row />"))
             .[mod] = ModeloNFe.moNFe
             .tpEmis = TipoEmissao.teNormal
-            .tpAmb = EAGEForms.AGEForm.SetProp(.GetType().GetProperty("tpAmb"), Me.Controls("NFeAmbiente").Text, XElement.Parse("<row />"))
+            .tpAmb = AGEForms.AGEForm.SetProp(.GetType().GetProperty("tpAmb"), Me.Controls("NFeAmbiente").Text, XElement.Parse("<row />"))
         End With
     End Sub
 

@@ -94,7 +94,7 @@ Partial Public Class FATVendas
     Private TBPedido As New DataTable
     Private TBItens As New DataTable
     Private sqlDocRef As String
-    Private clsPerson As New EComercial.PVPerson
+    Private clsPerson As New Comercial.PVPerson
     Private NFeCert As System.Security.Cryptography.X509Certificates.X509Certificate2
     Private ColorCell As Color
     Private dg As MeGrid.Grid = New MeGrid.Grid

@@ -198,7 +198,7 @@ Module Fiscal
                     ' Every other type is a rate applied to the base.
                     vIpi = IPIValor(vBCIPI, CDec(.Item("AIPI")), .Item("TPAIPI").ToString, nAConte, nQtde)
                 Case Else
-                    vIpi = IPIValor(vBCIPI, CDec(.Item("AIPI")), .Item("TPAIPI").ToString)
+                    vIpi = IPIValor(vBCIPI, CDec(.Item("AIPI")), .Item("TPAIPI").ToString, 1)
             End Select
 
             .Item("BCIPI") = vBCIPI

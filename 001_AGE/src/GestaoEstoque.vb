@@ -1581,7 +1581,7 @@ PVI.ProdutoNr=@ProdutoNr {qRecurso}"
             $"<Excel workbook='GestaoEstoque.xlsx' worksheet='{svWksht}' folder='{pathExcel}' >
 <HeaderColor BackColor='#EBEDEF' ForeColor='#02735E' />
 </Excel>"
-        xeExcel = New XElement(XElement.Parse(xElement))
+        xeExcel = New XElement(Xml.Linq.XElement.Parse(xElement))
         If xeExcel IsNot Nothing Then
             Cursor = Cursors.WaitCursor
             AGEControls.GridHeaderDetailExcell(dgHeader, FGrade, dtPesquisa, xeExcel, HGrade.Text)

@@ -400,12 +400,12 @@ Public Class InspecaoEnt
         With FGrade
             Select Case True
                 Case .IsCurrentCellDirty
-                    MessageBox.Show("Termine a edição da célula atual e solicite gravação.", Me.Text, vbOKOnly, vbOKOnly)
+                    MessageBox.Show("Termine a edição da célula atual e solicite gravação.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                     FGrade.EditingControl.Focus()
                     Cnt = False
 
                 Case .Rows(nRowItens).Cells("ProdutoNr").FormattedValue = ""
-                    MessageBox.Show("Nenhum Item informado.", Me.Text, vbOKOnly, vbOKOnly)
+                    MessageBox.Show("Nenhum Item informado.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                     FGrade.CurrentCell = Nothing
                     clsDGV.ActiveCell(FGrade, nRowItens, "Codigo")
                     Cnt = False
@@ -509,7 +509,7 @@ Public Class InspecaoEnt
 
                 strXML = EXECSQL("Select Top 1 OperacaoNr,DocsNr from operacaocvp where Operacao='Inspeção' and MovimentoNr=-1", Nothing, "")
                 If strXML = "" Then
-                    MessageBox.Show("Não encontrada Operação 'Inspeção'", "Validação", vbOKOnly, vbOKOnly)
+                    MessageBox.Show("Não encontrada Operação 'Inspeção'", "Validação", MessageBoxButtons.OK, MessageBoxIcon.None)
                     ' SetComps is True at this point, so this returns False and Load closes the
                     ' form.
                     Return Not SetComps
@@ -542,7 +542,7 @@ Public Class InspecaoEnt
                 If drPers IsNot Nothing Then
                     Me.Controls("LocalNrR").Text = drPers("8100").ToString
                 Else
-                    MessageBox.Show("Não configurado estoque de rejeição.", "Validação", vbOKOnly, vbOKOnly)
+                    MessageBox.Show("Não configurado estoque de rejeição.", "Validação", MessageBoxButtons.OK, MessageBoxIcon.None)
                     Return Not SetComps
                 End If
 
@@ -551,7 +551,7 @@ Public Class InspecaoEnt
                 If drSeries IsNot Nothing Then
                     SerieEstoque = drSeries("Estoque")
                 Else
-                    MessageBox.Show("Não encontrado Série Estoque", "Menu Tabela/Contadores", vbOKOnly, vbOKOnly)
+                    MessageBox.Show("Não encontrado Série Estoque", "Menu Tabela/Contadores", MessageBoxButtons.OK, MessageBoxIcon.None)
                     Return Not SetComps
                 End If
 
@@ -588,7 +588,7 @@ Public Class InspecaoEnt
                 SetComps = InitGrade()
             End If
         Else
-            MessageBox.Show("Conexão não estabelecida.", "Banco de Dados", vbOKOnly, vbOKOnly)
+            MessageBox.Show("Conexão não estabelecida.", "Banco de Dados", MessageBoxButtons.OK, MessageBoxIcon.None)
         End If
 
     End Function
@@ -598,7 +598,7 @@ Public Class InspecaoEnt
         ' and refocused.
         If Not dtTeclado Is Nothing Then
             If dtTeclado.Rows.Count > 0 Then
-                MessageBox.Show("Comprovante já lançado no estoque!", "Validação", vbOKOnly, vbOKOnly)
+                MessageBox.Show("Comprovante já lançado no estoque!", "Validação", MessageBoxButtons.OK, MessageBoxIcon.None)
                 posComprovanteNr = False
                 Me.Controls("ComprovanteNr").Text = ""
                 Me.Controls("ComprovanteNr").Focus()
@@ -616,7 +616,7 @@ Public Class InspecaoEnt
         PosDia = True
         ' Only the date part is compared, so any time today is accepted.
         If CDate(sender.Text) > CDate(Now.ToShortDateString) Then
-            MessageBox.Show("Data de Lançamento não deve ser maior que Hoje.", Me.Text, vbOKOnly, vbInformation)
+            MessageBox.Show("Data de Lançamento não deve ser maior que Hoje.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             PosDia = False
         End If
 
@@ -677,7 +677,7 @@ Public Class InspecaoEnt
             FGrade.CurrentCell = FGrade(FGrade.FirstDisplayedCell.ColumnIndex, nRowItens)
 
         Else
-            MessageBox.Show("Empresa não possui Produto(s) para inspeção", Me.Text, vbOKOnly, vbInformation)
+            MessageBox.Show("Empresa não possui Produto(s) para inspeção", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Dim Ctrls As IEnumerable(Of Control) = clsForm.SelectControls(Me.Controls, Me.Controls("PVendaNr").TabIndex + 1, Me.Controls.Count - 1, "notify", "s.")
 
             clsCtrls.ClearCtrls(Ctrls)
@@ -819,8 +819,8 @@ Public Class InspecaoEnt
 
                 Select Case True
                     Case nInsp = 0
-                        MessageBox.Show("Nenhum item Inspecionado.", Me.Text, vbOKOnly, vbInformation)
-                    Case MessageBox.Show(String.Format("Produtos: {0} Inspecionado(s) - {1} Liberado(s)", nInsp, nLibe), "Confirma Inspeção/Liberação abaixo?", vbYesNo, MessageBoxIcon.Question) = vbNo
+                        MessageBox.Show("Nenhum item Inspecionado.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    Case MessageBox.Show(String.Format("Produtos: {0} Inspecionado(s) - {1} Liberado(s)", nInsp, nLibe), "Confirma Inspeção/Liberação abaixo?", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = vbNo
                         Cnt = False
                 End Select
 

@@ -77,7 +77,7 @@ Partial Public Class IntMercos
 
     Private clsurl As New Mercos.MEURLs
 
-    Private clsPerson As New EComercial.PVPerson
+    Private clsPerson As New Comercial.PVPerson
 
     Private IndPres As Integer = 0
     Private TransacaoNr As Integer = 0

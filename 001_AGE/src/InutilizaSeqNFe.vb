@@ -17,7 +17,7 @@ Imports AGEClass
 Imports OForm
 Imports OGrid
 Imports DBSQL
-Imports AGE.EComercial
+Imports AGE.Comercial
 
 Public Class InutilizaSeqNFe
     Dim dtDados As New DataTable

@@ -152,7 +152,7 @@ Partial Class Linha
 
     Private Function FormAcessos() As Boolean
         Dim qUser As New QSQL.UserApl
-        drAcesso = qUser.GetAcesso(APLcls.APLNr, Name, UserNr, clsAcesso)
+        drAcesso = qUser.GetAcesso(APLcls.APLNr, Name, EPC.UserNr, clsAcesso)
         ' And, not AndAlso, so clsAcesso.Ler is evaluated even when drAcesso is Nothing.
         Return (Not (drAcesso Is Nothing)) And CBool(clsAcesso.Ler)
     End Function

@@ -48,4 +48,7 @@ Public Class Mercos
             Token = "<MERCOS_API_TOKEN>"
         End Sub
     End Class
+    Public Class ClientesResponse
+        Public Property id As Integer
+    End Class
 End Class

@@ -124,7 +124,7 @@ Public Class OPApontamento
     End Sub
     Private Function FormAcessos() As Boolean
         Dim clsRotina As New UserApl
-        drAcesso = clsRotina.GetAcesso(APLNr, Me.Name, EPC.UserNr, clsAcesso)
+        drAcesso = clsRotina.GetAcesso(APLcls.APLNr, Me.Name, EPC.UserNr, clsAcesso)
         Return (drAcesso IsNot Nothing) And (clsAcesso.Ler > 0)
     End Function
     Private Sub fgBrowse_DoubleClick(sender As Object, e As EventArgs) Handles fgBrowse.DoubleClick

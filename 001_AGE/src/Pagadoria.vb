@@ -1371,7 +1371,7 @@ end", strUpdate, strRestricao)
                 ' ShowAcordo writes there.
                 Tag = "<row />"
                 pagarForm.Select()
-                FormsMetodo("CancelInput", pagarForm, {})
+                FormsMetodo("CancelInput", pagarForm, {True})
                 pagarForm.Controls("PagarNr").Focus()
                 FormsMetodo("GetPagar", pagarForm, {Compromisso.Nr, Compromisso.Seq})
 

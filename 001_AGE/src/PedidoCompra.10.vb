@@ -101,14 +101,14 @@ Partial Public Class PedidoCompra
         ' 1920 wide and 800 wide gives an offset of 560.
         If NumberOfScreens > 1 Then
             Dim secondaryScreen As Screen = Screen.AllScreens(1)
-            Me.Location = secondaryScreen.Bounds.Location + New Point((secondaryScreen.Bounds.Size.Width - Me.Width) / 2, (secondaryScreen.Bounds.Size.Height - Me.Height) / 2)
+            Me.Location = secondaryScreen.Bounds.Location + New Drawing.Point((secondaryScreen.Bounds.Size.Width - Me.Width) / 2, (secondaryScreen.Bounds.Size.Height - Me.Height) / 2)
         Else
             ' On one monitor this form goes to the top-right and the main form to the bottom-left
             ' of the working area.
             Dim screenWidth As Integer = Screen.PrimaryScreen.WorkingArea.Size.Width
-            Me.Location = New Point(screenWidth - Me.Width, 0)
+            Me.Location = New Drawing.Point(screenWidth - Me.Width, 0)
             Dim screenHeight As Integer = Screen.PrimaryScreen.WorkingArea.Size.Height
-            MainForm.Location = New Point(0, screenHeight - MainForm.Height)
+            MainForm.Location = New Drawing.Point(0, screenHeight - MainForm.Height)
 
         End If
     End Sub

@@ -36,7 +36,7 @@ Partial Public Class PedidoCompra
         With DirectCast(Controls("dgDados"), MeGrid.Grid)
             ' The first code cell painted with ColorStop blocks validation, and its tooltip is
             ' shown.
-            Dim cel = .DGFindColColor(.Columns("Codigo").Index, ColorStop)
+            Dim cel = DGCodes.DGFindColColor(Controls("dgDados"), .Columns("Codigo").Index, ColorStop)
             If Not cel Is Nothing Then
                 ShowNoticia(sender, cel.ToolTipText & Environment.NewLine _
                                 & "Código: " & cel.FormattedValue)

@@ -339,24 +339,23 @@ Partial Public Class PedidoCompra
     Private Sub SetStatus(ByVal cStat As Integer)
         Controls("PedidoStatus").Text = [Enum].Parse(GetType(AGENFe.Retorno), cStat).ToString.Replace("_", " ")
         Select Case cStat
-            Case AGENFe.Retorno.Pedido_Autorizada,
-                AGENFe.Retorno.Pedido_Autorizada_Foras_de_Periodo,
-                AGENFe.Retorno.Pedido_Denegada,
-                AGENFe.Retorno.Pedido_Autorizada_Foras_de_Prazo
+            Case AGENFe.Retorno.Faturado,
+                AGENFe.Retorno.Denegado,
+                AGENFe.Retorno.Faturado_Fora_Prazo
                 ShowNoticia(Controls("PedidoNr"), "NF " + Controls("PedidoStatus").Text)
-            Case AGENFe.Retorno.Pedido_Cancelada
+            Case AGENFe.Retorno.Cancelado, AGENFe.Retorno.Cancelado_Fora_Prazo
                 ShowNoticia(Controls("PedidoNr"), "Pedido Cancelado")
-            Case AGENFe.Retorno.Processando
+            Case AGENFe.Retorno.Em_Processamento
                 Noticia.SetError(Controls("PedidoNr"), "")
-            Case AGENFe.Retorno.A_Enviar
+            Case AGENFe.Retorno.Faturamento_Pendente, AGENFe.Retorno.Carteira, AGENFe.Retorno.Rascunho
                 Noticia.SetError(Controls("PedidoNr"), "")
-            Case AGENFe.Retorno.Verificar_o_Status
+            Case AGENFe.Retorno.Recebido, AGENFe.Retorno.Não_Consta_SEFAZ
                 ShowNoticia(Controls("PedidoNr"), $"Pedido {Controls("PedidoStatus").Text}")
 
-            ' Any code not listed is shown as Pedido_Rejeitado, and its notice goes on
+            ' Any code not listed is shown as Rejeitado, and its notice goes on
             ' PedidoStatus instead of PedidoNr.
             Case Else
-                cStat = AGENFe.Retorno.Pedido_Rejeitado
+                cStat = AGENFe.Retorno.Rejeitado
                 Controls("PedidoStatus").Text = [Enum].Parse(GetType(AGENFe.Retorno), cStat).ToString.Replace("_", " ")
                 ShowNoticia(Controls("PedidoStatus"), "Pedido Rejeitado")
         End Select

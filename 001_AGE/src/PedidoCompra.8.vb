@@ -394,9 +394,9 @@ Partial Public Class PedidoCompra
         Mula.Sucesso = True
         ' Only document texts longer than 14 characters are checked; shorter ones pass.
         If Me.Controls("ECNPJCPF").Text.Length > 14 Then
-            ' ConsisteInscricaoEstadual returning 1 means invalid. Any other value passes, and
-            ' then the state must also be filled in.
-            Mula.Sucesso = AGEDeclares.ConsisteInscricaoEstadual(Me.Controls("EIE").Text, Me.Controls("EUF").Text) <> 1
+            ' A registration IsIE rejects for the state is invalid. When it passes, the state
+            ' must also be filled in.
+            Mula.Sucesso = ODocs.Funcs.IsIE(Me.Controls("EUF").Text, Me.Controls("EIE").Text)
             If Not Mula.Sucesso Then
                 MsgBox("Inscrição Estadual inválida", vbInformation, "Inscrição Estadual")
             Else

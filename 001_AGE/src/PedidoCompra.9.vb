@@ -199,7 +199,7 @@ Partial Public Class PedidoCompra
         For Each sOne As Char In xe.@unformat
             sReplace = sReplace.Replace(sOne, "")
         Next
-        PosCNPJ = CheckCgc(sReplace)
+        PosCNPJ = CheckCgc(sReplace, 0)
         If Not PosCNPJ Then
             ShowNoticia(sender, "CNPJ Incorreto.")
         Else

@@ -36,7 +36,7 @@ Partial Public Class PedidoCompra
     Dim clsLoteMinimo As New AGE.Comercial.LoteMinimo
     Dim clsAcesso As AGEClass.Acessocls
     Dim clsPerson As New AGE.Comercial.PVPerson
-    Dim clsGrupo As New AGE.EComercial.CFOPGrupo
+    Dim clsGrupo As New AGE.Comercial.CFOPGrupo
     Private TTipForm As New ToolTip
     Dim FGrade As MeGrid.Grid
     Dim fgDocs As MeGrid.Grid

@@ -174,7 +174,7 @@ Partial Public Class PedidoVenda
                 dtItens.Rows(y)("Qtde") = orow.Cells(oqtde).Value
                 If oprecoVendido <> "" Then dtItens.Rows(y)("PrecoVendido") = orow.Cells(oprecoVendido).Value
                 Dim Lote = (True, "")
-                Lote = clsLoteMinimo.LoteMin(dtItens.Rows(y)("Qtde"),
+                Lote = clsLoteMinimo.LoteMinMensagem(dtItens.Rows(y)("Qtde"),
                                              dtItens.Rows(y)("LoteMinimo"),
                                              dtItens.Rows(y)("LoteMultiplo"))
                 If Lote.Item1 = False Then

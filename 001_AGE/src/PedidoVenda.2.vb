@@ -66,7 +66,7 @@ Partial Public Class PedidoVenda
         Dim dr As DataRow = dtItens.Rows(dgr.Index - 1)
         Dim zResult As (bValido As Boolean, sMensagem As String) = (True, "")
 
-        zResult = clsLoteMinimo.LoteMin(dblQtde, dr("LoteMinimo"), dr("LoteMultiplo"))
+        zResult = clsLoteMinimo.LoteMinMensagem(dblQtde, dr("LoteMinimo"), dr("LoteMultiplo"))
         Dim sColQtde As String = "Qtde"
 
         If zResult.bValido Then

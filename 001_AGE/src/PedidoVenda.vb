@@ -77,10 +77,10 @@ Partial Public Class PedidoVenda
     '---
     Dim nValorPedido As Decimal = 0
 
-    Dim clsGrupo As New EComercial.CFOPGrupo
-    Dim clsLoteMinimo As New EComercial.LoteMinimo
+    Dim clsGrupo As New Comercial.CFOPGrupo
+    Dim clsLoteMinimo As New Comercial.LoteMinimo
     Dim clsAcesso As New AGEClass.Acessocls
-    Dim clsPerson As New EComercial.PVPerson
+    Dim clsPerson As New Comercial.PVPerson
     Dim TTipForm As New ToolTip
     Dim FGrade As MeGrid.Grid
     Dim fgDocs As MeGrid.Grid

@@ -1,11 +1,11 @@
+Public Enum RCStatus
+    Carteira = 1
+    Em_Aprovação = 2
+    Em_Cotação = 3
+    Rejeitada = 4
+    Aprovada = 5
+End Enum
 Public Class Pedidos
-    Public Enum RCStatus
-        Carteira = 1
-        Em_Aprovação = 2
-        Em_Cotação = 3
-        Rejeitada = 4
-        Aprovada = 5
-    End Enum
     Public Shared Function Preserie(sender As Control, Doc As String) As Boolean
         Dim eJx = XElement.Parse(sender.Tag)
         ' The series is cached in the control's Tag XML, so the query runs only while defaultvalue

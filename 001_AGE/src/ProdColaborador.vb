@@ -230,11 +230,11 @@ Public Class ProdColaborador
                     ' DataException so the catch rolls back and shows the message.
                     CodeError.intErr = CType(cmd.ExecuteNonQuery(), Integer)
                     If CodeError.intErr = 0 Then
-                        Throw New DataException("Não foi possível gravar Produto(s).")
+                        Throw New AGEClass.DataException("Não foi possível gravar Produto(s).")
                     End If
                 End Using
                 scb.Commit()
-            Catch errorAge As DataException
+            Catch errorAge As AGEClass.DataException
                 scb.Rollback() : CodeError.intErr = 0 : CodeError.strMessage = errorAge.Message
             Catch ex As Exception
                 scb.Rollback() : CodeError.intErr = 0 : CodeError.strLogMessage = ex.Message
@@ -473,7 +473,7 @@ Public Class ProdColaborador
         MenuBotoes(0, 0, 0, 0, 0, 0)
 
         MyBase.Dispose()
-        ExitForm()
+        OForm.Funcs.ExitForm()
     End Sub
 #End Region
 End Class

@@ -80,7 +80,7 @@ Public Class RedeEmpresas
 
 #Region "DBClick"
     Private Sub DG_DblClick(dgr As DataGridViewRow)
-        Dim ctrls() As String = Attribute(dgr.DataGridView, "notify").Split(",")
+        Dim ctrls() As String = OForm.XETag.Attribute(dgr.DataGridView, "notify").Split(",")
         Dim NeedField As IEnumerable(Of Control) = SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, ctrls)
         Dim ctrlOrder = NeedField.OrderBy(Function(X) X.TabIndex)
         For Each itm In ctrlOrder
@@ -196,7 +196,7 @@ Public Class RedeEmpresas
         Dim sqlIns As String = "Insert Into RedeEmpresas("
         Dim sqlValues = ") Values("
         For Each item In ctrlsIns
-            sqlIns &= AliasIns(item) & ","
+            sqlIns &= OForm.XETag.AliasIns(item) & ","
             sqlValues &= "@" & item.Name & ","
         Next
         sqlIns = sqlIns.TrimEnd(",")
@@ -251,10 +251,10 @@ Public Class RedeEmpresas
         Dim sqlIns As String = "UPDate RedeEmpresas Set "
         Dim sqlWhere = " Where "
         For Each item In ctrlsIns
-            sqlIns &= AliasIns(item) & "=@" & item.Name & ","
+            sqlIns &= OForm.XETag.AliasIns(item) & "=@" & item.Name & ","
         Next
         For Each item In KeyIns
-            sqlWhere &= AliasIns(item) & "=@" & item.Name & " And "
+            sqlWhere &= OForm.XETag.AliasIns(item) & "=@" & item.Name & " And "
         Next
         sqlIns = sqlIns.TrimEnd(",")
         ' Drops the trailing " And " left by the loop.
@@ -312,7 +312,7 @@ Public Class RedeEmpresas
 
     Private Sub SetUSer()
         For Each User In {"UserCad", "UserAlt"}
-            SetAttribute(Me.Controls(User), "defaultvalue", ETL.Global.keyUserNr.ToString)
+            OForm.XETag.SetAttribute(Me.Controls(User), "defaultvalue", ETL.Global.keyUserNr.ToString)
         Next
         Me.Controls("Cadastrado").Text = Now.ToString("dd/MM/yyyy HH:mm:ss.fff")
         Me.Controls("Atualizado").Text = Now.ToString("dd/MM/yyyy HH:mm:ss.fff")
@@ -377,7 +377,7 @@ Public Class RedeEmpresas
                 Else
                     ' An invalid value is replaced by the text kept in the control's "tag"
                     ' attribute.
-                    Me.ActiveControl.Text = Attribute(Me.ActiveControl, "tag")
+                    Me.ActiveControl.Text = OForm.XETag.Attribute(Me.ActiveControl, "tag")
                 End If
             Case Else
         End Select
@@ -410,7 +410,7 @@ Public Class RedeEmpresas
         Dim retorno As Boolean = ctrl IsNot Nothing
 
         If retorno And showmsg Then
-            MessageBox.Show(Noticia.GetError(ctrl), Caption(ctrl), MessageBoxButtons.OK, MessageBoxIcon.Information)
+            MessageBox.Show(Noticia.GetError(ctrl), OForm.XETag.Caption(ctrl), MessageBoxButtons.OK, MessageBoxIcon.Information)
             If TypeOf (ctrl) Is TextBox Then FocusControl(ctrl)
         End If
         Return retorno
@@ -420,7 +420,7 @@ Public Class RedeEmpresas
         ' ",3,2" supplies default values. With no "error" attribute, the leading comma is trimmed
         ' and you get alignment 3 (MiddleRight) and padding 2. With "1,4" you get "1,4,3,2", so
         ' alignment 1 and padding 4.
-        Dim errData As String = Attribute(sender, "error") & ",3,2"
+        Dim errData As String = OForm.XETag.Attribute(sender, "error") & ",3,2"
         Dim Dados As String() = errData.TrimStart(",").Split(",")
         Noticia.SetIconAlignment(sender, CType(Convert.ToInt32(Dados(0)), ErrorIconAlignment))
         Noticia.SetIconPadding(sender, Convert.ToInt32(Dados(1)))
@@ -438,7 +438,7 @@ Public Class RedeEmpresas
         Dim ctrl As TextBox = (From X In ret Where X.Text = "").FirstOrDefault
         retorno = ctrl IsNot Nothing
         If retorno Then
-            MessageBox.Show("Necessário informar.", Caption(ctrl), MessageBoxButtons.OK, MessageBoxIcon.None)
+            MessageBox.Show("Necessário informar.", OForm.XETag.Caption(ctrl), MessageBoxButtons.OK, MessageBoxIcon.None)
             FocusControl(ctrl)
         End If
         Return retorno
@@ -456,7 +456,7 @@ Public Class RedeEmpresas
             Case Else
                 ' When the control cannot take focus, a sibling named in its "focusfound"
                 ' attribute gets focus instead.
-                Dim nomeCtrl As String = Attribute(sender, "focusfound")
+                Dim nomeCtrl As String = OForm.XETag.Attribute(sender, "focusfound")
                 If nomeCtrl <> "" Then
                     Dim ctrl As Control = sender.Parent.Controls(nomeCtrl)
                     If ctrl.Visible And ctrl.Enabled Then ctrl.Focus()
@@ -467,14 +467,14 @@ Public Class RedeEmpresas
 
     Private Sub InitGrid()
         dtDados.Rows.Clear()
-        Dim ctrls() As String = Attribute(dgDados, "notify").Split(",")
+        Dim ctrls() As String = OForm.XETag.Attribute(dgDados, "notify").Split(",")
         Dim NeedField As IEnumerable(Of Control) = SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, ctrls)
         Dim ctrlOrder = NeedField.OrderBy(Function(X) X.TabIndex)
 
         ' The "notify" markers pick the sort column and the key column. A missing ".order." or
         ' ".key." marker leaves these Nothing, and the lines that use them then fail.
-        Dim ctrlOrderBy As Control = (From X In ctrlOrder Where Attribute(X, "notify").Contains(".order.")).FirstOrDefault
-        Dim ctrlKey As Control = (From X In ctrlOrder Where Attribute(X, "notify").Contains(".key.")).FirstOrDefault
+        Dim ctrlOrderBy As Control = (From X In ctrlOrder Where OForm.XETag.Attribute(X, "notify").Contains(".order.")).FirstOrDefault
+        Dim ctrlKey As Control = (From X In ctrlOrder Where OForm.XETag.Attribute(X, "notify").Contains(".key.")).FirstOrDefault
         Dim sqlSel = "Select "
         For Each itm In ctrlOrder
             If TypeOf itm Is Check Then
@@ -486,7 +486,7 @@ Public Class RedeEmpresas
             End If
         Next
         ' Removes the trailing comma left by the loop.
-        sqlSel = sqlSel.TrimEnd(",", ChrW(0)) & " From " & Attribute(dgDados, "insert") & " Order By " & ctrlOrderBy.Name
+        sqlSel = sqlSel.TrimEnd(",", ChrW(0)) & " From " & OForm.XETag.Attribute(dgDados, "insert") & " Order By " & ctrlOrderBy.Name
         Using daDados As New SqlDataAdapter(sqlSel, ETL.Global.SQLConnect)
             daDados.Fill(dtDados)
         End Using
@@ -497,12 +497,12 @@ Public Class RedeEmpresas
         dgDados.EditMode = DataGridViewEditMode.EditProgrammatically
         For Each itm In ctrlOrder
             dgDados.Columns(itm.Name).Visible = itm.Visible
-            dgDados.Columns(itm.Name).DefaultCellStyle.Format = Attribute(itm, "format")
+            dgDados.Columns(itm.Name).DefaultCellStyle.Format = OForm.XETag.Attribute(itm, "format")
             dgDados.Columns(itm.Name).DefaultCellStyle.Alignment =
-                                CType(Attribute(itm, "cola"), DataGridViewContentAlignment)
+                                CType(OForm.XETag.Attribute(itm, "cola"), DataGridViewContentAlignment)
             ' The column width is the control's width plus the "colw" attribute. Val of an empty
             ' attribute is 0.
-            dgDados.Columns(itm.Name).Width = itm.Width + Val(Attribute(itm, "colw"))
+            dgDados.Columns(itm.Name).Width = itm.Width + Val(OForm.XETag.Attribute(itm, "colw"))
         Next
         Dim lastCol As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
         ' The last visible column stretches to fill the remaining grid width.
@@ -533,7 +533,7 @@ Public Class RedeEmpresas
         clsAcesso = Nothing
         MenuBotoes(0, 0, 0, 0, 0, 0)
         MyBase.Dispose()
-        ExitForm()
+        OForm.Funcs.ExitForm()
     End Sub
 
 

@@ -155,7 +155,7 @@ Public Class Relatorios
         Dim Ret = (ReportNr:=0, msg1:="", msg2:="")
         Dim Cmps = Me.Controls.OfType(Of Control).SelectCtrls("insert", False, {".tb+", "u-"})
         Dim parm As New List(Of SqlParameter)
-        DBSQL.CtrlsParameters(Cmps, parm, False)
+        DBSQL.Funcs.CtrlsParameters(Cmps, parm, False)
         Dim cmpIns As String = "Insert Into Relatorio(", cmpPar As String = ") Values("
         For Each Ctrl In Cmps
             cmpIns &= XETag.AliasIns(Ctrl) & ","
@@ -205,8 +205,8 @@ Public Class Relatorios
         Dim Edits = Me.Controls.OfType(Of Control).SelectCtrls("insert", False, {".tb-"})
         Dim Cmps = Me.Controls.OfType(Of Control).SelectCtrls("insert", False, {".tb+", "u+"})
         Dim parm As New List(Of SqlParameter)
-        DBSQL.CtrlsParameters(Edits, parm, False)
-        DBSQL.CtrlsParameters(Cmps, parm, False)
+        DBSQL.Funcs.CtrlsParameters(Edits, parm, False)
+        DBSQL.Funcs.CtrlsParameters(Cmps, parm, False)
         Dim cmpsUpt As String = "UPDate Relatorio Set ", cmpsWhr As String = " Where "
         For Each ctl In Cmps
             cmpsUpt &= XETag.AliasIns(ctl) & "=@" & ctl.Name & ","

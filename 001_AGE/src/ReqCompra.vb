@@ -571,7 +571,7 @@ Public Class ReqCompra
     End Function
     Private Function PrePedido(sender As TextBox) As Boolean
 
-        Return Preserie(Control.FromHandle(hwnSerie), "ReqCompra")
+        Return Pedidos.Preserie(Control.FromHandle(hwnSerie), "ReqCompra")
 
     End Function
 
@@ -784,7 +784,7 @@ Public Class ReqCompra
         ' The audit timestamps are refreshed on every validation, so a save always carries the
         ' time of the save.
         SetDataAudit()
-        Preserie(Control.FromHandle(hwnSerie), "ReqCompra")
+        Pedidos.Preserie(Control.FromHandle(hwnSerie), "ReqCompra")
 
         Dim Mex As String = Noticia.GetError(Control.FromHandle(hwnRCNr))
 

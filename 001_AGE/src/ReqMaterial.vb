@@ -24,6 +24,7 @@ Partial Public Class ReqMaterial
 
     Dim SerieEstoque As String = ""
     Dim SerieDoc As String = ""
+    Dim StrErrSql As String = ""
 
     Dim drAcesso As DataRow
     Dim dtInsumos As DataTable
@@ -83,7 +84,7 @@ Partial Public Class ReqMaterial
                         If Not TBCtrl.Multiline Then
                             ' key = 13 tells ReqMaterial_Deactivate to skip validation while focus
                             ' moves by Enter or Tab.
-                            key = 13
+                            Mula.key = 13
                             Ctrl.Parent.SelectNextControl(TBCtrl, True, True, False, True)
                             Return True
                         End If
@@ -106,9 +107,9 @@ Partial Public Class ReqMaterial
             Case GetType(DataGridViewTextBoxEditingControl)
                 Select Case keyData
                     Case Keys.Enter, Keys.Tab
-                        key = 13
+                        Mula.key = 13
                         Dim FG As DataGridView = DirectCast(Ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
-                        Sucesso = clsDGV.CellTabEnter(FG.CurrentCell, New KeyEventArgs(keyData))
+                        Mula.Sucesso = clsDGV.CellTabEnter(FG.CurrentCell, New KeyEventArgs(keyData))
                         Return True
 
                     Case CInt(Keys.F10) And Keyb.Num.Brw
@@ -117,8 +118,8 @@ Partial Public Class ReqMaterial
                         Return True
 
                     Case Else
-                        Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(Ctrl, Windows.Forms.TextBox), New KeyEventArgs(keyData))
-                        Return IIf(Sucesso = True, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(Ctrl, Windows.Forms.TextBox), New KeyEventArgs(keyData))
+                        Return IIf(Mula.Sucesso = True, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
 
             Case GetType(DataGridView)
@@ -140,8 +141,8 @@ Partial Public Class ReqMaterial
 
                     ' -27 is set by fgBrowse_PreviewKeyDown on Tab. The next command key is
                     ' swallowed once and the flag is cleared.
-                    Case key = -27
-                        key = 0
+                    Case Mula.key = -27
+                        Mula.key = 0
                         Return True
                 End Select
 
@@ -168,11 +169,11 @@ Partial Public Class ReqMaterial
                 If clsAcesso.Gravar = 1 Then
                     ' key holds F5 (116) during the save, so dialogs shown while saving do not
                     ' make Deactivate run validation. It is reset afterwards.
-                    key = Tecla
+                    Mula.key = Tecla
                     If clsCtrls.VDActiveCtrl(ActiveControl) Then
                         UPDateForm()
                     End If
-                    key = 0
+                    Mula.key = 0
                 End If
 
         End Select
@@ -401,10 +402,10 @@ Partial Public Class ReqMaterial
                     ' Leaving the browse list puts the cell's committed value back into the
                     ' editor. Tab returns focus to the editor and sets key to -27.
                     .EditingControl.Text = .CurrentCell.Value
-                    key = 27
+                    Mula.key = 27
                     If e.KeyData = Keys.Tab Then
                         .EditingControl.Focus()
-                        key = -27
+                        Mula.key = -27
                     End If
                 End With
             End If
@@ -1384,7 +1385,7 @@ Partial Public Class ReqMaterial
         Select Case TF
             ' 116 is F5, the save in progress, and 13 is Enter or Tab navigation. clsCtrls is
             ' Nothing once FormClosed has run.
-            Case key = 116 Or key = 13
+            Case Mula.key = 116 Or Mula.key = 13
                 Exit Sub
             Case ActiveControl Is Nothing
                 Exit Sub

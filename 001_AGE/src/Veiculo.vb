@@ -163,7 +163,7 @@ Public Class Veiculo
                 ' Every row sharing the relation is cleared together so dependent fields never
                 ' keep values from a removed code.
                 xdlXNodes = xmlForm.SelectNodes("//row[@relation='" & xndSender.Attributes("relation").InnerText & "']")
-                Aplicacao.NodesMeClear(Me.Controls, xdlXNodes)
+                Aplicacao.NodesMeClear(Me.Controls, xdlXNodes, {})
             Else
                 sender.Text = ""
                 sender.Tag = ""
@@ -209,7 +209,7 @@ Public Class Veiculo
                 Aplicacao.XmlInitControls(Me, xmlForm.ChildNodes)
                 ' The grid's designed height is kept in Tag.
                 fgBrowse.Tag = fgBrowse.Height
-                Aplicacao.GradeStyle(fgBrowse)
+                Aplicacao.GradeStyle(fgBrowse, "Green")
             End If
         End If
         Return bRetorno
@@ -223,7 +223,7 @@ Public Class Veiculo
     Private Sub Veiculo_DoubleClick(sender As Object, e As EventArgs) Handles Me.DoubleClick
         If System.Diagnostics.Debugger.IsAttached Then
             If AGEDeclares.Mula.prgActive = 0 Then
-                My.Forms.Programador.DDE.Text = Me.Name & "," & Me.Name & ","
+                ETL.Programador.DDE.Text = Me.Name & "," & Me.Name & ","
             End If
         End If
     End Sub

@@ -77,7 +77,7 @@ namespace Galdenix
         {
             // Only direct child labels are searched. With none the call does nothing, and with
             // more than one SingleOrDefault throws.
-            var lb = Controls.OfType<Label>().SingleOrDefault();
+            var lb = Controls.OfType<System.Windows.Forms.Label>().SingleOrDefault();
             if (lb != null)
             {
                 Tip.SetToolTip(lb, value);

@@ -1,5 +1,5 @@
 Namespace AGEForms
-Public Class AGEForm
+Partial Public Class AGEForm
     Sub DTColsClearCtrls(Container As Control.ControlCollection, dt As DataColumnCollection)
         Dim ctr As Control
 

@@ -260,7 +260,7 @@ Public Class FormControls
         If AGEDeclares.Mula.prgActive = 1 Then
             Try
                 AGEDeclares.Mula.var = sender.Name
-                Programador.Controls("DDE").Text = "findcontrol"
+                Programador.DDE.Text = "findcontrol"
                 AGEDeclares.Mula.var = ""
             Catch ex As Exception
                 ex = Nothing

@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Namespace Comercial
-Public Class LoteMinimo
+Partial Public Class LoteMinimo
     ''' <summary>
     ''' Zero quantity always fails. A minimum of 0 or 1 accepts any other quantity without checking
     ''' the multiple. Each rejection after that shows a message and returns False.

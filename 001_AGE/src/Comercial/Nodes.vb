@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Namespace Comercial
-Public Class Nodes
+Partial Public Class Nodes
 
     ''' <summary>
     ''' Mov 1 selects SDec and any other value EDec. Names are compared in lower case. An unknown

@@ -1,24 +1,8 @@
 Imports System.Reflection
 Imports AGE.Financeira.Bancos
 
-Namespace EAGEForms
-    Public Class AGEForm
-        ''' <summary>
-        ''' Returns Nothing and leaves Size untouched when the file is absent; otherwise Size gets
-        ''' the image's pixel size. No separator is added, so Pasta must start and end with a
-        ''' backslash.
-        ''' </summary>
-        Public Shared Function FormImage(SImage As String, ByRef Size As Size, Optional Pasta As String = "\Recursos\") As Image
-            Dim spath As String = Application.StartupPath + Pasta + SImage
-            If IO.File.Exists(spath) Then
-                Dim vImage As Image = Image.FromFile(spath)
-                Size.Width = vImage.Width
-                Size.Height = vImage.Height
-                Return vImage
-            Else
-                Return Nothing
-            End If
-        End Function
+Namespace AGEForms
+    Partial Public Class AGEForm
         ''' <summary>
         ''' Each child of xe names a property of Cls. With no col attribute the property takes def,
         ''' or else expr evaluated against dr. A col absent from the table, or null in this row,

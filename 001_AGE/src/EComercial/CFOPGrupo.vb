@@ -1,4 +1,4 @@
-Namespace EComercial
+Namespace Comercial
     Public Class CFOPGrupo
         Public Grupo As Integer
         Public Destino As Integer

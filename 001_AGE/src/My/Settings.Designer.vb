@@ -55,6 +55,51 @@ Namespace My
                 Me("Font") = value
             End Set
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1,14330")>  _
+        Public ReadOnly Property Servidor() As String
+            Get
+                Return CType(Me("Servidor"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("AGE")>  _
+        Public ReadOnly Property BancoDados() As String
+            Get
+                Return CType(Me("BancoDados"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("age")>  _
+        Public ReadOnly Property UsuarioSQL() As String
+            Get
+                Return CType(Me("UsuarioSQL"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("age")>  _
+        Public ReadOnly Property SenhaSQL() As String
+            Get
+                Return CType(Me("SenhaSQL"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://updates.example/age/ageversion31.txt")>  _
+        Public ReadOnly Property URLVersao() As String
+            Get
+                Return CType(Me("URLVersao"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -204,4 +204,52 @@ Namespace WSCorreio
         End Sub
     End Class
     
+    '''<remarks/>
+    <System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://cliente.bean.master.sigep.bsb.correios.com.br/")>  _
+    Partial Public Class enderecoERP
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)> Public Property bairro As String
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)> Public Property cidade As String
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)> Public Property complemento2 As String
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)> Public Property [end] As String
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)> Public Property uf As String
+    End Class
+
+    <System.ServiceModel.MessageContractAttribute(WrapperName:="consultaCEP", WrapperNamespace:="http://cliente.bean.master.sigep.bsb.correios.com.br/", IsWrapped:=True)>  _
+    Partial Public Class consultaCEPRequest
+        <System.ServiceModel.MessageBodyMemberAttribute([Namespace]:="http://cliente.bean.master.sigep.bsb.correios.com.br/", Order:=0),  _
+         System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public cep As String
+    End Class
+
+    <System.ServiceModel.MessageContractAttribute(WrapperName:="consultaCEPResponse", WrapperNamespace:="http://cliente.bean.master.sigep.bsb.correios.com.br/", IsWrapped:=True)>  _
+    Partial Public Class consultaCEPResponse
+        <System.ServiceModel.MessageBodyMemberAttribute([Namespace]:="http://cliente.bean.master.sigep.bsb.correios.com.br/", Order:=0),  _
+         System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public [return] As enderecoERP
+    End Class
+
+    <System.ServiceModel.ServiceContractAttribute([Namespace]:="http://cliente.bean.master.sigep.bsb.correios.com.br/", ConfigurationName:="WSCorreio.AtendeCliente")>  _
+    Public Interface AtendeCliente
+        <System.ServiceModel.OperationContractAttribute(Action:="", ReplyAction:="*"),  _
+         System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults:=True)>  _
+        Function consultaCEPAsync(ByVal request As consultaCEPRequest) As System.Threading.Tasks.Task(Of consultaCEPResponse)
+    End Interface
+
+    Partial Public Class AtendeClienteClient
+        Inherits System.ServiceModel.ClientBase(Of AtendeCliente)
+        Implements AtendeCliente
+
+        Public Sub New()
+            MyBase.New(New System.ServiceModel.BasicHttpsBinding() With {.MaxReceivedMessageSize = Integer.MaxValue},
+                       New System.ServiceModel.EndpointAddress("https://apps.correios.com.br/SigepMasterJPA/AtendeClienteService/AtendeCliente"))
+        End Sub
+
+        Private Function AtendeCliente_consultaCEPAsync(ByVal request As consultaCEPRequest) As System.Threading.Tasks.Task(Of consultaCEPResponse) Implements AtendeCliente.consultaCEPAsync
+            Return MyBase.Channel.consultaCEPAsync(request)
+        End Function
+
+        Public Function consultaCEPAsync(ByVal cep As String) As System.Threading.Tasks.Task(Of consultaCEPResponse)
+            Return CType(Me, AtendeCliente).consultaCEPAsync(New consultaCEPRequest With {.cep = cep})
+        End Function
+    End Class
 End Namespace

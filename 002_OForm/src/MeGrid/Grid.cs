@@ -531,9 +531,12 @@ namespace MeGrid
 
             base.OnDoubleClick(e);
         }
+        /// <summary>
+        /// Gives the current cell the colour, e.g. back to the rows' colour once its error is gone.
+        /// </summary>
         public void ChangeForeColor(Color color)
         {
-           
+            if (CurrentCell != null) CurrentCell.Style.ForeColor = color;
         }
         public void ShowIconBrowse(DataGridViewCell C, Color back)
         {

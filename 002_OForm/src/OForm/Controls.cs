@@ -12,13 +12,13 @@ namespace OForm
     /// each control's Tag. Every control reached here needs a parseable Tag, otherwise parsing
     /// throws.
     /// </summary>
-    public class Controls
+    public static class Controls
     {
         /// <summary>
         /// Limpar controles
         /// </summary>
         /// <param name="Ctrls">Controles</param>
-        public static void ClearControls(IEnumerable<Control> Ctrls)
+        public static void ClearControls(this IEnumerable<Control> Ctrls)
         {
             // A control whose Tag is null or holds no valid XML makes the parse throw and stops
             // the whole loop, leaving later controls uncleared.
@@ -72,7 +72,7 @@ namespace OForm
                         // The composite check is matched by its full type name, and its first
                         // inner CheckBox is the one cleared.
                         string t = c?.GetType().FullName;
-                        if (t == "Frags.Check")
+                        if (t == "Galdenix.Check")
                         {
                             var chkInterno = c.Controls.OfType<CheckBox>().FirstOrDefault();
                             chkInterno.Checked = false;
@@ -89,7 +89,7 @@ namespace OForm
         /// <param name="Tag">Procurar neste Tag</param>
         /// <param name="equal">Se for diferente compara contendo</param>
         /// <param name="Arg">Se equal for true procura igual se for falso procura contendo</param>
-        public static IEnumerable<Control> SelectCtrls(IEnumerable<Control> Ctrls, string Tag, bool equal, params string[] Arg)
+        public static IEnumerable<Control> SelectCtrls(this IEnumerable<Control> Ctrls, string Tag, bool equal, params string[] Arg)
         {
             // Matches from every root go into one shared list, which is then sorted by the
             // parent's TabIndex and then by the control's own TabIndex.
@@ -730,7 +730,7 @@ namespace OForm
         /// <param name="Tag">Qual item do Tag da procuara</param>
         /// <param name="Arg">Argumentos de busca </param>
         /// <param name="boContains">Se return true se tiver os argumentos no tag, se for false retorna se não tiver o argumento</param>
-        public static IEnumerable<Control> ControlsEntry(IEnumerable<Control> root, List<Control> Ctrls, string[] Types, string Tag, string[] Arg, string boContains = "[")
+        public static IEnumerable<Control> ControlsEntry(IEnumerable<Control> root, List<Control> Ctrls, string[] Types, string Tag, string[] Arg = null, string boContains = "[")
         {
             foreach (Control control in root)
             {
@@ -748,11 +748,12 @@ namespace OForm
                     switch (boContains)
                     {
                         // "[" keeps controls whose attribute contains any argument, and throws if
-                        // a control lacks the attribute. "<>" keeps controls whose value differs
+                        // a control lacks the attribute; with no arguments it keeps the controls
+                        // that have the attribute. "<>" keeps controls whose value differs
                         // from the first argument. "]" keeps controls whose value contains none of
                         // the arguments. Any other mode adds nothing.
                         case "[":
-                            if (Arg.Any(X => ctrl.Attribute(Tag).Value.ToString().Contains(X)))
+                            if (Arg == null ? ctrl.Attribute(Tag) != null : Arg.Any(X => ctrl.Attribute(Tag).Value.ToString().Contains(X)))
                             {
                                 Ctrls.Add(control);
                             }

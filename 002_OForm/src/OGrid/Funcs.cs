@@ -132,7 +132,7 @@ namespace OGrid
 					else
 						sw[0] = "50";
 				}
-				dg.Columns[i].Width = Convert.ToInt32(sw[0]);
+				dg.Columns[i].Width = Math.Max(Convert.ToInt32(sw[0]), dg.Columns[i].MinimumWidth);
 				// A width of zero or less hides the column, so the XML can keep a column listed
 				// without showing it.
 				dg.Columns[i].Visible = Convert.ToInt32(sw[0]) > 0;
@@ -584,8 +584,10 @@ namespace OGrid
 			}
 			else
 			{
-				// This branch only runs when nextCol is null, so reading nextCol.Index here
-				// throws; callers inside try blocks turn that into a cancel.
+				// No editable column left in this row: wrap around to the first one (or, going
+				// back, to the last one).
+				var editable = dg.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible && !c.ReadOnly).OrderBy(c => c.DisplayIndex);
+				nextCol = forback ? editable.First() : editable.Last();
 				if (nextCol.Index > cell[0])
 				{
 					if (cell[1] >= lastrow)
@@ -846,9 +848,9 @@ namespace OGrid
 			}
 			List<SqlParameter> arParameters;
 			Boolean ReturnOk;
-			// Only a "sql" database is queried; otherwise dt stays empty and the result follows
-			// the not-found path.
-			if (ETL.Global.CurDB.ToLower() == "sql")
+			// Only a "sqlserver" database is queried; otherwise dt stays empty and the result
+			// follows the not-found path.
+			if (ETL.Global.CurDB.ToLower() == "sqlserver")
 			{
 				arParameters = new List<SqlParameter>();
 				DBSQL.Funcs.CtrlsParameters(ctrls, arParameters);
