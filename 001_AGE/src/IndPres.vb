@@ -89,6 +89,7 @@ Public Class IndPres
     End If
     Me.dgDados = Me.Controls.Find("dgdados", True).FirstOrDefault
     AddHandler Me.dgDados.DataError, AddressOf DG_DataError
+    AddHandler Me.dgDados.CellDoubleClick, AddressOf dgDados_CellDoubleClick
     Me.Controls("GradeIns").Enabled = clsAcesso.Gravar = 1
     InitGrid()
   End Sub

@@ -149,9 +149,9 @@ Module Infra
             Dim m As MailMessage = New MailMessage()
             Dim s As SmtpClient = New SmtpClient()
             s.Credentials = New System.Net.NetworkCredential(usr, pwd)
-            s.Port = 587
-            s.Host = "vendor.example"
-            s.EnableSsl = True
+            s.Port = My.Settings.SMTPPorta
+            s.Host = My.Settings.SMTPHost
+            s.EnableSsl = My.Settings.SMTPSsl
             s.Timeout = 50
 
             m.From = New MailAddress(usr, "AGE - Fornecedor")

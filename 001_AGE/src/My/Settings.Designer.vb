@@ -100,6 +100,33 @@ Namespace My
                 Return CType(Me("URLVersao"),String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("vendor.example")>  _
+        Public ReadOnly Property SMTPHost() As String
+            Get
+                Return CType(Me("SMTPHost"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("587")>  _
+        Public ReadOnly Property SMTPPorta() As Integer
+            Get
+                Return CType(Me("SMTPPorta"),Integer)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public ReadOnly Property SMTPSsl() As Boolean
+            Get
+                Return CType(Me("SMTPSsl"),Boolean)
+            End Get
+        End Property
     End Class
 End Namespace
 
