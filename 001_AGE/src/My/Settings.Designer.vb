@@ -85,7 +85,7 @@ Namespace My
 
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("age")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("age-local")>  _
         Public ReadOnly Property SenhaSQL() As String
             Get
                 Return CType(Me("SenhaSQL"),String)
