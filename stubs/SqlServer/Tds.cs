@@ -21,6 +21,13 @@ namespace SqlServerStandIn
         public static readonly byte[] DefCollation = { 0x09, 0x04, 0xD0, 0x00, 0x34 }; // SQL_Latin1_General_CP1_CI_AS
         public const string DefCollationName = "SQL_Latin1_General_CP1_CI_AS";
 
+        /// <summary>The fixed-length type SQL Server sends for a NOT NULL column of this type.</summary>
+        public TdsType NotNull()
+        {
+            int f = Type == 0x26 ? (Len == 1 ? 0x30 : Len == 2 ? 0x34 : Len == 4 ? 0x38 : 0x7F) : Type == 0x68 ? 0x32 : Type == 0x6D ? (Len == 4 ? 0x3B : 0x3E)
+                : Type == 0x6F ? (Len == 4 ? 0x3A : 0x3D) : Type == 0x6E ? (Len == 4 ? 0x7A : 0x3C) : 0;
+            return f == 0 ? this : new TdsType { Type = (byte)f, Len = Len };
+        }
         public static TdsType Int(int len) => new TdsType { Type = 0x26, Len = len };
         public static TdsType NVarChar(int chars) => new TdsType { Type = 0xE7, Len = chars > 4000 || chars <= 0 ? 0xFFFF : chars * 2, Collation = DefCollation };
         public static TdsType Of(Type t, string dbType, int size, int prec, int scale)
@@ -33,7 +40,7 @@ namespace SqlServerStandIn
             if (t == typeof(ulong)) return new TdsType { Type = 0x6A, Len = 13, Prec = 20 };
             if (t == typeof(decimal))
             {
-                byte p = (byte)Math.Max(1, Math.Min(38, prec)), s = (byte)Math.Min(p, Math.Max(0, scale));
+                byte p = (byte)Math.Max(1, Math.Min(38, prec)), s = (byte)Math.Min(Math.Min(p, prec > 38 ? 10 : 28), Math.Max(0, scale));
                 return new TdsType { Type = 0x6A, Len = p <= 9 ? 5 : p <= 19 ? 9 : p <= 28 ? 13 : 17, Prec = p, Scale = s };
             }
             if (t == typeof(float)) return new TdsType { Type = 0x6D, Len = 4 };
@@ -256,8 +263,8 @@ namespace SqlServerStandIn
                     return BitConverter.GetBytes(ticks).Take(t.Scale <= 2 ? 3 : t.Scale <= 4 ? 4 : 5).ToArray();
                 case 0x24: return (v is Guid g ? g : Guid.Parse(Convert.ToString(v, ic))).ToByteArray();
                 case 0x6A: case 0x6C:
-                    decimal dv = Math.Round(Convert.ToDecimal(v is bool b2 ? (b2 ? 1 : 0) : v, ic), t.Scale);
-                    var mag = System.Numerics.BigInteger.Abs(new System.Numerics.BigInteger(dv * (decimal)Math.Pow(10, t.Scale))).ToByteArray();
+                    decimal dv = Math.Round(Convert.ToDecimal(v is bool b2 ? (b2 ? 1 : 0) : v, ic), Math.Min((int)t.Scale, 28));
+                    var mag = System.Numerics.BigInteger.Parse(Math.Abs(dv).ToString("F" + t.Scale, ic).Replace(".", "")).ToByteArray();
                     var r = new byte[t.Len]; r[0] = (byte)(dv < 0 ? 0 : 1);
                     Array.Copy(mag, 0, r, 1, Math.Min(mag.Length, t.Len - 1));
                     return r;

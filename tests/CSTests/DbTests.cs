@@ -21,7 +21,8 @@ namespace CSTests
             $"Data Source=127.0.0.1,{Env("AGE_SQL_PORT", "14330")};Initial Catalog={Env("AGE_DB_NAME", "AGE")};User ID={Env("AGE_SQL_USER", "age")};Password={pwd ?? Env("AGE_SQL_PASSWORD", "age-local")}";
         static readonly string Run = Guid.NewGuid().ToString("N").Substring(0, 10);
 
-        public DbTests() { if (Global.SQLConnect.State != ConnectionState.Open) Assert.True(DBSQL.Funcs.SQLConn(ConnStr())); }
+        public DbTests() => Open();
+        internal static void Open() { if (Global.SQLConnect.State != ConnectionState.Open) Assert.True(DBSQL.Funcs.SQLConn(ConnStr())); }
 
         internal static object Scalar(string sql, params SqlParameter[] ps)
         {
@@ -67,12 +68,12 @@ namespace CSTests
         public void DeleteRowChecksFirstAndFailsOnNoRow()
         {
             var id = InsertFamilia("D" + Run, null);
-            var pars = new List<SqlParameter> { new SqlParameter("@FamiliaNr", id) };
+            List<SqlParameter> Pars() => new List<SqlParameter> { new SqlParameter("@FamiliaNr", id) };
             const string del = "Delete From Familia Where FamiliaNr=@FamiliaNr";
             var uso = new ArrayList { "Select Top 1 Concat('Codigo ',FamiliaNr,', em uso') ret From Familia Where FamiliaNr=@FamiliaNr" };
-            Assert.Equal(($"Codigo {id}, em uso", ""), DBSQL.Funcs.DeleteRow(uso, del, pars));
-            Assert.Equal(("", ""), DBSQL.Funcs.DeleteRow(new ArrayList { "Select Familia From Familia Where 1=0" }, del, pars));
-            Assert.Equal(("Não foi possível excluir.", ""), DBSQL.Funcs.DeleteRow(new ArrayList(), del, pars));
+            Assert.Equal(($"Codigo {id}, em uso", ""), DBSQL.Funcs.DeleteRow(uso, del, Pars()));
+            Assert.Equal(("", ""), DBSQL.Funcs.DeleteRow(new ArrayList { "Select Familia From Familia Where 1=0" }, del, Pars()));
+            Assert.Equal(("Não foi possível excluir.", ""), DBSQL.Funcs.DeleteRow(new ArrayList(), del, Pars()));
         }
 
         [Fact]

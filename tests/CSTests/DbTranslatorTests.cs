@@ -10,7 +10,7 @@ namespace CSTests
     /// <summary>T-SQL the code writes, run through the SQL Server stand-in: results as SQL Server gives them.</summary>
     public class DbTranslatorTests
     {
-        public DbTranslatorTests() => new DbTests();
+        public DbTranslatorTests() => DbTests.Open();
         static object Scalar(string sql) => DbTests.Scalar(sql);
 
         static DataTable Table(string sql)
@@ -33,7 +33,7 @@ namespace CSTests
         public void BatchesSplitWithoutSemicolons()
         {
             var dt = Table("DECLARE @n int = 2 DECLARE @t nvarchar(10)\r\nSELECT TOP 1 @t = v FROM (SELECT 'a' v UNION ALL SELECT 'b') x ORDER BY v DESC\r\n" +
-                "IF @n > 1 BEGIN SELECT TOP 1 @t + 'c' t FROM Familia END ELSE SELECT 'no' t");
+                "IF @n > 1 BEGIN SELECT TOP 1 @t + v t FROM (SELECT 'c' v UNION ALL SELECT 'd') y ORDER BY v END ELSE SELECT 'no' t");
             Assert.Equal("bc", Assert.Single(dt.Rows.Cast<DataRow>())["t"]);
         }
 

@@ -74,7 +74,7 @@ CREATE TABLE FormQuery (
   Numero NVARCHAR(20) NOT NULL,
   Descricao NVARCHAR(200) NULL,
   Query NVARCHAR(MAX) NULL,
-  Componentes NVARCHAR(MAX) NULL,
+  Componentes NVARCHAR(MAX) NOT NULL DEFAULT '',
   JSONParam NVARCHAR(MAX) NULL,
   Modelo NVARCHAR(MAX) NULL,
   PRIMARY KEY (Consulta, Numero)

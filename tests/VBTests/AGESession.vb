@@ -1,0 +1,61 @@
+Imports System.Data.SqlClient
+Imports System.Reflection
+
+''' <summary>
+''' What the tests share: AGE's main window built from its dictionary (as AGEMDI_Load builds it, without
+''' the rest of its start), the session of the seeded administrator on the SQL Server stand-in that
+''' tests/run starts, private handlers called by name, and the message boxes the code shows, answered.
+''' </summary>
+Friend Module AGESession
+    Friend ReadOnly Pasta As String = Path.GetDirectoryName(GetType(AGESession).Assembly.Location)
+
+    Friend Function MainWindow() As AGE.AGEMDI
+        Dim mdi As AGE.AGEMDI = AGE.My.MyProject.Forms.AGEMDI
+        If mdi.Controls("Menu") Is Nothing Then
+            ETL.Global.PathXML = Path.Combine(Pasta, "XML") & "\"
+            OForm.Funcs.XESeletor(mdi.Controls, "AGEMDI")
+            ETL.Global.keyApl = mdi.Controls("IDAPL").Text
+            AGE.AGEDeclares.tbForms = New DataTable
+            AGE.AGEDeclares.tbForms.Columns.Add("hwForm", GetType(IntPtr))
+            AGE.AGEDeclares.tbForms.Rows.Add(mdi.DDE.Handle)
+        End If
+        Return mdi
+    End Function
+
+    ''' <summary>Logs in through the login dialog's own handler; True when the session opened.</summary>
+    Friend Function Login(usuario As String, senha As String) As Boolean
+        Using l As New AGE.SQLLogin
+            l.Show(MainWindow())
+            l.Controls("Usuario").Text = usuario
+            l.Controls("Senha").Text = senha
+            Chama(l, "Entrar", l.Controls("Entrar"))
+        End Using
+        Return AGE.AGEDeclares.Mula.Sucesso
+    End Function
+
+    Friend Function Chama(obj As Object, metodo As String, ParamArray args() As Object) As Object
+        Return obj.GetType().InvokeMember(metodo, BindingFlags.InvokeMethod Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase, Nothing, obj, args)
+    End Function
+
+    ''' <summary>Runs acao, answering every message box it shows with resposta; returns their texts.</summary>
+    Friend Function Mensagens(acao As Action, Optional resposta As DialogResult = DialogResult.OK) As List(Of String)
+        Dim vistas As New List(Of String)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType.Name = "MessageBoxForm").ToList()
+                                       vistas.Add(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
+                                       f.DialogResult = resposta
+                                   Next
+                               End Sub
+            t.Start()
+            acao()
+        End Using
+        Return vistas
+    End Function
+
+    Friend Function Consulta(sql As String) As Object
+        Using c As New SqlCommand(sql, ETL.Global.SQLConnect)
+            Return c.ExecuteScalar()
+        End Using
+    End Function
+End Module

@@ -1,0 +1,40 @@
+Public Class StartTests
+    <Fact>
+    Sub LoginDoAdministradorAbreSessao()
+        Assert.True(Login("admin", "admin"))
+        Assert.Equal(1, AGE.AGEDeclares.EPC.UserNr)
+        Assert.Equal(1, ETL.Global.keyUserNr)
+        Assert.Equal(Net.Dns.GetHostName, Consulta("Select Device From Usuarios Where UsuarioNr=1 And Ativo=1"))
+    End Sub
+
+    <Fact>
+    Sub LoginRecusaSenhaErradaEUsuarioDesconhecido()
+        Dim ok As Boolean = True
+        Assert.Contains("Usuário ou senha inválidos.", Mensagens(Sub() ok = Login("admin", "errada")))
+        Assert.False(ok)
+        Assert.Contains("Usuário ou senha inválidos.", Mensagens(Sub() ok = Login("ninguem", "admin")))
+        Assert.False(ok)
+    End Sub
+
+    <Fact>
+    Sub MenuAbreFormularioPeloNome()
+        Assert.True(Login("admin", "admin"))
+        Dim mdi = MainWindow()
+        Dim item As New ToolStripMenuItem With {.Tag = "TrocaSenha"}
+        Chama(mdi, "ShowMenuItem", item, EventArgs.Empty)
+        Dim f As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "TrocaSenha")
+        Assert.NotNull(f)
+        f.Close()
+        item.Tag = "NaoExiste"
+        Assert.Contains("Formulário não encontrado.", Mensagens(Sub() Chama(mdi, "ShowMenuItem", item, EventArgs.Empty)))
+    End Sub
+
+    <Fact>
+    Sub SessaoEncerradaFechaOPrograma()
+        Assert.True(Login("admin", "admin"))
+        Consulta("Update Usuarios Set Ativo=0 Where UsuarioNr=1")
+        Dim ativa As Boolean = True
+        Assert.Single(Mensagens(Sub() ativa = Chama(MainWindow(), "CheckUserOn")))
+        Assert.False(ativa)
+    End Sub
+End Class
