@@ -32,15 +32,10 @@ Module AGEDeclares
     ''' The window calls reach the program's own windows through their controls, so they work where there is no user32.
     ''' </summary>
     Public Function SendMessage(ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As String) As Integer
-        Dim c As Control = Control.FromHandle(hwnd)
-        If c Is Nothing Then Return 0
-        Dim m As Message = Message.Create(hwnd, wMsg, New IntPtr(wParam), New IntPtr(CLng(Val(lParam))))
-        Dim args() As Object = {m}
-        GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(c, args)
-        Return CType(args(0), Message).Result.ToInt32
+        Return Galdenix.Label.SendMessage(hwnd, wMsg, wParam, CInt(Val(lParam)))
     End Function
     Public Sub ReleaseCapture()
-        If Form.ActiveForm IsNot Nothing Then Form.ActiveForm.Capture = False
+        Galdenix.Label.ReleaseCapture()
     End Sub
     Public Function PutFocus(ByVal hwnd As IntPtr) As Long
         Dim c As Control = Control.FromHandle(hwnd)

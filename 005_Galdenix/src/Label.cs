@@ -3,7 +3,6 @@ namespace Galdenix
 	using System;
 	using System.Drawing;
 	using System.Windows.Forms;
-	using System.Runtime.InteropServices;
 
 	public class Label : System.Windows.Forms.UserControl
 	{
@@ -18,10 +17,38 @@ namespace Galdenix
 		private System.Windows.Forms.Label BoxLabel;
 		private System.ComponentModel.IContainer components;
 
-		[DllImport("user32.dll")]
-		public static extern int SendMessage(IntPtr hWnd, int Msg, int wParam, int lParam);
-		[DllImport("user32.dll")]
-		public static extern bool ReleaseCapture();
+		private static bool moving;
+
+		/// <summary>
+		/// Window messages to the program's own windows, where there is no user32: a caption press
+		/// (WM_NCLBUTTONDOWN, HT_CAPTION) moves the window with the mouse until the button is let
+		/// go, as Windows does; any other message goes to the control's window procedure.
+		/// </summary>
+		public static int SendMessage(IntPtr hWnd, int Msg, int wParam, int lParam)
+		{
+			Control c = Control.FromHandle(hWnd);
+			if (c == null || moving) return 0;
+			if (Msg == WM_NCLBUTTONDOWN && wParam == HT_CAPTION)
+			{
+				moving = true;
+				Point start = Cursor.Position, origin = c.Location;
+				while (Control.MouseButtons == MouseButtons.Left)
+				{
+					Application.DoEvents();
+					c.Location = new Point(origin.X + Cursor.Position.X - start.X, origin.Y + Cursor.Position.Y - start.Y);
+				}
+				moving = false;
+				return 0;
+			}
+			object[] m = { Message.Create(hWnd, Msg, (IntPtr)wParam, (IntPtr)lParam) };
+			typeof(Control).GetMethod("WndProc", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(c, m);
+			return ((Message)m[0]).Result.ToInt32();
+		}
+		public static bool ReleaseCapture()
+		{
+			if (Form.ActiveForm != null) Form.ActiveForm.Capture = false;
+			return true;
+		}
 
 		public Label(){
 			InitializeComponent();

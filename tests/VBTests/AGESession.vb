@@ -53,8 +53,10 @@ Friend Module AGESession
         Return vistas
     End Function
 
-    Friend Function Consulta(sql As String) As Object
+    ''' <summary>Runs sql, its values given as @p0, @p1…; returns the first column of the first row.</summary>
+    Friend Function Consulta(sql As String, ParamArray valores() As Object) As Object
         Using c As New SqlCommand(sql, ETL.Global.SQLConnect)
+            For i = 0 To valores.Length - 1 : c.Parameters.AddWithValue("@p" & i, valores(i)) : Next
             Return c.ExecuteScalar()
         End Using
     End Function

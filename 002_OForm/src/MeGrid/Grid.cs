@@ -41,6 +41,10 @@ namespace MeGrid
             OGrid.Funcs.DGInit(this);
         }
         protected override bool ShowFocusCues => false;
+        /// <summary>
+        /// The first visible column in display order (Columns.GetFirstColumn gives null under Mono).
+        /// </summary>
+        DataGridViewColumn FirstVisibleColumn => Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex).FirstOrDefault();
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
@@ -56,9 +60,9 @@ namespace MeGrid
                    
                     return true;
                 }
-                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[Columns.GetFirstColumn(DataGridViewElementStates.Visible).Name].FormattedValue.ToString() == "")
+                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[FirstVisibleColumn.Name].FormattedValue.ToString() == "")
                 {
-                    CurrentCell = this[Columns.GetFirstColumn(DataGridViewElementStates.Visible).Name, CurrentRow.Index + 1];
+                    CurrentCell = this[FirstVisibleColumn.Name, CurrentRow.Index + 1];
                     return true;
                 }
             }
@@ -70,9 +74,9 @@ namespace MeGrid
                     bool VRet = OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
                     return true;
                 }
-                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[Columns.GetFirstColumn(DataGridViewElementStates.Visible).Name].FormattedValue.ToString() == "")
+                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[FirstVisibleColumn.Name].FormattedValue.ToString() == "")
                 {
-                    CurrentCell = this[Columns.GetFirstColumn(DataGridViewElementStates.Visible).Name, CurrentRow.Index + 1];
+                    CurrentCell = this[FirstVisibleColumn.Name, CurrentRow.Index + 1];
                     return true;
                 }
             }
@@ -179,7 +183,7 @@ namespace MeGrid
                     {
                         HorizontalScrollingOffset = 0;
                     }
-                    else if (CurrentCell.ColumnIndex == Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None).Index)
+                    else if (CurrentCell.ColumnIndex == Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex).Last().Index)
                     {
                         // The offset is estimated as display index times this column's width,
                         // which assumes columns of equal width.

@@ -151,6 +151,9 @@ namespace OForm
             // match one argument exactly; otherwise it only has to contain one. An empty Arg list
             // never matches.
             bool r = false;
+            // Mono's ErrorProvider puts its icon window, a control without a Tag, beside the
+            // control; it is no field.
+            if (c.Tag == null) return r;
             XElement xe = new XElement(XElement.Parse(c.Tag.ToString()));
             if (xe.Attribute(Tag) != null)
             {

@@ -127,6 +127,8 @@ namespace OForm
         {
             foreach (Control control in root.Controls)
             {
+                // Mono's ErrorProvider icon window has no Tag and is no field.
+                if (control.Tag == null) continue;
 
                 // Every direct child needs a Tag with "v" and "e" attributes holding "true" or
                 // "false"; if one is missing, an exception is thrown and the remaining controls
