@@ -480,9 +480,9 @@ Public Class AGEControls
 
         xlSheet.Activate()
 
-        Marshal.ReleaseComObject(xlSheet)
-        Marshal.ReleaseComObject(xlBooks)
-        Marshal.ReleaseComObject(xlApp)
+        releaseObject(xlSheet)
+        releaseObject(xlBooks)
+        releaseObject(xlApp)
         Return True
     End Function
     Private Shared Function ExcelInit(xe As XElement,

@@ -30,6 +30,20 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Sub LimparDaBarraChegaATelaAtivaPelaJanelaDDE()
+        Assert.True(Login("admin", "admin"))
+        Dim mdi = MainWindow()
+        Using f As New AGE.TrocaSenha
+            f.Show(mdi)
+            Dim pwd = f.Controls.Find("pwd", True)(0)
+            pwd.Text = "x"
+            Chama(f, "TrocaSenha_Activated", f, EventArgs.Empty)
+            Chama(mdi, "ClearEntry", mdi.Controls("Menu").Controls("Tools").Controls("Limpar"))
+            Assert.Equal("", pwd.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Sub SessaoEncerradaFechaOPrograma()
         Assert.True(Login("admin", "admin"))
         Consulta("Update Usuarios Set Ativo=0 Where UsuarioNr=1")
