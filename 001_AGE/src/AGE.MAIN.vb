@@ -147,7 +147,8 @@ Partial Public Class AGEMDI
             Dim Frm As Form
             ' Forms are matched by Name, so an open form is reused only when its Name equals the
             ' tag value.
-            Frm = (From RotinaOpen As Form In Application.OpenForms Where RotinaOpen.Name = ControlName).FirstOrDefault
+            ' A screen that closed itself in its Load stays listed, disposed, under Mono.
+            Frm = (From RotinaOpen As Form In Application.OpenForms Where RotinaOpen.Name = ControlName And Not RotinaOpen.IsDisposed).FirstOrDefault
             If Not Frm Is Nothing Then
                 Frm.BringToFront()
                 Frm.Select()
@@ -174,7 +175,7 @@ Partial Public Class AGEMDI
         Dim ControlName As String = OForm.XETag.Attribute(sender, "form")
         If ControlName <> "me" Then
             Dim Frm As Form
-            Frm = (From RotinaOpen As Form In Application.OpenForms Where RotinaOpen.Name = ControlName).FirstOrDefault
+            Frm = (From RotinaOpen As Form In Application.OpenForms Where RotinaOpen.Name = ControlName And Not RotinaOpen.IsDisposed).FirstOrDefault
             If Not Frm Is Nothing Then
                 Frm.BringToFront()
                 Frm.Select()
@@ -262,15 +263,15 @@ Partial Public Class AGEMDI
             End If
         End If
 
+        ' The screens still open close first: their FormClosed still reads tbForms.
+        Dim personalForm As Form
+        For Each personalForm In My.Application.OpenForms.Cast(Of Form).ToList()
+            personalForm.Close()
+        Next personalForm
         If Not tbForms Is Nothing Then
             tbForms.Clear()
             tbForms = Nothing
         End If
-
-        Dim personalForm As Form
-        For Each personalForm In My.Application.OpenForms
-            personalForm.Close()
-        Next personalForm
         If Not IsNothing(ETL.Global.SQLConnect) Then
             If ETL.Global.SQLConnect.State = ConnectionState.Open Then
                 ETL.Global.SQLConnect.Close()

@@ -59,6 +59,8 @@ Public Class Familia
             AddHandler dgDados.DataError, AddressOf DG_DataError
             ' Saving is enabled only when the write permission is exactly 1.
             Controls("GradeIns").Enabled = If(clsAcesso.Gravar = 1, True, False)
+            ' Kept as the button's state for CancelInput (LoadMoment), so clearing does not enable it.
+            OForm.XETag.SetAttribute(Controls("GradeIns"), "e", Controls("GradeIns").Enabled)
             InitGrid()
         End If
     End Sub

@@ -71,7 +71,7 @@ Public Class TrocaSenha
         lbCaption.Location = New Point(2, 3)
         lbCaption.Size = New Point(lbClose.Left - 2, lbClose.Height - 1)
         If File.Exists(Application.StartupPath + "\Recursos\TrocaSenha.png") Then
-            Me.BackgroundImage = System.Drawing.Image.FromFile(Application.StartupPath + "\Recursos\TrocaSenha.png")
+            Me.BackgroundImage = System.Drawing.Image.FromFile(IO.Path.Combine(Application.StartupPath, "Recursos", "TrocaSenha.png"))
         End If
         lbCaption.SendToBack()
     End Sub

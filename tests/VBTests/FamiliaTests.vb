@@ -29,7 +29,6 @@ Public Class FamiliaTests
             Assert.Equal("", f.Controls("Familia").Text)
             Assert.Equal({"Família já cadastrada com o nº " & nr}, Grava(f, nome))
             Assert.Equal(1, CInt(Consulta("Select Count(*) From Familia Where Familia=@p0", nome)))
-            f.Controls("Familia").Text = ""
             Chama(f, "DG_DblClick", Linha(f, nome))
             Assert.Equal(nr.ToString, f.Controls("FamiliaNr").Text)
             Assert.Empty(Grava(f, novo))
@@ -65,11 +64,14 @@ Public Class FamiliaTests
         Dim nr = Consulta("Insert Into Usuarios (Usuario, Nome) Values (@p0, @p0); Select SCOPE_IDENTITY()", "u" & Guid.NewGuid.ToString("N").Substring(0, 8))
         AGE.AGEDeclares.EPC.UserNr = nr
         Try
-            Dim fechada As Form = Nothing
-            Assert.Equal({"Acesso não autorizado"}, Mensagens(Sub() fechada = AbreFamilia()))
-            Assert.True(fechada.IsDisposed)
+            Dim abre = Sub() Chama(MainWindow(), "ShowMenuItem", New ToolStripMenuItem With {.Tag = "Familia"}, EventArgs.Empty)
+            Assert.Equal({"Acesso não autorizado"}, Mensagens(abre))
+            Assert.Equal({"Acesso não autorizado"}, Mensagens(abre))
             Consulta("Insert Into AplUser (UserNr, APLNr, Le, Inclui, Exclui) Select @p0, APLNr, 1, 0, 0 From Aplicacao Where Form='Familia' And APL='AGE'", nr)
-            Using f = AbreFamilia()
+            abre()
+            Using f = Application.OpenForms.Cast(Of Form).Single(Function(x) x.Name = "Familia" And Not x.IsDisposed)
+                Assert.False(f.Controls("GradeIns").Enabled)
+                Chama(f, "CancelInput")
                 Assert.False(f.Controls("GradeIns").Enabled)
             End Using
         Finally
