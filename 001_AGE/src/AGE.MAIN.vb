@@ -351,7 +351,7 @@ Partial Public Class AGEMDI
                         ' 1900-01-31 shows as 31. Answering No reaches End, which stops the
                         ' process at once without raising FormClosed.
                         If MsgBox(String.Format("Necessário atualizar sua versão para utilizar o sistema!{0}" & vbCrLf & "Versão Atual: {1} - Nova Versão: {2}{3}{4}" & vbCrLf & "Deseja iniciar a atualização?", New Object() {vbCr, DateDiff(DateInterval.Day, CDate("1900-01-01"), dateCreated) + 1, DateDiff(DateInterval.Day, CDate("1900-01-01"), CDate(aVdDates(0))) + 1, vbCr, vbCr}), MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Atualização Crítica") = MsgBoxResult.Yes Then
-                            Process.Start(IO.Path.Combine(Application.StartupPath, "ageupdate.exe"))
+                            Process.Start(IO.Path.Combine(Application.StartupPath, "AGEUpdate.exe"))
                             Me.Close()
                         Else
                             End
@@ -572,7 +572,7 @@ Partial Public Class AGEMDI
 
             Exit Sub
         End If
-        Process.Start(IO.Path.Combine(Application.StartupPath, "ageupdate.exe"))
+        Process.Start(IO.Path.Combine(Application.StartupPath, "AGEUpdate.exe"))
         Me.Close()
     End Sub
     Private Function GetDownLoadString(ByVal URL As String) As String

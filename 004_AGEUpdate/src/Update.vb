@@ -21,7 +21,7 @@ Public Class Update
         End If
 
         FileName = "age3update.zip"
-        App = "Age.exe"
+        App = "AGE.exe"
         PathTarget = Application.StartupPath
 
         Cursor.Current = Cursors.WaitCursor
