@@ -458,7 +458,7 @@ Public Class Familia
             ' Val returns 0 for an empty "colw", so the column then matches the control width.
             dgDados.Columns(ctrl.Name).Width = ctrl.Width + Val(OForm.XETag.Attribute(ctrl, "colw"))
         Next
-        Dim ColWhidth As DataGridViewColumn = dgDados.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).OrderBy(Function(c) c.DisplayIndex).LastOrDefault
+        Dim ColWhidth As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column fills the remaining width.
         ColWhidth.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

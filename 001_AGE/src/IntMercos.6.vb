@@ -410,16 +410,11 @@ Partial Public Class IntMercos
         End Get
     End Property
     ''' <summary>
-    ''' Posts a new custom field or status; 429 and 504 wait 5 seconds and try again, three attempts at most. On success
+    ''' Posts a new custom field or status (WebAPI.SendAsync retries 429 and 504). On success
     ''' each handler of dico gets the response and their results together are returned; a failure is logged and gives False.
     ''' </summary>
     Private Async Function NovoCustomizadoHttpAsync(client As HttpClient, url As String, jsonString As String, dico As Dictionary(Of HttpResponseMessage, PosPostPut)) As Task(Of Boolean)
-        Dim resp As HttpResponseMessage = Nothing
-        For tentativa As Integer = 1 To 3
-            resp = Await client.PostAsync(url, New StringContent(jsonString, System.Text.Encoding.UTF8, "application/json"))
-            If resp.StatusCode <> CType(429, Net.HttpStatusCode) And resp.StatusCode <> Net.HttpStatusCode.GatewayTimeout Then Exit For
-            If tentativa < 3 Then Await Task.Delay(5000)
-        Next
+        Dim resp As HttpResponseMessage = Await Galdenix.WebAPI.SendAsync(client, "POST", url, jsonString)
         If Not resp.IsSuccessStatusCode Then
             DGCodes.AGESaveLog($"{Name}-NovoCustomizado", MercosErrosGet(resp).msg, jsonString)
             Return False

@@ -42,9 +42,10 @@ namespace MeGrid
         }
         protected override bool ShowFocusCues => false;
         /// <summary>
-        /// The first visible column in display order (Columns.GetFirstColumn gives null under Mono).
+        /// The visible columns in display order (Columns.GetFirstColumn/GetLastColumn give null
+        /// under Mono).
         /// </summary>
-        DataGridViewColumn FirstVisibleColumn => Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex).FirstOrDefault();
+        public IEnumerable<DataGridViewColumn> VisibleColumns => Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
@@ -60,9 +61,9 @@ namespace MeGrid
                    
                     return true;
                 }
-                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[FirstVisibleColumn.Name].FormattedValue.ToString() == "")
+                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[VisibleColumns.FirstOrDefault().Name].FormattedValue.ToString() == "")
                 {
-                    CurrentCell = this[FirstVisibleColumn.Name, CurrentRow.Index + 1];
+                    CurrentCell = this[VisibleColumns.FirstOrDefault().Name, CurrentRow.Index + 1];
                     return true;
                 }
             }
@@ -74,9 +75,9 @@ namespace MeGrid
                     bool VRet = OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
                     return true;
                 }
-                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[FirstVisibleColumn.Name].FormattedValue.ToString() == "")
+                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[VisibleColumns.FirstOrDefault().Name].FormattedValue.ToString() == "")
                 {
-                    CurrentCell = this[FirstVisibleColumn.Name, CurrentRow.Index + 1];
+                    CurrentCell = this[VisibleColumns.FirstOrDefault().Name, CurrentRow.Index + 1];
                     return true;
                 }
             }
@@ -183,7 +184,7 @@ namespace MeGrid
                     {
                         HorizontalScrollingOffset = 0;
                     }
-                    else if (CurrentCell.ColumnIndex == Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex).Last().Index)
+                    else if (CurrentCell.ColumnIndex == VisibleColumns.Last().Index)
                     {
                         // The offset is estimated as display index times this column's width,
                         // which assumes columns of equal width.
