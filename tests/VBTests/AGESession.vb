@@ -12,6 +12,11 @@ Friend Module AGESession
     Friend Function MainWindow() As AGE.AGEMDI
         Dim mdi As AGE.AGEMDI = AGE.My.MyProject.Forms.AGEMDI
         If mdi.Controls("Menu") Is Nothing Then
+            ' The services' ports as tests/run and stubs/services take them (AGE_SQL_PORT, AGE_SMTP_PORT).
+            AGE.My.Settings("Servidor") = "127.0.0.1," & Ambiente("AGE_SQL_PORT", "14330")
+            AGE.My.Settings("SMTPHost") = "127.0.0.1"
+            AGE.My.Settings("SMTPPorta") = CInt(Ambiente("AGE_SMTP_PORT", "12525"))
+            AGE.My.Settings("SMTPSsl") = False
             ETL.Global.PathXML = Path.Combine(Pasta, "XML") & "\"
             OForm.Funcs.XESeletor(mdi.Controls, "AGEMDI")
             ETL.Global.keyApl = mdi.Controls("IDAPL").Text
@@ -20,6 +25,11 @@ Friend Module AGESession
             AGE.AGEDeclares.tbForms.Rows.Add(mdi.DDE.Handle)
         End If
         Return mdi
+    End Function
+
+    Private Function Ambiente(nome As String, padrao As String) As String
+        Dim v = Environment.GetEnvironmentVariable(nome)
+        Return If(String.IsNullOrEmpty(v), padrao, v)
     End Function
 
     ''' <summary>Logs in through the login dialog's own handler; True when the session opened.</summary>
