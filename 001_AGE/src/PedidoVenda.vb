@@ -336,7 +336,7 @@ Partial Public Class PedidoVenda
             .EnterLeave = True
         End With
         OGrid.Funcs.XERowColumns(fgDocs, "grpcdocs", 1, 0)
-        Dim lcol = fgDocs.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim lcol = fgDocs.VisibleColumns.LastOrDefault
         ' The last visible column takes up the remaining width.
         lcol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

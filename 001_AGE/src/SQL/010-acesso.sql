@@ -47,7 +47,20 @@ CREATE TABLE PVenda (
   NomeCurto NVARCHAR(30) NULL,
   CNPJCPF NVARCHAR(20) NULL,
   IERG NVARCHAR(20) NULL,
-  Logotipo VARBINARY(MAX) NULL
+  Logotipo VARBINARY(MAX) NULL,
+  -- Sales orders (issue 13): commercial address (Endereco), tax regime (RegimeTributario), the
+  -- margin limit and financial rule the order checks, and whether freight/insurance/extras enter
+  -- each tax base (FSDBC*: 1 = yes).
+  CodLogc INT NULL,
+  Numeroc NVARCHAR(10) NULL,
+  CRTRNr INT NULL,
+  LimiteMC DECIMAL(9, 2) NOT NULL DEFAULT 0,
+  RegraFinanceiraP INT NOT NULL DEFAULT 0,
+  FSDBCIPI INT NOT NULL DEFAULT 1,
+  FSDBCICMS INT NOT NULL DEFAULT 1,
+  FSDBCPIS INT NOT NULL DEFAULT 1,
+  FSDBCCOFINS INT NOT NULL DEFAULT 1,
+  ZF INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE UsuarioPVenda (UsuarioNr INT NOT NULL, PVendaNr INT NOT NULL, UserCad INT NULL, Cadastrado DATETIME NULL, PRIMARY KEY (UsuarioNr, PVendaNr))

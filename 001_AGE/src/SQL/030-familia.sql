@@ -14,6 +14,12 @@ CREATE TABLE Produto (
     PrefixoNr int NULL,
     EmbTranspNr int NULL,
     VersaoNr int NULL,
+    -- Sales orders (issue 13): weights, tax origin (TableList ProdOrigem) and whether the order
+    -- may edit the description.
+    PesoLiquido decimal(18, 4) NOT NULL DEFAULT 0,
+    PesoBruto decimal(18, 4) NOT NULL DEFAULT 0,
+    OrigemNr int NOT NULL DEFAULT 0,
+    EditaDescr int NOT NULL DEFAULT 0,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,

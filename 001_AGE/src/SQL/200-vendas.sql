@@ -1,0 +1,637 @@
+-- Sales (issue 13): orders (PedidoVenda, its items, referenced documents and XML), price tables,
+-- markup tables, commissions and returns; the numbering of orders (Contadores) and the stored
+-- queries of the sales screens (FormQuery).
+
+-- An order: a sale (MovimentoNr 1) or a return (2) of a company (PVendaNr) to a customer, numbered
+-- per serie from Contadores; a balance order takes a fraction of the original number (1520.01).
+CREATE TABLE PedidoVenda (
+    Serie smallint NOT NULL,
+    PedidoNr decimal(12, 2) NOT NULL,
+    PVendaNr int NOT NULL,
+    MovimentoNr int NOT NULL,
+    FinalidadeNr int NULL,
+    OperacaoNr int NULL,
+    UsoNr int NULL,
+    ColaboradorNr int NULL,
+    VendedorNr int NULL,
+    GerenteNr int NULL,
+    UsuarioNr int NULL,
+    EmitidoEm datetime NULL,
+    PrevisaoEntrega datetime NULL,
+    DTPrimeira datetime NULL,
+    TabelaPrecoNr int NULL,
+    Plano nvarchar(20) NULL,
+    FormaPagtoNr int NULL,
+    VLEntrada decimal(18, 2) NULL,
+    Transporte int NULL,
+    TransportadoraNr int NULL,
+    ChapaVeiculo nvarchar(10) NULL,
+    Frete decimal(18, 2) NULL,
+    Seguro decimal(18, 2) NULL,
+    Acrescimos decimal(18, 2) NULL,
+    DescontoNC decimal(9, 2) NULL,
+    VDescontoNC decimal(18, 2) NULL,
+    VFiscal decimal(18, 2) NULL,
+    VMercadoria decimal(18, 2) NULL,
+    VOriginal decimal(18, 2) NULL,
+    VDesconto decimal(18, 2) NULL,
+    VIPI decimal(18, 2) NULL,
+    BCICMS decimal(18, 2) NULL,
+    VICMS decimal(18, 2) NULL,
+    BCICMSST decimal(18, 2) NULL,
+    VICMSST decimal(18, 2) NULL,
+    VFCP decimal(18, 2) NULL,
+    VFCPST decimal(18, 2) NULL,
+    VPIS decimal(18, 2) NULL,
+    VCOFINS decimal(18, 2) NULL,
+    VComissao decimal(18, 2) NULL,
+    PesoLiquido decimal(18, 4) NULL,
+    PesoBruto decimal(18, 4) NULL,
+    Volume decimal(18, 3) NULL,
+    VolumeNr nvarchar(20) NULL,
+    Especie nvarchar(60) NULL,
+    Marca nvarchar(60) NULL,
+    PedidoCliente nvarchar(20) NULL,
+    CPFiscal nvarchar(max) NULL,
+    Notas nvarchar(max) NULL,
+    DIFALDestino decimal(9, 2) NULL,
+    CDCNr int NULL,
+    ProjetoNr int NULL,
+    cCodLog int NULL,
+    eCodLog int NULL,
+    ENumero nvarchar(10) NULL,
+    EComplemento nvarchar(60) NULL,
+    rCodLog int NULL,
+    RNumero nvarchar(10) NULL,
+    RComplemento nvarchar(60) NULL,
+    CDPerfil int NULL,
+    GeraFatura int NULL,
+    GeraEstoque int NULL,
+    GeraComissao int NULL,
+    GeraFrete int NULL,
+    FATLinha int NULL,
+    DestNatOP int NULL,
+    NatOp nvarchar(60) NULL,
+    ComprovanteStatus int NULL,
+    ComprovanteTP int NULL,
+    ComprovanteSerie nvarchar(5) NULL,
+    ComprovanteNr decimal(12, 0) NULL,
+    ComprovanteChave nvarchar(44) NULL,
+    ComprovanteModelo nvarchar(5) NULL,
+    ComprovanteCStatus int NULL,
+    ComprovanteDT datetime NULL,
+    ComprovanteHEmissao nvarchar(10) NULL,
+    ComprovanteHSaida nvarchar(10) NULL,
+    ComprovanteSaida datetime NULL,
+    ComprovanteProtocolo nvarchar(20) NULL,
+    ComprovanteRecibo nvarchar(20) NULL,
+    ComprovanteTEmissao int NULL,
+    MsgStatus nvarchar(max) NULL,
+    NFESerie smallint NULL,
+    NFENr decimal(12, 2) NULL,
+    NFEChave nvarchar(44) NULL,
+    NFEMotivo nvarchar(255) NULL,
+    Status int NULL,
+    TransacaoNr int NULL,
+    CanceladoEm datetime NULL,
+    UserCancel int NULL,
+    LiberadoCEm datetime NULL,
+    LiberadoCPor int NULL,
+    LiberadoRegras int NULL,
+    LiberadoREm datetime NULL,
+    LiberadoRPor int NULL,
+    Reservado int NULL,
+    Entregue int NULL,
+    FreteCusto decimal(18, 2) NULL,
+    DTEmbarque datetime NULL,
+    SerieOEmbarque smallint NULL,
+    OEmbarque decimal(12, 0) NULL,
+    SerieRomaneio smallint NULL,
+    Romaneio decimal(12, 0) NULL,
+    RomaneioItem int NULL,
+    SerieMDFe smallint NULL,
+    MDFeNr decimal(12, 0) NULL,
+    IDWWW nvarchar(60) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_PedidoVenda PRIMARY KEY (Serie, PedidoNr)
+)
+GO
+CREATE INDEX IX_PedidoVenda_Colaborador ON PedidoVenda (ColaboradorNr)
+GO
+-- The items of an order, numbered 1, 2… (Item) as the order screen saves them.
+CREATE TABLE PedidoVItem (
+    Serie smallint NOT NULL,
+    PedidoNr decimal(12, 2) NOT NULL,
+    Item int NOT NULL,
+    ProdutoNr int NOT NULL,
+    ITProduto nvarchar(120) NULL,
+    OperacaoNr int NULL,
+    UsoNr int NULL,
+    CFOP int NULL,
+    CDCFOP int NULL,
+    LocalNr int NULL,
+    Embalagem nvarchar(30) NULL,
+    EmbFator decimal(18, 6) NULL,
+    EmbTranspNr int NULL,
+    QtdeEmb decimal(18, 3) NULL,
+    Qtde decimal(18, 3) NOT NULL,
+    PrecoEmb decimal(18, 4) NULL,
+    PrecoVenda decimal(18, 4) NULL,
+    PrecoVendido decimal(18, 4) NULL,
+    PrecoCusto decimal(18, 4) NULL,
+    ADesconto decimal(9, 2) NULL,
+    ADescontoNC decimal(9, 2) NULL,
+    VDesconto decimal(18, 2) NULL,
+    VMercadoria decimal(18, 2) NULL,
+    VOriginal decimal(18, 2) NULL,
+    BCICMS decimal(18, 2) NULL,
+    AICMS decimal(9, 2) NULL,
+    VICMS decimal(18, 2) NULL,
+    BCICMSST decimal(18, 2) NULL,
+    VICMSST decimal(18, 2) NULL,
+    BCIPI decimal(18, 2) NULL,
+    AIPI decimal(9, 2) NULL,
+    VIPI decimal(18, 2) NULL,
+    BCPIS decimal(18, 2) NULL,
+    VPIS decimal(18, 2) NULL,
+    BCCOFINS decimal(18, 2) NULL,
+    VCOFINS decimal(18, 2) NULL,
+    VFCP decimal(18, 2) NULL,
+    VFCPST decimal(18, 2) NULL,
+    VDIFALDestino decimal(18, 2) NULL,
+    VDIFALOrigem decimal(18, 2) NULL,
+    vfFrete decimal(18, 2) NULL,
+    vfSeguro decimal(18, 2) NULL,
+    vfAcrescimos decimal(18, 2) NULL,
+    Comissao decimal(9, 2) NULL,
+    VComissao decimal(18, 2) NULL,
+    Comissaog decimal(9, 2) NULL,
+    VComissaog decimal(18, 2) NULL,
+    Comissaop decimal(9, 2) NULL,
+    VComissaop decimal(18, 2) NULL,
+    IndTot int NULL,
+    PedidoCliente nvarchar(20) NULL,
+    nItemPed int NULL,
+    cAgreg nvarchar(20) NULL,
+    CONSTRAINT PK_PedidoVItem PRIMARY KEY (Serie, PedidoNr, Item)
+)
+GO
+-- Documents an order refers to (an NF-e by its key, or a paper NF by serie and number).
+CREATE TABLE PedidoDocRef (
+    PVendaNr int NOT NULL,
+    MovimentoNr int NOT NULL,
+    Serie smallint NOT NULL,
+    PedidoNr decimal(12, 2) NOT NULL,
+    ColaboradorNr int NULL,
+    DocumentoNr int NOT NULL,
+    DocNFe int NULL,
+    DocChave nvarchar(44) NULL,
+    DocModelo nvarchar(5) NULL,
+    DocSerie nvarchar(5) NULL,
+    DocNumero decimal(12, 0) NULL,
+    DocData datetime NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_PedidoDocRef PRIMARY KEY (PVendaNr, MovimentoNr, Serie, PedidoNr, DocumentoNr)
+)
+GO
+-- The NF-e XML of an invoiced order.
+CREATE TABLE PedidoVXML (
+    Serie smallint NOT NULL,
+    PedidoNr decimal(12, 2) NOT NULL,
+    ComprovanteXML nvarchar(max) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    CONSTRAINT PK_PedidoVXML PRIMARY KEY (Serie, PedidoNr)
+)
+GO
+-- Price tables: a table's products and their prices per company.
+CREATE TABLE TabelaPreco (
+    TabelaPrecoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Tabela nvarchar(60) NOT NULL,
+    Suspensa int NOT NULL DEFAULT 0,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE TABLE TabelaPrecoItem (
+    TabelaPrecoNr int NOT NULL,
+    PVendaNr int NOT NULL,
+    ProdutoNr int NOT NULL,
+    PrecoVenda decimal(18, 4) NOT NULL DEFAULT 0,
+    Comissao decimal(9, 2) NULL,
+    ComissaoG decimal(9, 2) NULL,
+    ComissaoP decimal(9, 2) NULL,
+    DescontoLimite decimal(9, 2) NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    PRIMARY KEY (TabelaPrecoNr, PVendaNr, ProdutoNr)
+)
+GO
+-- Order numbers: serie 1 of document PedidoVenda (the order screen reads them with PVendaNr 0).
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'PedidoVenda', 1, N'Pedido de Venda', N'Vendas')
+GO
+-- Settings the order screen reads: delivery days, margin check, freight split (1 = by value, 0 = by
+-- gross weight) and the share of DIFAL due to the destination state.
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
+(1005, 0, '1', N'Dias para previsão de entrega do pedido', 'Int32', N'Vendas'),
+(1007, 0, '0', N'Validar margem de contribuição do pedido (1 = sim)', 'Int32', N'Vendas'),
+(5700, 0, '1', N'Forma de rateio do frete (0 = peso bruto, 1 = valor)', 'Int32', N'Vendas'),
+(6400, 0, '100', N'Percentual do DIFAL para o estado de destino', 'Int32', N'Vendas')
+GO
+
+-- Borrowed until 100-cadastros.sql holds it: customers and their addresses, as the order reads them.
+CREATE TABLE Municipio (
+    MunicipioNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Municipio nvarchar(60) NOT NULL,
+    UF nvarchar(2) NOT NULL,
+    Pais nvarchar(60) NOT NULL DEFAULT N'Brasil',
+    MUNIBGE int NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE TABLE Endereco (
+    CodLog int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    CEP nvarchar(9) NOT NULL,
+    Logradouro nvarchar(20) NULL,
+    Endereco nvarchar(100) NOT NULL,
+    Bairro nvarchar(60) NULL,
+    MunicipioNr int NOT NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE TABLE Colaborador (
+    ColaboradorNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Colaborador nvarchar(100) NOT NULL,
+    Pessoa nvarchar(10) NULL,
+    CNPJCPF nvarchar(20) NULL,
+    IERG nvarchar(20) NULL,
+    CodLogc int NULL,
+    Numeroc nvarchar(10) NULL,
+    CodLoge int NULL,
+    Numeroe nvarchar(10) NULL,
+    EMailC nvarchar(100) NULL,
+    ContribuinteICMS int NOT NULL DEFAULT 0,
+    CRTANr int NULL,
+    ZF int NOT NULL DEFAULT 0,
+    Suspenso int NOT NULL DEFAULT 0,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE TABLE Cliente (
+    ColaboradorNr int NOT NULL PRIMARY KEY,
+    VendedorNr int NULL,
+    GerenteNr int NULL,
+    PagadorNr int NULL,
+    TabelaPrecoNr int NULL,
+    ProdTabela int NOT NULL DEFAULT 0,
+    Plano nvarchar(20) NULL,
+    FormaPagtoNr int NULL,
+    TransportadoraNr int NULL,
+    CDCNr int NULL,
+    Comissao decimal(9, 2) NULL,
+    ComissaoGerente decimal(9, 2) NULL,
+    ComissaoPromotor decimal(9, 2) NULL,
+    ControlaCredito int NOT NULL DEFAULT 0,
+    LimiteCredito decimal(18, 2) NOT NULL DEFAULT 0,
+    RetPIS int NOT NULL DEFAULT 0,
+    ARetPIS decimal(9, 2) NOT NULL DEFAULT 0,
+    RetCOFINS int NOT NULL DEFAULT 0,
+    ARetCOFINS decimal(9, 2) NOT NULL DEFAULT 0,
+    Suspenso int NOT NULL DEFAULT 0,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+-- Borrowed until 100-cadastros.sql holds it: a product's prices and sales rules per company.
+CREATE TABLE ProdutoEmpresa (
+    ProdutoNr int NOT NULL,
+    PVendaNr int NOT NULL,
+    PrecoVenda decimal(18, 4) NOT NULL DEFAULT 0,
+    PrecoCusto decimal(18, 4) NOT NULL DEFAULT 0,
+    Comissao decimal(9, 2) NOT NULL DEFAULT 0,
+    ComissaoG decimal(9, 2) NOT NULL DEFAULT 0,
+    ComissaoP decimal(9, 2) NOT NULL DEFAULT 0,
+    DescontoLimite decimal(9, 2) NOT NULL DEFAULT 0,
+    CoefReducao decimal(9, 4) NOT NULL DEFAULT 0,
+    LoteMinimo decimal(18, 3) NOT NULL DEFAULT 1,
+    LoteMultiplo decimal(18, 3) NOT NULL DEFAULT 1,
+    HVenda int NOT NULL DEFAULT 1,
+    Suspenso int NOT NULL DEFAULT 0,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    PRIMARY KEY (ProdutoNr, PVendaNr)
+)
+GO
+-- Borrowed until 710-fiscal-cadastros.sql holds it: operations, CFOP uses, the events of an
+-- operation, the CFOP rules and the ICMS and IPI rates the order's taxes come from.
+CREATE TABLE Operacaocvp (
+    OperacaoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Operacao nvarchar(60) NOT NULL,
+    MovimentoNr int NOT NULL
+)
+GO
+CREATE TABLE CFOPUso (
+    UsoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Uso nvarchar(60) NOT NULL
+)
+GO
+CREATE TABLE OperacaoEvento (
+    PVendaNr int NOT NULL,
+    MovimentoNr int NOT NULL,
+    OperacaoNr int NOT NULL,
+    UsoNr int NOT NULL,
+    CPFiscal nvarchar(max) NULL,
+    NatOp nvarchar(60) NULL,
+    DestNatOP int NOT NULL DEFAULT 0,
+    CDPerfil int NOT NULL DEFAULT 0,
+    FATLinha int NOT NULL DEFAULT 0,
+    GeraFatura int NOT NULL DEFAULT 1,
+    GeraEstoque int NOT NULL DEFAULT 1,
+    GeraComissao int NOT NULL DEFAULT 1,
+    GeraFrete int NOT NULL DEFAULT 1,
+    UsaPrecoCusto int NOT NULL DEFAULT 0,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    PRIMARY KEY (PVendaNr, MovimentoNr, OperacaoNr, UsoNr)
+)
+GO
+CREATE TABLE CFOP (
+    CFOP int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    CDCFOP int NOT NULL,
+    MovimentoNr int NOT NULL,
+    OperacaoNr int NOT NULL,
+    UsoNr int NOT NULL,
+    DestinoNr int NOT NULL,
+    CSTICMS nvarchar(3) NULL,
+    CSTIPI nvarchar(2) NULL,
+    CSTPIS nvarchar(2) NULL,
+    CSTCOFINS nvarchar(2) NULL,
+    DTICMS int NOT NULL DEFAULT 1,
+    DTIPI int NOT NULL DEFAULT 1,
+    DTST int NOT NULL DEFAULT 0,
+    DTPIS int NOT NULL DEFAULT 1,
+    DTCOFINS int NOT NULL DEFAULT 1,
+    DTDifal int NOT NULL DEFAULT 1,
+    ICMSIPI int NOT NULL DEFAULT 0,
+    APIS decimal(9, 2) NOT NULL DEFAULT 0,
+    ACOFINS decimal(9, 2) NOT NULL DEFAULT 0,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE TABLE ICMSUF (
+    UFR nvarchar(2) NOT NULL,
+    UFA nvarchar(2) NOT NULL,
+    AICMSC decimal(9, 2) NOT NULL,
+    AICMSN decimal(9, 2) NULL,
+    AICMSIP decimal(9, 2) NULL,
+    PRIMARY KEY (UFR, UFA)
+)
+GO
+CREATE TABLE TIPI (
+    IPICodigo nvarchar(10) NOT NULL PRIMARY KEY,
+    Descricao nvarchar(255) NULL,
+    TPAIPI nvarchar(1) NOT NULL DEFAULT '%',
+    AIPI decimal(9, 2) NOT NULL DEFAULT 0
+)
+GO
+-- Borrowed until 600-financeiro.sql holds it: payment plans and forms, and the receivables an
+-- order's customer owes.
+CREATE TABLE PlanoPagto (
+    Plano nvarchar(20) NOT NULL PRIMARY KEY,
+    Descricao nvarchar(60) NULL,
+    Qtde int NULL,
+    Unidade nvarchar(1) NULL,
+    Ocorrencias int NULL,
+    ParcelaP int NULL,
+    UnidadePP nvarchar(1) NULL,
+    DescontoNC decimal(9, 2) NULL,
+    Juros decimal(9, 4) NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE TABLE FormaPagto (
+    FormaPagtoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FormaPagto nvarchar(60) NOT NULL
+)
+GO
+CREATE TABLE Receber (
+    ReceberNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PVendaNr int NOT NULL,
+    ColaboradorNr int NOT NULL,
+    PedidoSerie smallint NULL,
+    PedidoNr decimal(12, 2) NULL,
+    ComprovanteTP int NULL,
+    ComprovanteSerie nvarchar(5) NULL,
+    ComprovanteNr decimal(12, 0) NULL,
+    Cancelado int NOT NULL DEFAULT 0,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE TABLE RCTitulos (
+    ReceberNr int NOT NULL,
+    Parcela int NOT NULL,
+    Vencimento datetime NOT NULL,
+    Valor decimal(18, 2) NOT NULL,
+    OutrosAcrescimos decimal(18, 2) NULL,
+    Abatimento decimal(18, 2) NULL,
+    JuroDia decimal(9, 4) NOT NULL DEFAULT 0,
+    Multa decimal(9, 2) NOT NULL DEFAULT 0,
+    Descontopg decimal(9, 2) NOT NULL DEFAULT 0,
+    DiasLimite int NOT NULL DEFAULT 0,
+    BancoContaNr int NULL,
+    AcordoNr int NULL,
+    Compensado int NOT NULL DEFAULT 0,
+    RecebidoEm datetime NULL,
+    ValorRecebido decimal(18, 2) NULL,
+    PRIMARY KEY (ReceberNr, Parcela)
+)
+GO
+
+-- The company of an order as the sender of its invoice: its state (UFR) and country, tax regime
+-- and the rules the order checks (PedidoVenda's company row, dtRemet).
+CREATE VIEW vwRemetente AS
+Select PV.PVendaNr, PV.PVenda, PV.NomeCurto, IsNull(M.UF, '') UFR, IsNull(M.Pais, '') Paisr, PV.CRTRNr,
+       PV.FSDBCIPI, PV.FSDBCICMS, PV.FSDBCPIS, PV.FSDBCCOFINS, PV.LimiteMC, PV.RegraFinanceiraP, PV.ZF
+  From PVenda PV
+  Left Join Endereco E On E.CodLog = PV.CodLogc
+  Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+GO
+-- A customer as the buyer of an order: state, tax profile, commercial terms (seller, price table,
+-- payment plan, credit) and the delivery address the order starts from (the order's dtAdqui).
+CREATE VIEW vwAdquirente AS
+Select C.ColaboradorNr, C.Colaborador, dbo.FMPessoa(C.Pessoa, C.CNPJCPF) CNPJCPF, C.IERG,
+       IsNull(M.UF, '') UFA, IsNull(M.Pais, '') Paisa, C.CRTANr, C.ContribuinteICMS, C.ZF,
+       Case When C.Suspenso = 1 Or IsNull(CL.Suspenso, 0) = 1 Then 1 Else 0 End Suspenso,
+       IsNull(CL.ProdTabela, 0) ProdTabela, IsNull(CL.ControlaCredito, 0) ControlaCredito,
+       IsNull(CL.LimiteCredito, 0) LimiteCredito, IsNull(CL.PagadorNr, C.ColaboradorNr) PagadorNr,
+       (Select Count(*) From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
+         Where RC.ColaboradorNr = C.ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null
+           And RT.Vencimento < Cast(GetDate() As date)) TitulosAtrasados,
+       CL.CDCNr, Cast(Null As nvarchar(60)) DSCDC, Cast(Null As nvarchar(60)) DSProjeto,
+       CL.Comissao, CL.ComissaoGerente, CL.ComissaoPromotor,
+       IsNull(CL.RetPIS, 0) RetPIS, IsNull(CL.ARetPIS, 0) ARetPIS, IsNull(CL.RetCOFINS, 0) RetCOFINS, IsNull(CL.ARetCOFINS, 0) ARetCOFINS,
+       CL.VendedorNr, VD.Colaborador Vendedor, IsNull(VD.Suspenso, 0) Suspensoe, CL.GerenteNr,
+       CL.TabelaPrecoNr, TP.Tabela, CL.Plano, PP.Descricao, PP.Qtde, PP.Unidade, PP.Ocorrencias, PP.ParcelaP, PP.UnidadePP,
+       CL.FormaPagtoNr, FP.FormaPagto, Cast(Null As int) LocalNrVD,
+       CL.TransportadoraNr, TR.Colaborador Transportadora,
+       C.CodLogc cCodLog, EE.CodLog eCodLog, EE.CEP ECEP, EE.Endereco EEndereco, EE.Bairro EBairro,
+       EM.Municipio EMunicipio, EM.UF EUF, Case When C.CodLoge Is Null Then C.Numeroc Else C.Numeroe End ENumero
+  From Colaborador C
+  Left Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr
+  Left Join Endereco E On E.CodLog = C.CodLogc
+  Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+  Left Join Endereco EE On EE.CodLog = IsNull(C.CodLoge, C.CodLogc)
+  Left Join Municipio EM On EM.MunicipioNr = EE.MunicipioNr
+  Left Join Colaborador VD On VD.ColaboradorNr = CL.VendedorNr
+  Left Join Colaborador TR On TR.ColaboradorNr = CL.TransportadoraNr
+  Left Join TabelaPreco TP On TP.TabelaPrecoNr = CL.TabelaPrecoNr
+  Left Join PlanoPagto PP On PP.Plano = CL.Plano
+  Left Join FormaPagto FP On FP.FormaPagtoNr = CL.FormaPagtoNr
+GO
+
+-- Stored queries of the order screen (PedidoVenda.xml names them by number).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'PedidoVenda', N'1', N'Pedido de venda com empresa, cliente e entrega', N'Select PV.*, OP.Operacao, US.Uso, MF.DTransporte, VD.Colaborador Vendedor, TP.Tabela, FP.FormaPagto, TR.Colaborador Transportadora,
+ EE.CEP ECEP, EE.Endereco EEndereco, EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
+ RE.CEP RCEP, RE.Endereco REndereco, RE.Bairro RBairro, RM.Municipio RMunicipio, RM.UF RUF,
+ Cast(0 As int) QLotes, N'''' PedidoNre, R.*, A.*
+ From PedidoVenda PV
+ Inner Join vwRemetente R On R.PVendaNr = PV.PVendaNr
+ Inner Join vwAdquirente A On A.ColaboradorNr = PV.ColaboradorNr
+ Left Join Operacaocvp OP On OP.OperacaoNr = PV.OperacaoNr
+ Left Join CFOPUso US On US.UsoNr = PV.UsoNr
+ Left Join (Select 0 Transporte, N''Por conta do emitente'' DTransporte Union All Select 1, N''Por conta do destinatário''
+ Union All Select 2, N''Por conta de terceiros'' Union All Select 3, N''Próprio, por conta do remetente''
+ Union All Select 4, N''Próprio, por conta do destinatário'' Union All Select 9, N''Sem transporte'') MF On MF.Transporte = PV.Transporte
+ Left Join Colaborador VD On VD.ColaboradorNr = PV.VendedorNr
+ Left Join TabelaPreco TP On TP.TabelaPrecoNr = PV.TabelaPrecoNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr = PV.FormaPagtoNr
+ Left Join Colaborador TR On TR.ColaboradorNr = PV.TransportadoraNr
+ Left Join Endereco EE On EE.CodLog = PV.eCodLog
+ Left Join Municipio EM On EM.MunicipioNr = EE.MunicipioNr
+ Left Join Endereco RE On RE.CodLog = PV.rCodLog
+ Left Join Municipio RM On RM.MunicipioNr = RE.MunicipioNr
+ Where PV.Serie = @Serie And PV.PedidoNr = @PedidoNr', N'Serie,PedidoNr'),
+(N'PedidoVenda', N'2', N'Empresa do pedido (remetente)', N'Select R.* From vwRemetente R
+ Where R.PVendaNr = @PVendaNr And R.PVendaNr In (Select PVendaNr From UsuarioPVenda Where UsuarioNr = @UsuarioNr)', N'PVendaNr,UsuarioNr'),
+(N'PedidoVenda', N'3', N'Cliente do pedido (adquirente)', N'Select A.* From vwAdquirente A Where A.ColaboradorNr = @ColaboradorNr', N'ColaboradorNr'),
+(N'PedidoVenda', N'4', N'Clientes pelo nome', N'Select ColaboradorNr, Colaborador, CNPJCPF, UFA From vwAdquirente Where Colaborador Like @Colaborador Order By Colaborador', N'Colaborador'),
+(N'PedidoVenda', N'5', N'Operações do movimento', N'Select OperacaoNr, Operacao From Operacaocvp Where MovimentoNr = @MovimentoNr And Operacao Like @Operacao Order By Operacao', N'MovimentoNr,Operacao'),
+(N'PedidoVenda', N'6', N'Operação pelo nome', N'Select OperacaoNr, Operacao From Operacaocvp Where MovimentoNr = @MovimentoNr And Operacao = @Operacao', N'MovimentoNr,Operacao'),
+(N'PedidoVenda', N'7', N'Usos de CFOP', N'Select UsoNr, Uso From CFOPUso Where Uso Like @Uso Order By Uso', N'Uso'),
+(N'PedidoVenda', N'8', N'Uso pelo nome', N'Select UsoNr, Uso From CFOPUso Where Uso = @Uso', N'Uso'),
+(N'PedidoVenda', N'9', N'Eventos da operação', N'Select * From OperacaoEvento
+ Where PVendaNr = @PVendaNr And MovimentoNr = @MovimentoNr And OperacaoNr = @OperacaoNr And UsoNr = @UsoNr', N'PVendaNr,MovimentoNr,OperacaoNr,UsoNr'),
+(N'PedidoVenda', N'10', N'Vendedor', N'Select ColaboradorNr VendedorNr, Colaborador Vendedor From Colaborador Where ColaboradorNr = @VendedorNr And Suspenso = 0', N'VendedorNr'),
+(N'PedidoVenda', N'11', N'Tabela de preço', N'Select TabelaPrecoNr, Tabela From TabelaPreco Where TabelaPrecoNr = @TabelaPrecoNr And Suspensa = 0', N'TabelaPrecoNr'),
+(N'PedidoVenda', N'12', N'Tabelas de preço', N'Select TabelaPrecoNr, Tabela From TabelaPreco Where Suspensa = 0 Order By Tabela', N''),
+(N'PedidoVenda', N'13', N'Plano de pagamento', N'Select * From PlanoPagto Where Plano = @Plano', N'Plano'),
+(N'PedidoVenda', N'14', N'Planos de pagamento', N'Select Plano, Descricao, Qtde, Unidade, Ocorrencias, ParcelaP, UnidadePP, DescontoNC, Juros From PlanoPagto Where Plano Like @Plano Order By Plano', N'Plano'),
+(N'PedidoVenda', N'15', N'Forma de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Where FormaPagtoNr = @FormaPagtoNr', N'FormaPagtoNr'),
+(N'PedidoVenda', N'16', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', N''),
+(N'PedidoVenda', N'17', N'Modalidades de frete', N'Select 0 Transporte, N''Por conta do emitente'' DTransporte Union All Select 1, N''Por conta do destinatário''
+ Union All Select 2, N''Por conta de terceiros'' Union All Select 3, N''Próprio, por conta do remetente''
+ Union All Select 4, N''Próprio, por conta do destinatário'' Union All Select 9, N''Sem transporte''', N''),
+(N'PedidoVenda', N'18', N'Modalidade de frete', N'Select Transporte, DTransporte From (Select 0 Transporte, N''Por conta do emitente'' DTransporte Union All Select 1, N''Por conta do destinatário''
+ Union All Select 2, N''Por conta de terceiros'' Union All Select 3, N''Próprio, por conta do remetente''
+ Union All Select 4, N''Próprio, por conta do destinatário'' Union All Select 9, N''Sem transporte'') X Where Transporte = @Transporte', N'Transporte'),
+(N'PedidoVenda', N'19', N'Transportadora', N'Select ColaboradorNr TransportadoraNr, Colaborador Transportadora From Colaborador Where ColaboradorNr = @TransportadoraNr And Suspenso = 0', N'TransportadoraNr'),
+(N'PedidoVenda', N'20', N'Endereço de entrega pelo CEP', N'Select E.CodLog eCodLog, E.CEP ECEP, E.Endereco EEndereco, E.Bairro EBairro, M.Municipio EMunicipio, M.UF EUF
+ From Endereco E Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr Where E.CEP = @ECEP', N'ECEP'),
+(N'PedidoVenda', N'21', N'Endereço de retirada pelo CEP', N'Select E.CodLog rCodLog, E.CEP RCEP, E.Endereco REndereco, E.Bairro RBairro, M.Municipio RMunicipio, M.UF RUF
+ From Endereco E Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr Where E.CEP = @RCEP', N'RCEP'),
+(N'PedidoVenda', N'22', N'Produto para o pedido (@xWhere: código, empresa e tabela)', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto Produto, PD.Produto ITProduto, PD.EditaDescr, PD.UReduzida UNCom,
+ Cast(0 As int) Item, PD.UReduzida Embalagem, Cast(1 As decimal(18, 6)) EmbFator, Cast(Null As int) EmbTranspNr,
+ Cast(PE.LoteMinimo As decimal(18, 3)) QtdeEmb, Cast(PE.LoteMinimo As decimal(18, 3)) Qtde,
+ Cast(0 As decimal(18, 3)) QTPedidoEmb, Cast(0 As decimal(18, 3)) QTPedido, PE.LoteMinimo, PE.LoteMultiplo, Cast(0 As int) TempoReposicao,
+ Cast(IsNull(TI.PrecoVenda, PE.PrecoVenda) As decimal(18, 4)) PrecoVenda, Cast(IsNull(TI.PrecoVenda, PE.PrecoVenda) As decimal(18, 4)) PrecoVendido,
+ Cast(IsNull(TI.PrecoVenda, PE.PrecoVenda) As decimal(18, 4)) PrecoEmb, PE.PrecoCusto,
+ Cast(0 As decimal(9, 2)) ADesconto, Cast(IsNull(@DescontoNC, 0) As decimal(9, 2)) ADescontoNC,
+ Cast(0 As decimal(18, 2)) VDesconto, Cast(0 As decimal(18, 2)) VDescontoNC, Cast(0 As decimal(18, 2)) tDesconto,
+ Cast(IsNull(TI.DescontoLimite, PE.DescontoLimite) As decimal(9, 2)) DescontoLimite, PE.CoefReducao,
+ Cast(IsNull(TI.Comissao, PE.Comissao) As decimal(9, 2)) Comissao, Cast(IsNull(TI.ComissaoG, PE.ComissaoG) As decimal(9, 2)) Comissaog, Cast(IsNull(TI.ComissaoP, PE.ComissaoP) As decimal(9, 2)) Comissaop,
+ Cast(0 As decimal(18, 2)) VComissao, Cast(0 As decimal(18, 2)) VComissaog, Cast(0 As decimal(18, 2)) VComissaop,
+ Cast(Null As nvarchar(60)) Especie, Cast(Null As nvarchar(60)) Marca, Cast(0 As decimal(9, 2)) Frete, Cast(0 As decimal(18, 2)) VFrete, Cast(1 As int) IndTot, PE.Suspenso, PD.OrigemNr, 0 FabricadoPor,
+ OP.OperacaoNr, OP.Operacao, US.UsoNr, US.Uso,
+ CF.CFOP, CF.CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
+ IsNull(CF.DTICMS, 1) DTICMS, IsNull(CF.DTIPI, 1) DTIPI, IsNull(CF.DTST, 0) DTST, IsNull(CF.DTPIS, 1) DTPIS, IsNull(CF.DTCOFINS, 1) DTCOFINS, IsNull(CF.DTDifal, 1) DTDifal,
+ IsNull(CF.ICMSIPI, 0) ICMSIPI, Cast(IsNull(CF.APIS, 0) As decimal(9, 2)) APIS, Cast(IsNull(CF.ACOFINS, 0) As decimal(9, 2)) ACOFINS,
+ PD.IPICodigo, IsNull(TX.TPAIPI, ''%'') TPAIPI, Cast(IsNull(TX.AIPI, 0) As decimal(9, 2)) AIPI,
+ IU.AICMSC AICMS, Cast(IsNull(IU.AICMSC, 0) As decimal(9, 2)) AICMSIntere, IR.AICMSC AICMSRInterna, Cast(IsNull(IA.AICMSC, 0) As decimal(9, 2)) AICMSAInterna,
+ Cast(0 As decimal(9, 4)) MVA, Cast(0 As decimal(9, 2)) RB, 0 BRIPI, 0 BRICMS, 0 BRST, 0 BRPIS, 0 BRCOFINS,
+ 0 ICMSBCPIS, 0 PISIPI, 0 STBCPIS, 0 ICMSBCCOFINS, 0 COFINSIPI, 0 STBCCOFINS, 0 STAntecipada, 0 ICMSIsento,
+ 0 DTIBPTAX, Cast(0 As decimal(9, 2)) IBPTAX, Cast(0 As decimal(9, 2)) FCP, Cast(0 As decimal(9, 2)) FCPST,
+ Cast(0 As decimal(9, 2)) IPICRED, Cast(0 As decimal(9, 2)) ICMSCRED, Cast(0 As decimal(9, 2)) PISCRED, Cast(0 As decimal(9, 2)) COFINSCRED,
+ Cast(1 As decimal(18, 6)) Conteudoe, Cast(1 As decimal(18, 6)) FatorUNTrib, Cast(0 As decimal(18, 4)) qTrib, Cast(0 As decimal(18, 4)) vUnTrib,
+ PD.PesoLiquido, PD.PesoBruto, Cast(0 As decimal(18, 4)) GPesoLiquido, Cast(0 As decimal(18, 4)) GPesoBruto, Cast(0 As decimal(18, 3)) Volume,
+ Cast(0 As decimal(18, 2)) vOriginal, Cast(0 As decimal(18, 2)) VMercadoria, Cast(0 As decimal(18, 2)) BCIPI, Cast(0 As decimal(18, 2)) VIPI,
+ Cast(0 As decimal(18, 2)) BCICMS, Cast(0 As decimal(18, 2)) VICMS, Cast(0 As decimal(18, 2)) BCICMSST, Cast(0 As decimal(18, 2)) VICMSST,
+ Cast(0 As decimal(18, 2)) BCPIS, Cast(0 As decimal(18, 2)) VPIS, Cast(0 As decimal(18, 2)) VRetPIS, Cast(0 As decimal(18, 2)) BCCOFINS, Cast(0 As decimal(18, 2)) VCOFINS, Cast(0 As decimal(18, 2)) VRetCOFINS,
+ Cast(0 As decimal(9, 2)) DIFALDestino, Cast(0 As decimal(9, 2)) DIFALOrigem, Cast(0 As decimal(18, 2)) VIBPTAX, Cast(0 As decimal(18, 2)) VDIFALDESTINO, Cast(0 As decimal(18, 2)) VDIFALORIGEM,
+ Cast(0 As decimal(18, 2)) VFCP, Cast(0 As decimal(18, 2)) VFCPST, Cast(0 As decimal(18, 2)) VIPICRED, Cast(0 As decimal(18, 2)) VICMSCRED, Cast(0 As decimal(18, 2)) VPISCRED, Cast(0 As decimal(18, 2)) VCOFINSCRED,
+ Cast(0 As decimal(18, 2)) vfFrete, Cast(0 As decimal(18, 2)) vfSeguro, Cast(0 As decimal(18, 2)) vfAcrescimos,
+ Cast(Null As int) LocalNr, Cast(Null As nvarchar(60)) Local, Cast(Null As nvarchar(20)) PedidoCliente, Cast(Null As int) nItemPed
+ From Produto PD
+ Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Left Join TabelaPrecoItem TI On TI.ProdutoNr = PD.ProdutoNr And TI.PVendaNr = PE.PVendaNr And TI.TabelaPrecoNr = @TabelaPrecoNr
+ Left Join TIPI TX On TX.IPICodigo = PD.IPICodigo
+ Left Join ICMSUF IU On IU.UFR = @UFR And IU.UFA = @UFA
+ Left Join ICMSUF IR On IR.UFR = @UFR And IR.UFA = @UFR
+ Left Join ICMSUF IA On IA.UFR = @UFA And IA.UFA = @UFA
+ Left Join Operacaocvp OP On OP.OperacaoNr = @OperacaoNr
+ Left Join CFOPUso US On US.UsoNr = @UsoNr
+ Left Join CFOP CF On CF.MovimentoNr = @MovimentoNr And CF.OperacaoNr = OP.OperacaoNr And CF.UsoNr = US.UsoNr And CF.DestinoNr = @Destino
+ @xWhere', N'PVendaNr,TabelaPrecoNr,UFR,UFA,MovimentoNr,OperacaoNr,UsoNr,Destino,DescontoNC'),
+(N'PedidoVenda', N'23', N'Itens do pedido', N'Select PD.ProdutoNr, PD.Codigo, IsNull(IT.ITProduto, PD.Produto) Produto, IsNull(IT.ITProduto, PD.Produto) ITProduto, PD.EditaDescr, PD.UReduzida UNCom,
+ IT.Item Item, IT.Embalagem Embalagem, Cast(IT.EmbFator As decimal(18, 6)) EmbFator, Cast(IT.EmbTranspNr As int) EmbTranspNr,
+ Cast(IT.QtdeEmb As decimal(18, 3)) QtdeEmb, Cast(IT.Qtde As decimal(18, 3)) Qtde,
+ Cast(IT.QtdeEmb As decimal(18, 3)) QTPedidoEmb, Cast(IT.Qtde As decimal(18, 3)) QTPedido, PE.LoteMinimo, PE.LoteMultiplo, Cast(0 As int) TempoReposicao,
+ Cast(IT.PrecoVenda As decimal(18, 4)) PrecoVenda, Cast(IT.PrecoVendido As decimal(18, 4)) PrecoVendido,
+ Cast(IT.PrecoEmb As decimal(18, 4)) PrecoEmb, PE.PrecoCusto,
+ Cast(IT.ADesconto As decimal(9, 2)) ADesconto, Cast(IT.ADescontoNC As decimal(9, 2)) ADescontoNC,
+ Cast(0 As decimal(18, 2)) VDesconto, Cast(0 As decimal(18, 2)) VDescontoNC, Cast(0 As decimal(18, 2)) tDesconto,
+ Cast(IsNull(TI.DescontoLimite, PE.DescontoLimite) As decimal(9, 2)) DescontoLimite, PE.CoefReducao,
+ Cast(IsNull(TI.Comissao, PE.Comissao) As decimal(9, 2)) Comissao, Cast(IsNull(TI.ComissaoG, PE.ComissaoG) As decimal(9, 2)) Comissaog, Cast(IsNull(TI.ComissaoP, PE.ComissaoP) As decimal(9, 2)) Comissaop,
+ Cast(0 As decimal(18, 2)) VComissao, Cast(0 As decimal(18, 2)) VComissaog, Cast(0 As decimal(18, 2)) VComissaop,
+ Cast(Null As nvarchar(60)) Especie, Cast(Null As nvarchar(60)) Marca, Cast(0 As decimal(9, 2)) Frete, Cast(0 As decimal(18, 2)) VFrete, IsNull(IT.IndTot, 1) IndTot, PE.Suspenso, PD.OrigemNr, 0 FabricadoPor,
+ OP.OperacaoNr, OP.Operacao, US.UsoNr, US.Uso,
+ CF.CFOP, CF.CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
+ IsNull(CF.DTICMS, 1) DTICMS, IsNull(CF.DTIPI, 1) DTIPI, IsNull(CF.DTST, 0) DTST, IsNull(CF.DTPIS, 1) DTPIS, IsNull(CF.DTCOFINS, 1) DTCOFINS, IsNull(CF.DTDifal, 1) DTDifal,
+ IsNull(CF.ICMSIPI, 0) ICMSIPI, Cast(IsNull(CF.APIS, 0) As decimal(9, 2)) APIS, Cast(IsNull(CF.ACOFINS, 0) As decimal(9, 2)) ACOFINS,
+ PD.IPICodigo, IsNull(TX.TPAIPI, ''%'') TPAIPI, Cast(IsNull(TX.AIPI, 0) As decimal(9, 2)) AIPI,
+ IU.AICMSC AICMS, Cast(IsNull(IU.AICMSC, 0) As decimal(9, 2)) AICMSIntere, IR.AICMSC AICMSRInterna, Cast(IsNull(IA.AICMSC, 0) As decimal(9, 2)) AICMSAInterna,
+ Cast(0 As decimal(9, 4)) MVA, Cast(0 As decimal(9, 2)) RB, 0 BRIPI, 0 BRICMS, 0 BRST, 0 BRPIS, 0 BRCOFINS,
+ 0 ICMSBCPIS, 0 PISIPI, 0 STBCPIS, 0 ICMSBCCOFINS, 0 COFINSIPI, 0 STBCCOFINS, 0 STAntecipada, 0 ICMSIsento,
+ 0 DTIBPTAX, Cast(0 As decimal(9, 2)) IBPTAX, Cast(0 As decimal(9, 2)) FCP, Cast(0 As decimal(9, 2)) FCPST,
+ Cast(0 As decimal(9, 2)) IPICRED, Cast(0 As decimal(9, 2)) ICMSCRED, Cast(0 As decimal(9, 2)) PISCRED, Cast(0 As decimal(9, 2)) COFINSCRED,
+ Cast(1 As decimal(18, 6)) Conteudoe, Cast(1 As decimal(18, 6)) FatorUNTrib, Cast(0 As decimal(18, 4)) qTrib, Cast(0 As decimal(18, 4)) vUnTrib,
+ PD.PesoLiquido, PD.PesoBruto, Cast(0 As decimal(18, 4)) GPesoLiquido, Cast(0 As decimal(18, 4)) GPesoBruto, Cast(0 As decimal(18, 3)) Volume,
+ Cast(0 As decimal(18, 2)) vOriginal, Cast(0 As decimal(18, 2)) VMercadoria, Cast(0 As decimal(18, 2)) BCIPI, Cast(0 As decimal(18, 2)) VIPI,
+ Cast(0 As decimal(18, 2)) BCICMS, Cast(0 As decimal(18, 2)) VICMS, Cast(0 As decimal(18, 2)) BCICMSST, Cast(0 As decimal(18, 2)) VICMSST,
+ Cast(0 As decimal(18, 2)) BCPIS, Cast(0 As decimal(18, 2)) VPIS, Cast(0 As decimal(18, 2)) VRetPIS, Cast(0 As decimal(18, 2)) BCCOFINS, Cast(0 As decimal(18, 2)) VCOFINS, Cast(0 As decimal(18, 2)) VRetCOFINS,
+ Cast(0 As decimal(9, 2)) DIFALDestino, Cast(0 As decimal(9, 2)) DIFALOrigem, Cast(0 As decimal(18, 2)) VIBPTAX, Cast(0 As decimal(18, 2)) VDIFALDESTINO, Cast(0 As decimal(18, 2)) VDIFALORIGEM,
+ Cast(0 As decimal(18, 2)) VFCP, Cast(0 As decimal(18, 2)) VFCPST, Cast(0 As decimal(18, 2)) VIPICRED, Cast(0 As decimal(18, 2)) VICMSCRED, Cast(0 As decimal(18, 2)) VPISCRED, Cast(0 As decimal(18, 2)) VCOFINSCRED,
+ Cast(IT.vfFrete As decimal(18, 2)) vfFrete, Cast(IT.vfSeguro As decimal(18, 2)) vfSeguro, Cast(IT.vfAcrescimos As decimal(18, 2)) vfAcrescimos,
+ Cast(IT.LocalNr As int) LocalNr, Cast(Null As nvarchar(60)) Local, IT.PedidoCliente PedidoCliente, Cast(IT.nItemPed As int) nItemPed
+ From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr
+ Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Left Join TabelaPrecoItem TI On TI.ProdutoNr = PD.ProdutoNr And TI.PVendaNr = PE.PVendaNr And TI.TabelaPrecoNr = @TabelaPrecoNr
+ Left Join TIPI TX On TX.IPICodigo = PD.IPICodigo
+ Left Join ICMSUF IU On IU.UFR = @UFR And IU.UFA = @UFA
+ Left Join ICMSUF IR On IR.UFR = @UFR And IR.UFA = @UFR
+ Left Join ICMSUF IA On IA.UFR = @UFA And IA.UFA = @UFA
+ Left Join Operacaocvp OP On OP.OperacaoNr = IT.OperacaoNr
+ Left Join CFOPUso US On US.UsoNr = IT.UsoNr
+ Left Join CFOP CF On CF.MovimentoNr = @MovimentoNr And CF.OperacaoNr = OP.OperacaoNr And CF.UsoNr = US.UsoNr And CF.DestinoNr = @Destino
+ Where IT.Serie = @Serie And IT.PedidoNr = @PedidoNr Order By IT.Item', N'Serie,PedidoNr,PVendaNr,TabelaPrecoNr,UFR,UFA,MovimentoNr,Destino'),
+(N'PedidoVenda', N'24', N'Produtos à venda pelo código ou descrição', N'Select PD.Codigo, PD.Produto, PD.UReduzida, IsNull(TI.PrecoVenda, PE.PrecoVenda) PrecoVenda
+ From Produto PD Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Left Join TabelaPrecoItem TI On TI.ProdutoNr = PD.ProdutoNr And TI.PVendaNr = PE.PVendaNr And TI.TabelaPrecoNr = @TabelaPrecoNr
+ Where PE.HVenda = 1 And PE.Suspenso = 0 And (PD.Codigo Like @Codigo Or PD.Produto Like @Codigo) Order By PD.Codigo', N'Codigo,PVendaNr,TabelaPrecoNr'),
+(N'PedidoVenda', N'25', N'Documentos referenciados do pedido', N'Select DocumentoNr, DocNFe, DocChave, DocModelo, DocSerie, DocNumero, DocData From PedidoDocRef
+ Where PVendaNr = @PVendaNr And MovimentoNr = @MovimentoNr And Serie = @Serie And PedidoNr = @PedidoNr Order By DocumentoNr', N'PVendaNr,MovimentoNr,Serie,PedidoNr'),
+(N'PedidoVenda', N'26', N'Documento pela chave', N'Select Top 1 DocModelo, DocSerie, DocNumero, DocData From PedidoDocRef Where DocChave = @DocChave', N'DocChave'),
+(N'PedidoVenda', N'27', N'Títulos em aberto do cliente', N'Select RC.ReceberNr, RT.Parcela, RT.Vencimento, RT.Valor From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
+ Where RC.ColaboradorNr = @ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null Order By RT.Vencimento', N'ColaboradorNr')
+GO
