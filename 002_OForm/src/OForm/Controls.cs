@@ -24,8 +24,6 @@ namespace OForm
             // the whole loop, leaving later controls uncleared.
             foreach (Control c in Ctrls)
             {
-                // Mono's ErrorProvider icon window has no Tag and is no field.
-                if (c.Tag == null) continue;
                 XElement xi = XElement.Parse((String)c.Tag);
                 switch (c)
                 {
