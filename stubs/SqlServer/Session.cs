@@ -304,8 +304,6 @@ namespace SqlServerStandIn
             }
             var tr = NewTranslator(); bool ok; Dictionary<string, object> outVals;
             var outputs = ps.Select((p, i) => (p, i)).Where(x => (x.p.Status & 1) != 0).ToList();
-            // A SET NOCOUNT inside sp_executesql or a procedure lasts until it returns, as in SQL Server.
-            bool callerNocount = nocount;
             try
             {
                 if (proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
@@ -330,7 +328,6 @@ namespace SqlServerStandIn
                 w.Message(true, ex is MySqlException me ? Map(me.Number) : 2812, 16, ex.Message, proc); w.Done(0xFF, 3, 0, 0);
                 ok = false; outVals = null;
             }
-            nocount = callerNocount;
             w.Byte(0x79); w.Int(ok ? 0 : -6);
             if (ok)
                 foreach (var (p, i) in outputs)
