@@ -11,7 +11,8 @@ CREATE TABLE Usuarios (
   Ativo INT NOT NULL DEFAULT 0,
   Device NVARCHAR(100) NULL,
   DashboardNr INT NULL,
-  UserCad INT NULL, Cadastrado DATETIME NULL, UserAlt INT NULL, Atualizado DATETIME NULL
+  UserCad INT NULL, Cadastrado DATETIME NULL, UserAlt INT NULL, Atualizado DATETIME NULL,
+  CONSTRAINT UQ_Usuarios_Usuario UNIQUE (Usuario)
 )
 GO
 CREATE TABLE Modelo (Menu NVARCHAR(MAX) NULL)
@@ -48,6 +49,9 @@ CREATE TABLE PVenda (
   CNPJCPF NVARCHAR(20) NULL,
   IERG NVARCHAR(20) NULL,
   Logotipo VARBINARY(MAX) NULL,
+  -- Finance (issue 19): the company's default receiving account (BancoConta) and holiday calendar (Feriado).
+  BancoContaNr INT NULL,
+  CalendarioNr INT NULL,
   -- Sales orders (issue 13): commercial address (Endereco), tax regime (RegimeTributario), the
   -- margin limit and financial rule the order checks, and whether freight/insurance/extras enter
   -- each tax base (FSDBC*: 1 = yes).
@@ -99,7 +103,7 @@ INSERT INTO PVenda (PVenda, NomeCurto, Logotipo) VALUES ('Empresa Modelo Ltda', 
 GO
 INSERT INTO UsuarioPVenda (UsuarioNr, PVendaNr) VALUES (1, 1)
 GO
-INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES (-1000, 0, '2024-01-01', 'Data da última atualização das consultas'), (1500, 0, '1', 'Empresa padrão')
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (-1000, 0, '2024-01-01', 'Data da última atualização das consultas', NULL, NULL), (1500, 0, '1', 'Empresa padrão', 'Int32', 'Sistema')
 GO
 INSERT INTO Decimais (STotal, SUnitario, ETotal, EUnitario, Desconto, Comissao, Frete, Tributo, Qtde, Peso) VALUES (2, 4, 2, 4, 2, 2, 2, 2, 3, 3)
 GO

@@ -243,98 +243,167 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, M
 (6400, 0, '100', N'Percentual do DIFAL para o estado de destino', 'Int32', N'Vendas')
 GO
 
--- Borrowed until 100-cadastros.sql holds it: customers and their addresses, as the order reads them.
+-- Borrowed until 100-cadastros.sql holds them: addresses, partners (customers, sellers, carriers)
+-- and a product's data per company, as 100-cadastros.sql writes them; HVenda is the order's.
 CREATE TABLE Municipio (
-    MunicipioNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    MunicipioNr int IDENTITY(1,1) NOT NULL,
+    Pais nvarchar(60) NOT NULL,
+    UF nvarchar(5) NOT NULL,
     Municipio nvarchar(60) NOT NULL,
-    UF nvarchar(2) NOT NULL,
-    Pais nvarchar(60) NOT NULL DEFAULT N'Brasil',
-    MUNIBGE int NULL,
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+    MunIBGE int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Municipio PRIMARY KEY CLUSTERED (MunicipioNr)
 )
+GO
+CREATE INDEX IX_Municipio_UF ON Municipio (Pais, UF, Municipio)
 GO
 CREATE TABLE Endereco (
-    CodLog int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    CEP nvarchar(9) NOT NULL,
-    Logradouro nvarchar(20) NULL,
+    CodLog int IDENTITY(1,1) NOT NULL,
+    CEP int NULL,
+    Logradouro nvarchar(30) NULL,
     Endereco nvarchar(100) NOT NULL,
+    Altura nvarchar(60) NOT NULL CONSTRAINT DF_Endereco_Altura DEFAULT (''),
     Bairro nvarchar(60) NULL,
     MunicipioNr int NOT NULL,
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Endereco PRIMARY KEY CLUSTERED (CodLog)
 )
+GO
+CREATE INDEX IX_Endereco_CEP ON Endereco (CEP)
 GO
 CREATE TABLE Colaborador (
-    ColaboradorNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ColaboradorNr int IDENTITY(1,1) NOT NULL,
     Colaborador nvarchar(100) NOT NULL,
-    Pessoa nvarchar(10) NULL,
+    NomeCurto nvarchar(60) NULL,
+    Pessoa nvarchar(20) NOT NULL,
     CNPJCPF nvarchar(20) NULL,
     IERG nvarchar(20) NULL,
+    IM nvarchar(20) NULL,
+    ZFMALC nvarchar(20) NULL,
+    STProtocolo nvarchar(30) NULL,
+    CRTNr int NULL,
+    ContribuinteICMS bit NOT NULL CONSTRAINT DF_Colaborador_ContribuinteICMS DEFAULT (0),
+    Porte nvarchar(30) NULL,
+    Aniversario nvarchar(5) NULL,
+    Fone nvarchar(30) NULL,
+    EMailC nvarchar(200) NULL,
+    Emails nvarchar(200) NULL,
+    Pasta nvarchar(260) NULL,
     CodLogc int NULL,
-    Numeroc nvarchar(10) NULL,
+    Numeroc nvarchar(20) NULL,
+    Complementoc nvarchar(60) NULL,
     CodLoge int NULL,
-    Numeroe nvarchar(10) NULL,
-    EMailC nvarchar(100) NULL,
-    ContribuinteICMS int NOT NULL DEFAULT 0,
-    CRTANr int NULL,
-    ZF int NOT NULL DEFAULT 0,
-    Suspenso int NOT NULL DEFAULT 0,
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+    Numeroe nvarchar(20) NULL,
+    Complementoe nvarchar(60) NULL,
+    SegmentoNr int NULL,
+    SetorNr int NULL,
+    RedeNr int NULL,
+    LocalNr int NULL,
+    EhEquipe bit NOT NULL CONSTRAINT DF_Colaborador_EhEquipe DEFAULT (0),
+    Vender bit NOT NULL CONSTRAINT DF_Colaborador_Vender DEFAULT (0),
+    Comprar bit NOT NULL CONSTRAINT DF_Colaborador_Comprar DEFAULT (0),
+    Produzir bit NOT NULL CONSTRAINT DF_Colaborador_Produzir DEFAULT (0),
+    GerenteNr int NULL,
+    EqAdmWWW bit NOT NULL CONSTRAINT DF_Colaborador_EqAdmWWW DEFAULT (0),
+    EqIDWWW nvarchar(60) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Colaborador PRIMARY KEY CLUSTERED (ColaboradorNr)
 )
+GO
+CREATE INDEX IX_Colaborador_CNPJCPF ON Colaborador (CNPJCPF)
 GO
 CREATE TABLE Cliente (
-    ColaboradorNr int NOT NULL PRIMARY KEY,
+    ColaboradorNr int NOT NULL,
     VendedorNr int NULL,
-    GerenteNr int NULL,
-    PagadorNr int NULL,
-    TabelaPrecoNr int NULL,
-    ProdTabela int NOT NULL DEFAULT 0,
-    Plano nvarchar(20) NULL,
+    GrupoNr int NULL,
     FormaPagtoNr int NULL,
-    TransportadoraNr int NULL,
     CDCNr int NULL,
-    Comissao decimal(9, 2) NULL,
-    ComissaoGerente decimal(9, 2) NULL,
-    ComissaoPromotor decimal(9, 2) NULL,
-    ControlaCredito int NOT NULL DEFAULT 0,
-    LimiteCredito decimal(18, 2) NOT NULL DEFAULT 0,
-    RetPIS int NOT NULL DEFAULT 0,
-    ARetPIS decimal(9, 2) NOT NULL DEFAULT 0,
-    RetCOFINS int NOT NULL DEFAULT 0,
-    ARetCOFINS decimal(9, 2) NOT NULL DEFAULT 0,
-    Suspenso int NOT NULL DEFAULT 0,
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+    TabelaPrecoNr int NULL,
+    ProdTabela bit NOT NULL CONSTRAINT DF_Cliente_ProdTabela DEFAULT (0),
+    TransportadoraNr int NULL,
+    ControlaCredito int NOT NULL CONSTRAINT DF_Cliente_ControlaCredito DEFAULT (0),
+    LimiteCredito decimal(18, 2) NULL,
+    DescontoPG decimal(9, 4) NULL,
+    DescontoNC decimal(9, 4) NULL,
+    DiasLimite int NULL,
+    Cluster nvarchar(30) NULL,
+    CodigoI nvarchar(30) NULL,
+    Notas nvarchar(max) NULL,
+    IDWWW nvarchar(60) NULL,
+    DTWWW datetime NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Cliente PRIMARY KEY CLUSTERED (ColaboradorNr)
 )
 GO
--- Borrowed until 100-cadastros.sql holds it: a product's prices and sales rules per company.
 CREATE TABLE ProdutoEmpresa (
-    ProdutoNr int NOT NULL,
     PVendaNr int NOT NULL,
-    PrecoVenda decimal(18, 4) NOT NULL DEFAULT 0,
-    PrecoCusto decimal(18, 4) NOT NULL DEFAULT 0,
-    Comissao decimal(9, 2) NOT NULL DEFAULT 0,
-    ComissaoG decimal(9, 2) NOT NULL DEFAULT 0,
-    ComissaoP decimal(9, 2) NOT NULL DEFAULT 0,
-    DescontoLimite decimal(9, 2) NOT NULL DEFAULT 0,
-    CoefReducao decimal(9, 4) NOT NULL DEFAULT 0,
-    LoteMinimo decimal(18, 3) NOT NULL DEFAULT 1,
-    LoteMultiplo decimal(18, 3) NOT NULL DEFAULT 1,
-    HVenda int NOT NULL DEFAULT 1,
-    Suspenso int NOT NULL DEFAULT 0,
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
-    PRIMARY KEY (ProdutoNr, PVendaNr)
+    ProdutoNr int NOT NULL,
+    PrecoCusto decimal(18, 6) NULL,
+    CustoAtualizado datetime NULL,
+    CustoEstrutura bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_CustoEstrutura DEFAULT (0),
+    PrecoVenda decimal(18, 6) NULL,
+    PrecoAtualizado datetime NULL,
+    Multiplicador decimal(18, 6) NULL,
+    Arredondar bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_Arredondar DEFAULT (0),
+    STAntecipada bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_STAntecipada DEFAULT (0),
+    Fabricadopor int NULL,
+    Comissao decimal(9, 4) NULL,
+    ComissaoG decimal(9, 4) NULL,
+    ComissaoP decimal(9, 4) NULL,
+    DescontoLimite decimal(9, 4) NULL,
+    Capacidade decimal(18, 6) NULL,
+    Qtde decimal(18, 6) NULL,
+    NivelServico decimal(9, 4) NULL,
+    TempoReposicao int NULL,
+    TempoEReposicao int NULL,
+    CDC nvarchar(20) NULL,
+    LocalNrE int NULL,
+    LocalNrS int NULL,
+    ProdutoNre int NULL,
+    VersaoNr int NULL,
+    Suspenso bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_Suspenso DEFAULT (0),
+    -- Sold by the company (the order's product look-up takes HVenda = 1).
+    HVenda int NOT NULL CONSTRAINT DF_ProdutoEmpresa_HVenda DEFAULT (1),
+    IDWWW nvarchar(60) NULL,
+    DTWWW datetime NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_ProdutoEmpresa PRIMARY KEY CLUSTERED (PVendaNr, ProdutoNr)
 )
 GO
--- Borrowed until 710-fiscal-cadastros.sql holds it: operations, CFOP uses, the events of an
--- operation, the CFOP rules and the ICMS and IPI rates the order's taxes come from.
-CREATE TABLE Operacaocvp (
-    OperacaoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+CREATE INDEX IX_ProdutoEmpresa_ProdutoNr ON ProdutoEmpresa (ProdutoNr)
+GO
+
+-- Borrowed until 710-fiscal-cadastros.sql holds them: operations and CFOP uses, the events of an
+-- operation, the CFOP rules, NCM, ICMS between states and incentives, which the order's taxes read.
+CREATE TABLE OperacaoCVP (
+    MovimentoNr int NOT NULL,
+    OperacaoNr int NOT NULL,
     Operacao nvarchar(60) NOT NULL,
-    MovimentoNr int NOT NULL
+    Mov int NOT NULL CONSTRAINT DF_OperacaoCVP_Mov DEFAULT (0),
+    DocsNr nvarchar(30) NULL,
+    comercial int NOT NULL CONSTRAINT DF_OperacaoCVP_comercial DEFAULT (0),
+    CONSTRAINT PK_OperacaoCVP PRIMARY KEY (MovimentoNr, OperacaoNr)
 )
 GO
 CREATE TABLE CFOPUso (
-    UsoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Uso nvarchar(60) NOT NULL
+    UsoNr int IDENTITY(1,1) NOT NULL CONSTRAINT PK_CFOPUso PRIMARY KEY,
+    Uso nvarchar(60) NOT NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
 )
 GO
 CREATE TABLE OperacaoEvento (
@@ -342,170 +411,276 @@ CREATE TABLE OperacaoEvento (
     MovimentoNr int NOT NULL,
     OperacaoNr int NOT NULL,
     UsoNr int NOT NULL,
-    CPFiscal nvarchar(max) NULL,
-    NatOp nvarchar(60) NULL,
-    DestNatOP int NOT NULL DEFAULT 0,
-    CDPerfil int NOT NULL DEFAULT 0,
-    FATLinha int NOT NULL DEFAULT 0,
-    GeraFatura int NOT NULL DEFAULT 1,
-    GeraEstoque int NOT NULL DEFAULT 1,
-    GeraComissao int NOT NULL DEFAULT 1,
-    GeraFrete int NOT NULL DEFAULT 1,
-    UsaPrecoCusto int NOT NULL DEFAULT 0,
+    FinalidadeNr int NULL,
+    GeraFinanceiro int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraFinanceiro DEFAULT (0),
+    GeraEstoque int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraEstoque DEFAULT (0),
+    GeraComissao int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraComissao DEFAULT (0),
+    GeraFrete int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraFrete DEFAULT (0),
     UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
-    PRIMARY KEY (PVendaNr, MovimentoNr, OperacaoNr, UsoNr)
+    CONSTRAINT PK_OperacaoEvento PRIMARY KEY (PVendaNr, MovimentoNr, OperacaoNr, UsoNr)
 )
 GO
 CREATE TABLE CFOP (
-    CFOP int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    CDCFOP int NOT NULL,
+    CFOP int IDENTITY(1,1) NOT NULL CONSTRAINT PK_CFOP PRIMARY KEY,
     MovimentoNr int NOT NULL,
+    CRTRNr int NOT NULL,
+    CRTANr int NOT NULL,
     OperacaoNr int NOT NULL,
     UsoNr int NOT NULL,
     DestinoNr int NOT NULL,
+    FabricadoPor int NOT NULL CONSTRAINT DF_CFOP_FabricadoPor DEFAULT (1),
+    STAntecipada int NOT NULL CONSTRAINT DF_CFOP_STAntecipada DEFAULT (0),
+    RST int NOT NULL CONSTRAINT DF_CFOP_RST DEFAULT (0),
+    BRICMS int NOT NULL CONSTRAINT DF_CFOP_BRICMS DEFAULT (0),
+    ICMSIsento int NOT NULL CONSTRAINT DF_CFOP_ICMSIsento DEFAULT (0),
+    Grupo int NOT NULL,
+    Codigo nvarchar(4) NOT NULL,
+    GrupoSTEST int NULL,
+    CodigoSTEST nvarchar(4) NULL,
+    NATOP nvarchar(60) NULL,
     CSTICMS nvarchar(3) NULL,
+    CSOSN nvarchar(3) NULL,
     CSTIPI nvarchar(2) NULL,
     CSTPIS nvarchar(2) NULL,
     CSTCOFINS nvarchar(2) NULL,
-    DTICMS int NOT NULL DEFAULT 1,
-    DTIPI int NOT NULL DEFAULT 1,
-    DTST int NOT NULL DEFAULT 0,
-    DTPIS int NOT NULL DEFAULT 1,
-    DTCOFINS int NOT NULL DEFAULT 1,
-    DTDifal int NOT NULL DEFAULT 1,
-    ICMSIPI int NOT NULL DEFAULT 0,
-    APIS decimal(9, 2) NOT NULL DEFAULT 0,
-    ACOFINS decimal(9, 2) NOT NULL DEFAULT 0,
+    DTICMS int NOT NULL CONSTRAINT DF_CFOP_DTICMS DEFAULT (0),
+    DTIPI int NOT NULL CONSTRAINT DF_CFOP_DTIPI DEFAULT (0),
+    DTST int NOT NULL CONSTRAINT DF_CFOP_DTST DEFAULT (0),
+    DTPIS int NOT NULL CONSTRAINT DF_CFOP_DTPIS DEFAULT (0),
+    DTCOFINS int NOT NULL CONSTRAINT DF_CFOP_DTCOFINS DEFAULT (0),
+    DTFCP int NOT NULL CONSTRAINT DF_CFOP_DTFCP DEFAULT (0),
+    DTIBPTAX int NOT NULL CONSTRAINT DF_CFOP_DTIBPTAX DEFAULT (0),
+    DIFALTem int NOT NULL CONSTRAINT DF_CFOP_DIFALTem DEFAULT (0),
+    ICMSDestino int NOT NULL CONSTRAINT DF_CFOP_ICMSDestino DEFAULT (0),
+    BRIPI int NOT NULL CONSTRAINT DF_CFOP_BRIPI DEFAULT (0),
+    BRST int NOT NULL CONSTRAINT DF_CFOP_BRST DEFAULT (0),
+    BRPIS int NOT NULL CONSTRAINT DF_CFOP_BRPIS DEFAULT (0),
+    BRCOFINS int NOT NULL CONSTRAINT DF_CFOP_BRCOFINS DEFAULT (0),
+    ICMSIPI int NOT NULL CONSTRAINT DF_CFOP_ICMSIPI DEFAULT (0),
+    ICMSBCPIS int NOT NULL CONSTRAINT DF_CFOP_ICMSBCPIS DEFAULT (0),
+    ICMSBCCOFINS int NOT NULL CONSTRAINT DF_CFOP_ICMSBCCOFINS DEFAULT (0),
+    PISIPI int NOT NULL CONSTRAINT DF_CFOP_PISIPI DEFAULT (0),
+    COFINSIPI int NOT NULL CONSTRAINT DF_CFOP_COFINSIPI DEFAULT (0),
+    STBCPIS int NOT NULL CONSTRAINT DF_CFOP_STBCPIS DEFAULT (0),
+    STBCCOFINS int NOT NULL CONSTRAINT DF_CFOP_STBCCOFINS DEFAULT (0),
+    APIS decimal(7, 4) NULL,
+    ACOFINS decimal(7, 4) NULL,
+    IPICRED decimal(7, 4) NULL,
+    ICMSCRED decimal(7, 4) NULL,
+    PISCRED decimal(7, 4) NULL,
+    COFINSCRED decimal(7, 4) NULL,
+    Origem nvarchar(100) NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE INDEX IX_CFOP_Regra ON CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr)
+GO
+CREATE TABLE TIPI (
+    IPICodigo nvarchar(10) NOT NULL CONSTRAINT PK_TIPI PRIMARY KEY,
+    Descricao nvarchar(250) NOT NULL,
+    AIPI decimal(9, 4) NULL,
+    TPAIPI nvarchar(1) NOT NULL CONSTRAINT DF_TIPI_TPAIPI DEFAULT ('%'),
+    TEC decimal(7, 4) NULL,
+    IBPTAX decimal(7, 4) NULL,
+    CEST nvarchar(7) NULL,
     UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
 )
 GO
 CREATE TABLE ICMSUF (
     UFR nvarchar(2) NOT NULL,
     UFA nvarchar(2) NOT NULL,
-    AICMSC decimal(9, 2) NOT NULL,
-    AICMSN decimal(9, 2) NULL,
-    AICMSIP decimal(9, 2) NULL,
-    PRIMARY KEY (UFR, UFA)
+    AICMSC decimal(5, 2) NULL,
+    AICMSN decimal(5, 2) NULL,
+    AICMSIP decimal(5, 2) NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    CONSTRAINT PK_ICMSUF PRIMARY KEY (UFR, UFA)
 )
 GO
-CREATE TABLE TIPI (
-    IPICodigo nvarchar(10) NOT NULL PRIMARY KEY,
-    Descricao nvarchar(255) NULL,
-    TPAIPI nvarchar(1) NOT NULL DEFAULT '%',
-    AIPI decimal(9, 2) NOT NULL DEFAULT 0
-)
-GO
--- Borrowed until 600-financeiro.sql holds it: payment plans and forms, and the receivables an
--- order's customer owes.
-CREATE TABLE PlanoPagto (
-    Plano nvarchar(20) NOT NULL PRIMARY KEY,
-    Descricao nvarchar(60) NULL,
-    Qtde int NULL,
-    Unidade nvarchar(1) NULL,
-    Ocorrencias int NULL,
-    ParcelaP int NULL,
-    UnidadePP nvarchar(1) NULL,
-    DescontoNC decimal(9, 2) NULL,
-    Juros decimal(9, 4) NULL,
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
-)
-GO
-CREATE TABLE FormaPagto (
-    FormaPagtoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    FormaPagto nvarchar(60) NOT NULL
-)
-GO
-CREATE TABLE Receber (
-    ReceberNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    PVendaNr int NOT NULL,
-    ColaboradorNr int NOT NULL,
-    PedidoSerie smallint NULL,
-    PedidoNr decimal(12, 2) NULL,
-    ComprovanteTP int NULL,
-    ComprovanteSerie nvarchar(5) NULL,
-    ComprovanteNr decimal(12, 0) NULL,
-    Cancelado int NOT NULL DEFAULT 0,
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
-)
-GO
-CREATE TABLE RCTitulos (
-    ReceberNr int NOT NULL,
-    Parcela int NOT NULL,
-    Vencimento datetime NOT NULL,
-    Valor decimal(18, 2) NOT NULL,
-    OutrosAcrescimos decimal(18, 2) NULL,
-    Abatimento decimal(18, 2) NULL,
-    JuroDia decimal(9, 4) NOT NULL DEFAULT 0,
-    Multa decimal(9, 2) NOT NULL DEFAULT 0,
-    Descontopg decimal(9, 2) NOT NULL DEFAULT 0,
-    DiasLimite int NOT NULL DEFAULT 0,
-    BancoContaNr int NULL,
-    AcordoNr int NULL,
-    Compensado int NOT NULL DEFAULT 0,
-    RecebidoEm datetime NULL,
-    ValorRecebido decimal(18, 2) NULL,
-    PRIMARY KEY (ReceberNr, Parcela)
+CREATE TABLE ICMSIncentivos (
+    CRTNr int NOT NULL,
+    UFR nvarchar(2) NOT NULL,
+    IPICodigo nvarchar(10) NOT NULL,
+    UFA nvarchar(2) NOT NULL,
+    RB decimal(7, 4) NULL,
+    MVA decimal(7, 4) NULL,
+    FCP decimal(7, 4) NULL,
+    FCPST decimal(7, 4) NULL,
+    ICMSCRED decimal(7, 4) NULL,
+    cBenef nvarchar(10) NULL,
+    Isento int NOT NULL CONSTRAINT DF_ICMSIncentivos_Isento DEFAULT (0),
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    CONSTRAINT PK_ICMSIncentivos PRIMARY KEY (CRTNr, UFR, IPICodigo, UFA)
 )
 GO
 
--- The company of an order as the sender of its invoice: its state (UFR) and country, tax regime
--- and the rules the order checks (PedidoVenda's company row, dtRemet).
-CREATE VIEW vwRemetente AS
-Select PV.PVendaNr, PV.PVenda, PV.NomeCurto, IsNull(M.UF, '') UFR, IsNull(M.Pais, '') Paisr, PV.CRTRNr,
-       PV.FSDBCIPI, PV.FSDBCICMS, PV.FSDBCPIS, PV.FSDBCCOFINS, PV.LimiteMC, PV.RegraFinanceiraP, PV.ZF
-  From PVenda PV
-  Left Join Endereco E On E.CodLog = PV.CodLogc
-  Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+-- Borrowed until 600-financeiro.sql holds them: payment plans and forms, and the receivables of
+-- an order's customer.
+CREATE TABLE FormaPagto (
+    FormaPagtoNr int IDENTITY(1,1) NOT NULL,
+    FormaPagto nvarchar(60) NOT NULL,
+    ExigeDoc int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_FormaPagto PRIMARY KEY CLUSTERED (FormaPagtoNr)
+)
 GO
--- A customer as the buyer of an order: state, tax profile, commercial terms (seller, price table,
--- payment plan, credit) and the delivery address the order starts from (the order's dtAdqui).
-CREATE VIEW vwAdquirente AS
-Select C.ColaboradorNr, C.Colaborador, dbo.FMPessoa(C.Pessoa, C.CNPJCPF) CNPJCPF, C.IERG,
-       IsNull(M.UF, '') UFA, IsNull(M.Pais, '') Paisa, C.CRTANr, C.ContribuinteICMS, C.ZF,
-       Case When C.Suspenso = 1 Or IsNull(CL.Suspenso, 0) = 1 Then 1 Else 0 End Suspenso,
-       IsNull(CL.ProdTabela, 0) ProdTabela, IsNull(CL.ControlaCredito, 0) ControlaCredito,
-       IsNull(CL.LimiteCredito, 0) LimiteCredito, IsNull(CL.PagadorNr, C.ColaboradorNr) PagadorNr,
-       (Select Count(*) From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
-         Where RC.ColaboradorNr = C.ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null
-           And RT.Vencimento < Cast(GetDate() As date)) TitulosAtrasados,
-       CL.CDCNr, Cast(Null As nvarchar(60)) DSCDC, Cast(Null As nvarchar(60)) DSProjeto,
-       CL.Comissao, CL.ComissaoGerente, CL.ComissaoPromotor,
-       IsNull(CL.RetPIS, 0) RetPIS, IsNull(CL.ARetPIS, 0) ARetPIS, IsNull(CL.RetCOFINS, 0) RetCOFINS, IsNull(CL.ARetCOFINS, 0) ARetCOFINS,
-       CL.VendedorNr, VD.Colaborador Vendedor, IsNull(VD.Suspenso, 0) Suspensoe, CL.GerenteNr,
-       CL.TabelaPrecoNr, TP.Tabela, CL.Plano, PP.Descricao, PP.Qtde, PP.Unidade, PP.Ocorrencias, PP.ParcelaP, PP.UnidadePP,
-       CL.FormaPagtoNr, FP.FormaPagto, Cast(Null As int) LocalNrVD,
-       CL.TransportadoraNr, TR.Colaborador Transportadora,
-       C.CodLogc cCodLog, EE.CodLog eCodLog, EE.CEP ECEP, EE.Endereco EEndereco, EE.Bairro EBairro,
-       EM.Municipio EMunicipio, EM.UF EUF, Case When C.CodLoge Is Null Then C.Numeroc Else C.Numeroe End ENumero
-  From Colaborador C
-  Left Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr
-  Left Join Endereco E On E.CodLog = C.CodLogc
-  Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
-  Left Join Endereco EE On EE.CodLog = IsNull(C.CodLoge, C.CodLogc)
-  Left Join Municipio EM On EM.MunicipioNr = EE.MunicipioNr
-  Left Join Colaborador VD On VD.ColaboradorNr = CL.VendedorNr
-  Left Join Colaborador TR On TR.ColaboradorNr = CL.TransportadoraNr
-  Left Join TabelaPreco TP On TP.TabelaPrecoNr = CL.TabelaPrecoNr
-  Left Join PlanoPagto PP On PP.Plano = CL.Plano
-  Left Join FormaPagto FP On FP.FormaPagtoNr = CL.FormaPagtoNr
+CREATE TABLE PlanoPagto (
+    Plano nvarchar(30) NOT NULL,
+    Descricao nvarchar(100) NULL,
+    Ocorrencias int NULL,
+    Qtde int NULL,
+    Unidade nvarchar(10) NULL,
+    ParcelaP int NULL,
+    UnidadePP nvarchar(10) NULL,
+    Juros decimal(9, 4) NULL,
+    Rateio nvarchar(100) NULL,
+    Skip int NULL,
+    FDS int NULL,
+    DiaSemana int NULL,
+    DiasRes nvarchar(100) NULL,
+    DescontoNC decimal(9, 4) NULL,
+    IDWWW nvarchar(40) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_PlanoPagto PRIMARY KEY CLUSTERED (Plano)
+)
+GO
+CREATE TABLE Receber (
+    ReceberNr int NOT NULL,
+    PVendaNr int NOT NULL,
+    ColaboradorNr int NOT NULL,
+    ComprovanteTP int NULL,
+    ComprovanteSerie nvarchar(5) NULL,
+    ComprovanteNr nvarchar(20) NULL,
+    ComprovanteDT date NULL,
+    ComprovanteVL decimal(18, 2) NULL,
+    VMercadoria decimal(18, 2) NULL,
+    TributoRetido decimal(18, 2) NULL,
+    VLEntrada decimal(18, 2) NULL,
+    PedidoSerie nvarchar(5) NULL,
+    PedidoNr decimal(18, 0) NULL,
+    Referencia nvarchar(50) NULL,
+    Plano nvarchar(30) NULL,
+    DTPrimeira date NULL,
+    FormaPagtoNr int NULL,
+    CDCNr int NULL,
+    ProjetoNr int NULL,
+    ContaContabilNr int NULL,
+    Recorrente int NULL,
+    Cancelado int NOT NULL CONSTRAINT DF_Receber_Cancelado DEFAULT (0),
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Receber PRIMARY KEY CLUSTERED (ReceberNr)
+)
+GO
+CREATE INDEX IX_Receber_Colaborador ON Receber (ColaboradorNr)
+GO
+CREATE TABLE RCTitulos (
+    ReceberNr int NOT NULL,
+    Parcela decimal(6, 2) NOT NULL,
+    TituloNr nvarchar(20) NULL,
+    TituloTP int NULL,
+    Emissao date NULL,
+    Vencimento date NULL,
+    DTRecorrencia date NULL,
+    Valor decimal(18, 2) NOT NULL,
+    Abatimento decimal(18, 2) NULL,
+    OutrosAcrescimos decimal(18, 2) NULL,
+    JuroDia decimal(9, 4) NULL,
+    Multa decimal(9, 4) NULL,
+    Descontopg decimal(9, 4) NULL,
+    DiasLimite int NULL,
+    vJuroDia decimal(18, 2) NULL,
+    vMulta decimal(18, 2) NULL,
+    vDesconto decimal(18, 2) NULL,
+    vTaxa decimal(18, 2) NULL,
+    PerdaFin decimal(18, 2) NULL,
+    ValorRecebido decimal(18, 2) NULL,
+    RecebidoEm date NULL,
+    Compensado int NULL,
+    BancoContaNr int NULL,
+    OPBancariaNr int NULL,
+    FormaPagtoNr int NULL,
+    FormaPagtoDoc nvarchar(30) NULL,
+    NossoNum decimal(18, 0) NULL,
+    ArqRem nvarchar(100) NULL,
+    ArqRet nvarchar(100) NULL,
+    EProtesto int NULL,
+    AcordoNr int NULL,
+    LancarPara date NULL,
+    Complemento nvarchar(100) NULL,
+    CTTransacaoNr int NULL,
+    CTJuroMultaNr int NULL,
+    CTDescontoNr int NULL,
+    CTTaxaNr int NULL,
+    ComissaoPagarNr int NULL,
+    ComissaoPagarNrG int NULL,
+    ComissaoPagarNrP int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_RCTitulos PRIMARY KEY CLUSTERED (ReceberNr, Parcela)
+)
 GO
 
 -- Stored queries of the order screen (PedidoVenda.xml names them by number).
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
-(N'PedidoVenda', N'1', N'Pedido de venda com empresa, cliente e entrega', N'Select PV.*, OP.Operacao, US.Uso, MF.DTransporte, VD.Colaborador Vendedor, TP.Tabela, FP.FormaPagto, TR.Colaborador Transportadora,
- EE.CEP ECEP, EE.Endereco EEndereco, EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
- RE.CEP RCEP, RE.Endereco REndereco, RE.Bairro RBairro, RM.Municipio RMunicipio, RM.UF RUF,
+(N'PedidoVenda', N'1', N'Pedido de venda com empresa, cliente e entrega', N'Select PV.*, OP.Operacao, US.Uso, MF.DTransporte, VD.Colaborador Vendedor, TP.Tabela, PP.Descricao, FP.FormaPagto, TR.Colaborador Transportadora,
+ Format(EE.CEP, ''00000-000'') ECEP, Concat(EE.Logradouro, '' '', EE.Endereco) EEndereco, EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
+ Format(RE.CEP, ''00000-000'') RCEP, Concat(RE.Logradouro, '' '', RE.Endereco) REndereco, RE.Bairro RBairro, RM.Municipio RMunicipio, RM.UF RUF,
  Cast(0 As int) QLotes, N'''' PedidoNre, R.*, A.*
  From PedidoVenda PV
- Inner Join vwRemetente R On R.PVendaNr = PV.PVendaNr
- Inner Join vwAdquirente A On A.ColaboradorNr = PV.ColaboradorNr
- Left Join Operacaocvp OP On OP.OperacaoNr = PV.OperacaoNr
+ Inner Join (Select PV.PVendaNr, PV.PVenda, PV.NomeCurto, IsNull(M.UF, '''') UFR, IsNull(M.Pais, '''') Paisr, PV.CRTRNr,
+ PV.FSDBCIPI, PV.FSDBCICMS, PV.FSDBCPIS, PV.FSDBCCOFINS, PV.LimiteMC, PV.RegraFinanceiraP, PV.ZF
+ From PVenda PV
+ Left Join Endereco E On E.CodLog = PV.CodLogc
+ Left Join Municipio M On M.MunicipioNr = E.MunicipioNr) R On R.PVendaNr = PV.PVendaNr
+ Inner Join (Select C.ColaboradorNr, C.Colaborador, dbo.FMPessoa(C.Pessoa, C.CNPJCPF) CNPJCPF, C.IERG,
+ IsNull(M.UF, '''') UFA, IsNull(M.Pais, '''') Paisa, C.CRTNr CRTANr, C.ContribuinteICMS,
+ Case When IsNull(C.ZFMALC, '''') = '''' Then 0 Else 1 End ZF, 0 Suspenso,
+ Cast(IsNull(CL.ProdTabela, 0) As int) ProdTabela, IsNull(CL.ControlaCredito, 0) ControlaCredito,
+ Cast(IsNull(CL.LimiteCredito, 0) As decimal(18, 2)) LimiteCredito, C.ColaboradorNr PagadorNr,
+ (Select Count(*) From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
+   Where RC.ColaboradorNr = C.ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null
+     And RT.Vencimento < Cast(GetDate() As date)) TitulosAtrasados,
+ CL.CDCNr, Cast(Null As nvarchar(100)) DSCDC, Cast(Null As nvarchar(100)) DSProjeto,
+ Cast(Null As decimal(9, 2)) Comissao, Cast(Null As decimal(9, 2)) ComissaoGerente, Cast(Null As decimal(9, 2)) ComissaoPromotor,
+ 0 RetPIS, Cast(0 As decimal(9, 2)) ARetPIS, 0 RetCOFINS, Cast(0 As decimal(9, 2)) ARetCOFINS,
+ CL.VendedorNr, VD.Colaborador Vendedor, 0 Suspensoe, VD.GerenteNr,
+ CL.TabelaPrecoNr, TP.Tabela, Cast(IsNull(CL.DescontoNC, 0) As decimal(9, 2)) DescontoNC,
+ Cast(Null As nvarchar(30)) Plano, Cast(Null As nvarchar(100)) Descricao, Cast(Null As int) Qtde, Cast(Null As nvarchar(10)) Unidade,
+ Cast(Null As int) Ocorrencias, Cast(Null As int) ParcelaP, Cast(Null As nvarchar(10)) UnidadePP,
+ CL.FormaPagtoNr, FP.FormaPagto, Cast(Null As int) LocalNrVD,
+ CL.TransportadoraNr, TR.Colaborador Transportadora,
+ C.CodLogc cCodLog, EE.CodLog eCodLog, Format(EE.CEP, ''00000-000'') ECEP, Concat(EE.Logradouro, '' '', EE.Endereco) EEndereco,
+ EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
+ Case When C.CodLoge Is Null Then C.Numeroc Else C.Numeroe End ENumero,
+ Case When C.CodLoge Is Null Then C.Complementoc Else C.Complementoe End EComplemento
+ From Colaborador C
+ Left Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr
+ Left Join Endereco E On E.CodLog = C.CodLogc
+ Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Left Join Endereco EE On EE.CodLog = IsNull(C.CodLoge, C.CodLogc)
+ Left Join Municipio EM On EM.MunicipioNr = EE.MunicipioNr
+ Left Join Colaborador VD On VD.ColaboradorNr = CL.VendedorNr
+ Left Join Colaborador TR On TR.ColaboradorNr = CL.TransportadoraNr
+ Left Join TabelaPreco TP On TP.TabelaPrecoNr = CL.TabelaPrecoNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr = CL.FormaPagtoNr) A On A.ColaboradorNr = PV.ColaboradorNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = PV.MovimentoNr And OP.OperacaoNr = PV.OperacaoNr
  Left Join CFOPUso US On US.UsoNr = PV.UsoNr
  Left Join (Select 0 Transporte, N''Por conta do emitente'' DTransporte Union All Select 1, N''Por conta do destinatário''
  Union All Select 2, N''Por conta de terceiros'' Union All Select 3, N''Próprio, por conta do remetente''
  Union All Select 4, N''Próprio, por conta do destinatário'' Union All Select 9, N''Sem transporte'') MF On MF.Transporte = PV.Transporte
  Left Join Colaborador VD On VD.ColaboradorNr = PV.VendedorNr
  Left Join TabelaPreco TP On TP.TabelaPrecoNr = PV.TabelaPrecoNr
+ Left Join PlanoPagto PP On PP.Plano = PV.Plano
  Left Join FormaPagto FP On FP.FormaPagtoNr = PV.FormaPagtoNr
  Left Join Colaborador TR On TR.ColaboradorNr = PV.TransportadoraNr
  Left Join Endereco EE On EE.CodLog = PV.eCodLog
@@ -513,17 +688,55 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Left Join Endereco RE On RE.CodLog = PV.rCodLog
  Left Join Municipio RM On RM.MunicipioNr = RE.MunicipioNr
  Where PV.Serie = @Serie And PV.PedidoNr = @PedidoNr', N'Serie,PedidoNr'),
-(N'PedidoVenda', N'2', N'Empresa do pedido (remetente)', N'Select R.* From vwRemetente R
+(N'PedidoVenda', N'2', N'Empresa do pedido (remetente)', N'Select R.* From (Select PV.PVendaNr, PV.PVenda, PV.NomeCurto, IsNull(M.UF, '''') UFR, IsNull(M.Pais, '''') Paisr, PV.CRTRNr,
+ PV.FSDBCIPI, PV.FSDBCICMS, PV.FSDBCPIS, PV.FSDBCCOFINS, PV.LimiteMC, PV.RegraFinanceiraP, PV.ZF
+ From PVenda PV
+ Left Join Endereco E On E.CodLog = PV.CodLogc
+ Left Join Municipio M On M.MunicipioNr = E.MunicipioNr) R
  Where R.PVendaNr = @PVendaNr And R.PVendaNr In (Select PVendaNr From UsuarioPVenda Where UsuarioNr = @UsuarioNr)', N'PVendaNr,UsuarioNr'),
-(N'PedidoVenda', N'3', N'Cliente do pedido (adquirente)', N'Select A.* From vwAdquirente A Where A.ColaboradorNr = @ColaboradorNr', N'ColaboradorNr'),
-(N'PedidoVenda', N'4', N'Clientes pelo nome', N'Select ColaboradorNr, Colaborador, CNPJCPF, UFA From vwAdquirente Where Colaborador Like @Colaborador Order By Colaborador', N'Colaborador'),
-(N'PedidoVenda', N'5', N'Operações do movimento', N'Select OperacaoNr, Operacao From Operacaocvp Where MovimentoNr = @MovimentoNr And Operacao Like @Operacao Order By Operacao', N'MovimentoNr,Operacao'),
-(N'PedidoVenda', N'6', N'Operação pelo nome', N'Select OperacaoNr, Operacao From Operacaocvp Where MovimentoNr = @MovimentoNr And Operacao = @Operacao', N'MovimentoNr,Operacao'),
+(N'PedidoVenda', N'3', N'Cliente do pedido (adquirente)', N'Select A.* From (Select C.ColaboradorNr, C.Colaborador, dbo.FMPessoa(C.Pessoa, C.CNPJCPF) CNPJCPF, C.IERG,
+ IsNull(M.UF, '''') UFA, IsNull(M.Pais, '''') Paisa, C.CRTNr CRTANr, C.ContribuinteICMS,
+ Case When IsNull(C.ZFMALC, '''') = '''' Then 0 Else 1 End ZF, 0 Suspenso,
+ Cast(IsNull(CL.ProdTabela, 0) As int) ProdTabela, IsNull(CL.ControlaCredito, 0) ControlaCredito,
+ Cast(IsNull(CL.LimiteCredito, 0) As decimal(18, 2)) LimiteCredito, C.ColaboradorNr PagadorNr,
+ (Select Count(*) From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
+   Where RC.ColaboradorNr = C.ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null
+     And RT.Vencimento < Cast(GetDate() As date)) TitulosAtrasados,
+ CL.CDCNr, Cast(Null As nvarchar(100)) DSCDC, Cast(Null As nvarchar(100)) DSProjeto,
+ Cast(Null As decimal(9, 2)) Comissao, Cast(Null As decimal(9, 2)) ComissaoGerente, Cast(Null As decimal(9, 2)) ComissaoPromotor,
+ 0 RetPIS, Cast(0 As decimal(9, 2)) ARetPIS, 0 RetCOFINS, Cast(0 As decimal(9, 2)) ARetCOFINS,
+ CL.VendedorNr, VD.Colaborador Vendedor, 0 Suspensoe, VD.GerenteNr,
+ CL.TabelaPrecoNr, TP.Tabela, Cast(IsNull(CL.DescontoNC, 0) As decimal(9, 2)) DescontoNC,
+ Cast(Null As nvarchar(30)) Plano, Cast(Null As nvarchar(100)) Descricao, Cast(Null As int) Qtde, Cast(Null As nvarchar(10)) Unidade,
+ Cast(Null As int) Ocorrencias, Cast(Null As int) ParcelaP, Cast(Null As nvarchar(10)) UnidadePP,
+ CL.FormaPagtoNr, FP.FormaPagto, Cast(Null As int) LocalNrVD,
+ CL.TransportadoraNr, TR.Colaborador Transportadora,
+ C.CodLogc cCodLog, EE.CodLog eCodLog, Format(EE.CEP, ''00000-000'') ECEP, Concat(EE.Logradouro, '' '', EE.Endereco) EEndereco,
+ EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
+ Case When C.CodLoge Is Null Then C.Numeroc Else C.Numeroe End ENumero,
+ Case When C.CodLoge Is Null Then C.Complementoc Else C.Complementoe End EComplemento
+ From Colaborador C
+ Left Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr
+ Left Join Endereco E On E.CodLog = C.CodLogc
+ Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Left Join Endereco EE On EE.CodLog = IsNull(C.CodLoge, C.CodLogc)
+ Left Join Municipio EM On EM.MunicipioNr = EE.MunicipioNr
+ Left Join Colaborador VD On VD.ColaboradorNr = CL.VendedorNr
+ Left Join Colaborador TR On TR.ColaboradorNr = CL.TransportadoraNr
+ Left Join TabelaPreco TP On TP.TabelaPrecoNr = CL.TabelaPrecoNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr = CL.FormaPagtoNr) A Where A.ColaboradorNr = @ColaboradorNr', N'ColaboradorNr'),
+(N'PedidoVenda', N'4', N'Clientes pelo nome', N'Select C.ColaboradorNr, C.Colaborador, dbo.FMPessoa(C.Pessoa, C.CNPJCPF) CNPJCPF, M.UF
+ From Colaborador C Inner Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr
+ Left Join Endereco E On E.CodLog = C.CodLogc Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Where C.Colaborador Like @Colaborador Order By C.Colaborador', N'Colaborador'),
+(N'PedidoVenda', N'5', N'Operações comerciais do movimento', N'Select OperacaoNr, Operacao From OperacaoCVP Where MovimentoNr = @MovimentoNr And comercial = 1 And Operacao Like @Operacao Order By Operacao', N'MovimentoNr,Operacao'),
+(N'PedidoVenda', N'6', N'Operação pelo nome', N'Select OperacaoNr, Operacao From OperacaoCVP Where MovimentoNr = @MovimentoNr And comercial = 1 And Operacao = @Operacao', N'MovimentoNr,Operacao'),
 (N'PedidoVenda', N'7', N'Usos de CFOP', N'Select UsoNr, Uso From CFOPUso Where Uso Like @Uso Order By Uso', N'Uso'),
 (N'PedidoVenda', N'8', N'Uso pelo nome', N'Select UsoNr, Uso From CFOPUso Where Uso = @Uso', N'Uso'),
-(N'PedidoVenda', N'9', N'Eventos da operação', N'Select * From OperacaoEvento
- Where PVendaNr = @PVendaNr And MovimentoNr = @MovimentoNr And OperacaoNr = @OperacaoNr And UsoNr = @UsoNr', N'PVendaNr,MovimentoNr,OperacaoNr,UsoNr'),
-(N'PedidoVenda', N'10', N'Vendedor', N'Select ColaboradorNr VendedorNr, Colaborador Vendedor From Colaborador Where ColaboradorNr = @VendedorNr And Suspenso = 0', N'VendedorNr'),
+(N'PedidoVenda', N'9', N'Eventos da operação', N'Select OE.*, OE.GeraFinanceiro GeraFatura, 0 UsaPrecoCusto, 0 CDPerfil, 0 FATLinha, 0 DestNatOP, OP.Operacao NatOp, N'''' CPFiscal
+ From OperacaoEvento OE Inner Join OperacaoCVP OP On OP.MovimentoNr = OE.MovimentoNr And OP.OperacaoNr = OE.OperacaoNr
+ Where OE.PVendaNr = @PVendaNr And OE.MovimentoNr = @MovimentoNr And OE.OperacaoNr = @OperacaoNr And OE.UsoNr = @UsoNr', N'PVendaNr,MovimentoNr,OperacaoNr,UsoNr'),
+(N'PedidoVenda', N'10', N'Vendedor', N'Select ColaboradorNr VendedorNr, Colaborador Vendedor From Colaborador Where ColaboradorNr = @VendedorNr And EhEquipe = 1 And Vender = 1', N'VendedorNr'),
 (N'PedidoVenda', N'11', N'Tabela de preço', N'Select TabelaPrecoNr, Tabela From TabelaPreco Where TabelaPrecoNr = @TabelaPrecoNr And Suspensa = 0', N'TabelaPrecoNr'),
 (N'PedidoVenda', N'12', N'Tabelas de preço', N'Select TabelaPrecoNr, Tabela From TabelaPreco Where Suspensa = 0 Order By Tabela', N''),
 (N'PedidoVenda', N'13', N'Plano de pagamento', N'Select * From PlanoPagto Where Plano = @Plano', N'Plano'),
@@ -536,35 +749,37 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'PedidoVenda', N'18', N'Modalidade de frete', N'Select Transporte, DTransporte From (Select 0 Transporte, N''Por conta do emitente'' DTransporte Union All Select 1, N''Por conta do destinatário''
  Union All Select 2, N''Por conta de terceiros'' Union All Select 3, N''Próprio, por conta do remetente''
  Union All Select 4, N''Próprio, por conta do destinatário'' Union All Select 9, N''Sem transporte'') X Where Transporte = @Transporte', N'Transporte'),
-(N'PedidoVenda', N'19', N'Transportadora', N'Select ColaboradorNr TransportadoraNr, Colaborador Transportadora From Colaborador Where ColaboradorNr = @TransportadoraNr And Suspenso = 0', N'TransportadoraNr'),
-(N'PedidoVenda', N'20', N'Endereço de entrega pelo CEP', N'Select E.CodLog eCodLog, E.CEP ECEP, E.Endereco EEndereco, E.Bairro EBairro, M.Municipio EMunicipio, M.UF EUF
- From Endereco E Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr Where E.CEP = @ECEP', N'ECEP'),
-(N'PedidoVenda', N'21', N'Endereço de retirada pelo CEP', N'Select E.CodLog rCodLog, E.CEP RCEP, E.Endereco REndereco, E.Bairro RBairro, M.Municipio RMunicipio, M.UF RUF
- From Endereco E Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr Where E.CEP = @RCEP', N'RCEP'),
-(N'PedidoVenda', N'22', N'Produto para o pedido (@xWhere: código, empresa e tabela)', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto Produto, PD.Produto ITProduto, PD.EditaDescr, PD.UReduzida UNCom,
- Cast(0 As int) Item, PD.UReduzida Embalagem, Cast(1 As decimal(18, 6)) EmbFator, Cast(Null As int) EmbTranspNr,
- Cast(PE.LoteMinimo As decimal(18, 3)) QtdeEmb, Cast(PE.LoteMinimo As decimal(18, 3)) Qtde,
- Cast(0 As decimal(18, 3)) QTPedidoEmb, Cast(0 As decimal(18, 3)) QTPedido, PE.LoteMinimo, PE.LoteMultiplo, Cast(0 As int) TempoReposicao,
- Cast(IsNull(TI.PrecoVenda, PE.PrecoVenda) As decimal(18, 4)) PrecoVenda, Cast(IsNull(TI.PrecoVenda, PE.PrecoVenda) As decimal(18, 4)) PrecoVendido,
- Cast(IsNull(TI.PrecoVenda, PE.PrecoVenda) As decimal(18, 4)) PrecoEmb, PE.PrecoCusto,
+(N'PedidoVenda', N'19', N'Transportadora', N'Select ColaboradorNr TransportadoraNr, Colaborador Transportadora From Colaborador Where ColaboradorNr = @TransportadoraNr', N'TransportadoraNr'),
+(N'PedidoVenda', N'20', N'Endereço de entrega pelo CEP', N'Select Top 1 E.CodLog eCodLog, Format(E.CEP, ''00000-000'') ECEP, Concat(E.Logradouro, '' '', E.Endereco) EEndereco, E.Bairro EBairro, M.Municipio EMunicipio, M.UF EUF
+ From Endereco E Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr Where E.CEP = @ECEP Order By E.CodLog', N'ECEP'),
+(N'PedidoVenda', N'21', N'Endereço de retirada pelo CEP', N'Select Top 1 E.CodLog rCodLog, Format(E.CEP, ''00000-000'') RCEP, Concat(E.Logradouro, '' '', E.Endereco) REndereco, E.Bairro RBairro, M.Municipio RMunicipio, M.UF RUF
+ From Endereco E Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr Where E.CEP = @RCEP Order By E.CodLog', N'RCEP'),
+(N'PedidoVenda', N'22', N'Produto para o pedido (@xWhere: código, empresa e tabela)', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto Produto, PD.Produto ITProduto, PD.EditaDescr, IsNull(PD.UNCom, PD.UReduzida) UNCom,
+ Cast(0 As int) Item, IsNull(PD.Embalagem, IsNull(PD.UNCom, PD.UReduzida)) Embalagem, Cast(1 As decimal(18, 6)) EmbFator, Cast(Null As int) EmbTranspNr,
+ Cast(1 As decimal(18, 3)) QtdeEmb, Cast(1 As decimal(18, 3)) Qtde,
+ Cast(0 As decimal(18, 3)) QTPedidoEmb, Cast(0 As decimal(18, 3)) QTPedido, Cast(1 As decimal(18, 3)) LoteMinimo, Cast(1 As decimal(18, 3)) LoteMultiplo, IsNull(PE.TempoReposicao, 0) TempoReposicao,
+ Cast(IsNull(TI.PrecoVenda, IsNull(PE.PrecoVenda, 0)) As decimal(18, 4)) PrecoVenda, Cast(IsNull(TI.PrecoVenda, IsNull(PE.PrecoVenda, 0)) As decimal(18, 4)) PrecoVendido,
+ Cast(IsNull(TI.PrecoVenda, IsNull(PE.PrecoVenda, 0)) As decimal(18, 4)) PrecoEmb, Cast(IsNull(PE.PrecoCusto, 0) As decimal(18, 4)) PrecoCusto,
  Cast(0 As decimal(9, 2)) ADesconto, Cast(IsNull(@DescontoNC, 0) As decimal(9, 2)) ADescontoNC,
  Cast(0 As decimal(18, 2)) VDesconto, Cast(0 As decimal(18, 2)) VDescontoNC, Cast(0 As decimal(18, 2)) tDesconto,
- Cast(IsNull(TI.DescontoLimite, PE.DescontoLimite) As decimal(9, 2)) DescontoLimite, PE.CoefReducao,
- Cast(IsNull(TI.Comissao, PE.Comissao) As decimal(9, 2)) Comissao, Cast(IsNull(TI.ComissaoG, PE.ComissaoG) As decimal(9, 2)) Comissaog, Cast(IsNull(TI.ComissaoP, PE.ComissaoP) As decimal(9, 2)) Comissaop,
+ Cast(IsNull(TI.DescontoLimite, IsNull(PE.DescontoLimite, 100)) As decimal(9, 2)) DescontoLimite, Cast(0 As decimal(9, 4)) CoefReducao,
+ Cast(IsNull(TI.Comissao, IsNull(PE.Comissao, 0)) As decimal(9, 2)) Comissao, Cast(IsNull(TI.ComissaoG, IsNull(PE.ComissaoG, 0)) As decimal(9, 2)) Comissaog, Cast(IsNull(TI.ComissaoP, IsNull(PE.ComissaoP, 0)) As decimal(9, 2)) Comissaop,
  Cast(0 As decimal(18, 2)) VComissao, Cast(0 As decimal(18, 2)) VComissaog, Cast(0 As decimal(18, 2)) VComissaop,
- Cast(Null As nvarchar(60)) Especie, Cast(Null As nvarchar(60)) Marca, Cast(0 As decimal(9, 2)) Frete, Cast(0 As decimal(18, 2)) VFrete, Cast(1 As int) IndTot, PE.Suspenso, PD.OrigemNr, 0 FabricadoPor,
+ Cast(Null As nvarchar(60)) Especie, PD.Marca, Cast(0 As decimal(9, 2)) Frete, Cast(0 As decimal(18, 2)) VFrete, Cast(1 As int) IndTot, Cast(PE.Suspenso As int) Suspenso, PD.Origem OrigemNr, IsNull(PE.Fabricadopor, 0) FabricadoPor,
  OP.OperacaoNr, OP.Operacao, US.UsoNr, US.Uso,
- CF.CFOP, CF.CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
- IsNull(CF.DTICMS, 1) DTICMS, IsNull(CF.DTIPI, 1) DTIPI, IsNull(CF.DTST, 0) DTST, IsNull(CF.DTPIS, 1) DTPIS, IsNull(CF.DTCOFINS, 1) DTCOFINS, IsNull(CF.DTDifal, 1) DTDifal,
- IsNull(CF.ICMSIPI, 0) ICMSIPI, Cast(IsNull(CF.APIS, 0) As decimal(9, 2)) APIS, Cast(IsNull(CF.ACOFINS, 0) As decimal(9, 2)) ACOFINS,
- PD.IPICodigo, IsNull(TX.TPAIPI, ''%'') TPAIPI, Cast(IsNull(TX.AIPI, 0) As decimal(9, 2)) AIPI,
- IU.AICMSC AICMS, Cast(IsNull(IU.AICMSC, 0) As decimal(9, 2)) AICMSIntere, IR.AICMSC AICMSRInterna, Cast(IsNull(IA.AICMSC, 0) As decimal(9, 2)) AICMSAInterna,
- Cast(0 As decimal(9, 4)) MVA, Cast(0 As decimal(9, 2)) RB, 0 BRIPI, 0 BRICMS, 0 BRST, 0 BRPIS, 0 BRCOFINS,
- 0 ICMSBCPIS, 0 PISIPI, 0 STBCPIS, 0 ICMSBCCOFINS, 0 COFINSIPI, 0 STBCCOFINS, 0 STAntecipada, 0 ICMSIsento,
- 0 DTIBPTAX, Cast(0 As decimal(9, 2)) IBPTAX, Cast(0 As decimal(9, 2)) FCP, Cast(0 As decimal(9, 2)) FCPST,
- Cast(0 As decimal(9, 2)) IPICRED, Cast(0 As decimal(9, 2)) ICMSCRED, Cast(0 As decimal(9, 2)) PISCRED, Cast(0 As decimal(9, 2)) COFINSCRED,
- Cast(1 As decimal(18, 6)) Conteudoe, Cast(1 As decimal(18, 6)) FatorUNTrib, Cast(0 As decimal(18, 4)) qTrib, Cast(0 As decimal(18, 4)) vUnTrib,
- PD.PesoLiquido, PD.PesoBruto, Cast(0 As decimal(18, 4)) GPesoLiquido, Cast(0 As decimal(18, 4)) GPesoBruto, Cast(0 As decimal(18, 3)) Volume,
+ CF.CFOP, Cast(Concat(CF.Grupo, CF.Codigo) As int) CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
+ IsNull(CF.DTICMS, 0) DTICMS, IsNull(CF.DTIPI, 0) DTIPI, IsNull(CF.DTST, 0) DTST, IsNull(CF.DTPIS, 0) DTPIS, IsNull(CF.DTCOFINS, 0) DTCOFINS, IsNull(CF.DIFALTem, 0) DTDifal,
+ IsNull(CF.ICMSIPI, 0) ICMSIPI, Cast(IsNull(CF.APIS, 0) As decimal(9, 4)) APIS, Cast(IsNull(CF.ACOFINS, 0) As decimal(9, 4)) ACOFINS,
+ PD.IPICodigo, IsNull(PD.TPAIPI, IsNull(TX.TPAIPI, ''%'')) TPAIPI, Cast(IsNull(PD.IPI, IsNull(TX.AIPI, 0)) As decimal(9, 4)) AIPI,
+ Case When A.ContribuinteICMS = 1 Then IU.AICMSC Else IsNull(IU.AICMSN, IU.AICMSC) End AICMS, Cast(IsNull(IU.AICMSC, 0) As decimal(9, 2)) AICMSIntere,
+ IR.AICMSC AICMSRInterna, Cast(IsNull(IA.AICMSC, 0) As decimal(9, 2)) AICMSAInterna,
+ Cast(IsNull(IC.MVA, 0) As decimal(9, 4)) MVA, Cast(IsNull(IC.RB, 0) As decimal(9, 4)) RB, IsNull(CF.BRIPI, 0) BRIPI, IsNull(CF.BRICMS, 0) BRICMS, IsNull(CF.BRST, 0) BRST, IsNull(CF.BRPIS, 0) BRPIS, IsNull(CF.BRCOFINS, 0) BRCOFINS,
+ IsNull(CF.ICMSBCPIS, 0) ICMSBCPIS, IsNull(CF.PISIPI, 0) PISIPI, IsNull(CF.STBCPIS, 0) STBCPIS, IsNull(CF.ICMSBCCOFINS, 0) ICMSBCCOFINS, IsNull(CF.COFINSIPI, 0) COFINSIPI, IsNull(CF.STBCCOFINS, 0) STBCCOFINS,
+ Cast(PE.STAntecipada As int) STAntecipada, IsNull(IC.Isento, 0) ICMSIsento,
+ IsNull(CF.DTIBPTAX, 0) DTIBPTAX, Cast(IsNull(TX.IBPTAX, 0) As decimal(9, 4)) IBPTAX, Cast(IsNull(IC.FCP, 0) As decimal(9, 4)) FCP, Cast(IsNull(IC.FCPST, 0) As decimal(9, 4)) FCPST,
+ Cast(IsNull(CF.IPICRED, 0) As decimal(9, 4)) IPICRED, Cast(IsNull(CF.ICMSCRED, IsNull(IC.ICMSCRED, 0)) As decimal(9, 4)) ICMSCRED, Cast(IsNull(CF.PISCRED, 0) As decimal(9, 4)) PISCRED, Cast(IsNull(CF.COFINSCRED, 0) As decimal(9, 4)) COFINSCRED,
+ Cast(IsNull(PD.ConteudoE, 1) As decimal(18, 6)) Conteudoe, Cast(IsNull(NullIf(PD.FatorUNTrib, 0), 1) As decimal(18, 6)) FatorUNTrib, Cast(0 As decimal(18, 4)) qTrib, Cast(0 As decimal(18, 4)) vUnTrib,
+ Cast(IsNull(PD.PesoLiquido, 0) As decimal(18, 4)) PesoLiquido, Cast(IsNull(PD.PesoBruto, 0) As decimal(18, 4)) PesoBruto, Cast(0 As decimal(18, 4)) GPesoLiquido, Cast(0 As decimal(18, 4)) GPesoBruto, Cast(0 As decimal(18, 3)) Volume,
  Cast(0 As decimal(18, 2)) vOriginal, Cast(0 As decimal(18, 2)) VMercadoria, Cast(0 As decimal(18, 2)) BCIPI, Cast(0 As decimal(18, 2)) VIPI,
  Cast(0 As decimal(18, 2)) BCICMS, Cast(0 As decimal(18, 2)) VICMS, Cast(0 As decimal(18, 2)) BCICMSST, Cast(0 As decimal(18, 2)) VICMSST,
  Cast(0 As decimal(18, 2)) BCPIS, Cast(0 As decimal(18, 2)) VPIS, Cast(0 As decimal(18, 2)) VRetPIS, Cast(0 As decimal(18, 2)) BCCOFINS, Cast(0 As decimal(18, 2)) VCOFINS, Cast(0 As decimal(18, 2)) VRetCOFINS,
@@ -574,39 +789,49 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Cast(Null As int) LocalNr, Cast(Null As nvarchar(60)) Local, Cast(Null As nvarchar(20)) PedidoCliente, Cast(Null As int) nItemPed
  From Produto PD
  Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Inner Join (Select ColaboradorNr, Cast(ContribuinteICMS As int) ContribuinteICMS, CRTNr CRTANr From Colaborador) A On A.ColaboradorNr = @ColaboradorNr
  Left Join TabelaPrecoItem TI On TI.ProdutoNr = PD.ProdutoNr And TI.PVendaNr = PE.PVendaNr And TI.TabelaPrecoNr = @TabelaPrecoNr
  Left Join TIPI TX On TX.IPICodigo = PD.IPICodigo
  Left Join ICMSUF IU On IU.UFR = @UFR And IU.UFA = @UFA
  Left Join ICMSUF IR On IR.UFR = @UFR And IR.UFA = @UFR
  Left Join ICMSUF IA On IA.UFR = @UFA And IA.UFA = @UFA
- Left Join Operacaocvp OP On OP.OperacaoNr = @OperacaoNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = @MovimentoNr And OP.OperacaoNr = @OperacaoNr
  Left Join CFOPUso US On US.UsoNr = @UsoNr
- Left Join CFOP CF On CF.MovimentoNr = @MovimentoNr And CF.OperacaoNr = OP.OperacaoNr And CF.UsoNr = US.UsoNr And CF.DestinoNr = @Destino
- @xWhere', N'PVendaNr,TabelaPrecoNr,UFR,UFA,MovimentoNr,OperacaoNr,UsoNr,Destino,DescontoNC'),
-(N'PedidoVenda', N'23', N'Itens do pedido', N'Select PD.ProdutoNr, PD.Codigo, IsNull(IT.ITProduto, PD.Produto) Produto, IsNull(IT.ITProduto, PD.Produto) ITProduto, PD.EditaDescr, PD.UReduzida UNCom,
+ Left Join ICMSIncentivos IC On IC.CRTNr = @CRTRNr And IC.UFR = @UFR And IC.IPICodigo = PD.IPICodigo And IC.UFA = @UFA
+ Outer Apply (Select Top 1 R.CFOP, R.Grupo, R.Codigo, R.CSTICMS, R.CSTIPI, R.CSTPIS, R.CSTCOFINS, R.DTICMS, R.DTIPI, R.DTST, R.DTPIS, R.DTCOFINS, R.DIFALTem, R.ICMSIPI, R.APIS, R.ACOFINS,
+   R.BRIPI, R.BRICMS, R.BRST, R.BRPIS, R.BRCOFINS, R.ICMSBCPIS, R.PISIPI, R.STBCPIS, R.ICMSBCCOFINS, R.COFINSIPI, R.STBCCOFINS, R.DTIBPTAX, R.IPICRED, R.ICMSCRED, R.PISCRED, R.COFINSCRED From CFOP R
+   Where R.MovimentoNr = @MovimentoNr And R.OperacaoNr In (OP.OperacaoNr, -1) And R.UsoNr In (US.UsoNr, -1) And R.DestinoNr = @Destino
+     And R.CRTRNr In (@CRTRNr, -1) And R.CRTANr In (A.CRTANr, -1) And R.FabricadoPor In (IsNull(PE.Fabricadopor, 0), -1)
+     And R.STAntecipada In (Cast(PE.STAntecipada As int), -1) And R.RST In (Case When IsNull(IC.MVA, 0) > 0 Then 1 Else 0 End, -1)
+     And R.BRICMS In (Case When IsNull(IC.RB, 0) > 0 Then 1 Else 0 End, -1) And R.ICMSIsento In (IsNull(IC.Isento, 0), -1)
+   Order By R.OperacaoNr Desc, R.UsoNr Desc, R.CRTRNr Desc, R.CRTANr Desc, R.FabricadoPor Desc, R.STAntecipada Desc, R.RST Desc, R.BRICMS Desc, R.ICMSIsento Desc) CF
+ @xWhere', N'PVendaNr,ColaboradorNr,TabelaPrecoNr,UFR,UFA,CRTRNr,MovimentoNr,OperacaoNr,UsoNr,Destino,DescontoNC'),
+(N'PedidoVenda', N'23', N'Itens do pedido', N'Select PD.ProdutoNr, PD.Codigo, IsNull(IT.ITProduto, PD.Produto) Produto, IsNull(IT.ITProduto, PD.Produto) ITProduto, PD.EditaDescr, IsNull(PD.UNCom, PD.UReduzida) UNCom,
  IT.Item Item, IT.Embalagem Embalagem, Cast(IT.EmbFator As decimal(18, 6)) EmbFator, Cast(IT.EmbTranspNr As int) EmbTranspNr,
  Cast(IT.QtdeEmb As decimal(18, 3)) QtdeEmb, Cast(IT.Qtde As decimal(18, 3)) Qtde,
- Cast(IT.QtdeEmb As decimal(18, 3)) QTPedidoEmb, Cast(IT.Qtde As decimal(18, 3)) QTPedido, PE.LoteMinimo, PE.LoteMultiplo, Cast(0 As int) TempoReposicao,
+ Cast(IT.QtdeEmb As decimal(18, 3)) QTPedidoEmb, Cast(IT.Qtde As decimal(18, 3)) QTPedido, Cast(1 As decimal(18, 3)) LoteMinimo, Cast(1 As decimal(18, 3)) LoteMultiplo, IsNull(PE.TempoReposicao, 0) TempoReposicao,
  Cast(IT.PrecoVenda As decimal(18, 4)) PrecoVenda, Cast(IT.PrecoVendido As decimal(18, 4)) PrecoVendido,
- Cast(IT.PrecoEmb As decimal(18, 4)) PrecoEmb, PE.PrecoCusto,
+ Cast(IT.PrecoEmb As decimal(18, 4)) PrecoEmb, Cast(IsNull(PE.PrecoCusto, 0) As decimal(18, 4)) PrecoCusto,
  Cast(IT.ADesconto As decimal(9, 2)) ADesconto, Cast(IT.ADescontoNC As decimal(9, 2)) ADescontoNC,
  Cast(0 As decimal(18, 2)) VDesconto, Cast(0 As decimal(18, 2)) VDescontoNC, Cast(0 As decimal(18, 2)) tDesconto,
- Cast(IsNull(TI.DescontoLimite, PE.DescontoLimite) As decimal(9, 2)) DescontoLimite, PE.CoefReducao,
- Cast(IsNull(TI.Comissao, PE.Comissao) As decimal(9, 2)) Comissao, Cast(IsNull(TI.ComissaoG, PE.ComissaoG) As decimal(9, 2)) Comissaog, Cast(IsNull(TI.ComissaoP, PE.ComissaoP) As decimal(9, 2)) Comissaop,
+ Cast(IsNull(TI.DescontoLimite, IsNull(PE.DescontoLimite, 100)) As decimal(9, 2)) DescontoLimite, Cast(0 As decimal(9, 4)) CoefReducao,
+ Cast(IsNull(TI.Comissao, IsNull(PE.Comissao, 0)) As decimal(9, 2)) Comissao, Cast(IsNull(TI.ComissaoG, IsNull(PE.ComissaoG, 0)) As decimal(9, 2)) Comissaog, Cast(IsNull(TI.ComissaoP, IsNull(PE.ComissaoP, 0)) As decimal(9, 2)) Comissaop,
  Cast(0 As decimal(18, 2)) VComissao, Cast(0 As decimal(18, 2)) VComissaog, Cast(0 As decimal(18, 2)) VComissaop,
- Cast(Null As nvarchar(60)) Especie, Cast(Null As nvarchar(60)) Marca, Cast(0 As decimal(9, 2)) Frete, Cast(0 As decimal(18, 2)) VFrete, IsNull(IT.IndTot, 1) IndTot, PE.Suspenso, PD.OrigemNr, 0 FabricadoPor,
+ Cast(Null As nvarchar(60)) Especie, PD.Marca, Cast(0 As decimal(9, 2)) Frete, Cast(0 As decimal(18, 2)) VFrete, IsNull(IT.IndTot, 1) IndTot, Cast(PE.Suspenso As int) Suspenso, PD.Origem OrigemNr, IsNull(PE.Fabricadopor, 0) FabricadoPor,
  OP.OperacaoNr, OP.Operacao, US.UsoNr, US.Uso,
- CF.CFOP, CF.CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
- IsNull(CF.DTICMS, 1) DTICMS, IsNull(CF.DTIPI, 1) DTIPI, IsNull(CF.DTST, 0) DTST, IsNull(CF.DTPIS, 1) DTPIS, IsNull(CF.DTCOFINS, 1) DTCOFINS, IsNull(CF.DTDifal, 1) DTDifal,
- IsNull(CF.ICMSIPI, 0) ICMSIPI, Cast(IsNull(CF.APIS, 0) As decimal(9, 2)) APIS, Cast(IsNull(CF.ACOFINS, 0) As decimal(9, 2)) ACOFINS,
- PD.IPICodigo, IsNull(TX.TPAIPI, ''%'') TPAIPI, Cast(IsNull(TX.AIPI, 0) As decimal(9, 2)) AIPI,
- IU.AICMSC AICMS, Cast(IsNull(IU.AICMSC, 0) As decimal(9, 2)) AICMSIntere, IR.AICMSC AICMSRInterna, Cast(IsNull(IA.AICMSC, 0) As decimal(9, 2)) AICMSAInterna,
- Cast(0 As decimal(9, 4)) MVA, Cast(0 As decimal(9, 2)) RB, 0 BRIPI, 0 BRICMS, 0 BRST, 0 BRPIS, 0 BRCOFINS,
- 0 ICMSBCPIS, 0 PISIPI, 0 STBCPIS, 0 ICMSBCCOFINS, 0 COFINSIPI, 0 STBCCOFINS, 0 STAntecipada, 0 ICMSIsento,
- 0 DTIBPTAX, Cast(0 As decimal(9, 2)) IBPTAX, Cast(0 As decimal(9, 2)) FCP, Cast(0 As decimal(9, 2)) FCPST,
- Cast(0 As decimal(9, 2)) IPICRED, Cast(0 As decimal(9, 2)) ICMSCRED, Cast(0 As decimal(9, 2)) PISCRED, Cast(0 As decimal(9, 2)) COFINSCRED,
- Cast(1 As decimal(18, 6)) Conteudoe, Cast(1 As decimal(18, 6)) FatorUNTrib, Cast(0 As decimal(18, 4)) qTrib, Cast(0 As decimal(18, 4)) vUnTrib,
- PD.PesoLiquido, PD.PesoBruto, Cast(0 As decimal(18, 4)) GPesoLiquido, Cast(0 As decimal(18, 4)) GPesoBruto, Cast(0 As decimal(18, 3)) Volume,
+ CF.CFOP, Cast(Concat(CF.Grupo, CF.Codigo) As int) CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
+ IsNull(CF.DTICMS, 0) DTICMS, IsNull(CF.DTIPI, 0) DTIPI, IsNull(CF.DTST, 0) DTST, IsNull(CF.DTPIS, 0) DTPIS, IsNull(CF.DTCOFINS, 0) DTCOFINS, IsNull(CF.DIFALTem, 0) DTDifal,
+ IsNull(CF.ICMSIPI, 0) ICMSIPI, Cast(IsNull(CF.APIS, 0) As decimal(9, 4)) APIS, Cast(IsNull(CF.ACOFINS, 0) As decimal(9, 4)) ACOFINS,
+ PD.IPICodigo, IsNull(PD.TPAIPI, IsNull(TX.TPAIPI, ''%'')) TPAIPI, Cast(IsNull(PD.IPI, IsNull(TX.AIPI, 0)) As decimal(9, 4)) AIPI,
+ Case When A.ContribuinteICMS = 1 Then IU.AICMSC Else IsNull(IU.AICMSN, IU.AICMSC) End AICMS, Cast(IsNull(IU.AICMSC, 0) As decimal(9, 2)) AICMSIntere,
+ IR.AICMSC AICMSRInterna, Cast(IsNull(IA.AICMSC, 0) As decimal(9, 2)) AICMSAInterna,
+ Cast(IsNull(IC.MVA, 0) As decimal(9, 4)) MVA, Cast(IsNull(IC.RB, 0) As decimal(9, 4)) RB, IsNull(CF.BRIPI, 0) BRIPI, IsNull(CF.BRICMS, 0) BRICMS, IsNull(CF.BRST, 0) BRST, IsNull(CF.BRPIS, 0) BRPIS, IsNull(CF.BRCOFINS, 0) BRCOFINS,
+ IsNull(CF.ICMSBCPIS, 0) ICMSBCPIS, IsNull(CF.PISIPI, 0) PISIPI, IsNull(CF.STBCPIS, 0) STBCPIS, IsNull(CF.ICMSBCCOFINS, 0) ICMSBCCOFINS, IsNull(CF.COFINSIPI, 0) COFINSIPI, IsNull(CF.STBCCOFINS, 0) STBCCOFINS,
+ Cast(PE.STAntecipada As int) STAntecipada, IsNull(IC.Isento, 0) ICMSIsento,
+ IsNull(CF.DTIBPTAX, 0) DTIBPTAX, Cast(IsNull(TX.IBPTAX, 0) As decimal(9, 4)) IBPTAX, Cast(IsNull(IC.FCP, 0) As decimal(9, 4)) FCP, Cast(IsNull(IC.FCPST, 0) As decimal(9, 4)) FCPST,
+ Cast(IsNull(CF.IPICRED, 0) As decimal(9, 4)) IPICRED, Cast(IsNull(CF.ICMSCRED, IsNull(IC.ICMSCRED, 0)) As decimal(9, 4)) ICMSCRED, Cast(IsNull(CF.PISCRED, 0) As decimal(9, 4)) PISCRED, Cast(IsNull(CF.COFINSCRED, 0) As decimal(9, 4)) COFINSCRED,
+ Cast(IsNull(PD.ConteudoE, 1) As decimal(18, 6)) Conteudoe, Cast(IsNull(NullIf(PD.FatorUNTrib, 0), 1) As decimal(18, 6)) FatorUNTrib, Cast(0 As decimal(18, 4)) qTrib, Cast(0 As decimal(18, 4)) vUnTrib,
+ Cast(IsNull(PD.PesoLiquido, 0) As decimal(18, 4)) PesoLiquido, Cast(IsNull(PD.PesoBruto, 0) As decimal(18, 4)) PesoBruto, Cast(0 As decimal(18, 4)) GPesoLiquido, Cast(0 As decimal(18, 4)) GPesoBruto, Cast(0 As decimal(18, 3)) Volume,
  Cast(0 As decimal(18, 2)) vOriginal, Cast(0 As decimal(18, 2)) VMercadoria, Cast(0 As decimal(18, 2)) BCIPI, Cast(0 As decimal(18, 2)) VIPI,
  Cast(0 As decimal(18, 2)) BCICMS, Cast(0 As decimal(18, 2)) VICMS, Cast(0 As decimal(18, 2)) BCICMSST, Cast(0 As decimal(18, 2)) VICMSST,
  Cast(0 As decimal(18, 2)) BCPIS, Cast(0 As decimal(18, 2)) VPIS, Cast(0 As decimal(18, 2)) VRetPIS, Cast(0 As decimal(18, 2)) BCCOFINS, Cast(0 As decimal(18, 2)) VCOFINS, Cast(0 As decimal(18, 2)) VRetCOFINS,
@@ -616,17 +841,26 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Cast(IT.LocalNr As int) LocalNr, Cast(Null As nvarchar(60)) Local, IT.PedidoCliente PedidoCliente, Cast(IT.nItemPed As int) nItemPed
  From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr
  Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Inner Join (Select ColaboradorNr, Cast(ContribuinteICMS As int) ContribuinteICMS, CRTNr CRTANr From Colaborador) A On A.ColaboradorNr = @ColaboradorNr
  Left Join TabelaPrecoItem TI On TI.ProdutoNr = PD.ProdutoNr And TI.PVendaNr = PE.PVendaNr And TI.TabelaPrecoNr = @TabelaPrecoNr
  Left Join TIPI TX On TX.IPICodigo = PD.IPICodigo
  Left Join ICMSUF IU On IU.UFR = @UFR And IU.UFA = @UFA
  Left Join ICMSUF IR On IR.UFR = @UFR And IR.UFA = @UFR
  Left Join ICMSUF IA On IA.UFR = @UFA And IA.UFA = @UFA
- Left Join Operacaocvp OP On OP.OperacaoNr = IT.OperacaoNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = @MovimentoNr And OP.OperacaoNr = IT.OperacaoNr
  Left Join CFOPUso US On US.UsoNr = IT.UsoNr
- Left Join CFOP CF On CF.MovimentoNr = @MovimentoNr And CF.OperacaoNr = OP.OperacaoNr And CF.UsoNr = US.UsoNr And CF.DestinoNr = @Destino
- Where IT.Serie = @Serie And IT.PedidoNr = @PedidoNr Order By IT.Item', N'Serie,PedidoNr,PVendaNr,TabelaPrecoNr,UFR,UFA,MovimentoNr,Destino'),
-(N'PedidoVenda', N'24', N'Produtos à venda pelo código ou descrição', N'Select PD.Codigo, PD.Produto, PD.UReduzida, IsNull(TI.PrecoVenda, PE.PrecoVenda) PrecoVenda
+ Left Join ICMSIncentivos IC On IC.CRTNr = @CRTRNr And IC.UFR = @UFR And IC.IPICodigo = PD.IPICodigo And IC.UFA = @UFA
+ Outer Apply (Select Top 1 R.CFOP, R.Grupo, R.Codigo, R.CSTICMS, R.CSTIPI, R.CSTPIS, R.CSTCOFINS, R.DTICMS, R.DTIPI, R.DTST, R.DTPIS, R.DTCOFINS, R.DIFALTem, R.ICMSIPI, R.APIS, R.ACOFINS,
+   R.BRIPI, R.BRICMS, R.BRST, R.BRPIS, R.BRCOFINS, R.ICMSBCPIS, R.PISIPI, R.STBCPIS, R.ICMSBCCOFINS, R.COFINSIPI, R.STBCCOFINS, R.DTIBPTAX, R.IPICRED, R.ICMSCRED, R.PISCRED, R.COFINSCRED From CFOP R
+   Where R.MovimentoNr = @MovimentoNr And R.OperacaoNr In (OP.OperacaoNr, -1) And R.UsoNr In (US.UsoNr, -1) And R.DestinoNr = @Destino
+     And R.CRTRNr In (@CRTRNr, -1) And R.CRTANr In (A.CRTANr, -1) And R.FabricadoPor In (IsNull(PE.Fabricadopor, 0), -1)
+     And R.STAntecipada In (Cast(PE.STAntecipada As int), -1) And R.RST In (Case When IsNull(IC.MVA, 0) > 0 Then 1 Else 0 End, -1)
+     And R.BRICMS In (Case When IsNull(IC.RB, 0) > 0 Then 1 Else 0 End, -1) And R.ICMSIsento In (IsNull(IC.Isento, 0), -1)
+   Order By R.OperacaoNr Desc, R.UsoNr Desc, R.CRTRNr Desc, R.CRTANr Desc, R.FabricadoPor Desc, R.STAntecipada Desc, R.RST Desc, R.BRICMS Desc, R.ICMSIsento Desc) CF
+ Where IT.Serie = @Serie And IT.PedidoNr = @PedidoNr Order By IT.Item', N'Serie,PedidoNr,PVendaNr,ColaboradorNr,TabelaPrecoNr,UFR,UFA,CRTRNr,MovimentoNr,Destino'),
+(N'PedidoVenda', N'24', N'Produtos à venda pelo código ou descrição', N'Select PD.Codigo, PD.Produto, PD.UReduzida, IsNull(TI.PrecoVenda, IsNull(PE.PrecoVenda, 0)) PrecoVenda
  From Produto PD Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Inner Join (Select ColaboradorNr, Cast(ContribuinteICMS As int) ContribuinteICMS, CRTNr CRTANr From Colaborador) A On A.ColaboradorNr = @ColaboradorNr
  Left Join TabelaPrecoItem TI On TI.ProdutoNr = PD.ProdutoNr And TI.PVendaNr = PE.PVendaNr And TI.TabelaPrecoNr = @TabelaPrecoNr
  Where PE.HVenda = 1 And PE.Suspenso = 0 And (PD.Codigo Like @Codigo Or PD.Produto Like @Codigo) Order By PD.Codigo', N'Codigo,PVendaNr,TabelaPrecoNr'),
 (N'PedidoVenda', N'25', N'Documentos referenciados do pedido', N'Select DocumentoNr, DocNFe, DocChave, DocModelo, DocSerie, DocNumero, DocData From PedidoDocRef
