@@ -1,0 +1,164 @@
+''' <summary>
+''' The sales screens through their own handlers: a field is left as the program leaves it
+''' (OForm.Funcs.VDActiveControl runs its look-up and handlers), a grid cell as Tab leaves it
+''' (OGrid.Funcs.ExecValidating), and the screen's save runs as F5 runs it. Each test makes its own
+''' company data, customers, products and tax rules (states XA and XB) and removes them.
+''' </summary>
+Public Class VendasTests
+    ''' <summary>Data of one test: a company in XA, customers in XA and XB, two products and the rules that tax them.</summary>
+    Private Class Cenario
+        Implements IDisposable
+        Public ReadOnly Tag As String = Guid.NewGuid.ToString("N").Substring(0, 6)
+        Public OperacaoNr As Integer, UsoNr As Integer, Operacao As String, Uso As String, FormaPagtoNr As Integer
+        Public ClienteXA As Integer, ClienteXB As Integer, Produtos As New List(Of Integer)
+        Private ReadOnly municipios As New List(Of Integer), enderecos As New List(Of Integer)
+        Private ReadOnly codLogEmpresa As Object
+
+        Sub New()
+            Operacao = "Venda " & Tag : Uso = "Revenda " & Tag
+            For Each uf In {"XA", "XB"}
+                municipios.Add(Consulta("Insert Into Municipio (Pais, UF, Municipio) Values (N'Brasil', @p0, @p1); Select SCOPE_IDENTITY()", uf, "Cidade " & Tag))
+                enderecos.Add(Consulta("Insert Into Endereco (CEP, Endereco, MunicipioNr) Values (1000000, @p0, @p1); Select SCOPE_IDENTITY()", "Rua " & Tag, municipios.Last))
+            Next
+            codLogEmpresa = Consulta("Select CodLogc From PVenda Where PVendaNr=1")
+            Consulta("Update PVenda Set CodLogc=@p0, CRTRNr=3 Where PVendaNr=1", enderecos(0))
+            ClienteXA = NovoCliente("Cliente XA " & Tag, enderecos(0))
+            ClienteXB = NovoCliente("Cliente XB " & Tag, enderecos(1))
+            For Each p In {("A", 2.5D, "9999" & Tag.Substring(0, 2) & "01", 5D), ("B", 1.2D, "9999" & Tag.Substring(0, 2) & "02", 0D)}
+                Dim nr = Consulta("Insert Into Produto (Codigo, Produto, UReduzida, IPICodigo, PesoBruto) Values (@p0, @p0, 'UN', @p1, 1); Select SCOPE_IDENTITY()", p.Item1 & Tag, p.Item3)
+                Produtos.Add(nr)
+                Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, PrecoVenda, PrecoCusto, Comissao, DescontoLimite) Values (1, @p0, @p1, 1, 5, 10)", nr, p.Item2)
+                Consulta("Insert Into TIPI (IPICodigo, Descricao, AIPI) Values (@p0, @p0, @p1)", p.Item3, p.Item4)
+            Next
+            Consulta("Insert Into ICMSUF (UFR, UFA, AICMSC, AICMSN) Values ('XA', 'XA', 18, 18), ('XA', 'XB', 12, 12), ('XB', 'XB', 17, 17)")
+            OperacaoNr = Consulta("Select IsNull(Max(OperacaoNr), 0) + 1 From OperacaoCVP Where MovimentoNr=1")
+            Consulta("Insert Into OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, comercial) Values (1, @p0, @p1, -1, 1)", OperacaoNr, Operacao)
+            UsoNr = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", Uso)
+            Consulta("Insert Into OperacaoEvento (PVendaNr, MovimentoNr, OperacaoNr, UsoNr, GeraFinanceiro, GeraComissao) Values (1, 1, @p0, @p1, 1, 1)", OperacaoNr, UsoNr)
+            For Each d In {(1, 5), (2, 6)}
+                Consulta("Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, FabricadoPor, Grupo, Codigo, DTICMS, DTIPI, DTPIS, DTCOFINS, APIS, ACOFINS) " &
+                         "Values (1, -1, -1, @p0, @p1, @p2, -1, @p3, '102', 1, 1, 1, 1, 1.65, 7.6)", OperacaoNr, UsoNr, d.Item1, d.Item2)
+            Next
+            FormaPagtoNr = Consulta("Insert Into FormaPagto (FormaPagto) Values (@p0); Select SCOPE_IDENTITY()", "Boleto " & Tag)
+            If Consulta("Select Count(*) From PlanoPagto Where Plano='30'") = 0 Then Consulta("Insert Into PlanoPagto (Plano, Descricao) Values ('30', N'30 dias')")
+        End Sub
+
+        Private Function NovoCliente(nome As String, codLog As Integer) As Integer
+            Dim nr = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, CodLogc, ContribuinteICMS, CRTNr) Values (@p0, N'Jurídica', '11444777000161', @p1, 1, 3); Select SCOPE_IDENTITY()", nome, codLog)
+            Consulta("Insert Into Cliente (ColaboradorNr) Values (@p0)", nr)
+            Return nr
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Consulta("Delete From PedidoVItem Where Exists (Select 1 From PedidoVenda P Where P.Serie=PedidoVItem.Serie And P.PedidoNr=PedidoVItem.PedidoNr And P.ColaboradorNr In (@p0, @p1))", ClienteXA, ClienteXB)
+            Consulta("Delete From PedidoDocRef Where ColaboradorNr In (@p0, @p1) Or PedidoNr In (Select PedidoNr From PedidoVenda Where ColaboradorNr In (@p0, @p1))", ClienteXA, ClienteXB)
+            Consulta("Delete From PedidoVenda Where ColaboradorNr In (@p0, @p1)", ClienteXA, ClienteXB)
+            Consulta("Delete From Cliente Where ColaboradorNr In (@p0, @p1); Delete From Colaborador Where ColaboradorNr In (@p0, @p1)", ClienteXA, ClienteXB)
+            For Each nr In Produtos
+                Consulta("Delete From TIPI Where IPICodigo=(Select IPICodigo From Produto Where ProdutoNr=@p0)", nr)
+                Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From TabelaPrecoItem Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", nr)
+            Next
+            Consulta("Delete From CFOP Where OperacaoNr=@p0 And UsoNr=@p1; Delete From OperacaoEvento Where OperacaoNr=@p0 And UsoNr=@p1", OperacaoNr, UsoNr)
+            Consulta("Delete From OperacaoCVP Where MovimentoNr=1 And OperacaoNr=@p0; Delete From CFOPUso Where UsoNr=@p1", OperacaoNr, UsoNr)
+            Consulta("Delete From ICMSUF Where UFR In ('XA', 'XB'); Delete From FormaPagto Where FormaPagtoNr=@p0", FormaPagtoNr)
+            Consulta("Update PVenda Set CodLogc=@p0 Where PVendaNr=1", codLogEmpresa)
+            For Each nr In enderecos : Consulta("Delete From Endereco Where CodLog=@p0", nr) : Next
+            For Each nr In municipios : Consulta("Delete From Municipio Where MunicipioNr=@p0", nr) : Next
+        End Sub
+    End Class
+
+    Private Function AbrePedido() As Form
+        Dim f As New AGE.PedidoVenda
+        f.Show(MainWindow())
+        Return f
+    End Function
+
+    ''' <summary>Types the value and leaves the field, as Tab does.</summary>
+    Private Function Campo(f As Form, nome As String, valor As String) As List(Of String)
+        Dim c = f.Controls.Find(nome, True)(0)
+        c.Text = valor
+        Return Mensagens(Sub() OForm.Funcs.VDActiveControl(c))
+    End Function
+
+    ''' <summary>Types the value in the item grid's cell and leaves it with Tab.</summary>
+    Private Function Celula(f As Form, linha As Integer, coluna As String, valor As String) As List(Of String)
+        Dim g = CType(f.Controls("dgdados"), DataGridView)
+        g.CurrentCell = g(coluna, linha)
+        g.BeginEdit(False)
+        Dim ed = CType(g.EditingControl, DataGridViewTextBoxEditingControl)
+        ed.Text = valor
+        Return Mensagens(Sub() OGrid.Funcs.ExecValidating(ed, Keys.Tab))
+    End Function
+
+    Private Sub Cabecalho(f As Form, c As Cenario, cliente As Integer)
+        Campo(f, "Operacao", c.Operacao)
+        Campo(f, "Uso", c.Uso)
+        Campo(f, "PVendaNr", "1")
+        Campo(f, "ColaboradorNr", cliente.ToString)
+        Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy"))
+        Campo(f, "PrevisaoEntrega", Date.Today.AddDays(7).ToString("ddMMyyyy"))
+        Campo(f, "Plano", "30")
+        Campo(f, "FormaPagtoNr", c.FormaPagtoNr.ToString)
+        Campo(f, "Transporte", "0")
+    End Sub
+
+    Private Function Grava(f As Form) As List(Of String)
+        Return Mensagens(Sub() Chama(f, "UPDateForm", True))
+    End Function
+
+    Private Function Codigo(nr As Integer) As String
+        Return Consulta("Select Codigo From Produto Where ProdutoNr=@p0", nr)
+    End Function
+
+    <Fact>
+    Sub PedidoVendaGravaItensComTributosEReabre()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Cabecalho(f, c, c.ClienteXB)
+            Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+            Celula(f, 1, "QtdeEmb", "10")
+            Celula(f, 1, "PrecoEmb", "2,30")
+            Celula(f, 2, "Codigo", Codigo(c.Produtos(1)))
+            Celula(f, 2, "QtdeEmb", "20")
+            ' 10 x 2,30 + 20 x 1,20 = 47,00 of goods, with 5% IPI on the first: 48,15.
+            Assert.Equal("48,15", f.Controls("VFiscal").Text)
+            Dim proximo = CDec(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1"))
+            Assert.Equal({"Pedido inserido com o número " & proximo}, Grava(f))
+            Assert.Equal("", f.Controls("PedidoNr").Text)
+            Assert.Equal(proximo + 1, CDec(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1")))
+            Assert.Equal(48.15D, CDec(Consulta("Select VFiscal From PedidoVenda Where Serie=1 And PedidoNr=@p0", proximo)))
+            ' Interstate sale (XA to XB): CFOP 6102 and 12% ICMS on each item; the discount from the
+            ' price typed (2,30 against 2,50) is 8%.
+            Dim itens = Consulta("Select Concat(Count(*), ' ', Sum(VICMS), ' ', Min(CDCFOP), ' ', Max(ADesconto)) From PedidoVItem Where Serie=1 And PedidoNr=@p0", proximo)
+            Assert.Equal("2 5.64 6102 8.00", itens)
+            Campo(f, "PedidoNr", proximo.ToString)
+            Assert.Equal(c.ClienteXB.ToString, f.Controls("ColaboradorNr").Text)
+            Assert.Equal("48,15", f.Controls("VFiscal").Text)
+            Assert.Equal(Codigo(c.Produtos(1)), CType(f.Controls("dgdados"), DataGridView)("Codigo", 2).Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub PedidoVendaSemClienteNaoGrava()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Campo(f, "Operacao", c.Operacao)
+            Campo(f, "Uso", c.Uso)
+            ' The customer comes after the company: typed before it, it is refused.
+            Campo(f, "ColaboradorNr", c.ClienteXA.ToString)
+            Assert.Equal("", f.Controls("Colaborador").Text)
+            Campo(f, "ColaboradorNr", "")
+            Campo(f, "PVendaNr", "1")
+            Dim contador = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1")
+            ' Without a customer the operation's events are not read, and the save stops there.
+            Assert.Empty(Grava(f))
+            Assert.Equal("", f.Controls("PedidoNr").Text)
+            Campo(f, "ColaboradorNr", c.ClienteXA.ToString)
+            Assert.Equal("Cliente XA " & c.Tag, f.Controls("Colaborador").Text)
+            Assert.Equal({"Necessário informar."}, Grava(f))
+            Cabecalho(f, c, c.ClienteXA)
+            Assert.Equal({"Nenhum produto informado"}, Grava(f))
+            Assert.Equal(contador, Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1"))
+        End Using
+    End Sub
+End Class
