@@ -259,7 +259,7 @@ Partial Public Class PedidoVenda
         Dim ret As Boolean = VDGradeCodigo(sender)
         If Not ret Then Return ret
         ret = RatearFrete(1)
-        If dtItens.Rows.Count > nRowItens + 1 Then
+        If dtItens.Rows.Count > 0 Then
             If ret Then
                 RecalItens()
                 SumRowsCols(FGrade, dtItens, nRowItens - 1)

@@ -161,4 +161,34 @@ Public Class VendasTests
             Assert.Equal(contador, Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1"))
         End Using
     End Sub
+    ''' <summary>Saves an order of the scenario's customer with one item; its number.</summary>
+    Private Function PedidoGravado(f As Form, c As Cenario, cliente As Integer) As Decimal
+        Cabecalho(f, c, cliente)
+        Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+        Celula(f, 1, "QtdeEmb", "4")
+        Dim msg = Grava(f)
+        Return CDec(msg.Single.Split(" "c).Last)
+    End Function
+
+    <Fact>
+    Sub PedidoVendaDocumentoReferenciadoIncluiEExclui()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim nr = PedidoGravado(f, c, c.ClienteXA)
+            Campo(f, "PedidoNr", nr.ToString)
+            Chama(f, "ShowDocs", f.Controls("cmdDocs"))
+            Campo(f, "DocumentoNr", "1")
+            Campo(f, "DocNFe", "1")
+            Campo(f, "DocChave", "35261211222333000181550010000001231000001239")
+            Assert.Equal("123", f.Controls.Find("DocNumero", True)(0).Text)
+            Campo(f, "DocData", "01122026")
+            Assert.Empty(Mensagens(Sub() Chama(f, "InsertDoc", f.Controls.Find("InsDoc", True)(0))))
+            Dim g = CType(f.Controls.Find("fgDocs", True)(0), DataGridView)
+            Assert.Equal(1, g.Rows.Count)
+            Assert.Equal(1, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0 And DocNumero=123", nr)))
+            Assert.Equal({"Confirma a exclusão do Documento?"}, Mensagens(Sub() Chama(f, "RemoveDocRow", g.Rows(0)), DialogResult.Yes))
+            Assert.Equal(0, g.Rows.Count)
+            Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0", nr)))
+        End Using
+    End Sub
 End Class

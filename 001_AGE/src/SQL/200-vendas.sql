@@ -187,6 +187,7 @@ CREATE TABLE PedidoDocRef (
     PedidoNr decimal(12, 2) NOT NULL,
     ColaboradorNr int NULL,
     DocumentoNr int NOT NULL,
+    Doc nvarchar(60) NULL,
     DocNFe int NULL,
     DocChave nvarchar(44) NULL,
     DocModelo nvarchar(5) NULL,
@@ -863,7 +864,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Inner Join (Select ColaboradorNr, Cast(ContribuinteICMS As int) ContribuinteICMS, CRTNr CRTANr From Colaborador) A On A.ColaboradorNr = @ColaboradorNr
  Left Join TabelaPrecoItem TI On TI.ProdutoNr = PD.ProdutoNr And TI.PVendaNr = PE.PVendaNr And TI.TabelaPrecoNr = @TabelaPrecoNr
  Where PE.HVenda = 1 And PE.Suspenso = 0 And (PD.Codigo Like @Codigo Or PD.Produto Like @Codigo) Order By PD.Codigo', N'Codigo,PVendaNr,TabelaPrecoNr'),
-(N'PedidoVenda', N'25', N'Documentos referenciados do pedido', N'Select DocumentoNr, DocNFe, DocChave, DocModelo, DocSerie, DocNumero, DocData From PedidoDocRef
+(N'PedidoVenda', N'25', N'Documentos referenciados do pedido', N'Select Doc, DocumentoNr, DocNFe, DocChave, DocModelo, DocSerie, DocNumero, DocData From PedidoDocRef
  Where PVendaNr = @PVendaNr And MovimentoNr = @MovimentoNr And Serie = @Serie And PedidoNr = @PedidoNr Order By DocumentoNr', N'PVendaNr,MovimentoNr,Serie,PedidoNr'),
 (N'PedidoVenda', N'26', N'Documento pela chave', N'Select Top 1 DocModelo, DocSerie, DocNumero, DocData From PedidoDocRef Where DocChave = @DocChave', N'DocChave'),
 (N'PedidoVenda', N'27', N'Títulos em aberto do cliente', N'Select RC.ReceberNr, RT.Parcela, RT.Vencimento, RT.Valor From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
