@@ -191,4 +191,25 @@ Public Class VendasTests
             Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0", nr)))
         End Using
     End Sub
+    <Fact>
+    Sub PedidoVendaDuplicaEExclui()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim nr = PedidoGravado(f, c, c.ClienteXA)
+            Campo(f, "PedidoNr", nr.ToString)
+            Assert.True(f.Controls("DPPedidoNr").Enabled)
+            ' An order not yet invoiced is copied as it is on the screen, without asking.
+            Assert.Empty(Mensagens(Sub() Chama(f, "DupPedido", f.Controls("DPPedidoNr"))))
+            Assert.Equal("", f.Controls("PedidoNr").Text)
+            Dim copia = CDec(Grava(f).Single.Split(" "c).Last)
+            Assert.Equal(nr + 1, copia)
+            Assert.Equal(Consulta("Select Concat(ProdutoNr, ' ', Qtde, ' ', VMercadoria) From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr),
+                         Consulta("Select Concat(ProdutoNr, ' ', Qtde, ' ', VMercadoria) From PedidoVItem Where Serie=1 And PedidoNr=@p0", copia))
+            Campo(f, "PedidoNr", copia.ToString)
+            Assert.Equal({"Deseja realmente excluir o Pedido?", "Pedido excluído"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+            Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr=@p0", copia)))
+            Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoVItem Where Serie=1 And PedidoNr=@p0", copia)))
+            Assert.Equal(1, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+        End Using
+    End Sub
 End Class
