@@ -376,7 +376,7 @@ Partial Class Linha
             dgDados.Columns(ci.Name).Width = ci.Width + Val(OForm.XETag.Attribute(ci, "colw"))
         Next
         ' The last visible column fills the remaining grid width.
-        Dim col As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim col As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         col.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
 #End Region

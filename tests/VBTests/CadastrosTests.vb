@@ -1,0 +1,71 @@
+''' <summary>
+''' The Cadastros screens through their own handlers: the grid registers (save button, grid
+''' double-click, delete key with the in-use checks), products, partners, addresses, vehicles and
+''' routes.
+''' </summary>
+Public Class CadastrosTests
+    Private Shared Function Abre(Of T As {Form, New})() As Form
+        Assert.True(Login("admin", "admin"))
+        Dim f As New T
+        f.Show(MainWindow())
+        Assert.False(f.IsDisposed)
+        Return f
+    End Function
+
+    Private Shared Function Unico(prefixo As String) As String
+        Return prefixo & " " & Guid.NewGuid.ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>Fills the named fields and presses the grid screen's save button.</summary>
+    Private Shared Function Grava(f As Form, ParamArray campos() As String) As List(Of String)
+        For i = 0 To campos.Length - 1 Step 2
+            f.Controls(campos(i)).Text = campos(i + 1)
+        Next
+        Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
+    End Function
+
+    Private Shared Function Linha(f As Form, coluna As String, valor As String) As DataGridViewRow
+        Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
+    End Function
+
+    Private Shared Function Exclui(f As Form, dgr As DataGridViewRow) As List(Of String)
+        f.ActiveControl = f.Controls("dgdados")
+        Return Mensagens(Sub() Chama(f, "RemoveRow", dgr), DialogResult.Yes)
+    End Function
+
+    ''' <summary>
+    ''' A register of one name column keyed by an identity: saves, refuses the same name, edits the
+    ''' double-clicked row, refuses to delete while a row of tabela uses it and deletes when free.
+    ''' </summary>
+    Private Shared Sub Registro(Of T As {Form, New})(tabela As String, chave As String, nome As String, duplicado As String,
+                                                     uso As String, msgExclui As String, msgUso As String)
+        Dim valor = Unico(nome), novo = valor & " B"
+        Using f = Abre(Of T)()
+            Assert.Empty(Grava(f, nome, valor))
+            Dim nr = Consulta($"Select {chave} From {tabela} Where {nome}=@p0", valor)
+            Assert.NotNull(Linha(f, nome, valor))
+            Assert.Equal({duplicado & nr}, Grava(f, nome, valor))
+            Chama(f, "DG_DblClick", Linha(f, nome, valor))
+            Assert.Equal(nr.ToString, f.Controls(chave).Text)
+            Assert.Empty(Grava(f, nome, novo))
+            Assert.Equal(novo, Consulta($"Select {nome} From {tabela} Where {chave}=@p0", nr))
+            Consulta(uso, nr, valor)
+            Try
+                Assert.Equal({msgExclui, String.Format(msgUso, valor)}, Exclui(f, Linha(f, nome, novo)))
+                Assert.NotNull(Consulta($"Select {chave} From {tabela} Where {chave}=@p0", nr))
+            Finally
+                Consulta("Delete From Produto Where Codigo=@p1; Delete From Colaborador Where Colaborador=@p1; Delete From Cliente Where ColaboradorNr=-@p0; Delete From Fornecedor Where ColaboradorNr=-@p0", nr, valor)
+            End Try
+            Assert.Equal({msgExclui}, Exclui(f, Linha(f, nome, novo)))
+            Assert.Null(Consulta($"Select {chave} From {tabela} Where {chave}=@p0", nr))
+            Assert.Null(Linha(f, nome, novo))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub LinhaIncluiEditaEExcluiLivre()
+        Registro(Of AGE.Linha)("Linha", "LinhaNr", "Linha", "Linha já cadastrada com nº ",
+                               "Insert Into Produto (Codigo, LinhaNr) Values (@p1, @p0)",
+                               "Confirma exclusão da Linha?", "Codigo {0}, contém esta Linha")
+    End Sub
+End Class
