@@ -452,7 +452,7 @@ Public Class Prefixo
             ' empty attribute adds 0.
             dgDados.Columns(tb.Name).Width = tb.Width + Val(OForm.XETag.Attribute(tb, "colw"))
         Next
-        Dim lastcol = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim lastcol = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes up the remaining width.
         lastcol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

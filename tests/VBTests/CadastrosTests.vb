@@ -37,14 +37,14 @@ Public Class CadastrosTests
     ''' A register of one name column keyed by an identity: saves, refuses the same name, edits the
     ''' double-clicked row, refuses to delete while a row of tabela uses it and deletes when free.
     ''' </summary>
-    Private Shared Sub Registro(Of T As {Form, New})(tabela As String, chave As String, nome As String, duplicado As String,
-                                                     uso As String, msgExclui As String, msgUso As String)
-        Dim valor = Unico(nome), novo = valor & " B"
+    Private Shared Sub Registro(Of T As {Form, New})(tabela As String, chave As String, nome As String, valor As String, duplicado As String,
+                                                     uso As String, msgExclui As String, msgUso As String, ParamArray outros() As String)
+        Dim novo = valor & "B"
         Using f = Abre(Of T)()
-            Assert.Empty(Grava(f, nome, valor))
+            Assert.Empty(Grava(f, {nome, valor}.Concat(outros).ToArray))
             Dim nr = Consulta($"Select {chave} From {tabela} Where {nome}=@p0", valor)
             Assert.NotNull(Linha(f, nome, valor))
-            Assert.Equal({duplicado & nr}, Grava(f, nome, valor))
+            Assert.Equal({duplicado & nr}, Grava(f, {nome, valor}.Concat(outros).ToArray))
             Chama(f, "DG_DblClick", Linha(f, nome, valor))
             Assert.Equal(nr.ToString, f.Controls(chave).Text)
             Assert.Empty(Grava(f, nome, novo))
@@ -64,8 +64,15 @@ Public Class CadastrosTests
 
     <Fact>
     Sub LinhaIncluiEditaEExcluiLivre()
-        Registro(Of AGE.Linha)("Linha", "LinhaNr", "Linha", "Linha já cadastrada com nº ",
+        Registro(Of AGE.Linha)("Linha", "LinhaNr", "Linha", Unico("Linha"), "Linha já cadastrada com nº ",
                                "Insert Into Produto (Codigo, LinhaNr) Values (@p1, @p0)",
                                "Confirma exclusão da Linha?", "Codigo {0}, contém esta Linha")
+    End Sub
+
+    <Fact>
+    Sub PrefixoIncluiEditaEExcluiLivre()
+        Registro(Of AGE.Prefixo)("Prefixo", "PrefixoNr", "Prefixo", "P" & Guid.NewGuid.ToString("N").Substring(0, 6).ToUpper, "Prefixo já lançado como nº ",
+                                 "Insert Into Produto (Codigo, Produto, PrefixoNr) Values (@p1, @p1, @p0)",
+                                 "Confirma exclusão do Prefixo?", "Produto {0}-{0}, contém este Prefixo", "Formato", "AB-####", "Contador", "1")
     End Sub
 End Class
