@@ -470,7 +470,7 @@ Public Class Grupo
                 .Item(Gcp.Name).Width = Gcp.Width + Val(XETag.Attribute(Gcp, "colw"))
             End With
         Next
-        Dim deg As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim deg As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes up the remaining grid width.
         deg.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

@@ -75,4 +75,32 @@ Public Class CadastrosTests
                                  "Insert Into Produto (Codigo, Produto, PrefixoNr) Values (@p1, @p1, @p0)",
                                  "Confirma exclusão do Prefixo?", "Produto {0}-{0}, contém este Prefixo", "Formato", "AB-####", "Contador", "1")
     End Sub
+
+    <Fact>
+    Sub GrupoGravaNoCodigoDadoTrocaOCodigoEExcluiLivre()
+        Dim nr = New Random().Next(100000, 999999), nome = Unico("Grupo")
+        Using f = Abre(Of AGE.Grupo)()
+            Assert.Equal({"Necessário informar."}, Grava(f, "GrupoNr", nr.ToString, "Grupo", ""))
+            Assert.Empty(Grava(f, "GrupoNr", nr.ToString, "Grupo", nome))
+            Assert.Equal(nome, Consulta("Select Grupo From Grupo Where GrupoNr=@p0", nr))
+            Assert.Empty(Grava(f, "GrupoNr", nr.ToString, "Grupo", nome & " B"))
+            Assert.Equal(nome & " B", Consulta("Select Grupo From Grupo Where GrupoNr=@p0", nr))
+            Chama(f, "DG_DblClick", Linha(f, "GrupoNr", nr.ToString))
+            Using ec As New AGE.EditControl
+                OForm.Funcs.XESeletor(ec.Controls, "EditGrupo")
+                ec.Controls("NewValue").Text = (nr + 1).ToString
+                Assert.Empty(Mensagens(Sub() Chama(f, "EditCodigo", ec.Controls("dkConfirma"))))
+            End Using
+            Assert.Equal(nome & " B", Consulta("Select Grupo From Grupo Where GrupoNr=@p0", nr + 1))
+            Assert.NotNull(Linha(f, "GrupoNr", (nr + 1).ToString))
+            Consulta("Insert Into Cliente (ColaboradorNr, GrupoNr) Values (-@p0, @p0)", nr + 1)
+            Try
+                Assert.Equal({"Confirma exclusão do Grupo?", $"Cliente Nº -{nr + 1}, contém este Grupo"}, Exclui(f, Linha(f, "GrupoNr", (nr + 1).ToString)))
+            Finally
+                Consulta("Delete From Cliente Where ColaboradorNr=-@p0", nr + 1)
+            End Try
+            Assert.Equal({"Confirma exclusão do Grupo?"}, Exclui(f, Linha(f, "GrupoNr", (nr + 1).ToString)))
+            Assert.Null(Consulta("Select Grupo From Grupo Where GrupoNr=@p0", nr + 1))
+        End Using
+    End Sub
 End Class
