@@ -300,12 +300,12 @@ Public Class RedeEmpresas
         If existRow Is Nothing Then
             Dim drRow As DataRow = dtDados.NewRow()
             For Each itm In ctrlsIns
-                drRow(itm.Name) = DbValue(itm)
+                drRow(itm.Name) = OForm.XETag.DbValue(itm)
             Next
             dtDados.Rows.Add(drRow)
         Else
             For Each itm In ctrlsIns
-                existRow(itm.Name) = DbValue(itm)
+                existRow(itm.Name) = OForm.XETag.DbValue(itm)
             Next
         End If
     End Sub
@@ -504,7 +504,7 @@ Public Class RedeEmpresas
             ' attribute is 0.
             dgDados.Columns(itm.Name).Width = itm.Width + Val(OForm.XETag.Attribute(itm, "colw"))
         Next
-        Dim lastCol As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim lastCol As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column stretches to fill the remaining grid width.
         lastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

@@ -468,7 +468,7 @@ Public Class Segmento
             ' Width is the entry control's width plus "colw", and Val of an empty string adds 0.
             dgDados.Columns(ColHead.Name).Width = ColHead.Width + Val(OForm.XETag.Attribute(ColHead, "colw"))
         Next
-        Dim vc As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim vc As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes up the remaining width.
         vc.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

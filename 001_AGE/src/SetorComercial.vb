@@ -524,7 +524,7 @@ Public Class SetorComercial
             dgDados.Columns(cCtrl.Name).Width = cCtrl.Width + Val(OForm.XETag.Attribute(cCtrl, "colw"))
         Next
 
-        Dim LastCol = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim LastCol = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes up any remaining grid width.
         LastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 

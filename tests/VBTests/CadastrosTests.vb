@@ -49,9 +49,9 @@ Public Class CadastrosTests
             Assert.Equal(nr.ToString, f.Controls(chave).Text)
             Assert.Empty(Grava(f, nome, novo))
             Assert.Equal(novo, Consulta($"Select {nome} From {tabela} Where {chave}=@p0", nr))
-            Consulta(uso, nr, valor)
+            Dim usa = Consulta(uso, nr, valor)
             Try
-                Assert.Equal({msgExclui, String.Format(msgUso, valor)}, Exclui(f, Linha(f, nome, novo)))
+                Assert.Equal({msgExclui, String.Format(msgUso, valor, usa)}, Exclui(f, Linha(f, nome, novo)))
                 Assert.NotNull(Consulta($"Select {chave} From {tabela} Where {chave}=@p0", nr))
             Finally
                 Consulta("Delete From Produto Where Codigo=@p1; Delete From Colaborador Where Colaborador=@p1; Delete From Cliente Where ColaboradorNr=-@p0; Delete From Fornecedor Where ColaboradorNr=-@p0", nr, valor)
@@ -102,5 +102,25 @@ Public Class CadastrosTests
             Assert.Equal({"Confirma exclusão do Grupo?"}, Exclui(f, Linha(f, "GrupoNr", (nr + 1).ToString)))
             Assert.Null(Consulta("Select Grupo From Grupo Where GrupoNr=@p0", nr + 1))
         End Using
+    End Sub
+
+    Private Const UsoColaborador = "Insert Into Colaborador (Colaborador, Pessoa, {0}) Values (@p1, 'Física', @p0); Select SCOPE_IDENTITY()"
+
+    <Fact>
+    Sub SegmentoIncluiEditaEExcluiLivre()
+        Registro(Of AGE.Segmento)("Segmento", "SegmentoNr", "Segmento", Unico("Segmento"), "Segmento já cadastrado com o nº ",
+                                  String.Format(UsoColaborador, "SegmentoNr"), "Confirma exclusão do Segmento?", "Colaborador Nº {1}, contém este Segmento")
+    End Sub
+
+    <Fact>
+    Sub SetorComercialIncluiEditaEExcluiLivre()
+        Registro(Of AGE.SetorComercial)("Setor", "SetorNr", "Setor", Unico("Setor"), "Setor já cadastrado com o nº ",
+                                        String.Format(UsoColaborador, "SetorNr"), "Confirma exclusão do Setor?", "Colaborador Nº {1}, contém este Setor")
+    End Sub
+
+    <Fact>
+    Sub RedeEmpresasIncluiEditaEExcluiLivre()
+        Registro(Of AGE.RedeEmpresas)("RedeEmpresas", "RedeNr", "Rede", Unico("Rede"), "Rede já cadastrada com o nº ",
+                                      String.Format(UsoColaborador, "RedeNr"), "Confirma exclusão da Rede?", "Colaborador {1}, faz parte dessa Rede")
     End Sub
 End Class
