@@ -471,7 +471,7 @@ Public Class Municipios
             ' Val yields 0 for an empty "colw", leaving the control's own width.
             CType(dgDados, DataGridView).Columns(g.Name).Width = CInt(g.Width + Val(OForm.XETag.Attribute(g, "colw")))
         Next
-        Dim colsz As DataGridViewColumn = CType(dgDados, DataGridView).Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim colsz As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes up the remaining width.
         colsz.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

@@ -494,7 +494,7 @@ Public Class UFS
             dgDados.Columns(tb.Name).DefaultCellStyle.Alignment = CInt(OForm.XETag.Attribute(tb, "cola"))
             dgDados.Columns(tb.Name).Width = tb.Width + Val(OForm.XETag.Attribute(tb, "colw"))
         Next
-        Dim lastcol = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim lastcol = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes the remaining width.
         lastcol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

@@ -24,6 +24,13 @@ Public Class CadastrosTests
         Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
     End Function
 
+    ''' <summary>Types the value and leaves the field as the user does: its Get or callfunction runs.</summary>
+    Private Shared Function Digita(f As Form, campo As String, valor As String) As Boolean
+        Dim c = f.Controls.Find(campo, True).First
+        c.Text = valor
+        Return OForm.Funcs.VDActiveControl(c)
+    End Function
+
     Private Shared Function Linha(f As Form, coluna As String, valor As String) As DataGridViewRow
         Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
     End Function
@@ -122,5 +129,57 @@ Public Class CadastrosTests
     Sub RedeEmpresasIncluiEditaEExcluiLivre()
         Registro(Of AGE.RedeEmpresas)("RedeEmpresas", "RedeNr", "Rede", Unico("Rede"), "Rede já cadastrada com o nº ",
                                       String.Format(UsoColaborador, "RedeNr"), "Confirma exclusão da Rede?", "Colaborador {1}, faz parte dessa Rede")
+    End Sub
+
+    <Fact>
+    Sub UFSGravaPorPaisEExcluiLivre()
+        Dim pais = Unico("País"), uf = "X" & Chr(65 + New Random().Next(26))
+        Using f = Abre(Of AGE.UFS)()
+            Assert.True(Digita(f, "Pais", pais))
+            Assert.Empty(Grava(f, "UF", uf, "Descricao", "Primeira", "UFIBGE", "99"))
+            Assert.Equal("Primeira", Consulta("Select Descricao From UFS Where Pais=@p0 And UF=@p1", pais, uf))
+            Assert.Empty(Grava(f, "UF", uf, "Descricao", "Segunda", "UFIBGE", "99"))
+            Assert.Equal("Segunda", Consulta("Select Descricao From UFS Where Pais=@p0 And UF=@p1", pais, uf))
+            Assert.Equal(1, CType(f.Controls("dgdados"), DataGridView).Rows.Count)
+            Consulta("Insert Into Municipio (Pais, UF, Municipio) Values (@p0, @p1, @p0)", pais, uf)
+            Try
+                Assert.Equal({"Confirma exclusão da UF?", $"Município {pais}, contém esta UF"}, Exclui(f, Linha(f, "UF", uf)))
+            Finally
+                Consulta("Delete From Municipio Where Pais=@p0", pais)
+            End Try
+            Assert.Equal({"Confirma exclusão da UF?"}, Exclui(f, Linha(f, "UF", uf)))
+            Assert.Null(Consulta("Select UF From UFS Where Pais=@p0", pais))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub MunicipiosPedePaisEUFCadastradosECodigoIBGEDeSeteDigitos()
+        Dim pais = Unico("País"), nome = Unico("Cidade")
+        Consulta("Insert Into UFS (Pais, UF, Descricao) Values (@p0, 'XX', 'Teste')", pais)
+        Try
+            Using f = Abre(Of AGE.Municipios)()
+                Assert.False(Digita(f, "Pais", pais & "?"))
+                Assert.True(Digita(f, "Pais", pais))
+                Assert.False(Digita(f, "UF", "XY"))
+                Assert.True(Digita(f, "UF", "XX"))
+                Assert.Equal({"Código IBGE deve ter 7 digitos"}, Grava(f, "Municipio", nome, "MunIBGE", "123"))
+                Assert.Empty(Grava(f, "Municipio", nome, "MunIBGE", "9999999"))
+                Dim nr = Consulta("Select MunicipioNr From Municipio Where Municipio=@p0", nome)
+                Assert.Equal({"Município já cadastrado com o nº " & nr}, Grava(f, "Municipio", nome, "MunIBGE", "9999999"))
+                Chama(f, "DG_DblClick", Linha(f, "Municipio", nome))
+                Assert.Empty(Grava(f, "Municipio", nome & " B", "MunIBGE", "9999998"))
+                Assert.Equal(9999998, CInt(Consulta("Select MunIBGE From Municipio Where MunicipioNr=@p0", nr)))
+                Consulta("Insert Into Endereco (CEP, Endereco, MunicipioNr) Values (1234567, @p1, @p0)", nr, nome)
+                Try
+                    Assert.Equal({"Confirma exclusão do Município?", "CEP 01234-567, esta cadastro nesse Município"}, Exclui(f, Linha(f, "Municipio", nome & " B")))
+                Finally
+                    Consulta("Delete From Endereco Where MunicipioNr=@p0", nr)
+                End Try
+                Assert.Equal({"Confirma exclusão do Município?"}, Exclui(f, Linha(f, "Municipio", nome & " B")))
+                Assert.Null(Consulta("Select MunicipioNr From Municipio Where MunicipioNr=@p0", nr))
+            End Using
+        Finally
+            Consulta("Delete From UFS Where Pais=@p0", pais)
+        End Try
     End Sub
 End Class

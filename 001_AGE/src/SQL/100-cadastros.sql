@@ -324,3 +324,13 @@ CREATE TABLE Roteiros (
     CONSTRAINT PK_Roteiros PRIMARY KEY CLUSTERED (RotaNr, Contador)
 )
 GO
+
+-- Stored queries of the Cadastros screens (Consulta = what the control's Get/Browse names as query,
+-- Numero its number; Componentes the controls whose values become the @parameters).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('UFS', 'Pais', N'Países das UFs', N'Select Distinct Pais From UFS Where Pais Like @Pais Order By Pais', 'Pais'),
+('Municipios', 'Pais', N'País com UFs', N'Select Top 1 Pais From UFS Where Pais=@Pais', 'Pais'),
+('Municipios', 'Paises', N'Países das UFs', N'Select Distinct Pais From UFS Where Pais Like @Pais Order By Pais', 'Pais'),
+('Municipios', 'UF', N'UF do país', N'Select UF From UFS Where Pais=@Pais And UF=@UF', 'Pais,UF'),
+('Municipios', 'UFs', N'UFs do país', N'Select UF,Descricao From UFS Where Pais=@Pais And UF Like @UF Order By UF', 'Pais,UF')
+GO
