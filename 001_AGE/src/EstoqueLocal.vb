@@ -513,7 +513,7 @@ Public Class EstoqueLocal
             ' wide.
             dgDados.Columns(col.Name).Width = col.Width + Val(XETag.Attribute(col, "colw"))
         Next
-        Dim collast = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim collast = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes up the remaining grid width.
         collast.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
