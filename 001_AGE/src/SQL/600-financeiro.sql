@@ -1,0 +1,356 @@
+-- Finance: receivables (Receber, RCTitulos), payables (Pagar, PGTitulos), banks and their accounts and
+-- movements (Banco, BancoConta, BancoMV, BancoConciliacao, OperacaoBancaria), title kinds (Titulos) and
+-- the registers these read (FormaPagto, PlanoPagto, CDC, Projeto, PlanoConta, Feriado, FeriadoItem).
+-- Document and operation numbers come from Contadores (Receber, Pagar, OPBancariaNr).
+
+CREATE TABLE Banco (
+    BancoNr int NOT NULL,
+    Banco nvarchar(60) NULL,
+    CONSTRAINT PK_Banco PRIMARY KEY CLUSTERED (BancoNr)
+)
+GO
+CREATE TABLE BancoConta (
+    BancoContaNr int IDENTITY(1,1) NOT NULL,
+    BancoNr int NOT NULL,
+    PVendaNr int NULL,
+    AgenciaNr nvarchar(10) NULL,
+    AgenciaDV nvarchar(2) NULL,
+    ContaBancaria nvarchar(20) NOT NULL,
+    ContaDV nvarchar(2) NULL,
+    Tipo nvarchar(20) NULL,
+    RecPag int NULL,
+    ContaContabilNr int NULL,
+    Saldo decimal(18, 2) NULL,
+    Credito decimal(18, 2) NULL,
+    Vinculado decimal(18, 2) NULL,
+    Emitidos decimal(18, 2) NULL,
+    Disponivel decimal(18, 2) NULL,
+    Cedente nvarchar(100) NULL,
+    CNPJCedente nvarchar(20) NULL,
+    CodigoCedente nvarchar(20) NULL,
+    Convenio nvarchar(20) NULL,
+    Carteira nvarchar(5) NULL,
+    Modalidade nvarchar(5) NULL,
+    NossoNumA decimal(18, 0) NULL,
+    Remessa int NULL,
+    Instrucao1 nvarchar(5) NULL,
+    Instrucao2 nvarchar(5) NULL,
+    PrazoJurosMulta int NULL,
+    JuroDia decimal(9, 4) NULL,
+    Multa decimal(9, 4) NULL,
+    DiasProtesto int NULL,
+    BOFormaPagtoNr int NULL,
+    Mensagem nvarchar(250) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_BancoConta PRIMARY KEY CLUSTERED (BancoContaNr)
+)
+GO
+CREATE TABLE OperacaoBancaria (
+    OperacaoTP int NOT NULL,
+    Operacao nvarchar(40) NOT NULL,
+    DC int NOT NULL,
+    CONSTRAINT PK_OperacaoBancaria PRIMARY KEY CLUSTERED (OperacaoTP)
+)
+GO
+CREATE TABLE BancoMV (
+    OPBancariaNr int NOT NULL,
+    OPOrigem int NULL,
+    BancoContaNr int NOT NULL,
+    BancoContaNrcp int NULL,
+    PVendaNr int NULL,
+    OperacaoTP int NULL,
+    DC int NULL,
+    Valor decimal(18, 2) NOT NULL,
+    Lancamento date NULL,
+    Vencimento date NULL,
+    Compensacao date NULL,
+    OPCompensacao int NULL,
+    Estorno date NULL,
+    OPEstorno int NULL,
+    Favorecido nvarchar(100) NULL,
+    Historico nvarchar(250) NULL,
+    FormaPagtoNr int NULL,
+    FormaPagtoDoc nvarchar(30) NULL,
+    CDCNr int NULL,
+    ProjetoNr int NULL,
+    ContaContabilNr int NULL,
+    Motivo nvarchar(250) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_BancoMV PRIMARY KEY CLUSTERED (OPBancariaNr)
+)
+GO
+CREATE INDEX IX_BancoMV_Conta ON BancoMV (BancoContaNr, Lancamento)
+GO
+CREATE TABLE BancoConciliacao (
+    BancoContaNr int NOT NULL,
+    Dia date NOT NULL,
+    Saldo decimal(18, 2) NULL,
+    Vinculado decimal(18, 2) NULL,
+    Emitido decimal(18, 2) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    CONSTRAINT PK_BancoConciliacao PRIMARY KEY CLUSTERED (BancoContaNr, Dia)
+)
+GO
+CREATE TABLE Titulos (
+    TituloTP int NOT NULL,
+    Titulo nvarchar(30) NOT NULL,
+    TituloAP nvarchar(5) NULL,
+    CONSTRAINT PK_Titulos PRIMARY KEY CLUSTERED (TituloTP)
+)
+GO
+CREATE TABLE FormaPagto (
+    FormaPagtoNr int IDENTITY(1,1) NOT NULL,
+    FormaPagto nvarchar(60) NOT NULL,
+    ExigeDoc int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_FormaPagto PRIMARY KEY CLUSTERED (FormaPagtoNr)
+)
+GO
+CREATE TABLE PlanoPagto (
+    Plano nvarchar(30) NOT NULL,
+    Descricao nvarchar(100) NULL,
+    Ocorrencias int NULL,
+    Qtde int NULL,
+    Unidade nvarchar(10) NULL,
+    ParcelaP int NULL,
+    UnidadePP nvarchar(10) NULL,
+    Juros decimal(9, 4) NULL,
+    Rateio nvarchar(100) NULL,
+    Skip int NULL,
+    FDS int NULL,
+    DiaSemana int NULL,
+    DiasRes nvarchar(100) NULL,
+    DescontoNC decimal(9, 4) NULL,
+    IDWWW nvarchar(40) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_PlanoPagto PRIMARY KEY CLUSTERED (Plano)
+)
+GO
+CREATE TABLE CDC (
+    CDCNr int IDENTITY(1,1) NOT NULL,
+    CDC nvarchar(30) NOT NULL,
+    DSCDC nvarchar(100) NULL,
+    Suspenso int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_CDC PRIMARY KEY CLUSTERED (CDCNr)
+)
+GO
+CREATE TABLE Projeto (
+    ProjetoNr int IDENTITY(1,1) NOT NULL,
+    Projeto nvarchar(30) NOT NULL,
+    DSProjeto nvarchar(100) NULL,
+    GrupoNr int NULL,
+    CDCNr int NULL,
+    ResponsavelNr int NULL,
+    CodLog int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Projeto PRIMARY KEY CLUSTERED (ProjetoNr)
+)
+GO
+CREATE TABLE PlanoConta (
+    ContaContabilNr int IDENTITY(1,1) NOT NULL,
+    ContaContabil nvarchar(30) NOT NULL,
+    Descricao nvarchar(100) NULL,
+    Plano nvarchar(10) NULL,
+    ContaContabilNrg int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_PlanoConta PRIMARY KEY CLUSTERED (ContaContabilNr)
+)
+GO
+CREATE TABLE Feriado (
+    CalendarioNr int IDENTITY(1,1) NOT NULL,
+    Calendario nvarchar(60) NOT NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Feriado PRIMARY KEY CLUSTERED (CalendarioNr)
+)
+GO
+CREATE TABLE FeriadoItem (
+    CalendarioNr int NOT NULL,
+    Dia date NOT NULL,
+    Feriado nvarchar(60) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_FeriadoItem PRIMARY KEY CLUSTERED (CalendarioNr, Dia)
+)
+GO
+CREATE TABLE Receber (
+    ReceberNr int NOT NULL,
+    PVendaNr int NOT NULL,
+    ColaboradorNr int NOT NULL,
+    ComprovanteTP int NULL,
+    ComprovanteSerie nvarchar(5) NULL,
+    ComprovanteNr nvarchar(20) NULL,
+    ComprovanteDT date NULL,
+    ComprovanteVL decimal(18, 2) NULL,
+    VMercadoria decimal(18, 2) NULL,
+    TributoRetido decimal(18, 2) NULL,
+    VLEntrada decimal(18, 2) NULL,
+    PedidoSerie nvarchar(5) NULL,
+    PedidoNr decimal(18, 0) NULL,
+    Referencia nvarchar(50) NULL,
+    Plano nvarchar(30) NULL,
+    DTPrimeira date NULL,
+    FormaPagtoNr int NULL,
+    CDCNr int NULL,
+    ProjetoNr int NULL,
+    ContaContabilNr int NULL,
+    Recorrente int NULL,
+    Cancelado int NOT NULL CONSTRAINT DF_Receber_Cancelado DEFAULT (0),
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Receber PRIMARY KEY CLUSTERED (ReceberNr)
+)
+GO
+CREATE INDEX IX_Receber_Colaborador ON Receber (ColaboradorNr)
+GO
+CREATE TABLE RCTitulos (
+    ReceberNr int NOT NULL,
+    Parcela decimal(6, 2) NOT NULL,
+    TituloNr nvarchar(20) NULL,
+    TituloTP int NULL,
+    Emissao date NULL,
+    Vencimento date NULL,
+    DTRecorrencia date NULL,
+    Valor decimal(18, 2) NOT NULL,
+    Abatimento decimal(18, 2) NULL,
+    OutrosAcrescimos decimal(18, 2) NULL,
+    JuroDia decimal(9, 4) NULL,
+    Multa decimal(9, 4) NULL,
+    Descontopg decimal(9, 4) NULL,
+    DiasLimite int NULL,
+    vJuroDia decimal(18, 2) NULL,
+    vMulta decimal(18, 2) NULL,
+    vDesconto decimal(18, 2) NULL,
+    vTaxa decimal(18, 2) NULL,
+    PerdaFin decimal(18, 2) NULL,
+    ValorRecebido decimal(18, 2) NULL,
+    RecebidoEm date NULL,
+    Compensado int NULL,
+    BancoContaNr int NULL,
+    OPBancariaNr int NULL,
+    FormaPagtoNr int NULL,
+    FormaPagtoDoc nvarchar(30) NULL,
+    NossoNum decimal(18, 0) NULL,
+    ArqRem nvarchar(100) NULL,
+    ArqRet nvarchar(100) NULL,
+    EProtesto int NULL,
+    AcordoNr int NULL,
+    LancarPara date NULL,
+    Complemento nvarchar(100) NULL,
+    ComissaoPagarNr int NULL,
+    ComissaoPagarNrG int NULL,
+    ComissaoPagarNrP int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_RCTitulos PRIMARY KEY CLUSTERED (ReceberNr, Parcela)
+)
+GO
+CREATE TABLE Pagar (
+    PagarNr int NOT NULL,
+    PVendaNr int NOT NULL,
+    ColaboradorNr int NOT NULL,
+    ComprovanteTP int NULL,
+    ComprovanteSerie nvarchar(5) NULL,
+    ComprovanteNr nvarchar(20) NULL,
+    ComprovanteDT date NULL,
+    ComprovanteVL decimal(18, 2) NULL,
+    TributoRetido decimal(18, 2) NULL,
+    VLEntrada decimal(18, 2) NULL,
+    PedidoSerie nvarchar(5) NULL,
+    PedidoNr decimal(18, 0) NULL,
+    Referencia nvarchar(50) NULL,
+    Plano nvarchar(30) NULL,
+    DTPrimeira date NULL,
+    FormaPagtoNr int NULL,
+    CDCNr int NULL,
+    ProjetoNr int NULL,
+    ContaContabilNr int NULL,
+    EFiscal int NULL,
+    Recorrente int NULL,
+    Cancelado int NOT NULL CONSTRAINT DF_Pagar_Cancelado DEFAULT (0),
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Pagar PRIMARY KEY CLUSTERED (PagarNr)
+)
+GO
+CREATE INDEX IX_Pagar_Colaborador ON Pagar (ColaboradorNr)
+GO
+CREATE TABLE PGTitulos (
+    PagarNr int NOT NULL,
+    Parcela decimal(6, 2) NOT NULL,
+    TituloNr nvarchar(20) NULL,
+    TituloTP int NULL,
+    Emissao date NULL,
+    Vencimento date NULL,
+    DTRecorrencia date NULL,
+    Valor decimal(18, 2) NOT NULL,
+    Abatimento decimal(18, 2) NULL,
+    OutrosAcrescimos decimal(18, 2) NULL,
+    JuroDia decimal(9, 4) NULL,
+    Multa decimal(9, 4) NULL,
+    Descontopg decimal(9, 4) NULL,
+    DiasLimite int NULL,
+    vJuroDia decimal(18, 2) NULL,
+    vMulta decimal(18, 2) NULL,
+    vDesconto decimal(18, 2) NULL,
+    vTaxa decimal(18, 2) NULL,
+    PerdaFin decimal(18, 2) NULL,
+    ValorRecebido decimal(18, 2) NULL,
+    RecebidoEm date NULL,
+    Compensado int NULL,
+    BancoContaNr int NULL,
+    OPBancariaNr int NULL,
+    FormaPagtoNr int NULL,
+    FormaPagtoDoc nvarchar(30) NULL,
+    EProtesto int NULL,
+    AcordoNr int NULL,
+    LancarPara date NULL,
+    Complemento nvarchar(100) NULL,
+    PagtoAprovado int NULL,
+    AprovadoPor int NULL,
+    AprovadoEm datetime NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_PGTitulos PRIMARY KEY CLUSTERED (PagarNr, Parcela)
+)
+GO
+INSERT INTO Titulos (TituloTP, Titulo, TituloAP) VALUES (1, 'Duplicata', 'DP'), (2, 'Nota Promissória', 'NP'), (3, 'Abatimento', 'AB')
+GO
+INSERT INTO OperacaoBancaria (OperacaoTP, Operacao, DC) VALUES (1, N'Depósito', 1), (2, N'Retirada', 2), (3, N'Tarifa Bancária', 2),
+    (4, N'Estorno Crédito', 2), (5, N'Estorno Débito', 1), (6, N'Transferência', 2)
+GO
