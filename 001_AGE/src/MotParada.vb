@@ -400,7 +400,7 @@ Public Class MotParada
             dgDados.Columns(Ctrl.Name).Width = Ctrl.Width + Val(OForm.XETag.Attribute(Ctrl, "colw"))
         Next
         ' The last visible column takes whatever width is left in the grid.
-        Dim LastColumn As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim LastColumn As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         LastColumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
     Private Function FormAcessos() As Boolean

@@ -476,7 +476,7 @@ Public Class MotRefugo
             ' column.
             dgDados.Columns(ctl.Name).Width = ctl.Width + Val(OForm.XETag.Attribute(ctl, "colw"))
         Next
-        Dim lastcol As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim lastcol As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes up the remaining width.
         lastcol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 

@@ -614,7 +614,7 @@ On TL.Nome='Recursos' and RC.Tipo=Cast(TL.Codigo As Int) Order By Tipo,Recurso"
             dgDados.Columns(strColAlias).Width = CInt(Ctrl.Width + Val(XETag.Attribute(Ctrl, "colw")))
         Next
         ' Utimo Coluna resize fill 
-        Dim column1 As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim column1 As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column fills the remaining grid width.
         column1.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 

@@ -47,3 +47,48 @@ CREATE TABLE ProdutoCusto (
 GO
 CREATE INDEX IX_ProdutoCusto_RecursoNr ON ProdutoCusto (RecursoNr)
 GO
+
+-- Downtime reasons (APTParada.ParadaNr) and scrap reasons (MVEstoqueItem.RefugoNr).
+CREATE TABLE MotivoParada (
+    ParadaNr int IDENTITY(1,1) NOT NULL,
+    Parada nvarchar(60) NOT NULL,
+    Tipo nvarchar(20) NULL,
+    Programado bit NULL,
+    Suspenso bit NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_MotivoParada PRIMARY KEY CLUSTERED (ParadaNr)
+)
+GO
+CREATE TABLE MotivoRefugo (
+    RefugoNr int IDENTITY(1,1) NOT NULL,
+    Refugo nvarchar(60) NOT NULL,
+    Suspenso bit NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_MotivoRefugo PRIMARY KEY CLUSTERED (RefugoNr)
+)
+GO
+
+-- Borrowed until 710-fiscal-cadastros.sql holds it
+CREATE TABLE TableList (
+    Nome nvarchar(30) NOT NULL,
+    Codigo nvarchar(20) NOT NULL,
+    Descricao nvarchar(100) NULL,
+    CONSTRAINT PK_TableList PRIMARY KEY CLUSTERED (Nome, Codigo)
+)
+GO
+
+-- Resource types (Recursos.Tipo).
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES ('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra')
+GO
+
+-- RecursoProd: the resource type by its description (1) and the list of types (2).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('RecursoProd', '1', N'Tipo de recurso', N'Select Cast(Codigo As Int) Tipo,Descricao From TableList Where Nome=''Recursos'' And Descricao=@Descricao', 'Descricao'),
+('RecursoProd', '2', N'Tipos de recurso', N'Select Descricao,Cast(Codigo As Int) Tipo From TableList Where Nome=''Recursos'' And Descricao Like @Descricao Order By Descricao', 'Descricao')
+GO
