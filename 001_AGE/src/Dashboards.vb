@@ -176,7 +176,7 @@ Public Class Dashboards
         ' The batch returns the new identity when the name is free, and otherwise a text that is
         ' not numeric, which the caller reads as a duplicate.
         Dim SqlU As String = "Declare @ret as Decimal;" & vbCr
-        SqlU &= "Select @ret=Dashboard From Dashboard Where Dashboard=@Dashboard " & vbCr
+        SqlU &= "Select @ret=DashboardNr From Dashboard Where Dashboard=@Dashboard " & vbCr
         SqlU &= "if @ret Is null begin " & vbCr & Sql & SqlV & vbCr
         SqlU &= "  SELECT SCOPE_IDENTITY() ret end " & vbCr
         SqlU &= " else Select Concat('Dashboard ',@ret) ret "
@@ -194,7 +194,7 @@ Public Class Dashboards
                     M_Ret = .ExecuteScalar()
                     If IsNumeric(M_Ret) Then
                         ret.NewNr = CInt(M_Ret)
-                        Controls("Dashboard").Text = ret.NewNr
+                        Controls("DashboardNr").Text = ret.NewNr
                     Else
                         ret.Mens = "Dashboard já cadastrado."
                     End If
@@ -234,7 +234,7 @@ Public Class Dashboards
         Dim SqlU As String = "Declare @ret as Decimal;" & vbCr
         ' The duplicate check excludes the row being edited, so saving a dashboard under its own
         ' name still passes.
-        SqlU &= "Select @ret=Dashboard From Dashboard Where Dashboard=@Dashboard And Not DashboardNr=@DashboardNr " & vbCr
+        SqlU &= "Select @ret=DashboardNr From Dashboard Where Dashboard=@Dashboard And Not DashboardNr=@DashboardNr " & vbCr
         SqlU &= "if @ret Is null begin " & vbCr & Sql & SqlW & vbCr
         ' The row count becomes NewNr. If no row matches the Where, it is 0, so the transaction is
         ' rolled back and no message is shown.
@@ -495,7 +495,7 @@ Public Class Dashboards
             dgDados.Columns(Ctrl.Name).Width = CInt(Ctrl.Width + Val(XETag.Attribute(Ctrl, "colw")))
         Next
         ' The last visible column fills the remaining width.
-        Dim dgc As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim dgc As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         dgc.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
     End Sub

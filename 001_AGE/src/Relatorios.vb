@@ -167,7 +167,7 @@ Public Class Relatorios
         ' Report yields text such as "Relatório 12". IsNumeric below relies on that difference to
         ' tell an insert from a duplicate.
         Dim SqlInsert As String = "Declare @ret as Decimal;" & vbCr
-        SqlInsert &= "Select @ret=Relatorio From Relatorio Where Form=@Form and Report=@Report " & vbCr
+        SqlInsert &= "Select @ret=ReportNr From Relatorio Where Form=@Form and Report=@Report " & vbCr
         SqlInsert &= "if @ret Is null begin " & vbCr & cmpIns & cmpPar & vbCr
         SqlInsert &= "  SELECT SCOPE_IDENTITY() ret end " & vbCr
         SqlInsert &= " else Select Concat('Relatório ',@ret) ret "
@@ -221,7 +221,7 @@ Public Class Relatorios
         Dim SqlEdit As String = "Declare @ret as Decimal;" & vbCr
         ' The duplicate check leaves out the row being edited, so saving a record with its own
         ' Form and Report unchanged is not treated as a duplicate.
-        SqlEdit &= "Select @ret=Report From Relatorio Where Form=@Form and Report=@Report And Not ReportNr=@ReportNr " & vbCr
+        SqlEdit &= "Select @ret=ReportNr From Relatorio Where Form=@Form and Report=@Report And Not ReportNr=@ReportNr " & vbCr
         SqlEdit &= "if @ret Is null begin " & vbCr & cmpsUpt & cmpsWhr & vbCr
         ' @@ROWCOUNT becomes ReportNr. An update that matches no row returns 0, and InsertGrid
         ' then rolls back without setting any message.
@@ -461,7 +461,7 @@ Public Class Relatorios
             ' attribute is empty.
             dgDados.Columns(Ctrl.Name).Width = Ctrl.Width + Val(XETag.Attribute(Ctrl, "colw"))
         Next
-        Dim ctColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim ctColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column fills the remaining grid width.
         ctColumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
