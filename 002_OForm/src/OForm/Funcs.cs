@@ -24,7 +24,8 @@ namespace OForm
         /// <summary>
         /// Builds a screen from its dictionary Global.PathXML + name + ".xml"; False when it cannot
         /// be read or a control cannot be built (the error is shown).
-        /// Root: any element; each child element with a "type" attribute is one control:
+        /// Root: any element; its attributes set the form's properties (ClientSize="w, h"...) as a
+        /// control's do; each child element with a "type" attribute is one control:
         /// "Name" (required) names it; "type" picks its class: textbox, label, checkbox, panel,
         /// checkedlistbox, listbox, treeview... (any System.Windows.Forms class, case ignored),
         /// fragbutton (Galdenix.Button), fraglabel (Galdenix.Label), fragcheck (Galdenix.Check),
@@ -48,6 +49,7 @@ namespace OForm
             }
             try
             {
+                XEControlsProp(ctrls.Owner, root, false);
                 XESetCtrls(ctrls, root.Elements().ToList());
                 return true;
             }
