@@ -26,6 +26,8 @@ CREATE TABLE ProdutoEmpresa (
     TempoReposicao int NULL,
     TempoEReposicao int NULL,
     CDC nvarchar(20) NULL,
+    LocalNrE int NULL,
+    LocalNrS int NULL,
     ProdutoNre int NULL,
     VersaoNr int NULL,
     Suspenso bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_Suspenso DEFAULT (0),

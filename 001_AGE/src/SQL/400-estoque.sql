@@ -113,24 +113,6 @@ GO
 INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'Estoque', 1, N'Ocorrência de Estoque', N'Estoque')
 GO
 
--- Borrowed until 100-cadastros.sql holds it: partners (a location may belong to one) and the
--- products' per-company entry and output locations, as the location screen checks them.
-CREATE TABLE Colaborador (
-    ColaboradorNr int IDENTITY(1,1) NOT NULL,
-    Colaborador nvarchar(100) NOT NULL,
-    LocalNr int NULL,
-    CONSTRAINT PK_Colaborador PRIMARY KEY CLUSTERED (ColaboradorNr)
-)
-GO
-CREATE TABLE ProdutoEmpresa (
-    ProdutoNr int NOT NULL,
-    PVendaNr int NOT NULL,
-    LocalNrE int NULL,
-    LocalNrS int NULL,
-    CONSTRAINT PK_ProdutoEmpresa PRIMARY KEY CLUSTERED (ProdutoNr, PVendaNr)
-)
-GO
-
 -- Stored queries of the stock screens.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'EstoqueLocal', N'1', N'Colaborador do local', N'Select Colaborador From Colaborador Where ColaboradorNr=@ColaboradorNr', N'ColaboradorNr'),
