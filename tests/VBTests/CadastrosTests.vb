@@ -182,4 +182,53 @@ Public Class CadastrosTests
             Consulta("Delete From UFS Where Pais=@p0", pais)
         End Try
     End Sub
+
+    ''' <summary>Presses the toolbar's Gravar on the screen (its UPDateForm).</summary>
+    Private Shared Function GravaForm(f As Form) As List(Of String)
+        Return Mensagens(Sub() Chama(f, "UPDateForm", True))
+    End Function
+
+    Private Shared Function NovoProduto(f As Form, codigo As String, nome As String) As List(Of String)
+        Assert.True(Digita(f, "Codigo", codigo))
+        f.Controls("Produto").Text = nome
+        Assert.True(Digita(f, "GrupoNr", "2"))
+        f.Controls("UNCom").Text = "UN"
+        Assert.True(Digita(f, "PVendaNr", "1"))
+        f.Controls("PrecoCusto").Text = "10,0000"
+        f.Controls("PrecoVenda").Text = "15,0000"
+        Return GravaForm(f)
+    End Function
+
+    <Fact>
+    Sub ProdutoGravaComAEmpresaEditaEExcluiLivre()
+        Dim codigo = Unico("P"), nome = Unico("Produto")
+        Using f = Abre(Of AGE.Produto)()
+            Assert.True(Digita(f, "Codigo", codigo))
+            Assert.Equal({"Necessário informar."}, GravaForm(f))
+            Assert.Empty(NovoProduto(f, codigo, nome))
+            Dim nr = Consulta("Select ProdutoNr From Produto Where Codigo=@p0", codigo)
+            Assert.Equal(nome, Consulta("Select Produto From Produto Where ProdutoNr=@p0", nr))
+            Assert.Equal(10D, CDec(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=1", nr)))
+            Assert.Equal("", f.Controls("Codigo").Text)
+            Assert.True(Digita(f, "Codigo", codigo))
+            Assert.Equal(nr.ToString, f.Controls("ProdutoNr").Text)
+            Assert.Equal("1", f.Controls("PVendaNr").Text)
+            Assert.Equal(nome, f.Controls("Produto").Text)
+            f.Controls("Produto").Text = nome & " B"
+            f.Controls("PrecoVenda").Text = "16,0000"
+            Assert.Empty(GravaForm(f))
+            Assert.Equal(nome & " B", Consulta("Select Produto From Produto Where ProdutoNr=@p0", nr))
+            Assert.Equal(16D, CDec(Consulta("Select PrecoVenda From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=1", nr)))
+            Assert.True(Digita(f, "Codigo", codigo))
+            Consulta("Insert Into ProdColaborador (ColaboradorNr, ProdutoNr) Values (-1, @p0)", nr)
+            Try
+                Assert.Equal({"Deseja realmente excluir o Produto?", "Produto possui código externo para o colaborador -1"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+            Finally
+                Consulta("Delete From ProdColaborador Where ProdutoNr=@p0", nr)
+            End Try
+            Assert.Equal({"Deseja realmente excluir o Produto?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+            Assert.Null(Consulta("Select ProdutoNr From Produto Where ProdutoNr=@p0", nr))
+            Assert.Null(Consulta("Select ProdutoNr From ProdutoEmpresa Where ProdutoNr=@p0", nr))
+        End Using
+    End Sub
 End Class

@@ -34,6 +34,8 @@ CREATE TABLE Produto (
     PLastro decimal(18, 4) NULL,
     QtdPalete decimal(18, 4) NULL,
     NVE nvarchar(6) NULL,
+    IPI decimal(9, 4) NULL,
+    TPAIPI nvarchar(1) NULL,
     CEST nvarchar(7) NULL,
     Origem int NULL,
     DescrEstru bit NOT NULL CONSTRAINT DF_Produto_DescrEstru DEFAULT (0),

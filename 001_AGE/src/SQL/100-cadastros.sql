@@ -12,8 +12,6 @@ CREATE TABLE ProdutoEmpresa (
     PrecoAtualizado datetime NULL,
     Multiplicador decimal(18, 6) NULL,
     Arredondar bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_Arredondar DEFAULT (0),
-    IPI decimal(9, 4) NULL,
-    TPAIPI nvarchar(2) NULL,
     STAntecipada bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_STAntecipada DEFAULT (0),
     Fabricadopor int NULL,
     Comissao decimal(9, 4) NULL,
@@ -325,6 +323,98 @@ CREATE TABLE Roteiros (
 )
 GO
 
+-- Settings the product screen reads: 50 = the product's name is typed (0) or composed from the
+-- model in 51 (1).
+IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
+    INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)')
+GO
+
+-- Borrowed until 710-fiscal-cadastros.sql holds it
+CREATE TABLE TableList (
+    Nome nvarchar(30) NOT NULL,
+    Codigo nvarchar(20) NOT NULL,
+    Descricao nvarchar(100) NULL,
+    CONSTRAINT PK_TableList PRIMARY KEY CLUSTERED (Nome, Codigo)
+)
+GO
+
+-- Product groups (Produto.GrupoNr): 0 has no consumption unit, 3 is packaging weight in a
+-- structure, 9 (services) has no unit content.
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES ('ProdGrupo', '0', N'Mercadoria para Revenda'),
+('ProdGrupo', '1', N'Matéria-Prima'), ('ProdGrupo', '2', N'Produto Acabado'), ('ProdGrupo', '3', N'Embalagem'),
+('ProdGrupo', '9', N'Serviço')
+GO
+
+-- Borrowed until 500-producao.sql holds them: what the product's cost from its structure and its
+-- usage checks read.
+CREATE TABLE Recursos (
+    RecursoNr int IDENTITY(1,1) NOT NULL,
+    Tipo int NOT NULL,
+    Recurso nvarchar(60) NOT NULL,
+    Valor decimal(18, 4) NOT NULL CONSTRAINT DF_Recursos_Valor DEFAULT (0),
+    CONSTRAINT PK_Recursos PRIMARY KEY CLUSTERED (RecursoNr)
+)
+GO
+CREATE TABLE ProdutoEstru (
+    ProdutoNr int NOT NULL,
+    VersaoNr int NOT NULL,
+    Item int NOT NULL,
+    ProdutoNre int NOT NULL,
+    Qtde decimal(18, 6) NOT NULL CONSTRAINT DF_ProdutoEstru_Qtde DEFAULT (0),
+    Reutiliza bit NOT NULL CONSTRAINT DF_ProdutoEstru_Reutiliza DEFAULT (0),
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    CONSTRAINT PK_ProdutoEstru PRIMARY KEY CLUSTERED (ProdutoNr, VersaoNr, Item)
+)
+GO
+CREATE TABLE ProdutoCusto (
+    ProdutoNr int NOT NULL,
+    VersaoNr int NOT NULL,
+    Item int NOT NULL,
+    RecursoNr int NOT NULL,
+    Qtde decimal(18, 6) NOT NULL CONSTRAINT DF_ProdutoCusto_Qtde DEFAULT (0),
+    Valor decimal(18, 4) NULL,
+    Fixo bit NOT NULL CONSTRAINT DF_ProdutoCusto_Fixo DEFAULT (0),
+    CONSTRAINT PK_ProdutoCusto PRIMARY KEY CLUSTERED (ProdutoNr, VersaoNr, Item)
+)
+GO
+CREATE TABLE EspQualidade (ProdutoNr int NOT NULL, Item int NOT NULL, CONSTRAINT PK_EspQualidade PRIMARY KEY CLUSTERED (ProdutoNr, Item))
+GO
+CREATE TABLE OrdemProducao (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, ProdutoNr int NOT NULL, CONSTRAINT PK_OrdemProducao PRIMARY KEY CLUSTERED (OPSerie, OPNr))
+GO
+CREATE TABLE OPInsumo (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+GO
+
+-- Borrowed until 200-vendas.sql holds them (product and partner usage checks).
+CREATE TABLE PedidoVenda (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL, ChapaVeiculo nvarchar(8) NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+GO
+CREATE TABLE PedidoVItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+GO
+CREATE TABLE TabelaPrecoItem (TabelaPrecoNr int NOT NULL, PVendaNr int NOT NULL, ProdutoNr int NOT NULL)
+GO
+
+-- Borrowed until 210-logistica.sql holds it.
+CREATE TABLE ContratoVItem (Serie nvarchar(10) NOT NULL, ContratoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+GO
+
+-- Borrowed until 300-compras.sql holds them.
+CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+GO
+CREATE TABLE PedidoCItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+GO
+
+-- Borrowed until 400-estoque.sql holds them.
+CREATE TABLE MVEstoque (OcorrenciaNr decimal(18, 0) NOT NULL, PVendaNr int NOT NULL, CONSTRAINT PK_MVEstoque PRIMARY KEY CLUSTERED (OcorrenciaNr))
+GO
+CREATE TABLE MVEstoqueItem (OcorrenciaNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+GO
+
+-- Borrowed until 600-financeiro.sql holds them (partner usage checks).
+CREATE TABLE Receber (ReceberNr decimal(18, 0) NOT NULL, ColaboradorNr int NULL, CONSTRAINT PK_Receber PRIMARY KEY CLUSTERED (ReceberNr))
+GO
+CREATE TABLE Pagar (PagarNr decimal(18, 0) NOT NULL, ColaboradorNr int NULL, CONSTRAINT PK_Pagar PRIMARY KEY CLUSTERED (PagarNr))
+GO
+
 -- Stored queries of the Cadastros screens (Consulta = what the control's Get/Browse names as query,
 -- Numero its number; Componentes the controls whose values become the @parameters).
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
@@ -333,4 +423,29 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Municipios', 'Paises', N'Países das UFs', N'Select Distinct Pais From UFS Where Pais Like @Pais Order By Pais', 'Pais'),
 ('Municipios', 'UF', N'UF do país', N'Select UF From UFS Where Pais=@Pais And UF=@UF', 'Pais,UF'),
 ('Municipios', 'UFs', N'UFs do país', N'Select UF,Descricao From UFS Where Pais=@Pais And UF Like @UF Order By UF', 'Pais,UF')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Produto', 'Codigo', N'Produto pelo código, com os dados da primeira empresa', N'Select P.ProdutoNr,P.Codigo,P.Produto,P.Marca,P.GrupoNr,G.Descricao Grupo,P.FamiliaNr,F.Familia,P.LinhaNr,L.Linha,P.PrefixoNr,PF.Prefixo,PF.Formato PFormato,
+ P.Embalagem,P.ConteudoE,P.ConteudoU,P.UNCom,P.UnConsumo,P.FatorUnConsumo,P.UNTrib,P.FatorUNTrib,P.PesoLiquido,P.PesoEmbalagem,P.PesoBruto,P.Comprimento,P.Largura,P.Altura,P.M3,
+ P.PCamadas,P.PLastro,P.QtdPalete,P.CodigoBarra,P.IPICodigo,P.NVE,P.IPI,P.TPAIPI,P.DescrEstru,P.VersaoNr,
+ Cast(IIf(Exists(Select 1 From ProdutoEstru E Where E.ProdutoNr=P.ProdutoNr),1,0) As Bit) TemEstrutura,
+ PE.PVendaNr,V.NomeCurto Empresa,IsNull(PE.PrecoCusto,0) PrecoCusto,PE.CustoAtualizado,PE.CustoEstrutura,PE.Multiplicador,PE.Arredondar,PE.PrecoVenda,PE.PrecoAtualizado,
+ PE.Fabricadopor,PE.STAntecipada,PE.Comissao,PE.ComissaoG,PE.ComissaoP,PE.DescontoLimite,PE.NivelServico,PE.TempoReposicao,PE.TempoEReposicao,PE.Capacidade,PE.CDC,PE.Suspenso
+ From Produto P Left Join TableList G On G.Nome=''ProdGrupo'' And G.Codigo=P.GrupoNr Left Join Familia F On F.FamiliaNr=P.FamiliaNr
+ Left Join Linha L On L.LinhaNr=P.LinhaNr Left Join Prefixo PF On PF.PrefixoNr=P.PrefixoNr
+ Left Join ProdutoEmpresa PE On PE.ProdutoNr=P.ProdutoNr And PE.PVendaNr=(Select Min(X.PVendaNr) From ProdutoEmpresa X Where X.ProdutoNr=P.ProdutoNr)
+ Left Join PVenda V On V.PVendaNr=PE.PVendaNr Where P.Codigo=@Codigo', 'Codigo'),
+('Produto', 'Codigos', N'Produtos pelo código', N'Select Codigo,Produto From Produto Where Codigo Like @Codigo Order By Codigo', 'Codigo'),
+('Produto', 'Empresa', N'Dados do produto na empresa', N'Select V.NomeCurto Empresa,IsNull(PE.PrecoCusto,0) PrecoCusto,PE.CustoAtualizado,PE.CustoEstrutura,PE.Multiplicador,PE.Arredondar,PE.PrecoVenda,PE.PrecoAtualizado,
+ PE.Fabricadopor,PE.STAntecipada,PE.Comissao,PE.ComissaoG,PE.ComissaoP,PE.DescontoLimite,PE.NivelServico,PE.TempoReposicao,PE.TempoEReposicao,PE.Capacidade,PE.CDC,PE.Suspenso
+ From PVenda V Left Join ProdutoEmpresa PE On PE.PVendaNr=V.PVendaNr And PE.ProdutoNr=@ProdutoNr Where V.PVendaNr=@PVendaNr', 'ProdutoNr,PVendaNr'),
+('Produto', 'Empresas', N'Empresas', N'Select PVendaNr,NomeCurto Empresa From PVenda Order By PVendaNr', ''),
+('Produto', 'Prefixo', N'Prefixo de códigos', N'Select PrefixoNr,Formato PFormato From Prefixo Where Prefixo=@Prefixo', 'Prefixo'),
+('Produto', 'Prefixos', N'Prefixos de códigos', N'Select Prefixo,Formato PFormato,PrefixoNr From Prefixo Where Prefixo Like @Prefixo Order By Prefixo', 'Prefixo'),
+('Produto', 'Grupo', N'Grupo de produtos', N'Select Descricao Grupo From TableList Where Nome=''ProdGrupo'' And Codigo=@GrupoNr', 'GrupoNr'),
+('Produto', 'Grupos', N'Grupos de produtos', N'Select Cast(Codigo As Int) GrupoNr,Descricao Grupo From TableList Where Nome=''ProdGrupo'' Order By Cast(Codigo As Int)', ''),
+('Produto', 'Familia', N'Família', N'Select FamiliaNr From Familia Where Familia=@Familia', 'Familia'),
+('Produto', 'Familias', N'Famílias', N'Select Familia,FamiliaNr From Familia Where Familia Like @Familia Order By Familia', 'Familia'),
+('Produto', 'Linha', N'Linha', N'Select LinhaNr From Linha Where Linha=@Linha', 'Linha'),
+('Produto', 'Linhas', N'Linhas', N'Select Linha,LinhaNr From Linha Where Linha Like @Linha Order By Linha', 'Linha')
 GO
