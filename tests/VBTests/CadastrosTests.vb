@@ -203,6 +203,7 @@ Public Class CadastrosTests
     Sub ProdutoGravaComAEmpresaEditaEExcluiLivre()
         Dim codigo = Unico("P"), nome = Unico("Produto")
         Using f = Abre(Of AGE.Produto)()
+          Try
             Assert.True(Digita(f, "Codigo", codigo))
             Assert.Equal({"Necessário informar."}, GravaForm(f))
             Assert.Empty(NovoProduto(f, codigo, nome))
@@ -229,6 +230,9 @@ Public Class CadastrosTests
             Assert.Equal({"Deseja realmente excluir o Produto?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
             Assert.Null(Consulta("Select ProdutoNr From Produto Where ProdutoNr=@p0", nr))
             Assert.Null(Consulta("Select ProdutoNr From ProdutoEmpresa Where ProdutoNr=@p0", nr))
+          Finally
+            Consulta("Delete From ProdutoEmpresa Where ProdutoNr In (Select ProdutoNr From Produto Where Codigo=@p0); Delete From Produto Where Codigo=@p0", codigo)
+          End Try
         End Using
     End Sub
 End Class
