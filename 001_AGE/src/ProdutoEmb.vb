@@ -336,7 +336,7 @@ Public Class ProdutoEmb
                 End If
             Next
             ' Puts the cursor on the first row after the loaded ones.
-            .CurrentCell = dgDados(.FirstDisplayedCell.ColumnIndex, i)
+            .CurrentCell = dgDados(.VisibleColumns.First.Index, i)
             .EnterLeave = True
         End With
     End Sub
@@ -365,7 +365,7 @@ Public Class ProdutoEmb
             ' Config. as colunas 
             .EnterLeave = False
             OGrid.Funcs.XERowColumns(dgDados, "GRProdutoEmb", 1, 0)
-            Dim rcc = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim rcc = .VisibleColumns.LastOrDefault
             rcc.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             ' Adiciona linhas
             .Rows.Add(9)

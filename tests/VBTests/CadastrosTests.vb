@@ -235,4 +235,48 @@ Public Class CadastrosTests
           End Try
         End Using
     End Sub
+
+    ''' <summary>A saved product loaded on the screen; its code and number.</summary>
+    Private Shared Function ProdutoGravado(f As Form, Optional gtin As String = "") As (Codigo As String, Nr As Object)
+        Dim codigo = Unico("P")
+        Assert.True(Digita(f, "Codigo", codigo))
+        f.Controls("CodigoBarra").Text = gtin
+        Assert.Empty(NovoProduto(f, codigo, Unico("Produto")))
+        Assert.True(Digita(f, "Codigo", codigo))
+        Return (codigo, Consulta("Select ProdutoNr From Produto Where Codigo=@p0", codigo))
+    End Function
+
+    Private Shared Sub ApagaProdutos(ParamArray codigos() As String)
+        For Each c In codigos
+            Consulta("Delete From ProdutoEmb Where ProdutoNr In (Select ProdutoNr From Produto Where Codigo=@p0); Delete From ProdutoEstru Where ProdutoNr In (Select ProdutoNr From Produto Where Codigo=@p0); Delete From ProdutoEmpresa Where ProdutoNr In (Select ProdutoNr From Produto Where Codigo=@p0); Delete From Produto Where Codigo=@p0", c)
+        Next
+    End Sub
+
+    <Fact>
+    Sub ProdutoEmbGeraODUN14DoGTINERecusaEmbalagemRepetida()
+        Using f = Abre(Of AGE.Produto)()
+            Dim p = ProdutoGravado(f, "7891000315507")
+            Try
+                f.Tag = $"<row return='false' afterload='PopCadProduto' position='1' dx='0' dy='2' caller='{f.Controls("ProdutoEmb").Handle}' />"
+                Using pe As New AGE.ProdutoEmb
+                    pe.Show(f)
+                    Assert.Equal(p.Nr.ToString, pe.Controls("ProdutoNr").Text)
+                    Dim dg = CType(pe.Controls("dgdados"), MeGrid.Grid)
+                    Dim linha0 = dg.Rows(0)
+                    Dim editor As New TextBox With {.Text = "Caixa 12"}
+                    Assert.True(Chama(pe, "PosEmbalagem", editor, linha0))
+                    Assert.Equal("17891000315504", linha0.Cells("DUN14").Value)
+                    linha0.Cells("Embalagem").Value = "Caixa 12" : linha0.Cells("Qtde").Value = 12D
+                    dg.Modify = True
+                    Dim ev As New DataGridViewCellCancelEventArgs(1, 0)
+                    Assert.Empty(Mensagens(Sub() Chama(pe, "DG_RowValidating", ev)))
+                    Assert.False(ev.Cancel)
+                    Assert.Equal(12D, CDec(Consulta("Select Qtde From ProdutoEmb Where ProdutoNr=@p0 And DUN14='17891000315504'", p.Nr)))
+                    Assert.False(Chama(pe, "PosEmbalagem", editor, dg.Rows(1)))
+                End Using
+            Finally
+                ApagaProdutos(p.Codigo)
+            End Try
+        End Using
+    End Sub
 End Class
