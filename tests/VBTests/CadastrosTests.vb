@@ -279,4 +279,82 @@ Public Class CadastrosTests
             End Try
         End Using
     End Sub
+
+    Private Shared Function PopUp(f As Form, modelo As String) As Form
+        Dim ec As New AGE.EditControl
+        OForm.Funcs.XESeletor(ec.Controls, modelo)
+        Return ec
+    End Function
+
+    <Fact>
+    Sub ProdutoDuplicaEmpresasEEstruturaERecusaCodigoExistente()
+        Using f = Abre(Of AGE.Produto)()
+            Dim b = ProdutoGravado(f), a = ProdutoGravado(f), novo = Unico("P")
+            Try
+                Consulta("Insert Into ProdutoEstru (ProdutoNr, VersaoNr, Item, ProdutoNre, Qtde) Values (@p0, 0, 1, @p1, 2)", a.Nr, b.Nr)
+                Chama(f, "CancelInput", True)
+                Assert.True(Digita(f, "Codigo", a.Codigo))
+                Assert.True(f.Controls("DPProduto").Enabled)
+                Using ec = PopUp(f, "DuplicaProduto")
+                    Chama(f, "PreLoadDuplicaProduto", ec)
+                    Assert.True(CType(ec.Controls("DEstrutura"), Galdenix.Check).Checked)
+                    ec.Controls("NewValue").Text = b.Codigo
+                    Assert.Equal({"Confirma a criação do produto " & b.Codigo & " baseado nas informações do produto " & a.Codigo & "?", "Produto já cadastrado com nº " & b.Nr.ToString},
+                                 Mensagens(Sub() Chama(f, "DuplicaProduto", ec.Controls("dkConfirma")), DialogResult.Yes))
+                End Using
+                Assert.True(Digita(f, "Codigo", a.Codigo))
+                Using ec = PopUp(f, "DuplicaProduto")
+                    Chama(f, "PreLoadDuplicaProduto", ec)
+                    ec.Controls("NewValue").Text = novo
+                    Assert.Single(Mensagens(Sub() Chama(f, "DuplicaProduto", ec.Controls("dkConfirma")), DialogResult.Yes))
+                End Using
+                Dim nr = Consulta("Select ProdutoNr From Produto Where Codigo=@p0", novo)
+                Assert.Equal(10D, CDec(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=1", nr)))
+                Assert.Equal(b.Nr, Consulta("Select ProdutoNre From ProdutoEstru Where ProdutoNr=@p0 And VersaoNr=0", nr))
+            Finally
+                ApagaProdutos(a.Codigo, b.Codigo, novo)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Sub ProdutoTrocaOCodigoERecusaOCodigoDeOutro()
+        Using f = Abre(Of AGE.Produto)()
+            Dim b = ProdutoGravado(f), a = ProdutoGravado(f), novo = Unico("P")
+            Try
+                Assert.True(Digita(f, "Codigo", a.Codigo))
+                Using ec = PopUp(f, "EditaCodigo")
+                    ec.Controls("NewValue").Text = b.Codigo
+                    Assert.Equal({"Produto " & Consulta("Select Produto From Produto Where ProdutoNr=@p0", b.Nr).ToString & ", possuí este novo código"},
+                                 Mensagens(Sub() Chama(f, "EditCodigo", ec.Controls("dkConfirma"))))
+                    ec.Controls("NewValue").Text = novo
+                    Assert.Equal({"Código Produto editado com sucesso."}, Mensagens(Sub() Chama(f, "EditCodigo", ec.Controls("dkConfirma"))))
+                End Using
+                Assert.Equal(novo, Consulta("Select Codigo From Produto Where ProdutoNr=@p0", a.Nr))
+                Assert.Equal(novo, f.Controls("Codigo").Text)
+            Finally
+                ApagaProdutos(a.Codigo, b.Codigo, novo)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Sub ProdutoCustoDaEstruturaSomaComponentesERecursos()
+        Using f = Abre(Of AGE.Produto)()
+            Dim b = ProdutoGravado(f), a = ProdutoGravado(f)
+            Dim rec = Consulta("Insert Into Recursos (Tipo, Recurso, Valor) Values (1, @p0, 5); Select SCOPE_IDENTITY()", Unico("R"))
+            Try
+                Consulta("Insert Into ProdutoEstru (ProdutoNr, VersaoNr, Item, ProdutoNre, Qtde) Values (@p0, 0, 1, @p1, 2)", a.Nr, b.Nr)
+                Consulta("Insert Into ProdutoCusto (ProdutoNr, VersaoNr, Item, RecursoNr, Qtde, Fixo) Values (@p0, 0, 1, @p1, 1, 0)", a.Nr, rec)
+                Dim chk = CType(f.Controls("CustoEstrutura"), Galdenix.Check)
+                chk.Checked = True
+                Chama(f, "PosCustoEstrutura", chk)
+                Assert.Equal("25,0000", f.Controls("PrecoCusto").Text)
+                Assert.False(f.Controls("PrecoCusto").Enabled)
+            Finally
+                Consulta("Delete From ProdutoCusto Where RecursoNr=@p0; Delete From Recursos Where RecursoNr=@p0", rec)
+                ApagaProdutos(a.Codigo, b.Codigo)
+            End Try
+        End Using
+    End Sub
 End Class

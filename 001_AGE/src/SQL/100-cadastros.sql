@@ -428,7 +428,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Produto', 'Codigo', N'Produto pelo código, com os dados da primeira empresa', N'Select P.ProdutoNr,P.Codigo,P.Produto,P.Marca,P.GrupoNr,G.Descricao Grupo,P.FamiliaNr,F.Familia,P.LinhaNr,L.Linha,P.PrefixoNr,PF.Prefixo,PF.Formato PFormato,
  P.Embalagem,P.ConteudoE,P.ConteudoU,P.UNCom,P.UnConsumo,P.FatorUnConsumo,P.UNTrib,P.FatorUNTrib,P.PesoLiquido,P.PesoEmbalagem,P.PesoBruto,P.Comprimento,P.Largura,P.Altura,P.M3,
  P.PCamadas,P.PLastro,P.QtdPalete,P.CodigoBarra,P.IPICodigo,P.NVE,P.IPI,P.TPAIPI,P.DescrEstru,P.VersaoNr,
- Cast(IIf(Exists(Select 1 From ProdutoEstru E Where E.ProdutoNr=P.ProdutoNr),1,0) As Bit) TemEstrutura,
+ Cast((Select Count(*) From ProdutoEstru E Where E.ProdutoNr=P.ProdutoNr) As Bit) TemEstrutura,
  PE.PVendaNr,V.NomeCurto Empresa,IsNull(PE.PrecoCusto,0) PrecoCusto,PE.CustoAtualizado,PE.CustoEstrutura,PE.Multiplicador,PE.Arredondar,PE.PrecoVenda,PE.PrecoAtualizado,
  PE.Fabricadopor,PE.STAntecipada,PE.Comissao,PE.ComissaoG,PE.ComissaoP,PE.DescontoLimite,PE.NivelServico,PE.TempoReposicao,PE.TempoEReposicao,PE.Capacidade,PE.CDC,PE.Suspenso
  From Produto P Left Join TableList G On G.Nome=''ProdGrupo'' And G.Codigo=P.GrupoNr Left Join Familia F On F.FamiliaNr=P.FamiliaNr
