@@ -357,4 +357,46 @@ Public Class CadastrosTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Sub ProdutoNovoCustoSobeNosProdutosQueOContem()
+        Using f = Abre(Of AGE.Produto)()
+            Dim pai = ProdutoGravado(f), a = ProdutoGravado(f)
+            Try
+                Consulta("Insert Into ProdutoEstru (ProdutoNr, VersaoNr, Item, ProdutoNre, Qtde) Values (@p0, 0, 1, @p1, 2)", pai.Nr, a.Nr)
+                f.Controls("PrecoCusto").Text = "13,0000"
+                Assert.Equal({"Atualizado custo de 1 produto(s)"}, GravaForm(f))
+                Assert.Equal(13D, CDec(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=1", a.Nr)))
+                Assert.Equal(16D, CDec(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=1", pai.Nr)))
+            Finally
+                ApagaProdutos(pai.Codigo, a.Codigo)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Sub ProdutoGravaEExcluiOsDadosDeOutraEmpresa()
+        Using f = Abre(Of AGE.Produto)()
+            Dim emp = Consulta("Insert Into PVenda (PVenda, NomeCurto) Values (@p0, @p0); Select SCOPE_IDENTITY()", Unico("Emp"))
+            Dim a = ProdutoGravado(f)
+            Try
+                Assert.False(Digita(f, "PVendaNr", "999999"))
+                Assert.True(Digita(f, "PVendaNr", emp.ToString))
+                Assert.Equal("0,0000", f.Controls("PrecoCusto").Text)
+                f.Controls("PrecoCusto").Text = "7,0000"
+                Assert.Empty(Mensagens(Sub() Chama(f, "InsEmpresa", f.Controls("upempresa"))))
+                Assert.Equal(7D, CDec(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=@p1", a.Nr, emp)))
+                Assert.Equal("", f.Controls("PVendaNr").Text)
+                Assert.False(f.Controls("Produto").Enabled)
+                Assert.True(Digita(f, "PVendaNr", emp.ToString))
+                Assert.Equal("7,0000", f.Controls("PrecoCusto").Text)
+                Assert.Equal({"Deseja realmente excluir dados Empresa?"}, Mensagens(Sub() Chama(f, "ExcluiEmpresa", f.Controls("excempresa")), DialogResult.Yes))
+                Assert.Null(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=@p1", a.Nr, emp))
+                Assert.NotNull(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=1", a.Nr))
+            Finally
+                ApagaProdutos(a.Codigo)
+                Consulta("Delete From PVenda Where PVendaNr=@p0", emp)
+            End Try
+        End Using
+    End Sub
 End Class
