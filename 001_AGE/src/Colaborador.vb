@@ -876,7 +876,9 @@ Public Class Colaborador
                     ' c and adding "E": UFC becomes UFE, CEPC becomes CEPE, Logradouroc becomes
                     ' LogradouroE. The string key lookup ignores case, so Logradouroe is found.
                     ' Every control in dkComercial, labels included, needs a twin or this line
-                    ' throws. A name ending in two c's would lose both.
+                    ' throws. A name ending in two c's would lose both. Mono's ErrorProvider puts
+                    ' its icon windows, controls without a Tag, beside the fields; they are no field.
+                    If Item.Tag Is Nothing Then Continue For
                     dkLogistica.Controls(Item.Name.TrimEnd("C"c, "c"c) & "E").Text = Item.Text
                 Next
             End With

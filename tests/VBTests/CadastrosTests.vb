@@ -185,7 +185,8 @@ Public Class CadastrosTests
 
     ''' <summary>Presses the toolbar's Gravar on the screen (its UPDateForm).</summary>
     Private Shared Function GravaForm(f As Form) As List(Of String)
-        Return Mensagens(Sub() Chama(f, "UPDateForm", True))
+        Dim m = f.GetType.GetMethod("UPDateForm", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Return Mensagens(Sub() m.Invoke(f, m.GetParameters.Select(Function(p) p.DefaultValue).ToArray))
     End Function
 
     Private Shared Function NovoProduto(f As Form, codigo As String, nome As String) As List(Of String)
@@ -310,7 +311,7 @@ Public Class CadastrosTests
                 End Using
                 Dim nr = Consulta("Select ProdutoNr From Produto Where Codigo=@p0", novo)
                 Assert.Equal(10D, CDec(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=1", nr)))
-                Assert.Equal(b.Nr, Consulta("Select ProdutoNre From ProdutoEstru Where ProdutoNr=@p0 And VersaoNr=0", nr))
+                Assert.Equal(CInt(b.Nr), CInt(Consulta("Select ProdutoNre From ProdutoEstru Where ProdutoNr=@p0 And VersaoNr=0", nr)))
             Finally
                 ApagaProdutos(a.Codigo, b.Codigo, novo)
             End Try
@@ -396,6 +397,101 @@ Public Class CadastrosTests
             Finally
                 ApagaProdutos(a.Codigo)
                 Consulta("Delete From PVenda Where PVendaNr=@p0", emp)
+            End Try
+        End Using
+    End Sub
+    ''' <summary>A CNPJ (base 12 digits) or CPF (base 9) with its two check digits, from a random base.</summary>
+    Private Shared Function Documento(base As Integer) As String
+        Dim rnd As New Random(Guid.NewGuid.GetHashCode)
+        Dim d = Enumerable.Range(0, base).Select(Function(i) rnd.Next(10)).ToList
+        For k = 1 To 2
+            Dim n = d.Count
+            Dim pesos = If(base = 12, {6, 5, 4, 3, 2, 9, 8, 7, 6, 5, 4, 3, 2}.Skip(13 - n).ToArray, Enumerable.Range(2, n).Reverse.ToArray)
+            Dim r = d.Select(Function(x, i) x * pesos(i)).Sum Mod 11
+            d.Add(If(r < 2, 0, 11 - r))
+        Next
+        Return String.Concat(d)
+    End Function
+
+    ''' <summary>A municipality with one address; its CEP as the screen shows it, its CodLog and country.</summary>
+    Private Shared Function Endereco() As (CEP As String, CodLog As Object, Pais As String)
+        Dim pais = Unico("País"), cep = New Random().Next(1000000, 9999999)
+        Consulta("Insert Into UFS (Pais, UF, Descricao) Values (@p0, 'XX', 'Teste')", pais)
+        Dim mun = Consulta("Insert Into Municipio (Pais, UF, Municipio, MunIBGE) Values (@p0, 'XX', 'Cidade', 9999999); Select SCOPE_IDENTITY()", pais)
+        Dim cod = Consulta("Insert Into Endereco (CEP, Logradouro, Endereco, MunicipioNr) Values (@p0, 'Rua', 'das Flores', @p1); Select SCOPE_IDENTITY()", cep, mun)
+        Return (cep.ToString("00000-000"), cod, pais)
+    End Function
+
+    Private Shared Sub ApagaEndereco(e As (CEP As String, CodLog As Object, Pais As String))
+        Consulta("Delete From Endereco Where MunicipioNr In (Select MunicipioNr From Municipio Where Pais=@p0); Delete From Municipio Where Pais=@p0; Delete From UFS Where Pais=@p0", e.Pais)
+    End Sub
+
+    Private Shared Sub ApagaColaboradores(ParamArray nrs() As Object)
+        For Each nr In nrs.Where(Function(x) x IsNot Nothing)
+            Consulta("Delete From Cliente Where ColaboradorNr=@p0; Delete From Fornecedor Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", nr)
+        Next
+    End Sub
+
+    ''' <summary>Ticks a check of the team panel as the user does (its OnClick).</summary>
+    Private Shared Sub Marca(f As Form, nome As String)
+        Dim c = CType(f.Controls.Find(nome, True).First, Galdenix.Check)
+        c.Checked = True
+        If nome = "EhEquipe" Then Chama(f, "ShowEquipe", c)
+    End Sub
+
+    <Fact>
+    Sub ColaboradorGravaClienteEFornecedorEditaEExcluiLivre()
+        Using f = Abre(Of AGE.Colaborador)()
+            Dim e = Endereco(), cnpj = Documento(12), cpf = Documento(9), nome = Unico("Empresa"), nrA As Object = Nothing, nrB As Object = Nothing
+            Try
+                Assert.Equal("Jurídica", f.Controls("Pessoa").Text)
+                Assert.True(Digita(f, "CNPJCPF", cnpj))
+                f.Controls("Colaborador").Text = nome
+                Assert.True(Digita(f, "CEPC", e.CEP))
+                Assert.Equal("das Flores", f.Controls.Find("Enderecoc", True).First.Text)
+                f.Controls.Find("Numeroc", True).First.Text = "100"
+                f.Controls.Find("LimiteCredito", True).First.Text = "1000"
+                Marca(f, "EhEquipe") : Marca(f, "vender") : Marca(f, "comprar")
+                Dim msgs = GravaForm(f)
+                nrA = Consulta("Select ColaboradorNr From Colaborador Where Colaborador=@p0", nome)
+                Assert.Equal({"Colaborador gravado com o nº " & nrA.ToString}, msgs)
+                Assert.Equal(cnpj, Consulta("Select CNPJCPF From Colaborador Where ColaboradorNr=@p0", nrA))
+                Assert.Equal(CInt(e.CodLog), CInt(Consulta("Select CodLoge From Colaborador Where ColaboradorNr=@p0", nrA)))
+                Assert.Equal(CInt(nrA), CInt(Consulta("Select VendedorNr From Cliente Where ColaboradorNr=@p0", nrA)))
+                Assert.Null(Consulta("Select ColaboradorNr From Fornecedor Where ColaboradorNr=@p0", nrA))
+
+                f.Controls("Pessoa").Text = "Física"
+                Chama(f, "PosPessoa", f.Controls("Pessoa"))
+                Assert.True(Digita(f, "CNPJCPF", cpf))
+                f.Controls("Colaborador").Text = nome & " B"
+                Assert.True(Digita(f, "CEPC", e.CEP))
+                f.Controls.Find("Numeroc", True).First.Text = "7"
+                Assert.True(Digita(f, "CompradorNr", nrA.ToString))
+                Assert.Equal(nome, f.Controls.Find("Comprador", True).First.Text)
+                Assert.Single(GravaForm(f))
+                nrB = Consulta("Select ColaboradorNr From Colaborador Where CNPJCPF=@p0", cpf)
+                Assert.Equal(CInt(nrA), CInt(Consulta("Select CompradorNr From Fornecedor Where ColaboradorNr=@p0", nrB)))
+
+                Assert.True(Digita(f, "ColaboradorNr", nrA.ToString))
+                Assert.Equal(nome, f.Controls("Colaborador").Text)
+                Assert.True(CType(f.Controls.Find("EhCliente", True).First, Galdenix.Check).Checked)
+                f.Controls("Colaborador").Text = nome & " A"
+                Assert.Empty(GravaForm(f))
+                Assert.Equal(nome & " A", Consulta("Select Colaborador From Colaborador Where ColaboradorNr=@p0", nrA))
+
+                Assert.True(Digita(f, "ColaboradorNr", nrA.ToString))
+                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, VendedorNr) Values ('T', @p0, @p0)", nrA)
+                Try
+                    Assert.Equal({"Deseja realmente excluir o Colaborador?", $"Pedido de Venda T-{nrA}, pertence este Vendedor"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Finally
+                    Consulta("Delete From PedidoVenda Where Serie='T' And PedidoNr=@p0", nrA)
+                End Try
+                Assert.True(Digita(f, "ColaboradorNr", nrB.ToString))
+                Assert.Equal({"Deseja realmente excluir o Colaborador?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Null(Consulta("Select ColaboradorNr From Colaborador Where ColaboradorNr=@p0", nrB))
+            Finally
+                ApagaColaboradores(nrA, nrB)
+                ApagaEndereco(e)
             End Try
         End Using
     End Sub

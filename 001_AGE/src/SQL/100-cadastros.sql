@@ -209,11 +209,8 @@ CREATE TABLE Colaborador (
     Porte nvarchar(30) NULL,
     Aniversario nvarchar(5) NULL,
     Fone nvarchar(30) NULL,
-    Celular nvarchar(30) NULL,
     EMailC nvarchar(200) NULL,
     Emails nvarchar(200) NULL,
-    Site nvarchar(100) NULL,
-    Contato nvarchar(60) NULL,
     Pasta nvarchar(260) NULL,
     CodLogc int NULL,
     Numeroc nvarchar(20) NULL,
@@ -409,8 +406,21 @@ GO
 CREATE TABLE MVEstoqueItem (OcorrenciaNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
--- Borrowed until 600-financeiro.sql holds them (partner usage checks).
-CREATE TABLE Receber (ReceberNr decimal(18, 0) NOT NULL, ColaboradorNr int NULL, CONSTRAINT PK_Receber PRIMARY KEY CLUSTERED (ReceberNr))
+-- Borrowed until 600-financeiro.sql holds them (partner usage checks, customer's credit in use).
+CREATE TABLE Receber (ReceberNr decimal(18, 0) NOT NULL, ColaboradorNr int NULL, Cancelado int NULL, CONSTRAINT PK_Receber PRIMARY KEY CLUSTERED (ReceberNr))
+GO
+CREATE TABLE RCTitulos (ReceberNr decimal(18, 0) NOT NULL, Parcela int NOT NULL, Valor decimal(18, 2) NOT NULL, OutrosAcrescimos decimal(18, 2) NULL,
+    Abatimento decimal(18, 2) NULL, JuroDia decimal(9, 4) NULL, Multa decimal(9, 4) NULL, Descontopg decimal(9, 4) NULL, DiasLimite int NULL,
+    Vencimento date NULL, BancoContaNr int NULL, Compensado int NULL, AcordoNr int NULL)
+GO
+CREATE TABLE BancoConta (BancoContaNr int NOT NULL, PrazoJurosMulta int NULL, CONSTRAINT PK_BancoConta PRIMARY KEY CLUSTERED (BancoContaNr))
+GO
+
+-- Borrowed until 710-fiscal-cadastros.sql holds it: the tax regimes a partner is in (CRT).
+CREATE TABLE RegimeTributario (CRTNr int NOT NULL, Regime nvarchar(60) NOT NULL, CONSTRAINT PK_RegimeTributario PRIMARY KEY CLUSTERED (CRTNr))
+GO
+INSERT INTO RegimeTributario (CRTNr, Regime) VALUES (1, N'Simples Nacional'), (2, N'Simples Nacional - excesso de sublimite'), (3, N'Regime Normal'),
+(4, N'Simples Nacional - MEI'), (5, N'Não Contribuinte')
 GO
 CREATE TABLE Pagar (PagarNr decimal(18, 0) NOT NULL, ColaboradorNr int NULL, CONSTRAINT PK_Pagar PRIMARY KEY CLUSTERED (PagarNr))
 GO
@@ -448,4 +458,67 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Produto', 'Familias', N'Famílias', N'Select Familia,FamiliaNr From Familia Where Familia Like @Familia Order By Familia', 'Familia'),
 ('Produto', 'Linha', N'Linha', N'Select LinhaNr From Linha Where Linha=@Linha', 'Linha'),
 ('Produto', 'Linhas', N'Linhas', N'Select Linha,LinhaNr From Linha Where Linha Like @Linha Order By Linha', 'Linha')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Colaborador', 'ColaboradorNr', N'Colaborador pelo número', N'Select C.ColaboradorNr,C.Colaborador,C.NomeCurto,C.Pessoa,C.CNPJCPF,C.IERG,C.IM,C.ZFMALC,C.STProtocolo,C.CRTNr,R.Regime,C.ContribuinteICMS,C.Porte,C.Aniversario,
+ C.Fone,C.EMailC,C.Emails,C.Pasta,C.SegmentoNr,S.Segmento,C.SetorNr,T.Setor,C.RedeNr,RD.Rede,
+ C.CodLogc,C.Numeroc,C.Complementoc,Format(EC.CEP,''00000-000'') CEPC,MC.Pais Paisc,MC.UF UFC,MC.Municipio Municipioc,EC.MunicipioNr MunicipioNrc,EC.Logradouro Logradouroc,EC.Endereco Enderecoc,
+ C.CodLoge,C.Numeroe,C.Complementoe,Format(EE.CEP,''00000-000'') CEPE,ME.Pais Paise,ME.UF UFE,ME.Municipio Municipioe,EE.MunicipioNr MunicipioNre,EE.Logradouro Logradouroe,EE.Endereco Enderecoe,
+ C.EhEquipe,C.Vender,C.Comprar,C.Produzir,C.GerenteNr,G.Colaborador Gerente,
+ IIf(CL.ColaboradorNr Is Null,0,1) EhCliente,IIf(FO.ColaboradorNr Is Null,0,1) EhFornecedor,
+ CL.VendedorNr,V.Colaborador Vendedor,CL.GrupoNr,GC.Grupo,CL.TabelaPrecoNr,CL.ProdTabela,CL.FormaPagtoNr,CL.CDCNr,CL.TransportadoraNr,CL.ControlaCredito,CL.LimiteCredito,
+ CL.DescontoPG,CL.DiasLimite,CL.DescontoNC,CL.Cluster,CL.CodigoI,IsNull(CL.Notas,FO.Notas) Notas,
+ FO.CompradorNr,CP.Colaborador Comprador,FO.GrupoNr FGrupoNr,GF.Grupo FGrupo,FO.FormaPagtoNr FFormaPagtoNr,FO.CDCNr FCDCNr,FO.CodigoI FCodigoI
+ From Colaborador C Left Join RegimeTributario R On R.CRTNr=C.CRTNr Left Join Segmento S On S.SegmentoNr=C.SegmentoNr Left Join Setor T On T.SetorNr=C.SetorNr
+ Left Join RedeEmpresas RD On RD.RedeNr=C.RedeNr Left Join Colaborador G On G.ColaboradorNr=C.GerenteNr
+ Left Join Endereco EC On EC.CodLog=C.CodLogc Left Join Municipio MC On MC.MunicipioNr=EC.MunicipioNr
+ Left Join Endereco EE On EE.CodLog=C.CodLoge Left Join Municipio ME On ME.MunicipioNr=EE.MunicipioNr
+ Left Join Cliente CL On CL.ColaboradorNr=C.ColaboradorNr Left Join Colaborador V On V.ColaboradorNr=CL.VendedorNr Left Join Grupo GC On GC.GrupoNr=CL.GrupoNr
+ Left Join Fornecedor FO On FO.ColaboradorNr=C.ColaboradorNr Left Join Colaborador CP On CP.ColaboradorNr=FO.CompradorNr Left Join Grupo GF On GF.GrupoNr=FO.GrupoNr
+ Where C.ColaboradorNr=@ColaboradorNr', 'ColaboradorNr'),
+('Colaborador', 'Nomes', N'Colaboradores pelo nome', N'Select Colaborador,CNPJCPF,ColaboradorNr From Colaborador Where Colaborador Like @Colaborador Order By Colaborador', 'Colaborador'),
+('Colaborador', 'CNPJCPFs', N'Colaboradores pelo CNPJ/CPF', N'Select CNPJCPF,Colaborador,ColaboradorNr From Colaborador Where CNPJCPF Like @CNPJCPF Order By CNPJCPF', 'CNPJCPF'),
+('Colaborador', 'IERG', N'Colaborador com o CNPJ/CPF e a IE/RG', N'Select ColaboradorNr From Colaborador Where Concat(CNPJCPF,IERG)=Concat(@CNPJCPF,@IERG)', 'CNPJCPF,IERG'),
+('Colaborador', 'IM', N'Colaborador com a inscrição municipal', N'Select ColaboradorNr XColaboradorNr From Colaborador Where IM=@IM', 'IM'),
+('Colaborador', 'ZFMALC', N'Colaborador com o registro SUFRAMA', N'Select ColaboradorNr XColaboradorNr From Colaborador Where ZFMALC=@ZFMALC', 'ZFMALC'),
+('Colaborador', 'Regime', N'Regime tributário', N'Select CRTNr crtnr From RegimeTributario Where Regime=@Regime', 'Regime'),
+('Colaborador', 'Regimes', N'Regimes tributários', N'Select Regime,CRTNr crtnr From RegimeTributario Order By CRTNr', ''),
+('Colaborador', 'Segmento', N'Segmento', N'Select SegmentoNr From Segmento Where Segmento=@Segmento', 'Segmento'),
+('Colaborador', 'Segmentos', N'Segmentos', N'Select Segmento,SegmentoNr From Segmento Where Segmento Like @Segmento Order By Segmento', 'Segmento'),
+('Colaborador', 'Setor', N'Setor', N'Select SetorNr From Setor Where Setor=@Setor', 'Setor'),
+('Colaborador', 'Setores', N'Setores', N'Select Setor,SetorNr From Setor Where Setor Like @Setor Order By Setor', 'Setor'),
+('Colaborador', 'Rede', N'Rede', N'Select RedeNr From RedeEmpresas Where Rede=@Rede', 'Rede'),
+('Colaborador', 'Redes', N'Redes', N'Select Rede,RedeNr From RedeEmpresas Where Rede Like @Rede Order By Rede', 'Rede'),
+('Colaborador', 'Vendedor', N'Vendedor da equipe', N'Select Colaborador Vendedor From Colaborador Where ColaboradorNr=@VendedorNr And EhEquipe=1 And Vender=1', 'VendedorNr'),
+('Colaborador', 'Vendedores', N'Vendedores da equipe', N'Select ColaboradorNr VendedorNr,Colaborador Vendedor From Colaborador Where EhEquipe=1 And Vender=1 Order By Colaborador', ''),
+('Colaborador', 'Comprador', N'Comprador da equipe', N'Select Colaborador Comprador From Colaborador Where ColaboradorNr=@CompradorNr And EhEquipe=1 And Comprar=1', 'CompradorNr'),
+('Colaborador', 'Compradores', N'Compradores da equipe', N'Select ColaboradorNr CompradorNr,Colaborador Comprador From Colaborador Where EhEquipe=1 And Comprar=1 Order By Colaborador', ''),
+('Colaborador', 'Gerente', N'Gerente da equipe', N'Select Colaborador Gerente From Colaborador Where ColaboradorNr=@GerenteNr And EhEquipe=1', 'GerenteNr'),
+('Colaborador', 'Gerentes', N'Membros da equipe', N'Select ColaboradorNr GerenteNr,Colaborador Gerente From Colaborador Where EhEquipe=1 Order By Colaborador', ''),
+('Colaborador', 'Grupo', N'Grupo do cliente', N'Select Grupo From Grupo Where GrupoNr=@GrupoNr', 'GrupoNr'),
+('Colaborador', 'Grupos', N'Grupos', N'Select GrupoNr,Grupo From Grupo Order By Grupo', ''),
+('Colaborador', 'FGrupo', N'Grupo do fornecedor', N'Select Grupo FGrupo From Grupo Where GrupoNr=@FGrupoNr', 'FGrupoNr'),
+('Colaborador', 'FGrupos', N'Grupos', N'Select GrupoNr FGrupoNr,Grupo FGrupo From Grupo Order By Grupo', ''),
+('Colaborador', 'CEPC', N'Endereço pelo CEP', N'Select Top 1 E.CodLog CodLogc,M.Pais Paisc,M.UF UFC,M.Municipio Municipioc,E.MunicipioNr MunicipioNrc,E.Logradouro Logradouroc,E.Endereco Enderecoc From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Where E.CEP=@CEPC Order By E.CodLog', 'CEPC'),
+('Colaborador', 'Paisc', N'País', N'Select Top 1 Pais Paisc From UFS Where Pais=@Paisc', 'Paisc'),
+('Colaborador', 'Paisesc', N'Países', N'Select Distinct Pais Paisc From UFS Where Pais Like @Paisc Order By Pais', 'Paisc'),
+('Colaborador', 'UFC', N'UF do país', N'Select UF UFC From UFS Where Pais=@Paisc And UF=@UFC', 'Paisc,UFC'),
+('Colaborador', 'UFsc', N'UFs do país', N'Select UF UFC,Descricao From UFS Where Pais=@Paisc And UF Like @UFC Order By UF', 'Paisc,UFC'),
+('Colaborador', 'Municipioc', N'Município da UF', N'Select Municipio Municipioc,MunicipioNr MunicipioNrc From Municipio Where Pais=@Paisc And UF=@UFC And Municipio=@Municipioc', 'Paisc,UFC,Municipioc'),
+('Colaborador', 'Municipiosc', N'Municípios da UF', N'Select Municipio Municipioc From Municipio Where Pais=@Paisc And UF=@UFC And Municipio Like @Municipioc Order By Municipio', 'Paisc,UFC,Municipioc'),
+('Colaborador', 'Logradouroc', N'Logradouro do município', N'Select Top 1 Logradouro Logradouroc From Endereco Where MunicipioNr=@MunicipioNrc And Logradouro=@Logradouroc', 'MunicipioNrc,Logradouroc'),
+('Colaborador', 'Logradourosc', N'Logradouros do município', N'Select Distinct Logradouro Logradouroc From Endereco Where MunicipioNr=@MunicipioNrc Order By Logradouro', 'MunicipioNrc'),
+('Colaborador', 'Enderecoc', N'Endereço', N'Select Top 1 CodLog CodLogc,Format(CEP,''00000-000'') CEPC From Endereco Where MunicipioNr=@MunicipioNrc And Logradouro=@Logradouroc And Endereco=@Enderecoc Order By CodLog', 'MunicipioNrc,Logradouroc,Enderecoc'),
+('Colaborador', 'Enderecosc', N'Endereços do logradouro', N'Select Endereco Enderecoc,Altura Alturac,Format(CEP,''00000-000'') CEPC,CodLog CodLogc From Endereco Where MunicipioNr=@MunicipioNrc And Logradouro=@Logradouroc And Endereco Like @Enderecoc Order By Endereco,Altura', 'MunicipioNrc,Logradouroc,Enderecoc'),
+('Colaborador', 'CEPE', N'Endereço pelo CEP', N'Select Top 1 E.CodLog CodLoge,M.Pais Paise,M.UF UFE,M.Municipio Municipioe,E.MunicipioNr MunicipioNre,E.Logradouro Logradouroe,E.Endereco Enderecoe From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Where E.CEP=@CEPE Order By E.CodLog', 'CEPE'),
+('Colaborador', 'Paise', N'País', N'Select Top 1 Pais Paise From UFS Where Pais=@Paise', 'Paise'),
+('Colaborador', 'Paisese', N'Países', N'Select Distinct Pais Paise From UFS Where Pais Like @Paise Order By Pais', 'Paise'),
+('Colaborador', 'UFE', N'UF do país', N'Select UF UFE From UFS Where Pais=@Paise And UF=@UFE', 'Paise,UFE'),
+('Colaborador', 'UFse', N'UFs do país', N'Select UF UFE,Descricao From UFS Where Pais=@Paise And UF Like @UFE Order By UF', 'Paise,UFE'),
+('Colaborador', 'Municipioe', N'Município da UF', N'Select Municipio Municipioe,MunicipioNr MunicipioNre From Municipio Where Pais=@Paise And UF=@UFE And Municipio=@Municipioe', 'Paise,UFE,Municipioe'),
+('Colaborador', 'Municipiose', N'Municípios da UF', N'Select Municipio Municipioe From Municipio Where Pais=@Paise And UF=@UFE And Municipio Like @Municipioe Order By Municipio', 'Paise,UFE,Municipioe'),
+('Colaborador', 'Logradouroe', N'Logradouro do município', N'Select Top 1 Logradouro Logradouroe From Endereco Where MunicipioNr=@MunicipioNre And Logradouro=@Logradouroe', 'MunicipioNre,Logradouroe'),
+('Colaborador', 'Logradourose', N'Logradouros do município', N'Select Distinct Logradouro Logradouroe From Endereco Where MunicipioNr=@MunicipioNre Order By Logradouro', 'MunicipioNre'),
+('Colaborador', 'Enderecoe', N'Endereço', N'Select Top 1 CodLog CodLoge,Format(CEP,''00000-000'') CEPE From Endereco Where MunicipioNr=@MunicipioNre And Logradouro=@Logradouroe And Endereco=@Enderecoe Order By CodLog', 'MunicipioNre,Logradouroe,Enderecoe'),
+('Colaborador', 'Enderecose', N'Endereços do logradouro', N'Select Endereco Enderecoe,Altura Alturae,Format(CEP,''00000-000'') CEPE,CodLog CodLoge From Endereco Where MunicipioNr=@MunicipioNre And Logradouro=@Logradouroe And Endereco Like @Enderecoe Order By Endereco,Altura', 'MunicipioNre,Logradouroe,Enderecoe')
 GO
