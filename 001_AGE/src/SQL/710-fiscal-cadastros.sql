@@ -1,0 +1,361 @@
+-- Fiscal registers (menu Fiscal): option lists, tax regimes, operations and CFOP uses, CFOP rules,
+-- NCM (TIPI), ICMS between states, ICMS incentives, tax adjustments, fiscal messages, units,
+-- presence indicators, operation events, SEFAZ event and return codes, DF-e settings.
+-- Flags are int 0/1 (the tax calculation multiplies by them); -1 in a key column means "any".
+
+-- Option lists the code reads by Nome (Codigo is text: Codigo=convert(varchar,...)).
+CREATE TABLE TableList (
+    Nome nvarchar(50) NOT NULL,
+    Codigo nvarchar(20) NOT NULL,
+    Descricao nvarchar(200) NULL,
+    CONSTRAINT PK_TableList PRIMARY KEY (Nome, Codigo)
+)
+GO
+
+-- Tax regimes (CRT) of the sender (CRTRNr) and of the buyer (CRTANr); CST = 'cst' or 'csosn',
+-- the ICMS code list the regime uses.
+CREATE TABLE RegimeTributario (
+    CRTNr int NOT NULL CONSTRAINT PK_RegimeTributario PRIMARY KEY,
+    Regime nvarchar(60) NOT NULL,
+    CRT int NOT NULL,
+    CST nvarchar(5) NOT NULL
+)
+GO
+
+-- Operations per movement (MovimentoNr: TableList 'movimentos'; -1 = stock and production
+-- operations). Mov: 1 stock in, -1 stock out, 0 no stock. DocsNr: document types (Comprovantes,
+-- two digits, comma separated). comercial = 1: used by orders.
+CREATE TABLE OperacaoCVP (
+    MovimentoNr int NOT NULL,
+    OperacaoNr int NOT NULL,
+    Operacao nvarchar(60) NOT NULL,
+    Mov int NOT NULL CONSTRAINT DF_OperacaoCVP_Mov DEFAULT (0),
+    DocsNr nvarchar(30) NULL,
+    comercial int NOT NULL CONSTRAINT DF_OperacaoCVP_comercial DEFAULT (0),
+    CONSTRAINT PK_OperacaoCVP PRIMARY KEY (MovimentoNr, OperacaoNr)
+)
+GO
+
+-- Uses of a CFOP (Usos screen): revenda, consumo, industrialização... UsoNr -1 = any use.
+CREATE TABLE CFOPUso (
+    UsoNr int IDENTITY(1,1) NOT NULL CONSTRAINT PK_CFOPUso PRIMARY KEY,
+    Uso nvarchar(60) NOT NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+
+-- CFOP rules (CFOP screen). A rule is found by MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr,
+-- DestinoNr (1 Estadual, 2 Interestadual, 3 Exterior), FabricadoPor (1 own product, 0 third
+-- party), STAntecipada, RST (item under ST: MVA), BRICMS (base reduction) and ICMSIsento.
+-- The code printed on the document is Grupo (1-3 entries, 5-7 exits) followed by Codigo;
+-- GrupoSTEST/CodigoSTEST give the code for goods under ST. DT* = the tax is charged on the
+-- document; BR* = the base reduction of the item (RB) applies to that tax; ICMSIPI = IPI enters
+-- the ICMS base; ICMSBCPIS/ICMSBCCOFINS = own ICMS leaves the PIS/COFINS base; PISIPI/COFINSIPI
+-- = IPI enters it; STBCPIS/STBCCOFINS = ICMS-ST enters it; APIS/ACOFINS rates; *CRED = credit
+-- rates of an entry.
+CREATE TABLE CFOP (
+    CFOP int IDENTITY(1,1) NOT NULL CONSTRAINT PK_CFOP PRIMARY KEY,
+    MovimentoNr int NOT NULL,
+    CRTRNr int NOT NULL,
+    CRTANr int NOT NULL,
+    OperacaoNr int NOT NULL,
+    UsoNr int NOT NULL,
+    DestinoNr int NOT NULL,
+    FabricadoPor int NOT NULL CONSTRAINT DF_CFOP_FabricadoPor DEFAULT (1),
+    STAntecipada int NOT NULL CONSTRAINT DF_CFOP_STAntecipada DEFAULT (0),
+    RST int NOT NULL CONSTRAINT DF_CFOP_RST DEFAULT (0),
+    BRICMS int NOT NULL CONSTRAINT DF_CFOP_BRICMS DEFAULT (0),
+    ICMSIsento int NOT NULL CONSTRAINT DF_CFOP_ICMSIsento DEFAULT (0),
+    Grupo int NOT NULL,
+    Codigo nvarchar(4) NOT NULL,
+    GrupoSTEST int NULL,
+    CodigoSTEST nvarchar(4) NULL,
+    NATOP nvarchar(60) NULL,
+    CSTICMS nvarchar(3) NULL,
+    CSOSN nvarchar(3) NULL,
+    CSTIPI nvarchar(2) NULL,
+    CSTPIS nvarchar(2) NULL,
+    CSTCOFINS nvarchar(2) NULL,
+    DTICMS int NOT NULL CONSTRAINT DF_CFOP_DTICMS DEFAULT (0),
+    DTIPI int NOT NULL CONSTRAINT DF_CFOP_DTIPI DEFAULT (0),
+    DTST int NOT NULL CONSTRAINT DF_CFOP_DTST DEFAULT (0),
+    DTPIS int NOT NULL CONSTRAINT DF_CFOP_DTPIS DEFAULT (0),
+    DTCOFINS int NOT NULL CONSTRAINT DF_CFOP_DTCOFINS DEFAULT (0),
+    DTFCP int NOT NULL CONSTRAINT DF_CFOP_DTFCP DEFAULT (0),
+    DTIBPTAX int NOT NULL CONSTRAINT DF_CFOP_DTIBPTAX DEFAULT (0),
+    DIFALTem int NOT NULL CONSTRAINT DF_CFOP_DIFALTem DEFAULT (0),
+    ICMSDestino int NOT NULL CONSTRAINT DF_CFOP_ICMSDestino DEFAULT (0),
+    BRIPI int NOT NULL CONSTRAINT DF_CFOP_BRIPI DEFAULT (0),
+    BRST int NOT NULL CONSTRAINT DF_CFOP_BRST DEFAULT (0),
+    BRPIS int NOT NULL CONSTRAINT DF_CFOP_BRPIS DEFAULT (0),
+    BRCOFINS int NOT NULL CONSTRAINT DF_CFOP_BRCOFINS DEFAULT (0),
+    ICMSIPI int NOT NULL CONSTRAINT DF_CFOP_ICMSIPI DEFAULT (0),
+    ICMSBCPIS int NOT NULL CONSTRAINT DF_CFOP_ICMSBCPIS DEFAULT (0),
+    ICMSBCCOFINS int NOT NULL CONSTRAINT DF_CFOP_ICMSBCCOFINS DEFAULT (0),
+    PISIPI int NOT NULL CONSTRAINT DF_CFOP_PISIPI DEFAULT (0),
+    COFINSIPI int NOT NULL CONSTRAINT DF_CFOP_COFINSIPI DEFAULT (0),
+    STBCPIS int NOT NULL CONSTRAINT DF_CFOP_STBCPIS DEFAULT (0),
+    STBCCOFINS int NOT NULL CONSTRAINT DF_CFOP_STBCCOFINS DEFAULT (0),
+    APIS decimal(7, 4) NULL,
+    ACOFINS decimal(7, 4) NULL,
+    IPICRED decimal(7, 4) NULL,
+    ICMSCRED decimal(7, 4) NULL,
+    PISCRED decimal(7, 4) NULL,
+    COFINSCRED decimal(7, 4) NULL,
+    Origem nvarchar(100) NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE INDEX IX_CFOP_Regra ON CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr)
+GO
+
+-- NCM (NCM screen): IPI rate AIPI, as a percentage (TPAIPI '%') or an amount per unit ('$');
+-- TEC = MERCOSUL external tariff; IBPTAX = approximate tax burden (%).
+CREATE TABLE TIPI (
+    IPICodigo nvarchar(10) NOT NULL CONSTRAINT PK_TIPI PRIMARY KEY,
+    Descricao nvarchar(250) NOT NULL,
+    AIPI decimal(9, 4) NULL,
+    TPAIPI nvarchar(1) NOT NULL CONSTRAINT DF_TIPI_TPAIPI DEFAULT ('%'),
+    TEC decimal(7, 4) NULL,
+    IBPTAX decimal(7, 4) NULL,
+    CEST nvarchar(7) NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+
+-- ICMS from UFR to UFA (UFICMS screen): AICMSC to ICMS contributors, AICMSN to non
+-- contributors, AICMSIP for imported goods. The row UFR = UFA holds the UF's internal rate.
+CREATE TABLE ICMSUF (
+    UFR nvarchar(2) NOT NULL,
+    UFA nvarchar(2) NOT NULL,
+    AICMSC decimal(5, 2) NULL,
+    AICMSN decimal(5, 2) NULL,
+    AICMSIP decimal(5, 2) NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    CONSTRAINT PK_ICMSUF PRIMARY KEY (UFR, UFA)
+)
+GO
+
+-- ICMS incentives (Incentivos screen) of a sender regime CRTNr in UFR for an NCM (IPICodigo),
+-- per destination UFA: RB base reduction (%), MVA, FCP/FCPST rates, ICMSCRED presumed credit,
+-- cBenef benefit code, Isento exemption.
+CREATE TABLE ICMSIncentivos (
+    CRTNr int NOT NULL,
+    UFR nvarchar(2) NOT NULL,
+    IPICodigo nvarchar(10) NOT NULL,
+    UFA nvarchar(2) NOT NULL,
+    RB decimal(7, 4) NULL,
+    MVA decimal(7, 4) NULL,
+    FCP decimal(7, 4) NULL,
+    FCPST decimal(7, 4) NULL,
+    ICMSCRED decimal(7, 4) NULL,
+    cBenef nvarchar(10) NULL,
+    Isento int NOT NULL CONSTRAINT DF_ICMSIncentivos_Isento DEFAULT (0),
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    CONSTRAINT PK_ICMSIncentivos PRIMARY KEY (CRTNr, UFR, IPICodigo, UFA)
+)
+GO
+
+-- Fiscal messages printed on documents (MSGFiscal screen).
+CREATE TABLE MSGFiscal (
+    CDMSGFiscal nvarchar(10) NOT NULL CONSTRAINT PK_MSGFiscal PRIMARY KEY,
+    MsgFiscal nvarchar(1000) NOT NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+
+-- Tax adjustments (AjusteTributacao screen): overrides of the CFOP rule for the identifiers
+-- given (-1 or empty = any); Ajuste holds which identifiers were given, as 0/1 digits.
+CREATE TABLE AjusteTributacao (
+    AjusteNr int IDENTITY(1,1) NOT NULL CONSTRAINT PK_AjusteTributacao PRIMARY KEY,
+    Ajuste nvarchar(20) NULL,
+    MovimentoNr int NOT NULL,
+    CRTRNr int NOT NULL,
+    CRTANr int NOT NULL,
+    UFR nvarchar(2) NULL,
+    UFA nvarchar(2) NULL,
+    InscricaoNr int NOT NULL CONSTRAINT DF_AjusteTributacao_InscricaoNr DEFAULT (-1),
+    OperacaoNr int NOT NULL CONSTRAINT DF_AjusteTributacao_OperacaoNr DEFAULT (-1),
+    UsoNr int NOT NULL CONSTRAINT DF_AjusteTributacao_UsoNr DEFAULT (-1),
+    IPICodigo nvarchar(10) NULL,
+    FabricacaoNr int NOT NULL CONSTRAINT DF_AjusteTributacao_FabricacaoNr DEFAULT (-1),
+    SobRegimeNr int NOT NULL CONSTRAINT DF_AjusteTributacao_SobRegimeNr DEFAULT (-1),
+    STAntecipada int NOT NULL CONSTRAINT DF_AjusteTributacao_STAntecipada DEFAULT (-1),
+    ColaboradorNr int NULL,
+    GrupoNr int NULL,
+    CSTICMS nvarchar(3) NULL,
+    CSOSN nvarchar(3) NULL,
+    CSTIPI nvarchar(2) NULL,
+    AIPI decimal(9, 4) NULL,
+    CSTPIS nvarchar(2) NULL,
+    APIS decimal(7, 4) NULL,
+    CSTCOFINS nvarchar(2) NULL,
+    ACOFINS decimal(7, 4) NULL,
+    MVA decimal(7, 4) NULL,
+    BRICMS decimal(7, 4) NULL,
+    CDMSGFiscal nvarchar(10) NULL,
+    Referencia nvarchar(100) NULL,
+    Validade datetime NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+
+-- Units of measure (UNFiscal screen).
+CREATE TABLE UNMedida (
+    UReduzida nvarchar(6) NOT NULL CONSTRAINT PK_UNMedida PRIMARY KEY,
+    Medida nvarchar(60) NOT NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+
+-- Presence indicators / intermediaries of a transaction (IndPres screen); IndPres = NF-e indPres.
+CREATE TABLE IndPres (
+    TransacaoNr int IDENTITY(1,1) NOT NULL CONSTRAINT PK_IndPres PRIMARY KEY,
+    Transacao nvarchar(60) NOT NULL,
+    IndPres int NOT NULL,
+    CNPJIntTran nvarchar(14) NULL,
+    idCadIntTran nvarchar(60) NULL,
+    Suspenso int NOT NULL CONSTRAINT DF_IndPres_Suspenso DEFAULT (0),
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+
+-- What an operation does per company, movement, operation and use (OperacaoEventos screen).
+CREATE TABLE OperacaoEvento (
+    PVendaNr int NOT NULL,
+    MovimentoNr int NOT NULL,
+    OperacaoNr int NOT NULL,
+    UsoNr int NOT NULL,
+    FinalidadeNr int NULL,
+    GeraFinanceiro int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraFinanceiro DEFAULT (0),
+    GeraEstoque int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraEstoque DEFAULT (0),
+    GeraComissao int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraComissao DEFAULT (0),
+    GeraFrete int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraFrete DEFAULT (0),
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    CONSTRAINT PK_OperacaoEvento PRIMARY KEY (PVendaNr, MovimentoNr, OperacaoNr, UsoNr)
+)
+GO
+
+-- SEFAZ event codes (SEFAZEventos screen); Acao: TableList 'NFEventoAcao'.
+CREATE TABLE SEFAZEventos (
+    Codigo int NOT NULL CONSTRAINT PK_SEFAZEventos PRIMARY KEY,
+    Descricao nvarchar(200) NOT NULL,
+    Acao int NOT NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+
+-- SEFAZ return codes (SEFAZRetornos screen) per Evento (1 NF-e, 2 MDF-e); Status: TableList
+-- 'NFStatus' / 'MDFeStatus'. The DF-e engines add the codes they meet without a Status.
+CREATE TABLE SEFAZMsg (
+    Evento int NOT NULL,
+    Codigo nvarchar(10) NOT NULL,
+    Mensagem nvarchar(1000) NULL,
+    Status int NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    CONSTRAINT PK_SEFAZMsg PRIMARY KEY (Evento, Codigo)
+)
+GO
+
+-- DF-e (NF-e, MDF-e) settings: one row.
+CREATE TABLE DocsEConfig (
+    PastaConfigNFe nvarchar(260) NULL,
+    PastaSaidaNFe nvarchar(260) NULL,
+    PastaEntradaNFe nvarchar(260) NULL,
+    LogPathNFe nvarchar(260) NULL,
+    PastaSaidaMDFe nvarchar(260) NULL,
+    LogPathMDFe nvarchar(260) NULL,
+    VersaoLayoutNFe nvarchar(10) NULL,
+    VersaoMDFe nvarchar(10) NULL,
+    VersaoManualMDFe nvarchar(10) NULL,
+    ValidarEsquema int NOT NULL CONSTRAINT DF_DocsEConfig_ValidarEsquema DEFAULT (1),
+    ValidarEsquemaNFe int NOT NULL CONSTRAINT DF_DocsEConfig_ValidarEsquemaNFe DEFAULT (1),
+    ConexaoSeguraNFe int NOT NULL CONSTRAINT DF_DocsEConfig_ConexaoSeguraNFe DEFAULT (1),
+    TimeOut int NOT NULL CONSTRAINT DF_DocsEConfig_TimeOut DEFAULT (5000),
+    TimeOutNFe int NOT NULL CONSTRAINT DF_DocsEConfig_TimeOutNFe DEFAULT (5000),
+    SSLType int NOT NULL CONSTRAINT DF_DocsEConfig_SSLType DEFAULT (0),
+    SSLCryptLib int NOT NULL CONSTRAINT DF_DocsEConfig_SSLCryptLib DEFAULT (0),
+    SSLHttpLib int NOT NULL CONSTRAINT DF_DocsEConfig_SSLHttpLib DEFAULT (0),
+    SSLXmlSignLib int NOT NULL CONSTRAINT DF_DocsEConfig_SSLXmlSignLib DEFAULT (0),
+    LogNivelNFe int NOT NULL CONSTRAINT DF_DocsEConfig_LogNivelNFe DEFAULT (0),
+    LogNivelMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_LogNivelMDFe DEFAULT (0),
+    ViewWSNFe int NOT NULL CONSTRAINT DF_DocsEConfig_ViewWSNFe DEFAULT (0),
+    ViewWSMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_ViewWSMDFe DEFAULT (0),
+    SalvarWSNFe int NOT NULL CONSTRAINT DF_DocsEConfig_SalvarWSNFe DEFAULT (0),
+    SalvarWSMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_SalvarWSMDFe DEFAULT (0),
+    SalvarArqNFe int NOT NULL CONSTRAINT DF_DocsEConfig_SalvarArqNFe DEFAULT (0),
+    SalvarArqMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_SalvarArqMDFe DEFAULT (0),
+    SalvarBDNFe int NOT NULL CONSTRAINT DF_DocsEConfig_SalvarBDNFe DEFAULT (1),
+    SalvarBDMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_SalvarBDMDFe DEFAULT (1),
+    WaitConsultaRetNFe int NOT NULL CONSTRAINT DF_DocsEConfig_WaitConsultaRetNFe DEFAULT (0),
+    WaitConsultaRetMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_WaitConsultaRetMDFe DEFAULT (0),
+    IntTentativasNFe int NOT NULL CONSTRAINT DF_DocsEConfig_IntTentativasNFe DEFAULT (0),
+    IntTentativasMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_IntTentativasMDFe DEFAULT (0),
+    TentativasNFe int NOT NULL CONSTRAINT DF_DocsEConfig_TentativasNFe DEFAULT (5),
+    TentativasMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_TentativasMDFe DEFAULT (5),
+    PCancelamentoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCancelamentoNFe DEFAULT (24),
+    PCorrecaoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCorrecaoNFe DEFAULT (720)
+)
+GO
+
+-- Borrowed until 100-cadastros.sql holds it: the states, as the ICMS screens list them.
+CREATE TABLE UFS (
+    UF nvarchar(2) NOT NULL CONSTRAINT PK_UFS PRIMARY KEY,
+    Descricao nvarchar(60) NOT NULL,
+    Pais nvarchar(60) NOT NULL,
+    AICMS decimal(5, 2) NULL,
+    Regiao nvarchar(20) NULL,
+    UFIBGE int NULL
+)
+GO
+INSERT INTO UFS (UF, Descricao, Pais, Regiao, UFIBGE) VALUES
+('AC', N'Acre', 'Brasil', 'Norte', 12), ('AL', N'Alagoas', 'Brasil', 'Nordeste', 27),
+('AP', N'Amapá', 'Brasil', 'Norte', 16), ('AM', N'Amazonas', 'Brasil', 'Norte', 13),
+('BA', N'Bahia', 'Brasil', 'Nordeste', 29), ('CE', N'Ceará', 'Brasil', 'Nordeste', 23),
+('DF', N'Distrito Federal', 'Brasil', 'Centro-Oeste', 53), ('ES', N'Espírito Santo', 'Brasil', 'Sudeste', 32),
+('GO', N'Goiás', 'Brasil', 'Centro-Oeste', 52), ('MA', N'Maranhão', 'Brasil', 'Nordeste', 21),
+('MT', N'Mato Grosso', 'Brasil', 'Centro-Oeste', 51), ('MS', N'Mato Grosso do Sul', 'Brasil', 'Centro-Oeste', 50),
+('MG', N'Minas Gerais', 'Brasil', 'Sudeste', 31), ('PA', N'Pará', 'Brasil', 'Norte', 15),
+('PB', N'Paraíba', 'Brasil', 'Nordeste', 25), ('PR', N'Paraná', 'Brasil', 'Sul', 41),
+('PE', N'Pernambuco', 'Brasil', 'Nordeste', 26), ('PI', N'Piauí', 'Brasil', 'Nordeste', 22),
+('RJ', N'Rio de Janeiro', 'Brasil', 'Sudeste', 33), ('RN', N'Rio Grande do Norte', 'Brasil', 'Nordeste', 24),
+('RS', N'Rio Grande do Sul', 'Brasil', 'Sul', 43), ('RO', N'Rondônia', 'Brasil', 'Norte', 11),
+('RR', N'Roraima', 'Brasil', 'Norte', 14), ('SC', N'Santa Catarina', 'Brasil', 'Sul', 42),
+('SP', N'São Paulo', 'Brasil', 'Sudeste', 35), ('SE', N'Sergipe', 'Brasil', 'Nordeste', 28),
+('TO', N'Tocantins', 'Brasil', 'Norte', 17)
+GO
+
+-- Reference data the code reads.
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
+('movimentos', '0', N'Entrada'), ('movimentos', '1', N'Saída'), ('movimentos', '2', N'Retorno'), ('movimentos', '3', N'Devolução'),
+('ProdOrigem', '0', N'Nacional'), ('ProdOrigem', '1', N'Estrangeira - importação direta'),
+('ProdOrigem', '2', N'Estrangeira - adquirida no mercado interno'), ('ProdOrigem', '3', N'Nacional com conteúdo de importação acima de 40%'),
+('ProdOrigem', '4', N'Nacional produzida conforme processos produtivos básicos'), ('ProdOrigem', '5', N'Nacional com conteúdo de importação até 40%'),
+('ProdOrigem', '6', N'Estrangeira - importação direta, sem similar nacional'), ('ProdOrigem', '7', N'Estrangeira - mercado interno, sem similar nacional'),
+('ProdOrigem', '8', N'Nacional com conteúdo de importação acima de 70%'),
+('NFStatus', '100', N'Autorizado'), ('NFStatus', '101', N'Cancelado'), ('NFStatus', '103', N'Enviado'), ('NFStatus', '104', N'Recebido'),
+('NFStatus', '105', N'Processamento'), ('NFStatus', '110', N'Denegado'), ('NFStatus', '-1', N'Rejeitado'),
+('MDFeStatus', '100', N'Autorizado'), ('MDFeStatus', '101', N'Cancelado'), ('MDFeStatus', '132', N'Encerrado'), ('MDFeStatus', '103', N'Enviado'),
+('MDFeStatus', '105', N'Processamento'), ('MDFeStatus', '-1', N'Rejeitado'), ('MDFeStatus', '0', N'Gravado'),
+('NFEventoAcao', '0', N'Nenhuma'), ('NFEventoAcao', '1', N'Cancelar documento'), ('NFEventoAcao', '2', N'Carta de correção'),
+('NFEventoAcao', '3', N'Encerrar documento'), ('NFEventoAcao', '4', N'Incluir condutor'), ('NFEventoAcao', '5', N'Manifestação do destinatário')
+GO
+INSERT INTO RegimeTributario (CRTNr, Regime, CRT, CST) VALUES
+(1, N'Simples Nacional', 1, 'csosn'), (2, N'Simples Nacional - excesso de sublimite', 2, 'csosn'),
+(3, N'Regime Normal', 3, 'cst'), (4, N'Microempreendedor Individual', 4, 'csosn')
+GO
+-- Operations: the ones orders use and the stock and production operations their screens look up
+-- by name. -1: any operation (adjustments).
+INSERT INTO OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, DocsNr, comercial) VALUES
+(0, -1, N'Todas', 0, NULL, 0), (0, 1, N'Compra', 1, NULL, 1),
+(1, -1, N'Todas', 0, NULL, 0), (1, 1, N'Venda', -1, NULL, 1),
+(-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, NULL, 0), (-1, 3, N'Desmontagem', -1, NULL, 0),
+(-1, 4, N'Inventário', 0, NULL, 0), (-1, 5, N'Transferência de Local', 0, NULL, 0), (-1, 6, N'Inspeção', 0, NULL, 0),
+(-1, 7, N'Embarque', -1, NULL, 0)
+GO
+SET IDENTITY_INSERT CFOPUso ON
+GO
+INSERT INTO CFOPUso (UsoNr, Uso) VALUES (-1, N'Todos')
+GO
+SET IDENTITY_INSERT CFOPUso OFF
+GO
