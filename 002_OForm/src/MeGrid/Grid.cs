@@ -45,7 +45,9 @@ namespace MeGrid
         /// The visible columns in display order (Columns.GetFirstColumn/GetLastColumn give null
         /// under Mono).
         /// </summary>
-        public IEnumerable<DataGridViewColumn> VisibleColumns => Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
+        public IEnumerable<DataGridViewColumn> VisibleColumns => VisibleColumnsOf(this);
+        /// <summary>The same for any grid, plain DataGridViews included.</summary>
+        public static IEnumerable<DataGridViewColumn> VisibleColumnsOf(DataGridView grid) => grid.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
@@ -600,7 +602,7 @@ namespace MeGrid
                 if (EditMode == DataGridViewEditMode.EditOnEnter & hwnbrowse != IntPtr.Zero)
                 {
                     FromHandle(hwnbrowse).Visible = false;
-                    var NextCol = Columns.GetNextColumn(CurrentCell.OwningColumn, DataGridViewElementStates.Visible, DataGridViewElementStates.ReadOnly);
+                    var NextCol = VisibleColumns.FirstOrDefault(c => !c.ReadOnly && c.DisplayIndex > CurrentCell.OwningColumn.DisplayIndex);
                     if (NextCol != null) CurrentCell = this[NextCol.Index, CurrentRow.Index];
                 }
             }
