@@ -74,19 +74,6 @@ CREATE TABLE MotivoRefugo (
 )
 GO
 
--- Borrowed until 710-fiscal-cadastros.sql holds it
-CREATE TABLE TableList (
-    Nome nvarchar(30) NOT NULL,
-    Codigo nvarchar(20) NOT NULL,
-    Descricao nvarchar(100) NULL,
-    CONSTRAINT PK_TableList PRIMARY KEY CLUSTERED (Nome, Codigo)
-)
-GO
-
--- Resource types (Recursos.Tipo).
-INSERT INTO TableList (Nome, Codigo, Descricao) VALUES ('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra')
-GO
-
 -- RecursoProd: the resource type by its description (1) and the list of types (2).
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('RecursoProd', '1', N'Tipo de recurso', N'Select Cast(Codigo As Int) Tipo,Descricao From TableList Where Nome=''Recursos'' And Descricao=@Descricao', 'Descricao'),

@@ -298,16 +298,7 @@ CREATE TABLE DocsEConfig (
 )
 GO
 
--- Borrowed until 100-cadastros.sql holds it: the states, as the ICMS screens list them.
-CREATE TABLE UFS (
-    UF nvarchar(2) NOT NULL CONSTRAINT PK_UFS PRIMARY KEY,
-    Descricao nvarchar(60) NOT NULL,
-    Pais nvarchar(60) NOT NULL,
-    AICMS decimal(5, 2) NULL,
-    Regiao nvarchar(20) NULL,
-    UFIBGE int NULL
-)
-GO
+-- The states (UFS, 100-cadastros.sql).
 INSERT INTO UFS (UF, Descricao, Pais, Regiao, UFIBGE) VALUES
 ('AC', N'Acre', 'Brasil', 'Norte', 12), ('AL', N'Alagoas', 'Brasil', 'Nordeste', 27),
 ('AP', N'Amapá', 'Brasil', 'Norte', 16), ('AM', N'Amazonas', 'Brasil', 'Norte', 13),
@@ -338,7 +329,8 @@ INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 ('MDFeStatus', '100', N'Autorizado'), ('MDFeStatus', '101', N'Cancelado'), ('MDFeStatus', '132', N'Encerrado'), ('MDFeStatus', '103', N'Enviado'),
 ('MDFeStatus', '105', N'Processamento'), ('MDFeStatus', '-1', N'Rejeitado'), ('MDFeStatus', '0', N'Gravado'),
 ('NFEventoAcao', '0', N'Nenhuma'), ('NFEventoAcao', '1', N'Cancelar documento'), ('NFEventoAcao', '2', N'Carta de correção'),
-('NFEventoAcao', '3', N'Encerrar documento'), ('NFEventoAcao', '4', N'Incluir condutor'), ('NFEventoAcao', '5', N'Manifestação do destinatário')
+('NFEventoAcao', '3', N'Encerrar documento'), ('NFEventoAcao', '4', N'Incluir condutor'), ('NFEventoAcao', '5', N'Manifestação do destinatário'),
+('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra')
 GO
 INSERT INTO RegimeTributario (CRTNr, Regime, CRT, CST) VALUES
 (1, N'Simples Nacional', 1, 'csosn'), (2, N'Simples Nacional - excesso de sublimite', 2, 'csosn'),
