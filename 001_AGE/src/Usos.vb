@@ -287,7 +287,7 @@ Public Class Usos
             Dim colTag As String = "<row maxlength='5' cellenter='ReleaseCells' />"
             dgDados.Columns(ctr.Name).HeaderCell.Tag = colTag
         Next
-        Dim Lastcol As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim Lastcol As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         Lastcol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
     Private Sub RestoreTextValidating(sender As TextBox)
