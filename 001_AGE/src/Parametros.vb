@@ -245,7 +245,7 @@ Public Class Parametros
             .EnterLeave = False
 
             .DataSource = dtDados
-            OGrid.Funcs.XERowColumns(dgDados, "GRParametros")
+            OGrid.Funcs.XERowColumns(dgDados, "GRParametros", 0, 0)
 
             Dim index = 0
 
@@ -280,7 +280,7 @@ Public Class Parametros
         End With
 
         ''Para quando mudar o tamanho da grade manter a ultima coluna no fim
-        Dim colLast = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim colLast = dgDados.VisibleColumns.LastOrDefault
         colLast.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
 
@@ -314,7 +314,7 @@ Public Class Parametros
 
     Private Function ExisteLancamento2000(sender As String) As Boolean
 
-        Dim strSQL As String = "Select 1"
+        Dim strSQL As String = ""
         Dim parameters As New List(Of SqlParameter)
         Dim lstSQL As New ArrayList From {
             "Select Top 1 Concat('Pedido de Venda ',PedidoNr,', contém centro de custo') ret From PedidoVenda Where Not CDCNr Is Null"

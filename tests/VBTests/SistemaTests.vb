@@ -97,4 +97,60 @@ Public Class SistemaTests
             File.Delete(Path.Combine(Application.StartupPath, "Temp", numero & ".pdf"))
         End Try
     End Sub
+    <Fact>
+    Sub DecimaisGravaERecusaCampoVazio()
+        Assert.True(Login("admin", "admin"))
+        Dim antes = CInt(Consulta("Select Qtde From Decimais"))
+        Using f = Abre(Of AGE.Decimais)()
+            Assert.Equal(antes.ToString, f.Controls("Qtde").Text)
+            f.Controls("Qtde").Text = ((antes + 1) Mod 6).ToString
+            Try
+                Assert.Equal({"Decimais gravadas com sucesso." & vbCr & vbCr & "Feche o sistema e abra novamente para que as configurações sejam aplicadas!"}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal((antes + 1) Mod 6, CInt(Consulta("Select Qtde From Decimais")))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From Decimais")))
+                f.Controls("Peso").Text = ""
+                Assert.Equal({"Necessário informar."}, Mensagens(Sub() Chama(f, "UPDateForm")))
+            Finally
+                Consulta("Update Decimais Set Qtde=@p0", antes)
+            End Try
+        End Using
+    End Sub
+
+    Private Function Parametro(f As Form, nr As Integer) As DataGridViewCell
+        Dim dg = CType(f.Controls("dgdados"), DataGridView)
+        Return dg.Rows.Cast(Of DataGridViewRow).Single(Function(r) CInt(r.Cells("PersonalNr").Value) = nr).Cells("Personalizacao")
+    End Function
+
+    Private Function Muda(cell As DataGridViewCell, valor As Object) As List(Of String)
+        Dim dg = cell.DataGridView
+        dg.CurrentCell = cell
+        Return Mensagens(Sub()
+                             dg.BeginEdit(True)
+                             dg.EditingControl.Text = valor
+                             dg.EndEdit()
+                         End Sub)
+    End Function
+
+    <Fact>
+    Sub ParametrosGravaMascaraEConfereLancamentosAntes()
+        Assert.True(Login("admin", "admin"))
+        Dim mascara = Consulta("Select Personalizacao From Personal Where PersonalNr=2000")
+        Dim pedido = CInt(Consulta("Select -1 - Count(*) From PedidoVenda"))
+        Using f = Abre(Of AGE.Parametros)()
+            Try
+                Assert.Empty(Muda(Parametro(f, 2000), "#..##"))
+                Assert.Equal(mascara, Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
+                Consulta("Insert Into PedidoVenda (PedidoNr, CDCNr) Values (@p0, 1)", pedido)
+                Assert.Equal({"Pedido de Venda " & pedido & ", contém centro de custo"}, Muda(Parametro(f, 2000), "#.##"))
+                Assert.Equal(mascara, Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
+                Consulta("Delete From PedidoVenda Where PedidoNr=@p0", pedido)
+                Assert.Empty(Muda(Parametro(f, 2000), "##.##"))
+                Assert.Equal("##.##", Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
+                Assert.Empty(Muda(Parametro(f, 1500), "x"))
+                Assert.Equal("1", Consulta("Select Personalizacao From Personal Where PersonalNr=1500"))
+            Finally
+                Consulta("Delete From PedidoVenda Where PedidoNr=@p0; Update Personal Set Personalizacao=@p1 Where PersonalNr=2000", pedido, mascara)
+            End Try
+        End Using
+    End Sub
 End Class

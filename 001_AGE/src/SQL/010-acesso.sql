@@ -86,7 +86,7 @@ INSERT INTO PVenda (PVenda, NomeCurto, Logotipo) VALUES ('Empresa Modelo Ltda', 
 GO
 INSERT INTO UsuarioPVenda (UsuarioNr, PVendaNr) VALUES (1, 1)
 GO
-INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES (-1000, 0, '2024-01-01', 'Data da última atualização das consultas'), (1500, 0, '1', 'Empresa padrão')
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (-1000, 0, '2024-01-01', 'Data da última atualização das consultas', NULL, NULL), (1500, 0, '1', 'Empresa padrão', 'Int32', 'Sistema')
 GO
 INSERT INTO Decimais (STotal, SUnitario, ETotal, EUnitario, Desconto, Comissao, Frete, Tributo, Qtde, Peso) VALUES (2, 4, 2, 4, 2, 2, 2, 2, 3, 3)
 GO

@@ -25,3 +25,22 @@ CREATE TABLE Dashboard (
     CONSTRAINT PK_Dashboard PRIMARY KEY CLUSTERED (DashboardNr)
 )
 GO
+-- The masks of codes (Parametros checks existing postings before one of them changes): cost
+-- centres, chart of accounts, management accounts and product codes. Seeded when no earlier
+-- script did.
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, Comentario, kbtype, Modulo)
+SELECT m.Nr, 0, m.Mascara, m.Descricao, N'Grupos de # separados por ponto', 'String', m.Modulo
+FROM (SELECT 2000 Nr, '#.##.###' Mascara, N'Máscara do centro de custo' Descricao, N'Financeiro' Modulo
+      UNION ALL SELECT 2002, '#.#.#.##.####', N'Máscara do plano de contas', N'Financeiro'
+      UNION ALL SELECT 2010, '#.##.###', N'Máscara do plano gerencial', N'Financeiro'
+      UNION ALL SELECT 2015, '###.####', N'Máscara do código de produto', N'Cadastros') m
+WHERE NOT EXISTS (SELECT 1 FROM Personal p WHERE p.PersonalNr = m.Nr AND p.PVendaNr = 0)
+GO
+
+-- Borrowed until 200-vendas.sql holds it: the sales orders' cost centre, which Parametros checks
+-- before the cost-centre mask (2000) changes.
+CREATE TABLE PedidoVenda (
+    PedidoNr int NOT NULL,
+    CDCNr int NULL
+)
+GO
