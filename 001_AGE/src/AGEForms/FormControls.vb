@@ -675,8 +675,7 @@ Public Class FormControls
                     .Tag = fgEle.ToString
                     .TabIndex = Chamador.TabIndex - 1
                     .BringToFront()
-                    Dim LastCol As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible,
-                                                                               DataGridViewElementStates.None)
+                    Dim LastCol As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(fGrade).Last
                     LastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
                     .Focus()
                 End With

@@ -606,7 +606,7 @@ Public Class DGV
     Sub ExitCell(ByVal Elem As XElement, ByVal curcell As DataGridViewCell, ByVal ecancel As Boolean)
         Dim FocusTo As String = Elem.@focusfound
         If Not ecancel Then
-            Dim ColNext As DataGridViewColumn = CType(curcell.DataGridView.Columns.GetNextColumn(curcell.DataGridView.Columns(curcell.ColumnIndex), DataGridViewElementStates.Visible, DataGridViewElementStates.None), DataGridViewColumn)
+            Dim ColNext As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(curcell.DataGridView).SkipWhile(Function(c) c.Index <> curcell.ColumnIndex).Skip(1).FirstOrDefault
             If FocusTo = "" Then FocusTo = ColNext.Name.ToLower
             Dim rowoff As Integer = IIf(FocusTo.ToLower = curcell.OwningColumn.Name.ToLower, curcell.RowIndex + 1, curcell.RowIndex)
             If rowoff = curcell.DataGridView.RowCount Then
@@ -636,8 +636,8 @@ Public Class DGV
                 sender.HorizontalScrollingOffset = sender.HorizontalScrollingOffset + sender.Columns(e.ColumnIndex).Width
             End If
             Dim HS As HScrollBar = .Controls.OfType(Of HScrollBar).SingleOrDefault
-            Dim Coly As DataGridViewColumn = .Columns.GetFirstColumn(DataGridViewElementStates.Visible)
-            Dim Colz As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim Coly As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(sender).FirstOrDefault
+            Dim Colz As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(sender).LastOrDefault
             Dim Coll As DataGridViewColumn = sender.Columns.GetFirstColumn(DataGridViewElementStates.Displayed, DataGridViewElementStates.None)
             Dim LastCol As Integer = Coly.Index
             If Coll IsNot Nothing Then LastCol = Coll.Index
@@ -1145,7 +1145,7 @@ Public Class DGV
             .Tag = EleBrw.ToString
             .TabIndex = sender.TabIndex - 1
             .BringToFront()
-            .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
+            MeGrid.Grid.VisibleColumnsOf(FgBrowse).Last.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             .Enabled = True
             .Select()
             .Focus()

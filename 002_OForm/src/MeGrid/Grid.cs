@@ -45,7 +45,9 @@ namespace MeGrid
         /// The visible columns in display order (Columns.GetFirstColumn/GetLastColumn give null
         /// under Mono).
         /// </summary>
-        public IEnumerable<DataGridViewColumn> VisibleColumns => Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
+        public IEnumerable<DataGridViewColumn> VisibleColumns => VisibleColumnsOf(this);
+        /// <summary>The same for any grid, plain DataGridViews included.</summary>
+        public static IEnumerable<DataGridViewColumn> VisibleColumnsOf(DataGridView grid) => grid.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
