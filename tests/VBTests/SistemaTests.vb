@@ -153,4 +153,53 @@ Public Class SistemaTests
             End Try
         End Using
     End Sub
+    ''' <summary>Types a value into an old-style field and validates it with the handler the screen attached.</summary>
+    Private Function Valida(f As Form, campo As String, valor As String) As List(Of String)
+        Dim ctrl = f.Controls(campo)
+        ctrl.Text = valor
+        Dim cls = f.GetType().GetField("clsCtrls", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+        Return Mensagens(Sub() cls.TextValidating(ctrl, New ComponentModel.CancelEventArgs))
+    End Function
+
+    <Fact>
+    Sub UsuariosCriaEditaExcluiERecusaDuplicado()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("u")
+        Dim nr As Object = Nothing
+        Try
+            Using f = Abre(Of AGE.Usuarios)()
+                Assert.Empty(Valida(f, "Usuario", nome))
+                Assert.Equal(nome, f.Controls("Usuario").Text)
+                f.Controls("Nome").Text = "Usuário de teste"
+                f.Controls("email").Text = nome & "@empresa.example"
+                Valida(f, "Senha", "abc1")
+                Assert.Equal({"As senhas devem ser iguais!"}, Valida(f, "Senhax", "abc2"))
+                Assert.Empty(Valida(f, "Senhax", "abc1"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                nr = Consulta("Select UsuarioNr From Usuarios Where Usuario=@p0", nome)
+                Assert.NotNull(nr)
+                Assert.Equal("", f.Controls("Usuario").Text)
+                Assert.Empty(Valida(f, "UsuarioNr", nr.ToString))
+                Assert.Equal(nome, f.Controls("Usuario").Text)
+                f.Controls("Nome").Text = "Outro nome"
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal("Outro nome", Consulta("Select Nome From Usuarios Where UsuarioNr=@p0", nr))
+            End Using
+            Assert.True(Login(nome, "abc1"))
+            Assert.True(Login("admin", "admin"))
+            Using f = Abre(Of AGE.Usuarios)()
+                Valida(f, "UsuarioNr", nr.ToString)
+                Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes)
+                Assert.Equal(1, CInt(Consulta("Select Excluido From Usuarios Where UsuarioNr=@p0", nr)))
+                Assert.Empty(Valida(f, "Usuario", nome))
+                f.Controls("Nome").Text = "Repetido"
+                Valida(f, "Senha", "x") : Valida(f, "Senhax", "x")
+                Assert.Equal({"Não foi possível inserir Usuário"}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From Usuarios Where Usuario=@p0", nome)))
+            End Using
+        Finally
+            Assert.True(Login("admin", "admin"))
+            Consulta("Delete From Usuarios Where Usuario=@p0", nome)
+        End Try
+    End Sub
 End Class

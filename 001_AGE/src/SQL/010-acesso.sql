@@ -11,7 +11,8 @@ CREATE TABLE Usuarios (
   Ativo INT NOT NULL DEFAULT 0,
   Device NVARCHAR(100) NULL,
   DashboardNr INT NULL,
-  UserCad INT NULL, Cadastrado DATETIME NULL, UserAlt INT NULL, Atualizado DATETIME NULL
+  UserCad INT NULL, Cadastrado DATETIME NULL, UserAlt INT NULL, Atualizado DATETIME NULL,
+  CONSTRAINT UQ_Usuarios_Usuario UNIQUE (Usuario)
 )
 GO
 CREATE TABLE Modelo (Menu NVARCHAR(MAX) NULL)

@@ -44,3 +44,12 @@ CREATE TABLE PedidoVenda (
     CDCNr int NULL
 )
 GO
+
+-- Users (Usuarios, old-style): a user is found by number or name (the row fills the screen; the
+-- stored password goes to Senhaz) and listed by the number's look-up. Values come in as the
+-- screen's literals (:name:).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Usuarios', '1', N'Usuário pelo número', N'Select UsuarioNr,Usuario,Nome,email,Administrador,DashboardNr,Senha Senhaz,PWD From Usuarios Where UsuarioNr=:UsuarioNr: And Excluido=0', 'UsuarioNr'),
+('Usuarios', '2', N'Usuário pelo nome', N'Select UsuarioNr,Usuario,Nome,email,Administrador,DashboardNr,Senha Senhaz,PWD From Usuarios Where Usuario=:Usuario: And Excluido=0', 'Usuario'),
+('Usuarios', '3', N'Lista de usuários', N'Select UsuarioNr,Usuario,Nome From Usuarios Where Excluido=0 Order By Usuario', '')
+GO
