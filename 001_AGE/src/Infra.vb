@@ -16,8 +16,8 @@ Module Infra
 
         Try
 
-            Dim usr = "age@vendor.example"
-            Dim pwd = "<FTP_PASSWORD>"
+            Dim usr = My.Settings.FTPUsuario
+            Dim pwd = My.Settings.FTPSenha
 
             Dim request As FtpWebRequest = DirectCast(WebRequest.Create(New Uri(URL & "/" & Arquivo)), FtpWebRequest)
             request.Method = WebRequestMethods.Ftp.DownloadFile
@@ -348,8 +348,8 @@ Module Infra
     Public Function FTPFileExist(fileUri As String) As Boolean
         ' For FTP, connection using the correct credentials
         Dim response As FtpWebResponse = Nothing
-        Dim usr As String = "age@vendor.example"
-        Dim pwd As String = "<FTP_PASSWORD>"
+        Dim usr As String = My.Settings.FTPUsuario
+        Dim pwd As String = My.Settings.FTPSenha
         Dim request As FtpWebRequest = DirectCast(WebRequest.Create(fileUri), FtpWebRequest)
         request.Credentials = New NetworkCredential(usr, pwd)
         request.Method = WebRequestMethods.Ftp.GetFileSize

@@ -127,6 +127,33 @@ Namespace My
                 Return CType(Me("SMTPSsl"),Boolean)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("ftp://updates.example/sqlexec3")>  _
+        Public ReadOnly Property FTPScripts() As String
+            Get
+                Return CType(Me("FTPScripts"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("age@vendor.example")>  _
+        Public ReadOnly Property FTPUsuario() As String
+            Get
+                Return CType(Me("FTPUsuario"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("<FTP_PASSWORD>")>  _
+        Public ReadOnly Property FTPSenha() As String
+            Get
+                Return CType(Me("FTPSenha"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
