@@ -1,6 +1,6 @@
 -- Products, as far as the family screen needs them: Familia's delete refuses a family a product
--- still uses (Produto.FamiliaNr). The columns are the ones the code names; the product screen adds
--- what it needs.
+-- still uses (Produto.FamiliaNr). The columns are the ones the code names; the product and stock
+-- screens add what they need (weight, consumption-unit factor and validity control for stock).
 CREATE TABLE Produto (
     ProdutoNr int IDENTITY(1,1) NOT NULL,
     Codigo nvarchar(30) NOT NULL,
@@ -14,6 +14,9 @@ CREATE TABLE Produto (
     PrefixoNr int NULL,
     EmbTranspNr int NULL,
     VersaoNr int NULL,
+    PesoBruto decimal(18, 4) NULL,
+    FatorUnConsumo decimal(18, 6) NULL,
+    ControlaValidade int NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,

@@ -127,6 +127,7 @@ CREATE TABLE ProdutoEmpresa (
     PVendaNr int NOT NULL,
     LocalNrE int NULL,
     LocalNrS int NULL,
+    PrecoCusto decimal(18, 4) NULL,
     CONSTRAINT PK_ProdutoEmpresa PRIMARY KEY CLUSTERED (ProdutoNr, PVendaNr)
 )
 GO
@@ -135,4 +136,43 @@ GO
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'EstoqueLocal', N'1', N'Colaborador do local', N'Select Colaborador From Colaborador Where ColaboradorNr=@ColaboradorNr', N'ColaboradorNr'),
 (N'EstoqueLocal', N'2', N'Lista de colaboradores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', N'')
+GO
+
+-- Borrowed until 710-fiscal-cadastros.sql holds it: operations; MovimentoNr -1 are the stock
+-- operations, Mov their direction and DocsNr the document kind (Comprovantes) they carry.
+CREATE TABLE OperacaoCVP (
+    OperacaoNr int NOT NULL,
+    Operacao nvarchar(60) NOT NULL,
+    MovimentoNr int NOT NULL,
+    Mov int NOT NULL DEFAULT 1,
+    DocsNr nvarchar(30) NULL,
+    Comercial int NOT NULL DEFAULT 0,
+    CONSTRAINT PK_OperacaoCVP PRIMARY KEY CLUSTERED (OperacaoNr)
+)
+GO
+
+-- The stock operations and documents the stock screens look up by name.
+INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido) VALUES
+(90, N'Movimento de Estoque', N'mve'), (91, N'Transferência de Local', N'tfl'), (92, N'Inventário', N'inv'),
+(93, N'Montagem', N'mnt'), (94, N'Desmontagem', N'dmt'), (95, N'Requisição de Material', N'req')
+GO
+INSERT INTO OperacaoCVP (OperacaoNr, Operacao, MovimentoNr, Mov, DocsNr) VALUES
+(901, N'Entrada Manual', -1, 1, '90'), (902, N'Saída Manual', -1, -1, '90'),
+(903, N'Transferência de Local', -1, -1, '91'), (904, N'Inventário', -1, 1, '92'),
+(905, N'Montagem', -1, 1, '93'), (906, N'Desmontagem', -1, -1, '94'), (907, N'Requisição de Material', -1, -1, '95')
+GO
+
+-- Stock movement (MVEstoque): company, operation, location, document, products and lots.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'MVEstoque', N'1', N'Empresa do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where PV.PVendaNr=@PVendaNr And UP.UsuarioNr=@UsuarioNr', N'PVendaNr,UsuarioNr'),
+(N'MVEstoque', N'2', N'Empresas do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where UP.UsuarioNr=@UsuarioNr Order By PV.PVendaNr', N'UsuarioNr'),
+(N'MVEstoque', N'3', N'Operação de estoque', N'Select OperacaoNr, Operacao, Mov, DocsNr From OperacaoCVP Where OperacaoNr=@OperacaoNr And MovimentoNr=-1', N'OperacaoNr'),
+(N'MVEstoque', N'4', N'Operações de estoque', N'Select OperacaoNr, Operacao, Mov, DocsNr From OperacaoCVP Where MovimentoNr=-1 Order By Operacao', N''),
+(N'MVEstoque', N'5', N'Local de estoque', N'Select Local From EstoqueLocal Where LocalNr=@LocalNr And Suspenso=0', N'LocalNr'),
+(N'MVEstoque', N'6', N'Locais de estoque', N'Select LocalNr, Local From EstoqueLocal Where Suspenso=0 Order By Local', N''),
+(N'MVEstoque', N'7', N'Documento já lançado', N'Select MV.OcorrenciaNr, OP.Operacao From MVEstoque MV Inner Join OperacaoCVP OP On OP.OperacaoNr=MV.OperacaoNr Where MV.PVendaNr=@PVendaNr And MV.ComprovanteTP=@DocsNr And IsNull(MV.ComprovanteSerie,'''')=IsNull(@ComprovanteSerie,'''') And MV.ComprovanteNr=@ComprovanteNr', N'PVendaNr,DocsNr,ComprovanteSerie,ComprovanteNr'),
+(N'MVEstoque', N'8', N'Produto e seu saldo sem lote no local', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto, PD.UReduzida, @PVendaNr PVendaNr, IsNull(ET.nLote,'''') nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, ET.dFab, ET.dVal, ET.UInventario, Case When @UUnConsumo=1 Then IsNull(NullIf(PD.FatorUnConsumo,0),1) Else 1 End FatorConsumo, IsNull(PD.PesoBruto,0) PesoBruto, IsNull(PD.ControlaValidade,0) ControlaValidade, Case When ET.ProdutoNr Is Null Then 1 Else 0 End LoteNovo, Case When @Mov=-1 Then ''-'' Else ''+'' End OPEstoque From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.ProdutoNr=PD.ProdutoNr And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.Ano=0 And ET.nLote='''' Where PD.Codigo=@Codigo', N'Codigo,PVendaNr,LocalNr,Mov,UUnConsumo'),
+(N'MVEstoque', N'9', N'Produtos', N'Select Codigo, Produto From Produto Where Codigo Like @Codigo Or Produto Like @Codigo Order By Codigo', N'Codigo'),
+(N'MVEstoque', N'10', N'Lote do produto no local (novo nas entradas)', N'Select @nLote nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ET.PrecoCusto,@PrecoCusto) PrecoCusto, ET.dFab, ET.dVal, ET.UInventario, Case When ET.ProdutoNr Is Null Then 1 Else 0 End LoteNovo From Produto PD Left Join Estoque ET On ET.ProdutoNr=PD.ProdutoNr And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.Ano=0 And ET.nLote=@nLote Where PD.ProdutoNr=@ProdutoNr And (@Mov=1 Or ET.ProdutoNr Is Not Null)', N'ProdutoNr,PVendaNr,LocalNr,Mov,nLote,PrecoCusto'),
+(N'MVEstoque', N'11', N'Lotes do produto no local', N'Select nLote, EstoqueFisico, dFab, dVal, PrecoCusto, UInventario, 0 LoteNovo From Estoque Where Ano=0 And PVendaNr=@PVendaNr And LocalNr=@LocalNr And ProdutoNr=@ProdutoNr And nLote<>'''' Order By dVal, nLote', N'ProdutoNr,PVendaNr,LocalNr')
 GO
