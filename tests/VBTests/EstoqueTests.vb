@@ -18,6 +18,52 @@ Public Class EstoqueTests
         Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).Value.ToString = valor.ToString)
     End Function
 
+
+    ''' <summary>Two products of the test (codes unique to it), as the product screen leaves them.</summary>
+    Private Shared Function Produtos() As (Codigo As String, Nr As Integer)()
+        Dim r As New List(Of (String, Integer))
+        For i = 1 To 2
+            Dim codigo = Unico("P").Replace(" ", "")
+            r.Add((codigo, CInt(Consulta("Insert Into Produto (Codigo, Produto, UReduzida, PesoBruto) Values (@p0, @p1, 'UN', 0.5); Select SCOPE_IDENTITY()", codigo, "Produto " & codigo))))
+        Next
+        Return r.ToArray
+    End Function
+
+    Private Shared Function Locais() As Integer()
+        Return {1, 2}.Select(Function(i) CInt(Consulta("Insert Into EstoqueLocal (Local, Suspenso) Values (@p0, 0); Select SCOPE_IDENTITY()", Unico("Local")))).ToArray
+    End Function
+
+    Private Shared Sub Limpa(produtos As (Codigo As String, Nr As Integer)(), locais As Integer())
+        For Each p In produtos
+            Consulta("Delete From MVEstoque Where OcorrenciaNr In (Select OcorrenciaNr From MVEstoqueItem Where ProdutoNr=@p0); Delete From MVEstoqueItem Where ProdutoNr=@p0; Delete From Estoque Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", p.Nr)
+        Next
+        For Each l In locais
+            Consulta("Delete From EstoqueLocal Where LocalNr=@p0", l)
+        Next
+    End Sub
+
+    ''' <summary>Types a header field and leaves it, as its validation runs then.</summary>
+    Private Shared Function Campo(f As Form, nome As String, texto As String) As List(Of String)
+        Dim c = f.Controls(nome)
+        c.Text = texto
+        Return Mensagens(Sub() OForm.Funcs.VDActiveControl(c))
+    End Function
+
+    ''' <summary>Types into a grid cell and presses Tab, through the grid's own validation.</summary>
+    Private Shared Function Celula(f As Form, linha As Integer, coluna As String, texto As String) As List(Of String)
+        Dim g As MeGrid.Grid = f.Controls.Find("dgDados", True).First
+        g.Focus()
+        g.CurrentCell = g(coluna, linha)
+        If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+        Assert.True(g.EditingControl IsNot Nothing, coluna)
+        g.EditingControl.Text = texto
+        Return Mensagens(Sub() OGrid.Funcs.ExecValidating(CType(g.EditingControl, DataGridViewTextBoxEditingControl), Keys.Tab))
+    End Function
+
+    Private Shared Function Saldo(produto As Integer, local As Integer, Optional lote As String = "") As Decimal
+        Return Consulta("Select EstoqueFisico From Estoque Where Ano=0 And PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1 And nLote=@p2", produto, local, lote)
+    End Function
+
     <Fact>
     Sub LocalIncluiRecusaVazioEDuplicadoENaoExcluiComSaldo()
         Assert.True(Login("admin", "admin"))
@@ -40,5 +86,41 @@ Public Class EstoqueTests
             Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Local", nome)), DialogResult.Yes)
             Assert.Null(Consulta("Select LocalNr From EstoqueLocal Where LocalNr=@p0", nr))
         End Using
+    End Sub
+
+    <Fact>
+    Sub MovimentoEntraDoisProdutosComLoteERecusaSaidaAcimaDoSaldo()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Using f = Abre(Of AGE.MVEstoque)()
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "901") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
+                Assert.Equal("Entrada Manual", f.Controls("Operacao").Text)
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                Assert.Empty(Celula(f, 0, "Codigo", p(0).Codigo))
+                Celula(f, 0, "PrecoCusto", "2,5") : Celula(f, 0, "Qtde", "10")
+                Assert.Empty(Celula(f, 1, "Codigo", p(1).Codigo))
+                Celula(f, 1, "nLote", "L1") : Celula(f, 1, "PrecoCusto", "4") : Celula(f, 1, "Qtde", "3")
+                Celula(f, 1, "dFab", Now.AddDays(-1).ToString("ddMMyyyy")) : Celula(f, 1, "dVal", Now.AddYears(1).ToString("ddMMyyyy"))
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(10D, Saldo(p(0).Nr, l(0)))
+            Assert.Equal(3D, Saldo(p(1).Nr, l(0), "L1"))
+            Assert.Equal(12D, CDec(Consulta("Select Valor From MVEstoqueItem Where ProdutoNr=@p0", p(1).Nr)))
+            Using f = Abre(Of AGE.MVEstoque)()
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "902") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
+                Chama(f, "ShowItens", f.Controls("cmdItens"))
+                Celula(f, 0, "Codigo", p(0).Codigo)
+                Assert.Equal({"Quantidade acima do estoque"}, Celula(f, 0, "Qtde", "11"))
+                Assert.Empty(Celula(f, 0, "Qtde", "4"))
+                Assert.True(Chama(f, "UPDateForm", True))
+            End Using
+            Assert.Equal(6D, Saldo(p(0).Nr, l(0)))
+            Assert.Equal(-4D, CDec(Consulta("Select Qtde From MVEstoqueItem MI Inner Join MVEstoque MV On MV.OcorrenciaNr=MI.OcorrenciaNr Where MI.ProdutoNr=@p0 And MV.OperacaoNr=902", p(0).Nr)))
+        Finally
+            Limpa(p, l)
+        End Try
     End Sub
 End Class
