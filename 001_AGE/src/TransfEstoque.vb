@@ -290,7 +290,7 @@ Public Class TransfEstoque
     End Function
     Private Function GetCodigo(ByVal sender As Control, ByVal dgr As DataGridViewRow) As Boolean
 
-        Dim boError As Boolean = FindCodigo(CStr(dgr.Cells("Codigo").FormattedValue), "", FGrade.CurrentRow.Index)
+        Dim boError As Boolean = FindCodigo(CStr(dgr.Cells("Codigo").EditedFormattedValue), "", FGrade.CurrentRow.Index)
 
         If boError Then Return False
 

@@ -60,6 +60,10 @@ Public Class EstoqueTests
         Return Mensagens(Sub() OGrid.Funcs.ExecValidating(CType(g.EditingControl, DataGridViewTextBoxEditingControl), Keys.Tab))
     End Function
 
+    Private Shared Sub Estoca(produto As Integer, local As Integer, qtde As Decimal, Optional lote As String = "", Optional custo As Decimal = 2)
+        Consulta("Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto, dVal) Values (1, 0, @p0, @p1, @p2, @p3, @p4, @p5)", produto, local, lote, qtde, custo, If(lote = "", CObj(DBNull.Value), Now.Date.AddYears(1)))
+    End Sub
+
     Private Shared Function Saldo(produto As Integer, local As Integer, Optional lote As String = "") As Decimal
         Return Consulta("Select EstoqueFisico From Estoque Where Ano=0 And PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1 And nLote=@p2", produto, local, lote)
     End Function
@@ -119,6 +123,38 @@ Public Class EstoqueTests
             End Using
             Assert.Equal(6D, Saldo(p(0).Nr, l(0)))
             Assert.Equal(-4D, CDec(Consulta("Select Qtde From MVEstoqueItem MI Inner Join MVEstoque MV On MV.OcorrenciaNr=MI.OcorrenciaNr Where MI.ProdutoNr=@p0 And MV.OperacaoNr=902", p(0).Nr)))
+        Finally
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub TransferenciaMovePartesComLoteERecusaDestinoIgualEExcesso()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Estoca(p(0).Nr, l(0), 10) : Estoca(p(1).Nr, l(0), 5, "L7", 3)
+            Using f = Abre(Of AGE.TransfEstoque)()
+                Campo(f, "PVendaNr", "1") : Campo(f, "LocalNr", l(0).ToString)
+                f.Controls("LocalNrD").Text = l(0).ToString
+                Assert.False(OForm.Funcs.VDActiveControl(f.Controls("LocalNrD")))
+                Campo(f, "LocalNrD", l(1).ToString) : Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
+                Assert.NotEqual("", f.Controls("LocalD").Text)
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                Assert.Empty(Celula(f, 0, "Codigo", p(0).Codigo))
+                Assert.Equal({"Quantidade acima do estoque de origem"}, Celula(f, 0, "Qtde", "12"))
+                Celula(f, 0, "Qtde", "4")
+                Celula(f, 1, "Codigo", p(1).Codigo)
+                Assert.Empty(Celula(f, 1, "nLote", "L7"))
+                Celula(f, 1, "Qtde", "2")
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(6D, Saldo(p(0).Nr, l(0)))
+            Assert.Equal(4D, Saldo(p(0).Nr, l(1)))
+            Assert.Equal(3D, Saldo(p(1).Nr, l(0), "L7"))
+            Assert.Equal(2D, Saldo(p(1).Nr, l(1), "L7"))
+            Assert.Equal(3D, CDec(Consulta("Select PrecoCusto From Estoque Where ProdutoNr=@p0 And LocalNr=@p1", p(1).Nr, l(1))))
+            Assert.Equal(0D, CDec(Consulta("Select Sum(Qtde) From MVEstoqueItem Where ProdutoNr=@p0", p(0).Nr)))
         Finally
             Limpa(p, l)
         End Try
