@@ -159,4 +159,40 @@ Public Class EstoqueTests
             Limpa(p, l)
         End Try
     End Sub
+
+    <Fact>
+    Sub InventarioAjustaContagemRecusaZeroEDataAnteriorAoUltimo()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Estoca(p(0).Nr, l(0), 10) : Estoca(p(1).Nr, l(0), 5, "L9", 3)
+            Using f = Abre(Of AGE.Inventario)()
+                Campo(f, "PVendaNr", "1")
+                Assert.True(f.Controls("LocalNr").Enabled)
+                Campo(f, "LocalNr", l(0).ToString) : Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                Assert.Empty(Celula(f, 0, "Codigo", p(0).Codigo))
+                Assert.Equal({"Contagem deve ser maior que zero"}, Celula(f, 0, "Contagem", "0"))
+                Celula(f, 0, "Contagem", "7")
+                Celula(f, 1, "Codigo", p(1).Codigo)
+                Celula(f, 1, "nLote", "L9") : Celula(f, 1, "Contagem", "8")
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(7D, Saldo(p(0).Nr, l(0)))
+            Assert.Equal(8D, Saldo(p(1).Nr, l(0), "L9"))
+            Assert.Equal({-3D, 3D}, Consulta("Select Group_Concat(Qtde Order By ProdutoNr) From MVEstoqueItem Where ProdutoNr In (@p0, @p1)", p(0).Nr, p(1).Nr).ToString.Split(","c).Select(Function(x) Decimal.Parse(x, Globalization.CultureInfo.InvariantCulture)).ToArray)
+            Assert.Equal(Now.Date, CDate(Consulta("Select UInventario From Estoque Where ProdutoNr=@p0", p(0).Nr)))
+            Using f = Abre(Of AGE.MVEstoque)()
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "901") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "Dia", Now.AddDays(-1).ToString("dd/MM/yyyy"))
+                Chama(f, "ShowItens", f.Controls("cmdItens"))
+                Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "Qtde", "1")
+                Assert.Equal({$"Produto {p(0).Codigo} Lote , Lançamento deve ser maior que data de último Inventário({Now:dd/MM/yyyy})"},
+                             Mensagens(Sub() Assert.False(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(7D, Saldo(p(0).Nr, l(0)))
+        Finally
+            Limpa(p, l)
+        End Try
+    End Sub
 End Class

@@ -188,3 +188,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'TransfEstoque', N'12', N'Local de destino (outro que a origem)', N'Select Local LocalD From EstoqueLocal Where LocalNr=@LocalNrD And LocalNr<>@LocalNr And Suspenso=0', N'LocalNrD,LocalNr'),
 (N'TransfEstoque', N'13', N'Locais de destino', N'Select LocalNr LocalNrD, Local LocalD From EstoqueLocal Where LocalNr<>@LocalNr And Suspenso=0 Order By Local', N'LocalNr')
 GO
+
+-- Inventory count (Inventario): the same lookups as a movement; lots may be new.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
+SELECT N'Inventario', Numero, Descricao, Query, Componentes FROM FormQuery WHERE Consulta=N'MVEstoque' AND Numero IN (N'1', N'2', N'5', N'6', N'7', N'9', N'10', N'11')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
+SELECT N'Inventario', N'8', Descricao, REPLACE(Query, N' FatorConsumo,', N' FatorConsumo, 1 ConteudoU,'), Componentes FROM FormQuery WHERE Consulta=N'MVEstoque' AND Numero=N'8'
+GO
