@@ -41,7 +41,9 @@ namespace SqlServerStandIn
             if (t == typeof(decimal))
             {
                 byte p = (byte)Math.Max(1, Math.Min(38, prec)), s = (byte)Math.Min(Math.Min(p, prec > 38 ? 10 : 28), Math.Max(0, scale));
-                return new TdsType { Type = 0x6A, Len = p <= 9 ? 5 : p <= 19 ? 9 : p <= 28 ? 13 : 17, Prec = p, Scale = s };
+                // Length 17 (sign + 16 bytes) whatever the precision, as SQL Server describes decimals: SqlBulkCopy
+                // echoes this length in its bulk-load COLMETADATA and always writes its decimals with 17 bytes.
+                return new TdsType { Type = 0x6A, Len = 17, Prec = p, Scale = s };
             }
             if (t == typeof(float)) return new TdsType { Type = 0x6D, Len = 4 };
             if (t == typeof(double)) return new TdsType { Type = 0x6D, Len = 8 };
