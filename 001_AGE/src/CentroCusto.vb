@@ -458,7 +458,7 @@ Public Class CentroCusto
         For Each dr As DataGridViewRow In dgDados.Rows
             PaintRow(dr.Index)
         Next
-        Dim LastCol As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim LastCol As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes up the remaining grid width.
         LastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
         ResizeCols()

@@ -419,7 +419,7 @@ Public Class FormaPagto
             dgDados.Columns(cCtr.Name).Width = cCtr.Width + Val(XETag.Attribute(cCtr, "colw"))
         Next
         ' The last visible column fills the remaining grid width.
-        Dim lastcolumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim lastcolumn = dgDados.VisibleColumns.LastOrDefault
         lastcolumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
     Private Function MeClose(sender As Galdenix.Button) As Boolean

@@ -416,8 +416,7 @@ Public Class GrupoPJ
             dgDados.Columns(Cc.Name).Width = Cc.Width + Val(OForm.XETag.Attribute(Cc, "colw"))
 
         Next
-        Dim lcol As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible,
-                                       DataGridViewElementStates.None)
+        Dim lcol As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes the remaining width.
         lcol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

@@ -371,7 +371,7 @@ Public Class ParalisacaoPJ
       dgDados.Columns(ctrl.Name).DefaultCellStyle.Alignment = CInt(OForm.XETag.Attribute(ctrl, "cola"))
       dgDados.Columns(ctrl.Name).Width = ctrl.Width + Val(OForm.XETag.Attribute(ctrl, "colw"))
     Next
-    Dim lastcolumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+    Dim lastcolumn = dgDados.VisibleColumns.LastOrDefault
     ' The last visible column takes up the remaining grid width.
     lastcolumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
   End Sub
