@@ -118,4 +118,34 @@ Public Class FincadTests
             Consulta("Delete From ParalisacaoPJ Where Paralisacao=@p0", nome)
         End Using
     End Sub
+
+    <Fact>
+    Sub ProjetoIncluiEditaComGrupoECentroDeCusto()
+        Assert.True(Login("admin", "admin"))
+        Dim codigo = Unico("PJ").Replace(" ", ""), grupo = Unico("GP")
+        Dim grupoNr = Consulta("Insert Into GrupoPJ (Grupo) Values (@p0); Select SCOPE_IDENTITY()", grupo)
+        Dim cdcNr = Consulta("Insert Into CDC (CDC, DSCDC) Values (@p0, 'Teste'); Select SCOPE_IDENTITY()", codigo)
+        Try
+            Using f = Abre(New AGE.Projeto)
+                Assert.True(Digita(f, "Projeto", codigo))
+                f.Controls("DSProjeto").Text = "Obra"
+                Assert.False(Digita(f, "GrupoNr", "-" & grupoNr))
+                Assert.True(Digita(f, "GrupoNr", grupoNr.ToString))
+                Assert.Equal(grupo, f.Controls("Grupo").Text)
+                Assert.True(Digita(f, "CDC", codigo))
+                Assert.Equal(cdcNr.ToString, f.Controls("CDCNr").Text)
+                Assert.Empty(Mensagens(Sub() Assert.Equal(1, Chama(f, "UPDateForm"))))
+                Assert.Equal("", f.Controls("Projeto").Text)
+                Assert.True(Digita(f, "Projeto", codigo))
+                Assert.Equal("Obra", f.Controls("DSProjeto").Text)
+                Assert.Equal(grupo, f.Controls("Grupo").Text)
+                f.Controls("DSProjeto").Text = "Obra B"
+                Chama(f, "UPDateForm")
+            End Using
+            Assert.Equal("Obra B", Consulta("Select DSProjeto From Projeto Where Projeto=@p0 And GrupoNr=@p1 And CDCNr=@p2 And UserCad=1", codigo, grupoNr, cdcNr))
+            Assert.Equal(1, CInt(Consulta("Select Count(*) From Projeto Where Projeto=@p0", codigo)))
+        Finally
+            Consulta("Delete From Projeto Where Projeto=@p0; Delete From GrupoPJ Where GrupoNr=@p1; Delete From CDC Where CDCNr=@p2", codigo, grupoNr, cdcNr)
+        End Try
+    End Sub
 End Class

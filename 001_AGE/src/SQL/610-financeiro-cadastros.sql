@@ -90,3 +90,14 @@ GO
 INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 ('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros')
 GO
+-- Projeto's lookups (Get) and lists (Browse): the project by its code, its group, cost centre and responsible user.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Projeto', '1', 'Projeto pelo código', 'Select P.DSProjeto,P.GrupoNr,G.Grupo,C.CDC,C.DSCDC,P.CDCNr,P.ResponsavelNr,U.Nome Responsavel From Projeto P Left Join GrupoPJ G On G.GrupoNr=P.GrupoNr Left Join CDC C On C.CDCNr=P.CDCNr Left Join Usuarios U On U.UsuarioNr=P.ResponsavelNr Where P.Projeto=@Projeto', 'Projeto'),
+('Projeto', '2', 'Lista de projetos', 'Select Projeto,DSProjeto From Projeto Where Projeto Like @Projeto Order By Projeto', 'Projeto'),
+('Projeto', '3', 'Responsável', 'Select Nome Responsavel From Usuarios Where UsuarioNr=@ResponsavelNr And Excluido=0', 'ResponsavelNr'),
+('Projeto', '4', 'Grupo de projeto', 'Select Grupo From GrupoPJ Where GrupoNr=@GrupoNr', 'GrupoNr'),
+('Projeto', '5', 'Lista de grupos', 'Select GrupoNr,Grupo From GrupoPJ Order By Grupo', ''),
+('Projeto', '6', 'Centro de custo', 'Select CDCNr,DSCDC From CDC Where CDC=@CDC And Suspenso=0', 'CDC'),
+('Projeto', '7', 'Lista de centros de custo', 'Select CDC,DSCDC From CDC Where CDC Like @CDC And Suspenso=0 Order By CDC', 'CDC'),
+('Projeto', '8', 'Lista de usuários', 'Select UsuarioNr ResponsavelNr,Nome Responsavel From Usuarios Where Excluido=0 Order By Nome', '')
+GO
