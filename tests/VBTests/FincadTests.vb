@@ -49,7 +49,7 @@ Public Class FincadTests
             Assert.Empty(Grava(f, "FormaPagto", nome))
             Dim nr = Consulta("Select FormaPagtoNr From FormaPagto Where FormaPagto=@p0", nome)
             Assert.Equal({"Forma de Pagamento já lançado com o nº " & nr}, Grava(f, "FormaPagto", nome))
-            Consulta("Insert Into Receber (ReceberNr, FormaPagtoNr) Values (-@p0, @p0)", nr)
+            Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, FormaPagtoNr) Values (-@p0, 1, 0, @p0)", nr)
             Try
                 Assert.Equal({"Confirma exclusão da Forma de Pagamento?", "Receber Nº -" & nr & ", contém esta Forma de Pagamento"}, Exclui(f, Linha(f, "FormaPagto", nome)))
             Finally

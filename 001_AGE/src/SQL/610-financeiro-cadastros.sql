@@ -24,49 +24,6 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES
 (2000, 0, '#.##.###', 'Formato do Centro de Custo')
 GO
 
--- Borrowed until 600-financeiro.sql holds it
-CREATE TABLE FormaPagto (
-    FormaPagtoNr int IDENTITY(1,1) NOT NULL CONSTRAINT PK_FormaPagto PRIMARY KEY,
-    FormaPagto nvarchar(60) NOT NULL,
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
-)
-GO
-CREATE TABLE CDC (
-    CDCNr int IDENTITY(1,1) NOT NULL CONSTRAINT PK_CDC PRIMARY KEY,
-    CDC nvarchar(30) NOT NULL,
-    DSCDC nvarchar(60) NULL,
-    Suspenso bit NOT NULL CONSTRAINT DF_CDC_Suspenso DEFAULT (0),
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
-)
-GO
-CREATE TABLE Projeto (
-    ProjetoNr int IDENTITY(1,1) NOT NULL CONSTRAINT PK_Projeto PRIMARY KEY,
-    Projeto nvarchar(30) NOT NULL,
-    DSProjeto nvarchar(100) NULL,
-    GrupoNr int NULL,
-    CDCNr int NULL,
-    ResponsavelNr int NULL,
-    UsuarioNr int NULL,
-    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
-)
-GO
-CREATE TABLE Receber (ReceberNr int NOT NULL CONSTRAINT PK_Receber PRIMARY KEY, CDCNr int NULL, FormaPagtoNr int NULL)
-GO
-CREATE TABLE RCTitulos (ReceberNr int NOT NULL, Parcela int NOT NULL, FormaPagtoNr int NULL, CONSTRAINT PK_RCTitulos PRIMARY KEY (ReceberNr, Parcela))
-GO
-CREATE TABLE Pagar (PagarNr int NOT NULL CONSTRAINT PK_Pagar PRIMARY KEY, CDCNr int NULL, FormaPagtoNr int NULL)
-GO
-CREATE TABLE PGTitulos (PagarNr int NOT NULL, Parcela int NOT NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PGTitulos PRIMARY KEY (PagarNr, Parcela))
-GO
-CREATE TABLE BancoMV (OPBancariaNr int IDENTITY(1,1) NOT NULL CONSTRAINT PK_BancoMV PRIMARY KEY, CDCNr int NULL, FormaPagtoNr int NULL)
-GO
-
--- Borrowed until 100-cadastros.sql holds it
-CREATE TABLE Cliente (ColaboradorNr int NOT NULL CONSTRAINT PK_Cliente PRIMARY KEY, CDCNr int NULL, FormaPagtoNr int NULL)
-GO
-CREATE TABLE Fornecedor (ColaboradorNr int NOT NULL CONSTRAINT PK_Fornecedor PRIMARY KEY, CDCNr int NULL, FormaPagtoNr int NULL)
-GO
-
 -- Borrowed until 200-vendas.sql holds it
 CREATE TABLE PedidoVenda (PedidoNr int NOT NULL, Serie int NOT NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY (Serie, PedidoNr))
 GO
@@ -79,14 +36,7 @@ GO
 CREATE TABLE PedidoCompra (PedidoNr int NOT NULL, Serie int NOT NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY (Serie, PedidoNr))
 GO
 
--- Borrowed until 710-fiscal-cadastros.sql holds it
-CREATE TABLE TableList (
-    Nome nvarchar(50) NOT NULL,
-    Codigo nvarchar(20) NOT NULL,
-    Descricao nvarchar(200) NULL,
-    CONSTRAINT PK_TableList PRIMARY KEY (Nome, Codigo)
-)
-GO
+-- Option lists (TableList, created by 500-producao.sql until 710-fiscal-cadastros.sql holds it).
 INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 ('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros')
 GO
