@@ -6,7 +6,7 @@ Public Class ControlFile
     Public Function LabelImage(ctrl As Label, sImage As String) As Boolean
         Dim bReturn As Boolean = False
         If ctrl.Image Is Nothing Then
-            Dim sPathDEF As String = Application.StartupPath + "\Recursos\" + sImage
+            Dim sPathDEF As String = Path.Combine(Application.StartupPath, "Recursos", sImage)
             If File.Exists(sPathDEF) Then
                 ctrl.Image = Bitmap.FromFile(sPathDEF)
                 bReturn = True

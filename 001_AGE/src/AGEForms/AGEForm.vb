@@ -536,7 +536,7 @@ Partial Public Class AGEForm
         Next
     End Sub
     Function FormImage(SImage As String, ByRef Size As Size) As Image
-        Dim file As String = Application.StartupPath & "\Recursos\" & SImage
+        Dim file As String = IO.Path.Combine(Application.StartupPath, "Recursos", SImage)
         If IO.File.Exists(file) Then
             Dim ima As Image = Image.FromFile(file)
             Size.Width = ima.Width
