@@ -154,7 +154,6 @@ Partial Public Class Receber
 
         clsTables = Nothing
         clsAcesso = Nothing
-        clsDGV = Nothing
         clsRotina = Nothing
         clsForm = Nothing
         clsKeyb = Nothing
@@ -266,7 +265,7 @@ Partial Public Class Receber
             .CurrentCell.ReadOnly = LiberaCelula(e.RowIndex, e.ColumnIndex)
             TFVisualFind(.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False), .Location, .CurrentCell.ReadOnly, .CurrentRow.DefaultCellStyle.BackColor)
             ElemColTag(.Columns(e.ColumnIndex))
-            If .CurrentCell.ColumnIndex = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None).Index Then
+            If .CurrentCell.ColumnIndex = MeGrid.Grid.VisibleColumnsOf(FGrade).Last.Index Then
                 ' On the last visible column the offset is this column's width times its display
                 ' position, e.g. 5 × 90 = 450 pixels.
                 .HorizontalScrollingOffset = .CurrentCell.OwningColumn.DisplayIndex * .CurrentCell.OwningColumn.Width

@@ -263,7 +263,7 @@ from rctitulos PGT Inner Join Receber PG on PG.ReceberNr=PGT.ReceberNr where Aco
             CType(F.Controls("dgDados"), DataGridView).Columns("Valor").HeaderText &= String.Format(" {0}", FormatNumber(nValor, 2))
 
             With CType(F.Controls("dgDados"), DataGridView)
-                Dim lastColumn As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible, Nothing)
+                Dim lastColumn As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(CType(F.Controls("dgDados"), DataGridView)).Last
                 lastColumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             End With
             ' The column layout is applied once, and then it is dropped from the stored tag.

@@ -382,7 +382,7 @@ Partial Public Class Receber
         'Contador de linhas completas
         For Each oCol As DataGridViewColumn In clsDGV.SelectCols(FGrade, "notify", {"2"})
             Dim count As Integer = 0                'zerar contador de colunas Completas
-            count = (From row As DataGridViewRow In Me.FGrade.Rows.Cast(Of Object) Where row.index > nRowItens - 1 AndAlso row.Cells(oCol.Index).FormattedValue = "").ToList.Count
+            count = (From row As DataGridViewRow In Me.FGrade.Rows.Cast(Of Object) Where row.index > nRowItens - 1 AndAlso row.Cells(oCol.Index).FormattedValue <> "").ToList.Count
             Me.FGrade.Rows(0).Cells(oCol.Index).Value = count
 
         Next 'oCol

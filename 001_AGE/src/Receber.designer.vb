@@ -425,7 +425,7 @@ Partial Class Receber
         '
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
         Me.BackColor = System.Drawing.Color.White
-        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Tile
         Me.ClientSize = New System.Drawing.Size(1215, 635)
         Me.Controls.Add(Me.lbTitulosRef)
         Me.Controls.Add(Me.fgBrowse)

@@ -6,8 +6,9 @@ Namespace Financeira
     ''' </summary>
     Public Class Parcelas
         ''' <summary>
-        ''' Adds to dt one row per instalment (Parcela, Vencimento, Valor, Emissao, VLReceber, Saldo,
-        ''' ValorReajustado, where dt has them) and, when VLEntrada is above 0, a Parcela 0 due on
+        ''' Adds to dt one row per instalment, carrying the document's values of the columns dt shares
+        ''' with it (account, rates, title kind…), then its own Parcela, Vencimento, Valor, Emissao,
+        ''' VLReceber, Saldo and ValorReajustado where dt has them; when VLEntrada is above 0, a Parcela 0 due on
         ''' the document date. The total is VLReceber, or else vFinanceiro/ComprovanteVL with the
         ''' plan's compound Juros over the part after the entry. Rateio holds the percentages of the
         ''' first instalments ("30,30" of 3 gives 30%, 30%, 40%); the others share the rest and the
@@ -29,7 +30,7 @@ Namespace Financeira
             Dim sUnidade As String = CStr(Campo("Unidade", drPlano, drDoc))
             Dim aRateio() As String = CStr(If(Campo("Rateio", drPlano, drDoc), "")).Split({","c}, StringSplitOptions.RemoveEmptyEntries)
 
-            If vEntrada > 0 Then NovaParcela(dt, 0, dEmissao, vEntrada, dEmissao)
+            If vEntrada > 0 Then NovaParcela(dt, drDoc, 0, dEmissao, vEntrada, dEmissao)
             Dim vFinanciado As Decimal = vTotal - vEntrada
             Dim vLancado As Decimal = 0
             Dim nRateado As Decimal = 0
@@ -51,7 +52,7 @@ Namespace Financeira
                     dVencimento = DateAdd(Intervalo(sUnidade), nIntervalo * (i - 1), dPrimeira)
                     If nFDS <> 0 Then dVencimento = FinalSemana(dVencimento, nFDS)
                 End If
-                NovaParcela(dt, i, dVencimento, vParcela, dEmissao)
+                NovaParcela(dt, drDoc, i, dVencimento, vParcela, dEmissao)
             Next
         End Sub
         ''' <summary>
@@ -112,8 +113,11 @@ Namespace Financeira
             Next
             Return Nothing
         End Function
-        Private Shared Sub NovaParcela(dt As DataTable, Parcela As Integer, Vencimento As Date, Valor As Decimal, Emissao As Date)
+        Private Shared Sub NovaParcela(dt As DataTable, drDoc As DataRow, Parcela As Integer, Vencimento As Date, Valor As Decimal, Emissao As Date)
             Dim r = dt.NewRow
+            For Each c As DataColumn In dt.Columns
+                If drDoc.Table.Columns.Contains(c.ColumnName) AndAlso Not IsDBNull(drDoc(c.ColumnName)) Then r(c) = drDoc(c.ColumnName)
+            Next
             For Each c In {("Parcela", CObj(Parcela)), ("Vencimento", Vencimento), ("Valor", Valor), ("Emissao", Emissao),
                            ("VLReceber", Valor), ("Saldo", Valor), ("ValorReajustado", Valor)}
                 If dt.Columns.Contains(c.Item1) Then r(c.Item1) = c.Item2

@@ -47,7 +47,10 @@ CREATE TABLE PVenda (
   NomeCurto NVARCHAR(30) NULL,
   CNPJCPF NVARCHAR(20) NULL,
   IERG NVARCHAR(20) NULL,
-  Logotipo VARBINARY(MAX) NULL
+  Logotipo VARBINARY(MAX) NULL,
+  -- Finance (issue 19): the company's default receiving account (BancoConta) and holiday calendar (Feriado).
+  BancoContaNr INT NULL,
+  CalendarioNr INT NULL
 )
 GO
 CREATE TABLE UsuarioPVenda (UsuarioNr INT NOT NULL, PVendaNr INT NOT NULL, UserCad INT NULL, Cadastrado DATETIME NULL, PRIMARY KEY (UsuarioNr, PVendaNr))

@@ -38,6 +38,8 @@ CREATE TABLE BancoConta (
     PrazoJurosMulta int NULL,
     JuroDia decimal(9, 4) NULL,
     Multa decimal(9, 4) NULL,
+    Descontopg decimal(9, 4) NULL,
+    DiasLimite int NULL,
     DiasProtesto int NULL,
     BOFormaPagtoNr int NULL,
     Mensagem nvarchar(250) NULL,
@@ -266,6 +268,10 @@ CREATE TABLE RCTitulos (
     AcordoNr int NULL,
     LancarPara date NULL,
     Complemento nvarchar(100) NULL,
+    CTTransacaoNr int NULL,
+    CTJuroMultaNr int NULL,
+    CTDescontoNr int NULL,
+    CTTaxaNr int NULL,
     ComissaoPagarNr int NULL,
     ComissaoPagarNrG int NULL,
     ComissaoPagarNrP int NULL,
@@ -339,6 +345,10 @@ CREATE TABLE PGTitulos (
     AcordoNr int NULL,
     LancarPara date NULL,
     Complemento nvarchar(100) NULL,
+    CTTransacaoNr int NULL,
+    CTJuroMultaNr int NULL,
+    CTDescontoNr int NULL,
+    CTTaxaNr int NULL,
     PagtoAprovado int NULL,
     AprovadoPor int NULL,
     AprovadoEm datetime NULL,
@@ -353,4 +363,113 @@ INSERT INTO Titulos (TituloTP, Titulo, TituloAP) VALUES (1, 'Duplicata', 'DP'), 
 GO
 INSERT INTO OperacaoBancaria (OperacaoTP, Operacao, DC) VALUES (1, N'Depósito', 1), (2, N'Retirada', 2), (3, N'Tarifa Bancária', 2),
     (4, N'Estorno Crédito', 2), (5, N'Estorno Débito', 1), (6, N'Transferência', 2)
+GO
+
+-- Borrowed until 100-cadastros.sql holds it: the partners the titles belong to.
+CREATE TABLE Colaborador (
+    ColaboradorNr int IDENTITY(1,1) NOT NULL,
+    Colaborador nvarchar(100) NOT NULL,
+    NomeCurto nvarchar(60) NULL,
+    Pessoa nvarchar(20) NOT NULL,
+    CNPJCPF nvarchar(20) NULL,
+    EMailC nvarchar(200) NULL,
+    Emails nvarchar(200) NULL,
+    CodLogc int NULL,
+    Numeroc nvarchar(20) NULL,
+    Complementoc nvarchar(60) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Colaborador PRIMARY KEY CLUSTERED (ColaboradorNr)
+)
+GO
+-- Borrowed until 400-estoque.sql holds it: the kinds of document a title comes from, and the
+-- title kind (Titulos) each one gives its installments.
+CREATE TABLE Comprovantes (
+    ComprovanteTP int NOT NULL,
+    Comprovante nvarchar(60) NOT NULL,
+    apelido nvarchar(20) NULL,
+    TituloTP int NULL,
+    CONSTRAINT PK_Comprovantes PRIMARY KEY CLUSTERED (ComprovanteTP)
+)
+GO
+-- Borrowed until 610-financeiro-cadastros.sql holds it: the default accounts of receivables
+-- (MovimentoNr 1) and payables (2).
+CREATE TABLE ContasPadrao (
+    MovimentoNr int NOT NULL,
+    CTTransacaoNr int NULL,
+    CTJuroMultaNr int NULL,
+    CTDescontoNr int NULL,
+    CTTaxaNr int NULL,
+    CONSTRAINT PK_ContasPadrao PRIMARY KEY CLUSTERED (MovimentoNr)
+)
+GO
+INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido, TituloTP) VALUES (1, N'Nota Fiscal Eletrônica', 'nfe', 1),
+    (2, N'Duplicata', 'dup', 1), (3, N'Recibo', 'rec', 2), (4, N'Acordo', 'acordo', 1)
+GO
+
+-- Numbers of receivables, payables and bank operations.
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao) VALUES (0, 0, 'Receber', 1, N'Contas a Receber'),
+    (0, 0, 'Pagar', 1, N'Contas a Pagar'), (0, 0, 'OPBancariaNr', 1, N'Operações Bancárias')
+GO
+-- Per-button rights the finance screens read (drAcesso(<button>)), given to the administrator.
+INSERT INTO Aplicacao (APL, Modulo, Rotina, Form, Button) VALUES ('AGE', N'Financeiro', N'Contas a Receber', N'Receber', N'cmdBaixarS')
+GO
+INSERT INTO AplUser (UserNr, APLNr, Le, Inclui, Exclui, Acessa) SELECT 1, APLNr, 1, 1, 1, 1 FROM Aplicacao
+ WHERE Form IN (N'Receber') AND Button IS NOT NULL
+GO
+
+-- Stored queries of the receivables screen (Receber): lookups (get), lists (browse) and its titles.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Receber', 'PVendaNr', N'Empresa e sua conta de recebimento',
+ N'Select P.PVenda, P.BancoContaNr, P.CalendarioNr, IsNull(BC.JuroDia,0) JuroDia, IsNull(BC.Multa,0) Multa, IsNull(BC.Descontopg,0) Descontopg,
+ IsNull(BC.DiasLimite,0) DiasLimite, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta
+ From PVenda P Left Join BancoConta BC On BC.BancoContaNr=P.BancoContaNr Where P.PVendaNr=:PVendaNr:', 'PVendaNr'),
+('Receber', 'BrwPVenda', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVenda', ''),
+('Receber', 'ColaboradorNr', N'Cliente', N'Select Colaborador From Colaborador Where ColaboradorNr=:ColaboradorNr:', 'ColaboradorNr'),
+('Receber', 'BrwColaborador', N'Clientes', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', ''),
+('Receber', 'ComprovanteTP', N'Comprovante e o título de suas parcelas',
+ N'Select C.Comprovante, C.TituloTP, T.Titulo, T.TituloAP From Comprovantes C Left Join Titulos T On T.TituloTP=C.TituloTP Where C.ComprovanteTP=:ComprovanteTP:', 'ComprovanteTP'),
+('Receber', 'BrwComprovante', N'Comprovantes', N'Select ComprovanteTP, Comprovante From Comprovantes Order By Comprovante', ''),
+('Receber', 'Plano', N'Plano de pagamento',
+ N'Select Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP, Juros, Rateio, Skip, FDS, DiaSemana, DiasRes From PlanoPagto Where Plano=:Plano:', 'Plano'),
+('Receber', 'BrwPlano', N'Planos de pagamento', N'Select Plano, Descricao From PlanoPagto Order By Plano', ''),
+('Receber', 'CDCNr', N'Centro de custo', N'Select CDC, DSCDC From CDC Where CDCNr=:CDCNr:', 'CDCNr'),
+('Receber', 'BrwCDC', N'Centros de custo', N'Select CDCNr, CDC, DSCDC From CDC Order By CDC', ''),
+('Receber', 'ProjetoNr', N'Projeto', N'Select Projeto, DSProjeto From Projeto Where ProjetoNr=:ProjetoNr:', 'ProjetoNr'),
+('Receber', 'BrwProjeto', N'Projetos', N'Select ProjetoNr, Projeto, DSProjeto From Projeto Order By Projeto', ''),
+('Receber', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto From FormaPagto Where FormaPagtoNr=:FormaPagtoNr:', 'FormaPagtoNr'),
+('Receber', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('Receber', 'ContasPadrao', N'Contas padrão dos títulos a receber',
+ N'Select CTTransacaoNr, CTJuroMultaNr, CTDescontoNr, CTTaxaNr From ContasPadrao Where MovimentoNr=:RecPag:', 'RecPag'),
+('Receber', 'ReceberNr', N'Conta a receber pelo número',
+ N'Select R.ReceberNr, R.PVendaNr, P.PVenda, R.ColaboradorNr, C.Colaborador, R.ComprovanteTP, CP.Comprovante, R.ComprovanteSerie, R.ComprovanteNr,
+ R.ComprovanteDT, R.ComprovanteVL ComprovanteVl, R.Referencia, R.Plano, PP.Descricao, PP.Ocorrencias, PP.Qtde, PP.Unidade, PP.ParcelaP, PP.UnidadePP,
+ PP.Juros, PP.Rateio, PP.Skip, PP.FDS, PP.DiaSemana, PP.DiasRes, R.DTPrimeira, R.VLEntrada, R.TributoRetido, R.Recorrente, R.CDCNr, CC.DSCDC,
+ R.ProjetoNr, PJ.DSProjeto, R.FormaPagtoNr, FP.FormaPagto, R.Cancelado, R.Atualizado, U.Usuario UsuarioAlt
+ From Receber R Inner Join PVenda P On P.PVendaNr=R.PVendaNr Left Join Colaborador C On C.ColaboradorNr=R.ColaboradorNr
+ Left Join Comprovantes CP On CP.ComprovanteTP=R.ComprovanteTP Left Join PlanoPagto PP On PP.Plano=R.Plano Left Join CDC CC On CC.CDCNr=R.CDCNr
+ Left Join Projeto PJ On PJ.ProjetoNr=R.ProjetoNr Left Join FormaPagto FP On FP.FormaPagtoNr=R.FormaPagtoNr Left Join Usuarios U On U.UsuarioNr=R.UserAlt
+ Where R.ReceberNr=:ReceberNr:', 'ReceberNr'),
+('Receber', 'Documento', N'Conta a receber pelo documento',
+ N'Select R.ReceberNr, R.ColaboradorNr, C.Colaborador, CP.Comprovante, R.ComprovanteDT, R.ComprovanteVL ComprovanteVl, R.Referencia, R.Plano, PP.Descricao,
+ PP.Ocorrencias, PP.Qtde, PP.Unidade, PP.ParcelaP, PP.UnidadePP, PP.Juros, PP.Rateio, PP.Skip, PP.FDS, PP.DiaSemana, PP.DiasRes, R.DTPrimeira,
+ R.VLEntrada, R.TributoRetido, R.Recorrente, R.CDCNr, CC.DSCDC, R.ProjetoNr, PJ.DSProjeto, R.FormaPagtoNr, FP.FormaPagto, R.Cancelado,
+ R.Atualizado, U.Usuario UsuarioAlt
+ From Receber R Left Join Colaborador C On C.ColaboradorNr=R.ColaboradorNr Left Join Comprovantes CP On CP.ComprovanteTP=R.ComprovanteTP
+ Left Join PlanoPagto PP On PP.Plano=R.Plano Left Join CDC CC On CC.CDCNr=R.CDCNr Left Join Projeto PJ On PJ.ProjetoNr=R.ProjetoNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr=R.FormaPagtoNr Left Join Usuarios U On U.UsuarioNr=R.UserAlt
+ Where R.PVendaNr=:PVendaNr: And R.ComprovanteTP=:ComprovanteTP: And R.ComprovanteSerie=:ComprovanteSerie: And R.ComprovanteNr=:ComprovanteNr:',
+ 'PVendaNr,ComprovanteTP,ComprovanteSerie,ComprovanteNr'),
+('Receber', 'Titulos', N'Títulos da conta a receber',
+ N'Select RT.ReceberNr, RT.Parcela, RT.TituloNr, RT.TituloTP, T.Titulo, T.TituloAP, RT.Emissao, RT.Vencimento, RT.DTRecorrencia, RT.Valor,
+ IsNull(RT.OutrosAcrescimos,0) OutrosAcrescimos, IsNull(RT.Abatimento,0) Abatimento, RT.Complemento, IsNull(RT.Multa,0) Multa,
+ IsNull(RT.JuroDia,0) JuroDia, IsNull(RT.Descontopg,0) Descontopg, IsNull(RT.DiasLimite,0) DiasLimite, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta,
+ IsNull(RT.vMulta,0) vMulta, IsNull(RT.vJuroDia,0) vJuroDia, IsNull(RT.vDesconto,0) vDesconto, RT.BancoContaNr, BC.BancoNr, BC.ContaBancaria,
+ RT.FormaPagtoNr, FP.FormaPagto, RT.NossoNum, RT.RecebidoEm, IsNull(RT.ValorRecebido,0) ValorRecebido, IsNull(RT.PerdaFin,0) PerdaFin,
+ 0 parcial, RT.AcordoNr, RT.CTTransacaoNr, RT.CTJuroMultaNr, RT.CTDescontoNr, RT.CTTaxaNr
+ From RCTitulos RT Left Join Titulos T On T.TituloTP=RT.TituloTP Left Join BancoConta BC On BC.BancoContaNr=RT.BancoContaNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr=RT.FormaPagtoNr
+ Where RT.ReceberNr=:ReceberNr: :xWhere: Order By RT.Parcela', 'ReceberNr,xWhere')
 GO
