@@ -59,9 +59,9 @@ Partial Public Class PedidoVenda
         If cel Is Nothing Then
             ' Row 0 is never made current. With no selection, the first displayed column of row 1
             ' is used.
-            DirectCast(FGrade, DataGridView).CurrentCell = DirectCast(FGrade, DataGridView)(FGrade.VisibleColumns.First().Index, 1)
+            DirectCast(FGrade, DataGridView).CurrentCell = DirectCast(FGrade, DataGridView)(FGrade.FirstDisplayedCell.ColumnIndex, 1)
         Else
-            DirectCast(FGrade, DataGridView).CurrentCell = DirectCast(FGrade, DataGridView)(FGrade.VisibleColumns.First().Index, IIf(cel.RowIndex = 0, 1, cel.RowIndex))
+            DirectCast(FGrade, DataGridView).CurrentCell = DirectCast(FGrade, DataGridView)(FGrade.FirstDisplayedCell.ColumnIndex, IIf(cel.RowIndex = 0, 1, cel.RowIndex))
         End If
     End Sub
     Private Function PosPedidoNr(sender As TextBox, dt As DataTable) As Boolean
@@ -342,9 +342,9 @@ Partial Public Class PedidoVenda
         FGrade.EnterLeave = False
         Dim cel = DirectCast(FGrade, DataGridView).CurrentCell
         If cel Is Nothing Then
-            DirectCast(FGrade, DataGridView).CurrentCell = DirectCast(FGrade, DataGridView)(FGrade.VisibleColumns.First().Index, 1)
+            DirectCast(FGrade, DataGridView).CurrentCell = DirectCast(FGrade, DataGridView)(FGrade.FirstDisplayedCell.ColumnIndex, 1)
         Else
-            DirectCast(FGrade, DataGridView).CurrentCell = DirectCast(FGrade, DataGridView)(FGrade.VisibleColumns.First().Index, IIf(cel.RowIndex = 0, 1, cel.RowIndex))
+            DirectCast(FGrade, DataGridView).CurrentCell = DirectCast(FGrade, DataGridView)(FGrade.FirstDisplayedCell.ColumnIndex, IIf(cel.RowIndex = 0, 1, cel.RowIndex))
         End If
         Return True
     End Function
