@@ -212,4 +212,53 @@ Public Class VendasTests
             Assert.Equal(1, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
         End Using
     End Sub
+    <Fact>
+    Sub GestaoVendasPesquisaPorClienteESituacaoELiberaRegras()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal
+            Using f = AbrePedido()
+                nr = PedidoGravado(f, c, c.ClienteXA)
+                PedidoGravado(f, c, c.ClienteXB)
+            End Using
+            Using g As New AGE.GestaoVendas
+                g.Show(MainWindow())
+                Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                Dim botao = Function(nome As String) g.Controls.Find(nome, True)(0)
+                Campo(g, "PVendaNr", "1")
+                Campo(g, "ColaboradorNr", c.ClienteXA.ToString)
+                ' Orders of company 1 and the customer: query PD_3.
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", botao("GetPedidos"))))
+                Assert.Equal(1, dados.Rows.Count)
+                Assert.Equal(nr, CDec(dados.Rows(0).Cells("PedidoNr").Value))
+                Assert.Equal("Carteira", dados.Rows(0).Cells("Situacao").Value)
+                Assert.EndsWith(" - Cliente XA " & c.Tag, g.Controls.Find("HGrade", True)(0).Text)
+                ' Concluded orders only (PD_3_5): none.
+                Campo(g, "pdStatusNr", "5")
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", botao("GetPedidos"))))
+                Assert.Equal(0, dados.Rows.Count)
+                Campo(g, "pdStatusNr", "1")
+                Chama(g, "GetPedidos", botao("GetPedidos"))
+                Assert.Equal(1, dados.Rows.Count)
+                dados.Rows(0).Selected = True
+                Assert.Equal({"O pedido selecionado ignorará as regras financeiras." & vbCr & vbCr & " Deseja Continuar?"},
+                             Mensagens(Sub() Chama(g, "LiberaRegras", botao("cmdLiberaRegras")), DialogResult.Yes))
+                Assert.Equal(1, CInt(Consulta("Select LiberadoRegras From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+                Assert.True(CBool(dados.Rows(0).Cells("LiberadoRegras").Value))
+                ' The search goes to a workbook (the Excel stand-in writes it to Temp\ of the program's folder).
+                Dim pasta = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Chama(g, "ExportExcel", botao("cmdExcel"))
+                Dim novos = IO.Directory.GetFiles(pasta).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+                ' The products sold to the customer, and their chart.
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetProdutos", botao("GetProdutos"))))
+                Assert.Equal(4D, CDec(dados.Rows(0).Cells("Qtde").Value))
+                Assert.True(Chama(g, "IChart", botao("cmdChart"), "CHGVProduto"))
+                Dim chart As Object = g.Controls.Find("ChartVendas", True)(0)
+                Assert.Equal(1, chart.Series(0).Points.Count)
+            End Using
+        End Using
+    End Sub
 End Class

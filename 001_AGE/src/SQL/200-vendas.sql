@@ -133,6 +133,8 @@ CREATE TABLE PedidoVItem (
     CFOP int NULL,
     CDCFOP int NULL,
     LocalNr int NULL,
+    -- The item's lot when one was given (the cost update of GestaoVendas keeps those items' cost).
+    nLote nvarchar(30) NULL,
     Embalagem nvarchar(30) NULL,
     EmbFator decimal(18, 6) NULL,
     EmbTranspNr int NULL,
@@ -482,4 +484,61 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'PedidoVenda', N'26', N'Documento pela chave', N'Select Top 1 DocModelo, DocSerie, DocNumero, DocData From PedidoDocRef Where DocChave = @DocChave', N'DocChave'),
 (N'PedidoVenda', N'27', N'Títulos em aberto do cliente', N'Select RC.ReceberNr, RT.Parcela, RT.Vencimento, RT.Valor From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
  Where RC.ColaboradorNr = @ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null Order By RT.Vencimento', N'ColaboradorNr')
+GO
+
+-- Sales management (GestaoVendas): look-ups of its filters, the charts of each view, and the
+-- searches. A search's number is view_n[_status]: the view (PD orders, PR products sold, CL
+-- customers), n the sum of the qnumber of the filled filters (company 1, customer 2, seller 4,
+-- operations 8) and the status typed (0 open, 1 pending, 2 dispatch, 5 concluded; its codes come in
+-- @InStatus). Each search row holds its filters' WHERE and names its view's model row (Modelo),
+-- whose :Wherex: it fills; the period (De, Ate) is in every model.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'GestaoVendas', N'Empresa', N'Empresa', N'Select PVenda From PVenda Where PVendaNr = @PVendaNr', N'PVendaNr'),
+(N'GestaoVendas', N'Cliente', N'Cliente', N'Select C.Colaborador From Colaborador C Inner Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr Where C.ColaboradorNr = @ColaboradorNr', N'ColaboradorNr'),
+(N'GestaoVendas', N'Clientes', N'Clientes pelo nome', N'Select C.ColaboradorNr, C.Colaborador From Colaborador C Inner Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr Where C.Colaborador Like @Colaborador Order By C.Colaborador', N'Colaborador'),
+(N'GestaoVendas', N'Vendedor', N'Vendedor', N'Select Colaborador Vendedor From Colaborador Where ColaboradorNr = @VendedorNr And EhEquipe = 1 And Vender = 1', N'VendedorNr'),
+(N'GestaoVendas', N'Situacao', N'Situação dos pedidos', N'Select pdStatus From (Select 0 pdStatusNr, N''Abertos'' pdStatus Union All Select 1, N''Pendentes'' Union All Select 2, N''Expedição'' Union All Select 5, N''Concluídos'') S Where pdStatusNr = @pdStatusNr', N'pdStatusNr'),
+(N'GestaoVendas', N'Situacoes', N'Situações dos pedidos', N'Select 0 pdStatusNr, N''Abertos'' pdStatus Union All Select 1, N''Pendentes'' Union All Select 2, N''Expedição'' Union All Select 5, N''Concluídos''', N''),
+(N'GestaoVendas', N'20', N'Gráficos da pesquisa', N'Select Grafico, XMLChart From (Select N''Valor por cliente'' Grafico, ''CHGVCliente'' XMLChart, ''PD'' Grupo Union All Select N''Valor por situação'', ''CHGVSituacao'', ''PD''
+ Union All Select N''Valor por produto'', ''CHGVProduto'', ''PR'' Union All Select N''Valor por cliente'', ''CHGVCliente'', ''CL'') X Where Grupo = @ChartGroup', N'ChartGroup'),
+(N'GestaoVendas', N'PD', N'Pedidos de venda (modelo)', N'Select PV.Serie, PV.PedidoNr, PV.EmitidoEm, PV.PrevisaoEntrega, PV.PVendaNr, PV.ColaboradorNr, C.Colaborador, VD.Colaborador Vendedor,
+ OP.Operacao, PV.VMercadoria, PV.VFiscal, PV.VFiscal vFinanceiro, PV.ComprovanteStatus, Case PV.ComprovanteStatus When -2 Then N''Rascunho'' When -1 Then N''Carteira''
+ When 0 Then N''Rejeitado'' When 1 Then N''Faturamento Pendente'' When 100 Then N''Faturado'' When 150 Then N''Faturado Fora Prazo'' When 101 Then N''Cancelado''
+ When 151 Then N''Cancelado Fora Prazo'' When 105 Then N''Em Processamento'' Else N'''' End Situacao, PV.MovimentoNr, IsNull(PV.GeraFatura, 0) GeraFatura,
+ IsNull(PV.GeraEstoque, 0) GeraEstoque, IsNull(PV.Reservado, 0) Reservado, 0 TemLotes, Cast(IsNull(PV.LiberadoRegras, 0) As bit) LiberadoRegras,
+ Cast(IsNull(CL.ControlaCredito, 0) As int) ControlaCredito, IsNull(CL.LimiteCredito, 0) LimiteCredito,
+ (Select Count(*) From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr Where RC.ColaboradorNr = PV.ColaboradorNr And IsNull(RC.Cancelado, 0) = 0
+   And RT.RecebidoEm Is Null And RT.Vencimento < Cast(GetDate() As date)) Titulos
+ From PedidoVenda PV Inner Join Colaborador C On C.ColaboradorNr = PV.ColaboradorNr Left Join Cliente CL On CL.ColaboradorNr = PV.ColaboradorNr
+ Left Join Colaborador VD On VD.ColaboradorNr = PV.VendedorNr Left Join OperacaoCVP OP On OP.MovimentoNr = PV.MovimentoNr And OP.OperacaoNr = PV.OperacaoNr
+ Where PV.MovimentoNr = 1 And (@De Is Null Or PV.EmitidoEm >= @De) And (@Ate Is Null Or PV.EmitidoEm < DateAdd(day, 1, @Ate)) And :Wherex:
+ Order By PV.EmitidoEm, PV.Serie, PV.PedidoNr', N''),
+(N'GestaoVendas', N'PR', N'Produtos vendidos (modelo)', N'Select PD.Codigo, PD.Produto, PD.UNCom, Sum(IT.Qtde) Qtde, Sum(IT.VMercadoria) VMercadoria,
+ Cast(Sum(IT.VMercadoria) / NullIf(Sum(IT.Qtde), 0) As decimal(18, 4)) PrecoVendido, Count(Distinct Concat(PV.Serie, ''-'', PV.PedidoNr)) Pedidos
+ From PedidoVenda PV Inner Join PedidoVItem IT On IT.Serie = PV.Serie And IT.PedidoNr = PV.PedidoNr Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr
+ Where PV.MovimentoNr = 1 And (@De Is Null Or PV.EmitidoEm >= @De) And (@Ate Is Null Or PV.EmitidoEm < DateAdd(day, 1, @Ate)) And :Wherex:
+ Group By PD.Codigo, PD.Produto, PD.UNCom Order By PD.Codigo', N''),
+(N'GestaoVendas', N'CL', N'Vendas por cliente (modelo)', N'Select PV.ColaboradorNr, C.Colaborador, Count(*) Pedidos, Sum(PV.VMercadoria) VMercadoria, Sum(PV.VFiscal) VFiscal,
+ Min(PV.EmitidoEm) Primeiro, Max(PV.EmitidoEm) Ultimo
+ From PedidoVenda PV Inner Join Colaborador C On C.ColaboradorNr = PV.ColaboradorNr
+ Where PV.MovimentoNr = 1 And (@De Is Null Or PV.EmitidoEm >= @De) And (@Ate Is Null Or PV.EmitidoEm < DateAdd(day, 1, @Ate)) And :Wherex:
+ Group By PV.ColaboradorNr, C.Colaborador Order By C.Colaborador', N'')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo)
+SELECT N'GestaoVendas', Concat(V.Visao, '_', E.b + C.b + D.b + O.b, S.Sufixo), Concat(V.Titulo, ': filtros ', E.b + C.b + D.b + O.b, S.Sufixo),
+ Concat(Case When E.b = 1 Then 'PV.PVendaNr = @PVendaNr And ' Else '' End, Case When C.b = 2 Then 'PV.ColaboradorNr = @ColaboradorNr And ' Else '' End,
+  Case When D.b = 4 Then 'PV.VendedorNr = @VendedorNr And ' Else '' End,
+  Case When O.b = 8 Then 'CharIndex(Concat('','', Format(PV.OperacaoNr, ''000''), '',''), Concat('','', @OperacaoNr, '','')) > 0 And ' Else '' End,
+  Case When S.Sufixo <> '' Then 'CharIndex(Concat('','', Format(PV.ComprovanteStatus, ''000''), '',''), Concat('','', @InStatus, '','')) > 0 And ' Else '' End, '1 = 1'),
+ N'PVendaNr,ColaboradorNr,VendedorNr,OperacaoNr,De,Ate,InStatus',
+ Concat('{"layout":"', V.Layout, '","header":"', V.Titulo, Case When E.b = 1 Then ' - [PVenda]' Else '' End, Case When C.b = 2 Then ' - [Colaborador]' Else '' End,
+  Case When D.b = 4 Then ' - [Vendedor]' Else '' End, Case When O.b = 8 Then ' - [HOperacao]' Else '' End, Case When S.Sufixo <> '' Then ' - [pdStatus]' Else '' End,
+  '","fixedcol":"', V.Fixa, '","rowtotal":1,"xorder":",', V.Fixa, '","botoeira":"', V.Botoes, '","chart":"', V.Visao, '"}'),
+ V.Visao
+FROM (SELECT 'PD' Visao, N'Pedidos de Venda' Titulo, 'GVPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdLiberaCarteira,cmdLiberaRegras,cmdCusto' Botoes
+      UNION ALL SELECT 'PR', N'Produtos Vendidos', 'GVProdutos', 'Produto', 'cmdExcel,cmdChart'
+      UNION ALL SELECT 'CL', N'Vendas por Cliente', 'GVClientes', 'Colaborador', 'cmdExcel,cmdChart') V
+ CROSS JOIN (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (SELECT 0 b UNION ALL SELECT 2) C
+ CROSS JOIN (SELECT 0 b UNION ALL SELECT 4) D CROSS JOIN (SELECT 0 b UNION ALL SELECT 8) O
+ CROSS JOIN (SELECT '' Sufixo UNION ALL SELECT '_0' UNION ALL SELECT '_1' UNION ALL SELECT '_2' UNION ALL SELECT '_5') S
 GO
