@@ -1087,7 +1087,7 @@ Public Class TabelaPreco
         With FGrade
             .EnterLeave = False
             OGrid.Funcs.XERowColumns(FGrade, "GRTabelapreco", 1, 0)
-            Dim meCol As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim meCol As DataGridViewColumn = .VisibleColumns.LastOrDefault
             meCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             .Rows.Add()
             .EnterLeave = True

@@ -261,4 +261,58 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+    <Fact>
+    Sub TabelaPrecoIncluiProdutosAjustaEOPedidoUsaOPreco()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Tabela " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Using c As New Cenario
+            Try
+                Dim nr As Integer
+                Dim linha = Function(g As DataGridView, produto As Integer) g.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("ProdutoNr").Value IsNot Nothing AndAlso CInt(r.Cells("ProdutoNr").Value) = produto)
+                Using f As New AGE.TabelaPreco
+                    f.Show(MainWindow())
+                    Dim g = CType(f.Controls("dgDados"), DataGridView)
+                    ' A new name, the company, and every product the company sells with its price.
+                    Campo(f, "Tabela", nome)
+                    Campo(f, "PVendaNr", "1")
+                    Assert.True(f.Controls("cmdAddProds").Enabled)
+                    Chama(f, "AddProdutos", f.Controls("cmdAddProds"))
+                    Assert.Equal(1.2D, CDec(linha(g, c.Produtos(1)).Cells("PrecoVenda").Value))
+                    Dim msg = Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No)
+                    Assert.Equal("Deseja lançar os produto(s) para mais uma Empresa?", msg.Last)
+                    nr = CInt(msg.First.Split(" "c).Last.TrimEnd("."c))
+                    Assert.Equal(2.5D, CDec(Consulta("Select PrecoVenda From TabelaPrecoItem Where TabelaPrecoNr=@p0 And PVendaNr=1 And ProdutoNr=@p1", nr, c.Produtos(0))))
+                    ' Read back for the company, 10% on the first product, saved over the stored item.
+                    Campo(f, "TabelaPrecoNr", nr.ToString)
+                    Assert.Equal(nome, f.Controls("Tabela").Text)
+                    Campo(f, "PVendaNr", "1")
+                    g.ClearSelection()
+                    linha(g, c.Produtos(0)).Selected = True
+                    f.Controls("Ajuste").Text = "10"
+                    Chama(f, "AplicarAjuste", f.Controls("cmdAplicar"))
+                    Assert.Equal({"Deseja lançar os produto(s) para mais uma Empresa?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No))
+                    Assert.Equal(2.75D, CDec(Consulta("Select PrecoVenda From TabelaPrecoItem Where TabelaPrecoNr=@p0 And PVendaNr=1 And ProdutoNr=@p1", nr, c.Produtos(0))))
+                    Assert.Equal(1.2D, CDec(Consulta("Select PrecoVenda From TabelaPrecoItem Where TabelaPrecoNr=@p0 And PVendaNr=1 And ProdutoNr=@p1", nr, c.Produtos(1))))
+                End Using
+                ' An order on that table sells at its price, and the table can then no longer be deleted.
+                Dim pedido As Decimal
+                Using f = AbrePedido()
+                    Cabecalho(f, c, c.ClienteXA)
+                    Campo(f, "TabelaPrecoNr", nr.ToString)
+                    Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+                    Celula(f, 1, "QtdeEmb", "2")
+                    Assert.Equal(2.75D, CDec(CType(f.Controls("dgdados"), DataGridView)("PrecoEmb", 1).Value))
+                    pedido = CDec(Grava(f).Single.Split(" "c).Last)
+                End Using
+                Using f As New AGE.TabelaPreco
+                    f.Show(MainWindow())
+                    Campo(f, "TabelaPrecoNr", nr.ToString)
+                    Assert.Equal({"Confirma a exclusão da Tabela de Preço?", $"Pedido de Venda 1-{pedido}.00, possuí esta Tabela"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                End Using
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From TabelaPreco Where TabelaPrecoNr=@p0", nr)))
+            Finally
+                Consulta("Delete From TabelaPrecoItem Where TabelaPrecoNr In (Select TabelaPrecoNr From TabelaPreco Where Tabela=@p0); Delete From TabelaPreco Where Tabela=@p0", nome)
+            End Try
+        End Using
+    End Sub
 End Class

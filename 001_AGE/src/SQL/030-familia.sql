@@ -39,7 +39,6 @@ CREATE TABLE Produto (
     CEST nvarchar(7) NULL,
     Origem int NULL,
     DescrEstru bit NOT NULL CONSTRAINT DF_Produto_DescrEstru DEFAULT (0),
-    Suspenso bit NOT NULL CONSTRAINT DF_Produto_Suspenso DEFAULT (0),
     ControlaValidade int NULL,
     -- Whether a sales order may edit the product's description (PedidoVenda's EditaDescr).
     EditaDescr int NOT NULL DEFAULT 0,

@@ -342,9 +342,9 @@ GO
 CREATE TABLE ContratoVItem (Serie int NOT NULL, ContratoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
--- Borrowed until 300-compras.sql holds them.
+-- Borrowed until 300-compras.sql holds them (TabelaPrecoNr: the price table a purchase order uses, checked before a table is deleted).
 CREATE TABLE PedidoCompra (Serie int NOT NULL, PedidoNr int NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL,
-    cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+    cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TabelaPrecoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
 CREATE TABLE PedidoCItem (Serie int NOT NULL, PedidoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO

@@ -218,6 +218,8 @@ CREATE TABLE TabelaPreco (
     TabelaPrecoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Tabela nvarchar(60) NOT NULL,
     Suspensa int NOT NULL DEFAULT 0,
+    -- The table's id in the Mercos store when it was sent there (a delete then reaches the store).
+    IDWWW nvarchar(60) NULL,
     UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
 )
 GO
@@ -541,4 +543,25 @@ FROM (SELECT 'PD' Visao, N'Pedidos de Venda' Titulo, 'GVPedidos' Layout, 'Pedido
  CROSS JOIN (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (SELECT 0 b UNION ALL SELECT 2) C
  CROSS JOIN (SELECT 0 b UNION ALL SELECT 4) D CROSS JOIN (SELECT 0 b UNION ALL SELECT 8) O
  CROSS JOIN (SELECT '' Sufixo UNION ALL SELECT '_0' UNION ALL SELECT '_1' UNION ALL SELECT '_2' UNION ALL SELECT '_5') S
+GO
+
+-- Price tables (TabelaPreco): the table by number or name, the company with the count of the
+-- table's products it has, the company's products (by code and list) and the table's items.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'TabelaPreco', N'1', N'Tabela de preço', N'Select TabelaPrecoNr, Tabela, Suspensa, IDWWW From TabelaPreco Where TabelaPrecoNr = @TabelaPrecoNr', N'TabelaPrecoNr'),
+(N'TabelaPreco', N'2', N'Tabelas de preço', N'Select TabelaPrecoNr, Tabela From TabelaPreco Order By Tabela', N''),
+(N'TabelaPreco', N'3', N'Tabela de preço pelo nome', N'Select TabelaPrecoNr, Tabela, Suspensa, IDWWW From TabelaPreco Where Tabela = @Tabela', N'Tabela'),
+(N'TabelaPreco', N'4', N'Empresa e os produtos dela na tabela', N'Select PVenda, (Select Count(*) From TabelaPrecoItem TI Where TI.TabelaPrecoNr = @TabelaPrecoNr And TI.PVendaNr = PV.PVendaNr) Produtos
+ From PVenda PV Where PV.PVendaNr = @PVendaNr', N'PVendaNr,TabelaPrecoNr'),
+(N'TabelaPreco', N'5', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVendaNr', N''),
+(N'TabelaPreco', N'6', N'Produto vendido pela empresa', N'Select PE.ProdutoNr, PD.Codigo, PD.Produto, PE.PrecoCusto, PE.PrecoVenda PrecoVendaA, PE.PrecoVenda, PE.PrecoVenda PrecoOriginal,
+ PE.DescontoLimite, PE.Comissao, PE.ComissaoG, PE.ComissaoP, 1 Editou
+ From ProdutoEmpresa PE Inner Join Produto PD On PD.ProdutoNr = PE.ProdutoNr
+ Where PE.PVendaNr = @PVendaNr And PD.Codigo = @Codigo And PE.HVenda = 1 And PE.Suspenso = 0', N'PVendaNr,Codigo'),
+(N'TabelaPreco', N'7', N'Produtos vendidos pela empresa', N'Select PD.Codigo, PD.Produto From ProdutoEmpresa PE Inner Join Produto PD On PD.ProdutoNr = PE.ProdutoNr
+ Where PE.PVendaNr = @PVendaNr And PE.HVenda = 1 And PE.Suspenso = 0 And (PD.Codigo Like @Codigo Or PD.Produto Like @Codigo) Order By PD.Codigo', N'PVendaNr,Codigo'),
+(N'TabelaPreco', N'8', N'Produtos da tabela na empresa', N'Select TI.ProdutoNr, PD.Codigo, PD.Produto, PE.PrecoCusto, PE.PrecoVenda PrecoVendaA, TI.PrecoVenda, TI.PrecoVenda PrecoOriginal,
+ TI.DescontoLimite, TI.Comissao, TI.ComissaoG, TI.ComissaoP, 0 Editou
+ From TabelaPrecoItem TI Inner Join Produto PD On PD.ProdutoNr = TI.ProdutoNr Left Join ProdutoEmpresa PE On PE.ProdutoNr = TI.ProdutoNr And PE.PVendaNr = TI.PVendaNr
+ Where TI.TabelaPrecoNr = @TabelaPrecoNr And TI.PVendaNr = @PVendaNr Order By PD.Codigo', N'TabelaPrecoNr,PVendaNr')
 GO
