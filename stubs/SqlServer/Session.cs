@@ -303,6 +303,8 @@ namespace SqlServerStandIn
                 ps.Add((name, st, t, r.Value(t)));
             }
             var tr = NewTranslator(); bool ok; Dictionary<string, object> outVals;
+            // SET NOCOUNT inside sp_executesql or a procedure lasts until it ends, as on SQL Server.
+            bool keepNocount = nocount;
             var outputs = ps.Select((p, i) => (p, i)).Where(x => (x.p.Status & 1) != 0).ToList();
             try
             {
@@ -336,6 +338,7 @@ namespace SqlServerStandIn
                     outVals.TryGetValue(p.Name, out var v);
                     w.Value(p.Type, v);
                 }
+            nocount = keepNocount;
             w.Done(0xFE, ok ? 0 : 2, 0, 0);
         }
 
