@@ -140,7 +140,7 @@ Public Class SistemaTests
             Try
                 Assert.Empty(Muda(Parametro(f, 2000), "#..##"))
                 Assert.Equal(mascara, Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
-                Consulta("Insert Into PedidoVenda (PedidoNr, CDCNr) Values (@p0, 1)", pedido)
+                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, CDCNr) Values (1, @p0, 1)", pedido)
                 Assert.Equal({"Pedido de Venda " & pedido & ", contém centro de custo"}, Muda(Parametro(f, 2000), "#.##"))
                 Assert.Equal(mascara, Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
                 Consulta("Delete From PedidoVenda Where PedidoNr=@p0", pedido)

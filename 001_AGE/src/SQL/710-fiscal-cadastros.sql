@@ -332,6 +332,16 @@ INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 ('NFEventoAcao', '3', N'Encerrar documento'), ('NFEventoAcao', '4', N'Incluir condutor'), ('NFEventoAcao', '5', N'Manifestação do destinatário'),
 ('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra')
 GO
+-- Product groups (Produto.GrupoNr): 0 has no consumption unit, 3 is packaging weight in a
+-- structure, 9 (services) has no unit content.
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES ('ProdGrupo', '0', N'Mercadoria para Revenda'),
+('ProdGrupo', '1', N'Matéria-Prima'), ('ProdGrupo', '2', N'Produto Acabado'), ('ProdGrupo', '3', N'Embalagem'),
+('ProdGrupo', '9', N'Serviço')
+GO
+-- Who a project's stoppage is on (ParalisacaoPJ).
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
+('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros')
+GO
 INSERT INTO RegimeTributario (CRTNr, Regime, CRT, CST) VALUES
 (1, N'Simples Nacional', 1, 'csosn'), (2, N'Simples Nacional - excesso de sublimite', 2, 'csosn'),
 (3, N'Regime Normal', 3, 'cst'), (4, N'Microempreendedor Individual', 4, 'csosn')
@@ -341,9 +351,10 @@ GO
 INSERT INTO OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, DocsNr, comercial) VALUES
 (0, -1, N'Todas', 0, NULL, 0), (0, 1, N'Compra', 1, NULL, 1),
 (1, -1, N'Todas', 0, NULL, 0), (1, 1, N'Venda', -1, NULL, 1),
-(-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, NULL, 0), (-1, 3, N'Desmontagem', -1, NULL, 0),
-(-1, 4, N'Inventário', 0, NULL, 0), (-1, 5, N'Transferência de Local', 0, NULL, 0), (-1, 6, N'Inspeção', 0, NULL, 0),
-(-1, 7, N'Embarque', -1, NULL, 0)
+(-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, '93', 0), (-1, 3, N'Desmontagem', -1, '94', 0),
+(-1, 4, N'Inventário', 1, '92', 0), (-1, 5, N'Transferência de Local', -1, '91', 0), (-1, 6, N'Inspeção', 0, NULL, 0),
+(-1, 7, N'Embarque', -1, NULL, 0), (-1, 901, N'Entrada Manual', 1, '90', 0), (-1, 902, N'Saída Manual', -1, '90', 0),
+(-1, 907, N'Requisição de Material', -1, '95', 0)
 GO
 SET IDENTITY_INSERT CFOPUso ON
 GO
