@@ -75,6 +75,8 @@ Public Class FamiliaTests
                 Assert.False(f.Controls("GradeIns").Enabled)
             End Using
         Finally
+            ' Under Mono a form closed in its Load stays in OpenForms, hidden, until disposed.
+            For Each x In Application.OpenForms.Cast(Of Form).Where(Function(y) y.Name = "Familia").ToList() : x.Dispose() : Next
             AGE.AGEDeclares.EPC.UserNr = 1
             Consulta("Delete From AplUser Where UserNr=@p0; Delete From Usuarios Where UsuarioNr=@p0", nr)
         End Try
