@@ -379,17 +379,17 @@ Public Class UPDDB
 
         Knr = nUp.ToString("00000")
         If nUp > 99999 Then Exit Sub
-        If Not FTPFileExist("ftp://updates.example/sqlexec3/" & Knr & ".txt") Then
+        If Not FTPFileExist(My.Settings.FTPScripts & "/" & Knr & ".txt") Then
             Exit Sub
         End If
         '_________________________________________________________________
-        Dim strFolder = Application.StartupPath & "\temp"
+        Dim strFolder = IO.Path.Combine(Application.StartupPath, "Temp")
         If Not IO.Directory.Exists(strFolder) Then IO.Directory.CreateDirectory(strFolder)
         Do
             Knr = nUp.ToString("00000")
-            If DownFTP("ftp://updates.example/sqlexec3",
+            If DownFTP(My.Settings.FTPScripts,
                                 Knr & ".txt", strFolder, 0) = 1 Then
-                Dim xFile As New StreamReader(strFolder & "\" & Knr & ".txt",
+                Dim xFile As New StreamReader(IO.Path.Combine(strFolder, Knr & ".txt"),
                     System.Text.Encoding.Default)
                 Dim sqlTexto = xFile.ReadToEnd
                 Dim cmdexec As SqlCommand = SQLConnect.CreateCommand()
@@ -398,7 +398,7 @@ Public Class UPDDB
                 xFile.Close()
                 Try
                     cmdexec.ExecuteNonQuery()
-                    Kill(strFolder & "\" & Knr & ".txt")
+                    Kill(IO.Path.Combine(strFolder, Knr & ".txt"))
                     moInsertSql("UPDate Personal Set Personalizacao='" & Knr & "' Where PersonalNr=-2000", Nothing, Nothing)
                     Me.Controls("vAtual").Text = Knr
                     nUp += 1
@@ -406,7 +406,7 @@ Public Class UPDDB
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Information, Knr & ".txt")
                     AGESaveLog("UPDDB", Knr & ".txt", ex.Message)
-                    Kill(strFolder & "\" & Knr & ".txt")
+                    Kill(IO.Path.Combine(strFolder, Knr & ".txt"))
                     Exit Do
                 End Try
             Else

@@ -202,4 +202,96 @@ Public Class SistemaTests
             Consulta("Delete From Usuarios Where Usuario=@p0", nome)
         End Try
     End Sub
+    <Fact>
+    Sub UsersOnDesconectaOutroUsuarioENaoASiProprio()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("u")
+        Dim nr = Consulta("Insert Into Usuarios (Usuario, Nome, Ativo, Device) Values (@p0, @p0, 1, @p1); Select SCOPE_IDENTITY()", nome, Net.Dns.GetHostName)
+        Try
+            Using f = Abre(Of AGE.UsersOn)()
+                Dim dg = CType(f.Controls("FGrade"), DataGridView)
+                Dim linha = Function(n As Object) dg.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells("UsuarioNr").FormattedValue.ToString = n.ToString)
+                dg.CurrentCell = linha(1).Cells("Usuario")
+                Assert.Equal({"Não é possivel desconectar a si próprio."}, Mensagens(Sub() Chama(f, "UserLogoff", f.Controls("cmdLogoff"), Nothing)))
+                dg.CurrentCell = linha(nr).Cells("Usuario")
+                Assert.Equal({"Usuário desconectado."}, Mensagens(Sub() Chama(f, "UserLogoff", f.Controls("cmdLogoff"), Nothing)))
+                Assert.Equal(0, CInt(Consulta("Select Ativo From Usuarios Where UsuarioNr=@p0", nr)))
+                Assert.Null(linha(nr))
+            End Using
+            ETL.Global.keyUserNr = nr
+            Assert.Single(Mensagens(Sub() Assert.False(Chama(MainWindow(), "CheckUserOn"))))
+        Finally
+            Consulta("Delete From Usuarios Where UsuarioNr=@p0", nr)
+            Assert.True(Login("admin", "admin"))
+        End Try
+    End Sub
+    Private Function AbreUPDDB() As Form
+        AGE.My.Settings("FTPScripts") = "ftp://127.0.0.1:" & Environment.GetEnvironmentVariable("AGE_FTP_PORT") & "/sqlexec3"
+        AGE.My.Settings("FTPUsuario") = "update"
+        AGE.My.Settings("FTPSenha") = "update"
+        Return Abre(Of AGE.UPDDB)()
+    End Function
+
+    Private Sub Marca(f As Form, ParamArray caixas() As String)
+        For Each c In {"upEstrutura", "UpConsultas", "upListas", "upMenu"}
+            CType(f.Controls(c), CheckBox).Checked = caixas.Contains(c)
+        Next
+    End Sub
+
+    <Fact>
+    Sub UPDDBExecutaOsScriptsNumeradosEmOrdemEParaNoQueFalha()
+        Assert.True(Login("admin", "admin"))
+        Dim atual = CInt(Consulta("Select Personalizacao From Personal Where PersonalNr=-2000"))
+        Dim pasta = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "ftp", "sqlexec3")
+        Dim tabela = Unico("UPD")
+        Dim scripts = {"CREATE TABLE " & tabela & " (Nr int)", "INSERT INTO " & tabela & " (Nr) VALUES (2)", "INSERT INTO " & tabela & "X (Nr) VALUES (3)", "INSERT INTO " & tabela & " (Nr) VALUES (4)"}
+        Dim arquivo = Function(i As Integer) Path.Combine(pasta, (atual + i + 1).ToString("00000") & ".txt")
+        Try
+            For i = 0 To scripts.Length - 1 : File.WriteAllText(arquivo(i), scripts(i)) : Next
+            Using f = AbreUPDDB()
+                Assert.Equal(atual.ToString("00000"), f.Controls("vAtual").Text)
+                Marca(f, "upEstrutura")
+                Dim vistas = Mensagens(Sub() Chama(f, "cmdAtualizar_Click", f.Controls("cmdAtualizar"), EventArgs.Empty))
+                Assert.Single(vistas)
+            End Using
+            Assert.Equal((atual + 2).ToString("00000"), Consulta("Select Personalizacao From Personal Where PersonalNr=-2000"))
+            Assert.Equal(2, CInt(Consulta("Select Sum(Nr) From " & tabela)))
+            Assert.False(File.Exists(Path.Combine(Application.StartupPath, "Temp", Path.GetFileName(arquivo(2)))))
+        Finally
+            For i = 0 To scripts.Length - 1 : File.Delete(arquivo(i)) : Next
+            Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=-2000", atual.ToString("00000"))
+            Try : Consulta("DROP TABLE " & tabela) : Catch : End Try
+        End Try
+    End Sub
+
+    <Fact>
+    Sub UPDDBRecusaOutroUsuarioConectadoEQuemNaoEAdministrador()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("u")
+        Dim nr = Consulta("Insert Into Usuarios (Usuario, Nome, Ativo, Device) Values (@p0, @p0, 1, @p1); Select SCOPE_IDENTITY()", nome, Net.Dns.GetHostName)
+        Try
+            Using f = AbreUPDDB()
+                Marca(f, "UpConsultas")
+                Assert.Equal({"Existem 2 usuários conectados." & vbCr & vbCr & "Para efetuar essa operação, somente o administrador deve estar conectado."},
+                             Mensagens(Sub() Chama(f, "cmdAtualizar_Click", f.Controls("cmdAtualizar"), EventArgs.Empty)))
+            End Using
+            AGE.AGEDeclares.EPC.UserNr = nr
+            Dim outro As Form = Nothing
+            Assert.Equal({"Operação permitida apenas para usuário Administrador."}, Mensagens(Sub() outro = AbreUPDDB()))
+            Assert.True(outro.IsDisposed)
+        Finally
+            AGE.AGEDeclares.EPC.UserNr = 1
+            Consulta("Delete From Usuarios Where UsuarioNr=@p0", nr)
+        End Try
+    End Sub
+    <Fact>
+    Sub SobreMostraVersoesEPrimeiraEmpresa()
+        Assert.True(Login("admin", "admin"))
+        Using f = Abre(Of AGE.Sobre)()
+            Assert.Equal(File.GetLastWriteTime(Reflection.Assembly.GetEntryAssembly().Location).ToShortDateString, f.Controls("UPAPP").Text)
+            Assert.Equal(Consulta("Select Personalizacao From Personal Where PersonalNr=-1000"), f.Controls("UPDB").Text)
+            Assert.Equal(Consulta("Select Personalizacao From Personal Where PersonalNr=-2000"), f.Controls("UPEstru").Text)
+            Assert.Equal(Consulta("Select Top 1 PVenda From PVenda Order By PVendaNr"), f.Controls("Pvenda").Text)
+        End Using
+    End Sub
 End Class

@@ -53,3 +53,10 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Usuarios', '2', N'Usuário pelo nome', N'Select UsuarioNr,Usuario,Nome,email,Administrador,DashboardNr,Senha Senhaz,PWD From Usuarios Where Usuario=:Usuario: And Excluido=0', 'Usuario'),
 ('Usuarios', '3', N'Lista de usuários', N'Select UsuarioNr,Usuario,Nome From Usuarios Where Excluido=0 Order By Usuario', '')
 GO
+
+-- The database update (UPDDB): number of the last structure script run (-2000) and the rows sent
+-- per batch when the queries, lists and menus are refreshed (1).
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
+(-2000, 0, '00000', N'Número do último script de estrutura executado', 'String', N'Sistema'),
+(1, 0, '100', N'Registros por lote na atualização do banco de dados', 'Int32', N'Sistema')
+GO
