@@ -240,7 +240,7 @@ Public Class Acessos
                         ' that right. DBNull shows as empty text, which AccessAllApl and
                         ' BlockAllApl use to skip these cells. Cells can only be swapped once the
                         ' DataSource has created the rows.
-                        CType(dgApl, DataGridView).Rows(x).Cells(Coln) = New DataGridViewTextBoxCell
+                        MeGrid.Grid.SetCell(CType(dgApl, DataGridView).Rows(x), Coln, New DataGridViewTextBoxCell)
                         CType(dgApl, DataGridView).Rows(x).Cells(Coln).Value = DBNull.Value
                         CType(dgApl, DataGridView).Rows(x).Cells(Coln).ReadOnly = True
                     Next
@@ -250,7 +250,7 @@ Public Class Acessos
                     row("Modulo") = " - " & row("Modulo")
                     If String.IsNullOrEmpty(row("Form").ToString) Then
                         For Each Coln As String In {"Le", "Inclui", "Exclui"}
-                            CType(dgApl, DataGridView).Rows(x).Cells(Coln) = New DataGridViewTextBoxCell
+                            MeGrid.Grid.SetCell(CType(dgApl, DataGridView).Rows(x), Coln, New DataGridViewTextBoxCell)
                             CType(dgApl, DataGridView).Rows(x).Cells(Coln).Value = DBNull.Value
                             CType(dgApl, DataGridView).Rows(x).Cells(Coln).ReadOnly = True
                         Next
@@ -259,7 +259,7 @@ Public Class Acessos
                         ' Inclui and Exclui from the form row above it.
                         If Not String.IsNullOrEmpty(row("Button").ToString) Then
                             For Each Coln As String In {"Inclui", "Exclui"}
-                                CType(dgApl, DataGridView).Rows(x).Cells(Coln) = New DataGridViewTextBoxCell
+                                MeGrid.Grid.SetCell(CType(dgApl, DataGridView).Rows(x), Coln, New DataGridViewTextBoxCell)
                                 CType(dgApl, DataGridView).Rows(x).Cells(Coln).Value = DBNull.Value
                                 CType(dgApl, DataGridView).Rows(x).Cells(Coln).ReadOnly = True
                             Next
@@ -270,14 +270,14 @@ Public Class Acessos
                     row("Modulo") = "   - " & row("Modulo")
                     If String.IsNullOrEmpty(row("Form").ToString) Then
                         For Each Coln As String In {"Le", "Inclui", "Exclui"}
-                            CType(dgApl, DataGridView).Rows(x).Cells(Coln) = New DataGridViewTextBoxCell
+                            MeGrid.Grid.SetCell(CType(dgApl, DataGridView).Rows(x), Coln, New DataGridViewTextBoxCell)
                             CType(dgApl, DataGridView).Rows(x).Cells(Coln).Value = DBNull.Value
                             CType(dgApl, DataGridView).Rows(x).Cells(Coln).ReadOnly = True
                         Next
                     Else
                         If Not String.IsNullOrEmpty(row("Button").ToString) Then
                             For Each Coln As String In {"Inclui", "Exclui"}
-                                CType(dgApl, DataGridView).Rows(x).Cells(Coln) = New DataGridViewTextBoxCell
+                                MeGrid.Grid.SetCell(CType(dgApl, DataGridView).Rows(x), Coln, New DataGridViewTextBoxCell)
                                 CType(dgApl, DataGridView).Rows(x).Cells(Coln).Value = DBNull.Value
                                 CType(dgApl, DataGridView).Rows(x).Cells(Coln).ReadOnly = True
                             Next
@@ -287,7 +287,7 @@ Public Class Acessos
                     row("Modulo") = "     - " & row("Modulo")
                     If Not String.IsNullOrEmpty(row("Button").ToString) Then
                         For Each Coln As String In {"Inclui", "Exclui"}
-                            CType(dgApl, DataGridView).Rows(x).Cells(Coln) = New DataGridViewTextBoxCell
+                            MeGrid.Grid.SetCell(CType(dgApl, DataGridView).Rows(x), Coln, New DataGridViewTextBoxCell)
                             CType(dgApl, DataGridView).Rows(x).Cells(Coln).Value = DBNull.Value
                             CType(dgApl, DataGridView).Rows(x).Cells(Coln).ReadOnly = True
                         Next
@@ -632,6 +632,8 @@ Public Class Acessos
         dt.Clear()
         dt.Dispose()
 
+        ' A company may have no cost centres or projects yet: the list is then empty.
+        If dgCDC.RowCount = 0 Then Return True
         Dim obColIdx As DataGridViewCell = dgCDC.FirstDisplayedCell
         dgCDC.Rows(0).Selected = True
         dgCDC.CurrentCell = dgCDC(obColIdx.ColumnIndex, 0)
@@ -660,6 +662,8 @@ Public Class Acessos
         dt.Clear()
         dt.Dispose()
 
+        ' A company may have no cost centres or projects yet: the list is then empty.
+        If dgProjeto.RowCount = 0 Then Return True
         Dim obColIdx As DataGridViewCell = dgProjeto.FirstDisplayedCell
         dgProjeto.Rows(0).Selected = True
         dgProjeto.CurrentCell = dgProjeto(obColIdx.ColumnIndex, 0)

@@ -263,7 +263,7 @@ Public Class Parametros
                             .Style = cell.Style
                         }
                         dgvc.Style.Alignment = DataGridViewContentAlignment.MiddleCenter
-                        dgDados.Rows(index).Cells("Personalizacao") = dgvc
+                        MeGrid.Grid.SetCell(dgDados.Rows(index), "Personalizacao", dgvc)
                         ' The value is set again after the swap because the new cell replaces the
                         ' one that held it.
                         dgDados.Rows(index).Cells("Personalizacao").Value = CType(TabelaSel, Boolean)

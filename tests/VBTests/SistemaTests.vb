@@ -69,11 +69,11 @@ Public Class SistemaTests
         Try
             Using f = Abre(Of AGE.Relatorios)()
                 Dim dr = Linha(f, "ReportNr", nr)
-                Dim abre = Sub(pdf As String)
+                Dim relatorio = Sub(pdf As String)
                                AGE.AGEDeclares.Mula.argReport = dr.Cells("Report").Value & vbTab & dr.Cells("Params").Value & vbTab & "Usuários"
                                AGE.My.MyProject.Forms.FReport.MontarReport(f.Controls, dr, "", 1, pdf)
                            End Sub
-                abre(numero)
+                relatorio(numero)
                 Dim texto = File.ReadAllText(Path.Combine(Application.StartupPath, "Temp", numero & ".pdf"), Text.Encoding.GetEncoding(28591))
                 Assert.StartsWith("%PDF", texto)
                 Assert.Contains("(admin | Administrador)", texto)
@@ -86,7 +86,7 @@ Public Class SistemaTests
                                            AGE.My.MyProject.Forms.FReport.Close()
                                        End Sub
                     t.Start()
-                    abre("")
+                    relatorio("")
                 End Using
                 AGE.My.MyProject.Forms.FReport.Dispose()
                 Assert.Equal(CInt(Consulta("Select Count(*) From Usuarios")), linhas)
@@ -293,5 +293,81 @@ Public Class SistemaTests
             Assert.Equal(Consulta("Select Personalizacao From Personal Where PersonalNr=-2000"), f.Controls("UPEstru").Text)
             Assert.Equal(Consulta("Select Top 1 PVenda From PVenda Order By PVendaNr"), f.Controls("Pvenda").Text)
         End Using
+    End Sub
+    Private Function Direitos(usuario As Object, tela As String) As DataRow
+        Dim c As AGE.AGEClass.Acessocls = Nothing
+        Return New AGE.QSQL.UserApl().GetAcesso(0, tela, CInt(usuario), c)
+    End Function
+
+    Private Function Apl(tela As String, Optional botao As String = Nothing) As Integer
+        Return CInt(Consulta("Select APLNr From Aplicacao Where APL='AGE' And Form=@p0 And " & If(botao Is Nothing, "Button Is Null", "Button=@p1"), tela, botao))
+    End Function
+
+    <Fact>
+    Sub AcessosLiberaTelasEmpresaEBloqueiaBotao()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("u")
+        Dim nr = Consulta("Insert Into Usuarios (Usuario, Nome, Senha) Select @p0, @p0, Senha From Usuarios Where UsuarioNr=1; Select SCOPE_IDENTITY()", nome)
+        Try
+            Using f = Abre(Of AGE.Acessos)()
+                f.Controls("UsuarioNr").Text = nr.ToString
+                OForm.Funcs.TextValidating(f.Controls("UsuarioNr"), New ComponentModel.CancelEventArgs)
+                Assert.Equal(nome, f.Controls("Usuario").Text)
+                Dim dg = CType(f.Controls("dgApl"), DataGridView)
+                Dim linhaApl = Function(n As Integer) dg.Rows.Cast(Of DataGridViewRow).Single(Function(r) CInt(r.Cells("AplNr").Value) = n)
+                For Each tela In {"Familia", "Relatorios", "PedidoVenda"}
+                    linhaApl(Apl(tela)).Cells("Le").Value = True
+                Next
+                linhaApl(Apl("Familia")).Cells("Inclui").Value = True
+                linhaApl(Apl("PedidoVenda", "cmdRetorno")).Cells("Le").Value = True
+                Assert.Equal(GetType(DataGridViewTextBoxCell), linhaApl(Apl("PedidoVenda", "cmdSaldo")).Cells("Inclui").GetType)
+                CType(f.Controls("dgDados"), DataGridView).Rows(0).Cells("Acessa").Value = True
+                Chama(f, "UPDateForm")
+                Assert.Equal("", f.Controls("UsuarioNr").Text)
+            End Using
+            Assert.Equal(1, CInt(Consulta("Select Count(*) From UsuarioPVenda Where UsuarioNr=@p0 And PVendaNr=1", nr)))
+            Dim familia = Direitos(nr, "Familia")
+            Assert.Equal({1, 1, 0}, {CInt(familia("Le")), CInt(familia("Inclui")), CInt(familia("Exclui"))})
+            Assert.Equal(1, CInt(Direitos(nr, "Relatorios")("Le")))
+            Assert.Equal(0, CInt(Direitos(nr, "Parametros")("Le")))
+            Dim pedido = Direitos(nr, "PedidoVenda")
+            Assert.Equal({1, 1, 0}, {CInt(pedido("Le")), CInt(pedido("cmdRetorno")), CInt(pedido("cmdSaldo"))})
+            Assert.True(Login(nome, "admin"))
+            Dim abreTela = Sub(tela As String) Chama(MainWindow(), "ShowMenuItem", New ToolStripMenuItem With {.Tag = tela}, EventArgs.Empty)
+            Assert.Empty(Mensagens(Sub() abreTela("Relatorios")))
+            Assert.Equal({"Acesso não autorizado"}, Mensagens(Sub() abreTela("Parametros")))
+            Application.OpenForms.Cast(Of Form).Where(Function(x) x.Name = "Relatorios").ToList.ForEach(Sub(x) x.Close())
+        Finally
+            Assert.True(Login("admin", "admin"))
+            Consulta("Delete From AplUser Where UserNr=@p0; Delete From UsuarioPVenda Where UsuarioNr=@p0; Delete From Usuarios Where UsuarioNr=@p0", nr)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub DireitosDaTelaEDeCadaBotaoSaemDoPivoDeAplUser()
+        Assert.True(Login("admin", "admin"))
+        Dim nr = Consulta("Insert Into Usuarios (Usuario, Nome) Values (@p0, @p0); Select SCOPE_IDENTITY()", Unico("u"))
+        Dim grava = Sub(tela As String, botao As String, le As Integer, inclui As Integer)
+                        Consulta("Delete From AplUser Where UserNr=@p0 And APLNr=@p1; Insert Into AplUser (UserNr, APLNr, Le, Inclui, Exclui) Values (@p0, @p1, @p2, @p3, 0)", nr, Apl(tela, botao), le, inclui)
+                    End Sub
+        Try
+            Dim semLinha = Direitos(nr, "PedidoVenda")
+            Assert.Equal({0, 0, 0}, {CInt(semLinha("Le")), CInt(semLinha("Inclui")), CInt(semLinha("Exclui"))})
+            grava("PedidoVenda", Nothing, -1, -1)
+            grava("PedidoVenda", "cmdRetorno", -1, -1)
+            grava("PedidoVenda", "cmdSaldo", -1, -1)
+            Dim todos = Direitos(nr, "PedidoVenda")
+            Assert.Equal({1, 1, 1, 1}, {CInt(todos("Le")), CInt(todos("Inclui")), CInt(todos("cmdRetorno")), CInt(todos("cmdSaldo"))})
+            grava("PedidoVenda", "cmdSaldo", 0, -1)
+            Dim bloqueado = Direitos(nr, "PedidoVenda")
+            Assert.Equal({1, 1, 1, 0}, {CInt(bloqueado("Le")), CInt(bloqueado("Inclui")), CInt(bloqueado("cmdRetorno")), CInt(bloqueado("cmdSaldo"))})
+            grava("PedidoVenda", Nothing, 0, 0)
+            grava("PedidoVenda", "cmdRetorno", 0, 0)
+            grava("PedidoVenda", "cmdSaldo", 0, 0)
+            Assert.Equal(0, CInt(Direitos(nr, "PedidoVenda")("Le")))
+            Assert.Equal(0, CInt(Direitos(nr, "Familia")("Le")))
+        Finally
+            Consulta("Delete From AplUser Where UserNr=@p0; Delete From Usuarios Where UsuarioNr=@p0", nr)
+        End Try
     End Sub
 End Class

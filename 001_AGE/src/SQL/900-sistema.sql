@@ -60,3 +60,43 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, M
 (-2000, 0, '00000', N'Número do último script de estrutura executado', 'String', N'Sistema'),
 (1, 0, '100', N'Registros por lote na atualização do banco de dados', 'Int32', N'Sistema')
 GO
+
+-- The scopes a user reaches beyond the screens (Acessos): cost centres, projects and stock
+-- locations (the companies are UsuarioPVenda, in 010-acesso.sql).
+CREATE TABLE UsuarioCDC (UsuarioNr int NOT NULL, CDCNr int NOT NULL, CONSTRAINT PK_UsuarioCDC PRIMARY KEY (UsuarioNr, CDCNr))
+GO
+CREATE TABLE UsuarioProjeto (UsuarioNr int NOT NULL, ProjetoNr int NOT NULL, CONSTRAINT PK_UsuarioProjeto PRIMARY KEY (UsuarioNr, ProjetoNr))
+GO
+CREATE TABLE UsuarioEstLocal (UsuarioNr int NOT NULL, LocalNr int NOT NULL, CONSTRAINT PK_UsuarioEstLocal PRIMARY KEY (UsuarioNr, LocalNr))
+GO
+-- Rights (Acessos): the screens and buttons of the application as a tree by Codigo (module,
+-- screen, button), the user found by number and the list of users.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Acessos', '1', N'Telas e botões da aplicação', N'Select Case When Form Is Null Then Modulo When Button Is Null Then Rotina Else Button End Modulo,Cast(0 As BIT) Le,Cast(0 As BIT) Inclui,Cast(0 As BIT) Exclui,APLNr AplNr,Codigo,Form,Button From Aplicacao Where APL=@APL Order By Codigo', ''),
+('Acessos', '2', N'Usuário pelo número', N'Select UsuarioNr,Usuario,Nome From Usuarios Where UsuarioNr=@UsuarioNr And Excluido=0', 'UsuarioNr'),
+('Acessos', '3', N'Lista de usuários', N'Select UsuarioNr,Usuario,Nome From Usuarios Where Excluido=0 Order By Usuario', '')
+GO
+
+-- Borrowed until 600-financeiro.sql holds them: cost centres and projects, as the rights screen
+-- lists them.
+CREATE TABLE CDC (
+    CDCNr int IDENTITY(1,1) NOT NULL,
+    CDC nvarchar(30) NOT NULL,
+    DSCDC nvarchar(100) NULL,
+    CONSTRAINT PK_CDC PRIMARY KEY CLUSTERED (CDCNr)
+)
+GO
+CREATE TABLE Projeto (
+    ProjetoNr int IDENTITY(1,1) NOT NULL,
+    Projeto nvarchar(30) NOT NULL,
+    DSProjeto nvarchar(100) NULL,
+    CONSTRAINT PK_Projeto PRIMARY KEY CLUSTERED (ProjetoNr)
+)
+GO
+-- Borrowed until 400-estoque.sql holds it: stock locations, as the rights screen lists them.
+CREATE TABLE EstoqueLocal (
+    LocalNr int IDENTITY(1,1) NOT NULL,
+    Local nvarchar(60) NOT NULL,
+    CONSTRAINT PK_EstoqueLocal PRIMARY KEY CLUSTERED (LocalNr)
+)
+GO
