@@ -370,4 +370,55 @@ Public Class SistemaTests
             Consulta("Delete From AplUser Where UserNr=@p0; Delete From Usuarios Where UsuarioNr=@p0", nr)
         End Try
     End Sub
+    ''' <summary>A self-signed certificate (PFX, PIN 1234) for the company's digital certificate.</summary>
+    Private Const CertificadoTeste As String = "MIIGMQIBAzCCBfcGCSqGSIb3DQEHAaCCBegEggXkMIIF4DCCAt8GCSqGSIb3DQEHBqCCAtAwggLMAgEAMIICxQYJKoZIhvcNAQcBMBwGCiqGSIb3DQEMAQMwDgQIYBtZdiy/NhUCAggAgIICmHt2zbVczMa99lXXXD8psHAlfDFGoBm0hejd/+Vk1q92pYrsU3tyvtXcxp5Djsu9WaYXF5U9S0A6QQ3inJEiiKtWzitC+bDBKPhhU3pX3A05xdaWJktgaDmYWEbZNjbvEt0yvDETPLnbZi/9FOsu/duORmRXODE9X7xO2NJJ3JJbHhAlVb+uxGjZSEjrYXVZ9+JcO9b+tl/UA96yYC01I/Klg1nL9NO52sc6sjjiB6dQck2B7L3UZ4XaG1ORm2bPKdKh/yQUHEYkKxALbc1gi7l2iAX73qloRDrevqHNJUVfnJ/lfyW1Q5ZQMpuYclnQL8/H5mxdZ79PcycAlPVqJ4qUXVdBZXgM2+HH1KV1yv8Cfu14GUl13EkkxGDygpz3NuIBTf8N0UpT0E9+vDb6Htnh9PclYBXxKKongZrLc9B0q91IrfHlOjPv05WECRVF6Z3YvyZTJf3rEwnGZEqOGdWxx50u1vK7XsXgfrhdOkes8o+yZl6EKuPY7ykuX+k0GhRFiymme0njy8ALLfLt1+zlVYSUgKcQlX6mG5M+0jsJST6mOQXJKD+R748oCObTdUCp8mBFdiJvR9SUUi2JyND/3ZcyxWPU0rkwY++Rjh1dpdSUnVY9BsiEg7YiVWs9+ZqgCBaMpzePGNK6YdTiZDz9DQdVh8MSh60VJMTxgZ8d3cv0S6JF1juV9ZEfD6ZQgdx3yTdTCpaLww2qfXOEL92B4sVYdRqIU9KJOZuk5WPm8heTn/gftCP25hF+cENS3Y/vufT6HRxAlX0wyxzy1uuGtcYj6aSwDa0DW+CuFyc6CklPETAii0M2vmXIMcMigcIoCjgJD9PViyBeL7PHehzRKYdPuP6Z3h3/yId95yq+eh+b5gGh+s8wggL5BgkqhkiG9w0BBwGgggLqBIIC5jCCAuIwggLeBgsqhkiG9w0BDAoBAqCCAqYwggKiMBwGCiqGSIb3DQEMAQMwDgQI6WWvke/K2goCAggABIICgEQK/wUzOk7b+0sag22yBR9uMo6FLN+RAwayU/5SEB50MXtpG5T8z4lYcx3eRkxyGSNWbDgC3biHh9pUaU8KOn6NYrLeE12SNeX8nUzg9AGgB76F+fmRi2zPgzv8WAcU8FRvhdm/Frxfns8B+WqWvaO0vpDYDdNIG8oXoh28EdXMyZZn09yZwqJEYR6RliqArOztD4VLoF7f4OFD7iKqWcfWsSz6eNYBltN/0Mx+hwuh4NneyeH80/7nFuFekgIZ30MDUAR56Z4GQDr1Sszbu4H05GMYZqXz/qzG8Gdl9AwWKK07Kk5NiChPvZ70n1XNjMewUACpI2VilqMiM6xniaNMyB8FogfJIHR5FoIWldj82twcuURCDa2FNenKQh87fCyaNMeufsL9/IWkm5qXKX5BRthljPQcDqMA0h5IgsQamXoi4STpvQShWVF6R3ZcvknbswtN5B4k816TEkLrOIGTehr4Cn6X5ODc+DIOcpKIrXznR2Ot4NiA8erqaJ7fRk5i4vvGzBy9Ixama3ZeQJzJUWZXl+azxmG4ExcMOnnfG3g7KHlZDj4QVEdN/W6geEC3aVzzpUvg+Oh2plYJQqWi9XnKyNJx2uUozwwtVv/Z4uZy9mB99UDofyme95SaG7PmrE8GglWWYcadpczffQTxRtBiDCXWN/2/ckt8XpMWVXOXvXPGgyX01AvlJlGgFsQr8CzvWdyUNZJ6CXDITtmEKCrtPSjqUWjgdXPO4/hiH6lCXFmglh1reJirtqZyF8Rjlk3chp9cuhVc8IHK03KTn4vTAge5oALA2C+9QG2GPjzVSMX/XXBAV76crGEFd1i9fYcnAI5Eu/BnvBCp5T4xJTAjBgkqhkiG9w0BCRUxFgQUwYhM86WhFrBbVJS/R7+a3ur0iCQwMTAhMAkGBSsOAwIaBQAEFBOdpWDwrsDC7J56Cu3lwzPBPEveBAg4JrLZ9Z1EwwICCAA="
+
+    Private Function Valida(f As Form, campo As Control, valor As String) As List(Of String)
+        campo.Text = valor
+        Return Mensagens(Sub() OForm.Funcs.TextValidating(campo, New ComponentModel.CancelEventArgs))
+    End Function
+
+    <Fact>
+    Sub EmpresaCadastraEnviaEmailDeTesteGuardaCertificadoERecusaDocumentoRepetido()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("E")
+        Dim cert = Path.Combine(Path.GetTempPath, nome & ".pfx")
+        File.WriteAllBytes(cert, Convert.FromBase64String(CertificadoTeste))
+        Dim nr As Object = Nothing
+        Try
+            Using f = Abre(Of AGE.Empresa)()
+                For Each c In {("PVenda", nome & " Ltda"), ("NomeCurto", nome), ("Email", nome & "@empresa.example"), ("PWDEmail", "segredo"), ("SMTP", "127.0.0.1"), ("PortaSMTP", Environment.GetEnvironmentVariable("AGE_SMTP_PORT"))}
+                    f.Controls(c.Item1).Text = c.Item2
+                Next
+                Assert.Empty(Valida(f, f.Controls("CNPJCPF"), "11222333000181"))
+                Dim vistas = Mensagens(Sub() Chama(f, "UPDateForm"))
+                nr = Consulta("Select PVendaNr From PVenda Where NomeCurto=@p0", nome)
+                Assert.Equal({"Empresa inserida com o nº " & nr.ToString}, vistas)
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From UsuarioPVenda Where UsuarioNr=1 And PVendaNr=@p0", nr)))
+                Assert.NotEqual("segredo", Consulta("Select PWDEmail From PVenda Where PVendaNr=@p0", nr))
+                Valida(f, f.Controls("PVendaNr"), nr.ToString)
+                Assert.Equal("segredo", f.Controls("PWDEmail").Text)
+                Dim caixa = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+                Dim antes = Directory.GetFiles(caixa).Length
+                Assert.Equal({"E-mail enviado com sucesso, verifique a caixa de entrada da conta " & nome & "@empresa.example"}, Mensagens(Sub() Chama(f, "EmailTest", f.Controls("lbEmailTest"))))
+                Assert.Equal(antes + 1, Directory.GetFiles(caixa).Length)
+                f.Controls("NFeTCertificado").Text = "0"
+                f.Controls("NFePIN").Text = "1234"
+                f.GetType().GetField("pathcert", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(f, cert)
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Valida(f, f.Controls("PVendaNr"), nr.ToString)
+                Assert.Equal("CN=EMPRESA TESTE LTDA:11222333000181", f.Controls("NFeCertificado").Text)
+                Assert.Equal("1234", f.Controls("NFePIN").Text)
+                Chama(f, "CancelInput", True)
+                For Each c In {("PVenda", nome & " B"), ("NomeCurto", nome & "B")}
+                    f.Controls(c.Item1).Text = c.Item2
+                Next
+                Valida(f, f.Controls("CNPJCPF"), "11222333000181")
+                Assert.Equal({"CNPJ/CPF e IE/RG pertence a Empresa nº " & nr.ToString}, Mensagens(Sub() Chama(f, "UPDateForm")))
+            End Using
+        Finally
+            File.Delete(cert)
+            If nr IsNot Nothing Then Consulta("Delete From UsuarioPVenda Where PVendaNr=@p0; Delete From PVenda Where PVendaNr=@p0", nr)
+        End Try
+    End Sub
 End Class

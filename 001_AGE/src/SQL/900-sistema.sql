@@ -100,3 +100,13 @@ CREATE TABLE EstoqueLocal (
     CONSTRAINT PK_EstoqueLocal PRIMARY KEY CLUSTERED (LocalNr)
 )
 GO
+
+-- Companies (Empresa): the company by number, the list of companies, the company that already
+-- has a CNPJ and IE, and the address of a CEP (commercial and delivery).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Empresa', '1', N'Empresa pelo número', N'Select PVendaNr,PVenda,NomeCurto,CNPJCPF,IERG,IM,ZFMALC,Contribuinte,Email,PWDEmail,SMTP,PortaSMTP,SMTPAutent,SMTPTLS,EmailDFe,PWDEmailDFe,SMTPDFe,PortaSMTPDFe,SMTPAutentDFe,SMTPTLSDfe,NFeTCertificado,NFeCertificado,NFePIN,Logotipo,CertDigital,CodLogc,Numeroc,Complementoc,CodLoge,Numeroe,Complementoe From PVenda Where PVendaNr=@PVendaNr', 'PVendaNr'),
+('Empresa', '2', N'Lista de empresas', N'Select PVendaNr,NomeCurto,PVenda From PVenda Order By NomeCurto', ''),
+('Empresa', '3', N'Empresa do CNPJ e IE', N'Select PVendaNr From PVenda Where Concat(CNPJCPF,IERG)=Concat(@CNPJCPF,@IERG)', 'CNPJCPF,IERG'),
+('Empresa', '4', N'Endereço comercial do CEP', N'Select E.CodLog CodLogc,E.Logradouro Logradouroc,E.Endereco Enderecoc,E.Bairro Bairroc,M.MunicipioNr MunicipioNrc,M.Municipio Municipioc,M.UF UFc,M.Pais Paisc From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Where E.CEP=@CEPc', 'CEPc'),
+('Empresa', '5', N'Endereço de entrega do CEP', N'Select E.CodLog CodLoge,E.Logradouro Logradouroe,E.Endereco Enderecoe,E.Bairro Bairroe,M.MunicipioNr MunicipioNre,M.Municipio Municipioe,M.UF UFe,M.Pais Paise From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Where E.CEP=@CEPe', 'CEPe')
+GO
