@@ -53,7 +53,7 @@ Public Class EFBrowse
         Location = FRect.Location
 
         'ajusta coluna lastcolumn da grade 
-        Dim col As DataGridViewColumn = fgBrowse.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim col As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(fgBrowse).Last
         col.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
         Dim vsbar As VScrollBar = fgBrowse.Controls.OfType(Of VScrollBar).SingleOrDefault
         Dim sbWidth As Integer = (vsbar.Width * Math.Abs(CType(vsbar.Visible, Int32)))

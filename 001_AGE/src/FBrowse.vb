@@ -40,7 +40,7 @@ Public Class FBrowse
 
         Dim verticalScrollBar As VScrollBar = fgBrowse.Controls().OfType(Of VScrollBar)().SingleOrDefault()
         Dim verticalScrollBarWidth As Integer = verticalScrollBar.Width * Math.Abs(CInt(verticalScrollBar.Visible))
-        Dim ultcol As DataGridViewColumn = fgBrowse.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim ultcol As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(fgBrowse).Last
         ultcol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
         lbClose.BackColor = fgBrowse.ColumnHeadersDefaultCellStyle.BackColor

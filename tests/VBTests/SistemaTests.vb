@@ -421,4 +421,15 @@ Public Class SistemaTests
             If nr IsNot Nothing Then Consulta("Delete From UsuarioPVenda Where PVendaNr=@p0; Delete From PVenda Where PVendaNr=@p0", nr)
         End Try
     End Sub
+    <Fact>
+    Sub LogsGuardamErrosEPesquisasAoLadoDoPrograma()
+        Assert.True(Login("admin", "admin"))
+        Dim marca = Unico("log")
+        AGE.DGCodes.AGESaveLog(marca, "Mensagem", "Select 1")
+        AGE.DGCodes.AGESavePesquisas(marca, "Pesquisa 1", "Cliente,Data")
+        Dim erro = XElement.Load(Path.Combine(Application.StartupPath, "AGELog.xml")).Elements("row").Last
+        Assert.Equal({"admin", marca, "Mensagem", "Select 1"}, {erro.@usuario, erro.@form, erro.@erro, erro.@extensao})
+        Dim pesquisa = XElement.Load(Path.Combine(Application.StartupPath, "AGEPesquisa.xml")).Elements("row").Last
+        Assert.Equal({"admin", marca, "Pesquisa 1", "Cliente,Data"}, {pesquisa.@usuario, pesquisa.@form, pesquisa.@pesquisa, pesquisa.@campos})
+    End Sub
 End Class
