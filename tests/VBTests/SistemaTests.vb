@@ -432,4 +432,24 @@ Public Class SistemaTests
         Dim pesquisa = XElement.Load(Path.Combine(Application.StartupPath, "AGEPesquisa.xml")).Elements("row").Last
         Assert.Equal({"admin", marca, "Pesquisa 1", "Cliente,Data"}, {pesquisa.@usuario, pesquisa.@form, pesquisa.@pesquisa, pesquisa.@campos})
     End Sub
+    <Fact>
+    Sub PainelDoUsuarioMostraOGraficoDoPeriodo()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("u")
+        Dim painel = Consulta("Insert Into Dashboard (Dashboard, dPassado, dFuturo) Values ('Painel', 30, 0); Select SCOPE_IDENTITY()")
+        Dim nr = Consulta("Insert Into Usuarios (Usuario, Nome, Cadastrado) Values (@p0, @p0, GETDATE()); Select SCOPE_IDENTITY()", nome)
+        AGE.AGEDeclares.EPC.DashboardNr = CInt(painel)
+        Try
+            Using f = Abre(Of AGE.Dashboard)()
+                Assert.Equal(Today.AddDays(-30).ToShortDateString, f.Controls("de").Text)
+                Dim grafico = CType(f.Controls.Find("Grafico1", True)(0), Windows.Forms.DataVisualization.Charting.Chart)
+                Assert.Equal("Usuários cadastrados por dia", grafico.Titles(0).Text)
+                Dim hoje = grafico.Series("Usuarios").Points.Single(Function(p) p.XValue.ToString = Today.ToString("dd/MM"))
+                Assert.True(hoje.YValues(0) >= 1)
+            End Using
+        Finally
+            AGE.AGEDeclares.EPC.DashboardNr = 0
+            Consulta("Delete From Dashboard Where DashboardNr=@p0; Delete From Usuarios Where UsuarioNr=@p1", painel, nr)
+        End Try
+    End Sub
 End Class

@@ -110,3 +110,9 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Empresa', '4', N'Endereço comercial do CEP', N'Select E.CodLog CodLogc,E.Logradouro Logradouroc,E.Endereco Enderecoc,E.Bairro Bairroc,M.MunicipioNr MunicipioNrc,M.Municipio Municipioc,M.UF UFc,M.Pais Paisc From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Where E.CEP=@CEPc', 'CEPc'),
 ('Empresa', '5', N'Endereço de entrega do CEP', N'Select E.CodLog CodLoge,E.Logradouro Logradouroe,E.Endereco Enderecoe,E.Bairro Bairroe,M.MunicipioNr MunicipioNre,M.Municipio Municipioe,M.UF UFe,M.Pais Paise From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Where E.CEP=@CEPe', 'CEPe')
 GO
+
+-- Dashboards (Dashboard): the chart file XML\Painel.xml counts the users registered per day of
+-- the dashboard's period.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Dashboard', '1', N'Usuários cadastrados por dia', N'Select Format(Cast(Cadastrado As Date),''dd/MM'') Dia,Count(*) Qtde From Usuarios Where Cast(Cadastrado As Date) Between @de And @ate Group By Cast(Cadastrado As Date) Order By Cast(Cadastrado As Date)', 'de,ate')
+GO
