@@ -101,6 +101,7 @@ Public Class SistemaTests
     Sub DecimaisGravaERecusaCampoVazio()
         Assert.True(Login("admin", "admin"))
         Dim antes = CInt(Consulta("Select Qtde From Decimais"))
+        Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot MainWindow()).ToList.ForEach(Sub(x) x.Close())
         Using f = Abre(Of AGE.Decimais)()
             Assert.Equal(antes.ToString, f.Controls("Qtde").Text)
             f.Controls("Qtde").Text = ((antes + 1) Mod 6).ToString
@@ -451,5 +452,85 @@ Public Class SistemaTests
             AGE.AGEDeclares.EPC.DashboardNr = 0
             Consulta("Delete From Dashboard Where DashboardNr=@p0; Delete From Usuarios Where UsuarioNr=@p1", painel, nr)
         End Try
+    End Sub
+    ''' <summary>A screen that opens the helper dialogs, with the handlers they call back.</summary>
+    Public Class Chamador
+        Inherits Form
+        Friend Valor As String
+        Private Function Grava(sender As Galdenix.Button) As Boolean
+            Valor = sender.FindForm.Controls("Valor").Text
+            Return Valor <> "x"
+        End Function
+        Private Function Confirma() As Boolean
+            Valor = Application.OpenForms.OfType(Of AGE.FApoio).First.Controls("Valor").Text
+            Return True
+        End Function
+    End Class
+
+    Private Sub Dialogo(Of T As Form)(acao As Action(Of T))
+        Dim tm As New Timer With {.Interval = 150}
+        AddHandler tm.Tick, Sub()
+                               Dim d = Application.OpenForms.OfType(Of T).FirstOrDefault(Function(x) x.Visible)
+                               If d Is Nothing Then Return
+                               tm.Stop()
+                               acao(d)
+                           End Sub
+        tm.Start()
+    End Sub
+
+    <Fact>
+    Sub EditControlMontaOModeloDoChamadorERetornaPeloCallback()
+        Assert.True(Login("admin", "admin"))
+        Dim modelo = Path.Combine(ETL.Global.PathXML, "EditTeste.xml")
+        File.WriteAllText(modelo, "<EditTeste ClientSize=""220, 80""><Controller type=""label"" Name=""Controller"" Visible=""false"" caller=""cmdEdit"" dy=""2"" nullvalue=""1"" />" &
+                          "<Valor type=""textbox"" Name=""Valor"" Location=""10, 10"" Size=""120, 22"" kbtype=""String"" nullvalue=""0"" caption=""Valor"" />" &
+                          "<Gravar type=""fragbutton"" Name=""Gravar"" Text=""Gravar"" OnClick=""ExecuteCall"" callback=""Grava"" Location=""10, 40"" Size=""80, 24"" />" &
+                          "<MeClose type=""fragbutton"" Name=""MeClose"" Text=""X"" OnClick=""MeClose"" Location=""190, 0"" Size=""30, 24"" /></EditTeste>")
+        Try
+            Using c As New Chamador
+                Dim botao As New Galdenix.Button With {.Name = "cmdEdit", .Tag = "<cmdEdit model=""EditTeste"" />"}
+                c.Controls.Add(botao)
+                c.Show(MainWindow())
+                Dim aberto As Boolean
+                Dialogo(Of AGE.EditControl)(Sub(d)
+                                                 For Each v In {"", "x", "novo"}
+                                                     aberto = d.Visible
+                                                     d.Controls("Valor").Text = v
+                                                     Chama(d, "ExecuteCall", d.Controls("Gravar"))
+                                                 Next
+                                             End Sub)
+                Dim vistas = Mensagens(Sub() Call New AGE.EditControl().ShowForm(botao))
+                Assert.Equal({"Necessário informar."}, vistas)
+                Assert.True(aberto)
+                Assert.Equal("novo", c.Valor)
+                Assert.Equal("true", OForm.XETag.Attribute(botao, "return"))
+            End Using
+        Finally
+            File.Delete(modelo)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub FApoioMontaOXMLDoChamadorEConfirmaNele()
+        Assert.True(Login("admin", "admin"))
+        Dim linha = Function(campo As String, tipo As String, extra As String) "<row datafield=""" & campo & """ vbtype=""" & tipo & """ datatype=""" & tipo & """ left=""10"" top=""40"" width=""120"" height=""20"" caption=""" & campo & """ tamanho=""0"" decimal=""0"" formato="""" unformat="""" lock=""0"" alinha=""0"" ucase=""normal"" nborder="""" defaultvalue="""" insert="""" aliasins="""" notify="""" relation="""" getcodigo="""" callfunction="""" prevalidated="""" focusfound="""" focusnfound="""" browse="""" brwcodigo="""" xmlbrowse="""" brwtop="""" brwleft="""" notifybw="""" focusfoundbw="""" focusnfoundbw="""" sigaction="""" " & extra & " />"
+        Dim xml = "<apoio>" & linha("Valor", "string", "nullvalue=""0"" get="""" callfunctionx=""""") &
+                  linha("cmdOk", "agebutton", "nullvalue=""1"" get=""form"" callfunctionx=""Confirma""").Replace("callfunction=""""", "callfunction=""VDClick""").Replace("top=""40""", "top=""70""") & "</apoio>"
+        Using c As New Chamador
+            c.Show(MainWindow())
+            Dialogo(Of AGE.FApoio)(Sub(d)
+                                        Dim cls = d.GetType().GetField("clsCtrls", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(d)
+                                        For Each v In {"", "abc"}
+                                            d.Controls("Valor").Text = v
+                                            cls.TextValidating(d.Controls("Valor"), New ComponentModel.CancelEventArgs)
+                                            cls.ClickControl(d.Controls("cmdOk"), EventArgs.Empty)
+                                        Next
+                                        If d.Visible Then d.Close()
+                                    End Sub)
+            Dim vistas = Mensagens(Sub() AGE.My.MyProject.Forms.FApoio.BackDoor(c.Handle, xml, New Drawing.Bitmap(260, 120)))
+            AGE.My.MyProject.Forms.FApoio.Dispose()
+            Assert.Equal({"Necessário informar.: Valor"}, vistas)
+            Assert.Equal("abc", c.Valor)
+        End Using
     End Sub
 End Class
