@@ -77,17 +77,8 @@ Public Class SistemaTests
                 Dim texto = File.ReadAllText(Path.Combine(Application.StartupPath, "Temp", numero & ".pdf"), Text.Encoding.GetEncoding(28591))
                 Assert.StartsWith("%PDF", texto)
                 Assert.Contains("(admin | Administrador)", texto)
-                Dim linhas As Integer = -1
-                Using t As New Timer With {.Interval = 200}
-                    AddHandler t.Tick, Sub()
-                                           Dim g = AGE.My.MyProject.Forms.FReport.Controls.Find("Cabecalho", True).OfType(Of DataGridView).FirstOrDefault
-                                           If g Is Nothing Then Return
-                                           linhas = g.Rows.Count
-                                           AGE.My.MyProject.Forms.FReport.Close()
-                                       End Sub
-                    t.Start()
-                    relatorio("")
-                End Using
+                Dim g = AGE.My.MyProject.Forms.FReport.Controls.Find("Cabecalho", True).OfType(Of DataGridView).Single
+                Dim linhas = CType(g.DataSource, DataTable).Rows.Count
                 AGE.My.MyProject.Forms.FReport.Dispose()
                 Assert.Equal(CInt(Consulta("Select Count(*) From Usuarios")), linhas)
             End Using

@@ -67,7 +67,7 @@ CREATE TABLE Personal (
   Personalizacao NVARCHAR(MAX) NULL,
   Descricao NVARCHAR(200) NULL,
   Comentario NVARCHAR(MAX) NULL,
-  kbtype NVARCHAR(30) NULL,
+  kbtype NVARCHAR(30) NULL DEFAULT 'String',
   Modulo NVARCHAR(60) NULL,
   PRIMARY KEY (PersonalNr, PVendaNr)
 )
