@@ -56,7 +56,10 @@ CREATE TABLE PVenda (
   EmailDFe NVARCHAR(100) NULL, PWDEmailDFe NVARCHAR(200) NULL, SMTPDFe NVARCHAR(100) NULL, PortaSMTPDFe INT NULL, SMTPAutentDFe INT NULL, SMTPTLSDfe INT NULL,
   NFeTCertificado NVARCHAR(1) NULL, NFeCertificado NVARCHAR(200) NULL, NFePIN NVARCHAR(200) NULL, CertDigital VARBINARY(MAX) NULL,
   CodLogc INT NULL, Numeroc NVARCHAR(10) NULL, Complementoc NVARCHAR(60) NULL, CodLoge INT NULL, Numeroe NVARCHAR(10) NULL, Complementoe NVARCHAR(60) NULL,
-  UserCad INT NULL, Cadastrado DATETIME NULL, UserAlt INT NULL, Atualizado DATETIME NULL
+  UserCad INT NULL, Cadastrado DATETIME NULL, UserAlt INT NULL, Atualizado DATETIME NULL,
+  -- Finance (issue 19): the company's default receiving account (BancoConta) and holiday calendar (Feriado).
+  BancoContaNr INT NULL,
+  CalendarioNr INT NULL
 )
 GO
 CREATE TABLE UsuarioPVenda (UsuarioNr INT NOT NULL, PVendaNr INT NOT NULL, UserCad INT NULL, Cadastrado DATETIME NULL, PRIMARY KEY (UsuarioNr, PVendaNr))

@@ -37,14 +37,6 @@ FROM (SELECT 2000 Nr, '#.##.###' Mascara, N'Máscara do centro de custo' Descric
 WHERE NOT EXISTS (SELECT 1 FROM Personal p WHERE p.PersonalNr = m.Nr AND p.PVendaNr = 0)
 GO
 
--- Borrowed until 200-vendas.sql holds it: the sales orders' cost centre, which Parametros checks
--- before the cost-centre mask (2000) changes.
-CREATE TABLE PedidoVenda (
-    PedidoNr int NOT NULL,
-    CDCNr int NULL
-)
-GO
-
 -- Users (Usuarios, old-style): a user is found by number or name (the row fills the screen; the
 -- stored password goes to Senhaz) and listed by the number's look-up. Values come in as the
 -- screen's literals (:name:).
@@ -77,30 +69,6 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Acessos', '3', N'Lista de usuários', N'Select UsuarioNr,Usuario,Nome From Usuarios Where Excluido=0 Order By Usuario', '')
 GO
 
--- Borrowed until 600-financeiro.sql holds them: cost centres and projects, as the rights screen
--- lists them.
-CREATE TABLE CDC (
-    CDCNr int IDENTITY(1,1) NOT NULL,
-    CDC nvarchar(30) NOT NULL,
-    DSCDC nvarchar(100) NULL,
-    CONSTRAINT PK_CDC PRIMARY KEY CLUSTERED (CDCNr)
-)
-GO
-CREATE TABLE Projeto (
-    ProjetoNr int IDENTITY(1,1) NOT NULL,
-    Projeto nvarchar(30) NOT NULL,
-    DSProjeto nvarchar(100) NULL,
-    CONSTRAINT PK_Projeto PRIMARY KEY CLUSTERED (ProjetoNr)
-)
-GO
--- Borrowed until 400-estoque.sql holds it: stock locations, as the rights screen lists them.
-CREATE TABLE EstoqueLocal (
-    LocalNr int IDENTITY(1,1) NOT NULL,
-    Local nvarchar(60) NOT NULL,
-    CONSTRAINT PK_EstoqueLocal PRIMARY KEY CLUSTERED (LocalNr)
-)
-GO
-
 -- Companies (Empresa): the company by number, the list of companies, the company that already
 -- has a CNPJ and IE, and the address of a CEP (commercial and delivery).
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
@@ -115,4 +83,9 @@ GO
 -- the dashboard's period.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Dashboard', '1', N'Usuários cadastrados por dia', N'Select Format(Cast(Cadastrado As Date),''dd/MM'') Dia,Count(*) Qtde From Usuarios Where Cast(Cadastrado As Date) Between @de And @ate Group By Cast(Cadastrado As Date) Order By Cast(Cadastrado As Date)', 'de,ate')
+GO
+
+-- Buttons another script adds without their place in the rights tree go under their screen.
+UPDATE Aplicacao SET Codigo = Concat((Select f.Codigo From (Select APL, Form, Button, Codigo From Aplicacao) f Where f.APL = Aplicacao.APL And f.Form = Aplicacao.Form And f.Button Is Null), APLNr, '.')
+WHERE Codigo Is Null And Button Is Not Null
 GO
