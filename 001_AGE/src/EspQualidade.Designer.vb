@@ -207,7 +207,7 @@ Partial Class EspQualidade
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(8.0!, 16.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Tile
         Me.ClientSize = New System.Drawing.Size(1067, 554)
         Me.Controls.Add(Me.cmdIns)
         Me.Controls.Add(Me.fgBrowse)

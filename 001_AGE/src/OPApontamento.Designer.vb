@@ -224,7 +224,7 @@ Partial Class OPApontamento
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Tile
         Me.ClientSize = New System.Drawing.Size(1157, 450)
         Me.ControlBox = False
         Me.Controls.Add(Me.cmdIns)

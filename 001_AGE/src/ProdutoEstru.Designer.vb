@@ -339,7 +339,7 @@ Partial Class ProdutoEstru
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Tile
         Me.ClientSize = New System.Drawing.Size(857, 541)
         Me.ControlBox = False
         Me.Controls.Add(Me.dwRec)

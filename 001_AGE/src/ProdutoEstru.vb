@@ -249,8 +249,8 @@ Public Class ProdutoEstru
 
         With Me.fgRecursos
             .Rows.Clear()
-            ' New rows start read-only; CellEnter unlocks cells one by one.
-            .RowTemplate.ReadOnly = True
+            ' CellEnter locks or unlocks each cell as it is entered. Rows do not start read-only:
+            ' Mono keeps every cell of a read-only row read-only whatever the cell says.
             'Construção da grade para dgv
             boPar = xGrade.XmlDGV(Me.fgRecursos, "GRPERec", 0, DataGridViewColumnSortMode.NotSortable, 0)
             If CBool(boPar = False) Then
@@ -262,7 +262,6 @@ Public Class ProdutoEstru
 
         With Me.fgProdutos
             .Rows.Clear()
-            .RowTemplate.ReadOnly = True
             'Construção da grade para dgv
             boPar = xGrade.XmlDGV(Me.fgProdutos, "GRPEProd", 0, DataGridViewColumnSortMode.NotSortable, 0)
             If CBool(boPar = False) Then
@@ -280,7 +279,7 @@ Public Class ProdutoEstru
             ' The grid is preallocated with blank rows and users cannot add rows. Every "first
             ' empty row ends the list" check depends on this.
             .Rows.Add(nRows)
-            .Columns(SCol).Frozen = True
+            .Rows(0).Cells(SCol).OwningColumn.Frozen = True
             Dim xCol As Integer = .CurrentCell.ColumnIndex
             Aplicacao.GradeCellLeave(obGrade, New DataGridViewCellEventArgs(xCol, 0))
         End With
@@ -615,7 +614,7 @@ Public Class ProdutoEstru
     Private Sub fgRecursos_CellEnter(sender As Object, e As DataGridViewCellEventArgs) Handles fgRecursos.CellEnter
         With Me.fgRecursos
             If e.RowIndex < 0 Then Exit Sub
-            Me.clsDGV.CellEnter(sender, e)
+            Me.clsDGV?.CellEnter(sender, e)
             .CurrentCell.ReadOnly = LiberaCelulaRec(e.RowIndex, e.ColumnIndex)
             Me.TFVisualFind(.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False), .Location, .CurrentCell.ReadOnly, .CurrentRow.DefaultCellStyle.BackColor)
             Call Aplicacao.ElemColTag(.Columns(e.ColumnIndex))
@@ -624,7 +623,7 @@ Public Class ProdutoEstru
         End With
     End Sub
     Private Sub fgRecursos_CellLeave(sender As Object, e As DataGridViewCellEventArgs) Handles fgRecursos.CellLeave
-        Me.clsDGV.CellLeave(sender, e)
+        Me.clsDGV?.CellLeave(sender, e)
         Me.VisualFind.Visible = False
     End Sub
     Private Sub fgRecursos_KeyDown(sender As Object, e As KeyEventArgs) Handles fgRecursos.KeyDown
@@ -687,7 +686,7 @@ Public Class ProdutoEstru
     Private Sub fgProdutos_CellEnter(sender As Object, e As DataGridViewCellEventArgs) Handles fgProdutos.CellEnter
         With Me.fgProdutos
             If e.RowIndex < 0 Then Exit Sub
-            Me.clsDGV.CellEnter(sender, e)
+            Me.clsDGV?.CellEnter(sender, e)
             ' Editability is decided each time a cell is entered and written to the cell, not kept
             ' anywhere else.
             .CurrentCell.ReadOnly = LiberaCelulaProd(e.RowIndex, e.ColumnIndex)
@@ -700,7 +699,7 @@ Public Class ProdutoEstru
         End With
     End Sub
     Private Sub fgProdutos_CellLeave(sender As Object, e As DataGridViewCellEventArgs) Handles fgProdutos.CellLeave
-        Me.clsDGV.CellLeave(sender, e)
+        Me.clsDGV?.CellLeave(sender, e)
         Me.VisualFind.Visible = False
     End Sub
     Private Sub fgProdutos_CellMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles fgProdutos.CellMouseClick

@@ -47,7 +47,13 @@ CREATE TABLE PVenda (
   NomeCurto NVARCHAR(30) NULL,
   CNPJCPF NVARCHAR(20) NULL,
   IERG NVARCHAR(20) NULL,
-  Logotipo VARBINARY(MAX) NULL
+  Logotipo VARBINARY(MAX) NULL,
+  -- Production (issue 17): the account that sends the change alerts (Infra.EmailAlerta).
+  SMTPA NVARCHAR(100) NULL,
+  PortaSMTPA INT NULL,
+  SMTPAutentA BIT NOT NULL DEFAULT 0,
+  EMailA NVARCHAR(100) NULL,
+  PWDEmailA NVARCHAR(200) NULL
 )
 GO
 CREATE TABLE UsuarioPVenda (UsuarioNr INT NOT NULL, PVendaNr INT NOT NULL, UserCad INT NULL, Cadastrado DATETIME NULL, PRIMARY KEY (UsuarioNr, PVendaNr))
