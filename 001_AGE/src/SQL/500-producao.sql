@@ -76,34 +76,10 @@ CREATE TABLE MotivoRefugo (
 )
 GO
 
--- Borrowed until 710-fiscal-cadastros.sql holds it
-CREATE TABLE TableList (
-    Nome nvarchar(30) NOT NULL,
-    Codigo nvarchar(20) NOT NULL,
-    Descricao nvarchar(100) NULL,
-    CONSTRAINT PK_TableList PRIMARY KEY CLUSTERED (Nome, Codigo)
-)
-GO
-
--- Resource types (Recursos.Tipo).
-INSERT INTO TableList (Nome, Codigo, Descricao) VALUES ('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra')
-GO
-
 -- RecursoProd: the resource type by its description (1) and the list of types (2).
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('RecursoProd', '1', N'Tipo de recurso', N'Select Cast(Codigo As Int) Tipo,Descricao From TableList Where Nome=''Recursos'' And Descricao=@Descricao', 'Descricao'),
 ('RecursoProd', '2', N'Tipos de recurso', N'Select Descricao,Cast(Codigo As Int) Tipo From TableList Where Nome=''Recursos'' And Descricao Like @Descricao Order By Descricao', 'Descricao')
-GO
-
--- Borrowed until 100-cadastros.sql holds it
-CREATE TABLE ProdutoEmpresa (
-    PVendaNr int NOT NULL,
-    ProdutoNr int NOT NULL,
-    PrecoCusto decimal(18, 6) NULL,
-    CustoEstrutura bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_CustoEstrutura DEFAULT (0),
-    Capacidade decimal(18, 6) NULL,
-    CONSTRAINT PK_ProdutoEmpresa PRIMARY KEY CLUSTERED (PVendaNr, ProdutoNr)
-)
 GO
 
 -- E-mail addresses (';'-separated) alerted per company and process (7: product structure changed).
