@@ -19,9 +19,10 @@ Public Class OrdemProducao
     Private isMouseDown As Boolean = False
     Private mouseOffset As Point
     ''' <summary>
-    ''' First data row of both grids; rows above it are totals.
+    ''' First data row of both grids: row 0 holds the totals and row 1 stays empty, as the locked
+    ''' rows of CellEnter and the row - 2 of the data tables take it.
     ''' </summary>
-    Private nRowItens As Integer = 1
+    Private nRowItens As Integer = 2
     Private nRowChange As Integer
     Private ColQtde As Integer
     Private ColorTip As Color = Color.Red
@@ -576,7 +577,7 @@ Public Class OrdemProducao
     End Function
     Private Function EscRecurso(ByVal CurCell As DataGridViewCell, ByVal Elem As XElement) As Boolean
         Dim vbSucesso As Boolean = False
-        Dim xEle = XElement.Parse(fgRecursos.Columns("RecursoNR").HeaderCell.Tag)
+        Dim xEle = XElement.Parse(fgRecursos.Columns("RecursoNr").HeaderCell.Tag)
         If Not FindColsR("RecursoNr",
                                       fgBrowse.CurrentRow.Cells("RecursoNr").EditedFormattedValue) Then
             vbSucesso = GetRecurso(fgBrowse.CurrentRow.Cells("RecursoNr"), xEle)
@@ -918,7 +919,8 @@ Public Class OrdemProducao
         InitGrade = True
         With FGrade
             .Rows.Clear()
-            .RowTemplate.ReadOnly = True
+            ' Cells are locked one by one on entering (CellEnter); Mono keeps every cell of a
+            ' read-only row read-only whatever the cell says, so rows start editable.
             Dim clsDGV As New AGEGrid.DGV
             InitGrade = clsDGV.XmlDGV(FGrade, "GROPInsumos", 1, DataGridViewColumnSortMode.NotSortable, 0)
         End With
@@ -927,7 +929,6 @@ Public Class OrdemProducao
         If InitGrade Then
             With fgRecursos
                 .Rows.Clear()
-                .RowTemplate.ReadOnly = True
                 Dim clsDGV As New AGEGrid.DGV
                 InitGrade = clsDGV.XmlDGV(fgRecursos, "GROPRecursos", 1, DataGridViewColumnSortMode.NotSortable, 0)
             End With

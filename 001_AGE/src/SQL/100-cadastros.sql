@@ -331,10 +331,6 @@ GO
 -- Borrowed until 500-producao.sql holds them: what the product's usage checks read.
 CREATE TABLE EspQualidade (ProdutoNr int NOT NULL, Item int NOT NULL, CONSTRAINT PK_EspQualidade PRIMARY KEY CLUSTERED (ProdutoNr, Item))
 GO
-CREATE TABLE OrdemProducao (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, ProdutoNr int NOT NULL, CONSTRAINT PK_OrdemProducao PRIMARY KEY CLUSTERED (OPSerie, OPNr))
-GO
-CREATE TABLE OPInsumo (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
-GO
 
 -- Borrowed until 200-vendas.sql holds them (product, partner, vehicle and address usage checks;
 -- the cost centre and payment form Parametros and the finance registers check).

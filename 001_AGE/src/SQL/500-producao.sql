@@ -106,3 +106,103 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('ProdutoEstru', '9', N'Recurso', N'Select Recurso,Valor,RecursoNr From Recursos Where Recurso=:Recurso:', 'Recurso'),
 ('ProdutoEstru', '10', N'Recursos', N'Select Recurso,Valor From Recursos Where Recurso Like :Recurso:_% Order By Recurso', 'Recurso')
 GO
+
+-- Production orders (OrdemProducao screen), numbered by the Contadores document 'OrdemProducao' of
+-- company 0: the product made, its quantity (VariacaoProd: % more that reporting may reach), plan
+-- and real dates, the stock location the production enters; inputs and resources from the product's
+-- structure (explosion), at the quantity of the order.
+CREATE TABLE OrdemProducao (
+    OPSerie nvarchar(10) NOT NULL,
+    OPNr decimal(18, 0) NOT NULL,
+    PVendaNr int NOT NULL,
+    ProdutoNr int NOT NULL,
+    VersaoNr int NULL,
+    Qtde decimal(18, 4) NOT NULL CONSTRAINT DF_OrdemProducao_Qtde DEFAULT (0),
+    VariacaoProd decimal(9, 2) NOT NULL CONSTRAINT DF_OrdemProducao_VariacaoProd DEFAULT (0),
+    EmitidoEm date NULL,
+    dtInicioP date NULL,
+    hInicioP nvarchar(5) NULL,
+    dtTerminoP date NULL,
+    hTerminoP nvarchar(5) NULL,
+    dtInicio date NULL,
+    hInicio nvarchar(5) NULL,
+    DTTermino date NULL,
+    hTermino nvarchar(5) NULL,
+    OperacaoNr int NULL,
+    LocalNr int NULL,
+    nLote nvarchar(30) NULL,
+    CustoPrevisto decimal(18, 4) NULL,
+    ExResponsavel int NOT NULL CONSTRAINT DF_OrdemProducao_ExResponsavel DEFAULT (0),
+    UsuarioNr int NULL,
+    Notas nvarchar(500) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_OrdemProducao PRIMARY KEY CLUSTERED (OPSerie, OPNr)
+)
+GO
+CREATE INDEX IX_OrdemProducao_ProdutoNr ON OrdemProducao (ProdutoNr)
+GO
+-- Inputs of an order: Qtde in the product's reference unit, QtdePedida in its consumption unit.
+CREATE TABLE OPInsumo (
+    OPSerie nvarchar(10) NOT NULL,
+    OPNr decimal(18, 0) NOT NULL,
+    Item int NOT NULL,
+    ProdutoNr int NOT NULL,
+    Qtde decimal(18, 6) NOT NULL CONSTRAINT DF_OPInsumo_Qtde DEFAULT (0),
+    QtdePedida decimal(18, 4) NOT NULL CONSTRAINT DF_OPInsumo_QtdePedida DEFAULT (0),
+    PrecoCusto decimal(18, 4) NULL,
+    Similar bit NOT NULL CONSTRAINT DF_OPInsumo_Similar DEFAULT (0),
+    CONSTRAINT PK_OPInsumo PRIMARY KEY CLUSTERED (OPSerie, OPNr, Item)
+)
+GO
+CREATE INDEX IX_OPInsumo_ProdutoNr ON OPInsumo (ProdutoNr)
+GO
+-- Resources of an order, valued at the resource's value when exploded.
+CREATE TABLE OPRecurso (
+    OPSerie nvarchar(10) NOT NULL,
+    OPNr decimal(18, 0) NOT NULL,
+    Item int NOT NULL,
+    RecursoNr int NOT NULL,
+    Qtde decimal(18, 6) NOT NULL CONSTRAINT DF_OPRecurso_Qtde DEFAULT (0),
+    vUnitario decimal(18, 4) NULL,
+    Valor decimal(18, 4) NULL,
+    CONSTRAINT PK_OPRecurso PRIMARY KEY CLUSTERED (OPSerie, OPNr, Item)
+)
+GO
+CREATE INDEX IX_OPRecurso_RecursoNr ON OPRecurso (RecursoNr)
+GO
+-- Resource time reported on an order (read by the resource delete check).
+CREATE TABLE OPRecursoAPO (
+    OPSerie nvarchar(10) NOT NULL,
+    OPNr decimal(18, 0) NOT NULL,
+    Item int NOT NULL,
+    RecursoNr int NOT NULL,
+    Dia date NULL,
+    Qtde decimal(18, 6) NOT NULL CONSTRAINT DF_OPRecursoAPO_Qtde DEFAULT (0),
+    CONSTRAINT PK_OPRecursoAPO PRIMARY KEY CLUSTERED (OPSerie, OPNr, Item)
+)
+GO
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'OrdemProducao', 1, N'Ordem de Produção', N'Produção')
+GO
+
+-- OrdemProducao (old-style; :name: takes the control's or grid cell's value): company (1), order (2),
+-- location (3), product (4) and the product list (5), explosion of the structure into inputs (6) and
+-- resources (7) at the order's quantity, movements of an input (8), the order's inputs (9) and
+-- resources (10), an input (11), a resource (12) and the resource list (13).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('OrdemProducao', '1', N'Empresa', N'Select PV.PVendaNr,PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr And UP.UsuarioNr=:UsuarioNr: Where PV.PVendaNr=:PVendaNr:', 'PVendaNr,UsuarioNr'),
+('OrdemProducao', '2', N'Ordem de produção', N'Select OP.PVendaNr,PV.NomeCurto PVenda,OP.EmitidoEm,OP.LocalNr LocalNrI,EL.Local LocalI,OP.nLote,PD.Codigo,PD.Produto,OP.ProdutoNr OPProdutoNr,OP.VersaoNr,OP.Qtde,OP.VariacaoProd,IsNull(PE.Capacidade,0) Capacidade,OP.dtInicioP,OP.hInicioP,OP.dtTerminoP,OP.hTerminoP,OP.dtInicio,OP.hInicio,OP.DTTermino,OP.hTermino,OP.CustoPrevisto,OP.Notas From OrdemProducao OP Inner Join Produto PD On PD.ProdutoNr=OP.ProdutoNr Inner Join PVenda PV On PV.PVendaNr=OP.PVendaNr Left Join ProdutoEmpresa PE On PE.ProdutoNr=OP.ProdutoNr And PE.PVendaNr=OP.PVendaNr Left Join EstoqueLocal EL On EL.LocalNr=OP.LocalNr Where OP.OPSerie=:OPSerie: And OP.OPNr=:OPNr:', 'OPSerie,OPNr'),
+('OrdemProducao', '3', N'Local de estoque', N'Select LocalNr LocalNrI,Local LocalI From EstoqueLocal Where LocalNr=:LocalNrI: And Suspenso=0', 'LocalNrI'),
+('OrdemProducao', '4', N'Produto com estrutura', N'Select PD.ProdutoNr OPProdutoNr,PD.Produto,IsNull(PD.VersaoNr,0) VersaoNr,IsNull(PE.Capacidade,0) Capacidade,IsNull(PD.ControlaValidade,0) Controlavalidade From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=:PVendaNr: Where PD.Codigo=:Codigo: And PD.TemEstrutura=1', 'Codigo,PVendaNr'),
+('OrdemProducao', '5', N'Produtos', N'Select Codigo,Produto From Produto Where Codigo Like :Codigo:_% Order By Codigo', 'Codigo'),
+('OrdemProducao', '6', N'Explosão: insumos', N'Select PD.Codigo,PD.Produto,IsNull(PD.UnConsumo,PD.UReduzida) Unidade,PE.Qtde*:Qtde:*IsNull(NullIf(PD.FatorUnConsumo,0),1) QtdePedida,0.0 Requisitado,PE.Qtde*:Qtde:*IsNull(NullIf(PD.FatorUnConsumo,0),1) Saldo,Round(PE.Qtde*:Qtde:*IsNull(PEP.PrecoCusto,0),2) vTotal,0.0 vTotalR,PE.Qtde*:Qtde: Qtde,IsNull(NullIf(PD.FatorUnConsumo,0),1) FatorConsumo,IsNull(PEP.PrecoCusto,0) PrecoCusto,PE.ProdutoNre ProdutoNr,Cast(0 As Bit) Similar From ProdutoEstru PE Inner Join Produto PO On PO.ProdutoNr=PE.ProdutoNr And PE.VersaoNr=IsNull(PO.VersaoNr,0) Inner Join Produto PD On PD.ProdutoNr=PE.ProdutoNre Left Join ProdutoEmpresa PEP On PEP.ProdutoNr=PE.ProdutoNre And PEP.PVendaNr=:PVendaNr: Where PE.ProdutoNr=:OPProdutoNr: Order By PE.Item', 'Qtde,PVendaNr,OPProdutoNr'),
+('OrdemProducao', '7', N'Explosão: recursos', N'Select RC.Recurso,Case When PC.Fixo=1 Then PC.Qtde Else PC.Qtde*:Qtde: End Qtde,RC.Valor vUnitario,Round(Case When PC.Fixo=1 Then PC.Qtde Else PC.Qtde*:Qtde: End*RC.Valor,2) Valor,PC.RecursoNr From ProdutoCusto PC Inner Join Produto PO On PO.ProdutoNr=PC.ProdutoNr And PC.VersaoNr=IsNull(PO.VersaoNr,0) Inner Join Recursos RC On RC.RecursoNr=PC.RecursoNr Where PC.ProdutoNr=:OPProdutoNr: Order By PC.Item', 'Qtde,OPProdutoNr'),
+('OrdemProducao', '8', N'Movimentos do insumo', N'Select Count(*) From MVEstoque MV Inner Join MVEstoqueItem MVI On MVI.OcorrenciaNr=MV.OcorrenciaNr Where MV.OPSerie=:OPSerie: And MV.OPNr=:OPNr: And MVI.ProdutoNr=:ProdutoNr:', 'OPSerie,OPNr,ProdutoNr'),
+('OrdemProducao', '9', N'Insumos da ordem', N'Select PD.Codigo,PD.Produto,IsNull(PD.UnConsumo,PD.UReduzida) Unidade,OI.QtdePedida,IsNull(X.Qtde,0)*IsNull(NullIf(PD.FatorUnConsumo,0),1) Requisitado,OI.QtdePedida-IsNull(X.Qtde,0)*IsNull(NullIf(PD.FatorUnConsumo,0),1) Saldo,Round(OI.Qtde*IsNull(OI.PrecoCusto,0),2) vTotal,Round(IsNull(X.Qtde,0)*IsNull(OI.PrecoCusto,0),2) vTotalR,OI.Qtde,IsNull(NullIf(PD.FatorUnConsumo,0),1) FatorConsumo,OI.PrecoCusto,OI.ProdutoNr,OI.Similar,OI.OPSerie,OI.OPNr,OI.Item From OPInsumo OI Inner Join Produto PD On PD.ProdutoNr=OI.ProdutoNr Left Join (Select MV.OPSerie,MV.OPNr,MVI.ProdutoNr,Sum(-MVI.Qtde) Qtde From MVEstoque MV Inner Join MVEstoqueItem MVI On MVI.OcorrenciaNr=MV.OcorrenciaNr Where MVI.Qtde<0 Group By MV.OPSerie,MV.OPNr,MVI.ProdutoNr) X On X.OPSerie=OI.OPSerie And X.OPNr=OI.OPNr And X.ProdutoNr=OI.ProdutoNr Where OI.OPSerie=:OPSerie: And OI.OPNr=:OPNr: Order By OI.Item', 'OPSerie,OPNr'),
+('OrdemProducao', '10', N'Recursos da ordem', N'Select RC.Recurso,ORC.Qtde,ORC.vUnitario,ORC.Valor,ORC.RecursoNr,ORC.OPSerie,ORC.OPNr,ORC.Item From OPRecurso ORC Inner Join Recursos RC On RC.RecursoNr=ORC.RecursoNr Where ORC.OPSerie=:OPSerie: And ORC.OPNr=:OPNr: Order By ORC.Item', 'OPSerie,OPNr'),
+('OrdemProducao', '11', N'Insumo', N'Select PD.Codigo,PD.Produto,IsNull(PD.UnConsumo,PD.UReduzida) Unidade,0.0 QtdePedida,0.0 Requisitado,0.0 Saldo,0.0 vTotal,0.0 vTotalR,0.0 Qtde,IsNull(NullIf(PD.FatorUnConsumo,0),1) FatorConsumo,IsNull(PEP.PrecoCusto,0) PrecoCusto,PD.ProdutoNr,Cast(1 As Bit) Similar From Produto PD Left Join ProdutoEmpresa PEP On PEP.ProdutoNr=PD.ProdutoNr And PEP.PVendaNr=:PVendaNr: Where PD.Codigo=:Codigo: And PD.ProdutoNr<>:OPProdutoNr:', 'PVendaNr,OPProdutoNr'),
+('OrdemProducao', '12', N'Recurso', N'Select Recurso,RecursoNr,0.0 Qtde,Valor vUnitario,0.0 Valor From Recursos Where Recurso=:Recurso:', 'Recurso'),
+('OrdemProducao', '13', N'Recursos', N'Select Recurso,Valor From Recursos Where Recurso Like :Recurso:_% Order By Recurso', 'Recurso')
+GO

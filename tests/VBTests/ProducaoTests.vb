@@ -1,0 +1,263 @@
+Imports System.ComponentModel
+
+''' <summary>
+''' The production screens through their own handlers: resources, downtime and scrap reasons, the
+''' product structure with its cost roll-up and change alert.
+''' </summary>
+Public Class ProducaoTests
+    Private Function Abre(f As Form) As Form
+        f.Show(MainWindow())
+        Return f
+    End Function
+
+    Private Function Unico(prefixo As String) As String
+        Return prefixo & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpper
+    End Function
+
+    ''' <summary>Fills the fields (name, text) and presses the grid screen's save button.</summary>
+    Private Function Grava(f As Form, ParamArray campos() As String) As List(Of String)
+        For i = 0 To campos.Length - 1 Step 2
+            f.Controls(campos(i)).Text = campos(i + 1)
+        Next
+        Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
+    End Function
+
+    Private Function Linha(f As Form, coluna As String, valor As String) As DataGridViewRow
+        Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
+    End Function
+
+    ''' <summary>Types text into a field of an old-style screen and leaves it (its Validating handler).</summary>
+    Private Function Campo(f As Form, nome As String, texto As String) As Boolean
+        f.Controls(nome).Text = texto
+        Dim e As New CancelEventArgs
+        Call New AGE.AGEForms.FormControls().TextValidating(f.Controls(nome), e)
+        Return Not e.Cancel
+    End Function
+
+    ''' <summary>Types into a grid cell of an old-style screen and presses Enter, as its ProcessCmdKey does.</summary>
+    Private Function Celula(f As Form, grade As String, nLinha As Integer, coluna As String, texto As String) As Boolean
+        Dim g As DataGridView = f.Controls(grade)
+        g.Focus()
+        g.CurrentCell = g.Rows(nLinha).Cells(coluna)
+        If Not g.IsCurrentCellInEditMode Then Assert.True(g.BeginEdit(True))
+        g.EditingControl.Text = texto
+        Return Not New AGE.AGEGrid.DGV().CellTabEnter(g.CurrentCell, New KeyEventArgs(Keys.Enter))
+    End Function
+
+    ''' <summary>Products (code, company cost), resources (name, value) for a structure; removed by Limpa.</summary>
+    Private Function Produto(codigo As String, custo As Decimal, Optional capacidade As Decimal = 0) As Integer
+        Dim nr = CInt(Consulta("Insert Into Produto (Codigo, Produto, UReduzida, VersaoNr, PesoLiquido, PesoBruto, GrupoNr) Values (@p0, @p0, 'UN', 0, 1, 1.5, 1); Select SCOPE_IDENTITY()", codigo))
+        Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, PrecoCusto, CustoEstrutura, Capacidade) Values (1, @p0, @p1, 1, @p2)", nr, custo, capacidade)
+        Return nr
+    End Function
+
+    Private Function Recurso(nome As String, valor As Decimal) As Integer
+        Return CInt(Consulta("Insert Into Recursos (Tipo, Recurso, Valor, Unidade) Values (1, @p0, @p1, 'H'); Select SCOPE_IDENTITY()", nome, valor))
+    End Function
+
+    Private Sub Limpa(prefixo As String)
+        Consulta("Delete From ProdutoEstru Where ProdutoNr In (Select ProdutoNr From Produto Where Codigo Like @p0);
+                  Delete From ProdutoCusto Where ProdutoNr In (Select ProdutoNr From Produto Where Codigo Like @p0);
+                  Delete From ProdutoEmpresa Where ProdutoNr In (Select ProdutoNr From Produto Where Codigo Like @p0);
+                  Delete From Produto Where Codigo Like @p0; Delete From Recursos Where Recurso Like @p0", prefixo & "%")
+    End Sub
+
+    ''' <summary>A product with a structure of two components and two resources (the second fixed).</summary>
+    Private Function ComEstrutura(p As String) As Integer
+        Dim pa = Produto(p & "A", 0, 100), c1 = Produto(p & "C1", 8.5D), c2 = Produto(p & "C2", 40D)
+        Dim r1 = Recurso(p & "R1", 45.5D), r2 = Recurso(p & "R2", 200D)
+        Consulta("Insert Into ProdutoEstru (ProdutoNr, VersaoNr, Item, ProdutoNre, Qtde) Values (@p0, 0, 1, @p1, 2.5), (@p0, 0, 2, @p2, 0.1);
+                  Insert Into ProdutoCusto (ProdutoNr, VersaoNr, Item, RecursoNr, Qtde, Fixo) Values (@p0, 0, 1, @p3, 0.05, 0), (@p0, 0, 2, @p4, 1, 1);
+                  Update Produto Set TemEstrutura=1 Where ProdutoNr=@p0", pa, c1, c2, r1, r2)
+        Return pa
+    End Function
+
+    Private Sub LimpaOrdem(nr As Object)
+        Consulta("Delete From OPInsumo Where OPNr=@p0; Delete From OPRecurso Where OPNr=@p0; Delete From OrdemProducao Where OPNr=@p0", nr)
+    End Sub
+
+    ''' <summary>The structure screen with product and company chosen, as a user enters them.</summary>
+    Private Function AbreEstrutura(codigo As String) As Form
+        Dim f = Abre(New AGE.ProdutoEstru)
+        Assert.True(Campo(f, "Codigo", codigo))
+        Assert.True(Campo(f, "PVendaNr", "1"))
+        Return f
+    End Function
+
+    <Fact>
+    Sub RecursoIncluiRecusaDuplicadoEmUsoNaoExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("REC")
+        Using f = Abre(New AGE.RecursoProd)
+            f.ActiveControl = f.Controls("Descricao")
+            f.Controls("Descricao").Text = "Máquina"
+            Assert.True(Chama(f, "VDActiveControl"))
+            Assert.Equal("1", f.Controls("Tipo").Text)
+            Assert.Empty(Grava(f, "Recurso", nome, "Valor", "45,50", "Unidade", "H"))
+            Dim nr = Consulta("Select RecursoNr From Recursos Where Recurso=@p0", nome)
+            Assert.Equal(45.5D, CDec(Consulta("Select Valor From Recursos Where RecursoNr=@p0", nr)))
+            Assert.Equal("Máquina", Linha(f, "Recurso", nome).Cells("Descricao").Value)
+            Chama(f, "DG_DblClick", Linha(f, "Recurso", nome))
+            Assert.Equal({"Recurso já cadastrado com o nº " & nr}, Grava(f, "RecursoNr", "", "Recurso", nome, "Valor", "1"))
+            Dim pa = Produto(nome, 0)
+            Consulta("Insert Into ProdutoCusto (ProdutoNr, VersaoNr, Item, RecursoNr, Qtde) Values (@p0, 0, 1, @p1, 1)", pa, nr)
+            Try
+                f.ActiveControl = f.Controls("dgdados")
+                Assert.Equal({"Confirma exclusão do Recurso?", "Produto " & nome & ", contém este Recurso na Tabela Produto Custo"}, Mensagens(Sub() Chama(f, "RemoveRow", Linha(f, "Recurso", nome)), DialogResult.Yes))
+            Finally
+                Consulta("Delete From ProdutoCusto Where ProdutoNr=@p0; Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", pa)
+            End Try
+            Mensagens(Sub() Chama(f, "RemoveRow", Linha(f, "Recurso", nome)), DialogResult.Yes)
+            Assert.Null(Consulta("Select RecursoNr From Recursos Where RecursoNr=@p0", nr))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub MotivoParadaIncluiEditaERecusaVazio()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("Parada ")
+        Using f = Abre(New AGE.MotParada)
+            CType(f.Controls("Programado"), Galdenix.Check).Checked = True
+            Assert.Empty(Grava(f, "Parada", nome, "Tipo", "Setup"))
+            Dim nr = Consulta("Select ParadaNr From MotivoParada Where Parada=@p0 And Programado=1", nome)
+            Assert.NotNull(nr)
+            Assert.Equal({"Parada já lançada com o nº " & nr}, Grava(f, "Parada", nome))
+            Chama(f, "DG_DblClick", Linha(f, "Parada", nome))
+            Assert.True(CType(f.Controls("Programado"), Galdenix.Check).Checked)
+            Assert.Empty(Grava(f, "Parada", nome & " B"))
+            Assert.Equal(nome & " B", Consulta("Select Parada From MotivoParada Where ParadaNr=@p0", nr))
+            Assert.Equal({"Necessário informar."}, Grava(f, "Parada", ""))
+            Consulta("Delete From MotivoParada Where ParadaNr=@p0", nr)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub MotivoRefugoIncluiEExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("Refugo ")
+        Using f = Abre(New AGE.MotRefugo)
+            Assert.Empty(Grava(f, "Refugo", nome))
+            Dim nr = Consulta("Select RefugoNr From MotivoRefugo Where Refugo=@p0", nome)
+            Assert.Equal({"Refugo já lançado com o nº " & nr}, Grava(f, "Refugo", nome))
+            f.ActiveControl = f.Controls("dgdados")
+            Mensagens(Sub() Chama(f, "RemoveRow", Linha(f, "Refugo", nome)), DialogResult.Yes)
+            Assert.Null(Consulta("Select RefugoNr From MotivoRefugo Where RefugoNr=@p0", nr))
+            Assert.Null(Linha(f, "Refugo", nome))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub EstruturaGravaCustoEAvisaPorEmail()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("PE"), mail = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Dim pa = Produto(p & "A", 0, 100), c1 = Produto(p & "C1", 8.5D), c2 = Produto(p & "C2", 40D)
+        Dim r1 = Recurso(p & "R1", 45.5D), r2 = Recurso(p & "R2", 200D)
+        Consulta("Update PVenda Set SMTPA='127.0.0.1', PortaSMTPA=@p0, EMailA='age@empresa.example' Where PVendaNr=1;
+                  Delete From alerta Where ProcessoNr=7 And PVendaNr=1; Insert Into alerta (ProcessoNr, PVendaNr, email) Values (7, 1, 'producao@empresa.example')", Environment.GetEnvironmentVariable("AGE_SMTP_PORT"))
+        Dim antes = If(Directory.Exists(mail), Directory.GetFiles(mail).ToList, New List(Of String))
+        Try
+            Using f = AbreEstrutura(p & "A")
+                Assert.True(Celula(f, "fgProdutos", 0, "Codigoe", p & "C1"))
+                Assert.True(Celula(f, "fgProdutos", 0, "QtdeIT", "2,5"))
+                Assert.True(Celula(f, "fgProdutos", 1, "Codigoe", p & "C2"))
+                Assert.True(Celula(f, "fgProdutos", 1, "QtdeIT", "0,1"))
+                Assert.True(Celula(f, "fgRecursos", 0, "Recurso", p & "R1"))
+                Assert.True(Celula(f, "fgRecursos", 0, "Qtde", "0,05"))
+                Assert.True(Celula(f, "fgRecursos", 1, "Recurso", p & "R2"))
+                CType(f.Controls("fgRecursos"), DataGridView).Rows(1).Cells("Fixo").Value = True
+                Assert.True(Celula(f, "fgRecursos", 1, "Qtde", "1"))
+                ' 2,5 × 8,50 + 0,1 × 40 = 25,25 of materials; 0,05 × 45,50 + 200 / 100 (fixed, capacity 100) = 4,275
+                Assert.Equal("29,5250", f.Controls("PrecoCusto").Text)
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm"))))
+                Assert.Equal("", f.Controls("Codigo").Text)
+            End Using
+            Assert.Equal(2, CInt(Consulta("Select Count(*) From ProdutoEstru Where ProdutoNr=@p0 And VersaoNr=0", pa)))
+            Assert.Equal(2.5D, CDec(Consulta("Select Qtde From ProdutoEstru Where ProdutoNr=@p0 And ProdutoNre=@p1", pa, c1)))
+            Assert.Equal(True, CBool(Consulta("Select Fixo From ProdutoCusto Where ProdutoNr=@p0 And RecursoNr=@p1", pa, r2)))
+            Assert.Equal(29.525D, CDec(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=1", pa)))
+            Assert.Equal(True, CBool(Consulta("Select TemEstrutura From Produto Where ProdutoNr=@p0", pa)))
+            Dim novo = Directory.GetFiles(mail).Except(antes).Select(Function(m) File.ReadAllText(m)).ToList
+            Assert.Contains(novo, Function(m) m.Contains("To: producao@empresa.example") AndAlso
+                Text.Encoding.UTF8.GetString(Convert.FromBase64String(Text.RegularExpressions.Regex.Split(m, "\r?\n\r?\n")(1))).Contains("Produto " & p & "A"))
+            Using f = AbreEstrutura(p & "A")
+                Assert.Equal(p & "C2", CType(f.Controls("fgProdutos"), DataGridView).Rows(1).Cells("Codigoe").Value)
+                Assert.Equal("29,5250", f.Controls("PrecoCusto").Text)
+            End Using
+        Finally
+            Consulta("Update PVenda Set SMTPA=Null, PortaSMTPA=Null, EMailA=Null Where PVendaNr=1; Delete From alerta Where ProcessoNr=7 And PVendaNr=1")
+            Limpa(p)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub EstruturaRecusaSemItensCodigoRepetidoEEmpresaSemProduto()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("PE")
+        Produto(p & "A", 0) : Produto(p & "C1", 1)
+        Try
+            Using f = AbreEstrutura(p & "A")
+                Assert.Equal({"Nenhum Item informado."}, Mensagens(Sub() Assert.False(Chama(f, "UPDateForm"))))
+                Assert.True(Celula(f, "fgProdutos", 0, "Codigoe", p & "C1"))
+                Assert.False(Celula(f, "fgProdutos", 1, "Codigoe", p & "C1"))
+                Assert.False(Celula(f, "fgProdutos", 1, "Codigoe", p & "A"))
+                Assert.False(Campo(f, "PVendaNr", "99"))
+            End Using
+        Finally
+            Limpa(p)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub OrdemProducaoExplodeEGravaNumerada()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("OP"), pa = ComEstrutura(p)
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p)
+        Dim nr = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='OrdemProducao'")
+        Try
+            Using f = Abre(New AGE.OrdemProducao)
+                Assert.True(Campo(f, "PVendaNr", "1"))
+                Assert.True(Campo(f, "EmitidoEm", Today.ToString("dd/MM/yyyy")))
+                Assert.True(Campo(f, "LocalNrI", local.ToString))
+                Assert.True(Campo(f, "Codigo", p & "A"))
+                Assert.True(Campo(f, "Qtde", "100"))
+                Chama(f, "cmdExplodir_Click", f.Controls("cmdExplodir"), EventArgs.Empty)
+                Dim g As DataGridView = f.Controls("FGrade"), r As DataGridView = f.Controls("fgRecursos")
+                Assert.Equal({p & "C1", p & "C2"}, {g.Rows(2).Cells("Codigo").Value, g.Rows(3).Cells("Codigo").Value})
+                Assert.Equal(250D, CDec(g.Rows(2).Cells("QtdePedida").Value))
+                ' Resources at the order's quantity, a fixed one once: 0,05 × 100 h and 1 setup.
+                Assert.Equal(5D, CDec(r.Rows(2).Cells("Qtde").Value))
+                Assert.Equal(1D, CDec(r.Rows(3).Cells("Qtde").Value))
+                ' 250 × 8,50 + 10 × 40 + 5 × 45,50 + 1 × 200
+                Assert.Equal("2.952,50", f.Controls("CustoPrevisto").Text)
+                Assert.Equal({"Ordem de Produção gravada com o Nº.: " & CDec(nr)}, Mensagens(Sub() Chama(f, "UPDateForm")))
+            End Using
+            Assert.Equal(100D, CDec(Consulta("Select Qtde From OrdemProducao Where OPNr=@p0 And ProdutoNr=@p1", nr, pa)))
+            Assert.Equal(2, CInt(Consulta("Select Count(*) From OPInsumo Where OPNr=@p0", nr)))
+            Assert.Equal(200D, CDec(Consulta("Select R.Valor From OPRecurso R Inner Join Recursos RC On RC.RecursoNr=R.RecursoNr Where OPNr=@p0 And Recurso=@p1", nr, p & "R2")))
+            Assert.Equal(CDec(nr) + 1, CDec(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='OrdemProducao'")))
+        Finally
+            LimpaOrdem(nr)
+            Consulta("Delete From EstoqueLocal Where LocalNr=@p0", local)
+            Limpa(p)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub OrdemProducaoRecusaProdutoSemEstruturaCampoVazioEAcimaDaCapacidade()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("OP"), pa = ComEstrutura(p)
+        Produto(p & "S", 0)
+        Try
+            Using f = Abre(New AGE.OrdemProducao)
+                Assert.True(Campo(f, "PVendaNr", "1"))
+                Assert.False(Campo(f, "Codigo", p & "S"))
+                Assert.True(Campo(f, "Codigo", p & "A"))
+                Assert.Equal({"Quantidade é maior do que capacidade produtiva." & vbCr & vbCr & "Confirma quantidade?"}, Mensagens(Sub() Assert.False(Campo(f, "Qtde", "150")), DialogResult.No))
+                Assert.Equal({"Necessário informar.: Local de entrada"}, Mensagens(Sub() Chama(f, "cmdExplodir_Click", f.Controls("cmdExplodir"), EventArgs.Empty)))
+                Assert.Equal("", CType(f.Controls("FGrade"), DataGridView).Rows(2).Cells("Codigo").FormattedValue)
+            End Using
+        Finally
+            Limpa(p)
+        End Try
+    End Sub
+End Class
