@@ -325,7 +325,7 @@ GO
 -- Settings the product screen reads: 50 = the product's name is typed (0) or composed from the
 -- model in 51 (1).
 IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
-    INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)')
+    INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)', 'Int32', N'Cadastros')
 GO
 
 -- Borrowed until 500-producao.sql holds them: what the product's usage checks read.
