@@ -447,7 +447,7 @@ Public Class OPApontamento
                             Dim Qt As Decimal = 0.0
                             If cRef = 0 Then Qt = Me.Controls("Qtde").Text Else Qt = Me.Controls("QtdeR" & cRef).Text
                             Dim UPDate As String = clsForm.ControlsWhere(cETD, 0)
-                            UPDate = "UPDate Estoque Set EstoqueFisico=EstoqueFisico+" & DBNumber(Qt) & " Where " & UPDate
+                            UPDate = "UPDate Estoque Set EstoqueFisico=EstoqueFisico+" & DBNumber(Qt) & " Where Ano=0 And " & UPDate
                             If cRef > 0 Then UPDate &= " And EstoqueFisico-" & DBNumber(Qt * -1) & ">=0.0"
                             Ret = moInsertSql(UPDate, Transact, Nothing)
                             If Ret = 0 And cRef = 0 Then
@@ -486,7 +486,8 @@ Public Class OPApontamento
                 MessageBox.Show(Mula.var, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                 Mula.var = ""
                 clsCtrls.ClearCtrls(clsForm.SelectCtrls(Me.Controls, "notify", {"GR"}))
-                Me.Controls("OPSerie").Focus()
+                PreSerie(CType(Me.Controls("OPSerie"), TextBox), XElement.Parse(Me.Controls("OPSerie").Tag))
+                Me.Controls("OPNr").Focus()
             End If
         End Using
         Return Ret
@@ -523,7 +524,7 @@ Public Class OPApontamento
                     If DTEncerramento = "" Then
                         If MessageBox.Show("Confirma a exclusão do lançamento?", Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = vbYes Then
                             Dim UPDate As String = clsForm.ControlsWhere(cETD, 0)
-                            UPDate = "UPDate Estoque Set EstoqueFisico=EstoqueFisico-" & DBNumber(nQtdeTot) & " Where " & UPDate & " And EstoqueFisico-" & DBNumber(nQtdeTot) & ">=0.0"
+                            UPDate = "UPDate Estoque Set EstoqueFisico=EstoqueFisico-" & DBNumber(nQtdeTot) & " Where Ano=0 And " & UPDate & " And EstoqueFisico-" & DBNumber(nQtdeTot) & ">=0.0"
                             Dim Ret As Integer = moInsertSql(UPDate, Transact, Nothing)
                             If Ret > 0 Then
                                 UPDate = "Delete From MVEstoqueItem Where OcorrenciaNr=" & DBNumber(Row.Cells("OcorrenciaNr").FormattedValue) & " And LocalNr=" & DBNumber(Row.Cells("LocalNr").FormattedValue)

@@ -26,11 +26,13 @@ Public Class ProducaoTests
         Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
     End Function
 
-    ''' <summary>Types text into a field of an old-style screen and leaves it (its Validating handler).</summary>
+    ''' <summary>Enters a field of an old-style screen (its Enter handler), types text and leaves it (Validating).</summary>
     Private Function Campo(f As Form, nome As String, texto As String) As Boolean
+        Dim c As New AGE.AGEForms.FormControls
+        c.TxtFocus(f.Controls(nome), EventArgs.Empty)
         f.Controls(nome).Text = texto
         Dim e As New CancelEventArgs
-        Call New AGE.AGEForms.FormControls().TextValidating(f.Controls(nome), e)
+        c.TextValidating(f.Controls(nome), e)
         Return Not e.Cancel
     End Function
 
@@ -75,6 +77,32 @@ Public Class ProducaoTests
     Private Sub LimpaOrdem(nr As Object)
         Consulta("Delete From OPInsumo Where OPNr=@p0; Delete From OPRecurso Where OPNr=@p0; Delete From OrdemProducao Where OPNr=@p0", nr)
     End Sub
+
+    ''' <summary>An open order (serie 1) of the structured product, 100 with 5% allowed over, into a new location.</summary>
+    Private Function Ordem(p As String, pa As Integer, ByRef local As Object) As Object
+        local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p)
+        Dim nr = Consulta("Select IsNull(Max(OPNr),0)+1000 From OrdemProducao")
+        Consulta("Insert Into OrdemProducao (OPSerie, OPNr, PVendaNr, ProdutoNr, VersaoNr, Qtde, VariacaoProd, EmitidoEm, OperacaoNr, LocalNr, nLote) Values ('1', @p0, 1, @p1, 0, 100, 5, @p2, 1, @p3, '')", nr, pa, Today, local)
+        Return nr
+    End Function
+
+    Private Sub LimpaApontamentos(nr As Object, local As Object)
+        Consulta("Delete From MVEstoqueItem Where OcorrenciaNr In (Select OcorrenciaNr From MVEstoque Where OPNr=@p0); Delete From MVEstoque Where OPNr=@p0;
+                  Delete From Estoque Where LocalNr=@p1; Delete From EstoqueLocal Where LocalNr=@p1", nr, local)
+        LimpaOrdem(nr)
+    End Sub
+
+    ''' <summary>The reporting screen on today, shift 3, with an order and the produced quantity and times entered.</summary>
+    Private Function AbreApontamento(nr As Object, qtde As String, inicio As String, termino As String) As Form
+        Dim f = Abre(New AGE.OPApontamento)
+        Assert.True(Campo(f, "Dia", Today.ToString("dd/MM/yyyy")))
+        Assert.True(Campo(f, "Turno", "3"))
+        Assert.True(Campo(f, "OPNr", nr.ToString))
+        Assert.True(Campo(f, "Qtde", qtde))
+        Assert.True(Campo(f, "hInicio", inicio))
+        Assert.True(Campo(f, "hTermino", termino))
+        Return f
+    End Function
 
     ''' <summary>The structure screen with product and company chosen, as a user enters them.</summary>
     Private Function AbreEstrutura(codigo As String) As Form
@@ -257,6 +285,66 @@ Public Class ProducaoTests
                 Assert.Equal("", CType(f.Controls("FGrade"), DataGridView).Rows(2).Cells("Codigo").FormattedValue)
             End Using
         Finally
+            Limpa(p)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub ApontamentoMoveEstoqueComRefugoEExclusaoDevolve()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("AP"), pa = ComEstrutura(p), local As Object = Nothing, nr = Ordem(p, pa, local)
+        Dim refugo = Consulta("Insert Into MotivoRefugo (Refugo) Values (@p0); Select SCOPE_IDENTITY()", p)
+        Consulta("Update ProdutoEmpresa Set PrecoCusto=29.525 Where ProdutoNr=@p0", pa)
+        Try
+            Using f = AbreApontamento(nr, "60", "0800", "1200")
+                Assert.Equal(p & "A", f.Controls("Codigo").Text)
+                Assert.Equal("1.771,5000", f.Controls("Valor").Text)
+                Assert.True(Campo(f, "QtdeR1", "2"))
+                Assert.True(Campo(f, "RefugoNr1", refugo.ToString))
+                Assert.Equal(p, f.Controls("Refugo1").Text)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty)))
+                Assert.Equal(58D, CDec(Consulta("Select EstoqueFisico From Estoque Where Ano=0 And PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1", pa, local)))
+                Dim oc = Consulta("Select OcorrenciaNr From MVEstoque Where OPNr=@p0 And OperacaoNr=1 And Turno=3 And hInicio='0800'", nr)
+                Assert.Equal(-2D, CDec(Consulta("Select Qtde From MVEstoqueItem Where OcorrenciaNr=@p0 And Item=2 And RefugoNr=@p1", oc, refugo)))
+                Dim g As DataGridView = f.Controls("FGrade")
+                Dim linha = g.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("OcorrenciaNr").Value) = oc.ToString)
+                g.CurrentCell = linha.Cells("OPNr")
+                Assert.Equal({"Confirma a exclusão do lançamento?"}, Mensagens(Sub() Chama(f, "FGrade_KeyDown", g, New KeyEventArgs(Keys.Delete)), DialogResult.Yes))
+                Assert.Equal(0D, CDec(Consulta("Select EstoqueFisico From Estoque Where Ano=0 And ProdutoNr=@p0 And LocalNr=@p1", pa, local)))
+                Assert.Null(Consulta("Select OcorrenciaNr From MVEstoque Where OcorrenciaNr=@p0", oc))
+            End Using
+        Finally
+            LimpaApontamentos(nr, local)
+            Consulta("Delete From MotivoRefugo Where RefugoNr=@p0", refugo)
+            Limpa(p)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub ApontamentoRecusaAcimaDaOrdemHorarioRefugoSemMotivoEOrdemEncerrada()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("AP"), pa = ComEstrutura(p), local As Object = Nothing, nr = Ordem(p, pa, local)
+        Try
+            Using f = AbreApontamento(nr, "106", "0800", "1200")
+                Dim grava = Function() Mensagens(Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty))
+                ' 100 with 5% allowed over: 105 at most.
+                Assert.Equal({"A quantidade informada ultrapassa o limite da Ordem de Produção. Não será possivel realizar apontamento." & vbCr & vbCr & "Quantidade máxima: 105"}, grava())
+                Assert.Equal("1", f.Controls("OPSerie").Text)
+                Assert.True(Campo(f, "OPNr", nr.ToString)) : Assert.True(Campo(f, "Qtde", "10"))
+                Assert.True(Campo(f, "hInicio", "1300")) : Assert.True(Campo(f, "hTermino", "1200"))
+                Assert.Equal({"Horário término deve ser maior ou igual a horário início."}, grava())
+                Assert.True(Campo(f, "hInicio", "1100")) : Assert.True(Campo(f, "QtdeR1", "2"))
+                Assert.Equal({"Necessário informar motivo do refugo."}, grava())
+                Assert.True(Campo(f, "QtdeR1", "12"))
+                Assert.Equal({"Total quantidade refugada não pode ser maior que quantidade produzida."}, grava())
+                Assert.Equal({"Data apontamento não deve ser maior do que hoje."}, Mensagens(Sub() Assert.False(Campo(f, "Dia", Today.AddDays(1).ToString("dd/MM/yyyy")))))
+                Consulta("Update OrdemProducao Set DTTermino=@p1 Where OPNr=@p0", nr, Today)
+                Assert.True(Campo(f, "Dia", Today.ToString("dd/MM/yyyy"))) : Assert.True(Campo(f, "Turno", "3"))
+                Assert.False(Campo(f, "OPNr", nr.ToString))
+            End Using
+            Assert.Null(Consulta("Select OcorrenciaNr From MVEstoque Where OPNr=@p0", nr))
+        Finally
+            LimpaApontamentos(nr, local)
             Limpa(p)
         End Try
     End Sub

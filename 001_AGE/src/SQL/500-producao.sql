@@ -206,3 +206,25 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('OrdemProducao', '12', N'Recurso', N'Select Recurso,RecursoNr,0.0 Qtde,Valor vUnitario,0.0 Valor From Recursos Where Recurso=:Recurso:', 'Recurso'),
 ('OrdemProducao', '13', N'Recursos', N'Select Recurso,Valor From Recursos Where Recurso Like :Recurso:_% Order By Recurso', 'Recurso')
 GO
+
+-- Production reporting (OPApontamento, old-style): 8400 = 1 lets the production manager confirm
+-- scrap above the produced quantity, 8500 = 1 keeps the entry location of the order. A report is an
+-- MVEstoque of the operation 'Produção' (its OcorrenciaNr from 'Estoque', its document number from
+-- 'Apontamento') with the shift and times, item 1 the produced quantity and items 2-3 the scrap
+-- (negative, with its reason); the order's location and lot balance (Estoque Ano 0) takes them.
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
+(8400, 0, '0', N'Responsável pela produção confirma refugo acima do produzido (1) ou não (0)', 'Int32', N'Produção'),
+(8500, 0, '0', N'Bloquear o local de entrada da ordem no apontamento (1) ou não (0)', 'Int32', N'Produção')
+GO
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'Apontamento', 1, N'Apontamento de Produção', N'Produção')
+GO
+-- OPApontamento: the production operation and its counter (1), an open order (2), the person
+-- responsible (3), the scrap reasons (4, 5) and the reports of the day and shift (6).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('OPApontamento', '1', N'Operação de produção', N'Select OperacaoNr,''Apontamento'' Contador From OperacaoCVP Where MovimentoNr=-1 And Operacao=''Produção''', ''),
+('OPApontamento', '2', N'Ordem de produção aberta', N'Select OP.PVendaNr,PD.Codigo,PD.Produto,OP.ProdutoNr,OP.LocalNr,EL.Local,IsNull(OP.nLote,'''') nLote,IsNull(PE.PrecoCusto,0) PrecoCusto,OP.ExResponsavel From OrdemProducao OP Inner Join Produto PD On PD.ProdutoNr=OP.ProdutoNr Left Join EstoqueLocal EL On EL.LocalNr=OP.LocalNr Left Join ProdutoEmpresa PE On PE.ProdutoNr=OP.ProdutoNr And PE.PVendaNr=OP.PVendaNr Where OP.OPSerie=:OPSerie: And OP.OPNr=:OPNr: And OP.DTTermino Is Null', 'OPSerie,OPNr'),
+('OPApontamento', '3', N'Responsável', N'Select Colaborador Responsavel From Colaborador Where ColaboradorNr=:ResponsavelNr:', 'ResponsavelNr'),
+('OPApontamento', '4', N'Motivo do refugo 1', N'Select Refugo Refugo1 From MotivoRefugo Where RefugoNr=:RefugoNr1: And IsNull(Suspenso,0)=0', 'RefugoNr1'),
+('OPApontamento', '5', N'Motivo do refugo 2', N'Select Refugo Refugo2 From MotivoRefugo Where RefugoNr=:RefugoNr2: And IsNull(Suspenso,0)=0', 'RefugoNr2'),
+('OPApontamento', '6', N'Apontamentos do dia e turno', N'Select MV.OPSerie,MV.OPNr,PD.Codigo,PD.Produto,EL.Local,M0.Qtde,M0.PrecoCusto,M0.Valor,Concat(Left(MV.hInicio,2),'':'',Right(MV.hInicio,2)) hInicio,Concat(Left(MV.hTermino,2),'':'',Right(MV.hTermino,2)) hTermino,MV.ColaboradorNr ResponsavelNr,CL.Colaborador Responsavel,M1.Qtde QtdeR1,M1.RefugoNr RefugoNr1,R1.Refugo Refugo1,M2.Qtde QtdeR2,M2.RefugoNr RefugoNr2,R2.Refugo Refugo2,MV.OcorrenciaNr,MV.PVendaNr,M0.ProdutoNr,M0.LocalNr,M0.nLote,MV.ComprovanteSerie,MV.ComprovanteNr From MVEstoque MV Inner Join MVEstoqueItem M0 On M0.OcorrenciaNr=MV.OcorrenciaNr And M0.Item=1 Inner Join Produto PD On PD.ProdutoNr=M0.ProdutoNr Left Join EstoqueLocal EL On EL.LocalNr=M0.LocalNr Left Join Colaborador CL On CL.ColaboradorNr=MV.ColaboradorNr Left Join MVEstoqueItem M1 On M1.OcorrenciaNr=MV.OcorrenciaNr And M1.Item=2 Left Join MotivoRefugo R1 On R1.RefugoNr=M1.RefugoNr Left Join MVEstoqueItem M2 On M2.OcorrenciaNr=MV.OcorrenciaNr And M2.Item=3 Left Join MotivoRefugo R2 On R2.RefugoNr=M2.RefugoNr Where MV.OperacaoNr=:OperacaoNr: And MV.OPNr Is Not Null And MV.Dia=:Dia: And MV.Turno=:Turno: Order By MV.OcorrenciaNr', 'OperacaoNr,Dia,Turno')
+GO
