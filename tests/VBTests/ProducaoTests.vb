@@ -348,4 +348,64 @@ Public Class ProducaoTests
             Limpa(p)
         End Try
     End Sub
+
+    <Fact>
+    Sub ParadaGravaComMotivoRecarregaPorTurnoEExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("PA"), rec = Recurso(p, 45.5D)
+        Dim motivo = Consulta("Insert Into MotivoParada (Parada, Tipo, Programado) Values (@p0, 'Setup', 1); Select SCOPE_IDENTITY()", p)
+        Dim nr = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='APTParada'")
+        Try
+            Using f = Abre(New AGE.APTParada)
+                Assert.True(Campo(f, "Dia", Today.ToString("dd/MM/yyyy")))
+                Assert.True(Campo(f, "Turno", "3"))
+                Assert.True(Campo(f, "PVendaNr", "1"))
+                Assert.True(Campo(f, "RecursoNr", rec.ToString))
+                Assert.True(Campo(f, "ParadaNr", motivo.ToString))
+                Assert.Equal(p, f.Controls("Parada").Text)
+                Assert.True(Campo(f, "hInicio", "1000"))
+                Assert.True(Campo(f, "hTermino", "1030"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty)))
+                Assert.Equal(CInt(motivo), Consulta("Select ParadaNr From APTParada Where APTNr=@p0 And RecursoNr=@p1 And Turno=3 And hTermino='1030'", nr, rec))
+                Assert.True(Campo(f, "Turno", "4"))
+                Dim g As DataGridView = f.Controls("FGrade")
+                Assert.Equal("", g.Rows(0).Cells("APTNr").FormattedValue)
+                Assert.True(Campo(f, "Turno", "3"))
+                Dim linha = g.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Recurso").Value) = p)
+                Assert.Equal("10:00", linha.Cells("hInicio").Value)
+                g.CurrentCell = linha.Cells("APTNr")
+                Assert.Equal({"Confirma a exclusão do apontamento?"}, Mensagens(Sub() Chama(f, "FGrade_KeyDown", g, New KeyEventArgs(Keys.Delete)), DialogResult.Yes))
+                Assert.Null(Consulta("Select APTNr From APTParada Where APTNr=@p0", nr))
+            End Using
+        Finally
+            Consulta("Delete From APTParada Where RecursoNr=@p0; Delete From MotivoParada Where ParadaNr=@p1", rec, motivo)
+            Limpa(p)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub ParadaRecusaMotivoSuspensoTerminoAntesDoInicioECampoVazio()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("PA"), rec = Recurso(p, 1D)
+        Dim motivo = Consulta("Insert Into MotivoParada (Parada, Suspenso) Values (@p0, 1); Select SCOPE_IDENTITY()", p)
+        Dim ativo = Consulta("Insert Into MotivoParada (Parada) Values (@p0); Select SCOPE_IDENTITY()", p & "B")
+        Try
+            Using f = Abre(New AGE.APTParada)
+                Assert.True(Campo(f, "Turno", "3"))
+                Assert.True(Campo(f, "PVendaNr", "1"))
+                Assert.True(Campo(f, "RecursoNr", rec.ToString))
+                Assert.False(Campo(f, "ParadaNr", motivo.ToString))
+                Assert.True(Campo(f, "ParadaNr", ativo.ToString))
+                Assert.True(Campo(f, "hInicio", "1100"))
+                Dim grava = Function() Mensagens(Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty))
+                Assert.Equal({"Necessário informar.: Término"}, grava())
+                Assert.True(Campo(f, "hTermino", "1030"))
+                Assert.Equal({"Horário término deve ser maior ou igual a horário início."}, grava())
+            End Using
+            Assert.Null(Consulta("Select APTNr From APTParada Where RecursoNr=@p0", rec))
+        Finally
+            Consulta("Delete From MotivoParada Where ParadaNr In (@p0, @p1)", motivo, ativo)
+            Limpa(p)
+        End Try
+    End Sub
 End Class

@@ -228,3 +228,36 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('OPApontamento', '5', N'Motivo do refugo 2', N'Select Refugo Refugo2 From MotivoRefugo Where RefugoNr=:RefugoNr2: And IsNull(Suspenso,0)=0', 'RefugoNr2'),
 ('OPApontamento', '6', N'Apontamentos do dia e turno', N'Select MV.OPSerie,MV.OPNr,PD.Codigo,PD.Produto,EL.Local,M0.Qtde,M0.PrecoCusto,M0.Valor,Concat(Left(MV.hInicio,2),'':'',Right(MV.hInicio,2)) hInicio,Concat(Left(MV.hTermino,2),'':'',Right(MV.hTermino,2)) hTermino,MV.ColaboradorNr ResponsavelNr,CL.Colaborador Responsavel,M1.Qtde QtdeR1,M1.RefugoNr RefugoNr1,R1.Refugo Refugo1,M2.Qtde QtdeR2,M2.RefugoNr RefugoNr2,R2.Refugo Refugo2,MV.OcorrenciaNr,MV.PVendaNr,M0.ProdutoNr,M0.LocalNr,M0.nLote,MV.ComprovanteSerie,MV.ComprovanteNr From MVEstoque MV Inner Join MVEstoqueItem M0 On M0.OcorrenciaNr=MV.OcorrenciaNr And M0.Item=1 Inner Join Produto PD On PD.ProdutoNr=M0.ProdutoNr Left Join EstoqueLocal EL On EL.LocalNr=M0.LocalNr Left Join Colaborador CL On CL.ColaboradorNr=MV.ColaboradorNr Left Join MVEstoqueItem M1 On M1.OcorrenciaNr=MV.OcorrenciaNr And M1.Item=2 Left Join MotivoRefugo R1 On R1.RefugoNr=M1.RefugoNr Left Join MVEstoqueItem M2 On M2.OcorrenciaNr=MV.OcorrenciaNr And M2.Item=3 Left Join MotivoRefugo R2 On R2.RefugoNr=M2.RefugoNr Where MV.OperacaoNr=:OperacaoNr: And MV.OPNr Is Not Null And MV.Dia=:Dia: And MV.Turno=:Turno: Order By MV.OcorrenciaNr', 'OperacaoNr,Dia,Turno')
 GO
+
+-- Stoppages (APTParada, old-style): a resource (machine, line) stopped from hInicio to hTermino on a
+-- day and shift for a reason (MotivoParada), numbered by the Contadores document 'APTParada'.
+CREATE TABLE APTParada (
+    APTSerie nvarchar(10) NOT NULL,
+    APTNr decimal(18, 0) NOT NULL,
+    PVendaNr int NOT NULL,
+    Dia date NOT NULL,
+    Turno int NOT NULL,
+    RecursoNr int NOT NULL,
+    ParadaNr int NOT NULL,
+    hInicio nvarchar(5) NOT NULL,
+    hTermino nvarchar(5) NOT NULL,
+    Observacao nvarchar(200) NULL,
+    UsuarioNr int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    CONSTRAINT PK_APTParada PRIMARY KEY CLUSTERED (APTSerie, APTNr)
+)
+GO
+CREATE INDEX IX_APTParada_Dia ON APTParada (Dia, Turno)
+GO
+CREATE INDEX IX_APTParada_ParadaNr ON APTParada (ParadaNr)
+GO
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'APTParada', 1, N'Apontamento de Paradas', N'Produção')
+GO
+-- APTParada: company (1), resource (2), reason (3) and the stoppages of the day and shift (4).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('APTParada', '1', N'Empresa', N'Select PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr And UP.UsuarioNr=:UsuarioNr: Where PV.PVendaNr=:PVendaNr:', 'PVendaNr,UsuarioNr'),
+('APTParada', '2', N'Recurso', N'Select Recurso From Recursos Where RecursoNr=:RecursoNr:', 'RecursoNr'),
+('APTParada', '3', N'Motivo de parada', N'Select Parada From MotivoParada Where ParadaNr=:ParadaNr: And IsNull(Suspenso,0)=0', 'ParadaNr'),
+('APTParada', '4', N'Paradas do dia e turno', N'Select AP.APTSerie,AP.APTNr,AP.PVendaNr,PV.NomeCurto PVenda,AP.RecursoNr,RC.Recurso,AP.ParadaNr,MP.Parada,Concat(Left(AP.hInicio,2),'':'',Right(AP.hInicio,2)) hInicio,Concat(Left(AP.hTermino,2),'':'',Right(AP.hTermino,2)) hTermino,AP.Observacao From APTParada AP Left Join PVenda PV On PV.PVendaNr=AP.PVendaNr Left Join Recursos RC On RC.RecursoNr=AP.RecursoNr Left Join MotivoParada MP On MP.ParadaNr=AP.ParadaNr Where AP.Dia=:Dia: And AP.Turno=:Turno: Order By AP.APTNr', 'Dia,Turno')
+GO
