@@ -408,4 +408,40 @@ Public Class ProducaoTests
             Limpa(p)
         End Try
     End Sub
+
+    <Fact>
+    Sub EspecificacaoIncluiNumeradaEditaEExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("EQ"), pa = Produto(p, 1)
+        Try
+            Using f = Abre(New AGE.EspQualidade)
+                Dim grava = Function() Mensagens(Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty))
+                Assert.True(Campo(f, "Codigo", p))
+                For Each e In {"Espessura", "Cor"}
+                    Assert.True(Campo(f, "Especificacao", e)) : Assert.True(Campo(f, "Unidade", "mm"))
+                    Assert.True(Campo(f, "ValorMin", "2,5")) : Assert.True(Campo(f, "ValorMax", "3"))
+                    Assert.Empty(grava())
+                Next
+                Assert.Equal(2, CInt(Consulta("Select Item From EspQualidade Where ProdutoNr=@p0 And Especificacao='Cor' And ValorMin=2.5", pa)))
+                Dim g As DataGridView = f.Controls("FGrade")
+                g.CurrentCell = g.Rows(0).Cells("Especificacao")
+                Chama(f, "FGrade_DoubleClick", g, EventArgs.Empty)
+                Assert.Equal("1", f.Controls("Item").Text)
+                Assert.True(Campo(f, "ValorMax", "3,2"))
+                Assert.Empty(grava())
+                Assert.Equal(3.2D, CDec(Consulta("Select ValorMax From EspQualidade Where ProdutoNr=@p0 And Item=1", pa)))
+                Assert.Equal("", f.Controls("Item").Text)
+                Assert.True(Campo(f, "Codigo", p))
+                Assert.Equal("Cor", g.Rows(1).Cells("Especificacao").Value)
+                g.CurrentCell = g.Rows(1).Cells("Especificacao")
+                Assert.Equal({"Confirma a exclusão da Especificação?"}, Mensagens(Sub() Chama(f, "FGrade_KeyDown", g, New KeyEventArgs(Keys.Delete)), DialogResult.Yes))
+                Assert.Null(Consulta("Select Item From EspQualidade Where ProdutoNr=@p0 And Item=2", pa))
+                Assert.Equal({"Necessário informar.: Especificação"}, grava())
+                Assert.False(Campo(f, "Codigo", p & "X"))
+            End Using
+        Finally
+            Consulta("Delete From EspQualidade Where ProdutoNr=@p0", pa)
+            Limpa(p)
+        End Try
+    End Sub
 End Class

@@ -328,10 +328,6 @@ IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
     INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)', 'Int32', N'Cadastros')
 GO
 
--- Borrowed until 500-producao.sql holds them: what the product's usage checks read.
-CREATE TABLE EspQualidade (ProdutoNr int NOT NULL, Item int NOT NULL, CONSTRAINT PK_EspQualidade PRIMARY KEY CLUSTERED (ProdutoNr, Item))
-GO
-
 -- Borrowed until 200-vendas.sql holds them (product, partner, vehicle and address usage checks;
 -- the cost centre and payment form Parametros and the finance registers check).
 CREATE TABLE PedidoVenda (Serie int NOT NULL, PedidoNr int NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL,

@@ -261,3 +261,27 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('APTParada', '3', N'Motivo de parada', N'Select Parada From MotivoParada Where ParadaNr=:ParadaNr: And IsNull(Suspenso,0)=0', 'ParadaNr'),
 ('APTParada', '4', N'Paradas do dia e turno', N'Select AP.APTSerie,AP.APTNr,AP.PVendaNr,PV.NomeCurto PVenda,AP.RecursoNr,RC.Recurso,AP.ParadaNr,MP.Parada,Concat(Left(AP.hInicio,2),'':'',Right(AP.hInicio,2)) hInicio,Concat(Left(AP.hTermino,2),'':'',Right(AP.hTermino,2)) hTermino,AP.Observacao From APTParada AP Left Join PVenda PV On PV.PVendaNr=AP.PVendaNr Left Join Recursos RC On RC.RecursoNr=AP.RecursoNr Left Join MotivoParada MP On MP.ParadaNr=AP.ParadaNr Where AP.Dia=:Dia: And AP.Turno=:Turno: Order By AP.APTNr', 'Dia,Turno')
 GO
+
+-- Quality specifications per product (EspQualidade, old-style; read by the incoming inspection):
+-- what is checked, how and with what, and the accepted range in its unit.
+CREATE TABLE EspQualidade (
+    ProdutoNr int NOT NULL,
+    Item int NOT NULL,
+    Especificacao nvarchar(100) NOT NULL,
+    Metodo nvarchar(100) NULL,
+    Instrumento nvarchar(60) NULL,
+    Unidade nvarchar(6) NULL,
+    ValorMin decimal(18, 4) NULL,
+    ValorMax decimal(18, 4) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_EspQualidade PRIMARY KEY CLUSTERED (ProdutoNr, Item)
+)
+GO
+-- EspQualidade: the product (1) and its specifications (2).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('EspQualidade', '1', N'Produto', N'Select ProdutoNr,Produto From Produto Where Codigo=:Codigo:', 'Codigo'),
+('EspQualidade', '2', N'Especificações do produto', N'Select Item,Especificacao,Metodo,Instrumento,Unidade,ValorMin,ValorMax From EspQualidade Where ProdutoNr=:ProdutoNr: Order By Item', 'ProdutoNr')
+GO
