@@ -822,7 +822,9 @@ Public Class AGEControls
             If xs.Attribute("Series").Value <> "" Then
                 C.Series.Add(xs.@Series)
                 XESetSerie(xs, C.Series(xs.@Series))
-                readfunc.Invoke(F, {xs.Element("Bindings"), C.Series(xs.@Series)})
+                ' A source taking String() gets the Bindings element's attribute values (SerieXY, Table...).
+                Dim bind As Object = If(readfunc.GetParameters()(0).ParameterType Is GetType(String()), xs.Element("Bindings").Attributes.Select(Function(a) a.Value).ToArray, xs.Element("Bindings"))
+                readfunc.Invoke(F, {bind, C.Series(xs.@Series)})
                 If xs.Element("Paleta") IsNot Nothing Then
                     Dim Paleta = XEArrayColor(xs.Element("Paleta"))
                     For i = 0 To C.Series(xs.@Series).Points.Count - 1
