@@ -444,4 +444,44 @@ Public Class ProducaoTests
             Limpa(p)
         End Try
     End Sub
+
+    <Fact>
+    Sub GestaoMostraAOrdemComProduzidoRefugoGraficoEExcel()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("GP"), pa = ComEstrutura(p), local As Object = Nothing, nr = Ordem(p, pa, local)
+        Dim oc = CDec(Consulta("Select IsNull(Max(OcorrenciaNr),0)+1000 From MVEstoque"))
+        Consulta("Insert Into MVEstoque (OcorrenciaNr, PVendaNr, Dia, OperacaoNr, LocalNr, OPSerie, OPNr, Turno) Values (@p0, 1, @p2, 1, @p3, '1', @p1, 1);
+                  Insert Into MVEstoqueItem (OcorrenciaNr, Item, ProdutoNr, LocalNr, nLote, Qtde, RefugoNr) Values (@p0, 1, @p4, @p3, '', 60, Null), (@p0, 2, @p4, @p3, '', -2, 1)", oc, nr, Today, local, pa)
+        Try
+            Using f As New AGE.GestaoProducao
+                f.Show(MainWindow())
+                Dim campo = Function(nome As String, valor As String)
+                                Dim c = f.Controls.Find(nome, True)(0)
+                                c.Text = valor
+                                Return Mensagens(Sub() OForm.Funcs.VDActiveControl(c))
+                            End Function
+                Dim pesquisa = Function(visao As String) Mensagens(Sub() Chama(f, "ShowPesquisa", f.Controls.Find(visao, True)(0)))
+                Dim dados = CType(f.Controls.Find("dgDados", True)(0), DataGridView)
+                Assert.Empty(campo("Codigo", p & "A"))
+                Assert.Equal({"Consulta Ordens_2, não disponível."}, pesquisa("cmdOrdens"))
+                Assert.Empty(campo("PVendaNr", "1"))
+                Assert.Empty(pesquisa("cmdOrdens"))
+                Assert.Equal(1, dados.Rows.Count)
+                Assert.Equal(CDec(nr), CDec(dados.Rows(0).Cells("OPNr").Value))
+                Assert.Equal({60D, 2D, 40D}, {CDec(dados.Rows(0).Cells("Produzido").Value), CDec(dados.Rows(0).Cells("Refugo").Value), CDec(dados.Rows(0).Cells("Saldo").Value)})
+                Assert.StartsWith("Ordens de Produção - ", f.Controls.Find("HGrade", True)(0).Text)
+                Dim pasta = Path.Combine(Application.StartupPath, "Temp"), antes = Now.AddSeconds(-1)
+                Chama(f, "ExportExcel", f.Controls.Find("cmdExcel", True)(0))
+                Dim novos = Directory.GetFiles(pasta).Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                File.Delete(novos(0))
+                Assert.True(Chama(f, "IChart", f.Controls.Find("cmdChart", True)(0), "CHProdOrdens"))
+                Dim chart As Object = f.Controls.Find("ChartProducao", True)(0)
+                Assert.Equal(1, chart.Series(0).Points.Count)
+            End Using
+        Finally
+            LimpaApontamentos(nr, local)
+            Limpa(p)
+        End Try
+    End Sub
 End Class
