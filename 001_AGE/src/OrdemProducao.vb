@@ -320,6 +320,8 @@ Public Class OrdemProducao
 #Region " Grade "
 
     Private Sub FGrade_CellEnter(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles FGrade.CellEnter
+        ' Mono moves the focus between the grids while the closed form disposes them (clsDGV gone).
+        If clsDGV Is Nothing Then Exit Sub
         Dim DGV As DataGridView = FGrade
         clsDGV.CellEnter(sender, e)
         nRowChange = e.RowIndex
@@ -332,7 +334,7 @@ Public Class OrdemProducao
     End Sub
 
     Private Sub FGrade_CellLeave(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles FGrade.CellLeave
-        clsDGV.CellLeave(sender, e)
+        clsDGV?.CellLeave(sender, e)
         VisualFind.Visible = False
     End Sub
 
@@ -1915,6 +1917,8 @@ Public Class OrdemProducao
     End Function
 
     Private Sub fgRecursos_CellEnter(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles fgRecursos.CellEnter
+        ' Mono moves the focus between the grids while the closed form disposes them (clsDGV gone).
+        If clsDGV Is Nothing Then Exit Sub
         Dim DGV As DataGridView = fgRecursos
         clsDGV.CellEnter(sender, e)
         nRowChange = e.RowIndex
@@ -1926,7 +1930,7 @@ Public Class OrdemProducao
     End Sub
 
     Private Sub fgRecursos_CellLeave(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles fgRecursos.CellLeave
-        clsDGV.CellLeave(sender, e)
+        clsDGV?.CellLeave(sender, e)
     End Sub
 
     Private Sub fgRecursos_CellMouseClick(sender As Object, e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles fgRecursos.CellMouseClick

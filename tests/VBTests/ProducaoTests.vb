@@ -259,6 +259,17 @@ Public Class ProducaoTests
                 Assert.Equal("2.952,50", f.Controls("CustoPrevisto").Text)
                 Assert.Equal({"Ordem de Produção gravada com o Nº.: " & CDec(nr)}, Mensagens(Sub() Chama(f, "UPDateForm")))
             End Using
+            ' A saved order loads with its inputs, and the screen still closes (its fields locked, not its close button).
+            Using f = Abre(New AGE.OrdemProducao)
+                Assert.True(Campo(f, "PVendaNr", "1"))
+                Assert.True(Campo(f, "OPNr", nr.ToString))
+                Assert.Equal(p & "C1", CType(f.Controls("FGrade"), DataGridView).Rows(2).Cells("Codigo").Value)
+                Assert.False(f.Controls("PVendaNr").Enabled)
+                Assert.True(f.Controls("lbClose").Enabled)
+                CType(f.Controls("FGrade"), DataGridView).CurrentCell = CType(f.Controls("FGrade"), DataGridView).Rows(2).Cells("Codigo")
+                Chama(f, "lbClose_Click", f.Controls("lbClose"), EventArgs.Empty)
+                Assert.True(f.IsDisposed)
+            End Using
             Assert.Equal(100D, CDec(Consulta("Select Qtde From OrdemProducao Where OPNr=@p0 And ProdutoNr=@p1", nr, pa)))
             Assert.Equal(2, CInt(Consulta("Select Count(*) From OPInsumo Where OPNr=@p0", nr)))
             Assert.Equal(200D, CDec(Consulta("Select R.Valor From OPRecurso R Inner Join Recursos RC On RC.RecursoNr=R.RecursoNr Where OPNr=@p0 And Recurso=@p1", nr, p & "R2")))
