@@ -2,7 +2,8 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' The production screens through their own handlers: resources, downtime and scrap reasons, the
-''' product structure with its cost roll-up and change alert.
+''' product structure with its cost roll-up and change alert, production orders and their explosion,
+''' production and stoppage reporting, quality specifications and the production management searches.
 ''' </summary>
 Public Class ProducaoTests
     Private Function Abre(f As Form) As Form
