@@ -59,7 +59,13 @@ CREATE TABLE PVenda (
   UserCad INT NULL, Cadastrado DATETIME NULL, UserAlt INT NULL, Atualizado DATETIME NULL,
   -- Finance (issue 19): the company's default receiving account (BancoConta) and holiday calendar (Feriado).
   BancoContaNr INT NULL,
-  CalendarioNr INT NULL
+  CalendarioNr INT NULL,
+  -- Production (issue 17): the account that sends the change alerts (Infra.EmailAlerta).
+  SMTPA NVARCHAR(100) NULL,
+  PortaSMTPA INT NULL,
+  SMTPAutentA BIT NOT NULL DEFAULT 0,
+  EMailA NVARCHAR(100) NULL,
+  PWDEmailA NVARCHAR(200) NULL
 )
 GO
 CREATE TABLE UsuarioPVenda (UsuarioNr INT NOT NULL, PVendaNr INT NOT NULL, UserCad INT NULL, Cadastrado DATETIME NULL, PRIMARY KEY (UsuarioNr, PVendaNr))

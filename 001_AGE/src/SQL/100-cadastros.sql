@@ -328,14 +328,6 @@ IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
     INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)', 'Int32', N'Cadastros')
 GO
 
--- Borrowed until 500-producao.sql holds them: the product's usage checks read them.
-CREATE TABLE EspQualidade (ProdutoNr int NOT NULL, Item int NOT NULL, CONSTRAINT PK_EspQualidade PRIMARY KEY CLUSTERED (ProdutoNr, Item))
-GO
-CREATE TABLE OrdemProducao (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, ProdutoNr int NOT NULL, CONSTRAINT PK_OrdemProducao PRIMARY KEY CLUSTERED (OPSerie, OPNr))
-GO
-CREATE TABLE OPInsumo (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
-GO
-
 -- Borrowed until 200-vendas.sql holds them (product and partner usage checks).
 CREATE TABLE PedidoVenda (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL, ChapaVeiculo nvarchar(8) NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO

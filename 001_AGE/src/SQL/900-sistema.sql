@@ -89,3 +89,8 @@ GO
 UPDATE Aplicacao SET Codigo = Concat((Select f.Codigo From (Select APL, Form, Button, Codigo From Aplicacao) f Where f.APL = Aplicacao.APL And f.Form = Aplicacao.Form And f.Button Is Null), APLNr, '.')
 WHERE Codigo Is Null And Button Is Not Null
 GO
+
+-- The production orders' report of GestaoProducao's order searches (R_Ordens in 500-producao.sql).
+INSERT INTO Relatorio (Form, Descricao, Report, Params, Path)
+SELECT 'GestaoProducao', N'Ordens de produção', 'GestaoProducao.rdlc', 'GestaoProducao;R_Ordens', Numero FROM FormQuery WHERE Consulta='GestaoProducao' AND Numero LIKE 'Ordens%'
+GO

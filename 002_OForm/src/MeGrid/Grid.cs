@@ -67,13 +67,15 @@ namespace MeGrid
         /// </summary>
         public new DataGridViewCell FirstDisplayedCell
         {
-            get
-            {
-                DataGridViewColumn col = VisibleColumns.FirstOrDefault(c => c.Frozen) ?? (FirstDisplayedScrollingColumnIndex >= 0 ? Columns[FirstDisplayedScrollingColumnIndex] : VisibleColumns.FirstOrDefault());
-                int row = FirstDisplayedScrollingRowIndex >= 0 && FirstDisplayedScrollingRowIndex < Rows.Count ? FirstDisplayedScrollingRowIndex : Rows.Count > 0 ? 0 : -1;
-                return col == null || row < 0 ? null : this[col.Index, row];
-            }
+            get { return FirstDisplayedCellOf(this); }
             set { base.FirstDisplayedCell = value; }
+        }
+        /// <summary>The same for any grid, plain DataGridViews included.</summary>
+        public static DataGridViewCell FirstDisplayedCellOf(DataGridView grid)
+        {
+            DataGridViewColumn col = VisibleColumnsOf(grid).FirstOrDefault(c => c.Frozen) ?? (grid.FirstDisplayedScrollingColumnIndex >= 0 ? grid.Columns[grid.FirstDisplayedScrollingColumnIndex] : VisibleColumnsOf(grid).FirstOrDefault());
+            int row = grid.FirstDisplayedScrollingRowIndex >= 0 && grid.FirstDisplayedScrollingRowIndex < grid.Rows.Count ? grid.FirstDisplayedScrollingRowIndex : grid.Rows.Count > 0 ? 0 : -1;
+            return col == null || row < 0 ? null : grid[col.Index, row];
         }
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
