@@ -475,6 +475,11 @@ Public Class CadastrosTests
                 Assert.True(Digita(f, "ColaboradorNr", nrA.ToString))
                 Assert.Equal(nome, f.Controls("Colaborador").Text)
                 Assert.True(CType(f.Controls.Find("EhCliente", True).First, Galdenix.Check).Checked)
+                Using a = AGE.My.MyProject.Forms.Anexos
+                    a.Show(f)
+                    Assert.Equal({"Colaborador", "0", nrA.ToString}, {a.Controls("Form").Text, a.Controls("ChaveSerie").Text, a.Controls("ChaveNr").Text})
+                    Assert.Equal($"Colaborador {nome} - {nrA}", a.Controls("lbCaption").Text)
+                End Using
                 f.Controls("Colaborador").Text = nome & " A"
                 Assert.Empty(GravaForm(f))
                 Assert.Equal(nome & " A", Consulta("Select Colaborador From Colaborador Where ColaboradorNr=@p0", nrA))
@@ -491,6 +496,51 @@ Public Class CadastrosTests
                 Assert.Null(Consulta("Select ColaboradorNr From Colaborador Where ColaboradorNr=@p0", nrB))
             Finally
                 ApagaColaboradores(nrA, nrB)
+                ApagaEndereco(e)
+            End Try
+        End Using
+    End Sub
+    Private Shared Function Altera(doc As String) As String
+        Return doc.Substring(0, doc.Length - 1) & ((CInt(doc.Substring(doc.Length - 1)) + 1) Mod 10).ToString
+    End Function
+
+    Private Shared Sub MudaPessoa(f As Form, pessoa As String)
+        f.Controls("Pessoa").Text = pessoa
+        Chama(f, "PosPessoa", f.Controls("Pessoa"))
+    End Sub
+
+    <Fact>
+    Sub ColaboradorValidaCNPJCPFPelaPessoaERecusaDocumentoDeOutro()
+        Using f = Abre(Of AGE.Colaborador)()
+            Dim e = Endereco(), cnpj = Documento(12), cpf = Documento(9), nr As Object = Nothing
+            Try
+                Dim noticia = CType(f.GetType.GetField("Noticia", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f), ErrorProvider)
+                Assert.False(Digita(f, "CNPJCPF", Altera(cnpj)))
+                Assert.Equal("CNPJ " & f.Controls("CNPJCPF").Text & ", inválido.", noticia.GetError(f.Controls("CNPJCPF")))
+                MudaPessoa(f, "Física")
+                Assert.False(Digita(f, "CNPJCPF", Altera(cpf)))
+                Assert.True(Digita(f, "CNPJCPF", cpf))
+                MudaPessoa(f, "Estrangeira")
+                Assert.True(Digita(f, "CNPJCPF", "AB-123"))
+                MudaPessoa(f, "Jurídica")
+                For Each nome In {"Primeira", "Segunda"}
+                    Assert.True(Digita(f, "CNPJCPF", cnpj))
+                    f.Controls("Colaborador").Text = Unico(nome)
+                    Assert.True(Digita(f, "CEPC", e.CEP))
+                    f.Controls.Find("Numeroc", True).First.Text = "1"
+                    f.Controls.Find("LimiteCredito", True).First.Text = "1"
+                    Marca(f, "EhEquipe") : Marca(f, "vender")
+                    Dim msgs = GravaForm(f)
+                    If nr Is Nothing Then
+                        nr = Consulta("Select ColaboradorNr From Colaborador Where CNPJCPF=@p0", cnpj)
+                        Assert.NotNull(nr)
+                    Else
+                        Assert.Equal({"CNPJ/CPF e IE/RG pertence ao Colaborador nº " & nr.ToString}, msgs)
+                    End If
+                Next
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From Colaborador Where CNPJCPF=@p0", cnpj)))
+            Finally
+                ApagaColaboradores(nr)
                 ApagaEndereco(e)
             End Try
         End Using
