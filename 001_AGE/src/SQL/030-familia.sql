@@ -40,6 +40,7 @@ CREATE TABLE Produto (
     Origem int NULL,
     DescrEstru bit NOT NULL CONSTRAINT DF_Produto_DescrEstru DEFAULT (0),
     Suspenso bit NOT NULL CONSTRAINT DF_Produto_Suspenso DEFAULT (0),
+    ControlaValidade int NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
