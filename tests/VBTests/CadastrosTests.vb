@@ -485,11 +485,11 @@ Public Class CadastrosTests
                 Assert.Equal(nome & " A", Consulta("Select Colaborador From Colaborador Where ColaboradorNr=@p0", nrA))
 
                 Assert.True(Digita(f, "ColaboradorNr", nrA.ToString))
-                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, VendedorNr) Values ('T', @p0, @p0)", nrA)
+                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, VendedorNr) Values (9, @p0, @p0)", nrA)
                 Try
-                    Assert.Equal({"Deseja realmente excluir o Colaborador?", $"Pedido de Venda T-{nrA}, pertence este Vendedor"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                    Assert.Equal({"Deseja realmente excluir o Colaborador?", $"Pedido de Venda 9-{nrA}, pertence este Vendedor"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 Finally
-                    Consulta("Delete From PedidoVenda Where Serie='T' And PedidoNr=@p0", nrA)
+                    Consulta("Delete From PedidoVenda Where Serie=9 And PedidoNr=@p0", nrA)
                 End Try
                 Assert.True(Digita(f, "ColaboradorNr", nrB.ToString))
                 Assert.Equal({"Deseja realmente excluir o Colaborador?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))

@@ -328,55 +328,7 @@ IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
     INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)')
 GO
 
--- Borrowed until 710-fiscal-cadastros.sql holds it
-CREATE TABLE TableList (
-    Nome nvarchar(30) NOT NULL,
-    Codigo nvarchar(20) NOT NULL,
-    Descricao nvarchar(100) NULL,
-    CONSTRAINT PK_TableList PRIMARY KEY CLUSTERED (Nome, Codigo)
-)
-GO
-
--- Product groups (Produto.GrupoNr): 0 has no consumption unit, 3 is packaging weight in a
--- structure, 9 (services) has no unit content.
-INSERT INTO TableList (Nome, Codigo, Descricao) VALUES ('ProdGrupo', '0', N'Mercadoria para Revenda'),
-('ProdGrupo', '1', N'Matéria-Prima'), ('ProdGrupo', '2', N'Produto Acabado'), ('ProdGrupo', '3', N'Embalagem'),
-('ProdGrupo', '9', N'Serviço')
-GO
-
--- Borrowed until 500-producao.sql holds them: what the product's cost from its structure and its
--- usage checks read.
-CREATE TABLE Recursos (
-    RecursoNr int IDENTITY(1,1) NOT NULL,
-    Tipo int NOT NULL,
-    Recurso nvarchar(60) NOT NULL,
-    Valor decimal(18, 4) NOT NULL CONSTRAINT DF_Recursos_Valor DEFAULT (0),
-    CONSTRAINT PK_Recursos PRIMARY KEY CLUSTERED (RecursoNr)
-)
-GO
-CREATE TABLE ProdutoEstru (
-    ProdutoNr int NOT NULL,
-    VersaoNr int NOT NULL,
-    Item int NOT NULL,
-    ProdutoNre int NOT NULL,
-    Qtde decimal(18, 6) NOT NULL CONSTRAINT DF_ProdutoEstru_Qtde DEFAULT (0),
-    Reutiliza bit NOT NULL CONSTRAINT DF_ProdutoEstru_Reutiliza DEFAULT (0),
-    UserCad int NULL,
-    Cadastrado datetime NULL,
-    CONSTRAINT PK_ProdutoEstru PRIMARY KEY CLUSTERED (ProdutoNr, VersaoNr, Item)
-)
-GO
-CREATE TABLE ProdutoCusto (
-    ProdutoNr int NOT NULL,
-    VersaoNr int NOT NULL,
-    Item int NOT NULL,
-    RecursoNr int NOT NULL,
-    Qtde decimal(18, 6) NOT NULL CONSTRAINT DF_ProdutoCusto_Qtde DEFAULT (0),
-    Valor decimal(18, 4) NULL,
-    Fixo bit NOT NULL CONSTRAINT DF_ProdutoCusto_Fixo DEFAULT (0),
-    CONSTRAINT PK_ProdutoCusto PRIMARY KEY CLUSTERED (ProdutoNr, VersaoNr, Item)
-)
-GO
+-- Borrowed until 500-producao.sql holds them: what the product's usage checks read.
 CREATE TABLE EspQualidade (ProdutoNr int NOT NULL, Item int NOT NULL, CONSTRAINT PK_EspQualidade PRIMARY KEY CLUSTERED (ProdutoNr, Item))
 GO
 CREATE TABLE OrdemProducao (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, ProdutoNr int NOT NULL, CONSTRAINT PK_OrdemProducao PRIMARY KEY CLUSTERED (OPSerie, OPNr))
@@ -384,47 +336,25 @@ GO
 CREATE TABLE OPInsumo (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
--- Borrowed until 200-vendas.sql holds them (product and partner usage checks).
-CREATE TABLE PedidoVenda (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL, ChapaVeiculo nvarchar(8) NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+-- Borrowed until 200-vendas.sql holds them (product, partner, vehicle and address usage checks;
+-- the cost centre and payment form Parametros and the finance registers check).
+CREATE TABLE PedidoVenda (Serie int NOT NULL, PedidoNr int NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL,
+    ChapaVeiculo nvarchar(8) NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
-CREATE TABLE PedidoVItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE PedidoVItem (Serie int NOT NULL, PedidoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 CREATE TABLE TabelaPrecoItem (TabelaPrecoNr int NOT NULL, PVendaNr int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Borrowed until 210-logistica.sql holds it.
-CREATE TABLE ContratoVItem (Serie nvarchar(10) NOT NULL, ContratoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE ContratoVItem (Serie int NOT NULL, ContratoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Borrowed until 300-compras.sql holds them.
-CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+CREATE TABLE PedidoCompra (Serie int NOT NULL, PedidoNr int NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL,
+    cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
-CREATE TABLE PedidoCItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
-GO
-
--- Borrowed until 400-estoque.sql holds them.
-CREATE TABLE MVEstoque (OcorrenciaNr decimal(18, 0) NOT NULL, PVendaNr int NOT NULL, CONSTRAINT PK_MVEstoque PRIMARY KEY CLUSTERED (OcorrenciaNr))
-GO
-CREATE TABLE MVEstoqueItem (OcorrenciaNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
-GO
-
--- Borrowed until 600-financeiro.sql holds them (partner usage checks, customer's credit in use).
-CREATE TABLE Receber (ReceberNr decimal(18, 0) NOT NULL, ColaboradorNr int NULL, Cancelado int NULL, CONSTRAINT PK_Receber PRIMARY KEY CLUSTERED (ReceberNr))
-GO
-CREATE TABLE RCTitulos (ReceberNr decimal(18, 0) NOT NULL, Parcela int NOT NULL, Valor decimal(18, 2) NOT NULL, OutrosAcrescimos decimal(18, 2) NULL,
-    Abatimento decimal(18, 2) NULL, JuroDia decimal(9, 4) NULL, Multa decimal(9, 4) NULL, Descontopg decimal(9, 4) NULL, DiasLimite int NULL,
-    Vencimento date NULL, BancoContaNr int NULL, Compensado int NULL, AcordoNr int NULL)
-GO
-CREATE TABLE BancoConta (BancoContaNr int NOT NULL, PrazoJurosMulta int NULL, CONSTRAINT PK_BancoConta PRIMARY KEY CLUSTERED (BancoContaNr))
-GO
-
--- Borrowed until 710-fiscal-cadastros.sql holds it: the tax regimes a partner is in (CRT).
-CREATE TABLE RegimeTributario (CRTNr int NOT NULL, Regime nvarchar(60) NOT NULL, CONSTRAINT PK_RegimeTributario PRIMARY KEY CLUSTERED (CRTNr))
-GO
-INSERT INTO RegimeTributario (CRTNr, Regime) VALUES (1, N'Simples Nacional'), (2, N'Simples Nacional - excesso de sublimite'), (3, N'Regime Normal'),
-(4, N'Simples Nacional - MEI'), (5, N'Não Contribuinte')
-GO
-CREATE TABLE Pagar (PagarNr decimal(18, 0) NOT NULL, ColaboradorNr int NULL, CONSTRAINT PK_Pagar PRIMARY KEY CLUSTERED (PagarNr))
+CREATE TABLE PedidoCItem (Serie int NOT NULL, PedidoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Stored queries of the Cadastros screens (Consulta = what the control's Get/Browse names as query,

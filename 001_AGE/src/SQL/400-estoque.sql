@@ -85,6 +85,7 @@ CREATE TABLE Comprovantes (
     ComprovanteTP int NOT NULL,
     Comprovante nvarchar(60) NOT NULL,
     apelido nvarchar(20) NULL,
+    TituloTP int NULL,
     CONSTRAINT PK_Comprovantes PRIMARY KEY CLUSTERED (ComprovanteTP)
 )
 GO
@@ -119,28 +120,10 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'EstoqueLocal', N'2', N'Lista de colaboradores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', N'')
 GO
 
--- Borrowed until 710-fiscal-cadastros.sql holds it: operations; MovimentoNr -1 are the stock
--- operations, Mov their direction and DocsNr the document kind (Comprovantes) they carry.
-CREATE TABLE OperacaoCVP (
-    OperacaoNr int NOT NULL,
-    Operacao nvarchar(60) NOT NULL,
-    MovimentoNr int NOT NULL,
-    Mov int NOT NULL DEFAULT 1,
-    DocsNr nvarchar(30) NULL,
-    Comercial int NOT NULL DEFAULT 0,
-    CONSTRAINT PK_OperacaoCVP PRIMARY KEY CLUSTERED (OperacaoNr)
-)
-GO
-
 -- The stock operations and documents the stock screens look up by name.
 INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido) VALUES
 (90, N'Movimento de Estoque', N'mve'), (91, N'Transferência de Local', N'tfl'), (92, N'Inventário', N'inv'),
 (93, N'Montagem', N'mnt'), (94, N'Desmontagem', N'dmt'), (95, N'Requisição de Material', N'req')
-GO
-INSERT INTO OperacaoCVP (OperacaoNr, Operacao, MovimentoNr, Mov, DocsNr) VALUES
-(901, N'Entrada Manual', -1, 1, '90'), (902, N'Saída Manual', -1, -1, '90'),
-(903, N'Transferência de Local', -1, -1, '91'), (904, N'Inventário', -1, 1, '92'),
-(905, N'Montagem', -1, 1, '93'), (906, N'Desmontagem', -1, -1, '94'), (907, N'Requisição de Material', -1, -1, '95')
 GO
 
 -- Stock movement (MVEstoque): company, operation, location, document, products and lots.

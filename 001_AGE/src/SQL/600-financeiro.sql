@@ -366,35 +366,6 @@ INSERT INTO OperacaoBancaria (OperacaoTP, Operacao, DC) VALUES (1, N'Depósito',
     (4, N'Estorno Crédito', 2), (5, N'Estorno Débito', 1), (6, N'Transferência', 2)
 GO
 
--- Borrowed until 100-cadastros.sql holds it: the partners the titles belong to.
-CREATE TABLE Colaborador (
-    ColaboradorNr int IDENTITY(1,1) NOT NULL,
-    Colaborador nvarchar(100) NOT NULL,
-    NomeCurto nvarchar(60) NULL,
-    Pessoa nvarchar(20) NOT NULL,
-    CNPJCPF nvarchar(20) NULL,
-    EMailC nvarchar(200) NULL,
-    Emails nvarchar(200) NULL,
-    CodLogc int NULL,
-    Numeroc nvarchar(20) NULL,
-    Complementoc nvarchar(60) NULL,
-    UserCad int NULL,
-    Cadastrado datetime NULL,
-    UserAlt int NULL,
-    Atualizado datetime NULL,
-    CONSTRAINT PK_Colaborador PRIMARY KEY CLUSTERED (ColaboradorNr)
-)
-GO
--- Borrowed until 400-estoque.sql holds it: the kinds of document a title comes from, and the
--- title kind (Titulos) each one gives its installments.
-CREATE TABLE Comprovantes (
-    ComprovanteTP int NOT NULL,
-    Comprovante nvarchar(60) NOT NULL,
-    apelido nvarchar(20) NULL,
-    TituloTP int NULL,
-    CONSTRAINT PK_Comprovantes PRIMARY KEY CLUSTERED (ComprovanteTP)
-)
-GO
 -- Borrowed until 610-financeiro-cadastros.sql holds it: the default accounts of receivables
 -- (MovimentoNr 1) and payables (2).
 CREATE TABLE ContasPadrao (

@@ -24,22 +24,10 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES
 (2000, 0, '#.##.###', 'Formato do Centro de Custo')
 GO
 
--- Borrowed until 200-vendas.sql holds it
-CREATE TABLE PedidoVenda (PedidoNr int NOT NULL, Serie int NOT NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY (Serie, PedidoNr))
-GO
-
 -- Borrowed until 210-logistica.sql holds it
 CREATE TABLE ContratoVenda (ContratoNr int NOT NULL, Serie int NOT NULL, FormaPagtoNr int NULL, CONSTRAINT PK_ContratoVenda PRIMARY KEY (Serie, ContratoNr))
 GO
 
--- Borrowed until 300-compras.sql holds it
-CREATE TABLE PedidoCompra (PedidoNr int NOT NULL, Serie int NOT NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY (Serie, PedidoNr))
-GO
-
--- Option lists (TableList, created by 500-producao.sql until 710-fiscal-cadastros.sql holds it).
-INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
-('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros')
-GO
 -- Projeto's lookups (Get) and lists (Browse): the project by its code, its group, cost centre and responsible user.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Projeto', '1', 'Projeto pelo código', 'Select P.DSProjeto,P.GrupoNr,G.Grupo,C.CDC,C.DSCDC,P.CDCNr,P.ResponsavelNr,U.Nome Responsavel From Projeto P Left Join GrupoPJ G On G.GrupoNr=P.GrupoNr Left Join CDC C On C.CDCNr=P.CDCNr Left Join Usuarios U On U.UsuarioNr=P.ResponsavelNr Where P.Projeto=@Projeto', 'Projeto'),

@@ -330,11 +330,19 @@ INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 ('MDFeStatus', '105', N'Processamento'), ('MDFeStatus', '-1', N'Rejeitado'), ('MDFeStatus', '0', N'Gravado'),
 ('NFEventoAcao', '0', N'Nenhuma'), ('NFEventoAcao', '1', N'Cancelar documento'), ('NFEventoAcao', '2', N'Carta de correção'),
 ('NFEventoAcao', '3', N'Encerrar documento'), ('NFEventoAcao', '4', N'Incluir condutor'), ('NFEventoAcao', '5', N'Manifestação do destinatário'),
-('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra')
+('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra'),
+-- Product groups (Produto.GrupoNr): 0 has no consumption unit, 3 is packaging weight in a structure,
+-- 9 (services) has no unit content.
+('ProdGrupo', '0', N'Mercadoria para Revenda'), ('ProdGrupo', '1', N'Matéria-Prima'), ('ProdGrupo', '2', N'Produto Acabado'),
+('ProdGrupo', '3', N'Embalagem'), ('ProdGrupo', '9', N'Serviço'),
+-- Who a project's standstill is on (610-financeiro-cadastros.sql).
+('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros')
 GO
 INSERT INTO RegimeTributario (CRTNr, Regime, CRT, CST) VALUES
 (1, N'Simples Nacional', 1, 'csosn'), (2, N'Simples Nacional - excesso de sublimite', 2, 'csosn'),
-(3, N'Regime Normal', 3, 'cst'), (4, N'Microempreendedor Individual', 4, 'csosn')
+(3, N'Regime Normal', 3, 'cst'), (4, N'Microempreendedor Individual', 4, 'csosn'),
+-- A foreign partner (Colaborador) is always 5, no ICMS taxpayer.
+(5, N'Não Contribuinte', 3, 'cst')
 GO
 -- Operations: the ones orders use and the stock and production operations their screens look up
 -- by name. -1: any operation (adjustments).
@@ -344,6 +352,12 @@ INSERT INTO OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, DocsNr, comerci
 (-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, NULL, 0), (-1, 3, N'Desmontagem', -1, NULL, 0),
 (-1, 4, N'Inventário', 0, NULL, 0), (-1, 5, N'Transferência de Local', 0, NULL, 0), (-1, 6, N'Inspeção', 0, NULL, 0),
 (-1, 7, N'Embarque', -1, NULL, 0)
+GO
+-- The stock operations the stock screens look up by name (400-estoque.sql).
+INSERT INTO OperacaoCVP (OperacaoNr, Operacao, MovimentoNr, Mov, DocsNr) VALUES
+(901, N'Entrada Manual', -1, 1, '90'), (902, N'Saída Manual', -1, -1, '90'),
+(903, N'Transferência de Local', -1, -1, '91'), (904, N'Inventário', -1, 1, '92'),
+(905, N'Montagem', -1, 1, '93'), (906, N'Desmontagem', -1, -1, '94'), (907, N'Requisição de Material', -1, -1, '95')
 GO
 SET IDENTITY_INSERT CFOPUso ON
 GO

@@ -37,14 +37,6 @@ FROM (SELECT 2000 Nr, '#.##.###' Mascara, N'Máscara do centro de custo' Descric
 WHERE NOT EXISTS (SELECT 1 FROM Personal p WHERE p.PersonalNr = m.Nr AND p.PVendaNr = 0)
 GO
 
--- Borrowed until 200-vendas.sql holds it: the sales orders' cost centre, which Parametros checks
--- before the cost-centre mask (2000) changes.
-CREATE TABLE PedidoVenda (
-    PedidoNr int NOT NULL,
-    CDCNr int NULL
-)
-GO
-
 -- Users (Usuarios, old-style): a user is found by number or name (the row fills the screen; the
 -- stored password goes to Senhaz) and listed by the number's look-up. Values come in as the
 -- screen's literals (:name:).
