@@ -49,6 +49,9 @@ CREATE TABLE PVenda (
   CNPJCPF NVARCHAR(20) NULL,
   IERG NVARCHAR(20) NULL,
   Logotipo VARBINARY(MAX) NULL,
+  -- Cadastros (issue 10): the company's commercial and delivery addresses (Endereco).
+  CodLogc INT NULL,
+  CodLoge INT NULL,
   -- Finance (issue 19): the company's default receiving account (BancoConta) and holiday calendar (Feriado).
   BancoContaNr INT NULL,
   CalendarioNr INT NULL

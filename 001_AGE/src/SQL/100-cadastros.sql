@@ -325,7 +325,7 @@ GO
 -- Settings the product screen reads: 50 = the product's name is typed (0) or composed from the
 -- model in 51 (1).
 IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
-    INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)')
+    INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)', 'Int32', N'Cadastros')
 GO
 
 -- Borrowed until 500-producao.sql holds them: what the product's usage checks read.
@@ -453,4 +453,17 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Colaborador', 'Logradourose', N'Logradouros do município', N'Select Distinct Logradouro Logradouroe From Endereco Where MunicipioNr=@MunicipioNre Order By Logradouro', 'MunicipioNre'),
 ('Colaborador', 'Enderecoe', N'Endereço', N'Select Top 1 CodLog CodLoge,Format(CEP,''00000-000'') CEPE From Endereco Where MunicipioNr=@MunicipioNre And Logradouro=@Logradouroe And Endereco=@Enderecoe Order By CodLog', 'MunicipioNre,Logradouroe,Enderecoe'),
 ('Colaborador', 'Enderecose', N'Endereços do logradouro', N'Select Endereco Enderecoe,Altura Alturae,Format(CEP,''00000-000'') CEPE,CodLog CodLoge From Endereco Where MunicipioNr=@MunicipioNre And Logradouro=@Logradouroe And Endereco Like @Enderecoe Order By Endereco,Altura', 'MunicipioNre,Logradouroe,Enderecoe')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Endereco', 'Pais', N'País com UFs', N'Select Top 1 Pais From UFS Where Pais=@Pais', 'Pais'),
+('Endereco', 'Paises', N'Países das UFs', N'Select Distinct Pais From UFS Where Pais Like @Pais Order By Pais', 'Pais'),
+('Endereco', 'CEP', N'Endereço pelo CEP', N'Select Top 1 E.CodLog,M.UF,U.UFIBGE,U.Regiao,M.Municipio,E.MunicipioNr,M.MunIBGE,E.Logradouro,E.Endereco,E.Altura,E.Bairro
+ From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Left Join UFS U On U.Pais=M.Pais And U.UF=M.UF Where M.Pais=@Pais And E.CEP=@CEP Order By E.CodLog', 'Pais,CEP'),
+('Endereco', 'UF', N'UF do país', N'Select UF,UFIBGE,Regiao From UFS Where Pais=@Pais And UF=@UF', 'Pais,UF'),
+('Endereco', 'UFs', N'UFs do país', N'Select UF,Descricao,UFIBGE,Regiao From UFS Where Pais=@Pais And UF Like @UF Order By UF', 'Pais,UF'),
+('Endereco', 'Municipio', N'Município da UF', N'Select MunicipioNr,MunIBGE From Municipio Where Pais=@Pais And UF=@UF And Municipio=@Municipio', 'Pais,UF,Municipio'),
+('Endereco', 'Municipios', N'Municípios da UF', N'Select Municipio,MunicipioNr,MunIBGE From Municipio Where Pais=@Pais And UF=@UF And Municipio Like @Municipio Order By Municipio', 'Pais,UF,Municipio'),
+('Endereco', 'Logradouros', N'Logradouros do município', N'Select Distinct Logradouro From Endereco Where MunicipioNr=@MunicipioNr And Logradouro Like @Logradouro Order By Logradouro', 'MunicipioNr,Logradouro'),
+('Endereco', 'Endereco', N'Endereço do logradouro', N'Select Top 1 CodLog,Altura,Bairro,CEP From Endereco Where MunicipioNr=@MunicipioNr And Logradouro=@Logradouro And Endereco=@Endereco Order By CodLog', 'MunicipioNr,Logradouro,Endereco'),
+('Endereco', 'Enderecos', N'Endereços do logradouro', N'Select Endereco,Altura,Format(CEP,''00000-000'') CEP,Bairro,CodLog From Endereco Where MunicipioNr=@MunicipioNr And Logradouro=@Logradouro And Endereco Like @Endereco Order By Endereco,Altura', 'MunicipioNr,Logradouro,Endereco')
 GO

@@ -20,8 +20,8 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('ParalisacaoPJ', '1', 'Responsabilidade pela paralisação', 'Select Descricao Responsabilidade From TableList Where Nome=''RespParalisacao'' And Codigo=@ResponsabilidadeNr', 'ResponsabilidadeNr')
 GO
 -- Masks of the codes: cost centres (2000), financial (2002) and managerial (2010) charts of accounts.
-INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES
-(2000, 0, '#.##.###', 'Formato do Centro de Custo')
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
+(2000, 0, '#.##.###', 'Formato do Centro de Custo', 'String', 'Financeiro')
 GO
 
 -- Borrowed until 210-logistica.sql holds it

@@ -349,15 +349,14 @@ GO
 INSERT INTO OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, DocsNr, comercial) VALUES
 (0, -1, N'Todas', 0, NULL, 0), (0, 1, N'Compra', 1, NULL, 1),
 (1, -1, N'Todas', 0, NULL, 0), (1, 1, N'Venda', -1, NULL, 1),
-(-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, NULL, 0), (-1, 3, N'Desmontagem', -1, NULL, 0),
-(-1, 4, N'Inventário', 0, NULL, 0), (-1, 5, N'Transferência de Local', 0, NULL, 0), (-1, 6, N'Inspeção', 0, NULL, 0),
+(-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, '93', 0), (-1, 3, N'Desmontagem', -1, '94', 0),
+(-1, 4, N'Inventário', 1, '92', 0), (-1, 5, N'Transferência de Local', -1, '91', 0), (-1, 6, N'Inspeção', 0, NULL, 0),
 (-1, 7, N'Embarque', -1, NULL, 0)
 GO
--- The stock operations the stock screens look up by name (400-estoque.sql).
+-- The stock operations the stock screens look up by name or number (400-estoque.sql); the ones
+-- above carry their stock documents (Comprovantes) too.
 INSERT INTO OperacaoCVP (OperacaoNr, Operacao, MovimentoNr, Mov, DocsNr) VALUES
-(901, N'Entrada Manual', -1, 1, '90'), (902, N'Saída Manual', -1, -1, '90'),
-(903, N'Transferência de Local', -1, -1, '91'), (904, N'Inventário', -1, 1, '92'),
-(905, N'Montagem', -1, 1, '93'), (906, N'Desmontagem', -1, -1, '94'), (907, N'Requisição de Material', -1, -1, '95')
+(901, N'Entrada Manual', -1, 1, '90'), (902, N'Saída Manual', -1, -1, '90'), (907, N'Requisição de Material', -1, -1, '95')
 GO
 SET IDENTITY_INSERT CFOPUso ON
 GO
