@@ -48,6 +48,19 @@ namespace MeGrid
         public IEnumerable<DataGridViewColumn> VisibleColumns => VisibleColumnsOf(this);
         /// <summary>The same for any grid, plain DataGridViews included.</summary>
         public static IEnumerable<DataGridViewColumn> VisibleColumnsOf(DataGridView grid) => grid.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
+        /// <summary>
+        /// Puts cell in place of the row's cell of that column, as row.Cells[column] = cell does in
+        /// .NET; Mono's setter inserts it, moving the row's later cells one column on.
+        /// </summary>
+        public static void SetCell(DataGridViewRow row, string column, DataGridViewCell cell)
+        {
+            int i = row.DataGridView.Columns[column].Index;
+            row.Cells[i] = cell;
+            if (row.Cells.Count > row.DataGridView.Columns.Count)
+            {
+                row.Cells.RemoveAt(i + 1);
+            }
+        }
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
