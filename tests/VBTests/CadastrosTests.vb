@@ -545,4 +545,70 @@ Public Class CadastrosTests
             End Try
         End Using
     End Sub
+    ''' <summary>Fills the address fields as the user does, from the country down; the save's messages.</summary>
+    Private Shared Function GravaEndereco(f As Form, uf As String, cep As String, endereco As String) As List(Of String)
+        Assert.True(Digita(f, "Pais", "Brasil"))
+        Assert.True(Digita(f, "CEP", cep))
+        Assert.True(Digita(f, "UF", uf))
+        Assert.True(Digita(f, "Municipio", "Cidade"))
+        f.Controls("Logradouro").Text = "Rua"
+        Assert.True(Digita(f, "Endereco", endereco))
+        f.Controls("Altura").Text = "1 a 99"
+        f.Controls("Bairro").Text = "Centro"
+        Return GravaForm(f)
+    End Function
+
+    <Fact>
+    Sub EnderecoGravaEditaPeloCEPEExcluiLivre()
+        Using f = Abre(Of AGE.Endereco)()
+            Dim uf = "Q" & Chr(65 + New Random().Next(26)), cepA = New Random().Next(10000000, 99999999).ToString, cepB = (CLng(cepA) + 1).ToString
+            Consulta("Delete From UFS Where Pais='Brasil' And UF=@p0; Insert Into UFS (Pais, UF, Descricao) Values ('Brasil', @p0, 'Teste')", uf)
+            Dim mun = Consulta("Insert Into Municipio (Pais, UF, Municipio, MunIBGE) Values ('Brasil', @p0, 'Cidade', 9999999); Select SCOPE_IDENTITY()", uf)
+            Dim colab As Object = Nothing
+            Try
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.False(Digita(f, "UF", "Q?"))
+                Assert.Empty(GravaEndereco(f, uf, cepA, "das Flores"))
+                Assert.Empty(GravaEndereco(f, uf, cepB, "dos Lírios"))
+                Dim codA = Consulta("Select CodLog From Endereco Where CEP=@p0", CInt(cepA))
+                Assert.Equal("das Flores", Consulta("Select Endereco From Endereco Where CodLog=@p0", codA))
+
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.True(Digita(f, "CEP", cepA))
+                Assert.Equal({codA.ToString, "Cidade", "das Flores"}, {f.Controls("CodLog").Text, f.Controls("Municipio").Text, f.Controls("Endereco").Text})
+                f.Controls("Bairro").Text = "Jardim"
+                Assert.Empty(GravaForm(f))
+                Assert.Equal("Jardim", Consulta("Select Bairro From Endereco Where CodLog=@p0", codA))
+
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.True(Digita(f, "CEP", cepA))
+                Using ec = PopUp(f, "EditaEndereco")
+                    ec.Controls("NewValue").Text = "dos Lírios"
+                    Dim codB = Consulta("Select CodLog From Endereco Where CEP=@p0", CInt(cepB))
+                    Assert.Equal({$"Já existe Endereco este nome.({codB})"}, Mensagens(Sub() Chama(f, "EditEndereco", ec.Controls("dkConfirma"))))
+                    ec.Controls("NewValue").Text = "das Rosas"
+                    Assert.Equal({"Endereco editado com sucesso."}, Mensagens(Sub() Chama(f, "EditEndereco", ec.Controls("dkConfirma"))))
+                End Using
+                Assert.Equal("das Rosas", Consulta("Select Endereco From Endereco Where CodLog=@p0", codA))
+                Using ec = PopUp(f, "EditaCEP")
+                    ec.Controls("NewValue").Text = cepB
+                    Assert.Equal({"CEP pertence ao Endereço abaixo." & vbCr & "Rua dos Lírios - Altura 1 a 99."}, Mensagens(Sub() Chama(f, "EditCEP", ec.Controls("dkConfirma"))))
+                    ec.Controls("NewValue").Text = (CLng(cepA) - 1).ToString
+                    Assert.Equal({"CEP editado com sucesso."}, Mensagens(Sub() Chama(f, "EditCEP", ec.Controls("dkConfirma"))))
+                End Using
+                Assert.Equal(CInt(cepA) - 1, CInt(Consulta("Select CEP From Endereco Where CodLog=@p0", codA)))
+
+                colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CodLogc) Values ('Vizinho', 'Física', @p0); Select SCOPE_IDENTITY()", codA)
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.True(Digita(f, "CEP", (CLng(cepA) - 1).ToString))
+                Assert.Equal({"Deseja realmente excluir o Endereço?", $"Colaborador Vizinho-{colab}, possuí este Endereco como Comercial"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Consulta("Delete From Colaborador Where ColaboradorNr=@p0", colab)
+                Assert.Equal({"Deseja realmente excluir o Endereço?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Null(Consulta("Select CodLog From Endereco Where CodLog=@p0", codA))
+            Finally
+                If colab IsNot Nothing Then Consulta("Delete From Colaborador Where ColaboradorNr=@p0", colab)
+                Consulta("Delete From Endereco Where MunicipioNr=@p0; Delete From Municipio Where MunicipioNr=@p0; Delete From UFS Where Pais='Brasil' And UF=@p1", mun, uf)
+            End Try
+        End Using
+    End Sub
 End Class
