@@ -355,7 +355,7 @@ Public Class ProdColaborador
             Next
         End With
         ' The last visible column fills the remaining grid width.
-        Dim coltxt As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim coltxt As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         coltxt.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
     Private Function VDActiveControl() As Boolean

@@ -611,4 +611,31 @@ Public Class CadastrosTests
             End Try
         End Using
     End Sub
+    <Fact>
+    Sub ProdColaboradorGravaEditaEExcluiOCodigoDoParceiro()
+        Using f = Abre(Of AGE.ProdColaborador)()
+            Dim nome = Unico("Cliente"), codigo = Unico("P")
+            Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa) Values (@p0, 'Física'); Select SCOPE_IDENTITY()", nome)
+            Dim prod = Consulta("Insert Into Produto (Codigo, Produto) Values (@p0, @p0); Select SCOPE_IDENTITY()", codigo)
+            Try
+                Assert.True(Digita(f, "ColaboradorNr", colab.ToString))
+                Assert.Equal(nome, f.Controls("Colaborador").Text)
+                Assert.False(Digita(f, "Codigo", codigo & "?"))
+                Assert.True(Digita(f, "Codigo", codigo))
+                Assert.Equal({"Necessário informar."}, Grava(f, "CodigoE", ""))
+                Assert.Empty(Grava(f, "CodigoE", "X-1"))
+                Assert.Equal("X-1", Consulta("Select CodigoE From ProdColaborador Where ColaboradorNr=@p0 And ProdutoNr=@p1", colab, prod))
+                Assert.NotNull(Linha(f, "Codigo", codigo))
+                Chama(f, "DG_DblClick", Linha(f, "Codigo", codigo))
+                Assert.Empty(Grava(f, "CodigoE", "X-2"))
+                Assert.Equal("X-2", Consulta("Select CodigoE From ProdColaborador Where ColaboradorNr=@p0 And ProdutoNr=@p1", colab, prod))
+                Assert.Equal(1, CType(f.Controls("dgdados"), DataGridView).Rows.Count)
+                Assert.Equal({"Confirma exclusão do(s) código(s)?"}, Exclui(f, Linha(f, "Codigo", codigo)))
+                Assert.Null(Consulta("Select CodigoE From ProdColaborador Where ColaboradorNr=@p0", colab))
+                Assert.Null(Linha(f, "Codigo", codigo))
+            Finally
+                Consulta("Delete From ProdColaborador Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0; Delete From Produto Where ProdutoNr=@p1", colab, prod)
+            End Try
+        End Using
+    End Sub
 End Class

@@ -467,3 +467,9 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Endereco', 'Endereco', N'Endereço do logradouro', N'Select Top 1 CodLog,Altura,Bairro,CEP From Endereco Where MunicipioNr=@MunicipioNr And Logradouro=@Logradouro And Endereco=@Endereco Order By CodLog', 'MunicipioNr,Logradouro,Endereco'),
 ('Endereco', 'Enderecos', N'Endereços do logradouro', N'Select Endereco,Altura,Format(CEP,''00000-000'') CEP,Bairro,CodLog From Endereco Where MunicipioNr=@MunicipioNr And Logradouro=@Logradouro And Endereco Like @Endereco Order By Endereco,Altura', 'MunicipioNr,Logradouro,Endereco')
 GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('ProdColaborador', 'Colaborador', N'Cliente ou fornecedor', N'Select Colaborador From Colaborador Where ColaboradorNr=@ColaboradorNr', 'ColaboradorNr'),
+('ProdColaborador', 'Colaboradores', N'Clientes e fornecedores', N'Select Colaborador,ColaboradorNr From Colaborador Where Colaborador Like @Colaborador Order By Colaborador', 'Colaborador'),
+('ProdColaborador', 'Produto', N'Produto pelo código', N'Select ProdutoNr,Produto From Produto Where Codigo=@Codigo', 'Codigo'),
+('ProdColaborador', 'Produtos', N'Produtos', N'Select Codigo,Produto,ProdutoNr From Produto Where Codigo Like @Codigo Order By Codigo', 'Codigo')
+GO
