@@ -120,7 +120,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'EstoqueLocal', N'2', N'Lista de colaboradores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', N'')
 GO
 
--- The stock operations and documents the stock screens look up by name.
+-- The stock documents (OperacaoCVP.DocsNr of the stock operations, 710-fiscal-cadastros.sql).
 INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido) VALUES
 (90, N'Movimento de Estoque', N'mve'), (91, N'Transferência de Local', N'tfl'), (92, N'Inventário', N'inv'),
 (93, N'Montagem', N'mnt'), (94, N'Desmontagem', N'dmt'), (95, N'Requisição de Material', N'req')

@@ -21,7 +21,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 GO
 -- Masks of the codes: cost centres (2000), financial (2002) and managerial (2010) charts of accounts.
 INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
-(2000, 0, '#.##.###', 'Formato do Centro de Custo', 'String', 'Financeiro')
+(2000, 0, '#.##.###', 'Formato do Centro de Custo', 'String', N'Financeiro')
 GO
 
 -- Borrowed until 210-logistica.sql holds it
