@@ -328,7 +328,7 @@ IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
     INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)', 'Int32', N'Cadastros')
 GO
 
--- Borrowed until 500-producao.sql holds them: what the product's usage checks read.
+-- Borrowed until 500-producao.sql holds them: the product's usage checks read them.
 CREATE TABLE EspQualidade (ProdutoNr int NOT NULL, Item int NOT NULL, CONSTRAINT PK_EspQualidade PRIMARY KEY CLUSTERED (ProdutoNr, Item))
 GO
 CREATE TABLE OrdemProducao (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, ProdutoNr int NOT NULL, CONSTRAINT PK_OrdemProducao PRIMARY KEY CLUSTERED (OPSerie, OPNr))
@@ -336,25 +336,22 @@ GO
 CREATE TABLE OPInsumo (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
--- Borrowed until 200-vendas.sql holds them (product, partner, vehicle and address usage checks;
--- the cost centre and payment form Parametros and the finance registers check).
-CREATE TABLE PedidoVenda (Serie int NOT NULL, PedidoNr int NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL,
-    ChapaVeiculo nvarchar(8) NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+-- Borrowed until 200-vendas.sql holds them (product, partner, vehicle and address usage checks).
+CREATE TABLE PedidoVenda (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL, ChapaVeiculo nvarchar(8) NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
-CREATE TABLE PedidoVItem (Serie int NOT NULL, PedidoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE PedidoVItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 CREATE TABLE TabelaPrecoItem (TabelaPrecoNr int NOT NULL, PVendaNr int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Borrowed until 210-logistica.sql holds it.
-CREATE TABLE ContratoVItem (Serie int NOT NULL, ContratoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE ContratoVItem (Serie nvarchar(10) NOT NULL, ContratoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Borrowed until 300-compras.sql holds them.
-CREATE TABLE PedidoCompra (Serie int NOT NULL, PedidoNr int NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL,
-    cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
-CREATE TABLE PedidoCItem (Serie int NOT NULL, PedidoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE PedidoCItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Stored queries of the Cadastros screens (Consulta = what the control's Get/Browse names as query,
