@@ -58,8 +58,9 @@ Public Class Decimais
             Return False
         End If
 
-        ' Editing is refused while more than two forms are open.
-        If Application.OpenForms.Count > 2 Then
+        ' Editing is refused while more than two forms are open (a screen that closed itself in its
+        ' Load stays listed, disposed, under Mono).
+        If Application.OpenForms.Cast(Of Form).Count(Function(f) Not f.IsDisposed) > 2 Then
             MessageBox.Show("Necessário fechar Formulário(s) aberto(s) para editar as configurações de decimais.", "Decimais", MessageBoxButtons.OK, MessageBoxIcon.None)
             Return False
         End If
