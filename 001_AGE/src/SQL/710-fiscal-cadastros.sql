@@ -344,7 +344,9 @@ INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 GO
 INSERT INTO RegimeTributario (CRTNr, Regime, CRT, CST) VALUES
 (1, N'Simples Nacional', 1, 'csosn'), (2, N'Simples Nacional - excesso de sublimite', 2, 'csosn'),
-(3, N'Regime Normal', 3, 'cst'), (4, N'Microempreendedor Individual', 4, 'csosn')
+(3, N'Regime Normal', 3, 'cst'), (4, N'Microempreendedor Individual', 4, 'csosn'),
+-- A foreign partner (Colaborador) is always 5, no ICMS taxpayer.
+(5, N'Não Contribuinte', 3, 'cst')
 GO
 -- Operations: the ones orders use and the stock and production operations their screens look up
 -- by name. -1: any operation (adjustments).
