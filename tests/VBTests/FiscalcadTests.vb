@@ -28,6 +28,22 @@ Public Class FiscalcadTests
         Return CType(f.Controls(grade), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
     End Function
 
+
+    ''' <summary>Opens the field's list (as the arrow key does) and picks the row whose first column reads valor.</summary>
+    Private Shared Function Escolhe(f As Form, campo As String, valor As String) As List(Of String)
+        Return Mensagens(Sub()
+                             Chama(f, "ClickDown", f.Controls(campo))
+                             Dim g = CType(f.Controls("fgBrowse"), DataGridView)
+                             g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells(0).FormattedValue.ToString = valor).Cells(0)
+                             Chama(f, "fgBrowse_KeyDown", g, New KeyEventArgs(Keys.Enter))
+                         End Sub)
+    End Function
+
+    ''' <summary>F5 of the old-style screens: their UPDateForm.</summary>
+    Private Shared Function Salva(f As Form) As List(Of String)
+        Return Mensagens(Sub() Chama(f, "UPDateForm"))
+    End Function
+
     <Fact>
     Sub UsosIncluiRecusaDuplicadoEEdita()
         Dim nome = Unico("Uso"), novo = nome & "B"
@@ -43,5 +59,59 @@ Public Class FiscalcadTests
             Assert.Equal(novo, Consulta("Select Uso From CFOPUso Where UsoNr=@p0", nr))
             Consulta("Delete From CFOPUso Where UsoNr=@p0", nr)
         End Using
+    End Sub
+
+    <Fact>
+    Sub CFOPIncluiPorDestinoRecusaRegraRepetidaEEdita()
+        Assert.True(Login("admin", "admin"))
+        Dim uso = Unico("Uso")
+        Dim usoNr = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", uso)
+        Try
+            Using f = Abre(Of AGE.CFOP)()
+                Escolhe(f, "Movimento", "Saída")
+                Escolhe(f, "RegimeR", "Regime Normal")
+                Escolhe(f, "RegimeA", "Regime Normal")
+                Escolhe(f, "Operacao", "Venda")
+                Escolhe(f, "Uso", uso)
+                Escolhe(f, "Destino", "Estadual")
+                Assert.Equal("5", f.Controls("Grupo").Text)
+                f.Controls("Codigo").Text = "102"
+                f.Controls("NATOP").Text = "Venda estadual"
+                Assert.Equal({"Necessário informar CST ICMS"}, Salva(f))
+                Escolhe(f, "CSTICMS", "00")
+                Assert.Equal("Tributada integralmente", f.Controls("DCSTICMS").Text)
+                CType(f.Controls("DTICMS"), CheckBox).Checked = True
+                Dim msg = Salva(f)
+                Dim nr = Consulta("Select CFOP From CFOP Where UsoNr=@p0 And DestinoNr=1", usoNr)
+                Assert.Equal({"CFOP inserido com o nº " & nr}, msg)
+                Assert.Equal("5102", Consulta("Select Concat(Grupo,Codigo) From CFOP Where CFOP=@p0", nr))
+                Assert.Equal(1, CInt(Consulta("Select DTICMS From CFOP Where CFOP=@p0", nr)))
+
+                Escolhe(f, "Destino", "Interestadual")
+                Assert.Equal("", f.Controls("CFOP").Text)
+                Assert.Equal("6", f.Controls("Grupo").Text)
+                f.Controls("Codigo").Text = "102"
+                Escolhe(f, "CSTICMS", "00")
+                Salva(f)
+                Assert.Equal("6102", Consulta("Select Concat(Grupo,Codigo) From CFOP Where UsoNr=@p0 And DestinoNr=2", usoNr))
+
+                Escolhe(f, "Destino", "Estadual")
+                Assert.Equal(nr.ToString, f.Controls("CFOP").Text)
+                Assert.Equal("Venda estadual", f.Controls("NATOP").Text)
+                f.Controls("NATOP").Text = "Venda de mercadoria"
+                Assert.Equal({"CFOP gravado com sucesso."}, Salva(f))
+                Assert.Equal("Venda de mercadoria", Consulta("Select NATOP From CFOP Where CFOP=@p0", nr))
+
+                Escolhe(f, "Destino", "Exterior")
+                f.Controls("Codigo").Text = "102"
+                Escolhe(f, "CSTICMS", "00")
+                Consulta("Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, Grupo, Codigo) Values (1, 3, 3, 1, @p0, 3, 7, '101')", usoNr)
+                Assert.Equal({"CFOP já cadastrado."}, Salva(f))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From CFOP Where UsoNr=@p0 And DestinoNr=3", usoNr)))
+                Assert.Equal("101", f.Controls("Codigo").Text)
+            End Using
+        Finally
+            Consulta("Delete From CFOP Where UsoNr=@p0; Delete From CFOPUso Where UsoNr=@p0", usoNr)
+        End Try
     End Sub
 End Class

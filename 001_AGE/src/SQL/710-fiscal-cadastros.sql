@@ -351,3 +351,35 @@ INSERT INTO CFOPUso (UsoNr, Uso) VALUES (-1, N'Todos')
 GO
 SET IDENTITY_INSERT CFOPUso OFF
 GO
+
+-- CFOP screen: option lists, its look-up lists (browse) and the rule of the keys on screen (get 1).
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
+('CFOPDestino', '1', N'Estadual'), ('CFOPDestino', '2', N'Interestadual'), ('CFOPDestino', '3', N'Exterior'),
+('CSTICMS', '00', N'Tributada integralmente'), ('CSTICMS', '10', N'Tributada e com cobrança do ICMS por ST'),
+('CSTICMS', '20', N'Com redução de base de cálculo'), ('CSTICMS', '30', N'Isenta ou não tributada e com cobrança do ICMS por ST'),
+('CSTICMS', '40', N'Isenta'), ('CSTICMS', '41', N'Não tributada'), ('CSTICMS', '50', N'Suspensão'), ('CSTICMS', '51', N'Diferimento'),
+('CSTICMS', '60', N'ICMS cobrado anteriormente por ST'), ('CSTICMS', '70', N'Com redução de base e cobrança do ICMS por ST'),
+('CSTICMS', '90', N'Outras'),
+('CSOSN', '101', N'Tributada com permissão de crédito'), ('CSOSN', '102', N'Tributada sem permissão de crédito'),
+('CSOSN', '103', N'Isenção do ICMS para faixa de receita bruta'), ('CSOSN', '201', N'Com permissão de crédito e cobrança do ICMS por ST'),
+('CSOSN', '202', N'Sem permissão de crédito e com cobrança do ICMS por ST'), ('CSOSN', '203', N'Isenção para faixa de receita bruta e cobrança do ICMS por ST'),
+('CSOSN', '300', N'Imune'), ('CSOSN', '400', N'Não tributada'), ('CSOSN', '500', N'ICMS cobrado anteriormente por ST ou antecipação'),
+('CSOSN', '900', N'Outros')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('CFOP', 'movimento', N'Movimentos', N'Select Descricao Movimento,Cast(Codigo As Int) MovimentoNr From TableList Where Nome=''movimentos'' Order By Codigo', 'Movimento'),
+('CFOP', 'regime', N'Regimes tributários', N'Select Regime,CRTNr,CRT,CST From RegimeTributario Order By CRTNr', 'RegimeR'),
+('CFOP', 'uso', N'Usos', N'Select Uso,UsoNr From CFOPUso Order By Uso', 'Uso'),
+('CFOP', 'destino', N'Destinos', N'Select Descricao Destino,Cast(Codigo As Int) DestinoNr From TableList Where Nome=''CFOPDestino'' Order By Codigo', 'Destino'),
+('CFOP', 'csticms', N'CST do ICMS', N'Select Codigo CSTICMS,Descricao DCSTICMS From TableList Where Nome=''CSTICMS'' Order By Codigo', 'CSTICMS'),
+('CFOP', 'csosn', N'CSOSN', N'Select Codigo CSOSN,Descricao DCSOSN From TableList Where Nome=''CSOSN'' Order By Codigo', 'CSOSN'),
+('Operacao', 'entradabw', N'Operações de entrada', N'Select Operacao,OperacaoNr From OperacaoCVP Where MovimentoNr=0 And OperacaoNr>-1 And comercial=1 Order By Operacao', 'Operacao'),
+('Operacao', 'saidabw', N'Operações de saída', N'Select Operacao,OperacaoNr From OperacaoCVP Where MovimentoNr=1 And OperacaoNr>-1 And comercial=1 Order By Operacao', 'Operacao'),
+('CFOP', '1', N'Regra CFOP das chaves na tela', N'Select C.CFOP,C.Grupo,C.Codigo,C.GrupoSTEST,C.CodigoSTEST,C.NATOP,C.Origem,C.CSTICMS,T1.Descricao DCSTICMS,C.CSOSN,T2.Descricao DCSOSN,
+C.CSTIPI,C.CSTPIS,C.CSTCOFINS,C.APIS,C.ACOFINS,C.IPICRED,C.ICMSCRED,C.PISCRED,C.COFINSCRED,C.DTICMS,C.DTIPI,C.DTST,C.DTPIS,C.DTCOFINS,C.DTFCP,
+C.DTIBPTAX,C.DIFALTem,C.ICMSDestino,C.ICMSIPI,C.BRIPI,C.BRST,C.BRPIS,C.BRCOFINS,C.ICMSBCPIS,C.ICMSBCCOFINS,C.PISIPI,C.COFINSIPI,C.STBCPIS,C.STBCCOFINS
+From CFOP C Left Join TableList T1 On T1.Nome=''CSTICMS'' And T1.Codigo=C.CSTICMS Left Join TableList T2 On T2.Nome=''CSOSN'' And T2.Codigo=C.CSOSN
+Where C.MovimentoNr=:MovimentoNr: And C.CRTRNr=:CRTRNr: And C.CRTANr=:CRTANr: And C.OperacaoNr=:OperacaoNr: And C.UsoNr=:UsoNr: And C.DestinoNr=:DestinoNr:
+And C.FabricadoPor=:FabricadoPor: And C.STAntecipada=:STAntecipada: And C.RST=:RST: And C.BRICMS=:BRICMS: And C.ICMSIsento=:ICMSIsento:',
+ 'MovimentoNr,CRTRNr,CRTANr,OperacaoNr,UsoNr,DestinoNr,FabricadoPor,STAntecipada,RST,BRICMS,ICMSIsento')
+GO
