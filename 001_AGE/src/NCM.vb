@@ -71,7 +71,7 @@ Public Class NCM
                 ' child nodes. Every ChildNodes(TabIndex - 1) lookup in this class depends on
                 ' that.
                 With xmlForm.ChildNodes(TBox.TabIndex - 1)
-                  Select Case .Attributes.Item("brwcodigo").InnerText
+                  Select Case .Attributes("brwcodigo").InnerText
                     Case ""
                       Return MyBase.ProcessCmdKey(msg, keyData)
                     Case Else

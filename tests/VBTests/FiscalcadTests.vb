@@ -114,4 +114,59 @@ Public Class FiscalcadTests
             Consulta("Delete From CFOP Where UsoNr=@p0; Delete From CFOPUso Where UsoNr=@p0", usoNr)
         End Try
     End Sub
+
+    ''' <summary>Types the value and leaves the old-style field: its get or callfunction runs.</summary>
+    Private Shared Function Sai(f As Form, campo As String, valor As String) As List(Of String)
+        f.Controls(campo).Text = valor
+        Return Mensagens(Sub() Chama(f, "ValidControl", f.Controls(campo), New System.ComponentModel.CancelEventArgs))
+    End Function
+
+    ''' <summary>Types the value into the old-style field and leaves it with Tab, as ProcessCmdKey does.</summary>
+    Private Shared Function Tab(f As Form, campo As String, valor As String) As List(Of String)
+        Dim c = f.Controls(campo)
+        Return Mensagens(Sub()
+                             c.Focus()
+                             c.Text = valor
+                             AGE.AGEDeclares.Mula.key = Keys.Return
+                             f.SelectNextControl(c, True, True, False, True)
+                         End Sub)
+    End Function
+
+    <Fact>
+    Sub NCMRecusaDigitosIncluiEditaEExcluiLivre()
+        Assert.True(Login("admin", "admin"))
+        Dim cod = New Random().Next(10000000, 99999999).ToString, nome = Unico("NCM")
+        Consulta("Delete From TIPI Where IPICodigo=@p0", cod)
+        Using f = Abre(Of AGE.NCM)()
+            Tab(f, "IPICodigo", "8471")
+            Assert.True(f.Controls("Descricao").Focused)
+            f.Controls("Descricao").Text = nome
+            Assert.Equal({"NCM necessita ter no mínimo 8 digitos, ou 2."}, Salva(f))
+            Assert.Null(Consulta("Select IPICodigo From TIPI Where Descricao=@p0", nome))
+            Tab(f, "IPICodigo", cod)
+            f.Controls("Descricao").Text = nome
+            f.Controls("AIPI").Text = "5"
+            Chama(f, "CLKTPAIPI") : Chama(f, "CLKTPAIPI")
+            Assert.Empty(Salva(f))
+            Assert.Equal(nome, Consulta("Select Descricao From TIPI Where IPICodigo=@p0", cod))
+            Assert.Equal("5,0000 $", Consulta("Select Concat(AIPI,' ',TPAIPI) From TIPI Where IPICodigo=@p0", cod).ToString.Replace(".", ","))
+            Assert.Equal("", f.Controls("Descricao").Text)
+            Tab(f, "IPICodigo", cod)
+            Assert.Equal(nome, f.Controls("Descricao").Text)
+            f.Controls("Descricao").Text = nome & " B"
+            Assert.Empty(Salva(f))
+            Assert.Equal(nome & " B", Consulta("Select Descricao From TIPI Where IPICodigo=@p0", cod))
+            Consulta("Insert Into Produto (Codigo, IPICodigo) Values (@p0, @p1)", nome, cod)
+            Try
+                Sai(f, "IPICodigo", cod)
+                Assert.Equal({"Deseja realmente excluir o NCM?", "Produto " & nome & " possui este NCM."},
+                             Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.NotNull(Consulta("Select IPICodigo From TIPI Where IPICodigo=@p0", cod))
+            Finally
+                Consulta("Delete From Produto Where Codigo=@p0", nome)
+            End Try
+            Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes)
+            Assert.Null(Consulta("Select IPICodigo From TIPI Where IPICodigo=@p0", cod))
+        End Using
+    End Sub
 End Class

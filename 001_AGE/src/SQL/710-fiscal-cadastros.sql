@@ -383,3 +383,11 @@ Where C.MovimentoNr=:MovimentoNr: And C.CRTRNr=:CRTRNr: And C.CRTANr=:CRTANr: An
 And C.FabricadoPor=:FabricadoPor: And C.STAntecipada=:STAntecipada: And C.RST=:RST: And C.BRICMS=:BRICMS: And C.ICMSIsento=:ICMSIsento:',
  'MovimentoNr,CRTRNr,CRTANr,OperacaoNr,UsoNr,DestinoNr,FabricadoPor,STAntecipada,RST,BRICMS,ICMSIsento')
 GO
+
+-- NCM screen: the NCM of the code typed (get 1), the list of NCMs (browse 2) and the delete check
+-- (query;message pairs, :parg: = the code).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('NCM', '1', N'NCM pelo código', N'Select IPICodigo,Descricao,AIPI,TPAIPI,TEC,IBPTAX,CEST From TIPI Where IPICodigo=:IPICodigo:', 'IPICodigo'),
+('NCM', '2', N'Lista de NCMs', N'Select IPICodigo,Descricao From TIPI Where IPICodigo Like :IPICodigo:_% Order By IPICodigo', 'IPICodigo'),
+('TIPI', 'Delete', N'NCM em uso', N'Select Top 1 Codigo From Produto Where IPICodigo='':parg:'';Produto :Codigo: possui este NCM.', '')
+GO
