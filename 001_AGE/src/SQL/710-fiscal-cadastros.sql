@@ -23,8 +23,8 @@ CREATE TABLE RegimeTributario (
 GO
 
 -- Operations per movement (MovimentoNr: TableList 'movimentos'; -1 = stock and production
--- operations). Mov: 1 stock in, -1 stock out, 0 no stock. DocsNr: document types (Comprovantes,
--- two digits, comma separated). comercial = 1: used by orders.
+-- operations, looked up by name). Mov: 1 stock in, -1 stock out. DocsNr: document types
+-- (Comprovantes, two digits, comma separated). comercial = 1: used by orders.
 CREATE TABLE OperacaoCVP (
     MovimentoNr int NOT NULL,
     OperacaoNr int NOT NULL,
@@ -330,20 +330,26 @@ INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 ('MDFeStatus', '105', N'Processamento'), ('MDFeStatus', '-1', N'Rejeitado'), ('MDFeStatus', '0', N'Gravado'),
 ('NFEventoAcao', '0', N'Nenhuma'), ('NFEventoAcao', '1', N'Cancelar documento'), ('NFEventoAcao', '2', N'Carta de correção'),
 ('NFEventoAcao', '3', N'Encerrar documento'), ('NFEventoAcao', '4', N'Incluir condutor'), ('NFEventoAcao', '5', N'Manifestação do destinatário'),
-('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra')
+('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra'),
+('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros'),
+-- Product groups (Produto.GrupoNr): 0 has no consumption unit, 3 is packaging weight in a
+-- structure, 9 (services) has no unit content.
+('ProdGrupo', '0', N'Mercadoria para Revenda'), ('ProdGrupo', '1', N'Matéria-Prima'), ('ProdGrupo', '2', N'Produto Acabado'),
+('ProdGrupo', '3', N'Embalagem'), ('ProdGrupo', '9', N'Serviço')
 GO
 INSERT INTO RegimeTributario (CRTNr, Regime, CRT, CST) VALUES
 (1, N'Simples Nacional', 1, 'csosn'), (2, N'Simples Nacional - excesso de sublimite', 2, 'csosn'),
-(3, N'Regime Normal', 3, 'cst'), (4, N'Microempreendedor Individual', 4, 'csosn')
+(3, N'Regime Normal', 3, 'cst'), (4, N'Simples Nacional - MEI', 4, 'csosn'), (5, N'Não Contribuinte', 0, 'cst')
 GO
 -- Operations: the ones orders use and the stock and production operations their screens look up
 -- by name. -1: any operation (adjustments).
 INSERT INTO OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, DocsNr, comercial) VALUES
 (0, -1, N'Todas', 0, NULL, 0), (0, 1, N'Compra', 1, NULL, 1),
 (1, -1, N'Todas', 0, NULL, 0), (1, 1, N'Venda', -1, NULL, 1),
-(-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, NULL, 0), (-1, 3, N'Desmontagem', -1, NULL, 0),
-(-1, 4, N'Inventário', 0, NULL, 0), (-1, 5, N'Transferência de Local', 0, NULL, 0), (-1, 6, N'Inspeção', 0, NULL, 0),
-(-1, 7, N'Embarque', -1, NULL, 0)
+(-1, 901, N'Entrada Manual', 1, '90', 0), (-1, 902, N'Saída Manual', -1, '90', 0),
+(-1, 903, N'Transferência de Local', -1, '91', 0), (-1, 904, N'Inventário', 1, '92', 0),
+(-1, 905, N'Montagem', 1, '93', 0), (-1, 906, N'Desmontagem', -1, '94', 0), (-1, 907, N'Requisição de Material', -1, '95', 0),
+(-1, 908, N'Produção', 1, NULL, 0), (-1, 909, N'Inspeção', 0, NULL, 0), (-1, 910, N'Embarque', -1, NULL, 0)
 GO
 SET IDENTITY_INSERT CFOPUso ON
 GO
