@@ -11,6 +11,8 @@ Public Class UFICMS
     ''' Row that ActiveCell moves focus to; FGrade_CellEnter and DGVExitCell set it.
     ''' </summary>
     Private nRowChange As Int32 = 0
+    ' Set while DGVCellValidating ends the edit: Mono's EndEdit raises CellValidating again.
+    Private EndEditing As Boolean = False
 
     Private xmlForm As XmlElement
     Private xmlGrade As XmlElement
@@ -95,9 +97,9 @@ Public Class UFICMS
                         ' helper may set it again, and a True result swallows the key.
                         mula.Sucesso = True
 
-                        ' The editing control sits inside a panel of the grid, hence
-                        ' Parent.Parent.
-                        Select Case DirectCast(senController.Parent.Parent, DataGridView).Name.ToLower
+                        ' The editing control's own grid: it sits in a panel of the grid on .NET and
+                        ' directly in the grid on Mono.
+                        Select Case DirectCast(senController, DataGridViewTextBoxEditingControl).EditingControlDataGridView.Name.ToLower
 
                             Case "fgrade"
 
@@ -457,6 +459,7 @@ Public Class UFICMS
 
     Private Sub DGVCellValidating(sender As System.Object, e As DataGridViewCellValidatingEventArgs)
 
+        If EndEditing Then Exit Sub
         Dim oDG As DataGridView = Nothing
         Select Case True
 
@@ -579,7 +582,7 @@ Public Class UFICMS
 
             If Not e.Cancel Then
 
-                .EndEdit()
+                EndEditing = True : .EndEdit() : EndEditing = False
 
             Else
 

@@ -169,4 +169,39 @@ Public Class FiscalcadTests
             Assert.Null(Consulta("Select IPICodigo From TIPI Where IPICodigo=@p0", cod))
         End Using
     End Sub
+
+    <Fact>
+    Sub UFICMSGravaAliquotasDosParesDeUFsERecusaUFInexistente()
+        Assert.True(Login("admin", "admin"))
+        Consulta("Delete From ICMSUF Where UFR='AC'")
+        Try
+            Using f = Abre(Of AGE.UFICMS)()
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim celula = Function(uf As String, col As String) g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("UFA").Value = uf).Cells(col)
+                Assert.Equal(27, g.Rows.Count)
+                Tab(f, "UFR", "ZZ")
+                Assert.Equal("", f.Controls("UFR").Text)
+                Assert.True(g.Columns("AICMSC").ReadOnly)
+                Tab(f, "UFR", "AC")
+                Assert.False(g.Columns("AICMSC").ReadOnly)
+                f.Controls("AICMSIP").Text = "4"
+                celula("AC", "AICMSC").Value = 17D
+                celula("SP", "AICMSC").Value = 12D
+                celula("SP", "AICMSN").Value = 17D
+                Assert.Empty(Salva(f))
+                Assert.Equal("", f.Controls("UFR").Text)
+                Assert.Equal("12.00 17.00 4.00", Consulta("Select Concat(AICMSC,' ',AICMSN,' ',AICMSIP) From ICMSUF Where UFR='AC' And UFA='SP'"))
+                Assert.Equal(17D, CDec(Consulta("Select AICMSC From ICMSUF Where UFR='AC' And UFA='AC'")))
+                Assert.Equal(DBNull.Value, Consulta("Select AICMSN From ICMSUF Where UFR='AC' And UFA='AC'"))
+                Tab(f, "UFR", "AC")
+                Assert.Equal(12D, CDec(celula("SP", "AICMSC").Value))
+                Assert.Equal("4,00", f.Controls("AICMSIP").Text)
+                celula("SP", "AICMSC").Value = 7D
+                Assert.Empty(Salva(f))
+                Assert.Equal(7D, CDec(Consulta("Select AICMSC From ICMSUF Where UFR='AC' And UFA='SP'")))
+            End Using
+        Finally
+            Consulta("Delete From ICMSUF Where UFR='AC'")
+        End Try
+    End Sub
 End Class

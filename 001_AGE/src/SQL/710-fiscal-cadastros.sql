@@ -397,3 +397,8 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('NCM', '2', N'Lista de NCMs', N'Select IPICodigo,Descricao From TIPI Where IPICodigo Like :IPICodigo:_% Order By IPICodigo', 'IPICodigo'),
 ('TIPI', 'Delete', N'NCM em uso', N'Select Top 1 Codigo From Produto Where IPICodigo='':parg:'';Produto :Codigo: possui este NCM.', '')
 GO
+
+-- UFICMS screen: the UF of origin typed (get 1).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('UFICMS', '1', N'UF de origem', N'Select UF UFR From UFS Where Pais=''Brasil'' And UF=:UFR:', 'UFR')
+GO
