@@ -18,6 +18,8 @@ Public Class Incentivos
     ''' </summary>
     Dim vtControlCall() As String = {"", "", ""}
     Dim nRowChange As Int32 = 0
+    ' Set while DGVCellValidating ends the edit: Mono's EndEdit raises CellValidating again.
+    Dim EndEditing As Boolean = False
 
     Dim xmlForm As XmlElement
     Dim xmlGrade As XmlElement
@@ -89,10 +91,10 @@ Public Class Incentivos
             End Select
         ElseIf tipo Is GetType(System.Windows.Forms.DataGridViewTextBoxEditingControl) Then
             AGEDeclares.Mula.Sucesso = True
-            ' The editing control sits inside the grid's editing panel, so the grid is two parents
-            ' up.
+            ' The editing control's own grid: it sits in a panel of the grid on .NET and directly in
+            ' the grid on Mono.
             Dim grade As DataGridView = _
-            CType(Control.FromHandle(msg.HWnd).Parent.Parent, DataGridView)
+            CType(Control.FromHandle(msg.HWnd), DataGridViewTextBoxEditingControl).EditingControlDataGridView
             Select Case grade.Name.ToLower
                 Case "fgrade"
                     FGrade_KeyDown(FGrade, New KeyEventArgs(keyData))
@@ -872,7 +874,7 @@ Public Class Incentivos
     Private Sub DGVCellValidating(ByVal sender As Object, _
                ByVal e As DataGridViewCellValidatingEventArgs)
 
-
+        If EndEditing Then Exit Sub
         Dim grade As DataGridView
 
         If TypeOf sender Is DataGridView Then
@@ -966,7 +968,7 @@ Public Class Incentivos
             End If
 
             If Not e.Cancel Then
-                .EndEdit()
+                EndEditing = True : .EndEdit() : EndEditing = False
 
             Else
                 ' On rejection the editor text goes back to the value the cell held before

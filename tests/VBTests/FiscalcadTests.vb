@@ -204,4 +204,40 @@ Public Class FiscalcadTests
             Consulta("Delete From ICMSUF Where UFR='AC'")
         End Try
     End Sub
+
+    <Fact>
+    Sub IncentivosGravaPorUFDeDestinoEApagaAsLinhasVazias()
+        Assert.True(Login("admin", "admin"))
+        Dim cod = New Random().Next(10000000, 99999999).ToString
+        Consulta("Delete From TIPI Where IPICodigo=@p0; Insert Into TIPI (IPICodigo, Descricao) Values (@p0, 'NCM de teste')", cod)
+        Try
+            Using f = Abre(Of AGE.Incentivos)()
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim celula = Function(uf As String, col As String) g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("UFA").Value = uf).Cells(col)
+                Escolhe(f, "Regime", "Regime Normal")
+                Assert.Equal("3", f.Controls("CRTNr").Text)
+                Tab(f, "UFR", "SP")
+                Tab(f, "IPICodigo", cod)
+                Assert.Equal("NCM de teste", f.Controls("NDescricao").Text)
+                Assert.True(g.Enabled)
+                celula("MG", "RB").Value = 10D
+                celula("MG", "MVA").Value = 40D
+                celula("RJ", "Isento").Value = True
+                Assert.Empty(Salva(f))
+                Assert.Equal("10.0000 40.0000 0", Consulta("Select Concat(RB,' ',MVA,' ',Isento) From ICMSIncentivos Where CRTNr=3 And UFR='SP' And IPICodigo=@p0 And UFA='MG'", cod))
+                Assert.Equal(1, CInt(Consulta("Select Isento From ICMSIncentivos Where CRTNr=3 And UFR='SP' And IPICodigo=@p0 And UFA='RJ'", cod)))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From ICMSIncentivos Where IPICodigo=@p0", cod)))
+                Escolhe(f, "Regime", "Regime Normal")
+                Tab(f, "UFR", "SP")
+                Tab(f, "IPICodigo", cod)
+                Assert.Equal(40D, CDec(celula("MG", "MVA").Value))
+                celula("MG", "RB").Value = DBNull.Value
+                celula("MG", "MVA").Value = DBNull.Value
+                Assert.Empty(Salva(f))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From ICMSIncentivos Where IPICodigo=@p0", cod)))
+            End Using
+        Finally
+            Consulta("Delete From ICMSIncentivos Where IPICodigo=@p0; Delete From TIPI Where IPICodigo=@p0", cod)
+        End Try
+    End Sub
 End Class

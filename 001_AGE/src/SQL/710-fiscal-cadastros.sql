@@ -402,3 +402,11 @@ GO
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('UFICMS', '1', N'UF de origem', N'Select UF UFR From UFS Where Pais=''Brasil'' And UF=:UFR:', 'UFR')
 GO
+
+-- Incentivos screen: the origin UF and the NCM typed, the incentives of the regime, UF and NCM on
+-- screen per destination UF (the grid's get).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Incentivos', 'uf', N'UF de origem', N'Select UF UFR From UFS Where Pais=''Brasil'' And UF=:UFR:', 'UFR'),
+('Incentivos', 'ncm', N'NCM', N'Select Descricao NDescricao From TIPI Where IPICodigo=:IPICodigo:', 'IPICodigo'),
+('Incentivos', '1', N'Incentivos por UF de destino', N'Select UFA,RB,MVA,FCP,FCPST,ICMSCRED,cBenef,Isento From ICMSIncentivos Where CRTNr=:CRTNr: And UFR=:UFR: And IPICodigo=:IPICodigo:', 'CRTNr,UFR,IPICodigo')
+GO
