@@ -240,4 +240,33 @@ Public Class FiscalcadTests
             Consulta("Delete From ICMSIncentivos Where IPICodigo=@p0; Delete From TIPI Where IPICodigo=@p0", cod)
         End Try
     End Sub
+
+    <Fact>
+    Sub MSGFiscalIncluiEditaEExcluiLivre()
+        Assert.True(Login("admin", "admin"))
+        Dim cod = "M" & New Random().Next(100000000, 999999999).ToString, texto = Unico("Mensagem")
+        Using f = Abre(Of AGE.MSGFiscal)()
+            Tab(f, "CDMSGFiscal", cod)
+            f.Controls("MSGFiscal").Text = texto
+            Assert.Empty(Salva(f))
+            Assert.Equal(texto, Consulta("Select MsgFiscal From MSGFiscal Where CDMSGFiscal=@p0", cod))
+            Assert.Equal("", f.Controls("CDMSGFiscal").Text)
+            Tab(f, "CDMSGFiscal", cod)
+            Assert.Equal(texto, f.Controls("MSGFiscal").Text)
+            f.Controls("MSGFiscal").Text = texto & " B"
+            Assert.Empty(Salva(f))
+            Assert.Equal(texto & " B", Consulta("Select MsgFiscal From MSGFiscal Where CDMSGFiscal=@p0", cod))
+            Dim nr = Consulta("Insert Into AjusteTributacao (MovimentoNr, CRTRNr, CRTANr, CDMSGFiscal) Values (1, 3, 3, @p0); Select SCOPE_IDENTITY()", cod)
+            Try
+                Tab(f, "CDMSGFiscal", cod)
+                Assert.Equal({$"Ajuste de tributação nº {nr} usa esta mensagem."}, Mensagens(Sub() Chama(f, "DeleteForm")))
+                Assert.NotNull(Consulta("Select CDMSGFiscal From MSGFiscal Where CDMSGFiscal=@p0", cod))
+            Finally
+                Consulta("Delete From AjusteTributacao Where AjusteNr=@p0", nr)
+            End Try
+            Tab(f, "CDMSGFiscal", cod)
+            Assert.Empty(Mensagens(Sub() Chama(f, "DeleteForm")))
+            Assert.Null(Consulta("Select CDMSGFiscal From MSGFiscal Where CDMSGFiscal=@p0", cod))
+        End Using
+    End Sub
 End Class

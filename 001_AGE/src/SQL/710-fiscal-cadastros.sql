@@ -410,3 +410,10 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Incentivos', 'ncm', N'NCM', N'Select Descricao NDescricao From TIPI Where IPICodigo=:IPICodigo:', 'IPICodigo'),
 ('Incentivos', '1', N'Incentivos por UF de destino', N'Select UFA,RB,MVA,FCP,FCPST,ICMSCRED,cBenef,Isento From ICMSIncentivos Where CRTNr=:CRTNr: And UFR=:UFR: And IPICodigo=:IPICodigo:', 'CRTNr,UFR,IPICodigo')
 GO
+
+-- MSGFiscal screen: the message of the code typed (get 1), the list (browse 2), the delete check.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('MSGFiscal', '1', N'Mensagem pelo código', N'Select CDMSGFiscal,MsgFiscal From MSGFiscal Where CDMSGFiscal=:CDMSGFiscal:', 'CDMSGFiscal'),
+('MSGFiscal', '2', N'Lista de mensagens', N'Select CDMSGFiscal,MsgFiscal From MSGFiscal Where CDMSGFiscal Like :CDMSGFiscal:_% Order By CDMSGFiscal', 'CDMSGFiscal'),
+('MSGFiscal', 'Delete', N'Mensagem em uso', N'Select Top 1 AjusteNr From AjusteTributacao Where CDMSGFiscal='':parg:'';Ajuste de tributação nº :AjusteNr: usa esta mensagem.', '')
+GO
