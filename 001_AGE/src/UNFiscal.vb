@@ -63,7 +63,7 @@ Public Class UNFiscal
                 End With
             Case GetType(DataGridViewTextBoxEditingControl)
                 Mula.Sucesso = True
-                Select Case CType(CType(xctrl, Control).Parent.Parent, DataGridView).Name.ToLower
+                Select Case CType(xctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView.Name.ToLower
                     Case "fgrade"
                         FGrade_KeyDown(FGrade, New KeyEventArgs(keyData))
                     Case Else

@@ -269,4 +269,42 @@ Public Class FiscalcadTests
             Assert.Null(Consulta("Select CDMSGFiscal From MSGFiscal Where CDMSGFiscal=@p0", cod))
         End Using
     End Sub
+
+    <Fact>
+    Sub UNFiscalIncluiEditaPelaListaEExcluiLivre()
+        Assert.True(Login("admin", "admin"))
+        Dim un = "T" & New Random().Next(10000, 99999).ToString, nome = Unico("Unidade")
+        Using f = Abre(Of AGE.UNFiscal)()
+            Dim g = CType(f.Controls("FGrade"), DataGridView)
+            Dim grava = Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty)
+            Dim escolhe = Sub()
+                              g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("UReduzida").Value = un).Cells("UReduzida")
+                              Chama(f, "FGrade_KeyDown", g, New KeyEventArgs(Keys.Enter))
+                          End Sub
+            f.Controls("UReduzida").Text = un
+            f.Controls("Medida").Text = nome
+            Assert.Empty(Mensagens(grava))
+            Assert.Equal(nome, Consulta("Select Medida From UNMedida Where UReduzida=@p0", un))
+            Assert.Equal("", f.Controls("UReduzida").Text)
+            escolhe()
+            Assert.Equal(nome, f.Controls("Medida").Text)
+            f.Controls("Medida").Text = nome & " B"
+            Assert.Empty(Mensagens(grava))
+            Assert.Equal(nome & " B", Consulta("Select Medida From UNMedida Where UReduzida=@p0", un))
+            Assert.Equal(1, g.Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Cells("UReduzida").Value = un))
+            Consulta("Insert Into Produto (Codigo, UReduzida) Values (@p0, @p1)", nome, un)
+            Try
+                escolhe()
+                Assert.Equal({"Deseja realmente excluir a Unidade?", $"Produto {nome}, possuí esta Unidade"},
+                             Mensagens(Sub() Chama(f, "FGrade_KeyDown", g, New KeyEventArgs(Keys.Delete)), DialogResult.Yes))
+                Assert.NotNull(Consulta("Select UReduzida From UNMedida Where UReduzida=@p0", un))
+            Finally
+                Consulta("Delete From Produto Where Codigo=@p0", nome)
+            End Try
+            escolhe()
+            Mensagens(Sub() Chama(f, "FGrade_KeyDown", g, New KeyEventArgs(Keys.Delete)), DialogResult.Yes)
+            Assert.Null(Consulta("Select UReduzida From UNMedida Where UReduzida=@p0", un))
+            Assert.Equal(0, g.Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Cells("UReduzida").Value = un))
+        End Using
+    End Sub
 End Class
