@@ -496,7 +496,7 @@ Public Class IndPres
       dgDados.Columns(keyCol).Width = c.Width + Val(OForm.XETag.Attribute(c, "colw"))
     Next
     ' The last visible column stretches to fill the remaining width.
-    Dim colblank As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+    Dim colblank As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
     colblank.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
   End Sub
 

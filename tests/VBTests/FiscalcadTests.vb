@@ -307,4 +307,21 @@ Public Class FiscalcadTests
             Assert.Equal(0, g.Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Cells("UReduzida").Value = un))
         End Using
     End Sub
+
+    <Fact>
+    Sub IndPresIncluiRecusaDuplicadaEEdita()
+        Dim nome = Unico("Transação")
+        Using f = Abre(Of AGE.IndPres)()
+            Assert.Equal({"Necessário informar."}, Grava(f, "Transacao", nome, "IndPres", ""))
+            Assert.Empty(Grava(f, "Transacao", nome, "IndPres", "1", "CNPJIntTran", "12345678000190"))
+            Dim nr = Consulta("Select TransacaoNr From IndPres Where Transacao=@p0", nome)
+            Assert.NotNull(Linha(f, "dgdados", "Transacao", nome))
+            Assert.Equal({"Transacao já cadastrada com o nº " & nr}, Grava(f, "Transacao", nome, "IndPres", "1"))
+            Chama(f, "DG_DblClick", Linha(f, "dgdados", "Transacao", nome))
+            Assert.Equal(nr.ToString, f.Controls("TransacaoNr").Text)
+            Assert.Empty(Grava(f, "IndPres", "4"))
+            Assert.Equal(4, CInt(Consulta("Select IndPres From IndPres Where TransacaoNr=@p0", nr)))
+            Consulta("Delete From IndPres Where TransacaoNr=@p0", nr)
+        End Using
+    End Sub
 End Class
