@@ -165,7 +165,7 @@ Public Class CadContadores
                 Conn.Fill(dtDados)
             End Using
             ' The last visible column takes up the remaining grid width.
-            UL = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            UL = .VisibleColumns.LastOrDefault
             UL.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             .EnterLeave = True
         End With

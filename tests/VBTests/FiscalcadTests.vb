@@ -324,4 +324,30 @@ Public Class FiscalcadTests
             Consulta("Delete From IndPres Where TransacaoNr=@p0", nr)
         End Using
     End Sub
+
+    <Fact>
+    Sub CadContadoresTrocaSerieENumeroDeDoisContadores()
+        Assert.True(Login("admin", "admin"))
+        Dim doc1 = "T" & Guid.NewGuid.ToString("N").Substring(0, 8), doc2 = doc1 & "B"
+        Consulta("Insert Into Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) Values (1, 1, @p0, 10, @p0, '4'), (1, 1, @p1, 20, @p1, '4')", doc1, doc2)
+        Try
+            Using f = Abre(Of AGE.CadContadores)()
+                Chama(f, "LoadContadores", f.Controls("opFiscal"))
+                Dim g = CType(f.Controls("dgDados"), DataGridView)
+                Dim troca = Sub(doc As String, col As String, valor As Object)
+                                Dim c = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Doc").Value = doc).Cells(col)
+                                g.CurrentCell = c
+                                c.Value = valor
+                            End Sub
+                Assert.Equal(2, g.Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Cells("Doc").Value.ToString.StartsWith(doc1)))
+                troca(doc1, "Contador", 55D)
+                troca(doc2, "Serie", "2")
+                Assert.Equal(55, CInt(Consulta("Select Contador From Contadores Where Doc=@p0", doc1)))
+                Assert.Equal(2, CInt(Consulta("Select Serie From Contadores Where Doc=@p0", doc2)))
+                Assert.Equal(1, CInt(Consulta("Select Serie From Contadores Where Doc=@p0", doc1)))
+            End Using
+        Finally
+            Consulta("Delete From Contadores Where Doc In (@p0, @p1)", doc1, doc2)
+        End Try
+    End Sub
 End Class
