@@ -350,4 +350,41 @@ Public Class FiscalcadTests
             Consulta("Delete From Contadores Where Doc In (@p0, @p1)", doc1, doc2)
         End Try
     End Sub
+
+    <Fact>
+    Sub OperacaoEventosGravaNaEmpresaEEmTodas()
+        Assert.True(Login("admin", "admin"))
+        Dim uso = Unico("Uso")
+        Dim usoNr = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", uso)
+        Dim pv = Consulta("Insert Into PVenda (PVenda, NomeCurto) Values (@p0, 'Outra'); Select SCOPE_IDENTITY()", uso)
+        Try
+            Using f = Abre(Of AGE.OperacaoEventos)()
+                Tab(f, "PVendaNr", "1")
+                Assert.Equal("Empresa", f.Controls("PVenda").Text)
+                Escolhe(f, "Movimento", "Saída")
+                Assert.Equal("1", f.Controls("FinalidadeNr").Text)
+                Escolhe(f, "Operacao", "Venda")
+                Escolhe(f, "Uso", uso)
+                Dim grava = Function(botao As String) Mensagens(Sub() Chama(f, If(botao = "GravarOperacao", "UpOperacao", "UpEmpresas"), f.Controls(botao)))
+                Assert.Equal({"Necessário informar.: Perfil"}, grava("GravarOperacao"))
+                f.Controls("CDPerfil").Text = "A"
+                CType(f.Controls("GeraFinanceiro"), CheckBox).Checked = True
+                CType(f.Controls("GeraComissao"), CheckBox).Checked = True
+                Assert.Equal({"Operação gravada com sucesso."}, grava("GravarOperacao"))
+                Assert.Equal("1 1 0 1", Consulta("Select Concat(FinalidadeNr,' ',GeraFinanceiro,' ',GeraFrete,' ',GeraComissao) From OperacaoEvento Where PVendaNr=1 And UsoNr=@p0 And MovimentoNr=1", usoNr))
+                Assert.Null(Consulta("Select PVendaNr From OperacaoEvento Where PVendaNr=@p0", pv))
+                Tab(f, "PVendaNr", "1")
+                Escolhe(f, "Movimento", "Saída")
+                Escolhe(f, "Operacao", "Venda")
+                Escolhe(f, "Uso", uso)
+                Assert.True(CType(f.Controls("GeraComissao"), CheckBox).Checked)
+                CType(f.Controls("GeraFrete"), CheckBox).Checked = True
+                Assert.Equal({"Operação gravada com sucesso."}, grava("GravarEmpresas"))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From OperacaoEvento Where UsoNr=@p0 And GeraFrete=1", usoNr)))
+                Assert.Equal(1, CInt(Consulta("Select GeraComissao From OperacaoEvento Where PVendaNr=@p1 And UsoNr=@p0", usoNr, pv)))
+            End Using
+        Finally
+            Consulta("Delete From OperacaoEvento Where UsoNr=@p0; Delete From CFOPUso Where UsoNr=@p0; Delete From PVenda Where PVendaNr=@p1", usoNr, pv)
+        End Try
+    End Sub
 End Class

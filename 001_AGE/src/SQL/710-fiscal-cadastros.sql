@@ -220,19 +220,22 @@ CREATE TABLE IndPres (
 )
 GO
 
--- What an operation does per company, movement, operation and use (OperacaoEventos screen).
+-- What an operation does per company, movement, operation, use and Zona Franca buyer (ZF)
+-- (OperacaoEventos screen); FinalidadeNr: TableList 'finNFe' (NF-e finNFe), CDPerfil its profile.
 CREATE TABLE OperacaoEvento (
     PVendaNr int NOT NULL,
     MovimentoNr int NOT NULL,
     OperacaoNr int NOT NULL,
     UsoNr int NOT NULL,
+    ZF int NOT NULL CONSTRAINT DF_OperacaoEvento_ZF DEFAULT (0),
     FinalidadeNr int NULL,
+    CDPerfil nvarchar(10) NULL,
     GeraFinanceiro int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraFinanceiro DEFAULT (0),
     GeraEstoque int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraEstoque DEFAULT (0),
     GeraComissao int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraComissao DEFAULT (0),
     GeraFrete int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraFrete DEFAULT (0),
     UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
-    CONSTRAINT PK_OperacaoEvento PRIMARY KEY (PVendaNr, MovimentoNr, OperacaoNr, UsoNr)
+    CONSTRAINT PK_OperacaoEvento PRIMARY KEY (PVendaNr, MovimentoNr, OperacaoNr, UsoNr, ZF)
 )
 GO
 
@@ -416,4 +419,16 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('MSGFiscal', '1', N'Mensagem pelo código', N'Select CDMSGFiscal,MsgFiscal From MSGFiscal Where CDMSGFiscal=:CDMSGFiscal:', 'CDMSGFiscal'),
 ('MSGFiscal', '2', N'Lista de mensagens', N'Select CDMSGFiscal,MsgFiscal From MSGFiscal Where CDMSGFiscal Like :CDMSGFiscal:_% Order By CDMSGFiscal', 'CDMSGFiscal'),
 ('MSGFiscal', 'Delete', N'Mensagem em uso', N'Select Top 1 AjusteNr From AjusteTributacao Where CDMSGFiscal='':parg:'';Ajuste de tributação nº :AjusteNr: usa esta mensagem.', '')
+GO
+
+-- OperacaoEventos screen: purposes (finNFe), the company typed, the list of purposes and the events
+-- of the keys on screen (get 1).
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
+('finNFe', '1', N'Normal'), ('finNFe', '2', N'Complementar'), ('finNFe', '3', N'Ajuste'), ('finNFe', '4', N'Devolução')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('OperacaoEventos', 'empresa', N'Empresa do usuário', N'Select PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where PV.PVendaNr=:PVendaNr: And UP.UsuarioNr=:UsuarioNr:', 'PVendaNr,UsuarioNr'),
+('OperacaoEventos', 'finalidade', N'Finalidades', N'Select Descricao Finalidade,Cast(Codigo As Int) FinalidadeNr From TableList Where Nome=''finNFe'' Order By Codigo', 'Finalidade'),
+('OperacaoEventos', '1', N'Eventos das chaves na tela', N'Select CDPerfil,GeraFinanceiro,GeraEstoque,GeraComissao,GeraFrete From OperacaoEvento
+Where PVendaNr=:PVendaNr: And MovimentoNr=:MovimentoNr: And OperacaoNr=:OperacaoNr: And UsoNr=:UsoNr: And ZF=:ZF:', 'PVendaNr,MovimentoNr,OperacaoNr,UsoNr,ZF')
 GO
