@@ -387,4 +387,58 @@ Public Class FiscalcadTests
             Consulta("Delete From OperacaoEvento Where UsoNr=@p0; Delete From CFOPUso Where UsoNr=@p0; Delete From PVenda Where PVendaNr=@p1", usoNr, pv)
         End Try
     End Sub
+
+    ''' <summary>Types the value and leaves the dictionary screen's field: its Get or callfunction runs.</summary>
+    Private Shared Function Digita(f As Form, campo As String, valor As String) As List(Of String)
+        Dim c = f.Controls.Find(campo, True).First
+        c.Text = valor
+        Return Mensagens(Sub() OForm.Funcs.VDActiveControl(c))
+    End Function
+
+    <Fact>
+    Sub AjusteTributacaoPedeIdentificadorGravaRecusaRepetidoEditaEExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim ref = Unico("Ajuste"), grupo = New Random().Next(100000, 999999).ToString
+        Using f = Abre(Of AGE.AjusteTributacao)()
+            Dim identifica = Sub()
+                                 Digita(f, "Regimer", "Regime Normal")
+                                 Digita(f, "Regimea", "Regime Normal")
+                                 f.Controls("GrupoNr").Text = grupo
+                                 Digita(f, "UFR", "SP")
+                             End Sub
+            Assert.Equal("Saída", f.Controls("Movimento").Text)
+            Digita(f, "Regimer", "Regime Normal")
+            Assert.Equal("3", f.Controls("CRTRNr").Text)
+            Digita(f, "Regimea", "Regime Normal")
+            Digita(f, "UFR", "SP")
+            f.Controls("CSTICMS").Text = "20"
+            Assert.Equal("Identificadores míninos para compor um Ajuste." & vbCr & "UF de destino" & vbCr & "NCM" & vbCr & "Parceiro" & vbCr & "Grupo",
+                         Salva(f).Single())
+            identifica()
+            f.Controls("Referencia").Text = ref
+            Dim msg = Salva(f)
+            Dim nr = Consulta("Select AjusteNr From AjusteTributacao Where Referencia=@p0", ref)
+            Assert.Equal({"Ajuste gravado com nº " & nr}, msg)
+            Try
+                Assert.Equal("1 3 3 SP -1 -1 -1 20", Consulta("Select Concat(MovimentoNr,' ',CRTRNr,' ',CRTANr,' ',UFR,' ',InscricaoNr,' ',OperacaoNr,' ',UsoNr,' ',CSTICMS) From AjusteTributacao Where AjusteNr=@p0", nr))
+                Assert.Equal("", f.Controls("GrupoNr").Text)
+                identifica()
+                Assert.Equal(nr.ToString, f.Controls("AjusteNr").Text)
+                Assert.Equal("Com redução de base de cálculo", f.Controls("DCSTICMS").Text)
+                f.Controls("CSTICMS").Focus()
+                f.Controls("CSTICMS").Text = "51"
+                Assert.Empty(Salva(f))
+                Assert.Equal("51", Consulta("Select CSTICMS From AjusteTributacao Where AjusteNr=@p0", nr))
+                Digita(f, "AjusteNr", nr.ToString)
+                Assert.Equal(CInt(grupo).ToString("N0"), f.Controls("GrupoNr").Text)
+                f.Controls("AjusteNr").Text = ""
+                Assert.Equal({$"Já existe um Ajuste para estes dados.({nr})"}, Salva(f))
+                Digita(f, "AjusteNr", nr.ToString)
+                Assert.Equal({"Ajuste excluído com sucesso."}, Mensagens(Sub() Chama(f, "DeleteForm")))
+                Assert.Null(Consulta("Select AjusteNr From AjusteTributacao Where AjusteNr=@p0", nr))
+            Finally
+                Consulta("Delete From AjusteTributacao Where GrupoNr=@p0", grupo)
+            End Try
+        End Using
+    End Sub
 End Class

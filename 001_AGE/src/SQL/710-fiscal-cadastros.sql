@@ -432,3 +432,50 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('OperacaoEventos', '1', N'Eventos das chaves na tela', N'Select CDPerfil,GeraFinanceiro,GeraEstoque,GeraComissao,GeraFrete From OperacaoEvento
 Where PVendaNr=:PVendaNr: And MovimentoNr=:MovimentoNr: And OperacaoNr=:OperacaoNr: And UsoNr=:UsoNr: And ZF=:ZF:', 'PVendaNr,MovimentoNr,OperacaoNr,UsoNr,ZF')
 GO
+
+-- AjusteTributacao screen: its option lists, look-ups, lists (browse) and the adjustment of the
+-- identifiers on screen (1) or of its number.
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
+('AJInscricao', '-1', N'Todas'), ('AJInscricao', '1', N'Contribuinte'), ('AJInscricao', '2', N'Contribuinte isento'), ('AJInscricao', '9', N'Não contribuinte'),
+('AJFabricacao', '-1', N'Todas'), ('AJFabricacao', '0', N'Terceiros'), ('AJFabricacao', '1', N'Própria'),
+('AJSobRegime', '-1', N'Todos'), ('AJSobRegime', '0', N'Normal'), ('AJSobRegime', '1', N'Substituição tributária'),
+('AJSimNao', '-1', N'Todas'), ('AJSimNao', '0', N'Não'), ('AJSimNao', '1', N'Sim')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('AjusteTributacao', 'ajuste', N'Ajuste pelo número', N'Select A.AjusteNr,A.MovimentoNr,TM.Descricao Movimento,A.CRTRNr,R1.Regime Regimer,R1.CST CSTR,A.CRTANr,R2.Regime Regimea,
+A.UFR,A.UFA,A.InscricaoNr,TI.Descricao Inscricao,A.OperacaoNr,OP.Operacao,A.UsoNr,U.Uso,A.IPICodigo,A.FabricacaoNr,TF.Descricao Fabricacao,
+A.SobRegimeNr,TS.Descricao SobRegime,A.STAntecipada,TA.Descricao DSTAntecipada,A.ColaboradorNr,A.GrupoNr,A.Referencia,
+A.CSTICMS,T1.Descricao DCSTICMS,A.CSOSN,T2.Descricao DCSOSN,A.CSTIPI,A.AIPI,A.CSTPIS,A.APIS,A.CSTCOFINS,A.ACOFINS,A.MVA,A.BRICMS,A.CDMSGFiscal,M.MsgFiscal
+From AjusteTributacao A Left Join TableList TM On TM.Nome=''movimentos'' And TM.Codigo=A.MovimentoNr
+Left Join RegimeTributario R1 On R1.CRTNr=A.CRTRNr Left Join RegimeTributario R2 On R2.CRTNr=A.CRTANr
+Left Join TableList TI On TI.Nome=''AJInscricao'' And TI.Codigo=A.InscricaoNr
+Left Join OperacaoCVP OP On OP.MovimentoNr=Case When A.MovimentoNr In (0,3) Then 0 Else 1 End And OP.OperacaoNr=A.OperacaoNr
+Left Join CFOPUso U On U.UsoNr=A.UsoNr Left Join TableList TF On TF.Nome=''AJFabricacao'' And TF.Codigo=A.FabricacaoNr
+Left Join TableList TS On TS.Nome=''AJSobRegime'' And TS.Codigo=A.SobRegimeNr Left Join TableList TA On TA.Nome=''AJSimNao'' And TA.Codigo=A.STAntecipada
+Left Join TableList T1 On T1.Nome=''CSTICMS'' And T1.Codigo=A.CSTICMS Left Join TableList T2 On T2.Nome=''CSOSN'' And T2.Codigo=A.CSOSN
+Left Join MSGFiscal M On M.CDMSGFiscal=A.CDMSGFiscal Where A.AjusteNr=@AjusteNr', 'AjusteNr'),
+('AjusteTributacao', '1', N'Ajuste dos identificadores na tela', N'Select A.AjusteNr,A.Referencia,A.CSTICMS,T1.Descricao DCSTICMS,A.CSOSN,T2.Descricao DCSOSN,A.CSTIPI,A.AIPI,A.CSTPIS,A.APIS,
+A.CSTCOFINS,A.ACOFINS,A.MVA,A.BRICMS,A.CDMSGFiscal,M.MsgFiscal
+From AjusteTributacao A Left Join TableList T1 On T1.Nome=''CSTICMS'' And T1.Codigo=A.CSTICMS Left Join TableList T2 On T2.Nome=''CSOSN'' And T2.Codigo=A.CSOSN
+Left Join MSGFiscal M On M.CDMSGFiscal=A.CDMSGFiscal
+Where A.MovimentoNr=@MovimentoNr And A.CRTRNr=@CRTRNr And A.CRTANr=@CRTANr And IsNull(A.UFR,'''')=IsNull(@UFR,'''') And IsNull(A.UFA,'''')=IsNull(@UFA,'''')
+And A.InscricaoNr=@InscricaoNr And A.OperacaoNr=@OperacaoNr And A.UsoNr=@UsoNr And IsNull(A.IPICodigo,'''')=IsNull(@IPICodigo,'''') And A.FabricacaoNr=@FabricacaoNr
+And A.SobRegimeNr=@SobRegimeNr And A.STAntecipada=@STAntecipada And IsNull(A.ColaboradorNr,0)=IsNull(@ColaboradorNr,0) And IsNull(A.GrupoNr,0)=IsNull(@GrupoNr,0)', ''),
+('AjusteTributacao', 'movimentos', N'Movimentos', N'Select Descricao Movimento,Cast(Codigo As Int) MovimentoNr From TableList Where Nome=''movimentos'' Order By Codigo', ''),
+('AjusteTributacao', 'regimer', N'Regime do remetente', N'Select CRTNr CRTRNr,CST CSTR From RegimeTributario Where Regime=@Regimer', 'Regimer'),
+('AjusteTributacao', 'regimesr', N'Regimes', N'Select Regime Regimer,CRTNr CRTRNr,CST CSTR From RegimeTributario Order By CRTNr', ''),
+('AjusteTributacao', 'regimea', N'Regime do adquirente', N'Select CRTNr CRTANr From RegimeTributario Where Regime=@Regimea', 'Regimea'),
+('AjusteTributacao', 'regimesa', N'Regimes', N'Select Regime Regimea,CRTNr CRTANr From RegimeTributario Order By CRTNr', ''),
+('AjusteTributacao', 'uf', N'UF de origem', N'Select UF UFR From UFS Where Pais=''Brasil'' And UF=@UFR', 'UFR'),
+('AjusteTributacao', 'ufa', N'UF de destino', N'Select UF UFA From UFS Where Pais=''Brasil'' And UF=@UFA', 'UFA'),
+('AjusteTributacao', 'inscricao', N'Inscrições', N'Select Descricao Inscricao,Cast(Codigo As Int) InscricaoNr From TableList Where Nome=''AJInscricao'' Order By Cast(Codigo As Int)', ''),
+('AjusteTributacao', 'operacoes', N'Operações do movimento', N'Select Operacao,OperacaoNr From OperacaoCVP Where MovimentoNr=Case When @MovimentoNr In (0,3) Then 0 Else 1 End Order By OperacaoNr', 'MovimentoNr'),
+('AjusteTributacao', 'usos', N'Usos', N'Select Uso,UsoNr From CFOPUso Order By UsoNr', ''),
+('AjusteTributacao', 'ncm', N'NCM', N'Select Descricao From TIPI Where IPICodigo=@IPICodigo', 'IPICodigo'),
+('AjusteTributacao', 'fabricacao', N'Fabricações', N'Select Descricao Fabricacao,Cast(Codigo As Int) FabricacaoNr From TableList Where Nome=''AJFabricacao'' Order By Cast(Codigo As Int)', ''),
+('AjusteTributacao', 'sobregime', N'Regimes de ST', N'Select Descricao SobRegime,Cast(Codigo As Int) SobRegimeNr From TableList Where Nome=''AJSobRegime'' Order By Cast(Codigo As Int)', ''),
+('AjusteTributacao', 'simnao', N'ST antecipada', N'Select Descricao DSTAntecipada,Cast(Codigo As Int) STAntecipada From TableList Where Nome=''AJSimNao'' Order By Cast(Codigo As Int)', ''),
+('AjusteTributacao', 'csticms', N'CST do ICMS', N'Select Codigo CSTICMS,Descricao DCSTICMS From TableList Where Nome=''CSTICMS'' Order By Codigo', ''),
+('AjusteTributacao', 'csosn', N'CSOSN', N'Select Codigo CSOSN,Descricao DCSOSN From TableList Where Nome=''CSOSN'' Order By Codigo', ''),
+('AjusteTributacao', 'msg', N'Mensagem fiscal', N'Select MsgFiscal From MSGFiscal Where CDMSGFiscal=@CDMSGFiscal', 'CDMSGFiscal')
+GO
