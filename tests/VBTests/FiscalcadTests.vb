@@ -441,4 +441,73 @@ Public Class FiscalcadTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Sub SEFAZEventosIncluiEditaEExcluiLivre()
+        Assert.True(Login("admin", "admin"))
+        Dim cod = New Random().Next(900000, 999999).ToString, nome = Unico("Evento")
+        Using f = Abre(Of AGE.SEFAZEventos)()
+            Dim g = CType(f.Controls("FGrade"), DataGridView)
+            Dim grava = Function() Mensagens(Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty))
+            Dim seleciona = Sub()
+                              g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Codigo").Value.ToString = cod).Cells("Codigo")
+                              Chama(f, "FGrade_CellDoubleClick", g, New DataGridViewCellEventArgs(0, g.CurrentCell.RowIndex))
+                          End Sub
+            f.Controls("Codigo").Text = cod
+            f.Controls("Descricao").Text = nome
+            Assert.Equal({"Necessário informar.: Ação"}, grava())
+            Escolhe(f, "DAcao", "Carta de correção")
+            Assert.Equal("2", f.Controls("AcaoNr").Text)
+            Assert.Empty(grava())
+            Assert.Equal(nome & " 2", Consulta("Select Concat(Descricao,' ',Acao) From SEFAZEventos Where Codigo=@p0", cod))
+            seleciona()
+            Assert.Equal(nome, f.Controls("Descricao").Text)
+            f.Controls("Descricao").Text = nome & " B"
+            Assert.Empty(grava())
+            Assert.Equal(nome & " B", Consulta("Select Descricao From SEFAZEventos Where Codigo=@p0", cod))
+            Consulta("Insert Into NFEventos (PVendaNr, ComprovanteSerie, ComprovanteNr, Evento) Values (1, 'T', @p0, @p0)", cod)
+            Try
+                seleciona()
+                Assert.Equal({"Deseja realmente excluir o Evento?", $"Documento T-{cod} registra este evento."},
+                             Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.NotNull(Consulta("Select Codigo From SEFAZEventos Where Codigo=@p0", cod))
+            Finally
+                Consulta("Delete From NFEventos Where Evento=@p0", cod)
+            End Try
+            seleciona()
+            Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes)
+            Assert.Null(Consulta("Select Codigo From SEFAZEventos Where Codigo=@p0", cod))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub SEFAZRetornosIncluiPorDocumentoEEdita()
+        Assert.True(Login("admin", "admin"))
+        Dim cod = "T" & New Random().Next(100000, 999999).ToString, texto = Unico("Retorno")
+        Try
+            Using f = Abre(Of AGE.SEFAZRetornos)()
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim grava = Function() Mensagens(Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty))
+                Escolhe(f, "Evento", "Nota Fiscal Eletrônica")
+                Assert.Equal("1", f.Controls("EventoNr").Text)
+                f.Controls("Codigo").Focus()
+                f.Controls("Codigo").Text = cod
+                f.Controls("Mensagem").Text = texto
+                Escolhe(f, "Status", "Autorizado")
+                Assert.Empty(grava())
+                Assert.Equal(texto & " 100", Consulta("Select Concat(Mensagem,' ',Status) From SEFAZMsg Where Evento=1 And Codigo=@p0", cod))
+                Dim linha = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Codigo").Value.ToString = cod)
+                g.CurrentCell = linha.Cells("Codigo")
+                Chama(f, "FGrade_CellDoubleClick", g, New DataGridViewCellEventArgs(0, linha.Index))
+                Assert.Equal(texto, f.Controls("Mensagem").Text)
+                f.Controls("Mensagem").Text = texto & " B"
+                Assert.Empty(grava())
+                Assert.Equal(texto & " B", Consulta("Select Mensagem From SEFAZMsg Where Evento=1 And Codigo=@p0", cod))
+                Escolhe(f, "Evento", "MDF-e")
+                Assert.Null(g.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells("Codigo").Value IsNot Nothing AndAlso r.Cells("Codigo").Value.ToString = cod))
+            End Using
+        Finally
+            Consulta("Delete From SEFAZMsg Where Codigo=@p0", cod)
+        End Try
+    End Sub
 End Class

@@ -479,3 +479,26 @@ And A.SobRegimeNr=@SobRegimeNr And A.STAntecipada=@STAntecipada And IsNull(A.Col
 ('AjusteTributacao', 'csosn', N'CSOSN', N'Select Codigo CSOSN,Descricao DCSOSN From TableList Where Nome=''CSOSN'' Order By Codigo', ''),
 ('AjusteTributacao', 'msg', N'Mensagem fiscal', N'Select MsgFiscal From MSGFiscal Where CDMSGFiscal=@CDMSGFiscal', 'CDMSGFiscal')
 GO
+
+-- SEFAZEventos screen: the actions list and the delete check (an event a document registered).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('SEFAZEventos', 'acao', N'Ações', N'Select Descricao Acao,Cast(Codigo As Int) AcaoNr From TableList Where Nome=''NFEventoAcao'' Order By Codigo', 'DAcao'),
+('SEFAZEventos', 'Delete', N'Evento em uso', N'Select Top 1 Concat(ComprovanteSerie,''-'',ComprovanteNr) Doc From NFEventos Where Evento='':parg:'';Documento :Doc: registra este evento.', '')
+GO
+-- SEFAZRetornos screen: the documents (SEFAZMsg.Evento), the one of the number on screen (get 1), the
+-- statuses of NF-e (MDF-e lists its own).
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES ('DFeEvento', '1', N'Nota Fiscal Eletrônica'), ('DFeEvento', '2', N'MDF-e')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('SEFAZRetornos', 'evento', N'Documentos', N'Select Descricao Evento,Cast(Codigo As Int) EventoNr From TableList Where Nome=''DFeEvento'' Order By Codigo', 'Evento'),
+('SEFAZRetornos', '1', N'Documento pelo número', N'Select Descricao Evento From TableList Where Nome=''DFeEvento'' And Codigo=:EventoNr:', 'EventoNr'),
+('SEFAZRetornos', 'status', N'Situações da NF-e', N'Select Descricao Status,Cast(Codigo As Int) StatusNr From TableList Where Nome=''NFStatus'' Order By Cast(Codigo As Int)', 'Status')
+GO
+-- Borrowed until 700-fiscal-documentos.sql holds it: the events documents registered.
+CREATE TABLE NFEventos (
+    PVendaNr int NOT NULL,
+    ComprovanteSerie nvarchar(10) NULL,
+    ComprovanteNr decimal(18, 0) NULL,
+    Evento nvarchar(10) NULL
+)
+GO
