@@ -510,4 +510,90 @@ Public Class FiscalcadTests
             Consulta("Delete From SEFAZMsg Where Codigo=@p0", cod)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' An order item's tax columns as the orders take them from the fiscal registers: the CFOP rule of the
+    ''' keys, the NCM, the rates of the UF pair (each UF's internal rate from its own row), the incentive of
+    ''' the sender's regime for the NCM and destination, the adjustment of the keys (over the others); then
+    ''' Fiscal.TributacaoItem on 10 units at 100.
+    ''' </summary>
+    Private Shared Function Tributa(ncm As String, usoNr As Object, contribuinte As Integer, Optional difal As Decimal = 100) As DataRow
+        AGE.AUTIOSQL.SetCurDecimal(1)
+        Dim t As New DataTable
+        Using c As New SqlClient.SqlCommand("Select 0 Suspenso,'TESTE' Codigo,IsNull(X.AICMSC,0) AICMSIntere,Case When @p2=1 Then X.AICMSC Else X.AICMSN End AICMS,R.AICMSC AICMSRInterna,
+            IsNull(A.AICMSC,0) AICMSAInterna,IsNull(J.MVA,IsNull(I.MVA,0)) MVA,IsNull(J.BRICMS,IsNull(I.RB,0)) RB,IsNull(I.FCP,0) FCP,IsNull(I.FCPST,0) FCPST,
+            IsNull(I.ICMSCRED,0) ICMSCRED,IsNull(J.AIPI,IsNull(T.AIPI,0)) AIPI,T.TPAIPI,IsNull(T.IBPTAX,0) IBPTAX,C.DTICMS,C.DTIPI,C.DTST,C.DTPIS,C.DTCOFINS,
+            C.DIFALTem DTDifal,C.DTIBPTAX,C.BRICMS,C.BRIPI,C.BRST,C.BRPIS,C.BRCOFINS,C.ICMSIPI,C.ICMSBCPIS,C.ICMSBCCOFINS,C.PISIPI,C.COFINSIPI,C.STBCPIS,
+            C.STBCCOFINS,IsNull(J.APIS,IsNull(C.APIS,0)) APIS,IsNull(J.ACOFINS,IsNull(C.ACOFINS,0)) ACOFINS,IsNull(C.IPICRED,0) IPICRED,
+            IsNull(C.PISCRED,0) PISCRED,IsNull(C.COFINSCRED,0) COFINSCRED,Concat(C.Grupo,C.Codigo) CFOP,IsNull(J.CSTICMS,C.CSTICMS) CSTICMS
+            From CFOP C Inner Join TIPI T On T.IPICodigo=@p0 Left Join ICMSUF X On X.UFR='RR' And X.UFA='AP'
+            Left Join ICMSUF R On R.UFR='RR' And R.UFA='RR' Left Join ICMSUF A On A.UFR='AP' And A.UFA='AP'
+            Left Join ICMSIncentivos I On I.CRTNr=C.CRTRNr And I.UFR='RR' And I.UFA='AP' And I.IPICodigo=@p0
+            Left Join AjusteTributacao J On J.MovimentoNr=C.MovimentoNr And J.CRTRNr=C.CRTRNr And J.CRTANr=C.CRTANr And J.UFR='RR' And J.UFA='AP'
+              And J.IPICodigo=@p0 And J.UsoNr In (-1,C.UsoNr) And J.OperacaoNr In (-1,C.OperacaoNr)
+            Where C.MovimentoNr=1 And C.CRTRNr=3 And C.CRTANr=3 And C.OperacaoNr=1 And C.UsoNr=@p1 And C.DestinoNr=2", ETL.Global.SQLConnect)
+            c.Parameters.AddWithValue("@p0", ncm) : c.Parameters.AddWithValue("@p1", usoNr) : c.Parameters.AddWithValue("@p2", contribuinte)
+            Using da As New SqlClient.SqlDataAdapter(c) : da.Fill(t) : End Using
+        End Using
+        For Each n In ("Qtde,Conteudoe,PrecoVenda,PrecoVendido,vDescontoNC,PesoLiquido,PesoBruto,vOriginal,vMercadoria,GPesoLiquido,GPesoBruto,DIFALDestino," &
+                       "DIFALOrigem,VIBPTAX,BCIPI,VIPI,BCICMS,VICMS,BCICMSST,VICMSST,BCPIS,VPIS,VRetPIS,BCCOFINS,VCOFINS,VRetCOFINS,VDIFALDESTINO,VDIFALORIGEM," &
+                       "VFCPST,VFCP,VIPICRED,VICMSCRED,VPISCRED,VCOFINSCRED").Split(","c) : t.Columns.Add(n, GetType(Decimal)) : Next
+        Dim r = t.Rows(0)
+        r("Qtde") = 10D : r("PrecoVenda") = 100D : r("PrecoVendido") = 100D : r("vDescontoNC") = 0D : r("PesoLiquido") = 1D : r("PesoBruto") = 1D
+        Dim remet As New DataTable, adqui As New DataTable
+        For Each n In "FSDBCIPI,FSDBCICMS,FSDBCPIS,FSDBCCOFINS".Split(","c) : remet.Columns.Add(n, GetType(Decimal)) : Next
+        For Each n In "ARetPIS,RetPIS,ARetCOFINS,RetCOFINS".Split(","c) : adqui.Columns.Add(n, GetType(Decimal)) : Next
+        adqui.Columns.Add("ContribuinteICMS", GetType(Boolean))
+        remet.Rows.Add(0D, 0D, 0D, 0D) : adqui.Rows.Add(0D, 0D, 0D, 0D, contribuinte = 1)
+        If Not IsDBNull(r("AICMS")) Then AGE.Fiscal.TributacaoItem(r, remet.Rows(0), adqui.Rows(0), "Qtde", 0D, difal)
+        Return r
+    End Function
+
+    <Fact>
+    Sub TributacaoItemTomaAliquotasDoParDeUFsIncentivoEAjuste()
+        Assert.True(Login("admin", "admin"))
+        Dim ncm = New Random().Next(10000000, 99999999).ToString
+        Dim usoNr = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", Unico("Uso"))
+        Consulta("Delete From ICMSUF Where UFR In ('RR','AP'); Insert Into TIPI (IPICodigo, Descricao, AIPI, TPAIPI) Values (@p0, 'NCM de teste', 10, '%');
+                  Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, Grupo, Codigo, CSTICMS, DTICMS, DTIPI, DTST, DTPIS, DIFALTem, BRICMS, APIS)
+                  Values (1, 3, 3, 1, @p1, 2, 6, '102', '00', 1, 1, 1, 1, 1, 1, 1.65)", ncm, usoNr)
+        Try
+            Dim item = Tributa(ncm, usoNr, 1)
+            Assert.True(IsDBNull(item("AICMS")))
+            Dim msg = Mensagens(Sub() Assert.False(AGE.Fiscal.TributacaoItemValida(item, Linha(New DataTable, "UFR", "RR"), Linha(New DataTable, "UFA", "AP"))))
+            Assert.Equal("ICMS não definido de RR para AP.", msg.Single.Split(Chr(13))(0))
+
+            Consulta("Insert Into ICMSUF (UFR, UFA, AICMSC, AICMSN) Values ('RR', 'AP', 12, 17), ('RR', 'RR', 17, 17), ('AP', 'AP', 18, 18)")
+            item = Tributa(ncm, usoNr, 1)
+            Assert.Equal("6102", item("CFOP"))
+            Assert.Equal(1000D, CDec(item("BCICMS"))) : Assert.Equal(120D, CDec(item("VICMS")))
+            Assert.Equal(100D, CDec(item("VIPI"))) : Assert.Equal(16.5D, CDec(item("VPIS")))
+            Assert.Equal(0D, CDec(item("VICMSST"))) : Assert.Equal(0D, CDec(item("VDIFALDESTINO")))
+            item = Tributa(ncm, usoNr, 0, 60)
+            Assert.Equal(170D, CDec(item("VICMS")))
+            ' 18 - 12 points of the ICMS base, 60% to the destination.
+            Assert.Equal(36D, CDec(item("VDIFALDESTINO"))) : Assert.Equal(24D, CDec(item("VDIFALORIGEM")))
+
+            Consulta("Insert Into ICMSIncentivos (CRTNr, UFR, IPICodigo, UFA, RB, MVA, ICMSCRED) Values (3, 'RR', @p0, 'AP', 10, 40, 2)", ncm)
+            item = Tributa(ncm, usoNr, 1)
+            Assert.Equal(900D, CDec(item("BCICMS"))) : Assert.Equal(108D, CDec(item("VICMS")))
+            ' The rule reduces the own ICMS base only (BRICMS 1, BRST 0): ST on 1000 + 40%, at AP's 18%, less the own 108.
+            Assert.Equal(1400D, CDec(item("BCICMSST"))) : Assert.Equal(144D, CDec(item("VICMSST")))
+            Assert.Equal(18D, CDec(item("VICMSCRED")))
+
+            Consulta("Insert Into AjusteTributacao (MovimentoNr, CRTRNr, CRTANr, UFR, UFA, IPICodigo, MVA, APIS, CSTICMS) Values (1, 3, 3, 'RR', 'AP', @p0, 50, 0.65, '20')", ncm)
+            item = Tributa(ncm, usoNr, 1)
+            Assert.Equal("20", item("CSTICMS"))
+            Assert.Equal(1500D, CDec(item("BCICMSST"))) : Assert.Equal(162D, CDec(item("VICMSST")))
+            Assert.Equal(6.5D, CDec(item("VPIS")))
+        Finally
+            Consulta("Delete From AjusteTributacao Where IPICodigo=@p0; Delete From ICMSIncentivos Where IPICodigo=@p0; Delete From ICMSUF Where UFR In ('RR','AP');
+                      Delete From CFOP Where UsoNr=@p1; Delete From CFOPUso Where UsoNr=@p1; Delete From TIPI Where IPICodigo=@p0", ncm, usoNr)
+        End Try
+    End Sub
+
+    Private Shared Function Linha(t As DataTable, coluna As String, valor As Object) As DataRow
+        t.Columns.Add(coluna) : t.Rows.Add(valor)
+        Return t.Rows(0)
+    End Function
 End Class
