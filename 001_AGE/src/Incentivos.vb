@@ -419,6 +419,10 @@ Public Class Incentivos
         Dim dt = AUTIOSQL.RetDataTable("Select UF UFA,Descricao From UFS where Pais = 'Brasil' Order By UF", Nothing, Nothing, 1, False, False)
         If dt.Rows.Count > 0 Then
             With FGrade
+                ' Read-only first: under Mono, adding rows to an EditOnEnter grid puts its first cell in edit,
+                ' and that empty editor wrote "" over the first UF when it closed.
+                .Columns("UFA").ReadOnly = True
+                .Columns("Descricao").ReadOnly = True
                 ' This adds dt.Rows.Count empty rows, which are then filled by index.
                 .Rows.Add(dt.Rows.Count)
 
@@ -432,9 +436,6 @@ Public Class Incentivos
 
                 dt.Clear()
                 dt.Dispose()
-
-                .Columns("UFA").ReadOnly = True
-                .Columns("Descricao").ReadOnly = True
             End With
         Else
             ' With no states, three blank rows are shown instead.
