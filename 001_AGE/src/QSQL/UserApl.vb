@@ -14,6 +14,8 @@ Public Class UserApl
         Classe.Gravar = 0
         Classe.Excluir = 0
         Dim dt As DataTable = AUTIOSQL.RetDataTable(sql, Nothing, Nothing, 1, False, False)
+        ' No menu (APLcls.APLNr is never set) or no Gravar/Excluir rows: the form's own rights.
+        If dt.Rows.Count = 0 Then GetAcesso(nApl, FName, nUser, Classe) : Return
         For Each dr As DataRow In dt.Rows
             Select Case True
                 Case dr("SubRotina").ToString.ToLower = "gravar"
