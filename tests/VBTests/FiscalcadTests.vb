@@ -248,7 +248,9 @@ Public Class FiscalcadTests
         Using f = Abre(Of AGE.MSGFiscal)()
             Tab(f, "CDMSGFiscal", cod)
             f.Controls("MSGFiscal").Text = texto
-            Assert.Empty(Salva(f))
+            ' F5 as the user presses it: saving needs the user's rights on the form, read when it is activated.
+            Chama(f, "MSGFiscal_Activated", f, EventArgs.Empty)
+            Assert.Empty(Mensagens(Sub() Chama(f, "TeclasAcao", Keys.F5)))
             Assert.Equal(texto, Consulta("Select MsgFiscal From MSGFiscal Where CDMSGFiscal=@p0", cod))
             Assert.Equal("", f.Controls("CDMSGFiscal").Text)
             Tab(f, "CDMSGFiscal", cod)
@@ -265,7 +267,7 @@ Public Class FiscalcadTests
                 Consulta("Delete From AjusteTributacao Where AjusteNr=@p0", nr)
             End Try
             Tab(f, "CDMSGFiscal", cod)
-            Assert.Empty(Mensagens(Sub() Chama(f, "DeleteForm")))
+            Assert.Empty(Mensagens(Sub() Chama(f, "TeclasAcao", Keys.F7)))
             Assert.Null(Consulta("Select CDMSGFiscal From MSGFiscal Where CDMSGFiscal=@p0", cod))
         End Using
     End Sub
