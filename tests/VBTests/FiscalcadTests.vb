@@ -339,7 +339,10 @@ Public Class FiscalcadTests
                 Dim troca = Sub(doc As String, col As String, valor As Object)
                                 Dim c = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Doc").Value = doc).Cells(col)
                                 g.CurrentCell = c
-                                c.Value = valor
+                                ' Typed as the user does: the cell's editor opens, takes the text and closes.
+                                Assert.True(g.BeginEdit(True))
+                                g.EditingControl.Text = valor.ToString
+                                g.EndEdit()
                             End Sub
                 Assert.Equal(2, g.Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Cells("Doc").Value.ToString.StartsWith(doc1)))
                 troca(doc1, "Contador", 55D)
