@@ -247,6 +247,13 @@ CREATE TABLE SEFAZEventos (
     UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
 )
 GO
+-- The NF-e/MDF-e events the DF-e engines register (tpEvento of the SEFAZ layouts); an event
+-- missing here stops the engine until the user enters it.
+INSERT INTO SEFAZEventos (Codigo, Descricao, Acao) VALUES
+(110110, N'Carta de Correção', 2), (110111, N'Cancelamento', 1), (110112, N'Encerramento', 3),
+(110114, N'Inclusão de Condutor', 4), (210200, N'Confirmação da Operação', 5), (210210, N'Ciência da Operação', 5),
+(210220, N'Desconhecimento da Operação', 5), (210240, N'Operação não Realizada', 5)
+GO
 
 -- SEFAZ return codes (SEFAZRetornos screen) per Evento (1 NF-e, 2 MDF-e); Status: TableList
 -- 'NFStatus' / 'MDFeStatus'. The DF-e engines add the codes they meet without a Status.
