@@ -25,3 +25,23 @@ CREATE TABLE Dashboard (
     CONSTRAINT PK_Dashboard PRIMARY KEY CLUSTERED (DashboardNr)
 )
 GO
+-- The masks of codes (Parametros checks existing postings before one of them changes): cost
+-- centres, chart of accounts, management accounts and product codes. Seeded when no earlier
+-- script did.
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, Comentario, kbtype, Modulo)
+SELECT m.Nr, 0, m.Mascara, m.Descricao, N'Grupos de # separados por ponto', 'String', m.Modulo
+FROM (SELECT 2000 Nr, '#.##.###' Mascara, N'Máscara do centro de custo' Descricao, N'Financeiro' Modulo
+      UNION ALL SELECT 2002, '#.#.#.##.####', N'Máscara do plano de contas', N'Financeiro'
+      UNION ALL SELECT 2010, '#.##.###', N'Máscara do plano gerencial', N'Financeiro'
+      UNION ALL SELECT 2015, '###.####', N'Máscara do código de produto', N'Cadastros') m
+WHERE NOT EXISTS (SELECT 1 FROM Personal p WHERE p.PersonalNr = m.Nr AND p.PVendaNr = 0)
+GO
+
+-- Users (Usuarios, old-style): a user is found by number or name (the row fills the screen; the
+-- stored password goes to Senhaz) and listed by the number's look-up. Values come in as the
+-- screen's literals (:name:).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Usuarios', '1', N'Usuário pelo número', N'Select UsuarioNr,Usuario,Nome,email,Administrador,DashboardNr,Senha Senhaz,PWD From Usuarios Where UsuarioNr=:UsuarioNr: And Excluido=0', 'UsuarioNr'),
+('Usuarios', '2', N'Usuário pelo nome', N'Select UsuarioNr,Usuario,Nome,email,Administrador,DashboardNr,Senha Senhaz,PWD From Usuarios Where Usuario=:Usuario: And Excluido=0', 'Usuario'),
+('Usuarios', '3', N'Lista de usuários', N'Select UsuarioNr,Usuario,Nome From Usuarios Where Excluido=0 Order By Usuario', '')
+GO
