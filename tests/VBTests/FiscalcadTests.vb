@@ -323,7 +323,19 @@ Public Class FiscalcadTests
             Assert.Equal(nr.ToString, f.Controls("TransacaoNr").Text)
             Assert.Empty(Grava(f, "IndPres", "4"))
             Assert.Equal(4, CInt(Consulta("Select IndPres From IndPres Where TransacaoNr=@p0", nr)))
-            Consulta("Delete From IndPres Where TransacaoNr=@p0", nr)
+            ' Del on the list: refused while an order carries the indicator.
+            Dim pedido = New Random().Next(100000000, 999999999)
+            Consulta("Insert Into PedidoCompra (Serie, PedidoNr, TransacaoNr) Values ('T', @p0, @p1)", pedido, nr)
+            Try
+                Assert.Equal({"Confirma exclusão do Indicador de Presença?", $"Pedido de Compra T-{pedido}, contém este Indicador"},
+                             Mensagens(Sub() Chama(f, "RemoveRow", Linha(f, "dgdados", "Transacao", nome)), DialogResult.Yes))
+                Assert.NotNull(Consulta("Select TransacaoNr From IndPres Where TransacaoNr=@p0", nr))
+            Finally
+                Consulta("Delete From PedidoCompra Where Serie='T' And PedidoNr=@p0", pedido)
+            End Try
+            Mensagens(Sub() Chama(f, "RemoveRow", Linha(f, "dgdados", "Transacao", nome)), DialogResult.Yes)
+            Assert.Null(Consulta("Select TransacaoNr From IndPres Where TransacaoNr=@p0", nr))
+            Assert.Null(Linha(f, "dgdados", "Transacao", nome))
         End Using
     End Sub
 

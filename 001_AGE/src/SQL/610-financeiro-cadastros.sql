@@ -25,7 +25,7 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, M
 GO
 
 -- Borrowed until 210-logistica.sql holds it
-CREATE TABLE ContratoVenda (ContratoNr int NOT NULL, Serie int NOT NULL, FormaPagtoNr int NULL, CONSTRAINT PK_ContratoVenda PRIMARY KEY (Serie, ContratoNr))
+CREATE TABLE ContratoVenda (ContratoNr int NOT NULL, Serie int NOT NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, CONSTRAINT PK_ContratoVenda PRIMARY KEY (Serie, ContratoNr))
 GO
 
 -- Projeto's lookups (Get) and lists (Browse): the project by its code, its group, cost centre and responsible user.
