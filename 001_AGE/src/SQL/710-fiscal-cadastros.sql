@@ -23,8 +23,8 @@ CREATE TABLE RegimeTributario (
 GO
 
 -- Operations per movement (MovimentoNr: TableList 'movimentos'; -1 = stock and production
--- operations). Mov: 1 stock in, -1 stock out, 0 no stock. DocsNr: document types (Comprovantes,
--- two digits, comma separated). comercial = 1: used by orders.
+-- operations, looked up by name). Mov: 1 stock in, -1 stock out. DocsNr: document types
+-- (Comprovantes, two digits, comma separated). comercial = 1: used by orders.
 CREATE TABLE OperacaoCVP (
     MovimentoNr int NOT NULL,
     OperacaoNr int NOT NULL,
@@ -220,19 +220,22 @@ CREATE TABLE IndPres (
 )
 GO
 
--- What an operation does per company, movement, operation and use (OperacaoEventos screen).
+-- What an operation does per company, movement, operation, use and Zona Franca buyer (ZF)
+-- (OperacaoEventos screen); FinalidadeNr: TableList 'finNFe' (NF-e finNFe), CDPerfil its profile.
 CREATE TABLE OperacaoEvento (
     PVendaNr int NOT NULL,
     MovimentoNr int NOT NULL,
     OperacaoNr int NOT NULL,
     UsoNr int NOT NULL,
+    ZF int NOT NULL CONSTRAINT DF_OperacaoEvento_ZF DEFAULT (0),
     FinalidadeNr int NULL,
+    CDPerfil nvarchar(10) NULL,
     GeraFinanceiro int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraFinanceiro DEFAULT (0),
     GeraEstoque int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraEstoque DEFAULT (0),
     GeraComissao int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraComissao DEFAULT (0),
     GeraFrete int NOT NULL CONSTRAINT DF_OperacaoEvento_GeraFrete DEFAULT (0),
     UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
-    CONSTRAINT PK_OperacaoEvento PRIMARY KEY (PVendaNr, MovimentoNr, OperacaoNr, UsoNr)
+    CONSTRAINT PK_OperacaoEvento PRIMARY KEY (PVendaNr, MovimentoNr, OperacaoNr, UsoNr, ZF)
 )
 GO
 
@@ -243,6 +246,13 @@ CREATE TABLE SEFAZEventos (
     Acao int NOT NULL,
     UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
 )
+GO
+-- The NF-e/MDF-e events the DF-e engines register (tpEvento of the SEFAZ layouts); an event
+-- missing here stops the engine until the user enters it.
+INSERT INTO SEFAZEventos (Codigo, Descricao, Acao) VALUES
+(110110, N'Carta de Correção', 2), (110111, N'Cancelamento', 1), (110112, N'Encerramento', 3),
+(110114, N'Inclusão de Condutor', 4), (210200, N'Confirmação da Operação', 5), (210210, N'Ciência da Operação', 5),
+(210220, N'Desconhecimento da Operação', 5), (210240, N'Operação não Realizada', 5)
 GO
 
 -- SEFAZ return codes (SEFAZRetornos screen) per Evento (1 NF-e, 2 MDF-e); Status: TableList
@@ -330,37 +340,173 @@ INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 ('MDFeStatus', '105', N'Processamento'), ('MDFeStatus', '-1', N'Rejeitado'), ('MDFeStatus', '0', N'Gravado'),
 ('NFEventoAcao', '0', N'Nenhuma'), ('NFEventoAcao', '1', N'Cancelar documento'), ('NFEventoAcao', '2', N'Carta de correção'),
 ('NFEventoAcao', '3', N'Encerrar documento'), ('NFEventoAcao', '4', N'Incluir condutor'), ('NFEventoAcao', '5', N'Manifestação do destinatário'),
-('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra')
-GO
+('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra'),
+('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros'),
 -- Product groups (Produto.GrupoNr): 0 has no consumption unit, 3 is packaging weight in a
 -- structure, 9 (services) has no unit content.
-INSERT INTO TableList (Nome, Codigo, Descricao) VALUES ('ProdGrupo', '0', N'Mercadoria para Revenda'),
-('ProdGrupo', '1', N'Matéria-Prima'), ('ProdGrupo', '2', N'Produto Acabado'), ('ProdGrupo', '3', N'Embalagem'),
-('ProdGrupo', '9', N'Serviço')
-GO
--- Who a project's stoppage is on (ParalisacaoPJ).
-INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
-('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros')
+('ProdGrupo', '0', N'Mercadoria para Revenda'), ('ProdGrupo', '1', N'Matéria-Prima'), ('ProdGrupo', '2', N'Produto Acabado'),
+('ProdGrupo', '3', N'Embalagem'), ('ProdGrupo', '9', N'Serviço')
 GO
 INSERT INTO RegimeTributario (CRTNr, Regime, CRT, CST) VALUES
 (1, N'Simples Nacional', 1, 'csosn'), (2, N'Simples Nacional - excesso de sublimite', 2, 'csosn'),
-(3, N'Regime Normal', 3, 'cst'), (4, N'Microempreendedor Individual', 4, 'csosn'),
 -- A foreign partner (Colaborador) is always 5, no ICMS taxpayer.
-(5, N'Não Contribuinte', 3, 'cst')
+(3, N'Regime Normal', 3, 'cst'), (4, N'Simples Nacional - MEI', 4, 'csosn'), (5, N'Não Contribuinte', 0, 'cst')
 GO
 -- Operations: the ones orders use and the stock and production operations their screens look up
 -- by name. -1: any operation (adjustments).
 INSERT INTO OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, DocsNr, comercial) VALUES
 (0, -1, N'Todas', 0, NULL, 0), (0, 1, N'Compra', 1, NULL, 1),
 (1, -1, N'Todas', 0, NULL, 0), (1, 1, N'Venda', -1, NULL, 1),
-(-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, '93', 0), (-1, 3, N'Desmontagem', -1, '94', 0),
-(-1, 4, N'Inventário', 1, '92', 0), (-1, 5, N'Transferência de Local', -1, '91', 0), (-1, 6, N'Inspeção', 0, NULL, 0),
-(-1, 7, N'Embarque', -1, NULL, 0), (-1, 901, N'Entrada Manual', 1, '90', 0), (-1, 902, N'Saída Manual', -1, '90', 0),
-(-1, 907, N'Requisição de Material', -1, '95', 0)
+(-1, 901, N'Entrada Manual', 1, '90', 0), (-1, 902, N'Saída Manual', -1, '90', 0),
+(-1, 903, N'Transferência de Local', -1, '91', 0), (-1, 904, N'Inventário', 1, '92', 0),
+(-1, 905, N'Montagem', 1, '93', 0), (-1, 906, N'Desmontagem', -1, '94', 0), (-1, 907, N'Requisição de Material', -1, '95', 0),
+(-1, 908, N'Produção', 1, NULL, 0), (-1, 909, N'Inspeção', 0, NULL, 0), (-1, 910, N'Embarque', -1, NULL, 0)
 GO
 SET IDENTITY_INSERT CFOPUso ON
 GO
 INSERT INTO CFOPUso (UsoNr, Uso) VALUES (-1, N'Todos')
 GO
 SET IDENTITY_INSERT CFOPUso OFF
+GO
+
+-- CFOP screen: option lists, its look-up lists (browse) and the rule of the keys on screen (get 1).
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
+('CFOPDestino', '1', N'Estadual'), ('CFOPDestino', '2', N'Interestadual'), ('CFOPDestino', '3', N'Exterior'),
+('CSTICMS', '00', N'Tributada integralmente'), ('CSTICMS', '10', N'Tributada e com cobrança do ICMS por ST'),
+('CSTICMS', '20', N'Com redução de base de cálculo'), ('CSTICMS', '30', N'Isenta ou não tributada e com cobrança do ICMS por ST'),
+('CSTICMS', '40', N'Isenta'), ('CSTICMS', '41', N'Não tributada'), ('CSTICMS', '50', N'Suspensão'), ('CSTICMS', '51', N'Diferimento'),
+('CSTICMS', '60', N'ICMS cobrado anteriormente por ST'), ('CSTICMS', '70', N'Com redução de base e cobrança do ICMS por ST'),
+('CSTICMS', '90', N'Outras'),
+('CSOSN', '101', N'Tributada com permissão de crédito'), ('CSOSN', '102', N'Tributada sem permissão de crédito'),
+('CSOSN', '103', N'Isenção do ICMS para faixa de receita bruta'), ('CSOSN', '201', N'Com permissão de crédito e cobrança do ICMS por ST'),
+('CSOSN', '202', N'Sem permissão de crédito e com cobrança do ICMS por ST'), ('CSOSN', '203', N'Isenção para faixa de receita bruta e cobrança do ICMS por ST'),
+('CSOSN', '300', N'Imune'), ('CSOSN', '400', N'Não tributada'), ('CSOSN', '500', N'ICMS cobrado anteriormente por ST ou antecipação'),
+('CSOSN', '900', N'Outros')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('CFOP', 'movimento', N'Movimentos', N'Select Descricao Movimento,Cast(Codigo As Int) MovimentoNr From TableList Where Nome=''movimentos'' Order By Codigo', 'Movimento'),
+('CFOP', 'regime', N'Regimes tributários', N'Select Regime,CRTNr,CRT,CST From RegimeTributario Order By CRTNr', 'RegimeR'),
+('CFOP', 'uso', N'Usos', N'Select Uso,UsoNr From CFOPUso Order By Uso', 'Uso'),
+('CFOP', 'destino', N'Destinos', N'Select Descricao Destino,Cast(Codigo As Int) DestinoNr From TableList Where Nome=''CFOPDestino'' Order By Codigo', 'Destino'),
+('CFOP', 'csticms', N'CST do ICMS', N'Select Codigo CSTICMS,Descricao DCSTICMS From TableList Where Nome=''CSTICMS'' Order By Codigo', 'CSTICMS'),
+('CFOP', 'csosn', N'CSOSN', N'Select Codigo CSOSN,Descricao DCSOSN From TableList Where Nome=''CSOSN'' Order By Codigo', 'CSOSN'),
+('Operacao', 'entradabw', N'Operações de entrada', N'Select Operacao,OperacaoNr From OperacaoCVP Where MovimentoNr=0 And OperacaoNr>-1 And comercial=1 Order By Operacao', 'Operacao'),
+('Operacao', 'saidabw', N'Operações de saída', N'Select Operacao,OperacaoNr From OperacaoCVP Where MovimentoNr=1 And OperacaoNr>-1 And comercial=1 Order By Operacao', 'Operacao'),
+('CFOP', '1', N'Regra CFOP das chaves na tela', N'Select C.CFOP,C.Grupo,C.Codigo,C.GrupoSTEST,C.CodigoSTEST,C.NATOP,C.Origem,C.CSTICMS,T1.Descricao DCSTICMS,C.CSOSN,T2.Descricao DCSOSN,
+C.CSTIPI,C.CSTPIS,C.CSTCOFINS,C.APIS,C.ACOFINS,C.IPICRED,C.ICMSCRED,C.PISCRED,C.COFINSCRED,C.DTICMS,C.DTIPI,C.DTST,C.DTPIS,C.DTCOFINS,C.DTFCP,
+C.DTIBPTAX,C.DIFALTem,C.ICMSDestino,C.ICMSIPI,C.BRIPI,C.BRST,C.BRPIS,C.BRCOFINS,C.ICMSBCPIS,C.ICMSBCCOFINS,C.PISIPI,C.COFINSIPI,C.STBCPIS,C.STBCCOFINS
+From CFOP C Left Join TableList T1 On T1.Nome=''CSTICMS'' And T1.Codigo=C.CSTICMS Left Join TableList T2 On T2.Nome=''CSOSN'' And T2.Codigo=C.CSOSN
+Where C.MovimentoNr=:MovimentoNr: And C.CRTRNr=:CRTRNr: And C.CRTANr=:CRTANr: And C.OperacaoNr=:OperacaoNr: And C.UsoNr=:UsoNr: And C.DestinoNr=:DestinoNr:
+And C.FabricadoPor=:FabricadoPor: And C.STAntecipada=:STAntecipada: And C.RST=:RST: And C.BRICMS=:BRICMS: And C.ICMSIsento=:ICMSIsento:',
+ 'MovimentoNr,CRTRNr,CRTANr,OperacaoNr,UsoNr,DestinoNr,FabricadoPor,STAntecipada,RST,BRICMS,ICMSIsento')
+GO
+
+-- NCM screen: the NCM of the code typed (get 1), the list of NCMs (browse 2) and the delete check
+-- (query;message pairs, :parg: = the code).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('NCM', '1', N'NCM pelo código', N'Select IPICodigo,Descricao,AIPI,TPAIPI,TEC,IBPTAX,CEST From TIPI Where IPICodigo=:IPICodigo:', 'IPICodigo'),
+('NCM', '2', N'Lista de NCMs', N'Select IPICodigo,Descricao From TIPI Where IPICodigo Like :IPICodigo:_% Order By IPICodigo', 'IPICodigo'),
+('TIPI', 'Delete', N'NCM em uso', N'Select Top 1 Codigo From Produto Where IPICodigo='':parg:'';Produto :Codigo: possui este NCM.', '')
+GO
+
+-- UFICMS screen: the UF of origin typed (get 1).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('UFICMS', '1', N'UF de origem', N'Select UF UFR From UFS Where Pais=''Brasil'' And UF=:UFR:', 'UFR')
+GO
+
+-- Incentivos screen: the origin UF and the NCM typed, the incentives of the regime, UF and NCM on
+-- screen per destination UF (the grid's get).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Incentivos', 'uf', N'UF de origem', N'Select UF UFR From UFS Where Pais=''Brasil'' And UF=:UFR:', 'UFR'),
+('Incentivos', 'ncm', N'NCM', N'Select Descricao NDescricao From TIPI Where IPICodigo=:IPICodigo:', 'IPICodigo'),
+('Incentivos', '1', N'Incentivos por UF de destino', N'Select UFA,RB,MVA,FCP,FCPST,ICMSCRED,cBenef,Isento From ICMSIncentivos Where CRTNr=:CRTNr: And UFR=:UFR: And IPICodigo=:IPICodigo:', 'CRTNr,UFR,IPICodigo')
+GO
+
+-- MSGFiscal screen: the message of the code typed (get 1), the list (browse 2), the delete check.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('MSGFiscal', '1', N'Mensagem pelo código', N'Select CDMSGFiscal,MsgFiscal From MSGFiscal Where CDMSGFiscal=:CDMSGFiscal:', 'CDMSGFiscal'),
+('MSGFiscal', '2', N'Lista de mensagens', N'Select CDMSGFiscal,MsgFiscal From MSGFiscal Where CDMSGFiscal Like :CDMSGFiscal:_% Order By CDMSGFiscal', 'CDMSGFiscal'),
+('MSGFiscal', 'Delete', N'Mensagem em uso', N'Select Top 1 AjusteNr From AjusteTributacao Where CDMSGFiscal='':parg:'';Ajuste de tributação nº :AjusteNr: usa esta mensagem.', '')
+GO
+
+-- OperacaoEventos screen: purposes (finNFe), the company typed, the list of purposes and the events
+-- of the keys on screen (get 1).
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
+('finNFe', '1', N'Normal'), ('finNFe', '2', N'Complementar'), ('finNFe', '3', N'Ajuste'), ('finNFe', '4', N'Devolução')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('OperacaoEventos', 'empresa', N'Empresa do usuário', N'Select PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where PV.PVendaNr=:PVendaNr: And UP.UsuarioNr=:UsuarioNr:', 'PVendaNr,UsuarioNr'),
+('OperacaoEventos', 'finalidade', N'Finalidades', N'Select Descricao Finalidade,Cast(Codigo As Int) FinalidadeNr From TableList Where Nome=''finNFe'' Order By Codigo', 'Finalidade'),
+('OperacaoEventos', '1', N'Eventos das chaves na tela', N'Select CDPerfil,GeraFinanceiro,GeraEstoque,GeraComissao,GeraFrete From OperacaoEvento
+Where PVendaNr=:PVendaNr: And MovimentoNr=:MovimentoNr: And OperacaoNr=:OperacaoNr: And UsoNr=:UsoNr: And ZF=:ZF:', 'PVendaNr,MovimentoNr,OperacaoNr,UsoNr,ZF')
+GO
+
+-- AjusteTributacao screen: its option lists, look-ups, lists (browse) and the adjustment of the
+-- identifiers on screen (1) or of its number.
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
+('AJInscricao', '-1', N'Todas'), ('AJInscricao', '1', N'Contribuinte'), ('AJInscricao', '2', N'Contribuinte isento'), ('AJInscricao', '9', N'Não contribuinte'),
+('AJFabricacao', '-1', N'Todas'), ('AJFabricacao', '0', N'Terceiros'), ('AJFabricacao', '1', N'Própria'),
+('AJSobRegime', '-1', N'Todos'), ('AJSobRegime', '0', N'Normal'), ('AJSobRegime', '1', N'Substituição tributária'),
+('AJSimNao', '-1', N'Todas'), ('AJSimNao', '0', N'Não'), ('AJSimNao', '1', N'Sim')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('AjusteTributacao', 'ajuste', N'Ajuste pelo número', N'Select A.AjusteNr,A.MovimentoNr,TM.Descricao Movimento,A.CRTRNr,R1.Regime Regimer,R1.CST CSTR,A.CRTANr,R2.Regime Regimea,
+A.UFR,A.UFA,A.InscricaoNr,TI.Descricao Inscricao,A.OperacaoNr,OP.Operacao,A.UsoNr,U.Uso,A.IPICodigo,A.FabricacaoNr,TF.Descricao Fabricacao,
+A.SobRegimeNr,TS.Descricao SobRegime,A.STAntecipada,TA.Descricao DSTAntecipada,A.ColaboradorNr,A.GrupoNr,A.Referencia,
+A.CSTICMS,T1.Descricao DCSTICMS,A.CSOSN,T2.Descricao DCSOSN,A.CSTIPI,A.AIPI,A.CSTPIS,A.APIS,A.CSTCOFINS,A.ACOFINS,A.MVA,A.BRICMS,A.CDMSGFiscal,M.MsgFiscal
+From AjusteTributacao A Left Join TableList TM On TM.Nome=''movimentos'' And TM.Codigo=A.MovimentoNr
+Left Join RegimeTributario R1 On R1.CRTNr=A.CRTRNr Left Join RegimeTributario R2 On R2.CRTNr=A.CRTANr
+Left Join TableList TI On TI.Nome=''AJInscricao'' And TI.Codigo=A.InscricaoNr
+Left Join OperacaoCVP OP On OP.MovimentoNr=Case When A.MovimentoNr In (0,3) Then 0 Else 1 End And OP.OperacaoNr=A.OperacaoNr
+Left Join CFOPUso U On U.UsoNr=A.UsoNr Left Join TableList TF On TF.Nome=''AJFabricacao'' And TF.Codigo=A.FabricacaoNr
+Left Join TableList TS On TS.Nome=''AJSobRegime'' And TS.Codigo=A.SobRegimeNr Left Join TableList TA On TA.Nome=''AJSimNao'' And TA.Codigo=A.STAntecipada
+Left Join TableList T1 On T1.Nome=''CSTICMS'' And T1.Codigo=A.CSTICMS Left Join TableList T2 On T2.Nome=''CSOSN'' And T2.Codigo=A.CSOSN
+Left Join MSGFiscal M On M.CDMSGFiscal=A.CDMSGFiscal Where A.AjusteNr=@AjusteNr', 'AjusteNr'),
+('AjusteTributacao', '1', N'Ajuste dos identificadores na tela', N'Select A.AjusteNr,A.Referencia,A.CSTICMS,T1.Descricao DCSTICMS,A.CSOSN,T2.Descricao DCSOSN,A.CSTIPI,A.AIPI,A.CSTPIS,A.APIS,
+A.CSTCOFINS,A.ACOFINS,A.MVA,A.BRICMS,A.CDMSGFiscal,M.MsgFiscal
+From AjusteTributacao A Left Join TableList T1 On T1.Nome=''CSTICMS'' And T1.Codigo=A.CSTICMS Left Join TableList T2 On T2.Nome=''CSOSN'' And T2.Codigo=A.CSOSN
+Left Join MSGFiscal M On M.CDMSGFiscal=A.CDMSGFiscal
+Where A.MovimentoNr=@MovimentoNr And A.CRTRNr=@CRTRNr And A.CRTANr=@CRTANr And IsNull(A.UFR,'''')=IsNull(@UFR,'''') And IsNull(A.UFA,'''')=IsNull(@UFA,'''')
+And A.InscricaoNr=@InscricaoNr And A.OperacaoNr=@OperacaoNr And A.UsoNr=@UsoNr And IsNull(A.IPICodigo,'''')=IsNull(@IPICodigo,'''') And A.FabricacaoNr=@FabricacaoNr
+And A.SobRegimeNr=@SobRegimeNr And A.STAntecipada=@STAntecipada And IsNull(A.ColaboradorNr,0)=IsNull(@ColaboradorNr,0) And IsNull(A.GrupoNr,0)=IsNull(@GrupoNr,0)', ''),
+('AjusteTributacao', 'movimentos', N'Movimentos', N'Select Descricao Movimento,Cast(Codigo As Int) MovimentoNr From TableList Where Nome=''movimentos'' Order By Codigo', ''),
+('AjusteTributacao', 'regimer', N'Regime do remetente', N'Select CRTNr CRTRNr,CST CSTR From RegimeTributario Where Regime=@Regimer', 'Regimer'),
+('AjusteTributacao', 'regimesr', N'Regimes', N'Select Regime Regimer,CRTNr CRTRNr,CST CSTR From RegimeTributario Order By CRTNr', ''),
+('AjusteTributacao', 'regimea', N'Regime do adquirente', N'Select CRTNr CRTANr From RegimeTributario Where Regime=@Regimea', 'Regimea'),
+('AjusteTributacao', 'regimesa', N'Regimes', N'Select Regime Regimea,CRTNr CRTANr From RegimeTributario Order By CRTNr', ''),
+('AjusteTributacao', 'uf', N'UF de origem', N'Select UF UFR From UFS Where Pais=''Brasil'' And UF=@UFR', 'UFR'),
+('AjusteTributacao', 'ufa', N'UF de destino', N'Select UF UFA From UFS Where Pais=''Brasil'' And UF=@UFA', 'UFA'),
+('AjusteTributacao', 'inscricao', N'Inscrições', N'Select Descricao Inscricao,Cast(Codigo As Int) InscricaoNr From TableList Where Nome=''AJInscricao'' Order By Cast(Codigo As Int)', ''),
+('AjusteTributacao', 'operacoes', N'Operações do movimento', N'Select Operacao,OperacaoNr From OperacaoCVP Where MovimentoNr=Case When @MovimentoNr In (0,3) Then 0 Else 1 End Order By OperacaoNr', 'MovimentoNr'),
+('AjusteTributacao', 'usos', N'Usos', N'Select Uso,UsoNr From CFOPUso Order By UsoNr', ''),
+('AjusteTributacao', 'ncm', N'NCM', N'Select Descricao From TIPI Where IPICodigo=@IPICodigo', 'IPICodigo'),
+('AjusteTributacao', 'fabricacao', N'Fabricações', N'Select Descricao Fabricacao,Cast(Codigo As Int) FabricacaoNr From TableList Where Nome=''AJFabricacao'' Order By Cast(Codigo As Int)', ''),
+('AjusteTributacao', 'sobregime', N'Regimes de ST', N'Select Descricao SobRegime,Cast(Codigo As Int) SobRegimeNr From TableList Where Nome=''AJSobRegime'' Order By Cast(Codigo As Int)', ''),
+('AjusteTributacao', 'simnao', N'ST antecipada', N'Select Descricao DSTAntecipada,Cast(Codigo As Int) STAntecipada From TableList Where Nome=''AJSimNao'' Order By Cast(Codigo As Int)', ''),
+('AjusteTributacao', 'csticms', N'CST do ICMS', N'Select Codigo CSTICMS,Descricao DCSTICMS From TableList Where Nome=''CSTICMS'' Order By Codigo', ''),
+('AjusteTributacao', 'csosn', N'CSOSN', N'Select Codigo CSOSN,Descricao DCSOSN From TableList Where Nome=''CSOSN'' Order By Codigo', ''),
+('AjusteTributacao', 'msg', N'Mensagem fiscal', N'Select MsgFiscal From MSGFiscal Where CDMSGFiscal=@CDMSGFiscal', 'CDMSGFiscal')
+GO
+
+-- SEFAZEventos screen: the actions list and the delete check (an event a document registered).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('SEFAZEventos', 'acao', N'Ações', N'Select Descricao Acao,Cast(Codigo As Int) AcaoNr From TableList Where Nome=''NFEventoAcao'' Order By Codigo', 'DAcao'),
+('SEFAZEventos', 'Delete', N'Evento em uso', N'Select Top 1 Concat(ComprovanteSerie,''-'',ComprovanteNr) Doc From NFEventos Where Evento='':parg:'';Documento :Doc: registra este evento.', '')
+GO
+-- SEFAZRetornos screen: the documents (SEFAZMsg.Evento), the one of the number on screen (get 1), the
+-- statuses of NF-e (MDF-e lists its own).
+INSERT INTO TableList (Nome, Codigo, Descricao) VALUES ('DFeEvento', '1', N'Nota Fiscal Eletrônica'), ('DFeEvento', '2', N'MDF-e')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('SEFAZRetornos', 'evento', N'Documentos', N'Select Descricao Evento,Cast(Codigo As Int) EventoNr From TableList Where Nome=''DFeEvento'' Order By Codigo', 'Evento'),
+('SEFAZRetornos', '1', N'Documento pelo número', N'Select Descricao Evento From TableList Where Nome=''DFeEvento'' And Codigo=:EventoNr:', 'EventoNr'),
+('SEFAZRetornos', 'status', N'Situações da NF-e', N'Select Descricao Status,Cast(Codigo As Int) StatusNr From TableList Where Nome=''NFStatus'' Order By Cast(Codigo As Int)', 'Status')
+GO
+-- Borrowed until 700-fiscal-documentos.sql holds it: the events documents registered.
+CREATE TABLE NFEventos (
+    PVendaNr int NOT NULL,
+    ComprovanteSerie nvarchar(10) NULL,
+    ComprovanteNr decimal(18, 0) NULL,
+    Evento nvarchar(10) NULL
+)
 GO
