@@ -87,7 +87,7 @@ Public Class EstoqueTests
             Assert.Equal({"Confirma exclusão do local de estoque?", "Existe movimentação de estoque nesse Local"},
                          Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Local", nome)), DialogResult.Yes))
             Consulta("Delete From Estoque Where LocalNr=@p0", nr)
-            Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Local", nome)), DialogResult.Yes)
+            Assert.Equal({"Confirma exclusão do local de estoque?"}, Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Local", nome)), DialogResult.Yes))
             Assert.Null(Consulta("Select LocalNr From EstoqueLocal Where LocalNr=@p0", nr))
         End Using
     End Sub
