@@ -744,7 +744,7 @@ Public Class Montagem
             ' between would reset it.
             .AppendLine($"{Chr(13)}If @@ROWCOUNT=0 Begin")
 
-            .Append("Insert Into Estoque(Ano,EstoqueFisico,EstoqueReserva,EstoqueTransf,")
+            .Append("Insert Into Estoque(Ano,EstoqueFisico,EstoqueReservado,EstoqueTransf,")
             ' The '.et-' grid columns appear only in the insert, while the '.et.' columns are both
             ' set on update and inserted.
             .Append($"{String.Join(",", From ie As Integer In afHtim Select $"{OGrid.XECol.AliasIns(FGrade.Columns(ie))}")}")
@@ -1315,7 +1315,7 @@ Public Class Montagem
     Private Sub VDCurrentRow(dgr As DataGridViewRow)
 
         With dgr
-            If .Cells("Saldo").Value - .Cells("Qtde").Value < 0 Then
+            If .Cells("Saldo").Value < 0 Then
                 .Cells("Alerta").Value = True
                 ' This assignment replaces every other message in the tooltip, so the call below
                 ' finds the Saldo entry and adds nothing.

@@ -195,4 +195,76 @@ Public Class EstoqueTests
             Limpa(p, l)
         End Try
     End Sub
+
+    ''' <summary>A product made of 2 of the first component and 1 of the second; its number first.</summary>
+    Private Shared Function Estrutura() As (Codigo As String, Nr As Integer)()
+        Dim p = Produtos().Concat(Produtos()).ToArray
+        Consulta("Insert Into ProdutoEstru (ProdutoNr, ProdutoNre, Qtde) Values (@p0, @p1, 2), (@p0, @p2, 1)", p(0).Nr, p(1).Nr, p(2).Nr)
+        Return p
+    End Function
+
+    Private Shared Sub Cabecalho(f As Form, local As Integer, codigo As String, lote As String, qtde As String)
+        Campo(f, "PVendaNr", "1") : Campo(f, "LocalNr", local.ToString) : Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
+        Campo(f, "Codigo", codigo) : Campo(f, "nLote", lote)
+        If lote <> "" AndAlso TypeOf f.Controls("dFab") Is TextBox Then
+            Campo(f, "dFab", Now.AddDays(-1).ToString("ddMMyyyy")) : Campo(f, "dVal", Now.AddYears(1).ToString("ddMMyyyy"))
+        End If
+        Campo(f, "Qtde", qtde)
+    End Sub
+
+    <Fact>
+    Sub MontagemConsomeComponentesCriaLoteERecusaSemSaldoOuEstrutura()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Estrutura(), l = Locais()
+        Try
+            Estoca(p(1).Nr, l(0), 10, "", 2) : Estoca(p(2).Nr, l(0), 3, "", 5)
+            Using f = Abre(Of AGE.Montagem)()
+                Cabecalho(f, l(0), p(3).Codigo, "", "1")
+                Assert.Equal({"Produto sem Estrutura."}, Mensagens(Sub() Assert.False(Chama(f, "ShowItens", f.Controls("cmdItens")))))
+            End Using
+            Using f = Abre(Of AGE.Montagem)()
+                Cabecalho(f, l(0), p(0).Codigo, "LA", "4")
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                Assert.Equal({"Saldo Insuficiente"}, Mensagens(Sub() Assert.False(Chama(f, "UPDateForm", True))))
+            End Using
+            Using f = Abre(Of AGE.Montagem)()
+                Cabecalho(f, l(0), p(0).Codigo, "LA", "2")
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(6D, Saldo(p(1).Nr, l(0)))
+            Assert.Equal(1D, Saldo(p(2).Nr, l(0)))
+            Assert.Equal(2D, Saldo(p(0).Nr, l(0), "LA"))
+            Assert.Equal(-4D, CDec(Consulta("Select Qtde From MVEstoqueItem Where ProdutoNr=@p0", p(1).Nr)))
+            Assert.Equal(18D, CDec(Consulta("Select Sum(MI.Valor) From MVEstoqueItem MI Inner Join MVEstoqueItem MP On MP.OcorrenciaNr=MI.OcorrenciaNr And MP.ProdutoNr=@p0 Where MI.Item>0", p(0).Nr)))
+        Finally
+            Consulta("Delete From ProdutoEstru Where ProdutoNr=@p0", p(0).Nr)
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub DesmontagemDevolveComponentesDoLoteERecusaAcimaDoEstoque()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Estrutura(), l = Locais()
+        Try
+            Estoca(p(0).Nr, l(0), 3, "LA", 20)
+            Using f = Abre(Of AGE.Desmontagem)()
+                Cabecalho(f, l(0), p(0).Codigo, "LA", "4")
+                Assert.Equal("3,0000", f.Controls("EstoqueL").Text)
+                Assert.Equal({"Quantidade a ser desmontada não por ser superior ao estoque atual!"}, Mensagens(Sub() Assert.False(Chama(f, "ShowItens", f.Controls("cmdItens")))))
+            End Using
+            Using f = Abre(Of AGE.Desmontagem)()
+                Cabecalho(f, l(0), p(0).Codigo, "LA", "2")
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(1D, Saldo(p(0).Nr, l(0), "LA"))
+            Assert.Equal(4D, Saldo(p(1).Nr, l(0)))
+            Assert.Equal(2D, Saldo(p(2).Nr, l(0)))
+        Finally
+            Consulta("Delete From ProdutoEstru Where ProdutoNr=@p0", p(0).Nr)
+            Limpa(p, l)
+        End Try
+    End Sub
 End Class

@@ -60,7 +60,6 @@ GO
 CREATE TABLE MVEstoqueItem (
     OcorrenciaNr decimal(18, 0) NOT NULL,
     Item int NOT NULL,
-    PVendaNr int NULL,
     ProdutoNr int NOT NULL,
     LocalNr int NULL,
     nLote nvarchar(30) NULL,
@@ -128,6 +127,7 @@ CREATE TABLE ProdutoEmpresa (
     LocalNrE int NULL,
     LocalNrS int NULL,
     PrecoCusto decimal(18, 4) NULL,
+    PrecoVenda decimal(18, 4) NULL,
     CONSTRAINT PK_ProdutoEmpresa PRIMARY KEY CLUSTERED (ProdutoNr, PVendaNr)
 )
 GO
@@ -136,6 +136,16 @@ GO
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'EstoqueLocal', N'1', N'Colaborador do local', N'Select Colaborador From Colaborador Where ColaboradorNr=@ColaboradorNr', N'ColaboradorNr'),
 (N'EstoqueLocal', N'2', N'Lista de colaboradores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', N'')
+GO
+
+-- Borrowed until 500-producao.sql holds it: the product structure (components ProdutoNre and
+-- their quantity per unit of ProdutoNr) that assembly and disassembly load.
+CREATE TABLE ProdutoEstru (
+    ProdutoNr int NOT NULL,
+    ProdutoNre int NOT NULL,
+    Qtde decimal(18, 6) NOT NULL,
+    VersaoNr int NULL
+)
 GO
 
 -- Borrowed until 710-fiscal-cadastros.sql holds it: operations; MovimentoNr -1 are the stock
@@ -171,7 +181,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'MVEstoque', N'5', N'Local de estoque', N'Select Local From EstoqueLocal Where LocalNr=@LocalNr And Suspenso=0', N'LocalNr'),
 (N'MVEstoque', N'6', N'Locais de estoque', N'Select LocalNr, Local From EstoqueLocal Where Suspenso=0 Order By Local', N''),
 (N'MVEstoque', N'7', N'Documento já lançado', N'Select MV.OcorrenciaNr, OP.Operacao From MVEstoque MV Inner Join OperacaoCVP OP On OP.OperacaoNr=MV.OperacaoNr Where MV.PVendaNr=@PVendaNr And MV.ComprovanteTP=@DocsNr And IsNull(MV.ComprovanteSerie,'''')=IsNull(@ComprovanteSerie,'''') And MV.ComprovanteNr=@ComprovanteNr', N'PVendaNr,DocsNr,ComprovanteSerie,ComprovanteNr'),
-(N'MVEstoque', N'8', N'Produto e seu saldo sem lote no local', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto, PD.UReduzida, @PVendaNr PVendaNr, IsNull(ET.nLote,'''') nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, ET.dFab, ET.dVal, ET.UInventario, Case When @UUnConsumo=1 Then IsNull(NullIf(PD.FatorUnConsumo,0),1) Else 1 End FatorConsumo, IsNull(PD.PesoBruto,0) PesoBruto, IsNull(PD.ControlaValidade,0) ControlaValidade, Case When ET.ProdutoNr Is Null Then 1 Else 0 End LoteNovo, Case When @Mov=-1 Then ''-'' Else ''+'' End OPEstoque From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.ProdutoNr=PD.ProdutoNr And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.Ano=0 And ET.nLote='''' Where PD.Codigo=@Codigo', N'Codigo,PVendaNr,LocalNr,Mov,UUnConsumo'),
+(N'MVEstoque', N'8', N'Produto e seu saldo sem lote no local', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto, PD.UReduzida, IsNull(ET.nLote,'''') nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, ET.dFab, ET.dVal, ET.UInventario, Case When @UUnConsumo=1 Then IsNull(NullIf(PD.FatorUnConsumo,0),1) Else 1 End FatorConsumo, IsNull(PD.PesoBruto,0) PesoBruto, IsNull(PD.ControlaValidade,0) ControlaValidade, Case When ET.ProdutoNr Is Null Then 1 Else 0 End LoteNovo, Case When @Mov=-1 Then ''-'' Else ''+'' End OPEstoque From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.ProdutoNr=PD.ProdutoNr And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.Ano=0 And ET.nLote='''' Where PD.Codigo=@Codigo', N'Codigo,PVendaNr,LocalNr,Mov,UUnConsumo'),
 (N'MVEstoque', N'9', N'Produtos', N'Select Codigo, Produto From Produto Where Codigo Like @Codigo Or Produto Like @Codigo Order By Codigo', N'Codigo'),
 (N'MVEstoque', N'10', N'Lote do produto no local (novo nas entradas)', N'Select @nLote nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ET.PrecoCusto,@PrecoCusto) PrecoCusto, ET.dFab, ET.dVal, ET.UInventario, Case When ET.ProdutoNr Is Null Then 1 Else 0 End LoteNovo From Produto PD Left Join Estoque ET On ET.ProdutoNr=PD.ProdutoNr And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.Ano=0 And ET.nLote=@nLote Where PD.ProdutoNr=@ProdutoNr And (@Mov=1 Or ET.ProdutoNr Is Not Null)', N'ProdutoNr,PVendaNr,LocalNr,Mov,nLote,PrecoCusto'),
 (N'MVEstoque', N'11', N'Lotes do produto no local', N'Select nLote, EstoqueFisico, dFab, dVal, PrecoCusto, UInventario, 0 LoteNovo From Estoque Where Ano=0 And PVendaNr=@PVendaNr And LocalNr=@LocalNr And ProdutoNr=@ProdutoNr And nLote<>'''' Order By dVal, nLote', N'ProdutoNr,PVendaNr,LocalNr')
@@ -182,7 +192,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
 SELECT N'TransfEstoque', Numero, Descricao, Query, Componentes FROM FormQuery WHERE Consulta=N'MVEstoque' AND Numero IN (N'1', N'2', N'5', N'6', N'7', N'9')
 GO
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
-(N'TransfEstoque', N'8', N'Produto e seus saldos sem lote na origem e no destino', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto, PD.UReduzida, @PVendaNr PVendaNr, '''' nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ED.EstoqueFisico,0) EstoqueFisicoD, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, ET.dFab, ET.dVal, ET.UInventario, Case When @UUnConsumo=1 Then IsNull(NullIf(PD.FatorUnConsumo,0),1) Else 1 End FatorConsumo, 1 ConteudoU, IsNull(PD.PesoBruto,0) PesoBruto, IsNull(PD.ControlaValidade,0) ControlaValidade From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.ProdutoNr=PD.ProdutoNr And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.Ano=0 And ET.nLote='''' Left Join Estoque ED On ED.ProdutoNr=PD.ProdutoNr And ED.PVendaNr=@PVendaNr And ED.LocalNr=@LocalNrD And ED.Ano=0 And ED.nLote='''' Where PD.Codigo=@Codigo', N'Codigo,PVendaNr,LocalNr,LocalNrD,UUnConsumo'),
+(N'TransfEstoque', N'8', N'Produto e seus saldos sem lote na origem e no destino', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto, PD.UReduzida, '''' nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ED.EstoqueFisico,0) EstoqueFisicoD, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, ET.dFab, ET.dVal, ET.UInventario, Case When @UUnConsumo=1 Then IsNull(NullIf(PD.FatorUnConsumo,0),1) Else 1 End FatorConsumo, 1 ConteudoU, IsNull(PD.PesoBruto,0) PesoBruto, IsNull(PD.ControlaValidade,0) ControlaValidade From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.ProdutoNr=PD.ProdutoNr And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.Ano=0 And ET.nLote='''' Left Join Estoque ED On ED.ProdutoNr=PD.ProdutoNr And ED.PVendaNr=@PVendaNr And ED.LocalNr=@LocalNrD And ED.Ano=0 And ED.nLote='''' Where PD.Codigo=@Codigo', N'Codigo,PVendaNr,LocalNr,LocalNrD,UUnConsumo'),
 (N'TransfEstoque', N'10', N'Lote do produto na origem e seu saldo no destino', N'Select ET.nLote, ET.EstoqueFisico, IsNull(ED.EstoqueFisico,0) EstoqueFisicoD, ET.PrecoCusto, ET.dFab, ET.dVal, ET.UInventario From Estoque ET Left Join Estoque ED On ED.Ano=0 And ED.PVendaNr=ET.PVendaNr And ED.LocalNr=@LocalNrD And ED.ProdutoNr=ET.ProdutoNr And ED.nLote=ET.nLote Where ET.Ano=0 And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=@ProdutoNr And ET.nLote=@nLote', N'ProdutoNr,PVendaNr,LocalNr,LocalNrD,nLote'),
 (N'TransfEstoque', N'11', N'Lotes do produto na origem', N'Select ET.nLote, ET.EstoqueFisico, IsNull(ED.EstoqueFisico,0) EstoqueFisicoD, ET.dVal, ET.dFab, ET.PrecoCusto, ET.UInventario From Estoque ET Left Join Estoque ED On ED.Ano=0 And ED.PVendaNr=ET.PVendaNr And ED.LocalNr=@LocalNrD And ED.ProdutoNr=ET.ProdutoNr And ED.nLote=ET.nLote Where ET.Ano=0 And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=@ProdutoNr And ET.nLote<>'''' And ET.EstoqueFisico>0 Order By ET.dVal, ET.nLote', N'ProdutoNr,PVendaNr,LocalNr,LocalNrD'),
 (N'TransfEstoque', N'12', N'Local de destino (outro que a origem)', N'Select Local LocalD From EstoqueLocal Where LocalNr=@LocalNrD And LocalNr<>@LocalNr And Suspenso=0', N'LocalNrD,LocalNr'),
@@ -195,4 +205,30 @@ SELECT N'Inventario', Numero, Descricao, Query, Componentes FROM FormQuery WHERE
 GO
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
 SELECT N'Inventario', N'8', Descricao, REPLACE(Query, N' FatorConsumo,', N' FatorConsumo, 1 ConteudoU,'), Componentes FROM FormQuery WHERE Consulta=N'MVEstoque' AND Numero=N'8'
+GO
+
+-- Assembly (Montagem): the product to build, its lot, its structure and the components' lots.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
+SELECT N'Montagem', Numero, Descricao, Query, Componentes FROM FormQuery WHERE Consulta=N'MVEstoque' AND Numero IN (N'1', N'2', N'5', N'6')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
+SELECT N'Montagem', N'7', Descricao, REPLACE(Query, N'@DocsNr', N'@ComprovanteTP'), REPLACE(Componentes, N'DocsNr', N'ComprovanteTP') FROM FormQuery WHERE Consulta=N'MVEstoque' AND Numero=N'7'
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'Montagem', N'14', N'Produto', N'Select PD.ProdutoNr, PD.Produto, IsNull(PE.PrecoCusto,0) PrecoCusto, IsNull(PE.PrecoVenda,0) PrecoVenda, IsNull(PD.ControlaValidade,0) ControlaValidade From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Where PD.Codigo=@Codigo', N'Codigo,PVendaNr'),
+(N'Montagem', N'15', N'Produtos com estrutura', N'Select PD.Codigo, PD.Produto From Produto PD Where Exists(Select 1 From ProdutoEstru PE Where PE.ProdutoNr=PD.ProdutoNr) And (PD.Codigo Like @Codigo Or PD.Produto Like @Codigo) Order By PD.Codigo', N'Codigo'),
+(N'Montagem', N'16', N'Lote do produto no local', N'Select EstoqueFisico EstoqueL, dFab, dVal From Estoque Where Ano=0 And PVendaNr=@PVendaNr And LocalNr=@LocalNr And ProdutoNr=@ProdutoNr And nLote=@nLote', N'PVendaNr,LocalNr,ProdutoNr,nLote'),
+(N'Montagem', N'17', N'Estrutura do produto para a quantidade, com os saldos sem lote no local', N'Select PD.Codigo, PD.Produto, PD.UReduzida, PS.ProdutoNre ProdutoNr, '''' nLote, PS.Qtde*@Qtde Qtde, PS.Qtde*@Qtde/IsNull(NullIf(PD.FatorUnConsumo,0),1) QtdeMax, PS.Qtde*@Qtde/IsNull(NullIf(PD.FatorUnConsumo,0),1) QtdeMov, IsNull(NullIf(PD.FatorUnConsumo,0),1) FatorConsumo, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, Round(PS.Qtde*@Qtde/IsNull(NullIf(PD.FatorUnConsumo,0),1)*IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)),2) CustoTotal, IsNull(PE.PrecoVenda,0) PrecoVenda, IsNull(PD.PesoBruto,0) PesoBruto, IsNull(PD.ControlaValidade,0) ControlaValidade, ET.UInventario, ET.dFab, ET.dVal From ProdutoEstru PS Inner Join Produto PA On PA.ProdutoNr=PS.ProdutoNr Inner Join Produto PD On PD.ProdutoNr=PS.ProdutoNre Left Join ProdutoEmpresa PE On PE.ProdutoNr=PS.ProdutoNre And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.Ano=0 And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=PS.ProdutoNre And ET.nLote='''' Where PS.ProdutoNr=@ProdutoNr And IsNull(PS.VersaoNr,0)=IsNull(PA.VersaoNr,0) Order By PD.Codigo', N'ProdutoNr,Qtde,PVendaNr,LocalNr'),
+(N'Montagem', N'18', N'Componente sem lote no local', N'Select PD.Codigo, '''' nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, ET.UInventario, ET.dFab, ET.dVal From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.Ano=0 And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=PD.ProdutoNr And ET.nLote='''' Where PD.Codigo=@Codigo', N'Codigo,PVendaNr,LocalNr'),
+(N'Montagem', N'19', N'Lotes do componente no local', N'Select nLote, EstoqueFisico, dFab, dVal, PrecoCusto, UInventario From Estoque Where Ano=0 And PVendaNr=@PVendaNr And LocalNr=@LocalNr And ProdutoNr=@ProdutoNr And nLote<>'''' And EstoqueFisico>0 Order By dVal, nLote', N'ProdutoNr,PVendaNr,LocalNr')
+GO
+
+-- Disassembly (Desmontagem): the product with its balance and lots, its structure credited back.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
+SELECT N'Desmontagem', Numero, Descricao, Query, Componentes FROM FormQuery WHERE Consulta=N'Montagem' AND Numero IN (N'1', N'2', N'5', N'6', N'7', N'17', N'18', N'19')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'Desmontagem', N'14', N'Produto e seu saldo sem lote no local', N'Select PD.ProdutoNr, PD.Produto, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, IsNull(PE.PrecoVenda,0) PrecoVenda, IsNull(PD.ControlaValidade,0) ControlaValidade, IsNull(ET.EstoqueFisico,0) EstoqueP From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.Ano=0 And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=PD.ProdutoNr And ET.nLote='''' Where PD.Codigo=@Codigo', N'Codigo,PVendaNr,LocalNr'),
+(N'Desmontagem', N'15', N'Produtos com estrutura e estoque no local', N'Select PD.Codigo, PD.Produto From Produto PD Where Exists(Select 1 From ProdutoEstru PE Where PE.ProdutoNr=PD.ProdutoNr) And Exists(Select 1 From Estoque ET Where ET.Ano=0 And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=PD.ProdutoNr And ET.EstoqueFisico>0) And (PD.Codigo Like @Codigo Or PD.Produto Like @Codigo) Order By PD.Codigo', N'Codigo,PVendaNr,LocalNr'),
+(N'Desmontagem', N'16', N'Lote do produto no local, com seu custo', N'Select EstoqueFisico EstoqueL, PrecoCusto, dFab, dVal From Estoque Where Ano=0 And PVendaNr=@PVendaNr And LocalNr=@LocalNr And ProdutoNr=@ProdutoNr And nLote=@nLote', N'PVendaNr,LocalNr,ProdutoNr,nLote')
 GO
