@@ -76,7 +76,7 @@ Public Class Etiquetas
         Dim AryQueries As ArrayList = New ArrayList()
         ' Returns a message naming the product Codigo while the label is still linked in
         ' ProdutoETQ. It is passed to DeleteRow as the in-use check.
-        AryQueries.Add("Select Top 1 Concat('Codigo ',Codigo,', contém esta Linha') ret From ProdutoETQ ETQ Inner Join Produto PD on PD.Produto=ETQ.ProdutoNr Where EtiquetaNr=@EtiquetaNr")
+        AryQueries.Add("Select Top 1 Concat('Codigo ',Codigo,', contém esta Linha') ret From ProdutoETQ ETQ Inner Join Produto PD on PD.ProdutoNr=ETQ.ProdutoNr Where EtiquetaNr=@EtiquetaNr")
         Dim del As (String, String) = ("", "")
         del = DBSQL.Funcs.DeleteRow(AryQueries, strd, sd1)
         Dim msg = del.Item1 & del.Item2
@@ -154,7 +154,7 @@ Public Class Etiquetas
         Dim SQLCmd As String = "Declare @ret as Decimal;" & vbCr
         ' This is the duplicate check on Etiqueta. When a match exists, the command returns
         ' "Etiqueta " plus the value, which is not numeric.
-        SQLCmd &= "Select @ret=Etiqueta From Etiqueta Where Etiqueta=@Etiqueta " & vbCr
+        SQLCmd &= "Select @ret=EtiquetaNr From Etiqueta Where Etiqueta=@Etiqueta " & vbCr
         SQLCmd &= "if @ret Is null begin " & vbCr & FI & FV & vbCr
         SQLCmd &= "  SELECT SCOPE_IDENTITY() ret end " & vbCr
         SQLCmd &= " else Select Concat('Etiqueta ',@ret) ret "
@@ -203,7 +203,7 @@ Public Class Etiquetas
         Dim SQLCmd As String = "Declare @ret as Decimal;" & vbCr
         ' The row being edited is excluded, so saving it with its own unchanged name does not
         ' count as a duplicate.
-        SQLCmd &= "Select @ret=Etiqueta From Etiqueta Where Etiqueta=@Etiqueta And Not EtiquetaNr=@EtiquetaNr " & vbCr
+        SQLCmd &= "Select @ret=EtiquetaNr From Etiqueta Where Etiqueta=@Etiqueta And Not EtiquetaNr=@EtiquetaNr " & vbCr
         SQLCmd &= "if @ret Is null begin " & vbCr & FU & FW & vbCr
         ' If no row matched the key, @@ROWCOUNT is 0. The caller then rolls back with no message
         ' and no grid update.
@@ -432,7 +432,7 @@ Public Class Etiquetas
             ' Val of an empty colw gives 0, so the column keeps the control's width.
             dgDados.Columns(C.Name).Width = C.Width + Val(OForm.XETag.Attribute(C, "colw"))
         Next
-        Dim lastcol = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim lastcol = dgDados.VisibleColumns.LastOrDefault
         ' The last visible column takes up whatever width remains.
         lastcol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub

@@ -267,4 +267,27 @@ Public Class EstoqueTests
             Limpa(p, l)
         End Try
     End Sub
+
+    <Fact>
+    Sub EtiquetaIncluiRecusaDuplicadaENaoExcluiLigadaAProduto()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("ETQ"), p = Produtos()
+        Using f = Abre(Of AGE.Etiquetas)()
+            Dim grava = Function(texto As String)
+                            f.Controls("Etiqueta").Text = texto
+                            Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
+                        End Function
+            Assert.Empty(grava(nome))
+            Dim nr = Consulta("Select EtiquetaNr From Etiqueta Where Etiqueta=@p0", nome)
+            Assert.Equal({"Etiqueta já cadastrada."}, grava(nome))
+            Consulta("Insert Into ProdutoETQ (ProdutoNr, EtiquetaNr) Values (@p0, @p1)", p(0).Nr, nr)
+            f.ActiveControl = f.Controls("dgdados")
+            Assert.Equal({"Confirma exclusão da Etiqueta?", $"Codigo {p(0).Codigo}, contém esta Linha"},
+                         Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Etiqueta", nome)), DialogResult.Yes))
+            Consulta("Delete From ProdutoETQ Where EtiquetaNr=@p0", nr)
+            Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Etiqueta", nome)), DialogResult.Yes)
+            Assert.Null(Consulta("Select EtiquetaNr From Etiqueta Where EtiquetaNr=@p0", nr))
+        End Using
+        Limpa(p, {})
+    End Sub
 End Class

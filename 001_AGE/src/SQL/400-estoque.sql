@@ -93,6 +93,7 @@ CREATE TABLE Etiqueta (
     EtiquetaNr int IDENTITY(1,1) NOT NULL,
     Etiqueta nvarchar(60) NOT NULL,
     Contador decimal(18, 0) NOT NULL DEFAULT 0,
+    Impressora nvarchar(200) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
