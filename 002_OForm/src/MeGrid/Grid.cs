@@ -46,6 +46,20 @@ namespace MeGrid
         /// under Mono).
         /// </summary>
         public IEnumerable<DataGridViewColumn> VisibleColumns => Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
+        /// <summary>
+        /// The top-left displayed cell: first frozen (else first scrolled-in) visible column, first
+        /// displayed row (Mono's DataGridView only returns what was set into it).
+        /// </summary>
+        public new DataGridViewCell FirstDisplayedCell
+        {
+            get
+            {
+                DataGridViewColumn col = VisibleColumns.FirstOrDefault(c => c.Frozen) ?? (FirstDisplayedScrollingColumnIndex >= 0 ? Columns[FirstDisplayedScrollingColumnIndex] : VisibleColumns.FirstOrDefault());
+                int row = FirstDisplayedScrollingRowIndex >= 0 && FirstDisplayedScrollingRowIndex < Rows.Count ? FirstDisplayedScrollingRowIndex : Rows.Count > 0 ? 0 : -1;
+                return col == null || row < 0 ? null : this[col.Index, row];
+            }
+            set { base.FirstDisplayedCell = value; }
+        }
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
