@@ -43,7 +43,7 @@ Public Class EstoqueTests
     End Sub
 
     ''' <summary>Types a header field and leaves it, as its validation runs then.</summary>
-    Private Shared Function Campo(f As Form, nome As String, texto As String) As List(Of String)
+    Private Shared Function Campo(f As Control, nome As String, texto As String) As List(Of String)
         Dim c = f.Controls(nome)
         c.Text = texto
         Return Mensagens(Sub() OForm.Funcs.VDActiveControl(c))
@@ -289,5 +289,42 @@ Public Class EstoqueTests
             Assert.Null(Consulta("Select EtiquetaNr From Etiqueta Where EtiquetaNr=@p0", nr))
         End Using
         Limpa(p, {})
+    End Sub
+
+    <Fact>
+    Sub GestaoMostraSaldosEMovimentosERecalculaOSaldoPelosMovimentos()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Using f = Abre(Of AGE.MVEstoque)()
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "901") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
+                Chama(f, "ShowItens", f.Controls("cmdItens"))
+                Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "PrecoCusto", "3") : Celula(f, 0, "Qtde", "10")
+                Assert.True(Chama(f, "UPDateForm", True))
+            End Using
+            Consulta("Update Estoque Set EstoqueFisico=99 Where ProdutoNr=@p0", p(0).Nr)
+            Using f = Abre(Of AGE.GestaoEstoque)()
+                Dim g As DataGridView = f.Controls.Find("dgDados", True).First
+                Campo(f.Controls("Header"), "PVendaNr", "1") : Campo(f.Controls("Header"), "LocalNr", l(0).ToString)
+                Campo(f.Controls("Dialog").Controls("Produtos"), "Codigo", p(0).Codigo)
+                Dim visao = Function(nome As String) Mensagens(Sub() Assert.True(Chama(f, "ShowEstoque", f.Controls("Dialog").Controls(nome))))
+                Assert.Empty(visao("cmdSaldo"))
+                Assert.Equal(1, g.Rows.Count)
+                Assert.Equal(99D, CDec(g.Rows(0).Cells("EstoqueFisico").Value))
+                Assert.Equal({"1 item(ns) recalculado(s) no estoque."}, Mensagens(Sub() Assert.True(Chama(f, "RecalculaEstoque", f.Controls.Find("cmdRecalcEstoque", True).First))))
+                Assert.Equal(10D, CDec(g.Rows(0).Cells("EstoqueFisico").Value))
+                Assert.Equal(30D, CDec(g.Rows(0).Cells("CustoEstoque").Value))
+                Chama(f, "CancelInput")
+                Campo(f.Controls("Header"), "PVendaNr", "1") : Campo(f.Controls("Header"), "LocalNr", l(0).ToString)
+                Campo(f.Controls("Dialog").Controls("Produtos"), "Codigo", p(0).Codigo)
+                Assert.Empty(visao("cmdMovimento"))
+                Assert.Equal("Entrada Manual", g.Rows(0).Cells("Operacao").Value)
+                Assert.Equal(30D, CDec(g.Rows(0).Cells("Valor").Value))
+            End Using
+            Assert.Equal(10D, Saldo(p(0).Nr, l(0)))
+        Finally
+            Limpa(p, l)
+        End Try
     End Sub
 End Class

@@ -129,6 +129,7 @@ CREATE TABLE ProdutoEmpresa (
     LocalNrS int NULL,
     PrecoCusto decimal(18, 4) NULL,
     PrecoVenda decimal(18, 4) NULL,
+    FabricadoPor int NULL,
     CONSTRAINT PK_ProdutoEmpresa PRIMARY KEY CLUSTERED (ProdutoNr, PVendaNr)
 )
 GO
@@ -139,13 +140,48 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'EstoqueLocal', N'2', N'Lista de colaboradores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', N'')
 GO
 
--- Borrowed until 500-producao.sql holds it: the product structure (components ProdutoNre and
--- their quantity per unit of ProdutoNr) that assembly and disassembly load.
+-- Borrowed until 500-producao.sql holds them: the product structure (components ProdutoNre and
+-- their quantity per unit of ProdutoNr) that assembly and disassembly load, and the resources
+-- whose cost the stock management screen adds to a structure's cost.
 CREATE TABLE ProdutoEstru (
     ProdutoNr int NOT NULL,
     ProdutoNre int NOT NULL,
     Qtde decimal(18, 6) NOT NULL,
     VersaoNr int NULL
+)
+GO
+
+CREATE TABLE Recursos (
+    RecursoNr int IDENTITY(1,1) NOT NULL,
+    Valor decimal(18, 4) NULL,
+    CONSTRAINT PK_Recursos PRIMARY KEY CLUSTERED (RecursoNr)
+)
+GO
+CREATE TABLE ProdutoCusto (
+    ProdutoNr int NOT NULL,
+    RecursoNr int NOT NULL,
+    Qtde decimal(18, 6) NOT NULL,
+    VersaoNr int NULL
+)
+GO
+
+-- Borrowed until 300-compras.sql holds them: the received purchase items still waiting for
+-- inspection, which the stock management screen counts when it opens.
+CREATE TABLE PedidoCompra (
+    Serie nvarchar(10) NOT NULL,
+    PedidoNr decimal(18, 0) NOT NULL,
+    DTRecebimento datetime NULL,
+    CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr)
+)
+GO
+CREATE TABLE PedidoCItem (
+    Serie nvarchar(10) NOT NULL,
+    PedidoNr decimal(18, 0) NOT NULL,
+    Item int NOT NULL,
+    ProdutoNr int NOT NULL,
+    Inspecao int NULL,
+    Inspecionado int NULL,
+    CONSTRAINT PK_PedidoCItem PRIMARY KEY CLUSTERED (Serie, PedidoNr, Item)
 )
 GO
 
@@ -232,4 +268,26 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'Desmontagem', N'14', N'Produto e seu saldo sem lote no local', N'Select PD.ProdutoNr, PD.Produto, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, IsNull(PE.PrecoVenda,0) PrecoVenda, IsNull(PD.ControlaValidade,0) ControlaValidade, IsNull(ET.EstoqueFisico,0) EstoqueP From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.Ano=0 And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=PD.ProdutoNr And ET.nLote='''' Where PD.Codigo=@Codigo', N'Codigo,PVendaNr,LocalNr'),
 (N'Desmontagem', N'15', N'Produtos com estrutura e estoque no local', N'Select PD.Codigo, PD.Produto From Produto PD Where Exists(Select 1 From ProdutoEstru PE Where PE.ProdutoNr=PD.ProdutoNr) And Exists(Select 1 From Estoque ET Where ET.Ano=0 And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=PD.ProdutoNr And ET.EstoqueFisico>0) And (PD.Codigo Like @Codigo Or PD.Produto Like @Codigo) Order By PD.Codigo', N'Codigo,PVendaNr,LocalNr'),
 (N'Desmontagem', N'16', N'Lote do produto no local, com seu custo', N'Select EstoqueFisico EstoqueL, PrecoCusto, dFab, dVal From Estoque Where Ano=0 And PVendaNr=@PVendaNr And LocalNr=@LocalNr And ProdutoNr=@ProdutoNr And nLote=@nLote', N'PVendaNr,LocalNr,ProdutoNr,nLote')
+GO
+
+-- Stock management (GestaoEstoque): filters, the searches (Consulta GestaoEstoque, Numero =
+-- prefix_view_sum of the qnumber of the filled filters: company 1, location 2, product 4; the
+-- unnumbered rows are their templates) with their JSONParam, and the charts of each view.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
+SELECT N'GestaoEstoque', Numero, Descricao, Query, Componentes FROM FormQuery WHERE Consulta=N'MVEstoque' AND Numero IN (N'1', N'2', N'5', N'6')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo) VALUES
+(N'GestaoEstoque', N'3', N'Produto', N'Select ProdutoNr, Produto From Produto Where Codigo=@Codigo', N'Codigo', NULL, NULL),
+(N'GestaoEstoque', N'4', N'Produtos', N'Select Codigo, Produto, ProdutoNr From Produto Where Codigo Like @Codigo Or Produto Like @Codigo Order By Codigo', N'Codigo', NULL, NULL),
+(N'GestaoEstoque', N'20', N'Gráficos da pesquisa', N'Select Grafico, XMLChart From (Select ''Saldo por local'' Grafico, ''CHEstoqueLocal'' XMLChart, ''Saldo'' Grupo Union All Select ''Quantidade por operação'', ''CHEstoqueOperacao'', ''Movimento'') X Where Grupo=@ChartGroup', N'ChartGroup', NULL, NULL),
+(N'GestaoEstoque', N'E_Saldo', N'Saldos de estoque (modelo)', N'Select ET.PVendaNr, ET.Ano, ET.LocalNr, EL.Local, ET.ProdutoNr, PD.Codigo, PD.Produto, ET.nLote, ET.dFab, ET.dVal, ET.EstoqueFisico, ET.PrecoCusto, ET.EstoqueFisico*IsNull(ET.PrecoCusto,0) CustoEstoque, Cast(Case When Exists(Select 1 From ProdutoEstru PS Where PS.ProdutoNr=ET.ProdutoNr) Then 1 Else 0 End As bit) Estrutura From Estoque ET Inner Join Produto PD On PD.ProdutoNr=ET.ProdutoNr Inner Join EstoqueLocal EL On EL.LocalNr=ET.LocalNr Where ET.Ano=0 And :Wherex: Order By PD.Codigo, EL.Local, ET.nLote', N'', NULL, NULL),
+(N'GestaoEstoque', N'E_Saldo_1', N'Saldos da empresa', N'ET.PVendaNr=@PVendaNr', N'PVendaNr', N'{"layout":"GREstoqueSaldo","header":"Saldo de Estoque - [PVenda]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",Codigo","chart":"Saldo","botoeira":"cmdRecalcEstoque,cmdRecalcCusto,cmdEditLote,cmdChart,cmdExcel"}', N'E_Saldo'),
+(N'GestaoEstoque', N'E_Saldo_3', N'Saldos da empresa no local', N'ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr', N'PVendaNr,LocalNr', N'{"layout":"GREstoqueSaldo","header":"Saldo de Estoque - [PVenda] - [Local]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",Codigo","chart":"Saldo","botoeira":"cmdRecalcEstoque,cmdRecalcCusto,cmdEditLote,cmdChart,cmdExcel"}', N'E_Saldo'),
+(N'GestaoEstoque', N'E_Saldo_5', N'Saldos do produto na empresa', N'ET.PVendaNr=@PVendaNr And ET.ProdutoNr=@ProdutoNr', N'PVendaNr,ProdutoNr', N'{"layout":"GREstoqueSaldo","header":"Saldo de Estoque - [PVenda] - [Produto]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",Codigo","chart":"Saldo","botoeira":"cmdRecalcEstoque,cmdRecalcCusto,cmdEditLote,cmdChart,cmdExcel"}', N'E_Saldo'),
+(N'GestaoEstoque', N'E_Saldo_7', N'Saldos do produto no local', N'ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=@ProdutoNr', N'PVendaNr,LocalNr,ProdutoNr', N'{"layout":"GREstoqueSaldo","header":"Saldo de Estoque - [PVenda] - [Local] - [Produto]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",Codigo","chart":"Saldo","botoeira":"cmdRecalcEstoque,cmdRecalcCusto,cmdEditLote,cmdChart,cmdExcel"}', N'E_Saldo'),
+(N'GestaoEstoque', N'E_Movimento', N'Movimentos de estoque (modelo)', N'Select MV.Dia, MV.OcorrenciaNr, OP.Operacao, EL.Local, PD.Codigo, PD.Produto, MI.nLote, MI.Qtde, MI.Valor, MI.Referencia From MVEstoqueItem MI Inner Join MVEstoque MV On MV.OcorrenciaNr=MI.OcorrenciaNr Inner Join Produto PD On PD.ProdutoNr=MI.ProdutoNr Inner Join EstoqueLocal EL On EL.LocalNr=MI.LocalNr Left Join OperacaoCVP OP On OP.OperacaoNr=MV.OperacaoNr Where (@De Is Null Or MV.Dia>=@De) And (@Ate Is Null Or MV.Dia<=@Ate) And :Wherex: Order By MV.Dia, MV.OcorrenciaNr, MI.Item', N'', NULL, NULL),
+(N'GestaoEstoque', N'E_Movimento_1', N'Movimentos da empresa', N'MV.PVendaNr=@PVendaNr', N'PVendaNr,De,Ate', N'{"layout":"GREstoqueMov","header":"Movimentos de Estoque - [PVenda] [De] a [Ate]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",OcorrenciaNr","chart":"Movimento","botoeira":"cmdChart,cmdExcel"}', N'E_Movimento'),
+(N'GestaoEstoque', N'E_Movimento_3', N'Movimentos da empresa no local', N'MV.PVendaNr=@PVendaNr And MI.LocalNr=@LocalNr', N'PVendaNr,LocalNr,De,Ate', N'{"layout":"GREstoqueMov","header":"Movimentos de Estoque - [PVenda] - [Local] [De] a [Ate]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",OcorrenciaNr","chart":"Movimento","botoeira":"cmdChart,cmdExcel"}', N'E_Movimento'),
+(N'GestaoEstoque', N'E_Movimento_5', N'Movimentos do produto na empresa', N'MV.PVendaNr=@PVendaNr And MI.ProdutoNr=@ProdutoNr', N'PVendaNr,ProdutoNr,De,Ate', N'{"layout":"GREstoqueMov","header":"Movimentos de Estoque - [PVenda] - [Produto] [De] a [Ate]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",OcorrenciaNr","chart":"Movimento","botoeira":"cmdChart,cmdExcel"}', N'E_Movimento'),
+(N'GestaoEstoque', N'E_Movimento_7', N'Movimentos do produto no local', N'MV.PVendaNr=@PVendaNr And MI.LocalNr=@LocalNr And MI.ProdutoNr=@ProdutoNr', N'PVendaNr,LocalNr,ProdutoNr,De,Ate', N'{"layout":"GREstoqueMov","header":"Movimentos de Estoque - [PVenda] - [Local] - [Produto] [De] a [Ate]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",OcorrenciaNr","chart":"Movimento","botoeira":"cmdChart,cmdExcel"}', N'E_Movimento')
 GO
