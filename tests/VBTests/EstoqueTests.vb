@@ -64,6 +64,11 @@ Public Class EstoqueTests
         Consulta("Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto, dVal) Values (1, 0, @p0, @p1, @p2, @p3, @p4, @p5)", produto, local, lote, qtde, custo, If(lote = "", CObj(DBNull.Value), Now.Date.AddYears(1)))
     End Sub
 
+    ''' <summary>Number of the stock operation (OperacaoCVP, MovimentoNr -1) of that name.</summary>
+    Private Shared Function Operacao(nome As String) As String
+        Return Consulta("Select OperacaoNr From OperacaoCVP Where MovimentoNr=-1 And Operacao=@p0", nome).ToString
+    End Function
+
     Private Shared Function Saldo(produto As Integer, local As Integer, Optional lote As String = "") As Decimal
         Return Consulta("Select EstoqueFisico From Estoque Where Ano=0 And PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1 And nLote=@p2", produto, local, lote)
     End Function
@@ -98,7 +103,7 @@ Public Class EstoqueTests
         Dim p = Produtos(), l = Locais()
         Try
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "901") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Entrada Manual")) : Campo(f, "LocalNr", l(0).ToString)
                 Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
                 Assert.Equal("Entrada Manual", f.Controls("Operacao").Text)
                 Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
@@ -113,7 +118,7 @@ Public Class EstoqueTests
             Assert.Equal(3D, Saldo(p(1).Nr, l(0), "L1"))
             Assert.Equal(12D, CDec(Consulta("Select Valor From MVEstoqueItem Where ProdutoNr=@p0", p(1).Nr)))
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "902") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Saída Manual")) : Campo(f, "LocalNr", l(0).ToString)
                 Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
                 Chama(f, "ShowItens", f.Controls("cmdItens"))
                 Celula(f, 0, "Codigo", p(0).Codigo)
@@ -122,7 +127,7 @@ Public Class EstoqueTests
                 Assert.True(Chama(f, "UPDateForm", True))
             End Using
             Assert.Equal(6D, Saldo(p(0).Nr, l(0)))
-            Assert.Equal(-4D, CDec(Consulta("Select Qtde From MVEstoqueItem MI Inner Join MVEstoque MV On MV.OcorrenciaNr=MI.OcorrenciaNr Where MI.ProdutoNr=@p0 And MV.OperacaoNr=902", p(0).Nr)))
+            Assert.Equal(-4D, CDec(Consulta("Select Qtde From MVEstoqueItem MI Inner Join MVEstoque MV On MV.OcorrenciaNr=MI.OcorrenciaNr Where MI.ProdutoNr=@p0 And MV.OperacaoNr=@p1", p(0).Nr, Operacao("Saída Manual"))))
         Finally
             Limpa(p, l)
         End Try
@@ -183,7 +188,7 @@ Public Class EstoqueTests
             Assert.Equal({-3D, 3D}, Consulta("Select Group_Concat(Qtde Order By ProdutoNr) From MVEstoqueItem Where ProdutoNr In (@p0, @p1)", p(0).Nr, p(1).Nr).ToString.Split(","c).Select(Function(x) Decimal.Parse(x, Globalization.CultureInfo.InvariantCulture)).ToArray)
             Assert.Equal(Now.Date, CDate(Consulta("Select UInventario From Estoque Where ProdutoNr=@p0", p(0).Nr)))
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "901") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Entrada Manual")) : Campo(f, "LocalNr", l(0).ToString)
                 Campo(f, "Dia", Now.AddDays(-1).ToString("dd/MM/yyyy"))
                 Chama(f, "ShowItens", f.Controls("cmdItens"))
                 Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "Qtde", "1")
@@ -199,7 +204,7 @@ Public Class EstoqueTests
     ''' <summary>A product made of 2 of the first component and 1 of the second; its number first.</summary>
     Private Shared Function Estrutura() As (Codigo As String, Nr As Integer)()
         Dim p = Produtos().Concat(Produtos()).ToArray
-        Consulta("Insert Into ProdutoEstru (ProdutoNr, ProdutoNre, Qtde) Values (@p0, @p1, 2), (@p0, @p2, 1)", p(0).Nr, p(1).Nr, p(2).Nr)
+        Consulta("Insert Into ProdutoEstru (ProdutoNr, VersaoNr, Item, ProdutoNre, Qtde) Values (@p0, 0, 1, @p1, 2), (@p0, 0, 2, @p2, 1)", p(0).Nr, p(1).Nr, p(2).Nr)
         Return p
     End Function
 
@@ -297,7 +302,7 @@ Public Class EstoqueTests
         Dim p = Produtos(), l = Locais()
         Try
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "901") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Entrada Manual")) : Campo(f, "LocalNr", l(0).ToString)
                 Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
                 Chama(f, "ShowItens", f.Controls("cmdItens"))
                 Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "PrecoCusto", "3") : Celula(f, 0, "Qtde", "10")

@@ -145,23 +145,26 @@ GO
 -- whose cost the stock management screen adds to a structure's cost.
 CREATE TABLE ProdutoEstru (
     ProdutoNr int NOT NULL,
+    VersaoNr int NOT NULL,
+    Item int NOT NULL,
     ProdutoNre int NOT NULL,
-    Qtde decimal(18, 6) NOT NULL,
-    VersaoNr int NULL
+    Qtde decimal(18, 6) NOT NULL DEFAULT 0,
+    CONSTRAINT PK_ProdutoEstru PRIMARY KEY CLUSTERED (ProdutoNr, VersaoNr, Item)
 )
 GO
-
 CREATE TABLE Recursos (
     RecursoNr int IDENTITY(1,1) NOT NULL,
-    Valor decimal(18, 4) NULL,
+    Valor decimal(18, 4) NOT NULL DEFAULT 0,
     CONSTRAINT PK_Recursos PRIMARY KEY CLUSTERED (RecursoNr)
 )
 GO
 CREATE TABLE ProdutoCusto (
     ProdutoNr int NOT NULL,
+    VersaoNr int NOT NULL,
+    Item int NOT NULL,
     RecursoNr int NOT NULL,
-    Qtde decimal(18, 6) NOT NULL,
-    VersaoNr int NULL
+    Qtde decimal(18, 6) NOT NULL DEFAULT 0,
+    CONSTRAINT PK_ProdutoCusto PRIMARY KEY CLUSTERED (ProdutoNr, VersaoNr, Item)
 )
 GO
 
@@ -188,13 +191,13 @@ GO
 -- Borrowed until 710-fiscal-cadastros.sql holds it: operations; MovimentoNr -1 are the stock
 -- operations, Mov their direction and DocsNr the document kind (Comprovantes) they carry.
 CREATE TABLE OperacaoCVP (
+    MovimentoNr int NOT NULL,
     OperacaoNr int NOT NULL,
     Operacao nvarchar(60) NOT NULL,
-    MovimentoNr int NOT NULL,
-    Mov int NOT NULL DEFAULT 1,
+    Mov int NOT NULL DEFAULT 0,
     DocsNr nvarchar(30) NULL,
-    Comercial int NOT NULL DEFAULT 0,
-    CONSTRAINT PK_OperacaoCVP PRIMARY KEY CLUSTERED (OperacaoNr)
+    comercial int NOT NULL DEFAULT 0,
+    CONSTRAINT PK_OperacaoCVP PRIMARY KEY CLUSTERED (MovimentoNr, OperacaoNr)
 )
 GO
 
@@ -203,21 +206,22 @@ INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido) VALUES
 (90, N'Movimento de Estoque', N'mve'), (91, N'Transferência de Local', N'tfl'), (92, N'Inventário', N'inv'),
 (93, N'Montagem', N'mnt'), (94, N'Desmontagem', N'dmt'), (95, N'Requisição de Material', N'req')
 GO
-INSERT INTO OperacaoCVP (OperacaoNr, Operacao, MovimentoNr, Mov, DocsNr) VALUES
-(901, N'Entrada Manual', -1, 1, '90'), (902, N'Saída Manual', -1, -1, '90'),
-(903, N'Transferência de Local', -1, -1, '91'), (904, N'Inventário', -1, 1, '92'),
-(905, N'Montagem', -1, 1, '93'), (906, N'Desmontagem', -1, -1, '94'), (907, N'Requisição de Material', -1, -1, '95')
+INSERT INTO OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, DocsNr, comercial) VALUES
+(-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, '93', 0), (-1, 3, N'Desmontagem', -1, '94', 0),
+(-1, 4, N'Inventário', 0, '92', 0), (-1, 5, N'Transferência de Local', 0, '91', 0), (-1, 6, N'Inspeção', 0, NULL, 0),
+(-1, 7, N'Embarque', -1, NULL, 0), (-1, 8, N'Entrada Manual', 1, '90', 0), (-1, 9, N'Saída Manual', -1, '90', 0),
+(-1, 10, N'Requisição de Material', -1, '95', 0)
 GO
 
 -- Stock movement (MVEstoque): company, operation, location, document, products and lots.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'MVEstoque', N'1', N'Empresa do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where PV.PVendaNr=@PVendaNr And UP.UsuarioNr=@UsuarioNr', N'PVendaNr,UsuarioNr'),
 (N'MVEstoque', N'2', N'Empresas do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where UP.UsuarioNr=@UsuarioNr Order By PV.PVendaNr', N'UsuarioNr'),
-(N'MVEstoque', N'3', N'Operação de estoque', N'Select OperacaoNr, Operacao, Mov, DocsNr From OperacaoCVP Where OperacaoNr=@OperacaoNr And MovimentoNr=-1', N'OperacaoNr'),
-(N'MVEstoque', N'4', N'Operações de estoque', N'Select OperacaoNr, Operacao, Mov, DocsNr From OperacaoCVP Where MovimentoNr=-1 Order By Operacao', N''),
+(N'MVEstoque', N'3', N'Operação de estoque', N'Select OperacaoNr, Operacao, Mov, DocsNr From OperacaoCVP Where OperacaoNr=@OperacaoNr And MovimentoNr=-1 And Mov<>0', N'OperacaoNr'),
+(N'MVEstoque', N'4', N'Operações de estoque', N'Select OperacaoNr, Operacao, Mov, DocsNr From OperacaoCVP Where MovimentoNr=-1 And Mov<>0 Order By Operacao', N''),
 (N'MVEstoque', N'5', N'Local de estoque', N'Select Local From EstoqueLocal Where LocalNr=@LocalNr And Suspenso=0', N'LocalNr'),
 (N'MVEstoque', N'6', N'Locais de estoque', N'Select LocalNr, Local From EstoqueLocal Where Suspenso=0 Order By Local', N''),
-(N'MVEstoque', N'7', N'Documento já lançado', N'Select MV.OcorrenciaNr, OP.Operacao From MVEstoque MV Inner Join OperacaoCVP OP On OP.OperacaoNr=MV.OperacaoNr Where MV.PVendaNr=@PVendaNr And MV.ComprovanteTP=@DocsNr And IsNull(MV.ComprovanteSerie,'''')=IsNull(@ComprovanteSerie,'''') And MV.ComprovanteNr=@ComprovanteNr', N'PVendaNr,DocsNr,ComprovanteSerie,ComprovanteNr'),
+(N'MVEstoque', N'7', N'Documento já lançado', N'Select MV.OcorrenciaNr, OP.Operacao From MVEstoque MV Inner Join OperacaoCVP OP On OP.MovimentoNr=-1 And OP.OperacaoNr=MV.OperacaoNr Where MV.PVendaNr=@PVendaNr And MV.ComprovanteTP=@DocsNr And IsNull(MV.ComprovanteSerie,'''')=IsNull(@ComprovanteSerie,'''') And MV.ComprovanteNr=@ComprovanteNr', N'PVendaNr,DocsNr,ComprovanteSerie,ComprovanteNr'),
 (N'MVEstoque', N'8', N'Produto e seu saldo sem lote no local', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto, PD.UReduzida, IsNull(ET.nLote,'''') nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, ET.dFab, ET.dVal, ET.UInventario, Case When @UUnConsumo=1 Then IsNull(NullIf(PD.FatorUnConsumo,0),1) Else 1 End FatorConsumo, IsNull(PD.PesoBruto,0) PesoBruto, IsNull(PD.ControlaValidade,0) ControlaValidade, Case When ET.ProdutoNr Is Null Then 1 Else 0 End LoteNovo, Case When @Mov=-1 Then ''-'' Else ''+'' End OPEstoque From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=@PVendaNr Left Join Estoque ET On ET.ProdutoNr=PD.ProdutoNr And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.Ano=0 And ET.nLote='''' Where PD.Codigo=@Codigo', N'Codigo,PVendaNr,LocalNr,Mov,UUnConsumo'),
 (N'MVEstoque', N'9', N'Produtos', N'Select Codigo, Produto From Produto Where Codigo Like @Codigo Or Produto Like @Codigo Order By Codigo', N'Codigo'),
 (N'MVEstoque', N'10', N'Lote do produto no local (novo nas entradas)', N'Select @nLote nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico, IsNull(ET.PrecoCusto,@PrecoCusto) PrecoCusto, ET.dFab, ET.dVal, ET.UInventario, Case When ET.ProdutoNr Is Null Then 1 Else 0 End LoteNovo From Produto PD Left Join Estoque ET On ET.ProdutoNr=PD.ProdutoNr And ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.Ano=0 And ET.nLote=@nLote Where PD.ProdutoNr=@ProdutoNr And (@Mov=1 Or ET.ProdutoNr Is Not Null)', N'ProdutoNr,PVendaNr,LocalNr,Mov,nLote,PrecoCusto'),
@@ -285,7 +289,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONPara
 (N'GestaoEstoque', N'E_Saldo_3', N'Saldos da empresa no local', N'ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr', N'PVendaNr,LocalNr', N'{"layout":"GREstoqueSaldo","header":"Saldo de Estoque - [PVenda] - [Local]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",Codigo","chart":"Saldo","botoeira":"cmdRecalcEstoque,cmdRecalcCusto,cmdEditLote,cmdChart,cmdExcel"}', N'E_Saldo'),
 (N'GestaoEstoque', N'E_Saldo_5', N'Saldos do produto na empresa', N'ET.PVendaNr=@PVendaNr And ET.ProdutoNr=@ProdutoNr', N'PVendaNr,ProdutoNr', N'{"layout":"GREstoqueSaldo","header":"Saldo de Estoque - [PVenda] - [Produto]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",Codigo","chart":"Saldo","botoeira":"cmdRecalcEstoque,cmdRecalcCusto,cmdEditLote,cmdChart,cmdExcel"}', N'E_Saldo'),
 (N'GestaoEstoque', N'E_Saldo_7', N'Saldos do produto no local', N'ET.PVendaNr=@PVendaNr And ET.LocalNr=@LocalNr And ET.ProdutoNr=@ProdutoNr', N'PVendaNr,LocalNr,ProdutoNr', N'{"layout":"GREstoqueSaldo","header":"Saldo de Estoque - [PVenda] - [Local] - [Produto]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",Codigo","chart":"Saldo","botoeira":"cmdRecalcEstoque,cmdRecalcCusto,cmdEditLote,cmdChart,cmdExcel"}', N'E_Saldo'),
-(N'GestaoEstoque', N'E_Movimento', N'Movimentos de estoque (modelo)', N'Select MV.Dia, MV.OcorrenciaNr, OP.Operacao, EL.Local, PD.Codigo, PD.Produto, MI.nLote, MI.Qtde, MI.Valor, MI.Referencia From MVEstoqueItem MI Inner Join MVEstoque MV On MV.OcorrenciaNr=MI.OcorrenciaNr Inner Join Produto PD On PD.ProdutoNr=MI.ProdutoNr Inner Join EstoqueLocal EL On EL.LocalNr=MI.LocalNr Left Join OperacaoCVP OP On OP.OperacaoNr=MV.OperacaoNr Where (@De Is Null Or MV.Dia>=@De) And (@Ate Is Null Or MV.Dia<=@Ate) And :Wherex: Order By MV.Dia, MV.OcorrenciaNr, MI.Item', N'', NULL, NULL),
+(N'GestaoEstoque', N'E_Movimento', N'Movimentos de estoque (modelo)', N'Select MV.Dia, MV.OcorrenciaNr, OP.Operacao, EL.Local, PD.Codigo, PD.Produto, MI.nLote, MI.Qtde, MI.Valor, MI.Referencia From MVEstoqueItem MI Inner Join MVEstoque MV On MV.OcorrenciaNr=MI.OcorrenciaNr Inner Join Produto PD On PD.ProdutoNr=MI.ProdutoNr Inner Join EstoqueLocal EL On EL.LocalNr=MI.LocalNr Left Join OperacaoCVP OP On OP.MovimentoNr=-1 And OP.OperacaoNr=MV.OperacaoNr Where (@De Is Null Or MV.Dia>=@De) And (@Ate Is Null Or MV.Dia<=@Ate) And :Wherex: Order By MV.Dia, MV.OcorrenciaNr, MI.Item', N'', NULL, NULL),
 (N'GestaoEstoque', N'E_Movimento_1', N'Movimentos da empresa', N'MV.PVendaNr=@PVendaNr', N'PVendaNr,De,Ate', N'{"layout":"GREstoqueMov","header":"Movimentos de Estoque - [PVenda] [De] a [Ate]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",OcorrenciaNr","chart":"Movimento","botoeira":"cmdChart,cmdExcel"}', N'E_Movimento'),
 (N'GestaoEstoque', N'E_Movimento_3', N'Movimentos da empresa no local', N'MV.PVendaNr=@PVendaNr And MI.LocalNr=@LocalNr', N'PVendaNr,LocalNr,De,Ate', N'{"layout":"GREstoqueMov","header":"Movimentos de Estoque - [PVenda] - [Local] [De] a [Ate]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",OcorrenciaNr","chart":"Movimento","botoeira":"cmdChart,cmdExcel"}', N'E_Movimento'),
 (N'GestaoEstoque', N'E_Movimento_5', N'Movimentos do produto na empresa', N'MV.PVendaNr=@PVendaNr And MI.ProdutoNr=@ProdutoNr', N'PVendaNr,ProdutoNr,De,Ate', N'{"layout":"GREstoqueMov","header":"Movimentos de Estoque - [PVenda] - [Produto] [De] a [Ate]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",OcorrenciaNr","chart":"Movimento","botoeira":"cmdChart,cmdExcel"}', N'E_Movimento'),
