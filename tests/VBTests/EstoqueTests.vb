@@ -332,4 +332,48 @@ Public Class EstoqueTests
             Limpa(p, l)
         End Try
     End Sub
+
+    ''' <summary>A screen that opens the label printing as the sales and purchase screens do: CargaETQ hands over the label type and the query of the labels.</summary>
+    Private Class Chamador
+        Inherits Form
+        Public Etiqueta, Query As String
+        Private Function CargaETQ(F As Form) As Boolean
+            F.Controls("EtiquetaNr").Text = Etiqueta
+            F.Controls("Query").Text = Query
+            Return True
+        End Function
+    End Class
+
+    <Fact>
+    Sub EtiquetasImprimemTextosEBarrasDosProdutosNoModeloEscolhido()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), nr = Consulta("Insert Into Etiqueta (Etiqueta, Contador) Values ('Produto', 40); Select SCOPE_IDENTITY()")
+        Dim arquivo = Unico("ETQ").Replace(" ", "") & ".prn"
+        Try
+            Consulta("Update Produto Set CodigoBarra=Concat('789', Right(Concat('0000000000', ProdutoNr), 10)) Where ProdutoNr In (@p0, @p1)", p(0).Nr, p(1).Nr)
+            Using c As New Chamador With {.Etiqueta = nr.ToString, .Query = $"Select PD.Codigo, PD.Produto, PD.CodigoBarra, ET.Contador + Row_Number() Over (Order By PD.Codigo) Contador From Produto PD Cross Join Etiqueta ET Where ET.EtiquetaNr={nr} And PD.ProdutoNr In ({p(0).Nr}, {p(1).Nr})"}
+                c.Show(MainWindow())
+                Using f As New AGE.PrintETQ
+                    f.Show(c)
+                    Assert.Equal("2", f.Controls("Ate").Text)
+                    Assert.Equal(42D, CDec(Consulta("Select Contador From Etiqueta Where EtiquetaNr=@p0", nr)))
+                    f.Controls("Impressora").Text = "RAW:" & arquivo
+                    Assert.Equal({"Necessário informa comunicação."}, Mensagens(Sub() Assert.False(Chama(f, "Print", f.Controls("cmdPrint")))))
+                    f.Controls("Modelo").Text = "ZPLII" : f.Controls("ModeloNr").Text = "3"
+                    Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "Print", f.Controls("cmdPrint")))))
+                End Using
+            End Using
+            Dim saida = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, arquivo))
+            Assert.Equal(2, saida.Split({"^XA"}, StringSplitOptions.None).Length - 1)
+            For Each x In p
+                Assert.Contains($"^FD{x.Codigo}^FS", saida)
+                Assert.Contains($"^FDProduto {x.Codigo}^FS", saida)
+                Assert.Contains($"^BEN,80,Y,N^FD789{x.Nr.ToString("0000000000")}^FS", saida)
+            Next
+        Finally
+            File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, arquivo))
+            Consulta("Delete From Etiqueta Where EtiquetaNr=@p0", nr)
+            Limpa(p, {})
+        End Try
+    End Sub
 End Class

@@ -295,3 +295,8 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONPara
 (N'GestaoEstoque', N'E_Movimento_5', N'Movimentos do produto na empresa', N'MV.PVendaNr=@PVendaNr And MI.ProdutoNr=@ProdutoNr', N'PVendaNr,ProdutoNr,De,Ate', N'{"layout":"GREstoqueMov","header":"Movimentos de Estoque - [PVenda] - [Produto] [De] a [Ate]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",OcorrenciaNr","chart":"Movimento","botoeira":"cmdChart,cmdExcel"}', N'E_Movimento'),
 (N'GestaoEstoque', N'E_Movimento_7', N'Movimentos do produto no local', N'MV.PVendaNr=@PVendaNr And MI.LocalNr=@LocalNr And MI.ProdutoNr=@ProdutoNr', N'PVendaNr,LocalNr,ProdutoNr,De,Ate', N'{"layout":"GREstoqueMov","header":"Movimentos de Estoque - [PVenda] - [Local] - [Produto] [De] a [Ate]","fixedcol":"Codigo","rowtotal":1,"colresize":"Produto","xorder":",OcorrenciaNr","chart":"Movimento","botoeira":"cmdChart,cmdExcel"}', N'E_Movimento')
 GO
+
+-- Label printing (PrintETQ): the label type the calling screen hands over; no personal fields.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'PrintETQ', N'1', N'Etiqueta', N'Select Etiqueta, IsNull(Impressora,'''') Impressora, ''Não definido'' lPersonal1, ''Não definido'' lPersonal2, ''Não definido'' lPersonal3 From Etiqueta Where EtiquetaNr=@EtiquetaNr', N'EtiquetaNr')
+GO
