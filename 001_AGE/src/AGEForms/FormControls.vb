@@ -675,8 +675,7 @@ Public Class FormControls
                     .Tag = fgEle.ToString
                     .TabIndex = Chamador.TabIndex - 1
                     .BringToFront()
-                    Dim LastCol As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible,
-                                                                               DataGridViewElementStates.None)
+                    Dim LastCol As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(fGrade).Last
                     LastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
                     .Focus()
                 End With
@@ -799,7 +798,7 @@ Public Class FormControls
             Dim ColTopEle As Integer = CInt(Elem.@brwtop)
             Dim LinhaSize As Integer = .Rows.Count + 1
             Try
-                For y As Integer = 0 To .Columns.GetColumnCount(DataGridViewElementStates.None) - 1
+                For y As Integer = 0 To .Columns.Count - 1
                     .Columns(y).Visible = False
                 Next
                 Dim Cola As Integer = 0

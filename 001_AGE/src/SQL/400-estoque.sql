@@ -84,6 +84,7 @@ CREATE TABLE Comprovantes (
     ComprovanteTP int NOT NULL,
     Comprovante nvarchar(60) NOT NULL,
     apelido nvarchar(20) NULL,
+    TituloTP int NULL,
     CONSTRAINT PK_Comprovantes PRIMARY KEY CLUSTERED (ComprovanteTP)
 )
 GO
@@ -113,104 +114,24 @@ GO
 INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'Estoque', 1, N'Ocorrência de Estoque', N'Estoque')
 GO
 
--- Borrowed until 100-cadastros.sql holds it: partners (a location may belong to one) and the
--- products' per-company entry and output locations, as the location screen checks them.
-CREATE TABLE Colaborador (
-    ColaboradorNr int IDENTITY(1,1) NOT NULL,
-    Colaborador nvarchar(100) NOT NULL,
-    LocalNr int NULL,
-    CONSTRAINT PK_Colaborador PRIMARY KEY CLUSTERED (ColaboradorNr)
-)
-GO
-CREATE TABLE ProdutoEmpresa (
-    ProdutoNr int NOT NULL,
-    PVendaNr int NOT NULL,
-    LocalNrE int NULL,
-    LocalNrS int NULL,
-    PrecoCusto decimal(18, 4) NULL,
-    PrecoVenda decimal(18, 4) NULL,
-    FabricadoPor int NULL,
-    CONSTRAINT PK_ProdutoEmpresa PRIMARY KEY CLUSTERED (ProdutoNr, PVendaNr)
-)
-GO
-
 -- Stored queries of the stock screens.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'EstoqueLocal', N'1', N'Colaborador do local', N'Select Colaborador From Colaborador Where ColaboradorNr=@ColaboradorNr', N'ColaboradorNr'),
 (N'EstoqueLocal', N'2', N'Lista de colaboradores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', N'')
 GO
 
--- Borrowed until 500-producao.sql holds them: the product structure (components ProdutoNre and
--- their quantity per unit of ProdutoNr) that assembly and disassembly load, and the resources
--- whose cost the stock management screen adds to a structure's cost.
-CREATE TABLE ProdutoEstru (
-    ProdutoNr int NOT NULL,
-    VersaoNr int NOT NULL,
-    Item int NOT NULL,
-    ProdutoNre int NOT NULL,
-    Qtde decimal(18, 6) NOT NULL DEFAULT 0,
-    CONSTRAINT PK_ProdutoEstru PRIMARY KEY CLUSTERED (ProdutoNr, VersaoNr, Item)
-)
+-- The received purchase items still waiting for inspection, which the stock management screen
+-- counts when it opens (PedidoCompra/PedidoCItem load earlier, borrowed in 100-cadastros.sql until
+-- 300-compras.sql holds them).
+ALTER TABLE PedidoCompra ADD DTRecebimento datetime NULL
 GO
-CREATE TABLE Recursos (
-    RecursoNr int IDENTITY(1,1) NOT NULL,
-    Valor decimal(18, 4) NOT NULL DEFAULT 0,
-    CONSTRAINT PK_Recursos PRIMARY KEY CLUSTERED (RecursoNr)
-)
-GO
-CREATE TABLE ProdutoCusto (
-    ProdutoNr int NOT NULL,
-    VersaoNr int NOT NULL,
-    Item int NOT NULL,
-    RecursoNr int NOT NULL,
-    Qtde decimal(18, 6) NOT NULL DEFAULT 0,
-    CONSTRAINT PK_ProdutoCusto PRIMARY KEY CLUSTERED (ProdutoNr, VersaoNr, Item)
-)
+ALTER TABLE PedidoCItem ADD Inspecao int NULL, Inspecionado int NULL
 GO
 
--- Borrowed until 300-compras.sql holds them: the received purchase items still waiting for
--- inspection, which the stock management screen counts when it opens.
-CREATE TABLE PedidoCompra (
-    Serie nvarchar(10) NOT NULL,
-    PedidoNr decimal(18, 0) NOT NULL,
-    DTRecebimento datetime NULL,
-    CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr)
-)
-GO
-CREATE TABLE PedidoCItem (
-    Serie nvarchar(10) NOT NULL,
-    PedidoNr decimal(18, 0) NOT NULL,
-    Item int NOT NULL,
-    ProdutoNr int NOT NULL,
-    Inspecao int NULL,
-    Inspecionado int NULL,
-    CONSTRAINT PK_PedidoCItem PRIMARY KEY CLUSTERED (Serie, PedidoNr, Item)
-)
-GO
-
--- Borrowed until 710-fiscal-cadastros.sql holds it: operations; MovimentoNr -1 are the stock
--- operations, Mov their direction and DocsNr the document kind (Comprovantes) they carry.
-CREATE TABLE OperacaoCVP (
-    MovimentoNr int NOT NULL,
-    OperacaoNr int NOT NULL,
-    Operacao nvarchar(60) NOT NULL,
-    Mov int NOT NULL DEFAULT 0,
-    DocsNr nvarchar(30) NULL,
-    comercial int NOT NULL DEFAULT 0,
-    CONSTRAINT PK_OperacaoCVP PRIMARY KEY CLUSTERED (MovimentoNr, OperacaoNr)
-)
-GO
-
--- The stock operations and documents the stock screens look up by name.
+-- The documents of the stock operations (OperacaoCVP.DocsNr in 710-fiscal-cadastros.sql).
 INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido) VALUES
 (90, N'Movimento de Estoque', N'mve'), (91, N'Transferência de Local', N'tfl'), (92, N'Inventário', N'inv'),
 (93, N'Montagem', N'mnt'), (94, N'Desmontagem', N'dmt'), (95, N'Requisição de Material', N'req')
-GO
-INSERT INTO OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, DocsNr, comercial) VALUES
-(-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, '93', 0), (-1, 3, N'Desmontagem', -1, '94', 0),
-(-1, 4, N'Inventário', 0, '92', 0), (-1, 5, N'Transferência de Local', 0, '91', 0), (-1, 6, N'Inspeção', 0, NULL, 0),
-(-1, 7, N'Embarque', -1, NULL, 0), (-1, 8, N'Entrada Manual', 1, '90', 0), (-1, 9, N'Saída Manual', -1, '90', 0),
-(-1, 10, N'Requisição de Material', -1, '95', 0)
 GO
 
 -- Stock movement (MVEstoque): company, operation, location, document, products and lots.

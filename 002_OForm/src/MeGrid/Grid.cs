@@ -45,7 +45,9 @@ namespace MeGrid
         /// The visible columns in display order (Columns.GetFirstColumn/GetLastColumn give null
         /// under Mono).
         /// </summary>
-        public IEnumerable<DataGridViewColumn> VisibleColumns => Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
+        public IEnumerable<DataGridViewColumn> VisibleColumns => VisibleColumnsOf(this);
+        /// <summary>The same for any grid, plain DataGridViews included.</summary>
+        public static IEnumerable<DataGridViewColumn> VisibleColumnsOf(DataGridView grid) => grid.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
         /// <summary>
         /// The top-left displayed cell: first frozen (else first scrolled-in) visible column, first
         /// displayed row (Mono's DataGridView only returns what was set into it).
