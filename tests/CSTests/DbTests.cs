@@ -134,6 +134,7 @@ namespace CSTests
             int a = new Random().Next(100000, 900000);
             Scalar($"Insert Into Personal (PersonalNr, PVendaNr, Personalizacao) Values ({a}, 0, 'x'), ({a + 1}, 0, 'y')");
             var row = DBSQL.Funcs.NPersonal(new[] { a.ToString(), (a + 1).ToString() });
+            Scalar($"Delete From Personal Where PersonalNr In ({a}, {a + 1})");
             Assert.Equal(new object[] { 1, "x", "y" }, row.ItemArray);
         }
 
