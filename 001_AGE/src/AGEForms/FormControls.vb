@@ -146,7 +146,8 @@ Public Class FormControls
             'Acerta linha em edição
             If .IsCurrentCellDirty Then .EndEdit()
             Try
-                If .CurrentCell IsNot Nothing AndAlso .Columns(ColFoco).Index < .CurrentCell.ColumnIndex Then
+                ' The row's Cells find a column whatever the case of its name; Mono's Columns(name) does not.
+                If .CurrentCell IsNot Nothing AndAlso .CurrentRow.Cells(ColFoco).ColumnIndex < .CurrentCell.ColumnIndex Then
                     'Pega linha corrente e passa um para baixo
                     RowFoco = .CurrentRow.Index + 1
                     'Se maior que o total -1 , passa -1

@@ -728,7 +728,8 @@ Public Class DGV
             End If
             Try
                 If Not .CurrentCell Is Nothing Then
-                    If .Columns(ColFoco).Index < .CurrentCell.ColumnIndex Then
+                    ' The row's Cells find a column whatever the case of its name; Mono's Columns(name) does not.
+                    If .CurrentRow.Cells(ColFoco).ColumnIndex < .CurrentCell.ColumnIndex Then
                         RowFoco = .CurrentRow.Index + 1
                         Dim nLastRow As Integer = .Rows.GetLastRow(DataGridViewElementStates.Displayed)
                         If nLastRow > RowFoco Then
