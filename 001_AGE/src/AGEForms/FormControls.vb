@@ -285,7 +285,9 @@ Public Class FormControls
                     Select Case ClearValue(.Text, CStr(Ele.@unformat)) = ClearValue(CStr(Ele.@tag), CStr(Ele.@unformat))
                         Case True
                             Ele.SetAttributeValue("tag", "")
-                            Select Case AGEDeclares.Mula.key <> 13
+                            ' A validation Mono postponed runs when the field no longer has the focus; it
+                            ' must not take the focus back from where the user went.
+                            Select Case AGEDeclares.Mula.key <> 13 OrElse Not .Focused
                                 Case True
                                 Case Else
                                     Select Case CurFocusFound <> ""
