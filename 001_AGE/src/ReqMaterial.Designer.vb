@@ -167,7 +167,7 @@ Partial Class ReqMaterial
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Tile
         Me.CausesValidation = False
         Me.ClientSize = New System.Drawing.Size(1199, 596)
         Me.ControlBox = False

@@ -276,9 +276,9 @@ Partial Public Class ReqMaterial
         ' lSaldo is hidden on every cell entry and shown again only on an editable QtdeMov cell.
         Controls("lSaldo").Visible = False
 
-        ' Returns True for a locked cell. Rows holding a product, or above nRowItens, keep TF
-        ' True.
-        Select Case nRow < nRowItens Or Not FGrade.Rows(nRow).Cells("ProdutoNr").FormattedValue = "" 'qdo coluna Produto tem valor ou é menor que nRowItens, libera celula digitação.
+        ' Returns True for a locked cell. Rows above nRowItens stay locked; an empty row opens only
+        ' its Codigo cell, and a row holding a product its columns not tagged lock="1".
+        Select Case nRow < nRowItens
             Case True
                 'Nada
 
@@ -327,6 +327,8 @@ Partial Public Class ReqMaterial
     End Sub
 
     Private Sub FGrade_CellEnter(sender As Object, e As DataGridViewCellEventArgs) Handles FGrade.CellEnter
+        ' Mono's grid still moves its current cell while FormClosed disposes the form.
+        If clsDGV Is Nothing Then Exit Sub
         With FGrade
             clsDGV.CellEnter(sender, e)
             nRowChange = e.RowIndex
@@ -337,6 +339,7 @@ Partial Public Class ReqMaterial
     End Sub
 
     Private Sub FGrade_CellLeave(sender As Object, e As DataGridViewCellEventArgs) Handles FGrade.CellLeave
+        If clsDGV Is Nothing Then Exit Sub
         clsDGV.CellLeave(sender, e)
         VisualFind.Visible = False
     End Sub
@@ -619,8 +622,8 @@ Partial Public Class ReqMaterial
         Dim clsBlock As Boolean = True
         With FGrade
             .Rows.Clear() 'For RECOVERY criação GRADE últ. linha
-            ' Every row starts read-only, and CellEnter unlocks single cells through LiberaCelula.
-            .RowTemplate.ReadOnly = True
+            ' CellEnter locks or unlocks each cell through LiberaCelula. Rows do not start read-only:
+            ' Mono keeps every cell of a read-only row read-only whatever the cell says.
             Dim DGVConfig As New AGEGrid.DGV
             clsBlock = DGVConfig.XmlDGV(FGrade, "grreqmaterial", 1, DataGridViewColumnSortMode.NotSortable, 0)
         End With
@@ -1227,7 +1230,7 @@ Partial Public Class ReqMaterial
     Private Function PosOPNr(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
         Dim TF As Boolean = True
 
-        ClearDGV(FGrade, 2, 0, 1, 0, -1)
+        ClearDGV(FGrade, nRowItens, 0, 1, -1)
 
         cmdDupRow.Enabled = False
 
@@ -1267,10 +1270,18 @@ Partial Public Class ReqMaterial
             Dim tRow As Integer = .Rows.Count - 1
             If tRow < ctl Then .Rows.Add(ctl - tRow)
 
+            ' The grid edits on enter, so its current cell may hold an editor with the empty text it
+            ' had: it is closed before loading, or that text would be committed over the loaded value
+            ' when the cell is left. The cell is then locked as its loaded row requires.
+            ' The grid's validation clears Mula.key, which the field being validated still needs.
+            Dim KeyAnt As Integer = Mula.key
+            If .IsCurrentCellInEditMode Then .EndEdit()
+            Mula.key = KeyAnt
             For Each dtRow As DataRow In dtInsumos.Rows
                 dtrowTodgrow(dtRow, .Rows(n))
                 n += 1
             Next
+            If .CurrentCell IsNot Nothing Then .CurrentCell.ReadOnly = LiberaCelula(.CurrentCell.RowIndex, .CurrentCell.ColumnIndex)
         End With
 
         ' Only Mov -1 allows splitting a line by batch.

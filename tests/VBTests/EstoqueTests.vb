@@ -273,6 +273,119 @@ Public Class EstoqueTests
         End Try
     End Sub
 
+    ''' <summary>A production order (series T) of p(0) at the location, started yesterday, whose materials are
+    ''' p(1) (6) and p(2) (3); the order screen is production's, so the test writes it.</summary>
+    Private Shared Function Ordem(p As (Codigo As String, Nr As Integer)(), local As Integer) As String
+        Dim nr = CStr(New Random().Next(100000, 999999))
+        Consulta("Insert Into OrdemProducao (OPSerie, OPNr, ProdutoNr, PVendaNr, LocalNr, dtInicio, Qtde) Values ('T', @p0, @p1, 1, @p2, @p3, 1);
+                  Insert Into OPInsumo (OPSerie, OPNr, Item, ProdutoNr, Qtde) Values ('T', @p0, 1, @p4, 6), ('T', @p0, 2, @p5, 3)",
+                 nr, p(0).Nr, local, Now.Date.AddDays(-1), p(1).Nr, p(2).Nr)
+        Return nr
+    End Function
+
+    ''' <summary>Types an old-style field and validates it with the handler the screen attached.</summary>
+    Private Shared Function Valida(f As Form, campo As String, valor As String) As List(Of String)
+        Dim ctrl = f.Controls(campo)
+        ctrl.Text = valor
+        Dim cls = f.GetType().GetField("clsCtrls", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+        Return Mensagens(Sub() cls.TextValidating(ctrl, New ComponentModel.CancelEventArgs))
+    End Function
+
+    ''' <summary>Types into an old-style grid cell and presses Enter (the grid's validation and callfunction).</summary>
+    Private Shared Function Digita(f As Form, linha As Integer, coluna As String, texto As String) As Boolean
+        Dim g = CType(f.Controls("FGrade"), DataGridView)
+        g.Focus()
+        g.CurrentCell = g(coluna, linha)
+        Assert.False(g.CurrentCell.ReadOnly, coluna)
+        g.BeginEdit(True)
+        g.EditingControl.Text = texto
+        Dim dgv = f.GetType().GetField("clsDGV", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+        Return Not dgv.CellTabEnter(g.CurrentCell, New KeyEventArgs(Keys.Enter))
+    End Function
+
+    <Fact>
+    Sub RequisicaoRetiraMateriaisDaOrdemPorLoteEDevolucaoRetorna()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Estrutura(), l = Locais(), op = ""
+        Try
+            Estoca(p(1).Nr, l(0), 10, "LA", 2) : Estoca(p(1).Nr, l(0), 4, "LB", 2) : Estoca(p(2).Nr, l(0), 5, "", 3)
+            op = Ordem(p, l(0))
+            Using f = Abre(Of AGE.ReqMaterial)()
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Assert.Equal("Requisição de Material", f.Controls("lbOperacao").Text)
+                Valida(f, "PVendaNr", "1") : Valida(f, "LocalNr", l(0).ToString) : Valida(f, "OPSerie", "T")
+                Assert.Empty(Valida(f, "OPNr", op))
+                Assert.Equal({p(1).Codigo, "LA", "10,000"}, {g(0, 0).FormattedValue, g("nLote", 0).FormattedValue, g("EstoqueFisico", 0).FormattedValue})
+                Assert.False(Digita(f, 0, "QtdeMov", "12"))
+                Assert.True(Digita(f, 0, "QtdeMov", "6"))
+                g.EndEdit() : g.CurrentCell = g("Codigo", 0)
+                Assert.Equal(p(1).Codigo, g("Codigo", 0).FormattedValue)
+                Dim apoio = AGE.My.MyProject.Forms.FApoio
+                apoio.Controls.Add(New TextBox With {.Name = "nLote", .Text = "LB"})
+                apoio.Controls.Add(New TextBox With {.Name = "QtdeMov", .Text = "2"})
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "FDupRow"))))
+                apoio.Dispose()
+                Assert.Equal({"LB", "1"}, {g("nLote", 1).FormattedValue, g("RowDup", 1).FormattedValue})
+                Assert.True(Digita(f, 2, "QtdeMov", "3"))
+                Assert.Single(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm"))))
+            End Using
+            Assert.Equal({4D, 2D, 2D}, {Saldo(p(1).Nr, l(0), "LA"), Saldo(p(1).Nr, l(0), "LB"), Saldo(p(2).Nr, l(0))})
+            Assert.Equal(-25D, CDec(Consulta("Select Sum(MI.Qtde*MI.PrecoCusto) From MVEstoque MV Inner Join MVEstoqueItem MI On MI.OcorrenciaNr=MV.OcorrenciaNr Where MV.OPSerie='T' And MV.OPNr=@p0 And MV.ComprovanteTP=95", op)))
+            Using f = Abre(Of AGE.ReqMaterial)()
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                f.Controls("lbOperacao").Text = "Devolução de Material" : f.Controls("Mov").Text = "1"
+                f.Controls("OperacaoNr").Text = Operacao("Devolução de Material")
+                Chama(f, "EscOperacao", f.Controls("lbOperacao"), XElement.Parse(f.Controls("lbOperacao").Tag))
+                Valida(f, "PVendaNr", "1") : Valida(f, "LocalNr", l(0).ToString) : Valida(f, "OPSerie", "T")
+                Assert.Empty(Valida(f, "OPNr", op))
+                Dim la = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("nLote").FormattedValue = "LA").Index
+                Assert.Equal({"6,000", "2,000", "3,000"}, {"LA", "LB", ""}.Select(Function(lote) g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("nLote").FormattedValue = lote And r.Cells("ProdutoNr").FormattedValue <> "").Cells("QtdeReq").FormattedValue))
+                Assert.False(Digita(f, la, "QtdeMov", "7"))
+                Assert.True(Digita(f, la, "QtdeMov", "1"))
+                Assert.Single(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm"))))
+            End Using
+            Assert.Equal(5D, Saldo(p(1).Nr, l(0), "LA"))
+        Finally
+            Consulta("Delete From OPInsumo Where OPSerie='T' And OPNr=@p0; Delete From OrdemProducao Where OPSerie='T' And OPNr=@p0; Delete From ProdutoEstru Where ProdutoNr=@p1", If(op = "", "0", op), p(0).Nr)
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub RequisicaoRecusaLoteRepetidoDataAntesDaOrdemRequisitanteExigidoELocalVazio()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Estrutura(), l = Locais(), op = ""
+        Try
+            Estoca(p(1).Nr, l(0), 10, "LA", 2) : Estoca(p(2).Nr, l(0), 5, "", 3)
+            op = Ordem(p, l(0))
+            Using f = Abre(Of AGE.ReqMaterial)()
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                f.Controls("tQuery").Text = "10"
+                Valida(f, "PVendaNr", "1") : Valida(f, "LocalNr", l(0).ToString) : Valida(f, "OPSerie", "T")
+                Assert.Empty(Valida(f, "OPNr", op))
+                Assert.True(CType(f.Controls("ExRequisitante"), CheckBox).Checked)
+                Dim inicio = Now.Date.AddDays(-1).ToString("dd/MM/yyyy")
+                Assert.Equal({"Data Requisição não pode ser menor que " & inicio & ", data de início da Ordem de Produção!"},
+                             Valida(f, "Dia", Now.Date.AddDays(-2).ToString("dd/MM/yyyy")))
+                Assert.True(Digita(f, 0, "QtdeMov", "1"))
+                g.EndEdit() : g.CurrentCell = g("Codigo", 0)
+                Dim apoio = AGE.My.MyProject.Forms.FApoio
+                apoio.Controls.Add(New TextBox With {.Name = "nLote", .Text = "LA"})
+                apoio.Controls.Add(New TextBox With {.Name = "QtdeMov", .Text = "1"})
+                Assert.Equal({"Lote já lançado na grade."}, Mensagens(Sub() Assert.False(Chama(f, "FDupRow"))))
+                apoio.Dispose()
+                Assert.Equal({"Ordem de produção exige apontamento do requisitante."}, Mensagens(Sub() Assert.False(Chama(f, "UPDateForm"))))
+                Valida(f, "ResponsavelNr", "1")
+                f.Controls("LocalNr").Text = ""
+                Assert.Equal({"Necessário informar.: Local"}, Mensagens(Sub() Assert.False(Chama(f, "UPDateForm"))))
+            End Using
+            Assert.Equal(10D, Saldo(p(1).Nr, l(0), "LA"))
+        Finally
+            Consulta("Delete From OPInsumo Where OPSerie='T' And OPNr=@p0; Delete From OrdemProducao Where OPSerie='T' And OPNr=@p0; Delete From ProdutoEstru Where ProdutoNr=@p1", If(op = "", "0", op), p(0).Nr)
+            Limpa(p, l)
+        End Try
+    End Sub
+
     <Fact>
     Sub EtiquetaIncluiRecusaDuplicadaENaoExcluiLigadaAProduto()
         Assert.True(Login("admin", "admin"))

@@ -48,6 +48,7 @@ CREATE TABLE MVEstoque (
     ColaboradorNr int NULL,
     OPSerie nvarchar(10) NULL,
     OPNr decimal(18, 0) NULL,
+    ResponsavelNr int NULL,
     Observacao nvarchar(200) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
@@ -220,4 +221,51 @@ GO
 -- Label printing (PrintETQ): the label type the calling screen hands over; no personal fields.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'PrintETQ', N'1', N'Etiqueta', N'Select Etiqueta, IsNull(Impressora,'''') Impressora, ''Não definido'' lPersonal1, ''Não definido'' lPersonal2, ''Não definido'' lPersonal3 From Etiqueta Where EtiquetaNr=@EtiquetaNr', N'EtiquetaNr')
+GO
+
+-- Material requisition (ReqMaterial, old-style): a production order's materials leave a location
+-- (Requisição, Mov -1) or come back to it (Devolução, Mov 1), numbered by 'Estoque' and by the
+-- document 'ReqMaterial'. The order (OrdemProducao/OPInsumo load earlier, borrowed in
+-- 100-cadastros.sql until 500-producao.sql holds them) gives its company, the location its
+-- materials come from, its start day and each material's quantity.
+ALTER TABLE OrdemProducao ADD PVendaNr int NULL, LocalNr int NULL, dtInicio date NULL, Qtde decimal(18, 4) NULL
+GO
+ALTER TABLE OPInsumo ADD Qtde decimal(18, 6) NULL
+GO
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'ReqMaterial', 1, N'Requisição de Material', N'Estoque')
+GO
+-- 8200 and 8300 make the two flags of tQuery: the requisitioner is required (1), materials already
+-- requisitioned in full are listed too (1); 8600: an order is found only at its own location (1).
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
+(8200, 0, '0', N'Requisição de material exige o requisitante (1) ou não (0)', 'Int32', N'Estoque'),
+(8300, 0, '0', N'Requisição de material lista também os insumos já requisitados (1) ou só os pendentes (0)', 'Int32', N'Estoque'),
+(8600, 0, '0', N'Requisição de material só no local da ordem de produção (1) ou em qualquer local (0)', 'Int32', N'Estoque')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'ReqMaterial', N'1', N'Operações de requisição e devolução', N'Select Operacao lbOperacao, OperacaoNr, Mov, Cast(DocsNr As int) ComprovanteTP, ''ReqMaterial'' Contador From OperacaoCVP Where MovimentoNr=-1 And Operacao In (N''Requisição de Material'', N''Devolução de Material'') Order By Mov', N''),
+(N'ReqMaterial', N'2', N'Empresa do usuário', N'Select PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where PV.PVendaNr=:PVendaNr: And UP.UsuarioNr=:UsuarioNr:', N'PVendaNr,UsuarioNr'),
+(N'ReqMaterial', N'3', N'Empresas do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where UP.UsuarioNr=:UsuarioNr: Order By PV.PVendaNr', N'UsuarioNr'),
+(N'ReqMaterial', N'4', N'Local de estoque', N'Select Local From EstoqueLocal Where LocalNr=:LocalNr: And Suspenso=0', N'LocalNr'),
+(N'ReqMaterial', N'5', N'Locais de estoque', N'Select LocalNr, Local From EstoqueLocal Where Suspenso=0 Order By Local', N''),
+(N'ReqMaterial', N'6', N'Ordem de produção da empresa (no seu local, com 8600)', N'Select OP.dtInicio, Concat(PD.Codigo, '' - '', PD.Produto) OPProduto, Case When Left(:tQuery:,1)=''1'' Then 1 Else 0 End ExRequisitante From OrdemProducao OP Inner Join Produto PD On PD.ProdutoNr=OP.ProdutoNr Where OP.OPSerie=:OPSerie: And OP.OPNr=:OPNr: And OP.PVendaNr=:PVendaNr: And (:BlockLocal:=0 Or OP.LocalNr=:LocalNr:)', N'OPSerie,OPNr,PVendaNr,BlockLocal,LocalNr,tQuery'),
+(N'ReqMaterial', N'7', N'Ordens de produção da empresa', N'Select OP.OPNr, Concat(PD.Codigo, '' - '', PD.Produto) OPProduto, OP.dtInicio From OrdemProducao OP Inner Join Produto PD On PD.ProdutoNr=OP.ProdutoNr Where OP.PVendaNr=:PVendaNr: And OP.OPSerie=:OPSerie: Order By OP.OPNr', N'PVendaNr,OPSerie'),
+(N'ReqMaterial', N'8', N'Requisitante', N'Select Nome Responsavel From Usuarios Where UsuarioNr=:ResponsavelNr: And Excluido=0', N'ResponsavelNr'),
+(N'ReqMaterial', N'9', N'Requisitantes', N'Select UsuarioNr ResponsavelNr, Nome Responsavel From Usuarios Where Excluido=0 Order By Nome', N''),
+(N'ReqMaterial', N'10', N'Materiais da ordem a requisitar, com o primeiro lote com saldo no local', N'Select X.* From (Select OI.Item, PD.Codigo, PD.Produto, PD.UReduzida, OI.ProdutoNr, IsNull(ET.nLote,'''') nLote, IsNull(ET.EstoqueFisico,0) EstoqueFisico,
+ IsNull(OI.Qtde,0)+IsNull((Select Sum(MI.Qtde) From MVEstoque MV Inner Join MVEstoqueItem MI On MI.OcorrenciaNr=MV.OcorrenciaNr Where MV.ComprovanteTP=95 And MV.OPSerie=OI.OPSerie And MV.OPNr=OI.OPNr And MI.ProdutoNr=OI.ProdutoNr),0) QtdeReq,
+ Cast(0 As decimal(18,4)) QtdeMov, Cast(0 As decimal(18,4)) Saldo, Cast(0 As decimal(18,4)) Qtde, Cast(0 As decimal(18,4)) CustoTotal, Cast(0 As decimal(18,4)) TTPesoBruto, IsNull(ET.PrecoCusto,IsNull(PE.PrecoCusto,0)) PrecoCusto, IsNull(NullIf(PD.FatorUnConsumo,0),1) FatorConsumo,
+ IsNull(PD.ConteudoU,1) ConteudoU, IsNull(PD.PesoBruto,0) PesoBruto, ''-'' OPEstoque, 0 RowDup
+ From OPInsumo OI Inner Join Produto PD On PD.ProdutoNr=OI.ProdutoNr Left Join ProdutoEmpresa PE On PE.ProdutoNr=OI.ProdutoNr And PE.PVendaNr=:PVendaNr:
+ Left Join Estoque ET On ET.Ano=0 And ET.PVendaNr=:PVendaNr: And ET.LocalNr=:LocalNr: And ET.ProdutoNr=OI.ProdutoNr
+  And ET.nLote=(Select Min(E.nLote) From Estoque E Where E.Ano=0 And E.PVendaNr=:PVendaNr: And E.LocalNr=:LocalNr: And E.ProdutoNr=OI.ProdutoNr And E.EstoqueFisico>0)
+ Where OI.OPSerie=:OPSerie: And OI.OPNr=:OPNr:) X Where Right(:tQuery:,1)=''1'' Or X.QtdeReq>0 Order By X.Item', N'PVendaNr,LocalNr,OPSerie,OPNr,tQuery'),
+(N'ReqMaterial', N'11', N'Materiais requisitados pela ordem no local, a devolver', N'Select PD.Codigo, PD.Produto, PD.UReduzida, MI.ProdutoNr, IsNull(MI.nLote,'''') nLote, -Sum(MI.Qtde) QtdeReq, IsNull(Max(ET.EstoqueFisico),0) EstoqueFisico,
+ Cast(0 As decimal(18,4)) QtdeMov, Cast(0 As decimal(18,4)) Saldo, Cast(0 As decimal(18,4)) Qtde, Cast(0 As decimal(18,4)) CustoTotal, Cast(0 As decimal(18,4)) TTPesoBruto, IsNull(Max(ET.PrecoCusto),0) PrecoCusto, IsNull(NullIf(PD.FatorUnConsumo,0),1) FatorConsumo,
+ IsNull(PD.ConteudoU,1) ConteudoU, IsNull(PD.PesoBruto,0) PesoBruto, ''+'' OPEstoque, 0 RowDup
+ From MVEstoque MV Inner Join MVEstoqueItem MI On MI.OcorrenciaNr=MV.OcorrenciaNr Inner Join Produto PD On PD.ProdutoNr=MI.ProdutoNr
+ Left Join Estoque ET On ET.Ano=0 And ET.PVendaNr=MV.PVendaNr And ET.LocalNr=MI.LocalNr And ET.ProdutoNr=MI.ProdutoNr And ET.nLote=IsNull(MI.nLote,'''')
+ Where MV.ComprovanteTP=95 And MV.PVendaNr=:PVendaNr: And MV.OPSerie=:OPSerie: And MV.OPNr=:OPNr: And MI.LocalNr=:LocalNr:
+ Group By PD.Codigo, PD.Produto, PD.UReduzida, MI.ProdutoNr, IsNull(MI.nLote,''''), PD.FatorUnConsumo, PD.ConteudoU, PD.PesoBruto Having Sum(MI.Qtde)<0 Order By PD.Codigo', N'PVendaNr,LocalNr,OPSerie,OPNr'),
+(N'ReqMaterial', N'12', N'Lote do material no local', N'Select nLote, EstoqueFisico, IsNull(PrecoCusto,0) PrecoCusto From Estoque Where Ano=0 And PVendaNr=:PVendaNr: And LocalNr=:LocalNr: And ProdutoNr=:ProdutoNr: And nLote=:nLote:', N'PVendaNr,LocalNr,ProdutoNr,nLote'),
+(N'ReqMaterial', N'13', N'Lotes do material com saldo no local', N'Select nLote, EstoqueFisico, dVal From Estoque Where Ano=0 And PVendaNr=:PVendaNr: And LocalNr=:LocalNr: And ProdutoNr=:ProdutoNr: And EstoqueFisico>0 Order By nLote', N'PVendaNr,LocalNr,ProdutoNr')
 GO
