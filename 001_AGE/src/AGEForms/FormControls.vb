@@ -285,7 +285,9 @@ Public Class FormControls
                     Select Case ClearValue(.Text, CStr(Ele.@unformat)) = ClearValue(CStr(Ele.@tag), CStr(Ele.@unformat))
                         Case True
                             Ele.SetAttributeValue("tag", "")
-                            Select Case AGEDeclares.Mula.key <> 13
+                            ' A validation Mono postponed runs when the field no longer has the focus; it
+                            ' must not take the focus back from where the user went.
+                            Select Case AGEDeclares.Mula.key <> 13 OrElse Not .Focused
                                 Case True
                                 Case Else
                                     Select Case CurFocusFound <> ""
@@ -656,7 +658,8 @@ Public Class FormControls
                         'ColFill
                         ColFill += GridColWidth(W + 1)
                         cCol.HeaderText = GridColWidth(W)
-                        cCol.Width = CInt(GridColWidth(W + 1))
+                        ' Width 0 means hidden; a column cannot be narrower than its MinimumWidth.
+                        If CInt(GridColWidth(W + 1)) > 0 Then cCol.Width = CInt(GridColWidth(W + 1))
                         cCol.Visible = (GridColWidth(W + 1) > 0)
                         If GridColWidth(W + 1) > 0 Then
                             ColIndex = cCol.Index
@@ -817,7 +820,7 @@ Public Class FormControls
                 For Each cCol As DataGridViewColumn In .Columns
                     ColFill += GridColWidth(Cola + 1)
                     cCol.HeaderText = GridColWidth(Cola)
-                    cCol.Width = CInt(GridColWidth(Cola + 1))
+                    If CInt(GridColWidth(Cola + 1)) > 0 Then cCol.Width = CInt(GridColWidth(Cola + 1))
                     cCol.Visible = (GridColWidth(Cola + 1) > 0)
                     If GridColWidth(Cola + 1) > 0 Then
                         ColFocoIndex = cCol.Index

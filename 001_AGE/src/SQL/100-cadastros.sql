@@ -331,19 +331,19 @@ GO
 -- Borrowed until 200-vendas.sql holds them (product, partner, vehicle and address usage checks).
 CREATE TABLE PedidoVenda (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL, ChapaVeiculo nvarchar(8) NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
-CREATE TABLE PedidoVItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE PedidoVItem (Serie int NOT NULL, PedidoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 CREATE TABLE TabelaPrecoItem (TabelaPrecoNr int NOT NULL, PVendaNr int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Borrowed until 210-logistica.sql holds it.
-CREATE TABLE ContratoVItem (Serie nvarchar(10) NOT NULL, ContratoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE ContratoVItem (Serie int NOT NULL, ContratoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Borrowed until 300-compras.sql holds them.
-CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, DTRecebimento datetime NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
-CREATE TABLE PedidoCItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE PedidoCItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL, Inspecao int NULL, Inspecionado int NULL)
 GO
 
 -- Stored queries of the Cadastros screens (Consulta = what the control's Get/Browse names as query,
