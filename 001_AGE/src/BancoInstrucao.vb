@@ -200,19 +200,20 @@ Public Class BancoInstrucao
 
         Dim param As New List(Of SqlParameter)
         DBSQL.Funcs.CtrlsParameters(sFIns.Concat(sFUps).Concat(sFpks), param, False)
-        param.Add(New SqlParameter("@GrupoNr", Controls("GrupoNr").Text))
-        Dim sIns As String = "Insert Into Grupo(GrupoNr,"
-        Dim sVal As String = ") Values(@GrupoNr,"
+        param.Add(New SqlParameter("@BancoNr", Controls("BancoNr").Text))
+        param.Add(New SqlParameter("@InstrucaoNr", Controls("InstrucaoNr").Text))
+        Dim sIns As String = "Insert Into BancoInstrucao(BancoNr,InstrucaoNr,"
+        Dim sVal As String = ") Values(@BancoNr,@InstrucaoNr,"
         For Each c In sFIns
             sIns &= OForm.XETag.AliasIns(c) & ","
             sVal &= "@" & c.Name & ","
         Next
-        ' For fields A and B this yields "Insert Into Grupo(GrupoNr,A,B) Values(@GrupoNr,@A,@B)".
+        ' For fields A and B this yields "Insert Into BancoInstrucao(BancoNr,InstrucaoNr,A,B) Values(@BancoNr,@InstrucaoNr,@A,@B)".
         ' sFIns must not be empty, or the Set list below is empty.
         sIns = sIns.TrimEnd(",") & sVal.TrimEnd(",") & ")"
 
-        Dim sUpd As String = "UPDate Grupo Set "
-        Dim sWhe = " Where GrupoNr=@GrupoNr"
+        Dim sUpd As String = "UPDate BancoInstrucao Set "
+        Dim sWhe = " Where BancoNr=@BancoNr And InstrucaoNr=@InstrucaoNr"
         For Each c In sFIns
             sUpd &= OForm.XETag.AliasIns(c) & "=@" & c.Name & ","
         Next
@@ -220,7 +221,7 @@ Public Class BancoInstrucao
 
         ' Update-or-insert in one statement. ExecuteNonQuery returns the rows affected, not an
         ' identity, and a positive count is what lets InsertGrid commit.
-        Dim sSql = $"if Exists(Select 1 From Grupo Where GrupoNr=@GrupoNr) {sUpd} else {sIns}"
+        Dim sSql = $"if Exists(Select 1 From BancoInstrucao{sWhe}) {sUpd} else {sIns}"
 
         Try
             Using cmd As New SqlCommand With {.CommandText = sSql, .Connection = ETL.[Global].SQLConnect, .Transaction = Trans}
@@ -230,7 +231,7 @@ Public Class BancoInstrucao
 
         Catch ex As Exception
             ret.id = 0
-            ret.msg = "Não foi possível Gravar Grupo."
+            ret.msg = "Não foi possível Gravar Instrução."
             ret.err = ex.Message
         End Try
 
@@ -244,7 +245,7 @@ Public Class BancoInstrucao
         Dim sFields = OForm.Controls.SelectCtrls(Controls.OfType(Of Control), "insert", False, {".tb-", ".tb+"})
         ' Rows.Find requires dtDados.PrimaryKey, which is set in InitGrid, so InitGrid must run
         ' first.
-        Dim drw1 = dtDados.Rows.Find(Controls("GrupoNr").Text)
+        Dim drw1 = dtDados.Rows.Find({Controls("BancoNr").Text, Controls("InstrucaoNr").Text})
         If drw1 Is Nothing Then
             Dim drw0 = dtDados.NewRow
             For Each c In sFields
@@ -501,7 +502,7 @@ Public Class BancoInstrucao
         Dim sFields = OForm.Controls.SelectCtrls(Controls.OfType(Of Control), "insert", False, fNotifys).OrderBy(Function(X) X.TabIndex)
         Dim sKey = sFields.Where(Function(X) OForm.XETag.Attribute(X, "notify").Contains(".order.")).FirstOrDefault
 
-        Dim sPkey = sFields.Where(Function(X) OForm.XETag.Attribute(X, "notify").Contains(".key.")).FirstOrDefault
+        Dim sPkey = sFields.Where(Function(X) OForm.XETag.Attribute(X, "notify").Contains(".key."))
 
         Dim sSel = "Select "
         For Each c In sFields
@@ -523,7 +524,7 @@ Public Class BancoInstrucao
 
         ' Matches the SQL order, so rows added later by PopGrid display in key order.
         dtDados.DefaultView.Sort = sKey.Name
-        dtDados.PrimaryKey = {dtDados.Columns(sPkey.Name)}
+        dtDados.PrimaryKey = sPkey.Select(Function(X) dtDados.Columns(X.Name)).ToArray
 
         dgDados.DataSource = dtDados
         ' Users cannot edit cells directly; changes go through the input controls.
@@ -538,7 +539,7 @@ Public Class BancoInstrucao
         Next
 
         ' The last visible column takes the remaining width.
-        Dim w = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim w = dgDados.VisibleColumns.LastOrDefault
         w.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
     End Sub

@@ -148,4 +148,86 @@ Public Class FincadTests
             Consulta("Delete From Projeto Where Projeto=@p0; Delete From GrupoPJ Where GrupoNr=@p1; Delete From CDC Where CDCNr=@p2", codigo, grupoNr, cdcNr)
         End Try
     End Sub
+
+    ''' <summary>Old-style field: the user enters it, types the text and leaves it with Tab, so the screen's
+    ''' FormControls validate it (get, callfunction); True when the focus could leave.</summary>
+    Private Function Valida(f As Form, campo As String, texto As String) As Boolean
+        Dim tb = f.Controls(campo)
+        f.ActiveControl = tb
+        tb.Text = texto
+        f.SelectNextControl(tb, True, True, False, True)
+        Return f.ActiveControl IsNot tb
+    End Function
+
+    <Fact>
+    Sub BancoComDuasContasEditaEExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim nr = CInt(Consulta("Select IsNull(Max(BancoNr),900)+1 From Banco Where BancoNr>900"))
+        Try
+            Using f = Abre(New AGE.Banco)
+                f.ActiveControl = f.Controls("Mensagem")
+                Valida(f, "BancoNr", nr.ToString)
+                f.Controls("Banco").Text = "Banco " & nr
+                For Each conta In {"1001", "1002"}
+                    Assert.True(Valida(f, "ContaBancaria", conta))
+                    Valida(f, "AgenciaNr", "0" & nr)
+                    Valida(f, "Carteira", "17")
+                    Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm") > 0)))
+                    Assert.Equal("", f.Controls("BancoNr").Text)
+                    Valida(f, "BancoNr", nr.ToString)
+                    Assert.Equal("Banco " & nr, f.Controls("Banco").Text)
+                Next
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From BancoConta Where BancoNr=@p0 And AgenciaNr=@p1 And Carteira='17' And RecPag=2 And Saldo=0", nr, "0" & nr)))
+                Valida(f, "ContaBancaria", "1001")
+                Assert.Equal("17", f.Controls("Carteira").Text)
+                Valida(f, "AgenciaNr", "")
+                Assert.Equal({"Necessário informar.: Agência"}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                Valida(f, "AgenciaNr", "0999")
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal("0999", Consulta("Select AgenciaNr From BancoConta Where BancoNr=@p0 And ContaBancaria='1001'", nr))
+                Valida(f, "BancoNr", nr.ToString)
+                Assert.Equal({"Confirma a exclusão do Banco?", "Banco com a conta 1001."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                For Each conta In {"1001", "1002"}
+                    Valida(f, "BancoNr", nr.ToString)
+                    Valida(f, "ContaBancaria", conta)
+                    Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes)
+                Next
+                Valida(f, "BancoNr", nr.ToString)
+                Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes)
+            End Using
+            Assert.Null(Consulta("Select BancoNr From Banco Where BancoNr=@p0 Union Select BancoNr From BancoConta Where BancoNr=@p0", nr))
+        Finally
+            Consulta("Delete From BancoConta Where BancoNr=@p0; Delete From Banco Where BancoNr=@p0", nr)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub BancoInstrucaoPorBancoEmUsoNaoExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim nr = CInt(Consulta("Select IsNull(Max(BancoNr),900)+1 From Banco Where BancoNr>900"))
+        Consulta("Insert Into Banco (BancoNr, Banco) Values (@p0, 'Teste')", nr)
+        Try
+            Using f = Abre(New AGE.BancoInstrucao)
+                Assert.False(Digita(f, "BancoNr", (nr + 1).ToString))
+                Assert.True(Digita(f, "BancoNr", nr.ToString))
+                Assert.Equal("Teste", f.Controls("Banco").Text)
+                f.Controls("InstrucaoNr").Text = "01"
+                Assert.Empty(Grava(f, "Instrucao", "Protestar após 5 dias"))
+                Assert.True(Digita(f, "BancoNr", nr.ToString))
+                f.Controls("InstrucaoNr").Text = "02"
+                Assert.Empty(Grava(f, "Instrucao", "Não receber após o vencimento"))
+                Chama(f, "DG_DblClick", Linha(f, "InstrucaoNr", "01"))
+                Assert.Empty(Grava(f, "Instrucao", "Protestar após 10 dias"))
+                Assert.Equal("Protestar após 10 dias", Consulta("Select Instrucao From BancoInstrucao Where BancoNr=@p0 And InstrucaoNr='01'", nr))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From BancoInstrucao Where BancoNr=@p0", nr)))
+                Consulta("Insert Into BancoConta (BancoNr, ContaBancaria, Instrucao2) Values (@p0, 'X1', '02')", nr)
+                Assert.Equal({"Confirma exclusão da Instrução?", "Conta Bancária Nº " & nr & " - X1, contém esta Instrução"}, Exclui(f, Linha(f, "InstrucaoNr", "02")))
+                Consulta("Delete From BancoConta Where BancoNr=@p0", nr)
+                Exclui(f, Linha(f, "InstrucaoNr", "02"))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From BancoInstrucao Where BancoNr=@p0", nr)))
+            End Using
+        Finally
+            Consulta("Delete From BancoConta Where BancoNr=@p0; Delete From BancoInstrucao Where BancoNr=@p0; Delete From Banco Where BancoNr=@p0", nr)
+        End Try
+    End Sub
 End Class

@@ -24,6 +24,29 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES
 (2000, 0, '#.##.###', 'Formato do Centro de Custo')
 GO
 
+-- Boleto instruction codes of each bank (BancoConta.Instrucao1/2 name one of its bank's).
+CREATE TABLE BancoInstrucao (
+    BancoNr int NOT NULL,
+    InstrucaoNr nvarchar(5) NOT NULL,
+    Instrucao nvarchar(100) NOT NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    CONSTRAINT PK_BancoInstrucao PRIMARY KEY (BancoNr, InstrucaoNr)
+)
+GO
+-- Banco (old style): the bank and its account by number (get) and their lists (browse); the checks
+-- before deleting an account or a bank (pairs of query and message, :parg: = the key).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Banco', '1', 'Banco pelo número', 'Select Banco From Banco Where BancoNr=@BancoNr', 'BancoNr'),
+('Banco', '2', 'Lista de bancos', 'Select BancoNr,Banco From Banco Order By BancoNr', ''),
+('Banco', '3', 'Conta bancária', 'Select BancoContaNr,ContaDV ContaDAC,AgenciaNr,AgenciaDV AgenciaDAC,Cedente,CNPJCedente,CodigoCedente,Convenio,Carteira,Modalidade,NossoNumA,Instrucao1,Instrucao2,DiasProtesto,PrazoJurosMulta,JuroDia,Multa,Remessa,Mensagem From BancoConta Where BancoNr=@BancoNr And ContaBancaria=@ContaBancaria', 'BancoNr,ContaBancaria'),
+('Banco', '4', 'Contas do banco', 'Select ContaBancaria,AgenciaNr,Cedente From BancoConta Where BancoNr=:BancoNr: Order By ContaBancaria', 'BancoNr'),
+('Banco', '5', 'Instruções do banco', 'Select InstrucaoNr Instrucao1,Instrucao From BancoInstrucao Where BancoNr=:BancoNr: Order By InstrucaoNr', 'BancoNr'),
+('Banco', '6', 'Instruções do banco', 'Select InstrucaoNr Instrucao2,Instrucao From BancoInstrucao Where BancoNr=:BancoNr: Order By InstrucaoNr', 'BancoNr'),
+('BancoInstrucao', '1', 'Banco da instrução', 'Select Banco From Banco Where BancoNr=@BancoNr', 'BancoNr'),
+('BancoConta', 'DeleteConta', 'Conta bancária em uso', 'Select Top 1 ReceberNr From RCTitulos Where BancoContaNr=:parg:;Conta usada no título a receber nº :ReceberNr:.;Select Top 1 PagarNr From PGTitulos Where BancoContaNr=:parg:;Conta usada no título a pagar nº :PagarNr:.;Select Top 1 OPBancariaNr From BancoMV Where BancoContaNr=:parg:;Conta com o lançamento bancário nº :OPBancariaNr:.', ''),
+('BancoConta', 'DeleteBanco', 'Banco em uso', 'Select Top 1 ContaBancaria From BancoConta Where BancoNr=:parg:;Banco com a conta :ContaBancaria:.;Select Top 1 InstrucaoNr From BancoInstrucao Where BancoNr=:parg:;Banco com a instrução :InstrucaoNr:.', '')
+GO
+
 -- Borrowed until 200-vendas.sql holds it
 CREATE TABLE PedidoVenda (PedidoNr int NOT NULL, Serie int NOT NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY (Serie, PedidoNr))
 GO
