@@ -239,7 +239,7 @@ Continua2:
             .BringToFront()
             .Visible = True
             .Focus()
-            Dim lastColumn As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim lastColumn As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(obGrade).LastOrDefault
             lastColumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             '-----------------------------------------------------------------------------
         End With

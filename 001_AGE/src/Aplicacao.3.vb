@@ -243,7 +243,7 @@ Partial Module Aplicacao
 
             Try
 
-                For nColumn = 0 To .Columns.GetColumnCount(DataGridViewElementStates.None) - 1
+                For nColumn = 0 To .Columns.Count - 1
                     .Columns(nColumn).Visible = False
                 Next
 
@@ -277,7 +277,7 @@ Partial Module Aplicacao
                 .Left = (CInt(node.Attributes("left").Value) + CInt(node.Attributes("brwleft").Value))
 
                 'Auto Redimencionamento Conforme o Container
-                Dim lc As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+                Dim lc As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(obgrade).LastOrDefault
                 lc.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
                 .BringToFront()

@@ -798,7 +798,7 @@ Public Class FormControls
             Dim ColTopEle As Integer = CInt(Elem.@brwtop)
             Dim LinhaSize As Integer = .Rows.Count + 1
             Try
-                For y As Integer = 0 To .Columns.GetColumnCount(DataGridViewElementStates.None) - 1
+                For y As Integer = 0 To .Columns.Count - 1
                     .Columns(y).Visible = False
                 Next
                 Dim Cola As Integer = 0
