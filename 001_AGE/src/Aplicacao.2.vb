@@ -60,7 +60,7 @@ Partial Module Aplicacao
                                 If ZeroFound <> "" Then
                                     ctrl.Parent.Controls(ZeroFound).Focus()
                                     If TypeOf ctrl.Parent.Controls(ZeroFound) Is DataGridView Then
-                                        Dim dc As DataGridViewColumn = DirectCast(ctrl.Parent.Controls(ZeroFound), DataGridView).Columns.GetFirstColumn(DataGridViewElementStates.Displayed)
+                                        Dim dc As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(DirectCast(ctrl.Parent.Controls(ZeroFound), DataGridView)).FirstOrDefault
                                         DirectCast(ctrl.Parent.Controls(ZeroFound), DataGridView).CurrentCell = DirectCast(ctrl.Parent.Controls(ZeroFound), DataGridView)(dc.Index, 0)
                                     End If
                                     Return True

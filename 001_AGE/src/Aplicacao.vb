@@ -134,8 +134,8 @@ Partial Module Aplicacao
 
             indicatorMinimum = .Controls.OfType(Of HScrollBar)().SingleOrDefault()
 
-            firstColumn = .Columns.GetFirstColumn(DataGridViewElementStates.Visible)
-            lastColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            firstColumn = MeGrid.Grid.VisibleColumnsOf(sender).FirstOrDefault
+            lastColumn = MeGrid.Grid.VisibleColumnsOf(sender).LastOrDefault
 
             firstDisplayedColumn = sender.Columns.GetFirstColumn(DataGridViewElementStates.Displayed, DataGridViewElementStates.None)
             firstColDisplayedIndex = firstColumn.Index
