@@ -191,6 +191,9 @@ Continua2:
             .DataSource = Nothing
             .Columns.Clear()
             .DataSource = tbBanco
+            ' Mono binds the columns again when the grid is shown: shown first, so the layout
+            ' below stays.
+            .Visible = True
             Dim sarrbrowse() As String = Node.Attributes.Item("xmlbrowse").InnerText.Split(",")
             Dim count As Integer = sarrbrowse.Length
             count -= 1

@@ -242,7 +242,9 @@ Partial Module Aplicacao
             Dim NumeroColunas As Double = Val(.Tag)
 
             Try
-
+                ' Mono binds the columns again when the grid is shown: shown first, so the layout
+                ' below stays.
+                .Visible = True
                 For nColumn = 0 To .Columns.Count - 1
                     .Columns(nColumn).Visible = False
                 Next
