@@ -13,7 +13,7 @@ Partial Module Aplicacao
         Dim nQtdLinha As Integer = 1
 
         Dim nTabIndex As Integer = sender.TabIndex - 1
-        Dim sBrowseXLeft As String = xmlform.Item(nTabIndex).Attributes.Item("brwleft").InnerText.ToString     '+ ou -
+        Dim sBrowseXLeft As String = xmlform.Item(nTabIndex).Attributes("brwleft").InnerText.ToString     '+ ou -
         Dim sBrowseXLeftName As String = ""
         Dim StForm As Form = sender.Parent
 
@@ -37,7 +37,7 @@ Partial Module Aplicacao
             sBrowseXLeftName = sBrowseXLeft
         End If
 Continua:
-        Dim sBrowseTop As String = xmlform.Item(nTabIndex).Attributes.Item("brwtop").InnerText.ToString    '+ ou - numero
+        Dim sBrowseTop As String = xmlform.Item(nTabIndex).Attributes("brwtop").InnerText.ToString    '+ ou - numero
         If sBrowseXLeftName = "" Then Exit Sub
         If sBrowseTop.IndexOf("+") > -1 Then ' se achou, pois -1 não achou
             sBrowseTop = sBrowseTop.Substring(sBrowseTop.IndexOf("+") + 1, sBrowseTop.Length - sBrowseTop.IndexOf("+") - 1)
@@ -49,32 +49,32 @@ Continua:
         End If
         obGrade.TabIndex = sender.TabIndex + 1
 
-        If xmlform.Item(nTabIndex).Attributes.Item("brwcodigo").InnerText = "" Then
+        If xmlform.Item(nTabIndex).Attributes("brwcodigo").InnerText = "" Then
         Else
             obGrade.DataSource = Nothing
             obGrade.Columns.Clear()
             '---------------------------------
             Dim sSql As String = ""
-            Dim xPos As Integer = InStr(xmlform.Item(nTabIndex).Attributes.Item("browse").InnerText.ToLower, "select ", CompareMethod.Text)
+            Dim xPos As Integer = InStr(xmlform.Item(nTabIndex).Attributes("browse").InnerText.ToLower, "select ", CompareMethod.Text)
             If xPos > 0 Then
             Else
-                Dim rsAL As DataTable = RetDataTable("Select Query,Componentes From FormQuery Where Consulta='" & xmlform.Item(nTabIndex).Attributes.Item("browse").InnerText.Replace("'", "''") & "' And Numero='" & xmlform.Item(nTabIndex).Attributes.Item("brwcodigo").InnerText.ToLower.Replace("'", "''") & "'", Nothing, Nothing, 0, False, False)
+                Dim rsAL As DataTable = RetDataTable("Select Query,Componentes From FormQuery Where Consulta='" & xmlform.Item(nTabIndex).Attributes("browse").InnerText.Replace("'", "''") & "' And Numero='" & xmlform.Item(nTabIndex).Attributes("brwcodigo").InnerText.ToLower.Replace("'", "''") & "'", Nothing, Nothing, 0, False, False)
                 If Not rsAL Is Nothing Then
                     xPos = rsAL.Rows(0).Item(0).ToString.IndexOf(";")
                     If xPos > -1 Then
-                        xmlform.Item(nTabIndex).Attributes.Item("browse").Value = rsAL.Rows(0).Item(0).ToString.Substring(0, xPos)
+                        xmlform.Item(nTabIndex).Attributes("browse").Value = rsAL.Rows(0).Item(0).ToString.Substring(0, xPos)
                     Else
-                        xmlform.Item(nTabIndex).Attributes.Item("browse").Value = rsAL.Rows(0).Item(0)
+                        xmlform.Item(nTabIndex).Attributes("browse").Value = rsAL.Rows(0).Item(0)
                     End If
-                    xmlform.Item(nTabIndex).Attributes.Item("brwcodigo").Value = rsAL.Rows(0).Item(1)
+                    xmlform.Item(nTabIndex).Attributes("brwcodigo").Value = rsAL.Rows(0).Item(1)
                     rsAL.Clear()
                 End If
             End If
             '-------------------------------------------------------------------------
             If nDesvia = 0 Then
-                sSql = XSQLReplace(StForm, xmlform.Item(nTabIndex).Attributes.Item("browse").InnerText, xmlform.Item(nTabIndex).Attributes.Item("brwcodigo").InnerText)
+                sSql = XSQLReplace(StForm, xmlform.Item(nTabIndex).Attributes("browse").InnerText, xmlform.Item(nTabIndex).Attributes("brwcodigo").InnerText)
             Else
-                sSql = MeWhereReplace(StForm, xmlform.Item(nTabIndex).Attributes.Item("browse").InnerText, xmlform.Item(nTabIndex).Attributes.Item("brwcodigo").InnerText)
+                sSql = MeWhereReplace(StForm, xmlform.Item(nTabIndex).Attributes("browse").InnerText, xmlform.Item(nTabIndex).Attributes("brwcodigo").InnerText)
             End If
             If sSql = "" Then Exit Sub
             sSql = SQLLike(sSql)
@@ -113,12 +113,12 @@ Continua:
                 Dim nw As Integer = XDGInitColumnsBrowse(obGrade, xmlform, 1, nChangeWidth)
                 Dim nSumWidth As Integer = 1
                 If (rs.Tables(0).Rows.Count * .RowTemplate.Height) < .Height Then
-                    If xmlform.Item(nTabIndex).Attributes.Item("brwtop").InnerText.IndexOf("-") > -1 Or xmlform.Item(nTabIndex).Attributes.Item("brwtop").InnerText.IndexOf("+") > -1 Then
+                    If xmlform.Item(nTabIndex).Attributes("brwtop").InnerText.IndexOf("-") > -1 Or xmlform.Item(nTabIndex).Attributes("brwtop").InnerText.IndexOf("+") > -1 Then
                         .Height = (rs.Tables(0).Rows.Count + 1) * .RowTemplate.Height + 4
                         nSumWidth = 0
                     End If
                 End If
-                If xmlform.Item(nTabIndex).Attributes.Item("brwtop").InnerText.IndexOf("-") > -1 Then
+                If xmlform.Item(nTabIndex).Attributes("brwtop").InnerText.IndexOf("-") > -1 Then
                     obGrade.Top = StForm.Controls.Item(sBrowseXLeftName).Location.Y + Val(sBrowseTop) - obGrade.Height
                 End If
                 .BringToFront()
@@ -144,8 +144,8 @@ Continua2:
     Public Sub ShowBrowse(ByVal obGrade As DataGridView, ByVal sender As Windows.Forms.Control, ByVal Node As XmlNode, Optional ByVal TagBrowse As String = "browse", Optional ByVal TagCodigo As String = "brwcodigo", Optional ByVal SElem As String = "")
         Dim sSql As String
         '--------------------------------------------------------------
-        Dim dX As Integer = Val(Node.Attributes.Item("brwleft").InnerText)
-        Dim dY As Integer = Val(Node.Attributes.Item("brwtop").InnerText)
+        Dim dX As Integer = Val(Node.Attributes("brwleft").InnerText)
+        Dim dY As Integer = Val(Node.Attributes("brwtop").InnerText)
         '-------------------------
         Dim nPosX As Integer = sender.Location.X + dX
         Dim nPosY As Integer = sender.Location.Y + dY
@@ -155,7 +155,7 @@ Continua2:
             End If
         End If
         '-------------------------------------
-        Dim xPos As Integer = Node.Attributes.Item(TagBrowse).InnerText.ToLower.IndexOf("select ")
+        Dim xPos As Integer = Node.Attributes(TagBrowse).InnerText.ToLower.IndexOf("select ")
         If xPos = -1 Then
             xmlsetconsulta(Node, TagBrowse, TagCodigo)
         End If
@@ -169,10 +169,10 @@ Continua2:
         End If
         Select Case SElem
             Case ""
-                sSql = Form.SelectCtrlString(sender.Parent.Controls, Node.Attributes.Item(TagBrowse).InnerText, Node.Attributes.Item(TagCodigo).InnerText, 1, ":")
+                sSql = Form.SelectCtrlString(sender.Parent.Controls, Node.Attributes(TagBrowse).InnerText, Node.Attributes(TagCodigo).InnerText, 1, ":")
             Case Else
                 Dim V As New AGEForms.AGEValue
-                sSql = V.ReplaceCtrlString(sender.Parent.Controls, Node.Attributes.Item(TagBrowse).InnerText, Node.Attributes.Item(TagCodigo).InnerText, 1, ":")
+                sSql = V.ReplaceCtrlString(sender.Parent.Controls, Node.Attributes(TagBrowse).InnerText, Node.Attributes(TagCodigo).InnerText, 1, ":")
         End Select
         '----------------------------------------------------------
         sSql = SQLLike(sSql)
@@ -194,7 +194,7 @@ Continua2:
             ' Mono binds the columns again when the grid is shown: shown first, so the layout
             ' below stays.
             .Visible = True
-            Dim sarrbrowse() As String = Node.Attributes.Item("xmlbrowse").InnerText.Split(",")
+            Dim sarrbrowse() As String = Node.Attributes("xmlbrowse").InnerText.Split(",")
             Dim count As Integer = sarrbrowse.Length
             count -= 1
             Dim j As Integer = 0
