@@ -149,12 +149,14 @@ Public Class FincadTests
         End Try
     End Sub
 
-    ''' <summary>Old-style field: the user enters it, types the text and leaves it with Tab, so the screen's
-    ''' FormControls validate it (get, callfunction); True when the focus could leave.</summary>
+    ''' <summary>Old-style field: the user enters it, types the text and leaves it with Tab (the screens'
+    ''' ProcessCmdKey: Mula.key = Enter, next control), so the screen validates it (get, callfunction);
+    ''' True when the focus could leave.</summary>
     Private Function Valida(f As Form, campo As String, texto As String) As Boolean
         Dim tb = f.Controls(campo)
         f.ActiveControl = tb
         tb.Text = texto
+        AGE.AGEDeclares.Mula.key = Keys.Enter
         f.SelectNextControl(tb, True, True, False, True)
         Return f.ActiveControl IsNot tb
     End Function
@@ -228,6 +230,57 @@ Public Class FincadTests
             End Using
         Finally
             Consulta("Delete From BancoConta Where BancoNr=@p0; Delete From BancoInstrucao Where BancoNr=@p0; Delete From Banco Where BancoNr=@p0", nr)
+        End Try
+    End Sub
+    Private Function Livres(sql As String) As List(Of String)
+        Return "123456789".Select(Function(c) c.ToString).Where(Function(c) CInt(Consulta(sql, c & "%")) = 0).ToList
+    End Function
+
+    ''' <summary>Types an account code and its description on a chart-of-accounts screen and saves it.</summary>
+    Private Function GravaConta(f As Form, conta As String, descricao As String) As List(Of String)
+        Dim msgs = Mensagens(Sub() Valida(f, "ContaContabil", conta))
+        f.Controls("Descricao").Text = descricao
+        msgs.AddRange(Mensagens(Sub() Chama(f, "cmdGravar_Click", Nothing, EventArgs.Empty)))
+        Return msgs
+    End Function
+
+    <Fact>
+    Sub PlanosDeContasEmDoisNiveisNaMascaraComContaGerencial()
+        Assert.True(Login("admin", "admin"))
+        Dim digitos = Livres("Select Count(*) From PlanoConta Where ContaContabil Like @p0")
+        Dim d = digitos(0), semPai = digitos(1)
+        Try
+            Using g = Abre(New AGE.PContasG)
+                Assert.Empty(GravaConta(g, d, "Despesas gerenciais"))
+                Assert.Empty(GravaConta(g, d & ".01", "Pessoal"))
+                Assert.Equal({"Conta não esta no formato definido."}, Mensagens(Sub() Valida(g, "ContaContabil", d & ".001")))
+            End Using
+            Dim nrg = Consulta("Select ContaContabilNr From PlanoConta Where Plano='1' And ContaContabil=@p0", d & ".01")
+            Using f = Abre(New AGE.PContas)
+                Assert.Empty(GravaConta(f, d, "Despesas"))
+                Assert.Empty(GravaConta(f, d & ".01", "Pessoal"))
+                Assert.Equal({"Conta não possui antecessora."}, Mensagens(Sub() Valida(f, "ContaContabil", semPai & ".01")))
+                Assert.Equal({"Conta não esta no formato definido."}, Mensagens(Sub() Valida(f, "ContaContabil", d & ".1")))
+                Valida(f, "ContaContabil", d & ".01.001")
+                f.Controls("Descricao").Text = "Salários"
+                Assert.True(Valida(f, "ContaGerencial", d & ".01"))
+                Assert.Equal("Pessoal", f.Controls("DescricaoG").Text)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdGravar_Click", Nothing, EventArgs.Empty)))
+                Assert.Equal(nrg, Consulta("Select ContaContabilNrg From PlanoConta Where Plano='0' And ContaContabil=@p0", d & ".01.001"))
+                Assert.Equal(3, CType(f.Controls("FGrade"), DataGridView).Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Cells("ContaContabil").Value.ToString.StartsWith(d)))
+                Assert.Equal(CInt(d), CInt(Consulta("Select RecPag From PlanoConta Where Plano='0' And ContaContabil=@p0", d & ".01")))
+                Dim grade As DataGridView = f.Controls("FGrade")
+                Dim exclui = Function(conta As String)
+                                 grade.CurrentCell = grade.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("ContaContabil").Value.ToString = conta).Cells("ContaContabil")
+                                 Return Mensagens(Sub() Chama(f, "FGrade_KeyDown", grade, New KeyEventArgs(Keys.Delete)), DialogResult.Yes)
+                             End Function
+                Assert.Empty(exclui(d & ".01"))
+                Assert.Equal({"Deseja realmente excluir a Conta?", "Conta excluída."}, exclui(d & ".01.001"))
+                Assert.Null(Consulta("Select ContaContabilNr From PlanoConta Where Plano='0' And ContaContabil=@p0", d & ".01.001"))
+                Assert.NotNull(Consulta("Select ContaContabilNr From PlanoConta Where Plano='0' And ContaContabil=@p0", d & ".01"))
+            End Using
+        Finally
+            Consulta("Delete From PlanoConta Where ContaContabil Like @p0", d & "%")
         End Try
     End Sub
 End Class

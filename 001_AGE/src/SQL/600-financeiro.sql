@@ -173,6 +173,8 @@ CREATE TABLE PlanoConta (
     Descricao nvarchar(100) NULL,
     Plano nvarchar(10) NULL,
     ContaContabilNrg int NULL,
+    RecPag int NULL,
+    ContaIntegracao nvarchar(30) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,

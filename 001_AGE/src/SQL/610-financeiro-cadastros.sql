@@ -21,7 +21,9 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 GO
 -- Masks of the codes: cost centres (2000), financial (2002) and managerial (2010) charts of accounts.
 INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao) VALUES
-(2000, 0, '#.##.###', 'Formato do Centro de Custo')
+(2000, 0, '#.##.###', 'Formato do Centro de Custo'),
+(2002, 0, '#.##.###', 'Formato do Plano de Contas'),
+(2010, 0, '#.##.##', 'Formato do Plano de Contas Gerencial')
 GO
 
 -- Boleto instruction codes of each bank (BancoConta.Instrucao1/2 name one of its bank's).
@@ -45,6 +47,47 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('BancoInstrucao', '1', 'Banco da instrução', 'Select Banco From Banco Where BancoNr=@BancoNr', 'BancoNr'),
 ('BancoConta', 'DeleteConta', 'Conta bancária em uso', 'Select Top 1 ReceberNr From RCTitulos Where BancoContaNr=:parg:;Conta usada no título a receber nº :ReceberNr:.;Select Top 1 PagarNr From PGTitulos Where BancoContaNr=:parg:;Conta usada no título a pagar nº :PagarNr:.;Select Top 1 OPBancariaNr From BancoMV Where BancoContaNr=:parg:;Conta com o lançamento bancário nº :OPBancariaNr:.', ''),
 ('BancoConta', 'DeleteBanco', 'Banco em uso', 'Select Top 1 ContaBancaria From BancoConta Where BancoNr=:parg:;Banco com a conta :ContaBancaria:.;Select Top 1 InstrucaoNr From BancoInstrucao Where BancoNr=:parg:;Banco com a instrução :InstrucaoNr:.', '')
+GO
+
+-- Default accounts (PlanoConta) of receivables (MovimentoNr 1) and payables (2): the transaction,
+-- interest and fine, discount and fee accounts.
+CREATE TABLE ContasPadrao (
+    MovimentoNr int NOT NULL,
+    CTTransacaoNr int NULL,
+    CTJuroMultaNr int NULL,
+    CTDescontoNr int NULL,
+    CTTaxaNr int NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    CONSTRAINT PK_ContasPadrao PRIMARY KEY (MovimentoNr)
+)
+GO
+-- The annual budget of a company's accounts, by month (Budget screen, grbudget).
+CREATE TABLE Budget (
+    PVendaNr int NOT NULL,
+    Ano int NOT NULL,
+    Mes int NOT NULL,
+    ContaContabilNr int NOT NULL,
+    Valor decimal(18, 2) NOT NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    CONSTRAINT PK_Budget PRIMARY KEY (PVendaNr, Ano, ContaContabilNr, Mes)
+)
+GO
+-- The charts of accounts (PContas: Plano 0, financial; PContasG: Plano 1, managerial): their lists, the
+-- managerial account a financial one reports to (look-up and list), the checks before deleting
+-- an account (lines of query and message, then the delete and its two messages).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('PlanoConta', 'Financeiro', 'Plano de contas financeiro', 'Select P.ContaContabil,P.Descricao,G.ContaContabil ContaGerencial,G.Descricao DescricaoG,P.ContaIntegracao,P.ContaContabilNr,P.ContaContabilNrg,P.RecPag,P.Plano From PlanoConta P Left Join PlanoConta G On G.ContaContabilNr=P.ContaContabilNrg Where P.Plano=''0'' Order By P.ContaContabil', ''),
+('PlanoConta', 'Gerencial', 'Plano de contas gerencial', 'Select ContaContabil,Descricao,ContaContabilNr,RecPag,Plano From PlanoConta Where Plano=''1'' Order By ContaContabil', ''),
+('PContas', '1', 'Conta gerencial', 'Select Descricao DescricaoG,ContaContabilNr ContaContabilNrg From PlanoConta Where Plano=''1'' And ContaContabil=:ContaGerencial:', 'ContaGerencial'),
+('PContas', '2', 'Contas gerenciais', 'Select ContaContabil ContaGerencial,Descricao DescricaoG,ContaContabilNr ContaContabilNrg From PlanoConta Where Plano=''1'' And Descricao Like :DescricaoG:_% Order By ContaContabil', 'DescricaoG'),
+('PlanoConta', 'Delete', 'Exclusão de conta', CONCAT('Select Top 1 ReceberNr From Receber Where ContaContabilNr=:parg:', CHAR(13), CHAR(10), 'Conta usada na conta a receber nº :ReceberNr:.', CHAR(13), CHAR(10),
+ 'Select Top 1 PagarNr From Pagar Where ContaContabilNr=:parg:', CHAR(13), CHAR(10), 'Conta usada na conta a pagar nº :PagarNr:.', CHAR(13), CHAR(10),
+ 'Select Top 1 OPBancariaNr From BancoMV Where ContaContabilNr=:parg:', CHAR(13), CHAR(10), 'Conta usada no lançamento bancário nº :OPBancariaNr:.', CHAR(13), CHAR(10),
+ 'Select Top 1 MovimentoNr From ContasPadrao Where :parg: In (CTTransacaoNr,CTJuroMultaNr,CTDescontoNr,CTTaxaNr)', CHAR(13), CHAR(10), 'Conta usada nas contas padrão.', CHAR(13), CHAR(10),
+ 'Select Top 1 Ano From Budget Where ContaContabilNr=:parg:', CHAR(13), CHAR(10), 'Conta usada no orçamento de :Ano:.', CHAR(13), CHAR(10),
+ 'Delete From PlanoConta Where ContaContabilNr=:pargdel:', CHAR(13), CHAR(10), 'Conta excluída.', CHAR(13), CHAR(10), 'Não foi possível excluir a conta.'), ''),
+('PlanoConta', 'DeleteG', 'Exclusão de conta gerencial', CONCAT('Select Top 1 Ano From Budget Where ContaContabilNr=:parg:', CHAR(13), CHAR(10), 'Conta usada no orçamento de :Ano:.', CHAR(13), CHAR(10),
+ 'Delete From PlanoConta Where ContaContabilNr=:pargdel:', CHAR(13), CHAR(10), 'Conta excluída.', CHAR(13), CHAR(10), 'Não foi possível excluir a conta.'), '')
 GO
 
 -- Borrowed until 200-vendas.sql holds it
