@@ -283,4 +283,35 @@ Public Class FincadTests
             Consulta("Delete From PlanoConta Where ContaContabil Like @p0", d & "%")
         End Try
     End Sub
+    <Fact>
+    Sub ContasPadraoDeReceberEPagarPorCodigo()
+        Assert.True(Login("admin", "admin"))
+        Dim d = Livres("Select Count(*) From PlanoConta Where ContaContabil Like @p0")(0)
+        Dim antes As New DataTable
+        Using a As New SqlClient.SqlDataAdapter("Select * From ContasPadrao", ETL.Global.SQLConnect) : a.Fill(antes) : End Using
+        Dim rc = Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, 'Receitas de vendas', '0'); Select SCOPE_IDENTITY()", d & ".01.001")
+        Dim pc = Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, 'Compras', '0'); Select SCOPE_IDENTITY()", d & ".02.001")
+        Try
+            Using f = Abre(New AGE.ContasPadrao)
+                Assert.False(Digita(f, "RCTransacao", d & ".09.999"))
+                Assert.True(Digita(f, "RCTransacao", d & ".01.001"))
+                Assert.Equal("Receitas de vendas", f.Controls("RCTransacaoD").Text)
+                Assert.True(Digita(f, "PCTransacao", d & ".02.001"))
+                Assert.True(Digita(f, "PCDesconto", d & ".01.001"))
+                Assert.Equal({"Contas gravadas com sucesso."}, Mensagens(Sub() Chama(f, "UPDateForm")))
+            End Using
+            Assert.Equal(CInt(rc), CInt(Consulta("Select CTTransacaoNr From ContasPadrao Where MovimentoNr=1")))
+            Assert.Equal(CInt(pc), CInt(Consulta("Select CTTransacaoNr From ContasPadrao Where MovimentoNr=2")))
+            Assert.Equal(CInt(rc), CInt(Consulta("Select CTDescontoNr From ContasPadrao Where MovimentoNr=2")))
+            Using f = Abre(New AGE.ContasPadrao)
+                Assert.Equal(d & ".02.001", f.Controls("PCTransacao").Text)
+                Assert.Equal("Compras", f.Controls("PCTransacaoD").Text)
+            End Using
+        Finally
+            Consulta("Delete From ContasPadrao; Delete From PlanoConta Where ContaContabilNr In (@p0, @p1)", rc, pc)
+            For Each r As DataRow In antes.Rows
+                Consulta("Insert Into ContasPadrao (MovimentoNr, CTTransacaoNr, CTJuroMultaNr, CTDescontoNr, CTTaxaNr) Values (@p0, @p1, @p2, @p3, @p4)", r("MovimentoNr"), r("CTTransacaoNr"), r("CTJuroMultaNr"), r("CTDescontoNr"), r("CTTaxaNr"))
+            Next
+        End Try
+    End Sub
 End Class

@@ -61,6 +61,26 @@ CREATE TABLE ContasPadrao (
     CONSTRAINT PK_ContasPadrao PRIMARY KEY (MovimentoNr)
 )
 GO
+-- ContasPadrao: each default account by its code (get) and the accounts' list (browse); both rows at the opening.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('ContasPadrao', '1', 'Contas a Receber - Transação', 'Select ContaContabilNr RCTransacaoNr,Descricao RCTransacaoD From PlanoConta Where Plano=''0'' And ContaContabil=@RCTransacao', 'RCTransacao'),
+('ContasPadrao', '2', 'Contas - Transação', 'Select ContaContabil RCTransacao,Descricao RCTransacaoD From PlanoConta Where Plano=''0'' And ContaContabil Like @RCTransacao Order By ContaContabil', 'RCTransacao'),
+('ContasPadrao', '3', 'Contas a Pagar - Transação', 'Select ContaContabilNr PCTransacaoNr,Descricao PCTransacaoD From PlanoConta Where Plano=''0'' And ContaContabil=@PCTransacao', 'PCTransacao'),
+('ContasPadrao', '4', 'Contas - Transação', 'Select ContaContabil PCTransacao,Descricao PCTransacaoD From PlanoConta Where Plano=''0'' And ContaContabil Like @PCTransacao Order By ContaContabil', 'PCTransacao'),
+('ContasPadrao', '5', 'Contas a Receber - Juros e Multa', 'Select ContaContabilNr RCJuroMultaNr,Descricao RCJuroMultaD From PlanoConta Where Plano=''0'' And ContaContabil=@RCJuroMulta', 'RCJuroMulta'),
+('ContasPadrao', '6', 'Contas - Juros e Multa', 'Select ContaContabil RCJuroMulta,Descricao RCJuroMultaD From PlanoConta Where Plano=''0'' And ContaContabil Like @RCJuroMulta Order By ContaContabil', 'RCJuroMulta'),
+('ContasPadrao', '7', 'Contas a Pagar - Juros e Multa', 'Select ContaContabilNr PCJuroMultaNr,Descricao PCJuroMultaD From PlanoConta Where Plano=''0'' And ContaContabil=@PCJuroMulta', 'PCJuroMulta'),
+('ContasPadrao', '8', 'Contas - Juros e Multa', 'Select ContaContabil PCJuroMulta,Descricao PCJuroMultaD From PlanoConta Where Plano=''0'' And ContaContabil Like @PCJuroMulta Order By ContaContabil', 'PCJuroMulta'),
+('ContasPadrao', '9', 'Contas a Receber - Desconto', 'Select ContaContabilNr RCDescontoNr,Descricao RCDescontoD From PlanoConta Where Plano=''0'' And ContaContabil=@RCDesconto', 'RCDesconto'),
+('ContasPadrao', '10', 'Contas - Desconto', 'Select ContaContabil RCDesconto,Descricao RCDescontoD From PlanoConta Where Plano=''0'' And ContaContabil Like @RCDesconto Order By ContaContabil', 'RCDesconto'),
+('ContasPadrao', '11', 'Contas a Pagar - Desconto', 'Select ContaContabilNr PCDescontoNr,Descricao PCDescontoD From PlanoConta Where Plano=''0'' And ContaContabil=@PCDesconto', 'PCDesconto'),
+('ContasPadrao', '12', 'Contas - Desconto', 'Select ContaContabil PCDesconto,Descricao PCDescontoD From PlanoConta Where Plano=''0'' And ContaContabil Like @PCDesconto Order By ContaContabil', 'PCDesconto'),
+('ContasPadrao', '13', 'Contas a Receber - Taxa', 'Select ContaContabilNr RCTaxaNr,Descricao RCTaxaD From PlanoConta Where Plano=''0'' And ContaContabil=@RCTaxa', 'RCTaxa'),
+('ContasPadrao', '14', 'Contas - Taxa', 'Select ContaContabil RCTaxa,Descricao RCTaxaD From PlanoConta Where Plano=''0'' And ContaContabil Like @RCTaxa Order By ContaContabil', 'RCTaxa'),
+('ContasPadrao', '15', 'Contas a Pagar - Taxa', 'Select ContaContabilNr PCTaxaNr,Descricao PCTaxaD From PlanoConta Where Plano=''0'' And ContaContabil=@PCTaxa', 'PCTaxa'),
+('ContasPadrao', '16', 'Contas - Taxa', 'Select ContaContabil PCTaxa,Descricao PCTaxaD From PlanoConta Where Plano=''0'' And ContaContabil Like @PCTaxa Order By ContaContabil', 'PCTaxa'),
+('ContasPadrao', '17', 'Contas padrão gravadas', 'Select RC.CTTransacaoNr RCTransacaoNr,RCTransacao.ContaContabil RCTransacao,RCTransacao.Descricao RCTransacaoD,RC.CTJuroMultaNr RCJuroMultaNr,RCJuroMulta.ContaContabil RCJuroMulta,RCJuroMulta.Descricao RCJuroMultaD,RC.CTDescontoNr RCDescontoNr,RCDesconto.ContaContabil RCDesconto,RCDesconto.Descricao RCDescontoD,RC.CTTaxaNr RCTaxaNr,RCTaxa.ContaContabil RCTaxa,RCTaxa.Descricao RCTaxaD,PC.CTTransacaoNr PCTransacaoNr,PCTransacao.ContaContabil PCTransacao,PCTransacao.Descricao PCTransacaoD,PC.CTJuroMultaNr PCJuroMultaNr,PCJuroMulta.ContaContabil PCJuroMulta,PCJuroMulta.Descricao PCJuroMultaD,PC.CTDescontoNr PCDescontoNr,PCDesconto.ContaContabil PCDesconto,PCDesconto.Descricao PCDescontoD,PC.CTTaxaNr PCTaxaNr,PCTaxa.ContaContabil PCTaxa,PCTaxa.Descricao PCTaxaD From (Select 1 Um) X Left Join ContasPadrao RC On RC.MovimentoNr=1 Left Join PlanoConta RCTransacao On RCTransacao.ContaContabilNr=RC.CTTransacaoNr Left Join PlanoConta RCJuroMulta On RCJuroMulta.ContaContabilNr=RC.CTJuroMultaNr Left Join PlanoConta RCDesconto On RCDesconto.ContaContabilNr=RC.CTDescontoNr Left Join PlanoConta RCTaxa On RCTaxa.ContaContabilNr=RC.CTTaxaNr Left Join ContasPadrao PC On PC.MovimentoNr=2 Left Join PlanoConta PCTransacao On PCTransacao.ContaContabilNr=PC.CTTransacaoNr Left Join PlanoConta PCJuroMulta On PCJuroMulta.ContaContabilNr=PC.CTJuroMultaNr Left Join PlanoConta PCDesconto On PCDesconto.ContaContabilNr=PC.CTDescontoNr Left Join PlanoConta PCTaxa On PCTaxa.ContaContabilNr=PC.CTTaxaNr', '')
+GO
 -- The annual budget of a company's accounts, by month (Budget screen, grbudget).
 CREATE TABLE Budget (
     PVendaNr int NOT NULL,
