@@ -97,4 +97,109 @@ Public Class SistemaTests
             File.Delete(Path.Combine(Application.StartupPath, "Temp", numero & ".pdf"))
         End Try
     End Sub
+    <Fact>
+    Sub DecimaisGravaERecusaCampoVazio()
+        Assert.True(Login("admin", "admin"))
+        Dim antes = CInt(Consulta("Select Qtde From Decimais"))
+        Using f = Abre(Of AGE.Decimais)()
+            Assert.Equal(antes.ToString, f.Controls("Qtde").Text)
+            f.Controls("Qtde").Text = ((antes + 1) Mod 6).ToString
+            Try
+                Assert.Equal({"Decimais gravadas com sucesso." & vbCr & vbCr & "Feche o sistema e abra novamente para que as configurações sejam aplicadas!"}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal((antes + 1) Mod 6, CInt(Consulta("Select Qtde From Decimais")))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From Decimais")))
+                f.Controls("Peso").Text = ""
+                Assert.Equal({"Necessário informar."}, Mensagens(Sub() Chama(f, "UPDateForm")))
+            Finally
+                Consulta("Update Decimais Set Qtde=@p0", antes)
+            End Try
+        End Using
+    End Sub
+
+    Private Function Parametro(f As Form, nr As Integer) As DataGridViewCell
+        Dim dg = CType(f.Controls("dgdados"), DataGridView)
+        Return dg.Rows.Cast(Of DataGridViewRow).Single(Function(r) CInt(r.Cells("PersonalNr").Value) = nr).Cells("Personalizacao")
+    End Function
+
+    Private Function Muda(cell As DataGridViewCell, valor As Object) As List(Of String)
+        Dim dg = cell.DataGridView
+        dg.CurrentCell = cell
+        Return Mensagens(Sub()
+                             dg.BeginEdit(True)
+                             dg.EditingControl.Text = valor
+                             dg.EndEdit()
+                         End Sub)
+    End Function
+
+    <Fact>
+    Sub ParametrosGravaMascaraEConfereLancamentosAntes()
+        Assert.True(Login("admin", "admin"))
+        Dim mascara = Consulta("Select Personalizacao From Personal Where PersonalNr=2000")
+        Dim pedido = CInt(Consulta("Select -1 - Count(*) From PedidoVenda"))
+        Using f = Abre(Of AGE.Parametros)()
+            Try
+                Assert.Empty(Muda(Parametro(f, 2000), "#..##"))
+                Assert.Equal(mascara, Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
+                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, CDCNr) Values (1, @p0, 1)", pedido)
+                Assert.Equal({"Pedido de Venda " & pedido & ", contém centro de custo"}, Muda(Parametro(f, 2000), "#.##"))
+                Assert.Equal(mascara, Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
+                Consulta("Delete From PedidoVenda Where PedidoNr=@p0", pedido)
+                Assert.Empty(Muda(Parametro(f, 2000), "##.##"))
+                Assert.Equal("##.##", Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
+                Assert.Empty(Muda(Parametro(f, 1500), "x"))
+                Assert.Equal("1", Consulta("Select Personalizacao From Personal Where PersonalNr=1500"))
+            Finally
+                Consulta("Delete From PedidoVenda Where PedidoNr=@p0; Update Personal Set Personalizacao=@p1 Where PersonalNr=2000", pedido, mascara)
+            End Try
+        End Using
+    End Sub
+    ''' <summary>Types a value into an old-style field and validates it with the handler the screen attached.</summary>
+    Private Function Valida(f As Form, campo As String, valor As String) As List(Of String)
+        Dim ctrl = f.Controls(campo)
+        ctrl.Text = valor
+        Dim cls = f.GetType().GetField("clsCtrls", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+        Return Mensagens(Sub() cls.TextValidating(ctrl, New ComponentModel.CancelEventArgs))
+    End Function
+
+    <Fact>
+    Sub UsuariosCriaEditaExcluiERecusaDuplicado()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("u")
+        Dim nr As Object = Nothing
+        Try
+            Using f = Abre(Of AGE.Usuarios)()
+                Assert.Empty(Valida(f, "Usuario", nome))
+                Assert.Equal(nome, f.Controls("Usuario").Text)
+                f.Controls("Nome").Text = "Usuário de teste"
+                f.Controls("email").Text = nome & "@empresa.example"
+                Valida(f, "Senha", "abc1")
+                Assert.Equal({"As senhas devem ser iguais!"}, Valida(f, "Senhax", "abc2"))
+                Assert.Empty(Valida(f, "Senhax", "abc1"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                nr = Consulta("Select UsuarioNr From Usuarios Where Usuario=@p0", nome)
+                Assert.NotNull(nr)
+                Assert.Equal("", f.Controls("Usuario").Text)
+                Assert.Empty(Valida(f, "UsuarioNr", nr.ToString))
+                Assert.Equal(nome, f.Controls("Usuario").Text)
+                f.Controls("Nome").Text = "Outro nome"
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal("Outro nome", Consulta("Select Nome From Usuarios Where UsuarioNr=@p0", nr))
+            End Using
+            Assert.True(Login(nome, "abc1"))
+            Assert.True(Login("admin", "admin"))
+            Using f = Abre(Of AGE.Usuarios)()
+                Valida(f, "UsuarioNr", nr.ToString)
+                Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes)
+                Assert.Equal(1, CInt(Consulta("Select Excluido From Usuarios Where UsuarioNr=@p0", nr)))
+                Assert.Empty(Valida(f, "Usuario", nome))
+                f.Controls("Nome").Text = "Repetido"
+                Valida(f, "Senha", "x") : Valida(f, "Senhax", "x")
+                Assert.Equal({"Não foi possível inserir Usuário"}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From Usuarios Where Usuario=@p0", nome)))
+            End Using
+        Finally
+            Assert.True(Login("admin", "admin"))
+            Consulta("Delete From Usuarios Where Usuario=@p0", nome)
+        End Try
+    End Sub
 End Class
