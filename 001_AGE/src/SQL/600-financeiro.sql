@@ -175,6 +175,8 @@ CREATE TABLE PlanoConta (
     Descricao nvarchar(100) NULL,
     Plano nvarchar(10) NULL,
     ContaContabilNrg int NULL,
+    RecPag int NULL,
+    ContaIntegracao nvarchar(30) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
@@ -366,17 +368,6 @@ INSERT INTO OperacaoBancaria (OperacaoTP, Operacao, DC) VALUES (1, N'Depósito',
     (4, N'Estorno Crédito', 2), (5, N'Estorno Débito', 1), (6, N'Transferência', 2)
 GO
 
--- Borrowed until 610-financeiro-cadastros.sql holds it: the default accounts of receivables
--- (MovimentoNr 1) and payables (2).
-CREATE TABLE ContasPadrao (
-    MovimentoNr int NOT NULL,
-    CTTransacaoNr int NULL,
-    CTJuroMultaNr int NULL,
-    CTDescontoNr int NULL,
-    CTTaxaNr int NULL,
-    CONSTRAINT PK_ContasPadrao PRIMARY KEY CLUSTERED (MovimentoNr)
-)
-GO
 INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido, TituloTP) VALUES (1, N'Nota Fiscal Eletrônica', 'nfe', 1),
     (2, N'Duplicata', 'dup', 1), (3, N'Recibo', 'rec', 2), (4, N'Acordo', 'acordo', 1)
 GO
