@@ -310,7 +310,10 @@ namespace SqlServerStandIn
                 {
                     var args = ps.Skip(ps.Count > 1 && (ps[1].Name == "" || ps[1].Name.Equals("@params", StringComparison.OrdinalIgnoreCase)) ? 2 : 1).ToList();
                     foreach (var p in args) { tr.Params[p.Name] = p.Value; tr.Inline[p.Name] = Lit(p.Value, p.Type); if (p.Type.IsString) tr.StrVars.Add(p.Name); }
+                    // Its SET NOCOUNT lasts for the call only, as a procedure's SET options do.
+                    bool nc = nocount;
                     ok = Batch(Convert.ToString(ps[0].Value), tr, w, 0xFF, outputs.Select(o => o.p.Name));
+                    nocount = nc;
                     outVals = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
                     if (ok && outputs.Count > 0)
                         using (var c = new MySqlCommand("SELECT " + string.Join(", ", outputs.Select(o => o.p.Name)), my))
