@@ -413,13 +413,15 @@ namespace SqlServerStandIn
                 var seg = t.GetRange(s, i - s); var parts = Split(seg, "+"); var last = parts[parts.Count - 1];
                 N alias = last.Count > 1 && last[last.Count - 1].IsName && last[last.Count - 2].Kind != K.Op ? last[last.Count - 1] : null;
                 if (alias != null) last.RemoveAt(last.Count - 1);
-                if (parts.Count > 1 && parts.All(p => p.Count > 0) && parts.Any(Stringy) && !parts.Any(p => p.Count == 1 && p[0].Kind == K.Num)) { o.AddRange(L(N.W("__CONCAT"), N.G(Join(parts)))); if (alias != null) o.Add(alias); }
+                if (parts.Count > 1 && parts.All(p => p.Count > 0) && parts.Any(Stringy) && !parts.Any(p => p.Count == 1 && (p[0].Kind == K.Num || NumParam(p[0])))) { o.AddRange(L(N.W("__CONCAT"), N.G(Join(parts)))); if (alias != null) o.Add(alias); }
                 else o.AddRange(seg);
                 if (i < t.Count) o.Add(t[i]);
                 s = i + 1;
             }
             return o;
         }
+        // A parameter sent as a number: text + number adds in T-SQL (int outranks nvarchar).
+        bool NumParam(N n) => n.Kind == K.Var && Params.TryGetValue(n.S, out var v) && (v is int || v is long || v is short || v is byte || v is decimal || v is double || v is float);
         bool Stringy(List<N> p)
         {
             if (p.Count == 1) return p[0].Kind == K.Str || (p[0].Kind == K.Var && StrVars.Contains(p[0].S)) || (p[0].Kind == K.Group && Split(p[0].Sub, "+").Count > 1 && Split(p[0].Sub, "+").Any(Stringy));
