@@ -496,7 +496,8 @@ namespace SqlServerStandIn
         {
             string tn = type[0].U;
             if (tn == "BIT") return Call("tsql_bit", e);
-            if (tn == "INT" || tn == "INTEGER" || tn == "BIGINT" || tn == "SMALLINT" || tn == "TINYINT")
+            if (tn == "INT" || tn == "INTEGER") return Call("tsql_int", e);
+            if (tn == "BIGINT" || tn == "SMALLINT" || tn == "TINYINT")
                 return L(N.W("CAST"), N.G(Call("TRUNCATE", e, Raw("0")).Concat(Raw("AS SIGNED"))));
             return L(N.W("CAST"), N.G(e.Concat(L(N.W("AS"), N.W(MType(type, true))))));
         }
