@@ -20,10 +20,12 @@ namespace OForm
         /// <param name="Ctrls">Controles</param>
         public static void ClearControls(this IEnumerable<Control> Ctrls)
         {
-            // A control whose Tag is null or holds no valid XML makes the parse throw and stops
-            // the whole loop, leaving later controls uncleared.
+            // A control whose Tag holds no valid XML makes the parse throw and stops the whole
+            // loop, leaving later controls uncleared. Mono's ErrorProvider icon window has no
+            // Tag and is no field.
             foreach (Control c in Ctrls)
             {
+                if (c.Tag == null) continue;
                 XElement xi = XElement.Parse((String)c.Tag);
                 switch (c)
                 {
