@@ -568,15 +568,11 @@ namespace OGrid
 			if (forback)
 			{
 				// Moves to the next or previous visible, editable column in the same row.
-				nextCol = dg.Columns.GetNextColumn(dg.Columns[cell[0]],
-											   DataGridViewElementStates.Visible,
-											   DataGridViewElementStates.ReadOnly);
+				nextCol = dg.VisibleColumns.FirstOrDefault(c => !c.ReadOnly && c.DisplayIndex > dg.Columns[cell[0]].DisplayIndex);
 			}
 			else
 			{
-				nextCol = dg.Columns.GetPreviousColumn(dg.Columns[cell[0]],
-											  DataGridViewElementStates.Visible,
-											  DataGridViewElementStates.ReadOnly);
+				nextCol = dg.VisibleColumns.LastOrDefault(c => !c.ReadOnly && c.DisplayIndex < dg.Columns[cell[0]].DisplayIndex);
 			}
 			if (nextCol != null)
 			{
