@@ -161,7 +161,7 @@ Partial Class CRBaixa
         'CRBaixa
         '
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
-        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Tile
         Me.ClientSize = New System.Drawing.Size(573, 338)
         Me.Controls.Add(Me.VisualFind)
         Me.Controls.Add(Me.cmdBaixar)

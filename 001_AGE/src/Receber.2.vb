@@ -146,6 +146,10 @@ Partial Public Class Receber
         clsGetTable.DelFormQuery(Me.Name)
         fgBrowse.DataSource = Nothing
         Me.BackgroundImage = Nothing
+        ' Only the non-modal instance disposes itself here, before the fields its grid's events
+        ' read are released (Mono raises them while a disposed form leaves its owner). A dialog is
+        ' left for its caller to dispose.
+        If Not Modal Then MyBase.Dispose()
 
         drAcesso = Nothing
         dtReceber = Nothing
@@ -154,15 +158,13 @@ Partial Public Class Receber
 
         clsTables = Nothing
         clsAcesso = Nothing
+        clsDGV = Nothing
         clsRotina = Nothing
         clsForm = Nothing
         clsKeyb = Nothing
         clsCtrls = Nothing
         'Limpar o menu
         MenuBotoes(0, 0, 0, 0, 0, 0)
-        ' Only the non-modal instance disposes itself here. A dialog is left for its caller to
-        ' dispose.
-        If Not Modal Then MyBase.Dispose()
         ' ExitForm runs only when this form was not opened as another form's dialog.
         If dialogForms.Item1 = IntPtr.Zero Then OForm.Funcs.ExitForm()
     End Sub

@@ -42,6 +42,7 @@ CREATE TABLE BancoConta (
     DiasLimite int NULL,
     DiasProtesto int NULL,
     BOFormaPagtoNr int NULL,
+    OperacaoTR int NULL,
     Mensagem nvarchar(250) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
@@ -472,4 +473,17 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  From RCTitulos RT Left Join Titulos T On T.TituloTP=RT.TituloTP Left Join BancoConta BC On BC.BancoContaNr=RT.BancoContaNr
  Left Join FormaPagto FP On FP.FormaPagtoNr=RT.FormaPagtoNr
  Where RT.ReceberNr=:ReceberNr: :xWhere: Order By RT.Parcela', 'ReceberNr,xWhere')
+GO
+
+-- Stored queries of the receipt settlement dialog (CRBaixa).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('CRBaixa', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto, ExigeDoc From FormaPagto Where FormaPagtoNr=:FormaPagtoNr:', 'FormaPagtoNr'),
+('CRBaixa', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('CRBaixa', 'PVendaNr', N'Empresa', N'Select PVenda From PVenda Where PVendaNr=:PVendaNr:', 'PVendaNr'),
+('CRBaixa', 'ContaBancaria', N'Conta bancária do recebimento e sua operação de tarifa',
+ N'Select BC.BancoContaNr, BC.BancoNr, B.Banco, BC.ContaBancaria, BC.OperacaoTR, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta
+ From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr
+ Where BC.ContaBancaria=:ContaBancaria: Or (:ContaBancaria:='''' And BC.BancoContaNr=:BancoContaNr:)', 'ContaBancaria,BancoContaNr'),
+('CRBaixa', 'BrwConta', N'Contas bancárias',
+ N'Select BC.BancoContaNr, BC.BancoNr, BC.ContaBancaria, B.Banco From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr Order By BC.BancoNr, BC.ContaBancaria', '')
 GO

@@ -1,0 +1,145 @@
+Imports System.ComponentModel
+
+''' <summary>
+''' The finance screens through their own handlers: receivables (Receber) and their settlement
+''' (CRBaixa), each test with registers of its own, removed at its end.
+''' </summary>
+Public Class FinanceiroTests
+    Private Class Cadastro
+        Public Conta, Colaborador, CDC, Forma As Integer
+        Public Plano, Marca As String
+    End Class
+
+    ''' <summary>A bank account of company 1 (its receiving account), a customer, a 30/60 plan, a cost centre and a payment method.</summary>
+    Private Function NovoCadastro() As Cadastro
+        Dim c As New Cadastro With {.Marca = Guid.NewGuid.ToString("N").Substring(0, 8)}
+        c.Plano = "P" & c.Marca
+        Consulta("If Not Exists(Select 1 From Banco Where BancoNr=341) Insert Into Banco (BancoNr, Banco) Values (341, 'Banco Itaú')")
+        c.Conta = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Cedente, CNPJCedente, Carteira, NossoNumA, Saldo, Vinculado, Emitidos, Credito, PrazoJurosMulta, JuroDia, Multa, Descontopg, DiasLimite, OperacaoTR)
+            Values (341, 1, '1234', @p0, '0', 'Empresa Modelo Ltda', '12345678000195', '109', 1, 0, 0, 0, 0, 1, 0.0333, 2, 0, 0, 3); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
+        Consulta("Update PVenda Set BancoContaNr=@p0 Where PVendaNr=1", c.Conta)
+        c.Colaborador = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EMailC) Values (@p0, 'Jurídica', '11222333000181', 'cliente@example.com'); Select SCOPE_IDENTITY()", "Cliente " & c.Marca))
+        Consulta("Insert Into PlanoPagto (Plano, Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP, Juros, Skip, FDS) Values (@p0, '30 e 60 dias', 2, 30, 'D', 30, 'D', 0, 0, 0)", c.Plano)
+        c.CDC = CInt(Consulta("Insert Into CDC (CDC, DSCDC) Values (@p0, 'Comercial'); Select SCOPE_IDENTITY()", c.Marca))
+        c.Forma = CInt(Consulta("Insert Into FormaPagto (FormaPagto, ExigeDoc) Values (@p0, 0); Select SCOPE_IDENTITY()", "Boleto " & c.Marca))
+        Return c
+    End Function
+
+    Private Sub Remove(c As Cadastro)
+        Consulta("Delete From BancoMV Where BancoContaNr=@p0; Delete From BancoConciliacao Where BancoContaNr=@p0", c.Conta)
+        Consulta("Delete From RCTitulos Where ReceberNr In (Select ReceberNr From Receber Where ColaboradorNr=@p0); Delete From Receber Where ColaboradorNr=@p0", c.Colaborador)
+        Consulta("Delete From BancoConta Where BancoContaNr=@p0; Delete From Colaborador Where ColaboradorNr=@p1; Delete From PlanoPagto Where Plano=@p2", c.Conta, c.Colaborador, c.Plano)
+        Consulta("Delete From CDC Where CDCNr=@p0; Delete From FormaPagto Where FormaPagtoNr=@p1", c.CDC, c.Forma)
+    End Sub
+
+    ''' <summary>Types a value into a field and leaves it, as the user does (the field's lookup runs).</summary>
+    Private Function Digita(f As Form, campo As String, valor As String) As List(Of String)
+        Dim c = f.Controls(campo)
+        Return Mensagens(Sub()
+                             c.Focus()
+                             c.Text = valor
+                             f.SelectNextControl(c, True, True, False, True)
+                         End Sub)
+    End Function
+
+    ''' <summary>Runs acao while a timer presses the named button of the dialog it opens, then
+    ''' closes the dialog with its X when the button left it open.</summary>
+    Private Function NoDialogo(nome As String, botao As String, acao As Action) As List(Of String)
+        Dim feito As Boolean = False
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = nome AndAlso x.Visible)
+                                   If d Is Nothing Then Return
+                                   If feito Then Chama(d, "lbClose_Click", d.Controls("lbClose"), EventArgs.Empty) Else feito = True : Chama(d, botao & "_Click", d.Controls(botao), EventArgs.Empty)
+                               End Sub
+            t.Start()
+            Return Mensagens(acao, DialogResult.Yes)
+        End Using
+    End Function
+
+    ''' <summary>Enters a receivable of 1000 in two installments, the first due dtPrimeira; returns its number.</summary>
+    Private Function NovoReceber(f As Form, c As Cadastro, documento As String, emissao As Date, dtPrimeira As Date) As Integer
+        Digita(f, "PVendaNr", "1")
+        Digita(f, "ColaboradorNr", c.Colaborador)
+        Digita(f, "ComprovanteTP", "2")
+        Digita(f, "ComprovanteSerie", "T")
+        Digita(f, "ComprovanteNr", documento)
+        Digita(f, "ComprovanteDT", emissao.ToString("dd/MM/yyyy"))
+        Digita(f, "ComprovanteVl", "1000,00")
+        Digita(f, "Referencia", "Venda " & documento)
+        Digita(f, "Plano", c.Plano)
+        Digita(f, "DTPrimeira", dtPrimeira.ToString("dd/MM/yyyy"))
+        Digita(f, "CDCNr", c.CDC)
+        Digita(f, "FormaPagtoNr", c.Forma)
+        Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
+        Dim msgs = Mensagens(Sub() Chama(f, "UPDateForm"))
+        Dim nr = CInt(Consulta("Select ReceberNr From Receber Where ComprovanteNr=@p0", documento))
+        Assert.Equal({"Conta a Receber Nº.: " & nr}, msgs)
+        Return nr
+    End Function
+
+    Private Function Titulo(nr As Integer, parcela As Integer, coluna As String) As Object
+        Return Consulta($"Select {coluna} From RCTitulos Where ReceberNr=@p0 And Parcela=@p1", nr, parcela)
+    End Function
+
+    ''' <summary>Loads a receivable by its number and makes installment parcela the current row.</summary>
+    Private Sub Seleciona(f As Form, nr As Integer, parcela As Integer)
+        Assert.Empty(Digita(f, "ReceberNr", nr))
+        Dim g = CType(f.Controls("FGrade"), DataGridView)
+        g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Index > 0 AndAlso Val(r.Cells("Parcela").FormattedValue) = parcela).Cells("Parcela")
+    End Sub
+
+    <Fact>
+    Sub ReceberLancaParcelasEBaixaUmaNoBanco()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.Receber
+                f.Show(MainWindow())
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today)
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From RCTitulos Where ReceberNr=@p0", nr)))
+                Assert.Equal(500D, CDec(Titulo(nr, 1, "Valor")))
+                Assert.Equal(Today, CDate(Titulo(nr, 1, "Vencimento")))
+                Assert.Equal(Today.AddDays(30), CDate(Titulo(nr, 2, "Vencimento")))
+                Assert.Equal(c.Conta, CInt(Titulo(nr, 2, "BancoContaNr")))
+                Assert.Equal(2D, CDec(Titulo(nr, 2, "Multa")))
+
+                Seleciona(f, nr, 1)
+                Assert.True(f.Controls("cmdBaixarS").Enabled)
+                Assert.Equal({"Confirma a baixa?"}, NoDialogo("CRBaixa", "cmdBaixar", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty)))
+                Assert.Equal(Today, CDate(Titulo(nr, 1, "RecebidoEm")))
+                Assert.Equal(500D, CDec(Titulo(nr, 1, "ValorRecebido")))
+                Dim op = Titulo(nr, 1, "OPBancariaNr")
+                Assert.Equal(500D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0 And BancoContaNr=@p1", op, c.Conta)))
+                Assert.Equal(500D, CDec(Consulta("Select Vinculado From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.True(IsDBNull(Titulo(nr, 2, "RecebidoEm")))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub ReceberRecusaBaixaEmPeriodoFechado()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.Receber
+                f.Show(MainWindow())
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-40), Today.AddDays(-30))
+                Consulta("Insert Into BancoConciliacao (BancoContaNr, Dia, Saldo) Values (@p0, @p1, 0)", c.Conta, Today.AddDays(-1))
+                Seleciona(f, nr, 1)
+                Dim baixa = Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty)
+                Assert.Equal({"Confirma a baixa?", "Período fechado! Não são permitidos novos lançamentos com data inferior ou igual a " & Today.AddDays(-1).ToString("dd/MM/yyyy")},
+                             NoDialogo("CRBaixa", "cmdBaixar", baixa))
+                Assert.True(IsDBNull(Titulo(nr, 1, "RecebidoEm")))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From BancoMV Where BancoContaNr=@p0", c.Conta)))
+                Seleciona(f, nr, 2)
+                Assert.Equal({"Confirma a baixa?"}, NoDialogo("CRBaixa", "cmdBaixar", baixa))
+                Assert.Equal(Today, CDate(Titulo(nr, 2, "RecebidoEm")))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+End Class
