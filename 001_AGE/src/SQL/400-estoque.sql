@@ -80,11 +80,12 @@ CREATE INDEX IX_MVEstoqueItem_Produto ON MVEstoqueItem (ProdutoNr, LocalNr, nLot
 GO
 
 -- Kinds of document (Comprovante) a movement can carry; ComprovanteTP is matched as two digits
--- against OperacaoCVP.DocsNr.
+-- against OperacaoCVP.DocsNr; TituloTP is the title kind (Titulos) of the installments finance draws from one.
 CREATE TABLE Comprovantes (
     ComprovanteTP int NOT NULL,
     Comprovante nvarchar(60) NOT NULL,
     apelido nvarchar(20) NULL,
+    TituloTP int NULL,
     CONSTRAINT PK_Comprovantes PRIMARY KEY CLUSTERED (ComprovanteTP)
 )
 GO

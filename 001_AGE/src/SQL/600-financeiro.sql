@@ -367,35 +367,6 @@ INSERT INTO OperacaoBancaria (OperacaoTP, Operacao, DC) VALUES (1, N'Depósito',
     (4, N'Estorno Crédito', 2), (5, N'Estorno Débito', 1), (6, N'Transferência', 2)
 GO
 
--- Borrowed until 100-cadastros.sql holds it: the partners the titles belong to.
-CREATE TABLE Colaborador (
-    ColaboradorNr int IDENTITY(1,1) NOT NULL,
-    Colaborador nvarchar(100) NOT NULL,
-    NomeCurto nvarchar(60) NULL,
-    Pessoa nvarchar(20) NOT NULL,
-    CNPJCPF nvarchar(20) NULL,
-    EMailC nvarchar(200) NULL,
-    Emails nvarchar(200) NULL,
-    CodLogc int NULL,
-    Numeroc nvarchar(20) NULL,
-    Complementoc nvarchar(60) NULL,
-    UserCad int NULL,
-    Cadastrado datetime NULL,
-    UserAlt int NULL,
-    Atualizado datetime NULL,
-    CONSTRAINT PK_Colaborador PRIMARY KEY CLUSTERED (ColaboradorNr)
-)
-GO
--- Borrowed until 400-estoque.sql holds it: the kinds of document a title comes from, and the
--- title kind (Titulos) each one gives its installments.
-CREATE TABLE Comprovantes (
-    ComprovanteTP int NOT NULL,
-    Comprovante nvarchar(60) NOT NULL,
-    apelido nvarchar(20) NULL,
-    TituloTP int NULL,
-    CONSTRAINT PK_Comprovantes PRIMARY KEY CLUSTERED (ComprovanteTP)
-)
-GO
 -- Borrowed until 610-financeiro-cadastros.sql holds it: the default accounts of receivables
 -- (MovimentoNr 1) and payables (2).
 CREATE TABLE ContasPadrao (
@@ -407,6 +378,7 @@ CREATE TABLE ContasPadrao (
     CONSTRAINT PK_ContasPadrao PRIMARY KEY CLUSTERED (MovimentoNr)
 )
 GO
+-- The documents titles come from, with the title kind (Titulos) of their installments.
 INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido, TituloTP) VALUES (1, N'Nota Fiscal Eletrônica', 'nfe', 1),
     (2, N'Duplicata', 'dup', 1), (3, N'Recibo', 'rec', 2), (4, N'Acordo', 'acordo', 1)
 GO
