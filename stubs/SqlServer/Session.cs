@@ -143,7 +143,7 @@ namespace SqlServerStandIn
             {
                 case null: case DBNull _: return "NULL";
                 case bool b: return b ? "1" : "0";
-                case string str: return "'" + str.Replace("'", "''") + "'";
+                case string str: return "'" + Translator.IsoDate(str).Replace("'", "''") + "'";
                 case DateTime dt: return t?.Type == 0x28 ? $"CAST('{dt:yyyy-MM-dd}' AS DATE)" : $"CAST('{dt.ToString("yyyy-MM-dd HH:mm:ss.ffffff", ic)}' AS DATETIME(6))";
                 case DateTimeOffset dto: return Lit(dto.DateTime);
                 case TimeSpan ts: return $"CAST('{(int)ts.TotalHours}:{ts.Minutes:00}:{ts.Seconds:00}.{ts.Ticks % 10000000 / 10:000000}' AS TIME(6))";

@@ -328,6 +328,12 @@ namespace SqlServerStandIn
             && g.Sub.All(x => x.IsOp(",") || x.IsOp("=") || x.Kind == K.Group || x.Kind == K.Num || (x.Kind == K.Word && Hints.Contains(x.S)));
 
         static readonly Regex DateLit = new Regex(@"^(\d{4})(\d{2})(\d{2})[ T](\d{1,2}):(\d{2})(?::(\d{2})(\.\d{1,7})?)?$");
+        /// <summary>SQL Server's unseparated date and time text ('20240131 13:45:00.123') as MariaDB reads it; other text unchanged.</summary>
+        internal static string IsoDate(string s)
+        {
+            var m = DateLit.Match(s);
+            return m.Success ? $"{m.Groups[1]}-{m.Groups[2]}-{m.Groups[3]} {m.Groups[4]}:{m.Groups[5]}:{(m.Groups[6].Success ? m.Groups[6].Value : "00")}{m.Groups[7]}" : s;
+        }
 
         List<N> Expr(List<N> t)
         {
@@ -369,8 +375,7 @@ namespace SqlServerStandIn
                         else o.Add(routine ? N.Q(n.S) : n);
                         break;
                     case K.Str:
-                        var m = DateLit.Match(n.S);
-                        o.Add(m.Success ? N.Lit($"{m.Groups[1]}-{m.Groups[2]}-{m.Groups[3]} {m.Groups[4]}:{m.Groups[5]}:{(m.Groups[6].Success ? m.Groups[6].Value : "00")}{m.Groups[7]}") : n);
+                        o.Add(N.Lit(IsoDate(n.S)));
                         break;
                     default: o.Add(n); break;
                 }
