@@ -368,6 +368,9 @@ Public Class FormControls
             Ele.SetAttributeValue("focusfound", CurFocusFound)
             Ele.SetAttributeValue("focusnfound", CurFocusNFound)
         End With
+        ' The accepted value is the one a later validation compares with: Mono validates a field again
+        ' when a validation it postponed (focus moved on to a grid) comes due.
+        If Not e.Cancel Then Ele.SetAttributeValue("tag", TxtBox.Text)
         TxtBox.Tag = Ele.ToString
         AGEDeclares.Mula.key = 0
     End Sub
