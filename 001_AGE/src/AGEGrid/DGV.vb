@@ -523,8 +523,10 @@ Public Class DGV
             ex = Nothing
         End Try
     End Function
+    ' Mono's EndEdit raises CellValidating again before it commits; .NET's does not come back here.
+    Private Shared EndEditing As Boolean
     Sub CellValidating(ByVal sender As Object, ByVal e As DataGridViewCellValidatingEventArgs)
-        If Mula.key = 40 Then Exit Sub
+        If Mula.key = 40 Or EndEditing Then Exit Sub
         Dim objGrade As DataGridView
         Select Case True
             Case TypeOf (sender) Is DataGridView
@@ -594,7 +596,12 @@ Public Class DGV
                 End Try
             End If
             If Not e.Cancel Then
-                .EndEdit()
+                EndEditing = True
+                Try
+                    .EndEdit()
+                Finally
+                    EndEditing = False
+                End Try
             Else
                 CType(.EditingControl, TextBox).ClearUndo()
                 .EditingControl.Text = OldValue
