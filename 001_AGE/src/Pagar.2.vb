@@ -122,13 +122,14 @@ Partial Public Class Pagar
     Private Sub Pagar_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         Funcs.DelFormquery(Me.Name.ToString)
         fgBrowse.DataSource = Nothing : Me.BackgroundImage = Nothing
+        ' A dialog shown modally stays alive after closing so its caller can still read it. Only
+        ' the standalone form is disposed here, before the fields its grid's events read are
+        ' released (Mono raises them while a disposed form leaves its owner).
+        If Not Me.Modal Then Me.Dispose()
         drAcesso = Nothing : dtPagar = Nothing : dtTitulos = Nothing : dtPlano = Nothing
         clsTables = Nothing : clsAcesso = Nothing : clsDGV = Nothing : clsRotina = Nothing
         clsForm = Nothing : clsKeyb = Nothing : clsCtrls = Nothing
         Aplicacao.MenuBotoes(0, 0, 0, 0, 0, 0)
-        ' A dialog shown modally stays alive after closing so its caller can still read it. Only
-        ' the standalone form is disposed here.
-        If Not Me.Modal Then Me.Dispose()
         ' nHwnd is set only in Load when modal, so a zero handle means the screen ran standalone.
         If dialogForms.Hwnd = Nothing Then Funcs.ExitForm()
     End Sub
@@ -231,7 +232,7 @@ Partial Public Class Pagar
             .CurrentCell.ReadOnly = LiberaCelula(e.RowIndex, e.ColumnIndex)
             TFVisualFind(.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False), .Location, CBool(.CurrentCell.ReadOnly), .CurrentRow.DefaultCellStyle.BackColor)
             Aplicacao.ElemColTag(.Columns(e.ColumnIndex))
-            If .CurrentCell.ColumnIndex = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None).Index Then  'Autoscroll Grid quando a ultima coluna for visible False
+            If .CurrentCell.ColumnIndex = MeGrid.Grid.VisibleColumnsOf(FGrade).Last.Index Then  'Autoscroll Grid quando a ultima coluna for visible False
                 ' Example: DisplayIndex 6 and width 90 give an offset of 540.
                 .HorizontalScrollingOffset = .CurrentCell.OwningColumn.DisplayIndex * .CurrentCell.OwningColumn.Width
             End If

@@ -340,7 +340,7 @@ FinalizaView:
         F.Dispose()
         If bReFresh = True Then
             GetPagar(Me.Controls.Item("PagarNr").Text, FGrade.CurrentRow.Cells("Parcela").Value)
-            FGrade.CurrentCell = FGrade(FGrade.FirstDisplayedCell.ColumnIndex, vRow)
+            FGrade.CurrentCell = FGrade(MeGrid.Grid.FirstDisplayedCellOf(FGrade).ColumnIndex, vRow)
             FGrade.Focus()
         End If
     End Sub

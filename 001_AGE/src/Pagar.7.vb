@@ -192,7 +192,7 @@ Partial Public Class Pagar
             Dim erb = FGrade.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(R) R.Index >= nRowItens AndAlso CDec(R.Cells("Parcela").FormattedValue) = sParcela)
             If erb IsNot Nothing Then
                 FGrade.Rows(erb.Index).Selected = True
-                FGrade.CurrentCell = FGrade(FGrade.FirstDisplayedCell.ColumnIndex, erb.Index)
+                FGrade.CurrentCell = FGrade(MeGrid.Grid.FirstDisplayedCellOf(FGrade).ColumnIndex, erb.Index)
 
                 nRowChange = erb.Index
             End If
@@ -280,7 +280,7 @@ from pgtitulos PGT Inner Join Pagar PG on PG.PagarNr=PGT.PagarNr where AcordoNr=
             .Columns("TituloNr").HeaderText = String.Format("{0} Título(s)", nCount)
             .Columns("Valor").HeaderText += String.Format(" {0}", FormatNumber(nValor, 2))
             ' The last visible column takes up the remaining width.
-            Dim col As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim col As DataGridViewColumn = .VisibleColumns.Last
             col.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
             A.Element("Columns").Remove()

@@ -423,7 +423,7 @@ Partial Class Pagar
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Tile
         Me.ClientSize = New System.Drawing.Size(1215, 686)
         Me.Controls.Add(Me.lbTitulosRef)
         Me.Controls.Add(Me.cmdGravar)

@@ -161,7 +161,7 @@ Partial Public Class Receber
                                              Select r).FirstOrDefault
             If search IsNot Nothing Then
                 FGrade.Rows(search.Index).Selected = True
-                FGrade.CurrentCell = FGrade(FGrade.FirstDisplayedCell.ColumnIndex, search.Index)
+                FGrade.CurrentCell = FGrade(MeGrid.Grid.FirstDisplayedCellOf(FGrade).ColumnIndex, search.Index)
             End If
             FGrade.Focus()
         End If
@@ -269,7 +269,7 @@ from rctitulos PGT Inner Join Receber PG on PG.ReceberNr=PGT.ReceberNr where Aco
             ' The column layout is applied once, and then it is dropped from the stored tag.
             xeGrid.Element("Columns").Remove()
             F.Controls("dgDados").Tag = xeGrid.ToString
-            CType(F.Controls("dgDados"), DataGridView).CurrentCell = CType(F.Controls("dgDados"), DataGridView).FirstDisplayedCell
+            CType(F.Controls("dgDados"), MeGrid.Grid).CurrentCell = CType(F.Controls("dgDados"), MeGrid.Grid).FirstDisplayedCell
             F.Controls("dgDados").Focus()
             .LeaveCell = True 'Esta propriedade só existe no Grid, portando controle do Cast Grid
         End With

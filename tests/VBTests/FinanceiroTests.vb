@@ -29,7 +29,10 @@ Public Class FinanceiroTests
         Consulta("Delete From BancoMV Where BancoContaNr=@p0; Delete From BancoConciliacao Where BancoContaNr=@p0", c.Conta)
         Consulta("Delete From RCTitulos Where ReceberNr In (Select ReceberNr From Receber Where ColaboradorNr=@p0); Delete From Receber Where ColaboradorNr=@p0", c.Colaborador)
         Consulta("Delete From BancoConta Where BancoContaNr=@p0; Delete From Colaborador Where ColaboradorNr=@p1; Delete From PlanoPagto Where Plano=@p2", c.Conta, c.Colaborador, c.Plano)
+        Consulta("Delete From PGTitulos Where PagarNr In (Select PagarNr From Pagar Where ColaboradorNr=@p0); Delete From Pagar Where ColaboradorNr=@p0", c.Colaborador)
         Consulta("Delete From CDC Where CDCNr=@p0; Delete From FormaPagto Where FormaPagtoNr=@p1", c.CDC, c.Forma)
+        Consulta("Delete From FeriadoItem Where CalendarioNr In (Select CalendarioNr From Feriado Where Calendario=@p0); Delete From Feriado Where Calendario=@p0", c.Marca)
+        Consulta("Update PVenda Set CalendarioNr=Null Where PVendaNr=1")
     End Sub
 
     ''' <summary>Types a value into a field and leaves it, as the user does (the field's lookup runs).</summary>
@@ -42,19 +45,24 @@ Public Class FinanceiroTests
                          End Sub)
     End Function
 
-    ''' <summary>Runs acao while a timer presses the named button of the dialog it opens, then
-    ''' closes the dialog with its X when the button left it open.</summary>
-    Private Function NoDialogo(nome As String, botao As String, acao As Action) As List(Of String)
+    ''' <summary>Runs acao while a timer presses the dialog's button (its handler metodo), then
+    ''' closes the dialog (handler fecha, on its control) when the button left it open.</summary>
+    Private Function NoDialogo(nome As String, botao As String, metodo As String, fecha As String, acao As Action) As List(Of String)
         Dim feito As Boolean = False
         Using t As New Timer With {.Interval = 150}
             AddHandler t.Tick, Sub()
                                    Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = nome AndAlso x.Visible)
                                    If d Is Nothing Then Return
-                                   If feito Then Chama(d, "lbClose_Click", d.Controls("lbClose"), EventArgs.Empty) Else feito = True : Chama(d, botao & "_Click", d.Controls(botao), EventArgs.Empty)
+                                   Dim aperta = Sub(m As String, c As String) If m.EndsWith("_Click") Then Chama(d, m, d.Controls(c), EventArgs.Empty) Else Chama(d, m, d.Controls(c))
+                                   If feito Then aperta(fecha.Split(":"c)(0), fecha.Split(":"c)(1)) Else feito = True : aperta(metodo, botao)
                                End Sub
             t.Start()
             Return Mensagens(acao, DialogResult.Yes)
         End Using
+    End Function
+
+    Private Function NaBaixaCR(f As Form) As List(Of String)
+        Return NoDialogo("CRBaixa", "cmdBaixar", "cmdBaixar_Click", "lbClose_Click:lbClose", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty))
     End Function
 
     ''' <summary>Enters a receivable of 1000 in two installments, the first due dtPrimeira; returns its number.</summary>
@@ -95,7 +103,7 @@ Public Class FinanceiroTests
         Dim c = NovoCadastro()
         Try
             Using f As New AGE.Receber
-                f.Show(MainWindow())
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
                 Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today)
                 Assert.Equal(2, CInt(Consulta("Select Count(*) From RCTitulos Where ReceberNr=@p0", nr)))
                 Assert.Equal(500D, CDec(Titulo(nr, 1, "Valor")))
@@ -106,7 +114,7 @@ Public Class FinanceiroTests
 
                 Seleciona(f, nr, 1)
                 Assert.True(f.Controls("cmdBaixarS").Enabled)
-                Assert.Equal({"Confirma a baixa?"}, NoDialogo("CRBaixa", "cmdBaixar", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty)))
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCR(f))
                 Assert.Equal(Today, CDate(Titulo(nr, 1, "RecebidoEm")))
                 Assert.Equal(500D, CDec(Titulo(nr, 1, "ValorRecebido")))
                 Dim op = Titulo(nr, 1, "OPBancariaNr")
@@ -125,18 +133,66 @@ Public Class FinanceiroTests
         Dim c = NovoCadastro()
         Try
             Using f As New AGE.Receber
-                f.Show(MainWindow())
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
                 Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-40), Today.AddDays(-30))
                 Consulta("Insert Into BancoConciliacao (BancoContaNr, Dia, Saldo) Values (@p0, @p1, 0)", c.Conta, Today.AddDays(-1))
                 Seleciona(f, nr, 1)
-                Dim baixa = Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty)
                 Assert.Equal({"Confirma a baixa?", "Período fechado! Não são permitidos novos lançamentos com data inferior ou igual a " & Today.AddDays(-1).ToString("dd/MM/yyyy")},
-                             NoDialogo("CRBaixa", "cmdBaixar", baixa))
+                             NaBaixaCR(f))
                 Assert.True(IsDBNull(Titulo(nr, 1, "RecebidoEm")))
                 Assert.Equal(0, CInt(Consulta("Select Count(*) From BancoMV Where BancoContaNr=@p0", c.Conta)))
                 Seleciona(f, nr, 2)
-                Assert.Equal({"Confirma a baixa?"}, NoDialogo("CRBaixa", "cmdBaixar", baixa))
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCR(f))
                 Assert.Equal(Today, CDate(Titulo(nr, 2, "RecebidoEm")))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    Private Function Parcela(nr As Integer, p As Integer, coluna As String) As Object
+        Return Consulta($"Select {coluna} From PGTitulos Where PagarNr=@p0 And Parcela=@p1", nr, p)
+    End Function
+
+    <Fact>
+    Sub PagarLancaParcelasForaDoFeriadoEPagaUma()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim cal = CInt(Consulta("Insert Into Feriado (Calendario) Values (@p0); Select SCOPE_IDENTITY()", c.Marca))
+            Consulta("Insert Into FeriadoItem (CalendarioNr, Dia, Feriado) Values (@p0, @p1, 'Feriado')", cal, Today.AddDays(-1))
+            Consulta("Update PVenda Set CalendarioNr=@p0 Where PVendaNr=1", cal)
+            Using f As New AGE.Pagar
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Digita(f, "ComprovanteTP", "2")
+                Digita(f, "ComprovanteSerie", "T")
+                Digita(f, "ComprovanteNr", c.Marca)
+                Digita(f, "ComprovanteDT", Today.AddDays(-31).ToString("dd/MM/yyyy"))
+                Digita(f, "ComprovanteVl", "1000,00")
+                Digita(f, "Referencia", "Compra " & c.Marca)
+                Digita(f, "Plano", c.Plano)
+                ' The plan puts the first due date 30 days after the issue, on yesterday's holiday: it moves to today.
+                Assert.Equal(Today.ToString("ddMMyyyy"), f.Controls("DTPrimeira").Text.Replace("/", ""))
+                Digita(f, "CDCNr", c.CDC)
+                Digita(f, "FormaPagtoNr", c.Forma)
+                Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
+                Dim msgs = Mensagens(Sub() Chama(f, "UPDateForm"))
+                Dim nr = CInt(Consulta("Select PagarNr From Pagar Where ComprovanteNr=@p0", c.Marca))
+                Assert.Equal({"Conta a Pagar Nº.: " & nr}, msgs)
+                Assert.Equal(500D, CDec(Parcela(nr, 2, "Valor")))
+                Assert.Equal(Today.AddDays(30), CDate(Parcela(nr, 2, "Vencimento")))
+
+                Digita(f, "PagarNr", nr)
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                g.CurrentCell = g.Rows(1).Cells("Parcela")
+                Assert.True(f.Controls("cmdBaixarS").Enabled)
+                Assert.Equal({"Confirma a baixa?"}, NoDialogo("CPBaixa", "Baixar", "BaixarLancamento", "MeClose:MeClose", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty)))
+                Assert.Equal(Today, CDate(Parcela(nr, 1, "RecebidoEm")))
+                Assert.Equal(500D, CDec(Parcela(nr, 1, "ValorRecebido")))
+                Assert.Equal(-500D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Parcela(nr, 1, "OPBancariaNr"))))
+                Assert.Equal(500D, CDec(Consulta("Select Emitidos From BancoConta Where BancoContaNr=@p0", c.Conta)))
             End Using
         Finally
             Remove(c)

@@ -388,10 +388,11 @@ INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao) VALUES (0, 0,
     (0, 0, 'Pagar', 1, N'Contas a Pagar'), (0, 0, 'OPBancariaNr', 1, N'Operações Bancárias')
 GO
 -- Per-button rights the finance screens read (drAcesso(<button>)), given to the administrator.
-INSERT INTO Aplicacao (APL, Modulo, Rotina, Form, Button) VALUES ('AGE', N'Financeiro', N'Contas a Receber', N'Receber', N'cmdBaixarS')
+INSERT INTO Aplicacao (APL, Modulo, Rotina, Form, Button) VALUES ('AGE', N'Financeiro', N'Contas a Receber', N'Receber', N'cmdBaixarS'),
+    ('AGE', N'Financeiro', N'Contas a Pagar', N'Pagar', N'cmdBaixarS')
 GO
 INSERT INTO AplUser (UserNr, APLNr, Le, Inclui, Exclui, Acessa) SELECT 1, APLNr, 1, 1, 1, 1 FROM Aplicacao
- WHERE Form IN (N'Receber') AND Button IS NOT NULL
+ WHERE Form IN (N'Receber', N'Pagar') AND Button IS NOT NULL
 GO
 
 -- Stored queries of the receivables screen (Receber): lookups (get), lists (browse) and its titles.
@@ -458,5 +459,75 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr
  Where BC.ContaBancaria=:ContaBancaria: Or (:ContaBancaria:='''' And BC.BancoContaNr=:BancoContaNr:)', 'ContaBancaria,BancoContaNr'),
 ('CRBaixa', 'BrwConta', N'Contas bancárias',
+ N'Select BC.BancoContaNr, BC.BancoNr, BC.ContaBancaria, B.Banco From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr Order By BC.BancoNr, BC.ContaBancaria', '')
+GO
+
+-- Stored queries of the payables screen (Pagar).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Pagar', 'PVendaNr', N'Empresa e sua conta de pagamento',
+ N'Select P.PVenda, P.BancoContaNr, IsNull(P.CalendarioNr,0) CalendarioNr, IsNull(BC.JuroDia,0) JuroDia, IsNull(BC.Multa,0) Multa, IsNull(BC.Descontopg,0) Descontopg,
+ IsNull(BC.DiasLimite,0) DiasLimite, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta
+ From PVenda P Left Join BancoConta BC On BC.BancoContaNr=P.BancoContaNr Where P.PVendaNr=:PVendaNr:', 'PVendaNr'),
+('Pagar', 'BrwPVenda', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVenda', ''),
+('Pagar', 'ColaboradorNr', N'Fornecedor', N'Select Colaborador, IsNull(NomeCurto,Colaborador) NomeCurto From Colaborador Where ColaboradorNr=:ColaboradorNr:', 'ColaboradorNr'),
+('Pagar', 'BrwColaborador', N'Fornecedores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', ''),
+('Pagar', 'ComprovanteTP', N'Comprovante e o título de suas parcelas',
+ N'Select C.Comprovante, C.TituloTP, T.Titulo, T.TituloAP From Comprovantes C Left Join Titulos T On T.TituloTP=C.TituloTP Where C.ComprovanteTP=:ComprovanteTP:', 'ComprovanteTP'),
+('Pagar', 'BrwComprovante', N'Comprovantes', N'Select ComprovanteTP, Comprovante From Comprovantes Order By Comprovante', ''),
+('Pagar', 'Plano', N'Plano de pagamento',
+ N'Select Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP, Juros, Rateio, Skip, FDS, DiaSemana, DiasRes From PlanoPagto Where Plano=:Plano:', 'Plano'),
+('Pagar', 'BrwPlano', N'Planos de pagamento', N'Select Plano, Descricao From PlanoPagto Order By Plano', ''),
+('Pagar', 'CDCNr', N'Centro de custo', N'Select CDC, DSCDC From CDC Where CDCNr=:CDCNr:', 'CDCNr'),
+('Pagar', 'BrwCDC', N'Centros de custo', N'Select CDCNr, CDC, DSCDC From CDC Order By CDC', ''),
+('Pagar', 'ProjetoNr', N'Projeto', N'Select Projeto, DSProjeto From Projeto Where ProjetoNr=:ProjetoNr:', 'ProjetoNr'),
+('Pagar', 'BrwProjeto', N'Projetos', N'Select ProjetoNr, Projeto, DSProjeto From Projeto Order By Projeto', ''),
+('Pagar', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto From FormaPagto Where FormaPagtoNr=:FormaPagtoNr:', 'FormaPagtoNr'),
+('Pagar', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('Pagar', 'ContasPadrao', N'Contas padrão dos títulos a pagar',
+ N'Select CTTransacaoNr, CTJuroMultaNr, CTDescontoNr, CTTaxaNr From ContasPadrao Where MovimentoNr=:RecPag:', 'RecPag'),
+('Pagar', 'PagarNr', N'Conta a pagar pelo número',
+ N'Select G.PagarNr, G.PVendaNr, P.PVenda, G.ColaboradorNr, C.Colaborador, IsNull(C.NomeCurto,C.Colaborador) NomeCurto, G.ComprovanteTP, CP.Comprovante,
+ G.ComprovanteSerie, G.ComprovanteNr, G.ComprovanteDT, G.ComprovanteVL ComprovanteVl, G.Referencia, G.Plano, PP.Descricao, PP.Ocorrencias, PP.Qtde,
+ PP.Unidade, PP.ParcelaP, PP.UnidadePP, PP.Juros, PP.Rateio, PP.Skip, PP.FDS, PP.DiaSemana, PP.DiasRes, G.DTPrimeira, G.VLEntrada, G.TributoRetido,
+ G.Recorrente, G.CDCNr, CC.DSCDC, G.ProjetoNr, PJ.DSProjeto, G.FormaPagtoNr, FP.FormaPagto, G.EFiscal, G.Cancelado, G.Atualizado, U.Usuario UsuarioAlt,
+ Case When Exists(Select 1 From RCTitulos Where ComissaoPagarNr=G.PagarNr) Then 1 When Exists(Select 1 From RCTitulos Where ComissaoPagarNrG=G.PagarNr) Then 2
+ When Exists(Select 1 From RCTitulos Where ComissaoPagarNrP=G.PagarNr) Then 3 Else 0 End TComissao
+ From Pagar G Inner Join PVenda P On P.PVendaNr=G.PVendaNr Left Join Colaborador C On C.ColaboradorNr=G.ColaboradorNr
+ Left Join Comprovantes CP On CP.ComprovanteTP=G.ComprovanteTP Left Join PlanoPagto PP On PP.Plano=G.Plano Left Join CDC CC On CC.CDCNr=G.CDCNr
+ Left Join Projeto PJ On PJ.ProjetoNr=G.ProjetoNr Left Join FormaPagto FP On FP.FormaPagtoNr=G.FormaPagtoNr Left Join Usuarios U On U.UsuarioNr=G.UserAlt
+ Where G.PagarNr=:PagarNr:', 'PagarNr'),
+('Pagar', 'Documento', N'Conta a pagar pelo documento',
+ N'Select G.PagarNr, CP.Comprovante, G.ComprovanteDT, G.ComprovanteVL ComprovanteVl, G.Referencia, G.Plano, PP.Descricao, PP.Ocorrencias, PP.Qtde,
+ PP.Unidade, PP.ParcelaP, PP.UnidadePP, PP.Juros, PP.Rateio, PP.Skip, PP.FDS, PP.DiaSemana, PP.DiasRes, G.DTPrimeira, G.VLEntrada, G.TributoRetido,
+ G.Recorrente, G.CDCNr, CC.DSCDC, G.ProjetoNr, PJ.DSProjeto, G.FormaPagtoNr, FP.FormaPagto, G.EFiscal, G.Cancelado, G.Atualizado, U.Usuario UsuarioAlt,
+ Case When Exists(Select 1 From RCTitulos Where ComissaoPagarNr=G.PagarNr) Then 1 When Exists(Select 1 From RCTitulos Where ComissaoPagarNrG=G.PagarNr) Then 2
+ When Exists(Select 1 From RCTitulos Where ComissaoPagarNrP=G.PagarNr) Then 3 Else 0 End TComissao
+ From Pagar G Left Join Comprovantes CP On CP.ComprovanteTP=G.ComprovanteTP Left Join PlanoPagto PP On PP.Plano=G.Plano
+ Left Join CDC CC On CC.CDCNr=G.CDCNr Left Join Projeto PJ On PJ.ProjetoNr=G.ProjetoNr Left Join FormaPagto FP On FP.FormaPagtoNr=G.FormaPagtoNr
+ Left Join Usuarios U On U.UsuarioNr=G.UserAlt
+ Where G.PVendaNr=:PVendaNr: And G.ColaboradorNr=:ColaboradorNr: And G.ComprovanteTP=:ComprovanteTP: And G.ComprovanteSerie=:ComprovanteSerie:
+ And G.ComprovanteNr=:ComprovanteNr:', 'PVendaNr,ColaboradorNr,ComprovanteTP,ComprovanteSerie,ComprovanteNr'),
+('Pagar', 'Titulos', N'Títulos da conta a pagar',
+ N'Select PT.PagarNr, PT.Parcela, PT.TituloNr, PT.TituloTP, T.Titulo, T.TituloAP, Concat(T.TituloAP,'' '',PT.TituloNr) Titulox, PT.Emissao, PT.Vencimento,
+ PT.DTRecorrencia, PT.Valor, IsNull(PT.OutrosAcrescimos,0) OutrosAcrescimos, IsNull(PT.Abatimento,0) Abatimento, PT.Complemento, IsNull(PT.Multa,0) Multa,
+ IsNull(PT.JuroDia,0) JuroDia, IsNull(PT.Descontopg,0) Descontopg, IsNull(PT.DiasLimite,0) DiasLimite, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta,
+ IsNull(PT.vMulta,0) vMulta, IsNull(PT.vJuroDia,0) vJuroDia, IsNull(PT.vDesconto,0) vDesconto, PT.BancoContaNr, BC.BancoNr, BC.ContaBancaria,
+ PT.FormaPagtoNr, FP.FormaPagto, PT.RecebidoEm, IsNull(PT.ValorRecebido,0) ValorRecebido, IsNull(PT.PerdaFin,0) PerdaFin, 0 parcial, PT.AcordoNr,
+ PT.CTTransacaoNr, PT.CTJuroMultaNr, PT.CTDescontoNr, PT.CTTaxaNr
+ From PGTitulos PT Left Join Titulos T On T.TituloTP=PT.TituloTP Left Join BancoConta BC On BC.BancoContaNr=PT.BancoContaNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr=PT.FormaPagtoNr
+ Where PT.PagarNr=:PagarNr: :xWhere: Order By PT.Parcela', 'PagarNr,xWhere')
+GO
+
+-- Stored queries of the payment settlement dialog (CPBaixa); parameters are its fields (@name).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('CPBaixa', 'PVendaNr', N'Empresa', N'Select PVenda From PVenda Where PVendaNr=@PVendaNr', 'PVendaNr'),
+('CPBaixa', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto, ExigeDoc From FormaPagto Where FormaPagtoNr=@FormaPagtoNr', 'FormaPagtoNr'),
+('CPBaixa', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('CPBaixa', 'ContaBancaria', N'Conta bancária do pagamento e sua operação de tarifa',
+ N'Select BC.BancoContaNr, BC.BancoNr, B.Banco, BC.ContaBancaria, BC.OperacaoTR, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta
+ From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr
+ Where BC.ContaBancaria=@ContaBancaria Or (@ContaBancaria='''' And BC.BancoContaNr=@BancoContaNr)', 'ContaBancaria,BancoContaNr'),
+('CPBaixa', 'BrwConta', N'Contas bancárias',
  N'Select BC.BancoContaNr, BC.BancoNr, BC.ContaBancaria, B.Banco From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr Order By BC.BancoNr, BC.ContaBancaria', '')
 GO
