@@ -145,7 +145,7 @@ Partial Class BancoLanc
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Tile
         Me.ClientSize = New System.Drawing.Size(581, 390)
         Me.Controls.Add(Me.VisualFind)
         Me.Controls.Add(Me.fgBrowse)

@@ -2,7 +2,8 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' The finance screens through their own handlers: receivables (Receber) and their settlement
-''' (CRBaixa), each test with registers of its own, removed at its end.
+''' (CRBaixa), payables (Pagar, CPBaixa) and manual bank movements (BancoLanc), each test with
+''' registers of its own, removed at its end.
 ''' </summary>
 Public Class FinanceiroTests
     Private Class Cadastro
@@ -193,6 +194,80 @@ Public Class FinanceiroTests
                 Assert.Equal(500D, CDec(Parcela(nr, 1, "ValorRecebido")))
                 Assert.Equal(-500D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Parcela(nr, 1, "OPBancariaNr"))))
                 Assert.Equal(500D, CDec(Consulta("Select Emitidos From BancoConta Where BancoContaNr=@p0", c.Conta)))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Fills BancoLanc up to the operation: account 341/conta of company 1, cost centre, operation.</summary>
+    Private Sub Operacao(f As Form, c As Cadastro, conta As String, operacaoTP As Integer)
+        Digita(f, "BancoNr", "341")
+        Digita(f, "ContaBancaria", conta)
+        Digita(f, "PVendaNr", "1")
+        Digita(f, "CDCNr", c.CDC)
+        Digita(f, "OperacaoTP", operacaoTP)
+    End Sub
+
+    <Fact>
+    Sub BancoLancTransfereEntreContasComTarifa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim destino = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, ContaBancaria, Saldo, Vinculado, Emitidos, OperacaoTR) Values (341, 1, @p0, 0, 0, 0, 3); Select SCOPE_IDENTITY()", "D" & c.Marca.Substring(0, 6)))
+        Try
+            Using f As New AGE.BancoLanc
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Operacao(f, c, c.Marca.Substring(0, 6), 6)
+                Assert.Equal("Transferência", f.Controls("Operacao").Text)
+                Assert.False(f.Controls("BancoNr").Enabled)
+                Assert.True(f.Controls("BancoNrcp").Enabled)
+                Assert.False(f.Controls("FormaPagtoNr").Enabled)
+                Digita(f, "Lancamento", Today.ToString("dd/MM/yyyy"))
+                Digita(f, "Valor", "300,00")
+                CType(f.Controls("Compensada"), CheckBox).Checked = True
+                Digita(f, "BancoNrcp", "341")
+                Digita(f, "ContaBancariacp", "D" & c.Marca.Substring(0, 6))
+                Digita(f, "Tarifa", "4,50")
+                Digita(f, "Historico", "Transferência " & c.Marca)
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal("", f.Controls("BancoNr").Text)
+
+                Dim saida = Consulta("Select OPBancariaNr From BancoMV Where BancoContaNr=@p0 And OperacaoTP=6", c.Conta)
+                Assert.Equal(-300D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", saida)))
+                Assert.Equal(300D, CDec(Consulta("Select Valor From BancoMV Where BancoContaNr=@p0 And OPOrigem=@p1 And BancoContaNrcp=@p2", destino, saida, c.Conta)))
+                Assert.Equal(-4.5D, CDec(Consulta("Select Valor From BancoMV Where BancoContaNr=@p0 And OperacaoTP=3", c.Conta)))
+                Assert.Equal(-304.5D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.Equal(300D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", destino)))
+            End Using
+        Finally
+            Consulta("Delete From BancoMV Where BancoContaNr=@p0; Delete From BancoConta Where BancoContaNr=@p0", destino)
+            Remove(c)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub BancoLancRecusaDataFuturaEPeriodoFechado()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.BancoLanc
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Operacao(f, c, c.Marca.Substring(0, 6), 1)
+                Assert.False(f.Controls("BancoNrcp").Enabled)
+                Assert.Equal({"Data de Lançamento não deve ser maior do que Hoje."}, Digita(f, "Lancamento", Today.AddDays(1).ToString("dd/MM/yyyy")))
+                Consulta("Insert Into BancoConciliacao (BancoContaNr, Dia, Saldo) Values (@p0, @p1, 0)", c.Conta, Today.AddDays(-1))
+                Digita(f, "Lancamento", Today.AddDays(-2).ToString("dd/MM/yyyy"))
+                Digita(f, "Valor", "100,00")
+                CType(f.Controls("Compensada"), CheckBox).Checked = True
+                Digita(f, "FormaPagtoNr", c.Forma)
+                Assert.Equal({"Período fechado! Não são permitidos novos lançamentos com data inferior ou igual a " & Today.AddDays(-1).ToString("dd/MM/yyyy"), "Não foi possível gravar Lançamento."},
+                             Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From BancoMV Where BancoContaNr=@p0", c.Conta)))
+
+                Digita(f, "Lancamento", Today.ToString("dd/MM/yyyy"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(100D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.Equal(c.Forma, CInt(Consulta("Select FormaPagtoNr From BancoMV Where BancoContaNr=@p0 And OperacaoTP=1", c.Conta)))
             End Using
         Finally
             Remove(c)

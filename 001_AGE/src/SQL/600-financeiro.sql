@@ -363,8 +363,9 @@ CREATE TABLE PGTitulos (
 GO
 INSERT INTO Titulos (TituloTP, Titulo, TituloAP) VALUES (1, 'Duplicata', 'DP'), (2, 'Nota Promissória', 'NP'), (3, 'Abatimento', 'AB')
 GO
-INSERT INTO OperacaoBancaria (OperacaoTP, Operacao, DC) VALUES (1, N'Depósito', 1), (2, N'Retirada', 2), (3, N'Tarifa Bancária', 2),
-    (4, N'Estorno Crédito', 2), (5, N'Estorno Débito', 1), (6, N'Transferência', 2)
+-- DC: 0 credit, 1 debit, 2 transfer between accounts.
+INSERT INTO OperacaoBancaria (OperacaoTP, Operacao, DC) VALUES (1, N'Depósito', 0), (2, N'Retirada', 1), (3, N'Tarifa Bancária', 1),
+    (4, N'Estorno Crédito', 1), (5, N'Estorno Débito', 0), (6, N'Transferência', 2)
 GO
 
 -- Borrowed until 610-financeiro-cadastros.sql holds it: the default accounts of receivables
@@ -530,4 +531,30 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Where BC.ContaBancaria=@ContaBancaria Or (@ContaBancaria='''' And BC.BancoContaNr=@BancoContaNr)', 'ContaBancaria,BancoContaNr'),
 ('CPBaixa', 'BrwConta', N'Contas bancárias',
  N'Select BC.BancoContaNr, BC.BancoNr, BC.ContaBancaria, B.Banco From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr Order By BC.BancoNr, BC.ContaBancaria', '')
+GO
+
+-- Stored queries of the manual bank movement screen (BancoLanc).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('BancoLanc', 'BancoNr', N'Banco', N'Select Banco From Banco Where BancoNr=:BancoNr:', 'BancoNr'),
+('BancoLanc', 'BrwBanco', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', ''),
+('BancoLanc', 'ContaBancaria', N'Conta bancária, sua empresa e sua operação de tarifa',
+ N'Select BC.BancoContaNr, BC.OperacaoTR, BC.PVendaNr, P.PVenda From BancoConta BC Left Join PVenda P On P.PVendaNr=BC.PVendaNr
+ Where BC.BancoNr=:BancoNr: And BC.ContaBancaria=:ContaBancaria:', 'BancoNr,ContaBancaria'),
+('BancoLanc', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=:BancoNr: Order By ContaBancaria', 'BancoNr'),
+('BancoLanc', 'PVendaNr', N'Empresa', N'Select PVenda From PVenda Where PVendaNr=:PVendaNr:', 'PVendaNr'),
+('BancoLanc', 'BrwPVenda', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVenda', ''),
+('BancoLanc', 'CDCNr', N'Centro de custo', N'Select DSCDC From CDC Where CDCNr=:CDCNr:', 'CDCNr'),
+('BancoLanc', 'BrwCDC', N'Centros de custo', N'Select CDCNr, CDC, DSCDC From CDC Order By CDC', ''),
+('BancoLanc', 'OperacaoTP', N'Operação bancária', N'Select Operacao, DC From OperacaoBancaria Where OperacaoTP=:OperacaoTP:', 'OperacaoTP'),
+('BancoLanc', 'BrwOperacao', N'Operações bancárias', N'Select OperacaoTP, Operacao From OperacaoBancaria Order By OperacaoTP', ''),
+('BancoLanc', 'BancoNrcp', N'Banco destino', N'Select Banco Bancocp From Banco Where BancoNr=:BancoNrcp:', 'BancoNrcp'),
+('BancoLanc', 'BrwBancocp', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', ''),
+('BancoLanc', 'ContaBancariacp', N'Conta bancária destino',
+ N'Select BancoContaNr BancoContaNrcp From BancoConta Where BancoNr=:BancoNrcp: And ContaBancaria=:ContaBancariacp:', 'BancoNrcp,ContaBancariacp'),
+('BancoLanc', 'BrwContacp', N'Contas do banco destino', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=:BancoNrcp: Order By ContaBancaria', 'BancoNrcp'),
+('BancoLanc', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto, ExigeDoc From FormaPagto Where FormaPagtoNr=:FormaPagtoNr:', 'FormaPagtoNr'),
+('BancoLanc', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('BancoLanc', 'FormaPagtoDoc', N'Operação que já lançou o documento',
+ N'Select Top 1 OPBancariaNr OPBancariaX From BancoMV Where BancoContaNr=:BancoContaNr: And FormaPagtoNr=:FormaPagtoNr: And FormaPagtoDoc=:FormaPagtoDoc:',
+ 'BancoContaNr,FormaPagtoNr,FormaPagtoDoc')
 GO
