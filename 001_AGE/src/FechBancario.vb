@@ -267,7 +267,7 @@ Public Class FechBancario
             .DataSource = dtDados
             OGrid.Funcs.XERowColumns(FGrade, "GRFechBancario", 0, 0)
             ' The last visible column takes up the remaining width.
-            With .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            With MeGrid.Grid.VisibleColumnsOf(FGrade).Last
                 .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             End With
 

@@ -2,8 +2,8 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' The finance screens through their own handlers: receivables (Receber) and their settlement
-''' (CRBaixa), payables (Pagar, CPBaixa) and manual bank movements (BancoLanc), each test with
-''' registers of its own, removed at its end.
+''' (CRBaixa), payables (Pagar, CPBaixa), manual bank movements (BancoLanc) and closed bank
+''' periods (FechBancario), each test with registers of its own, removed at its end.
 ''' </summary>
 Public Class FinanceiroTests
     Private Class Cadastro
@@ -268,6 +268,30 @@ Public Class FinanceiroTests
                 Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
                 Assert.Equal(100D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
                 Assert.Equal(c.Forma, CInt(Consulta("Select FormaPagtoNr From BancoMV Where BancoContaNr=@p0 And OperacaoTP=1", c.Conta)))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub FechBancarioListaEReabrePeriodo()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.FechBancario
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "BancoNr", "341")
+                Assert.Equal({"Nenhum período fechado para este Banco/Conta."}, Digita(f, "ContaBancaria", c.Marca.Substring(0, 6)))
+                Consulta("Insert Into BancoConciliacao (BancoContaNr, Dia, Saldo, UserCad) Values (@p0, @p1, 10, 1), (@p0, @p2, 20, 1)", c.Conta, Today.AddDays(-20), Today.AddDays(-10))
+                Digita(f, "ContaBancaria", "")
+                Assert.Empty(Digita(f, "ContaBancaria", c.Marca.Substring(0, 6)))
+                Dim g = CType(f.Controls("dgdados"), DataGridView)
+                Assert.Equal(2, g.Rows.Count)
+                Assert.Equal(Today.AddDays(-10), CDate(g.Rows(1).Cells("Dia").Value))
+                Assert.Equal({"Confirma a a liberação do Perído?"}, Mensagens(Sub() Chama(f, "RemoveRow", g.Rows(1)), DialogResult.Yes))
+                Assert.Equal(1, g.Rows.Count)
+                Assert.Equal(Today.AddDays(-20), CDate(Consulta("Select Max(Dia) From BancoConciliacao Where BancoContaNr=@p0", c.Conta)))
             End Using
         Finally
             Remove(c)

@@ -558,3 +558,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  N'Select Top 1 OPBancariaNr OPBancariaX From BancoMV Where BancoContaNr=:BancoContaNr: And FormaPagtoNr=:FormaPagtoNr: And FormaPagtoDoc=:FormaPagtoDoc:',
  'BancoContaNr,FormaPagtoNr,FormaPagtoDoc')
 GO
+
+-- Stored queries of the closed bank periods screen (FechBancario); parameters are its fields (@name).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('FechBancario', 'BancoNr', N'Banco', N'Select Banco From Banco Where BancoNr=@BancoNr', 'BancoNr'),
+('FechBancario', 'BrwBanco', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', ''),
+('FechBancario', 'ContaBancaria', N'Conta bancária', N'Select BancoContaNr From BancoConta Where BancoNr=@BancoNr And ContaBancaria=@ContaBancaria', 'BancoNr,ContaBancaria'),
+('FechBancario', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=@BancoNr Order By ContaBancaria', 'BancoNr')
+GO
