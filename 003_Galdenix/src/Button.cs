@@ -59,6 +59,19 @@ namespace Galdenix
 
         public Color BorderColor { get; set; }
 
+        /// <summary>
+        /// Focus as Windows gives it (the field left validates): Mono's container keeps its active
+        /// control when a box without a selectable child is focused, so the box becomes it here.
+        /// </summary>
+        public new bool Focus()
+        {
+            if (Parent?.GetContainerControl() is ContainerControl cc)
+            {
+                cc.ActiveControl = this;
+            }
+            return base.Focus();
+        }
+
         protected override void OnPaint(PaintEventArgs e)
         {
             if (!BoxColor.IsEmpty)
