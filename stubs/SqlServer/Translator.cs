@@ -608,6 +608,28 @@ namespace SqlServerStandIn
                 o.AddRange(rest.Count > 0 && rest[0].Is("SELECT") ? Query(rest, top) : Expr(rest));
                 return o;
             }
+            // SELECT … UNION [ALL] SELECT …: each branch on its own; one with TOP goes in parentheses,
+            // as MariaDB takes a LIMIT only on a whole union or on a parenthesized branch.
+            if (t[0].Is("SELECT") && Find(t, 1, "UNION", "EXCEPT", "INTERSECT") > 0)
+            {
+                var o = new List<N>(); int s = 0;
+                for (int k = 1; k <= t.Count; k++)
+                {
+                    if (k < t.Count && !t[k].Is("UNION", "EXCEPT", "INTERSECT")) continue;
+                    var b = t.GetRange(s, k - s); int w = b.Count > 1 && b[1].Is("DISTINCT", "ALL") ? 2 : 1;
+                    // The last branch's ORDER BY orders the whole union.
+                    int ob = k == t.Count ? Find(b, 1, "ORDER") : -1;
+                    var order = ob > 0 && ob + 1 < b.Count && b[ob + 1].Is("BY") ? b.Skip(ob).ToList() : new List<N>();
+                    if (order.Count > 0) b = b.Take(ob).ToList();
+                    var q = Query(b, false);
+                    o.AddRange(w < b.Count && b[w].Is("TOP") ? L(N.G(q)) : q);
+                    if (k == t.Count) { o.AddRange(Expr(order)); break; }
+                    o.Add(t[k]); s = k + 1;
+                    if (s < t.Count && t[s].Is("ALL", "DISTINCT")) o.Add(t[s++]);
+                    k = s;
+                }
+                return o;
+            }
             int i = 1; bool distinct = false; string limit = null;
             if (i < t.Count && t[i].Is("DISTINCT", "ALL")) { distinct = t[i].Is("DISTINCT"); i++; }
             if (i + 1 < t.Count && t[i].Is("TOP"))
