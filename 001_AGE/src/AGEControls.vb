@@ -331,7 +331,7 @@ Public Class AGEControls
         'looping para obter os nomes de colunas
         For Each dc As DataGridViewColumn In Cols
             xlDest = CType(xlSheet.Cells(countRow, col), Office.Interop.Excel.Range)
-            xlDest.Value = dc.HeaderCell.FormattedValue
+            xlDest.Value = dc.HeaderText
             xlDest.HorizontalAlignment = EnumGridExcel(dc.HeaderCell.Style.Alignment)
             If dc.HeaderCell.Style.BackColor <> System.Drawing.Color.Empty Then
                 xlDest.Interior.Color = Drawing.ColorTranslator.ToOle(dc.HeaderCell.Style.BackColor)
