@@ -464,9 +464,10 @@ Public Class Conciliacao
             Dim HVisible As Integer = Convert.ToInt32(OForm.XETag.Attribute(lbHGrade, "defaultvalue"))
 
             Dim HScroll As HScrollBar = FGrade.Controls.OfType(Of HScrollBar).SingleOrDefault
-            If HScroll.Visible = False Then
+            If HScroll.Visible = False AndAlso FGrade.RowCount > 0 Then
 
-                Dim lRow As Integer = FGrade.Rows.GetLastRow(DataGridViewElementStates.Displayed)
+                ' Mono's Rows.GetLastRow(Displayed) gives the last row, displayed or not (or one past it).
+                Dim lRow As Integer = FGrade.FirstDisplayedScrollingRowIndex + FGrade.DisplayedRowCount(True) - 1
                 Dim fRow As Rectangle = FGrade.GetRowDisplayRectangle(lRow, True)
                 Dim nHeight As Integer = fRow.Height
                 HVisible = HVisible - (FGrade.Rows(lRow).Height - nHeight)
@@ -1778,7 +1779,7 @@ Valor { .Cells("Valor").FormattedValue} Compensado { .Cells("Compensacao").Forma
                     Rects.Nr = cmd.ExecuteNonQuery
                     If Rects.Nr = 0 Then Throw New AGEClass.DataException("Não foi possível criar Lançamento Estorno Destino.")
 
-                    sQueryOIni = $"UPDate BancoConta Set Saldo=Saldo-{DBNumber(dgr.Cells("Valor").FormattedValue)} Where BancoContaNr={dgr.Cells("BancoContaNr").Value}"
+                    sQueryOIni = $"UPDate BancoConta Set Saldo=Saldo-({DBNumber(dgr.Cells("Valor").FormattedValue)}) Where BancoContaNr={dgr.Cells("BancoContaNr").Value}"
                     cmd.CommandText = sQueryOIni
                     Rects.Nr = cmd.ExecuteNonQuery
                     If Rects.Nr = 0 Then Throw New AGEClass.DataException("Não foi possível atualizar saldo banco origem.")
@@ -1891,7 +1892,7 @@ Valor { .Cells("Valor").FormattedValue} Compensado { .Cells("Compensacao").Forma
                     Rects.Nr = cmd.ExecuteNonQuery
                     If Rects.Nr = 0 Then Throw New AGEClass.DataException("Não foi possível criar Lançamento Estorno Origem.")
 
-                    Dim sQueryI As String = $"UPDate BancoConta Set Saldo=Saldo-{DBNumber(dgr.Cells("Valor").FormattedValue)} Where BancoContaNr={dgr.Cells("BancoContaNr").Value}"
+                    Dim sQueryI As String = $"UPDate BancoConta Set Saldo=Saldo-({DBNumber(dgr.Cells("Valor").FormattedValue)}) Where BancoContaNr={dgr.Cells("BancoContaNr").Value}"
                     cmd.CommandText = sQueryI
                     Rects.Nr = cmd.ExecuteNonQuery
                     If Rects.Nr = 0 Then Throw New AGEClass.DataException("Não foi possível atualizar Saldo Conta Bancária.")

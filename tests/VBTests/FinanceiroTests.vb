@@ -2,8 +2,9 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' The finance screens through their own handlers: receivables (Receber) and their settlement
-''' (CRBaixa), payables (Pagar, CPBaixa), manual bank movements (BancoLanc) and closed bank
-''' periods (FechBancario), each test with registers of its own, removed at its end.
+''' (CRBaixa), payables (Pagar, CPBaixa), manual bank movements (BancoLanc), their reconciliation
+''' (Conciliacao) and closed bank periods (FechBancario), each test with registers of its own,
+''' removed at its end.
 ''' </summary>
 Public Class FinanceiroTests
     Private Class Cadastro
@@ -38,11 +39,11 @@ Public Class FinanceiroTests
 
     ''' <summary>Types a value into a field and leaves it, as the user does (the field's lookup runs).</summary>
     Private Function Digita(f As Form, campo As String, valor As String) As List(Of String)
-        Dim c = f.Controls(campo)
+        Dim c = f.Controls.Find(campo, True)(0)
         Return Mensagens(Sub()
                              c.Focus()
                              c.Text = valor
-                             f.SelectNextControl(c, True, True, False, True)
+                             c.Parent.SelectNextControl(c, True, True, False, True)
                          End Sub)
     End Function
 
@@ -56,6 +57,29 @@ Public Class FinanceiroTests
                                    If d Is Nothing Then Return
                                    Dim aperta = Sub(m As String, c As String) If m.EndsWith("_Click") Then Chama(d, m, d.Controls(c), EventArgs.Empty) Else Chama(d, m, d.Controls(c))
                                    If feito Then aperta(fecha.Split(":"c)(0), fecha.Split(":"c)(1)) Else feito = True : aperta(metodo, botao)
+                               End Sub
+            t.Start()
+            Return Mensagens(acao, DialogResult.Yes)
+        End Using
+    End Function
+
+    ''' <summary>Runs acao while a timer, in the EditControl dialog it opens, fills a field, leaves it
+    ''' for the button (as a click does) and presses the button (ExecuteCall).</summary>
+    Private Function NaEdicao(botao As String, campo As String, valor As String, acao As Action) As List(Of String)
+        Dim passo = 0
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "EditControl" AndAlso x.Visible)
+                                   If d Is Nothing Then Return
+                                   passo += 1
+                                   If passo = 1 Then
+                                       If campo <> "" Then d.Controls(campo).Text = valor
+                                       d.Controls(botao).Focus()
+                                   ElseIf passo = 2 Then
+                                       Chama(d, "ExecuteCall", d.Controls(botao))
+                                   Else
+                                       d.Close()
+                                   End If
                                End Sub
             t.Start()
             Return Mensagens(acao, DialogResult.Yes)
@@ -292,6 +316,112 @@ Public Class FinanceiroTests
                 Assert.Equal({"Confirma a a liberação do Perído?"}, Mensagens(Sub() Chama(f, "RemoveRow", g.Rows(1)), DialogResult.Yes))
                 Assert.Equal(1, g.Rows.Count)
                 Assert.Equal(Today.AddDays(-20), CDate(Consulta("Select Max(Dia) From BancoConciliacao Where BancoContaNr=@p0", c.Conta)))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub ConciliacaoCompensaLancamentoEFechaPeriodo()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim conta = c.Marca.Substring(0, 6)
+        Try
+            Using f As New AGE.BancoLanc
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Operacao(f, c, conta, 1)
+                Digita(f, "Lancamento", Today.AddDays(-1).ToString("dd/MM/yyyy"))
+                Digita(f, "Valor", "100,00")
+                Digita(f, "FormaPagtoNr", c.Forma)
+                Assert.Equal({"Confirma lançamento não compensado?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
+            End Using
+            Assert.Equal(100D, CDec(Consulta("Select Vinculado From BancoConta Where BancoContaNr=@p0", c.Conta)))
+
+            Using f As New AGE.Conciliacao
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim d = f.Controls("Dialog")
+                Digita(f, "BancoNr", "341")
+                Digita(f, "ContaBancaria", conta)
+                Assert.Equal("100,00", d.Controls("Vinculado").Text)
+                Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
+                Dim pesquisa = Sub() Chama(f, "GetPesquisa", d.Controls("cmdPesquisar"))
+                Assert.Empty(Mensagens(pesquisa))
+                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Assert.Equal(1, g.Rows.Count)
+                Assert.Equal(100D, CDec(g.Rows(0).Cells("SaldoVinc").Value))
+
+                g.Rows(0).Selected = True
+                Dim b = f.Controls("Result").Controls("Botoeira")
+                Assert.Empty(NaEdicao("cmdCompensar", "", "", Sub() Chama(f, "ShowCompensar", b.Controls("Compensar"))))
+                Assert.Equal(100D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.Equal(0D, CDec(Consulta("Select Vinculado From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.Equal(2, g.Rows.Count)
+                Assert.Equal(100D, CDec(g.Rows(1).Cells("SaldoDia").Value))
+                Assert.Equal(0D, CDec(g.Rows(1).Cells("SaldoVinc").Value))
+
+                Dim fecha = Function() Mensagens(Sub() Chama(f, "ClosePeriod", b.Controls("Fechar")), DialogResult.Yes)
+                Dim msgs = fecha()
+                Assert.Equal(2, msgs.Count)
+                Assert.Equal("Período fechado com sucesso.", msgs(1))
+                Assert.Equal(100D, CDec(Consulta("Select Saldo From BancoConciliacao Where BancoContaNr=@p0 And Dia=@p1", c.Conta, Today)))
+                Assert.Equal("Já existe um fechamento com data igual ou inferior a data de fechamento informada.", fecha()(1))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub ConciliacaoEstornaCompensacaoERecalculaSaldo()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim conta = c.Marca.Substring(0, 6)
+        Try
+            Using f As New AGE.BancoLanc
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Operacao(f, c, conta, 2)
+                Digita(f, "Lancamento", Today.AddDays(-2).ToString("dd/MM/yyyy"))
+                Digita(f, "Valor", "40,00")
+                Digita(f, "FormaPagtoNr", c.Forma)
+                Assert.Equal({"Confirma lançamento não compensado?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
+            End Using
+            Assert.Equal(40D, CDec(Consulta("Select Emitidos From BancoConta Where BancoContaNr=@p0", c.Conta)))
+
+            Using f As New AGE.Conciliacao
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim d = f.Controls("Dialog")
+                Dim b = f.Controls("Result").Controls("Botoeira")
+                Digita(f, "BancoNr", "341")
+                Digita(f, "ContaBancaria", conta)
+                Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdPesquisar"))))
+                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                g.Rows(0).Selected = True
+                Assert.Empty(NaEdicao("cmdCompensar", "DiaCorrente", Today.AddDays(-1).ToString("dd/MM/yyyy"), Sub() Chama(f, "ShowCompensar", b.Controls("Compensar"))))
+                Assert.Equal(-40D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.Equal(0D, CDec(Consulta("Select Emitidos From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.Equal(2, g.Rows.Count)
+
+                ' The original points to its clearing entry, which is the one to reverse.
+                g.ClearSelection()
+                g.Rows(0).Selected = True
+                Dim clearing = g.Rows(1).Cells("OPBancariaNr").Value
+                Assert.Equal({$"Necessário estornar operação de Compensação ({clearing})."}, Mensagens(Sub() Chama(f, "ShowEstornar", b.Controls("Estornar"))))
+                g.ClearSelection()
+                g.Rows(1).Selected = True
+                Assert.Equal({$"Data de estorno maior do que data de compensação.{vbCr}{vbCr}Confirma o Estorno da Operação Bancária?"},
+                             NaEdicao("cmdEstornar", "Motivo", "Cheque devolvido", Sub() Chama(f, "ShowEstornar", b.Controls("Estornar"))))
+                Assert.Equal(0D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.Equal(3, g.Rows.Count)
+                Assert.Equal(40D, CDec(g.Rows(2).Cells("Valor").Value))
+
+                ' The balance recalculated from the movements is the one the operations kept.
+                Consulta("Update BancoConta Set Saldo=999, Emitidos=999, Vinculado=999 Where BancoContaNr=@p0", c.Conta)
+                Assert.Equal({"Confirma recálculo do Saldo?"}, Mensagens(Sub() Chama(f, "ShowSaldo", b.Controls("Saldo")), DialogResult.Yes))
+                Assert.Equal(0D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.Equal(0D, CDec(Consulta("Select Emitidos From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.Equal(0D, CDec(Consulta("Select Vinculado From BancoConta Where BancoContaNr=@p0", c.Conta)))
             End Using
         Finally
             Remove(c)

@@ -566,3 +566,35 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('FechBancario', 'ContaBancaria', N'Conta bancária', N'Select BancoContaNr From BancoConta Where BancoNr=@BancoNr And ContaBancaria=@ContaBancaria', 'BancoNr,ContaBancaria'),
 ('FechBancario', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=@BancoNr Order By ContaBancaria', 'BancoNr')
 GO
+
+-- Stored queries of the bank reconciliation screen (Conciliacao): lookups, the balance recalculation and the
+-- searches (Numero = sum of the filled filters' qnumber: account 1, from 2, until 4, cleared 8, to clear 16)
+-- over the template M, whose running balances follow how a movement reaches the account: cleared on its day
+-- (OPCompensacao = its own number) or by a later clearing entry (the original points to a higher number, the
+-- entry back to it) counts in Saldo; until then a credit counts in Vinculado and a debit in Emitidos.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo) VALUES
+('Conciliacao', 'BancoNr', N'Banco', N'Select BancoNr, Banco From Banco Where BancoNr=@BancoNr', 'BancoNr', NULL, NULL),
+('Conciliacao', 'BrwBanco', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', '', NULL, NULL),
+('Conciliacao', 'ContaBancaria', N'Conta bancária e sua posição',
+ N'Select BancoContaNr, ContaBancaria, Tipo, IsNull(Saldo,0) Saldo, IsNull(Credito,0) Credito, IsNull(Vinculado,0) Vinculado, IsNull(Emitidos,0) Emitidos From BancoConta Where BancoNr=@BancoNr And ContaBancaria=@ContaBancaria',
+ 'BancoNr,ContaBancaria', NULL, NULL),
+('Conciliacao', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=@BancoNr Order By ContaBancaria', 'BancoNr', NULL, NULL),
+('Conciliacao', 'Recalcula', N'Saldo, emitidos e vinculado da conta pelos seus lançamentos', N'Select IsNull(Sum(Case When MV.OPCompensacao>0 And MV.OPCompensacao<=MV.OPBancariaNr Then MV.Valor Else 0 End),0) Saldo,
+ IsNull(Sum(Case When MV.DC=0 Then 0 When IsNull(MV.OPCompensacao,0)=0 Or MV.OPCompensacao>MV.OPBancariaNr Then -MV.Valor When MV.OPCompensacao<MV.OPBancariaNr Then MV.Valor Else 0 End),0) Emitidos,
+ IsNull(Sum(Case When MV.DC<>0 Then 0 When IsNull(MV.OPCompensacao,0)=0 Or MV.OPCompensacao>MV.OPBancariaNr Then MV.Valor When MV.OPCompensacao<MV.OPBancariaNr Then -MV.Valor Else 0 End),0) Vinculado
+ From BancoMV MV Where MV.BancoContaNr=@BancoContaNr', 'BancoContaNr', NULL, NULL),
+('Conciliacao', 'M', N'Lançamentos da conta com saldos acumulados (modelo)', N'Select M.* From (Select MV.OPBancariaNr, IsNull(MV.OPOrigem,0) OPOrigem, MV.BancoContaNr, MV.BancoContaNrcp, MV.OperacaoTP, OB.Operacao, MV.DC, MV.Valor, MV.Lancamento, MV.Compensacao, IsNull(MV.OPCompensacao,0) OPCompensacao, IsNull(MV.OPEstorno,0) OPEstorno, MV.Estorno, FP.FormaPagto, MV.FormaPagtoDoc, MV.Favorecido, MV.Historico,
+ Sum(Case When MV.OPCompensacao>0 And MV.OPCompensacao<=MV.OPBancariaNr Then MV.Valor Else 0 End) Over (Order By MV.OPBancariaNr Rows Unbounded Preceding) SaldoDia,
+ Sum(Case When MV.DC<>0 Then 0 When IsNull(MV.OPCompensacao,0)=0 Or MV.OPCompensacao>MV.OPBancariaNr Then MV.Valor When MV.OPCompensacao<MV.OPBancariaNr Then -MV.Valor Else 0 End) Over (Order By MV.OPBancariaNr Rows Unbounded Preceding) SaldoVinc,
+ Sum(Case When MV.DC=0 Then 0 When IsNull(MV.OPCompensacao,0)=0 Or MV.OPCompensacao>MV.OPBancariaNr Then -MV.Valor When MV.OPCompensacao<MV.OPBancariaNr Then MV.Valor Else 0 End) Over (Order By MV.OPBancariaNr Rows Unbounded Preceding) SaldoEmit
+ From BancoMV MV Left Join OperacaoBancaria OB On OB.OperacaoTP=MV.OperacaoTP Left Join FormaPagto FP On FP.FormaPagtoNr=MV.FormaPagtoNr
+ Where MV.BancoContaNr=@BancoContaNr And MV.Lancamento<=@Ate) M Where :Wherex: Order By M.OPBancariaNr', '', NULL, NULL),
+('Conciliacao', '5', N'Lançamentos todos da conta até [Ate]', N'1=1', 'BancoContaNr,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] até [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '13', N'Lançamentos compensados da conta até [Ate]', N'M.OPCompensacao>0', 'BancoContaNr,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] até [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '21', N'Lançamentos a compensar da conta até [Ate]', N'M.OPCompensacao=0', 'BancoContaNr,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] até [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '29', N'Lançamentos todos da conta até [Ate]', N'1=1', 'BancoContaNr,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] até [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '7', N'Lançamentos todos da conta de [De] a [Ate]', N'M.Lancamento>=@De And 1=1', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '15', N'Lançamentos compensados da conta de [De] a [Ate]', N'M.Lancamento>=@De And M.OPCompensacao>0', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '23', N'Lançamentos a compensar da conta de [De] a [Ate]', N'M.Lancamento>=@De And M.OPCompensacao=0', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '31', N'Lançamentos todos da conta de [De] a [Ate]', N'M.Lancamento>=@De And 1=1', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M')
+GO
