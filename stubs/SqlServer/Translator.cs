@@ -334,6 +334,12 @@ namespace SqlServerStandIn
             && g.Sub.All(x => x.IsOp(",") || x.IsOp("=") || x.Kind == K.Group || x.Kind == K.Num || (x.Kind == K.Word && Hints.Contains(x.S)));
 
         static readonly Regex DateLit = new Regex(@"^(\d{4})(\d{2})(\d{2})[ T](\d{1,2}):(\d{2})(?::(\d{2})(\.\d{1,7})?)?$");
+        /// <summary>SQL Server's unseparated date and time text ('20240131 13:45:00.123') as MariaDB reads it; other text unchanged.</summary>
+        internal static string IsoDate(string s)
+        {
+            var m = DateLit.Match(s);
+            return m.Success ? $"{m.Groups[1]}-{m.Groups[2]}-{m.Groups[3]} {m.Groups[4]}:{m.Groups[5]}:{(m.Groups[6].Success ? m.Groups[6].Value : "00")}{m.Groups[7]}" : s;
+        }
 
         List<N> Expr(List<N> t)
         {
@@ -375,8 +381,7 @@ namespace SqlServerStandIn
                         else o.Add(routine ? N.Q(n.S) : n);
                         break;
                     case K.Str:
-                        var m = DateLit.Match(n.S);
-                        o.Add(m.Success ? N.Lit($"{m.Groups[1]}-{m.Groups[2]}-{m.Groups[3]} {m.Groups[4]}:{m.Groups[5]}:{(m.Groups[6].Success ? m.Groups[6].Value : "00")}{m.Groups[7]}") : n);
+                        o.Add(N.Lit(IsoDate(n.S)));
                         break;
                     default: o.Add(n); break;
                 }
@@ -609,6 +614,28 @@ namespace SqlServerStandIn
                 }
                 var rest = t.Skip(j).ToList();
                 o.AddRange(rest.Count > 0 && rest[0].Is("SELECT") ? Query(rest, top) : Expr(rest));
+                return o;
+            }
+            // SELECT … UNION [ALL] SELECT …: each branch on its own; one with TOP goes in parentheses,
+            // as MariaDB takes a LIMIT only on a whole union or on a parenthesized branch.
+            if (t[0].Is("SELECT") && Find(t, 1, "UNION", "EXCEPT", "INTERSECT") > 0)
+            {
+                var o = new List<N>(); int s = 0;
+                for (int k = 1; k <= t.Count; k++)
+                {
+                    if (k < t.Count && !t[k].Is("UNION", "EXCEPT", "INTERSECT")) continue;
+                    var b = t.GetRange(s, k - s); int w = b.Count > 1 && b[1].Is("DISTINCT", "ALL") ? 2 : 1;
+                    // The last branch's ORDER BY orders the whole union.
+                    int ob = k == t.Count ? Find(b, 1, "ORDER") : -1;
+                    var order = ob > 0 && ob + 1 < b.Count && b[ob + 1].Is("BY") ? b.Skip(ob).ToList() : new List<N>();
+                    if (order.Count > 0) b = b.Take(ob).ToList();
+                    var q = Query(b, false);
+                    o.AddRange(w < b.Count && b[w].Is("TOP") ? L(N.G(q)) : q);
+                    if (k == t.Count) { o.AddRange(Expr(order)); break; }
+                    o.Add(t[k]); s = k + 1;
+                    if (s < t.Count && t[s].Is("ALL", "DISTINCT")) o.Add(t[s++]);
+                    k = s;
+                }
                 return o;
             }
             int i = 1; bool distinct = false; string limit = null;

@@ -83,7 +83,7 @@ CREATE INDEX IX_MVEstoqueItem_Produto ON MVEstoqueItem (ProdutoNr, LocalNr, nLot
 GO
 
 -- Kinds of document (Comprovante) a movement can carry; ComprovanteTP is matched as two digits
--- against OperacaoCVP.DocsNr.
+-- against OperacaoCVP.DocsNr; TituloTP is the title kind (Titulos) of the installments finance draws from one.
 CREATE TABLE Comprovantes (
     ComprovanteTP int NOT NULL,
     Comprovante nvarchar(60) NOT NULL,
