@@ -220,13 +220,8 @@ GO
 
 -- Material requisition (ReqMaterial, old-style): a production order's materials leave a location
 -- (Requisição, Mov -1) or come back to it (Devolução, Mov 1), numbered by 'Estoque' and by the
--- document 'ReqMaterial'. The order (OrdemProducao/OPInsumo load earlier, borrowed in
--- 100-cadastros.sql until 500-producao.sql holds them) gives its company, the location its
--- materials come from, its start day and each material's quantity.
-ALTER TABLE OrdemProducao ADD PVendaNr int NULL, LocalNr int NULL, dtInicio date NULL, Qtde decimal(18, 4) NULL
-GO
-ALTER TABLE OPInsumo ADD Qtde decimal(18, 6) NULL
-GO
+-- document 'ReqMaterial'. The order (OrdemProducao/OPInsumo, 500-producao.sql) gives its
+-- company, the location its materials come from, its start day and each material's quantity.
 INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'ReqMaterial', 1, N'Requisição de Material', N'Estoque')
 GO
 -- 8200 and 8300 make the two flags of tQuery: the requisitioner is required (1), materials already
