@@ -84,7 +84,8 @@ namespace SqlServerStandIn
             Helpers(database);
         }
 
-        // Functions the translation relies on (CAST(x AS BIT) → tsql_bit(x), typed as bit), created once per database.
+        // Functions the translation relies on (CAST(x AS BIT) → tsql_bit(x), typed as bit; CAST(x AS INT) → tsql_int(x),
+        // typed as int), created once per database.
         void Helpers(string database)
         {
             if (HelpersReady.Add(database))
@@ -92,6 +93,7 @@ namespace SqlServerStandIn
                 {
                     Exec("CREATE FUNCTION IF NOT EXISTS tsql_bit(v VARCHAR(64)) RETURNS BOOLEAN DETERMINISTIC " +
                          "RETURN CASE WHEN v IS NULL THEN NULL WHEN v = 'true' THEN 1 WHEN v = 'false' THEN 0 ELSE v + 0 <> 0 END");
+                    Exec("CREATE FUNCTION IF NOT EXISTS tsql_int(v DECIMAL(38,10)) RETURNS INT DETERMINISTIC RETURN TRUNCATE(v, 0)");
                 }
                 catch (MySqlException) { HelpersReady.Remove(database); }
         }
@@ -141,7 +143,7 @@ namespace SqlServerStandIn
             {
                 case null: case DBNull _: return "NULL";
                 case bool b: return b ? "1" : "0";
-                case string str: return "'" + str.Replace("'", "''") + "'";
+                case string str: return "'" + Translator.IsoDate(str).Replace("'", "''") + "'";
                 case DateTime dt: return t?.Type == 0x28 ? $"CAST('{dt:yyyy-MM-dd}' AS DATE)" : $"CAST('{dt.ToString("yyyy-MM-dd HH:mm:ss.ffffff", ic)}' AS DATETIME(6))";
                 case DateTimeOffset dto: return Lit(dto.DateTime);
                 case TimeSpan ts: return $"CAST('{(int)ts.TotalHours}:{ts.Minutes:00}:{ts.Seconds:00}.{ts.Ticks % 10000000 / 10:000000}' AS TIME(6))";
@@ -214,8 +216,12 @@ namespace SqlServerStandIn
                 bool rows = false;
                 do if (r.FieldCount > 0) { Send(r, w, doneTok); rows = true; } while (r.NextResult());
                 r.Close();
-                if (!rows && cmd != 0 && !(sql.StartsWith("BEGIN NOT ATOMIC") && r.RecordsAffected <= 0))
-                    w.Done(doneTok, nocount ? 1 : 0x11, cmd, Math.Max(0, r.RecordsAffected));
+                // A block's own count is the rows its INSERT/UPDATE/DELETEs touched (@tsql_dml), also
+                // beside the rows it returned, as SQL Server counts a batch's DML for ExecuteNonQuery.
+                long n = r.RecordsAffected;
+                if (sql.StartsWith("BEGIN NOT ATOMIC")) using (var d = new MySqlCommand("SELECT @tsql_dml", my)) { var v = d.ExecuteScalar(); n = v is DBNull || v == null ? 0 : Convert.ToInt64(v); }
+                if ((!rows || sql.StartsWith("BEGIN NOT ATOMIC")) && cmd != 0 && !(sql.StartsWith("BEGIN NOT ATOMIC") && n <= 0))
+                    w.Done(doneTok, nocount ? 1 : 0x11, cmd, Math.Max(0, n));
             }
         }
 

@@ -219,8 +219,14 @@ namespace SqlServerStandIn
         public List<Unit> Units(Stmt s)
         {
             if (s.Kind == "simple") return Simple(s.T);
-            return new List<Unit> { new Unit { Sql = "BEGIN NOT ATOMIC blk: BEGIN " + Block(s) + " END; END", Cmd = 0xC5 } };
+            // Inside a block @@ROWCOUNT is @tsql_rc, kept after each statement, and @tsql_dml sums the
+            // rows its INSERT/UPDATE/DELETEs touched: the block's own row count (RunSql).
+            inBlock = true;
+            try { return new List<Unit> { new Unit { Sql = "BEGIN NOT ATOMIC blk: BEGIN SET " + RowCount + ", @tsql_dml = 0; " + Block(s) + " END; END", Cmd = 0xC5 } }; }
+            finally { inBlock = false; }
         }
+        bool inBlock;
+        const string RowCount = "@tsql_rc = (CASE WHEN ROW_COUNT() < 0 THEN FOUND_ROWS() ELSE ROW_COUNT() END)";
 
         string Block(Stmt s)
         {
@@ -230,7 +236,7 @@ namespace SqlServerStandIn
                 case "if": return "IF " + Emit(Expr(s.Cond)) + " THEN " + Nz(Block(s.Then)) + (s.Else != null ? " ELSE " + Nz(Block(s.Else)) : "") + " END IF; ";
                 case "while": return "WHILE " + Emit(Expr(s.Cond)) + " DO " + Nz(Block(s.Then)) + " END WHILE; ";
                 default:
-                    return string.Concat(Simple(s.T).Select(u => u.Sql != null ? u.Sql + "; " : u.Dir == "return" ? "LEAVE blk; "
+                    return string.Concat(Simple(s.T).Select(u => u.Sql != null ? u.Sql + "; " + (!inBlock ? "" : "SET " + RowCount + "; " + (u.Cmd >= 0xC3 && u.Cmd <= 0xC5 ? "SET @tsql_dml = @tsql_dml + GREATEST(@tsql_rc, 0); " : "")) : u.Dir == "return" ? "LEAVE blk; "
                         : u.Dir == "begin" || u.Dir == "commit" || u.Dir == "rollback" ? (u.Dir == "begin" ? "START TRANSACTION; " : u.Dir.ToUpper() + "; ")
                         : u.Dir == "nocount" || u.Dir == "fmtonly" || u.Dir == "none" ? "" : throw new NotSupportedException(u.Dir + " inside IF/BEGIN blocks is not supported")));
             }
@@ -328,6 +334,12 @@ namespace SqlServerStandIn
             && g.Sub.All(x => x.IsOp(",") || x.IsOp("=") || x.Kind == K.Group || x.Kind == K.Num || (x.Kind == K.Word && Hints.Contains(x.S)));
 
         static readonly Regex DateLit = new Regex(@"^(\d{4})(\d{2})(\d{2})[ T](\d{1,2}):(\d{2})(?::(\d{2})(\.\d{1,7})?)?$");
+        /// <summary>SQL Server's unseparated date and time text ('20240131 13:45:00.123') as MariaDB reads it; other text unchanged.</summary>
+        internal static string IsoDate(string s)
+        {
+            var m = DateLit.Match(s);
+            return m.Success ? $"{m.Groups[1]}-{m.Groups[2]}-{m.Groups[3]} {m.Groups[4]}:{m.Groups[5]}:{(m.Groups[6].Success ? m.Groups[6].Value : "00")}{m.Groups[7]}" : s;
+        }
 
         List<N> Expr(List<N> t)
         {
@@ -369,8 +381,7 @@ namespace SqlServerStandIn
                         else o.Add(routine ? N.Q(n.S) : n);
                         break;
                     case K.Str:
-                        var m = DateLit.Match(n.S);
-                        o.Add(m.Success ? N.Lit($"{m.Groups[1]}-{m.Groups[2]}-{m.Groups[3]} {m.Groups[4]}:{m.Groups[5]}:{(m.Groups[6].Success ? m.Groups[6].Value : "00")}{m.Groups[7]}") : n);
+                        o.Add(N.Lit(IsoDate(n.S)));
                         break;
                     default: o.Add(n); break;
                 }
@@ -382,7 +393,7 @@ namespace SqlServerStandIn
         {
             switch (v.ToUpperInvariant())
             {
-                case "@@ROWCOUNT": return Raw("(CASE WHEN ROW_COUNT() < 0 THEN FOUND_ROWS() ELSE ROW_COUNT() END)");
+                case "@@ROWCOUNT": return Raw(inBlock ? "@tsql_rc" : "(CASE WHEN ROW_COUNT() < 0 THEN FOUND_ROWS() ELSE ROW_COUNT() END)");
                 case "@@IDENTITY": return Raw("CAST(LAST_INSERT_ID() AS DECIMAL(38,0))");
                 case "@@TRANCOUNT": return Raw(TranCount.ToString());
                 case "@@SPID": return Raw("CONNECTION_ID()");
@@ -413,13 +424,15 @@ namespace SqlServerStandIn
                 var seg = t.GetRange(s, i - s); var parts = Split(seg, "+"); var last = parts[parts.Count - 1];
                 N alias = last.Count > 1 && last[last.Count - 1].IsName && last[last.Count - 2].Kind != K.Op ? last[last.Count - 1] : null;
                 if (alias != null) last.RemoveAt(last.Count - 1);
-                if (parts.Count > 1 && parts.All(p => p.Count > 0) && parts.Any(Stringy) && !parts.Any(p => p.Count == 1 && p[0].Kind == K.Num)) { o.AddRange(L(N.W("__CONCAT"), N.G(Join(parts)))); if (alias != null) o.Add(alias); }
+                if (parts.Count > 1 && parts.All(p => p.Count > 0) && parts.Any(Stringy) && !parts.Any(p => p.Count == 1 && (p[0].Kind == K.Num || NumParam(p[0])))) { o.AddRange(L(N.W("__CONCAT"), N.G(Join(parts)))); if (alias != null) o.Add(alias); }
                 else o.AddRange(seg);
                 if (i < t.Count) o.Add(t[i]);
                 s = i + 1;
             }
             return o;
         }
+        // A parameter sent as a number: text + number adds in T-SQL (int outranks nvarchar).
+        bool NumParam(N n) => n.Kind == K.Var && Params.TryGetValue(n.S, out var v) && (v is int || v is long || v is short || v is byte || v is decimal || v is double || v is float);
         bool Stringy(List<N> p)
         {
             if (p.Count == 1) return p[0].Kind == K.Str || (p[0].Kind == K.Var && StrVars.Contains(p[0].S)) || (p[0].Kind == K.Group && Split(p[0].Sub, "+").Count > 1 && Split(p[0].Sub, "+").Any(Stringy));
@@ -494,7 +507,8 @@ namespace SqlServerStandIn
         {
             string tn = type[0].U;
             if (tn == "BIT") return Call("tsql_bit", e);
-            if (tn == "INT" || tn == "INTEGER" || tn == "BIGINT" || tn == "SMALLINT" || tn == "TINYINT")
+            if (tn == "INT" || tn == "INTEGER") return Call("tsql_int", e);
+            if (tn == "BIGINT" || tn == "SMALLINT" || tn == "TINYINT")
                 return L(N.W("CAST"), N.G(Call("TRUNCATE", e, Raw("0")).Concat(Raw("AS SIGNED"))));
             return L(N.W("CAST"), N.G(e.Concat(L(N.W("AS"), N.W(MType(type, true))))));
         }
@@ -600,6 +614,28 @@ namespace SqlServerStandIn
                 }
                 var rest = t.Skip(j).ToList();
                 o.AddRange(rest.Count > 0 && rest[0].Is("SELECT") ? Query(rest, top) : Expr(rest));
+                return o;
+            }
+            // SELECT … UNION [ALL] SELECT …: each branch on its own; one with TOP goes in parentheses,
+            // as MariaDB takes a LIMIT only on a whole union or on a parenthesized branch.
+            if (t[0].Is("SELECT") && Find(t, 1, "UNION", "EXCEPT", "INTERSECT") > 0)
+            {
+                var o = new List<N>(); int s = 0;
+                for (int k = 1; k <= t.Count; k++)
+                {
+                    if (k < t.Count && !t[k].Is("UNION", "EXCEPT", "INTERSECT")) continue;
+                    var b = t.GetRange(s, k - s); int w = b.Count > 1 && b[1].Is("DISTINCT", "ALL") ? 2 : 1;
+                    // The last branch's ORDER BY orders the whole union.
+                    int ob = k == t.Count ? Find(b, 1, "ORDER") : -1;
+                    var order = ob > 0 && ob + 1 < b.Count && b[ob + 1].Is("BY") ? b.Skip(ob).ToList() : new List<N>();
+                    if (order.Count > 0) b = b.Take(ob).ToList();
+                    var q = Query(b, false);
+                    o.AddRange(w < b.Count && b[w].Is("TOP") ? L(N.G(q)) : q);
+                    if (k == t.Count) { o.AddRange(Expr(order)); break; }
+                    o.Add(t[k]); s = k + 1;
+                    if (s < t.Count && t[s].Is("ALL", "DISTINCT")) o.Add(t[s++]);
+                    k = s;
+                }
                 return o;
             }
             int i = 1; bool distinct = false; string limit = null;

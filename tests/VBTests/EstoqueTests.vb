@@ -43,7 +43,7 @@ Public Class EstoqueTests
     End Sub
 
     ''' <summary>Types a header field and leaves it, as its validation runs then.</summary>
-    Private Shared Function Campo(f As Form, nome As String, texto As String) As List(Of String)
+    Private Shared Function Campo(f As Control, nome As String, texto As String) As List(Of String)
         Dim c = f.Controls(nome)
         c.Text = texto
         Return Mensagens(Sub() OForm.Funcs.VDActiveControl(c))
@@ -63,6 +63,11 @@ Public Class EstoqueTests
     Private Shared Sub Estoca(produto As Integer, local As Integer, qtde As Decimal, Optional lote As String = "", Optional custo As Decimal = 2)
         Consulta("Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto, dVal) Values (1, 0, @p0, @p1, @p2, @p3, @p4, @p5)", produto, local, lote, qtde, custo, If(lote = "", CObj(DBNull.Value), Now.Date.AddYears(1)))
     End Sub
+
+    ''' <summary>Number of the stock operation (OperacaoCVP, MovimentoNr -1) of that name.</summary>
+    Private Shared Function Operacao(nome As String) As String
+        Return Consulta("Select OperacaoNr From OperacaoCVP Where MovimentoNr=-1 And Operacao=@p0", nome).ToString
+    End Function
 
     Private Shared Function Saldo(produto As Integer, local As Integer, Optional lote As String = "") As Decimal
         Return Consulta("Select EstoqueFisico From Estoque Where Ano=0 And PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1 And nLote=@p2", produto, local, lote)
@@ -87,7 +92,7 @@ Public Class EstoqueTests
             Assert.Equal({"Confirma exclusão do local de estoque?", "Existe movimentação de estoque nesse Local"},
                          Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Local", nome)), DialogResult.Yes))
             Consulta("Delete From Estoque Where LocalNr=@p0", nr)
-            Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Local", nome)), DialogResult.Yes)
+            Assert.Equal({"Confirma exclusão do local de estoque?"}, Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Local", nome)), DialogResult.Yes))
             Assert.Null(Consulta("Select LocalNr From EstoqueLocal Where LocalNr=@p0", nr))
         End Using
     End Sub
@@ -98,7 +103,7 @@ Public Class EstoqueTests
         Dim p = Produtos(), l = Locais()
         Try
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "901") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Entrada Manual")) : Campo(f, "LocalNr", l(0).ToString)
                 Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
                 Assert.Equal("Entrada Manual", f.Controls("Operacao").Text)
                 Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
@@ -113,7 +118,7 @@ Public Class EstoqueTests
             Assert.Equal(3D, Saldo(p(1).Nr, l(0), "L1"))
             Assert.Equal(12D, CDec(Consulta("Select Valor From MVEstoqueItem Where ProdutoNr=@p0", p(1).Nr)))
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "902") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Saída Manual")) : Campo(f, "LocalNr", l(0).ToString)
                 Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
                 Chama(f, "ShowItens", f.Controls("cmdItens"))
                 Celula(f, 0, "Codigo", p(0).Codigo)
@@ -122,7 +127,7 @@ Public Class EstoqueTests
                 Assert.True(Chama(f, "UPDateForm", True))
             End Using
             Assert.Equal(6D, Saldo(p(0).Nr, l(0)))
-            Assert.Equal(-4D, CDec(Consulta("Select Qtde From MVEstoqueItem MI Inner Join MVEstoque MV On MV.OcorrenciaNr=MI.OcorrenciaNr Where MI.ProdutoNr=@p0 And MV.OperacaoNr=902", p(0).Nr)))
+            Assert.Equal(-4D, CDec(Consulta("Select Qtde From MVEstoqueItem MI Inner Join MVEstoque MV On MV.OcorrenciaNr=MI.OcorrenciaNr Where MI.ProdutoNr=@p0 And MV.OperacaoNr=@p1", p(0).Nr, Operacao("Saída Manual"))))
         Finally
             Limpa(p, l)
         End Try
@@ -183,7 +188,7 @@ Public Class EstoqueTests
             Assert.Equal({-3D, 3D}, Consulta("Select Group_Concat(Qtde Order By ProdutoNr) From MVEstoqueItem Where ProdutoNr In (@p0, @p1)", p(0).Nr, p(1).Nr).ToString.Split(","c).Select(Function(x) Decimal.Parse(x, Globalization.CultureInfo.InvariantCulture)).ToArray)
             Assert.Equal(Now.Date, CDate(Consulta("Select UInventario From Estoque Where ProdutoNr=@p0", p(0).Nr)))
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", "901") : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Entrada Manual")) : Campo(f, "LocalNr", l(0).ToString)
                 Campo(f, "Dia", Now.AddDays(-1).ToString("dd/MM/yyyy"))
                 Chama(f, "ShowItens", f.Controls("cmdItens"))
                 Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "Qtde", "1")
@@ -193,6 +198,295 @@ Public Class EstoqueTests
             Assert.Equal(7D, Saldo(p(0).Nr, l(0)))
         Finally
             Limpa(p, l)
+        End Try
+    End Sub
+
+    ''' <summary>A product made of 2 of the first component and 1 of the second; its number first.</summary>
+    Private Shared Function Estrutura() As (Codigo As String, Nr As Integer)()
+        Dim p = Produtos().Concat(Produtos()).ToArray
+        Consulta("Insert Into ProdutoEstru (ProdutoNr, VersaoNr, Item, ProdutoNre, Qtde) Values (@p0, 0, 1, @p1, 2), (@p0, 0, 2, @p2, 1)", p(0).Nr, p(1).Nr, p(2).Nr)
+        Return p
+    End Function
+
+    Private Shared Sub Cabecalho(f As Form, local As Integer, codigo As String, lote As String, qtde As String)
+        Campo(f, "PVendaNr", "1") : Campo(f, "LocalNr", local.ToString) : Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
+        Campo(f, "Codigo", codigo) : Campo(f, "nLote", lote)
+        If lote <> "" AndAlso TypeOf f.Controls("dFab") Is TextBox Then
+            Campo(f, "dFab", Now.AddDays(-1).ToString("ddMMyyyy")) : Campo(f, "dVal", Now.AddYears(1).ToString("ddMMyyyy"))
+        End If
+        Campo(f, "Qtde", qtde)
+    End Sub
+
+    <Fact>
+    Sub MontagemConsomeComponentesCriaLoteERecusaSemSaldoOuEstrutura()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Estrutura(), l = Locais()
+        Try
+            Estoca(p(1).Nr, l(0), 10, "", 2) : Estoca(p(2).Nr, l(0), 3, "", 5)
+            Using f = Abre(Of AGE.Montagem)()
+                Cabecalho(f, l(0), p(3).Codigo, "", "1")
+                Assert.Equal({"Produto sem Estrutura."}, Mensagens(Sub() Assert.False(Chama(f, "ShowItens", f.Controls("cmdItens")))))
+            End Using
+            Using f = Abre(Of AGE.Montagem)()
+                Cabecalho(f, l(0), p(0).Codigo, "LA", "4")
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                Assert.Equal({"Saldo Insuficiente"}, Mensagens(Sub() Assert.False(Chama(f, "UPDateForm", True))))
+            End Using
+            Using f = Abre(Of AGE.Montagem)()
+                Cabecalho(f, l(0), p(0).Codigo, "LA", "2")
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(6D, Saldo(p(1).Nr, l(0)))
+            Assert.Equal(1D, Saldo(p(2).Nr, l(0)))
+            Assert.Equal(2D, Saldo(p(0).Nr, l(0), "LA"))
+            Assert.Equal(-4D, CDec(Consulta("Select Qtde From MVEstoqueItem Where ProdutoNr=@p0", p(1).Nr)))
+            Assert.Equal(18D, CDec(Consulta("Select Sum(MI.Valor) From MVEstoqueItem MI Inner Join MVEstoqueItem MP On MP.OcorrenciaNr=MI.OcorrenciaNr And MP.ProdutoNr=@p0 Where MI.Item>0", p(0).Nr)))
+        Finally
+            Consulta("Delete From ProdutoEstru Where ProdutoNr=@p0", p(0).Nr)
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub DesmontagemDevolveComponentesDoLoteERecusaAcimaDoEstoque()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Estrutura(), l = Locais()
+        Try
+            Estoca(p(0).Nr, l(0), 3, "LA", 20)
+            Using f = Abre(Of AGE.Desmontagem)()
+                Cabecalho(f, l(0), p(0).Codigo, "LA", "4")
+                Assert.Equal("3,0000", f.Controls("EstoqueL").Text)
+                Assert.Equal({"Quantidade a ser desmontada não por ser superior ao estoque atual!"}, Mensagens(Sub() Assert.False(Chama(f, "ShowItens", f.Controls("cmdItens")))))
+            End Using
+            Using f = Abre(Of AGE.Desmontagem)()
+                Cabecalho(f, l(0), p(0).Codigo, "LA", "2")
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(1D, Saldo(p(0).Nr, l(0), "LA"))
+            Assert.Equal(4D, Saldo(p(1).Nr, l(0)))
+            Assert.Equal(2D, Saldo(p(2).Nr, l(0)))
+        Finally
+            Consulta("Delete From ProdutoEstru Where ProdutoNr=@p0", p(0).Nr)
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    ''' <summary>A production order (series T) of p(0) at the location, started yesterday, whose materials are
+    ''' p(1) (6) and p(2) (3); the order screen is production's, so the test writes it.</summary>
+    Private Shared Function Ordem(p As (Codigo As String, Nr As Integer)(), local As Integer) As String
+        Dim nr = CStr(New Random().Next(100000, 999999))
+        Consulta("Insert Into OrdemProducao (OPSerie, OPNr, ProdutoNr, PVendaNr, LocalNr, dtInicio, Qtde) Values ('T', @p0, @p1, 1, @p2, @p3, 1);
+                  Insert Into OPInsumo (OPSerie, OPNr, Item, ProdutoNr, Qtde) Values ('T', @p0, 1, @p4, 6), ('T', @p0, 2, @p5, 3)",
+                 nr, p(0).Nr, local, Now.Date.AddDays(-1), p(1).Nr, p(2).Nr)
+        Return nr
+    End Function
+
+    ''' <summary>Types an old-style field and validates it with the handler the screen attached.</summary>
+    Private Shared Function Valida(f As Form, campo As String, valor As String) As List(Of String)
+        Dim ctrl = f.Controls(campo)
+        ctrl.Text = valor
+        Dim cls = f.GetType().GetField("clsCtrls", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+        Return Mensagens(Sub() cls.TextValidating(ctrl, New ComponentModel.CancelEventArgs))
+    End Function
+
+    ''' <summary>Types into an old-style grid cell and presses Enter (the grid's validation and callfunction).</summary>
+    Private Shared Function Digita(f As Form, linha As Integer, coluna As String, texto As String) As Boolean
+        Dim g = CType(f.Controls("FGrade"), DataGridView)
+        g.Focus()
+        g.CurrentCell = g(coluna, linha)
+        Assert.False(g.CurrentCell.ReadOnly, coluna)
+        g.BeginEdit(True)
+        g.EditingControl.Text = texto
+        Dim dgv = f.GetType().GetField("clsDGV", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+        Return Not dgv.CellTabEnter(g.CurrentCell, New KeyEventArgs(Keys.Enter))
+    End Function
+
+    <Fact>
+    Sub RequisicaoRetiraMateriaisDaOrdemPorLoteEDevolucaoRetorna()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Estrutura(), l = Locais(), op = ""
+        Try
+            Estoca(p(1).Nr, l(0), 10, "LA", 2) : Estoca(p(1).Nr, l(0), 4, "LB", 2) : Estoca(p(2).Nr, l(0), 5, "", 3)
+            op = Ordem(p, l(0))
+            Using f = Abre(Of AGE.ReqMaterial)()
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Assert.Equal("Requisição de Material", f.Controls("lbOperacao").Text)
+                Valida(f, "PVendaNr", "1") : Valida(f, "LocalNr", l(0).ToString) : Valida(f, "OPSerie", "T")
+                Assert.Empty(Valida(f, "OPNr", op))
+                Assert.Equal({p(1).Codigo, "LA", "10,000"}, {g(0, 0).FormattedValue, g("nLote", 0).FormattedValue, g("EstoqueFisico", 0).FormattedValue})
+                Assert.False(Digita(f, 0, "QtdeMov", "12"))
+                Assert.True(Digita(f, 0, "QtdeMov", "6"))
+                g.EndEdit() : g.CurrentCell = g("Codigo", 0)
+                Assert.Equal(p(1).Codigo, g("Codigo", 0).FormattedValue)
+                Dim apoio = AGE.My.MyProject.Forms.FApoio
+                apoio.Controls.Add(New TextBox With {.Name = "nLote", .Text = "LB"})
+                apoio.Controls.Add(New TextBox With {.Name = "QtdeMov", .Text = "2"})
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "FDupRow"))))
+                apoio.Dispose()
+                Assert.Equal({"LB", "1"}, {g("nLote", 1).FormattedValue, g("RowDup", 1).FormattedValue})
+                Assert.True(Digita(f, 2, "QtdeMov", "3"))
+                Assert.Single(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm"))))
+            End Using
+            Assert.Equal({4D, 2D, 2D}, {Saldo(p(1).Nr, l(0), "LA"), Saldo(p(1).Nr, l(0), "LB"), Saldo(p(2).Nr, l(0))})
+            Assert.Equal(-25D, CDec(Consulta("Select Sum(MI.Qtde*MI.PrecoCusto) From MVEstoque MV Inner Join MVEstoqueItem MI On MI.OcorrenciaNr=MV.OcorrenciaNr Where MV.OPSerie='T' And MV.OPNr=@p0 And MV.ComprovanteTP=95", op)))
+            Using f = Abre(Of AGE.ReqMaterial)()
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                f.Controls("lbOperacao").Text = "Devolução de Material" : f.Controls("Mov").Text = "1"
+                f.Controls("OperacaoNr").Text = Operacao("Devolução de Material")
+                Chama(f, "EscOperacao", f.Controls("lbOperacao"), XElement.Parse(f.Controls("lbOperacao").Tag))
+                Valida(f, "PVendaNr", "1") : Valida(f, "LocalNr", l(0).ToString) : Valida(f, "OPSerie", "T")
+                Assert.Empty(Valida(f, "OPNr", op))
+                Dim la = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("nLote").FormattedValue = "LA").Index
+                Assert.Equal({"6,000", "2,000", "3,000"}, {"LA", "LB", ""}.Select(Function(lote) g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("nLote").FormattedValue = lote And r.Cells("ProdutoNr").FormattedValue <> "").Cells("QtdeReq").FormattedValue))
+                Assert.False(Digita(f, la, "QtdeMov", "7"))
+                Assert.True(Digita(f, la, "QtdeMov", "1"))
+                Assert.Single(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm"))))
+            End Using
+            Assert.Equal(5D, Saldo(p(1).Nr, l(0), "LA"))
+        Finally
+            Consulta("Delete From OPInsumo Where OPSerie='T' And OPNr=@p0; Delete From OrdemProducao Where OPSerie='T' And OPNr=@p0; Delete From ProdutoEstru Where ProdutoNr=@p1", If(op = "", "0", op), p(0).Nr)
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub RequisicaoRecusaLoteRepetidoDataAntesDaOrdemRequisitanteExigidoELocalVazio()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Estrutura(), l = Locais(), op = ""
+        Try
+            Estoca(p(1).Nr, l(0), 10, "LA", 2) : Estoca(p(2).Nr, l(0), 5, "", 3)
+            op = Ordem(p, l(0))
+            Using f = Abre(Of AGE.ReqMaterial)()
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                f.Controls("tQuery").Text = "10"
+                Valida(f, "PVendaNr", "1") : Valida(f, "LocalNr", l(0).ToString) : Valida(f, "OPSerie", "T")
+                Assert.Empty(Valida(f, "OPNr", op))
+                Assert.True(CType(f.Controls("ExRequisitante"), CheckBox).Checked)
+                Dim inicio = Now.Date.AddDays(-1).ToString("dd/MM/yyyy")
+                Assert.Equal({"Data Requisição não pode ser menor que " & inicio & ", data de início da Ordem de Produção!"},
+                             Valida(f, "Dia", Now.Date.AddDays(-2).ToString("dd/MM/yyyy")))
+                Assert.True(Digita(f, 0, "QtdeMov", "1"))
+                g.EndEdit() : g.CurrentCell = g("Codigo", 0)
+                Dim apoio = AGE.My.MyProject.Forms.FApoio
+                apoio.Controls.Add(New TextBox With {.Name = "nLote", .Text = "LA"})
+                apoio.Controls.Add(New TextBox With {.Name = "QtdeMov", .Text = "1"})
+                Assert.Equal({"Lote já lançado na grade."}, Mensagens(Sub() Assert.False(Chama(f, "FDupRow"))))
+                apoio.Dispose()
+                Assert.Equal({"Ordem de produção exige apontamento do requisitante."}, Mensagens(Sub() Assert.False(Chama(f, "UPDateForm"))))
+                Valida(f, "ResponsavelNr", "1")
+                f.Controls("LocalNr").Text = ""
+                Assert.Equal({"Necessário informar.: Local"}, Mensagens(Sub() Assert.False(Chama(f, "UPDateForm"))))
+            End Using
+            Assert.Equal(10D, Saldo(p(1).Nr, l(0), "LA"))
+        Finally
+            Consulta("Delete From OPInsumo Where OPSerie='T' And OPNr=@p0; Delete From OrdemProducao Where OPSerie='T' And OPNr=@p0; Delete From ProdutoEstru Where ProdutoNr=@p1", If(op = "", "0", op), p(0).Nr)
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub EtiquetaIncluiRecusaDuplicadaENaoExcluiLigadaAProduto()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("ETQ"), p = Produtos()
+        Using f = Abre(Of AGE.Etiquetas)()
+            Dim grava = Function(texto As String)
+                            f.Controls("Etiqueta").Text = texto
+                            Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
+                        End Function
+            Assert.Empty(grava(nome))
+            Dim nr = Consulta("Select EtiquetaNr From Etiqueta Where Etiqueta=@p0", nome)
+            Assert.Equal({"Etiqueta já cadastrada."}, grava(nome))
+            Consulta("Insert Into ProdutoETQ (ProdutoNr, EtiquetaNr) Values (@p0, @p1)", p(0).Nr, nr)
+            f.ActiveControl = f.Controls("dgdados")
+            Assert.Equal({"Confirma exclusão da Etiqueta?", $"Codigo {p(0).Codigo}, contém esta Linha"},
+                         Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Etiqueta", nome)), DialogResult.Yes))
+            Consulta("Delete From ProdutoETQ Where EtiquetaNr=@p0", nr)
+            Mensagens(Sub() Chama(f, "RemoveRow", LinhaGrade(f, "Etiqueta", nome)), DialogResult.Yes)
+            Assert.Null(Consulta("Select EtiquetaNr From Etiqueta Where EtiquetaNr=@p0", nr))
+        End Using
+        Limpa(p, {})
+    End Sub
+
+    <Fact>
+    Sub GestaoMostraSaldosEMovimentosERecalculaOSaldoPelosMovimentos()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Using f = Abre(Of AGE.MVEstoque)()
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Entrada Manual")) : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
+                Chama(f, "ShowItens", f.Controls("cmdItens"))
+                Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "PrecoCusto", "3") : Celula(f, 0, "Qtde", "10")
+                Assert.True(Chama(f, "UPDateForm", True))
+            End Using
+            Consulta("Update Estoque Set EstoqueFisico=99 Where ProdutoNr=@p0", p(0).Nr)
+            Using f = Abre(Of AGE.GestaoEstoque)()
+                Dim g As DataGridView = f.Controls.Find("dgDados", True).First
+                Campo(f.Controls("Header"), "PVendaNr", "1") : Campo(f.Controls("Header"), "LocalNr", l(0).ToString)
+                Campo(f.Controls("Dialog").Controls("Produtos"), "Codigo", p(0).Codigo)
+                Dim visao = Function(nome As String) Mensagens(Sub() Assert.True(Chama(f, "ShowEstoque", f.Controls("Dialog").Controls(nome))))
+                Assert.Empty(visao("cmdSaldo"))
+                Assert.Equal(1, g.Rows.Count)
+                Assert.Equal(99D, CDec(g.Rows(0).Cells("EstoqueFisico").Value))
+                Assert.Equal({"1 item(ns) recalculado(s) no estoque."}, Mensagens(Sub() Assert.True(Chama(f, "RecalculaEstoque", f.Controls.Find("cmdRecalcEstoque", True).First))))
+                Assert.Equal(10D, CDec(g.Rows(0).Cells("EstoqueFisico").Value))
+                Assert.Equal(30D, CDec(g.Rows(0).Cells("CustoEstoque").Value))
+                Chama(f, "CancelInput")
+                Campo(f.Controls("Header"), "PVendaNr", "1") : Campo(f.Controls("Header"), "LocalNr", l(0).ToString)
+                Campo(f.Controls("Dialog").Controls("Produtos"), "Codigo", p(0).Codigo)
+                Assert.Empty(visao("cmdMovimento"))
+                Assert.Equal("Entrada Manual", g.Rows(0).Cells("Operacao").Value)
+                Assert.Equal(30D, CDec(g.Rows(0).Cells("Valor").Value))
+            End Using
+            Assert.Equal(10D, Saldo(p(0).Nr, l(0)))
+        Finally
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    ''' <summary>A screen that opens the label printing as the sales and purchase screens do: CargaETQ hands over the label type and the query of the labels.</summary>
+    Private Class Chamador
+        Inherits Form
+        Public Etiqueta, Query As String
+        Private Function CargaETQ(F As Form) As Boolean
+            F.Controls("EtiquetaNr").Text = Etiqueta
+            F.Controls("Query").Text = Query
+            Return True
+        End Function
+    End Class
+
+    <Fact>
+    Sub EtiquetasImprimemTextosEBarrasDosProdutosNoModeloEscolhido()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), nr = Consulta("Insert Into Etiqueta (Etiqueta, Contador) Values ('Produto', 40); Select SCOPE_IDENTITY()")
+        Dim arquivo = Unico("ETQ").Replace(" ", "") & ".prn"
+        Try
+            Consulta("Update Produto Set CodigoBarra=Concat('789', Right(Concat('0000000000', ProdutoNr), 10)) Where ProdutoNr In (@p0, @p1)", p(0).Nr, p(1).Nr)
+            Using c As New Chamador With {.Etiqueta = nr.ToString, .Query = $"Select PD.Codigo, PD.Produto, PD.CodigoBarra, ET.Contador + Row_Number() Over (Order By PD.Codigo) Contador From Produto PD Cross Join Etiqueta ET Where ET.EtiquetaNr={nr} And PD.ProdutoNr In ({p(0).Nr}, {p(1).Nr})"}
+                c.Show(MainWindow())
+                Using f As New AGE.PrintETQ
+                    f.Show(c)
+                    Assert.Equal("2", f.Controls("Ate").Text)
+                    Assert.Equal(42D, CDec(Consulta("Select Contador From Etiqueta Where EtiquetaNr=@p0", nr)))
+                    f.Controls("Impressora").Text = "RAW:" & arquivo
+                    Assert.Equal({"Necessário informa comunicação."}, Mensagens(Sub() Assert.False(Chama(f, "Print", f.Controls("cmdPrint")))))
+                    f.Controls("Modelo").Text = "ZPLII" : f.Controls("ModeloNr").Text = "3"
+                    Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "Print", f.Controls("cmdPrint")))))
+                End Using
+            End Using
+            Dim saida = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, arquivo))
+            Assert.Equal(2, saida.Split({"^XA"}, StringSplitOptions.None).Length - 1)
+            For Each x In p
+                Assert.Contains($"^FD{x.Codigo}^FS", saida)
+                Assert.Contains($"^FDProduto {x.Codigo}^FS", saida)
+                Assert.Contains($"^BEN,80,Y,N^FD789{x.Nr.ToString("0000000000")}^FS", saida)
+            Next
+        Finally
+            File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, arquivo))
+            Consulta("Delete From Etiqueta Where EtiquetaNr=@p0", nr)
+            Limpa(p, {})
         End Try
     End Sub
 End Class

@@ -40,6 +40,9 @@ CREATE TABLE Produto (
     Origem int NULL,
     DescrEstru bit NOT NULL CONSTRAINT DF_Produto_DescrEstru DEFAULT (0),
     ControlaValidade int NULL,
+    TemEstrutura bit NOT NULL CONSTRAINT DF_Produto_TemEstrutura DEFAULT (0),
+    VariacaoPeso decimal(18, 6) NULL,
+    CicloProd decimal(18, 4) NULL,
     -- Whether a sales order may edit the product's description (PedidoVenda's EditaDescr).
     EditaDescr int NOT NULL DEFAULT 0,
     UserCad int NULL,

@@ -42,6 +42,7 @@ CREATE TABLE BancoConta (
     DiasLimite int NULL,
     DiasProtesto int NULL,
     BOFormaPagtoNr int NULL,
+    OperacaoTR int NULL,
     Mensagem nvarchar(250) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
@@ -175,6 +176,8 @@ CREATE TABLE PlanoConta (
     Descricao nvarchar(100) NULL,
     Plano nvarchar(10) NULL,
     ContaContabilNrg int NULL,
+    RecPag int NULL,
+    ContaIntegracao nvarchar(30) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
@@ -362,21 +365,12 @@ CREATE TABLE PGTitulos (
 GO
 INSERT INTO Titulos (TituloTP, Titulo, TituloAP) VALUES (1, 'Duplicata', 'DP'), (2, 'Nota Promissória', 'NP'), (3, 'Abatimento', 'AB')
 GO
-INSERT INTO OperacaoBancaria (OperacaoTP, Operacao, DC) VALUES (1, N'Depósito', 1), (2, N'Retirada', 2), (3, N'Tarifa Bancária', 2),
-    (4, N'Estorno Crédito', 2), (5, N'Estorno Débito', 1), (6, N'Transferência', 2)
+-- DC: 0 credit, 1 debit, 2 transfer between accounts.
+INSERT INTO OperacaoBancaria (OperacaoTP, Operacao, DC) VALUES (1, N'Depósito', 0), (2, N'Retirada', 1), (3, N'Tarifa Bancária', 1),
+    (4, N'Estorno Crédito', 1), (5, N'Estorno Débito', 0), (6, N'Transferência', 2)
 GO
 
--- Borrowed until 610-financeiro-cadastros.sql holds it: the default accounts of receivables
--- (MovimentoNr 1) and payables (2).
-CREATE TABLE ContasPadrao (
-    MovimentoNr int NOT NULL,
-    CTTransacaoNr int NULL,
-    CTJuroMultaNr int NULL,
-    CTDescontoNr int NULL,
-    CTTaxaNr int NULL,
-    CONSTRAINT PK_ContasPadrao PRIMARY KEY CLUSTERED (MovimentoNr)
-)
-GO
+-- The documents titles come from, with the title kind (Titulos) of their installments.
 INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido, TituloTP) VALUES (1, N'Nota Fiscal Eletrônica', 'nfe', 1),
     (2, N'Duplicata', 'dup', 1), (3, N'Recibo', 'rec', 2), (4, N'Acordo', 'acordo', 1)
 GO
@@ -386,10 +380,11 @@ INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao) VALUES (0, 0,
     (0, 0, 'Pagar', 1, N'Contas a Pagar'), (0, 0, 'OPBancariaNr', 1, N'Operações Bancárias')
 GO
 -- Per-button rights the finance screens read (drAcesso(<button>)), given to the administrator.
-INSERT INTO Aplicacao (APL, Modulo, Rotina, Form, Button) VALUES ('AGE', N'Financeiro', N'Contas a Receber', N'Receber', N'cmdBaixarS')
+INSERT INTO Aplicacao (APL, Modulo, Rotina, Form, Button) VALUES ('AGE', N'Financeiro', N'Contas a Receber', N'Receber', N'cmdBaixarS'),
+    ('AGE', N'Financeiro', N'Contas a Pagar', N'Pagar', N'cmdBaixarS')
 GO
 INSERT INTO AplUser (UserNr, APLNr, Le, Inclui, Exclui, Acessa) SELECT 1, APLNr, 1, 1, 1, 1 FROM Aplicacao
- WHERE Form IN (N'Receber') AND Button IS NOT NULL
+ WHERE Form IN (N'Receber', N'Pagar') AND Button IS NOT NULL
 GO
 
 -- Stored queries of the receivables screen (Receber): lookups (get), lists (browse) and its titles.
@@ -444,4 +439,153 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  From RCTitulos RT Left Join Titulos T On T.TituloTP=RT.TituloTP Left Join BancoConta BC On BC.BancoContaNr=RT.BancoContaNr
  Left Join FormaPagto FP On FP.FormaPagtoNr=RT.FormaPagtoNr
  Where RT.ReceberNr=:ReceberNr: :xWhere: Order By RT.Parcela', 'ReceberNr,xWhere')
+GO
+
+-- Stored queries of the receipt settlement dialog (CRBaixa).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('CRBaixa', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto, ExigeDoc From FormaPagto Where FormaPagtoNr=:FormaPagtoNr:', 'FormaPagtoNr'),
+('CRBaixa', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('CRBaixa', 'PVendaNr', N'Empresa', N'Select PVenda From PVenda Where PVendaNr=:PVendaNr:', 'PVendaNr'),
+('CRBaixa', 'ContaBancaria', N'Conta bancária do recebimento e sua operação de tarifa',
+ N'Select BC.BancoContaNr, BC.BancoNr, B.Banco, BC.ContaBancaria, BC.OperacaoTR, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta
+ From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr
+ Where BC.ContaBancaria=:ContaBancaria: Or (:ContaBancaria:='''' And BC.BancoContaNr=:BancoContaNr:)', 'ContaBancaria,BancoContaNr'),
+('CRBaixa', 'BrwConta', N'Contas bancárias',
+ N'Select BC.BancoContaNr, BC.BancoNr, BC.ContaBancaria, B.Banco From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr Order By BC.BancoNr, BC.ContaBancaria', '')
+GO
+
+-- Stored queries of the payables screen (Pagar).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Pagar', 'PVendaNr', N'Empresa e sua conta de pagamento',
+ N'Select P.PVenda, P.BancoContaNr, IsNull(P.CalendarioNr,0) CalendarioNr, IsNull(BC.JuroDia,0) JuroDia, IsNull(BC.Multa,0) Multa, IsNull(BC.Descontopg,0) Descontopg,
+ IsNull(BC.DiasLimite,0) DiasLimite, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta
+ From PVenda P Left Join BancoConta BC On BC.BancoContaNr=P.BancoContaNr Where P.PVendaNr=:PVendaNr:', 'PVendaNr'),
+('Pagar', 'BrwPVenda', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVenda', ''),
+('Pagar', 'ColaboradorNr', N'Fornecedor', N'Select Colaborador, IsNull(NomeCurto,Colaborador) NomeCurto From Colaborador Where ColaboradorNr=:ColaboradorNr:', 'ColaboradorNr'),
+('Pagar', 'BrwColaborador', N'Fornecedores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', ''),
+('Pagar', 'ComprovanteTP', N'Comprovante e o título de suas parcelas',
+ N'Select C.Comprovante, C.TituloTP, T.Titulo, T.TituloAP From Comprovantes C Left Join Titulos T On T.TituloTP=C.TituloTP Where C.ComprovanteTP=:ComprovanteTP:', 'ComprovanteTP'),
+('Pagar', 'BrwComprovante', N'Comprovantes', N'Select ComprovanteTP, Comprovante From Comprovantes Order By Comprovante', ''),
+('Pagar', 'Plano', N'Plano de pagamento',
+ N'Select Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP, Juros, Rateio, Skip, FDS, DiaSemana, DiasRes From PlanoPagto Where Plano=:Plano:', 'Plano'),
+('Pagar', 'BrwPlano', N'Planos de pagamento', N'Select Plano, Descricao From PlanoPagto Order By Plano', ''),
+('Pagar', 'CDCNr', N'Centro de custo', N'Select CDC, DSCDC From CDC Where CDCNr=:CDCNr:', 'CDCNr'),
+('Pagar', 'BrwCDC', N'Centros de custo', N'Select CDCNr, CDC, DSCDC From CDC Order By CDC', ''),
+('Pagar', 'ProjetoNr', N'Projeto', N'Select Projeto, DSProjeto From Projeto Where ProjetoNr=:ProjetoNr:', 'ProjetoNr'),
+('Pagar', 'BrwProjeto', N'Projetos', N'Select ProjetoNr, Projeto, DSProjeto From Projeto Order By Projeto', ''),
+('Pagar', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto From FormaPagto Where FormaPagtoNr=:FormaPagtoNr:', 'FormaPagtoNr'),
+('Pagar', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('Pagar', 'ContasPadrao', N'Contas padrão dos títulos a pagar',
+ N'Select CTTransacaoNr, CTJuroMultaNr, CTDescontoNr, CTTaxaNr From ContasPadrao Where MovimentoNr=:RecPag:', 'RecPag'),
+('Pagar', 'PagarNr', N'Conta a pagar pelo número',
+ N'Select G.PagarNr, G.PVendaNr, P.PVenda, G.ColaboradorNr, C.Colaborador, IsNull(C.NomeCurto,C.Colaborador) NomeCurto, G.ComprovanteTP, CP.Comprovante,
+ G.ComprovanteSerie, G.ComprovanteNr, G.ComprovanteDT, G.ComprovanteVL ComprovanteVl, G.Referencia, G.Plano, PP.Descricao, PP.Ocorrencias, PP.Qtde,
+ PP.Unidade, PP.ParcelaP, PP.UnidadePP, PP.Juros, PP.Rateio, PP.Skip, PP.FDS, PP.DiaSemana, PP.DiasRes, G.DTPrimeira, G.VLEntrada, G.TributoRetido,
+ G.Recorrente, G.CDCNr, CC.DSCDC, G.ProjetoNr, PJ.DSProjeto, G.FormaPagtoNr, FP.FormaPagto, G.EFiscal, G.Cancelado, G.Atualizado, U.Usuario UsuarioAlt,
+ Case When Exists(Select 1 From RCTitulos Where ComissaoPagarNr=G.PagarNr) Then 1 When Exists(Select 1 From RCTitulos Where ComissaoPagarNrG=G.PagarNr) Then 2
+ When Exists(Select 1 From RCTitulos Where ComissaoPagarNrP=G.PagarNr) Then 3 Else 0 End TComissao
+ From Pagar G Inner Join PVenda P On P.PVendaNr=G.PVendaNr Left Join Colaborador C On C.ColaboradorNr=G.ColaboradorNr
+ Left Join Comprovantes CP On CP.ComprovanteTP=G.ComprovanteTP Left Join PlanoPagto PP On PP.Plano=G.Plano Left Join CDC CC On CC.CDCNr=G.CDCNr
+ Left Join Projeto PJ On PJ.ProjetoNr=G.ProjetoNr Left Join FormaPagto FP On FP.FormaPagtoNr=G.FormaPagtoNr Left Join Usuarios U On U.UsuarioNr=G.UserAlt
+ Where G.PagarNr=:PagarNr:', 'PagarNr'),
+('Pagar', 'Documento', N'Conta a pagar pelo documento',
+ N'Select G.PagarNr, CP.Comprovante, G.ComprovanteDT, G.ComprovanteVL ComprovanteVl, G.Referencia, G.Plano, PP.Descricao, PP.Ocorrencias, PP.Qtde,
+ PP.Unidade, PP.ParcelaP, PP.UnidadePP, PP.Juros, PP.Rateio, PP.Skip, PP.FDS, PP.DiaSemana, PP.DiasRes, G.DTPrimeira, G.VLEntrada, G.TributoRetido,
+ G.Recorrente, G.CDCNr, CC.DSCDC, G.ProjetoNr, PJ.DSProjeto, G.FormaPagtoNr, FP.FormaPagto, G.EFiscal, G.Cancelado, G.Atualizado, U.Usuario UsuarioAlt,
+ Case When Exists(Select 1 From RCTitulos Where ComissaoPagarNr=G.PagarNr) Then 1 When Exists(Select 1 From RCTitulos Where ComissaoPagarNrG=G.PagarNr) Then 2
+ When Exists(Select 1 From RCTitulos Where ComissaoPagarNrP=G.PagarNr) Then 3 Else 0 End TComissao
+ From Pagar G Left Join Comprovantes CP On CP.ComprovanteTP=G.ComprovanteTP Left Join PlanoPagto PP On PP.Plano=G.Plano
+ Left Join CDC CC On CC.CDCNr=G.CDCNr Left Join Projeto PJ On PJ.ProjetoNr=G.ProjetoNr Left Join FormaPagto FP On FP.FormaPagtoNr=G.FormaPagtoNr
+ Left Join Usuarios U On U.UsuarioNr=G.UserAlt
+ Where G.PVendaNr=:PVendaNr: And G.ColaboradorNr=:ColaboradorNr: And G.ComprovanteTP=:ComprovanteTP: And G.ComprovanteSerie=:ComprovanteSerie:
+ And G.ComprovanteNr=:ComprovanteNr:', 'PVendaNr,ColaboradorNr,ComprovanteTP,ComprovanteSerie,ComprovanteNr'),
+('Pagar', 'Titulos', N'Títulos da conta a pagar',
+ N'Select PT.PagarNr, PT.Parcela, PT.TituloNr, PT.TituloTP, T.Titulo, T.TituloAP, Concat(T.TituloAP,'' '',PT.TituloNr) Titulox, PT.Emissao, PT.Vencimento,
+ PT.DTRecorrencia, PT.Valor, IsNull(PT.OutrosAcrescimos,0) OutrosAcrescimos, IsNull(PT.Abatimento,0) Abatimento, PT.Complemento, IsNull(PT.Multa,0) Multa,
+ IsNull(PT.JuroDia,0) JuroDia, IsNull(PT.Descontopg,0) Descontopg, IsNull(PT.DiasLimite,0) DiasLimite, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta,
+ IsNull(PT.vMulta,0) vMulta, IsNull(PT.vJuroDia,0) vJuroDia, IsNull(PT.vDesconto,0) vDesconto, PT.BancoContaNr, BC.BancoNr, BC.ContaBancaria,
+ PT.FormaPagtoNr, FP.FormaPagto, PT.RecebidoEm, IsNull(PT.ValorRecebido,0) ValorRecebido, IsNull(PT.PerdaFin,0) PerdaFin, 0 parcial, PT.AcordoNr,
+ PT.CTTransacaoNr, PT.CTJuroMultaNr, PT.CTDescontoNr, PT.CTTaxaNr
+ From PGTitulos PT Left Join Titulos T On T.TituloTP=PT.TituloTP Left Join BancoConta BC On BC.BancoContaNr=PT.BancoContaNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr=PT.FormaPagtoNr
+ Where PT.PagarNr=:PagarNr: :xWhere: Order By PT.Parcela', 'PagarNr,xWhere')
+GO
+
+-- Stored queries of the payment settlement dialog (CPBaixa); parameters are its fields (@name).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('CPBaixa', 'PVendaNr', N'Empresa', N'Select PVenda From PVenda Where PVendaNr=@PVendaNr', 'PVendaNr'),
+('CPBaixa', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto, ExigeDoc From FormaPagto Where FormaPagtoNr=@FormaPagtoNr', 'FormaPagtoNr'),
+('CPBaixa', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('CPBaixa', 'ContaBancaria', N'Conta bancária do pagamento e sua operação de tarifa',
+ N'Select BC.BancoContaNr, BC.BancoNr, B.Banco, BC.ContaBancaria, BC.OperacaoTR, IsNull(BC.PrazoJurosMulta,0) PrazoJurosMulta
+ From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr
+ Where BC.ContaBancaria=@ContaBancaria Or (@ContaBancaria='''' And BC.BancoContaNr=@BancoContaNr)', 'ContaBancaria,BancoContaNr'),
+('CPBaixa', 'BrwConta', N'Contas bancárias',
+ N'Select BC.BancoContaNr, BC.BancoNr, BC.ContaBancaria, B.Banco From BancoConta BC Left Join Banco B On B.BancoNr=BC.BancoNr Order By BC.BancoNr, BC.ContaBancaria', '')
+GO
+
+-- Stored queries of the manual bank movement screen (BancoLanc).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('BancoLanc', 'BancoNr', N'Banco', N'Select Banco From Banco Where BancoNr=:BancoNr:', 'BancoNr'),
+('BancoLanc', 'BrwBanco', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', ''),
+('BancoLanc', 'ContaBancaria', N'Conta bancária, sua empresa e sua operação de tarifa',
+ N'Select BC.BancoContaNr, BC.OperacaoTR, BC.PVendaNr, P.PVenda From BancoConta BC Left Join PVenda P On P.PVendaNr=BC.PVendaNr
+ Where BC.BancoNr=:BancoNr: And BC.ContaBancaria=:ContaBancaria:', 'BancoNr,ContaBancaria'),
+('BancoLanc', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=:BancoNr: Order By ContaBancaria', 'BancoNr'),
+('BancoLanc', 'PVendaNr', N'Empresa', N'Select PVenda From PVenda Where PVendaNr=:PVendaNr:', 'PVendaNr'),
+('BancoLanc', 'BrwPVenda', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVenda', ''),
+('BancoLanc', 'CDCNr', N'Centro de custo', N'Select DSCDC From CDC Where CDCNr=:CDCNr:', 'CDCNr'),
+('BancoLanc', 'BrwCDC', N'Centros de custo', N'Select CDCNr, CDC, DSCDC From CDC Order By CDC', ''),
+('BancoLanc', 'OperacaoTP', N'Operação bancária', N'Select Operacao, DC From OperacaoBancaria Where OperacaoTP=:OperacaoTP:', 'OperacaoTP'),
+('BancoLanc', 'BrwOperacao', N'Operações bancárias', N'Select OperacaoTP, Operacao From OperacaoBancaria Order By OperacaoTP', ''),
+('BancoLanc', 'BancoNrcp', N'Banco destino', N'Select Banco Bancocp From Banco Where BancoNr=:BancoNrcp:', 'BancoNrcp'),
+('BancoLanc', 'BrwBancocp', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', ''),
+('BancoLanc', 'ContaBancariacp', N'Conta bancária destino',
+ N'Select BancoContaNr BancoContaNrcp From BancoConta Where BancoNr=:BancoNrcp: And ContaBancaria=:ContaBancariacp:', 'BancoNrcp,ContaBancariacp'),
+('BancoLanc', 'BrwContacp', N'Contas do banco destino', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=:BancoNrcp: Order By ContaBancaria', 'BancoNrcp'),
+('BancoLanc', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto, ExigeDoc From FormaPagto Where FormaPagtoNr=:FormaPagtoNr:', 'FormaPagtoNr'),
+('BancoLanc', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('BancoLanc', 'FormaPagtoDoc', N'Operação que já lançou o documento',
+ N'Select Top 1 OPBancariaNr OPBancariaX From BancoMV Where BancoContaNr=:BancoContaNr: And FormaPagtoNr=:FormaPagtoNr: And FormaPagtoDoc=:FormaPagtoDoc:',
+ 'BancoContaNr,FormaPagtoNr,FormaPagtoDoc')
+GO
+
+-- Stored queries of the closed bank periods screen (FechBancario); parameters are its fields (@name).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('FechBancario', 'BancoNr', N'Banco', N'Select Banco From Banco Where BancoNr=@BancoNr', 'BancoNr'),
+('FechBancario', 'BrwBanco', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', ''),
+('FechBancario', 'ContaBancaria', N'Conta bancária', N'Select BancoContaNr From BancoConta Where BancoNr=@BancoNr And ContaBancaria=@ContaBancaria', 'BancoNr,ContaBancaria'),
+('FechBancario', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=@BancoNr Order By ContaBancaria', 'BancoNr')
+GO
+
+-- Stored queries of the bank reconciliation screen (Conciliacao): lookups, the balance recalculation and the
+-- searches (Numero = sum of the filled filters' qnumber: account 1, from 2, until 4, cleared 8, to clear 16)
+-- over the template M, whose running balances follow how a movement reaches the account: cleared on its day
+-- (OPCompensacao = its own number) or by a later clearing entry (the original points to a higher number, the
+-- entry back to it) counts in Saldo; until then a credit counts in Vinculado and a debit in Emitidos.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo) VALUES
+('Conciliacao', 'BancoNr', N'Banco', N'Select BancoNr, Banco From Banco Where BancoNr=@BancoNr', 'BancoNr', NULL, NULL),
+('Conciliacao', 'BrwBanco', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', '', NULL, NULL),
+('Conciliacao', 'ContaBancaria', N'Conta bancária e sua posição',
+ N'Select BancoContaNr, ContaBancaria, Tipo, IsNull(Saldo,0) Saldo, IsNull(Credito,0) Credito, IsNull(Vinculado,0) Vinculado, IsNull(Emitidos,0) Emitidos From BancoConta Where BancoNr=@BancoNr And ContaBancaria=@ContaBancaria',
+ 'BancoNr,ContaBancaria', NULL, NULL),
+('Conciliacao', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=@BancoNr Order By ContaBancaria', 'BancoNr', NULL, NULL),
+('Conciliacao', 'Recalcula', N'Saldo, emitidos e vinculado da conta pelos seus lançamentos', N'Select IsNull(Sum(Case When MV.OPCompensacao>0 And MV.OPCompensacao<=MV.OPBancariaNr Then MV.Valor Else 0 End),0) Saldo,
+ IsNull(Sum(Case When MV.DC=0 Then 0 When IsNull(MV.OPCompensacao,0)=0 Or MV.OPCompensacao>MV.OPBancariaNr Then -MV.Valor When MV.OPCompensacao<MV.OPBancariaNr Then MV.Valor Else 0 End),0) Emitidos,
+ IsNull(Sum(Case When MV.DC<>0 Then 0 When IsNull(MV.OPCompensacao,0)=0 Or MV.OPCompensacao>MV.OPBancariaNr Then MV.Valor When MV.OPCompensacao<MV.OPBancariaNr Then -MV.Valor Else 0 End),0) Vinculado
+ From BancoMV MV Where MV.BancoContaNr=@BancoContaNr', 'BancoContaNr', NULL, NULL),
+('Conciliacao', 'M', N'Lançamentos da conta com saldos acumulados (modelo)', N'Select M.* From (Select MV.OPBancariaNr, IsNull(MV.OPOrigem,0) OPOrigem, MV.BancoContaNr, MV.BancoContaNrcp, MV.OperacaoTP, OB.Operacao, MV.DC, MV.Valor, MV.Lancamento, MV.Compensacao, IsNull(MV.OPCompensacao,0) OPCompensacao, IsNull(MV.OPEstorno,0) OPEstorno, MV.Estorno, FP.FormaPagto, MV.FormaPagtoDoc, MV.Favorecido, MV.Historico,
+ Sum(Case When MV.OPCompensacao>0 And MV.OPCompensacao<=MV.OPBancariaNr Then MV.Valor Else 0 End) Over (Order By MV.OPBancariaNr Rows Unbounded Preceding) SaldoDia,
+ Sum(Case When MV.DC<>0 Then 0 When IsNull(MV.OPCompensacao,0)=0 Or MV.OPCompensacao>MV.OPBancariaNr Then MV.Valor When MV.OPCompensacao<MV.OPBancariaNr Then -MV.Valor Else 0 End) Over (Order By MV.OPBancariaNr Rows Unbounded Preceding) SaldoVinc,
+ Sum(Case When MV.DC=0 Then 0 When IsNull(MV.OPCompensacao,0)=0 Or MV.OPCompensacao>MV.OPBancariaNr Then -MV.Valor When MV.OPCompensacao<MV.OPBancariaNr Then MV.Valor Else 0 End) Over (Order By MV.OPBancariaNr Rows Unbounded Preceding) SaldoEmit
+ From BancoMV MV Left Join OperacaoBancaria OB On OB.OperacaoTP=MV.OperacaoTP Left Join FormaPagto FP On FP.FormaPagtoNr=MV.FormaPagtoNr
+ Where MV.BancoContaNr=@BancoContaNr And MV.Lancamento<=@Ate) M Where :Wherex: Order By M.OPBancariaNr', '', NULL, NULL),
+('Conciliacao', '5', N'Lançamentos todos da conta até [Ate]', N'1=1', 'BancoContaNr,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] até [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '13', N'Lançamentos compensados da conta até [Ate]', N'M.OPCompensacao>0', 'BancoContaNr,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] até [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '21', N'Lançamentos a compensar da conta até [Ate]', N'M.OPCompensacao=0', 'BancoContaNr,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] até [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '29', N'Lançamentos todos da conta até [Ate]', N'1=1', 'BancoContaNr,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] até [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '7', N'Lançamentos todos da conta de [De] a [Ate]', N'M.Lancamento>=@De And 1=1', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '15', N'Lançamentos compensados da conta de [De] a [Ate]', N'M.Lancamento>=@De And M.OPCompensacao>0', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '23', N'Lançamentos a compensar da conta de [De] a [Ate]', N'M.Lancamento>=@De And M.OPCompensacao=0', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
+('Conciliacao', '31', N'Lançamentos todos da conta de [De] a [Ate]', N'M.Lancamento>=@De And 1=1', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M')
 GO
