@@ -18,9 +18,13 @@ Public Class PrintETQ
         Dim mi = Owner.GetType().GetMethod("CargaETQ", Reflection.BindingFlags.IgnoreCase Or
                                             Reflection.BindingFlags.NonPublic Or
                                             Reflection.BindingFlags.Instance)
-        Dim oDelegate = CType([Delegate].CreateDelegate(GetType(Func(Of Form, Boolean)), Owner, mi), Func(Of Form, Boolean))
-        ' This runs before SetETQ, which reads the EtiquetaNr control's Tag and value.
-        Dim oRet = oDelegate(Me)
+        ' Opened from the menu (AGEMDI has no CargaETQ) no label is handed over, so SetETQ finds none
+        ' and the screen closes with its message instead of the load throwing.
+        If mi IsNot Nothing Then
+            Dim oDelegate = CType([Delegate].CreateDelegate(GetType(Func(Of Form, Boolean)), Owner, mi), Func(Of Form, Boolean))
+            ' This runs before SetETQ, which reads the EtiquetaNr control's Tag and value.
+            Dim oRet = oDelegate(Me)
+        End If
         If Not SetETQ() Then
             MessageBox.Show("Não foi possivel obter dados da Etiqueta " + Controls("Etiqueta").Text, Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Close()

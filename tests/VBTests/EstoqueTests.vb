@@ -463,6 +463,11 @@ Public Class EstoqueTests
         Dim p = Produtos(), nr = Consulta("Insert Into Etiqueta (Etiqueta, Contador) Values ('Produto', 40); Select SCOPE_IDENTITY()")
         Dim arquivo = Unico("ETQ").Replace(" ", "") & ".prn"
         Try
+            ' From the menu nothing hands a label over: the screen says so and closes.
+            Using f As New AGE.PrintETQ
+                Assert.Equal({"Não foi possivel obter dados da Etiqueta "}, Mensagens(Sub() f.Show(MainWindow())))
+                Assert.True(f.IsDisposed OrElse Not f.Visible)
+            End Using
             Consulta("Update Produto Set CodigoBarra=Concat('789', Right(Concat('0000000000', ProdutoNr), 10)) Where ProdutoNr In (@p0, @p1)", p(0).Nr, p(1).Nr)
             Using c As New Chamador With {.Etiqueta = nr.ToString, .Query = $"Select PD.Codigo, PD.Produto, PD.CodigoBarra, ET.Contador + Row_Number() Over (Order By PD.Codigo) Contador From Produto PD Cross Join Etiqueta ET Where ET.EtiquetaNr={nr} And PD.ProdutoNr In ({p(0).Nr}, {p(1).Nr})"}
                 c.Show(MainWindow())
