@@ -331,7 +331,7 @@ Public Class AGEControls
         'looping para obter os nomes de colunas
         For Each dc As DataGridViewColumn In Cols
             xlDest = CType(xlSheet.Cells(countRow, col), Office.Interop.Excel.Range)
-            xlDest.Value = dc.HeaderCell.FormattedValue
+            xlDest.Value = dc.HeaderText
             xlDest.HorizontalAlignment = EnumGridExcel(dc.HeaderCell.Style.Alignment)
             If dc.HeaderCell.Style.BackColor <> System.Drawing.Color.Empty Then
                 xlDest.Interior.Color = Drawing.ColorTranslator.ToOle(dc.HeaderCell.Style.BackColor)
@@ -822,7 +822,9 @@ Public Class AGEControls
             If xs.Attribute("Series").Value <> "" Then
                 C.Series.Add(xs.@Series)
                 XESetSerie(xs, C.Series(xs.@Series))
-                readfunc.Invoke(F, {xs.Element("Bindings"), C.Series(xs.@Series)})
+                ' A source taking String() gets the Bindings element's attribute values (SerieXY, Table...).
+                Dim bind As Object = If(readfunc.GetParameters()(0).ParameterType Is GetType(String()), xs.Element("Bindings").Attributes.Select(Function(a) a.Value).ToArray, xs.Element("Bindings"))
+                readfunc.Invoke(F, {bind, C.Series(xs.@Series)})
                 If xs.Element("Paleta") IsNot Nothing Then
                     Dim Paleta = XEArrayColor(xs.Element("Paleta"))
                     For i = 0 To C.Series(xs.@Series).Points.Count - 1

@@ -143,7 +143,7 @@ namespace SqlServerStandIn
             {
                 case null: case DBNull _: return "NULL";
                 case bool b: return b ? "1" : "0";
-                case string str: return "'" + str.Replace("'", "''") + "'";
+                case string str: return "'" + Translator.IsoDate(str).Replace("'", "''") + "'";
                 case DateTime dt: return t?.Type == 0x28 ? $"CAST('{dt:yyyy-MM-dd}' AS DATE)" : $"CAST('{dt.ToString("yyyy-MM-dd HH:mm:ss.ffffff", ic)}' AS DATETIME(6))";
                 case DateTimeOffset dto: return Lit(dto.DateTime);
                 case TimeSpan ts: return $"CAST('{(int)ts.TotalHours}:{ts.Minutes:00}:{ts.Seconds:00}.{ts.Ticks % 10000000 / 10:000000}' AS TIME(6))";
@@ -216,8 +216,12 @@ namespace SqlServerStandIn
                 bool rows = false;
                 do if (r.FieldCount > 0) { Send(r, w, doneTok); rows = true; } while (r.NextResult());
                 r.Close();
-                if (!rows && cmd != 0 && !(sql.StartsWith("BEGIN NOT ATOMIC") && r.RecordsAffected <= 0))
-                    w.Done(doneTok, nocount ? 1 : 0x11, cmd, Math.Max(0, r.RecordsAffected));
+                // A block's own count is the rows its INSERT/UPDATE/DELETEs touched (@tsql_dml), also
+                // beside the rows it returned, as SQL Server counts a batch's DML for ExecuteNonQuery.
+                long n = r.RecordsAffected;
+                if (sql.StartsWith("BEGIN NOT ATOMIC")) using (var d = new MySqlCommand("SELECT @tsql_dml", my)) { var v = d.ExecuteScalar(); n = v is DBNull || v == null ? 0 : Convert.ToInt64(v); }
+                if ((!rows || sql.StartsWith("BEGIN NOT ATOMIC")) && cmd != 0 && !(sql.StartsWith("BEGIN NOT ATOMIC") && n <= 0))
+                    w.Done(doneTok, nocount ? 1 : 0x11, cmd, Math.Max(0, n));
             }
         }
 
@@ -305,6 +309,8 @@ namespace SqlServerStandIn
                 ps.Add((name, st, t, r.Value(t)));
             }
             var tr = NewTranslator(); bool ok; Dictionary<string, object> outVals;
+            // SET NOCOUNT inside sp_executesql or a procedure lasts until it ends, as on SQL Server.
+            bool keepNocount = nocount;
             var outputs = ps.Select((p, i) => (p, i)).Where(x => (x.p.Status & 1) != 0).ToList();
             try
             {
@@ -341,6 +347,7 @@ namespace SqlServerStandIn
                     outVals.TryGetValue(p.Name, out var v);
                     w.Value(p.Type, v);
                 }
+            nocount = keepNocount;
             w.Done(0xFE, ok ? 0 : 2, 0, 0);
         }
 

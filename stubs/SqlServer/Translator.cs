@@ -219,8 +219,14 @@ namespace SqlServerStandIn
         public List<Unit> Units(Stmt s)
         {
             if (s.Kind == "simple") return Simple(s.T);
-            return new List<Unit> { new Unit { Sql = "BEGIN NOT ATOMIC blk: BEGIN " + Block(s) + " END; END", Cmd = 0xC5 } };
+            // Inside a block @@ROWCOUNT is @tsql_rc, kept after each statement, and @tsql_dml sums the
+            // rows its INSERT/UPDATE/DELETEs touched: the block's own row count (RunSql).
+            inBlock = true;
+            try { return new List<Unit> { new Unit { Sql = "BEGIN NOT ATOMIC blk: BEGIN SET " + RowCount + ", @tsql_dml = 0; " + Block(s) + " END; END", Cmd = 0xC5 } }; }
+            finally { inBlock = false; }
         }
+        bool inBlock;
+        const string RowCount = "@tsql_rc = (CASE WHEN ROW_COUNT() < 0 THEN FOUND_ROWS() ELSE ROW_COUNT() END)";
 
         string Block(Stmt s)
         {
@@ -230,7 +236,7 @@ namespace SqlServerStandIn
                 case "if": return "IF " + Emit(Expr(s.Cond)) + " THEN " + Nz(Block(s.Then)) + (s.Else != null ? " ELSE " + Nz(Block(s.Else)) : "") + " END IF; ";
                 case "while": return "WHILE " + Emit(Expr(s.Cond)) + " DO " + Nz(Block(s.Then)) + " END WHILE; ";
                 default:
-                    return string.Concat(Simple(s.T).Select(u => u.Sql != null ? u.Sql + "; " : u.Dir == "return" ? "LEAVE blk; "
+                    return string.Concat(Simple(s.T).Select(u => u.Sql != null ? u.Sql + "; " + (!inBlock ? "" : "SET " + RowCount + "; " + (u.Cmd >= 0xC3 && u.Cmd <= 0xC5 ? "SET @tsql_dml = @tsql_dml + GREATEST(@tsql_rc, 0); " : "")) : u.Dir == "return" ? "LEAVE blk; "
                         : u.Dir == "begin" || u.Dir == "commit" || u.Dir == "rollback" ? (u.Dir == "begin" ? "START TRANSACTION; " : u.Dir.ToUpper() + "; ")
                         : u.Dir == "nocount" || u.Dir == "fmtonly" || u.Dir == "none" ? "" : throw new NotSupportedException(u.Dir + " inside IF/BEGIN blocks is not supported")));
             }
@@ -328,6 +334,12 @@ namespace SqlServerStandIn
             && g.Sub.All(x => x.IsOp(",") || x.IsOp("=") || x.Kind == K.Group || x.Kind == K.Num || (x.Kind == K.Word && Hints.Contains(x.S)));
 
         static readonly Regex DateLit = new Regex(@"^(\d{4})(\d{2})(\d{2})[ T](\d{1,2}):(\d{2})(?::(\d{2})(\.\d{1,7})?)?$");
+        /// <summary>SQL Server's unseparated date and time text ('20240131 13:45:00.123') as MariaDB reads it; other text unchanged.</summary>
+        internal static string IsoDate(string s)
+        {
+            var m = DateLit.Match(s);
+            return m.Success ? $"{m.Groups[1]}-{m.Groups[2]}-{m.Groups[3]} {m.Groups[4]}:{m.Groups[5]}:{(m.Groups[6].Success ? m.Groups[6].Value : "00")}{m.Groups[7]}" : s;
+        }
 
         List<N> Expr(List<N> t)
         {
@@ -369,8 +381,7 @@ namespace SqlServerStandIn
                         else o.Add(routine ? N.Q(n.S) : n);
                         break;
                     case K.Str:
-                        var m = DateLit.Match(n.S);
-                        o.Add(m.Success ? N.Lit($"{m.Groups[1]}-{m.Groups[2]}-{m.Groups[3]} {m.Groups[4]}:{m.Groups[5]}:{(m.Groups[6].Success ? m.Groups[6].Value : "00")}{m.Groups[7]}") : n);
+                        o.Add(N.Lit(IsoDate(n.S)));
                         break;
                     default: o.Add(n); break;
                 }
@@ -382,7 +393,7 @@ namespace SqlServerStandIn
         {
             switch (v.ToUpperInvariant())
             {
-                case "@@ROWCOUNT": return Raw("(CASE WHEN ROW_COUNT() < 0 THEN FOUND_ROWS() ELSE ROW_COUNT() END)");
+                case "@@ROWCOUNT": return Raw(inBlock ? "@tsql_rc" : "(CASE WHEN ROW_COUNT() < 0 THEN FOUND_ROWS() ELSE ROW_COUNT() END)");
                 case "@@IDENTITY": return Raw("CAST(LAST_INSERT_ID() AS DECIMAL(38,0))");
                 case "@@TRANCOUNT": return Raw(TranCount.ToString());
                 case "@@SPID": return Raw("CONNECTION_ID()");
@@ -541,7 +552,9 @@ namespace SqlServerStandIn
             string f = fmt[0].S, loc = culture != null && culture[0].Kind == K.Str ? culture[0].S.Replace('-', '_') : null;
             var locArg = loc != null ? new[] { L(N.Lit(loc)) } : new List<N>[0];
             string x = $"CAST(ROUND({Emit(v)},0) AS CHAR)";
-            if (Regex.IsMatch(f, "^[0#]+$")) return Raw($"LPAD({x},GREATEST({f.Length},CHAR_LENGTH({x})),'0')");
+            // The sign goes before the zeros, as .NET formats -1 with "000": "-001".
+            string ax = $"CAST(ROUND(ABS({Emit(v)}),0) AS CHAR)";
+            if (Regex.IsMatch(f, "^[0#]+$")) return Raw($"CONCAT(IF({Emit(v)}<0,'-',''),LPAD({ax},GREATEST({f.Length},CHAR_LENGTH({ax})),'0'))");
             var num = Regex.Match(f, @"^[#,]*0*(\.([0#]+))?$|^[NnFf](\d*)$");
             if (num.Success && f != "")
             {
@@ -601,6 +614,28 @@ namespace SqlServerStandIn
                 }
                 var rest = t.Skip(j).ToList();
                 o.AddRange(rest.Count > 0 && rest[0].Is("SELECT") ? Query(rest, top) : Expr(rest));
+                return o;
+            }
+            // SELECT … UNION [ALL] SELECT …: each branch on its own; one with TOP goes in parentheses,
+            // as MariaDB takes a LIMIT only on a whole union or on a parenthesized branch.
+            if (t[0].Is("SELECT") && Find(t, 1, "UNION", "EXCEPT", "INTERSECT") > 0)
+            {
+                var o = new List<N>(); int s = 0;
+                for (int k = 1; k <= t.Count; k++)
+                {
+                    if (k < t.Count && !t[k].Is("UNION", "EXCEPT", "INTERSECT")) continue;
+                    var b = t.GetRange(s, k - s); int w = b.Count > 1 && b[1].Is("DISTINCT", "ALL") ? 2 : 1;
+                    // The last branch's ORDER BY orders the whole union.
+                    int ob = k == t.Count ? Find(b, 1, "ORDER") : -1;
+                    var order = ob > 0 && ob + 1 < b.Count && b[ob + 1].Is("BY") ? b.Skip(ob).ToList() : new List<N>();
+                    if (order.Count > 0) b = b.Take(ob).ToList();
+                    var q = Query(b, false);
+                    o.AddRange(w < b.Count && b[w].Is("TOP") ? L(N.G(q)) : q);
+                    if (k == t.Count) { o.AddRange(Expr(order)); break; }
+                    o.Add(t[k]); s = k + 1;
+                    if (s < t.Count && t[s].Is("ALL", "DISTINCT")) o.Add(t[s++]);
+                    k = s;
+                }
                 return o;
             }
             int i = 1; bool distinct = false; string limit = null;

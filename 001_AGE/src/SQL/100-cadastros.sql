@@ -328,18 +328,8 @@ IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
     INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)', 'Int32', N'Cadastros')
 GO
 
--- Borrowed until 500-producao.sql holds them: what the product's usage checks read.
-CREATE TABLE EspQualidade (ProdutoNr int NOT NULL, Item int NOT NULL, CONSTRAINT PK_EspQualidade PRIMARY KEY CLUSTERED (ProdutoNr, Item))
-GO
-CREATE TABLE OrdemProducao (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, ProdutoNr int NOT NULL, CONSTRAINT PK_OrdemProducao PRIMARY KEY CLUSTERED (OPSerie, OPNr))
-GO
-CREATE TABLE OPInsumo (OPSerie nvarchar(10) NOT NULL, OPNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
-GO
-
--- Borrowed until 200-vendas.sql holds them (product, partner, vehicle and address usage checks;
--- the cost centre and payment form Parametros and the finance registers check).
-CREATE TABLE PedidoVenda (Serie int NOT NULL, PedidoNr int NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL,
-    ChapaVeiculo nvarchar(8) NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+-- Borrowed until 200-vendas.sql holds them (product, partner, vehicle and address usage checks).
+CREATE TABLE PedidoVenda (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL, ChapaVeiculo nvarchar(8) NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
 CREATE TABLE PedidoVItem (Serie int NOT NULL, PedidoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
@@ -351,10 +341,9 @@ CREATE TABLE ContratoVItem (Serie int NOT NULL, ContratoNr int NOT NULL, Item in
 GO
 
 -- Borrowed until 300-compras.sql holds them.
-CREATE TABLE PedidoCompra (Serie int NOT NULL, PedidoNr int NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL,
-    cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, DTRecebimento datetime NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
-CREATE TABLE PedidoCItem (Serie int NOT NULL, PedidoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE PedidoCItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL, Inspecao int NULL, Inspecionado int NULL)
 GO
 
 -- Stored queries of the Cadastros screens (Consulta = what the control's Get/Browse names as query,
@@ -453,4 +442,23 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Colaborador', 'Logradourose', N'Logradouros do município', N'Select Distinct Logradouro Logradouroe From Endereco Where MunicipioNr=@MunicipioNre Order By Logradouro', 'MunicipioNre'),
 ('Colaborador', 'Enderecoe', N'Endereço', N'Select Top 1 CodLog CodLoge,Format(CEP,''00000-000'') CEPE From Endereco Where MunicipioNr=@MunicipioNre And Logradouro=@Logradouroe And Endereco=@Enderecoe Order By CodLog', 'MunicipioNre,Logradouroe,Enderecoe'),
 ('Colaborador', 'Enderecose', N'Endereços do logradouro', N'Select Endereco Enderecoe,Altura Alturae,Format(CEP,''00000-000'') CEPE,CodLog CodLoge From Endereco Where MunicipioNr=@MunicipioNre And Logradouro=@Logradouroe And Endereco Like @Enderecoe Order By Endereco,Altura', 'MunicipioNre,Logradouroe,Enderecoe')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Endereco', 'Pais', N'País com UFs', N'Select Top 1 Pais From UFS Where Pais=@Pais', 'Pais'),
+('Endereco', 'Paises', N'Países das UFs', N'Select Distinct Pais From UFS Where Pais Like @Pais Order By Pais', 'Pais'),
+('Endereco', 'CEP', N'Endereço pelo CEP', N'Select Top 1 E.CodLog,M.UF,U.UFIBGE,U.Regiao,M.Municipio,E.MunicipioNr,M.MunIBGE,E.Logradouro,E.Endereco,E.Altura,E.Bairro
+ From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Left Join UFS U On U.Pais=M.Pais And U.UF=M.UF Where M.Pais=@Pais And E.CEP=@CEP Order By E.CodLog', 'Pais,CEP'),
+('Endereco', 'UF', N'UF do país', N'Select UF,UFIBGE,Regiao From UFS Where Pais=@Pais And UF=@UF', 'Pais,UF'),
+('Endereco', 'UFs', N'UFs do país', N'Select UF,Descricao,UFIBGE,Regiao From UFS Where Pais=@Pais And UF Like @UF Order By UF', 'Pais,UF'),
+('Endereco', 'Municipio', N'Município da UF', N'Select MunicipioNr,MunIBGE From Municipio Where Pais=@Pais And UF=@UF And Municipio=@Municipio', 'Pais,UF,Municipio'),
+('Endereco', 'Municipios', N'Municípios da UF', N'Select Municipio,MunicipioNr,MunIBGE From Municipio Where Pais=@Pais And UF=@UF And Municipio Like @Municipio Order By Municipio', 'Pais,UF,Municipio'),
+('Endereco', 'Logradouros', N'Logradouros do município', N'Select Distinct Logradouro From Endereco Where MunicipioNr=@MunicipioNr And Logradouro Like @Logradouro Order By Logradouro', 'MunicipioNr,Logradouro'),
+('Endereco', 'Endereco', N'Endereço do logradouro', N'Select Top 1 CodLog,Altura,Bairro,CEP From Endereco Where MunicipioNr=@MunicipioNr And Logradouro=@Logradouro And Endereco=@Endereco Order By CodLog', 'MunicipioNr,Logradouro,Endereco'),
+('Endereco', 'Enderecos', N'Endereços do logradouro', N'Select Endereco,Altura,Format(CEP,''00000-000'') CEP,Bairro,CodLog From Endereco Where MunicipioNr=@MunicipioNr And Logradouro=@Logradouro And Endereco Like @Endereco Order By Endereco,Altura', 'MunicipioNr,Logradouro,Endereco')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('ProdColaborador', 'Colaborador', N'Cliente ou fornecedor', N'Select Colaborador From Colaborador Where ColaboradorNr=@ColaboradorNr', 'ColaboradorNr'),
+('ProdColaborador', 'Colaboradores', N'Clientes e fornecedores', N'Select Colaborador,ColaboradorNr From Colaborador Where Colaborador Like @Colaborador Order By Colaborador', 'Colaborador'),
+('ProdColaborador', 'Produto', N'Produto pelo código', N'Select ProdutoNr,Produto From Produto Where Codigo=@Codigo', 'Codigo'),
+('ProdColaborador', 'Produtos', N'Produtos', N'Select Codigo,Produto,ProdutoNr From Produto Where Codigo Like @Codigo Order By Codigo', 'Codigo')
 GO

@@ -48,6 +48,9 @@ CREATE TABLE MVEstoque (
     ColaboradorNr int NULL,
     OPSerie nvarchar(10) NULL,
     OPNr decimal(18, 0) NULL,
+    Turno int NULL,
+    hInicio nvarchar(5) NULL,
+    hTermino nvarchar(5) NULL,
     ResponsavelNr int NULL,
     Observacao nvarchar(200) NULL,
     UserCad int NULL,
@@ -80,7 +83,7 @@ CREATE INDEX IX_MVEstoqueItem_Produto ON MVEstoqueItem (ProdutoNr, LocalNr, nLot
 GO
 
 -- Kinds of document (Comprovante) a movement can carry; ComprovanteTP is matched as two digits
--- against OperacaoCVP.DocsNr.
+-- against OperacaoCVP.DocsNr; TituloTP is the title kind (Titulos) of the installments finance draws from one.
 CREATE TABLE Comprovantes (
     ComprovanteTP int NOT NULL,
     Comprovante nvarchar(60) NOT NULL,
@@ -119,14 +122,6 @@ GO
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'EstoqueLocal', N'1', N'Colaborador do local', N'Select Colaborador From Colaborador Where ColaboradorNr=@ColaboradorNr', N'ColaboradorNr'),
 (N'EstoqueLocal', N'2', N'Lista de colaboradores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', N'')
-GO
-
--- The received purchase items still waiting for inspection, which the stock management screen
--- counts when it opens (PedidoCompra/PedidoCItem load earlier, borrowed in 100-cadastros.sql until
--- 300-compras.sql holds them).
-ALTER TABLE PedidoCompra ADD DTRecebimento datetime NULL
-GO
-ALTER TABLE PedidoCItem ADD Inspecao int NULL, Inspecionado int NULL
 GO
 
 -- The documents of the stock operations (OperacaoCVP.DocsNr in 710-fiscal-cadastros.sql).

@@ -49,18 +49,33 @@ namespace MeGrid
         /// <summary>The same for any grid, plain DataGridViews included.</summary>
         public static IEnumerable<DataGridViewColumn> VisibleColumnsOf(DataGridView grid) => grid.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
         /// <summary>
+        /// Puts cell in place of the row's cell of that column, as row.Cells[column] = cell does in
+        /// .NET; Mono's setter inserts it, moving the row's later cells one column on.
+        /// </summary>
+        public static void SetCell(DataGridViewRow row, string column, DataGridViewCell cell)
+        {
+            int i = row.DataGridView.Columns[column].Index;
+            row.Cells[i] = cell;
+            if (row.Cells.Count > row.DataGridView.Columns.Count)
+            {
+                row.Cells.RemoveAt(i + 1);
+            }
+        }
+        /// <summary>
         /// The top-left displayed cell: first frozen (else first scrolled-in) visible column, first
         /// displayed row (Mono's DataGridView only returns what was set into it).
         /// </summary>
         public new DataGridViewCell FirstDisplayedCell
         {
-            get
-            {
-                DataGridViewColumn col = VisibleColumns.FirstOrDefault(c => c.Frozen) ?? (FirstDisplayedScrollingColumnIndex >= 0 ? Columns[FirstDisplayedScrollingColumnIndex] : VisibleColumns.FirstOrDefault());
-                int row = FirstDisplayedScrollingRowIndex >= 0 && FirstDisplayedScrollingRowIndex < Rows.Count ? FirstDisplayedScrollingRowIndex : Rows.Count > 0 ? 0 : -1;
-                return col == null || row < 0 ? null : this[col.Index, row];
-            }
+            get { return FirstDisplayedCellOf(this); }
             set { base.FirstDisplayedCell = value; }
+        }
+        /// <summary>The same for any grid, plain DataGridViews included.</summary>
+        public static DataGridViewCell FirstDisplayedCellOf(DataGridView grid)
+        {
+            DataGridViewColumn col = VisibleColumnsOf(grid).FirstOrDefault(c => c.Frozen) ?? (grid.FirstDisplayedScrollingColumnIndex >= 0 ? grid.Columns[grid.FirstDisplayedScrollingColumnIndex] : VisibleColumnsOf(grid).FirstOrDefault());
+            int row = grid.FirstDisplayedScrollingRowIndex >= 0 && grid.FirstDisplayedScrollingRowIndex < grid.Rows.Count ? grid.FirstDisplayedScrollingRowIndex : grid.Rows.Count > 0 ? 0 : -1;
+            return col == null || row < 0 ? null : grid[col.Index, row];
         }
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
@@ -616,7 +631,7 @@ namespace MeGrid
                 if (EditMode == DataGridViewEditMode.EditOnEnter & hwnbrowse != IntPtr.Zero)
                 {
                     FromHandle(hwnbrowse).Visible = false;
-                    var NextCol = Columns.GetNextColumn(CurrentCell.OwningColumn, DataGridViewElementStates.Visible, DataGridViewElementStates.ReadOnly);
+                    var NextCol = VisibleColumns.FirstOrDefault(c => !c.ReadOnly && c.DisplayIndex > CurrentCell.OwningColumn.DisplayIndex);
                     if (NextCol != null) CurrentCell = this[NextCol.Index, CurrentRow.Index];
                 }
             }
