@@ -631,7 +631,7 @@ namespace MeGrid
                 if (EditMode == DataGridViewEditMode.EditOnEnter & hwnbrowse != IntPtr.Zero)
                 {
                     FromHandle(hwnbrowse).Visible = false;
-                    var NextCol = VisibleColumns.FirstOrDefault(c => !c.ReadOnly && c.DisplayIndex > CurrentCell.OwningColumn.DisplayIndex);
+                    var NextCol = Columns.GetNextColumn(CurrentCell.OwningColumn, DataGridViewElementStates.Visible, DataGridViewElementStates.ReadOnly);
                     if (NextCol != null) CurrentCell = this[NextCol.Index, CurrentRow.Index];
                 }
             }
