@@ -220,13 +220,9 @@ GO
 
 -- Material requisition (ReqMaterial, old-style): a production order's materials leave a location
 -- (Requisição, Mov -1) or come back to it (Devolução, Mov 1), numbered by 'Estoque' and by the
--- document 'ReqMaterial'. The order (OrdemProducao/OPInsumo load earlier, borrowed in
--- 100-cadastros.sql until 500-producao.sql holds them) gives its company, the location its
--- materials come from, its start day and each material's quantity.
-ALTER TABLE OrdemProducao ADD PVendaNr int NULL, LocalNr int NULL, dtInicio date NULL, Qtde decimal(18, 4) NULL
-GO
-ALTER TABLE OPInsumo ADD Qtde decimal(18, 6) NULL
-GO
+-- document 'ReqMaterial'. The order (OrdemProducao/OPInsumo in 500-producao.sql) gives its company,
+-- the location its materials come from, its start day, whether it requires the requisitioner
+-- (ExResponsavel) and each material's quantity.
 INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'ReqMaterial', 1, N'Requisição de Material', N'Estoque')
 GO
 -- 8200 and 8300 make the two flags of tQuery: the requisitioner is required (1), materials already
@@ -242,7 +238,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'ReqMaterial', N'3', N'Empresas do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where UP.UsuarioNr=:UsuarioNr: Order By PV.PVendaNr', N'UsuarioNr'),
 (N'ReqMaterial', N'4', N'Local de estoque', N'Select Local From EstoqueLocal Where LocalNr=:LocalNr: And Suspenso=0', N'LocalNr'),
 (N'ReqMaterial', N'5', N'Locais de estoque', N'Select LocalNr, Local From EstoqueLocal Where Suspenso=0 Order By Local', N''),
-(N'ReqMaterial', N'6', N'Ordem de produção da empresa (no seu local, com 8600)', N'Select OP.dtInicio, Concat(PD.Codigo, '' - '', PD.Produto) OPProduto, Case When Left(:tQuery:,1)=''1'' Then 1 Else 0 End ExRequisitante From OrdemProducao OP Inner Join Produto PD On PD.ProdutoNr=OP.ProdutoNr Where OP.OPSerie=:OPSerie: And OP.OPNr=:OPNr: And OP.PVendaNr=:PVendaNr: And (:BlockLocal:=0 Or OP.LocalNr=:LocalNr:)', N'OPSerie,OPNr,PVendaNr,BlockLocal,LocalNr,tQuery'),
+(N'ReqMaterial', N'6', N'Ordem de produção da empresa (no seu local, com 8600); exige o requisitante pela ordem ou por 8200', N'Select OP.dtInicio, Concat(PD.Codigo, '' - '', PD.Produto) OPProduto, Case When OP.ExResponsavel<>0 Or Left(:tQuery:,1)=''1'' Then 1 Else 0 End ExRequisitante From OrdemProducao OP Inner Join Produto PD On PD.ProdutoNr=OP.ProdutoNr Where OP.OPSerie=:OPSerie: And OP.OPNr=:OPNr: And OP.PVendaNr=:PVendaNr: And (:BlockLocal:=0 Or OP.LocalNr=:LocalNr:)', N'OPSerie,OPNr,PVendaNr,BlockLocal,LocalNr,tQuery'),
 (N'ReqMaterial', N'7', N'Ordens de produção da empresa', N'Select OP.OPNr, Concat(PD.Codigo, '' - '', PD.Produto) OPProduto, OP.dtInicio From OrdemProducao OP Inner Join Produto PD On PD.ProdutoNr=OP.ProdutoNr Where OP.PVendaNr=:PVendaNr: And OP.OPSerie=:OPSerie: Order By OP.OPNr', N'PVendaNr,OPSerie'),
 (N'ReqMaterial', N'8', N'Requisitante', N'Select Nome Responsavel From Usuarios Where UsuarioNr=:ResponsavelNr: And Excluido=0', N'ResponsavelNr'),
 (N'ReqMaterial', N'9', N'Requisitantes', N'Select UsuarioNr ResponsavelNr, Nome Responsavel From Usuarios Where Excluido=0 Order By Nome', N''),
