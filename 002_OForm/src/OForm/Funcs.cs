@@ -42,7 +42,8 @@ namespace OForm
         /// </summary>
         public static bool XESeletor(Control.ControlCollection ctrls, string name)
         {
-            XElement root = Controls.OpenXElement(name, Global.PathXML);
+            // A name that is itself a dictionary (EditControl.ShowForm given a model's XML) is parsed.
+            XElement root = name.StartsWith("<") ? XElement.Parse(name) : Controls.OpenXElement(name, Global.PathXML);
             if (root == null)
             {
                 return false;
