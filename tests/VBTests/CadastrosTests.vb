@@ -1,4 +1,4 @@
-''' <summary>
+﻿''' <summary>
 ''' The Cadastros screens through their own handlers: the grid registers (save button, grid
 ''' double-click, delete key with the in-use checks), products, partners, addresses, vehicles and
 ''' routes.
@@ -635,6 +635,54 @@ Public Class CadastrosTests
                 Assert.Null(Linha(f, "Codigo", codigo))
             Finally
                 Consulta("Delete From ProdColaborador Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0; Delete From Produto Where ProdutoNr=@p1", colab, prod)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Types the value in an old-style screen's field and leaves it: its get runs (True when accepted).</summary>
+    Private Shared Function Valida(f As Form, campo As String, valor As String) As Boolean
+        Dim c = f.Controls(campo), e As New ComponentModel.CancelEventArgs
+        c.Tag = ""
+        c.Text = valor
+        f.ActiveControl = c
+        Chama(f, "ValidControl", c, e)
+        Return Not e.Cancel
+    End Function
+
+    <Fact>
+    Sub VeiculoGravaCarregaPelaPlacaEditaERecusaExcluirEmUso()
+        Using f = Abre(Of AGE.Veiculo)()
+            Dim nome = Unico("Transp"), placa = Guid.NewGuid.ToString("N").Substring(0, 7).ToUpper
+            Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa) Values (@p0, 'Jurídica'); Select SCOPE_IDENTITY()", nome)
+            Try
+                Assert.False(Valida(f, "ColaboradorNr", "999999999"))
+                Assert.True(Valida(f, "ColaboradorNr", colab.ToString))
+                Assert.Equal(nome, f.Controls("Colaborador").Text)
+                For Each v In {placa, placa & "2"}
+                    Assert.True(Valida(f, "ChapaVeiculo", v))
+                    Dim dados = {"UF", "SP", "Renavam", "12345678901", "TpRod", "02", "TpCar", "02", "Tara", "5000", "CapKG", "12000"}
+                    For i = 0 To dados.Length - 1 Step 2
+                        f.Controls(dados(i)).Text = dados(i + 1)
+                    Next
+                    Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                    Assert.Equal(colab.ToString, f.Controls("ColaboradorNr").Text)
+                    Assert.Equal("", f.Controls("ChapaVeiculo").Text)
+                Next
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From Veiculos Where ColaboradorNr=@p0", colab)))
+                Assert.Equal({"Necessário informar.: Placa"}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.True(Valida(f, "ChapaVeiculo", placa))
+                Assert.Equal("12345678901", f.Controls("Renavam").Text)
+                f.Controls("Tara").Text = "5500"
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(5500, CInt(Consulta("Select Tara From Veiculos Where ColaboradorNr=@p0 And ChapaVeiculo=@p1", colab, placa)))
+                Assert.True(Valida(f, "ChapaVeiculo", placa))
+                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, ColaboradorNr, ChapaVeiculo) Values ('V', -1, @p0, @p1)", colab, placa)
+                Assert.Equal({"Deseja realmente excluir o Veículo?", "Pedido de Venda V--1, possue esta Transportadora/Placa"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Consulta("Delete From PedidoVenda Where Serie='V' And PedidoNr=-1")
+                Assert.Equal({"Deseja realmente excluir o Veículo?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From Veiculos Where ColaboradorNr=@p0", colab)))
+            Finally
+                Consulta("Delete From PedidoVenda Where Serie='V' And PedidoNr=-1; Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", colab)
             End Try
         End Using
     End Sub

@@ -291,7 +291,6 @@ CREATE TABLE Veiculos (
     ColaboradorNr int NOT NULL,
     ChapaVeiculo nvarchar(8) NOT NULL,
     UF nvarchar(2) NULL,
-    RNTC nvarchar(20) NULL,
     Renavam nvarchar(11) NULL,
     TpRod nvarchar(2) NULL,
     TpCar nvarchar(2) NULL,
@@ -469,4 +468,10 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('ProdColaborador', 'Colaboradores', N'Clientes e fornecedores', N'Select Colaborador,ColaboradorNr From Colaborador Where Colaborador Like @Colaborador Order By Colaborador', 'Colaborador'),
 ('ProdColaborador', 'Produto', N'Produto pelo código', N'Select ProdutoNr,Produto From Produto Where Codigo=@Codigo', 'Codigo'),
 ('ProdColaborador', 'Produtos', N'Produtos', N'Select Codigo,Produto,ProdutoNr From Produto Where Codigo Like @Codigo Order By Codigo', 'Codigo')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Veiculo', 'colaboradornr', N'Transportadora', N'Select Colaborador From Colaborador Where ColaboradorNr=:ColaboradorNr:', 'ColaboradorNr'),
+('Veiculo', 'colaboradores', N'Transportadoras', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', ''),
+('Veiculo', 'chapaveiculo', N'Veículo da transportadora', N'Select UF, Renavam, TpRod, TpCar, Tara, CapKG, CapM3 From Veiculos Where ColaboradorNr=:ColaboradorNr: And ChapaVeiculo=:ChapaVeiculo:', 'ColaboradorNr,ChapaVeiculo'),
+('Veiculo', 'veiculos', N'Veículos da transportadora', N'Select ChapaVeiculo, UF, Renavam From Veiculos Where ColaboradorNr=:ColaboradorNr: Order By ChapaVeiculo', 'ColaboradorNr')
 GO
