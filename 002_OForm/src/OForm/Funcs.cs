@@ -211,11 +211,13 @@ namespace OForm
         }
 
         /// <summary>
-        /// The accepted value becomes the one kept in "tag".
+        /// The accepted value becomes the one kept in "tag", and the form's "calltrue" method (its
+        /// True&lt;Field&gt; handler) runs with the field.
         /// </summary>
         public static void TextValidated(object sender, EventArgs e)
         {
             ((Control)sender).SetAttribute("tag", ((Control)sender).Text);
+            CallForm((Control)sender, ((Control)sender).Attribute("calltrue"), sender);
             Global.KeyEnter = false;
         }
 
