@@ -392,6 +392,8 @@ namespace OForm
         /// </summary>
         public static string Attribute(this Control obj, string atrib)
         {
+            // Mono's ErrorProvider icon window beside a field has no Tag, so no attributes.
+            if (obj.Tag == null) return "";
             XElement xe = new XElement(XElement.Parse(obj.Tag.ToString()));
             if (xe.Attribute(atrib) != null)
             {
