@@ -48,6 +48,22 @@ namespace MeGrid
         public IEnumerable<DataGridViewColumn> VisibleColumns => VisibleColumnsOf(this);
         /// <summary>The same for any grid, plain DataGridViews included.</summary>
         public static IEnumerable<DataGridViewColumn> VisibleColumnsOf(DataGridView grid) => grid.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
+        /// <summary>
+        /// The top-left displayed cell: first frozen (else first scrolled-in) visible column, first
+        /// displayed row (Mono's DataGridView only returns what was set into it).
+        /// </summary>
+        public new DataGridViewCell FirstDisplayedCell
+        {
+            get { return FirstDisplayedCellOf(this); }
+            set { base.FirstDisplayedCell = value; }
+        }
+        /// <summary>The same for any grid, plain DataGridViews included.</summary>
+        public static DataGridViewCell FirstDisplayedCellOf(DataGridView grid)
+        {
+            DataGridViewColumn col = VisibleColumnsOf(grid).FirstOrDefault(c => c.Frozen) ?? (grid.FirstDisplayedScrollingColumnIndex >= 0 ? grid.Columns[grid.FirstDisplayedScrollingColumnIndex] : VisibleColumnsOf(grid).FirstOrDefault());
+            int row = grid.FirstDisplayedScrollingRowIndex >= 0 && grid.FirstDisplayedScrollingRowIndex < grid.Rows.Count ? grid.FirstDisplayedScrollingRowIndex : grid.Rows.Count > 0 ? 0 : -1;
+            return col == null || row < 0 ? null : grid[col.Index, row];
+        }
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
