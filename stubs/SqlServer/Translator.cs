@@ -538,7 +538,9 @@ namespace SqlServerStandIn
             string f = fmt[0].S, loc = culture != null && culture[0].Kind == K.Str ? culture[0].S.Replace('-', '_') : null;
             var locArg = loc != null ? new[] { L(N.Lit(loc)) } : new List<N>[0];
             string x = $"CAST(ROUND({Emit(v)},0) AS CHAR)";
-            if (Regex.IsMatch(f, "^[0#]+$")) return Raw($"LPAD({x},GREATEST({f.Length},CHAR_LENGTH({x})),'0')");
+            // The sign goes before the zeros, as .NET formats -1 with "000": "-001".
+            string ax = $"CAST(ROUND(ABS({Emit(v)}),0) AS CHAR)";
+            if (Regex.IsMatch(f, "^[0#]+$")) return Raw($"CONCAT(IF({Emit(v)}<0,'-',''),LPAD({ax},GREATEST({f.Length},CHAR_LENGTH({ax})),'0'))");
             var num = Regex.Match(f, @"^[#,]*0*(\.([0#]+))?$|^[NnFf](\d*)$");
             if (num.Success && f != "")
             {
