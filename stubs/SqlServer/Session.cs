@@ -214,8 +214,12 @@ namespace SqlServerStandIn
                 bool rows = false;
                 do if (r.FieldCount > 0) { Send(r, w, doneTok); rows = true; } while (r.NextResult());
                 r.Close();
-                if (!rows && cmd != 0 && !(sql.StartsWith("BEGIN NOT ATOMIC") && r.RecordsAffected <= 0))
-                    w.Done(doneTok, nocount ? 1 : 0x11, cmd, Math.Max(0, r.RecordsAffected));
+                // A block's own count is the rows its INSERT/UPDATE/DELETEs touched (@tsql_dml), also
+                // beside the rows it returned, as SQL Server counts a batch's DML for ExecuteNonQuery.
+                long n = r.RecordsAffected;
+                if (sql.StartsWith("BEGIN NOT ATOMIC")) using (var d = new MySqlCommand("SELECT @tsql_dml", my)) { var v = d.ExecuteScalar(); n = v is DBNull || v == null ? 0 : Convert.ToInt64(v); }
+                if ((!rows || sql.StartsWith("BEGIN NOT ATOMIC")) && cmd != 0 && !(sql.StartsWith("BEGIN NOT ATOMIC") && n <= 0))
+                    w.Done(doneTok, nocount ? 1 : 0x11, cmd, Math.Max(0, n));
             }
         }
 

@@ -219,8 +219,14 @@ namespace SqlServerStandIn
         public List<Unit> Units(Stmt s)
         {
             if (s.Kind == "simple") return Simple(s.T);
-            return new List<Unit> { new Unit { Sql = "BEGIN NOT ATOMIC blk: BEGIN " + Block(s) + " END; END", Cmd = 0xC5 } };
+            // Inside a block @@ROWCOUNT is @tsql_rc, kept after each statement, and @tsql_dml sums the
+            // rows its INSERT/UPDATE/DELETEs touched: the block's own row count (RunSql).
+            inBlock = true;
+            try { return new List<Unit> { new Unit { Sql = "BEGIN NOT ATOMIC blk: BEGIN SET " + RowCount + ", @tsql_dml = 0; " + Block(s) + " END; END", Cmd = 0xC5 } }; }
+            finally { inBlock = false; }
         }
+        bool inBlock;
+        const string RowCount = "@tsql_rc = (CASE WHEN ROW_COUNT() < 0 THEN FOUND_ROWS() ELSE ROW_COUNT() END)";
 
         string Block(Stmt s)
         {
@@ -230,7 +236,7 @@ namespace SqlServerStandIn
                 case "if": return "IF " + Emit(Expr(s.Cond)) + " THEN " + Nz(Block(s.Then)) + (s.Else != null ? " ELSE " + Nz(Block(s.Else)) : "") + " END IF; ";
                 case "while": return "WHILE " + Emit(Expr(s.Cond)) + " DO " + Nz(Block(s.Then)) + " END WHILE; ";
                 default:
-                    return string.Concat(Simple(s.T).Select(u => u.Sql != null ? u.Sql + "; " : u.Dir == "return" ? "LEAVE blk; "
+                    return string.Concat(Simple(s.T).Select(u => u.Sql != null ? u.Sql + "; " + (!inBlock ? "" : "SET " + RowCount + "; " + (u.Cmd >= 0xC3 && u.Cmd <= 0xC5 ? "SET @tsql_dml = @tsql_dml + GREATEST(@tsql_rc, 0); " : "")) : u.Dir == "return" ? "LEAVE blk; "
                         : u.Dir == "begin" || u.Dir == "commit" || u.Dir == "rollback" ? (u.Dir == "begin" ? "START TRANSACTION; " : u.Dir.ToUpper() + "; ")
                         : u.Dir == "nocount" || u.Dir == "fmtonly" || u.Dir == "none" ? "" : throw new NotSupportedException(u.Dir + " inside IF/BEGIN blocks is not supported")));
             }
@@ -382,7 +388,7 @@ namespace SqlServerStandIn
         {
             switch (v.ToUpperInvariant())
             {
-                case "@@ROWCOUNT": return Raw("(CASE WHEN ROW_COUNT() < 0 THEN FOUND_ROWS() ELSE ROW_COUNT() END)");
+                case "@@ROWCOUNT": return Raw(inBlock ? "@tsql_rc" : "(CASE WHEN ROW_COUNT() < 0 THEN FOUND_ROWS() ELSE ROW_COUNT() END)");
                 case "@@IDENTITY": return Raw("CAST(LAST_INSERT_ID() AS DECIMAL(38,0))");
                 case "@@TRANCOUNT": return Raw(TranCount.ToString());
                 case "@@SPID": return Raw("CONNECTION_ID()");
