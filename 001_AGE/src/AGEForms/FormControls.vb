@@ -50,6 +50,12 @@ Public Class FormControls
                 Case GetType(Windows.Forms.TextBox)
                     With CType(Ctr, Windows.Forms.TextBox)
                         .Text = ""
+                        ' The accepted value (tag) goes too, so the same code typed again is looked up again.
+                        If .Tag IsNot Nothing Then
+                            Dim CurTag As XElement = XElement.Parse(CStr(.Tag))
+                            CurTag.SetAttributeValue("tag", "")
+                            .Tag = CurTag.ToString
+                        End If
                     End With
                 Case GetType(Windows.Forms.Label)
                     Dim CurTag As XElement = XElement.Parse(CStr(Ctr.Tag))
