@@ -204,7 +204,8 @@ Continua2:
             Try
                 For i As Integer = 0 To count Step 2
                     .Columns(j).HeaderText = sarrbrowse(i)
-                    .Columns(j).Width = sarrbrowse(i + 1)
+                    ' Width 0 means hidden; a column cannot be narrower than its MinimumWidth.
+                    If CInt(sarrbrowse(i + 1)) > 0 Then .Columns(j).Width = sarrbrowse(i + 1)
                     .Columns(j).Visible = CInt(sarrbrowse(i + 1)) > 0
                     browsesize = browsesize + CInt(sarrbrowse(i + 1))
                     sProx = IIf(CInt(sarrbrowse(i + 1)) > 0, .Columns(j).Name, sProx)
