@@ -767,7 +767,7 @@ Public Class q
                     ' Index + 1 puts it right after the next sibling. Removing the original then
                     ' leaves it one place lower.
                     .SelectedNode.Parent.Nodes.Insert(.SelectedNode.NextNode.Index + 1, copied)
-                    .SelectedNode.Nodes.Remove(.SelectedNode)
+                    .SelectedNode.Remove()
                     .SelectedNode = copied
                     .SelectedNode.ExpandAll()
                 End If
@@ -780,7 +780,7 @@ Public Class q
                     ' Inserting at the previous sibling's index puts the clone before it, one
                     ' place higher once the original is removed.
                     .SelectedNode.Parent.Nodes.Insert(.SelectedNode.PrevNode.Index, copied)
-                    .SelectedNode.Nodes.Remove(.SelectedNode)
+                    .SelectedNode.Remove()
                     .SelectedNode = copied
                     .SelectedNode.ExpandAll()
                 End If

@@ -642,9 +642,10 @@ Public Class CadastrosTests
     ''' <summary>Types the value in an old-style screen's field and leaves it: its get runs (True when accepted).</summary>
     Private Shared Function Valida(f As Form, campo As String, valor As String) As Boolean
         Dim c = f.Controls(campo), e As New ComponentModel.CancelEventArgs
+        AGE.AGEDeclares.Mula.key = Keys.Enter
+        f.ActiveControl = c
         c.Tag = ""
         c.Text = valor
-        f.ActiveControl = c
         Chama(f, "ValidControl", c, e)
         Return Not e.Cancel
     End Function
@@ -676,13 +677,64 @@ Public Class CadastrosTests
                 Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
                 Assert.Equal(5500, CInt(Consulta("Select Tara From Veiculos Where ColaboradorNr=@p0 And ChapaVeiculo=@p1", colab, placa)))
                 Assert.True(Valida(f, "ChapaVeiculo", placa))
-                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, ColaboradorNr, ChapaVeiculo) Values ('V', -1, @p0, @p1)", colab, placa)
-                Assert.Equal({"Deseja realmente excluir o Veículo?", "Pedido de Venda V--1, possue esta Transportadora/Placa"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
-                Consulta("Delete From PedidoVenda Where Serie='V' And PedidoNr=-1")
+                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, ColaboradorNr, ChapaVeiculo) Values (9, -1, 1, 1, @p0, @p1)", colab, placa)
+                Assert.Equal({"Deseja realmente excluir o Veículo?", "Pedido de Venda 9--1.00, possue esta Transportadora/Placa"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Consulta("Delete From PedidoVenda Where Serie=9 And PedidoNr=-1")
                 Assert.Equal({"Deseja realmente excluir o Veículo?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 Assert.Equal(1, CInt(Consulta("Select Count(*) From Veiculos Where ColaboradorNr=@p0", colab)))
             Finally
-                Consulta("Delete From PedidoVenda Where Serie='V' And PedidoNr=-1; Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", colab)
+                Consulta("Delete From PedidoVenda Where Serie=9 And PedidoNr=-1; Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", colab)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Sub RotaMontaReordenaGravaECarregaORoteiro()
+        Using f = Abre(Of AGE.q)()
+            Dim pais = Unico("Pais"), nome = Unico("Rota")
+            Dim tv = CType(f.Controls("tvEstru"), TreeView), mun = f.Controls("Municipio")
+            Dim cidades = Function() tv.Nodes(0).Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray
+            Dim roteiro = Function()
+                              Dim dt As New DataTable
+                              Using da As New SqlClient.SqlDataAdapter("Select Nivel, Descricao From Roteiros R Inner Join Rotas T On T.RotaNr=R.RotaNr Where T.Rota=@p0 Order By Contador", ETL.Global.SQLConnect)
+                                  da.SelectCommand.Parameters.AddWithValue("@p0", nome)
+                                  da.Fill(dt)
+                              End Using
+                              Return String.Join("|", dt.Rows.Cast(Of DataRow).Select(Function(r) r(0) & "=" & r(1)))
+                          End Function
+            Consulta("Insert Into UFS (Pais, UF, Descricao) Values (@p0, 'SP', 'São Paulo'); Insert Into Municipio (Pais, UF, Municipio) Values (@p0, 'SP', 'Alfa'), (@p0, 'SP', 'Beta')", pais)
+            Try
+                Assert.True(Valida(f, "Rota", nome))
+                Assert.True(Valida(f, "Pais", pais))
+                Assert.True(Valida(f, "UF", "SP"))
+                tv.SelectedNode = tv.Nodes(0).Nodes(0)
+                For Each m In {"Alfa", "Beta", "Gama"}
+                    AGE.AGEDeclares.Mula.key = Keys.Enter
+                    f.ActiveControl = mun
+                    mun.Text = m
+                    Assert.Empty(Mensagens(Sub() Chama(f, "CheckF9")))
+                Next
+                Assert.Equal({"Alfa", "Beta"}, cidades())
+                tv.SelectedNode = tv.Nodes(0).Nodes(0).Nodes(1)
+                Chama(f, "cmdUp_Click", Nothing, EventArgs.Empty)
+                Chama(f, "cmdUp_Click", Nothing, EventArgs.Empty)
+                Assert.Equal({"Beta", "Alfa"}, cidades())
+                Assert.Equal({"Necessário informar.: Ponto de partida"}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                f.Controls("PontoPartida").Text = "Base"
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal($"0={pais}|0,0=SP|0,0,0=Beta|0,0,1=Alfa", roteiro())
+                Assert.Equal(0, tv.Nodes.Count)
+                Assert.True(Valida(f, "Rota", nome))
+                Assert.Equal("Base", f.Controls("PontoPartida").Text)
+                Assert.Equal({"Beta", "Alfa"}, cidades())
+                tv.SelectedNode = tv.Nodes(0).Nodes(0).Nodes(1)
+                Chama(f, "cmdUp_Click", Nothing, EventArgs.Empty)
+                tv.SelectedNode = tv.Nodes(0).Nodes(0).Nodes(1)
+                Chama(f, "tvEstru_KeyDown", tv, New KeyEventArgs(Keys.Delete))
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal($"0={pais}|0,0=SP|0,0,0=Alfa", roteiro())
+            Finally
+                Consulta("Delete From Roteiros Where RotaNr In (Select RotaNr From Rotas Where Rota=@p1); Delete From Rotas Where Rota=@p1; Delete From Municipio Where Pais=@p0; Delete From UFS Where Pais=@p0", pais, nome)
             End Try
         End Using
     End Sub

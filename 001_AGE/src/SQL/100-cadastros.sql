@@ -307,6 +307,10 @@ GO
 CREATE TABLE Rotas (
     RotaNr int IDENTITY(1,1) NOT NULL,
     Rota nvarchar(60) NOT NULL,
+    PontoPartida nvarchar(100) NULL,
+    URLRota nvarchar(500) NULL,
+    Percurso int NULL,
+    FreteMin decimal(18, 2) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
@@ -460,4 +464,14 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Veiculo', 'colaboradores', N'Transportadoras', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', ''),
 ('Veiculo', 'chapaveiculo', N'Veículo da transportadora', N'Select UF, Renavam, TpRod, TpCar, Tara, CapKG, CapM3 From Veiculos Where ColaboradorNr=:ColaboradorNr: And ChapaVeiculo=:ChapaVeiculo:', 'ColaboradorNr,ChapaVeiculo'),
 ('Veiculo', 'veiculos', N'Veículos da transportadora', N'Select ChapaVeiculo, UF, Renavam From Veiculos Where ColaboradorNr=:ColaboradorNr: Order By ChapaVeiculo', 'ColaboradorNr')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Rota', 'rota', N'Rota', N'Select RotaNr, PontoPartida, URLRota, Percurso, FreteMin From Rotas Where Rota=:Rota:', 'Rota'),
+('Rota', 'rotas', N'Rotas', N'Select Rota, RotaNr From Rotas Where Rota Like :Rota:_% Order By Rota', 'Rota'),
+('Rota', 'pais', N'País com UFs', N'Select Top 1 Pais From UFS Where Pais=:Pais:', 'Pais'),
+('Rota', 'paises', N'Países das UFs', N'Select Distinct Pais From UFS Where Pais Like :Pais:_% Order By Pais', 'Pais'),
+('Rota', 'uf', N'UF do país', N'Select UF From UFS Where Pais=:Pais: And UF=:UF:', 'Pais,UF'),
+('Rota', 'ufs', N'UFs do país', N'Select UF, Descricao From UFS Where Pais=:Pais: And UF Like :UF:_% Order By UF', 'Pais,UF'),
+('Rota', 'municipio', N'Município da UF', N'Select MunicipioNr From Municipio Where Pais=:Pais: And UF=:UF: And Municipio=:Municipio:', 'Pais,UF,Municipio'),
+('Rota', 'municipios', N'Municípios da UF', N'Select Municipio, MunicipioNr From Municipio Where Pais=:Pais: And UF=:UF: And Municipio Like :Municipio:_% Order By Municipio', 'Pais,UF,Municipio')
 GO
