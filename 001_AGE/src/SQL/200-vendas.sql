@@ -237,7 +237,7 @@ CREATE TABLE TabelaPrecoItem (
 )
 GO
 -- Order numbers: serie 1 of document PedidoVenda (the order screen reads them with PVendaNr 0).
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'PedidoVenda', 1, N'Pedido de Venda', N'Vendas')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'PedidoVenda', 1, N'Pedido de Venda', N'0')
 GO
 -- Settings the order screen reads: delivery days, margin check, freight split (1 = by value, 0 = by
 -- gross weight) and the share of DIFAL due to the destination state.

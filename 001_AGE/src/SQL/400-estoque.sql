@@ -115,7 +115,7 @@ CREATE TABLE ProdutoETQ (
 GO
 
 -- Occurrence numbers of stock movements.
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'Estoque', 1, N'Ocorrência de Estoque', N'Estoque')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'Estoque', 1, N'Ocorrência de Estoque', N'2')
 GO
 
 -- Stored queries of the stock screens.
@@ -223,7 +223,7 @@ GO
 -- document 'ReqMaterial'. The order (OrdemProducao/OPInsumo in 500-producao.sql) gives its company,
 -- the location its materials come from, its start day, whether it requires the requisitioner
 -- (ExResponsavel) and each material's quantity.
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'ReqMaterial', 1, N'Requisição de Material', N'Estoque')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'ReqMaterial', 1, N'Requisição de Material', N'2')
 GO
 -- 8200 and 8300 make the two flags of tQuery: the requisitioner is required (1), materials already
 -- requisitioned in full are listed too (1); 8600: an order is found only at its own location (1).

@@ -184,7 +184,7 @@ CREATE TABLE OPRecursoAPO (
     CONSTRAINT PK_OPRecursoAPO PRIMARY KEY CLUSTERED (OPSerie, OPNr, Item)
 )
 GO
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'OrdemProducao', 1, N'Ordem de Produção', N'Produção')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'OrdemProducao', 1, N'Ordem de Produção', N'2')
 GO
 
 -- OrdemProducao (old-style; :name: takes the control's or grid cell's value): company (1), order (2),
@@ -216,7 +216,7 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, M
 (8400, 0, '0', N'Responsável pela produção confirma refugo acima do produzido (1) ou não (0)', 'Int32', N'Produção'),
 (8500, 0, '0', N'Bloquear o local de entrada da ordem no apontamento (1) ou não (0)', 'Int32', N'Produção')
 GO
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'Apontamento', 1, N'Apontamento de Produção', N'Produção')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'Apontamento', 1, N'Apontamento de Produção', N'2')
 GO
 -- OPApontamento: the production operation and its counter (1), an open order (2), the person
 -- responsible (3), the scrap reasons (4, 5) and the reports of the day and shift (6).
@@ -252,7 +252,7 @@ CREATE INDEX IX_APTParada_Dia ON APTParada (Dia, Turno)
 GO
 CREATE INDEX IX_APTParada_ParadaNr ON APTParada (ParadaNr)
 GO
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'APTParada', 1, N'Apontamento de Paradas', N'Produção')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'APTParada', 1, N'Apontamento de Paradas', N'2')
 GO
 -- APTParada: company (1), resource (2), reason (3) and the stoppages of the day and shift (4).
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES

@@ -376,8 +376,8 @@ INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido, TituloTP) VALUES 
 GO
 
 -- Numbers of receivables, payables and bank operations.
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao) VALUES (0, 0, 'Receber', 1, N'Contas a Receber'),
-    (0, 0, 'Pagar', 1, N'Contas a Pagar'), (0, 0, 'OPBancariaNr', 1, N'Operações Bancárias')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 0, 'Receber', 1, N'Contas a Receber', N'3'),
+    (0, 0, 'Pagar', 1, N'Contas a Pagar', N'3'), (0, 0, 'OPBancariaNr', 1, N'Operações Bancárias', N'3')
 GO
 -- Per-button rights the finance screens read (drAcesso(<button>)), given to the administrator.
 INSERT INTO Aplicacao (APL, Modulo, Rotina, Form, Button) VALUES ('AGE', N'Financeiro', N'Contas a Receber', N'Receber', N'cmdBaixarS'),
