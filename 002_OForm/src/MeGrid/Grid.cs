@@ -687,6 +687,7 @@ namespace MeGrid
             base.OnCellEndEdit(e);
         }
 
+        bool inCellChange;
         protected override void OnCellValueChanged(DataGridViewCellEventArgs e)
         {
             // Changes made while enter/leave is off, such as bulk loads, neither mark the grid
@@ -696,10 +697,13 @@ namespace MeGrid
                 cellValueChanged = true;
                 var tag = new XElement(XElement.Parse(CurrentCell.OwningColumn.HeaderCell.Tag.ToString()));
                 Modify = tag.Attribute("nomodify") == null;
-                if (tag.Attribute("cellchange") != null)
+                // Mono raises CellValueChanged even when a cell is set to the value it holds (.NET
+                // only on a change), so a cellchange handler that sets a cell is not re-entered.
+                if (tag.Attribute("cellchange") != null && !inCellChange)
                 {
                     try
                     {
+                        inCellChange = true;
                         var methodCallCellChange = FindForm().GetType().GetMethod(tag.Attribute("cellchange").Value, BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
                         var x = (Action<DataGridViewCell>)Delegate.CreateDelegate(typeof(Action<DataGridViewCell>), FindForm(), methodCallCellChange);
                         x(CurrentCell);
@@ -707,6 +711,10 @@ namespace MeGrid
                     catch (Exception err)
                     {
                         MessageBox.Show(err.Message);
+                    }
+                    finally
+                    {
+                        inCellChange = false;
                     }
                 }
             }
