@@ -475,10 +475,10 @@ Public Class PopTables
             updateSet.Append($"Target.{column.ColumnName}=Source.{column.ColumnName},")
 
         Next
-        ' Each AppendLine ended with a comma plus CR LF, so three characters are removed to drop
-        ' the last comma and line break. An empty column collection makes these lengths negative
-        ' and throws.
-        whereColl.Length -= 3
+        ' Each AppendLine ended with a comma plus the line break, so those characters are removed
+        ' to drop the last comma and line break. An empty column collection makes these lengths
+        ' negative and throws.
+        whereColl.Length -= 1 + Environment.NewLine.Length
         insertCols.Length -= 1
         insertValues.Length -= 1
         updateSet.Length -= 1
