@@ -947,7 +947,7 @@ delRow:
 
             .EnterLeave = False
             OGrid.Funcs.XERowColumns(FGrade, "GRMarkup", 1, 0)
-            Dim colItens As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim colItens As DataGridViewColumn = .VisibleColumns.LastOrDefault
             colItens.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
             .Rows.Add()

@@ -315,4 +315,44 @@ Public Class VendasTests
             End Try
         End Using
     End Sub
+    <Fact>
+    Sub MarkupSomaOsPercentuaisGravaEditaERemoveItem()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Markup " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Try
+            Using f As New AGE.Markup
+                f.Show(MainWindow())
+                Dim g = CType(f.Controls("dgdados"), DataGridView)
+                Dim multiplicador = Function(m As Integer) CDec(Consulta("Select Multiplicador From Markup Where MarkupNr=@p0", m))
+                Campo(f, "Markup", nome)
+                Celula(f, 0, "Descricao", "ICMS") : Celula(f, 0, "Aliquota", "18")
+                Celula(f, 1, "Descricao", "Margem")
+                ' A rate above 100 is refused; 18 + 25 gives 1,43.
+                Assert.Equal({"Percentual entre 0 e 100, e a soma até 100"}, Celula(f, 1, "Aliquota", "101"))
+                Assert.Equal({}, Celula(f, 1, "Aliquota", "25"))
+                Assert.Equal("1,4300", f.Controls("Multiplicador").Text)
+                Dim nr = CInt(Mensagens(Sub() Chama(f, "UPDateForm")).Single.Split(" "c).Last.TrimEnd("."c))
+                Assert.Equal(1.43D, multiplicador(nr))
+                ' Read back, one rate changed and one item added: the items are merged by number.
+                Campo(f, "MarkupNr", nr.ToString)
+                Assert.Equal(nome, f.Controls("Markup").Text)
+                Assert.Equal(3, g.Rows.Count)
+                Celula(f, 1, "Aliquota", "30")
+                Celula(f, 2, "Descricao", "Frete") : Celula(f, 2, "Aliquota", "2")
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(1.5D, multiplicador(nr))
+                Assert.Equal("1:18.0000 2:30.0000 3:2.0000", Consulta("Select Group_Concat(Concat(Item, ':', Aliquota) Order By Item Separator ' ') From MarkupItem Where MarkupNr=@p0", nr))
+                ' The first item removed: the multiplier drops to 1,32.
+                Campo(f, "MarkupNr", nr.ToString)
+                g("Exclui", 0).Value = True
+                Assert.Equal({"Confirma a exclusão do Item?"}, Mensagens(Sub() Chama(f, "RemoveRow", g("Exclui", 0), g.Rows(0)), DialogResult.Yes))
+                Assert.Equal(1.32D, multiplicador(nr))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From MarkupItem Where MarkupNr=@p0", nr)))
+                Assert.Equal({"Confirma a exclusão do Markup?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From Markup Where MarkupNr=@p0", nr)))
+            End Using
+        Finally
+            Consulta("Delete From MarkupItem Where MarkupNr In (Select MarkupNr From Markup Where Markup=@p0); Delete From Markup Where Markup=@p0", nome)
+        End Try
+    End Sub
 End Class

@@ -31,6 +31,8 @@ CREATE TABLE ProdutoEmpresa (
     Suspenso bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_Suspenso DEFAULT (0),
     -- Sold by the company (the sales order's product look-up takes HVenda = 1).
     HVenda int NOT NULL CONSTRAINT DF_ProdutoEmpresa_HVenda DEFAULT (1),
+    -- The markup table the product's price comes from (Markup, 200-vendas.sql; its delete checks it).
+    MarkupNr int NULL,
     IDWWW nvarchar(60) NULL,
     DTWWW datetime NULL,
     UserCad int NULL,

@@ -236,6 +236,26 @@ CREATE TABLE TabelaPrecoItem (
     PRIMARY KEY (TabelaPrecoNr, PVendaNr, ProdutoNr)
 )
 GO
+-- Markup tables: a multiplier (1 + the sum of its items' rates, e.g. taxes and margin) that a
+-- product's sale price can come from (ProdutoEmpresa.MarkupNr).
+CREATE TABLE Markup (
+    MarkupNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Markup nvarchar(60) NOT NULL,
+    Suspenso int NOT NULL DEFAULT 0,
+    Arredondar int NOT NULL DEFAULT 0,
+    Multiplicador decimal(18, 4) NOT NULL DEFAULT 1,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE TABLE MarkupItem (
+    MarkupNr int NOT NULL,
+    Item int NOT NULL,
+    Descricao nvarchar(60) NOT NULL,
+    Aliquota decimal(9, 4) NOT NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL,
+    PRIMARY KEY (MarkupNr, Item)
+)
+GO
 -- Order numbers: serie 1 of document PedidoVenda (the order screen reads them with PVendaNr 0).
 INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'PedidoVenda', 1, N'Pedido de Venda', N'Vendas')
 GO
@@ -564,4 +584,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  TI.DescontoLimite, TI.Comissao, TI.ComissaoG, TI.ComissaoP, 0 Editou
  From TabelaPrecoItem TI Inner Join Produto PD On PD.ProdutoNr = TI.ProdutoNr Left Join ProdutoEmpresa PE On PE.ProdutoNr = TI.ProdutoNr And PE.PVendaNr = TI.PVendaNr
  Where TI.TabelaPrecoNr = @TabelaPrecoNr And TI.PVendaNr = @PVendaNr Order By PD.Codigo', N'TabelaPrecoNr,PVendaNr')
+GO
+
+-- Markup tables (Markup): the table by number with its items, and the list of tables.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'Markup', N'1', N'Markup', N'Select MarkupNr, Markup, Suspenso, Arredondar, Multiplicador From Markup Where MarkupNr = @MarkupNr', N'MarkupNr'),
+(N'Markup', N'2', N'Markups', N'Select MarkupNr, Markup From Markup Order By Markup', N''),
+(N'Markup', N'3', N'Itens do markup', N'Select MarkupNr, Item, Descricao, Aliquota, 0 Exclui, UserCad, Cadastrado, UserAlt, Atualizado From MarkupItem Where MarkupNr = @MarkupNr Order By Item', N'MarkupNr')
 GO
