@@ -105,7 +105,7 @@ Public Class ApuraComissao
             Exit Sub
         End If
 
-        clsPesquisa.ClassInit()
+        OForm.ext.ClassInit(clsPesquisa)
 
         FGrade = CType(Me.Controls.Find("dgDados", True).FirstOrDefault, MeGrid.Grid)
         dgHeader = CType(Me.Controls.Find("dgHeader", True).FirstOrDefault, MeGrid.Grid)
@@ -341,7 +341,7 @@ Public Class ApuraComissao
         ' so members missing from the JSON keep their defaults. ClassInit runs again on the new
         ' instance.
         clsPesquisa = JsonConvert.DeserializeObject(Of AGEPesquisa)(dtX.Rows(0).Item("JSONParam").ToString, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore})
-        clsPesquisa.ClassInit()
+        OForm.ext.ClassInit(clsPesquisa)
 
         dtX.Clear()
 
@@ -477,12 +477,12 @@ Public Class ApuraComissao
 
         PesquisaShow.Controls("Tools").Enabled = hasrows
         If hasrows Then
-            CType(FGrade, DataGridView).CurrentCell = CType(FGrade, DataGridView)(CType(FGrade, DataGridView).FirstDisplayedCell.ColumnIndex, 0)
+            CType(FGrade, DataGridView).CurrentCell = CType(FGrade, DataGridView)(FGrade.FirstDisplayedCell.ColumnIndex, 0)
             DG_LostFocus(dgHeader, EventArgs.Empty)
             sender.GoFocus = CType(FGrade, Control).Handle.ToString
             Me.ActiveBotoeira(PesquisaShow.Controls("Botoeira"))
         Else
-            CType(dgHeader, DataGridView).CurrentCell = CType(dgHeader, DataGridView)(CType(dgHeader, DataGridView).FirstDisplayedCell.ColumnIndex, 0)
+            CType(dgHeader, DataGridView).CurrentCell = CType(dgHeader, DataGridView)(dgHeader.FirstDisplayedCell.ColumnIndex, 0)
             dgHeader.LeaveCell = True
             sender.GoFocus = CType(dgHeader, Control).Handle.ToString
         End If

@@ -355,4 +355,44 @@ Public Class VendasTests
             Consulta("Delete From MarkupItem Where MarkupNr In (Select MarkupNr From Markup Where Markup=@p0); Delete From Markup Where Markup=@p0", nome)
         End Try
     End Sub
+    <Fact>
+    Sub ApuraComissaoCalculaAComissaoDosTitulosRecebidosDoVendedor()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim vendedor = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Vender) Values (@p0, N'Física', '52998224725', 1, 1); Select SCOPE_IDENTITY()", "Vendedor " & c.Tag))
+            Dim receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            Try
+                Dim nr As Decimal
+                Using f = AbrePedido()
+                    Cabecalho(f, c, c.ClienteXA)
+                    Campo(f, "VendedorNr", vendedor.ToString)
+                    Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+                    Celula(f, 1, "QtdeEmb", "4")
+                    nr = CDec(Grava(f).Single.Split(" "c).Last)
+                End Using
+                ' Invoiced (status 100), with one installment of 10,00 received with a fine of 1,00.
+                Consulta("Update PedidoVenda Set ComprovanteStatus=100 Where Serie=1 And PedidoNr=@p0", nr)
+                Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, PedidoSerie, PedidoNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, '1', @p2, 10, 0)", receber, c.ClienteXA, nr)
+                Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor, vMulta, RecebidoEm, ValorRecebido) Values (@p0, 1, @p1, 10, 1, @p1, 11)", receber, Date.Today)
+                Using g As New AGE.ApuraComissao
+                    g.Show(MainWindow())
+                    Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                    Campo(g, "PVendaNr", "1")
+                    Campo(g, "De", Date.Today.AddDays(-1).ToString("ddMMyyyy"))
+                    Campo(g, "Ate", Date.Today.ToString("ddMMyyyy"))
+                    Assert.Equal({"Necessário informar" & vbCr & vbCr & "Gerente" & vbCr & "ou Vendedor" & vbCr & "ou Promotor"}, Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdApurar", True)(0))))
+                    Campo(g, "VendedorNr", vendedor.ToString)
+                    Assert.Empty(Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdApurar", True)(0))))
+                    Assert.Equal(1, dados.Rows.Count)
+                    ' Base 10,00 + 1,00 of fine at the order's 5%: 0,55.
+                    Assert.Equal(11D, CDec(dados.Rows(0).Cells("BCComissao").Value))
+                    Assert.Equal(0.55D, CDec(dados.Rows(0).Cells("VLComissao").Value))
+                    Assert.Equal(0.55D, CDec(CType(g.Controls.Find("dgHeader", True)(0), DataGridView).Rows(0).Cells("VLComissao").Value))
+                End Using
+            Finally
+                Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
+                Consulta("Delete From Colaborador Where ColaboradorNr=@p0", vendedor)
+            End Try
+        End Using
+    End Sub
 End Class

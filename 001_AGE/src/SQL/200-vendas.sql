@@ -592,3 +592,48 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'Markup', N'2', N'Markups', N'Select MarkupNr, Markup From Markup Order By Markup', N''),
 (N'Markup', N'3', N'Itens do markup', N'Select MarkupNr, Item, Descricao, Aliquota, 0 Exclui, UserCad, Cadastrado, UserAlt, Atualizado From MarkupItem Where MarkupNr = @MarkupNr Order By Item', N'MarkupNr')
 GO
+
+-- Commissions (ApuraComissao): look-ups of its filters, and the search Titulos_n (n = company 1 +
+-- seller 2 + manager 4): the installments received in the period of invoiced orders (@InStatus),
+-- not yet in a commission payable, with the base (value - discount + fine + interest) and the
+-- order's commission rate; the payable it then opens refuses a document number already used.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam) VALUES
+(N'ApuraComissao', N'Empresa', N'Empresa', N'Select PVenda From PVenda Where PVendaNr = @PVendaNr', N'PVendaNr', NULL),
+(N'ApuraComissao', N'Vendedor', N'Vendedor', N'Select Colaborador Vendedor From Colaborador Where ColaboradorNr = @VendedorNr And EhEquipe = 1', N'VendedorNr', NULL),
+(N'ApuraComissao', N'Gerente', N'Gerente', N'Select Colaborador Gerente From Colaborador Where ColaboradorNr = @GerenteNr And EhEquipe = 1', N'GerenteNr', NULL),
+(N'ApuraComissao', N'ComprovanteNr', N'Conta a pagar com o documento', N'Select PagarNr From Pagar Where PVendaNr=:PVendaNr: And ColaboradorNr=:ColaboradorNr: And ComprovanteTP=:ComprovanteTP:
+ And ComprovanteSerie=:ComprovanteSerie: And ComprovanteNr=:ComprovanteNr:', N'PVendaNr,ColaboradorNr,ComprovanteTP,ComprovanteSerie,ComprovanteNr', NULL),
+(N'ApuraComissao', N'Titulos_3', N'Títulos recebidos: comissão do vendedor', N'Select R.PVendaNr, R.PedidoSerie Serie, R.PedidoNr, C.Colaborador, RT.ReceberNr, RT.Parcela, RT.Vencimento, RT.RecebidoEm, RT.Valor,
+ IsNull(RT.vDesconto, 0) vDesconto, IsNull(RT.vMulta, 0) vMulta, IsNull(RT.vJuroDia, 0) vJuroDia, Cast((RT.Valor - IsNull(RT.vDesconto, 0) + IsNull(RT.vMulta, 0) + IsNull(RT.vJuroDia, 0)) As decimal(18, 2)) BCComissao,
+ Cast((IT.VComissao * 100 / NullIf(IT.VMercadoria, 0)) As decimal(9, 4)) AComissao, Cast(Round((RT.Valor - IsNull(RT.vDesconto, 0) + IsNull(RT.vMulta, 0) + IsNull(RT.vJuroDia, 0)) * (IT.VComissao * 100 / NullIf(IT.VMercadoria, 0)) / 100, 2) As decimal(18, 2)) VLComissao
+ From RCTitulos RT Inner Join Receber R On R.ReceberNr = RT.ReceberNr
+ Inner Join PedidoVenda PV On PV.Serie = R.PedidoSerie And PV.PedidoNr = R.PedidoNr And PV.PVendaNr = R.PVendaNr
+ Inner Join Colaborador C On C.ColaboradorNr = R.ColaboradorNr
+ Inner Join (Select I.Serie, I.PedidoNr, Sum(I.VMercadoria) VMercadoria, Sum(IsNull(I.VComissao, 0)) VComissao From PedidoVItem I Group By I.Serie, I.PedidoNr) IT
+  On IT.Serie = PV.Serie And IT.PedidoNr = PV.PedidoNr
+ Where R.PVendaNr = @PVendaNr And IsNull(R.Cancelado, 0) = 0 And RT.RecebidoEm >= @De And RT.RecebidoEm < DateAdd(day, 1, @Ate)
+ And CharIndex(Concat('','', Format(PV.ComprovanteStatus, ''000''), '',''), Concat('','', @InStatus, '','')) > 0 And PV.VendedorNr = @VendedorNr And IsNull(RT.ComissaoPagarNr, 0) = 0
+ Order By R.PedidoNr, RT.ReceberNr, RT.Parcela', N'PVendaNr,De,Ate,InStatus,VendedorNr', N'{"layout":"ACTitulos","header":"Comissão de [Vendedor] - [PVenda] - [De] a [Ate]","fixedcol":"Colaborador","rowtotal":1,"xorder":",PedidoNr","botoeira":"cmdPagar,cmdExcel"}'),
+(N'ApuraComissao', N'Titulos_5', N'Títulos recebidos: comissão do gerente', N'Select R.PVendaNr, R.PedidoSerie Serie, R.PedidoNr, C.Colaborador, RT.ReceberNr, RT.Parcela, RT.Vencimento, RT.RecebidoEm, RT.Valor,
+ IsNull(RT.vDesconto, 0) vDesconto, IsNull(RT.vMulta, 0) vMulta, IsNull(RT.vJuroDia, 0) vJuroDia, Cast((RT.Valor - IsNull(RT.vDesconto, 0) + IsNull(RT.vMulta, 0) + IsNull(RT.vJuroDia, 0)) As decimal(18, 2)) BCComissao,
+ Cast((IT.VComissao * 100 / NullIf(IT.VMercadoria, 0)) As decimal(9, 4)) AComissao, Cast(Round((RT.Valor - IsNull(RT.vDesconto, 0) + IsNull(RT.vMulta, 0) + IsNull(RT.vJuroDia, 0)) * (IT.VComissao * 100 / NullIf(IT.VMercadoria, 0)) / 100, 2) As decimal(18, 2)) VLComissao
+ From RCTitulos RT Inner Join Receber R On R.ReceberNr = RT.ReceberNr
+ Inner Join PedidoVenda PV On PV.Serie = R.PedidoSerie And PV.PedidoNr = R.PedidoNr And PV.PVendaNr = R.PVendaNr
+ Inner Join Colaborador C On C.ColaboradorNr = R.ColaboradorNr
+ Inner Join (Select I.Serie, I.PedidoNr, Sum(I.VMercadoria) VMercadoria, Sum(IsNull(I.VComissaog, 0)) VComissao From PedidoVItem I Group By I.Serie, I.PedidoNr) IT
+  On IT.Serie = PV.Serie And IT.PedidoNr = PV.PedidoNr
+ Where R.PVendaNr = @PVendaNr And IsNull(R.Cancelado, 0) = 0 And RT.RecebidoEm >= @De And RT.RecebidoEm < DateAdd(day, 1, @Ate)
+ And CharIndex(Concat('','', Format(PV.ComprovanteStatus, ''000''), '',''), Concat('','', @InStatus, '','')) > 0 And PV.GerenteNr = @GerenteNr And IsNull(RT.ComissaoPagarNrG, 0) = 0
+ Order By R.PedidoNr, RT.ReceberNr, RT.Parcela', N'PVendaNr,De,Ate,InStatus,GerenteNr', N'{"layout":"ACTitulos","header":"Comissão de [Gerente] - [PVenda] - [De] a [Ate]","fixedcol":"Colaborador","rowtotal":1,"xorder":",PedidoNr","botoeira":"cmdPagar,cmdExcel"}'),
+(N'ApuraComissao', N'Titulos_7', N'Títulos recebidos: comissão do vendedor', N'Select R.PVendaNr, R.PedidoSerie Serie, R.PedidoNr, C.Colaborador, RT.ReceberNr, RT.Parcela, RT.Vencimento, RT.RecebidoEm, RT.Valor,
+ IsNull(RT.vDesconto, 0) vDesconto, IsNull(RT.vMulta, 0) vMulta, IsNull(RT.vJuroDia, 0) vJuroDia, Cast((RT.Valor - IsNull(RT.vDesconto, 0) + IsNull(RT.vMulta, 0) + IsNull(RT.vJuroDia, 0)) As decimal(18, 2)) BCComissao,
+ Cast((IT.VComissao * 100 / NullIf(IT.VMercadoria, 0)) As decimal(9, 4)) AComissao, Cast(Round((RT.Valor - IsNull(RT.vDesconto, 0) + IsNull(RT.vMulta, 0) + IsNull(RT.vJuroDia, 0)) * (IT.VComissao * 100 / NullIf(IT.VMercadoria, 0)) / 100, 2) As decimal(18, 2)) VLComissao
+ From RCTitulos RT Inner Join Receber R On R.ReceberNr = RT.ReceberNr
+ Inner Join PedidoVenda PV On PV.Serie = R.PedidoSerie And PV.PedidoNr = R.PedidoNr And PV.PVendaNr = R.PVendaNr
+ Inner Join Colaborador C On C.ColaboradorNr = R.ColaboradorNr
+ Inner Join (Select I.Serie, I.PedidoNr, Sum(I.VMercadoria) VMercadoria, Sum(IsNull(I.VComissao, 0)) VComissao From PedidoVItem I Group By I.Serie, I.PedidoNr) IT
+  On IT.Serie = PV.Serie And IT.PedidoNr = PV.PedidoNr
+ Where R.PVendaNr = @PVendaNr And IsNull(R.Cancelado, 0) = 0 And RT.RecebidoEm >= @De And RT.RecebidoEm < DateAdd(day, 1, @Ate)
+ And CharIndex(Concat('','', Format(PV.ComprovanteStatus, ''000''), '',''), Concat('','', @InStatus, '','')) > 0 And PV.VendedorNr = @VendedorNr And PV.GerenteNr = @GerenteNr And IsNull(RT.ComissaoPagarNr, 0) = 0
+ Order By R.PedidoNr, RT.ReceberNr, RT.Parcela', N'PVendaNr,De,Ate,InStatus,VendedorNr,GerenteNr', N'{"layout":"ACTitulos","header":"Comissão de [Vendedor] ([Gerente]) - [PVenda] - [De] a [Ate]","fixedcol":"Colaborador","rowtotal":1,"xorder":",PedidoNr","botoeira":"cmdPagar,cmdExcel"}')
+GO
