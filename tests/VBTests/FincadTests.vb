@@ -158,6 +158,7 @@ Public Class FincadTests
         tb.Text = texto
         AGE.AGEDeclares.Mula.key = Keys.Enter
         f.SelectNextControl(tb, True, True, False, True)
+        AGE.AGEDeclares.Mula.key = 0
         Return f.ActiveControl IsNot tb
     End Function
 
