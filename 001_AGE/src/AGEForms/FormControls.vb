@@ -50,6 +50,12 @@ Public Class FormControls
                 Case GetType(Windows.Forms.TextBox)
                     With CType(Ctr, Windows.Forms.TextBox)
                         .Text = ""
+                        ' The accepted value (tag) goes too, so the same code typed again is looked up again.
+                        If .Tag IsNot Nothing Then
+                            Dim CurTag As XElement = XElement.Parse(CStr(.Tag))
+                            CurTag.SetAttributeValue("tag", "")
+                            .Tag = CurTag.ToString
+                        End If
                     End With
                 Case GetType(Windows.Forms.Label)
                     Dim CurTag As XElement = XElement.Parse(CStr(Ctr.Tag))
@@ -146,7 +152,8 @@ Public Class FormControls
             'Acerta linha em edição
             If .IsCurrentCellDirty Then .EndEdit()
             Try
-                If .CurrentCell IsNot Nothing AndAlso .Columns(ColFoco).Index < .CurrentCell.ColumnIndex Then
+                ' The row's Cells find a column whatever the case of its name; Mono's Columns(name) does not.
+                If .CurrentCell IsNot Nothing AndAlso .CurrentRow.Cells(ColFoco).ColumnIndex < .CurrentCell.ColumnIndex Then
                     'Pega linha corrente e passa um para baixo
                     RowFoco = .CurrentRow.Index + 1
                     'Se maior que o total -1 , passa -1
@@ -284,7 +291,9 @@ Public Class FormControls
                     Select Case ClearValue(.Text, CStr(Ele.@unformat)) = ClearValue(CStr(Ele.@tag), CStr(Ele.@unformat))
                         Case True
                             Ele.SetAttributeValue("tag", "")
-                            Select Case AGEDeclares.Mula.key <> 13
+                            ' A validation Mono postponed runs when the field no longer has the focus; it
+                            ' must not take the focus back from where the user went.
+                            Select Case AGEDeclares.Mula.key <> 13 OrElse Not .Focused
                                 Case True
                                 Case Else
                                     Select Case CurFocusFound <> ""
@@ -368,6 +377,9 @@ Public Class FormControls
             Ele.SetAttributeValue("focusfound", CurFocusFound)
             Ele.SetAttributeValue("focusnfound", CurFocusNFound)
         End With
+        ' The accepted value is the one a later validation compares with: Mono validates a field again
+        ' when a validation it postponed (focus moved on to a grid) comes due.
+        If Not e.Cancel Then Ele.SetAttributeValue("tag", TxtBox.Text)
         TxtBox.Tag = Ele.ToString
         AGEDeclares.Mula.key = 0
     End Sub
@@ -652,7 +664,8 @@ Public Class FormControls
                         'ColFill
                         ColFill += GridColWidth(W + 1)
                         cCol.HeaderText = GridColWidth(W)
-                        cCol.Width = CInt(GridColWidth(W + 1))
+                        ' Width 0 means hidden; a column cannot be narrower than its MinimumWidth.
+                        If CInt(GridColWidth(W + 1)) > 0 Then cCol.Width = CInt(GridColWidth(W + 1))
                         cCol.Visible = (GridColWidth(W + 1) > 0)
                         If GridColWidth(W + 1) > 0 Then
                             ColIndex = cCol.Index
@@ -813,7 +826,7 @@ Public Class FormControls
                 For Each cCol As DataGridViewColumn In .Columns
                     ColFill += GridColWidth(Cola + 1)
                     cCol.HeaderText = GridColWidth(Cola)
-                    cCol.Width = CInt(GridColWidth(Cola + 1))
+                    If CInt(GridColWidth(Cola + 1)) > 0 Then cCol.Width = CInt(GridColWidth(Cola + 1))
                     cCol.Visible = (GridColWidth(Cola + 1) > 0)
                     If GridColWidth(Cola + 1) > 0 Then
                         ColFocoIndex = cCol.Index

@@ -45,3 +45,52 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Usuarios', '2', N'Usuário pelo nome', N'Select UsuarioNr,Usuario,Nome,email,Administrador,DashboardNr,Senha Senhaz,PWD From Usuarios Where Usuario=:Usuario: And Excluido=0', 'Usuario'),
 ('Usuarios', '3', N'Lista de usuários', N'Select UsuarioNr,Usuario,Nome From Usuarios Where Excluido=0 Order By Usuario', '')
 GO
+
+-- The database update (UPDDB): number of the last structure script run (-2000) and the rows sent
+-- per batch when the queries, lists and menus are refreshed (1).
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
+(-2000, 0, '00000', N'Número do último script de estrutura executado', 'String', N'Sistema'),
+(1, 0, '100', N'Registros por lote na atualização do banco de dados', 'Int32', N'Sistema')
+GO
+
+-- The scopes a user reaches beyond the screens (Acessos): cost centres, projects and stock
+-- locations (the companies are UsuarioPVenda, in 010-acesso.sql).
+CREATE TABLE UsuarioCDC (UsuarioNr int NOT NULL, CDCNr int NOT NULL, CONSTRAINT PK_UsuarioCDC PRIMARY KEY (UsuarioNr, CDCNr))
+GO
+CREATE TABLE UsuarioProjeto (UsuarioNr int NOT NULL, ProjetoNr int NOT NULL, CONSTRAINT PK_UsuarioProjeto PRIMARY KEY (UsuarioNr, ProjetoNr))
+GO
+CREATE TABLE UsuarioEstLocal (UsuarioNr int NOT NULL, LocalNr int NOT NULL, CONSTRAINT PK_UsuarioEstLocal PRIMARY KEY (UsuarioNr, LocalNr))
+GO
+-- Rights (Acessos): the screens and buttons of the application as a tree by Codigo (module,
+-- screen, button), the user found by number and the list of users.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Acessos', '1', N'Telas e botões da aplicação', N'Select Case When Form Is Null Then Modulo When Button Is Null Then Rotina Else Button End Modulo,Cast(0 As BIT) Le,Cast(0 As BIT) Inclui,Cast(0 As BIT) Exclui,APLNr AplNr,Codigo,Form,Button From Aplicacao Where APL=@APL Order By Codigo', ''),
+('Acessos', '2', N'Usuário pelo número', N'Select UsuarioNr,Usuario,Nome From Usuarios Where UsuarioNr=@UsuarioNr And Excluido=0', 'UsuarioNr'),
+('Acessos', '3', N'Lista de usuários', N'Select UsuarioNr,Usuario,Nome From Usuarios Where Excluido=0 Order By Usuario', '')
+GO
+
+-- Companies (Empresa): the company by number, the list of companies, the company that already
+-- has a CNPJ and IE, and the address of a CEP (commercial and delivery).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Empresa', '1', N'Empresa pelo número', N'Select PVendaNr,PVenda,NomeCurto,CNPJCPF,IERG,IM,ZFMALC,Contribuinte,Email,PWDEmail,SMTP,PortaSMTP,SMTPAutent,SMTPTLS,EmailDFe,PWDEmailDFe,SMTPDFe,PortaSMTPDFe,SMTPAutentDFe,SMTPTLSDfe,NFeTCertificado,NFeCertificado,NFePIN,Logotipo,CertDigital,CodLogc,Numeroc,Complementoc,CodLoge,Numeroe,Complementoe From PVenda Where PVendaNr=@PVendaNr', 'PVendaNr'),
+('Empresa', '2', N'Lista de empresas', N'Select PVendaNr,NomeCurto,PVenda From PVenda Order By NomeCurto', ''),
+('Empresa', '3', N'Empresa do CNPJ e IE', N'Select PVendaNr From PVenda Where Concat(CNPJCPF,IERG)=Concat(@CNPJCPF,@IERG)', 'CNPJCPF,IERG'),
+('Empresa', '4', N'Endereço comercial do CEP', N'Select E.CodLog CodLogc,E.Logradouro Logradouroc,E.Endereco Enderecoc,E.Bairro Bairroc,M.MunicipioNr MunicipioNrc,M.Municipio Municipioc,M.UF UFc,M.Pais Paisc From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Where E.CEP=@CEPc', 'CEPc'),
+('Empresa', '5', N'Endereço de entrega do CEP', N'Select E.CodLog CodLoge,E.Logradouro Logradouroe,E.Endereco Enderecoe,E.Bairro Bairroe,M.MunicipioNr MunicipioNre,M.Municipio Municipioe,M.UF UFe,M.Pais Paise From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Where E.CEP=@CEPe', 'CEPe')
+GO
+
+-- Dashboards (Dashboard): the chart file XML\Painel.xml counts the users registered per day of
+-- the dashboard's period.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Dashboard', '1', N'Usuários cadastrados por dia', N'Select Format(Cast(Cadastrado As Date),''dd/MM'') Dia,Count(*) Qtde From Usuarios Where Cast(Cadastrado As Date) Between @de And @ate Group By Cast(Cadastrado As Date) Order By Cast(Cadastrado As Date)', 'de,ate')
+GO
+
+-- Buttons another script adds without their place in the rights tree go under their screen.
+UPDATE Aplicacao SET Codigo = Concat((Select f.Codigo From (Select APL, Form, Button, Codigo From Aplicacao) f Where f.APL = Aplicacao.APL And f.Form = Aplicacao.Form And f.Button Is Null), APLNr, '.')
+WHERE Codigo Is Null And Button Is Not Null
+GO
+
+-- The production orders' report of GestaoProducao's order searches (R_Ordens in 500-producao.sql).
+INSERT INTO Relatorio (Form, Descricao, Report, Params, Path)
+SELECT 'GestaoProducao', N'Ordens de produção', 'GestaoProducao.rdlc', 'GestaoProducao;R_Ordens', Numero FROM FormQuery WHERE Consulta='GestaoProducao' AND Numero LIKE 'Ordens%'
+GO

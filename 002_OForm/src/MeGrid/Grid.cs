@@ -48,6 +48,35 @@ namespace MeGrid
         public IEnumerable<DataGridViewColumn> VisibleColumns => VisibleColumnsOf(this);
         /// <summary>The same for any grid, plain DataGridViews included.</summary>
         public static IEnumerable<DataGridViewColumn> VisibleColumnsOf(DataGridView grid) => grid.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex);
+        /// <summary>
+        /// Puts cell in place of the row's cell of that column, as row.Cells[column] = cell does in
+        /// .NET; Mono's setter inserts it, moving the row's later cells one column on.
+        /// </summary>
+        public static void SetCell(DataGridViewRow row, string column, DataGridViewCell cell)
+        {
+            int i = row.DataGridView.Columns[column].Index;
+            row.Cells[i] = cell;
+            if (row.Cells.Count > row.DataGridView.Columns.Count)
+            {
+                row.Cells.RemoveAt(i + 1);
+            }
+        }
+        /// <summary>
+        /// The top-left displayed cell: first frozen (else first scrolled-in) visible column, first
+        /// displayed row (Mono's DataGridView only returns what was set into it).
+        /// </summary>
+        public new DataGridViewCell FirstDisplayedCell
+        {
+            get { return FirstDisplayedCellOf(this); }
+            set { base.FirstDisplayedCell = value; }
+        }
+        /// <summary>The same for any grid, plain DataGridViews included.</summary>
+        public static DataGridViewCell FirstDisplayedCellOf(DataGridView grid)
+        {
+            DataGridViewColumn col = VisibleColumnsOf(grid).FirstOrDefault(c => c.Frozen) ?? (grid.FirstDisplayedScrollingColumnIndex >= 0 ? grid.Columns[grid.FirstDisplayedScrollingColumnIndex] : VisibleColumnsOf(grid).FirstOrDefault());
+            int row = grid.FirstDisplayedScrollingRowIndex >= 0 && grid.FirstDisplayedScrollingRowIndex < grid.Rows.Count ? grid.FirstDisplayedScrollingRowIndex : grid.Rows.Count > 0 ? 0 : -1;
+            return col == null || row < 0 ? null : grid[col.Index, row];
+        }
 
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
@@ -658,6 +687,7 @@ namespace MeGrid
             base.OnCellEndEdit(e);
         }
 
+        bool inCellChange;
         protected override void OnCellValueChanged(DataGridViewCellEventArgs e)
         {
             // Changes made while enter/leave is off, such as bulk loads, neither mark the grid
@@ -667,10 +697,13 @@ namespace MeGrid
                 cellValueChanged = true;
                 var tag = new XElement(XElement.Parse(CurrentCell.OwningColumn.HeaderCell.Tag.ToString()));
                 Modify = tag.Attribute("nomodify") == null;
-                if (tag.Attribute("cellchange") != null)
+                // Mono raises CellValueChanged even when a cell is set to the value it holds (.NET
+                // only on a change), so a cellchange handler that sets a cell is not re-entered.
+                if (tag.Attribute("cellchange") != null && !inCellChange)
                 {
                     try
                     {
+                        inCellChange = true;
                         var methodCallCellChange = FindForm().GetType().GetMethod(tag.Attribute("cellchange").Value, BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
                         var x = (Action<DataGridViewCell>)Delegate.CreateDelegate(typeof(Action<DataGridViewCell>), FindForm(), methodCallCellChange);
                         x(CurrentCell);
@@ -678,6 +711,10 @@ namespace MeGrid
                     catch (Exception err)
                     {
                         MessageBox.Show(err.Message);
+                    }
+                    finally
+                    {
+                        inCellChange = false;
                     }
                 }
             }

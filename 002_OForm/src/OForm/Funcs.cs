@@ -42,7 +42,8 @@ namespace OForm
         /// </summary>
         public static bool XESeletor(Control.ControlCollection ctrls, string name)
         {
-            XElement root = Controls.OpenXElement(name, Global.PathXML);
+            // A name that is itself a dictionary (EditControl.ShowForm given a model's XML) is parsed.
+            XElement root = name.StartsWith("<") ? XElement.Parse(name) : Controls.OpenXElement(name, Global.PathXML);
             if (root == null)
             {
                 return false;
@@ -211,11 +212,13 @@ namespace OForm
         }
 
         /// <summary>
-        /// The accepted value becomes the one kept in "tag".
+        /// The accepted value becomes the one kept in "tag", and the form's "calltrue" method (its
+        /// True&lt;Field&gt; handler) runs with the field.
         /// </summary>
         public static void TextValidated(object sender, EventArgs e)
         {
             ((Control)sender).SetAttribute("tag", ((Control)sender).Text);
+            CallForm((Control)sender, ((Control)sender).Attribute("calltrue"), sender);
             Global.KeyEnter = false;
         }
 

@@ -1,0 +1,398 @@
+''' <summary>
+''' The sales screens through their own handlers: a field is left as the program leaves it
+''' (OForm.Funcs.VDActiveControl runs its look-up and handlers), a grid cell as Tab leaves it
+''' (OGrid.Funcs.ExecValidating), and the screen's save runs as F5 runs it. Each test makes its own
+''' company data, customers, products and tax rules (states XA and XB) and removes them.
+''' </summary>
+Public Class VendasTests
+    ''' <summary>Data of one test: a company in XA, customers in XA and XB, two products and the rules that tax them.</summary>
+    Private Class Cenario
+        Implements IDisposable
+        Public ReadOnly Tag As String = Guid.NewGuid.ToString("N").Substring(0, 6)
+        Public OperacaoNr As Integer, UsoNr As Integer, Operacao As String, Uso As String, FormaPagtoNr As Integer
+        Public ClienteXA As Integer, ClienteXB As Integer, Produtos As New List(Of Integer)
+        Private ReadOnly municipios As New List(Of Integer), enderecos As New List(Of Integer)
+        Private ReadOnly codLogEmpresa As Object
+
+        Sub New()
+            Operacao = "Venda " & Tag : Uso = "Revenda " & Tag
+            For Each uf In {"XA", "XB"}
+                municipios.Add(Consulta("Insert Into Municipio (Pais, UF, Municipio) Values (N'Brasil', @p0, @p1); Select SCOPE_IDENTITY()", uf, "Cidade " & Tag))
+                enderecos.Add(Consulta("Insert Into Endereco (CEP, Endereco, MunicipioNr) Values (1000000, @p0, @p1); Select SCOPE_IDENTITY()", "Rua " & Tag, municipios.Last))
+            Next
+            codLogEmpresa = Consulta("Select CodLogc From PVenda Where PVendaNr=1")
+            Consulta("Update PVenda Set CodLogc=@p0, CRTRNr=3 Where PVendaNr=1", enderecos(0))
+            ClienteXA = NovoCliente("Cliente XA " & Tag, enderecos(0))
+            ClienteXB = NovoCliente("Cliente XB " & Tag, enderecos(1))
+            For Each p In {("A", 2.5D, "9999" & Tag.Substring(0, 2) & "01", 5D), ("B", 1.2D, "9999" & Tag.Substring(0, 2) & "02", 0D)}
+                Dim nr = Consulta("Insert Into Produto (Codigo, Produto, UReduzida, IPICodigo, PesoBruto) Values (@p0, @p0, 'UN', @p1, 1); Select SCOPE_IDENTITY()", p.Item1 & Tag, p.Item3)
+                Produtos.Add(nr)
+                Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, PrecoVenda, PrecoCusto, Comissao, DescontoLimite) Values (1, @p0, @p1, 1, 5, 10)", nr, p.Item2)
+                Consulta("Insert Into TIPI (IPICodigo, Descricao, AIPI) Values (@p0, @p0, @p1)", p.Item3, p.Item4)
+            Next
+            Consulta("Insert Into ICMSUF (UFR, UFA, AICMSC, AICMSN) Values ('XA', 'XA', 18, 18), ('XA', 'XB', 12, 12), ('XB', 'XB', 17, 17)")
+            OperacaoNr = Consulta("Select IsNull(Max(OperacaoNr), 0) + 1 From OperacaoCVP Where MovimentoNr=1")
+            Consulta("Insert Into OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, comercial) Values (1, @p0, @p1, -1, 1)", OperacaoNr, Operacao)
+            UsoNr = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", Uso)
+            Consulta("Insert Into OperacaoEvento (PVendaNr, MovimentoNr, OperacaoNr, UsoNr, GeraFinanceiro, GeraComissao) Values (1, 1, @p0, @p1, 1, 1)", OperacaoNr, UsoNr)
+            For Each d In {(1, 5), (2, 6)}
+                Consulta("Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, FabricadoPor, Grupo, Codigo, DTICMS, DTIPI, DTPIS, DTCOFINS, APIS, ACOFINS) " &
+                         "Values (1, -1, -1, @p0, @p1, @p2, -1, @p3, '102', 1, 1, 1, 1, 1.65, 7.6)", OperacaoNr, UsoNr, d.Item1, d.Item2)
+            Next
+            FormaPagtoNr = Consulta("Insert Into FormaPagto (FormaPagto) Values (@p0); Select SCOPE_IDENTITY()", "Boleto " & Tag)
+            If Consulta("Select Count(*) From PlanoPagto Where Plano='30'") = 0 Then Consulta("Insert Into PlanoPagto (Plano, Descricao) Values ('30', N'30 dias')")
+        End Sub
+
+        Private Function NovoCliente(nome As String, codLog As Integer) As Integer
+            Dim nr = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, CodLogc, ContribuinteICMS, CRTNr) Values (@p0, N'Jurídica', '11444777000161', @p1, 1, 3); Select SCOPE_IDENTITY()", nome, codLog)
+            Consulta("Insert Into Cliente (ColaboradorNr) Values (@p0)", nr)
+            Return nr
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Consulta("Delete From PedidoVItem Where Exists (Select 1 From PedidoVenda P Where P.Serie=PedidoVItem.Serie And P.PedidoNr=PedidoVItem.PedidoNr And P.ColaboradorNr In (@p0, @p1))", ClienteXA, ClienteXB)
+            Consulta("Delete From PedidoDocRef Where ColaboradorNr In (@p0, @p1) Or PedidoNr In (Select PedidoNr From PedidoVenda Where ColaboradorNr In (@p0, @p1))", ClienteXA, ClienteXB)
+            Consulta("Delete From PedidoVenda Where ColaboradorNr In (@p0, @p1)", ClienteXA, ClienteXB)
+            Consulta("Delete From Cliente Where ColaboradorNr In (@p0, @p1); Delete From Colaborador Where ColaboradorNr In (@p0, @p1)", ClienteXA, ClienteXB)
+            For Each nr In Produtos
+                Consulta("Delete From TIPI Where IPICodigo=(Select IPICodigo From Produto Where ProdutoNr=@p0)", nr)
+                Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From TabelaPrecoItem Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", nr)
+            Next
+            Consulta("Delete From CFOP Where OperacaoNr=@p0 And UsoNr=@p1; Delete From OperacaoEvento Where OperacaoNr=@p0 And UsoNr=@p1", OperacaoNr, UsoNr)
+            Consulta("Delete From OperacaoCVP Where MovimentoNr=1 And OperacaoNr=@p0; Delete From CFOPUso Where UsoNr=@p1", OperacaoNr, UsoNr)
+            Consulta("Delete From ICMSUF Where UFR In ('XA', 'XB'); Delete From FormaPagto Where FormaPagtoNr=@p0", FormaPagtoNr)
+            Consulta("Update PVenda Set CodLogc=@p0 Where PVendaNr=1", codLogEmpresa)
+            For Each nr In enderecos : Consulta("Delete From Endereco Where CodLog=@p0", nr) : Next
+            For Each nr In municipios : Consulta("Delete From Municipio Where MunicipioNr=@p0", nr) : Next
+        End Sub
+    End Class
+
+    Private Function AbrePedido() As Form
+        Dim f As New AGE.PedidoVenda
+        f.Show(MainWindow())
+        Return f
+    End Function
+
+    ''' <summary>Types the value and leaves the field, as Tab does.</summary>
+    Private Function Campo(f As Form, nome As String, valor As String) As List(Of String)
+        Dim c = f.Controls.Find(nome, True)(0)
+        c.Text = valor
+        Return Mensagens(Sub() OForm.Funcs.VDActiveControl(c))
+    End Function
+
+    ''' <summary>Types the value in the item grid's cell and leaves it with Tab.</summary>
+    Private Function Celula(f As Form, linha As Integer, coluna As String, valor As String) As List(Of String)
+        Dim g = CType(f.Controls("dgdados"), DataGridView)
+        g.CurrentCell = g(coluna, linha)
+        g.BeginEdit(False)
+        Dim ed = CType(g.EditingControl, DataGridViewTextBoxEditingControl)
+        ed.Text = valor
+        Return Mensagens(Sub() OGrid.Funcs.ExecValidating(ed, Keys.Tab))
+    End Function
+
+    Private Sub Cabecalho(f As Form, c As Cenario, cliente As Integer)
+        Campo(f, "Operacao", c.Operacao)
+        Campo(f, "Uso", c.Uso)
+        Campo(f, "PVendaNr", "1")
+        Campo(f, "ColaboradorNr", cliente.ToString)
+        Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy"))
+        Campo(f, "PrevisaoEntrega", Date.Today.AddDays(7).ToString("ddMMyyyy"))
+        Campo(f, "Plano", "30")
+        Campo(f, "FormaPagtoNr", c.FormaPagtoNr.ToString)
+        Campo(f, "Transporte", "0")
+    End Sub
+
+    Private Function Grava(f As Form) As List(Of String)
+        Return Mensagens(Sub() Chama(f, "UPDateForm", True))
+    End Function
+
+    Private Function Codigo(nr As Integer) As String
+        Return Consulta("Select Codigo From Produto Where ProdutoNr=@p0", nr)
+    End Function
+
+    <Fact>
+    Sub PedidoVendaGravaItensComTributosEReabre()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Cabecalho(f, c, c.ClienteXB)
+            Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+            Celula(f, 1, "QtdeEmb", "10")
+            Celula(f, 1, "PrecoEmb", "2,30")
+            Celula(f, 2, "Codigo", Codigo(c.Produtos(1)))
+            Celula(f, 2, "QtdeEmb", "20")
+            ' 10 x 2,30 + 20 x 1,20 = 47,00 of goods, with 5% IPI on the first: 48,15.
+            Assert.Equal("48,15", f.Controls("VFiscal").Text)
+            Dim proximo = CDec(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1"))
+            Assert.Equal({"Pedido inserido com o número " & proximo}, Grava(f))
+            Assert.Equal("", f.Controls("PedidoNr").Text)
+            Assert.Equal(proximo + 1, CDec(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1")))
+            Assert.Equal(48.15D, CDec(Consulta("Select VFiscal From PedidoVenda Where Serie=1 And PedidoNr=@p0", proximo)))
+            ' Interstate sale (XA to XB): CFOP 6102 and 12% ICMS on each item; the discount from the
+            ' price typed (2,30 against 2,50) is 8%.
+            Dim itens = Consulta("Select Concat(Count(*), ' ', Sum(VICMS), ' ', Min(CDCFOP), ' ', Max(ADesconto)) From PedidoVItem Where Serie=1 And PedidoNr=@p0", proximo)
+            Assert.Equal("2 5.64 6102 8.00", itens)
+            Campo(f, "PedidoNr", proximo.ToString)
+            Assert.Equal(c.ClienteXB.ToString, f.Controls("ColaboradorNr").Text)
+            Assert.Equal("48,15", f.Controls("VFiscal").Text)
+            Assert.Equal(Codigo(c.Produtos(1)), CType(f.Controls("dgdados"), DataGridView)("Codigo", 2).Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub PedidoVendaSemClienteNaoGrava()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Campo(f, "Operacao", c.Operacao)
+            Campo(f, "Uso", c.Uso)
+            ' The customer comes after the company: typed before it, it is refused.
+            Campo(f, "ColaboradorNr", c.ClienteXA.ToString)
+            Assert.Equal("", f.Controls("Colaborador").Text)
+            Campo(f, "ColaboradorNr", "")
+            Campo(f, "PVendaNr", "1")
+            Dim contador = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1")
+            ' Without a customer the operation's events are not read, and the save stops there.
+            Assert.Empty(Grava(f))
+            Assert.Equal("", f.Controls("PedidoNr").Text)
+            Campo(f, "ColaboradorNr", c.ClienteXA.ToString)
+            Assert.Equal("Cliente XA " & c.Tag, f.Controls("Colaborador").Text)
+            Assert.Equal({"Necessário informar."}, Grava(f))
+            Cabecalho(f, c, c.ClienteXA)
+            Assert.Equal({"Nenhum produto informado"}, Grava(f))
+            Assert.Equal(contador, Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1"))
+        End Using
+    End Sub
+    ''' <summary>Saves an order of the scenario's customer with one item; its number.</summary>
+    Private Function PedidoGravado(f As Form, c As Cenario, cliente As Integer) As Decimal
+        Cabecalho(f, c, cliente)
+        Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+        Celula(f, 1, "QtdeEmb", "4")
+        Dim msg = Grava(f)
+        Return CDec(msg.Single.Split(" "c).Last)
+    End Function
+
+    <Fact>
+    Sub PedidoVendaDocumentoReferenciadoIncluiEExclui()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim nr = PedidoGravado(f, c, c.ClienteXA)
+            Campo(f, "PedidoNr", nr.ToString)
+            Chama(f, "ShowDocs", f.Controls("cmdDocs"))
+            Campo(f, "DocumentoNr", "1")
+            Campo(f, "DocNFe", "1")
+            Campo(f, "DocChave", "35261211222333000181550010000001231000001239")
+            Assert.Equal("123", f.Controls.Find("DocNumero", True)(0).Text)
+            Campo(f, "DocData", "01122026")
+            Assert.Empty(Mensagens(Sub() Chama(f, "InsertDoc", f.Controls.Find("InsDoc", True)(0))))
+            Dim g = CType(f.Controls.Find("fgDocs", True)(0), DataGridView)
+            Assert.Equal(1, g.Rows.Count)
+            Assert.Equal(1, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0 And DocNumero=123", nr)))
+            Assert.Equal({"Confirma a exclusão do Documento?"}, Mensagens(Sub() Chama(f, "RemoveDocRow", g.Rows(0)), DialogResult.Yes))
+            Assert.Equal(0, g.Rows.Count)
+            Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0", nr)))
+        End Using
+    End Sub
+    <Fact>
+    Sub PedidoVendaDuplicaEExclui()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim nr = PedidoGravado(f, c, c.ClienteXA)
+            Campo(f, "PedidoNr", nr.ToString)
+            Assert.True(f.Controls("DPPedidoNr").Enabled)
+            ' An order not yet invoiced is copied as it is on the screen, without asking.
+            Assert.Empty(Mensagens(Sub() Chama(f, "DupPedido", f.Controls("DPPedidoNr"))))
+            Assert.Equal("", f.Controls("PedidoNr").Text)
+            Dim copia = CDec(Grava(f).Single.Split(" "c).Last)
+            Assert.Equal(nr + 1, copia)
+            Assert.Equal(Consulta("Select Concat(ProdutoNr, ' ', Qtde, ' ', VMercadoria) From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr),
+                         Consulta("Select Concat(ProdutoNr, ' ', Qtde, ' ', VMercadoria) From PedidoVItem Where Serie=1 And PedidoNr=@p0", copia))
+            Campo(f, "PedidoNr", copia.ToString)
+            Assert.Equal({"Deseja realmente excluir o Pedido?", "Pedido excluído"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+            Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr=@p0", copia)))
+            Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoVItem Where Serie=1 And PedidoNr=@p0", copia)))
+            Assert.Equal(1, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+        End Using
+    End Sub
+    <Fact>
+    Sub GestaoVendasPesquisaPorClienteESituacaoELiberaRegras()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal
+            Using f = AbrePedido()
+                nr = PedidoGravado(f, c, c.ClienteXA)
+                PedidoGravado(f, c, c.ClienteXB)
+            End Using
+            Using g As New AGE.GestaoVendas
+                g.Show(MainWindow())
+                Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                Dim botao = Function(nome As String) g.Controls.Find(nome, True)(0)
+                Campo(g, "PVendaNr", "1")
+                Campo(g, "ColaboradorNr", c.ClienteXA.ToString)
+                ' Orders of company 1 and the customer: query PD_3.
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", botao("GetPedidos"))))
+                Assert.Equal(1, dados.Rows.Count)
+                Assert.Equal(nr, CDec(dados.Rows(0).Cells("PedidoNr").Value))
+                Assert.Equal("Carteira", dados.Rows(0).Cells("Situacao").Value)
+                Assert.EndsWith(" - Cliente XA " & c.Tag, g.Controls.Find("HGrade", True)(0).Text)
+                ' Concluded orders only (PD_3_5): none.
+                Campo(g, "pdStatusNr", "5")
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", botao("GetPedidos"))))
+                Assert.Equal(0, dados.Rows.Count)
+                Campo(g, "pdStatusNr", "1")
+                Chama(g, "GetPedidos", botao("GetPedidos"))
+                Assert.Equal(1, dados.Rows.Count)
+                dados.Rows(0).Selected = True
+                Assert.Equal({"O pedido selecionado ignorará as regras financeiras." & vbCr & vbCr & " Deseja Continuar?"},
+                             Mensagens(Sub() Chama(g, "LiberaRegras", botao("cmdLiberaRegras")), DialogResult.Yes))
+                Assert.Equal(1, CInt(Consulta("Select LiberadoRegras From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+                Assert.True(CBool(dados.Rows(0).Cells("LiberadoRegras").Value))
+                ' The search goes to a workbook (the Excel stand-in writes it to Temp\ of the program's folder).
+                Dim pasta = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Chama(g, "ExportExcel", botao("cmdExcel"))
+                Dim novos = IO.Directory.GetFiles(pasta).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+                ' The products sold to the customer, and their chart.
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetProdutos", botao("GetProdutos"))))
+                Assert.Equal(4D, CDec(dados.Rows(0).Cells("Qtde").Value))
+                Assert.True(Chama(g, "IChart", botao("cmdChart"), "CHGVProduto"))
+                Dim chart As Object = g.Controls.Find("ChartVendas", True)(0)
+                Assert.Equal(1, chart.Series(0).Points.Count)
+            End Using
+        End Using
+    End Sub
+    <Fact>
+    Sub TabelaPrecoIncluiProdutosAjustaEOPedidoUsaOPreco()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Tabela " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Using c As New Cenario
+            Try
+                Dim nr As Integer
+                Dim linha = Function(g As DataGridView, produto As Integer) g.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("ProdutoNr").Value IsNot Nothing AndAlso CInt(r.Cells("ProdutoNr").Value) = produto)
+                Using f As New AGE.TabelaPreco
+                    f.Show(MainWindow())
+                    Dim g = CType(f.Controls("dgDados"), DataGridView)
+                    ' A new name, the company, and every product the company sells with its price.
+                    Campo(f, "Tabela", nome)
+                    Campo(f, "PVendaNr", "1")
+                    Assert.True(f.Controls("cmdAddProds").Enabled)
+                    Chama(f, "AddProdutos", f.Controls("cmdAddProds"))
+                    Assert.Equal(1.2D, CDec(linha(g, c.Produtos(1)).Cells("PrecoVenda").Value))
+                    Dim msg = Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No)
+                    Assert.Equal("Deseja lançar os produto(s) para mais uma Empresa?", msg.Last)
+                    nr = CInt(msg.First.Split(" "c).Last.TrimEnd("."c))
+                    Assert.Equal(2.5D, CDec(Consulta("Select PrecoVenda From TabelaPrecoItem Where TabelaPrecoNr=@p0 And PVendaNr=1 And ProdutoNr=@p1", nr, c.Produtos(0))))
+                    ' Read back for the company, 10% on the first product, saved over the stored item.
+                    Campo(f, "TabelaPrecoNr", nr.ToString)
+                    Assert.Equal(nome, f.Controls("Tabela").Text)
+                    Campo(f, "PVendaNr", "1")
+                    g.ClearSelection()
+                    linha(g, c.Produtos(0)).Selected = True
+                    f.Controls("Ajuste").Text = "10"
+                    Chama(f, "AplicarAjuste", f.Controls("cmdAplicar"))
+                    Assert.Equal({"Deseja lançar os produto(s) para mais uma Empresa?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No))
+                    Assert.Equal(2.75D, CDec(Consulta("Select PrecoVenda From TabelaPrecoItem Where TabelaPrecoNr=@p0 And PVendaNr=1 And ProdutoNr=@p1", nr, c.Produtos(0))))
+                    Assert.Equal(1.2D, CDec(Consulta("Select PrecoVenda From TabelaPrecoItem Where TabelaPrecoNr=@p0 And PVendaNr=1 And ProdutoNr=@p1", nr, c.Produtos(1))))
+                End Using
+                ' An order on that table sells at its price, and the table can then no longer be deleted.
+                Dim pedido As Decimal
+                Using f = AbrePedido()
+                    Cabecalho(f, c, c.ClienteXA)
+                    Campo(f, "TabelaPrecoNr", nr.ToString)
+                    Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+                    Celula(f, 1, "QtdeEmb", "2")
+                    Assert.Equal(2.75D, CDec(CType(f.Controls("dgdados"), DataGridView)("PrecoEmb", 1).Value))
+                    pedido = CDec(Grava(f).Single.Split(" "c).Last)
+                End Using
+                Using f As New AGE.TabelaPreco
+                    f.Show(MainWindow())
+                    Campo(f, "TabelaPrecoNr", nr.ToString)
+                    Assert.Equal({"Confirma a exclusão da Tabela de Preço?", $"Pedido de Venda 1-{pedido}.00, possuí esta Tabela"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                End Using
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From TabelaPreco Where TabelaPrecoNr=@p0", nr)))
+            Finally
+                Consulta("Delete From TabelaPrecoItem Where TabelaPrecoNr In (Select TabelaPrecoNr From TabelaPreco Where Tabela=@p0); Delete From TabelaPreco Where Tabela=@p0", nome)
+            End Try
+        End Using
+    End Sub
+    <Fact>
+    Sub MarkupSomaOsPercentuaisGravaEditaERemoveItem()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Markup " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Try
+            Using f As New AGE.Markup
+                f.Show(MainWindow())
+                Dim g = CType(f.Controls("dgdados"), DataGridView)
+                Dim multiplicador = Function(m As Integer) CDec(Consulta("Select Multiplicador From Markup Where MarkupNr=@p0", m))
+                Campo(f, "Markup", nome)
+                Celula(f, 0, "Descricao", "ICMS") : Celula(f, 0, "Aliquota", "18")
+                Celula(f, 1, "Descricao", "Margem")
+                ' A rate above 100 is refused; 18 + 25 gives 1,43.
+                Assert.Equal({"Percentual entre 0 e 100, e a soma até 100"}, Celula(f, 1, "Aliquota", "101"))
+                Assert.Equal({}, Celula(f, 1, "Aliquota", "25"))
+                Assert.Equal("1,4300", f.Controls("Multiplicador").Text)
+                Dim nr = CInt(Mensagens(Sub() Chama(f, "UPDateForm")).Single.Split(" "c).Last.TrimEnd("."c))
+                Assert.Equal(1.43D, multiplicador(nr))
+                ' Read back, one rate changed and one item added: the items are merged by number.
+                Campo(f, "MarkupNr", nr.ToString)
+                Assert.Equal(nome, f.Controls("Markup").Text)
+                Assert.Equal(3, g.Rows.Count)
+                Celula(f, 1, "Aliquota", "30")
+                Celula(f, 2, "Descricao", "Frete") : Celula(f, 2, "Aliquota", "2")
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(1.5D, multiplicador(nr))
+                Assert.Equal("1:18.0000 2:30.0000 3:2.0000", Consulta("Select Group_Concat(Concat(Item, ':', Aliquota) Order By Item Separator ' ') From MarkupItem Where MarkupNr=@p0", nr))
+                ' The first item removed: the multiplier drops to 1,32.
+                Campo(f, "MarkupNr", nr.ToString)
+                g("Exclui", 0).Value = True
+                Assert.Equal({"Confirma a exclusão do Item?"}, Mensagens(Sub() Chama(f, "RemoveRow", g("Exclui", 0), g.Rows(0)), DialogResult.Yes))
+                Assert.Equal(1.32D, multiplicador(nr))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From MarkupItem Where MarkupNr=@p0", nr)))
+                Assert.Equal({"Confirma a exclusão do Markup?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From Markup Where MarkupNr=@p0", nr)))
+            End Using
+        Finally
+            Consulta("Delete From MarkupItem Where MarkupNr In (Select MarkupNr From Markup Where Markup=@p0); Delete From Markup Where Markup=@p0", nome)
+        End Try
+    End Sub
+    <Fact>
+    Sub ApuraComissaoCalculaAComissaoDosTitulosRecebidosDoVendedor()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim vendedor = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Vender) Values (@p0, N'Física', '52998224725', 1, 1); Select SCOPE_IDENTITY()", "Vendedor " & c.Tag))
+            Dim receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            Try
+                Dim nr As Decimal
+                Using f = AbrePedido()
+                    Cabecalho(f, c, c.ClienteXA)
+                    Campo(f, "VendedorNr", vendedor.ToString)
+                    Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+                    Celula(f, 1, "QtdeEmb", "4")
+                    nr = CDec(Grava(f).Single.Split(" "c).Last)
+                End Using
+                ' Invoiced (status 100), with one installment of 10,00 received with a fine of 1,00.
+                Consulta("Update PedidoVenda Set ComprovanteStatus=100 Where Serie=1 And PedidoNr=@p0", nr)
+                Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, PedidoSerie, PedidoNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, '1', @p2, 10, 0)", receber, c.ClienteXA, nr)
+                Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor, vMulta, RecebidoEm, ValorRecebido) Values (@p0, 1, @p1, 10, 1, @p1, 11)", receber, Date.Today)
+                Using g As New AGE.ApuraComissao
+                    g.Show(MainWindow())
+                    Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                    Campo(g, "PVendaNr", "1")
+                    Campo(g, "De", Date.Today.AddDays(-1).ToString("ddMMyyyy"))
+                    Campo(g, "Ate", Date.Today.ToString("ddMMyyyy"))
+                    Assert.Equal({"Necessário informar" & vbCr & vbCr & "Gerente" & vbCr & "ou Vendedor" & vbCr & "ou Promotor"}, Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdApurar", True)(0))))
+                    Campo(g, "VendedorNr", vendedor.ToString)
+                    Assert.Empty(Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdApurar", True)(0))))
+                    Assert.Equal(1, dados.Rows.Count)
+                    ' Base 10,00 + 1,00 of fine at the order's 5%: 0,55.
+                    Assert.Equal(11D, CDec(dados.Rows(0).Cells("BCComissao").Value))
+                    Assert.Equal(0.55D, CDec(dados.Rows(0).Cells("VLComissao").Value))
+                    Assert.Equal(0.55D, CDec(CType(g.Controls.Find("dgHeader", True)(0), DataGridView).Rows(0).Cells("VLComissao").Value))
+                End Using
+            Finally
+                Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
+                Consulta("Delete From Colaborador Where ColaboradorNr=@p0", vendedor)
+            End Try
+        End Using
+    End Sub
+End Class
