@@ -667,6 +667,15 @@ namespace MeGrid
         {
             if (hwnbrowse != IntPtr.Zero) FromHandle(hwnbrowse).Visible = false;
             CurrentCell.Tag = null;
+            // Mono commits the editor's text as the cell's value (and its cells report Object as
+            // their ValueType); .NET parses it to the column's ValueType (a date column holds a
+            // DateTime), as it is done here.
+            Type vt = CurrentCell.OwningColumn.ValueType;
+            if (CurrentCell.Value is string sv && sv != "" && vt != null && vt != typeof(string) && vt != typeof(object))
+            {
+                try { CurrentCell.Value = Convert.ChangeType(sv, Nullable.GetUnderlyingType(vt) ?? vt, CultureInfo.CurrentCulture); }
+                catch (Exception) { }
+            }
             // validated fires only if a value changed during this edit. The form method receives
             // this grid's handle and the event args.
             if (cellValueChanged)
