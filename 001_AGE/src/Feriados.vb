@@ -644,7 +644,7 @@ Public Class Feriados
             .EnterLeave = False
             OGrid.Funcs.XERowColumns(FGrade, "GRFeriados", 1, 0)
             ' The last visible column fills the remaining width.
-            With .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            With .VisibleColumns.LastOrDefault
                 .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             End With
             .Rows.Add()

@@ -315,4 +315,44 @@ Public Class FincadTests
             Next
         End Try
     End Sub
+    Private Shared Function Celula(f As Form, linha As Integer, coluna As String, texto As String) As List(Of String)
+        Dim g As MeGrid.Grid = f.Controls.Find("dgdados", True).First
+        g.Focus()
+        g.CurrentCell = g(coluna, linha)
+        If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+        Assert.True(g.EditingControl IsNot Nothing, coluna)
+        g.EditingControl.Text = texto
+        Return Mensagens(Sub() OGrid.Funcs.ExecValidating(CType(g.EditingControl, DataGridViewTextBoxEditingControl), Keys.Tab))
+    End Function
+
+    <Fact>
+    Sub FeriadosCalendarioComDoisFeriadosEDuplicado()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("Cal"), copia = Unico("Cal")
+        Try
+            Using f = Abre(New AGE.Feriados)
+                Digita(f, "Calendario", nome)
+                Assert.Empty(Celula(f, 0, "Dia", "25122030"))
+                Assert.Empty(Celula(f, 0, "Feriado", "Natal"))
+                Assert.Equal({"Dia já informado"}, Celula(f, 1, "Dia", "25122030"))
+                Assert.Empty(Celula(f, 1, "Dia", "01012031"))
+                Assert.Empty(Celula(f, 1, "Feriado", "Ano Novo"))
+                Dim msgs = Mensagens(Sub() Chama(f, "UPDateForm"))
+                Dim nr = Consulta("Select CalendarioNr From Feriado Where Calendario=@p0", nome)
+                Assert.Equal({"Calendário gravado com o número " & nr & "."}, msgs)
+                Assert.Equal(New Date(2030, 12, 25), CDate(Consulta("Select Dia From FeriadoItem Where CalendarioNr=@p0 And Feriado='Natal'", nr)))
+                Assert.True(Digita(f, "CalendarioNr", nr.ToString))
+                Assert.Equal(nome, f.Controls("Calendario").Text)
+                Dim g As DataGridView = f.Controls("dgdados")
+                Assert.Equal({"25/12/2030", "01/01/2031", ""}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("Dia").FormattedValue.ToString).ToArray)
+                Using popup As New Form, confirma As New Galdenix.Button, novo As New TextBox With {.Name = "NewValue", .Text = copia}
+                    popup.Controls.AddRange({confirma, novo})
+                    Assert.Equal({"Calendário gravado com o número " & (CInt(nr) + 1) & "."}, Mensagens(Sub() Chama(f, "DuplicaCalendario", confirma)))
+                End Using
+            End Using
+            Assert.Equal(2, CInt(Consulta("Select Count(*) From FeriadoItem I Inner Join Feriado F On F.CalendarioNr=I.CalendarioNr Where F.Calendario=@p0", copia)))
+        Finally
+            Consulta("Delete I From FeriadoItem I Inner Join Feriado F On F.CalendarioNr=I.CalendarioNr Where F.Calendario In (@p0, @p1); Delete From Feriado Where Calendario In (@p0, @p1)", nome, copia)
+        End Try
+    End Sub
 End Class

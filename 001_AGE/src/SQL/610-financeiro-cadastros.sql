@@ -81,6 +81,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('ContasPadrao', '16', 'Contas - Taxa', 'Select ContaContabil PCTaxa,Descricao PCTaxaD From PlanoConta Where Plano=''0'' And ContaContabil Like @PCTaxa Order By ContaContabil', 'PCTaxa'),
 ('ContasPadrao', '17', 'Contas padrão gravadas', 'Select RC.CTTransacaoNr RCTransacaoNr,RCTransacao.ContaContabil RCTransacao,RCTransacao.Descricao RCTransacaoD,RC.CTJuroMultaNr RCJuroMultaNr,RCJuroMulta.ContaContabil RCJuroMulta,RCJuroMulta.Descricao RCJuroMultaD,RC.CTDescontoNr RCDescontoNr,RCDesconto.ContaContabil RCDesconto,RCDesconto.Descricao RCDescontoD,RC.CTTaxaNr RCTaxaNr,RCTaxa.ContaContabil RCTaxa,RCTaxa.Descricao RCTaxaD,PC.CTTransacaoNr PCTransacaoNr,PCTransacao.ContaContabil PCTransacao,PCTransacao.Descricao PCTransacaoD,PC.CTJuroMultaNr PCJuroMultaNr,PCJuroMulta.ContaContabil PCJuroMulta,PCJuroMulta.Descricao PCJuroMultaD,PC.CTDescontoNr PCDescontoNr,PCDesconto.ContaContabil PCDesconto,PCDesconto.Descricao PCDescontoD,PC.CTTaxaNr PCTaxaNr,PCTaxa.ContaContabil PCTaxa,PCTaxa.Descricao PCTaxaD From (Select 1 Um) X Left Join ContasPadrao RC On RC.MovimentoNr=1 Left Join PlanoConta RCTransacao On RCTransacao.ContaContabilNr=RC.CTTransacaoNr Left Join PlanoConta RCJuroMulta On RCJuroMulta.ContaContabilNr=RC.CTJuroMultaNr Left Join PlanoConta RCDesconto On RCDesconto.ContaContabilNr=RC.CTDescontoNr Left Join PlanoConta RCTaxa On RCTaxa.ContaContabilNr=RC.CTTaxaNr Left Join ContasPadrao PC On PC.MovimentoNr=2 Left Join PlanoConta PCTransacao On PCTransacao.ContaContabilNr=PC.CTTransacaoNr Left Join PlanoConta PCJuroMulta On PCJuroMulta.ContaContabilNr=PC.CTJuroMultaNr Left Join PlanoConta PCDesconto On PCDesconto.ContaContabilNr=PC.CTDescontoNr Left Join PlanoConta PCTaxa On PCTaxa.ContaContabilNr=PC.CTTaxaNr', '')
 GO
+-- Feriados: the calendar by its number (get) and the list of calendars (browse).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Feriados', '1', 'Calendário', 'Select Calendario From Feriado Where CalendarioNr=@CalendarioNr', 'CalendarioNr'),
+('Feriados', '2', 'Calendários', 'Select CalendarioNr,Calendario From Feriado Order By Calendario', '')
+GO
 -- The annual budget of a company's accounts, by month (Budget screen, grbudget).
 CREATE TABLE Budget (
     PVendaNr int NOT NULL,
