@@ -2,7 +2,7 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' The finance screens through their own handlers: receivables (Receber) and their settlement
-''' (CRBaixa), payables (Pagar, CPBaixa), manual bank movements (BancoLanc), their reconciliation
+''' (CRBaixa), payables (Pagar, CPBaixa) and their desk (Pagadoria), manual bank movements (BancoLanc), their reconciliation
 ''' (Conciliacao) and closed bank periods (FechBancario), each test with registers of its own,
 ''' removed at its end.
 ''' </summary>
@@ -422,6 +422,38 @@ Public Class FinanceiroTests
                 Assert.Equal(0D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
                 Assert.Equal(0D, CDec(Consulta("Select Emitidos From BancoConta Where BancoContaNr=@p0", c.Conta)))
                 Assert.Equal(0D, CDec(Consulta("Select Vinculado From BancoConta Where BancoContaNr=@p0", c.Conta)))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub PagadoriaAprovaEPagaTitulo()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = CInt(Consulta("Select IsNull(Max(PagarNr),0)+1 From Pagar"))
+            Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVl, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, 250, 'Compra Pagadoria')", nr, c.Colaborador, c.Marca, Today.AddDays(-20))
+            Consulta("Insert Into PGTitulos (PagarNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, 1, 1, @p1, @p2, @p3, 250, 0, 0, 0, 0, @p4, @p5)", nr, c.Marca & "/1", Today.AddDays(-20), Today, c.Forma, c.Conta)
+            Using f As New AGE.Pagadoria
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim d = f.Controls("Dialog"), b = f.Controls("Result").Controls("Botoeira")
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdAbertos"))))
+                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Assert.Equal(1, g.Rows.Count)
+                g.ClearSelection()
+                g.Rows(0).Selected = True
+                Assert.Equal({"Um ou mais títulos selecionados não estão aprovados para pagamento!"}, Mensagens(Sub() Chama(f, "ShowBaixa", b.Controls("Baixar"))))
+                Assert.Equal({"Confirma aprovação dos título(s) selecionado(s)?", "1 pagamento(s) aprovado(s) com sucesso!"}, Mensagens(Sub() Chama(f, "ShowAprovar", b.Controls("Aprovar")), DialogResult.Yes))
+                Assert.Equal(1, CInt(Consulta("Select PagtoAprovado From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.Equal({"Confirma a baixa?"}, NoDialogo("CPBaixa", "Baixar", "BaixarLancamento", "MeClose:MeClose", Sub() Chama(f, "ShowBaixa", b.Controls("Baixar"))))
+                Assert.Equal(Today, CDate(Consulta("Select RecebidoEm From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.Equal(250D, CDec(Consulta("Select ValorRecebido From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.Equal(-250D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=(Select OPBancariaNr From PGTitulos Where PagarNr=@p0)", nr)))
+                Assert.Equal(0, g.Rows.Count)
             End Using
         Finally
             Remove(c)
