@@ -89,8 +89,8 @@ namespace ACBrLib.Boleto
 
         string CampoLivre(Titulo t)
         {
-            string ag = Digitos(Config.Cedente.Agencia).PadLeft(4, '0'), conta = Digitos(Config.Cedente.Conta).PadLeft(5, '0');
-            string carteira = Digitos(t.Carteira).PadLeft(3, '0'), nn = NossoNumero8(t);
+            string ag = N(Config.Cedente.Agencia, 4), conta = N(Config.Cedente.Conta, 5);
+            string carteira = N(Carteira(t), 3), nn = NossoNumero8(t);
             if (Digitos(Config.Banco.Numero).TrimStart('0') == "341")
             {
                 return carteira + nn + Modulo10(ag + conta + carteira + nn) + ag + conta + Modulo10(ag + conta) + "000";
@@ -98,7 +98,9 @@ namespace ACBrLib.Boleto
             return (carteira + nn + ag + conta).PadRight(25, '0').Substring(0, 25);
         }
 
-        static string NossoNumero8(Titulo t) => Digitos(t.NossoNumero).PadLeft(8, '0').Substring(Math.Max(0, Digitos(t.NossoNumero).PadLeft(8, '0').Length - 8));
+        string Carteira(Titulo t) => string.IsNullOrEmpty(t.Carteira) ? Config.Cedente.Carteira : t.Carteira;
+        // A number handed over as text may carry a decimal part ("101.0"), which is no digit of it.
+        static string NossoNumero8(Titulo t) => N(decimal.TryParse(t.NossoNumero, NumberStyles.Number, CultureInfo.InvariantCulture, out decimal n) ? decimal.Truncate(n).ToString("0", CultureInfo.InvariantCulture) : t.NossoNumero, 8);
         static string Digitos(string s) => new string((s ?? "").Where(char.IsDigit).ToArray());
 
         public static int Modulo10(string s)
@@ -130,7 +132,7 @@ namespace ACBrLib.Boleto
         {
             var c = Config.Cedente;
             string banco = Digitos(Config.Banco.Numero).PadLeft(3, '0');
-            string ag = Digitos(c.Agencia).PadLeft(4, '0'), conta = Digitos(c.Conta).PadLeft(5, '0'), dac = Digitos(c.ContaDigito).PadLeft(1, '0');
+            string ag = N(c.Agencia, 4), conta = N(c.Conta, 5), dac = N(c.ContaDigito, 1);
             var linhas = new List<string>
             {
                 "01REMESSA01" + A("COBRANCA", 15) + ag + "00" + conta + dac + A("", 8) + A(c.Nome, 30) + banco + A(NomeBanco(banco), 15)
@@ -140,7 +142,7 @@ namespace ACBrLib.Boleto
             {
                 string doc = Digitos(t.Sacado.CNPJCPF);
                 linhas.Add("102" + N(Digitos(c.CNPJCPF), 14) + ag + "00" + conta + dac + A("", 4) + "0000" + A(t.NumeroDocumento, 25) + NossoNumero8(t)
-                    + N("", 13) + N(t.Carteira, 3) + A("", 21) + "I" + "01" + A(t.NumeroDocumento, 10) + t.Vencimento.ToString("ddMMyy")
+                    + N("", 13) + N(Carteira(t), 3) + A("", 21) + "I" + "01" + A(t.NumeroDocumento, 10) + t.Vencimento.ToString("ddMMyy")
                     + V(t.ValorDocumento) + banco + "00000" + "01" + "N" + (t.DataDocumento == default ? DateTime.Today : t.DataDocumento).ToString("ddMMyy")
                     + A(t.Instrucao1, 2) + A(t.Instrucao2, 2) + V(t.ValorMoraJuros) + "000000" + V(0) + V(0) + V(0)
                     + (doc.Length > 11 ? "02" : "01") + N(doc, 14) + A(t.Sacado.Nome, 30) + A("", 10) + A(t.Sacado.Logradouro + " " + t.Sacado.Numero, 40)
@@ -226,7 +228,7 @@ namespace ACBrLib.Boleto
                     "Beneficiario: " + Config.Cedente.Nome + "  CNPJ " + Config.Cedente.CNPJCPF,
                     "Agencia/Codigo: " + Config.Cedente.Agencia + " / " + Config.Cedente.Conta + "-" + Config.Cedente.ContaDigito,
                     "Pagador: " + t.Sacado.Nome + "  " + t.Sacado.CNPJCPF,
-                    "Documento: " + t.NumeroDocumento + "   Nosso numero: " + t.Carteira + "/" + NossoNumero8(t),
+                    "Documento: " + t.NumeroDocumento + "   Nosso numero: " + Carteira(t) + "/" + NossoNumero8(t),
                     "Vencimento: " + t.Vencimento.ToString("dd/MM/yyyy") + "   Valor: " + t.ValorDocumento.ToString("N2", new CultureInfo("pt-BR")),
                     "Local de pagamento: " + t.LocalPagamento,
                     "Linha digitavel: " + RetornaLinhaDigitavel(i),
@@ -267,6 +269,8 @@ namespace ACBrLib.Boleto
         public string Conta { get; set; }
         public string ContaDigito { get; set; }
         public string Convenio { get; set; }
+        /// <summary>Wallet of the account, for titles that bring none.</summary>
+        public string Carteira { get; set; }
     }
 
     public class BoletoConfig
