@@ -376,7 +376,7 @@ else Begin
                     Dim RowIndex As Integer = dtPesquisa.Rows.IndexOf(dr)
                     ' This falls back to the first displayed column when the saved column no
                     ' longer exists.
-                    Dim ColIndex As Integer = FGrade.FirstDisplayedCell.ColumnIndex
+                    Dim ColIndex As Integer = MeGrid.Grid.FirstDisplayedCellOf(FGrade).ColumnIndex
 
                     FGrade.Rows(RowIndex).Selected = True
 

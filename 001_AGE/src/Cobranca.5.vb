@@ -240,7 +240,7 @@ Partial Public Class Cobranca
     End Sub
     Private Sub FinalPesquisa(Optional nCol As Integer = -1)
         If Not String.IsNullOrEmpty(clsPesquisa.colresize) Then ResizeCol()
-        Dim Col0 As DataGridViewColumn = FGrade.Columns.GetFirstColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim Col0 As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(FGrade).First
         FGrade.Focus()
         If dtPesquisa.Rows.Count > 0 Then
             If nCol > -1 Then

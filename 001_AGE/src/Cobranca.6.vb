@@ -364,7 +364,7 @@ Partial Public Class Cobranca
     End Function
 
     Private Sub PrintGrade()
-        Dim varCell As DataGridViewCell = FGrade.FirstDisplayedCell
+        Dim varCell As DataGridViewCell = MeGrid.Grid.FirstDisplayedCellOf(FGrade)
         Dim varPrint As New AGEPrinter.AGEPrint
 
         varPrint.GridPrint = FGrade

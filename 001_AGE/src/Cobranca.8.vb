@@ -405,7 +405,7 @@ Partial Public Class Cobranca
 
                 If dgOrder.CurrentCell IsNot Nothing Then
                     If CurCol = -1 Then
-                        dgOrder.CurrentCell = FGrade.FirstDisplayedCell
+                        dgOrder.CurrentCell = MeGrid.Grid.FirstDisplayedCellOf(FGrade)
                     Else
                         dgOrder.CurrentCell = FGrade(CurCol, CurRow)
                     End If

@@ -680,7 +680,7 @@ Partial Class Cobranca
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+        Me.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Tile
         Me.ClientSize = New System.Drawing.Size(1215, 635)
         Me.Controls.Add(Me.lbVbarx)
         Me.Controls.Add(Me.lbVBar)

@@ -459,4 +459,68 @@ Public Class FinanceiroTests
             Remove(c)
         End Try
     End Sub
+
+    ''' <summary>A receivable of two installments of 200 paid by boleto (c.Forma) into c.Conta, the
+    ''' account issuing boletos (wallet 109, nosso número from 100), company 1 mailing through the SMTP
+    ''' stand-in and Personal 4000 pointing to a folder of its own; returns the receivable's number.</summary>
+    Private Function Cobravel(c As Cadastro, pasta As String) As Integer
+        Consulta("Update BancoConta Set BOFormaPagtoNr=@p0, Cedente='Empresa Modelo Ltda', CNPJCedente='12345678000195', Carteira='109', NossoNumA=100 Where BancoContaNr=@p1", c.Forma, c.Conta)
+        Consulta("Update PVenda Set SMTP='127.0.0.1', PortaSMTP=@p0, Email='cobranca@empresa.example', SMTPAutent=0, SMTPTLS=0 Where PVendaNr=1", CInt(Environment.GetEnvironmentVariable("AGE_SMTP_PORT")))
+        IO.Directory.CreateDirectory(IO.Path.Combine(pasta, "CNABREM"))
+        Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", pasta)
+        Dim nr = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber"))
+        Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVL, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, 400, 'Venda cobrança')", nr, c.Colaborador, c.Marca, Today.AddDays(-5))
+        For p = 1 To 2
+            Consulta("Insert Into RCTitulos (ReceberNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, @p1, 1, @p2, @p3, @p4, 200, 2, 0.0333, 0, 0, @p5, @p6)",
+                     nr, p, $"{c.Marca}/{p}", Today.AddDays(-5), Today.AddDays(30 * p), c.Forma, c.Conta)
+        Next
+        Return nr
+    End Function
+
+    <Fact>
+    Sub CobrancaEnviaBoletosPorEmailEGeraRemessa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "boletos-" & c.Marca)
+        Dim dir = Environment.CurrentDirectory
+        Dim caixa = IO.Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Assert.Equal(2, g.Rows.Count)
+                Digita(f, "BancoNrb", "341")
+                Digita(f, "ContaBancariab", c.Marca.Substring(0, 6))
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+
+                Dim antes = If(IO.Directory.Exists(caixa), IO.Directory.GetFiles(caixa).Length, 0)
+                Assert.Equal({"Confirma o envio do(s) boleto(s) por e-mail?", "E-Mail(s) enviado(s)!"}, Mensagens(Sub() Chama(f, "prnEmail_Click", f.Controls("prnEmail"), EventArgs.Empty), DialogResult.Yes))
+                Assert.Equal(203D, CDec(Consulta("Select Sum(NossoNum) From RCTitulos Where ReceberNr=@p0 And NossoNum In (101, 102)", nr)))
+                Assert.Equal(103D, CDec(Consulta("Select NossoNumA From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Dim mails = IO.Directory.GetFiles(caixa).Select(Function(m) IO.File.ReadAllText(m)).Where(Function(m) m.Contains("To: cliente@example.com") AndAlso m.Contains("boleto.pdf")).ToList
+                Assert.True(mails.Count >= 2 AndAlso IO.Directory.GetFiles(caixa).Length - antes = 2)
+
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Dim msgs = Mensagens(Sub() Chama(f, "prnCnab_Click", f.Controls("prnCnab"), EventArgs.Empty), DialogResult.Yes)
+                Dim arquivo = IO.Path.Combine(pasta, "CNABREM", "341", c.Marca.Substring(0, 6), $"{Today.Year}-{Today.Month}", "00000001.txt")
+                Assert.Equal("Confirma geração do CNAB?", msgs(0))
+                Assert.StartsWith("CNAB gerado com sucesso.", msgs(1))
+                Dim linhas = IO.File.ReadAllLines(arquivo)
+                Assert.Equal(4, linhas.Length)
+                Assert.True(linhas.All(Function(l) l.Length = 400))
+                Dim nn2 = CInt(Consulta("Select NossoNum From RCTitulos Where ReceberNr=@p0 And Parcela=2", nr))
+                Dim detalhe = linhas.Single(Function(l) l.Substring(62, 8) = nn2.ToString("00000000"))
+                Assert.Equal(Today.AddDays(60).ToString("ddMMyy"), detalhe.Substring(120, 6))
+                Assert.Equal("0000000020000", detalhe.Substring(126, 13))
+            End Using
+        Finally
+            Environment.CurrentDirectory = dir
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+        End Try
+    End Sub
 End Class
