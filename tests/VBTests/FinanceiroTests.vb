@@ -523,4 +523,20 @@ Public Class FinanceiroTests
             Remove(c)
         End Try
     End Sub
+
+    ''' <summary>The boleto engine's typeable line for Itaú's published example (agency 1565, account
+    ''' 13877-4, wallet 175, nosso número 12345678, due 09/03/2011, R$ 2.952,95), and the due-date
+    ''' factor across its restart (9999 on 21/02/2025, 1000 again the next day).</summary>
+    <Fact>
+    Sub BoletoLinhaDigitavelDoExemploItau()
+        Dim b As New ACBrLib.Boleto.ACBrBoleto()
+        b.Config.Banco.Numero = "341"
+        b.Config.Cedente.Agencia = "1565"
+        b.Config.Cedente.Conta = "13877"
+        Dim t As New ACBrLib.Boleto.Titulo With {.Carteira = "175", .NossoNumero = "12345678", .Vencimento = New Date(2011, 3, 9), .ValorDocumento = 2952.95D}
+        b.IncluirTitulos({t})
+        Assert.Equal("34191.75124 34567.861561 51387.710000 3 49010000295295", b.RetornaLinhaDigitavel(0))
+        Assert.Equal(9999, ACBrLib.Boleto.ACBrBoleto.FatorVencimento(New Date(2025, 2, 21)))
+        Assert.Equal(1000, ACBrLib.Boleto.ACBrBoleto.FatorVencimento(New Date(2025, 2, 22)))
+    End Sub
 End Class
