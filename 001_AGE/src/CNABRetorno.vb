@@ -1,4 +1,4 @@
-Imports Keyb
+﻿Imports Keyb
 Imports ACBrLib.Boleto
 Imports System.IO
 Imports AGE.AGEForms
@@ -674,14 +674,17 @@ Public Class CNABRetorno
                             ByVal elem As XElement) As Boolean
         Dim nRet As Boolean = True
         Dim strArq As String
-        strArq = DialogFile("Localizar Arquivo Retorno.", DirArqRet.Text, "F", "*.ret,*.txt|*.ret,*.txt", "*.ret;*.txt")
+        ' The first search starts in the company's bank-file folder (Personal 4000), later ones
+        ' in the folder of the last file.
+        strArq = DialogFile("Localizar Arquivo Retorno.", IIf(DirArqRet.Text <> "", DirArqRet.Text, strDirConf), "F", "*.ret,*.txt|*.ret,*.txt", "*.ret;*.txt")
         If strArq <> "" Then
             Dim fil As New FileInfo(strArq)
             Me.Controls("ArqRet").Text = fil.Name
             ' The folder is kept with a trailing backslash because ObterRetorno takes folder and
             ' file name separately.
             DirArqRet.Text = fil.Directory.ToString & "\"
-            DirArqRet.Tag = DirArqRet.Text
+            ' The Tag keeps the control's XML, which validation reads when the form closes, so the
+            ' folder is not copied into it.
             CarregaBoletos()
         Else
             Me.Controls("ArqRet").Text = ""
@@ -719,6 +722,7 @@ Public Class CNABRetorno
             Dim UPEmitConta() As String = clsGetTable.GetFormQuery(Me.Name, "BancoConta", "UPEmitConta")        'Grava informações de remessa
             Dim UPSaldoConta() As String = clsGetTable.GetFormQuery(Me.Name, "BancoConta", "UPSaldoConta")      'Atualização do saldo bancario
             Dim UPVincConta() As String = clsGetTable.GetFormQuery(Me.Name, "BancoConta", "UPVincConta")        'Atualização do saldo conta vinculada
+            InsBancoMVSql = Insert(0)
             ' All four templates are checked before the transaction opens, so a missing one aborts
             ' with nothing started.
             If Insert(0) = "" Or UPEmitConta(0) = "" Or UPSaldoConta(0) = "" Or UPVincConta(0) = "" Then
@@ -1069,6 +1073,9 @@ Public Class CNABRetorno
     ''' Posts the bank fee of a row as a negative bank entry with its own operation number. It
     ''' returns 1 on success and 0 otherwise; a missing template returns 0 with no message.
     ''' </summary>
+    ' The bank-entry template of the file being posted, read once before its transaction.
+    Private InsBancoMVSql As String = ""
+
     Private Function LancarTarifa(ByVal Transaction As SqlTransaction, _
                                   ByVal nRow As Integer, _
                                   ByVal nCompensado As Integer) As Integer
@@ -1090,9 +1097,11 @@ Public Class CNABRetorno
             Mula.var = "Contadores" & vbCr & nOPB
             Exit Function
         End If
-        Dim aSqlTemplate() As String = clsGetTable.GetFormQuery(Me.Name, "CNABRetorno", "InsBancoMV")
-        If aSqlTemplate(0) = "" Then Exit Function                          'Tratamento de erro
-        aSql = aSqlTemplate(0)
+        ' The template was read before the transaction opened: a stored-query lookup here would run
+        ' outside the open transaction, which the connection refuses, and the reconnect that follows
+        ' rolls the whole file back.
+        If InsBancoMVSql = "" Then Exit Function                          'Tratamento de erro
+        aSql = InsBancoMVSql
         With FGrade.Rows(nRow)
             aSql = Replace(aSql, ":OPBancariaNr:", Val(nOPB), 1, -1, CompareMethod.Text)
             aSql = Replace(aSql, ":BancoContaNr:", DBNumber(Me.Controls("BancoContaNr").Text), 1, -1, CompareMethod.Text)

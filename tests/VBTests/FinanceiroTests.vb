@@ -539,4 +539,59 @@ Public Class FinanceiroTests
         Assert.Equal(9999, ACBrLib.Boleto.ACBrBoleto.FatorVencimento(New Date(2025, 2, 21)))
         Assert.Equal(1000, ACBrLib.Boleto.ACBrBoleto.FatorVencimento(New Date(2025, 2, 22)))
     End Sub
+
+    ''' <summary>A return file line: the header (bank 341, agency and account) or a detail that
+    ''' settles nosso número nn on today with the paid value and the fee, in the CNAB 400 layout.</summary>
+    Private Shared Function LinhaRetorno(tipo As Char, agencia As String, conta As String, Optional nn As Integer = 0, Optional pago As Decimal = 0, Optional tarifa As Decimal = 0) As String
+        Dim l = New String(" "c, 400).ToCharArray
+        Dim poe = Sub(pos As Integer, s As String) s.CopyTo(0, l, pos - 1, s.Length)
+        poe(1, tipo)
+        If tipo = "0"c Then
+            poe(2, "2RETORNO01COBRANCA") : poe(27, agencia) : poe(33, conta) : poe(77, "341BANCO ITAU SA")
+        Else
+            poe(4, "12345678000195") : poe(18, agencia) : poe(24, conta) : poe(63, nn.ToString("00000000")) : poe(86, nn.ToString("00000000") & "0")
+            poe(109, "06") : poe(111, Today.ToString("ddMMyy")) : poe(117, "DOC") : poe(176, (tarifa * 100).ToString("0000000000000"))
+            poe(254, (pago * 100).ToString("0000000000000")) : poe(296, Today.ToString("ddMMyy"))
+        End If
+        Return New String(l)
+    End Function
+
+    <Fact>
+    Sub CNABRetornoBaixaTituloPagoELancaTarifa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "retorno-" & c.Marca)
+        Dim conta = (Math.Abs(c.Marca.GetHashCode()) Mod 90000 + 10000).ToString
+        Dim boleto = CInt(Consulta("Select FormaPagtoNr From FormaPagto Where FormaPagto='Boleto'"))
+        Dim criouBoleto = boleto = 0
+        Try
+            If criouBoleto Then boleto = CInt(Consulta("Insert Into FormaPagto (FormaPagto, ExigeDoc) Values ('Boleto', 0); Select SCOPE_IDENTITY()"))
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Update BancoConta Set ContaBancaria=@p0 Where BancoContaNr=@p1", conta, c.Conta)
+            Consulta("Update RCTitulos Set NossoNum=101, FormaPagtoNr=@p1 Where ReceberNr=@p0 And Parcela=1", nr, boleto)
+            IO.File.WriteAllLines(IO.Path.Combine(pasta, "RET1.ret"), {LinhaRetorno("0"c, "1234", conta), LinhaRetorno("1"c, "1234", conta, 101, 198.5D, 1.5D), LinhaRetorno("9"c, "", "")})
+            Using f As New AGE.CNABRetorno
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                f.Controls("DirArqRet").Text = pasta & IO.Path.DirectorySeparatorChar
+                f.Controls("ArqRet").Text = "RET1.ret"
+                Assert.Empty(Mensagens(Sub() Chama(f, "CarregaBoletos")))
+                Assert.Equal(conta, f.Controls("ContaBancaria").Text)
+                Assert.Equal("1", f.Controls("qTitulos").Text)
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Assert.Equal(nr, CInt(g.Rows(0).Cells("ReceberNr").Value))
+                Assert.Equal({"1 Título(s) baixado(s) com sucesso." & vbCr & "Deseja baixar outro arquivo retorno?"},
+                             Mensagens(Sub() Chama(f, "cmdBaixar_ClickButtonArea", f.Controls("cmdBaixar"), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)), DialogResult.Yes))
+            End Using
+            Assert.Equal(Today, CDate(Titulo(nr, 1, "RecebidoEm")))
+            Assert.Equal(200D, CDec(Titulo(nr, 1, "ValorRecebido")))
+            Assert.True(IsDBNull(Titulo(nr, 2, "RecebidoEm")))
+            Assert.Equal(200D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+            Assert.Equal(-1.5D, CDec(Consulta("Select Valor From BancoMV Where BancoContaNr=@p0 And OperacaoTP=3", c.Conta)))
+            Assert.Equal(198.5D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+            If criouBoleto Then Consulta("Delete From FormaPagto Where FormaPagtoNr=@p0", boleto)
+        End Try
+    End Sub
 End Class

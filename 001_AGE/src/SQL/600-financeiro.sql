@@ -659,3 +659,27 @@ GO
 INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
 (4000, 0, '', N'Pasta dos boletos e arquivos CNAB', 'String', N'Financeiro')
 GO
+
+-- Stored queries of the bank return screen (CNABRetorno): look-ups, the title of a nosso número, the bank movement a
+-- receipt or fee posts and the account balances they change (a pending fee counts in Emitidos, as a debit); the
+-- statements break the line after their first word, as GetQuery hands out no text holding 'insert ' or 'update '.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('CNABRetorno', 'BancoNr', N'Banco', N'Select Banco From Banco Where BancoNr=:BancoNr:', 'BancoNr'),
+('CNABRetorno', 'BrwBanco', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', ''),
+('CNABRetorno', 'ContaBancaria', N'Conta bancária, sua operação de tarifa e conta contábil',
+ N'Select BancoContaNr, OperacaoTR, ContaContabilNr From BancoConta Where BancoNr=:BancoNr: And ContaBancaria=:ContaBancaria:', 'BancoNr,ContaBancaria'),
+('CNABRetorno', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=:BancoNr: Order By ContaBancaria', 'BancoNr'),
+('CNABRetorno', 'ACNossoNumero', N'Título do nosso número na conta', N'Select Concat(T.TituloAP, '' '', RT.TituloNr) Titulo, C.Colaborador, RT.Vencimento, RT.Valor, RT.Valor+IsNull(RT.OutrosAcrescimos,0)-IsNull(RT.Abatimento,0) ValorReceber, RT.ReceberNr, RT.Parcela, RT.Complemento complemento, R.PVendaNr, P.PVenda, RT.ArqRet, RT.RecebidoEm RecebidoEmx, R.Cancelado
+ From RCTitulos RT Inner Join Receber R On R.ReceberNr=RT.ReceberNr Left Join Titulos T On T.TituloTP=RT.TituloTP
+ Left Join Colaborador C On C.ColaboradorNr=R.ColaboradorNr Left Join PVenda P On P.PVendaNr=R.PVendaNr
+ Where RT.BancoContaNr=:BancoContaNr: And RT.NossoNum=:NossoNumero:', ''),
+('CNABRetorno', 'InsBancoMV', N'Lançamento bancário do recebimento ou da tarifa', N'Insert
+Into BancoMV (OPBancariaNr, OPOrigem, BancoContaNr, PVendaNr, OperacaoTP, DC, Valor, Lancamento, Vencimento, Compensacao, OPCompensacao, Favorecido, Historico, FormaPagtoNr, FormaPagtoDoc, ContaContabilNr, Cadastrado, UserCad)
+ Values (:OPBancariaNr:, :OPOrigem:, :BancoContaNr:, :PVendaNr:, :OperacaoTP:, :DC:, :Valor:, :Lancamento:, :Vencimento:, :Compensacao:, :OPCompensacao:, :Favorecido:, :Historico:, :FormaPagtoNr:, :FormaPagtoDoc:, :ContaContabilNr:, :StringAudit:)', ''),
+('BancoConta', 'UPEmitConta', N'Tarifa a compensar nos emitidos da conta', N'UPDate
+BancoConta Set Emitidos=IsNull(Emitidos,0)-(:valor:) Where BancoContaNr=:bancocontanr:', ''),
+('BancoConta', 'UPSaldoConta', N'Valor no saldo da conta', N'UPDate
+BancoConta Set Saldo=IsNull(Saldo,0)+(:valor:) Where BancoContaNr=:bancocontanr:', ''),
+('BancoConta', 'UPVincConta', N'Valor a compensar no vinculado da conta', N'UPDate
+BancoConta Set Vinculado=IsNull(Vinculado,0)+(:valor:) Where BancoContaNr=:bancocontanr:', '')
+GO
