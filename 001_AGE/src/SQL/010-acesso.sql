@@ -65,7 +65,18 @@ CREATE TABLE PVenda (
   PortaSMTPA INT NULL,
   SMTPAutentA BIT NOT NULL DEFAULT 0,
   EMailA NVARCHAR(100) NULL,
-  PWDEmailA NVARCHAR(200) NULL
+  PWDEmailA NVARCHAR(200) NULL,
+  -- Sales orders (issue 13): tax regime (RegimeTributario), the
+  -- margin limit and financial rule the order checks, and whether freight/insurance/extras enter
+  -- each tax base (FSDBC*: 1 = yes).
+  CRTRNr INT NULL,
+  LimiteMC DECIMAL(9, 2) NOT NULL DEFAULT 0,
+  RegraFinanceiraP INT NOT NULL DEFAULT 0,
+  FSDBCIPI INT NOT NULL DEFAULT 1,
+  FSDBCICMS INT NOT NULL DEFAULT 1,
+  FSDBCPIS INT NOT NULL DEFAULT 1,
+  FSDBCCOFINS INT NOT NULL DEFAULT 1,
+  ZF INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE UsuarioPVenda (UsuarioNr INT NOT NULL, PVendaNr INT NOT NULL, UserCad INT NULL, Cadastrado DATETIME NULL, PRIMARY KEY (UsuarioNr, PVendaNr))

@@ -39,11 +39,12 @@ CREATE TABLE Produto (
     CEST nvarchar(7) NULL,
     Origem int NULL,
     DescrEstru bit NOT NULL CONSTRAINT DF_Produto_DescrEstru DEFAULT (0),
-    Suspenso bit NOT NULL CONSTRAINT DF_Produto_Suspenso DEFAULT (0),
     ControlaValidade int NULL,
     TemEstrutura bit NOT NULL CONSTRAINT DF_Produto_TemEstrutura DEFAULT (0),
     VariacaoPeso decimal(18, 6) NULL,
     CicloProd decimal(18, 4) NULL,
+    -- Whether a sales order may edit the product's description (PedidoVenda's EditaDescr).
+    EditaDescr int NOT NULL DEFAULT 0,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,

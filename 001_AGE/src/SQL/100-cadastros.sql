@@ -29,6 +29,10 @@ CREATE TABLE ProdutoEmpresa (
     ProdutoNre int NULL,
     VersaoNr int NULL,
     Suspenso bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_Suspenso DEFAULT (0),
+    -- Sold by the company (the sales order's product look-up takes HVenda = 1).
+    HVenda int NOT NULL CONSTRAINT DF_ProdutoEmpresa_HVenda DEFAULT (1),
+    -- The markup table the product's price comes from (Markup, 200-vendas.sql; its delete checks it).
+    MarkupNr int NULL,
     IDWWW nvarchar(60) NULL,
     DTWWW datetime NULL,
     UserCad int NULL,
@@ -291,7 +295,6 @@ CREATE TABLE Veiculos (
     ColaboradorNr int NOT NULL,
     ChapaVeiculo nvarchar(8) NOT NULL,
     UF nvarchar(2) NULL,
-    RNTC nvarchar(20) NULL,
     Renavam nvarchar(11) NULL,
     TpRod nvarchar(2) NULL,
     TpCar nvarchar(2) NULL,
@@ -328,20 +331,12 @@ IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
     INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)', 'Int32', N'Cadastros')
 GO
 
--- Borrowed until 200-vendas.sql holds them (product, partner, vehicle and address usage checks).
-CREATE TABLE PedidoVenda (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, VendedorNr int NULL, GerenteNr int NULL, ChapaVeiculo nvarchar(8) NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, CONSTRAINT PK_PedidoVenda PRIMARY KEY CLUSTERED (Serie, PedidoNr))
-GO
-CREATE TABLE PedidoVItem (Serie int NOT NULL, PedidoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
-GO
-CREATE TABLE TabelaPrecoItem (TabelaPrecoNr int NOT NULL, PVendaNr int NOT NULL, ProdutoNr int NOT NULL)
-GO
-
 -- Borrowed until 210-logistica.sql holds it.
 CREATE TABLE ContratoVItem (Serie int NOT NULL, ContratoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
--- Borrowed until 300-compras.sql holds them.
-CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, DTRecebimento datetime NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
+-- Borrowed until 300-compras.sql holds them (TabelaPrecoNr: the price table a purchase order uses, checked before a table is deleted).
+CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, DTRecebimento datetime NULL, TabelaPrecoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
 GO
 CREATE TABLE PedidoCItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL, Inspecao int NULL, Inspecionado int NULL)
 GO
@@ -461,4 +456,10 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('ProdColaborador', 'Colaboradores', N'Clientes e fornecedores', N'Select Colaborador,ColaboradorNr From Colaborador Where Colaborador Like @Colaborador Order By Colaborador', 'Colaborador'),
 ('ProdColaborador', 'Produto', N'Produto pelo código', N'Select ProdutoNr,Produto From Produto Where Codigo=@Codigo', 'Codigo'),
 ('ProdColaborador', 'Produtos', N'Produtos', N'Select Codigo,Produto,ProdutoNr From Produto Where Codigo Like @Codigo Order By Codigo', 'Codigo')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Veiculo', 'colaboradornr', N'Transportadora', N'Select Colaborador From Colaborador Where ColaboradorNr=:ColaboradorNr:', 'ColaboradorNr'),
+('Veiculo', 'colaboradores', N'Transportadoras', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', ''),
+('Veiculo', 'chapaveiculo', N'Veículo da transportadora', N'Select UF, Renavam, TpRod, TpCar, Tara, CapKG, CapM3 From Veiculos Where ColaboradorNr=:ColaboradorNr: And ChapaVeiculo=:ChapaVeiculo:', 'ColaboradorNr,ChapaVeiculo'),
+('Veiculo', 'veiculos', N'Veículos da transportadora', N'Select ChapaVeiculo, UF, Renavam From Veiculos Where ColaboradorNr=:ColaboradorNr: Order By ChapaVeiculo', 'ColaboradorNr')
 GO
