@@ -477,6 +477,78 @@ Public Class FinanceiroTests
         Return nr
     End Function
 
+    ''' <summary>Runs Cobranca's settle button on the selected titles while a timer, in the CRBaixa dialog,
+    ''' runs each step (typing a field or pressing the button) and then closes the dialog if still open;
+    ''' every message box gets resposta.</summary>
+    Private Function NaBaixaCobranca(f As Form, resposta As DialogResult, ParamArray passos() As Action(Of Form)) As List(Of String)
+        Dim passo = 0, ocupado = False
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "CRBaixa" AndAlso x.Visible)
+                                   If d Is Nothing OrElse ocupado Then Return
+                                   ocupado = True
+                                   If passo < passos.Length Then passos(passo)(d) Else Chama(d, "lbClose_Click", d.Controls("lbClose"), EventArgs.Empty)
+                                   passo += 1
+                                   ocupado = False
+                               End Sub
+            t.Start()
+            Return Mensagens(Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), resposta)
+        End Using
+    End Function
+
+    Private Shared Function Tecla(campo As String, valor As String) As Action(Of Form)
+        Return Sub(d As Form)
+                   Dim x = d.Controls(campo)
+                   x.Focus()
+                   x.Text = valor
+                   d.SelectNextControl(x, True, True, False, True)
+               End Sub
+    End Function
+
+    Private Shared ReadOnly Baixa As Action(Of Form) = Sub(d) Chama(d, "cmdBaixar_Click", d.Controls("cmdBaixar"), EventArgs.Empty)
+
+    ''' <summary>Cobranca settles a title through CRBaixa: a receipt dated tomorrow is refused, one above
+    ''' the amount due asks to confirm the gain (answered No, nothing is posted), the amount due settles
+    ''' it with its bank movement in the account's pending balance.</summary>
+    <Fact>
+    Sub CobrancaBaixaTituloERecusaDataFuturaEValorAcima()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "baixa-" & c.Marca)
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim seleciona = Sub()
+                                    Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1)
+                                    g.ClearSelection()
+                                    g.CurrentCell = r.Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                                    r.Selected = True
+                                End Sub
+                seleciona()
+                Assert.Equal({"Data Recebimento não deve ser maior do que Hoje.", "Confirma baixa com ganho financeiro?"},
+                             NaBaixaCobranca(f, DialogResult.No, Tecla("RecebidoEm", Today.AddDays(1).ToString("dd/MM/yyyy")), Tecla("RecebidoEm", Today.ToString("dd/MM/yyyy")), Tecla("ValorRecebido", "250,00"), Baixa))
+                Assert.True(IsDBNull(Titulo(nr, 1, "RecebidoEm")))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From BancoMV Where BancoContaNr=@p0", c.Conta)))
+
+                seleciona()
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCobranca(f, DialogResult.Yes, Tecla("ValorRecebido", "200,00"), Baixa))
+                Assert.Equal(Today, CDate(Titulo(nr, 1, "RecebidoEm")))
+                Assert.Equal(200D, CDec(Titulo(nr, 1, "ValorRecebido")))
+                Assert.Equal(200D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+                Assert.Equal(200D, CDec(Consulta("Select Vinculado From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.True(IsDBNull(Titulo(nr, 2, "RecebidoEm")))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+        End Try
+    End Sub
+
     <Fact>
     Sub CobrancaEnviaBoletosPorEmailEGeraRemessa()
         Assert.True(Login("admin", "admin"))
