@@ -10,12 +10,17 @@ Public Class FinanceiroTests
     Private Class Cadastro
         Public Conta, Colaborador, CDC, Forma As Integer
         Public Plano, Marca As String
+        Public Empresa As New Dictionary(Of String, Object)
     End Class
+
+    ''' <summary>The columns of company 1 the tests set, restored at the end.</summary>
+    Private Shared ReadOnly ColunasEmpresa As String() = {"BancoContaNr", "CalendarioNr", "SMTP", "PortaSMTP", "Email", "SMTPAutent", "SMTPTLS"}
 
     ''' <summary>A bank account of company 1 (its receiving account), a customer, a 30/60 plan, a cost centre and a payment method.</summary>
     Private Function NovoCadastro() As Cadastro
         Dim c As New Cadastro With {.Marca = Guid.NewGuid.ToString("N").Substring(0, 8)}
         c.Plano = "P" & c.Marca
+        For Each col In ColunasEmpresa : c.Empresa(col) = Consulta($"Select {col} From PVenda Where PVendaNr=1") : Next
         Consulta("If Not Exists(Select 1 From Banco Where BancoNr=341) Insert Into Banco (BancoNr, Banco) Values (341, 'Banco Itaú')")
         c.Conta = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Cedente, CNPJCedente, Carteira, NossoNumA, Saldo, Vinculado, Emitidos, Credito, PrazoJurosMulta, JuroDia, Multa, Descontopg, DiasLimite, OperacaoTR)
             Values (341, 1, '1234', @p0, '0', 'Empresa Modelo Ltda', '12345678000195', '109', 1, 0, 0, 0, 0, 1, 0.0333, 2, 0, 0, 3); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
@@ -28,13 +33,13 @@ Public Class FinanceiroTests
     End Function
 
     Private Sub Remove(c As Cadastro)
+        For Each col In ColunasEmpresa : Consulta($"Update PVenda Set {col}=@p0 Where PVendaNr=1", c.Empresa(col)) : Next
         Consulta("Delete From BancoMV Where BancoContaNr=@p0; Delete From BancoConciliacao Where BancoContaNr=@p0", c.Conta)
         Consulta("Delete From RCTitulos Where ReceberNr In (Select ReceberNr From Receber Where ColaboradorNr=@p0); Delete From Receber Where ColaboradorNr=@p0", c.Colaborador)
         Consulta("Delete From BancoConta Where BancoContaNr=@p0; Delete From Colaborador Where ColaboradorNr=@p1; Delete From PlanoPagto Where Plano=@p2", c.Conta, c.Colaborador, c.Plano)
         Consulta("Delete From PGTitulos Where PagarNr In (Select PagarNr From Pagar Where ColaboradorNr=@p0); Delete From Pagar Where ColaboradorNr=@p0", c.Colaborador)
         Consulta("Delete From CDC Where CDCNr=@p0; Delete From FormaPagto Where FormaPagtoNr=@p1", c.CDC, c.Forma)
         Consulta("Delete From FeriadoItem Where CalendarioNr In (Select CalendarioNr From Feriado Where Calendario=@p0); Delete From Feriado Where Calendario=@p0", c.Marca)
-        Consulta("Update PVenda Set CalendarioNr=Null Where PVendaNr=1")
     End Sub
 
     ''' <summary>Types a value into a field and leaves it, as the user does (the field's lookup runs).</summary>
