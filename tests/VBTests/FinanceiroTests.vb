@@ -554,6 +554,51 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Cobranca cancels an issued boleto (two confirmations; the title loses its nosso número),
+    ''' marks and unmarks it for protest and exports its search to a workbook.</summary>
+    <Fact>
+    Sub CobrancaCancelaBoletoProtestaEExportaExcel()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "cancela-" & c.Marca)
+        Dim boleto = CInt(Consulta("Select IsNull(Max(FormaPagtoNr),0) From FormaPagto Where FormaPagto='Boleto'"))
+        Dim criouBoleto = boleto = 0
+        Try
+            If criouBoleto Then boleto = CInt(Consulta("Insert Into FormaPagto (FormaPagto, ExigeDoc) Values ('Boleto', 0); Select SCOPE_IDENTITY()"))
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Update RCTitulos Set NossoNum=101, FormaPagtoDoc='101', FormaPagtoNr=@p1 Where ReceberNr=@p0 And Parcela=1", nr, boleto)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1)
+                g.CurrentCell = r.Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                Assert.Equal({"Confirma o cancelamento do Boleto?", "Tem certeza do cancelamento do Boleto?", "Se ainda não cancelou no Banco, não esqueça de cancelar."},
+                             Mensagens(Sub() Chama(f, "cmdCancelaBoleto_Click", f.Controls("cmdCancelaBoleto"), EventArgs.Empty), DialogResult.Yes))
+                Assert.True(IsDBNull(Titulo(nr, 1, "NossoNum")))
+                Assert.True(IsDBNull(Titulo(nr, 1, "FormaPagtoDoc")))
+                ' Protest marks the open title, and pressed again takes the mark off.
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdProtestar_Click", f.Controls("cmdProtestar"), EventArgs.Empty)))
+                Assert.True(CBool(Titulo(nr, 1, "EProtesto")))
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdProtestar_Click", f.Controls("cmdProtestar"), EventArgs.Empty)))
+                Assert.False(CBool(Titulo(nr, 1, "EProtesto")))
+
+                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdExportar_Click", f.Controls("cmdExportar"), EventArgs.Empty)))
+                Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+            If criouBoleto Then Consulta("Delete From FormaPagto Where FormaPagtoNr=@p0", boleto)
+        End Try
+    End Sub
+
     <Fact>
     Sub CobrancaEnviaBoletosPorEmailEGeraRemessa()
         Assert.True(Login("admin", "admin"))
