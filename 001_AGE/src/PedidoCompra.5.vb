@@ -323,9 +323,9 @@ Partial Public Class PedidoCompra
 
         Else
             ret = RatearFrete(1)
-            ' Items are recalculated and totals summed only when the table has more rows than
-            ' nRowItens + 1. The order total is recalculated even when apportioning fails.
-            If dtItens.Rows.Count > nRowItens + 1 Then
+            ' Items are recalculated and totals summed whenever there are items. The order total is
+            ' recalculated even when apportioning fails.
+            If dtItens.Rows.Count > 0 Then
                 If ret = True Then
                     RecalItens()
                     OGrid.Funcs.SumRowsCols(FGrade, dtItens, nRowItens - 1)

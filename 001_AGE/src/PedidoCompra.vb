@@ -382,7 +382,7 @@ Partial Public Class PedidoCompra
 
         OGrid.Funcs.XERowColumns(fgDocs, "grpcdocs", 1, 0)
         ' The last visible document column fills the remaining width.
-        Dim UC As DataGridViewColumn = fgDocs.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim UC As DataGridViewColumn = fgDocs.VisibleColumns.LastOrDefault
         UC.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
 

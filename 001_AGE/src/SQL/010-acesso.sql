@@ -49,6 +49,16 @@ CREATE TABLE PVenda (
   CNPJCPF NVARCHAR(20) NULL,
   IERG NVARCHAR(20) NULL,
   Logotipo VARBINARY(MAX) NULL,
+  -- The company screen (Empresa): tax data, the company's and the fiscal documents' mail accounts,
+  -- the digital certificate (file or store name, PIN) and the addresses (Endereco by CodLog).
+  IM NVARCHAR(20) NULL, ZFMALC NVARCHAR(20) NULL, Contribuinte INT NULL,
+  Email NVARCHAR(100) NULL, PWDEmail NVARCHAR(200) NULL, SMTP NVARCHAR(100) NULL, PortaSMTP INT NULL, SMTPAutent INT NULL, SMTPTLS INT NULL,
+  EmailDFe NVARCHAR(100) NULL, PWDEmailDFe NVARCHAR(200) NULL, SMTPDFe NVARCHAR(100) NULL, PortaSMTPDFe INT NULL, SMTPAutentDFe INT NULL, SMTPTLSDfe INT NULL,
+  NFeTCertificado NVARCHAR(1) NULL, NFeCertificado NVARCHAR(200) NULL, NFePIN NVARCHAR(200) NULL, CertDigital VARBINARY(MAX) NULL,
+  CodLogc INT NULL, Numeroc NVARCHAR(10) NULL, Complementoc NVARCHAR(60) NULL, CodLoge INT NULL, Numeroe NVARCHAR(10) NULL, Complementoe NVARCHAR(60) NULL,
+  UserCad INT NULL, Cadastrado DATETIME NULL, UserAlt INT NULL, Atualizado DATETIME NULL,
+  -- Purchasing (issue 15): the company's tax regime (RegimeTributario), which picks the purchase's CFOP rule.
+  CRTRNr INT NULL,
   -- Finance (issue 19): the company's default receiving account (BancoConta) and holiday calendar (Feriado).
   BancoContaNr INT NULL,
   CalendarioNr INT NULL

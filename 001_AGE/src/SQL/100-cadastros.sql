@@ -23,6 +23,8 @@ CREATE TABLE ProdutoEmpresa (
     NivelServico decimal(9, 4) NULL,
     TempoReposicao int NULL,
     TempoEReposicao int NULL,
+    -- Bought by the company (the purchase order's product look-up takes HCompra = 1).
+    HCompra int NOT NULL CONSTRAINT DF_ProdutoEmpresa_HCompra DEFAULT (1),
     CDC nvarchar(20) NULL,
     LocalNrE int NULL,
     LocalNrS int NULL,
@@ -346,12 +348,6 @@ GO
 
 -- Borrowed until 210-logistica.sql holds it.
 CREATE TABLE ContratoVItem (Serie nvarchar(10) NOT NULL, ContratoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
-GO
-
--- Borrowed until 300-compras.sql holds them.
-CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, CDCNr int NULL, FormaPagtoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
-GO
-CREATE TABLE PedidoCItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Stored queries of the Cadastros screens (Consulta = what the control's Get/Browse names as query,

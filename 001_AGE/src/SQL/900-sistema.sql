@@ -15,6 +15,9 @@ CREATE TABLE Relatorio (
     CONSTRAINT PK_Relatorio PRIMARY KEY CLUSTERED (ReportNr)
 )
 GO
+-- The purchase order's report (PedidoCompra: printed and mailed as PDF).
+INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('PedidoCompra', N'Pedido de Compra', 'PedidoCompra.rdlc', 'PedidoCompra;30;31')
+GO
 -- Dashboards (Dashboards): the chart file XML\<Dashboard>.xml and its period around today.
 CREATE TABLE Dashboard (
     DashboardNr int IDENTITY(1,1) NOT NULL,
