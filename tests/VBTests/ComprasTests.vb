@@ -1,0 +1,206 @@
+''' <summary>
+''' The purchasing screens through their own handlers: a field is left as the program leaves it
+''' (OForm.Funcs.VDActiveControl runs its look-up and handlers), a grid cell as Tab leaves it
+''' (OGrid.Funcs.ExecValidating), and a screen's save runs as F5 runs it. Each test makes its own
+''' company data, supplier, buyer, products and tax rules (states YA and YB) and removes them.
+''' </summary>
+Public Class ComprasTests
+    ''' <summary>Data of one test: the company in YA, a supplier in YB with its buyer, two products and the rules that tax them.</summary>
+    Private Class Cenario
+        Implements IDisposable
+        Public ReadOnly Tag As String = Guid.NewGuid.ToString("N").Substring(0, 6)
+        Public OperacaoNr As Integer, UsoNr As Integer, Operacao As String, Uso As String, FormaPagtoNr As Integer, Plano As String
+        Public Fornecedor As Integer, Comprador As Integer, Produtos As New List(Of Integer)
+        Private ReadOnly municipios As New List(Of Integer), enderecos As New List(Of Integer)
+        Private ReadOnly empresa As Object, email As Object
+
+        Sub New()
+            Operacao = "Compra " & Tag : Uso = "Revenda " & Tag : Plano = "P" & Tag
+            For Each uf In {"YA", "YB"}
+                municipios.Add(Consulta("Insert Into Municipio (Pais, UF, Municipio) Values (N'Brasil', @p0, @p1); Select SCOPE_IDENTITY()", uf, "Cidade " & Tag))
+                enderecos.Add(Consulta("Insert Into Endereco (CEP, Endereco, MunicipioNr) Values (2000000, @p0, @p1); Select SCOPE_IDENTITY()", "Rua " & Tag, municipios.Last))
+            Next
+            empresa = Consulta("Select Concat(IsNull(CodLogc, 0), ';', IsNull(CRTRNr, 0), ';', IsNull(SMTP, ''), ';', IsNull(PortaSMTP, 0)) From PVenda Where PVendaNr=1")
+            email = Consulta("Select email From Usuarios Where UsuarioNr=1")
+            Consulta("Update PVenda Set CodLogc=@p0, CRTRNr=3, SMTP='127.0.0.1', PortaSMTP=@p1, SMTPAutent=0 Where PVendaNr=1", enderecos(0), CInt(If(Environment.GetEnvironmentVariable("AGE_SMTP_PORT"), "12525")))
+            Consulta("Update Usuarios Set email='compras@empresa.test' Where UsuarioNr=1")
+            Comprador = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Comprar) Values (@p0, N'Física', '12345678909', 1, 1); Select SCOPE_IDENTITY()", "Comprador " & Tag)
+            Fornecedor = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, CodLogc, ContribuinteICMS, CRTNr, EMailC) Values (@p0, N'Jurídica', '33444555000172', @p1, 1, 3, @p2); Select SCOPE_IDENTITY()",
+                                  "Fornecedor " & Tag, enderecos(1), "vendas" & Tag & "@fornecedor.test")
+            Consulta("Insert Into Fornecedor (ColaboradorNr, CompradorNr) Values (@p0, @p1)", Fornecedor, Comprador)
+            For Each p In {("A", 2.5D, "8888" & Tag.Substring(0, 2) & "01", 5D), ("B", 1.2D, "8888" & Tag.Substring(0, 2) & "02", 0D)}
+                Dim nr = Consulta("Insert Into Produto (Codigo, Produto, UReduzida, IPICodigo, PesoBruto) Values (@p0, @p0, 'UN', @p1, 1); Select SCOPE_IDENTITY()", "C" & p.Item1 & Tag, p.Item3)
+                Produtos.Add(nr)
+                Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, PrecoCusto, TempoReposicao) Values (1, @p0, @p1, 1)", nr, p.Item2)
+                Consulta("Insert Into TIPI (IPICodigo, Descricao, AIPI) Values (@p0, @p0, @p1)", p.Item3, p.Item4)
+            Next
+            Consulta("Insert Into ICMSUF (UFR, UFA, AICMSC) Values ('YB', 'YA', 12), ('YB', 'YB', 17), ('YA', 'YA', 18)")
+            OperacaoNr = Consulta("Select IsNull(Max(OperacaoNr), 0) + 1 From OperacaoCVP Where MovimentoNr=0")
+            Consulta("Insert Into OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, comercial) Values (0, @p0, @p1, 1, 1)", OperacaoNr, Operacao)
+            UsoNr = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", Uso)
+            Consulta("Insert Into OperacaoEvento (PVendaNr, MovimentoNr, OperacaoNr, UsoNr, GeraFinanceiro, GeraEstoque) Values (1, 0, @p0, @p1, 1, 1)", OperacaoNr, UsoNr)
+            For Each d In {(1, 1), (2, 2)}
+                Consulta("Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, FabricadoPor, Grupo, Codigo, DTICMS, DTIPI, DTPIS, DTCOFINS, APIS, ACOFINS) " &
+                         "Values (0, -1, -1, @p0, @p1, @p2, -1, @p3, '102', 1, 1, 1, 1, 1.65, 7.6)", OperacaoNr, UsoNr, d.Item1, d.Item2)
+            Next
+            FormaPagtoNr = Consulta("Insert Into FormaPagto (FormaPagto) Values (@p0); Select SCOPE_IDENTITY()", "Boleto " & Tag)
+            Consulta("Insert Into PlanoPagto (Plano, Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP) Values (@p0, N'30 e 60 dias', 2, 30, 'D', 30, 'D')", Plano)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Consulta("Delete From PedidoCItem Where Exists (Select 1 From PedidoCompra P Where P.Serie=PedidoCItem.Serie And P.PedidoNr=PedidoCItem.PedidoNr And P.ColaboradorNr=@p0)", Fornecedor)
+            Consulta("Delete From PedidoDocRef Where ColaboradorNr=@p0; Delete From PedidoCompra Where ColaboradorNr=@p0", Fornecedor)
+            Consulta("Delete From Fornecedor Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr In (@p0, @p1)", Fornecedor, Comprador)
+            For Each nr In Produtos
+                Consulta("Delete From TIPI Where IPICodigo=(Select IPICodigo From Produto Where ProdutoNr=@p0)", nr)
+                Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", nr)
+            Next
+            Consulta("Delete From CFOP Where OperacaoNr=@p0 And UsoNr=@p1; Delete From OperacaoEvento Where OperacaoNr=@p0 And UsoNr=@p1", OperacaoNr, UsoNr)
+            Consulta("Delete From OperacaoCVP Where MovimentoNr=0 And OperacaoNr=@p0; Delete From CFOPUso Where UsoNr=@p1", OperacaoNr, UsoNr)
+            Consulta("Delete From ICMSUF Where UFR In ('YA', 'YB'); Delete From FormaPagto Where FormaPagtoNr=@p0; Delete From PlanoPagto Where Plano=@p1", FormaPagtoNr, Plano)
+            Dim e = empresa.ToString.Split(";"c)
+            Consulta("Update PVenda Set CodLogc=NullIf(@p0, 0), CRTRNr=NullIf(@p1, 0), SMTP=NullIf(@p2, ''), PortaSMTP=NullIf(@p3, 0) Where PVendaNr=1", CInt(e(0)), CInt(e(1)), e(2), CInt(e(3)))
+            Consulta("Update Usuarios Set email=@p0 Where UsuarioNr=1", email)
+            For Each nr In enderecos : Consulta("Delete From Endereco Where CodLog=@p0", nr) : Next
+            For Each nr In municipios : Consulta("Delete From Municipio Where MunicipioNr=@p0", nr) : Next
+        End Sub
+
+        Public Function Codigo(i As Integer) As String
+            Return Consulta("Select Codigo From Produto Where ProdutoNr=@p0", Produtos(i))
+        End Function
+    End Class
+
+    Private Function Abre(Of T As {Form, New})() As T
+        Dim f As New T
+        f.Show(MainWindow())
+        Return f
+    End Function
+
+    ''' <summary>Types the value and leaves the field, as Tab does.</summary>
+    Private Function Campo(f As Form, nome As String, valor As String) As List(Of String)
+        Dim c = f.Controls.Find(nome, True)(0)
+        c.Text = valor
+        Return Mensagens(Sub() OForm.Funcs.VDActiveControl(c))
+    End Function
+
+    ''' <summary>Types the value in the grid's cell and leaves it with Tab.</summary>
+    Private Function Celula(f As Form, linha As Integer, coluna As String, valor As String, Optional grade As String = "dgdados") As List(Of String)
+        Dim g = CType(f.Controls.Find(grade, True)(0), DataGridView)
+        g.CurrentCell = g(coluna, linha)
+        g.BeginEdit(False)
+        Dim ed = CType(g.EditingControl, DataGridViewTextBoxEditingControl)
+        ed.Text = valor
+        Return Mensagens(Sub() OGrid.Funcs.ExecValidating(ed, Keys.Tab))
+    End Function
+
+    ''' <summary>The order's header: operation, use, dates, company, the scenario's supplier and payment.</summary>
+    Private Sub Cabecalho(f As Form, c As Cenario)
+        Campo(f, "Operacao", c.Operacao)
+        Campo(f, "Uso", c.Uso)
+        Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy"))
+        Campo(f, "PrevisaoEntrega", Date.Today.AddDays(7).ToString("ddMMyyyy"))
+        Campo(f, "PVendaNr", "1")
+        Campo(f, "ColaboradorNr", c.Fornecedor.ToString)
+        Campo(f, "Plano", c.Plano)
+        Campo(f, "FormaPagtoNr", c.FormaPagtoNr.ToString)
+        Campo(f, "Transporte", "1")
+    End Sub
+
+    Private Function Grava(f As Form) As List(Of String)
+        Return Mensagens(Sub() Chama(f, "UPDateForm", True))
+    End Function
+
+    ''' <summary>Saves an order of the scenario's supplier with 10 of the first product and 20 of the second; its number.</summary>
+    Private Function PedidoGravado(f As Form, c As Cenario) As Decimal
+        Cabecalho(f, c)
+        Celula(f, 1, "Codigo", c.Codigo(0))
+        Celula(f, 1, "QtdeEmb", "10")
+        Celula(f, 2, "Codigo", c.Codigo(1))
+        Celula(f, 2, "QtdeEmb", "20")
+        Return CDec(Grava(f).Single.Split(" "c).Last)
+    End Function
+
+    <Fact>
+    Sub PedidoCompraGravaItensComTributosReabreDuplicaEExclui()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.PedidoCompra)()
+            Cabecalho(f, c)
+            Assert.Equal("Comprador " & c.Tag, f.Controls("Comprador").Text)
+            Celula(f, 1, "Codigo", c.Codigo(0))
+            Celula(f, 1, "QtdeEmb", "10")
+            Celula(f, 2, "Codigo", c.Codigo(1))
+            Celula(f, 2, "QtdeEmb", "20")
+            ' 10 x 2,50 + 20 x 1,20 = 49,00 of goods, with 5% IPI on the first: 50,25.
+            Assert.Equal("50,25", f.Controls("VFiscal").Text)
+            Dim proximo = CDec(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoCompra' And Serie=1"))
+            Assert.Equal({"Pedido gerado com o número: " & proximo}, Grava(f))
+            Assert.Equal("", f.Controls("PedidoNr").Text)
+            Assert.Equal(proximo + 1, CDec(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoCompra' And Serie=1")))
+            ' A new order is a draft (-2) until it is released; its payment comes with it.
+            Assert.Equal("50.25 -2 1 " & c.Plano, Consulta("Select Concat(VFiscal, ' ', ComprovanteStatus, ' ', GeraFatura, ' ', Plano) From PedidoCompra Where Serie=1 And PedidoNr=@p0", proximo))
+            ' Interstate purchase (YB to YA): CFOP 2102 and 12% ICMS on each item.
+            Assert.Equal("2 5.88 2102", Consulta("Select Concat(Count(*), ' ', Sum(VICMS), ' ', Min(CDCFOP)) From PedidoCItem Where Serie=1 And PedidoNr=@p0", proximo))
+            Campo(f, "PedidoNr", proximo.ToString)
+            Assert.Equal(c.Fornecedor.ToString, f.Controls("ColaboradorNr").Text)
+            Assert.Equal("50,25", f.Controls("VFiscal").Text)
+            Assert.Equal("Rascunho", f.Controls("PedidoStatus").Text)
+            Assert.Equal(c.Codigo(1), CType(f.Controls("dgdados"), DataGridView)("Codigo", 2).Value)
+            ' The copy takes the next number and the same items.
+            Assert.True(f.Controls("DPPedidoNr").Enabled)
+            Assert.Empty(Mensagens(Sub() Chama(f, "DupPedido", f.Controls("DPPedidoNr"))))
+            Assert.Equal("", f.Controls("PedidoNr").Text)
+            Dim copia = CDec(Grava(f).Single.Split(" "c).Last)
+            Assert.Equal(proximo + 1, copia)
+            Dim itens = "Select Concat(Count(*), ' ', Sum(Qtde), ' ', Sum(VMercadoria)) From PedidoCItem Where Serie=1 And PedidoNr=@p0"
+            Assert.Equal(Consulta(itens, proximo), Consulta(itens, copia))
+            ' Only an order released to the portfolio (-1) may be deleted.
+            Campo(f, "PedidoNr", copia.ToString)
+            Assert.Empty(Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+            Consulta("Update PedidoCompra Set ComprovanteStatus=-1 Where Serie=1 And PedidoNr=@p0", copia)
+            Chama(f, "CancelInput", False)
+            Campo(f, "PedidoNr", copia.ToString)
+            Assert.Equal({"Deseja realmente excluir o Pedido?", "Pedido excluído"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+            Assert.Equal("0 0", Consulta("Select Concat(Count(*), ' ', (Select Count(*) From PedidoCItem Where Serie=1 And PedidoNr=@p0)) From PedidoCompra Where Serie=1 And PedidoNr=@p0", copia))
+            Assert.Equal(1, CInt(Consulta("Select Count(*) From PedidoCompra Where Serie=1 And PedidoNr=@p0", proximo)))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub PedidoCompraRecusaSemItensProdutoSemPrecoEEmissaoFutura()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.PedidoCompra)()
+            Dim contador = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoCompra' And Serie=1")
+            Cabecalho(f, c)
+            Assert.Equal({"Nenhum produto informado"}, Grava(f))
+            ' A product without a purchase price is not taken.
+            Consulta("Update ProdutoEmpresa Set PrecoCusto=0 Where ProdutoNr=@p0", c.Produtos(1))
+            Assert.Equal({"Não é possivel inserir produto com Preço de Compra R$ 0,00."}, Celula(f, 1, "Codigo", c.Codigo(1)))
+            Assert.Null(CType(f.Controls("dgdados"), DataGridView)("ProdutoNr", 1).Value)
+            ' The order cannot be dated after today.
+            Campo(f, "EmitidoEm", Date.Today.AddDays(1).ToString("ddMMyyyy"))
+            Assert.Equal({"Emissão do pedido não pode ser maior que hoje(" & Date.Today.ToShortDateString & ")."}, Grava(f))
+            Assert.Equal(contador, Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoCompra' And Serie=1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub PedidoCompraEnviaPDFPorEmailSoDepoisDeLiberado()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.PedidoCompra)()
+            Dim nr = PedidoGravado(f, c)
+            Campo(f, "PedidoNr", nr.ToString)
+            Dim email = f.Controls("cmdEmail")
+            Assert.Equal({"Opção não disponível para Pedido com status 'Rascunho'" & vbCr & vbCr & "Solicite liberação pelo responsável. "}, Mensagens(Sub() Chama(f, "ShowEMail", email)))
+            Consulta("Update PedidoCompra Set ComprovanteStatus=-1 Where Serie=1 And PedidoNr=@p0", nr)
+            Chama(f, "CancelInput", False)
+            Campo(f, "PedidoNr", nr.ToString)
+            Dim caixa = IO.Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+            Dim antes = IO.Directory.GetFiles(caixa).Length
+            Assert.Equal({"Pedido enviado para vendas" & c.Tag & "@fornecedor.test"}, Mensagens(Sub() Chama(f, "ShowEMail", email)))
+            Dim enviado = IO.Directory.GetFiles(caixa).Select(Function(x) IO.File.ReadAllText(x)).Single(Function(x) x.Contains("To: vendas" & c.Tag & "@fornecedor.test"))
+            Assert.Contains("Subject: Empresa Modelo Ltda - Pedido de Compra 1 - " & nr, enviado)
+            Assert.Contains("filename=PC_1_" & nr & ".pdf", enviado)
+            Assert.Equal(antes + 1, IO.Directory.GetFiles(caixa).Length)
+        End Using
+    End Sub
+End Class
