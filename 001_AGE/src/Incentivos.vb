@@ -18,6 +18,8 @@ Public Class Incentivos
     ''' </summary>
     Dim vtControlCall() As String = {"", "", ""}
     Dim nRowChange As Int32 = 0
+    ' Set while DGVCellValidating ends the edit: Mono's EndEdit raises CellValidating again.
+    Dim EndEditing As Boolean = False
 
     Dim xmlForm As XmlElement
     Dim xmlGrade As XmlElement
@@ -89,10 +91,10 @@ Public Class Incentivos
             End Select
         ElseIf tipo Is GetType(System.Windows.Forms.DataGridViewTextBoxEditingControl) Then
             AGEDeclares.Mula.Sucesso = True
-            ' The editing control sits inside the grid's editing panel, so the grid is two parents
-            ' up.
+            ' The editing control's own grid: it sits in a panel of the grid on .NET and directly in
+            ' the grid on Mono.
             Dim grade As DataGridView = _
-            CType(Control.FromHandle(msg.HWnd).Parent.Parent, DataGridView)
+            CType(Control.FromHandle(msg.HWnd), DataGridViewTextBoxEditingControl).EditingControlDataGridView
             Select Case grade.Name.ToLower
                 Case "fgrade"
                     FGrade_KeyDown(FGrade, New KeyEventArgs(keyData))
@@ -417,6 +419,10 @@ Public Class Incentivos
         Dim dt = AUTIOSQL.RetDataTable("Select UF UFA,Descricao From UFS where Pais = 'Brasil' Order By UF", Nothing, Nothing, 1, False, False)
         If dt.Rows.Count > 0 Then
             With FGrade
+                ' Read-only first: under Mono, adding rows to an EditOnEnter grid puts its first cell in edit,
+                ' and that empty editor wrote "" over the first UF when it closed.
+                .Columns("UFA").ReadOnly = True
+                .Columns("Descricao").ReadOnly = True
                 ' This adds dt.Rows.Count empty rows, which are then filled by index.
                 .Rows.Add(dt.Rows.Count)
 
@@ -430,9 +436,6 @@ Public Class Incentivos
 
                 dt.Clear()
                 dt.Dispose()
-
-                .Columns("UFA").ReadOnly = True
-                .Columns("Descricao").ReadOnly = True
             End With
         Else
             ' With no states, three blank rows are shown instead.
@@ -872,7 +875,7 @@ Public Class Incentivos
     Private Sub DGVCellValidating(ByVal sender As Object, _
                ByVal e As DataGridViewCellValidatingEventArgs)
 
-
+        If EndEditing Then Exit Sub
         Dim grade As DataGridView
 
         If TypeOf sender Is DataGridView Then
@@ -966,7 +969,7 @@ Public Class Incentivos
             End If
 
             If Not e.Cancel Then
-                .EndEdit()
+                EndEditing = True : .EndEdit() : EndEditing = False
 
             Else
                 ' On rejection the editor text goes back to the value the cell held before

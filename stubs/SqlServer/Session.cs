@@ -84,7 +84,8 @@ namespace SqlServerStandIn
             Helpers(database);
         }
 
-        // Functions the translation relies on (CAST(x AS BIT) → tsql_bit(x), typed as bit), created once per database.
+        // Functions the translation relies on (CAST(x AS BIT) → tsql_bit(x), typed as bit; CAST(x AS INT) → tsql_int(x),
+        // typed as int), created once per database.
         void Helpers(string database)
         {
             if (HelpersReady.Add(database))
@@ -92,6 +93,7 @@ namespace SqlServerStandIn
                 {
                     Exec("CREATE FUNCTION IF NOT EXISTS tsql_bit(v VARCHAR(64)) RETURNS BOOLEAN DETERMINISTIC " +
                          "RETURN CASE WHEN v IS NULL THEN NULL WHEN v = 'true' THEN 1 WHEN v = 'false' THEN 0 ELSE v + 0 <> 0 END");
+                    Exec("CREATE FUNCTION IF NOT EXISTS tsql_int(v DECIMAL(38,10)) RETURNS INT DETERMINISTIC RETURN TRUNCATE(v, 0)");
                 }
                 catch (MySqlException) { HelpersReady.Remove(database); }
         }
@@ -141,7 +143,7 @@ namespace SqlServerStandIn
             {
                 case null: case DBNull _: return "NULL";
                 case bool b: return b ? "1" : "0";
-                case string str: return "'" + str.Replace("'", "''") + "'";
+                case string str: return "'" + Translator.IsoDate(str).Replace("'", "''") + "'";
                 case DateTime dt: return t?.Type == 0x28 ? $"CAST('{dt:yyyy-MM-dd}' AS DATE)" : $"CAST('{dt.ToString("yyyy-MM-dd HH:mm:ss.ffffff", ic)}' AS DATETIME(6))";
                 case DateTimeOffset dto: return Lit(dto.DateTime);
                 case TimeSpan ts: return $"CAST('{(int)ts.TotalHours}:{ts.Minutes:00}:{ts.Seconds:00}.{ts.Ticks % 10000000 / 10:000000}' AS TIME(6))";
@@ -316,7 +318,10 @@ namespace SqlServerStandIn
                 {
                     var args = ps.Skip(ps.Count > 1 && (ps[1].Name == "" || ps[1].Name.Equals("@params", StringComparison.OrdinalIgnoreCase)) ? 2 : 1).ToList();
                     foreach (var p in args) { tr.Params[p.Name] = p.Value; tr.Inline[p.Name] = Lit(p.Value, p.Type); if (p.Type.IsString) tr.StrVars.Add(p.Name); }
+                    // Its SET NOCOUNT lasts for the call only, as a procedure's SET options do.
+                    bool nc = nocount;
                     ok = Batch(Convert.ToString(ps[0].Value), tr, w, 0xFF, outputs.Select(o => o.p.Name));
+                    nocount = nc;
                     outVals = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
                     if (ok && outputs.Count > 0)
                         using (var c = new MySqlCommand("SELECT " + string.Join(", ", outputs.Select(o => o.p.Name)), my))

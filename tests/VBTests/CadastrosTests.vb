@@ -1,4 +1,4 @@
-''' <summary>
+﻿''' <summary>
 ''' The Cadastros screens through their own handlers: the grid registers (save button, grid
 ''' double-click, delete key with the in-use checks), products, partners, addresses, vehicles and
 ''' routes.
@@ -475,16 +475,21 @@ Public Class CadastrosTests
                 Assert.True(Digita(f, "ColaboradorNr", nrA.ToString))
                 Assert.Equal(nome, f.Controls("Colaborador").Text)
                 Assert.True(CType(f.Controls.Find("EhCliente", True).First, Galdenix.Check).Checked)
+                Using a = AGE.My.MyProject.Forms.Anexos
+                    a.Show(f)
+                    Assert.Equal({"Colaborador", "0", nrA.ToString}, {a.Controls("Form").Text, a.Controls("ChaveSerie").Text, a.Controls("ChaveNr").Text})
+                    Assert.Equal($"Colaborador {nome} - {nrA}", a.Controls("lbCaption").Text)
+                End Using
                 f.Controls("Colaborador").Text = nome & " A"
                 Assert.Empty(GravaForm(f))
                 Assert.Equal(nome & " A", Consulta("Select Colaborador From Colaborador Where ColaboradorNr=@p0", nrA))
 
                 Assert.True(Digita(f, "ColaboradorNr", nrA.ToString))
-                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, VendedorNr) Values ('T', @p0, @p0)", nrA)
+                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, VendedorNr) Values (9, @p0, 1, 1, @p0)", nrA)
                 Try
-                    Assert.Equal({"Deseja realmente excluir o Colaborador?", $"Pedido de Venda T-{nrA}, pertence este Vendedor"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                    Assert.Equal({"Deseja realmente excluir o Colaborador?", $"Pedido de Venda 9-{nrA}.00, pertence este Vendedor"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 Finally
-                    Consulta("Delete From PedidoVenda Where Serie='T' And PedidoNr=@p0", nrA)
+                    Consulta("Delete From PedidoVenda Where Serie=9 And PedidoNr=@p0", nrA)
                 End Try
                 Assert.True(Digita(f, "ColaboradorNr", nrB.ToString))
                 Assert.Equal({"Deseja realmente excluir o Colaborador?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
@@ -492,6 +497,192 @@ Public Class CadastrosTests
             Finally
                 ApagaColaboradores(nrA, nrB)
                 ApagaEndereco(e)
+            End Try
+        End Using
+    End Sub
+    Private Shared Function Altera(doc As String) As String
+        Return doc.Substring(0, doc.Length - 1) & ((CInt(doc.Substring(doc.Length - 1)) + 1) Mod 10).ToString
+    End Function
+
+    Private Shared Sub MudaPessoa(f As Form, pessoa As String)
+        f.Controls("Pessoa").Text = pessoa
+        Chama(f, "PosPessoa", f.Controls("Pessoa"))
+    End Sub
+
+    <Fact>
+    Sub ColaboradorValidaCNPJCPFPelaPessoaERecusaDocumentoDeOutro()
+        Using f = Abre(Of AGE.Colaborador)()
+            Dim e = Endereco(), cnpj = Documento(12), cpf = Documento(9), nr As Object = Nothing
+            Try
+                Dim noticia = CType(f.GetType.GetField("Noticia", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f), ErrorProvider)
+                Assert.False(Digita(f, "CNPJCPF", Altera(cnpj)))
+                Assert.Equal("CNPJ " & f.Controls("CNPJCPF").Text & ", inválido.", noticia.GetError(f.Controls("CNPJCPF")))
+                MudaPessoa(f, "Física")
+                Assert.False(Digita(f, "CNPJCPF", Altera(cpf)))
+                Assert.True(Digita(f, "CNPJCPF", cpf))
+                MudaPessoa(f, "Estrangeira")
+                Assert.True(Digita(f, "CNPJCPF", "AB-123"))
+                MudaPessoa(f, "Jurídica")
+                For Each nome In {"Primeira", "Segunda"}
+                    Assert.True(Digita(f, "CNPJCPF", cnpj))
+                    f.Controls("Colaborador").Text = Unico(nome)
+                    Assert.True(Digita(f, "CEPC", e.CEP))
+                    f.Controls.Find("Numeroc", True).First.Text = "1"
+                    f.Controls.Find("LimiteCredito", True).First.Text = "1"
+                    Marca(f, "EhEquipe") : Marca(f, "vender")
+                    Dim msgs = GravaForm(f)
+                    If nr Is Nothing Then
+                        nr = Consulta("Select ColaboradorNr From Colaborador Where CNPJCPF=@p0", cnpj)
+                        Assert.NotNull(nr)
+                    Else
+                        Assert.Equal({"CNPJ/CPF e IE/RG pertence ao Colaborador nº " & nr.ToString}, msgs)
+                    End If
+                Next
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From Colaborador Where CNPJCPF=@p0", cnpj)))
+            Finally
+                ApagaColaboradores(nr)
+                ApagaEndereco(e)
+            End Try
+        End Using
+    End Sub
+    ''' <summary>Fills the address fields as the user does, from the country down; the save's messages.</summary>
+    Private Shared Function GravaEndereco(f As Form, uf As String, cep As String, endereco As String) As List(Of String)
+        Assert.True(Digita(f, "Pais", "Brasil"))
+        Assert.True(Digita(f, "CEP", cep))
+        Assert.True(Digita(f, "UF", uf))
+        Assert.True(Digita(f, "Municipio", "Cidade"))
+        f.Controls("Logradouro").Text = "Rua"
+        Assert.True(Digita(f, "Endereco", endereco))
+        f.Controls("Altura").Text = "1 a 99"
+        f.Controls("Bairro").Text = "Centro"
+        Return GravaForm(f)
+    End Function
+
+    <Fact>
+    Sub EnderecoGravaEditaPeloCEPEExcluiLivre()
+        Using f = Abre(Of AGE.Endereco)()
+            Dim uf = "Q" & Chr(65 + New Random().Next(26)), cepA = New Random().Next(10000000, 99999999).ToString, cepB = (CLng(cepA) + 1).ToString
+            Consulta("Delete From UFS Where Pais='Brasil' And UF=@p0; Insert Into UFS (Pais, UF, Descricao) Values ('Brasil', @p0, 'Teste')", uf)
+            Dim mun = Consulta("Insert Into Municipio (Pais, UF, Municipio, MunIBGE) Values ('Brasil', @p0, 'Cidade', 9999999); Select SCOPE_IDENTITY()", uf)
+            Dim colab As Object = Nothing
+            Try
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.False(Digita(f, "UF", "Q?"))
+                Assert.Empty(GravaEndereco(f, uf, cepA, "das Flores"))
+                Assert.Empty(GravaEndereco(f, uf, cepB, "dos Lírios"))
+                Dim codA = Consulta("Select CodLog From Endereco Where CEP=@p0", CInt(cepA))
+                Assert.Equal("das Flores", Consulta("Select Endereco From Endereco Where CodLog=@p0", codA))
+
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.True(Digita(f, "CEP", cepA))
+                Assert.Equal({codA.ToString, "Cidade", "das Flores"}, {f.Controls("CodLog").Text, f.Controls("Municipio").Text, f.Controls("Endereco").Text})
+                f.Controls("Bairro").Text = "Jardim"
+                Assert.Empty(GravaForm(f))
+                Assert.Equal("Jardim", Consulta("Select Bairro From Endereco Where CodLog=@p0", codA))
+
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.True(Digita(f, "CEP", cepA))
+                Using ec = PopUp(f, "EditaEndereco")
+                    ec.Controls("NewValue").Text = "dos Lírios"
+                    Dim codB = Consulta("Select CodLog From Endereco Where CEP=@p0", CInt(cepB))
+                    Assert.Equal({$"Já existe Endereco este nome.({codB})"}, Mensagens(Sub() Chama(f, "EditEndereco", ec.Controls("dkConfirma"))))
+                    ec.Controls("NewValue").Text = "das Rosas"
+                    Assert.Equal({"Endereco editado com sucesso."}, Mensagens(Sub() Chama(f, "EditEndereco", ec.Controls("dkConfirma"))))
+                End Using
+                Assert.Equal("das Rosas", Consulta("Select Endereco From Endereco Where CodLog=@p0", codA))
+                Using ec = PopUp(f, "EditaCEP")
+                    ec.Controls("NewValue").Text = cepB
+                    Assert.Equal({"CEP pertence ao Endereço abaixo." & vbCr & "Rua dos Lírios - Altura 1 a 99."}, Mensagens(Sub() Chama(f, "EditCEP", ec.Controls("dkConfirma"))))
+                    ec.Controls("NewValue").Text = (CLng(cepA) - 1).ToString
+                    Assert.Equal({"CEP editado com sucesso."}, Mensagens(Sub() Chama(f, "EditCEP", ec.Controls("dkConfirma"))))
+                End Using
+                Assert.Equal(CInt(cepA) - 1, CInt(Consulta("Select CEP From Endereco Where CodLog=@p0", codA)))
+
+                colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CodLogc) Values ('Vizinho', 'Física', @p0); Select SCOPE_IDENTITY()", codA)
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.True(Digita(f, "CEP", (CLng(cepA) - 1).ToString))
+                Assert.Equal({"Deseja realmente excluir o Endereço?", $"Colaborador Vizinho-{colab}, possuí este Endereco como Comercial"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Consulta("Delete From Colaborador Where ColaboradorNr=@p0", colab)
+                Assert.Equal({"Deseja realmente excluir o Endereço?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Null(Consulta("Select CodLog From Endereco Where CodLog=@p0", codA))
+            Finally
+                If colab IsNot Nothing Then Consulta("Delete From Colaborador Where ColaboradorNr=@p0", colab)
+                Consulta("Delete From Endereco Where MunicipioNr=@p0; Delete From Municipio Where MunicipioNr=@p0; Delete From UFS Where Pais='Brasil' And UF=@p1", mun, uf)
+            End Try
+        End Using
+    End Sub
+    <Fact>
+    Sub ProdColaboradorGravaEditaEExcluiOCodigoDoParceiro()
+        Using f = Abre(Of AGE.ProdColaborador)()
+            Dim nome = Unico("Cliente"), codigo = Unico("P")
+            Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa) Values (@p0, 'Física'); Select SCOPE_IDENTITY()", nome)
+            Dim prod = Consulta("Insert Into Produto (Codigo, Produto) Values (@p0, @p0); Select SCOPE_IDENTITY()", codigo)
+            Try
+                Assert.True(Digita(f, "ColaboradorNr", colab.ToString))
+                Assert.Equal(nome, f.Controls("Colaborador").Text)
+                Assert.False(Digita(f, "Codigo", codigo & "?"))
+                Assert.True(Digita(f, "Codigo", codigo))
+                Assert.Equal({"Necessário informar."}, Grava(f, "CodigoE", ""))
+                Assert.Empty(Grava(f, "CodigoE", "X-1"))
+                Assert.Equal("X-1", Consulta("Select CodigoE From ProdColaborador Where ColaboradorNr=@p0 And ProdutoNr=@p1", colab, prod))
+                Assert.NotNull(Linha(f, "Codigo", codigo))
+                Chama(f, "DG_DblClick", Linha(f, "Codigo", codigo))
+                Assert.Empty(Grava(f, "CodigoE", "X-2"))
+                Assert.Equal("X-2", Consulta("Select CodigoE From ProdColaborador Where ColaboradorNr=@p0 And ProdutoNr=@p1", colab, prod))
+                Assert.Equal(1, CType(f.Controls("dgdados"), DataGridView).Rows.Count)
+                Assert.Equal({"Confirma exclusão do(s) código(s)?"}, Exclui(f, Linha(f, "Codigo", codigo)))
+                Assert.Null(Consulta("Select CodigoE From ProdColaborador Where ColaboradorNr=@p0", colab))
+                Assert.Null(Linha(f, "Codigo", codigo))
+            Finally
+                Consulta("Delete From ProdColaborador Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0; Delete From Produto Where ProdutoNr=@p1", colab, prod)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Types the value in an old-style screen's field and leaves it: its get runs (True when accepted).</summary>
+    Private Shared Function Valida(f As Form, campo As String, valor As String) As Boolean
+        Dim c = f.Controls(campo), e As New ComponentModel.CancelEventArgs
+        c.Tag = ""
+        c.Text = valor
+        f.ActiveControl = c
+        Chama(f, "ValidControl", c, e)
+        Return Not e.Cancel
+    End Function
+
+    <Fact>
+    Sub VeiculoGravaCarregaPelaPlacaEditaERecusaExcluirEmUso()
+        Using f = Abre(Of AGE.Veiculo)()
+            Dim nome = Unico("Transp"), placa = Guid.NewGuid.ToString("N").Substring(0, 7).ToUpper
+            Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa) Values (@p0, 'Jurídica'); Select SCOPE_IDENTITY()", nome)
+            Try
+                Assert.False(Valida(f, "ColaboradorNr", "999999999"))
+                Assert.True(Valida(f, "ColaboradorNr", colab.ToString))
+                Assert.Equal(nome, f.Controls("Colaborador").Text)
+                For Each v In {placa, placa & "2"}
+                    Assert.True(Valida(f, "ChapaVeiculo", v))
+                    Dim dados = {"UF", "SP", "Renavam", "12345678901", "TpRod", "02", "TpCar", "02", "Tara", "5000", "CapKG", "12000"}
+                    For i = 0 To dados.Length - 1 Step 2
+                        f.Controls(dados(i)).Text = dados(i + 1)
+                    Next
+                    Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                    Assert.Equal(colab.ToString, f.Controls("ColaboradorNr").Text)
+                    Assert.Equal("", f.Controls("ChapaVeiculo").Text)
+                Next
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From Veiculos Where ColaboradorNr=@p0", colab)))
+                Assert.Equal({"Necessário informar.: Placa"}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.True(Valida(f, "ChapaVeiculo", placa))
+                Assert.Equal("12345678901", f.Controls("Renavam").Text)
+                f.Controls("Tara").Text = "5500"
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(5500, CInt(Consulta("Select Tara From Veiculos Where ColaboradorNr=@p0 And ChapaVeiculo=@p1", colab, placa)))
+                Assert.True(Valida(f, "ChapaVeiculo", placa))
+                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, ColaboradorNr, ChapaVeiculo) Values ('V', -1, @p0, @p1)", colab, placa)
+                Assert.Equal({"Deseja realmente excluir o Veículo?", "Pedido de Venda V--1, possue esta Transportadora/Placa"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Consulta("Delete From PedidoVenda Where Serie='V' And PedidoNr=-1")
+                Assert.Equal({"Deseja realmente excluir o Veículo?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From Veiculos Where ColaboradorNr=@p0", colab)))
+            Finally
+                Consulta("Delete From PedidoVenda Where Serie='V' And PedidoNr=-1; Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", colab)
             End Try
         End Using
     End Sub

@@ -148,4 +148,170 @@ Public Class FincadTests
             Consulta("Delete From Projeto Where Projeto=@p0; Delete From GrupoPJ Where GrupoNr=@p1; Delete From CDC Where CDCNr=@p2", codigo, grupoNr, cdcNr)
         End Try
     End Sub
+
+    ''' <summary>Old-style field: the user enters it, types the text and leaves it with Tab (the screens'
+    ''' ProcessCmdKey: Mula.key = Enter, next control), so the screen validates it (get, callfunction);
+    ''' True when the focus could leave.</summary>
+    Private Function Valida(f As Form, campo As String, texto As String) As Boolean
+        Dim tb = f.Controls(campo)
+        f.ActiveControl = tb
+        tb.Text = texto
+        AGE.AGEDeclares.Mula.key = Keys.Enter
+        f.SelectNextControl(tb, True, True, False, True)
+        Return f.ActiveControl IsNot tb
+    End Function
+
+    <Fact>
+    Sub BancoComDuasContasEditaEExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim nr = CInt(Consulta("Select IsNull(Max(BancoNr),900)+1 From Banco Where BancoNr>900"))
+        Try
+            Using f = Abre(New AGE.Banco)
+                f.ActiveControl = f.Controls("Mensagem")
+                Valida(f, "BancoNr", nr.ToString)
+                f.Controls("Banco").Text = "Banco " & nr
+                For Each conta In {"1001", "1002"}
+                    Assert.True(Valida(f, "ContaBancaria", conta))
+                    Valida(f, "AgenciaNr", "0" & nr)
+                    Valida(f, "Carteira", "17")
+                    Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm") > 0)))
+                    Assert.Equal("", f.Controls("BancoNr").Text)
+                    Valida(f, "BancoNr", nr.ToString)
+                    Assert.Equal("Banco " & nr, f.Controls("Banco").Text)
+                Next
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From BancoConta Where BancoNr=@p0 And AgenciaNr=@p1 And Carteira='17' And RecPag=2 And Saldo=0", nr, "0" & nr)))
+                Valida(f, "ContaBancaria", "1001")
+                Assert.Equal("17", f.Controls("Carteira").Text)
+                Valida(f, "AgenciaNr", "")
+                Assert.Equal({"Necessário informar.: Agência"}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                Valida(f, "AgenciaNr", "0999")
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal("0999", Consulta("Select AgenciaNr From BancoConta Where BancoNr=@p0 And ContaBancaria='1001'", nr))
+                Valida(f, "BancoNr", nr.ToString)
+                Assert.Equal({"Confirma a exclusão do Banco?", "Banco com a conta 1001."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                For Each conta In {"1001", "1002"}
+                    Valida(f, "BancoNr", nr.ToString)
+                    Valida(f, "ContaBancaria", conta)
+                    Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes)
+                Next
+                Valida(f, "BancoNr", nr.ToString)
+                Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes)
+            End Using
+            Assert.Null(Consulta("Select BancoNr From Banco Where BancoNr=@p0 Union Select BancoNr From BancoConta Where BancoNr=@p0", nr))
+        Finally
+            Consulta("Delete From BancoConta Where BancoNr=@p0; Delete From Banco Where BancoNr=@p0", nr)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub BancoInstrucaoPorBancoEmUsoNaoExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim nr = CInt(Consulta("Select IsNull(Max(BancoNr),900)+1 From Banco Where BancoNr>900"))
+        Consulta("Insert Into Banco (BancoNr, Banco) Values (@p0, 'Teste')", nr)
+        Try
+            Using f = Abre(New AGE.BancoInstrucao)
+                Assert.False(Digita(f, "BancoNr", (nr + 1).ToString))
+                Assert.True(Digita(f, "BancoNr", nr.ToString))
+                Assert.Equal("Teste", f.Controls("Banco").Text)
+                f.Controls("InstrucaoNr").Text = "01"
+                Assert.Empty(Grava(f, "Instrucao", "Protestar após 5 dias"))
+                Assert.True(Digita(f, "BancoNr", nr.ToString))
+                f.Controls("InstrucaoNr").Text = "02"
+                Assert.Empty(Grava(f, "Instrucao", "Não receber após o vencimento"))
+                Chama(f, "DG_DblClick", Linha(f, "InstrucaoNr", "01"))
+                Assert.Empty(Grava(f, "Instrucao", "Protestar após 10 dias"))
+                Assert.Equal("Protestar após 10 dias", Consulta("Select Instrucao From BancoInstrucao Where BancoNr=@p0 And InstrucaoNr='01'", nr))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From BancoInstrucao Where BancoNr=@p0", nr)))
+                Consulta("Insert Into BancoConta (BancoNr, ContaBancaria, Instrucao2) Values (@p0, 'X1', '02')", nr)
+                Assert.Equal({"Confirma exclusão da Instrução?", "Conta Bancária Nº " & nr & " - X1, contém esta Instrução"}, Exclui(f, Linha(f, "InstrucaoNr", "02")))
+                Consulta("Delete From BancoConta Where BancoNr=@p0", nr)
+                Exclui(f, Linha(f, "InstrucaoNr", "02"))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From BancoInstrucao Where BancoNr=@p0", nr)))
+            End Using
+        Finally
+            Consulta("Delete From BancoConta Where BancoNr=@p0; Delete From BancoInstrucao Where BancoNr=@p0; Delete From Banco Where BancoNr=@p0", nr)
+        End Try
+    End Sub
+    Private Function Livres(sql As String) As List(Of String)
+        Return "123456789".Select(Function(c) c.ToString).Where(Function(c) CInt(Consulta(sql, c & "%")) = 0).ToList
+    End Function
+
+    ''' <summary>Types an account code and its description on a chart-of-accounts screen and saves it.</summary>
+    Private Function GravaConta(f As Form, conta As String, descricao As String) As List(Of String)
+        Dim msgs = Mensagens(Sub() Valida(f, "ContaContabil", conta))
+        f.Controls("Descricao").Text = descricao
+        msgs.AddRange(Mensagens(Sub() Chama(f, "cmdGravar_Click", Nothing, EventArgs.Empty)))
+        Return msgs
+    End Function
+
+    <Fact>
+    Sub PlanosDeContasEmDoisNiveisNaMascaraComContaGerencial()
+        Assert.True(Login("admin", "admin"))
+        Dim digitos = Livres("Select Count(*) From PlanoConta Where ContaContabil Like @p0")
+        Dim d = digitos(0), semPai = digitos(1)
+        Try
+            Using g = Abre(New AGE.PContasG)
+                Assert.Empty(GravaConta(g, d, "Despesas gerenciais"))
+                Assert.Empty(GravaConta(g, d & ".01", "Pessoal"))
+                Assert.Equal({"Conta não esta no formato definido."}, Mensagens(Sub() Valida(g, "ContaContabil", d & ".001")))
+            End Using
+            Dim nrg = Consulta("Select ContaContabilNr From PlanoConta Where Plano='1' And ContaContabil=@p0", d & ".01")
+            Using f = Abre(New AGE.PContas)
+                Assert.Empty(GravaConta(f, d, "Despesas"))
+                Assert.Empty(GravaConta(f, d & ".01", "Pessoal"))
+                Assert.Equal({"Conta não possui antecessora."}, Mensagens(Sub() Valida(f, "ContaContabil", semPai & ".01")))
+                Assert.Equal({"Conta não esta no formato definido."}, Mensagens(Sub() Valida(f, "ContaContabil", d & ".1")))
+                Valida(f, "ContaContabil", d & ".01.001")
+                f.Controls("Descricao").Text = "Salários"
+                Assert.True(Valida(f, "ContaGerencial", d & ".01"))
+                Assert.Equal("Pessoal", f.Controls("DescricaoG").Text)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdGravar_Click", Nothing, EventArgs.Empty)))
+                Assert.Equal(nrg, Consulta("Select ContaContabilNrg From PlanoConta Where Plano='0' And ContaContabil=@p0", d & ".01.001"))
+                Assert.Equal(3, CType(f.Controls("FGrade"), DataGridView).Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Cells("ContaContabil").Value.ToString.StartsWith(d)))
+                Assert.Equal(CInt(d), CInt(Consulta("Select RecPag From PlanoConta Where Plano='0' And ContaContabil=@p0", d & ".01")))
+                Dim grade As DataGridView = f.Controls("FGrade")
+                Dim exclui = Function(conta As String)
+                                 grade.CurrentCell = grade.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("ContaContabil").Value.ToString = conta).Cells("ContaContabil")
+                                 Return Mensagens(Sub() Chama(f, "FGrade_KeyDown", grade, New KeyEventArgs(Keys.Delete)), DialogResult.Yes)
+                             End Function
+                Assert.Empty(exclui(d & ".01"))
+                Assert.Equal({"Deseja realmente excluir a Conta?", "Conta excluída."}, exclui(d & ".01.001"))
+                Assert.Null(Consulta("Select ContaContabilNr From PlanoConta Where Plano='0' And ContaContabil=@p0", d & ".01.001"))
+                Assert.NotNull(Consulta("Select ContaContabilNr From PlanoConta Where Plano='0' And ContaContabil=@p0", d & ".01"))
+            End Using
+        Finally
+            Consulta("Delete From PlanoConta Where ContaContabil Like @p0", d & "%")
+        End Try
+    End Sub
+    <Fact>
+    Sub ContasPadraoDeReceberEPagarPorCodigo()
+        Assert.True(Login("admin", "admin"))
+        Dim d = Livres("Select Count(*) From PlanoConta Where ContaContabil Like @p0")(0)
+        Dim antes As New DataTable
+        Using a As New SqlClient.SqlDataAdapter("Select * From ContasPadrao", ETL.Global.SQLConnect) : a.Fill(antes) : End Using
+        Dim rc = Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, 'Receitas de vendas', '0'); Select SCOPE_IDENTITY()", d & ".01.001")
+        Dim pc = Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, 'Compras', '0'); Select SCOPE_IDENTITY()", d & ".02.001")
+        Try
+            Using f = Abre(New AGE.ContasPadrao)
+                Assert.False(Digita(f, "RCTransacao", d & ".09.999"))
+                Assert.True(Digita(f, "RCTransacao", d & ".01.001"))
+                Assert.Equal("Receitas de vendas", f.Controls("RCTransacaoD").Text)
+                Assert.True(Digita(f, "PCTransacao", d & ".02.001"))
+                Assert.True(Digita(f, "PCDesconto", d & ".01.001"))
+                Assert.Equal({"Contas gravadas com sucesso."}, Mensagens(Sub() Chama(f, "UPDateForm")))
+            End Using
+            Assert.Equal(CInt(rc), CInt(Consulta("Select CTTransacaoNr From ContasPadrao Where MovimentoNr=1")))
+            Assert.Equal(CInt(pc), CInt(Consulta("Select CTTransacaoNr From ContasPadrao Where MovimentoNr=2")))
+            Assert.Equal(CInt(rc), CInt(Consulta("Select CTDescontoNr From ContasPadrao Where MovimentoNr=2")))
+            Using f = Abre(New AGE.ContasPadrao)
+                Assert.Equal(d & ".02.001", f.Controls("PCTransacao").Text)
+                Assert.Equal("Compras", f.Controls("PCTransacaoD").Text)
+            End Using
+        Finally
+            Consulta("Delete From ContasPadrao; Delete From PlanoConta Where ContaContabilNr In (@p0, @p1)", rc, pc)
+            For Each r As DataRow In antes.Rows
+                Consulta("Insert Into ContasPadrao (MovimentoNr, CTTransacaoNr, CTJuroMultaNr, CTDescontoNr, CTTaxaNr) Values (@p0, @p1, @p2, @p3, @p4)", r("MovimentoNr"), r("CTTransacaoNr"), r("CTJuroMultaNr"), r("CTDescontoNr"), r("CTTaxaNr"))
+            Next
+        End Try
+    End Sub
 End Class

@@ -75,6 +75,7 @@ CREATE TABLE PedidoCompra (
     SerieE smallint NULL,
     PedidoNrE decimal(12, 2) NULL,
     DTRecebimento datetime NULL,
+    TransacaoNr int NULL,
     LiberadoCEm datetime NULL,
     LiberadoCPor int NULL,
     CanceladoEm datetime NULL,
@@ -132,45 +133,15 @@ CREATE TABLE PedidoCItem (
     vfSeguro decimal(18, 2) NULL,
     vfAcrescimos decimal(18, 2) NULL,
     IndTot int NULL,
+    Inspecao int NULL,
+    Inspecionado int NULL,
     CONSTRAINT PK_PedidoCItem PRIMARY KEY (Serie, PedidoNr, Item)
-)
-GO
-
--- Borrowed until 200-vendas.sql holds it: the documents an order refers to.
-CREATE TABLE PedidoDocRef (
-    PVendaNr int NOT NULL,
-    MovimentoNr int NOT NULL,
-    Serie smallint NOT NULL,
-    PedidoNr decimal(12, 2) NOT NULL,
-    ColaboradorNr int NULL,
-    DocumentoNr int NOT NULL,
-    Doc nvarchar(60) NULL,
-    DocNFe int NULL,
-    DocChave nvarchar(44) NULL,
-    DocModelo nvarchar(5) NULL,
-    DocSerie nvarchar(5) NULL,
-    DocNumero decimal(12, 0) NULL,
-    DocData datetime NULL,
-    UserCad int NULL,
-    Cadastrado datetime NULL,
-    UserAlt int NULL,
-    Atualizado datetime NULL,
-    CONSTRAINT PK_PedidoDocRef PRIMARY KEY (PVendaNr, MovimentoNr, Serie, PedidoNr, DocumentoNr)
 )
 GO
 
 -- Order numbers: serie 1 of document PedidoCompra (the order screen reads them with PVendaNr 0).
 INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'PedidoCompra', 1, N'Pedido de Compra', N'Compras')
 GO
--- Settings the order screen reads: delivery days, freight split (1 = by value, 0 = by gross weight)
--- and the share of DIFAL due to the destination state (the sales orders read them too).
-INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo)
-SELECT S.Nr, 0, S.V, S.D, 'Int32', N'Vendas' FROM (SELECT 1005 Nr, '1' V, N'Dias para previsão de entrega do pedido' D
-    UNION ALL SELECT 5700, '1', N'Forma de rateio do frete (0 = peso bruto, 1 = valor)'
-    UNION ALL SELECT 6400, '100', N'Percentual do DIFAL para o estado de destino') S
-WHERE NOT EXISTS (SELECT 1 FROM Personal P WHERE P.PersonalNr = S.Nr AND P.PVendaNr = 0)
-GO
-
 -- Stored queries of the order screen (PedidoCompra.xml names them by number). The company is the
 -- acquirer (A: UFA, CRTANr) and the supplier the sender (R: UFR, CRTRNr) of the order's taxes.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
