@@ -49,6 +49,8 @@ Public Class ComprasTests
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Consulta("Delete From PedidoCItem Where Exists (Select 1 From PedidoCompra P Where P.Serie=PedidoCItem.Serie And P.PedidoNr=PedidoCItem.PedidoNr And P.ColaboradorNr=@p0)", Fornecedor)
+            Consulta("Delete From PedidoVItem Where Exists (Select 1 From PedidoVenda P Where P.Serie=PedidoVItem.Serie And P.PedidoNr=PedidoVItem.PedidoNr And P.ColaboradorNr=@p0)", Fornecedor)
+            Consulta("Delete From PedidoVenda Where ColaboradorNr=@p0", Fornecedor)
             Consulta("Delete From PedidoDocRef Where ColaboradorNr=@p0; Delete From PedidoCompra Where ColaboradorNr=@p0", Fornecedor)
             Consulta("Delete From Fornecedor Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr In (@p0, @p1)", Fornecedor, Comprador)
             For Each nr In Produtos
@@ -180,6 +182,29 @@ Public Class ComprasTests
             Campo(f, "EmitidoEm", Date.Today.AddDays(1).ToString("ddMMyyyy"))
             Assert.Equal({"Emissão do pedido não pode ser maior que hoje(" & Date.Today.ToShortDateString & ")."}, Grava(f))
             Assert.Equal(contador, Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoCompra' And Serie=1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub PedidoCompraGeraPedidoDeEntradaUmaVez()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.PedidoCompra)()
+            Dim nr = PedidoGravado(f, c)
+            Chama(f, "CancelInput", False)
+            Campo(f, "PedidoNr", nr.ToString)
+            Assert.True(f.Controls("cmdNFEntrada").Enabled)
+            Dim entrada = CDec(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoVenda' And Serie=1"))
+            Assert.Equal({"Confirma a geração da NF de Entrada?", "Pedido de Entrada gerado com sucesso." & vbCr & vbCr & "Realize o faturamento do pedido e o registro de entrada." & vbCr &
+                          "No Faturamento informe Serie-Pedido: 1-" & entrada}, Mensagens(Sub() Chama(f, "ShowNFEntrada", f.Controls("cmdNFEntrada")), DialogResult.Yes))
+            ' An entry order (movement 0) of the supplier, bought by the buyer, with the order's goods and
+            ' items (its total is left to its invoicing); it neither bills nor moves stock itself, and
+            ' the purchase order names it.
+            Assert.Equal(String.Join(" ", 0, c.Fornecedor, c.Comprador, -1, 0, 0, "49.00", "", 1, nr & ".00"),
+                         Consulta("Select Concat(MovimentoNr, ' ', ColaboradorNr, ' ', VendedorNr, ' ', ComprovanteStatus, ' ', GeraFatura, ' ', GeraEstoque, ' ', VMercadoria, ' ', VFiscal, ' ', SerieC, ' ', PedidoNrC) From PedidoVenda Where Serie=1 And PedidoNr=@p0", entrada))
+            Assert.Equal("2 49.00", Consulta("Select Concat(Count(*), ' ', Sum(VMercadoria)) From PedidoVItem Where Serie=1 And PedidoNr=@p0", entrada))
+            Assert.Equal("1 " & entrada & ".00", Consulta("Select Concat(SerieE, ' ', PedidoNrE) From PedidoCompra Where Serie=1 And PedidoNr=@p0", nr))
+            Campo(f, "PedidoNr", nr.ToString)
+            Assert.False(f.Controls("cmdNFEntrada").Enabled)
         End Using
     End Sub
 

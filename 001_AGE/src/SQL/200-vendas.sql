@@ -112,6 +112,11 @@ CREATE TABLE PedidoVenda (
     SerieMDFe smallint NULL,
     MDFeNr decimal(12, 0) NULL,
     IDWWW nvarchar(60) NULL,
+    -- Purchasing (issue 15): the purchase order an entry order was generated from (PedidoCompra's
+    -- ShowNFEntrada) and whether its taxes are calculated by the program (CalcAut = 1).
+    SerieC smallint NULL,
+    PedidoNrC decimal(12, 2) NULL,
+    CalcAut int NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
