@@ -10,7 +10,7 @@ Public Class ComprasTests
         Implements IDisposable
         Public ReadOnly Tag As String = Guid.NewGuid.ToString("N").Substring(0, 6)
         Public OperacaoNr As Integer, UsoNr As Integer, Operacao As String, Uso As String, FormaPagtoNr As Integer, Plano As String
-        Public Fornecedor As Integer, Comprador As Integer, Produtos As New List(Of Integer)
+        Public Fornecedor As Integer, Comprador As Integer, Produtos As New List(Of Integer), BancoNr As Integer, BancoContaNr As Integer, CalendarioNr As Integer
         Private ReadOnly municipios As New List(Of Integer), enderecos As New List(Of Integer)
         Private ReadOnly empresa As Object, email As Object
 
@@ -20,9 +20,14 @@ Public Class ComprasTests
                 municipios.Add(Consulta("Insert Into Municipio (Pais, UF, Municipio) Values (N'Brasil', @p0, @p1); Select SCOPE_IDENTITY()", uf, "Cidade " & Tag))
                 enderecos.Add(Consulta("Insert Into Endereco (CEP, Endereco, MunicipioNr) Values (2000000, @p0, @p1); Select SCOPE_IDENTITY()", "Rua " & Tag, municipios.Last))
             Next
-            empresa = Consulta("Select Concat(IsNull(CodLogc, 0), ';', IsNull(CRTRNr, 0), ';', IsNull(SMTP, ''), ';', IsNull(PortaSMTP, 0)) From PVenda Where PVendaNr=1")
+            empresa = Consulta("Select Concat(IsNull(CodLogc, 0), ';', IsNull(CRTRNr, 0), ';', IsNull(SMTP, ''), ';', IsNull(PortaSMTP, 0), ';', IsNull(BancoContaNr, 0), ';', IsNull(CalendarioNr, 0)) From PVenda Where PVendaNr=1")
+            BancoNr = Consulta("Select IsNull(Max(BancoNr), 900) + 1 From Banco")
+            Consulta("Insert Into Banco (BancoNr, Banco) Values (@p0, @p1)", BancoNr, "Banco " & Tag)
+            BancoContaNr = Consulta("Insert Into BancoConta (BancoNr, PVendaNr, ContaBancaria) Values (@p0, 1, @p1); Select SCOPE_IDENTITY()", BancoNr, Tag)
+            CalendarioNr = Consulta("Insert Into Feriado (Calendario) Values (@p0); Select SCOPE_IDENTITY()", "Calendário " & Tag)
             email = Consulta("Select email From Usuarios Where UsuarioNr=1")
-            Consulta("Update PVenda Set CodLogc=@p0, CRTRNr=3, SMTP='127.0.0.1', PortaSMTP=@p1, SMTPAutent=0 Where PVendaNr=1", enderecos(0), CInt(If(Environment.GetEnvironmentVariable("AGE_SMTP_PORT"), "12525")))
+            Consulta("Update PVenda Set CodLogc=@p0, CRTRNr=3, SMTP='127.0.0.1', PortaSMTP=@p1, SMTPAutent=0, BancoContaNr=@p2, CalendarioNr=@p3 Where PVendaNr=1",
+                     enderecos(0), CInt(If(Environment.GetEnvironmentVariable("AGE_SMTP_PORT"), "12525")), BancoContaNr, CalendarioNr)
             Consulta("Update Usuarios Set email='compras@empresa.test' Where UsuarioNr=1")
             Comprador = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Comprar) Values (@p0, N'Física', '12345678909', 1, 1); Select SCOPE_IDENTITY()", "Comprador " & Tag)
             Fornecedor = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, CodLogc, ContribuinteICMS, CRTNr, EMailC) Values (@p0, N'Jurídica', '33444555000172', @p1, 1, 3, @p2); Select SCOPE_IDENTITY()",
@@ -48,6 +53,7 @@ Public Class ComprasTests
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            Consulta("Delete From PGTitulos Where PagarNr In (Select PagarNr From Pagar Where ColaboradorNr=@p0); Delete From Pagar Where ColaboradorNr=@p0", Fornecedor)
             Consulta("Delete From PedidoCItem Where Exists (Select 1 From PedidoCompra P Where P.Serie=PedidoCItem.Serie And P.PedidoNr=PedidoCItem.PedidoNr And P.ColaboradorNr=@p0)", Fornecedor)
             Consulta("Delete From PedidoVItem Where Exists (Select 1 From PedidoVenda P Where P.Serie=PedidoVItem.Serie And P.PedidoNr=PedidoVItem.PedidoNr And P.ColaboradorNr=@p0)", Fornecedor)
             Consulta("Delete From PedidoVenda Where ColaboradorNr=@p0", Fornecedor)
@@ -61,7 +67,10 @@ Public Class ComprasTests
             Consulta("Delete From OperacaoCVP Where MovimentoNr=0 And OperacaoNr=@p0; Delete From CFOPUso Where UsoNr=@p1", OperacaoNr, UsoNr)
             Consulta("Delete From ICMSUF Where UFR In ('YA', 'YB'); Delete From FormaPagto Where FormaPagtoNr=@p0; Delete From PlanoPagto Where Plano=@p1", FormaPagtoNr, Plano)
             Dim e = empresa.ToString.Split(";"c)
-            Consulta("Update PVenda Set CodLogc=NullIf(@p0, 0), CRTRNr=NullIf(@p1, 0), SMTP=NullIf(@p2, ''), PortaSMTP=NullIf(@p3, 0) Where PVendaNr=1", CInt(e(0)), CInt(e(1)), e(2), CInt(e(3)))
+            Consulta("Update PVenda Set CodLogc=NullIf(@p0, 0), CRTRNr=NullIf(@p1, 0), SMTP=NullIf(@p2, ''), PortaSMTP=NullIf(@p3, 0), BancoContaNr=NullIf(@p4, 0), CalendarioNr=NullIf(@p5, 0) Where PVendaNr=1",
+                     CInt(e(0)), CInt(e(1)), e(2), CInt(e(3)), CInt(e(4)), CInt(e(5)))
+            Consulta("Delete From FeriadoItem Where CalendarioNr=@p0; Delete From Feriado Where CalendarioNr=@p0", CalendarioNr)
+            Consulta("Delete From BancoConta Where BancoContaNr=@p0; Delete From Banco Where BancoNr=@p1", BancoContaNr, BancoNr)
             Consulta("Update Usuarios Set email=@p0 Where UsuarioNr=1", email)
             For Each nr In enderecos : Consulta("Delete From Endereco Where CodLog=@p0", nr) : Next
             For Each nr In municipios : Consulta("Delete From Municipio Where MunicipioNr=@p0", nr) : Next
@@ -226,6 +235,95 @@ Public Class ComprasTests
             Assert.Contains("Subject: Empresa Modelo Ltda - Pedido de Compra 1 - " & nr, enviado)
             Assert.Contains("filename=PC_1_" & nr & ".pdf", enviado)
             Assert.Equal(antes + 1, IO.Directory.GetFiles(caixa).Length)
+        End Using
+    End Sub
+
+    ''' <summary>A released order of the scenario (ComprovanteStatus -1), loaded in FATCompras with its invoice document.</summary>
+    Private Function Faturamento(c As Cenario, nr As Decimal, documento As String) As AGE.FATCompras
+        Consulta("Update PedidoCompra Set ComprovanteStatus=-1 Where Serie=1 And PedidoNr=@p0", nr)
+        Dim f = Abre(Of AGE.FATCompras)()
+        Campo(f, "Serie", "1")
+        Campo(f, "PedidoNr", nr.ToString)
+        Campo(f, "ComprovanteTP", "1")
+        Campo(f, "ComprovanteSerie", "1")
+        Campo(f, "ComprovanteNr", documento)
+        Return f
+    End Function
+
+    <Fact>
+    Sub FATComprasGeraParcelasForaDosFeriadosEGravaAPagar()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal
+            Using p = Abre(Of AGE.PedidoCompra)()
+                nr = PedidoGravado(p, c)
+            End Using
+            ' The first installment falls 30 days after the invoice (today); the holidays of the
+            ' company's calendar on that day and the next push it two days on.
+            For Each d In {30, 31}
+                Consulta("Insert Into FeriadoItem (CalendarioNr, Dia, Feriado) Values (@p0, @p1, N'Feriado')", c.CalendarioNr, Date.Today.AddDays(d))
+            Next
+            Using f = Faturamento(c, nr, "NF" & c.Tag)
+                Assert.Equal("Fornecedor " & c.Tag, f.Controls("Colaborador").Text)
+                Assert.Equal("50,25", f.Controls("ComprovanteVl").Text)
+                Assert.Equal(Date.Today.AddDays(32), CDate(f.Controls("DTPrimeira").Text))
+                Assert.True(Chama(f, "GerarParcelas", f.Controls("cmdGerar")))
+                Dim g = CType(f.Controls("dgdados"), DataGridView)
+                Assert.Equal("50,25", g("Valor", 0).FormattedValue)
+                Assert.Equal({"1 25,13 " & Date.Today.AddDays(32).ToString("dd/MM/yyyy"), "2 25,12 " & Date.Today.AddDays(62).ToString("dd/MM/yyyy")},
+                             {1, 2}.Select(Function(i) g("Parcela", i).FormattedValue & " " & g("Valor", i).FormattedValue & " " & g("Vencimento", i).FormattedValue))
+                Assert.False(f.Controls("ComprovanteNr").Enabled)
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal("", f.Controls("PedidoNr").Text)
+            End Using
+            ' The payable of the supplier's invoice, its two titles, and the order billed (100).
+            Dim pagar = Consulta("Select PagarNr From Pagar Where ColaboradorNr=@p0 And ComprovanteNr=@p1", c.Fornecedor, "NF" & c.Tag)
+            Assert.Equal("1 50.25 " & nr & " " & c.Plano & " 0", Consulta("Select Concat(PVendaNr, ' ', ComprovanteVL, ' ', PedidoNr, ' ', Plano, ' ', Cancelado) From Pagar Where PagarNr=@p0", pagar))
+            Assert.Equal("2 50.25 " & c.BancoContaNr & " 1", Consulta("Select Concat(Count(*), ' ', Sum(Valor), ' ', Max(BancoContaNr), ' ', Min(TituloTP)) From PGTitulos Where PagarNr=@p0", pagar))
+            Assert.Equal(Date.Today.AddDays(32), CDate(Consulta("Select Min(Vencimento) From PGTitulos Where PagarNr=@p0", pagar)))
+            Assert.Equal("100 NF" & c.Tag, Consulta("Select Concat(ComprovanteStatus, ' ', ComprovanteNr) From PedidoCompra Where Serie=1 And PedidoNr=@p0", nr))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub FATComprasCancelaParcelasERecusaEntradaDataEDocumentoRepetido()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr1, nr2 As Decimal
+            Using p = Abre(Of AGE.PedidoCompra)()
+                nr1 = PedidoGravado(p, c)
+                Chama(p, "CancelInput", False)
+                nr2 = PedidoGravado(p, c)
+            End Using
+            Dim documento = "D" & c.Tag
+            Using f = Faturamento(c, nr1, documento)
+                Dim g = CType(f.Controls("dgdados"), DataGridView)
+                Assert.True(Chama(f, "GerarParcelas", f.Controls("cmdGerar")))
+                Assert.Equal("1", g("Parcela", 1).FormattedValue)
+                ' Cancelling the installments empties the grid and opens the invoice again.
+                Chama(f, "CancelarParcelas", f.Controls("NovoPlano"))
+                Assert.Equal("", g("Parcela", 1).FormattedValue)
+                Assert.True(f.Controls("ComprovanteNr").Enabled)
+                ' An entry as large as the order, and a first installment before the invoice, are refused.
+                f.Controls("VLEntrada").Text = "50,25"
+                Assert.False(OForm.Funcs.VDActiveControl(f.Controls("VLEntrada")))
+                f.Controls("VLEntrada").Text = ""
+                OForm.Funcs.VDActiveControl(f.Controls("VLEntrada"))
+                Campo(f, "DTPrimeira", Date.Today.AddDays(-1).ToString("ddMMyyyy"))
+                Assert.Equal({"Data da primeira parcela deve ser maior ou igual a data de emissão do documento."}, Mensagens(Sub() Chama(f, "GerarParcelas", f.Controls("cmdGerar"))))
+                Campo(f, "DTPrimeira", Date.Today.AddDays(10).ToString("ddMMyyyy"))
+                Assert.True(Chama(f, "GerarParcelas", f.Controls("cmdGerar")))
+                Assert.Equal(Date.Today.AddDays(10).ToString("dd/MM/yyyy"), g("Vencimento", 1).FormattedValue)
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+            End Using
+            ' The same invoice of the supplier is not entered twice.
+            Dim pagar = Consulta("Select PagarNr From Pagar Where ColaboradorNr=@p0 And ComprovanteNr=@p1", c.Fornecedor, documento)
+            Using f = Faturamento(c, nr2, documento)
+                Assert.True(Chama(f, "GerarParcelas", f.Controls("cmdGerar")))
+                Assert.Equal({"Documento já lançado - Contas a Pagar nº " & pagar}, Mensagens(Sub() Chama(f, "UPDateForm")))
+            End Using
+            Assert.Equal(1, CInt(Consulta("Select Count(*) From Pagar Where ColaboradorNr=@p0", c.Fornecedor)))
+            Assert.Equal(-1, CInt(Consulta("Select ComprovanteStatus From PedidoCompra Where Serie=1 And PedidoNr=@p0", nr2)))
         End Using
     End Sub
 End Class

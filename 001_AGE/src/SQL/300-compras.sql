@@ -72,6 +72,8 @@ CREATE TABLE PedidoCompra (
     ComprovanteSerie nvarchar(5) NULL,
     ComprovanteNr nvarchar(20) NULL,
     ComprovanteDT date NULL,
+    FaturadoEm datetime NULL,
+    UserFat int NULL,
     SerieE smallint NULL,
     PedidoNrE decimal(12, 2) NULL,
     DTRecebimento datetime NULL,
@@ -300,4 +302,36 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Left Join Colaborador CP On CP.ColaboradorNr = PC.CompradorNr Where PC.Serie = :Serie: And PC.PedidoNr = :PedidoNr:', N'Serie,PedidoNr'),
 (N'PedidoCompra', N'31', N'Pedido de compra (relatório: itens)', N'Select IT.Item, PD.Codigo, IsNull(IT.ITProduto, PD.Produto) Produto, IT.Embalagem, IT.Qtde, IT.PrecoVendido, IT.VIPI, IT.VMercadoria
  From PedidoCItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr Where IT.Serie = :Serie: And IT.PedidoNr = :PedidoNr: Order By IT.Item', N'Serie,PedidoNr')
+GO
+
+-- Purchase invoicing (FATCompras): a released order (-1) that bills (GeraFatura) with its company's
+-- bank and holiday calendar, the invoice document, the plan, cost centre, project, payment form and
+-- the payables' default accounts (ContasPadrao 2).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'FATCompras', N'1', N'Pedido de compra a faturar', N'Select PC.Serie, PC.PedidoNr, PC.PVendaNr, PV.NomeCurto PVenda, PC.ColaboradorNr, C.Colaborador, PC.VFiscal ComprovanteVl, PC.VFiscal vFinanceiro,
+ PC.Plano, PP.Descricao, PP.Juros, PC.DTPrimeira, PC.DTPrimeira oDTPrimeira, PC.VLEntrada, Cast(0 As decimal(18, 2)) VLReceber, Cast(0 As decimal(18, 2)) TributoRetido,
+ PC.FormaPagtoNr, FP.FormaPagto, PC.CDCNr, CD.CDC, IsNull(CD.DSCDC, '''') DSCDC, PC.ProjetoNr, PJ.Projeto, PJ.DSProjeto, BC.BancoNr, PV.BancoContaNr, PV.CalendarioNr,
+ PC.ComprovanteTP, CP.Comprovante, CP.TituloTP, PC.ComprovanteSerie, PC.ComprovanteNr, IsNull(PC.ComprovanteDT, Cast(GetDate() As date)) ComprovanteDT
+ From PedidoCompra PC Inner Join PVenda PV On PV.PVendaNr = PC.PVendaNr Inner Join Colaborador C On C.ColaboradorNr = PC.ColaboradorNr
+ Left Join BancoConta BC On BC.BancoContaNr = PV.BancoContaNr Left Join PlanoPagto PP On PP.Plano = PC.Plano Left Join FormaPagto FP On FP.FormaPagtoNr = PC.FormaPagtoNr
+ Left Join CDC CD On CD.CDCNr = PC.CDCNr Left Join Projeto PJ On PJ.ProjetoNr = PC.ProjetoNr Left Join Comprovantes CP On CP.ComprovanteTP = PC.ComprovanteTP
+ Where PC.Serie = @Serie And PC.PedidoNr = @PedidoNr And PC.ComprovanteStatus = -1 And PC.GeraFatura = 1
+   And PC.PVendaNr In (Select PVendaNr From UsuarioPVenda Where UsuarioNr = @UsuarioNr)', N'Serie,PedidoNr,UsuarioNr'),
+(N'FATCompras', N'2', N'Plano de pagamento', N'Select * From PlanoPagto Where Plano = @Plano', N'Plano'),
+(N'FATCompras', N'3', N'Planos de pagamento', N'Select Plano, Descricao, Ocorrencias, Juros From PlanoPagto Where Plano Like @Plano Order By Plano', N'Plano'),
+(N'FATCompras', N'4', N'Documento', N'Select Comprovante, TituloTP From Comprovantes Where ComprovanteTP = @ComprovanteTP And TituloTP Is Not Null', N'ComprovanteTP'),
+(N'FATCompras', N'5', N'Documentos', N'Select ComprovanteTP, Comprovante, TituloTP From Comprovantes Where TituloTP Is Not Null Order By ComprovanteTP', N''),
+(N'FATCompras', N'6', N'Centro de custo', N'Select CDCNr, CDC, DSCDC From CDC Where CDC = @CDC And Suspenso = 0', N'CDC'),
+(N'FATCompras', N'7', N'Centros de custo', N'Select CDCNr, CDC, DSCDC From CDC Where Suspenso = 0 And CDC Like @CDC Order By CDC', N'CDC'),
+(N'FATCompras', N'8', N'Projeto', N'Select ProjetoNr, Projeto, DSProjeto From Projeto Where Projeto = @Projeto', N'Projeto'),
+(N'FATCompras', N'9', N'Forma de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Where FormaPagtoNr = @FormaPagtoNr', N'FormaPagtoNr'),
+(N'FATCompras', N'10', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', N''),
+(N'FATCompras', N'11', N'Contas padrão dos títulos a pagar', N'Select CP.CTTransacaoNr, T.ContaContabil CTTransacao, CP.CTJuroMultaNr, J.ContaContabil CTJuroMulta,
+ CP.CTDescontoNr, D.ContaContabil CTDesconto, CP.CTTaxaNr, X.ContaContabil CTTaxa
+ From ContasPadrao CP Left Join PlanoConta T On T.ContaContabilNr = CP.CTTransacaoNr Left Join PlanoConta J On J.ContaContabilNr = CP.CTJuroMultaNr
+ Left Join PlanoConta D On D.ContaContabilNr = CP.CTDescontoNr Left Join PlanoConta X On X.ContaContabilNr = CP.CTTaxaNr Where CP.MovimentoNr = 2', N'PVendaNr'),
+(N'FATCompras', N'12', N'Conta de transação', N'Select ContaContabilNr CTTransacaoNr From PlanoConta Where Plano = ''0'' And ContaContabil = @CTTransacao', N'CTTransacao'),
+(N'FATCompras', N'13', N'Conta de juros e multa', N'Select ContaContabilNr CTJuroMultaNr From PlanoConta Where Plano = ''0'' And ContaContabil = @CTJuroMulta', N'CTJuroMulta'),
+(N'FATCompras', N'14', N'Conta de desconto', N'Select ContaContabilNr CTDescontoNr From PlanoConta Where Plano = ''0'' And ContaContabil = @CTDesconto', N'CTDesconto'),
+(N'FATCompras', N'15', N'Conta de taxa', N'Select ContaContabilNr CTTaxaNr From PlanoConta Where Plano = ''0'' And ContaContabil = @CTTaxa', N'CTTaxa')
 GO

@@ -308,6 +308,10 @@ CREATE TABLE Pagar (
     ContaContabilNr int NULL,
     EFiscal int NULL,
     Recorrente int NULL,
+    -- Purchasing (issue 15): the payable of a purchase order (FATCompras) notes its plan's number of
+    -- installments and that it settles no commission (TComissao 0).
+    Ocorrencias int NULL,
+    TComissao int NULL,
     Cancelado int NOT NULL CONSTRAINT DF_Pagar_Cancelado DEFAULT (0),
     UserCad int NULL,
     Cadastrado datetime NULL,
