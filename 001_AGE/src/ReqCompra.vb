@@ -327,6 +327,8 @@ Public Class ReqCompra
 
         ResetGrade()
         dtItens.Rows.Clear()
+        ' The cleared screen is a new requisition again (status 1), as SetComps leaves it.
+        Controls("Footer").Controls("Status").Text = 1
         ' The Pos* callbacks pass False, because they fill the form again straight after clearing
         ' it.
         If boFoco Then Control.FromHandle(hwnPVendaNr).Focus()

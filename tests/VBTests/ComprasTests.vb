@@ -58,6 +58,10 @@ Public Class ComprasTests
             Consulta("Delete From PedidoVItem Where Exists (Select 1 From PedidoVenda P Where P.Serie=PedidoVItem.Serie And P.PedidoNr=PedidoVItem.PedidoNr And P.ColaboradorNr=@p0)", Fornecedor)
             Consulta("Delete From PedidoVenda Where ColaboradorNr=@p0", Fornecedor)
             Consulta("Delete From PedidoDocRef Where ColaboradorNr=@p0; Delete From PedidoCompra Where ColaboradorNr=@p0", Fornecedor)
+            For Each nr In Produtos
+                Consulta("Delete From ReqCompra Where Exists (Select 1 From ReqCItem I Where I.Serie=ReqCompra.Serie And I.RCNr=ReqCompra.RCNr And I.ProdutoNr=@p0)", nr)
+                Consulta("Delete From ReqCItem Where ProdutoNr=@p0", nr)
+            Next
             Consulta("Delete From Fornecedor Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr In (@p0, @p1)", Fornecedor, Comprador)
             For Each nr In Produtos
                 Consulta("Delete From TIPI Where IPICodigo=(Select IPICodigo From Produto Where ProdutoNr=@p0)", nr)
@@ -324,6 +328,37 @@ Public Class ComprasTests
             End Using
             Assert.Equal(1, CInt(Consulta("Select Count(*) From Pagar Where ColaboradorNr=@p0", c.Fornecedor)))
             Assert.Equal(-1, CInt(Consulta("Select ComprovanteStatus From PedidoCompra Where Serie=1 And PedidoNr=@p0", nr2)))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub ReqCompraEnviaDoisItensParaAprovacaoERecusaSemItemEPrevisaoAnterior()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.ReqCompra)()
+            Campo(f, "PVendaNr", "1")
+            Assert.Equal("Empresa", f.Controls.Find("PVenda", True)(0).Text)
+            Campo(f, "Serie", "1")
+            Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy"))
+            Assert.Equal({"Previsão Entrega não deve ser menor que Emissão "}, Campo(f, "PrevisaoEntrega", Date.Today.AddDays(-1).ToString("ddMMyyyy")))
+            Campo(f, "PrevisaoEntrega", Date.Today.AddDays(5).ToString("ddMMyyyy"))
+            Dim envia = Sub() Chama(f, "EnviaAprovacao", f.Controls.Find("Iniciar", True)(0))
+            Assert.Equal({"Necessário informar ao menos 1 Produto"}, Mensagens(envia, DialogResult.Yes))
+            Celula(f, 1, "Codigo", c.Codigo(0))
+            Assert.Equal("C" & "A" & c.Tag, CType(f.Controls.Find("dgdados", True)(0), DataGridView)("Produto", 1).Value)
+            Celula(f, 1, "Qtde", "3")
+            Celula(f, 2, "Codigo", c.Codigo(1))
+            Celula(f, 2, "Qtde", "5")
+            Dim proximo = CInt(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='ReqCompra' And Serie=1"))
+            Assert.Equal({"Confirma envio para aprovação?"}, Mensagens(envia, DialogResult.Yes))
+            Assert.Equal(proximo + 1, CInt(Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='ReqCompra' And Serie=1")))
+            ' Sent for approval (2) with its two items.
+            Assert.Equal("2 1 2 8.000", Consulta("Select Concat(R.Status, ' ', R.UsuarioNr, ' ', Count(*), ' ', Sum(I.Qtde)) From ReqCompra R Inner Join ReqCItem I On I.Serie=R.Serie And I.RCNr=R.RCNr Where R.Serie=1 And R.RCNr=@p0 Group By R.Status, R.UsuarioNr", proximo))
+            Campo(f, "PVendaNr", "1")
+            Campo(f, "Serie", "1")
+            Campo(f, "RCNr", proximo.ToString)
+            Assert.Equal("Em Aprovação", f.Controls.Find("DSStatus", True)(0).Text)
+            Assert.Equal(c.Codigo(1), CType(f.Controls.Find("dgdados", True)(0), DataGridView)("Codigo", 2).Value)
+            Assert.False(f.Controls.Find("EmitidoEm", True)(0).Enabled)
         End Using
     End Sub
 End Class

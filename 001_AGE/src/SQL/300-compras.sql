@@ -141,8 +141,40 @@ CREATE TABLE PedidoCItem (
 )
 GO
 
--- Order numbers: serie 1 of document PedidoCompra (the order screen reads them with PVendaNr 0).
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'PedidoCompra', 1, N'Pedido de Compra', N'Compras')
+-- A purchase requisition of a company: its products (ReqCItem) asked by a user for a date, numbered
+-- per serie from Contadores; Status 1 open, 2 sent for approval, 3 in quotation, 4 rejected,
+-- 5 approved (RCStatus).
+CREATE TABLE ReqCompra (
+    Serie smallint NOT NULL,
+    RCNr int NOT NULL,
+    PVendaNr int NOT NULL,
+    UsuarioNr int NULL,
+    EmitidoEm datetime NULL,
+    PrevisaoEntrega datetime NULL,
+    ProjetoNr int NULL,
+    Notas nvarchar(max) NULL,
+    Status int NOT NULL DEFAULT 1,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_ReqCompra PRIMARY KEY (Serie, RCNr)
+)
+GO
+CREATE TABLE ReqCItem (
+    Serie smallint NOT NULL,
+    RCNr int NOT NULL,
+    Item int NOT NULL,
+    ProdutoNr int NOT NULL,
+    ITProduto nvarchar(120) NULL,
+    Qtde decimal(18, 3) NOT NULL,
+    CONSTRAINT PK_ReqCItem PRIMARY KEY (Serie, RCNr, Item)
+)
+GO
+
+-- Order and requisition numbers: serie 1 of documents PedidoCompra and ReqCompra (read with PVendaNr 0).
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'PedidoCompra', 1, N'Pedido de Compra', N'Compras'),
+    (0, 1, 'ReqCompra', 1, N'Requisição de Compra', N'Compras')
 GO
 -- Stored queries of the order screen (PedidoCompra.xml names them by number). The company is the
 -- acquirer (A: UFA, CRTANr) and the supplier the sender (R: UFR, CRTRNr) of the order's taxes.
@@ -334,4 +366,34 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'FATCompras', N'13', N'Conta de juros e multa', N'Select ContaContabilNr CTJuroMultaNr From PlanoConta Where Plano = ''0'' And ContaContabil = @CTJuroMulta', N'CTJuroMulta'),
 (N'FATCompras', N'14', N'Conta de desconto', N'Select ContaContabilNr CTDescontoNr From PlanoConta Where Plano = ''0'' And ContaContabil = @CTDesconto', N'CTDesconto'),
 (N'FATCompras', N'15', N'Conta de taxa', N'Select ContaContabilNr CTTaxaNr From PlanoConta Where Plano = ''0'' And ContaContabil = @CTTaxa', N'CTTaxa')
+GO
+
+-- Purchase requisition (ReqCompra): company, requisition with its items, products to buy, projects.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'ReqCompra', N'1', N'Empresa do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr = PV.PVendaNr
+ Where PV.PVendaNr = @PVendaNr And UP.UsuarioNr = @UsuarioNr', N'PVendaNr,UsuarioNr'),
+(N'ReqCompra', N'2', N'Requisição de compra', N'Select RC.PVendaNr, PV.NomeCurto PVenda, RC.Serie, RC.RCNr, U.Nome Solicitante, RC.EmitidoEm, RC.PrevisaoEntrega,
+ RC.ProjetoNr, PJ.Projeto, RC.Notas, RC.Status
+ From ReqCompra RC Inner Join PVenda PV On PV.PVendaNr = RC.PVendaNr Left Join Usuarios U On U.UsuarioNr = RC.UsuarioNr Left Join Projeto PJ On PJ.ProjetoNr = RC.ProjetoNr
+ Where RC.Serie = @Serie And RC.RCNr = @RCNr And RC.PVendaNr In (Select PVendaNr From UsuarioPVenda Where UsuarioNr = @UsuarioNr)', N'Serie,RCNr,UsuarioNr'),
+(N'ReqCompra', N'3', N'Itens da requisição', N'Select IT.Serie, IT.RCNr, IT.Item, IT.ProdutoNr, PD.Codigo, IsNull(IT.ITProduto, PD.Produto) Produto, IT.ITProduto, IsNull(PD.UNCom, PD.UReduzida) UNCom,
+ IT.Qtde, Cast(0 As int) EditaDescr, Cast(1 As decimal(18, 3)) LoteEMinimo, Cast(1 As decimal(18, 3)) LoteMultiploE
+ From ReqCItem IT Inner Join ReqCompra RC On RC.Serie = IT.Serie And RC.RCNr = IT.RCNr Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr
+ Where RC.PVendaNr = @PVendaNr And IT.Serie = @Serie And IT.RCNr = @RCNr Order By IT.Item', N'PVendaNr,Serie,RCNr'),
+(N'ReqCompra', N'4', N'Produto de compra pelo código', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto, IsNull(PD.UNCom, PD.UReduzida) UNCom, Cast(0 As int) EditaDescr,
+ Cast(1 As decimal(18, 3)) LoteEMinimo, Cast(1 As decimal(18, 3)) LoteMultiploE
+ From Produto PD Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Where PD.Codigo = @Codigo And PE.HCompra = 1 And PE.Suspenso = 0', N'Codigo,PVendaNr'),
+(N'ReqCompra', N'5', N'Produto de compra pela descrição', N'Select PD.ProdutoNr, PD.Codigo, PD.Produto, IsNull(PD.UNCom, PD.UReduzida) UNCom, Cast(0 As int) EditaDescr,
+ Cast(1 As decimal(18, 3)) LoteEMinimo, Cast(1 As decimal(18, 3)) LoteMultiploE
+ From Produto PD Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Where PD.Produto = @Produto And PE.HCompra = 1 And PE.Suspenso = 0', N'Produto,PVendaNr'),
+(N'ReqCompra', N'6', N'Produtos de compra', N'Select PD.Codigo, PD.Produto, IsNull(PD.UNCom, PD.UReduzida) UNCom
+ From Produto PD Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Where PE.HCompra = 1 And PE.Suspenso = 0 And (PD.Codigo Like @Codigo Or PD.Produto Like @Codigo) Order By PD.Codigo', N'Codigo,PVendaNr'),
+(N'ReqCompra', N'7', N'Produtos de compra pela descrição', N'Select PD.Codigo, PD.Produto, IsNull(PD.UNCom, PD.UReduzida) UNCom
+ From Produto PD Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Where PE.HCompra = 1 And PE.Suspenso = 0 And PD.Produto Like @Produto Order By PD.Produto', N'Produto,PVendaNr'),
+(N'ReqCompra', N'8', N'Projeto', N'Select ProjetoNr, Projeto, DSProjeto From Projeto Where Projeto = @Projeto', N'Projeto'),
+(N'ReqCompra', N'9', N'Projetos', N'Select ProjetoNr, Projeto, DSProjeto From Projeto Where Projeto Like @Projeto Order By Projeto', N'Projeto')
 GO
