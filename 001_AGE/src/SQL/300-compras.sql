@@ -173,8 +173,8 @@ CREATE TABLE ReqCItem (
 GO
 
 -- Order and requisition numbers: serie 1 of documents PedidoCompra and ReqCompra (read with PVendaNr 0).
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'PedidoCompra', 1, N'Pedido de Compra', N'Compras'),
-    (0, 1, 'ReqCompra', 1, N'Requisição de Compra', N'Compras')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'PedidoCompra', 1, N'Pedido de Compra', N'1'),
+    (0, 1, 'ReqCompra', 1, N'Requisição de Compra', N'1')
 GO
 -- Stored queries of the order screen (PedidoCompra.xml names them by number). The company is the
 -- acquirer (A: UFA, CRTANr) and the supplier the sender (R: UFR, CRTRNr) of the order's taxes.
