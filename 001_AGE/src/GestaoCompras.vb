@@ -621,8 +621,8 @@ Public Class GestaoCompras
                 ' panel height is adjusted by the hidden part of the last displayed row. Example:
                 ' row height 22, visible part 15 gives fHeight 16, so the panel shrinks by 6. A
                 ' fully shown 22 px row gives 23, so the panel grows by 1.
-                Dim ICol = FGrade.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
-                Dim NCol = FGrade.Columns.GetLastColumn(DataGridViewElementStates.Displayed, DataGridViewElementStates.None)
+                Dim ICol = FGrade.VisibleColumns.LastOrDefault
+                Dim NCol = FGrade.VisibleColumns.LastOrDefault(Function(X) X.Displayed)
                 If NCol IsNot Nothing Then
                     If ICol.Index = NCol.Index Then
                         Dim fRow = FGrade.Rows.GetLastRow(DataGridViewElementStates.Displayed)
@@ -1299,11 +1299,24 @@ Public Class GestaoCompras
         For Each xA In xe.Elements("Deactive").Attributes
             Controls(xA.Name.ToString).Visible = False
         Next
-        If dsChart.Tables.Count > 0 Then
-            Return True
-        Else
-            Return True
-        End If
+        ' The search's chart (JSONParam chart names its XML) is built once per search, its series
+        ' bound (BindChartData) to the rows found, kept in dsChart as table Pesquisa.
+        If dsChart.Tables.Count > 0 Then Return True
+        Dim xeChart = OForm.Controls.OpenXElement(clsPesquisa.chart, ETL.Global.PathXML)
+        If xeChart Is Nothing Then Return False
+        dsChart.Tables.Add(dtPesquisa.DefaultView.ToTable("Pesquisa"))
+        For Each xc As XElement In xeChart.Elements
+            Dim oChart = CType(oGrafico.Controls("Charts").Controls(xc.@Name), DataVisualization.Charting.Chart)
+            oChart.Legends.Clear()
+            oChart.Titles.Clear()
+            oChart.Series.Clear()
+            oChart.ChartAreas.Clear()
+            OForm.Funcs.XEControlsProp(oChart, xc)
+            For Each el In {"Title", "Legend", "ChartAreas", "Series"}
+                If xc.Element(el) IsNot Nothing Then GetType(AGEControls).GetMethod("Chart" & el).Invoke(Nothing, {xc.Element(el), oChart})
+            Next
+        Next
+        Return True
     End Function
 
     Private Function BindChartData(BindChart() As String, ChartSerie As DataVisualization.Charting.Series) As Boolean

@@ -361,4 +361,87 @@ Public Class ComprasTests
             Assert.False(f.Controls.Find("EmitidoEm", True)(0).Enabled)
         End Using
     End Sub
+
+    ''' <summary>GestaoCompras searching the view of the given button, as its click runs, with the filters typed.</summary>
+    Private Function Pesquisa(f As Form, botao As String, Optional metodo As String = "GetPedidos") As DataGridView
+        Assert.Empty(Mensagens(Sub() Chama(f, metodo, f.Controls.Find(botao, True)(0))))
+        Return CType(f.Controls.Find("dgDados", True)(0), DataGridView)
+    End Function
+
+    <Fact>
+    Sub GestaoComprasAchaORascunhoDoFornecedorLiberaAbreEExporta()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal
+            Using p = Abre(Of AGE.PedidoCompra)()
+                nr = PedidoGravado(p, c)
+            End Using
+            Using f = Abre(Of AGE.GestaoCompras)()
+                Campo(f, "ColaboradorNr", c.Fornecedor.ToString)
+                Assert.Equal("Fornecedor " & c.Tag, f.Controls.Find("Colaborador", True)(0).Text)
+                Campo(f, "pdStatusNr", "0")
+                Dim g = Pesquisa(f, "GetPedidos")
+                Assert.Equal("Pedidos de Compra - Fornecedor " & c.Tag & " - Rascunhos", f.Controls.Find("HGrade", True)(0).Text)
+                Assert.Equal({nr & " Rascunho 50,25"}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("PedidoNr").FormattedValue & " " & r.Cells("Situacao").Value & " " & r.Cells("VFiscal").FormattedValue))
+                Assert.Equal("50,25", CType(f.Controls.Find("dgHeader", True)(0), DataGridView)("VFiscal", 0).FormattedValue)
+                ' Released to the portfolio (-1) by its buyer, it leaves the drafts.
+                Assert.Equal({"O Status do pedido selecionado será alterado para 'Carteira'." & vbCr & vbCr & " Deseja Continuar?"},
+                             Mensagens(Sub() Chama(f, "LiberaCarteira", f.Controls.Find("cmdLiberaCarteira", True)(0)), DialogResult.Yes))
+                Assert.Equal(0, g.Rows.Count)
+                Assert.Equal("-1 1", Consulta("Select Concat(ComprovanteStatus, ' ', LiberadoCPor) From PedidoCompra Where Serie=1 And PedidoNr=@p0", nr))
+                Campo(f, "pdStatusNr", "1")
+                g = Pesquisa(f, "GetPedidos")
+                Assert.Equal("Carteira", g("Situacao", 0).Value)
+                ' Its chart: one bar of 50,25 for the order.
+                Assert.True(Chama(f, "IChart", f.Controls.Find("cmdChart", True)(0)))
+                Dim grafico As Object = f.Controls.Find("ChartCompras", True)(0)
+                Assert.Equal(50.25, CDbl(grafico.Series("Valor").Points(0).YValues(0)))
+                ' The order opens in PedidoCompra.
+                Chama(f, "GetOrigem", f.Controls.Find("cmdOrigem", True)(0))
+                Using p = Application.OpenForms.OfType(Of AGE.PedidoCompra).Single
+                    Assert.Equal(nr.ToString, p.Controls("PedidoNr").Text)
+                    Assert.Equal("50,25", p.Controls("VFiscal").Text)
+                End Using
+                ' The search goes to a new workbook under Temp.
+                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = If(IO.Directory.Exists(temp), IO.Directory.GetFiles(temp, "*.xlsx"), {})
+                Chama(f, "ExportExcel", f.Controls.Find("cmdExcel", True)(0))
+                Dim planilha = IO.Directory.GetFiles(temp, "*.xlsx").Except(antes).Single
+                IO.File.Delete(planilha)
+                ' Requisitions are searched by company only: no search of a supplier's.
+                Assert.Equal({"Consulta não disponível."}, Mensagens(Sub() Chama(f, "GetProdutos", f.Controls.Find("GetRequisicoes", True)(0))))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Sub GestaoComprasLevaOsProdutosRequisitadosAoPedidoAberto()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.GestaoCompras)()
+            Dim rc = CInt(Consulta("Select IsNull(Max(RCNr), 0) + 1 From ReqCompra Where Serie=9"))
+            Consulta("Insert Into ReqCompra (Serie, RCNr, PVendaNr, UsuarioNr, EmitidoEm, PrevisaoEntrega, Status) Values (9, @p0, 1, 1, @p1, @p1, 2)", rc, Date.Today)
+            Consulta("Insert Into ReqCItem (Serie, RCNr, Item, ProdutoNr, Qtde) Values (9, @p0, 1, @p1, 3), (9, @p0, 2, @p2, 5)", rc, c.Produtos(0), c.Produtos(1))
+            Campo(f, "PVendaNr", "1")
+            Dim g = Pesquisa(f, "GetRequisicoes", "GetProdutos")
+            Dim linhas = g.Rows.Cast(Of DataGridViewRow).Where(Function(r) r.Cells("Codigo").Value.ToString.EndsWith(c.Tag)).ToList
+            Assert.Equal({c.Codigo(0) & " 3,000", c.Codigo(1) & " 5,000"}, linhas.Select(Function(r) r.Cells("Codigo").Value & " " & r.Cells("Qtde").FormattedValue))
+            g.ClearSelection()
+            linhas.ForEach(Sub(r) r.Selected = True)
+            Dim destino = New DataGridView
+            destino.Columns.Add("Opcao", "Opcao")
+            destino.Rows.Add("Pedido de Compra")
+            Dim integra = Sub() Chama(f, "EscIntegrar", f.Controls.Find("cmdIntegrar", True)(0), destino.Rows(0))
+            Assert.Equal({"Necessário abrir formulário Pedido de Compra e preencher os dados do cabeçalho"}, Mensagens(integra))
+            Using p = Abre(Of AGE.PedidoCompra)()
+                Cabecalho(p, c)
+                Assert.Empty(Mensagens(integra))
+                Dim itens = CType(p.Controls("dgdados"), DataGridView)
+                Assert.Equal({c.Codigo(0) & " 3", c.Codigo(1) & " 5"}, {1, 2}.Select(Function(i) itens("Codigo", i).Value & " " & CDec(itens("Qtde", i).Value).ToString("0.##")))
+                ' 3 x 2,50 + 5 x 1,20 = 13,50 of goods, with 5% IPI on the first: 13,88.
+                Assert.Equal("13,88", p.Controls("VFiscal").Text)
+                Dim nr = CDec(Grava(p).Single.Split(" "c).Last)
+                Assert.Equal("2 8.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From PedidoCItem Where Serie=1 And PedidoNr=@p0", nr))
+            End Using
+        End Using
+    End Sub
 End Class

@@ -397,3 +397,69 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'ReqCompra', N'8', N'Projeto', N'Select ProjetoNr, Projeto, DSProjeto From Projeto Where Projeto = @Projeto', N'Projeto'),
 (N'ReqCompra', N'9', N'Projetos', N'Select ProjetoNr, Projeto, DSProjeto From Projeto Where Projeto Like @Projeto Order By Projeto', N'Projeto')
 GO
+
+-- Purchase management (GestaoCompras): look-ups of its filters, the label types and the labels of an
+-- order's items (ETQ: PrintETQ's Query cell names ETQPedido; the screen writes the selected order's
+-- Serie and PedidoNr into it), and the searches. A search's number is view_n[_status]: the view (PD
+-- orders, PR products bought, FN purchases by supplier, RQ products of the requisitions sent for
+-- approval), n the sum of the qnumber of the filled filters (company 1, supplier 2, buyer 4,
+-- operations 8, uses 16; RQ takes the company only) and the status typed (0 drafts, 1 in portfolio,
+-- 2 invoiced, 5 cancelled; its codes come in @InStatus). Each search row holds its filters' WHERE
+-- and names its view's model row (Modelo), whose :Wherex: it fills; the period (De, Ate) is in every
+-- model; the chart of a search is XML\CH<layout>.xml (JSONParam chart).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'GestaoCompras', N'Empresa', N'Empresa', N'Select PVenda From PVenda Where PVendaNr = @PVendaNr', N'PVendaNr'),
+(N'GestaoCompras', N'Fornecedor', N'Fornecedor', N'Select C.Colaborador From Colaborador C Inner Join Fornecedor F On F.ColaboradorNr = C.ColaboradorNr Where C.ColaboradorNr = @ColaboradorNr', N'ColaboradorNr'),
+(N'GestaoCompras', N'Fornecedores', N'Fornecedores pelo nome', N'Select C.ColaboradorNr, C.Colaborador From Colaborador C Inner Join Fornecedor F On F.ColaboradorNr = C.ColaboradorNr Where C.Colaborador Like @Colaborador Order By C.Colaborador', N'Colaborador'),
+(N'GestaoCompras', N'Comprador', N'Comprador', N'Select Colaborador Comprador From Colaborador Where ColaboradorNr = @CompradorNr And EhEquipe = 1 And Comprar = 1', N'CompradorNr'),
+(N'GestaoCompras', N'Situacao', N'Situação dos pedidos', N'Select pdStatus From (Select 0 pdStatusNr, N''Rascunhos'' pdStatus Union All Select 1, N''Em carteira'' Union All Select 2, N''Faturados'' Union All Select 5, N''Cancelados'') S Where pdStatusNr = @pdStatusNr', N'pdStatusNr'),
+(N'GestaoCompras', N'Situacoes', N'Situações dos pedidos', N'Select 0 pdStatusNr, N''Rascunhos'' pdStatus Union All Select 1, N''Em carteira'' Union All Select 2, N''Faturados'' Union All Select 5, N''Cancelados''', N''),
+(N'GestaoCompras', N'ETQ', N'Etiquetas', N'Select EtiquetaNr, Etiqueta, N''GestaoCompras;ETQPedido'' Query From Etiqueta Order By Etiqueta', N'UsuarioNr'),
+(N'GestaoCompras', N'ETQPedido', N'Etiquetas dos itens do pedido', N'Select PD.Codigo, IsNull(PD.CodigoBarra, PD.Codigo) CodigoBarra, IsNull(IT.ITProduto, PD.Produto) Produto, IT.Qtde,
+ Cast(ET.Contador + Row_Number() Over (Order By IT.Item) As int) Contador
+ From PedidoCItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr Cross Join Etiqueta ET
+ Where ET.EtiquetaNr = @EtiquetaNr And IT.Serie = @Serie And IT.PedidoNr = Cast(Replace(''@PedidoNr'', '','', ''.'') As decimal(12, 2)) Order By IT.Item', N'Serie,PedidoNr'),
+(N'GestaoCompras', N'PD', N'Pedidos de compra (modelo)', N'Select PC.Serie, PC.PedidoNr, PC.EmitidoEm, PC.PrevisaoEntrega, PC.PVendaNr, PC.ColaboradorNr, C.Colaborador, CP.Colaborador Comprador,
+ OP.Operacao, PC.VMercadoria, PC.VFiscal, PC.ComprovanteNr, PC.ComprovanteStatus, Case PC.ComprovanteStatus When -2 Then N''Rascunho'' When -1 Then N''Carteira''
+ When 100 Then N''Faturado'' When 150 Then N''Faturado Fora Prazo'' When 101 Then N''Cancelado'' When 151 Then N''Cancelado Fora Prazo'' Else N'''' End Situacao
+ From PedidoCompra PC Inner Join Colaborador C On C.ColaboradorNr = PC.ColaboradorNr Left Join Colaborador CP On CP.ColaboradorNr = PC.CompradorNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = PC.MovimentoNr And OP.OperacaoNr = PC.OperacaoNr
+ Where (@De Is Null Or PC.EmitidoEm >= @De) And (@Ate Is Null Or PC.EmitidoEm < DateAdd(day, 1, @Ate)) And :Wherex:
+ Order By PC.EmitidoEm, PC.Serie, PC.PedidoNr', N''),
+(N'GestaoCompras', N'PR', N'Produtos comprados (modelo)', N'Select PD.Codigo, PD.Produto, IsNull(PD.UNCom, PD.UReduzida) UNCom, Sum(IT.Qtde) Qtde, Sum(IT.VMercadoria) VMercadoria,
+ Cast(Sum(IT.VMercadoria) / NullIf(Sum(IT.Qtde), 0) As decimal(18, 4)) PrecoVendido, Count(Distinct Concat(PC.Serie, ''-'', PC.PedidoNr)) Pedidos
+ From PedidoCompra PC Inner Join PedidoCItem IT On IT.Serie = PC.Serie And IT.PedidoNr = PC.PedidoNr Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr
+ Where (@De Is Null Or PC.EmitidoEm >= @De) And (@Ate Is Null Or PC.EmitidoEm < DateAdd(day, 1, @Ate)) And :Wherex:
+ Group By PD.Codigo, PD.Produto, IsNull(PD.UNCom, PD.UReduzida) Order By PD.Codigo', N''),
+(N'GestaoCompras', N'FN', N'Compras por fornecedor (modelo)', N'Select PC.ColaboradorNr, C.Colaborador, Count(*) Pedidos, Sum(PC.VMercadoria) VMercadoria, Sum(PC.VFiscal) VFiscal,
+ Min(PC.EmitidoEm) Primeiro, Max(PC.EmitidoEm) Ultimo
+ From PedidoCompra PC Inner Join Colaborador C On C.ColaboradorNr = PC.ColaboradorNr
+ Where (@De Is Null Or PC.EmitidoEm >= @De) And (@Ate Is Null Or PC.EmitidoEm < DateAdd(day, 1, @Ate)) And :Wherex:
+ Group By PC.ColaboradorNr, C.Colaborador Order By C.Colaborador', N''),
+(N'GestaoCompras', N'RQ', N'Produtos das requisições (modelo)', N'Select PD.Codigo, PD.Produto, IsNull(PD.UNCom, PD.UReduzida) UNCom, Sum(IT.Qtde) Qtde, Count(Distinct PC.RCNr) Requisicoes,
+ Min(PC.PrevisaoEntrega) Necessaria
+ From ReqCompra PC Inner Join ReqCItem IT On IT.Serie = PC.Serie And IT.RCNr = PC.RCNr Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr
+ Where PC.Status = 2 And (@De Is Null Or PC.EmitidoEm >= @De) And (@Ate Is Null Or PC.EmitidoEm < DateAdd(day, 1, @Ate)) And :Wherex:
+ Group By PD.Codigo, PD.Produto, IsNull(PD.UNCom, PD.UReduzida) Order By PD.Codigo', N'')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo)
+SELECT N'GestaoCompras', Concat(V.Visao, '_', E.b + C.b + D.b + O.b + U.b, S.Sufixo), Concat(V.Titulo, ': filtros ', E.b + C.b + D.b + O.b + U.b, S.Sufixo),
+ Concat(Case When E.b = 1 Then 'PC.PVendaNr = @PVendaNr And ' Else '' End, Case When C.b = 2 Then 'PC.ColaboradorNr = @ColaboradorNr And ' Else '' End,
+  Case When D.b = 4 Then 'PC.CompradorNr = @CompradorNr And ' Else '' End,
+  Case When O.b = 8 Then 'CharIndex(Concat('','', Format(PC.OperacaoNr, ''000''), '',''), Concat('','', @OperacaoNr, '','')) > 0 And ' Else '' End,
+  Case When U.b = 16 Then 'CharIndex(Concat('','', Format(PC.UsoNr, ''000''), '',''), Concat('','', @UsoNr, '','')) > 0 And ' Else '' End,
+  Case When S.Sufixo <> '' Then 'CharIndex(Concat('','', Format(PC.ComprovanteStatus, ''000''), '',''), Concat('','', @InStatus, '','')) > 0 And ' Else '' End, '1 = 1'),
+ N'PVendaNr,ColaboradorNr,CompradorNr,OperacaoNr,UsoNr,De,Ate,InStatus',
+ Concat('{"layout":"', V.Layout, '","header":"', V.Titulo, Case When E.b = 1 Then ' - [PVenda]' Else '' End, Case When C.b = 2 Then ' - [Colaborador]' Else '' End,
+  Case When D.b = 4 Then ' - [Comprador]' Else '' End, Case When O.b = 8 Then ' - [HOperacao]' Else '' End, Case When U.b = 16 Then ' - [HUso]' Else '' End,
+  Case When S.Sufixo <> '' Then ' - [pdStatus]' Else '' End, '","fixedcol":"', V.Fixa, '","rowtotal":1,"xorder":",', V.Fixa, '","botoeira":"', V.Botoes, '","chart":"CH', V.Layout, '"}'),
+ V.Visao
+FROM (SELECT 'PD' Visao, N'Pedidos de Compra' Titulo, 'GCPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdLiberaCarteira,cmdEtiqueta' Botoes
+      UNION ALL SELECT 'PR', N'Produtos Comprados', 'GCProdutos', 'Produto', 'cmdExcel,cmdChart,cmdIntegrar'
+      UNION ALL SELECT 'FN', N'Compras por Fornecedor', 'GCFornecedores', 'Colaborador', 'cmdExcel,cmdChart'
+      UNION ALL SELECT 'RQ', N'Produtos Requisitados', 'GCRequisicoes', 'Produto', 'cmdExcel,cmdChart,cmdIntegrar') V
+ CROSS JOIN (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (SELECT 0 b UNION ALL SELECT 2) C
+ CROSS JOIN (SELECT 0 b UNION ALL SELECT 4) D CROSS JOIN (SELECT 0 b UNION ALL SELECT 8) O CROSS JOIN (SELECT 0 b UNION ALL SELECT 16) U
+ CROSS JOIN (SELECT '' Sufixo UNION ALL SELECT '_0' UNION ALL SELECT '_1' UNION ALL SELECT '_2' UNION ALL SELECT '_5') S
+ WHERE V.Visao <> 'RQ' Or (C.b + D.b + O.b + U.b = 0 And S.Sufixo = '')
+GO
