@@ -99,12 +99,12 @@ Partial Public Class CotacaoCompra
         With dt
             Dim Cotacao As Decimal = CDec(.Rows(0)("CotacaoNr"))
 
-            Dim CtrlCab = Me.Controls.OfType(Of Control)().ToList.Where(Function(Ctr) CBool(Ctr.Tag.ToString.IsMatch("#{tab=TabComercialCab}"))).OrderBy(Function(Ctr)
+            Dim CtrlCab = Me.Controls.OfType(Of Control)().ToList.Where(Function(Ctr) CBool(CStr(Ctr.Tag).IsMatch("#{tab=TabComercialCab}"))).OrderBy(Function(Ctr)
                                                                                                                                                          Return Ctr.TabIndex
                                                                                                                                                      End Function)
 
             Dim CtrlEnter = Me.Controls("dkEntrega").Controls("BEntrega").Controls.OfType(Of Control).ToList.Where(Function(Ctr)
-                                                                                                                       Return CBool(Ctr.Tag.ToString.IsMatch("#{Page=1}"))
+                                                                                                                       Return CBool(CStr(Ctr.Tag).IsMatch("#{Page=1}"))
                                                                                                                    End Function).OrderBy(Function(Ctr)
                                                                                                                                              Return Ctr.TabIndex
                                                                                                                                          End Function)
@@ -177,7 +177,7 @@ Partial Public Class CotacaoCompra
         If sender.Text = "" Then Return
         Dim hasNoticia = (Noticia.GetError(sender) <> "")
         Dim CtrlEnablesCotacao = Me.Controls.OfType(Of Control).Where(Function(x As Control)
-                                                                          Return x.Tag.ToString.IsMatch("{tab=TabComercialCab}")
+                                                                          Return CStr(x.Tag).IsMatch("{tab=TabComercialCab}")
                                                                       End Function).ToList
         For Each Ctrl As Control In CtrlEnablesCotacao
             Ctrl.Enabled = Not hasNoticia
@@ -243,6 +243,17 @@ Partial Public Class CotacaoCompra
             dtRemet.Columns(C).AllowDBNull = True
         Next
     End Sub
+    ''' <summary>
+    ''' The company of a new quotation is its acquirer (dtAdqui), which the item look-ups and taxes
+    ''' read; its columns fill the same-named fields, the delivery panel's too.
+    ''' </summary>
+    Private Function PosPVendaNr(ByVal sender As TextBox, ByVal dt As DataTable) As Boolean
+        dtAdqui = dt.Copy
+        Dim CtrlAdqui = Me.Controls.OfType(Of Control).Concat(Me.Controls("dkEntrega").Controls("BEntrega").Controls.OfType(Of Control)).Where(Function(Ctr) Ctr.Tag IsNot Nothing)
+        OForm.Funcs.DROfControls(CtrlAdqui, dt.Rows(0))
+        GetEvento(sender)
+        Return True
+    End Function
     Private Function PosColaboradorNr(ByVal sender As TextBox, ByVal dt As DataTable) As Boolean
 
         TTipForm.SetToolTip(Me.Controls("Colaborador"), "")
@@ -255,7 +266,7 @@ Partial Public Class CotacaoCompra
                 ShowNoticia(sender, "Fornecedor suspenso.")
             Else
 
-                Dim CtrlColab = Me.Controls.OfType(Of Control).ToList.Where(Function(Ctr) CBool(Ctr.Tag.ToString.IsMatch("#{tab=TabRemetente}"))).OrderBy(Function(Ctr)
+                Dim CtrlColab = Me.Controls.OfType(Of Control).ToList.Where(Function(Ctr) CBool(CStr(Ctr.Tag).IsMatch("#{tab=TabRemetente}"))).OrderBy(Function(Ctr)
                                                                                                                                                             Return Ctr.TabIndex
                                                                                                                                                         End Function)
                 OForm.Funcs.DROfControls(CtrlColab, .Rows(0))
@@ -421,9 +432,10 @@ Partial Public Class CotacaoCompra
 End Class
 
 Module StringMatch
-    ''' <summary>True when the text matches the regular expression (used to pick controls by their Tag).</summary>
+    ''' <summary>True when the text matches the regular expression (used to pick controls by their Tag;
+    ''' a control without Tag, as Mono's ErrorProvider icon window beside a field, matches nothing).</summary>
     <Runtime.CompilerServices.Extension()>
     Public Function IsMatch(ByVal s As String, ByVal pattern As String) As Boolean
-        Return Text.RegularExpressions.Regex.IsMatch(s, pattern)
+        Return Text.RegularExpressions.Regex.IsMatch(If(s, ""), pattern)
     End Function
 End Module

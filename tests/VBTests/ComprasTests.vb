@@ -444,4 +444,28 @@ Public Class ComprasTests
             End Using
         End Using
     End Sub
+
+    <Fact>
+    Sub CotacaoCompraGravaNaCarteiraReabreComOFreteCotadoERecusaEmissaoFutura()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.CotacaoCompra)()
+            Dim nr = PedidoGravado(f, c)
+            ' A quotation is an order of the supplier, in the portfolio (-1) with its two items.
+            Assert.Equal("50.25 -1 2", Consulta("Select Concat(VFiscal, ' ', ComprovanteStatus, ' ', (Select Count(*) From PedidoCItem I Where I.Serie=P.Serie And I.PedidoNr=P.PedidoNr)) From PedidoCompra P Where Serie=1 And PedidoNr=@p0 And ColaboradorNr=@p1", nr, c.Fornecedor))
+            Chama(f, "CancelInput")
+            Campo(f, "CotacaoNr", nr.ToString)
+            Assert.Equal("Fornecedor " & c.Tag, f.Controls("Colaborador").Text)
+            Assert.Equal("Carteira", f.Controls("PedidoStatus").Text)
+            Assert.Equal(c.Codigo(1), CType(f.Controls("dgdados"), DataGridView)("Codigo", 2).Value)
+            ' Its items stay as quoted; the supplier's freight of 10,00 is added to it.
+            Campo(f, "Frete", "10")
+            Assert.Equal("60,25", f.Controls("VFiscal").Text)
+            Assert.Empty(Grava(f))
+            Assert.Equal("10.00 60.25 2", Consulta("Select Concat(Frete, ' ', VFiscal, ' ', (Select Count(*) From PedidoCItem I Where I.Serie=P.Serie And I.PedidoNr=P.PedidoNr)) From PedidoCompra P Where Serie=1 And PedidoNr=@p0", nr))
+            ' A quotation dated after today is refused.
+            Campo(f, "CotacaoNr", nr.ToString)
+            Campo(f, "EmitidoEm", Date.Today.AddDays(1).ToString("ddMMyyyy"))
+            Assert.Equal({"Emissão do pedido não pode ser maior que hoje(" & Date.Today.ToShortDateString & ")."}, Grava(f))
+        End Using
+    End Sub
 End Class

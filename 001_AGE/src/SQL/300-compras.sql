@@ -1,6 +1,7 @@
--- Purchasing (issue 15): purchase orders (PedidoCompra and its items), which quotations save too as
--- drafts (ComprovanteStatus -2) until GestaoCompras releases them (-1), requisitions (ReqCompra), the
--- numbering of both (Contadores) and the stored queries of the purchasing screens (FormQuery).
+-- Purchasing (issue 15): purchase orders (PedidoCompra and its items), saved by the order screen as
+-- drafts (ComprovanteStatus -2) until GestaoCompras releases them (-1) and by the quotation screen
+-- straight into the portfolio (-1), requisitions (ReqCompra), the numbering of both (Contadores) and
+-- the stored queries of the purchasing screens (FormQuery).
 
 -- An order of a company (PVendaNr) to a supplier (ColaboradorNr), movement 0 (entry), numbered per
 -- serie from Contadores; a balance order takes a fraction of the original number (1520.01). SerieE
@@ -462,4 +463,13 @@ FROM (SELECT 'PD' Visao, N'Pedidos de Compra' Titulo, 'GCPedidos' Layout, 'Pedid
  CROSS JOIN (SELECT 0 b UNION ALL SELECT 4) D CROSS JOIN (SELECT 0 b UNION ALL SELECT 8) O CROSS JOIN (SELECT 0 b UNION ALL SELECT 16) U
  CROSS JOIN (SELECT '' Sufixo UNION ALL SELECT '_0' UNION ALL SELECT '_1' UNION ALL SELECT '_2' UNION ALL SELECT '_5') S
  WHERE V.Visao <> 'RQ' Or (C.b + D.b + O.b + U.b = 0 And S.Sufixo = '')
+GO
+
+-- Purchase quotation (CotacaoCompra): a quotation is a purchase order (PedidoCompra, numbered as
+-- one) that enters the portfolio (-1) when saved; its look-ups and items are the order screen's
+-- queries (the dictionary names them), CotacaoNr finds it by number with all the order's data.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
+SELECT N'CotacaoCompra', N'1', N'Cotação (pedido de compra) com empresa, fornecedor e entrega',
+ Replace(Replace(Query, N'Select PC.*,', N'Select PC.*, PC.PedidoNr CotacaoNr,'), N'PC.PedidoNr = @PedidoNr', N'PC.PedidoNr = @CotacaoNr'), N'Serie,CotacaoNr,UsuarioNr'
+FROM FormQuery WHERE Consulta = N'PedidoCompra' AND Numero = N'1'
 GO
