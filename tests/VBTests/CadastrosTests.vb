@@ -676,13 +676,13 @@ Public Class CadastrosTests
                 Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
                 Assert.Equal(5500, CInt(Consulta("Select Tara From Veiculos Where ColaboradorNr=@p0 And ChapaVeiculo=@p1", colab, placa)))
                 Assert.True(Valida(f, "ChapaVeiculo", placa))
-                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, ColaboradorNr, ChapaVeiculo) Values ('V', -1, @p0, @p1)", colab, placa)
-                Assert.Equal({"Deseja realmente excluir o Veículo?", "Pedido de Venda V--1, possue esta Transportadora/Placa"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
-                Consulta("Delete From PedidoVenda Where Serie='V' And PedidoNr=-1")
+                Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, ColaboradorNr, ChapaVeiculo) Values (8, -1, 1, 1, @p0, @p1)", colab, placa)
+                Assert.Equal({"Deseja realmente excluir o Veículo?", "Pedido de Venda 8--1.00, possue esta Transportadora/Placa"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Consulta("Delete From PedidoVenda Where Serie=8 And PedidoNr=-1")
                 Assert.Equal({"Deseja realmente excluir o Veículo?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 Assert.Equal(1, CInt(Consulta("Select Count(*) From Veiculos Where ColaboradorNr=@p0", colab)))
             Finally
-                Consulta("Delete From PedidoVenda Where Serie='V' And PedidoNr=-1; Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", colab)
+                Consulta("Delete From PedidoVenda Where Serie=8 And PedidoNr=-1; Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", colab)
             End Try
         End Using
     End Sub
