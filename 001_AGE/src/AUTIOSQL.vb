@@ -485,7 +485,7 @@ DDT3:               Select Case strval <> ""
             If My.Computer.Network.IsAvailable Then
 
                 Try
-                    Dim iPHostEntry As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry("www.google.com")
+                    Dim iPHostEntry As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(My.Settings.HostInternet)
                     Return True
                 Catch ex As Exception
                     If bomsg Then MessageBox.Show(ex.Message, "Conexão Internet", MessageBoxButtons.OK, MessageBoxIcon.None)

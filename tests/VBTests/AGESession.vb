@@ -17,6 +17,13 @@ Friend Module AGESession
             AGE.My.Settings("SMTPHost") = "127.0.0.1"
             AGE.My.Settings("SMTPPorta") = CInt(Ambiente("AGE_SMTP_PORT", "12525"))
             AGE.My.Settings("SMTPSsl") = False
+            ' The web services' stand-ins (stubs/services: the ports after AGE_HTTP_PORT unless set).
+            Dim web = CInt(Ambiente("AGE_HTTP_PORT", "18031"))
+            AGE.My.Settings("URLMercos") = $"http://127.0.0.1:{Ambiente("AGE_MERCOS_PORT", web + 1)}/api/v1/"
+            AGE.My.Settings("URLCorreios") = $"http://127.0.0.1:{Ambiente("AGE_CEP_PORT", web + 2)}/SigepMasterJPA/AtendeClienteService/AtendeCliente"
+            AGE.My.Settings("URLIBGE") = $"http://127.0.0.1:{Ambiente("AGE_IBGE_PORT", web + 3)}/api/v1/localidades/estados/{{0}}/municipios"
+            AGE.My.Settings("URLGTIN") = $"http://127.0.0.1:{Ambiente("AGE_GTIN_PORT", web + 4)}/ws/ccgConsGTIN/ccgConsGTIN.asmx"
+            AGE.My.Settings("HostInternet") = "127.0.0.1"
             ETL.Global.PathXML = Path.Combine(Pasta, "XML") & "\"
             OForm.Funcs.XESeletor(mdi.Controls, "AGEMDI")
             ETL.Global.keyApl = mdi.Controls("IDAPL").Text

@@ -154,6 +154,51 @@ Namespace My
                 Return CType(Me("FTPSenha"),String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://app.mercos.com/api/v1/")>  _
+        Public ReadOnly Property URLMercos() As String
+            Get
+                Return CType(Me("URLMercos"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://apps.correios.com.br/SigepMasterJPA/AtendeClienteService/AtendeCliente")>  _
+        Public ReadOnly Property URLCorreios() As String
+            Get
+                Return CType(Me("URLCorreios"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://servicodados.ibge.gov.br/api/v1/localidades/estados/{0}/municipios")>  _
+        Public ReadOnly Property URLIBGE() As String
+            Get
+                Return CType(Me("URLIBGE"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://dfe-servico.svrs.rs.gov.br/ws/ccgConsGTIN/ccgConsGTIN.asmx")>  _
+        Public ReadOnly Property URLGTIN() As String
+            Get
+                Return CType(Me("URLGTIN"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("www.google.com")>  _
+        Public ReadOnly Property HostInternet() As String
+            Get
+                Return CType(Me("HostInternet"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
