@@ -946,7 +946,7 @@ Public Class Endereco
     Private Async Sub DownMunicipios()
         Cursor.Current = Cursors.WaitCursor
         'https://servicodados.ibge.gov.br/api/v1/localidades/estados/SC/municipios
-        Dim url = String.Format("https://servicodados.ibge.gov.br/api/v1/localidades/estados/{0}/municipios", Controls("UF").Text)
+        Dim url = String.Format(My.Settings.URLIBGE, Controls("UF").Text)
         Dim client As New HttpClient
         client.DefaultRequestHeaders.Add("cache-control", "no-cache")
         Try

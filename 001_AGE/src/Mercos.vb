@@ -44,7 +44,7 @@ Public Class Mercos
         Public MEProd As String
         Public Token As String
         Public Sub New()
-            MEProd = "https://app.mercos.com/api/v1/"
+            MEProd = My.Settings.URLMercos
             Token = "<MERCOS_API_TOKEN>"
         End Sub
     End Class

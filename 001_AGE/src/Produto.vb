@@ -201,7 +201,7 @@ Public Class Produto
                         Dim xmlGtin As XmlDocument = DGCodes.OpenXMLDoc("SOAPGTIN")
                         Dim msgGTIN As XmlNode = xmlGtin.GetElementsByTagName("consGTIN")(0)
                         msgGTIN("GTIN").InnerText = Me.Controls("CodigoBarra").Text
-                        Dim url As String = "https://dfe-servico.svrs.rs.gov.br/ws/ccgConsGTIN/ccgConsGTIN.asmx"
+                        Dim url As String = My.Settings.URLGTIN
                         Dim action As String = "http://www.portalfiscal.inf.br/nfe/wsdl/ccgConsGtin/ccgConsGTIN"
                         Dim objRet As XmlNode = HttpWeb.ResponseNode(xmlGtin, "retConsGTIN", url, action, Cert)
                         Select Case True

@@ -232,24 +232,27 @@ Namespace WSCorreio
     Public Interface AtendeCliente
         <System.ServiceModel.OperationContractAttribute(Action:="", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults:=True)>  _
-        Function consultaCEPAsync(ByVal request As consultaCEPRequest) As System.Threading.Tasks.Task(Of consultaCEPResponse)
+        Function consultaCEP(ByVal request As consultaCEPRequest) As consultaCEPResponse
     End Interface
 
     Partial Public Class AtendeClienteClient
         Inherits System.ServiceModel.ClientBase(Of AtendeCliente)
         Implements AtendeCliente
 
+        ' The service's address is the setting URLCorreios (its default the Correios address, over HTTPS).
         Public Sub New()
-            MyBase.New(New System.ServiceModel.BasicHttpsBinding() With {.MaxReceivedMessageSize = Integer.MaxValue},
-                       New System.ServiceModel.EndpointAddress("https://apps.correios.com.br/SigepMasterJPA/AtendeClienteService/AtendeCliente"))
+            MyBase.New(If(My.Settings.URLCorreios.StartsWith("https:"), CType(New System.ServiceModel.BasicHttpsBinding() With {.MaxReceivedMessageSize = Integer.MaxValue}, System.ServiceModel.Channels.Binding),
+                          New System.ServiceModel.BasicHttpBinding() With {.MaxReceivedMessageSize = Integer.MaxValue}),
+                       New System.ServiceModel.EndpointAddress(My.Settings.URLCorreios))
         End Sub
 
-        Private Function AtendeCliente_consultaCEPAsync(ByVal request As consultaCEPRequest) As System.Threading.Tasks.Task(Of consultaCEPResponse) Implements AtendeCliente.consultaCEPAsync
-            Return MyBase.Channel.consultaCEPAsync(request)
+        Private Function AtendeCliente_consultaCEP(ByVal request As consultaCEPRequest) As consultaCEPResponse Implements AtendeCliente.consultaCEP
+            Return MyBase.Channel.consultaCEP(request)
         End Function
 
+        ' Mono's WCF channels have no Task-based operations: the call runs synchronously on a task.
         Public Function consultaCEPAsync(ByVal cep As String) As System.Threading.Tasks.Task(Of consultaCEPResponse)
-            Return CType(Me, AtendeCliente).consultaCEPAsync(New consultaCEPRequest With {.cep = cep})
+            Return System.Threading.Tasks.Task.Run(Function() CType(Me, AtendeCliente).consultaCEP(New consultaCEPRequest With {.cep = cep}))
         End Function
     End Class
 End Namespace
