@@ -1,4 +1,4 @@
-# Stand-in for SEFAZ's centralized GTIN register query (CCG, ccgConsGTIN, SOAP) that the product
+# Stand-in for SEFAZ's centralized GTIN register query (CCG, ccgConsGTIN, SOAP 1.1) that the product
 # screen calls (Produto.ValidaGTIN through FenvaRa.HttpWeb with XML\SOAPGTIN.xml). It reads the GTIN
 # of the consGTIN it receives and answers a retConsGTIN: the product's name, NCM and GTIN type from
 # gtins.json beside it; the rejection for a GTIN whose length or check digit is wrong, or that the
@@ -14,10 +14,10 @@ from xml.sax.saxutils import escape
 
 with open(os.path.join(os.path.dirname(os.path.abspath(__file__)), 'gtins.json'), encoding='utf-8') as f:
     GTINS = json.load(f)
-ENVELOPE = ('<?xml version="1.0" encoding="utf-8"?><soap12:Envelope xmlns:soap12="http://www.w3.org/2003/05/soap-envelope">'
-            '<soap12:Body><ccgConsGTINResponse xmlns="http://www.portalfiscal.inf.br/nfe/wsdl/ccgConsGtin"><nfeResultMsg>'
+ENVELOPE = ('<?xml version="1.0" encoding="utf-8"?><soap:Envelope xmlns:soap="http://schemas.xmlsoap.org/soap/envelope/">'
+            '<soap:Body><ccgConsGTINResponse xmlns="http://www.portalfiscal.inf.br/nfe/wsdl/ccgConsGtin"><nfeResultMsg>'
             '<retConsGTIN versao="1.00" xmlns="http://www.portalfiscal.inf.br/nfe">%s</retConsGTIN>'
-            '</nfeResultMsg></ccgConsGTINResponse></soap12:Body></soap12:Envelope>')
+            '</nfeResultMsg></ccgConsGTINResponse></soap:Body></soap:Envelope>')
 
 
 def check_digit_ok(gtin):
@@ -41,7 +41,7 @@ class Handler(BaseHTTPRequestHandler):
             fields += [('tpGTIN', g.get('tpGTIN', str(len(gtin)))), ('xProd', g['xProd']), ('NCM', g['NCM'])]
         data = (ENVELOPE % ''.join('<%s>%s</%s>' % (k, escape(v), k) for k, v in fields)).encode('utf-8')
         self.send_response(200)
-        self.send_header('Content-Type', 'application/soap+xml; charset=utf-8')
+        self.send_header('Content-Type', 'text/xml; charset=utf-8')
         self.send_header('Content-Length', str(len(data)))
         self.end_headers()
         self.wfile.write(data)

@@ -93,4 +93,31 @@ Public Class IntegracoesTests
             limpa()
         End Try
     End Sub
+
+    ''' <summary>A PFX (PIN 1234) for the company certificate the GTIN query asks for.</summary>
+    Private Const Certificado As String = "MIIGEQIBAzCCBdcGCSqGSIb3DQEHAaCCBcgEggXEMIIFwDCCAr8GCSqGSIb3DQEHBqCCArAwggKsAgEAMIICpQYJKoZIhvcNAQcBMBwGCiqGSIb3DQEMAQMwDgQIO6RPIOqBZUgCAggAgIICeFszYuFeJhFrhu9bFhNjn47MVTvpDFhLv69mgqNhHwO4+jELW6EmsNDzrWeVNs/OFEyqQf5gI9G//cDVNph4TvSSmUYT8nBo1yag/53J5sbMBbqJaeIk59334sIRpLmyatjDOdCZLGwn+1uAdnGj/hL676S3TsJny1oW8mwvcKwY+TJxjBc6OIF97WjsyaZ3ePdWPRbWfkuENJNQHP1+p5+9GawreTOYN6Y0vvHoVzObzSI+HYyg8oY9GOobDg0oPVHeXRrm6R1kf+yTpkPV4CrvDdtpIktVATHlVJb44AGGIWpRS+v+ETr03Ilamn3WaklYMRiOCCF+5mnif3Iq2Pm9o/9QAX6dIjo7PD2DDRX6B/6lNQcOlS2yk3NDocRguEToEm6PhtR3Cd5yDmNQmUaCxuNlDlmksEbD409NhuZ7+WcTpa/L2AuDgH0rHBA2xy5kv3t3lEQQkejs2prawLcv7MWYUVd4dl/LsvhD6AeQobtcVGrCE2WrSqMVBFjk+yFFg+jcpgiJMy4pM5vy3S+v+g66j3tVv3Kp2VIHADikPV+SU5GxvY1wFRpkt32eSgwb0F6oRs8XxCsC2jSB2JVeZhyPycnr8FQOvb1mlQDQ24nh1yObGlfekTNQjGjy569qgRGMybbAWSMpL6XtGLXeMf6CYIB5iapwGdbQeuuCkzEeUm3Mu6luZ04Ra630eiJoWn3CIPNJAKdeREh8s5mrRpqMJQSmec/pGhBd1UQUoiMS8N4PlA2ztEo9hbobEsOnD0R0dlj9xp2KMtPqIQz7o1AbuzGi+uG9Qc8p0ekCqOFZH6JvVzd4a+3prwXUzUWTdTapRFYqMIIC+QYJKoZIhvcNAQcBoIIC6gSCAuYwggLiMIIC3gYLKoZIhvcNAQwKAQKgggKmMIICojAcBgoqhkiG9w0BDAEDMA4ECNuo0AhHQN8sAgIIAASCAoCzib0x2d7zk+pVhEBzJft+JWEl0ChBvyoBjJQ+7fjrt2GFlYnjDo0MgPLUSIpZEutgJ1TTmf8QJjH33Lk98DIDUO4d19UaUJuOI01IOxWOQJh9hFu8QaXhM0D61pNZi5fylQN+PevaiQR/PW4G970v1lcBvUTDaK6YZMhMRsojeMH6FiqB3CI9IKvhe532hvHR/E0aCiZe3sFMvHBzDlV23rRAsMRiNSJRCxe4Bg6HzXmL3CMOWxecNmGUajHKt0PHA4XVQ8rfSPhcOlg7KOyBtnZnc90oG6/W0G//nMpxXBWM/esjL7oJ1hP20AbyiGBWqv82Istw4teFtK4ZPOO2xKgvnf6is0PblQZ8tpRBs8Ehm+HGSU+nEf2k9qOeOcOnuKR9qDp1lEFQ+5LEewycnf5z9EaYneXeextCQGyXxeTTjUTlpy5fEAkumh/5A1t4Gv8w2AjDoFxRxLh+bIg8yAJcMICiIMXJxWcB1//Wa0QlFcZeyKsFnPd3/nrfdZGeayQLBsbkEgXEhKvxb4MjK95kGQAThQPnZyBiIuSwnXHEX97vBDUlxgNFUKU/AK52LYRSPOlD2tWWVgMX3sUUupRL9zcfjFtRw/sUmR3L23FhxU4m1OygZeS5K2drvL1jldw/iv3+/748XukJmr/aEikrgl8lwoltdtX9blzOTgOG+7LA4e68o8HbkCeFG4kgEeHXoBQUSigeolHjizvAo+O+58MPbl0BzqUEToQajwx29uJKffConCjRhsdqm9cNkDB9+CC1/BjgTvupGslI3MS0hy9Gnd0HpO2FbrIE5KRVvhsaWCBjN3DeqRsjs8nV28Lb8wEEP9R7F547U3V7MSUwIwYJKoZIhvcNAQkVMRYEFHERItKOq+NDDvHsl6o9RwzFjkxJMDEwITAJBgUrDgMCGgUABBSxpP3Bj/RGuEgqJTDXRO2wk89wFQQINjwd9r/huDQCAggA"
+
+    <Fact>
+    Sub ProdutoValidaGTINConhecidoERecusaDigitoErradoEDesconhecido()
+        Assert.True(Login("admin", "admin"))
+        MainWindow().Controls("CallFunctions").Text = "1"
+        Consulta("Update PVenda Set CertDigital=@p0, NFePIN=@p1 Where PVendaNr=1", Convert.FromBase64String(Certificado), AGE.AUTIOSQL.Codpwds("1234"))
+        Try
+            Using f = Abre(Of AGE.Produto)()
+                Dim valida = Function(gtin As String) As List(Of String)
+                                 f.Controls("CodigoBarra").Text = gtin
+                                 Return Mensagens(Sub() Chama(f, "ValidaGTIN", f.Controls("cmdGTIN")))
+                             End Function
+                f.Controls("Produto").Text = "ACHOCOLATADO EM PO 400G"
+                f.Controls("IPICodigo").Text = "18069090"
+                Assert.Equal({"Resultado pesquisa base de dados CCG:" & vbCr & vbCr & "Produto: ACHOCOLATADO EM PO 400G" & vbCr & vbCr & "NCM: 18069000" & vbCr & vbCr &
+                              vbCr & vbCr & "-NCM atual do produto diverge do registrado pelo dono da marca!"}, valida("7891000100103"))
+                Assert.Equal({"Rejeição: GTIN inválido (tamanho ou dígito verificador)"}, valida("7891000100104"))
+                Assert.Equal({"Rejeição: GTIN inexistente no Cadastro Centralizado de GTIN"}, valida("7891000100110"))
+                Assert.Empty(valida("SEM GTIN"))
+            End Using
+        Finally
+            Consulta("Update PVenda Set CertDigital=NULL, NFePIN=NULL Where PVendaNr=1")
+        End Try
+    End Sub
 End Class
