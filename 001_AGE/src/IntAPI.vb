@@ -279,7 +279,7 @@ Public Class IntAPI
             Next
         End With
         ' The last visible column takes up the remaining width.
-        Dim lc As DataGridViewColumn = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        Dim lc As DataGridViewColumn = dgDados.VisibleColumns.LastOrDefault
         lc.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
 

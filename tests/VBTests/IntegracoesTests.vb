@@ -120,4 +120,50 @@ Public Class IntegracoesTests
             Consulta("Update PVenda Set CertDigital=NULL, NFePIN=NULL Where PVendaNr=1")
         End Try
     End Sub
+
+    Private Shared Function LinhaAPI(f As Form, aplicacao As String) As DataGridViewRow
+        Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells("Aplicacao").Value = aplicacao)
+    End Function
+
+    <Fact>
+    Sub IntAPIGravaAAplicacaoComTokensCifradosEditaEExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim transacao = Consulta("Insert Into IndPres (Transacao, IndPres) Values (@p0, 9); Select SCOPE_IDENTITY()", Unico("Venda externa "))
+        Try
+            Using f = Abre(Of AGE.IntAPI)()
+                Assert.True(Digita(f, "PVendaNr", "1"))
+                Assert.Equal("Empresa Modelo Ltda", f.Controls("PVenda").Text)
+                Assert.True(Digita(f, "Aplicacao", "Mercos"))
+                f.Controls("URL").Text = "http://127.0.0.1/api/v1/"
+                f.Controls("AToken").Text = "token-aplicacao"
+                f.Controls("CToken").Text = "token-empresa"
+                Assert.True(Digita(f, "TransacaoNr", transacao.ToString))
+                Assert.Empty(Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns"))))
+                Assert.NotEqual("token-aplicacao", Consulta("Select AToken From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'"))
+                Assert.Equal(CInt(transacao), CInt(Consulta("Select TransacaoNr From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'")))
+                Assert.NotNull(LinhaAPI(f, "Mercos"))
+                Assert.Equal("", f.Controls("Aplicacao").Text)
+
+                Chama(f, "DG_DblClick", LinhaAPI(f, "Mercos"))
+                Assert.Equal({"token-aplicacao", "token-empresa"}, {f.Controls("AToken").Text, f.Controls("CToken").Text})
+                f.ActiveControl = f.Controls("URL")
+                f.Controls("URL").Text = "http://127.0.0.1:1/api/v1/"
+                Assert.Empty(Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns"))))
+                Assert.Equal("http://127.0.0.1:1/api/v1/", Consulta("Select URL From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'"))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From WebAPI Where PVendaNr=1")))
+
+                f.Controls("Aplicacao").Text = ""
+                Assert.True(Digita(f, "Aplicacao", "Mercos"))
+                f.Controls("URL").Text = ""
+                Assert.Equal({"Necessário informar."}, Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns"))))
+
+                f.ActiveControl = f.Controls("dgdados")
+                Assert.Equal({"Confirma exclusão da Aplicação Mercos?"}, Mensagens(Sub() Chama(f, "RemoveRow", LinhaAPI(f, "Mercos")), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From WebAPI Where PVendaNr=1")))
+                Assert.Null(LinhaAPI(f, "Mercos"))
+            End Using
+        Finally
+            Consulta("Delete From WebAPI Where PVendaNr=1; Delete From IndPres Where TransacaoNr=@p0", transacao)
+        End Try
+    End Sub
 End Class
