@@ -382,7 +382,7 @@ Partial Public Class IntMercos
             ' If idIntegrado is Nothing, status_id is left out of the body.
             Dim settings As New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore}
             Dim json As String = JsonConvert.SerializeObject(body, settings)
-            Dim url As String = $"{clsurl.MEProd}v1/pedidos/{id}/status"
+            Dim url As String = $"{clsurl.MEProd}pedidos/{id}/status"
 
             ' Running the request on the thread pool keeps the await from needing the UI thread
             ' that is blocked in Wait.

@@ -15,9 +15,9 @@ Module Integracao
         Dim cMens As String = ""
         Dim MainString As String = ""
 
-        ' Only companies with TokenMercos, AppMercos and URLMercos all filled take part. Columns
-        ' are read by position below: 0 number, 1 company token, 2 application token, 3 base URL.
-        tbl = AUTIOSQL.RetDataTable("Select PVendaNr,TokenMercos,AppMercos,URLMercos From PVenda Where not IsNull(TokenMercos,'')='' and not IsNull(AppMercos,'')='' and not IsNull(URLMercos,'')='' Order By PVendaNr", Nothing, Nothing, 1, False, False)
+        ' Only companies whose Mercos app (IntAPI, WebAPI) has both tokens and the URL take part.
+        ' Columns are read by position below: 0 number, 1 company token, 2 application token, 3 base URL.
+        tbl = AUTIOSQL.RetDataTable("Select PVendaNr,CToken TokenMercos,AToken AppMercos,URL URLMercos From WebAPI Where Aplicacao='Mercos' And not IsNull(CToken,'')='' and not IsNull(AToken,'')='' and not IsNull(URL,'')='' Order By PVendaNr", Nothing, Nothing, 1, False, False)
         AGEDeclares.Mula.var = ""
         My.Forms.AGEMDI.CallFunctions.Text = finalurl
 

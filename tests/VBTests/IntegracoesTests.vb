@@ -166,4 +166,45 @@ Public Class IntegracoesTests
             Consulta("Delete From WebAPI Where PVendaNr=1; Delete From IndPres Where TransacaoNr=@p0", transacao)
         End Try
     End Sub
+
+    ''' <summary>The Mercos stand-in's records (stubs/services keeps them under AGE_DATA).</summary>
+    Private Shared ReadOnly PastaMercos As String = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mercos")
+
+    ''' <summary>The company's Mercos app (IntAPI's WebAPI row, tokens ciphered) pointed at the stand-in; gives back a clean-up.</summary>
+    Private Shared Function AppMercos(Optional transacao As Object = Nothing, Optional integrado As String = Nothing) As Action
+        Assert.True(Login("admin", "admin"))
+        MainWindow().Controls("CallFunctions").Text = "1"
+        Dim a = AGE.AUTIOSQL.Codpwds("app-teste")
+        MainWindow().Controls("CallFunctions").Text = "1"
+        Dim c = AGE.AUTIOSQL.Codpwds("empresa-teste")
+        Consulta("Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'; Insert Into WebAPI (PVendaNr, Aplicacao, URL, AToken, CToken, TransacaoNr, Integrado) Values (1, 'Mercos', @p0, @p1, @p2, @p3, @p4)",
+                 AGE.My.Settings.URLMercos, a, c, If(transacao, DBNull.Value), If(integrado, DBNull.Value))
+        Return Sub() Consulta("Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'")
+    End Function
+
+    ''' <summary>A record of the Mercos stand-in, as a seller's app or an earlier export left it there.</summary>
+    Private Shared Function RegistroMercos(recurso As String, json As String) As String
+        Directory.CreateDirectory(Path.Combine(PastaMercos, recurso))
+        Dim id = New Random().Next(100000, 999999).ToString
+        File.WriteAllText(Path.Combine(PastaMercos, recurso, id & ".json"), json.Replace("@id", id))
+        Return id
+    End Function
+
+    Private Shared Function LeMercos(recurso As String, id As String) As Newtonsoft.Json.Linq.JObject
+        Return Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(PastaMercos, recurso, id & ".json")))
+    End Function
+
+    <Fact>
+    Sub ExclusaoSincronizaOPlanoNoMercosDaEmpresa()
+        Dim limpa = AppMercos()
+        Dim id = RegistroMercos("condicoes_pagamento", "{""id"": @id, ""nome"": ""30/60"", ""valor_minimo"": 0, ""excluido"": false}")
+        Try
+            Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(New AGE.Mercos.MEPlanoPagto With {.nome = "30/60", .valor_minimo = 0, .excluido = True})
+            Assert.True(AGE.Integracao.MEDelClasses("condicoes_pagamento/" & id, json))
+            Assert.True(CBool(LeMercos("condicoes_pagamento", id)("excluido")))
+        Finally
+            File.Delete(Path.Combine(PastaMercos, "condicoes_pagamento", id & ".json"))
+            limpa()
+        End Try
+    End Sub
 End Class
