@@ -1,0 +1,210 @@
+''' <summary>
+''' The integrations through the screens' own handlers: the Correios CEP and IBGE look-ups of the
+''' address screen, the GTIN check of the product screen, the API apps, the Mercos sync and the
+''' deletion syncs, the exchange query, e-mail, Excel export and printing, against the stand-ins of
+''' stubs/services.
+''' </summary>
+Public Class IntegracoesTests
+    Private Shared Function Abre(Of T As {Form, New})() As T
+        Assert.True(Login("admin", "admin"))
+        Dim f As New T
+        f.Show(MainWindow())
+        Assert.False(f.IsDisposed)
+        Return f
+    End Function
+
+    Private Shared Function Unico(prefixo As String) As String
+        Return prefixo & Guid.NewGuid.ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>Types the value and leaves the field as the user does: its Get or callfunction runs.</summary>
+    Private Shared Function Digita(f As Form, campo As String, valor As String) As Boolean
+        Dim c = f.Controls.Find(campo, True).First
+        c.Text = valor
+        Return OForm.Funcs.VDActiveControl(c)
+    End Function
+
+    ''' <summary>Keeps the window's messages going until pronto holds (work the code left running after an Await).</summary>
+    Private Shared Sub Espera(pronto As Func(Of Boolean))
+        Dim limite = Now.AddSeconds(30)
+        While Not pronto() And Now < limite
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    ''' <summary>A UF and municipality of the stand-ins' data, inserted when the database lacks them; gives back a clean-up.</summary>
+    Private Shared Function Municipio(uf As String, nome As String) As Action
+        Assert.True(Login("admin", "admin"))
+        Dim novaUF = Consulta("Select Count(*) From UFS Where Pais='Brasil' And UF=@p0", uf) = 0
+        If novaUF Then Consulta("Insert Into UFS (Pais, UF, Descricao) Values ('Brasil', @p0, @p0)", uf)
+        Dim mun = Consulta("Select MunicipioNr From Municipio Where Pais='Brasil' And UF=@p0 And Municipio=@p1", uf, nome)
+        Dim novo = mun Is Nothing
+        If novo Then mun = Consulta("Insert Into Municipio (Pais, UF, Municipio) Values ('Brasil', @p0, @p1); Select SCOPE_IDENTITY()", uf, nome)
+        Return Sub()
+                   Consulta("Delete From Endereco Where MunicipioNr=@p0", mun)
+                   If novo Then Consulta("Delete From Municipio Where MunicipioNr=@p0", mun)
+                   If novaUF Then Consulta("Delete From UFS Where Pais='Brasil' And UF=@p0", uf)
+               End Sub
+    End Function
+
+    <Fact>
+    Sub EnderecoPreencheDoCEPDosCorreiosERecusaCEPDesconhecido()
+        Dim limpa = Municipio("SC", "Florianópolis")
+        Try
+            Using f = Abre(Of AGE.Endereco)()
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.True(Digita(f, "CEP", "88010001"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetCEPCorreio", f.Controls("CEPCorreio"))))
+                Assert.Equal({"SC", "Florianópolis", "Rua", "Felipe Schmidt", "Centro", "- até 357/358"},
+                             {"UF", "Municipio", "Logradouro", "Endereco", "Bairro", "Altura"}.Select(Function(c) f.Controls(c).Text))
+                Assert.False(f.Controls("CEPCorreio").Enabled)
+
+                Chama(f, "CancelInput", True)
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.True(Digita(f, "CEP", "88010999"))
+                Assert.Equal({"Não foi possível localizar CEP."}, Mensagens(Sub() Chama(f, "GetCEPCorreio", f.Controls("CEPCorreio"))))
+                Assert.Equal("", f.Controls("CEP").Text)
+            End Using
+        Finally
+            limpa()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub EnderecoBaixaOsMunicipiosDaUFDoIBGE()
+        Dim limpa = Municipio("PR", "Curitiba")
+        Dim antes = Consulta("Select Count(*) From Municipio Where Pais='Brasil' And UF='PR'")
+        Try
+            Using f = Abre(Of AGE.Endereco)()
+                Assert.True(Digita(f, "Pais", "Brasil"))
+                Assert.True(Digita(f, "UF", "PR"))
+                Dim vistas = Mensagens(Sub()
+                                           Chama(f, "DownIBGEMunicipios", f.Controls("DownMunicipio"))
+                                           Espera(Function() Application.OpenForms.Cast(Of Form).Any(Function(x) x.GetType.Name = "MessageBoxForm"))
+                                       End Sub)
+                Assert.Equal({"Atualizado(s) 2, municípios."}, vistas)
+            End Using
+            Assert.Equal(4106902, CInt(Consulta("Select MunIBGE From Municipio Where Pais='Brasil' And UF='PR' And Municipio='Curitiba'")))
+            Assert.Equal(4113700, CInt(Consulta("Select MunIBGE From Municipio Where Pais='Brasil' And UF='PR' And Municipio='Londrina'")))
+            Assert.Equal(antes + 1, CInt(Consulta("Select Count(*) From Municipio Where Pais='Brasil' And UF='PR'")))
+        Finally
+            Consulta("Delete From Municipio Where Pais='Brasil' And UF='PR' And Municipio='Londrina'")
+            limpa()
+        End Try
+    End Sub
+
+    ''' <summary>A PFX (PIN 1234) for the company certificate the GTIN query asks for.</summary>
+    Private Const Certificado As String = "MIIGEQIBAzCCBdcGCSqGSIb3DQEHAaCCBcgEggXEMIIFwDCCAr8GCSqGSIb3DQEHBqCCArAwggKsAgEAMIICpQYJKoZIhvcNAQcBMBwGCiqGSIb3DQEMAQMwDgQIO6RPIOqBZUgCAggAgIICeFszYuFeJhFrhu9bFhNjn47MVTvpDFhLv69mgqNhHwO4+jELW6EmsNDzrWeVNs/OFEyqQf5gI9G//cDVNph4TvSSmUYT8nBo1yag/53J5sbMBbqJaeIk59334sIRpLmyatjDOdCZLGwn+1uAdnGj/hL676S3TsJny1oW8mwvcKwY+TJxjBc6OIF97WjsyaZ3ePdWPRbWfkuENJNQHP1+p5+9GawreTOYN6Y0vvHoVzObzSI+HYyg8oY9GOobDg0oPVHeXRrm6R1kf+yTpkPV4CrvDdtpIktVATHlVJb44AGGIWpRS+v+ETr03Ilamn3WaklYMRiOCCF+5mnif3Iq2Pm9o/9QAX6dIjo7PD2DDRX6B/6lNQcOlS2yk3NDocRguEToEm6PhtR3Cd5yDmNQmUaCxuNlDlmksEbD409NhuZ7+WcTpa/L2AuDgH0rHBA2xy5kv3t3lEQQkejs2prawLcv7MWYUVd4dl/LsvhD6AeQobtcVGrCE2WrSqMVBFjk+yFFg+jcpgiJMy4pM5vy3S+v+g66j3tVv3Kp2VIHADikPV+SU5GxvY1wFRpkt32eSgwb0F6oRs8XxCsC2jSB2JVeZhyPycnr8FQOvb1mlQDQ24nh1yObGlfekTNQjGjy569qgRGMybbAWSMpL6XtGLXeMf6CYIB5iapwGdbQeuuCkzEeUm3Mu6luZ04Ra630eiJoWn3CIPNJAKdeREh8s5mrRpqMJQSmec/pGhBd1UQUoiMS8N4PlA2ztEo9hbobEsOnD0R0dlj9xp2KMtPqIQz7o1AbuzGi+uG9Qc8p0ekCqOFZH6JvVzd4a+3prwXUzUWTdTapRFYqMIIC+QYJKoZIhvcNAQcBoIIC6gSCAuYwggLiMIIC3gYLKoZIhvcNAQwKAQKgggKmMIICojAcBgoqhkiG9w0BDAEDMA4ECNuo0AhHQN8sAgIIAASCAoCzib0x2d7zk+pVhEBzJft+JWEl0ChBvyoBjJQ+7fjrt2GFlYnjDo0MgPLUSIpZEutgJ1TTmf8QJjH33Lk98DIDUO4d19UaUJuOI01IOxWOQJh9hFu8QaXhM0D61pNZi5fylQN+PevaiQR/PW4G970v1lcBvUTDaK6YZMhMRsojeMH6FiqB3CI9IKvhe532hvHR/E0aCiZe3sFMvHBzDlV23rRAsMRiNSJRCxe4Bg6HzXmL3CMOWxecNmGUajHKt0PHA4XVQ8rfSPhcOlg7KOyBtnZnc90oG6/W0G//nMpxXBWM/esjL7oJ1hP20AbyiGBWqv82Istw4teFtK4ZPOO2xKgvnf6is0PblQZ8tpRBs8Ehm+HGSU+nEf2k9qOeOcOnuKR9qDp1lEFQ+5LEewycnf5z9EaYneXeextCQGyXxeTTjUTlpy5fEAkumh/5A1t4Gv8w2AjDoFxRxLh+bIg8yAJcMICiIMXJxWcB1//Wa0QlFcZeyKsFnPd3/nrfdZGeayQLBsbkEgXEhKvxb4MjK95kGQAThQPnZyBiIuSwnXHEX97vBDUlxgNFUKU/AK52LYRSPOlD2tWWVgMX3sUUupRL9zcfjFtRw/sUmR3L23FhxU4m1OygZeS5K2drvL1jldw/iv3+/748XukJmr/aEikrgl8lwoltdtX9blzOTgOG+7LA4e68o8HbkCeFG4kgEeHXoBQUSigeolHjizvAo+O+58MPbl0BzqUEToQajwx29uJKffConCjRhsdqm9cNkDB9+CC1/BjgTvupGslI3MS0hy9Gnd0HpO2FbrIE5KRVvhsaWCBjN3DeqRsjs8nV28Lb8wEEP9R7F547U3V7MSUwIwYJKoZIhvcNAQkVMRYEFHERItKOq+NDDvHsl6o9RwzFjkxJMDEwITAJBgUrDgMCGgUABBSxpP3Bj/RGuEgqJTDXRO2wk89wFQQINjwd9r/huDQCAggA"
+
+    <Fact>
+    Sub ProdutoValidaGTINConhecidoERecusaDigitoErradoEDesconhecido()
+        Assert.True(Login("admin", "admin"))
+        MainWindow().Controls("CallFunctions").Text = "1"
+        Consulta("Update PVenda Set CertDigital=@p0, NFePIN=@p1 Where PVendaNr=1", Convert.FromBase64String(Certificado), AGE.AUTIOSQL.Codpwds("1234"))
+        Try
+            Using f = Abre(Of AGE.Produto)()
+                Dim valida = Function(gtin As String) As List(Of String)
+                                 f.Controls("CodigoBarra").Text = gtin
+                                 Return Mensagens(Sub() Chama(f, "ValidaGTIN", f.Controls("cmdGTIN")))
+                             End Function
+                f.Controls("Produto").Text = "ACHOCOLATADO EM PO 400G"
+                f.Controls("IPICodigo").Text = "18069090"
+                Assert.Equal({"Resultado pesquisa base de dados CCG:" & vbCr & vbCr & "Produto: ACHOCOLATADO EM PO 400G" & vbCr & vbCr & "NCM: 18069000" & vbCr & vbCr &
+                              vbCr & vbCr & "-NCM atual do produto diverge do registrado pelo dono da marca!"}, valida("7891000100103"))
+                Assert.Equal({"Rejeição: GTIN inválido (tamanho ou dígito verificador)"}, valida("7891000100104"))
+                Assert.Equal({"Rejeição: GTIN inexistente no Cadastro Centralizado de GTIN"}, valida("7891000100110"))
+                Assert.Empty(valida("SEM GTIN"))
+            End Using
+        Finally
+            Consulta("Update PVenda Set CertDigital=NULL, NFePIN=NULL Where PVendaNr=1")
+        End Try
+    End Sub
+
+    Private Shared Function LinhaAPI(f As Form, aplicacao As String) As DataGridViewRow
+        Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells("Aplicacao").Value = aplicacao)
+    End Function
+
+    <Fact>
+    Sub IntAPIGravaAAplicacaoComTokensCifradosEditaEExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim transacao = Consulta("Insert Into IndPres (Transacao, IndPres) Values (@p0, 9); Select SCOPE_IDENTITY()", Unico("Venda externa "))
+        Try
+            Using f = Abre(Of AGE.IntAPI)()
+                Assert.True(Digita(f, "PVendaNr", "1"))
+                Assert.Equal("Empresa Modelo Ltda", f.Controls("PVenda").Text)
+                Assert.True(Digita(f, "Aplicacao", "Mercos"))
+                f.Controls("URL").Text = "http://127.0.0.1/api/v1/"
+                f.Controls("AToken").Text = "token-aplicacao"
+                f.Controls("CToken").Text = "token-empresa"
+                Assert.True(Digita(f, "TransacaoNr", transacao.ToString))
+                Assert.Empty(Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns"))))
+                Assert.NotEqual("token-aplicacao", Consulta("Select AToken From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'"))
+                Assert.Equal(CInt(transacao), CInt(Consulta("Select TransacaoNr From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'")))
+                Assert.NotNull(LinhaAPI(f, "Mercos"))
+                Assert.Equal("", f.Controls("Aplicacao").Text)
+
+                Chama(f, "DG_DblClick", LinhaAPI(f, "Mercos"))
+                Assert.Equal({"token-aplicacao", "token-empresa"}, {f.Controls("AToken").Text, f.Controls("CToken").Text})
+                f.ActiveControl = f.Controls("URL")
+                f.Controls("URL").Text = "http://127.0.0.1:1/api/v1/"
+                Assert.Empty(Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns"))))
+                Assert.Equal("http://127.0.0.1:1/api/v1/", Consulta("Select URL From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'"))
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From WebAPI Where PVendaNr=1")))
+
+                f.Controls("Aplicacao").Text = ""
+                Assert.True(Digita(f, "Aplicacao", "Mercos"))
+                f.Controls("URL").Text = ""
+                Assert.Equal({"Necessário informar."}, Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns"))))
+
+                f.ActiveControl = f.Controls("dgdados")
+                Assert.Equal({"Confirma exclusão da Aplicação Mercos?"}, Mensagens(Sub() Chama(f, "RemoveRow", LinhaAPI(f, "Mercos")), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From WebAPI Where PVendaNr=1")))
+                Assert.Null(LinhaAPI(f, "Mercos"))
+            End Using
+        Finally
+            Consulta("Delete From WebAPI Where PVendaNr=1; Delete From IndPres Where TransacaoNr=@p0", transacao)
+        End Try
+    End Sub
+
+    ''' <summary>The Mercos stand-in's records (stubs/services keeps them under AGE_DATA).</summary>
+    Private Shared ReadOnly PastaMercos As String = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mercos")
+
+    ''' <summary>The company's Mercos app (IntAPI's WebAPI row, tokens ciphered) pointed at the stand-in; gives back a clean-up.</summary>
+    Private Shared Function AppMercos(Optional transacao As Object = Nothing, Optional integrado As String = Nothing) As Action
+        Assert.True(Login("admin", "admin"))
+        MainWindow().Controls("CallFunctions").Text = "1"
+        Dim a = AGE.AUTIOSQL.Codpwds("app-teste")
+        MainWindow().Controls("CallFunctions").Text = "1"
+        Dim c = AGE.AUTIOSQL.Codpwds("empresa-teste")
+        Consulta("Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'; Insert Into WebAPI (PVendaNr, Aplicacao, URL, AToken, CToken, TransacaoNr, Integrado) Values (1, 'Mercos', @p0, @p1, @p2, @p3, @p4)",
+                 AGE.My.Settings.URLMercos, a, c, If(transacao, DBNull.Value), If(integrado, DBNull.Value))
+        Return Sub() Consulta("Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'")
+    End Function
+
+    ''' <summary>A record of the Mercos stand-in, as a seller's app or an earlier export left it there.</summary>
+    Private Shared Function RegistroMercos(recurso As String, json As String) As String
+        Directory.CreateDirectory(Path.Combine(PastaMercos, recurso))
+        Dim id = New Random().Next(100000, 999999).ToString
+        File.WriteAllText(Path.Combine(PastaMercos, recurso, id & ".json"), json.Replace("@id", id))
+        Return id
+    End Function
+
+    Private Shared Function LeMercos(recurso As String, id As String) As Newtonsoft.Json.Linq.JObject
+        Return Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(PastaMercos, recurso, id & ".json")))
+    End Function
+
+    <Fact>
+    Sub ExclusaoSincronizaOPlanoNoMercosDaEmpresa()
+        Dim limpa = AppMercos()
+        Dim id = RegistroMercos("condicoes_pagamento", "{""id"": @id, ""nome"": ""30/60"", ""valor_minimo"": 0, ""excluido"": false}")
+        Try
+            Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(New AGE.Mercos.MEPlanoPagto With {.nome = "30/60", .valor_minimo = 0, .excluido = True})
+            Assert.True(AGE.Integracao.MEDelClasses("condicoes_pagamento/" & id, json))
+            Assert.True(CBool(LeMercos("condicoes_pagamento", id)("excluido")))
+        Finally
+            File.Delete(Path.Combine(PastaMercos, "condicoes_pagamento", id & ".json"))
+            limpa()
+        End Try
+    End Sub
+End Class
