@@ -357,8 +357,9 @@ Public Class AGENFe
                 cls.Medicamento.Add(med)
             End If
 
-            ' Lots are matched by the Item column. An item without lots gets an empty Rastro list.
-            Dim _LoteRows = dtLote.Select($"Item={dri("Item")}").ToList
+            ' Lots are matched by the Item column. An item without lots, or a note whose lots were not
+            ' read (an empty table without columns), gets an empty Rastro list.
+            Dim _LoteRows = If(dtLote.Columns.Contains("Item"), dtLote.Select($"Item={dri("Item")}").ToList, New List(Of DataRow))
             For Each rowParent In _LoteRows
                 Dim lote As New RastroNFe With {
                     .nLote = rowParent("nLote"),

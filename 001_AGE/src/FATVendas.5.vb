@@ -147,10 +147,10 @@ Partial Public Class FATVendas
             Dim NFeNrX As String
             Dim IndexNFe As Integer = 0
             For Each resp In Result.Retorno.Items
-                ' Converting through Int32 drops leading zeros, so the three key digits compare
-                ' numerically with NFeNR.
-                NFeNrX = Convert.ToInt32(resp.chDFe.Substring(22, 3))
-                Dim rows = dtPedido.AsEnumerable.Where(Function(row) CInt(row("NFeNR")) = NFeNrX)
+                ' Converting through Int32 drops leading zeros, so the nine key digits of the
+                ' number compare numerically with ComprovanteNr.
+                NFeNrX = Convert.ToInt32(resp.chDFe.Substring(25, 9))
+                Dim rows = dtPedido.AsEnumerable.Where(Function(row) CInt(row("ComprovanteNr")) = NFeNrX)
                 Dim NFEUpdate As DataRow = rows.Select(Function(row) row).FirstOrDefault
                 NFEUpdate("ComprovanteRecibo") = NFEAprov
                 NFEUpdate("ComprovanteProtocolo") = resp.nProt

@@ -274,7 +274,7 @@ Partial Public Class FATVendas
 
     ''' <summary>
     ''' Locks the form after a successful validation. Ini and Fim are tab indexes, and controls
-    ''' whose numeric Tag falls in that range are disabled.
+    ''' whose tab index falls in that range are disabled.
     ''' </summary>
     Private Sub ExitValidar(Ini As Integer, Fim As Integer, Relation As String)
         Dim RelationCmds As IEnumerable(Of Control)
@@ -299,7 +299,7 @@ Partial Public Class FATVendas
         Me.Controls("cmdFaturar").Enabled = True
 
 ExitX:
-        RelationCmds = Me.Controls.OfType(Of Control).ToList.Where(Function(ctrl) ctrl.Tag IsNot Nothing AndAlso Not IsDBNull(ctrl.Tag) AndAlso CInt(ctrl.Tag) >= Ini AndAlso CInt(ctrl.Tag) <= Fim)
+        RelationCmds = Me.Controls.OfType(Of Control).ToList.Where(Function(ctrl) ctrl.Tag IsNot Nothing AndAlso Not IsDBNull(ctrl.Tag) AndAlso ctrl.TabIndex >= Ini AndAlso ctrl.TabIndex <= Fim)
         For Each ctrl In RelationCmds
             ctrl.Enabled = False
         Next

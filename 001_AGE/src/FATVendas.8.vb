@@ -264,8 +264,9 @@ Partial Public Class FATVendas
 
             ACNFe.CarregarNFe(ACNotaFiscal)
             ' nfc grows only for invoices actually loaded, so it stays aligned with the
-            ' component's list even when orders are skipped.
-            ACNFe.GravarXml(nfc, DR("PedidoNr").ToString & ".xml", "c:\temp\nfe")
+            ' component's list even when orders are skipped. The note is saved in the engine's
+            ' folder of the month's notes (PathNFe).
+            ACNFe.GravarXml(nfc, DR("PedidoNr").ToString & ".xml", "")
             nfc = nfc + 1
         Next
         ' Any row still red leaves DvDRT set, and the method then returns False.

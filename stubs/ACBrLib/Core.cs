@@ -1,8 +1,9 @@
 // Stand-in for the ACBrLib .NET wrappers (ACBrLib.Core and its DFe, NFe, Mail, Config, Boleto and
 // ETQ parts), which no registry serves. Only the types and members the program calls are here, in
-// the shapes its calls use. There is no fiscal engine behind them: commands do nothing, and calls
-// that must bring back an answer from the authority, the bank or a document throw
-// NotSupportedException. ACBrIniFile.Parse reads INI text for real.
+// the shapes its calls use. The NF-e and MDF-e documents are built, checked, printed and mailed by
+// the stand-ins (NFe.cs, MDFe.cs) and the authority answers from the records of Sefaz.cs; calls
+// that must bring back an answer from the bank throw NotSupportedException. ACBrIniFile.Parse reads
+// INI text for real.
 using System;
 using System.Collections.Generic;
 using System.Text;
@@ -47,7 +48,7 @@ namespace ACBrLib.Core
 
 namespace ACBrLib.Core.DFe
 {
-    public enum TipoAmbiente { taProducao, taHomologacao }
+    public enum TipoAmbiente { [EnumValue("1")] taProducao, [EnumValue("2")] taHomologacao }
     public enum TipoEmissao { teNormal }
 
     public class StatusServicoResposta
@@ -72,6 +73,7 @@ namespace ACBrLib.Core.DFe
     public class RetornoResposta
     {
         public int CStat;
+        public string XMotivo;
         public readonly List<RetornoItemResposta> Items = new List<RetornoItemResposta>();
     }
 

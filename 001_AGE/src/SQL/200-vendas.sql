@@ -112,6 +112,10 @@ CREATE TABLE PedidoVenda (
     SerieMDFe smallint NULL,
     MDFeNr decimal(12, 0) NULL,
     IDWWW nvarchar(60) NULL,
+    -- Invoicing (FATVendas, issue 20): who invoiced the order and when, and whether its XML is in PedidoVXML.
+    UserFat int NULL,
+    FaturadoEm datetime NULL,
+    XMLInBD int NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,

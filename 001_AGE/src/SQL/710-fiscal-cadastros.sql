@@ -304,8 +304,14 @@ CREATE TABLE DocsEConfig (
     TentativasNFe int NOT NULL CONSTRAINT DF_DocsEConfig_TentativasNFe DEFAULT (5),
     TentativasMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_TentativasMDFe DEFAULT (5),
     PCancelamentoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCancelamentoNFe DEFAULT (24),
-    PCorrecaoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCorrecaoNFe DEFAULT (720)
+    PCorrecaoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCorrecaoNFe DEFAULT (720),
+    -- The DF-e environment (issue 20): 1 production, 2 homologation.
+    NFeAmbiente int NOT NULL CONSTRAINT DF_DocsEConfig_NFeAmbiente DEFAULT (2)
 )
+GO
+-- The DF-e settings (issue 20): folders under the program folder, homologation environment.
+INSERT INTO DocsEConfig (PastaConfigNFe, PastaSaidaNFe, PastaEntradaNFe, LogPathNFe, PastaSaidaMDFe, LogPathMDFe, VersaoLayoutNFe, VersaoMDFe, VersaoManualMDFe)
+VALUES ('DFe\', 'DFe\NFe\', 'DFe\NFeEntrada\', 'DFe\Log\', 'DFe\MDFe\', 'DFe\Log\', '4.00', '3.00', '3.00')
 GO
 
 -- The states (UFS, 100-cadastros.sql).
@@ -501,12 +507,4 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('SEFAZRetornos', 'evento', N'Documentos', N'Select Descricao Evento,Cast(Codigo As Int) EventoNr From TableList Where Nome=''DFeEvento'' Order By Codigo', 'Evento'),
 ('SEFAZRetornos', '1', N'Documento pelo número', N'Select Descricao Evento From TableList Where Nome=''DFeEvento'' And Codigo=:EventoNr:', 'EventoNr'),
 ('SEFAZRetornos', 'status', N'Situações da NF-e', N'Select Descricao Status,Cast(Codigo As Int) StatusNr From TableList Where Nome=''NFStatus'' Order By Cast(Codigo As Int)', 'Status')
-GO
--- Borrowed until 700-fiscal-documentos.sql holds it: the events documents registered.
-CREATE TABLE NFEventos (
-    PVendaNr int NOT NULL,
-    ComprovanteSerie nvarchar(10) NULL,
-    ComprovanteNr decimal(18, 0) NULL,
-    Evento nvarchar(10) NULL
-)
 GO

@@ -1,0 +1,172 @@
+-- Fiscal documents (issue 20): invoicing of sales orders into NF-e (FATVendas), the NF-e management
+-- (GestaoNF), voided number ranges (InutilizaSeqNFe), the NF-e addressed to the company (ConsultaDFe)
+-- and the MDF-e; their events, counters, settings and stored queries. DocsEConfig (710) holds the
+-- DF-e settings; its row is seeded there.
+
+-- The events of the documents: authorization (000001), cancellation, CC-e, the manifests... each
+-- with the authority's protocol and answer.
+CREATE TABLE NFEventos (
+    PVendaNr int NOT NULL,
+    ComprovanteTP int NULL,
+    ComprovanteSerie nvarchar(10) NULL,
+    ComprovanteNr decimal(18, 0) NULL,
+    ComprovanteProtocolo nvarchar(30) NULL,
+    ComprovanteTEmissao int NULL,
+    ComprovanteCStatus int NULL,
+    Evento nvarchar(30) NULL,
+    Lote nvarchar(20) NULL,
+    Data date NULL,
+    Hora int NULL,
+    DhRecbto nvarchar(30) NULL,
+    Texto nvarchar(max) NULL,
+    XML nvarchar(max) NULL,
+    UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
+)
+GO
+CREATE INDEX IX_NFEventos_Documento ON NFEventos (PVendaNr, ComprovanteSerie, ComprovanteNr)
+GO
+
+-- Numbers of the NF-e (document 'nfe', serie 1) and of the lots sent to the authority (serie 0) of
+-- the company of the first start.
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES
+(1, 1, 'nfe', 1, N'Nota Fiscal Eletrônica', N'Fiscal'), (1, 0, 'NFELote', 1, N'Lote de NF-e', N'Fiscal')
+GO
+-- The folder of the boletos printed when invoicing (and by the collection screen).
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo)
+SELECT 4000, 0, 'Boletos\', N'Pasta dos boletos', 'String', N'Financeiro'
+WHERE NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 4000 AND PVendaNr = 0)
+GO
+
+-- Invoicing (FATVendas): the document kinds, the company (with its certificate and the DF-e
+-- environment), the orders not yet invoiced (InStatus: the statuses left out), their items with
+-- the taxes of their CFOP rules, the default receivable accounts, the DANFE kinds and the
+-- documents an order refers to (DevCompra/GetDocs).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'FATVendas', N'comprovantes', N'Documentos fiscais', N'Select CP.ComprovanteTP, CP.Comprovante Comprovantex, Case When CP.apelido = ''nfe'' Then 1 Else 0 End EhNFe,
+ CP.apelido ContadorE, CP.apelido ContadorS, 0 Seriee, 0 Series, CP.TituloTP TituloTp
+ From Comprovantes CP Where Exists (Select 1 From Contadores K Where K.Doc = CP.apelido) And CP.Comprovante Like Concat(IsNull(@Comprovantex, ''''), ''%'')
+ Order By CP.ComprovanteTP', N'Comprovantex'),
+(N'FATVendas', N'empresa', N'Empresa emitente', N'Select PV.PVendaNr, PV.PVenda, PV.NomeCurto, Replace(Replace(Replace(PV.CNPJCPF, ''.'', ''''), ''/'', ''''), ''-'', '''') CNPJ, PV.CNPJCPF, PV.IERG, PV.IM,
+ PV.NFePIN, PV.NFeCertificado, PV.NFeTCertificado, PV.CertDigital, PV.Logotipo LogoTipo, PV.BancoContaNr, PV.EmailDFe,
+ Cast(IsNull((Select Max(Personalizacao) From Personal Where PersonalNr = 6400 And PVendaNr = 0), ''100'') As int) DIFALDestino,
+ 0 FatRomaneio, PV.RegraFinanceiraP RegraFinanceiraF, 0 dtDescontoNF, 0 ContadorNFe, N'''' CDMSGFiscal, N'''' MSGFiscal,
+ PV.FSDBCIPI, PV.FSDBCICMS, PV.FSDBCPIS, PV.FSDBCCOFINS, PV.CRTRNr, RT.CRT, PV.ZF,
+ IsNull(M.UF, '''') UFR, IsNull(M.Pais, '''') Paisr, U.UFIBGE cUFR, U.UFIBGE UFC, M.MunIBGE cMun, M.Municipio xMun, Concat(E.Logradouro, '' '', E.Endereco) xLgr,
+ PV.Numeroc nro, PV.Complementoc xCpl, E.Bairro xBairro, Format(E.CEP, ''00000000'') CEP, DC.NFeAmbiente
+ From PVenda PV Cross Join DocsEConfig DC Left Join Endereco E On E.CodLog = PV.CodLogc Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Left Join UFS U On U.Pais = M.Pais And U.UF = M.UF Left Join RegimeTributario RT On RT.CRTNr = PV.CRTRNr
+ Where PV.PVendaNr = @PVendaNr And PV.PVendaNr In (Select PVendaNr From UsuarioPVenda Where UsuarioNr = @UsuarioNr)', N'PVendaNr,UsuarioNr'),
+(N'FATVendas', N'empresas', N'Empresas do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr = PV.PVendaNr
+ Where UP.UsuarioNr = @UsuarioNr Order By PV.PVendaNr', N'UsuarioNr'),
+(N'FATVendas', N'pedidos', N'Pedidos a faturar da empresa', N'Select PV.Serie, PV.PedidoNr, C.Colaborador Cliente, PV.EmitidoEm Emissao, PV.VFiscal Valor
+ From PedidoVenda PV Inner Join Colaborador C On C.ColaboradorNr = PV.ColaboradorNr
+ Where PV.PVendaNr = @PVendaNr And PV.MovimentoNr In (1, 2) And PV.ComprovanteNr Is Null And IsNull(PV.Romaneio, 0) = 0
+   And CharIndex(Format(IsNull(PV.ComprovanteStatus, -1), ''000''), @InStatus) = 0 Order By PV.Serie, PV.PedidoNr', N'PVendaNr,InStatus'),
+(N'FATVendas', N'pedido', N'Pedido a faturar com cliente, entrega, transporte e plano de pagamento', N'Select PV.Serie, PV.PedidoNr, PV.PVendaNr, PV.MovimentoNr, IsNull(PV.FinalidadeNr, 1) FinalidadeNr, PV.OperacaoNr, PV.UsoNr,
+ PV.ColaboradorNr, C.Colaborador, IsNull(C.NomeCurto, C.Colaborador) NomeCurto, Replace(Replace(Replace(C.CNPJCPF, ''.'', ''''), ''/'', ''''), ''-'', '''') DCNPJCPF,
+ C.IERG, C.Emails EMails, Cast(C.ContribuinteICMS As int) Contribuinte, C.STProtocolo, 0 Suspenso, 0 UsaPrecoCusto, 0 EPedidoCliente,
+ IsNull(M.UF, '''') UFA, IsNull(M.Pais, '''') Pais, C.CRTNr CRTANr, Case When IsNull(C.ZFMALC, '''') = '''' Then 0 Else 1 End ZF,
+ RU.UFIBGE cUFR, R.MunIBGE cMunFG, Case When IsNull(M.Pais, '''') <> IsNull(R.Pais, '''') Then 3 When IsNull(M.UF, '''') = IsNull(R.UF, '''') Then 1 Else 2 End Destino,
+ Case When C.ContribuinteICMS = 1 Then 0 Else 1 End indFinal,
+ Concat(E.Logradouro, '' '', E.Endereco) DxLgr, C.Numeroc Dnro, C.Complementoc DxCpl, E.Bairro DxBairro, M.MunIBGE DcMun, M.Municipio DxMun, Format(E.CEP, ''00000000'') DCEP, C.Fone Dfone,
+ IsNull(C.CodLogc, 0) CodLogc, IsNull(C.Numeroc, '''') Numeroc, IsNull(PV.eCodLog, IsNull(C.CodLogc, 0)) ECodLog, IsNull(PV.ENumero, IsNull(C.Numeroc, '''')) ENumero, PV.EComplemento,
+ Concat(EE.Logradouro, '' '', EE.Endereco) ExLgr, EE.Bairro ExBairro, EM.MunIBGE EcMun, EM.Municipio ExMun, EM.UF EUF, Format(EE.CEP, ''00000000'') ECEP,
+ PV.rCodLog RCodLog, PV.RNumero, PV.RComplemento, Concat(RE.Logradouro, '' '', RE.Endereco) RxLgr, RE.Bairro RxBairro, RM.MunIBGE RcMun, RM.Municipio RxMun, RM.UF RUF, Format(RE.CEP, ''00000000'') RCEP,
+ PV.DTPrimeira, PV.Plano, PP.Ocorrencias, PP.Qtde, PP.Unidade, PP.ParcelaP, PP.UnidadePP, PP.Juros, PP.Rateio, PP.FDS, PV.FormaPagtoNr, FP.FormaPagto,
+ Case When FP.FormaPagto Like ''Boleto%'' Then ''15'' When FP.FormaPagto Like ''Dinheiro%'' Then ''01'' When FP.FormaPagto Like ''Pix%'' Then ''17'' Else ''99'' End tPag,
+ Cast(IsNull(PV.VLEntrada, 0) As decimal(18, 2)) VLEntrada, PV.ColaboradorNr PagadorNr, PV.CDCNr, PV.ProjetoNr, Cast(0 As decimal(18, 2)) TributoRetido,
+ PV.Transporte, PV.TransportadoraNr, TR.Colaborador Transportadora, IsNull(Replace(Replace(Replace(TR.CNPJCPF, ''.'', ''''), ''/'', ''''), ''-'', ''''), '''') TRCNPJCPF,
+ TR.IERG TRIE, Concat(TE.Logradouro, '' '', TE.Endereco, '' '', TR.Numeroc) TRxEnder, TM.Municipio TRxMun, TM.UF TRUF, PV.ChapaVeiculo, VE.UF UFChapa,
+ PV.Frete, PV.Seguro, PV.Acrescimos, Cast(0 As decimal(18, 2)) Abatimento, PV.PesoLiquido, PV.PesoBruto, PV.Volume, PV.Especie, PV.Marca, PV.PedidoCliente, PV.CPFiscal, N'''' MSGFiscal,
+ PV.VMercadoria, PV.VFiscal, PV.VIPI, PV.BCICMS, PV.VICMS, PV.BCICMSST, PV.VICMSST, PV.VFCP, PV.VFCPST, PV.VPIS, PV.VCOFINS, Cast(0 As decimal(18, 2)) VRetPIS, Cast(0 As decimal(18, 2)) VRetCOFINS,
+ Cast(0 As decimal(18, 2)) VOriginal, Cast(0 As decimal(18, 2)) tDesconto, Cast(0 As decimal(18, 2)) VIBPTAX, Cast(0 As decimal(18, 2)) VDIFALDestino, Cast(0 As decimal(18, 2)) VDIFALOrigem,
+ Cast(0 As decimal(18, 2)) ValorNF, Cast(0 As decimal(18, 2)) vFinanceiro, Cast(0 As decimal(18, 2)) VLBase,
+ Cast(0 As decimal(9, 2)) icmscred, Cast(0 As decimal(9, 2)) ipicred, Cast(0 As decimal(9, 2)) piscred, Cast(0 As decimal(9, 2)) cofinscred,
+ Cast(0 As decimal(18, 2)) vicmscred, Cast(0 As decimal(18, 2)) vipicred, Cast(0 As decimal(18, 2)) vpiscred, Cast(0 As decimal(18, 2)) vcofinscred,
+ 0 RetPIS, Cast(0 As decimal(9, 2)) ARetPIS, 0 RetCOFINS, Cast(0 As decimal(9, 2)) ARetCOFINS, PV.DIFALDestino,
+ IsNull(PV.CDPerfil, 0) CDPerfil, Cast(Null As int) CTTransacaoNr, Cast(Null As int) CTJuroMultaNr, Cast(Null As int) CTDescontoNr, Cast(Null As int) CTTaxaNr,
+ IsNull(PV.GeraFatura, 0) GeraFatura, IsNull(PV.FATLinha, 0) FATLinha, 0 ProdLoteNFe, 0 CPDanfe, IsNull(PV.DestNatOP, 0) DestNatOP, IsNull(PV.NatOp, OP.Operacao) NatOp,
+ IsNull(CL.ControlaCredito, 0) ControlaCredito, Cast(IsNull(CL.LimiteCredito, 0) As decimal(18, 2)) LimiteCredito, IsNull(PV.LiberadoRegras, 0) LiberadoRegras,
+ (Select Count(*) From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr Where RC.ColaboradorNr = PV.ColaboradorNr And RC.Cancelado = 0
+   And RT.RecebidoEm Is Null And RT.Vencimento < Cast(GetDate() As date)) TitulosAtrasados,
+ (Select Count(*) From PedidoDocRef DR Where DR.PVendaNr = PV.PVendaNr And DR.Serie = PV.Serie And DR.PedidoNr = PV.PedidoNr And DR.MovimentoNr = PV.MovimentoNr) qDocRef,
+ Right(Concat(''0000000'', Cast(Cast(PV.PedidoNr * 100 As bigint) % 100000000 As varchar(20))), 8) cNF,
+ IsNull(PV.ComprovanteStatus, -1) ComprovanteStatus, N'''' ComprovanteStatusx, PV.ComprovanteTP, CP.Comprovante, PV.ComprovanteSerie, PV.ComprovanteNr, PV.ComprovanteChave,
+ PV.ComprovanteDT, PV.ComprovanteHEmissao, PV.ComprovanteSaida, PV.ComprovanteHSaida, PV.ComprovanteProtocolo, PV.ComprovanteRecibo, PV.ComprovanteTEmissao, PV.MsgStatus,
+ PV.NFESerie, PV.NFENr, PV.NFEMotivo NFeMotivo, PV.SerieRomaneio, PV.Romaneio, N'''' NFeReplicate, Cast(0 As bit) Alerta,
+ PV.UserAlt, PV.Atualizado, PV.UserFat, PV.FaturadoEm, PV.XMLInBD
+ From PedidoVenda PV
+ Inner Join Colaborador C On C.ColaboradorNr = PV.ColaboradorNr
+ Left Join Cliente CL On CL.ColaboradorNr = PV.ColaboradorNr
+ Left Join Endereco E On E.CodLog = C.CodLogc Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Left Join PVenda EP On EP.PVendaNr = PV.PVendaNr Left Join Endereco ER On ER.CodLog = EP.CodLogc Left Join Municipio R On R.MunicipioNr = ER.MunicipioNr
+ Left Join UFS RU On RU.Pais = R.Pais And RU.UF = R.UF
+ Left Join Endereco EE On EE.CodLog = IsNull(PV.eCodLog, C.CodLogc) Left Join Municipio EM On EM.MunicipioNr = EE.MunicipioNr
+ Left Join Endereco RE On RE.CodLog = PV.rCodLog Left Join Municipio RM On RM.MunicipioNr = RE.MunicipioNr
+ Left Join Colaborador TR On TR.ColaboradorNr = PV.TransportadoraNr Left Join Endereco TE On TE.CodLog = TR.CodLogc Left Join Municipio TM On TM.MunicipioNr = TE.MunicipioNr
+ Left Join Veiculos VE On VE.ColaboradorNr = PV.TransportadoraNr And VE.ChapaVeiculo = PV.ChapaVeiculo
+ Left Join PlanoPagto PP On PP.Plano = PV.Plano Left Join FormaPagto FP On FP.FormaPagtoNr = PV.FormaPagtoNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = PV.MovimentoNr And OP.OperacaoNr = PV.OperacaoNr
+ Left Join Comprovantes CP On CP.ComprovanteTP = PV.ComprovanteTP
+ Where PV.Serie = @Serie And PV.PedidoNr = @PedidoNr And PV.PVendaNr = @PVendaNr And PV.MovimentoNr In (1, 2)
+   And PV.PVendaNr In (Select PVendaNr From UsuarioPVenda Where UsuarioNr = @UsuarioNr)
+   And CharIndex(Format(IsNull(PV.ComprovanteStatus, -1), ''000''), @InStatus) = 0 and not isnull(PV.Romaneio,0)>0', N'Serie,PedidoNr,PVendaNr,UsuarioNr,InStatus'),
+(N'FATVendas', N'itens', N'Itens do pedido com os tributos da regra de CFOP', N'Select IT.Serie, IT.PedidoNr, IT.Item, PD.ProdutoNr, PD.Codigo, PD.CodigoBarra, N'''' CodigoE, IsNull(IT.ITProduto, PD.Produto) Produto, IsNull(IT.ITProduto, PD.Produto) ITProduto,
+ IsNull(PD.UNCom, PD.UReduzida) UNCom, PD.UReduzida, IsNull(PD.LinhaNr, 0) LinhaNrx, LN.Linha, PD.CEST, PD.Marca, Cast(Null As nvarchar(60)) Especie, Cast(Null As nvarchar(max)) MSGFiscal,
+ 1 HNFe, IsNull(PD.ControlaValidade, 0) ControlaValidade, 0 Rastro, N'''' CNPJFab, IC.cBenef, Cast(Null As nvarchar(20)) cProdANVISA, 0 SuspenderFat,
+ IT.Embalagem, Cast(IsNull(IT.EmbFator, 1) As decimal(18, 6)) FatorEmb, Cast(IT.QtdeEmb As decimal(18, 3)) QtdeEmb, Cast(IT.Qtde As decimal(18, 3)) Qtde,
+ Cast(IT.PrecoVenda As decimal(18, 4)) PrecoVenda, Cast(IT.PrecoVendido As decimal(18, 4)) PrecoVendido, Cast(IsNull(PE.PrecoCusto, 0) As decimal(18, 4)) PrecoCusto, Cast(0 As decimal(18, 4)) PrecoFinal,
+ Cast(IT.ADesconto As decimal(9, 2)) ADesconto, Cast(IT.ADescontoNC As decimal(9, 2)) ADescontoNC, Cast(0 As decimal(18, 4)) VDesconto, Cast(0 As decimal(18, 4)) VDescontoNC, Cast(0 As decimal(18, 2)) tDesconto,
+ Cast(IsNull(IT.Comissao, 0) As decimal(9, 2)) Comissao, Cast(IsNull(IT.Comissaog, 0) As decimal(9, 2)) Comissaog, Cast(IsNull(IT.Comissaop, 0) As decimal(9, 2)) Comissaop,
+ IsNull(IT.IndTot, 1) IndTot, PD.Origem OrigemNr, IsNull(PE.Fabricadopor, 0) FabricadoPor, @UFA UFA,
+ OP.OperacaoNr, OP.Operacao, US.UsoNr, US.Uso, CF.CFOP, Cast(Concat(CF.Grupo, CF.Codigo) As int) CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
+ IsNull(CF.DTICMS, 0) DTICMS, IsNull(CF.DTIPI, 0) DTIPI, IsNull(CF.DTST, 0) DTST, IsNull(CF.DTPIS, 0) DTPIS, IsNull(CF.DTCOFINS, 0) DTCOFINS, IsNull(CF.DTFCP, 0) DTFCP, IsNull(CF.DIFALTem, 0) DTDifal,
+ IsNull(CF.ICMSIPI, 0) ICMSIPI, Cast(IsNull(CF.APIS, 0) As decimal(9, 4)) APIS, Cast(IsNull(CF.ACOFINS, 0) As decimal(9, 4)) ACOFINS,
+ PD.IPICodigo, IsNull(PD.TPAIPI, IsNull(TX.TPAIPI, ''%'')) TPAIPI, Cast(IsNull(PD.IPI, IsNull(TX.AIPI, 0)) As decimal(9, 4)) AIPI,
+ Case When A.ContribuinteICMS = 1 Then IU.AICMSC Else IsNull(IU.AICMSN, IU.AICMSC) End AICMS, Cast(IsNull(IU.AICMSC, 0) As decimal(9, 2)) AICMSIntere,
+ IR.AICMSC AICMSRInterna, Cast(IsNull(IA.AICMSC, 0) As decimal(9, 2)) AICMSAInterna,
+ Cast(IsNull(IC.MVA, 0) As decimal(9, 4)) MVA, Cast(IsNull(IC.RB, 0) As decimal(9, 4)) RB, IsNull(CF.BRIPI, 0) BRIPI, IsNull(CF.BRICMS, 0) BRICMS, IsNull(CF.BRST, 0) BRST, IsNull(CF.BRPIS, 0) BRPIS, IsNull(CF.BRCOFINS, 0) BRCOFINS,
+ IsNull(CF.ICMSBCPIS, 0) ICMSBCPIS, IsNull(CF.PISIPI, 0) PISIPI, IsNull(CF.STBCPIS, 0) STBCPIS, IsNull(CF.ICMSBCCOFINS, 0) ICMSBCCOFINS, IsNull(CF.COFINSIPI, 0) COFINSIPI, IsNull(CF.STBCCOFINS, 0) STBCCOFINS,
+ Cast(PE.STAntecipada As int) STAntecipada, IsNull(IC.Isento, 0) ICMSIsento,
+ IsNull(CF.DTIBPTAX, 0) DTIBPTAX, Cast(IsNull(TX.IBPTAX, 0) As decimal(9, 4)) IBPTAX, Cast(IsNull(IC.FCP, 0) As decimal(9, 4)) FCP, Cast(IsNull(IC.FCPST, 0) As decimal(9, 4)) FCPST,
+ Cast(IsNull(CF.IPICRED, 0) As decimal(9, 4)) IPICRED, Cast(IsNull(CF.ICMSCRED, IsNull(IC.ICMSCRED, 0)) As decimal(9, 4)) ICMSCRED, Cast(IsNull(CF.PISCRED, 0) As decimal(9, 4)) PISCRED, Cast(IsNull(CF.COFINSCRED, 0) As decimal(9, 4)) COFINSCRED,
+ Cast(IsNull(PD.ConteudoE, 1) As decimal(18, 6)) Conteudoe, Cast(IsNull(NullIf(PD.FatorUNTrib, 0), 1) As decimal(18, 6)) FatorUNTrib, 0 dtUnTrib, Cast(0 As decimal(18, 4)) vUnTrib,
+ Cast(IsNull(PD.PesoLiquido, 0) As decimal(18, 4)) PesoLiquido, Cast(IsNull(PD.PesoBruto, 0) As decimal(18, 4)) PesoBruto, Cast(0 As decimal(18, 4)) GPesoLiquido, Cast(0 As decimal(18, 4)) GPesoBruto,
+ Cast(0 As decimal(18, 2)) VOriginal, Cast(0 As decimal(18, 2)) VMercadoria, Cast(0 As decimal(18, 2)) BCIPI, Cast(0 As decimal(18, 2)) VIPI,
+ Cast(0 As decimal(18, 2)) BCICMS, Cast(0 As decimal(18, 2)) VICMS, Cast(0 As decimal(18, 2)) BCICMSST, Cast(0 As decimal(18, 2)) VICMSST,
+ Cast(0 As decimal(18, 2)) BCPIS, Cast(0 As decimal(18, 2)) VPIS, Cast(0 As decimal(18, 2)) VRetPIS, Cast(0 As decimal(18, 2)) BCCOFINS, Cast(0 As decimal(18, 2)) VCOFINS, Cast(0 As decimal(18, 2)) VRetCOFINS,
+ Cast(0 As decimal(9, 2)) DIFALDestino, Cast(0 As decimal(9, 2)) DIFALOrigem, Cast(0 As decimal(18, 2)) VIBPTAX, Cast(0 As decimal(18, 2)) VDIFALDESTINO, Cast(0 As decimal(18, 2)) VDIFALORIGEM,
+ Cast(0 As decimal(18, 2)) VFCP, Cast(0 As decimal(18, 2)) VFCPST, Cast(0 As decimal(18, 2)) VIPICRED, Cast(0 As decimal(18, 2)) VICMSCRED, Cast(0 As decimal(18, 2)) VPISCRED, Cast(0 As decimal(18, 2)) VCOFINSCRED,
+ Cast(IsNull(IT.vfFrete, 0) As decimal(18, 2)) vfFrete, Cast(IsNull(IT.vfSeguro, 0) As decimal(18, 2)) vfSeguro, Cast(IsNull(IT.vfAcrescimos, 0) As decimal(18, 2)) vfAcrescimos,
+ IT.LocalNr, IT.PedidoCliente, IT.nItemPed, IT.cAgreg
+ From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr
+ Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
+ Inner Join (Select ColaboradorNr, Cast(ContribuinteICMS As int) ContribuinteICMS, CRTNr CRTANr From Colaborador) A On A.ColaboradorNr = @ColaboradorNr
+ Left Join Linha LN On LN.LinhaNr = PD.LinhaNr
+ Left Join TIPI TX On TX.IPICodigo = PD.IPICodigo
+ Left Join ICMSUF IU On IU.UFR = @UFR And IU.UFA = @UFA
+ Left Join ICMSUF IR On IR.UFR = @UFR And IR.UFA = @UFR
+ Left Join ICMSUF IA On IA.UFR = @UFA And IA.UFA = @UFA
+ Left Join OperacaoCVP OP On OP.MovimentoNr = @MovimentoNr And OP.OperacaoNr = IT.OperacaoNr
+ Left Join CFOPUso US On US.UsoNr = IT.UsoNr
+ Left Join ICMSIncentivos IC On IC.CRTNr = @CRTRNr And IC.UFR = @UFR And IC.IPICodigo = PD.IPICodigo And IC.UFA = @UFA
+ Outer Apply (Select Top 1 R.CFOP, R.Grupo, R.Codigo, R.CSTICMS, R.CSTIPI, R.CSTPIS, R.CSTCOFINS, R.DTICMS, R.DTIPI, R.DTST, R.DTPIS, R.DTCOFINS, R.DTFCP, R.DIFALTem, R.ICMSIPI, R.APIS, R.ACOFINS,
+   R.BRIPI, R.BRICMS, R.BRST, R.BRPIS, R.BRCOFINS, R.ICMSBCPIS, R.PISIPI, R.STBCPIS, R.ICMSBCCOFINS, R.COFINSIPI, R.STBCCOFINS, R.DTIBPTAX, R.IPICRED, R.ICMSCRED, R.PISCRED, R.COFINSCRED From CFOP R
+   Where R.MovimentoNr = @MovimentoNr And R.OperacaoNr In (OP.OperacaoNr, -1) And R.UsoNr In (US.UsoNr, -1) And R.DestinoNr = @Destino
+     And R.CRTRNr In (@CRTRNr, -1) And R.CRTANr In (A.CRTANr, -1) And R.FabricadoPor In (IsNull(PE.Fabricadopor, 0), -1)
+     And R.STAntecipada In (Cast(PE.STAntecipada As int), -1) And R.RST In (Case When IsNull(IC.MVA, 0) > 0 Then 1 Else 0 End, -1)
+     And R.BRICMS In (Case When IsNull(IC.RB, 0) > 0 Then 1 Else 0 End, -1) And R.ICMSIsento In (IsNull(IC.Isento, 0), -1)
+   Order By R.OperacaoNr Desc, R.UsoNr Desc, R.CRTRNr Desc, R.CRTANr Desc, R.FabricadoPor Desc, R.STAntecipada Desc, R.RST Desc, R.BRICMS Desc, R.ICMSIsento Desc) CF
+ Where IT.Serie = @Serie And IT.PedidoNr = @PedidoNr Order By IT.Item', N'Serie,PedidoNr,PVendaNr,ColaboradorNr,UFR,UFA,CRTRNr,MovimentoNr,Destino'),
+(N'FATVendas', N'perfil', N'Contas padrão dos títulos a receber', N'Select CTTransacaoNr, CTJuroMultaNr, CTDescontoNr, CTTaxaNr From ContasPadrao Where MovimentoNr = @MovimentoNr', N'MovimentoNr'),
+(N'FATVendas', N'transportadora', N'Transportadora', N'Select ColaboradorNr TransportadoraNr, Colaborador Transportadora From Colaborador Where ColaboradorNr = @TransportadoraNr', N'TransportadoraNr'),
+(N'FATVendas', N'veiculo', N'Veículo da transportadora', N'Select ChapaVeiculo, UF UFChapa From Veiculos Where ColaboradorNr = @TransportadoraNr And ChapaVeiculo = @ChapaVeiculo', N'TransportadoraNr,ChapaVeiculo'),
+(N'FATVendas', N'romaneio', N'Romaneio da empresa', N'Select Top 1 SerieRomaneio Serier, Romaneio From PedidoVenda Where PVendaNr = @PVendaNr And SerieRomaneio = @Serier And Romaneio = @Romaneio', N'PVendaNr,Serier,Romaneio'),
+(N'FATVendas', N'etiquetas', N'Etiquetas', N'Select EtiquetaNr, Etiqueta, N''FATVendas;etqpedido'' Query From Etiqueta Order By Etiqueta', N'PVendaNr'),
+(N'FATVendas', N'etqpedido', N'Etiquetas dos itens do pedido (os valores entram no texto da consulta)', N'Select PD.Produto, PD.Codigo, PD.CodigoBarra, E.Contador + Row_Number() Over (Order By IT.Item) Contador
+ From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr Inner Join Etiqueta E On E.EtiquetaNr = @EtiquetaNr
+ Where IT.Serie = @Serie And IT.PedidoNr = Cast(Replace(''@PedidoNr'', '','', ''.'') As decimal(12, 2))', N'Serie,PedidoNr'),
+(N'FATVendas', N'danfes', N'Modelos de DANFE', N'Select 0 ImpressaoDANFE, N''Retrato'' DANFE Union All Select 1, N''Paisagem''', N'PVendaNr'),
+(N'DevCompra', N'GetDocs', N'Documentos referenciados do pedido', N'Select DocChave refNFe, DocModelo mod, DocSerie serie, DocNumero nNF From PedidoDocRef
+ Where PVendaNr = @PVendaNr And Serie = @Serie And PedidoNr = @PedidoNr And MovimentoNr = @MovimentoNr Order By DocumentoNr', N'PVendaNr,Serie,PedidoNr,MovimentoNr')
+GO

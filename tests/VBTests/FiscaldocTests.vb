@@ -1,0 +1,193 @@
+Imports System.Xml.Linq
+
+''' <summary>
+''' The fiscal document screens through their own handlers: a field is left as the program leaves it
+''' (OForm.Funcs.VDActiveControl), a button runs its OnClick handler and a look-up list is answered
+''' by picking its row (ETLBrowse). Each test makes its own company data (a CNPJ of its own, so the
+''' authority's records of other runs never collide), customers in the states YA and YB, products,
+''' tax rules and orders, and removes them; the DF-e files go to a folder of its own.
+''' </summary>
+Public Class FiscaldocTests
+    ' A1 certificate of the tests (PIN 1234), self-signed.
+    Private Const Certificado As String = "MIIGMQIBAzCCBfcGCSqGSIb3DQEHAaCCBegEggXkMIIF4DCCAt8GCSqGSIb3DQEHBqCCAtAwggLMAgEAMIICxQYJKoZIhvcNAQcBMBwGCiqGSIb3DQEMAQMwDgQIMiIZsI7+zS0CAggAgIICmOcg+VKpruNEQ7ljB34sYxNzSgGlDhk5BxLMjM/GrfTwbrn/LNUx+0+aCBu6ma9rqZMG1H13iYZiAL6/sTi4JX5D9cq5+EvfdAQ1ggF8M+DonYsJ+YyF5NHnWchxPZEq/XlJUgWL3We7fgmgehnphHOWzqHmfOG5QcGfyXV4Md8zC1+uAvxv/bNq2A4/AUPOtRHkAWvmIBRV0RHIxQZuyfiETObhobFmj//BNF+z95St3+qYHe6qECSWO7gvS8Gkm+Ds7l0/74BFSkIBT3eQ0rLi8TO01UgRfiTc1sxUsXhdRpUfv5G5bH36b0IgZ9LnDKjILGEqzrZRPDQ28njP1ki7KgTZ5EqkFP2veSQQmymIF0jGbFZKlVJMTKNSXVaoXKSDY4XfB6JF3Hb2K8CWHUntGAEW66E9cI4dOK1A+/pK5+Kj2toviGmMi8RiT/Z9f0vUl/+RQJOEjz8wxPSJGkbaxpVMKH3jHl1fjGJqOUn4UOMDgCYZDoZ42YM6C8855qnfDeOrYyTUitcqIZ0CRuqpsStVgr/PsBTMyknsnKElA0g+wzv28m0407grSoO6TM4elxoxzmljfJcWBFvM96WNfzUVyWgObypvNh93qLCEWbGmr3790bOJIHTn0R6kK+oordrV3G6Av2+1ujzf0R7p9x0u7y2sKyE/iWn7+I3TQAZV1ilwvOy4mlGLtvLLXIkWVyMZ4gN/uy2w9t/y/AUDRltd/f6jGdzElWS1JIZtd2VQdmXvTfNluDcR+l9iJ8oWIzHmHrDITz1piKju8AqPYuRRapRhEjQe3MJOAt9rrUdiXJ7N4n0z4ofuTNiV3oHxlxaK/pfa0j1sKRU1mwRGNubgnwzWjL4BbK4TXh85iUhA3PEeBhkwggL5BgkqhkiG9w0BBwGgggLqBIIC5jCCAuIwggLeBgsqhkiG9w0BDAoBAqCCAqYwggKiMBwGCiqGSIb3DQEMAQMwDgQI1g5BEqk0IcACAggABIICgFshpUYzWx1ymF6ITPcpBxmL/NzF/288KT4dc38xYHF73Qix+HyHt8jUHj9deEwHvft4STQ6OiWmTXeOZ/VcHIv7L0U85cM5u5gx4iREjqJbASmkNJhpPTCZRhytkW4eai2/fVkwP+zmjbUJjCgfW83JFkxOGMcgMdlIQzgKhUxv+sGx9xpivWQ/GkG2EO/AIV/s8hidzkdhs6KJ/NQTzTD6VuZqBIRUPUAWxRodhQa8Ye5KOvDLGaq/iVraQ6ubahbcb1Q/1GkYQZUAaMTC6YZt0VQ8KKVP4KM4s9dlIlXlvhxGLEAVjXPKL9iXw5SrW996on6if6zt/sKGV8U1cl3fUA0MBJ2FvDeU6paCdK8dIMjniHBX2eiRUysBcswrZH2Ka/MI4YlFpiX7sJM0A9dJTbi8BKD1k4VTW7aBTuNt7Fv95BKw4/6hiimbB2eC+EWrcSwRYZL6vPmbghXikLr35trdMh1h3Gih4sSDBi1MEBWY6GY3kOzyLbxSYsOPVkRWS2pQ/Fo/9RXdr+4tfH+/Xcx/O06+A7hYdTKXW4k+BpbacYfSJZgNlXRdLVG2QkxhNI3KJB1cF3XPNXmGTTXqjl6vMszYNSJrWI9QxBRLDPDriweDgGyZBGdwk9tv2CGyJ76wC+YsNu28NhbICRSztwPncGjbPYo9o8W87atKacdddFUhOOUoaiDlDV0X8vOIJwzz2tdoVIdPx266JebCzBAN3ajZC3SGCs+zJKeBtuJgd5uqcx//4c6zt9GtuTh1Jd1RqUQQu4bHR1DAQaQjcw8K97oe2svTiL7cGDYcuogXSXDodh/XgFYRQHmDEJUnuw9lR2BSjZ4T/8W4riYxJTAjBgkqhkiG9w0BCRUxFgQUvGYEBXx7284N6TtbTFiD9mvguvUwMTAhMAkGBSsOAwIaBQAEFNA/F4JSFX4VMRQ+rM6BCy+bnEY3BAgEzwCfnslr3AICCAA="
+
+    Private Class Cenario
+        Implements IDisposable
+        Public ReadOnly Tag As String = Guid.NewGuid.ToString("N").Substring(0, 6)
+        Public ReadOnly CNPJ As String = "9" & New Random().Next(100000000, 999999999).ToString & "0001"
+        Public ReadOnly Pasta As String = Path.Combine(Path.GetTempPath(), "fiscaldoc-" & Guid.NewGuid.ToString("N").Substring(0, 8))
+        Public OperacaoNr As Integer, UsoNr As Integer, FormaPagtoNr As Integer, ClienteYA As Integer, ClienteYB As Integer
+        Public Produtos As New List(Of Integer), Pedidos As New List(Of Decimal)
+        Private ReadOnly municipios As New List(Of Integer), enderecos As New List(Of Integer)
+        Private ReadOnly empresa As DataRow, config As DataRow, contas As Boolean
+
+        Sub New()
+            empresa = DBSQL.Funcs.DTReturn(Nothing, "Select * From PVenda Where PVendaNr=1", Nothing).Rows(0)
+            config = DBSQL.Funcs.DTReturn(Nothing, "Select * From DocsEConfig", Nothing).Rows(0)
+            ' A run stopped half-way leaves its states behind.
+            Consulta("Delete From ICMSUF Where UFR In ('YA', 'YB'); Delete From UFS Where UF In ('YA', 'YB')")
+            Consulta("Insert Into UFS (Pais, UF, Descricao, UFIBGE) Values ('Brasil', 'YA', 'Estado YA', 97), ('Brasil', 'YB', 'Estado YB', 96)")
+            For Each uf In {("YA", 9700001), ("YB", 9600001)}
+                municipios.Add(Consulta("Insert Into Municipio (Pais, UF, Municipio, MunIBGE) Values (N'Brasil', @p0, @p1, @p2); Select SCOPE_IDENTITY()", uf.Item1, "Cidade " & Tag, uf.Item2))
+                enderecos.Add(Consulta("Insert Into Endereco (CEP, Logradouro, Endereco, Bairro, MunicipioNr) Values (1000000, 'Rua', @p0, 'Centro', @p1); Select SCOPE_IDENTITY()", "Um " & Tag, municipios.Last))
+            Next
+            AGE.AGEDeclares.Mula.var = ""
+            MainWindow().Controls("CallFunctions").Text = "1"
+            Dim pin = AGE.AUTIOSQL.Codpwds("1234")
+            Consulta("Update PVenda Set CNPJCPF=@p0, IERG='111222333', CodLogc=@p1, Numeroc='100', CRTRNr=3, CertDigital=@p2, NFePIN=@p3, NFeCertificado=Null, NFeTCertificado='0',
+                      SMTPDFe='127.0.0.1', PortaSMTPDFe=@p4, EmailDFe='nfe@empresa.example', SMTPAutentDFe=0, RegraFinanceiraP=0 Where PVendaNr=1",
+                     CNPJ, enderecos(0), Convert.FromBase64String(Certificado), pin, CInt(Environment.GetEnvironmentVariable("AGE_SMTP_PORT")))
+            Consulta("Update DocsEConfig Set PastaSaidaNFe=@p0, PastaEntradaNFe=@p1, LogPathNFe=@p2, PastaSaidaMDFe=@p3, LogPathMDFe=@p2, NFeAmbiente=2",
+                     Path.Combine(Pasta, "NFe"), Path.Combine(Pasta, "Entrada"), Path.Combine(Pasta, "Log"), Path.Combine(Pasta, "MDFe"))
+            contas = CInt(Consulta("Select Count(*) From ContasPadrao Where MovimentoNr=1")) = 0
+            If contas Then Consulta("Insert Into ContasPadrao (MovimentoNr) Values (1)")
+            ClienteYA = NovoCliente("Cliente YA " & Tag, enderecos(0))
+            ClienteYB = NovoCliente("Cliente YB " & Tag, enderecos(1))
+            For Each p In {("A", "9998" & Tag.Substring(0, 2) & "01", 5D), ("B", "9998" & Tag.Substring(0, 2) & "02", 0D)}
+                Dim nr = Consulta("Insert Into Produto (Codigo, Produto, UReduzida, IPICodigo, Origem, PesoBruto, PesoLiquido) Values (@p0, @p1, 'UN', @p2, 0, 1, 0.9); Select SCOPE_IDENTITY()", p.Item1 & Tag, "Produto " & p.Item1 & Tag, p.Item2)
+                Produtos.Add(nr)
+                Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, PrecoVenda, PrecoCusto) Values (1, @p0, 10, 1)", nr)
+                Consulta("Insert Into TIPI (IPICodigo, Descricao, AIPI) Values (@p0, @p0, @p1)", p.Item2, p.Item3)
+            Next
+            Consulta("Insert Into ICMSUF (UFR, UFA, AICMSC, AICMSN) Values ('YA', 'YA', 18, 18), ('YA', 'YB', 12, 12), ('YB', 'YB', 17, 17)")
+            OperacaoNr = Consulta("Select IsNull(Max(OperacaoNr), 0) + 1 From OperacaoCVP Where MovimentoNr=1")
+            Consulta("Insert Into OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, comercial) Values (1, @p0, @p1, -1, 1)", OperacaoNr, "Venda " & Tag)
+            UsoNr = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", "Revenda " & Tag)
+            For Each d In {(1, 5), (2, 6)}
+                Consulta("Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, FabricadoPor, Grupo, Codigo, CSTICMS, CSTIPI, CSTPIS, CSTCOFINS, DTICMS, DTIPI, DTPIS, DTCOFINS, APIS, ACOFINS) " &
+                         "Values (1, -1, -1, @p0, @p1, @p2, -1, @p3, '102', '00', '50', '01', '01', 1, 1, 1, 1, 1.65, 7.6)", OperacaoNr, UsoNr, d.Item1, d.Item2)
+            Next
+            FormaPagtoNr = Consulta("Insert Into FormaPagto (FormaPagto) Values (@p0); Select SCOPE_IDENTITY()", "Boleto " & Tag)
+            If Consulta("Select Count(*) From PlanoPagto Where Plano='FD2'") = 0 Then Consulta("Insert Into PlanoPagto (Plano, Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP) Values ('FD2', N'30/60', 2, 30, 'D', 30, 'D')")
+        End Sub
+
+        Private Function NovoCliente(nome As String, codLog As Integer) As Integer
+            Dim nr = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, IERG, CodLogc, Numeroc, ContribuinteICMS, CRTNr, Emails) Values (@p0, N'Jurídica', '11444777000161', '999888777', @p1, '10', 1, 3, 'compras@cliente.example'); Select SCOPE_IDENTITY()", nome, codLog)
+            Consulta("Insert Into Cliente (ColaboradorNr) Values (@p0)", nr)
+            Return nr
+        End Function
+
+        ''' <summary>Saves an order of the customer (serie 9) with the items (product, quantity, price); its number.</summary>
+        Public Function Pedido(cliente As Integer, ParamArray itens() As (Produto As Integer, Qtde As Decimal, Preco As Decimal)) As Decimal
+            Dim nr = CDec(Consulta("Select IsNull(Max(PedidoNr), 0) + 1 From PedidoVenda Where Serie=9"))
+            Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, FinalidadeNr, OperacaoNr, UsoNr, ColaboradorNr, EmitidoEm, Plano, FormaPagtoNr, Transporte, GeraFatura, ComprovanteStatus, eCodLog, ENumero)
+                      Select 9, @p0, 1, 1, 1, @p1, @p2, @p3, GetDate(), 'FD2', @p4, 9, 1, -1, CodLogc, Numeroc From Colaborador Where ColaboradorNr=@p3", nr, OperacaoNr, UsoNr, cliente, FormaPagtoNr)
+            For i = 0 To itens.Length - 1
+                Consulta("Insert Into PedidoVItem (Serie, PedidoNr, Item, ProdutoNr, OperacaoNr, UsoNr, Qtde, QtdeEmb, EmbFator, PrecoVenda, PrecoVendido, PrecoEmb, ADesconto, ADescontoNC, IndTot)
+                          Values (9, @p0, @p1, @p2, @p3, @p4, @p5, @p5, 1, @p6, @p6, @p6, 0, 0, 1)", nr, i + 1, itens(i).Produto, OperacaoNr, UsoNr, itens(i).Qtde, itens(i).Preco)
+            Next
+            Pedidos.Add(nr)
+            Return nr
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            For Each nr In Pedidos
+                Consulta("Delete From RCTitulos Where ReceberNr In (Select ReceberNr From Receber Where PedidoSerie='9' And PedidoNr=@p0); Delete From Receber Where PedidoSerie='9' And PedidoNr=@p0", nr)
+                Consulta("Delete From NFEventos Where PVendaNr=1 And ComprovanteNr=(Select ComprovanteNr From PedidoVenda Where Serie=9 And PedidoNr=@p0) And ComprovanteSerie=(Select ComprovanteSerie From PedidoVenda Where Serie=9 And PedidoNr=@p0)", nr)
+                Consulta("Delete From PedidoVXML Where Serie=9 And PedidoNr=@p0; Delete From PedidoVItem Where Serie=9 And PedidoNr=@p0; Delete From PedidoVenda Where Serie=9 And PedidoNr=@p0", nr)
+            Next
+            Consulta("Delete From Cliente Where ColaboradorNr In (@p0, @p1); Delete From Colaborador Where ColaboradorNr In (@p0, @p1)", ClienteYA, ClienteYB)
+            For Each nr In Produtos
+                Consulta("Delete From TIPI Where IPICodigo=(Select IPICodigo From Produto Where ProdutoNr=@p0)", nr)
+                Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", nr)
+            Next
+            Consulta("Delete From CFOP Where OperacaoNr=@p0 And UsoNr=@p1; Delete From OperacaoCVP Where MovimentoNr=1 And OperacaoNr=@p0; Delete From CFOPUso Where UsoNr=@p1", OperacaoNr, UsoNr)
+            Consulta("Delete From ICMSUF Where UFR In ('YA', 'YB'); Delete From FormaPagto Where FormaPagtoNr=@p0", FormaPagtoNr)
+            If contas Then Consulta("Delete From ContasPadrao Where MovimentoNr=1")
+            Using c As New SqlClient.SqlCommand("Update PVenda Set CNPJCPF=@CNPJCPF, IERG=@IERG, CodLogc=@CodLogc, Numeroc=@Numeroc, CRTRNr=@CRTRNr, CertDigital=@CertDigital, NFePIN=@NFePIN,
+                NFeCertificado=@NFeCertificado, NFeTCertificado=@NFeTCertificado, SMTPDFe=@SMTPDFe, PortaSMTPDFe=@PortaSMTPDFe, EmailDFe=@EmailDFe, SMTPAutentDFe=@SMTPAutentDFe,
+                RegraFinanceiraP=@RegraFinanceiraP Where PVendaNr=1; Update DocsEConfig Set PastaSaidaNFe=@PastaSaidaNFe, PastaEntradaNFe=@PastaEntradaNFe, LogPathNFe=@LogPathNFe,
+                PastaSaidaMDFe=@PastaSaidaMDFe, LogPathMDFe=@LogPathMDFe, NFeAmbiente=@NFeAmbiente", ETL.Global.SQLConnect)
+                For Each n In {"CNPJCPF", "IERG", "CodLogc", "Numeroc", "CRTRNr", "CertDigital", "NFePIN", "NFeCertificado", "NFeTCertificado", "SMTPDFe", "PortaSMTPDFe", "EmailDFe", "SMTPAutentDFe", "RegraFinanceiraP"}
+                    c.Parameters.Add(New SqlClient.SqlParameter("@" & n, empresa(n)))
+                    If n = "CertDigital" Then c.Parameters.Item("@" & n).SqlDbType = SqlDbType.VarBinary
+                Next
+                For Each n In {"PastaSaidaNFe", "PastaEntradaNFe", "LogPathNFe", "PastaSaidaMDFe", "LogPathMDFe", "NFeAmbiente"}
+                    c.Parameters.AddWithValue("@" & n, config(n))
+                Next
+                c.ExecuteNonQuery()
+            End Using
+            For Each nr In enderecos : Consulta("Delete From Endereco Where CodLog=@p0", nr) : Next
+            For Each nr In municipios : Consulta("Delete From Municipio Where MunicipioNr=@p0", nr) : Next
+            Consulta("Delete From UFS Where UF In ('YA', 'YB')")
+            If Directory.Exists(Pasta) Then Directory.Delete(Pasta, True)
+        End Sub
+    End Class
+
+    ''' <summary>Types the value and leaves the field, as Tab does.</summary>
+    Private Function Campo(f As Form, nome As String, valor As String) As List(Of String)
+        Dim c = f.Controls.Find(nome, True)(0)
+        c.Text = valor
+        Return Mensagens(Sub() OForm.Funcs.VDActiveControl(c))
+    End Function
+
+    ''' <summary>Runs acao, picking the row of the look-up list it opens; returns the messages shown.</summary>
+    Private Function Escolhe(acao As Action, linha As Integer) As List(Of String)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   For Each b In Application.OpenForms.OfType(Of ETL.ETLBrowse).ToList()
+                                       Dim g = CType(b.Controls("fgBrowse"), DataGridView)
+                                       g.CurrentCell = g.Rows(linha).Cells(g.Columns.Cast(Of DataGridViewColumn).First(Function(c) c.Visible).Index)
+                                       Chama(b, "Escolha")
+                                   Next
+                               End Sub
+            t.Start()
+            Return Mensagens(acao)
+        End Using
+    End Function
+
+    ''' <summary>FATVendas with the NF-e document, the company and today's dates typed.</summary>
+    Private Function AbreFaturamento() As Form
+        Dim f As New AGE.FATVendas
+        f.Show(MainWindow())
+        f.Controls("Comprovantex").Text = "Nota"
+        Escolhe(Sub() OForm.Funcs.VDActiveControl(f.Controls("Comprovantex")), 0)
+        Assert.Empty(Campo(f, "PVendaNr", "1"))
+        Campo(f, "NFeAmbiente", "2")
+        Campo(f, "NFEmissao", Date.Today.ToString("ddMMyyyy"))
+        Campo(f, "NFHora", "0800")
+        Campo(f, "NFSaida", Date.Today.ToString("ddMMyyyy"))
+        Campo(f, "NFHoraSaida", "0900")
+        Return f
+    End Function
+
+    Private Function Adiciona(f As Form, nr As Decimal) As List(Of String)
+        Campo(f, "Serie", "9")
+        Return Campo(f, "PedidoNr", nr.ToString)
+    End Function
+
+    Private Function Chave(nr As Decimal) As String
+        Return Consulta("Select ComprovanteChave From PedidoVenda Where Serie=9 And PedidoNr=@p0", nr).ToString
+    End Function
+
+    <Fact>
+    Sub FATVendasFaturaDoisPedidosTransmiteGeraTitulosImprimeEEnvia()
+        Assert.True(Login("admin", "admin"))
+        Dim caixa = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Dim antes = If(Directory.Exists(caixa), Directory.GetFiles(caixa).ToList, New List(Of String))
+        Using c As New Cenario
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(0), 10, 2.5D), (c.Produtos(1), 4, 10D))
+            Dim p2 = c.Pedido(c.ClienteYB, (c.Produtos(0), 2, 100D))
+            Using f = AbreFaturamento()
+                Assert.Empty(Adiciona(f, p1))
+                Assert.Empty(Adiciona(f, p2))
+                ' 10 x 2,50 + 4 x 10,00 with 5% IPI on the first product: 66,25; 2 x 100,00 + 5%: 210,00.
+                Assert.Equal({66.25D, 210D}, CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("ValorNF").Value)))
+                Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+                Assert.Empty(Mensagens(Sub() Chama(f, "FaturaClick", f.Controls("cmdFaturar"))))
+                For Each nr In {p1, p2}
+                    Assert.Equal("100 15", Consulta("Select Concat(ComprovanteStatus, ' ', Len(ComprovanteProtocolo)) From PedidoVenda Where Serie=9 And PedidoNr=@p0", nr))
+                Next
+                ' Each order in two installments of the plan (30 and 60 days) in Receber.
+                Assert.Equal("4 276.25", Consulta("Select Concat(Count(*), ' ', Sum(T.Valor)) From RCTitulos T Inner Join Receber R On R.ReceberNr=T.ReceberNr Where R.PedidoSerie='9' And R.PedidoNr In (@p0, @p1)", p1, p2))
+                Assert.Empty(Escolhe(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdDanfe")), 0))
+                Assert.True({p1, p2}.All(Function(nr) Directory.GetFiles(c.Pasta, Chave(nr) & "-nfe.pdf", SearchOption.AllDirectories).Length = 1))
+                Assert.Equal({"2 E-Mail(s) enviado(s)."}, Mensagens(Sub() Chama(f, "EDANFE", f.Controls("cmdEmail"))))
+            End Using
+            Dim mails = Directory.GetFiles(caixa).Except(antes).Select(Function(m) File.ReadAllText(m)).ToList
+            For Each nr In {p1, p2}
+                Assert.Contains(mails, Function(m) m.Contains("To: compras@cliente.example") AndAlso m.Contains(Chave(nr) & "-nfe.xml") AndAlso m.Contains(Chave(nr) & "-nfe.pdf"))
+            Next
+        End Using
+    End Sub
+End Class
