@@ -272,7 +272,7 @@ Partial Public Class GestaoNF
                             Dim insertSQL = "Insert Into NFEventos(PVendaNr,ComprovanteTP,ComprovanteSerie,ComprovanteNr,ComprovanteProtocolo,Evento,ComprovanteTEmissao,Lote,Data,Hora,ComprovanteCStatus,Texto,XML,Cadastrado,UserCad) " &
                                             "Values(@PVendaNr,@ComprovanteTP,@ComprovanteSerie,@ComprovanteNr,@ComprovanteProtocolo,@Evento,@ComprovanteTEmissao,@Lote,@Data,@Hora,@ComprovanteCStatus,@Texto,@XML,@Cadastrado,@UserCad)"
                             Dim gcols As IEnumerable(Of DataGridViewColumn) = OGrid.Funcs.SelectCols(DirectCast(FGrade, DataGridView), "insert", {insert})
-                            Dim ctrls = OForm.Controls.SelectCtrls(CType(Controls("Dialog").Controls, ControlCollection).OfType(Of TextBox), "insert", False, {"u-"})
+                            Dim ctrls = OForm.Controls.SelectCtrls(CType(Controls("Dialog").Controls, Control.ControlCollection).OfType(Of TextBox), "insert", False, {"u-"})
                             pars = New List(Of SqlParameter)
                             DBSQL.Funcs.CtrlsParameters(ctrls, pars, False)
                             ' Values come from the bound DataRow, not from the formatted cell

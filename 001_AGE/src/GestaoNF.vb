@@ -56,7 +56,7 @@ Partial Public Class GestaoNF
 
     Dim keyDirection As Keys
     Dim WColResize As Integer = Nothing
-    Dim HGrade As Label
+    Dim HGrade As Windows.Forms.Label
     Dim nRowSelect As Integer = Nothing
     Dim PastaConfig As String
     Dim PastaXML As String
@@ -148,7 +148,7 @@ Partial Public Class GestaoNF
             AddHandler dgHeader.KeyDown, AddressOf DG_KeyDown
             GridHelper.GetSetGridSyncDown(Controls("Result"))
             AddHandler FGrade.KeyDown, AddressOf DG_KeyDown
-            HGrade = CType(Me.Controls.Find("HGrade", True).FirstOrDefault, Label)
+            HGrade = CType(Me.Controls.Find("HGrade", True).FirstOrDefault, Windows.Forms.Label)
             ' Keeps the original height of HGrade's container in its Tag, so it can be read back
             ' later as the default.
             XETag.SetAttribute(HGrade, "defaultvalue", HGrade.Parent.Height)
@@ -184,7 +184,7 @@ Partial Public Class GestaoNF
     End Sub
 
     Private Function ShowBrowse(sender As Control) As Boolean
-        Dim xeBrowse As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag))
+        Dim xeBrowse As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Windows.Forms.Label).Tag))
         Dim fBrowse As New ETL.ETLBrowse
         With fBrowse
             .ShowInTaskbar = False
@@ -211,7 +211,7 @@ Partial Public Class GestaoNF
 
         dt.DefaultView.Sort = "Status"
 
-        Dim xeGridProp = New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag))
+        Dim xeGridProp = New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Windows.Forms.Label).Tag))
         Dim fBrowse As New ETL.ETLBrowse
         With fBrowse
             .ShowInTaskbar = False

@@ -181,7 +181,8 @@ namespace ACBrLib.Core
                 {
                     msg.Attachments.Add(new Attachment(f));
                 }
-                if (!string.IsNullOrEmpty(cfg.Usuario))
+                // An account with a password authenticates; without one the server is used as it is.
+                if (!string.IsNullOrEmpty(cfg.Usuario) && !string.IsNullOrEmpty(cfg.Senha))
                 {
                     smtp.Credentials = new System.Net.NetworkCredential(cfg.Usuario, cfg.Senha);
                 }

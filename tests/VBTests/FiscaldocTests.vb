@@ -35,7 +35,7 @@ Public Class FiscaldocTests
             MainWindow().Controls("CallFunctions").Text = "1"
             Dim pin = AGE.AUTIOSQL.Codpwds("1234")
             Consulta("Update PVenda Set CNPJCPF=@p0, IERG='111222333', CodLogc=@p1, Numeroc='100', CRTRNr=3, CertDigital=@p2, NFePIN=@p3, NFeCertificado=Null, NFeTCertificado='0',
-                      SMTPDFe='127.0.0.1', PortaSMTPDFe=@p4, EmailDFe='nfe@empresa.example', SMTPAutentDFe=0, RegraFinanceiraP=0 Where PVendaNr=1",
+                      SMTPDFe='127.0.0.1', PortaSMTPDFe=@p4, EmailDFe='nfe@empresa.example', SMTPAutentDFe=0, SMTPTLSDfe=0, RegraFinanceiraP=0 Where PVendaNr=1",
                      CNPJ, enderecos(0), Convert.FromBase64String(Certificado), pin, CInt(Environment.GetEnvironmentVariable("AGE_SMTP_PORT")))
             Consulta("Update DocsEConfig Set PastaSaidaNFe=@p0, PastaEntradaNFe=@p1, LogPathNFe=@p2, PastaSaidaMDFe=@p3, LogPathMDFe=@p2, NFeAmbiente=2",
                      Path.Combine(Pasta, "NFe"), Path.Combine(Pasta, "Entrada"), Path.Combine(Pasta, "Log"), Path.Combine(Pasta, "MDFe"))
@@ -95,10 +95,10 @@ Public Class FiscaldocTests
             Consulta("Delete From ICMSUF Where UFR In ('YA', 'YB'); Delete From FormaPagto Where FormaPagtoNr=@p0", FormaPagtoNr)
             If contas Then Consulta("Delete From ContasPadrao Where MovimentoNr=1")
             Using c As New SqlClient.SqlCommand("Update PVenda Set CNPJCPF=@CNPJCPF, IERG=@IERG, CodLogc=@CodLogc, Numeroc=@Numeroc, CRTRNr=@CRTRNr, CertDigital=@CertDigital, NFePIN=@NFePIN,
-                NFeCertificado=@NFeCertificado, NFeTCertificado=@NFeTCertificado, SMTPDFe=@SMTPDFe, PortaSMTPDFe=@PortaSMTPDFe, EmailDFe=@EmailDFe, SMTPAutentDFe=@SMTPAutentDFe,
+                NFeCertificado=@NFeCertificado, NFeTCertificado=@NFeTCertificado, SMTPDFe=@SMTPDFe, PortaSMTPDFe=@PortaSMTPDFe, EmailDFe=@EmailDFe, SMTPAutentDFe=@SMTPAutentDFe, SMTPTLSDfe=@SMTPTLSDfe,
                 RegraFinanceiraP=@RegraFinanceiraP Where PVendaNr=1; Update DocsEConfig Set PastaSaidaNFe=@PastaSaidaNFe, PastaEntradaNFe=@PastaEntradaNFe, LogPathNFe=@LogPathNFe,
                 PastaSaidaMDFe=@PastaSaidaMDFe, LogPathMDFe=@LogPathMDFe, NFeAmbiente=@NFeAmbiente", ETL.Global.SQLConnect)
-                For Each n In {"CNPJCPF", "IERG", "CodLogc", "Numeroc", "CRTRNr", "CertDigital", "NFePIN", "NFeCertificado", "NFeTCertificado", "SMTPDFe", "PortaSMTPDFe", "EmailDFe", "SMTPAutentDFe", "RegraFinanceiraP"}
+                For Each n In {"CNPJCPF", "IERG", "CodLogc", "Numeroc", "CRTRNr", "CertDigital", "NFePIN", "NFeCertificado", "NFeTCertificado", "SMTPDFe", "PortaSMTPDFe", "EmailDFe", "SMTPAutentDFe", "SMTPTLSDfe", "RegraFinanceiraP"}
                     c.Parameters.Add(New SqlClient.SqlParameter("@" & n, empresa(n)))
                     If n = "CertDigital" Then c.Parameters.Item("@" & n).SqlDbType = SqlDbType.VarBinary
                 Next
@@ -188,6 +188,72 @@ Public Class FiscaldocTests
             For Each nr In {p1, p2}
                 Assert.Contains(mails, Function(m) m.Contains("To: compras@cliente.example") AndAlso m.Contains(Chave(nr) & "-nfe.xml") AndAlso m.Contains(Chave(nr) & "-nfe.pdf"))
             Next
+        End Using
+    End Sub
+
+    ''' <summary>Invoices the orders in FATVendas (validate and transmit) and closes it.</summary>
+    Private Sub Fatura(ParamArray pedidos() As Decimal)
+        Using f = AbreFaturamento()
+            For Each nr In pedidos : Assert.Empty(Adiciona(f, nr)) : Next
+            Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+            Assert.Empty(Mensagens(Sub() Chama(f, "FaturaClick", f.Controls("cmdFaturar"))))
+        End Using
+    End Sub
+
+    ''' <summary>GestaoNF searching the company's sales documents (the prompt about orders without receivables answered No).</summary>
+    Private Function AbreGestao() As Form
+        Dim g As New AGE.GestaoNF
+        Mensagens(Sub() g.Show(MainWindow()), DialogResult.No)
+        Campo(g, "PVendaNr", "1")
+        Assert.Empty(Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdPesquisar", True)(0))))
+        Return g
+    End Function
+
+    ''' <summary>Makes the order's document the current and only selected row of the search.</summary>
+    Private Function Seleciona(g As Form, nr As Decimal) As DataGridViewRow
+        Dim grade = CType(g.Controls.Find("FGrade", True)(0), DataGridView)
+        Dim r = grade.Rows.Cast(Of DataGridViewRow).Single(Function(x) CDec(x.Cells("PedidoNr").Value) = nr AndAlso CInt(x.Cells("Serie").Value) = 9)
+        grade.CurrentCell = r.Cells("ComprovanteNr")
+        grade.ClearSelection()
+        r.Selected = True
+        Return r
+    End Function
+
+    <Fact>
+    Sub GestaoNFCancelaUmaNotaEEnviaCartaDeCorrecaoDaOutra()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 50D))
+            Dim p2 = c.Pedido(c.ClienteYB, (c.Produtos(1), 3, 20D))
+            Fatura(p1, p2)
+            Using g = AbreGestao()
+                Seleciona(g, p1)
+                Dim cancela = g.Controls.Find("NFeCancelar", True)(0)
+                Assert.Empty(Mensagens(Sub() Chama(g, "ICancelar", g.Controls.Find("Cancelar", True)(0))))
+                Assert.True(cancela.Visible)
+                cancela.Controls("Motivo").Text = "Cliente desistiu da compra"
+                Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCancelar", cancela.Controls("OKCancelar"))))
+                Assert.Equal(101, CInt(Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=9 And PedidoNr=@p0", p1)))
+                Assert.Equal(1, CInt(Consulta("Select Min(Cancelado) From Receber Where PedidoSerie='9' And PedidoNr=@p0", p1)))
+                Dim r2 = Seleciona(g, p2)
+                Dim carta = g.Controls.Find("CartaCorrecao", True)(0)
+                Assert.Empty(Mensagens(Sub() Chama(g, "ICCe", g.Controls.Find("CCe", True)(0))))
+                Assert.Equal("1", carta.Controls("Sequencia").Text)
+                carta.Controls("Justifica").Text = "Corrige o endereço de entrega"
+                Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCCe", carta.Controls("OKCCe"))))
+                Assert.Equal("Corrige o endereço de entrega", Consulta("Select Texto From NFEventos Where PVendaNr=1 And Evento='teCCe' And ComprovanteNr=(Select ComprovanteNr From PedidoVenda Where Serie=9 And PedidoNr=@p0)", p2))
+                Assert.Equal(1, CInt(r2.Cells("CCe").Value))
+                ' The DANFE and the CC-e of the second note as PDF; its e-mail with the XML.
+                Assert.True(Chama(g, "IDANFE"))
+                Assert.True(Chama(g, "EventoPrint", 110110, ".cc."))
+                Dim chave2 = Chave(p2)
+                Assert.Single(Directory.GetFiles(c.Pasta, chave2 & "-nfe.pdf", SearchOption.AllDirectories))
+                Assert.Single(Directory.GetFiles(c.Pasta, chave2 & "-110110-evento.pdf", SearchOption.AllDirectories))
+                Assert.Equal({"1 E-Mail(s) enviado(s)."}, Mensagens(Sub() Chama(g, "EDANFE", g.Controls.Find("EMail", True)(0))))
+                ' The authority's answer for the cancelled key.
+                Seleciona(g, p1)
+                Assert.Equal({"Pedido atualizado com o Status Cancelado"}, Mensagens(Sub() Chama(g, "ConsultaSefaz", g.Controls.Find("Consulta", True)(0))))
+            End Using
         End Using
     End Sub
 End Class

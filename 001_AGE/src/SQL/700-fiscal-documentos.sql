@@ -46,7 +46,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  CP.apelido ContadorE, CP.apelido ContadorS, 0 Seriee, 0 Series, CP.TituloTP TituloTp
  From Comprovantes CP Where Exists (Select 1 From Contadores K Where K.Doc = CP.apelido) And CP.Comprovante Like Concat(IsNull(@Comprovantex, ''''), ''%'')
  Order By CP.ComprovanteTP', N'Comprovantex'),
-(N'FATVendas', N'empresa', N'Empresa emitente', N'Select PV.PVendaNr, PV.PVenda, PV.NomeCurto, Replace(Replace(Replace(PV.CNPJCPF, ''.'', ''''), ''/'', ''''), ''-'', '''') CNPJ, PV.CNPJCPF, PV.IERG, PV.IM,
+(N'FATVendas', N'empresa', N'Empresa emitente', N'Select PV.PVendaNr, PV.PVenda, PV.PVenda xNome, PV.NomeCurto, Replace(Replace(Replace(PV.CNPJCPF, ''.'', ''''), ''/'', ''''), ''-'', '''') CNPJ, PV.CNPJCPF, PV.IERG, PV.IM,
  PV.NFePIN, PV.NFeCertificado, PV.NFeTCertificado, PV.CertDigital, PV.Logotipo LogoTipo, PV.BancoContaNr, PV.EmailDFe,
  Cast(IsNull((Select Max(Personalizacao) From Personal Where PersonalNr = 6400 And PVendaNr = 0), ''100'') As int) DIFALDestino,
  0 FatRomaneio, PV.RegraFinanceiraP RegraFinanceiraF, 0 dtDescontoNF, 0 ContadorNFe, N'''' CDMSGFiscal, N'''' MSGFiscal,
@@ -169,4 +169,56 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'FATVendas', N'danfes', N'Modelos de DANFE', N'Select 0 ImpressaoDANFE, N''Retrato'' DANFE Union All Select 1, N''Paisagem''', N'PVendaNr'),
 (N'DevCompra', N'GetDocs', N'Documentos referenciados do pedido', N'Select DocChave refNFe, DocModelo mod, DocSerie serie, DocNumero nNF From PedidoDocRef
  Where PVendaNr = @PVendaNr And Serie = @Serie And PedidoNr = @PedidoNr And MovimentoNr = @MovimentoNr Order By DocumentoNr', N'PVendaNr,Serie,PedidoNr,MovimentoNr')
+GO
+
+-- NF-e management (GestaoNF): the movements, the collaborators, the history and the printable
+-- events of a document, the order of an invoice without receivables (getPedido, its Where is
+-- appended) and the searches. A search's number is the sum of the qnumber of the filled filters
+-- (company 1, collaborator 2, operations 4, uses 8, statuses 16; the codes of the checked lists
+-- come as "001,002"); each names the model row NF, whose :Wherex: it fills; the movement and the
+-- period are in the model.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'GestaoNF', N'movimentos', N'Movimentos', N'Select Descricao ES, Cast(Codigo As int) MovimentoNr From TableList Where Nome = ''movimentos'' And Codigo In (''1'', ''2'') And Descricao Like Concat(IsNull(@ES, ''''), ''%'') Order By Codigo', N'ES'),
+(N'GestaoNF', N'colaborador', N'Colaborador', N'Select Colaborador From Colaborador Where ColaboradorNr = @ColaboradorNr', N'ColaboradorNr'),
+(N'GestaoNF', N'colaboradores', N'Colaboradores pelo nome', N'Select ColaboradorNr, Colaborador From Colaborador Where Colaborador Like @Colaborador Order By Colaborador', N'Colaborador'),
+(N'GestaoNF', N'historico', N'Eventos do documento', N'Select Evento, Data, Hora, ComprovanteProtocolo, ComprovanteCStatus, Texto From NFEventos
+ Where PVendaNr = @PVendaNr And ComprovanteSerie = @ComprovanteSerie And ComprovanteNr = @ComprovanteNr Order By Cadastrado', N'PVendaNr,ComprovanteSerie,ComprovanteNr'),
+(N'GestaoNF', N'evento', N'Evento do documento para impressão', N'Select Top 1 XML From NFEventos
+ Where PVendaNr = @PVendaNr And ComprovanteTP = @ComprovanteTP And ComprovanteSerie = @ComprovanteSerie And ComprovanteNr = @ComprovanteNr
+   And Evento In (Cast(@Evento As nvarchar(10)), Case @Evento When 110110 Then ''teCCe'' When 110111 Then ''teCancelamento'' End) Order By Cadastrado Desc', N'PVendaNr,ComprovanteTP,ComprovanteSerie,ComprovanteNr,Evento'),
+(N'GestaoNF', N'getPedido', N'Pedido faturado para os títulos a receber', N'Select PV.Serie, PV.PedidoNr, PV.PVendaNr, PV.ColaboradorNr, PV.ColaboradorNr PagadorNr, IsNull(C.NomeCurto, C.Colaborador) NomeCurto,
+ PV.ComprovanteTP, PV.ComprovanteSerie, PV.ComprovanteNr, PV.ComprovanteDT, PV.VFiscal vFinanceiro, PV.VMercadoria, Cast(IsNull(PV.VLEntrada, 0) As decimal(18, 2)) VLEntrada,
+ PV.Plano, PV.DTPrimeira, PV.FormaPagtoNr, PV.CDCNr, PV.ProjetoNr, PP.Ocorrencias, PP.Qtde, PP.Unidade, PP.ParcelaP, PP.UnidadePP, PP.Juros, PP.Rateio, PP.FDS,
+ CP.TituloTP, EP.BancoContaNr
+ From PedidoVenda PV Inner Join Colaborador C On C.ColaboradorNr = PV.ColaboradorNr Inner Join PVenda EP On EP.PVendaNr = PV.PVendaNr
+ Left Join PlanoPagto PP On PP.Plano = PV.Plano Left Join Comprovantes CP On CP.ComprovanteTP = PV.ComprovanteTP', N''),
+(N'GestaoNF', N'NF', N'Documentos fiscais de venda (modelo)', N'Select PV.PVendaNr, PV.Serie, PV.PedidoNr, PV.MovimentoNr, PV.ComprovanteTP, CP.apelido Apelido, Case When CP.apelido = ''nfe'' Then 1 Else 0 End EhNFe,
+ PV.ComprovanteSerie, PV.ComprovanteNr, PV.ComprovanteDT, PV.ComprovanteHEmissao, PV.ComprovanteChave, PV.ComprovanteProtocolo, PV.ComprovanteRecibo, PV.ComprovanteStatus,
+ Case PV.ComprovanteStatus When 100 Then N''Faturado'' When 150 Then N''Faturado Fora Prazo'' When 101 Then N''Cancelado'' When 151 Then N''Cancelado Fora Prazo''
+   When 110 Then N''Denegado'' When 105 Then N''Em Processamento'' When 1 Then N''Faturamento Pendente'' When 0 Then N''Rejeitado'' Else N'''' End Situacao,
+ PV.ColaboradorNr, C.Colaborador, C.Emails EMails, OP.Operacao, PV.VFiscal ValorNF, IsNull(PV.GeraFatura, 0) GeraFatura, IsNull(PV.GeraEstoque, 0) GeraEstoque,
+ IsNull(PV.XMLInBD, 0) XMLInBD, IsNull(PV.NatOp, OP.Operacao) NatOp, PV.NFEChave, PV.Romaneio, PV.SerieRomaneio, PV.MDFeNr MDFENr, PV.DTEmbarque, PV.OEmbarque,
+ 0 ContratoNr, 0 ContratoSerie, 0 OcorrenciaNr, 0 PagarNr, 0 Pago,
+ (Select Max(Cast(E.Lote As int)) From NFEventos E Where E.PVendaNr = PV.PVendaNr And E.ComprovanteSerie = PV.ComprovanteSerie And E.ComprovanteNr = PV.ComprovanteNr And E.Evento = ''teCCe'') CCe,
+ (Select Max(R.ComprovanteNr) From PedidoVenda R Where R.PVendaNr = PV.PVendaNr And R.MovimentoNr = 2 And R.NFEChave = PV.ComprovanteChave And IsNull(R.ComprovanteStatus, -1) In (100, 150)) RComprovanteNr
+ From PedidoVenda PV Inner Join Colaborador C On C.ColaboradorNr = PV.ColaboradorNr
+ Left Join Comprovantes CP On CP.ComprovanteTP = PV.ComprovanteTP
+ Left Join OperacaoCVP OP On OP.MovimentoNr = PV.MovimentoNr And OP.OperacaoNr = PV.OperacaoNr
+ Where PV.ComprovanteNr Is Not Null And PV.MovimentoNr = @MovimentoNr And PV.PVendaNr In (Select PVendaNr From UsuarioPVenda Where UsuarioNr = @UsuarioNr)
+   And (@EmissaoDe Is Null Or PV.ComprovanteDT >= @EmissaoDe) And (@EmissaoAte Is Null Or PV.ComprovanteDT < DateAdd(day, 1, @EmissaoAte)) And :Wherex:
+ Order By PV.ComprovanteDT, PV.ComprovanteSerie, PV.ComprovanteNr', N'')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo)
+SELECT N'GestaoNF', Concat(E.b + C.b + O.b + U.b + S.b, ''), Concat(N'Documentos fiscais: filtros ', E.b + C.b + O.b + U.b + S.b),
+ Concat(Case When E.b = 1 Then 'PV.PVendaNr = @PVendaNr And ' Else '' End, Case When C.b = 2 Then 'PV.ColaboradorNr = @ColaboradorNr And ' Else '' End,
+  Case When O.b = 4 Then 'CharIndex(Concat('','', Format(PV.OperacaoNr, ''000''), '',''), Concat('','', @OperacaoNr, '','')) > 0 And ' Else '' End,
+  Case When U.b = 8 Then 'CharIndex(Concat('','', Format(PV.UsoNr, ''000''), '',''), Concat('','', @UsoNr, '','')) > 0 And ' Else '' End,
+  Case When S.b = 16 Then 'CharIndex(Concat('','', Format(PV.ComprovanteStatus, ''000''), '',''), Concat('','', @StatusNr, '','')) > 0 And ' Else '' End, '1 = 1'),
+ N'MovimentoNr,UsuarioNr,EmissaoDe,EmissaoAte,PVendaNr,ColaboradorNr,OperacaoNr,UsoNr,StatusNr',
+ Concat('{"layout":"GNFNotas","header":"Documentos Fiscais - [ES]', Case When E.b = 1 Then ' - [PVenda]' Else '' End, Case When C.b = 2 Then ' - [Colaborador]' Else '' End,
+  Case When O.b = 4 Then ' - [HOperacao]' Else '' End, Case When U.b = 8 Then ' - [HUso]' Else '' End,
+  '","fixedcol":"ComprovanteNr","colresize":"Colaborador","rowtotal":1,"xorder":",ComprovanteNr","botoeira":"Cancelar,CCe,Imprimir,EMail,Consulta,Historico,XML,Excel,cmdReport"}'),
+ N'NF'
+FROM (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (SELECT 0 b UNION ALL SELECT 2) C CROSS JOIN (SELECT 0 b UNION ALL SELECT 4) O
+ CROSS JOIN (SELECT 0 b UNION ALL SELECT 8) U CROSS JOIN (SELECT 0 b UNION ALL SELECT 16) S
 GO
