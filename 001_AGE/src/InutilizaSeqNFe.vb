@@ -273,7 +273,7 @@ Public Class InutilizaSeqNFe
             ' This rejects a start number that falls inside a range already in the grid for the
             ' same series. Single quotes are doubled because the series text goes into a
             ' DataTable.Select filter.
-            Dim row = Me.dtDados.Select("(" & DBNumber(Me.Controls("NumIni")) & ">=NumIni And " & DBNumber(Me.Controls("NumIni")) & "<= NumFim) And Serie='" & Me.Controls("Serie").Text.Replace("'", "''") & "'").FirstOrDefault
+            Dim row = Me.dtDados.Select("(" & DBNumber(Me.Controls("NumIni").Text) & ">=NumIni And " & DBNumber(Me.Controls("NumIni").Text) & "<= NumFim) And Serie='" & Me.Controls("Serie").Text.Replace("'", "''") & "'").FirstOrDefault
             If row IsNot Nothing Then
                 MessageBox.Show("Numeração Inicial já lançada na Grade.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                 Exit Do
@@ -281,7 +281,7 @@ Public Class InutilizaSeqNFe
 
             ' This applies the same test to the end number, so neither end of the new range may
             ' sit inside a listed range of that series.
-            row = Me.dtDados.Select("(" & DBNumber(Me.Controls("NumFim")) & ">=NumIni And " & DBNumber(Me.Controls("NumFim")) & "<= NumFim) And Serie ='" & Me.Controls("Serie").Text.Replace("'", "''") & "'").FirstOrDefault
+            row = Me.dtDados.Select("(" & DBNumber(Me.Controls("NumFim").Text) & ">=NumIni And " & DBNumber(Me.Controls("NumFim").Text) & "<= NumFim) And Serie ='" & Me.Controls("Serie").Text.Replace("'", "''") & "'").FirstOrDefault
             If row IsNot Nothing Then
                 MessageBox.Show("Numeração Final já lançada na Grade.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                 Exit Do

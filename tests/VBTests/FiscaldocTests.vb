@@ -81,6 +81,7 @@ Public Class FiscaldocTests
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            Consulta("Delete From NFEInutilizada Where PVendaNr=1 And Justificativa Like @p0", "%" & Tag)
             For Each nr In Pedidos
                 Consulta("Delete From RCTitulos Where ReceberNr In (Select ReceberNr From Receber Where PedidoSerie='9' And PedidoNr=@p0); Delete From Receber Where PedidoSerie='9' And PedidoNr=@p0", nr)
                 Consulta("Delete From NFEventos Where PVendaNr=1 And ComprovanteNr=(Select ComprovanteNr From PedidoVenda Where Serie=9 And PedidoNr=@p0) And ComprovanteSerie=(Select ComprovanteSerie From PedidoVenda Where Serie=9 And PedidoNr=@p0)", nr)
@@ -253,6 +254,33 @@ Public Class FiscaldocTests
                 ' The authority's answer for the cancelled key.
                 Seleciona(g, p1)
                 Assert.Equal({"Pedido atualizado com o Status Cancelado"}, Mensagens(Sub() Chama(g, "ConsultaSefaz", g.Controls.Find("Consulta", True)(0))))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Sub InutilizaSeqNFeInutilizaFaixaERecusaFaixaComNotaAutorizada()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 1, 30D))
+            Fatura(p1)
+            Dim nf = CInt(Consulta("Select ComprovanteNr From PedidoVenda Where Serie=9 And PedidoNr=@p0", p1))
+            Using f As New AGE.InutilizaSeqNFe
+                f.Show(MainWindow())
+                Assert.Empty(Campo(f, "PVendaNr", "1"))
+                Dim faixa = Sub(ini As Integer, fim As Integer)
+                                f.Controls("Serie").Text = "1" : f.Controls("NumIni").Text = ini.ToString : f.Controls("NumFim").Text = fim.ToString
+                                f.Controls("Justificativa").Text = "Numeração pulada " & c.Tag
+                            End Sub
+                faixa(nf + 1, nf + 3)
+                Assert.Equal({"Inutilização de número homologado"}, Mensagens(Sub() Chama(f, "InsDoc", f.Controls("cmdInutilizar"))))
+                Assert.Equal(1, CType(f.Controls("dgDados"), DataGridView).Rows.Count)
+                Assert.Equal(nf + 3, CInt(Consulta("Select NumFim From NFEInutilizada Where PVendaNr=1 And Serie=1 And NumIni=@p0", nf + 1)))
+                Assert.Contains("<nNFFin>" & (nf + 3) & "</nNFFin>", AGE.AGECompress.StringCompressor.DecompressString(Consulta("Select XML From NFEInutilizada Where PVendaNr=1 And Serie=1 And NumIni=@p0", nf + 1)))
+                ' A range holding the authorized note is refused by the authority and not recorded.
+                faixa(nf, nf)
+                Assert.Equal({"Rejeição: Um número da faixa já foi utilizado"}, Mensagens(Sub() Chama(f, "InsDoc", f.Controls("cmdInutilizar"))))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From NFEInutilizada Where PVendaNr=1 And Serie=1 And NumIni=@p0", nf)))
             End Using
         End Using
     End Sub

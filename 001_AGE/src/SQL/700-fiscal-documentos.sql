@@ -222,3 +222,22 @@ SELECT N'GestaoNF', Concat(E.b + C.b + O.b + U.b + S.b, ''), Concat(N'Documentos
 FROM (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (SELECT 0 b UNION ALL SELECT 2) C CROSS JOIN (SELECT 0 b UNION ALL SELECT 4) O
  CROSS JOIN (SELECT 0 b UNION ALL SELECT 8) U CROSS JOIN (SELECT 0 b UNION ALL SELECT 16) S
 GO
+
+-- The number ranges of the NF-e a company voided at the authority (InutilizaSeqNFe), with the
+-- authority's XML when DocsEConfig keeps the XML in the database.
+CREATE TABLE NFEInutilizada (
+    PVendaNr int NOT NULL,
+    Modelo int NOT NULL,
+    Serie int NOT NULL,
+    NumIni int NOT NULL,
+    NumFim int NOT NULL,
+    Justificativa nvarchar(255) NOT NULL,
+    XML nvarchar(max) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NOT NULL DEFAULT GETDATE(),
+    CONSTRAINT PK_NFEInutilizada PRIMARY KEY (PVendaNr, Modelo, Serie, NumIni)
+)
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'InutilizaSeqNFe', N'1', N'Faixas inutilizadas da empresa', N'Select Serie, NumIni, NumFim, Justificativa, Modelo From NFEInutilizada Where PVendaNr = @PVendaNr Order By Cadastrado', N'PVendaNr')
+GO
