@@ -117,6 +117,10 @@ CREATE TABLE PedidoVenda (
     SerieC smallint NULL,
     PedidoNrC decimal(12, 2) NULL,
     CalcAut int NULL,
+    -- Invoicing (FATVendas, issue 20): who invoiced the order and when, and whether its XML is in PedidoVXML.
+    UserFat int NULL,
+    FaturadoEm datetime NULL,
+    XMLInBD int NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
