@@ -848,8 +848,7 @@ Public Class FormControls
                 .Tag = fgEle.ToString
                 .TabIndex = Chamador.TabIndex
                 .BringToFront()
-                Dim LastCol As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible,
-                                                                           DataGridViewElementStates.None)
+                Dim LastCol As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(obgrade).Last
                 LastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
                 .Focus()
                 Dim MCod As Integer = 0
