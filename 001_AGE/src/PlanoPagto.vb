@@ -1,4 +1,4 @@
-Imports System.Windows.Forms
+﻿Imports System.Windows.Forms
 Imports sysGlobal = ETL.Global
 Imports System.Data.SqlClient
 Imports Newtonsoft
@@ -288,9 +288,10 @@ Public Class PlanoPagto
                 Aplicacao.GradeStyle(fgBrowse, "Green")
 
                 ' The left joins keep plans whose codes have no TableList entry; their
-                ' descriptions come back null.
-                Dim sSQL As String = "Select PP.Plano,PP.Descricao,PP.Qtde,PP.Unidade,PP.Ocorrencias,PP.ParcelaP,PP.UnidadePP,
-                                    DS.Descricao DDiaSemana,PP.DiaSemana,FD.Descricao DFDS,PP.FDS,PP.Skip,SK.Descricao DSkip,
+                ' descriptions come back null. The columns come in the fields' order: Mono's grid
+                ' paints by a display order CtrlsDSource's DisplayIndex settings leave stale.
+                Dim sSQL As String = "Select PP.Plano,PP.Descricao,PP.Ocorrencias,PP.Qtde,PP.Unidade,PP.ParcelaP,PP.UnidadePP,
+                                    PP.DiaSemana,DS.Descricao DDiaSemana,PP.FDS,FD.Descricao DFDS,PP.Skip,SK.Descricao DSkip,
                                     PP.DiasRes,PP.Rateio,PP.DescontoNC,PP.Juros,PP.IDWWW,PP.UserCad,PP.Cadastrado,PP.UserAlt,PP.Atualizado 
                                     From PlanoPagto PP left join TableList DS on DS.Codigo=PP.DiaSemana and DS.Nome='DiaSemana' 
                                     Left Join TableList FD on FD.Codigo=PP.FDS and FD.Nome='vencimentofds'
@@ -585,10 +586,16 @@ Public Class PlanoPagto
 
         Try
             Select Case brwctrl.Name.ToLower
-                Case "unidadepp"
-                    ' The unit list is built once and reused for the form's lifetime.
+                Case "unidade", "unidadepp"
+                    ' The unit list is built once and reused for the form's lifetime. It is shown under
+                    ' the caller's name, as BrowseList and the pick (DGRowControls) look the column up by it.
                     If clsTempo Is Nothing OrElse clsTempo.Count = 0 Then clsTempo = Aplicacao.DIMDTtoList(Of AGEClass.UNTempo)(CEle)
-                    fgBrowse.DataSource = clsTempo
+                    Dim dtUN As New DataTable
+                    dtUN.Columns.Add(brwctrl.Name) : dtUN.Columns.Add("Valor")
+                    For Each UN In clsTempo
+                        dtUN.Rows.Add(UN.Unidade, UN.Valor)
+                    Next
+                    fgBrowse.DataSource = dtUN
             End Select
             clsCtrls.BrowseList(brwctrl, xCmp, fgBrowse)
         Catch ex As Exception

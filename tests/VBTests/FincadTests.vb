@@ -355,4 +355,71 @@ Public Class FincadTests
             Consulta("Delete I From FeriadoItem I Inner Join Feriado F On F.CalendarioNr=I.CalendarioNr Where F.Calendario In (@p0, @p1); Delete From Feriado Where Calendario In (@p0, @p1)", nome, copia)
         End Try
     End Sub
+
+    ''' <summary>A plan of three monthly instalments, the first 30 days after the document, a weekend
+    ''' due date moved to the Monday after, 30% and 30% on the first two: saved from the screen, it
+    ''' splits a document into 300, 300 and 400; edited to one instalment the split is locked; in use
+    ''' it is not deleted.</summary>
+    <Fact>
+    Sub PlanoPagtoTresParcelasComRateioEmUsoNaoExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim plano = "T" & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpper
+        Dim nr = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber"))
+        Try
+            Using f = Abre(New AGE.PlanoPagto)
+                Dim grade = CType(f.Controls("FGrade"), DataGridView)
+                Valida(f, "Plano", plano)
+                Valida(f, "Descricao", "Três parcelas")
+                Valida(f, "Ocorrencias", "3")
+                Valida(f, "Qtde", "1")
+                Valida(f, "Unidade", "Mês")
+                Valida(f, "ParcelaP", "30")
+                Valida(f, "UnidadePP", "Dia")
+                Assert.True(Valida(f, "FDS", "1"))
+                Assert.Equal("Posterga", f.Controls("DFDS").Text)
+                Valida(f, "DiaSemana", "9")
+                Assert.Equal("", f.Controls("DiaSemana").Text)
+                Assert.Equal({"Rateio deve ser menor ou igual 100%."}, Mensagens(Sub() Valida(f, "Rateio", "50,50")))
+                Valida(f, "Rateio", "30,30")
+                f.ActiveControl = f.Controls("Juros")
+                Assert.True(Chama(f, "VDUPDate"))
+                Assert.Equal(1, Chama(f, "UPDateForm"))
+                Assert.Equal("", f.Controls("Descricao").Text)
+                Dim linha = grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("Plano").Value.ToString = plano)
+                Assert.Equal("Posterga", linha.Cells("DFDS").FormattedValue)
+
+                Dim dtPlano = New AGE.AGETables.GetTables().DTReturn("Select * From PlanoPagto Where Plano='" & plano & "'", Nothing, Nothing, False, False, True)
+                Assert.Equal("3|1|Mês|30|Dia|1|30,30", String.Join("|", {"Ocorrencias", "Qtde", "Unidade", "ParcelaP", "UnidadePP", "FDS", "Rateio"}.Select(Function(c) dtPlano.Rows(0)(c).ToString)))
+                Dim doc As New DataTable
+                doc.Columns.Add("ComprovanteVL", GetType(Decimal)) : doc.Columns.Add("ComprovanteDT", GetType(Date))
+                doc.Rows.Add(1000D, #1/6/2026#)
+                Dim parcelas As New DataTable
+                For Each c In {"Parcela", "Vencimento", "Valor"} : parcelas.Columns.Add(c) : Next
+                Call New AGE.Financeira.Parcelas().BoomParcelas(parcelas, doc.Rows(0), dtPlano.Rows(0))
+                Assert.Equal({"1 05/02/2026 300,00", "2 05/03/2026 300,00", "3 06/04/2026 400,00"},
+                             parcelas.Rows.Cast(Of DataRow).Select(Function(r) r("Parcela") & " " & CDate(r("Vencimento")).ToString("dd/MM/yyyy") & " " & CDec(r("Valor")).ToString("N2")).ToArray)
+
+                Valida(f, "Plano", plano)
+                Assert.Equal("Três parcelas", f.Controls("Descricao").Text)
+                Assert.Equal("30,30", f.Controls("Rateio").Text)
+                Valida(f, "Ocorrencias", "1")
+                Assert.True(CType(f.Controls("Rateio"), TextBox).ReadOnly)
+                Assert.Equal("", f.Controls("Rateio").Text)
+                f.ActiveControl = f.Controls("Juros")
+                Assert.Equal(1, Chama(f, "UPDateForm"))
+                Assert.Equal("1|", Consulta("Select Concat(Ocorrencias,'|',IsNull(Rateio,'')) From PlanoPagto Where Plano=@p0", plano))
+
+                Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, Plano) Values (@p0, 1, 1, @p1)", nr, plano)
+                grade.CurrentCell = grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("Plano").Value.ToString = plano).Cells("Plano")
+                Chama(f, "FGrade_DoubleClick", grade, EventArgs.Empty)
+                Assert.Equal({"Deseja realmente excluir o Plano?", "Plano usado na conta a receber nº " & nr & "."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Consulta("Delete From Receber Where ReceberNr=@p0", nr)
+                Assert.Equal({"Deseja realmente excluir o Plano?", "Plano excluído."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.DoesNotContain(grade.Rows.Cast(Of DataGridViewRow), Function(r) r.Cells("Plano").Value.ToString = plano)
+            End Using
+            Assert.Null(Consulta("Select Plano From PlanoPagto Where Plano=@p0", plano))
+        Finally
+            Consulta("Delete From Receber Where ReceberNr=@p0; Delete From PlanoPagto Where Plano=@p1", nr, plano)
+        End Try
+    End Sub
 End Class

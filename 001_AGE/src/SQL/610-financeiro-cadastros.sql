@@ -130,3 +130,20 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Projeto', '7', 'Lista de centros de custo', 'Select CDC,DSCDC From CDC Where CDC Like @CDC And Suspenso=0 Order By CDC', 'CDC'),
 ('Projeto', '8', 'Lista de usuários', 'Select UsuarioNr ResponsavelNr,Nome Responsavel From Usuarios Where Excluido=0 Order By Nome', '')
 GO
+
+-- PlanoPagto's lookups (1-3: the codes' descriptions, TableList DiaSemana, vencimentofds, skip), the
+-- time units (4: Unidade/UnidadePP; the instalment code reads the first letter: D day, S week,
+-- M month, A year), the code lists (5-7) and the checks before deleting a plan.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('PlanoPagto', '1', 'Dia da semana', 'Select Descricao DDiaSemana From TableList Where Nome=''DiaSemana'' And Codigo=@DiaSemana', 'DiaSemana'),
+('PlanoPagto', '2', 'Vencimento no fim de semana', 'Select Descricao DFDS From TableList Where Nome=''vencimentofds'' And Codigo=@FDS', 'FDS'),
+('PlanoPagto', '3', 'Contagem fora do período', 'Select Descricao DSkip From TableList Where Nome=''skip'' And Codigo=@Skip', 'Skip'),
+('PlanoPagto', '4', 'Unidades de tempo', 'Select Descricao Unidade,Codigo Valor From TableList Where Nome=''UnidadeTempo'' Order By Codigo', ''),
+('PlanoPagto', '5', 'Dias da semana', 'Select Cast(Codigo As Int) DiaSemana,Descricao DDiaSemana From TableList Where Nome=''DiaSemana'' Order By Codigo', ''),
+('PlanoPagto', '6', 'Vencimentos no fim de semana', 'Select Cast(Codigo As Int) FDS,Descricao DFDS From TableList Where Nome=''vencimentofds'' Order By Codigo', ''),
+('PlanoPagto', '7', 'Contagens fora do período', 'Select Cast(Codigo As Int) Skip,Descricao DSkip From TableList Where Nome=''skip'' Order By Codigo', ''),
+('PlanoPagto', 'Delete', 'Exclusão de plano de pagamento', CONCAT('Select Top 1 Cast(PedidoNr As Int) PedidoNr From PedidoVenda Where Plano=:parg:', CHAR(13), CHAR(10), 'Plano usado no pedido nº :PedidoNr:.', CHAR(13), CHAR(10),
+ 'Select Top 1 ReceberNr From Receber Where Plano=:parg:', CHAR(13), CHAR(10), 'Plano usado na conta a receber nº :ReceberNr:.', CHAR(13), CHAR(10),
+ 'Select Top 1 PagarNr From Pagar Where Plano=:parg:', CHAR(13), CHAR(10), 'Plano usado na conta a pagar nº :PagarNr:.', CHAR(13), CHAR(10),
+ 'Delete From PlanoPagto Where Plano=:pargdel:', CHAR(13), CHAR(10), 'Plano excluído.', CHAR(13), CHAR(10), 'Não foi possível excluir o plano.'), '')
+GO

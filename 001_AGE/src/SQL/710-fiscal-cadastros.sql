@@ -342,6 +342,13 @@ INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 ('NFEventoAcao', '3', N'Encerrar documento'), ('NFEventoAcao', '4', N'Incluir condutor'), ('NFEventoAcao', '5', N'Manifestação do destinatário'),
 ('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra'),
 ('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros'),
+-- Payment plans (PlanoPagto): day of the week, a due date on a weekend (1 the Monday after, 2 the
+-- Friday before), the count starting after the week/fortnight/month, the time units (first letter read).
+('DiaSemana', '1', N'Domingo'), ('DiaSemana', '2', N'Segunda'), ('DiaSemana', '3', N'Terça'), ('DiaSemana', '4', N'Quarta'),
+('DiaSemana', '5', N'Quinta'), ('DiaSemana', '6', N'Sexta'), ('DiaSemana', '7', N'Sábado'),
+('vencimentofds', '1', N'Posterga'), ('vencimentofds', '2', N'Antecipa'),
+('skip', '1', N'Semana'), ('skip', '2', N'Quinzena'), ('skip', '3', N'Mês'),
+('UnidadeTempo', '1', N'Dia'), ('UnidadeTempo', '2', N'Semana'), ('UnidadeTempo', '3', N'Mês'), ('UnidadeTempo', '4', N'Ano'),
 -- Product groups (Produto.GrupoNr): 0 has no consumption unit, 3 is packaging weight in a
 -- structure, 9 (services) has no unit content.
 ('ProdGrupo', '0', N'Mercadoria para Revenda'), ('ProdGrupo', '1', N'Matéria-Prima'), ('ProdGrupo', '2', N'Produto Acabado'),
