@@ -356,15 +356,18 @@ Public Class FincadTests
         End Try
     End Sub
 
+    Private Shared ReadOnly PastaMercos As String = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mercos")
+
     ''' <summary>A plan of three monthly instalments, the first 30 days after the document, a weekend
     ''' due date moved to the Monday after, 30% and 30% on the first two: saved from the screen, it
     ''' splits a document into 300, 300 and 400; edited to one instalment the split is locked; in use
-    ''' it is not deleted.</summary>
+    ''' it is not deleted; its deletion reaches the company's Mercos.</summary>
     <Fact>
     Sub PlanoPagtoTresParcelasComRateioEmUsoNaoExclui()
         Assert.True(Login("admin", "admin"))
         Dim plano = "T" & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpper
         Dim nr = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber"))
+        Dim idMercos = New Random().Next(100000, 999999).ToString
         Try
             Using f = Abre(New AGE.PlanoPagto)
                 Dim grade = CType(f.Controls("FGrade"), DataGridView)
@@ -414,12 +417,30 @@ Public Class FincadTests
                 Chama(f, "FGrade_DoubleClick", grade, EventArgs.Empty)
                 Assert.Equal({"Deseja realmente excluir o Plano?", "Plano usado na conta a receber nº " & nr & "."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 Consulta("Delete From Receber Where ReceberNr=@p0", nr)
+            End Using
+            ' Exported to the company's Mercos (the integrations' stand-in), its deletion marks it deleted there.
+            MainWindow().Controls("CallFunctions").Text = "1"
+            Dim tokenApp = AGE.AUTIOSQL.Codpwds("app-teste")
+            MainWindow().Controls("CallFunctions").Text = "1"
+            Dim tokenEmpresa = AGE.AUTIOSQL.Codpwds("empresa-teste")
+            Consulta("Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'; Insert Into WebAPI (PVendaNr, Aplicacao, URL, AToken, CToken) Values (1, 'Mercos', @p0, @p1, @p2)", AGE.My.Settings.URLMercos, tokenApp, tokenEmpresa)
+            Directory.CreateDirectory(Path.Combine(PastaMercos, "condicoes_pagamento"))
+            File.WriteAllText(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json"), "{""id"": " & idMercos & ", ""nome"": """ & plano & """, ""excluido"": false}")
+            Consulta("Update PlanoPagto Set IDWWW=@p0 Where Plano=@p1", idMercos, plano)
+            Using f = Abre(New AGE.PlanoPagto)
+                Dim grade = CType(f.Controls("FGrade"), DataGridView)
+                grade.CurrentCell = grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("Plano").Value.ToString = plano).Cells("Plano")
+                Chama(f, "FGrade_DoubleClick", grade, EventArgs.Empty)
                 Assert.Equal({"Deseja realmente excluir o Plano?", "Plano excluído."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 Assert.DoesNotContain(grade.Rows.Cast(Of DataGridViewRow), Function(r) r.Cells("Plano").Value.ToString = plano)
             End Using
             Assert.Null(Consulta("Select Plano From PlanoPagto Where Plano=@p0", plano))
+            Dim registro = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json")))
+            Assert.True(CBool(registro("excluido")))
+            Assert.Equal(plano, registro("nome").ToString)
         Finally
-            Consulta("Delete From Receber Where ReceberNr=@p0; Delete From PlanoPagto Where Plano=@p1", nr, plano)
+            Consulta("Delete From Receber Where ReceberNr=@p0; Delete From PlanoPagto Where Plano=@p1; Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'", nr, plano)
+            File.Delete(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json"))
         End Try
     End Sub
 End Class
