@@ -125,9 +125,10 @@ Partial Public Class IntMercos
                     End If
                 End If
 
-                For Each ped As String In ColPed
-                    ' Every ".pv+" column must exist as a property of each order. Property returns
-                    ' Nothing otherwise, and this line is outside the Try.
+                ' Only the ".pv+" columns the order holds as properties take their value from it; the
+                ' others (series, number, company, operation...) are filled by the header and the
+                ' order's query.
+                For Each ped As String In ColPed.Where(Function(p) Pedido.ContainsKey(p))
                     FGrade.Rows(id).Cells(ped).Value = Pedido.Property(ped).Value
                 Next
 
@@ -197,7 +198,8 @@ Partial Public Class IntMercos
 
                             ' Item numbers are 1-based, so the third item gets 3.
                             Me.dgItens.Rows(ct).Cells("nItemPed").Value = ct + 1
-                            For Each prd In ColItem
+                            ' As for the order, only the columns the item holds are taken from it.
+                            For Each prd In ColItem.Where(Function(p) CType(Item, JObject).ContainsKey(p))
                                 Me.dgItens.Rows(ct).Cells(prd).Value = CType(Item, JObject).Value(Of Object)(prd)
                             Next
 

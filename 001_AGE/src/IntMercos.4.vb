@@ -119,7 +119,7 @@ Partial Public Class IntMercos
                     Dim jsonString As String
                     jsonString = JsonConvert.SerializeObject(jsonDictionary, jsonSerializerSettings)
                     Dim processRet As Boolean
-                    processRet = ProcessRequests(client, jsonString, dgRow)
+                    processRet = Task.Run(Function() ProcessRequestsAsync(client, jsonString, dgRow)).Result
                     ' The export stops at the first row the service rejects, and later rows are
                     ' not sent.
                     If Not processRet Then Exit For
@@ -194,7 +194,7 @@ Partial Public Class IntMercos
                             ' exists.
                             Me.Controls.Item("IDWWW").Text = dgRow.Cells("IDWWW").FormattedValue
                             Dim processRet As Boolean
-                            processRet = ProcessRequests(client, jsonString, dgRow)
+                            processRet = Task.Run(Function() ProcessRequestsAsync(client, jsonString, dgRow)).Result
                             If Not processRet Then Exit For
                     End Select
                     dgRow.Selected = False

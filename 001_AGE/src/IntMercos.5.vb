@@ -46,8 +46,8 @@ Partial Public Class IntMercos
                             Dim jsonContent As String = JsonConvert.SerializeObject(DictWeb)
 
                             If row.DataGridView.Columns.Contains("IDWWW") Then Me.Controls("IDWWW").Text = row.Cells("IDWWW").FormattedValue
-                            Retorno = ProcessRequests(client, jsonContent, row)
-                            ' When ProcessRequests returns False, no further rows are sent. The
+                            Retorno = Task.Run(Function() ProcessRequestsAsync(client, jsonContent, row)).Result
+                            ' When ProcessRequestsAsync returns False, no further rows are sent. The
                             ' row is left selected until ClearSelection below.
                             If Not Retorno Then Exit For
                     End Select

@@ -339,9 +339,8 @@ Partial Public Class IntMercos
                     Dim xurlIntegrado As New With {.dico = New Dictionary(Of HttpResponseMessage, PosPostPut) From {{New HttpResponseMessage, AddressOf PosCustomIntegrado}},
                         .Url = String.Format("{0}{1}", clsurl.MEProd, OForm.XETag.Attribute(sender, "uri"))
                     }
-                    ' The body posted to create the status is the Integrado value loaded with the
-                    ' company.
-                    Dim taskNew As Task(Of Boolean) = Task.Run(Function() NovoCustomizadoHttpAsync(clientHttp, xurlIntegrado.Url, idIntegrado, xurlIntegrado.dico))
+                    ' The body posted to create the status is the one GetCustom built for it.
+                    Dim taskNew As Task(Of Boolean) = Task.Run(Function() NovoCustomizadoHttpAsync(clientHttp, xurlIntegrado.Url, listCustons(0), xurlIntegrado.dico))
                     taskNew.Wait()
                     ret = taskNew.Result
             End Select

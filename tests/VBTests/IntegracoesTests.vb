@@ -207,4 +207,96 @@ Public Class IntegracoesTests
             limpa()
         End Try
     End Sub
+
+    Private Shared Function Botao(f As Form, nome As String) As Galdenix.Button
+        Return CType(f.Controls.Find(nome, True)(0), Galdenix.Button)
+    End Function
+
+    ''' <summary>Opens Integração Mercos on company 1, as the user picks it.</summary>
+    Private Shared Function AbreMercos() As AGE.IntMercos
+        Dim f = Abre(Of AGE.IntMercos)()
+        Assert.True(Digita(f, "PVendaNr", "1"))
+        Return f
+    End Function
+
+    ''' <summary>Opens an export view, leaves marked only the rows whose column holds one of the values, and exports them.</summary>
+    Private Shared Function Exporta(f As Form, visao As String, coluna As String, ParamArray valores() As String) As List(Of String)
+        Dim vistas = Mensagens(Sub() Chama(f, "GetPesquisa", Botao(f, visao)))
+        Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+        For Each r As DataRow In CType(grade.DataSource, DataTable).Rows
+            r("Exportar") = valores.Contains(r(coluna).ToString)
+        Next
+        vistas.AddRange(Mensagens(Sub() Chama(f, Botao(f, "cmdExportar").OnClick, Botao(f, "cmdExportar"))))
+        Return vistas
+    End Function
+
+    Private Shared Function RegistrosMercos(recurso As String) As List(Of Newtonsoft.Json.Linq.JObject)
+        Dim pasta = Path.Combine(PastaMercos, recurso)
+        If Not Directory.Exists(pasta) Then Return New List(Of Newtonsoft.Json.Linq.JObject)
+        Return Directory.GetFiles(pasta, "*.json").Select(Function(a) Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(a))).ToList
+    End Function
+
+    <Fact>
+    Sub IntMercosExportaProdutosEReenviaOAlterado()
+        Dim limpa = AppMercos()
+        Dim codigos = {Unico("ME"), Unico("ME")}
+        Dim nrs = codigos.Select(Function(c, i) Consulta("Insert Into Produto (Codigo, Produto, UNCom) Values (@p0, @p1, 'UN'); Select SCOPE_IDENTITY()", c, "Produto " & i)).ToList
+        For i = 0 To 1 : Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, PrecoVenda) Values (1, @p0, @p1)", nrs(i), 10 + i) : Next
+        Try
+            Using f = AbreMercos()
+                Assert.Empty(Exporta(f, "cmdProdutos", "codigo", codigos))
+                Dim enviados = RegistrosMercos("produtos").Where(Function(j) codigos.Contains(j("codigo").ToString)).OrderBy(Function(j) j("codigo").ToString).ToList
+                Assert.Equal(2, enviados.Count)
+                Dim p0 = enviados.Single(Function(j) j("codigo").ToString = codigos(0))
+                Assert.Equal({"Produto 0", "UN", "True"}, {p0("nome").ToString, p0("unidade").ToString, p0("ativo").ToString})
+                Assert.Equal(10D, p0.Value(Of Decimal)("preco_tabela"))
+                Assert.Equal(p0("id").ToString, Consulta("Select IDWWW From ProdutoEmpresa Where PVendaNr=1 And ProdutoNr=@p0", nrs(0)))
+                Assert.NotNull(Consulta("Select DTWWW From ProdutoEmpresa Where PVendaNr=1 And ProdutoNr=@p0", nrs(0)))
+
+                Consulta("Update ProdutoEmpresa Set PrecoVenda=12.5 Where PVendaNr=1 And ProdutoNr=@p0", nrs(0))
+                Assert.Empty(Exporta(f, "cmdProdutos", "codigo", codigos(0)))
+                Assert.Equal(12.5D, LeMercos("produtos", p0("id").ToString).Value(Of Decimal)("preco_tabela"))
+                Assert.Equal(2, RegistrosMercos("produtos").Where(Function(j) codigos.Contains(j("codigo").ToString)).Count)
+            End Using
+        Finally
+            For Each j In RegistrosMercos("produtos").Where(Function(x) codigos.Contains(x("codigo").ToString))
+                File.Delete(Path.Combine(PastaMercos, "produtos", j("id").ToString & ".json"))
+            Next
+            For Each nr In nrs : Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", nr) : Next
+            limpa()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub IntMercosExportaClienteComContatosERecusaSemCNPJ()
+        Dim limpa = AppMercos()
+        Dim nomes = {Unico("Cliente "), Unico("Cliente ")}
+        Dim nrs As New List(Of Object)
+        For Each n In nomes
+            nrs.Add(Consulta("Insert Into Colaborador (Colaborador, NomeCurto, Pessoa, CNPJCPF, IERG, EMailC, Fone) Values (@p0, 'Loja', N'Jurídica', @p1, 'ISENTO', 'compras@loja.example', '4833334444'); Select SCOPE_IDENTITY()",
+                             n, If(nrs.Count = 0, "11222333000181", DBNull.Value)))
+            Consulta("Insert Into Cliente (ColaboradorNr) Values (@p0)", nrs.Last)
+        Next
+        Try
+            Using f = AbreMercos()
+                Assert.Empty(Exporta(f, "cmdClientes", "razao_social", nomes))
+                Dim c = RegistrosMercos("clientes").Single(Function(j) j("razao_social").ToString = nomes(0))
+                Assert.Equal({"Loja", "J", "11222333000181", "ISENTO"}, {"nome_fantasia", "tipo", "cnpj", "inscricao_estadual"}.Select(Function(k) c(k).ToString))
+                Assert.Equal("compras@loja.example", c("emails")(0)("email").ToString)
+                Assert.Equal("4833334444", c("telefones")(0)("numero").ToString)
+                Assert.Equal({"Loja", "compras@loja.example"}, {c("contatos")(0)("nome").ToString, c("contatos")(0)("emails")(0)("email").ToString})
+                Assert.Equal(c("id").ToString, Consulta("Select IDWWW From Cliente Where ColaboradorNr=@p0", nrs(0)))
+                Assert.False(RegistrosMercos("clientes").Any(Function(j) j("razao_social").ToString = nomes(1)))
+                Assert.IsType(Of DBNull)(Consulta("Select IDWWW From Cliente Where ColaboradorNr=@p0", nrs(1)))
+                Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Assert.Equal("Dados inválidos.  'cnpj':Campo obrigatório.  ", grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("razao_social").Value = nomes(1)).Cells("msg").Value)
+            End Using
+        Finally
+            For Each j In RegistrosMercos("clientes").Where(Function(x) nomes.Contains(x("razao_social").ToString))
+                File.Delete(Path.Combine(PastaMercos, "clientes", j("id").ToString & ".json"))
+            Next
+            For Each nr In nrs : Consulta("Delete From Cliente Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", nr) : Next
+            limpa()
+        End Try
+    End Sub
 End Class

@@ -33,6 +33,9 @@ CREATE TABLE ProdutoEmpresa (
     HVenda int NOT NULL CONSTRAINT DF_ProdutoEmpresa_HVenda DEFAULT (1),
     IDWWW nvarchar(60) NULL,
     DTWWW datetime NULL,
+    -- The product's image in the Mercos store (Integração Mercos, Exportar Imagens).
+    IDWWWImagem nvarchar(60) NULL,
+    DTWWWImagem datetime NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,

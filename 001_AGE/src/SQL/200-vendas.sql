@@ -220,6 +220,7 @@ CREATE TABLE TabelaPreco (
     Suspensa int NOT NULL DEFAULT 0,
     -- The table's id in the Mercos store when it was sent there (a delete then reaches the store).
     IDWWW nvarchar(60) NULL,
+    DTWWW datetime NULL,
     UserCad int NULL, Cadastrado datetime NULL, UserAlt int NULL, Atualizado datetime NULL
 )
 GO

@@ -23,3 +23,45 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'IntAPI', N'Transacao', N'Transação', N'Select TransacaoNr, Transacao From IndPres Where TransacaoNr = @TransacaoNr', N'TransacaoNr'),
 (N'IntAPI', N'Transacoes', N'Transações', N'Select TransacaoNr, Transacao From IndPres Where Suspenso = 0 Order By Transacao', N'')
 GO
+
+-- Integração Mercos (IntMercos): the company with its Mercos app, the operation and use given to the
+-- imported orders, the export views (FormQuery numbers 1-4, JSONParam naming their grid layout) and
+-- the look-ups that turn a Mercos order's ids into AGE's (Pedido, PedidoItem).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam) VALUES
+(N'IntMercos', N'Empresa', N'Empresa e sua aplicação Mercos', N'Select PV.PVendaNr, PV.PVenda, IsNull(WA.CToken, '''') CToken, IsNull(WA.AToken, '''') AToken, IsNull(IP.IndPres, 0) IndPres,
+ IsNull(WA.TransacaoNr, 0) TransacaoNr, IsNull(WA.Integrado, ''0'') Integrado, IsNull(WA.URL, '''') URL, IsNull(WA.dtCliente, Cast(''2000-01-01'' As datetime)) dtCliente
+ From PVenda PV Left Join WebAPI WA On WA.PVendaNr = PV.PVendaNr And WA.Aplicacao = ''Mercos'' Left Join IndPres IP On IP.TransacaoNr = WA.TransacaoNr
+ Where PV.PVendaNr = @PVendaNr', N'PVendaNr', NULL),
+(N'IntMercos', N'Empresas', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVendaNr', N'', NULL),
+(N'IntMercos', N'Operacao', N'Operação de venda', N'Select OperacaoNr, Operacao From OperacaoCVP Where MovimentoNr = 1 And OperacaoNr = @OperacaoNr', N'OperacaoNr', NULL),
+(N'IntMercos', N'Operacoes', N'Operações comerciais de venda', N'Select OperacaoNr, Operacao From OperacaoCVP Where MovimentoNr = 1 And comercial = 1 Order By Operacao', N'', NULL),
+(N'IntMercos', N'Uso', N'Uso', N'Select UsoNr, Uso From CFOPUso Where UsoNr = @UsoNr', N'UsoNr', NULL),
+(N'IntMercos', N'Usos', N'Usos', N'Select UsoNr, Uso From CFOPUso Order By Uso', N'', NULL),
+(N'IntMercos', N'1', N'Produtos da empresa para o Mercos', N'Select Cast(1 As bit) Exportar, P.Codigo codigo, P.Produto nome, P.UNCom unidade, IsNull(PE.PrecoVenda, 0) preco_tabela,
+ Cast(Case When PE.Suspenso = 0 Then 1 Else 0 End As bit) ativo, PE.IDWWW, PE.DTWWW, Cast(N'''' As nvarchar(250)) msg, PE.PVendaNr, PE.ProdutoNr
+ From ProdutoEmpresa PE Inner Join Produto P On P.ProdutoNr = PE.ProdutoNr Where PE.PVendaNr = @PVendaNr And PE.HVenda = 1 Order By P.Codigo', N'PVendaNr',
+ N'{"layout":"GRMEProdutos","header":"Exportar Produtos - [PVenda]","fixedcol":"codigo","rowtotal":1,"colresize":"nome"}'),
+(N'IntMercos', N'2', N'Clientes para o Mercos', N'Select Cast(1 As bit) Exportar, CO.Colaborador razao_social, CO.NomeCurto nome_fantasia, Case When CO.Pessoa = N''Física'' Then ''F'' Else ''J'' End tipo,
+ CO.CNPJCPF cnpj, CO.IERG inscricao_estadual, Concat(E.Logradouro, '' '', E.Endereco) rua, CO.Numeroc numero, CO.Complementoc complemento, E.Bairro bairro,
+ Right(Concat(''00000000'', E.CEP), 8) cep, M.Municipio cidade, M.UF estado, CO.EMailC email, CO.Fone telefone, CO.NomeCurto contato,
+ CL.IDWWW, CL.DTWWW, Cast(N'''' As nvarchar(250)) msg, CL.ColaboradorNr
+ From Cliente CL Inner Join Colaborador CO On CO.ColaboradorNr = CL.ColaboradorNr Left Join Endereco E On E.CodLog = CO.CodLogc
+ Left Join Municipio M On M.MunicipioNr = E.MunicipioNr Order By CO.Colaborador', N'',
+ N'{"layout":"GRMEClientes","header":"Exportar Clientes - [PVenda]","fixedcol":"razao_social","rowtotal":1,"colresize":"rua"}'),
+(N'IntMercos', N'3', N'Tabelas de preço para o Mercos', N'Select Cast(1 As bit) Exportar, Tabela nome, ''P'' tipo, Cast(0 As decimal(9, 2)) acrescimo, Cast(0 As decimal(9, 2)) desconto,
+ Cast(Suspensa As bit) excluido, IDWWW, DTWWW, Cast(N'''' As nvarchar(250)) msg, TabelaPrecoNr From TabelaPreco Order By Tabela', N'',
+ N'{"layout":"GRMETabelas","header":"Exportar Tabelas de Preço - [PVenda]","fixedcol":"nome","rowtotal":1,"colresize":"nome"}'),
+(N'IntMercos', N'4', N'Imagens dos produtos exportados', N'Select Cast(1 As bit) Exportar, P.Codigo codigo, P.Produto nome, PE.IDWWW produto_id, 1 ordem, Cast(Null As nvarchar(max)) imagem_base64,
+ PE.IDWWWImagem, PE.DTWWWImagem, Cast(N'''' As nvarchar(250)) msg, PE.PVendaNr, PE.ProdutoNr
+ From ProdutoEmpresa PE Inner Join Produto P On P.ProdutoNr = PE.ProdutoNr Where PE.PVendaNr = @PVendaNr And Not PE.IDWWW Is Null Order By P.Codigo', N'PVendaNr',
+ N'{"layout":"GRMEImagens","header":"Exportar Imagens - [PVenda]","fixedcol":"codigo","rowtotal":1,"colresize":"nome"}'),
+(N'IntMercos', N'Pedido', N'Cliente e vendedor do pedido Mercos', N'Select 1 MovimentoNr, CL.ColaboradorNr cliente_id,
+ (Select Min(ColaboradorNr) From Colaborador Where EqIDWWW = @criador_id And EhEquipe = 1) criador_id
+ From Cliente CL Where CL.IDWWW = @cliente_id', N'cliente_id,criador_id,PVendaNr', NULL),
+(N'IntMercos', N'PedidoItem', N'Produto e tabela de preço do item do pedido Mercos', N'Select PE.ProdutoNr produto_id, (Select Min(TabelaPrecoNr) From TabelaPreco Where IDWWW = @tabela_preco_id) tabela_preco_id
+ From (Select 1 Um) U Left Join ProdutoEmpresa PE On PE.PVendaNr = @PVendaNr And PE.IDWWW = @produto_id', N'produto_id,tabela_preco_id,PVendaNr', NULL)
+GO
+-- The folder of the products' images (<código>.jpg, .gif or .png) under the program folder.
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo)
+SELECT 5500, 0, N'Imagens', N'Pasta das imagens dos produtos (<código>.jpg, .gif ou .png)', 'String', N'Integrações' WHERE NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 5500 AND PVendaNr = 0)
+GO
