@@ -53,8 +53,10 @@ class Handler(BaseHTTPRequestHandler):
 
     def save(self, resource, record):
         os.makedirs(os.path.join(FOLDER, resource), exist_ok=True)
-        with open(os.path.join(FOLDER, resource, '%s.json' % record['id']), 'w', encoding='utf-8') as f:
+        name = os.path.join(FOLDER, resource, '%s.json' % record['id'])
+        with open(name + '.tmp', 'w', encoding='utf-8') as f:
             json.dump(record, f, ensure_ascii=False, indent=1)
+        os.replace(name + '.tmp', name)
 
     def body(self):
         n = int(self.headers.get('Content-Length') or 0)

@@ -299,4 +299,65 @@ Public Class IntegracoesTests
             limpa()
         End Try
     End Sub
+
+    <Fact>
+    Sub IntMercosImportaPedidosComoPedidosDeVendaUmaVez()
+        Assert.True(Login("admin", "admin"))
+        Dim transacao = Consulta("Insert Into IndPres (Transacao, IndPres) Values (@p0, 9); Select SCOPE_IDENTITY()", Unico("Mercos "))
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", Unico("Revenda "))
+        Dim limpa = AppMercos(transacao, "77")
+        Dim codigo = Unico("MP"), cliente = Unico("Cliente ")
+        Dim prod = Consulta("Insert Into Produto (Codigo, Produto, UNCom) Values (@p0, 'Parafuso', 'UN'); Select SCOPE_IDENTITY()", codigo)
+        Dim idProd = New Random().Next(100000, 999999), idCliente = idProd + 1, idTabela = idProd + 2
+        Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, PrecoVenda, IDWWW) Values (1, @p0, 10, @p1)", prod, idProd.ToString)
+        Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa) Values (@p0, N'Jurídica'); Select SCOPE_IDENTITY()", cliente)
+        Dim tabela = Consulta("Insert Into TabelaPreco (Tabela, IDWWW) Values (@p0, @p1); Select SCOPE_IDENTITY()", Unico("Tabela "), idTabela.ToString)
+        Consulta("Insert Into Cliente (ColaboradorNr, IDWWW, TabelaPrecoNr) Values (@p0, @p1, @p2)", colab, idCliente.ToString, tabela)
+        Dim pedido = "{""id"": @id, ""cliente_id"": " & idCliente & ", ""cliente_razao_social"": """ & cliente & """, ""criador_id"": null, ""data_emissao"": ""2026-01-10"", ""total"": 19.0, ""observacoes"": ""Entregar pela manhã""," &
+                     " ""extras"": [{""nome"": ""PedidoCliente"", ""valor"": ""OC-1""}], ""itens"": [{""id"": 1, ""produto_id"": " & idProd & ", ""produto_codigo"": """ & codigo & """, ""produto_nome"": ""Parafuso"", ""tabela_preco_id"": " & idTabela & ", ""quantidade"": 2, ""preco_bruto"": 10, ""preco_liquido"": 9.5}]}"
+        Dim ids = {RegistroMercos("pedidos", pedido), RegistroMercos("pedidos", pedido)}
+        Try
+            Using f = AbreMercos()
+                Assert.True(Digita(f, "OperacaoNr", "1"))
+                Assert.True(Digita(f, "UsoNr", uso.ToString))
+                Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Assert.Empty(Mensagens(Sub()
+                                           Chama(f, "GetPedidos", Botao(f, "cmdPedidos"))
+                                           Espera(Function() grade.Rows.Count > 0)
+                                       End Sub))
+                Dim nossos = grade.Rows.Cast(Of DataGridViewRow).Where(Function(r) ids.Contains(r.Cells("id").FormattedValue.ToString)).ToList
+                Assert.Equal({True, True}, nossos.Select(Function(r) CBool(r.Cells("Importado").Value)))
+                For Each id In ids
+                    Dim pv = "Select {0} From PedidoVenda Where IDWWW=@p0"
+                    Assert.Equal({"1", "1", colab.ToString, "1", uso.ToString, transacao.ToString, tabela.ToString, "OC-1", "Entregar pela manhã"},
+                                 {"PVendaNr", "MovimentoNr", "ColaboradorNr", "OperacaoNr", "UsoNr", "TransacaoNr", "TabelaPrecoNr", "PedidoCliente", "Notas"}.Select(Function(c) Consulta(String.Format(pv, c), id).ToString))
+                    Assert.Equal(New Date(2026, 1, 10), CDate(Consulta(String.Format(pv, "EmitidoEm"), id)))
+                    Dim item = "Select {0} From PedidoVItem I Inner Join PedidoVenda P On P.Serie=I.Serie And P.PedidoNr=I.PedidoNr Where P.IDWWW=@p0"
+                    Assert.Equal({prod.ToString, "Parafuso", "1", uso.ToString, "OC-1"}, {"I.ProdutoNr", "I.ITProduto", "I.nItemPed", "I.UsoNr", "I.PedidoCliente"}.Select(Function(c) Consulta(String.Format(item, c), id).ToString))
+                    Assert.Equal({2D, 10D, 9.5D}, {"I.Qtde", "I.PrecoVenda", "I.PrecoVendido"}.Select(Function(c) CDec(Consulta(String.Format(item, c), id))))
+                    Assert.Equal({"77", "Importado"}, {LeMercos("pedidos", id)("status")("status_id").ToString, LeMercos("pedidos", id)("status")("anotacao").ToString})
+                Next
+
+                ' Again: the orders already in AGE are not imported twice, only marked again as imported in Mercos.
+                For Each id In ids
+                    Dim j = LeMercos("pedidos", id)
+                    j.Remove("status")
+                    File.WriteAllText(Path.Combine(PastaMercos, "pedidos", id & ".json"), j.ToString)
+                Next
+                Assert.Empty(Mensagens(Sub()
+                                           Chama(f, "GetPedidos", Botao(f, "cmdPedidos"))
+                                           Espera(Function() ids.All(Function(id) LeMercos("pedidos", id).ContainsKey("status")))
+                                       End Sub))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From PedidoVenda Where IDWWW In (@p0, @p1)", ids(0), ids(1))))
+            End Using
+        Finally
+            For Each id In ids
+                File.Delete(Path.Combine(PastaMercos, "pedidos", id & ".json"))
+                Consulta("Delete I From PedidoVItem I Inner Join PedidoVenda P On P.Serie=I.Serie And P.PedidoNr=I.PedidoNr Where P.IDWWW=@p0; Delete From PedidoVenda Where IDWWW=@p0", id)
+            Next
+            Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0; Delete From Cliente Where ColaboradorNr=@p1; Delete From Colaborador Where ColaboradorNr=@p1", prod, colab)
+            Consulta("Delete From TabelaPreco Where TabelaPrecoNr=@p0; Delete From CFOPUso Where UsoNr=@p1; Delete From IndPres Where TransacaoNr=@p2", tabela, uso, transacao)
+            limpa()
+        End Try
+    End Sub
 End Class

@@ -58,8 +58,8 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONPara
 (N'IntMercos', N'Pedido', N'Cliente e vendedor do pedido Mercos', N'Select 1 MovimentoNr, CL.ColaboradorNr cliente_id,
  (Select Min(ColaboradorNr) From Colaborador Where EqIDWWW = @criador_id And EhEquipe = 1) criador_id
  From Cliente CL Where CL.IDWWW = @cliente_id', N'cliente_id,criador_id,PVendaNr', NULL),
-(N'IntMercos', N'PedidoItem', N'Produto e tabela de preço do item do pedido Mercos', N'Select PE.ProdutoNr produto_id, (Select Min(TabelaPrecoNr) From TabelaPreco Where IDWWW = @tabela_preco_id) tabela_preco_id
- From (Select 1 Um) U Left Join ProdutoEmpresa PE On PE.PVendaNr = @PVendaNr And PE.IDWWW = @produto_id', N'produto_id,tabela_preco_id,PVendaNr', NULL)
+(N'IntMercos', N'PedidoItem', N'Produto do item do pedido Mercos e a tabela de preço do cliente', N'Select PE.ProdutoNr produto_id, (Select TabelaPrecoNr From Cliente Where ColaboradorNr = @cliente_id) tabela_preco_id
+ From (Select 1 Um) U Left Join ProdutoEmpresa PE On PE.PVendaNr = @PVendaNr And PE.IDWWW = @produto_id', N'produto_id,cliente_id,PVendaNr', NULL)
 GO
 -- The folder of the products' images (<código>.jpg, .gif or .png) under the program folder.
 INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo)
