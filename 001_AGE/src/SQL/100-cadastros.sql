@@ -37,6 +37,9 @@ CREATE TABLE ProdutoEmpresa (
     MarkupNr int NULL,
     IDWWW nvarchar(60) NULL,
     DTWWW datetime NULL,
+    -- The product's image in the Mercos store (Integração Mercos, Exportar Imagens).
+    IDWWWImagem nvarchar(60) NULL,
+    DTWWWImagem datetime NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
