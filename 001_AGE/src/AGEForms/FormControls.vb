@@ -656,7 +656,8 @@ Public Class FormControls
                         'ColFill
                         ColFill += GridColWidth(W + 1)
                         cCol.HeaderText = GridColWidth(W)
-                        cCol.Width = CInt(GridColWidth(W + 1))
+                        ' Width 0 means hidden; a column cannot be narrower than its MinimumWidth.
+                        If CInt(GridColWidth(W + 1)) > 0 Then cCol.Width = CInt(GridColWidth(W + 1))
                         cCol.Visible = (GridColWidth(W + 1) > 0)
                         If GridColWidth(W + 1) > 0 Then
                             ColIndex = cCol.Index
@@ -817,7 +818,7 @@ Public Class FormControls
                 For Each cCol As DataGridViewColumn In .Columns
                     ColFill += GridColWidth(Cola + 1)
                     cCol.HeaderText = GridColWidth(Cola)
-                    cCol.Width = CInt(GridColWidth(Cola + 1))
+                    If CInt(GridColWidth(Cola + 1)) > 0 Then cCol.Width = CInt(GridColWidth(Cola + 1))
                     cCol.Visible = (GridColWidth(Cola + 1) > 0)
                     If GridColWidth(Cola + 1) > 0 Then
                         ColFocoIndex = cCol.Index

@@ -1125,7 +1125,7 @@ Public Class DGV
             For Each Cols As DataGridViewColumn In .Columns
                 dx += ColsXml(TA + 1)
                 Cols.HeaderText = ColsXml(TA)
-                Cols.Width = ColsXml(TA + 1)
+                If ColsXml(TA + 1) > 0 Then Cols.Width = ColsXml(TA + 1)
                 Cols.Visible = ColsXml(TA + 1) > 0
                 If ColsXml(TA + 1) > 0 Then
                     cx = Cols.Index
