@@ -271,7 +271,7 @@ Partial Public Class Devolucao
         XERowColumns(fgDocs, "grdevdocs", 1, 0)
 
         ' The last visible column fills the remaining width of the docs grid.
-        dgTCol = fgDocs.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+        dgTCol = fgDocs.VisibleColumns.LastOrDefault
         dgTCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
     End Sub

@@ -334,9 +334,9 @@ Partial Public Class Devolucao
             Return ok
         Else
             ok = RatearFrete(1)
-            ' Items are only recalculated when dtItens has more than nRowItens + 1 rows. Freight
-            ' is still apportioned and the order value recalculated either way.
-            If dtItens.Rows.Count > nRowItens + 1 Then
+            ' Items are recalculated when there are any. Freight is still apportioned and the order
+            ' value recalculated either way.
+            If dtItens.Rows.Count > 0 Then
                 If ok Then
                     RecalItens()
                     OGrid.Funcs.SumRowsCols(FGrade, dtItens, nRowItens - 1)

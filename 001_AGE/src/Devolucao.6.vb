@@ -395,11 +395,11 @@ Partial Public Class Devolucao
 
     Private Function EscReport(sender As Control, dgr As DataGridViewRow) As Boolean
 
-        ' An order without a number is saved before printing. The button turns red during the
-        ' save, and printing is dropped if the save fails.
+        ' An order without a number is saved before printing, keeping it on screen. The button
+        ' turns red during the save, and printing is dropped if the save fails.
         If Controls("PedidoNr").Text = "" Then
             sender.BackColor = Color.Red
-            Dim lUpdate = UPDateForm(True)
+            Dim lUpdate = UPDateForm(False)
             sender.BackColor = Controls("cmdComercial").BackColor
             If lUpdate = False Then
                 Return False

@@ -43,6 +43,20 @@ Public Class VendasTests
             If Consulta("Select Count(*) From PlanoPagto Where Plano='30'") = 0 Then Consulta("Insert Into PlanoPagto (Plano, Descricao) Values ('30', N'30 dias')")
         End Sub
 
+        ''' <summary>A return's operation (an entry one, OperacaoCVP 0) with its events and CFOP 5202/6202
+        ''' for returns (MovimentoNr 3); its name.</summary>
+        Public Function OperacaoDevolucao() As String
+            DevolucaoNr = Consulta("Select IsNull(Max(OperacaoNr), 0) + 1 From OperacaoCVP Where MovimentoNr=0")
+            Consulta("Insert Into OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, comercial) Values (0, @p0, @p1, 1, 1)", DevolucaoNr, "Compra " & Tag)
+            Consulta("Insert Into OperacaoEvento (PVendaNr, MovimentoNr, OperacaoNr, UsoNr, GeraEstoque) Values (1, 3, @p0, @p1, 1)", DevolucaoNr, UsoNr)
+            For Each d In {(1, 5), (2, 6)}
+                Consulta("Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, FabricadoPor, Grupo, Codigo, DTICMS, DTIPI) " &
+                         "Values (3, -1, -1, @p0, @p1, @p2, -1, @p3, '202', 1, 1)", DevolucaoNr, UsoNr, d.Item1, d.Item2)
+            Next
+            Return "Compra " & Tag
+        End Function
+        Private DevolucaoNr As Integer = -1
+
         Private Function NovoCliente(nome As String, codLog As Integer) As Integer
             Dim nr = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, CodLogc, ContribuinteICMS, CRTNr) Values (@p0, N'Jurídica', '11444777000161', @p1, 1, 3); Select SCOPE_IDENTITY()", nome, codLog)
             Consulta("Insert Into Cliente (ColaboradorNr) Values (@p0)", nr)
@@ -59,6 +73,7 @@ Public Class VendasTests
                 Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From TabelaPrecoItem Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", nr)
             Next
             Consulta("Delete From CFOP Where OperacaoNr=@p0 And UsoNr=@p1; Delete From OperacaoEvento Where OperacaoNr=@p0 And UsoNr=@p1", OperacaoNr, UsoNr)
+            Consulta("Delete From CFOP Where MovimentoNr=3 And OperacaoNr=@p0; Delete From OperacaoEvento Where MovimentoNr=3 And OperacaoNr=@p0; Delete From OperacaoCVP Where MovimentoNr=0 And OperacaoNr=@p0", DevolucaoNr)
             Consulta("Delete From OperacaoCVP Where MovimentoNr=1 And OperacaoNr=@p0; Delete From CFOPUso Where UsoNr=@p1", OperacaoNr, UsoNr)
             Consulta("Delete From ICMSUF Where UFR In ('XA', 'XB'); Delete From FormaPagto Where FormaPagtoNr=@p0", FormaPagtoNr)
             Consulta("Update PVenda Set CodLogc=@p0 Where PVendaNr=1", codLogEmpresa)
@@ -393,6 +408,90 @@ Public Class VendasTests
                 Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
                 Consulta("Delete From Colaborador Where ColaboradorNr=@p0", vendedor)
             End Try
+        End Using
+    End Sub
+    ''' <summary>An order of the customer with both products (4 and 6), invoiced as FATVendas leaves it:
+    ''' status 100 with its NF-e model, serie, number and key; the key.</summary>
+    Private Function PedidoFaturado(c As Cenario, numero As Integer) As String
+        Dim chave = "3526121122233300018155001" & numero.ToString("000000000") & "1000000001"
+        Using f = AbrePedido()
+            Cabecalho(f, c, c.ClienteXA)
+            Celula(f, 1, "Codigo", Codigo(c.Produtos(0))) : Celula(f, 1, "QtdeEmb", "4")
+            Celula(f, 2, "Codigo", Codigo(c.Produtos(1))) : Celula(f, 2, "QtdeEmb", "6")
+            Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+            Consulta("Update PedidoVenda Set ComprovanteStatus=100, ComprovanteModelo='55', ComprovanteSerie='1', ComprovanteNr=@p1, ComprovanteChave=@p2, ComprovanteDT=@p3 Where Serie=1 And PedidoNr=@p0", nr, numero, chave, Date.Today)
+        End Using
+        Return chave
+    End Function
+
+    Private Function AbreDevolucao(c As Cenario) As Form
+        Dim operacao = c.OperacaoDevolucao()
+        Dim f As New AGE.Devolucao
+        f.Show(MainWindow())
+        Campo(f, "Operacao", operacao)
+        Campo(f, "Uso", c.Uso)
+        Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy"))
+        Campo(f, "PrevisaoEntrega", Date.Today.ToString("ddMMyyyy"))
+        Campo(f, "PVendaNr", "1")
+        Campo(f, "ColaboradorNr", c.ClienteXA.ToString)
+        Campo(f, "Transporte", "9")
+        Return f
+    End Function
+
+    ''' <summary>Refers the return to an invoiced document by its NF-e key, or without a key by its
+    ''' serie and number, and includes it (the button's handler of the moment).</summary>
+    Private Function Documento(f As Form, nr As String, chave As String, Optional numero As String = "") As List(Of String)
+        Campo(f, "DocumentoNr", nr)
+        Campo(f, "DocNFe", If(chave = "", "0", "1"))
+        If chave <> "" Then
+            Campo(f, "DocChave", chave)
+        Else
+            Campo(f, "DocModelo", "55") : Campo(f, "DocSerie", "1") : Campo(f, "DocNumero", numero)
+        End If
+        Dim ins = CType(f.Controls.Find("DocIns", True)(0), Galdenix.Button)
+        Return Mensagens(Sub() Chama(f, ins.OnClick, ins))
+    End Function
+
+    <Fact>
+    Sub DevolucaoRegistraADevolucaoDeUmPedidoFaturadoReabreEExclui()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim chave = PedidoFaturado(c, 9101)
+            Using f = AbreDevolucao(c)
+                Dim g = CType(f.Controls("dgdados"), DataGridView)
+                Dim docs = CType(f.Controls.Find("fgDocs", True)(0), DataGridView)
+                ' The partner's CNPJ goes to who receives the goods.
+                Assert.Equal("11444777000161", f.Controls.Find("ECNPJCPF", True)(0).Text)
+                Assert.Empty(Documento(f, "1", chave))
+                Assert.Equal("Saída", docs.Rows(0).Cells("DocTipo").Value)
+                Assert.Equal(9101D, CDec(docs.Rows(0).Cells("DocNumero").Value))
+                ' The document's products, with its quantities as the most to return.
+                Chama(f, "AgrupaProduto", f.Controls("cmdAgrupa"))
+                Assert.Equal(4D, CDec(g("QTPedido", 1).Value))
+                Assert.Equal(6D, CDec(g("QTPedido", 2).Value))
+                Assert.Equal(0D, CDec(g("Qtde", 1).Value))
+                Celula(f, 1, "Qtde", "3")
+                ' 3 x 2,50 with 5% IPI; intrastate (XA to XA): CFOP 5202 and 18% ICMS.
+                Assert.Equal("7,88", f.Controls("VFiscal").Text)
+                Assert.Equal(5202, CInt(g("CDCFOP", 1).Value))
+                Dim msg = Grava(f).Single
+                Assert.StartsWith("Pedido inserido: Série 1 Número ", msg)
+                Dim nr = CDec(msg.Split(" "c).Last)
+                ' Only the product with a quantity is saved.
+                Assert.Equal("3 4 7.88 1", Consulta("Select Concat(MovimentoNr, ' ', FinalidadeNr, ' ', VFiscal, ' ', (Select Count(*) From PedidoVItem I Where I.Serie=P.Serie And I.PedidoNr=P.PedidoNr)) From PedidoVenda P Where Serie=1 And PedidoNr=@p0", nr))
+                Assert.Equal("3.000 1.35", Consulta("Select Concat(Qtde, ' ', VICMS) From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr))
+                Assert.Equal(chave, Consulta("Select DocChave From PedidoDocRef Where Serie=1 And PedidoNr=@p0 And MovimentoNr=3 And DocumentoNr=1", nr))
+                ' Read back: its item, its document and the order it refers to.
+                Campo(f, "PedidoNr", nr.ToString)
+                Assert.Equal(c.ClienteXA.ToString, f.Controls("ColaboradorNr").Text)
+                Assert.Equal(3D, CDec(g("Qtde", 1).Value))
+                Assert.Equal("7,88", f.Controls("VFiscal").Text)
+                Assert.Equal(1, docs.Rows.Count)
+                Assert.StartsWith("1-", docs.Rows(0).Cells("SeriePedido").Value)
+                Assert.Equal({"Deseja realmente excluir o Pedido?", "Pedido excluído"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0 And MovimentoNr=3", nr)))
+            End Using
         End Using
     End Sub
 End Class

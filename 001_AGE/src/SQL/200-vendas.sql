@@ -64,6 +64,8 @@ CREATE TABLE PedidoVenda (
     rCodLog int NULL,
     RNumero nvarchar(10) NULL,
     RComplemento nvarchar(60) NULL,
+    -- The CNPJ of who receives the goods (a return's delivery data).
+    ECNPJCPF nvarchar(18) NULL,
     CDPerfil int NULL,
     GeraFatura int NULL,
     GeraEstoque int NULL,
@@ -300,9 +302,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  C.CodLogc cCodLog, EE.CodLog eCodLog, Format(EE.CEP, ''00000-000'') ECEP, Concat(EE.Logradouro, '' '', EE.Endereco) EEndereco,
  EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
  Case When C.CodLoge Is Null Then C.Numeroc Else C.Numeroe End ENumero,
- Case When C.CodLoge Is Null Then C.Complementoc Else C.Complementoe End EComplemento
+ Case When C.CodLoge Is Null Then C.Complementoc Else C.Complementoe End EComplemento,
+ IsNull(Convert(nvarchar(10), IsNull(FN.CompradorNr, CL.VendedorNr)), '''') CompradorNr, C.CNPJCPF ECNPJCPF
  From Colaborador C
  Left Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr
+ Left Join Fornecedor FN On FN.ColaboradorNr = C.ColaboradorNr
  Left Join Endereco E On E.CodLog = C.CodLogc
  Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
  Left Join Endereco EE On EE.CodLog = IsNull(C.CodLoge, C.CodLogc)
@@ -311,7 +315,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Left Join Colaborador TR On TR.ColaboradorNr = CL.TransportadoraNr
  Left Join TabelaPreco TP On TP.TabelaPrecoNr = CL.TabelaPrecoNr
  Left Join FormaPagto FP On FP.FormaPagtoNr = CL.FormaPagtoNr) A On A.ColaboradorNr = PV.ColaboradorNr
- Left Join OperacaoCVP OP On OP.MovimentoNr = PV.MovimentoNr And OP.OperacaoNr = PV.OperacaoNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = Case When PV.MovimentoNr In (0, 3) Then 0 Else 1 End And OP.OperacaoNr = PV.OperacaoNr
  Left Join CFOPUso US On US.UsoNr = PV.UsoNr
  Left Join (Select 0 Transporte, N''Por conta do emitente'' DTransporte Union All Select 1, N''Por conta do destinatário''
  Union All Select 2, N''Por conta de terceiros'' Union All Select 3, N''Próprio, por conta do remetente''
@@ -352,9 +356,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  C.CodLogc cCodLog, EE.CodLog eCodLog, Format(EE.CEP, ''00000-000'') ECEP, Concat(EE.Logradouro, '' '', EE.Endereco) EEndereco,
  EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
  Case When C.CodLoge Is Null Then C.Numeroc Else C.Numeroe End ENumero,
- Case When C.CodLoge Is Null Then C.Complementoc Else C.Complementoe End EComplemento
+ Case When C.CodLoge Is Null Then C.Complementoc Else C.Complementoe End EComplemento,
+ IsNull(Convert(nvarchar(10), IsNull(FN.CompradorNr, CL.VendedorNr)), '''') CompradorNr, C.CNPJCPF ECNPJCPF
  From Colaborador C
  Left Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr
+ Left Join Fornecedor FN On FN.ColaboradorNr = C.ColaboradorNr
  Left Join Endereco E On E.CodLog = C.CodLogc
  Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
  Left Join Endereco EE On EE.CodLog = IsNull(C.CodLoge, C.CodLogc)
@@ -367,12 +373,12 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  From Colaborador C Inner Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr
  Left Join Endereco E On E.CodLog = C.CodLogc Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
  Where C.Colaborador Like @Colaborador Order By C.Colaborador', N'Colaborador'),
-(N'PedidoVenda', N'5', N'Operações comerciais do movimento', N'Select OperacaoNr, Operacao From OperacaoCVP Where MovimentoNr = @MovimentoNr And comercial = 1 And Operacao Like @Operacao Order By Operacao', N'MovimentoNr,Operacao'),
-(N'PedidoVenda', N'6', N'Operação pelo nome', N'Select OperacaoNr, Operacao From OperacaoCVP Where MovimentoNr = @MovimentoNr And comercial = 1 And Operacao = @Operacao', N'MovimentoNr,Operacao'),
+(N'PedidoVenda', N'5', N'Operações comerciais do movimento', N'Select OperacaoNr, Operacao From OperacaoCVP Where MovimentoNr = Case When @MovimentoNr In (0, 3) Then 0 Else 1 End And comercial = 1 And Operacao Like @Operacao Order By Operacao', N'MovimentoNr,Operacao'),
+(N'PedidoVenda', N'6', N'Operação pelo nome', N'Select OperacaoNr, Operacao From OperacaoCVP Where MovimentoNr = Case When @MovimentoNr In (0, 3) Then 0 Else 1 End And comercial = 1 And Operacao = @Operacao', N'MovimentoNr,Operacao'),
 (N'PedidoVenda', N'7', N'Usos de CFOP', N'Select UsoNr, Uso From CFOPUso Where Uso Like @Uso Order By Uso', N'Uso'),
 (N'PedidoVenda', N'8', N'Uso pelo nome', N'Select UsoNr, Uso From CFOPUso Where Uso = @Uso', N'Uso'),
 (N'PedidoVenda', N'9', N'Eventos da operação', N'Select OE.*, OE.GeraFinanceiro GeraFatura, 0 UsaPrecoCusto, 0 CDPerfil, 0 FATLinha, 0 DestNatOP, OP.Operacao NatOp, N'''' CPFiscal
- From OperacaoEvento OE Inner Join OperacaoCVP OP On OP.MovimentoNr = OE.MovimentoNr And OP.OperacaoNr = OE.OperacaoNr
+ From OperacaoEvento OE Inner Join OperacaoCVP OP On OP.MovimentoNr = Case When OE.MovimentoNr In (0, 3) Then 0 Else 1 End And OP.OperacaoNr = OE.OperacaoNr
  Where OE.PVendaNr = @PVendaNr And OE.MovimentoNr = @MovimentoNr And OE.OperacaoNr = @OperacaoNr And OE.UsoNr = @UsoNr', N'PVendaNr,MovimentoNr,OperacaoNr,UsoNr'),
 (N'PedidoVenda', N'10', N'Vendedor', N'Select ColaboradorNr VendedorNr, Colaborador Vendedor From Colaborador Where ColaboradorNr = @VendedorNr And EhEquipe = 1 And Vender = 1', N'VendedorNr'),
 (N'PedidoVenda', N'11', N'Tabela de preço', N'Select TabelaPrecoNr, Tabela From TabelaPreco Where TabelaPrecoNr = @TabelaPrecoNr And Suspensa = 0', N'TabelaPrecoNr'),
@@ -424,7 +430,8 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Cast(0 As decimal(9, 2)) DIFALDestino, Cast(0 As decimal(9, 2)) DIFALOrigem, Cast(0 As decimal(18, 2)) VIBPTAX, Cast(0 As decimal(18, 2)) VDIFALDESTINO, Cast(0 As decimal(18, 2)) VDIFALORIGEM,
  Cast(0 As decimal(18, 2)) VFCP, Cast(0 As decimal(18, 2)) VFCPST, Cast(0 As decimal(18, 2)) VIPICRED, Cast(0 As decimal(18, 2)) VICMSCRED, Cast(0 As decimal(18, 2)) VPISCRED, Cast(0 As decimal(18, 2)) VCOFINSCRED,
  Cast(0 As decimal(18, 2)) vfFrete, Cast(0 As decimal(18, 2)) vfSeguro, Cast(0 As decimal(18, 2)) vfAcrescimos,
- Cast(Null As int) LocalNr, Cast(Null As nvarchar(60)) Local, Cast(Null As nvarchar(20)) PedidoCliente, Cast(Null As int) nItemPed
+ Cast(Null As int) LocalNr, Cast(Null As nvarchar(60)) Local, Cast(Null As nvarchar(20)) PedidoCliente, Cast(Null As int) nItemPed,
+ Cast(Null As nvarchar(30)) nLote, Cast(Null As date) dFab, Cast(Null As date) dVal
  From Produto PD
  Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
  Inner Join (Select ColaboradorNr, Cast(ContribuinteICMS As int) ContribuinteICMS, CRTNr CRTANr From Colaborador) A On A.ColaboradorNr = @ColaboradorNr
@@ -433,7 +440,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Left Join ICMSUF IU On IU.UFR = @UFR And IU.UFA = @UFA
  Left Join ICMSUF IR On IR.UFR = @UFR And IR.UFA = @UFR
  Left Join ICMSUF IA On IA.UFR = @UFA And IA.UFA = @UFA
- Left Join OperacaoCVP OP On OP.MovimentoNr = @MovimentoNr And OP.OperacaoNr = @OperacaoNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = Case When @MovimentoNr In (0, 3) Then 0 Else 1 End And OP.OperacaoNr = @OperacaoNr
  Left Join CFOPUso US On US.UsoNr = @UsoNr
  Left Join ICMSIncentivos IC On IC.CRTNr = @CRTRNr And IC.UFR = @UFR And IC.IPICodigo = PD.IPICodigo And IC.UFA = @UFA
  Outer Apply (Select Top 1 R.CFOP, R.Grupo, R.Codigo, R.CSTICMS, R.CSTIPI, R.CSTPIS, R.CSTCOFINS, R.DTICMS, R.DTIPI, R.DTST, R.DTPIS, R.DTCOFINS, R.DIFALTem, R.ICMSIPI, R.APIS, R.ACOFINS,
@@ -476,7 +483,8 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Cast(0 As decimal(9, 2)) DIFALDestino, Cast(0 As decimal(9, 2)) DIFALOrigem, Cast(0 As decimal(18, 2)) VIBPTAX, Cast(0 As decimal(18, 2)) VDIFALDESTINO, Cast(0 As decimal(18, 2)) VDIFALORIGEM,
  Cast(0 As decimal(18, 2)) VFCP, Cast(0 As decimal(18, 2)) VFCPST, Cast(0 As decimal(18, 2)) VIPICRED, Cast(0 As decimal(18, 2)) VICMSCRED, Cast(0 As decimal(18, 2)) VPISCRED, Cast(0 As decimal(18, 2)) VCOFINSCRED,
  Cast(IT.vfFrete As decimal(18, 2)) vfFrete, Cast(IT.vfSeguro As decimal(18, 2)) vfSeguro, Cast(IT.vfAcrescimos As decimal(18, 2)) vfAcrescimos,
- Cast(IT.LocalNr As int) LocalNr, Cast(Null As nvarchar(60)) Local, IT.PedidoCliente PedidoCliente, Cast(IT.nItemPed As int) nItemPed
+ Cast(IT.LocalNr As int) LocalNr, Cast(Null As nvarchar(60)) Local, IT.PedidoCliente PedidoCliente, Cast(IT.nItemPed As int) nItemPed,
+ IT.nLote, Cast(Null As date) dFab, Cast(Null As date) dVal
  From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr
  Inner Join ProdutoEmpresa PE On PE.ProdutoNr = PD.ProdutoNr And PE.PVendaNr = @PVendaNr
  Inner Join (Select ColaboradorNr, Cast(ContribuinteICMS As int) ContribuinteICMS, CRTNr CRTANr From Colaborador) A On A.ColaboradorNr = @ColaboradorNr
@@ -485,7 +493,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Left Join ICMSUF IU On IU.UFR = @UFR And IU.UFA = @UFA
  Left Join ICMSUF IR On IR.UFR = @UFR And IR.UFA = @UFR
  Left Join ICMSUF IA On IA.UFR = @UFA And IA.UFA = @UFA
- Left Join OperacaoCVP OP On OP.MovimentoNr = @MovimentoNr And OP.OperacaoNr = IT.OperacaoNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = Case When @MovimentoNr In (0, 3) Then 0 Else 1 End And OP.OperacaoNr = IT.OperacaoNr
  Left Join CFOPUso US On US.UsoNr = IT.UsoNr
  Left Join ICMSIncentivos IC On IC.CRTNr = @CRTRNr And IC.UFR = @UFR And IC.IPICodigo = PD.IPICodigo And IC.UFA = @UFA
  Outer Apply (Select Top 1 R.CFOP, R.Grupo, R.Codigo, R.CSTICMS, R.CSTIPI, R.CSTPIS, R.CSTCOFINS, R.DTICMS, R.DTIPI, R.DTST, R.DTPIS, R.DTCOFINS, R.DIFALTem, R.ICMSIPI, R.APIS, R.ACOFINS,
@@ -506,6 +514,103 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'PedidoVenda', N'26', N'Documento pela chave', N'Select Top 1 DocModelo, DocSerie, DocNumero, DocData From PedidoDocRef Where DocChave = @DocChave', N'DocChave'),
 (N'PedidoVenda', N'27', N'Títulos em aberto do cliente', N'Select RC.ReceberNr, RT.Parcela, RT.Vencimento, RT.Valor From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
  Where RC.ColaboradorNr = @ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null Order By RT.Vencimento', N'ColaboradorNr')
+GO
+
+-- Returns (Devolucao): a return (MovimentoNr 3, purpose 4) of goods of invoiced documents, a
+-- purchase's entry (0) or a sale (1) of the company and partner, found by their NF-e key or NF serie
+-- and number; the products of the documents referred to (SeriePedido: serie-number of their orders,
+-- in @Pedidos as .s-n..s-n.) grouped by price and lot, and the returns' report. The operations of a
+-- return are the entry ones (OperacaoCVP 0), as the fiscal screens list them.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'Devolucao', N'1', N'Devolução com empresa, fornecedor e entrega', N'Select PV.*, PV.ComprovanteSerie ComprovanteAP, PV.CPFiscal NotasF, OP.Operacao, US.Uso, MF.DTransporte, VD.Colaborador Vendedor, TP.Tabela, PP.Descricao, FP.FormaPagto, TR.Colaborador Transportadora,
+ Format(EE.CEP, ''00000-000'') ECEP, Concat(EE.Logradouro, '' '', EE.Endereco) EEndereco, EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
+ Format(RE.CEP, ''00000-000'') RCEP, Concat(RE.Logradouro, '' '', RE.Endereco) REndereco, RE.Bairro RBairro, RM.Municipio RMunicipio, RM.UF RUF,
+ Cast(0 As int) QLotes, N'''' PedidoNre, R.*, A.*
+ From PedidoVenda PV
+ Inner Join (Select PV.PVendaNr, PV.PVenda, PV.NomeCurto, IsNull(M.UF, '''') UFR, IsNull(M.Pais, '''') Paisr, PV.CRTRNr,
+ PV.FSDBCIPI, PV.FSDBCICMS, PV.FSDBCPIS, PV.FSDBCCOFINS, PV.LimiteMC, PV.RegraFinanceiraP, PV.ZF
+ From PVenda PV
+ Left Join Endereco E On E.CodLog = PV.CodLogc
+ Left Join Municipio M On M.MunicipioNr = E.MunicipioNr) R On R.PVendaNr = PV.PVendaNr
+ Inner Join (Select C.ColaboradorNr, C.Colaborador, dbo.FMPessoa(C.Pessoa, C.CNPJCPF) CNPJCPF, C.IERG,
+ IsNull(M.UF, '''') UFA, IsNull(M.Pais, '''') Paisa, C.CRTNr CRTANr, C.ContribuinteICMS,
+ Case When IsNull(C.ZFMALC, '''') = '''' Then 0 Else 1 End ZF, 0 Suspenso,
+ Cast(IsNull(CL.ProdTabela, 0) As int) ProdTabela, IsNull(CL.ControlaCredito, 0) ControlaCredito,
+ Cast(IsNull(CL.LimiteCredito, 0) As decimal(18, 2)) LimiteCredito, C.ColaboradorNr PagadorNr,
+ (Select Count(*) From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
+   Where RC.ColaboradorNr = C.ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null
+     And RT.Vencimento < Cast(GetDate() As date)) TitulosAtrasados,
+ CL.CDCNr, Cast(Null As nvarchar(100)) DSCDC, Cast(Null As nvarchar(100)) DSProjeto,
+ Cast(Null As decimal(9, 2)) Comissao, Cast(Null As decimal(9, 2)) ComissaoGerente, Cast(Null As decimal(9, 2)) ComissaoPromotor,
+ 0 RetPIS, Cast(0 As decimal(9, 2)) ARetPIS, 0 RetCOFINS, Cast(0 As decimal(9, 2)) ARetCOFINS,
+ CL.VendedorNr, VD.Colaborador Vendedor, 0 Suspensoe, VD.GerenteNr,
+ CL.TabelaPrecoNr, TP.Tabela, Cast(IsNull(CL.DescontoNC, 0) As decimal(9, 2)) DescontoNC,
+ Cast(Null As nvarchar(30)) Plano, Cast(Null As nvarchar(100)) Descricao, Cast(Null As int) Qtde, Cast(Null As nvarchar(10)) Unidade,
+ Cast(Null As int) Ocorrencias, Cast(Null As int) ParcelaP, Cast(Null As nvarchar(10)) UnidadePP,
+ CL.FormaPagtoNr, FP.FormaPagto, Cast(Null As int) LocalNrVD,
+ CL.TransportadoraNr, TR.Colaborador Transportadora,
+ C.CodLogc cCodLog, EE.CodLog eCodLog, Format(EE.CEP, ''00000-000'') ECEP, Concat(EE.Logradouro, '' '', EE.Endereco) EEndereco,
+ EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
+ Case When C.CodLoge Is Null Then C.Numeroc Else C.Numeroe End ENumero,
+ Case When C.CodLoge Is Null Then C.Complementoc Else C.Complementoe End EComplemento,
+ IsNull(Convert(nvarchar(10), IsNull(FN.CompradorNr, CL.VendedorNr)), '''') CompradorNr, C.CNPJCPF ECNPJCPF
+ From Colaborador C
+ Left Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr
+ Left Join Fornecedor FN On FN.ColaboradorNr = C.ColaboradorNr
+ Left Join Endereco E On E.CodLog = C.CodLogc
+ Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Left Join Endereco EE On EE.CodLog = IsNull(C.CodLoge, C.CodLogc)
+ Left Join Municipio EM On EM.MunicipioNr = EE.MunicipioNr
+ Left Join Colaborador VD On VD.ColaboradorNr = CL.VendedorNr
+ Left Join Colaborador TR On TR.ColaboradorNr = CL.TransportadoraNr
+ Left Join TabelaPreco TP On TP.TabelaPrecoNr = CL.TabelaPrecoNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr = CL.FormaPagtoNr) A On A.ColaboradorNr = PV.ColaboradorNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = Case When PV.MovimentoNr In (0, 3) Then 0 Else 1 End And OP.OperacaoNr = PV.OperacaoNr
+ Left Join CFOPUso US On US.UsoNr = PV.UsoNr
+ Left Join (Select 0 Transporte, N''Por conta do emitente'' DTransporte Union All Select 1, N''Por conta do destinatário''
+ Union All Select 2, N''Por conta de terceiros'' Union All Select 3, N''Próprio, por conta do remetente''
+ Union All Select 4, N''Próprio, por conta do destinatário'' Union All Select 9, N''Sem transporte'') MF On MF.Transporte = PV.Transporte
+ Left Join Colaborador VD On VD.ColaboradorNr = PV.VendedorNr
+ Left Join TabelaPreco TP On TP.TabelaPrecoNr = PV.TabelaPrecoNr
+ Left Join PlanoPagto PP On PP.Plano = PV.Plano
+ Left Join FormaPagto FP On FP.FormaPagtoNr = PV.FormaPagtoNr
+ Left Join Colaborador TR On TR.ColaboradorNr = PV.TransportadoraNr
+ Left Join Endereco EE On EE.CodLog = PV.eCodLog
+ Left Join Municipio EM On EM.MunicipioNr = EE.MunicipioNr
+ Left Join Endereco RE On RE.CodLog = PV.rCodLog
+ Left Join Municipio RM On RM.MunicipioNr = RE.MunicipioNr
+ Where PV.Serie = @Serie And PV.PedidoNr = @PedidoNr And PV.MovimentoNr = @MovimentoNr', N'Serie,PedidoNr,MovimentoNr'),
+(N'Devolucao', N'Colaboradores', N'Fornecedores e clientes', N'Select C.ColaboradorNr, C.Colaborador, dbo.FMPessoa(C.Pessoa, C.CNPJCPF) CNPJCPF From Colaborador C
+ Where Exists (Select 1 From Fornecedor F Where F.ColaboradorNr = C.ColaboradorNr) Or Exists (Select 1 From Cliente CL Where CL.ColaboradorNr = C.ColaboradorNr) Order By C.Colaborador', N''),
+(N'Devolucao', N'DocChave', N'Documento faturado pela chave', N'Select OP.Operacao Doc, PV.ComprovanteModelo DocModelo, PV.ComprovanteSerie DocSerie, PV.ComprovanteNr DocNumero,
+ IsNull(PV.ComprovanteDT, PV.EmitidoEm) DocData, PV.ComprovanteChave DocChave, Case PV.MovimentoNr When 0 Then N''Entrada'' Else N''Saída'' End DocTipo,
+ Concat(PV.Serie, ''-'', PV.PedidoNr) SeriePedido
+ From PedidoVenda PV Left Join OperacaoCVP OP On OP.MovimentoNr = PV.MovimentoNr And OP.OperacaoNr = PV.OperacaoNr
+ Where PV.PVendaNr = @PVendaNr And PV.ColaboradorNr = @ColaboradorNr And PV.MovimentoNr In (0, 1) And PV.ComprovanteStatus In (100, 150) And PV.ComprovanteChave = @DocChave', N'PVendaNr,ColaboradorNr,DocChave'),
+(N'Devolucao', N'DocNumero', N'Documento faturado pela série e número', N'Select OP.Operacao Doc, PV.ComprovanteModelo DocModelo, PV.ComprovanteSerie DocSerie, PV.ComprovanteNr DocNumero,
+ IsNull(PV.ComprovanteDT, PV.EmitidoEm) DocData, PV.ComprovanteChave DocChave, Case PV.MovimentoNr When 0 Then N''Entrada'' Else N''Saída'' End DocTipo,
+ Concat(PV.Serie, ''-'', PV.PedidoNr) SeriePedido
+ From PedidoVenda PV Left Join OperacaoCVP OP On OP.MovimentoNr = PV.MovimentoNr And OP.OperacaoNr = PV.OperacaoNr
+ Where PV.PVendaNr = @PVendaNr And PV.ColaboradorNr = @ColaboradorNr And PV.MovimentoNr In (0, 1) And PV.ComprovanteStatus In (100, 150) And PV.ComprovanteSerie = @DocSerie And PV.ComprovanteNr = @DocNumero', N'PVendaNr,ColaboradorNr,DocSerie,DocNumero'),
+(N'Devolucao', N'Docs', N'Documentos referenciados da devolução', N'Select D.DocumentoNr, D.Doc, D.DocNFe, D.DocChave, D.DocModelo, D.DocSerie, D.DocNumero, D.DocData,
+ Case O.MovimentoNr When 0 Then N''Entrada'' When 1 Then N''Saída'' End DocTipo, Concat(O.Serie, ''-'', O.PedidoNr) SeriePedido
+ From PedidoDocRef D Outer Apply (Select Top 1 PV.MovimentoNr, PV.Serie, PV.PedidoNr From PedidoVenda PV
+   Where PV.PVendaNr = D.PVendaNr And PV.ColaboradorNr = D.ColaboradorNr And PV.MovimentoNr In (0, 1) And PV.ComprovanteStatus In (100, 150)
+     And (PV.ComprovanteChave = D.DocChave Or (PV.ComprovanteSerie = D.DocSerie And PV.ComprovanteNr = D.DocNumero))) O
+ Where D.PVendaNr = @PVendaNr And D.MovimentoNr = @MovimentoNr And D.Serie = @Serie And D.PedidoNr = @PedidoNr Order By D.DocumentoNr', N'PVendaNr,MovimentoNr,Serie,PedidoNr'),
+(N'Devolucao', N'Agrupa', N'Produtos dos documentos referenciados', N'Select PD.Codigo, Sum(IT.Qtde) Qtde, IT.PrecoVendido, IT.nLote, Min(ET.dFab) dFab, Min(ET.dVal) dVal
+ From PedidoVenda PV Inner Join PedidoVItem IT On IT.Serie = PV.Serie And IT.PedidoNr = PV.PedidoNr Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr
+ Left Join Estoque ET On ET.PVendaNr = PV.PVendaNr And ET.Ano = 0 And ET.ProdutoNr = IT.ProdutoNr And ET.nLote = IT.nLote
+ Where CharIndex(Concat(''.'', PV.Serie, ''-'', PV.PedidoNr, ''.''), @Pedidos) > 0
+ Group By PD.Codigo, IT.PrecoVendido, IT.nLote Order By PD.Codigo', N'Pedidos'),
+(N'Devolucao', N'Relatorios', N'Relatórios da devolução', N'Select Descricao, Report, Params From Relatorio Where Form = :Form: Order By Descricao', N'Form'),
+(N'Devolucao', N'R_Devolucao', N'Relatório: a devolução', N'Select PV.Serie, PV.PedidoNr, PV.EmitidoEm, P.PVenda, C.Colaborador, dbo.FMPessoa(C.Pessoa, C.CNPJCPF) CNPJCPF, OP.Operacao, PV.VMercadoria, PV.VIPI, PV.VICMSST, PV.VFiscal,
+ (Select Top 1 Concat(D.DocSerie, ''-'', D.DocNumero) From PedidoDocRef D Where D.PVendaNr = PV.PVendaNr And D.MovimentoNr = PV.MovimentoNr And D.Serie = PV.Serie And D.PedidoNr = PV.PedidoNr Order By D.DocumentoNr) Documento
+ From PedidoVenda PV Inner Join PVenda P On P.PVendaNr = PV.PVendaNr Inner Join Colaborador C On C.ColaboradorNr = PV.ColaboradorNr
+ Left Join OperacaoCVP OP On OP.MovimentoNr = 0 And OP.OperacaoNr = PV.OperacaoNr
+ Where PV.Serie = @Serie And PV.PedidoNr = @PedidoNr And PV.MovimentoNr = 3', N'Serie,PedidoNr'),
+(N'Devolucao', N'R_Itens', N'Relatório: os produtos devolvidos', N'Select IT.Item, PD.Codigo, IsNull(IT.ITProduto, PD.Produto) Produto, IT.nLote, IT.Qtde, IT.PrecoVendido, IT.VMercadoria, IT.CDCFOP
+ From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr Where IT.Serie = @Serie And IT.PedidoNr = @PedidoNr Order By IT.Item', N'Serie,PedidoNr')
 GO
 
 -- Sales management (GestaoVendas): look-ups of its filters, the charts of each view, and the

@@ -94,3 +94,7 @@ GO
 INSERT INTO Relatorio (Form, Descricao, Report, Params, Path)
 SELECT 'GestaoProducao', N'Ordens de produção', 'GestaoProducao.rdlc', 'GestaoProducao;R_Ordens', Numero FROM FormQuery WHERE Consulta='GestaoProducao' AND Numero LIKE 'Ordens%'
 GO
+
+-- The return's report of Devolucao (R_Devolucao, R_Itens in 200-vendas.sql).
+INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('Devolucao', N'Devolução', 'Devolucao.rdlc', 'Devolucao;R_Devolucao;R_Itens')
+GO
