@@ -496,6 +496,8 @@ namespace SqlServerStandIn
                 case "DATEPART": case "DATENAME":
                     string pu = raw[0][0].S.ToLowerInvariant();
                     string pf = pu == "dw" || pu == "weekday" ? "DAYOFWEEK" : pu == "dy" || pu == "dayofyear" ? "DAYOFYEAR" : Unit(raw[0]);
+                    // T-SQL's week 1 holds 1 January; MariaDB's WEEK(d,0) starts at the first Sunday (week 0 before it).
+                    if (pf == "WEEK") return Raw($"(WEEK({Emit(a[1])},0)+(DAYOFWEEK(MAKEDATE(YEAR({Emit(a[1])}),1))<>1))");
                     return Call(pf, a[1]);
             }
             if (Renames.TryGetValue(f, out var rn)) return Call(rn, a.ToArray());
