@@ -74,6 +74,9 @@ namespace ETL
             int w = fgBrowse.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).Sum(c => c.Width);
             ClientSize = new Size(w + SystemInformation.VerticalScrollBarWidth + 2, fgBrowse.ColumnHeadersHeight + Math.Min(fgBrowse.RowCount, 15) * fgBrowse.RowTemplate.Height + 2);
             Location = caller.PointToScreen(new Point(0, caller.Height));
+            // A list wider than the room right of its caller moves left to stay on the screen.
+            Rectangle area = Screen.FromControl(caller).WorkingArea;
+            Location = new Point(Math.Max(area.Left, Math.Min(Location.X, area.Right - Width)), Location.Y);
             base.OnLoad(e);
         }
 
