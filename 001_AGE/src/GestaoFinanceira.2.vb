@@ -217,12 +217,13 @@ Partial Public Class GestaoFinanceira
         Dim lastVisibleColumn As DataGridViewColumn
         Dim lastDisplayColumn As DataGridViewColumn
 
-        lastVisibleColumn = Me.FGrade.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
-        lastDisplayColumn = Me.FGrade.Columns.GetLastColumn(DataGridViewElementStates.Displayed, DataGridViewElementStates.None)
+        ' Mono's Columns.GetLastColumn gives nothing: the visible columns come from MeGrid.
+        lastVisibleColumn = MeGrid.Grid.VisibleColumnsOf(FGrade).Last
+        lastDisplayColumn = MeGrid.Grid.VisibleColumnsOf(FGrade).LastOrDefault(Function(c) c.Displayed)
         ' This only applies when the last visible column is on screen. The height is reduced by
         ' the hidden part of the last displayed row. Row height 22 with 15 shown gives 22 - 16 =
         ' 6.
-        If lastVisibleColumn.Index = lastDisplayColumn.Index Then
+        If lastDisplayColumn IsNot Nothing AndAlso lastVisibleColumn.Index = lastDisplayColumn.Index Then
             Dim lastRowVisible As Integer
             lastRowVisible = FGrade.Rows.GetLastRow(DataGridViewElementStates.Displayed)
             If lastRowVisible > -1 Then

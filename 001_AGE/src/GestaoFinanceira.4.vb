@@ -172,14 +172,6 @@ Partial Public Class GestaoFinanceira
 
                         dgh.Rows(pr).Cells(i).Value = soma
                     Next
-
-                    '+++++++++SALDO +++++++++++++
-                    For i = ptr To pJ
-                        Dim ColumnName As String = dtPesquisa.Columns(i).ColumnName
-                        Dim soma = Aggregate dr In dtPesquisa Where Not IsDBNull(dr(ColumnName)) Into Sum(dr.Field(Of Decimal)(ColumnName))
-
-                        dgh.Rows(pr).Cells(i).Value -= soma
-                    Next
             End Select
 
 

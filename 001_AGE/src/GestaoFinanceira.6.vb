@@ -32,8 +32,8 @@ Partial Public Class GestaoFinanceira
 
             Dim checks = oDialog.Controls.OfType(Of Galdenix.Check).Where(
                 Function(c)
-                    ' Options whose relation contains "xy" are never cleared here.
-                    Return OForm.XETag.Attribute(c, "relation").Contains(xpAgreg) And Not OForm.XETag.Attribute(c, "relation").Contains("xy")
+                    ' Options whose relation contains "xy" are never cleared here, nor the option clicked.
+                    Return c IsNot sender And OForm.XETag.Attribute(c, "relation").Contains(xpAgreg) And Not OForm.XETag.Attribute(c, "relation").Contains("xy")
                 End Function).ToList
             For Each item As Galdenix.Check In checks
                 item.Checked = False
@@ -73,7 +73,7 @@ Partial Public Class GestaoFinanceira
             Dim checks = oDialog.Controls.OfType(Of Galdenix.Check).Where(
                 Function(c)
                     ' Same rule as CheckVisao, but options whose relation contains "_" are kept.
-                    Return OForm.XETag.Attribute(c, "relation").Contains(xpAgreg) And Not OForm.XETag.Attribute(c, "relation").Contains("_")
+                    Return c IsNot sender And OForm.XETag.Attribute(c, "relation").Contains(xpAgreg) And Not OForm.XETag.Attribute(c, "relation").Contains("_")
                 End Function).ToList
             For Each item As Galdenix.Check In checks
                 item.Checked = False
@@ -106,6 +106,8 @@ Partial Public Class GestaoFinanceira
     ''' </summary>
     Private Sub PivotSumNode(dtNode As DataTable, nColIni As Integer, eColor As XElement)
         Dim nRowCount As Integer = dtNode.Rows.Count - 1
+        ' A search with no rows has nothing to roll up or colour.
+        If nRowCount < 0 Then Exit Sub
         ' alen holds the length of each mask prefix. For example, mask "X.######.########" gives
         ' segments 1, 6 and 8 long and alen = {1, 8, 17}; a prefix includes its dots.
         Dim Sintetica = EPC.FConta.Split(".")
@@ -464,11 +466,11 @@ Partial Public Class GestaoFinanceira
 
                 Dim Sintetica = EPC.FConta.Split(".")
 
-                ' Hides every other row whose account starts with the mask's first segment,
+                ' Hides the rows below the selected account (their code starts with it and a dot),
                 ' leaving the selected row visible.
                 Dim linhas = FGrade.Rows.Cast(Of Object).Select(Function(r) CType(r, DataGridViewRow)) _
                             .Where(Function(r) Not r.Cells("ContaContabil").Value.Equals(ContaContabil) And
-                                 r.Cells("ContaContabil").FormattedValue.ToString.Substring(0, Sintetica(0).Length).Equals(Sintetica(0))).ToList
+                                 r.Cells("ContaContabil").FormattedValue.ToString.StartsWith(ContaContabil & ".")).ToList
                 For Each item As DataGridViewRow In linhas
                     item.Visible = False
                 Next

@@ -24,7 +24,7 @@ Partial Public Class GestaoFinanceira
                 Dim dgr = (From r As DataGridViewRow In FGrade.Rows Select r).FirstOrDefault(Function(r) r.Cells("ContaContabil").FormattedValue.ToString = Linha)
                 If Not dgr Is Nothing Then
                     Dim Tam = dgr.Cells("ContaContabil").FormattedValue.ToString.Length
-                    Dim rowHide As List(Of DataGridViewRow) = (From r As DataGridViewRow In FGrade.Rows Select r).Where(Function(r) r.Cells("ContaContabil").FormattedValue.ToString.Substring(0, Tam + 1) = Linha + ".").ToList
+                    Dim rowHide As List(Of DataGridViewRow) = (From r As DataGridViewRow In FGrade.Rows Select r).Where(Function(r) r.Cells("ContaContabil").FormattedValue.ToString.StartsWith(Linha + ".")).ToList
                     For Each xdgr As DataGridViewRow In rowHide
                         xdgr.Visible = True
                     Next

@@ -336,7 +336,7 @@ Partial Public Class GestaoFinanceira
 
     Private Function GetParametros() As Boolean
         Dim QPers As New QSQL.Personal
-        drPersonal = QPers.NPersonal("2000,2002,4100,4060,4061,4062")
+        drPersonal = QPers.NPersonal("2000,2002,2010,4100,4060,4061,4062")
 
         If drPersonal IsNot Nothing Then
             EPC.FCDC = drPersonal("2000").ToString

@@ -443,4 +443,107 @@ Public Class FincadTests
             File.Delete(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json"))
         End Try
     End Sub
+
+    ''' <summary>The desks' titles in the cash flow of a company: open receivable instalments (300, 300, 400)
+    ''' and payable ones (250, 250) by month under their accounts, rolled up to the synthetic accounts, the
+    ''' period's movement (50, 50, 400) between the opening and closing balances, a cell's titles, the
+    ''' chart and the Excel copy; the realized flow from the compensated bank movements.</summary>
+    <Fact>
+    Sub GestaoFinanceiraFluxoDeCaixaComOsTitulosESeusTotais()
+        Assert.True(Login("admin", "admin"))
+        Dim emp = CInt(Consulta("Insert Into PVenda (PVenda, NomeCurto) Values (@p0, @p0); Select SCOPE_IDENTITY()", Unico("Emp")))
+        Consulta("Insert Into UsuarioPVenda (UsuarioNr, PVendaNr) Values (1, @p0)", emp)
+        Dim digitos = Livres("Select Count(*) From PlanoConta Where Plano='0' And ContaContabil Like @p0")
+        Dim rc = digitos(0), pg = digitos(1)
+        For Each c In {rc, rc & ".01", rc & ".01.001", pg, pg & ".01", pg & ".01.001"}
+            Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, @p1, '0')", c, "Conta " & c)
+        Next
+        Dim conta = Function(c As String) CInt(Consulta("Select ContaContabilNr From PlanoConta Where Plano='0' And ContaContabil=@p0", c))
+        Dim colab = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa) Values (@p0, 'Jurídica'); Select SCOPE_IDENTITY()", Unico("Cliente")))
+        Dim nrR = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber")), nrP = CInt(Consulta("Select IsNull(Max(PagarNr),0)+1 From Pagar"))
+        Dim nrMV = CInt(Consulta("Select IsNull(Max(OPBancariaNr),0)+1 From BancoMV"))
+        Dim mes = New Date(Today.Year, Today.Month, 1).AddMonths(2)
+        Try
+            Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteDT, ComprovanteVL, ContaContabilNr) Values (@p0, @p1, @p2, @p3, 1000, @p4)", nrR, emp, colab, Today, conta(rc & ".01.001"))
+            For i = 0 To 2
+                Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor) Values (@p0, @p1, @p2, @p3)", nrR, i + 1, mes.AddMonths(i).AddDays(9), If(i = 2, 400D, 300D))
+            Next
+            Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteDT, ComprovanteVL, ContaContabilNr) Values (@p0, @p1, @p2, @p3, 500, @p4)", nrP, emp, colab, Today, conta(pg & ".01.001"))
+            For i = 0 To 1
+                Consulta("Insert Into PGTitulos (PagarNr, Parcela, Vencimento, Valor) Values (@p0, @p1, @p2, 250)", nrP, i + 1, mes.AddMonths(i).AddDays(19))
+            Next
+            Using f = Abre(New AGE.GestaoFinanceira)
+                Dim ctl = Function(n As String) f.Controls.Find(n, True)(0)
+                Dim grade = CType(ctl("FGrade"), DataGridView), cab = CType(ctl("dgHeader"), DataGridView)
+                ctl("PVendaNr").Text = emp.ToString
+                Dim marca = Sub(n As String, v As Boolean)
+                                CType(ctl(n), Galdenix.Check).Checked = v
+                                Chama(f, CType(ctl(n), Galdenix.Check).OnClick, ctl(n))
+                            End Sub
+                ' Projected flow (open titles by due date), monthly, with the bank balance: search 0_13M.
+                marca("cbProjetado", True)
+                Assert.True(CType(ctl("Mes"), Galdenix.Check).Checked)
+                CType(ctl("cbPTitulo"), Galdenix.Check).Checked = False
+                ctl("Ate").Text = mes.AddMonths(3).AddDays(-1).ToString("dd/MM/yyyy")
+                Assert.True(Chama(f, "GetFinanceiro", ctl("cmdFinanceiro")))
+                Assert.Equal("0_13M", ctl("PesquisaNr").Text)
+                Dim linha = Function(c As String) grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("ContaContabil").Value.ToString = c)
+                Dim periodos = Enumerable.Range(0, 3).Select(Function(i) mes.AddMonths(i).Month & "-" & mes.AddMonths(i).Year).ToArray
+                Dim valores = Function(r As DataGridViewRow) String.Join("|", periodos.Concat({"Total"}).Select(Function(p) If(IsDBNull(r.Cells(p).Value), "", CDec(r.Cells(p).Value).ToString("0.00"))))
+                For Each c In {rc, rc & ".01", rc & ".01.001"}
+                    Assert.Equal("300.00|300.00|400.00|1000.00".Replace(".", ","), valores(linha(c)))
+                Next
+                For Each c In {pg, pg & ".01", pg & ".01.001"}
+                    Assert.Equal("-250,00|-250,00||-500,00", valores(linha(c)))
+                Next
+                ' Header: opening balance, movement, closing balance; each opening is the previous closing.
+                Assert.Equal({"Saldo inicial", "Movimento do período", "Saldo final"}, cab.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Descricao").Value)).ToArray)
+                Assert.Equal("50,00|50,00|400,00|500,00", valores(cab.Rows(1)))
+                For i = 0 To 2
+                    Assert.Equal(CDec(cab.Rows(0).Cells(periodos(i)).Value) + CDec(cab.Rows(1).Cells(periodos(i)).Value), CDec(cab.Rows(2).Cells(periodos(i)).Value))
+                    If i > 0 Then Assert.Equal(CDec(cab.Rows(2).Cells(periodos(i - 1)).Value), CDec(cab.Rows(0).Cells(periodos(i)).Value))
+                Next
+                ' The titles behind a cell.
+                grade.CurrentCell = linha(pg & ".01.001").Cells.Item(periodos(1))
+                Dim detalhe As DataTable = Nothing
+                Using t As New Timer With {.Interval = 100}
+                    AddHandler t.Tick, Sub()
+                                           For Each b In Application.OpenForms.OfType(Of ETL.ETLBrowse).ToList
+                                               detalhe = CType(CType(b.Controls("fgBrowse"), DataGridView).DataSource, DataTable)
+                                               b.Close()
+                                           Next
+                                       End Sub
+                    t.Start()
+                    Chama(f, "DetCel", ctl("cmdDetalhe"))
+                End Using
+                Assert.Equal("Pagar " & nrP & "/2", detalhe.Rows.Cast(Of DataRow).Single()("Documento"))
+                Assert.Equal(-250D, CDec(detalhe.Rows(0)("Valor")))
+                ' Receipts and payments by month in the chart; the search to a workbook.
+                Assert.True(Chama(f, "IChart", ctl("cmdChart"), "CHGFFluxo"))
+                Assert.Equal(3, CType(ctl("ChartFluxo"), Object).Series("Entradas").Points.Count)
+                Chama(f, "ChartClose", ctl("cmdVoltar"))
+                Dim pasta = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Chama(f, "ExportExcel", ctl("cmdExcel"))
+                Dim novos = IO.Directory.GetFiles(pasta).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+                ' Realized flow: the company's compensated bank movements of the month (500 in, 120 out).
+                Consulta("Insert Into BancoMV (OPBancariaNr, BancoContaNr, PVendaNr, DC, Valor, Lancamento, Compensacao, OPCompensacao, ContaContabilNr) Values (@p0, 0, @p1, 0, 500, @p2, @p2, @p0, @p3), (@p0+1, 0, @p1, 1, -120, @p2, @p2, @p0+1, @p4)", nrMV, emp, Today, conta(rc & ".01.001"), conta(pg & ".01.001"))
+                marca("cbRealizado", True)
+                Assert.False(CType(ctl("cbProjetado"), Galdenix.Check).Checked)
+                ctl("De").Text = New Date(Today.Year, Today.Month, 1).ToString("dd/MM/yyyy")
+                Assert.True(Chama(f, "GetFinanceiro", ctl("cmdFinanceiro")))
+                Assert.Equal("0_11M", ctl("PesquisaNr").Text)
+                Dim atual = Today.Month & "-" & Today.Year
+                Assert.Equal(500D, CDec(linha(rc).Cells.Item(atual).Value))
+                Assert.Equal(-120D, CDec(linha(pg & ".01").Cells.Item(atual).Value))
+                Assert.Equal(380D, CDec(cab.Rows(1).Cells(atual).Value))
+                Assert.Equal(CDec(cab.Rows(0).Cells(atual).Value) + 380D, CDec(cab.Rows(2).Cells(atual).Value))
+            End Using
+        Finally
+            Consulta("Delete From BancoMV Where PVendaNr=@p0; Delete From RCTitulos Where ReceberNr=@p1; Delete From Receber Where ReceberNr=@p1; Delete From PGTitulos Where PagarNr=@p2; Delete From Pagar Where PagarNr=@p2", emp, nrR, nrP)
+            Consulta("Delete From PlanoConta Where Plano='0' And (ContaContabil Like @p0 Or ContaContabil Like @p1); Delete From Colaborador Where ColaboradorNr=@p2; Delete From UsuarioPVenda Where PVendaNr=@p3; Delete From PVenda Where PVendaNr=@p3", rc & "%", pg & "%", colab, emp)
+        End Try
+    End Sub
 End Class
