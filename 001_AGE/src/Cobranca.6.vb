@@ -490,6 +490,11 @@ Partial Public Class Cobranca
             clsCtrls.TextGetCodigo(.Controls("ColaboradorNr"), XElement.Parse(.Controls("ColaboradorNr").Tag))
 
             .Controls("Comprovante").Text = "Acordo"
+            ' The agreement's document number must be new: its look-up (AcordoNr) fills and clears none of
+            ' the fields set here, and a number that exists is refused (PosAcordoNr).
+            Dim xeNr As XElement = XElement.Parse(.Controls("ComprovanteNr").Tag)
+            xeNr.@getcodigo = "AcordoNr" : xeNr.@callfunction = "PosAcordoNr" : xeNr.@callfunctionx = ""
+            .Controls("ComprovanteNr").Tag = xeNr.ToString
             clsCtrls.TextGetCodigo(.Controls("Comprovante"), XElement.Parse(.Controls("Comprovante").Tag))
 
             .Controls("ComprovanteDT").Text = Now.ToShortDateString

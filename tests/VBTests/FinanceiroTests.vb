@@ -474,6 +474,8 @@ Public Class FinanceiroTests
         IO.Directory.CreateDirectory(IO.Path.Combine(pasta, "CNABREM"))
         Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", pasta)
         Dim nr = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber"))
+        ' The counter the program numbers receivables from moves past it.
+        Consulta("Update Contadores Set Contador=@p0+1 Where PVendaNr=0 And Doc='Receber' And Contador<=@p0", nr)
         Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVL, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, 400, 'Venda cobrança')", nr, c.Colaborador, c.Marca, Today.AddDays(-5))
         For p = 1 To 2
             Consulta("Insert Into RCTitulos (ReceberNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, @p1, 1, @p2, @p3, @p4, 200, 2, 0.0333, 0, 0, @p5, @p6)",
@@ -482,14 +484,13 @@ Public Class FinanceiroTests
         Return nr
     End Function
 
-    ''' <summary>Runs Cobranca's settle button on the selected titles while a timer, in the CRBaixa dialog,
-    ''' runs each step (typing a field or pressing the button) and then closes the dialog if still open;
-    ''' every message box gets resposta.</summary>
-    Private Function NaBaixaCobranca(f As Form, resposta As DialogResult, ParamArray passos() As Action(Of Form)) As List(Of String)
+    ''' <summary>Runs acao while a timer, in the dialog nome it opens, runs each step (typing a field or
+    ''' pressing a button) and then closes the dialog if still open; every message box gets resposta.</summary>
+    Private Function NaJanela(nome As String, acao As Action, resposta As DialogResult, ParamArray passos() As Action(Of Form)) As List(Of String)
         Dim passo = 0, ocupado = False
         Using t As New Timer With {.Interval = 150}
             AddHandler t.Tick, Sub()
-                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "CRBaixa" AndAlso x.Visible)
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = nome AndAlso x.Visible)
                                    If d Is Nothing OrElse ocupado Then Return
                                    ocupado = True
                                    If passo < passos.Length Then passos(passo)(d) Else Chama(d, "lbClose_Click", d.Controls("lbClose"), EventArgs.Empty)
@@ -497,8 +498,13 @@ Public Class FinanceiroTests
                                    ocupado = False
                                End Sub
             t.Start()
-            Return Mensagens(Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), resposta)
+            Return Mensagens(acao, resposta)
         End Using
+    End Function
+
+    ''' <summary>Cobranca's settle button on the selected titles, steps run in its CRBaixa dialog.</summary>
+    Private Function NaBaixaCobranca(f As Form, resposta As DialogResult, ParamArray passos() As Action(Of Form)) As List(Of String)
+        Return NaJanela("CRBaixa", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), resposta, passos)
     End Function
 
     Private Shared Function Tecla(campo As String, valor As String) As Action(Of Form)
@@ -596,6 +602,50 @@ Public Class FinanceiroTests
             Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
             Remove(c)
             If criouBoleto Then Consulta("Delete From FormaPagto Where FormaPagtoNr=@p0", boleto)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca's agreement: the open titles selected are renegotiated as a new receivable
+    ''' (document Acordo, their total), entered in the Receber dialog it opens (a document number in
+    ''' use is refused); they carry its number and leave the open titles.</summary>
+    <Fact>
+    Sub CobrancaFazAcordoDosTitulosEmAberto()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "acordo-" & c.Marca)
+        Try
+            Dim nr = Cobravel(c, pasta)
+            ' An agreement of the customer's with the number X<marca>: the new one may not take it.
+            Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteSerie, ComprovanteNr, ComprovanteDT, ComprovanteVL) Values (@p0, 1, @p1, 4, 'A', @p2, @p3, 1)", nr + 1, c.Colaborador, "X" & c.Marca, Today)
+            Consulta("Update Contadores Set Contador=@p0 Where PVendaNr=0 And Doc='Receber' And Contador<=@p0", nr + 2)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Assert.True(f.Controls("cmdAcordo").Enabled)
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Dim vistos As New List(Of String)
+                Dim msgs = NaJanela("Receber", Sub() Chama(f, "cmdAcordo_Click", f.Controls("cmdAcordo"), EventArgs.Empty), DialogResult.Yes,
+                                    Sub(d) vistos.AddRange({d.Controls("Comprovante").Text, d.Controls("ComprovanteTP").Text, d.Controls("ComprovanteVl").Text, d.Controls("Colaborador").Text, CStr(d.Controls("ComprovanteSerie").Enabled)}),
+                                    Tecla("ComprovanteSerie", "A"), Tecla("ComprovanteNr", "X" & c.Marca), Tecla("ComprovanteNr", c.Marca), Tecla("Plano", c.Plano), Tecla("DTPrimeira", Today.AddDays(10).ToString("dd/MM/yyyy")),
+                                    Tecla("CDCNr", c.CDC), Tecla("FormaPagtoNr", c.Forma),
+                                    Sub(d) Chama(d, "cmdGerar_Click", d.Controls("cmdGerar"), EventArgs.Empty),
+                                    Sub(d) Chama(d, "cmdGravar_Click", d.Controls("cmdGravar"), EventArgs.Empty))
+                Assert.Equal({"Acordo", "4", "400,00", "Cliente " & c.Marca, "True"}, vistos)
+                Dim acordo = CInt(Consulta("Select ReceberNr From Receber Where ComprovanteNr=@p0 And ComprovanteTP=4", c.Marca))
+                Assert.Equal({"Comprovante existente."}, msgs)
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From RCTitulos Where ReceberNr=@p0 And AcordoNr=@p1", nr, acordo)))
+                Assert.Equal(400D, CDec(Consulta("Select Sum(Valor) From RCTitulos Where ReceberNr=@p0", acordo)))
+                Assert.Equal(Today.AddDays(10), CDate(Consulta("Select Min(Vencimento) From RCTitulos Where ReceberNr=@p0", acordo)))
+                ' The search the dialog's callback reloads shows the agreement's installments in place of the titles.
+                Assert.Equal(2, g.Rows.Count)
+                Assert.True(g.Rows.Cast(Of DataGridViewRow).All(Function(r) CInt(r.Cells("ReceberNr").Value) = acordo))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
         End Try
     End Sub
 

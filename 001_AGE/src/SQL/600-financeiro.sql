@@ -402,6 +402,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Receber', 'BrwColaborador', N'Clientes', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', ''),
 ('Receber', 'ComprovanteTP', N'Comprovante e o título de suas parcelas',
  N'Select C.Comprovante, C.TituloTP, T.Titulo, T.TituloAP From Comprovantes C Left Join Titulos T On T.TituloTP=C.TituloTP Where C.ComprovanteTP=:ComprovanteTP:', 'ComprovanteTP'),
+('Receber', 'Comprovante', N'Comprovante pelo nome (Acordo) e o título de suas parcelas',
+ N'Select C.ComprovanteTP, C.TituloTP, T.Titulo, T.TituloAP From Comprovantes C Left Join Titulos T On T.TituloTP=C.TituloTP Where C.Comprovante=:Comprovante:', 'Comprovante'),
+('Receber', 'AcordoNr', N'Conta a receber com o documento de um acordo (Cobranca)',
+ N'Select ReceberNr Existente From Receber Where PVendaNr=:PVendaNr: And ComprovanteTP=:ComprovanteTP: And ComprovanteSerie=:ComprovanteSerie: And ComprovanteNr=:ComprovanteNr:',
+ 'PVendaNr,ComprovanteTP,ComprovanteSerie,ComprovanteNr'),
 ('Receber', 'BrwComprovante', N'Comprovantes', N'Select ComprovanteTP, Comprovante From Comprovantes Order By Comprovante', ''),
 ('Receber', 'Plano', N'Plano de pagamento',
  N'Select Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP, Juros, Rateio, Skip, FDS, DiaSemana, DiasRes From PlanoPagto Where Plano=:Plano:', 'Plano'),
@@ -618,8 +623,8 @@ GO
 
 -- Stored queries of the collection desk (Cobranca): look-ups, the account a boleto is issued from with the engine's
 -- settings (ACBrBoleto.xml maps its columns), the title a boleto is built from, and the searches (Numero = sum of the
--- filled filters' notify: company 1, customer 2, from 4, until 8; then the view: 1 to receive, 3 received, 7 all,
--- 9 cancelled) over the template T. TituloNovo (Receber, Pagar) is the installment a settlement's balance copies.
+-- filled filters' notify: company 1, customer 2, from 4, until 8; then the view: 1 to receive (not in an agreement),
+-- 3 received, 7 all, 9 cancelled) over the template T. TituloNovo (Receber, Pagar) is the installment a settlement's balance copies.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo) VALUES
 ('Cobranca', 'PVendaNr', N'Empresa', N'Select PVenda From PVenda Where PVendaNr=:PVendaNr:', 'PVendaNr', NULL, NULL),
 ('Cobranca', 'BrwPVenda', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVenda', '', NULL, NULL),
@@ -638,10 +643,10 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONPara
  From RCTitulos RT Inner Join Receber R On R.ReceberNr=RT.ReceberNr Left Join Titulos T On T.TituloTP=RT.TituloTP Left Join Colaborador C On C.ColaboradorNr=R.ColaboradorNr
  Left Join FormaPagto FP On FP.FormaPagtoNr=RT.FormaPagtoNr Left Join BancoConta BC On BC.BancoContaNr=RT.BancoContaNr
  Where R.PVendaNr=:PVendaNr: And :Wherex: Order By :xorder:', '', NULL, NULL),
-('Cobranca', '1_1', N'Títulos a receber da empresa', N'RT.RecebidoEm Is Null And R.Cancelado=0', 'PVendaNr', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
-('Cobranca', '3_1', N'Títulos a receber da empresa - [Colaborador]', N'RT.RecebidoEm Is Null And R.Cancelado=0 And R.ColaboradorNr=:ColaboradorNr:', 'PVendaNr,ColaboradorNr', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda] - [Colaborador]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
-('Cobranca', '13_1', N'Títulos a receber da empresa - [De] a [Ate]', N'RT.RecebidoEm Is Null And R.Cancelado=0 And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
-('Cobranca', '15_1', N'Títulos a receber da empresa - [Colaborador] - [De] a [Ate]', N'RT.RecebidoEm Is Null And R.Cancelado=0 And R.ColaboradorNr=:ColaboradorNr: And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,ColaboradorNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda] - [Colaborador] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '1_1', N'Títulos a receber da empresa', N'RT.RecebidoEm Is Null And RT.AcordoNr Is Null And R.Cancelado=0', 'PVendaNr', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":true,"protesto":true,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '3_1', N'Títulos a receber da empresa - [Colaborador]', N'RT.RecebidoEm Is Null And RT.AcordoNr Is Null And R.Cancelado=0 And R.ColaboradorNr=:ColaboradorNr:', 'PVendaNr,ColaboradorNr', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda] - [Colaborador]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":true,"protesto":true,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '13_1', N'Títulos a receber da empresa - [De] a [Ate]', N'RT.RecebidoEm Is Null And RT.AcordoNr Is Null And R.Cancelado=0 And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":true,"protesto":true,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '15_1', N'Títulos a receber da empresa - [Colaborador] - [De] a [Ate]', N'RT.RecebidoEm Is Null And RT.AcordoNr Is Null And R.Cancelado=0 And R.ColaboradorNr=:ColaboradorNr: And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,ColaboradorNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda] - [Colaborador] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":true,"protesto":true,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
 ('Cobranca', '1_3', N'Títulos recebidos da empresa', N'Not RT.RecebidoEm Is Null', 'PVendaNr', N'{"layout":"CBAReceber","header":"Títulos recebidos - [PVenda]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.RecebidoEm, RT.ReceberNr, RT.Parcela"}', 'T'),
 ('Cobranca', '3_3', N'Títulos recebidos da empresa - [Colaborador]', N'Not RT.RecebidoEm Is Null And R.ColaboradorNr=:ColaboradorNr:', 'PVendaNr,ColaboradorNr', N'{"layout":"CBAReceber","header":"Títulos recebidos - [PVenda] - [Colaborador]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.RecebidoEm, RT.ReceberNr, RT.Parcela"}', 'T'),
 ('Cobranca', '13_3', N'Títulos recebidos da empresa - [De] a [Ate]', N'Not RT.RecebidoEm Is Null And RT.RecebidoEm Between :De: And :Ate:', 'PVendaNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos recebidos - [PVenda] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.RecebidoEm, RT.ReceberNr, RT.Parcela"}', 'T'),
