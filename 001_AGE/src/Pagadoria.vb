@@ -1419,6 +1419,11 @@ end", strUpdate, strRestricao)
 
             .Controls("Comprovante").Text = "Acordo"
             clsCtrls.TextGetCodigo(.Controls("Comprovante"), XElement.Parse(.Controls("Comprovante").Tag))
+            ' The agreement's document number must be new: its look-up (AcordoNr) fills and clears none of
+            ' the fields set here, and a number that exists is refused (PosAcordoNr).
+            Dim xeNr As XElement = XElement.Parse(.Controls("ComprovanteNr").Tag)
+            xeNr.@getcodigo = "AcordoNr" : xeNr.@callfunction = "PosAcordoNr" : xeNr.@callfunctionx = ""
+            .Controls("ComprovanteNr").Tag = xeNr.ToString
             .Controls("ComprovanteVL").Text = Math.Round(CType(Controls("Dialog").Controls("VLReceber").Text, Decimal), 2)
             .Controls("ComprovanteDT").Text = Now.ToShortDateString
             OForm.XETag.SetAttribute(.Controls("ComprovanteDT"), "relation", "")
@@ -2066,9 +2071,9 @@ end", strUpdate, strRestricao)
 #Region "End Sub"
     ''' <summary>
     ''' GetPesquisa zeroes Compromisso, so it is saved and restored here to reselect the same
-    ''' instalment after the rebuild.
+    ''' instalment after the rebuild. Pagar calls it back after a save with its window handle.
     ''' </summary>
-    Private Sub RefazPesquisa()
+    Private Sub RefazPesquisa(Optional Hwnd As IntPtr = Nothing)
         Dim saveCompromisso = Compromisso
         GetPesquisa(curVisao)
         Compromisso = saveCompromisso

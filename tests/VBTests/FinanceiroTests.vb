@@ -433,21 +433,37 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>A payable of the supplier c.Colaborador issued 20 days ago with parcelas installments of 250
+    ''' due today, then monthly, paid from c.Conta; returns its number.</summary>
+    Private Function Pagavel(c As Cadastro, parcelas As Integer) As Integer
+        Dim nr = CInt(Consulta("Select IsNull(Max(PagarNr),0)+1 From Pagar"))
+        Consulta("Update Contadores Set Contador=@p0+1 Where PVendaNr=0 And Doc='Pagar' And Contador<=@p0", nr)
+        Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVl, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, @p4, 'Compra Pagadoria')", nr, c.Colaborador, c.Marca, Today.AddDays(-20), 250 * parcelas)
+        For p = 1 To parcelas
+            Consulta("Insert Into PGTitulos (PagarNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, @p1, 1, @p2, @p3, @p4, 250, 0, 0, 0, 0, @p5, @p6)",
+                     nr, p, $"{c.Marca}/{p}", Today.AddDays(-20), Today.AddMonths(p - 1), c.Forma, c.Conta)
+        Next
+        Return nr
+    End Function
+
+    ''' <summary>Shows Pagadoria and searches the supplier's titles to pay in company 1; returns its grid.</summary>
+    Private Function PagadoriaAbertos(f As Form, c As Cadastro) As DataGridView
+        Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+        Digita(f, "PVendaNr", "1")
+        Digita(f, "ColaboradorNr", c.Colaborador)
+        Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", f.Controls("Dialog").Controls("cmdAbertos"))))
+        Return CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+    End Function
+
     <Fact>
     Sub PagadoriaAprovaEPagaTitulo()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
         Try
-            Dim nr = CInt(Consulta("Select IsNull(Max(PagarNr),0)+1 From Pagar"))
-            Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVl, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, 250, 'Compra Pagadoria')", nr, c.Colaborador, c.Marca, Today.AddDays(-20))
-            Consulta("Insert Into PGTitulos (PagarNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, 1, 1, @p1, @p2, @p3, 250, 0, 0, 0, 0, @p4, @p5)", nr, c.Marca & "/1", Today.AddDays(-20), Today, c.Forma, c.Conta)
+            Dim nr = Pagavel(c, 1)
             Using f As New AGE.Pagadoria
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim g = PagadoriaAbertos(f, c)
                 Dim d = f.Controls("Dialog"), b = f.Controls("Result").Controls("Botoeira")
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdAbertos"))))
-                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
                 Assert.Equal(1, g.Rows.Count)
                 g.ClearSelection()
                 g.Rows(0).Selected = True
@@ -459,6 +475,74 @@ Public Class FinanceiroTests
                 Assert.Equal(250D, CDec(Consulta("Select ValorRecebido From PGTitulos Where PagarNr=@p0", nr)))
                 Assert.Equal(-250D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=(Select OPBancariaNr From PGTitulos Where PagarNr=@p0)", nr)))
                 Assert.Equal(0, g.Rows.Count)
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Pagadoria withdraws an approval (refused on a title not approved), marks a title for
+    ''' protest and takes the mark off, and exports its search to a workbook.</summary>
+    <Fact>
+    Sub PagadoriaReprovaProtestaEExportaExcel()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = Pagavel(c, 1)
+            Using f As New AGE.Pagadoria
+                Dim g = PagadoriaAbertos(f, c)
+                Dim b = f.Controls("Result").Controls("Botoeira")
+                Assert.True(b.Controls("Protestar").Enabled AndAlso b.Controls("Acordo").Enabled)
+                Assert.Equal({"Selecionar apenas títulos aprovados!"}, Mensagens(Sub() Chama(f, "ShowReprovar", b.Controls("Reprovar"))))
+                Mensagens(Sub() Chama(f, "ShowAprovar", b.Controls("Aprovar")), DialogResult.Yes)
+                Assert.Equal({"Confirma reprovação dos título(s) selecionado(s)?", "1 pagamento(s) reprovado(s) com sucesso!"}, Mensagens(Sub() Chama(f, "ShowReprovar", b.Controls("Reprovar")), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select PagtoAprovado From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.True(IsDBNull(Consulta("Select AprovadoPor From PGTitulos Where PagarNr=@p0", nr)))
+
+                Assert.Equal({"Confirma Protesto do título selecionado?", "Protesto efetuado com sucesso!"}, Mensagens(Sub() Chama(f, "ShowProtestar", b.Controls("Protestar")), DialogResult.Yes))
+                Assert.True(CBool(Consulta("Select EProtesto From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.Equal({"Confirma Remoção do Protesto do título selecionado?", "Remoção do Protesto efetuado com sucesso!"}, Mensagens(Sub() Chama(f, "ShowProtestar", b.Controls("Protestar")), DialogResult.Yes))
+                Assert.False(CBool(Consulta("Select EProtesto From PGTitulos Where PagarNr=@p0", nr)))
+
+                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))
+                Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Pagadoria's agreement: the open titles selected become a new payable of document Acordo
+    ''' (their total), entered in the Pagar dialog it opens (a document number in use is refused);
+    ''' they carry its number and leave the titles to pay.</summary>
+    <Fact>
+    Sub PagadoriaFazAcordoDosTitulosEmAberto()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = Pagavel(c, 2)
+            Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteSerie, ComprovanteNr, ComprovanteDT, ComprovanteVl) Values (@p0, 1, @p1, 4, 'A', @p2, @p3, 1)", nr + 1, c.Colaborador, "X" & c.Marca, Today)
+            Consulta("Update Contadores Set Contador=@p0 Where PVendaNr=0 And Doc='Pagar' And Contador<=@p0", nr + 2)
+            Using f As New AGE.Pagadoria
+                Dim g = PagadoriaAbertos(f, c)
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Dim vistos As New List(Of String)
+                Dim msgs = NaJanela("Pagar", Sub() Chama(f, "ShowAcordo", f.Controls("Result").Controls("Botoeira").Controls("Acordo")), DialogResult.Yes,
+                                    Sub(d) vistos.AddRange({d.Controls("Comprovante").Text, d.Controls("ComprovanteTP").Text, d.Controls("ComprovanteVl").Text}),
+                                    Tecla("ComprovanteSerie", "A"), Tecla("ComprovanteNr", "X" & c.Marca), Tecla("ComprovanteNr", c.Marca), Tecla("Plano", c.Plano),
+                                    Tecla("CDCNr", c.CDC), Tecla("FormaPagtoNr", c.Forma),
+                                    Sub(d) Chama(d, "cmdGerar_Click", d.Controls("cmdGerar"), EventArgs.Empty),
+                                    Sub(d) Chama(d, "cmdGravar_Click", d.Controls("cmdGravar"), EventArgs.Empty))
+                Assert.Equal({"Acordo", "4", "500,00"}, vistos)
+                Assert.Equal({"Comprovante existente."}, msgs)
+                Dim acordo = CInt(Consulta("Select PagarNr From Pagar Where ComprovanteNr=@p0 And ComprovanteTP=4", c.Marca))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From PGTitulos Where PagarNr=@p0 And AcordoNr=@p1", nr, acordo)))
+                Assert.Equal(500D, CDec(Consulta("Select Sum(Valor) From PGTitulos Where PagarNr=@p0", acordo)))
+                Assert.True(g.Rows.Cast(Of DataGridViewRow).All(Function(r) CInt(r.Cells("PagarNr").Value) = acordo))
             End Using
         Finally
             Remove(c)
