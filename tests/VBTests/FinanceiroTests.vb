@@ -549,6 +549,36 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Pagadoria swaps the account of the selected titles and the project and cost centre of
+    ''' their payable, each in its dialog (EditControl); a swap with no account given is refused.</summary>
+    <Fact>
+    Sub PagadoriaTrocaContaProjetoECentroDeCusto()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim conta = CInt(Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, 'Fornecedores', '0'); Select SCOPE_IDENTITY()", c.Marca))
+        Dim projeto = CInt(Consulta("Insert Into Projeto (Projeto, DSProjeto) Values (@p0, 'Obra'); Select SCOPE_IDENTITY()", c.Marca))
+        Try
+            Dim nr = Pagavel(c, 2)
+            Using f As New AGE.Pagadoria
+                Dim g = PagadoriaAbertos(f, c)
+                g.Rows(1).Selected = True
+                Dim h = f.Controls("Header"), d = f.Controls("Dialog")
+                Assert.True(d.Controls("TrocaConta").Enabled AndAlso h.Controls("TrocaProjeto").Enabled AndAlso h.Controls("TrocaCDC").Enabled)
+                Assert.Equal({"Necessário informar ao menos uma Conta."}, NaEdicao("cmdTrocar", "", "", Sub() Chama(f, "ShowEditControl", d.Controls("TrocaConta"))))
+                Assert.Equal({"Conta(s) trocada(s) com sucesso."}, NaEdicao("cmdTrocar", "CTTransacaoNr", conta, Sub() Chama(f, "ShowEditControl", d.Controls("TrocaConta"))))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From PGTitulos Where PagarNr=@p0 And CTTransacaoNr=@p1", nr, conta)))
+                Assert.Equal(c.Marca, g.Rows(0).Cells("CTTransacao").Value)
+                Assert.Equal({"Projeto(s) trocado(s) com sucesso."}, NaEdicao("cmdTrocar", "ProjetoNr", projeto, Sub() Chama(f, "ShowEditControl", h.Controls("TrocaProjeto"))))
+                Assert.Equal(projeto, CInt(Consulta("Select ProjetoNr From Pagar Where PagarNr=@p0", nr)))
+                Assert.Equal({"CDC(s) trocado(s) com sucesso."}, NaEdicao("cmdTrocar", "CDCNr", c.CDC, Sub() Chama(f, "ShowEditControl", h.Controls("TrocaCDC"))))
+                Assert.Equal(c.CDC, CInt(Consulta("Select CDCNr From Pagar Where PagarNr=@p0", nr)))
+            End Using
+        Finally
+            Remove(c)
+            Consulta("Delete From PlanoConta Where ContaContabilNr=@p0; Delete From Projeto Where ProjetoNr=@p1", conta, projeto)
+        End Try
+    End Sub
+
     ''' <summary>A receivable of two installments of 200 paid by boleto (c.Forma) into c.Conta, the
     ''' account issuing boletos (wallet 109, nosso número from 100), company 1 mailing through the SMTP
     ''' stand-in and Personal 4000 pointing to a folder of its own; returns the receivable's number.</summary>
@@ -730,6 +760,41 @@ Public Class FinanceiroTests
         Finally
             Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
             Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca swaps the account of the selected titles and the project and cost centre of
+    ''' their receivable, each in its dialog (EditControl).</summary>
+    <Fact>
+    Sub CobrancaTrocaContaProjetoECentroDeCusto()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "troca-" & c.Marca)
+        Dim conta = CInt(Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, 'Clientes', '0'); Select SCOPE_IDENTITY()", c.Marca))
+        Dim projeto = CInt(Consulta("Insert Into Projeto (Projeto, DSProjeto) Values (@p0, 'Obra'); Select SCOPE_IDENTITY()", c.Marca))
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                g.CurrentCell = g.Rows(0).Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                g.Rows(0).Selected = True
+                Assert.True(f.Controls("TrocaConta").Enabled AndAlso f.Controls("TrocaProjeto").Enabled AndAlso f.Controls("TrocaCDC").Enabled)
+                Assert.Equal({"Conta(s) trocada(s) com sucesso."}, NaEdicao("cmdTrocar", "CTTransacaoNr", conta, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaConta"))))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From RCTitulos Where ReceberNr=@p0 And CTTransacaoNr=@p1", nr, conta)))
+                Assert.Equal(c.Marca, g.Rows(0).Cells("CTTransacao").Value)
+                Assert.Single(NaEdicao("cmdTrocar", "ProjetoNr", projeto, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaProjeto"))))
+                Assert.Equal(projeto, CInt(Consulta("Select ProjetoNr From Receber Where ReceberNr=@p0", nr)))
+                Assert.Single(NaEdicao("cmdTrocar", "CDCNr", c.CDC, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaCDC"))))
+                Assert.Equal(c.CDC, CInt(Consulta("Select CDCNr From Receber Where ReceberNr=@p0", nr)))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+            Consulta("Delete From PlanoConta Where ContaContabilNr=@p0; Delete From Projeto Where ProjetoNr=@p1", conta, projeto)
         End Try
     End Sub
 
