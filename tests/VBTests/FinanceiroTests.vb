@@ -433,21 +433,37 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>A payable of the supplier c.Colaborador issued 20 days ago with parcelas installments of 250
+    ''' due today, then monthly, paid from c.Conta; returns its number.</summary>
+    Private Function Pagavel(c As Cadastro, parcelas As Integer) As Integer
+        Dim nr = CInt(Consulta("Select IsNull(Max(PagarNr),0)+1 From Pagar"))
+        Consulta("Update Contadores Set Contador=@p0+1 Where PVendaNr=0 And Doc='Pagar' And Contador<=@p0", nr)
+        Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVl, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, @p4, 'Compra Pagadoria')", nr, c.Colaborador, c.Marca, Today.AddDays(-20), 250 * parcelas)
+        For p = 1 To parcelas
+            Consulta("Insert Into PGTitulos (PagarNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, @p1, 1, @p2, @p3, @p4, 250, 0, 0, 0, 0, @p5, @p6)",
+                     nr, p, $"{c.Marca}/{p}", Today.AddDays(-20), Today.AddMonths(p - 1), c.Forma, c.Conta)
+        Next
+        Return nr
+    End Function
+
+    ''' <summary>Shows Pagadoria and searches the supplier's titles to pay in company 1; returns its grid.</summary>
+    Private Function PagadoriaAbertos(f As Form, c As Cadastro) As DataGridView
+        Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+        Digita(f, "PVendaNr", "1")
+        Digita(f, "ColaboradorNr", c.Colaborador)
+        Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", f.Controls("Dialog").Controls("cmdAbertos"))))
+        Return CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+    End Function
+
     <Fact>
     Sub PagadoriaAprovaEPagaTitulo()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
         Try
-            Dim nr = CInt(Consulta("Select IsNull(Max(PagarNr),0)+1 From Pagar"))
-            Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVl, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, 250, 'Compra Pagadoria')", nr, c.Colaborador, c.Marca, Today.AddDays(-20))
-            Consulta("Insert Into PGTitulos (PagarNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, 1, 1, @p1, @p2, @p3, 250, 0, 0, 0, 0, @p4, @p5)", nr, c.Marca & "/1", Today.AddDays(-20), Today, c.Forma, c.Conta)
+            Dim nr = Pagavel(c, 1)
             Using f As New AGE.Pagadoria
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim g = PagadoriaAbertos(f, c)
                 Dim d = f.Controls("Dialog"), b = f.Controls("Result").Controls("Botoeira")
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdAbertos"))))
-                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
                 Assert.Equal(1, g.Rows.Count)
                 g.ClearSelection()
                 g.Rows(0).Selected = True
@@ -465,6 +481,104 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Pagadoria withdraws an approval (refused on a title not approved), marks a title for
+    ''' protest and takes the mark off, and exports its search to a workbook.</summary>
+    <Fact>
+    Sub PagadoriaReprovaProtestaEExportaExcel()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = Pagavel(c, 1)
+            Using f As New AGE.Pagadoria
+                Dim g = PagadoriaAbertos(f, c)
+                Dim b = f.Controls("Result").Controls("Botoeira")
+                Assert.True(b.Controls("Protestar").Enabled AndAlso b.Controls("Acordo").Enabled)
+                Assert.Equal({"Selecionar apenas títulos aprovados!"}, Mensagens(Sub() Chama(f, "ShowReprovar", b.Controls("Reprovar"))))
+                Mensagens(Sub() Chama(f, "ShowAprovar", b.Controls("Aprovar")), DialogResult.Yes)
+                Assert.Equal({"Confirma reprovação dos título(s) selecionado(s)?", "1 pagamento(s) reprovado(s) com sucesso!"}, Mensagens(Sub() Chama(f, "ShowReprovar", b.Controls("Reprovar")), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select PagtoAprovado From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.True(IsDBNull(Consulta("Select AprovadoPor From PGTitulos Where PagarNr=@p0", nr)))
+
+                Assert.Equal({"Confirma Protesto do título selecionado?", "Protesto efetuado com sucesso!"}, Mensagens(Sub() Chama(f, "ShowProtestar", b.Controls("Protestar")), DialogResult.Yes))
+                Assert.True(CBool(Consulta("Select EProtesto From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.Equal({"Confirma Remoção do Protesto do título selecionado?", "Remoção do Protesto efetuado com sucesso!"}, Mensagens(Sub() Chama(f, "ShowProtestar", b.Controls("Protestar")), DialogResult.Yes))
+                Assert.False(CBool(Consulta("Select EProtesto From PGTitulos Where PagarNr=@p0", nr)))
+
+                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))
+                Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Pagadoria's agreement: the open titles selected become a new payable of document Acordo
+    ''' (their total), entered in the Pagar dialog it opens (a document number in use is refused);
+    ''' they carry its number and leave the titles to pay.</summary>
+    <Fact>
+    Sub PagadoriaFazAcordoDosTitulosEmAberto()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = Pagavel(c, 2)
+            Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteSerie, ComprovanteNr, ComprovanteDT, ComprovanteVl) Values (@p0, 1, @p1, 4, 'A', @p2, @p3, 1)", nr + 1, c.Colaborador, "X" & c.Marca, Today)
+            Consulta("Update Contadores Set Contador=@p0 Where PVendaNr=0 And Doc='Pagar' And Contador<=@p0", nr + 2)
+            Using f As New AGE.Pagadoria
+                Dim g = PagadoriaAbertos(f, c)
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Dim vistos As New List(Of String)
+                Dim msgs = NaJanela("Pagar", Sub() Chama(f, "ShowAcordo", f.Controls("Result").Controls("Botoeira").Controls("Acordo")), DialogResult.Yes,
+                                    Sub(d) vistos.AddRange({d.Controls("Comprovante").Text, d.Controls("ComprovanteTP").Text, d.Controls("ComprovanteVl").Text}),
+                                    Tecla("ComprovanteSerie", "A"), Tecla("ComprovanteNr", "X" & c.Marca), Tecla("ComprovanteNr", c.Marca), Tecla("Plano", c.Plano),
+                                    Tecla("CDCNr", c.CDC), Tecla("FormaPagtoNr", c.Forma),
+                                    Sub(d) Chama(d, "cmdGerar_Click", d.Controls("cmdGerar"), EventArgs.Empty),
+                                    Sub(d) Chama(d, "cmdGravar_Click", d.Controls("cmdGravar"), EventArgs.Empty))
+                Assert.Equal({"Acordo", "4", "500,00"}, vistos)
+                Assert.Equal({"Comprovante existente."}, msgs)
+                Dim acordo = CInt(Consulta("Select PagarNr From Pagar Where ComprovanteNr=@p0 And ComprovanteTP=4", c.Marca))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From PGTitulos Where PagarNr=@p0 And AcordoNr=@p1", nr, acordo)))
+                Assert.Equal(500D, CDec(Consulta("Select Sum(Valor) From PGTitulos Where PagarNr=@p0", acordo)))
+                Assert.True(g.Rows.Cast(Of DataGridViewRow).All(Function(r) CInt(r.Cells("PagarNr").Value) = acordo))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Pagadoria swaps the account of the selected titles and the project and cost centre of
+    ''' their payable, each in its dialog (EditControl); a swap with no account given is refused.</summary>
+    <Fact>
+    Sub PagadoriaTrocaContaProjetoECentroDeCusto()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim conta = CInt(Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, 'Fornecedores', '0'); Select SCOPE_IDENTITY()", c.Marca))
+        Dim projeto = CInt(Consulta("Insert Into Projeto (Projeto, DSProjeto) Values (@p0, 'Obra'); Select SCOPE_IDENTITY()", c.Marca))
+        Try
+            Dim nr = Pagavel(c, 2)
+            Using f As New AGE.Pagadoria
+                Dim g = PagadoriaAbertos(f, c)
+                g.Rows(1).Selected = True
+                Dim h = f.Controls("Header"), d = f.Controls("Dialog")
+                Assert.True(d.Controls("TrocaConta").Enabled AndAlso h.Controls("TrocaProjeto").Enabled AndAlso h.Controls("TrocaCDC").Enabled)
+                Assert.Equal({"Necessário informar ao menos uma Conta."}, NaEdicao("cmdTrocar", "", "", Sub() Chama(f, "ShowEditControl", d.Controls("TrocaConta"))))
+                Assert.Equal({"Conta(s) trocada(s) com sucesso."}, NaEdicao("cmdTrocar", "CTTransacaoNr", conta, Sub() Chama(f, "ShowEditControl", d.Controls("TrocaConta"))))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From PGTitulos Where PagarNr=@p0 And CTTransacaoNr=@p1", nr, conta)))
+                Assert.Equal(c.Marca, g.Rows(0).Cells("CTTransacao").Value)
+                Assert.Equal({"Projeto(s) trocado(s) com sucesso."}, NaEdicao("cmdTrocar", "ProjetoNr", projeto, Sub() Chama(f, "ShowEditControl", h.Controls("TrocaProjeto"))))
+                Assert.Equal(projeto, CInt(Consulta("Select ProjetoNr From Pagar Where PagarNr=@p0", nr)))
+                Assert.Equal({"CDC(s) trocado(s) com sucesso."}, NaEdicao("cmdTrocar", "CDCNr", c.CDC, Sub() Chama(f, "ShowEditControl", h.Controls("TrocaCDC"))))
+                Assert.Equal(c.CDC, CInt(Consulta("Select CDCNr From Pagar Where PagarNr=@p0", nr)))
+            End Using
+        Finally
+            Remove(c)
+            Consulta("Delete From PlanoConta Where ContaContabilNr=@p0; Delete From Projeto Where ProjetoNr=@p1", conta, projeto)
+        End Try
+    End Sub
+
     ''' <summary>A receivable of two installments of 200 paid by boleto (c.Forma) into c.Conta, the
     ''' account issuing boletos (wallet 109, nosso número from 100), company 1 mailing through the SMTP
     ''' stand-in and Personal 4000 pointing to a folder of its own; returns the receivable's number.</summary>
@@ -474,6 +588,8 @@ Public Class FinanceiroTests
         IO.Directory.CreateDirectory(IO.Path.Combine(pasta, "CNABREM"))
         Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", pasta)
         Dim nr = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber"))
+        ' The counter the program numbers receivables from moves past it.
+        Consulta("Update Contadores Set Contador=@p0+1 Where PVendaNr=0 And Doc='Receber' And Contador<=@p0", nr)
         Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVL, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, 400, 'Venda cobrança')", nr, c.Colaborador, c.Marca, Today.AddDays(-5))
         For p = 1 To 2
             Consulta("Insert Into RCTitulos (ReceberNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, @p1, 1, @p2, @p3, @p4, 200, 2, 0.0333, 0, 0, @p5, @p6)",
@@ -482,14 +598,13 @@ Public Class FinanceiroTests
         Return nr
     End Function
 
-    ''' <summary>Runs Cobranca's settle button on the selected titles while a timer, in the CRBaixa dialog,
-    ''' runs each step (typing a field or pressing the button) and then closes the dialog if still open;
-    ''' every message box gets resposta.</summary>
-    Private Function NaBaixaCobranca(f As Form, resposta As DialogResult, ParamArray passos() As Action(Of Form)) As List(Of String)
+    ''' <summary>Runs acao while a timer, in the dialog nome it opens, runs each step (typing a field or
+    ''' pressing a button) and then closes the dialog if still open; every message box gets resposta.</summary>
+    Private Function NaJanela(nome As String, acao As Action, resposta As DialogResult, ParamArray passos() As Action(Of Form)) As List(Of String)
         Dim passo = 0, ocupado = False
         Using t As New Timer With {.Interval = 150}
             AddHandler t.Tick, Sub()
-                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "CRBaixa" AndAlso x.Visible)
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = nome AndAlso x.Visible)
                                    If d Is Nothing OrElse ocupado Then Return
                                    ocupado = True
                                    If passo < passos.Length Then passos(passo)(d) Else Chama(d, "lbClose_Click", d.Controls("lbClose"), EventArgs.Empty)
@@ -497,8 +612,13 @@ Public Class FinanceiroTests
                                    ocupado = False
                                End Sub
             t.Start()
-            Return Mensagens(Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), resposta)
+            Return Mensagens(acao, resposta)
         End Using
+    End Function
+
+    ''' <summary>Cobranca's settle button on the selected titles, steps run in its CRBaixa dialog.</summary>
+    Private Function NaBaixaCobranca(f As Form, resposta As DialogResult, ParamArray passos() As Action(Of Form)) As List(Of String)
+        Return NaJanela("CRBaixa", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), resposta, passos)
     End Function
 
     Private Shared Function Tecla(campo As String, valor As String) As Action(Of Form)
@@ -596,6 +716,85 @@ Public Class FinanceiroTests
             Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
             Remove(c)
             If criouBoleto Then Consulta("Delete From FormaPagto Where FormaPagtoNr=@p0", boleto)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca's agreement: the open titles selected are renegotiated as a new receivable
+    ''' (document Acordo, their total), entered in the Receber dialog it opens (a document number in
+    ''' use is refused); they carry its number and leave the open titles.</summary>
+    <Fact>
+    Sub CobrancaFazAcordoDosTitulosEmAberto()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "acordo-" & c.Marca)
+        Try
+            Dim nr = Cobravel(c, pasta)
+            ' An agreement of the customer's with the number X<marca>: the new one may not take it.
+            Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteSerie, ComprovanteNr, ComprovanteDT, ComprovanteVL) Values (@p0, 1, @p1, 4, 'A', @p2, @p3, 1)", nr + 1, c.Colaborador, "X" & c.Marca, Today)
+            Consulta("Update Contadores Set Contador=@p0 Where PVendaNr=0 And Doc='Receber' And Contador<=@p0", nr + 2)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Assert.True(f.Controls("cmdAcordo").Enabled)
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Dim vistos As New List(Of String)
+                Dim msgs = NaJanela("Receber", Sub() Chama(f, "cmdAcordo_Click", f.Controls("cmdAcordo"), EventArgs.Empty), DialogResult.Yes,
+                                    Sub(d) vistos.AddRange({d.Controls("Comprovante").Text, d.Controls("ComprovanteTP").Text, d.Controls("ComprovanteVl").Text, d.Controls("Colaborador").Text, CStr(d.Controls("ComprovanteSerie").Enabled)}),
+                                    Tecla("ComprovanteSerie", "A"), Tecla("ComprovanteNr", "X" & c.Marca), Tecla("ComprovanteNr", c.Marca), Tecla("Plano", c.Plano), Tecla("DTPrimeira", Today.AddDays(10).ToString("dd/MM/yyyy")),
+                                    Tecla("CDCNr", c.CDC), Tecla("FormaPagtoNr", c.Forma),
+                                    Sub(d) Chama(d, "cmdGerar_Click", d.Controls("cmdGerar"), EventArgs.Empty),
+                                    Sub(d) Chama(d, "cmdGravar_Click", d.Controls("cmdGravar"), EventArgs.Empty))
+                Assert.Equal({"Acordo", "4", "400,00", "Cliente " & c.Marca, "True"}, vistos)
+                Dim acordo = CInt(Consulta("Select ReceberNr From Receber Where ComprovanteNr=@p0 And ComprovanteTP=4", c.Marca))
+                Assert.Equal({"Comprovante existente."}, msgs)
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From RCTitulos Where ReceberNr=@p0 And AcordoNr=@p1", nr, acordo)))
+                Assert.Equal(400D, CDec(Consulta("Select Sum(Valor) From RCTitulos Where ReceberNr=@p0", acordo)))
+                Assert.Equal(Today.AddDays(10), CDate(Consulta("Select Min(Vencimento) From RCTitulos Where ReceberNr=@p0", acordo)))
+                ' The search the dialog's callback reloads shows the agreement's installments in place of the titles.
+                Assert.Equal(2, g.Rows.Count)
+                Assert.True(g.Rows.Cast(Of DataGridViewRow).All(Function(r) CInt(r.Cells("ReceberNr").Value) = acordo))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca swaps the account of the selected titles and the project and cost centre of
+    ''' their receivable, each in its dialog (EditControl).</summary>
+    <Fact>
+    Sub CobrancaTrocaContaProjetoECentroDeCusto()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "troca-" & c.Marca)
+        Dim conta = CInt(Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, 'Clientes', '0'); Select SCOPE_IDENTITY()", c.Marca))
+        Dim projeto = CInt(Consulta("Insert Into Projeto (Projeto, DSProjeto) Values (@p0, 'Obra'); Select SCOPE_IDENTITY()", c.Marca))
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                g.CurrentCell = g.Rows(0).Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                g.Rows(0).Selected = True
+                Assert.True(f.Controls("TrocaConta").Enabled AndAlso f.Controls("TrocaProjeto").Enabled AndAlso f.Controls("TrocaCDC").Enabled)
+                Assert.Equal({"Conta(s) trocada(s) com sucesso."}, NaEdicao("cmdTrocar", "CTTransacaoNr", conta, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaConta"))))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From RCTitulos Where ReceberNr=@p0 And CTTransacaoNr=@p1", nr, conta)))
+                Assert.Equal(c.Marca, g.Rows(0).Cells("CTTransacao").Value)
+                Assert.Single(NaEdicao("cmdTrocar", "ProjetoNr", projeto, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaProjeto"))))
+                Assert.Equal(projeto, CInt(Consulta("Select ProjetoNr From Receber Where ReceberNr=@p0", nr)))
+                Assert.Single(NaEdicao("cmdTrocar", "CDCNr", c.CDC, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaCDC"))))
+                Assert.Equal(c.CDC, CInt(Consulta("Select CDCNr From Receber Where ReceberNr=@p0", nr)))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+            Consulta("Delete From PlanoConta Where ContaContabilNr=@p0; Delete From Projeto Where ProjetoNr=@p1", conta, projeto)
         End Try
     End Sub
 
