@@ -318,6 +318,8 @@ Public Class InspecaoEnt
     End Sub
 
     Private Sub FGrade_CellEnter(sender As Object, e As DataGridViewCellEventArgs) Handles FGrade.CellEnter
+        ' Mono's grid still moves its current cell while FormClosed disposes the form.
+        If clsDGV Is Nothing Then Exit Sub
         With FGrade
             clsDGV.CellEnter(sender, e)
             nRowChange = e.RowIndex
@@ -330,7 +332,7 @@ Public Class InspecaoEnt
     End Sub
 
     Private Sub FGrade_CellLeave(sender As Object, e As DataGridViewCellEventArgs) Handles FGrade.CellLeave
-
+        If clsDGV Is Nothing Then Exit Sub
         clsDGV.CellLeave(sender, e)
         VisualFind.Visible = False
 
@@ -674,7 +676,7 @@ Public Class InspecaoEnt
             ' The "RG" controls are enabled only after items have loaded; every reset path
             ' disables them again.
             clsCtrls.EnabledControls(clsForm.SelectCtrls(Controls, "notify", {"RG"}), True)
-            FGrade.CurrentCell = FGrade(FGrade.FirstDisplayedCell.ColumnIndex, nRowItens)
+            FGrade.CurrentCell = FGrade(MeGrid.Grid.FirstDisplayedCellOf(FGrade).ColumnIndex, nRowItens)
 
         Else
             MessageBox.Show("Empresa não possui Produto(s) para inspeção", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -711,7 +713,8 @@ Public Class InspecaoEnt
 
         With FGrade
             .Rows.Clear()
-            .RowTemplate.ReadOnly = True
+            ' CellEnter locks or unlocks each cell through LiberaCelula. Rows do not start read-only:
+            ' Mono keeps every cell of a read-only row read-only whatever the cell says.
 
             Dim grEntr As New DGV
             InitGrade = grEntr.XmlDGV(FGrade, "GRIEProdutos", 1, DataGridViewColumnSortMode.NotSortable, 0)
@@ -986,6 +989,10 @@ Public Class InspecaoEnt
                                                     ' above instead of inserting again.
                                                     nrowEst("Ano") = 0
                                                     nrowEst("EstoqueFisico") = nQtde
+                                                    ' The new balance has nothing reserved or in transfer
+                                                    ' (Estoque keeps them not null).
+                                                    nrowEst("EstoqueReservado") = 0
+                                                    nrowEst("EstoqueTransf") = 0
                                                     Cmd = TableToSqlInsert(nrowEst, "Estoque")
 
                                                     RecsAffect = moInsertSql(Cmd, TransacSQL, Nothing)

@@ -468,4 +468,90 @@ Public Class ComprasTests
             Assert.Equal({"Emissão do pedido não pode ser maior que hoje(" & Date.Today.ToShortDateString & ")."}, Grava(f))
         End Using
     End Sub
+
+    ''' <summary>Types an old-style header field and leaves it, through the screen's own validation.</summary>
+    Private Function Valida(f As Form, nome As String, texto As String) As List(Of String)
+        Dim ctrl = f.Controls(nome)
+        ctrl.Text = texto
+        Dim cls = f.GetType().GetField("clsCtrls", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+        Return Mensagens(Sub() cls.TextValidating(ctrl, New ComponentModel.CancelEventArgs))
+    End Function
+
+    ''' <summary>Types into an old-style grid cell and presses Enter, through the grid's validation.</summary>
+    Private Function Digita(f As Form, linha As Integer, coluna As String, texto As String) As List(Of String)
+        Dim g = CType(f.Controls("FGrade"), DataGridView)
+        g.Focus()
+        g.CurrentCell = g(coluna, linha)
+        Assert.False(g.CurrentCell.ReadOnly, coluna)
+        g.BeginEdit(True)
+        g.EditingControl.Text = texto
+        Dim dgv = f.GetType().GetField("clsDGV", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+        Return Mensagens(Sub() dgv.CellTabEnter(g.CurrentCell, New KeyEventArgs(Keys.Enter)))
+    End Function
+
+    <Fact>
+    Sub InspecaoEntLiberaAoEstoqueRejeitaAoLocalDeRejeicaoERecusaSemInspecaoEDocumentoRepetido()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim locais = {1, 2}.Select(Function(i) CInt(Consulta("Insert Into EstoqueLocal (Local, Suspenso) Values (@p0, 0); Select SCOPE_IDENTITY()", "Local " & i & c.Tag))).ToArray
+            Dim rejeicao = Consulta("Select Personalizacao From Personal Where PersonalNr=8100")
+            Try
+                Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=8100", locais(1).ToString)
+                For Each nr In c.Produtos
+                    Consulta("Insert Into EspQualidade (ProdutoNr, Item, Especificacao, Unidade, ValorMin, ValorMax) Values (@p0, 1, N'Diâmetro', 'mm', 9.9, 10.1)", nr)
+                Next
+                Dim pedido As Decimal
+                Using p = Abre(Of AGE.PedidoCompra)()
+                    pedido = PedidoGravado(p, c)
+                End Using
+                ' Products with quality specifications are inspected on receipt; the order is invoiced (received).
+                Assert.Equal("2 2", Consulta("Select Concat(Count(*), ' ', Sum(Inspecao)) From PedidoCItem Where Serie=1 And PedidoNr=@p0", pedido))
+                Consulta("Update PedidoCompra Set ComprovanteStatus=100 Where Serie=1 And PedidoNr=@p0", pedido)
+                Dim linha = Function(f As Form, i As Integer) CType(f.Controls("FGrade"), DataGridView).Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Codigo").Value) = c.Codigo(i)).Index
+                Using f = Abre(Of AGE.InspecaoEnt)()
+                    Assert.Empty(Valida(f, "PVendaNr", "1"))
+                    Dim g = CType(f.Controls("FGrade"), DataGridView)
+                    Dim a = linha(f, 0)
+                    Assert.Equal("10,000", g("Qtde", a).FormattedValue)
+                    Valida(f, "Dia", Date.Today.ToString("dd/MM/yyyy"))
+                    f.Controls("hInspecao").Text = "14:30"
+                    Valida(f, "InspetorNr", "1")
+                    Valida(f, "ComprovanteNr", "NF" & c.Tag)
+                    Assert.Equal({"Nenhum item Inspecionado."}, Mensagens(Sub() Chama(f, "UPDateForm")))
+                    ' The first product is released to the first location.
+                    Assert.Empty(Digita(f, a, "LocalNr", locais(0).ToString))
+                    g("Inspecionado", a).Value = True
+                    g("Liberado", a).Value = True
+                    Assert.Equal({"Produtos: 1 Inspecionado(s) - 1 Liberado(s)"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
+                End Using
+                Dim ocorrencia = Consulta("Select OcorrenciaNr From MVEstoque Where ComprovanteNr=@p0", "NF" & c.Tag)
+                Assert.Equal("1 1430 1 " & ocorrencia, Consulta("Select Concat(Inspecionado, ' ', hInspecao, ' ', InspetorNr, ' ', OcorrenciaNr) From PedidoCItem Where Serie=1 And PedidoNr=@p0 And Item=1", pedido))
+                Assert.Equal(10D, CDec(Consulta("Select EstoqueFisico From Estoque Where PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1", c.Produtos(0), locais(0))))
+                Using f = Abre(Of AGE.InspecaoEnt)()
+                    Valida(f, "PVendaNr", "1")
+                    Dim g = CType(f.Controls("FGrade"), DataGridView)
+                    Dim b = linha(f, 1)
+                    Valida(f, "Dia", Date.Today.ToString("dd/MM/yyyy"))
+                    f.Controls("hInspecao").Text = "15:00"
+                    Valida(f, "InspetorNr", "1")
+                    ' The receipt already in stock is refused.
+                    Assert.Equal({"Comprovante já lançado no estoque!"}, Valida(f, "ComprovanteNr", "NF" & c.Tag))
+                    Assert.Equal("", f.Controls("ComprovanteNr").Text)
+                    Valida(f, "ComprovanteNr", "NFB" & c.Tag)
+                    ' The second product, inspected and not released, goes to the rejection location.
+                    Digita(f, b, "LocalNr", locais(0).ToString)
+                    g("Inspecionado", b).Value = True
+                    Assert.Equal({"Produtos: 1 Inspecionado(s) - 0 Liberado(s)"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
+                End Using
+                Assert.Equal(2, CInt(Consulta("Select Inspecionado From PedidoCItem Where Serie=1 And PedidoNr=@p0 And Item=2", pedido)))
+                Assert.Equal(20D, CDec(Consulta("Select EstoqueFisico From Estoque Where PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1", c.Produtos(1), locais(1))))
+            Finally
+                Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=8100", rejeicao)
+                For Each nr In c.Produtos
+                    Consulta("Delete From MVEstoque Where OcorrenciaNr In (Select OcorrenciaNr From MVEstoqueItem Where ProdutoNr=@p0); Delete From MVEstoqueItem Where ProdutoNr=@p0; Delete From Estoque Where ProdutoNr=@p0; Delete From EspQualidade Where ProdutoNr=@p0", nr)
+                Next
+                For Each l In locais : Consulta("Delete From EstoqueLocal Where LocalNr=@p0", l) : Next
+            End Try
+        End Using
+    End Sub
 End Class

@@ -126,7 +126,8 @@ CREATE TABLE PedidoVenda (
 GO
 CREATE INDEX IX_PedidoVenda_Colaborador ON PedidoVenda (ColaboradorNr)
 GO
--- The items of an order, numbered 1, 2… (Item) as the order screen saves them.
+-- The items of an order, numbered 1, 2… (Item) as the order screen saves them. The entry order a
+-- purchase order generates (ShowNFEntrada) takes its items' Inspecao too (inspected on receipt).
 CREATE TABLE PedidoVItem (
     Serie smallint NOT NULL,
     PedidoNr decimal(12, 2) NOT NULL,
@@ -183,6 +184,7 @@ CREATE TABLE PedidoVItem (
     PedidoCliente nvarchar(20) NULL,
     nItemPed int NULL,
     cAgreg nvarchar(20) NULL,
+    Inspecao int NULL,
     CONSTRAINT PK_PedidoVItem PRIMARY KEY (Serie, PedidoNr, Item)
 )
 GO

@@ -92,7 +92,9 @@ CREATE TABLE PedidoCompra (
 GO
 CREATE INDEX IX_PedidoCompra_Colaborador ON PedidoCompra (ColaboradorNr)
 GO
--- The items of an order, numbered 1, 2… (Item) as the order screen saves them.
+-- The items of an order, numbered 1, 2… (Item) as the order screen saves them. Inspecao: the item is
+-- inspected on receipt (its product has quality specifications); InspecaoEnt writes its inspection
+-- (Inspecionado 1 released, 2 rejected; day, time as hhmm, inspector, stock occurrence).
 CREATE TABLE PedidoCItem (
     Serie smallint NOT NULL,
     PedidoNr decimal(12, 2) NOT NULL,
@@ -138,6 +140,10 @@ CREATE TABLE PedidoCItem (
     IndTot int NULL,
     Inspecao int NULL,
     Inspecionado int NULL,
+    dtInspecao date NULL,
+    hInspecao int NULL,
+    InspetorNr int NULL,
+    OcorrenciaNr decimal(18, 0) NULL,
     CONSTRAINT PK_PedidoCItem PRIMARY KEY (Serie, PedidoNr, Item)
 )
 GO
@@ -303,7 +309,8 @@ FROM (SELECT N'22' Numero, N'Produto para o pedido (@xWhere: código, compra, n�
  Cast(1 As int) IndTot, Cast(0 As decimal(18, 2)) vOriginal, Cast(0 As decimal(18, 2)) VMercadoria, Cast(0 As decimal(18, 2)) BCIPI, Cast(0 As decimal(18, 2)) VIPI,
  Cast(0 As decimal(18, 2)) BCICMS, Cast(0 As decimal(18, 2)) VICMS, Cast(0 As decimal(18, 2)) BCICMSST, Cast(0 As decimal(18, 2)) VICMSST, Cast(0 As decimal(18, 2)) BCPIS, Cast(0 As decimal(18, 2)) VPIS,
  Cast(0 As decimal(18, 2)) BCCOFINS, Cast(0 As decimal(18, 2)) VCOFINS, Cast(0 As decimal(18, 2)) VFCP, Cast(0 As decimal(18, 2)) VFCPST, Cast(0 As decimal(18, 2)) VIBPTAX,
- Cast(0 As decimal(18, 2)) VDIFALDESTINO, Cast(0 As decimal(18, 2)) VDIFALORIGEM, Cast(0 As decimal(18, 2)) vfFrete, Cast(0 As decimal(18, 2)) vfSeguro, Cast(0 As decimal(18, 2)) vfAcrescimos' Colunas,
+ Cast(0 As decimal(18, 2)) VDIFALDESTINO, Cast(0 As decimal(18, 2)) VDIFALORIGEM, Cast(0 As decimal(18, 2)) vfFrete, Cast(0 As decimal(18, 2)) vfSeguro, Cast(0 As decimal(18, 2)) vfAcrescimos,
+ Case When Exists (Select 1 From EspQualidade EQ Where EQ.ProdutoNr = PD.ProdutoNr) Then 1 Else 0 End Inspecao' Colunas,
  N'From Produto PD' Origem, N'@OperacaoNr' Operacao, N'@UsoNr' Uso, N'@xWhere' Fim, N'PVendaNr,UFR,UFA,CRTRNr,MovimentoNr,OperacaoNr,UsoNr,Destino,DescontoNC' Componentes
  UNION ALL SELECT N'23', N'Itens do pedido',
  N'IsNull(IT.ITProduto, PD.Produto) Produto, IsNull(IT.ITProduto, PD.Produto) ITProduto, IT.Item, IT.Embalagem, Cast(IT.EmbFator As decimal(18, 6)) EmbFator, IT.EmbTranspNr,
@@ -315,7 +322,7 @@ FROM (SELECT N'22' Numero, N'Produto para o pedido (@xWhere: código, compra, n�
  Cast(IT.BCICMSST As decimal(18, 2)) BCICMSST, Cast(IT.VICMSST As decimal(18, 2)) VICMSST, Cast(IT.BCPIS As decimal(18, 2)) BCPIS, Cast(IT.VPIS As decimal(18, 2)) VPIS,
  Cast(IT.BCCOFINS As decimal(18, 2)) BCCOFINS, Cast(IT.VCOFINS As decimal(18, 2)) VCOFINS, Cast(IT.VFCP As decimal(18, 2)) VFCP, Cast(IT.VFCPST As decimal(18, 2)) VFCPST, Cast(0 As decimal(18, 2)) VIBPTAX,
  Cast(IT.VDIFALDestino As decimal(18, 2)) VDIFALDESTINO, Cast(IT.VDIFALOrigem As decimal(18, 2)) VDIFALORIGEM,
- Cast(IT.vfFrete As decimal(18, 2)) vfFrete, Cast(IT.vfSeguro As decimal(18, 2)) vfSeguro, Cast(IT.vfAcrescimos As decimal(18, 2)) vfAcrescimos',
+ Cast(IT.vfFrete As decimal(18, 2)) vfFrete, Cast(IT.vfSeguro As decimal(18, 2)) vfSeguro, Cast(IT.vfAcrescimos As decimal(18, 2)) vfAcrescimos, IsNull(IT.Inspecao, 0) Inspecao',
  N'From PedidoCItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr', N'IT.OperacaoNr', N'IT.UsoNr', N'Where IT.Serie = @Serie And IT.PedidoNr = @PedidoNr Order By IT.Item',
  N'Serie,PedidoNr,PVendaNr,UFR,UFA,CRTRNr,MovimentoNr,Destino') V
 GO
@@ -472,4 +479,33 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes)
 SELECT N'CotacaoCompra', N'1', N'Cotação (pedido de compra) com empresa, fornecedor e entrega',
  Replace(Replace(Query, N'Select PC.*,', N'Select PC.*, PC.PedidoNr CotacaoNr,'), N'PC.PedidoNr = @PedidoNr', N'PC.PedidoNr = @CotacaoNr'), N'Serie,CotacaoNr,UsuarioNr'
 FROM FormQuery WHERE Consulta = N'PedidoCompra' AND Numero = N'1'
+GO
+
+-- Incoming inspection (InspecaoEnt, old-style; :name: takes the control's value): company (1, 2),
+-- the items to inspect of the company's received orders (3: invoiced by FATCompras or with a receipt
+-- date, inspected on receipt and not yet inspected), their products' quality specifications (4), the
+-- inspector (5, 6), the receipt's document already in stock under the inspection (7), stock locations
+-- (8, 9). Setting 8100 is the location that takes the rejected items.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'InspecaoEnt', N'1', N'Empresa do usuário', N'Select PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where PV.PVendaNr=:PVendaNr: And UP.UsuarioNr=:UsuarioNr:', N'PVendaNr,UsuarioNr'),
+(N'InspecaoEnt', N'2', N'Empresas do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where UP.UsuarioNr=:UsuarioNr: Order By PV.PVendaNr', N'UsuarioNr'),
+(N'InspecaoEnt', N'3', N'Itens recebidos a inspecionar', N'Select PC.Serie, PC.PedidoNr, IT.Item PedidoItem, C.Colaborador Fornecedor, PD.Codigo, IsNull(IT.ITProduto, PD.Produto) Produto, PD.UReduzida,
+ IT.Qtde, Cast(Null As int) LocalNr, '''' nLote, Cast(IsNull(IT.PrecoVendido, 0) As decimal(18, 4)) PrecoCusto, Cast(IT.Qtde * IsNull(IT.PrecoVendido, 0) As decimal(18, 4)) CustoTotal,
+ Cast(0 As bit) Inspecionado, Cast(0 As bit) Liberado, IT.ProdutoNr, Cast(Null As decimal(18, 0)) OcorrenciaNr, Cast(Null As int) Item
+ From PedidoCompra PC Inner Join PedidoCItem IT On IT.Serie=PC.Serie And IT.PedidoNr=PC.PedidoNr Inner Join Produto PD On PD.ProdutoNr=IT.ProdutoNr
+ Left Join Colaborador C On C.ColaboradorNr=PC.ColaboradorNr
+ Where PC.PVendaNr=:PVendaNr: And (PC.DTRecebimento Is Not Null Or PC.ComprovanteStatus In (100, 150)) And IT.Inspecao=1 And IsNull(IT.Inspecionado, 0)=0
+ Order By PC.Serie, PC.PedidoNr, IT.Item', N'PVendaNr'),
+(N'InspecaoEnt', N'4', N'Especificações de qualidade dos itens a inspecionar', N'Select EQ.ProdutoNr, EQ.Item, EQ.Especificacao, EQ.Metodo, EQ.Instrumento, EQ.Unidade, EQ.ValorMin, EQ.ValorMax
+ From EspQualidade EQ Where EQ.ProdutoNr In (Select IT.ProdutoNr From PedidoCompra PC Inner Join PedidoCItem IT On IT.Serie=PC.Serie And IT.PedidoNr=PC.PedidoNr
+ Where PC.PVendaNr=:PVendaNr: And (PC.DTRecebimento Is Not Null Or PC.ComprovanteStatus In (100, 150)) And IT.Inspecao=1 And IsNull(IT.Inspecionado, 0)=0)
+ Order By EQ.ProdutoNr, EQ.Item', N'PVendaNr'),
+(N'InspecaoEnt', N'5', N'Inspetor', N'Select Nome Inspetor From Usuarios Where UsuarioNr=:InspetorNr: And Excluido=0', N'InspetorNr'),
+(N'InspecaoEnt', N'6', N'Inspetores', N'Select UsuarioNr InspetorNr, Nome Inspetor From Usuarios Where Excluido=0 Order By Nome', N''),
+(N'InspecaoEnt', N'7', N'Documento do recebimento já lançado no estoque', N'Select MV.OcorrenciaNr DocEstoque From MVEstoque MV Where MV.PVendaNr=:PVendaNr: And MV.OperacaoNr=:OperacaoNr: And MV.ComprovanteNr=:ComprovanteNr:', N'PVendaNr,OperacaoNr,ComprovanteNr'),
+(N'InspecaoEnt', N'8', N'Local de estoque', N'Select LocalNr From EstoqueLocal Where LocalNr=:LocalNr: And Suspenso=0', N'LocalNr'),
+(N'InspecaoEnt', N'9', N'Locais de estoque', N'Select LocalNr, Local From EstoqueLocal Where Suspenso=0 Order By Local', N'')
+GO
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
+(8100, 0, '', N'Local de estoque dos itens rejeitados na inspeção de entrada', 'Int32', N'Compras')
 GO
