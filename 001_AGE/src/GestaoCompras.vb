@@ -206,9 +206,10 @@ Public Class GestaoCompras
 
     Private Sub CheckListFocus(sender As Object, e As EventArgs)
         Dim oCBL As CheckedListBox = CType(sender, CheckedListBox)
-        ' Selecting the first item on focus lets the keyboard work straight away. Leave and
-        ' LostFocus clear it again so no item stays highlighted.
-        oCBL.SelectedIndex = 0
+        ' Selecting the first item on focus lets the keyboard work straight away (an empty list,
+        ' with no order of any operation yet, has none). Leave and LostFocus clear it again so no
+        ' item stays highlighted.
+        If oCBL.Items.Count > 0 Then oCBL.SelectedIndex = 0
         oCBL = Nothing
     End Sub
 

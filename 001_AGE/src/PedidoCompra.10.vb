@@ -151,6 +151,8 @@ Partial Public Class PedidoCompra
                 ' map to dtItens row 3.
                 Dim i = dr - nRowItens
                 dtItens.Rows(i).Item("Qtde") = orow.Cells(oqtde).Value
+                ' The packages typed in the grid follow the units taken (Qtde = QtdeEmb x EmbFator).
+                dtItens.Rows(i).Item("QtdeEmb") = dtItens.Rows(i).Item("Qtde") / dtItens.Rows(i).Item("EmbFator")
                 If oprecoVendido <> "" Then dtItens.Rows(i).Item("PrecoVendido") = orow.Cells(oprecoVendido).Value
                 CalcLinha(dtItens.Rows(i), FGrade.Rows(dr), 0)
                 ' The row advances only on success, so a rejected product's row is reused by the

@@ -436,11 +436,11 @@ Public Class ComprasTests
                 Cabecalho(p, c)
                 Assert.Empty(Mensagens(integra))
                 Dim itens = CType(p.Controls("dgdados"), DataGridView)
-                Assert.Equal({c.Codigo(0) & " 3", c.Codigo(1) & " 5"}, {1, 2}.Select(Function(i) itens("Codigo", i).Value & " " & CDec(itens("Qtde", i).Value).ToString("0.##")))
+                Assert.Equal({c.Codigo(0) & " 3,000", c.Codigo(1) & " 5,000"}, {1, 2}.Select(Function(i) itens("Codigo", i).Value & " " & itens("QtdeEmb", i).FormattedValue))
                 ' 3 x 2,50 + 5 x 1,20 = 13,50 of goods, with 5% IPI on the first: 13,88.
                 Assert.Equal("13,88", p.Controls("VFiscal").Text)
                 Dim nr = CDec(Grava(p).Single.Split(" "c).Last)
-                Assert.Equal("2 8.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From PedidoCItem Where Serie=1 And PedidoNr=@p0", nr))
+                Assert.Equal("2 8.000 8.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde), ' ', Sum(QtdeEmb)) From PedidoCItem Where Serie=1 And PedidoNr=@p0", nr))
             End Using
         End Using
     End Sub

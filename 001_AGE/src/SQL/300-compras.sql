@@ -412,9 +412,10 @@ GO
 -- orders, PR products bought, FN purchases by supplier, RQ products of the requisitions sent for
 -- approval), n the sum of the qnumber of the filled filters (company 1, supplier 2, buyer 4,
 -- operations 8, uses 16; RQ takes the company only) and the status typed (0 drafts, 1 in portfolio,
--- 2 invoiced, 5 cancelled; its codes come in @InStatus). Each search row holds its filters' WHERE
--- and names its view's model row (Modelo), whose :Wherex: it fills; the period (De, Ate) is in every
--- model; the chart of a search is XML\CH<layout>.xml (JSONParam chart).
+-- 2 invoiced, 5 cancelled; its codes come in @InStatus; only a search of the drafts releases). Each
+-- search row holds its filters' WHERE and names its view's model row (Modelo), whose :Wherex: it
+-- fills; the period (De, Ate) is in every model; the chart of a search is XML\CH<layout>.xml
+-- (JSONParam chart).
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'GestaoCompras', N'Empresa', N'Empresa', N'Select PVenda From PVenda Where PVendaNr = @PVendaNr', N'PVendaNr'),
 (N'GestaoCompras', N'Fornecedor', N'Fornecedor', N'Select C.Colaborador From Colaborador C Inner Join Fornecedor F On F.ColaboradorNr = C.ColaboradorNr Where C.ColaboradorNr = @ColaboradorNr', N'ColaboradorNr'),
@@ -460,9 +461,9 @@ SELECT N'GestaoCompras', Concat(V.Visao, '_', E.b + C.b + D.b + O.b + U.b, S.Suf
  N'PVendaNr,ColaboradorNr,CompradorNr,OperacaoNr,UsoNr,De,Ate,InStatus',
  Concat('{"layout":"', V.Layout, '","header":"', V.Titulo, Case When E.b = 1 Then ' - [PVenda]' Else '' End, Case When C.b = 2 Then ' - [Colaborador]' Else '' End,
   Case When D.b = 4 Then ' - [Comprador]' Else '' End, Case When O.b = 8 Then ' - [HOperacao]' Else '' End, Case When U.b = 16 Then ' - [HUso]' Else '' End,
-  Case When S.Sufixo <> '' Then ' - [pdStatus]' Else '' End, '","fixedcol":"', V.Fixa, '","rowtotal":1,"xorder":",', V.Fixa, '","botoeira":"', V.Botoes, '","chart":"CH', V.Layout, '"}'),
+  Case When S.Sufixo <> '' Then ' - [pdStatus]' Else '' End, '","fixedcol":"', V.Fixa, '","rowtotal":1,"xorder":",', V.Fixa, '","botoeira":"', V.Botoes, Case When V.Visao = 'PD' And S.Sufixo = '_0' Then ',cmdLiberaCarteira' Else '' End, '","chart":"CH', V.Layout, '"}'),
  V.Visao
-FROM (SELECT 'PD' Visao, N'Pedidos de Compra' Titulo, 'GCPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdLiberaCarteira,cmdEtiqueta' Botoes
+FROM (SELECT 'PD' Visao, N'Pedidos de Compra' Titulo, 'GCPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdEtiqueta' Botoes
       UNION ALL SELECT 'PR', N'Produtos Comprados', 'GCProdutos', 'Produto', 'cmdExcel,cmdChart,cmdIntegrar'
       UNION ALL SELECT 'FN', N'Compras por Fornecedor', 'GCFornecedores', 'Colaborador', 'cmdExcel,cmdChart'
       UNION ALL SELECT 'RQ', N'Produtos Requisitados', 'GCRequisicoes', 'Produto', 'cmdExcel,cmdChart,cmdIntegrar') V
