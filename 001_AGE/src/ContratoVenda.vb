@@ -332,7 +332,7 @@ Public Class ContratoVenda
         ' The panel closes by hiding every control whose notify matches the clicked control's
         ' relation; focus then returns to the grid.
         Dim smCtrlPai As String = OForm.XETag.Attribute(curControl, "relation")
-        Dim ctrlsClose() As Control = clsForm.SelectCtrls(Me.Controls, "notify", {smCtrlPai})
+        Dim ctrlsClose As IEnumerable(Of Control) = clsForm.SelectCtrls(Me.Controls, "notify", {smCtrlPai})
         clsCtrls.VisibleControls(ctrlsClose, False)
         Me.FGrade.Focus()
     End Sub
@@ -620,7 +620,7 @@ Public Class ContratoVenda
         Dim elem As XElement = XElement.Parse(cmd.Tag)
         ' Controls whose notify equals the button's relation are enabled and shown. The side bar
         ' then moves to the button, and the cell named in focusfound becomes current.
-        Dim ctrls() As Control = clsForm.SelectCtrls(Me.Controls, "notify", {elem.AttributeValue("relation")})
+        Dim ctrls As IEnumerable(Of Control) = clsForm.SelectCtrls(Me.Controls, "notify", {elem.AttributeValue("relation")})
 
         clsCtrls.EnabledControls(ctrls, True)
         clsCtrls.VisibleControls(ctrls, True)
@@ -1572,8 +1572,8 @@ Public Class ContratoVenda
         Dim smQuery As String
         smQuery = clsValue.ReplaceCtrlString(Me.Controls, mcBuffer(0), mcBuffer(1), 1, ":")
 
-        dtItens = RetDataTable(smQuery, Nothing, Nothing, 1, True, True)
-        If dtItens Is Nothing OrElse dtItens.Rows.Count = 0 Then
+        Dim dtPedidos As DataTable = RetDataTable(smQuery, Nothing, Nothing, 1, True, True)
+        If dtPedidos Is Nothing OrElse dtPedidos.Rows.Count = 0 Then
             Exit Function
         End If
 
@@ -1581,18 +1581,18 @@ Public Class ContratoVenda
         With grPedidos
             .Rows.Clear()
             ' The two extra rows hold the totals and the hidden separator, as in FGrade.
-            .Rows.Add(dtItens.Rows.Count + 2)
+            .Rows.Add(dtPedidos.Rows.Count + 2)
             .Rows(1).Height = 0
             .Rows(1).DefaultCellStyle.BackColor = Color.LightBlue
             .Rows(1).Frozen = True
             .Columns("PedidoNr").Frozen = True
             .ClearSelection()
-            For Each dri As DataRow In dtItens.Rows
+            For Each dri As DataRow In dtPedidos.Rows
                 dtrowTodgrow(dri, grPedidos.Rows(nRow))
                 nRow += 1
             Next
         End With
-        SumRowsCols(grPedidos, dtItens)
+        SumRowsCols(grPedidos, dtPedidos)
 
         GetPedidos = True
 
@@ -1729,7 +1729,8 @@ Public Class ContratoVenda
 
         With FGrade
             .Rows.Clear()
-            .RowTemplate.ReadOnly = True
+            ' Cells are locked one by one on entering (CellEnter); Mono keeps every cell of a
+            ' read-only row read-only whatever the cell says, so rows start editable.
         End With
 
         Dim clsDGV As New DGV

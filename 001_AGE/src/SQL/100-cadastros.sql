@@ -333,11 +333,7 @@ CREATE TABLE PedidoVenda (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) N
 GO
 CREATE TABLE PedidoVItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
-CREATE TABLE TabelaPrecoItem (TabelaPrecoNr int NOT NULL, PVendaNr int NOT NULL, ProdutoNr int NOT NULL)
-GO
-
--- Borrowed until 210-logistica.sql holds it.
-CREATE TABLE ContratoVItem (Serie nvarchar(10) NOT NULL, ContratoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
+CREATE TABLE TabelaPrecoItem (TabelaPrecoNr int NOT NULL, PVendaNr int NOT NULL, ProdutoNr int NOT NULL, PrecoVenda decimal(18, 4) NOT NULL DEFAULT 0)
 GO
 
 -- Borrowed until 300-compras.sql holds them.

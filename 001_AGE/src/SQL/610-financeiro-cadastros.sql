@@ -24,10 +24,6 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, M
 (2000, 0, '#.##.###', 'Formato do Centro de Custo', 'String', N'Financeiro')
 GO
 
--- Borrowed until 210-logistica.sql holds it
-CREATE TABLE ContratoVenda (ContratoNr int NOT NULL, Serie int NOT NULL, FormaPagtoNr int NULL, CONSTRAINT PK_ContratoVenda PRIMARY KEY (Serie, ContratoNr))
-GO
-
 -- Projeto's lookups (Get) and lists (Browse): the project by its code, its group, cost centre and responsible user.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Projeto', '1', 'Projeto pelo código', 'Select P.DSProjeto,P.GrupoNr,G.Grupo,C.CDC,C.DSCDC,P.CDCNr,P.ResponsavelNr,U.Nome Responsavel From Projeto P Left Join GrupoPJ G On G.GrupoNr=P.GrupoNr Left Join CDC C On C.CDCNr=P.CDCNr Left Join Usuarios U On U.UsuarioNr=P.ResponsavelNr Where P.Projeto=@Projeto', 'Projeto'),

@@ -94,3 +94,7 @@ GO
 INSERT INTO Relatorio (Form, Descricao, Report, Params, Path)
 SELECT 'GestaoProducao', N'Ordens de produção', 'GestaoProducao.rdlc', 'GestaoProducao;R_Ordens', Numero FROM FormQuery WHERE Consulta='GestaoProducao' AND Numero LIKE 'Ordens%'
 GO
+
+-- The supply contract's report (ContratoVenda's report button; R_Contrato/R_Itens in 210-logistica.sql).
+INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('ContratoVenda', N'Contrato de fornecimento', 'ContratoVenda.rdlc', 'ContratoVenda;R_Contrato;R_Itens')
+GO

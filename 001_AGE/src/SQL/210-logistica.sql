@@ -1,0 +1,118 @@
+-- Logistics (issue 14): supply contracts with their products and day-by-day delivery plan, the lots
+-- of an order, stock reserved for orders, loads (romaneios) and their picking; the counters, stored
+-- queries and settings of those screens.
+
+-- A supply contract (ContratoVenda screen) of a company (PVendaNr) to a customer, numbered per serie
+-- by the Contadores document 'ContratoVenda' of company 0; Inicio is set when it starts (planning and
+-- orders follow), Termino when it is closed. The order fields (seller, price table, plan, payment,
+-- operation, use, presence, freight, delivery address) are copied into the orders made from its plan.
+CREATE TABLE ContratoVenda (
+    Serie smallint NOT NULL,
+    ContratoNr decimal(12, 0) NOT NULL,
+    PVendaNr int NOT NULL,
+    ColaboradorNr int NOT NULL,
+    VendedorNr int NULL,
+    TabelaPrecoNr int NULL,
+    Plano nvarchar(30) NULL,
+    FormaPagtoNr int NULL,
+    OperacaoNr int NULL,
+    UsoNr int NULL,
+    TransacaoNr int NULL,
+    Transporte int NULL,
+    PedidoCliente nvarchar(20) NULL,
+    EmitidoEm datetime NOT NULL,
+    TerminoP datetime NULL,
+    Inicio datetime NULL,
+    Termino datetime NULL,
+    eCodLog int NULL,
+    ENumero nvarchar(10) NULL,
+    EComplemento nvarchar(60) NULL,
+    Recebedor nvarchar(60) NULL,
+    VMercadoria decimal(18, 2) NULL,
+    PesoLiquido decimal(18, 4) NULL,
+    PesoBruto decimal(18, 4) NULL,
+    UsuarioNr int NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_ContratoVenda PRIMARY KEY (Serie, ContratoNr)
+)
+GO
+-- The products of a contract, numbered 1, 2… (Item) as the contract screen saves them.
+CREATE TABLE ContratoVItem (
+    Serie smallint NOT NULL,
+    ContratoNr decimal(12, 0) NOT NULL,
+    Item int NOT NULL,
+    ProdutoNr int NOT NULL,
+    Qtde decimal(18, 4) NOT NULL,
+    PrecoVenda decimal(18, 4) NULL,
+    VMercadoria decimal(18, 2) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_ContratoVItem PRIMARY KEY (Serie, ContratoNr, Item)
+)
+GO
+CREATE INDEX IX_ContratoVItem_Produto ON ContratoVItem (ProdutoNr)
+GO
+-- The delivery plan of a contract (PlanEntrega): the quantity of a product for a day; PedidoNr -1
+-- (SeriePedido '') while no order was made from it, else the order's serie and number.
+CREATE TABLE ContratoVPlan (
+    Serie smallint NOT NULL,
+    ContratoNr decimal(12, 0) NOT NULL,
+    ProdutoNr int NOT NULL,
+    Dia datetime NOT NULL,
+    Qtde decimal(18, 4) NOT NULL,
+    SeriePedido nvarchar(10) NOT NULL DEFAULT '',
+    PedidoNr decimal(12, 2) NOT NULL DEFAULT -1,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL
+)
+GO
+CREATE INDEX IX_ContratoVPlan_Contrato ON ContratoVPlan (Serie, ContratoNr, ProdutoNr, Dia)
+GO
+
+-- Borrowed until 200-vendas.sql holds it (the contract's price table).
+CREATE TABLE TabelaPreco (TabelaPrecoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY, Tabela nvarchar(60) NOT NULL, Suspensa int NOT NULL DEFAULT 0)
+GO
+
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'ContratoVenda', 1, N'Contrato de Fornecimento', N'Vendas')
+GO
+
+-- ContratoVenda (old-style; :name: takes the control's or grid cell's value): company, contract,
+-- customer (with its seller, price table and payment), seller, price table, plan, payment, the lists
+-- of operations, uses, presence and freight, the delivery address by CEP, a product (price of the
+-- contract's table, else of the company) and the product list, the contract's products (QtdePF:
+-- planned, Saldo: still to plan), planned quantity of a product (the item's delete), the orders made
+-- from the plan and their count, and the reports of the screen.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('ContratoVenda', 'PVendaNr', N'Empresa', N'Select PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr And UP.UsuarioNr=:UsuarioNr: Where PV.PVendaNr=:PVendaNr:', 'PVendaNr,UsuarioNr'),
+('ContratoVenda', 'BrwPVenda', N'Empresas', N'Select PV.PVendaNr,PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr And UP.UsuarioNr=:UsuarioNr: Order By PV.PVendaNr', 'UsuarioNr'),
+('ContratoVenda', 'ContratoNr', N'Contrato', N'Select C.PVendaNr,PV.NomeCurto PVenda,C.ColaboradorNr,CL.Colaborador,C.VendedorNr,VD.Colaborador Vendedor,C.TabelaPrecoNr,TP.Tabela,C.Plano,PP.Descricao,C.FormaPagtoNr,FP.FormaPagto,C.OperacaoNr,OP.Operacao,C.UsoNr,US.Uso,C.TransacaoNr,IP.Transacao DIndPres,C.Transporte,Case C.Transporte When 0 Then N''Por conta do emitente'' When 1 Then N''Por conta do destinatário'' When 2 Then N''Por conta de terceiros'' When 9 Then N''Sem transporte'' End DTransporte,C.PedidoCliente,C.EmitidoEm,C.TerminoP,C.Inicio,C.Termino,C.eCodLog,Format(E.CEP,''00000-000'') ECEP,Concat(E.Logradouro,'' '',E.Endereco) EEndereco,E.Bairro EBairro,M.Municipio EMunicipio,M.UF EUF,C.ENumero,C.EComplemento,C.Recebedor,C.UsuarioNr From ContratoVenda C Inner Join PVenda PV On PV.PVendaNr=C.PVendaNr Inner Join Colaborador CL On CL.ColaboradorNr=C.ColaboradorNr Left Join Colaborador VD On VD.ColaboradorNr=C.VendedorNr Left Join TabelaPreco TP On TP.TabelaPrecoNr=C.TabelaPrecoNr Left Join PlanoPagto PP On PP.Plano=C.Plano Left Join FormaPagto FP On FP.FormaPagtoNr=C.FormaPagtoNr Left Join OperacaoCVP OP On OP.MovimentoNr=1 And OP.OperacaoNr=C.OperacaoNr Left Join CFOPUso US On US.UsoNr=C.UsoNr Left Join IndPres IP On IP.TransacaoNr=C.TransacaoNr Left Join Endereco E On E.CodLog=C.eCodLog Left Join Municipio M On M.MunicipioNr=E.MunicipioNr Where C.Serie=:Serie: And C.ContratoNr=:ContratoNr:', 'Serie,ContratoNr'),
+('ContratoVenda', 'BrwContrato', N'Contratos', N'Select C.ContratoNr,CL.Colaborador,C.EmitidoEm From ContratoVenda C Inner Join Colaborador CL On CL.ColaboradorNr=C.ColaboradorNr Where C.Serie=:Serie: Order By C.ContratoNr Desc', 'Serie'),
+('ContratoVenda', 'ColaboradorNr', N'Cliente', N'Select CL.Colaborador,CT.VendedorNr,VD.Colaborador Vendedor,Case When CT.VendedorNr Is Not Null And IsNull(VD.Vender,0)=0 Then 1 Else 0 End SuspensoE,CT.TabelaPrecoNr,TP.Tabela,Cast(CT.ProdTabela As Int) ProdTabela,CT.FormaPagtoNr,FP.FormaPagto From Colaborador CL Inner Join Cliente CT On CT.ColaboradorNr=CL.ColaboradorNr Left Join Colaborador VD On VD.ColaboradorNr=CT.VendedorNr Left Join TabelaPreco TP On TP.TabelaPrecoNr=CT.TabelaPrecoNr Left Join FormaPagto FP On FP.FormaPagtoNr=CT.FormaPagtoNr Where CL.ColaboradorNr=:ColaboradorNr:', 'ColaboradorNr'),
+('ContratoVenda', 'BrwColaborador', N'Clientes', N'Select CL.ColaboradorNr,CL.Colaborador From Colaborador CL Inner Join Cliente CT On CT.ColaboradorNr=CL.ColaboradorNr Order By CL.Colaborador', ''),
+('ContratoVenda', 'VendedorNr', N'Vendedor', N'Select Colaborador Vendedor From Colaborador Where ColaboradorNr=:VendedorNr: And EhEquipe=1 And Vender=1', 'VendedorNr'),
+('ContratoVenda', 'TabelaPrecoNr', N'Tabela de preço', N'Select Tabela From TabelaPreco Where TabelaPrecoNr=:TabelaPrecoNr: And Suspensa=0', 'TabelaPrecoNr'),
+('ContratoVenda', 'Plano', N'Plano de pagamento', N'Select Descricao From PlanoPagto Where Plano=:Plano:', 'Plano'),
+('ContratoVenda', 'BrwPlano', N'Planos de pagamento', N'Select Plano,Descricao From PlanoPagto Order By Plano', ''),
+('ContratoVenda', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto From FormaPagto Where FormaPagtoNr=:FormaPagtoNr:', 'FormaPagtoNr'),
+('ContratoVenda', 'BrwOperacao', N'Operações de venda', N'Select Operacao,OperacaoNr From OperacaoCVP Where MovimentoNr=1 And comercial=1 Order By Operacao', ''),
+('ContratoVenda', 'BrwUso', N'Usos', N'Select Uso,UsoNr From CFOPUso Where UsoNr>0 Order By Uso', ''),
+('ContratoVenda', 'BrwIndPres', N'Indicadores de presença', N'Select Transacao DIndPres,TransacaoNr From IndPres Where Suspenso=0 Order By Transacao', ''),
+('ContratoVenda', 'BrwTransporte', N'Modalidades de frete', N'Select N''Por conta do emitente'' DTransporte,0 Transporte Union All Select N''Por conta do destinatário'',1 Union All Select N''Por conta de terceiros'',2 Union All Select N''Sem transporte'',9', ''),
+('ContratoVenda', 'ECEP', N'Endereço de entrega pelo CEP', N'Select Top 1 E.CodLog eCodLog,Concat(E.Logradouro,'' '',E.Endereco) EEndereco,E.Bairro EBairro,M.Municipio EMunicipio,M.UF EUF From Endereco E Inner Join Municipio M On M.MunicipioNr=E.MunicipioNr Where E.CEP=:ECEP: Order By E.CodLog', 'ECEP'),
+('ContratoVenda', 'Produto', N'Produto', N'Select PD.Codigo,PD.Produto,IsNull(PD.UNCom,PD.UReduzida) Unidade,PD.ProdutoNr,0.0 Qtde,IsNull(TI.PrecoVenda,IsNull(PE.PrecoVenda,0)) PrecoVenda,0.0 Saldo,0.0 QtdePF,0.0 LoteMinimo,0.0 LoteMultiplo,IsNull(PD.PesoLiquido,0) PesoLiquido,IsNull(PD.PesoBruto,0) PesoBruto,0.0 GPesoLiquido,0.0 GPesoBruto,0.0 vMercadoria From Produto PD Left Join ProdutoEmpresa PE On PE.ProdutoNr=PD.ProdutoNr And PE.PVendaNr=:PVendaNr: Left Join TabelaPrecoItem TI On TI.ProdutoNr=PD.ProdutoNr And TI.PVendaNr=:PVendaNr: And TI.TabelaPrecoNr=:TabelaPrecoNr: Where PD.Codigo=:Codigo: And PD.Suspenso=0', 'PVendaNr,TabelaPrecoNr'),
+('ContratoVenda', 'BrwProduto', N'Produtos', N'Select Codigo,Produto From Produto Where Suspenso=0 And (Codigo Like :Codigo:_% Or Produto Like :Codigo:_%) Order By Codigo', 'Codigo'),
+('ContratoVenda', 'Itens', N'Produtos do contrato', N'Select PD.Codigo,PD.Produto,IsNull(PD.UNCom,PD.UReduzida) Unidade,IT.ProdutoNr,IT.Qtde,IsNull(IT.PrecoVenda,0) PrecoVenda,IT.Qtde-IsNull(P.Qtde,0) Saldo,IsNull(P.Qtde,0) QtdePF,0.0 LoteMinimo,0.0 LoteMultiplo,IsNull(PD.PesoLiquido,0) PesoLiquido,IsNull(PD.PesoBruto,0) PesoBruto,Round(IsNull(PD.PesoLiquido,0)*IT.Qtde,4) GPesoLiquido,Round(IsNull(PD.PesoBruto,0)*IT.Qtde,4) GPesoBruto,Round(IsNull(IT.PrecoVenda,0)*IT.Qtde,2) vMercadoria From ContratoVItem IT Inner Join Produto PD On PD.ProdutoNr=IT.ProdutoNr Left Join (Select ProdutoNr,Sum(Qtde) Qtde From ContratoVPlan Where Serie=:Serie: And ContratoNr=:ContratoNr: Group By ProdutoNr) P On P.ProdutoNr=IT.ProdutoNr Where IT.Serie=:Serie: And IT.ContratoNr=:ContratoNr: Order By IT.Item', 'Serie,ContratoNr'),
+('ContratoVenda', 'Planejado', N'Quantidade planejada do produto', N'Select Count(*) From ContratoVPlan Where Serie=:Serie: And ContratoNr=:ContratoNr: And ProdutoNr=:ProdutoNr:', 'Serie,ContratoNr,ProdutoNr'),
+('ContratoVenda', 'PedidosLista', N'Pedidos do contrato', N'Select PV.Serie SeriePedido,PV.PedidoNr,PV.EmitidoEm,PV.PrevisaoEntrega,PV.VMercadoria,PV.PesoBruto From PedidoVenda PV Where Exists(Select 1 From ContratoVPlan CP Where CP.Serie=:Serie: And CP.ContratoNr=:ContratoNr: And CP.SeriePedido=Cast(PV.Serie As nvarchar(10)) And CP.PedidoNr=PV.PedidoNr) Order By PV.PedidoNr', 'Serie,ContratoNr'),
+('ContratoVenda', 'Pedidos', N'Quantos pedidos do contrato', N'Select Count(*) From (Select SeriePedido,PedidoNr From ContratoVPlan Where Serie=:Serie: And ContratoNr=:ContratoNr: And PedidoNr<>-1 Group By SeriePedido,PedidoNr) X', 'Serie,ContratoNr'),
+('ContratoVenda', 'Relatorios', N'Relatórios do contrato', N'Select Descricao,Report,Params From Relatorio Where Form=:Form: Order By Descricao', 'Form'),
+('ContratoVenda', 'R_Contrato', N'Contrato (relatório)', N'Select C.Serie,C.ContratoNr,C.EmitidoEm,C.TerminoP,C.Inicio,C.Termino,PV.PVenda,CL.Colaborador,C.PedidoCliente,C.VMercadoria,C.PesoBruto From ContratoVenda C Inner Join PVenda PV On PV.PVendaNr=C.PVendaNr Inner Join Colaborador CL On CL.ColaboradorNr=C.ColaboradorNr Where C.Serie=:Serie: And C.ContratoNr=:ContratoNr:', 'Serie,ContratoNr'),
+('ContratoVenda', 'R_Itens', N'Produtos do contrato (relatório)', N'Select IT.Item,PD.Codigo,PD.Produto,IT.Qtde,IT.PrecoVenda,IT.VMercadoria,IT.Qtde-IsNull((Select Sum(P.Qtde) From ContratoVPlan P Where P.Serie=IT.Serie And P.ContratoNr=IT.ContratoNr And P.ProdutoNr=IT.ProdutoNr),0) Saldo From ContratoVItem IT Inner Join Produto PD On PD.ProdutoNr=IT.ProdutoNr Where IT.Serie=:Serie: And IT.ContratoNr=:ContratoNr: Order By IT.Item', 'Serie,ContratoNr')
+GO
