@@ -50,6 +50,12 @@ Public Class FormControls
                 Case GetType(Windows.Forms.TextBox)
                     With CType(Ctr, Windows.Forms.TextBox)
                         .Text = ""
+                        ' The accepted value (tag) goes too, so the same code typed again is looked up again.
+                        If .Tag IsNot Nothing Then
+                            Dim CurTag As XElement = XElement.Parse(CStr(.Tag))
+                            CurTag.SetAttributeValue("tag", "")
+                            .Tag = CurTag.ToString
+                        End If
                     End With
                 Case GetType(Windows.Forms.Label)
                     Dim CurTag As XElement = XElement.Parse(CStr(Ctr.Tag))
@@ -285,7 +291,9 @@ Public Class FormControls
                     Select Case ClearValue(.Text, CStr(Ele.@unformat)) = ClearValue(CStr(Ele.@tag), CStr(Ele.@unformat))
                         Case True
                             Ele.SetAttributeValue("tag", "")
-                            Select Case AGEDeclares.Mula.key <> 13
+                            ' A validation Mono postponed runs when the field no longer has the focus; it
+                            ' must not take the focus back from where the user went.
+                            Select Case AGEDeclares.Mula.key <> 13 OrElse Not .Focused
                                 Case True
                                 Case Else
                                     Select Case CurFocusFound <> ""
@@ -840,8 +848,7 @@ Public Class FormControls
                 .Tag = fgEle.ToString
                 .TabIndex = Chamador.TabIndex
                 .BringToFront()
-                Dim LastCol As DataGridViewColumn = .Columns.GetLastColumn(DataGridViewElementStates.Visible,
-                                                                           DataGridViewElementStates.None)
+                Dim LastCol As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(obgrade).Last
                 LastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
                 .Focus()
                 Dim MCod As Integer = 0

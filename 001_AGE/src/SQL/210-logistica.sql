@@ -76,10 +76,6 @@ GO
 CREATE INDEX IX_ContratoVPlan_Contrato ON ContratoVPlan (Serie, ContratoNr, ProdutoNr, Dia)
 GO
 
--- Borrowed until 200-vendas.sql holds it (the contract's price table).
-CREATE TABLE TabelaPreco (TabelaPrecoNr int IDENTITY(1,1) NOT NULL PRIMARY KEY, Tabela nvarchar(60) NOT NULL, Suspensa int NOT NULL DEFAULT 0)
-GO
-
 INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'ContratoVenda', 1, N'Contrato de Fornecimento', N'Vendas')
 GO
 

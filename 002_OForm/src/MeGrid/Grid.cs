@@ -667,6 +667,15 @@ namespace MeGrid
         {
             if (hwnbrowse != IntPtr.Zero) FromHandle(hwnbrowse).Visible = false;
             CurrentCell.Tag = null;
+            // Mono commits the editor's text as the cell's value (and its cells report Object as
+            // their ValueType); .NET parses it to the column's ValueType (a date column holds a
+            // DateTime), as it is done here.
+            Type vt = CurrentCell.OwningColumn.ValueType;
+            if (CurrentCell.Value is string sv && sv != "" && vt != null && vt != typeof(string) && vt != typeof(object))
+            {
+                try { CurrentCell.Value = Convert.ChangeType(sv, Nullable.GetUnderlyingType(vt) ?? vt, CultureInfo.CurrentCulture); }
+                catch (Exception) { }
+            }
             // validated fires only if a value changed during this edit. The form method receives
             // this grid's handle and the event args.
             if (cellValueChanged)
@@ -687,6 +696,7 @@ namespace MeGrid
             base.OnCellEndEdit(e);
         }
 
+        bool inCellChange;
         protected override void OnCellValueChanged(DataGridViewCellEventArgs e)
         {
             // Changes made while enter/leave is off, such as bulk loads, neither mark the grid
@@ -696,10 +706,13 @@ namespace MeGrid
                 cellValueChanged = true;
                 var tag = new XElement(XElement.Parse(CurrentCell.OwningColumn.HeaderCell.Tag.ToString()));
                 Modify = tag.Attribute("nomodify") == null;
-                if (tag.Attribute("cellchange") != null)
+                // Mono raises CellValueChanged even when a cell is set to the value it holds (.NET
+                // only on a change), so a cellchange handler that sets a cell is not re-entered.
+                if (tag.Attribute("cellchange") != null && !inCellChange)
                 {
                     try
                     {
+                        inCellChange = true;
                         var methodCallCellChange = FindForm().GetType().GetMethod(tag.Attribute("cellchange").Value, BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
                         var x = (Action<DataGridViewCell>)Delegate.CreateDelegate(typeof(Action<DataGridViewCell>), FindForm(), methodCallCellChange);
                         x(CurrentCell);
@@ -707,6 +720,10 @@ namespace MeGrid
                     catch (Exception err)
                     {
                         MessageBox.Show(err.Message);
+                    }
+                    finally
+                    {
+                        inCellChange = false;
                     }
                 }
             }
