@@ -320,8 +320,8 @@ Public Class PlanEntrega
 
     Private Function PosxQtde(curCell As DataGridViewCell, elem As XElement) As Boolean
         ' A DBNull cell had nothing loaded for that day, so there is nothing to delete and
-        ' clearing counts as done.
-        If IsDBNull(curCell.Value) Then Return True
+        ' clearing counts as done. Mono keeps an emptied cell's text ("") as its value.
+        If IsDBNull(curCell.Value) OrElse CStr(curCell.Value) = "" Then Return True
         Dim Where As String = "Where Serie=@Serie And ContratoNr=@ContratoNr
  And ProdutoNr=@ProdutoNr And Dia=@Dia"
         ' This filter has no PedidoNr, so it removes every entry of the product for that day,
@@ -349,6 +349,8 @@ Public Class PlanEntrega
         If Res.Retorno = 0 Then
             MessageBox.Show(Res.Msg, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
         Else
+            ' The cleared cell holds nothing to delete when the grid validates it again on leaving.
+            curCell.Value = DBNull.Value
             SumColTotalSaldo(curCell.RowIndex)
         End If
         Return Res.Retorno > 0
@@ -470,7 +472,8 @@ Public Class PlanEntrega
         With FGrade
             .Rows.Clear()
             .Columns.Clear()
-            .RowTemplate.ReadOnly = True
+            ' Cells are locked one by one on entering (CellEnter); Mono keeps every cell of a
+            ' read-only row read-only whatever the cell says, so rows start editable.
             .ColumnHeadersBorderStyle = DataGridViewHeaderBorderStyle.Single
             ' Works on a copy, so xmlgrade keeps its single template column for the next search.
             Dim xElem As XElement = New XElement(xmlgrade)
@@ -620,11 +623,12 @@ Public Class PlanEntrega
         InitGradeRows(dtItens.Rows.Count)
         Dim i As Integer = 0
         For Each row As DataRow In dtItens.Rows
-            ' ISaldo keeps the balance as loaded. It must be filled before the row is copied to
-            ' the grid, because SumColTotalSaldo rebuilds Saldo from it.
+            ' ISaldo keeps the balance as loaded (the contract less what is planned after the
+            ' period). It must be filled before the row is copied to the grid, because
+            ' SumColTotalSaldo shows Saldo as ISaldo less the row's total.
             row("ISaldo") = row("Saldo")
             dtrowTodgrow(row, FGrade.Rows(i))
-            SumColTotal(i)
+            SumColTotalSaldo(i)
             i += 1
         Next
         Controls("cmdExportar").Visible = True

@@ -7,7 +7,7 @@ Imports System.Reflection
 ''' </summary>
 Public Class LogisticaTests
     Private Function Abre(f As Form) As Form
-        f.Show(MainWindow())
+        Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
         Return f
     End Function
 
@@ -120,6 +120,14 @@ Public Class LogisticaTests
         Return fontes
     End Function
 
+    ''' <summary>A started contract (serie 1) of two products for the customer: 100 of the first and 50 of the second.</summary>
+    Private Function ContratoIniciado(cliente As Integer, uso As Object, p1 As Integer, p2 As Integer) As Object
+        Dim nr = Consulta("Select IsNull(Max(ContratoNr),0)+1000 From ContratoVenda Where Serie=1")
+        Consulta("Insert Into ContratoVenda (Serie, ContratoNr, PVendaNr, ColaboradorNr, OperacaoNr, UsoNr, Transporte, EmitidoEm, TerminoP, Inicio) Values (1, @p0, 1, @p1, 1, @p2, 9, @p3, @p4, @p3);
+                  Insert Into ContratoVItem (Serie, ContratoNr, Item, ProdutoNr, Qtde, PrecoVenda) Values (1, @p0, 1, @p5, 100, 10), (1, @p0, 2, @p6, 50, 4.5)", nr, cliente, uso, Today, Today.AddDays(60), p1, p2)
+        Return nr
+    End Function
+
     Private Sub LimpaContrato(nr As Object)
         Consulta("Delete From ContratoVPlan Where Serie=1 And ContratoNr=@p0; Delete From ContratoVItem Where Serie=1 And ContratoNr=@p0; Delete From ContratoVenda Where Serie=1 And ContratoNr=@p0", nr)
     End Sub
@@ -178,6 +186,39 @@ Public Class LogisticaTests
             End Using
         Finally
             If nr IsNot Nothing Then LimpaContrato(nr)
+            LimpaCadastros(p)
+        End Try
+    End Sub
+    <Fact>
+    Sub PlanoDeEntregaPlanejaDoisDiasELimpa()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("PL")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D), cl = Cliente(p & " Cliente")
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim nr = ContratoIniciado(cl, uso, p1, p2)
+        Dim d1 = Today.AddDays(1).ToString("yyyyMMdd"), d2 = Today.AddDays(2).ToString("yyyyMMdd")
+        Try
+            Using f = Abre(New AGE.PlanEntrega)
+                Assert.True(Campo(f, "ContratoNr", nr.ToString))
+                Dim g As DataGridView = f.Controls("FGrade")
+                Assert.Equal(2, g.Rows.Count)
+                Assert.Equal(p & " Cliente", f.Controls("Colaborador").Text)
+                ' 30 of the first product tomorrow and 20 of the second the day after.
+                Assert.True(Celula(f, "FGrade", 0, d1, "30"))
+                Assert.True(Celula(f, "FGrade", 1, d2, "20"))
+                Assert.Equal(70D, CDec(g.Rows(0).Cells("Saldo").Value))
+                Assert.Equal(30D, CDec(Consulta("Select Qtde From ContratoVPlan Where Serie=1 And ContratoNr=@p0 And ProdutoNr=@p1 And PedidoNr=-1", nr, p1)))
+                ' More than the balance is refused; a cleared day deletes its plan.
+                Assert.False(Celula(f, "FGrade", 0, d2, "80"))
+                Assert.True(Celula(f, "FGrade", 1, d2, ""))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From ContratoVPlan Where Serie=1 And ContratoNr=@p0 And ProdutoNr=@p1", nr, p2)))
+                ' Planned again: the search shows what was saved.
+                Chama(f, "cmdPesquisar_Click", f.Controls("cmdPesquisar"), EventArgs.Empty)
+                Assert.Equal(30D, CDec(g.Rows(0).Cells(d1).Value))
+                Assert.Equal(70D, CDec(g.Rows(0).Cells("Saldo").Value))
+            End Using
+        Finally
+            LimpaContrato(nr)
             LimpaCadastros(p)
         End Try
     End Sub
