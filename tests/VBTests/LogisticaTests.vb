@@ -8,6 +8,8 @@ Imports System.Reflection
 Public Class LogisticaTests
     Private Function Abre(f As Form) As Form
         Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+        ' The window manager activates a form it shows (its rights are read on activation).
+        If Not f.IsDisposed Then Chama(f, "OnActivated", EventArgs.Empty)
         Return f
     End Function
 
@@ -128,6 +130,20 @@ Public Class LogisticaTests
         Return nr
     End Function
 
+    ''' <summary>A sale order (serie 1) of company 1 for the customer, with items (product, quantity); removed by LimpaPedido.</summary>
+    Private Function Pedido(cliente As Integer, ParamArray itens() As Object) As Decimal
+        Dim nr = CDec(Consulta("Select IsNull(Max(Floor(PedidoNr)),0)+1000 From PedidoVenda Where Serie=1"))
+        Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, OperacaoNr, ColaboradorNr, EmitidoEm, PrevisaoEntrega, GeraEstoque, VMercadoria, PesoBruto) Values (1, @p0, 1, 1, 1, @p1, @p2, @p2, 1, 100, 10)", nr, cliente, Today)
+        For i = 0 To itens.Length - 1 Step 2
+            Consulta("Insert Into PedidoVItem (Serie, PedidoNr, Item, ProdutoNr, Qtde, PrecoVenda, VMercadoria) Values (1, @p0, @p1, @p2, @p3, 1, @p3)", nr, i \ 2 + 1, itens(i), itens(i + 1))
+        Next
+        Return nr
+    End Function
+
+    Private Sub LimpaPedido(nr As Decimal)
+        Consulta("Delete From PedidoLote Where Serie=1 And PedidoNr=@p0; Delete From PedidoVItem Where Serie=1 And PedidoNr=@p0; Delete From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)
+    End Sub
+
     Private Sub LimpaContrato(nr As Object)
         Consulta("Delete From ContratoVPlan Where Serie=1 And ContratoNr=@p0; Delete From ContratoVItem Where Serie=1 And ContratoNr=@p0; Delete From ContratoVenda Where Serie=1 And ContratoNr=@p0", nr)
     End Sub
@@ -219,6 +235,39 @@ Public Class LogisticaTests
             End Using
         Finally
             LimpaContrato(nr)
+            LimpaCadastros(p)
+        End Try
+    End Sub
+    <Fact>
+    Sub PedidoLotesIncluiRecusaExcessoEExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("LT")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D), cl = Cliente(p & " Cliente")
+        Dim nr = Pedido(cl, p1, 100D, p2, 40D)
+        Try
+            Using f = Abre(New AGE.PVLote)
+                Assert.Equal("1", f.Controls("Serie").Text)
+                Assert.True(Campo(f, "PedidoNr", nr.ToString))
+                Dim itens As DataGridView = f.Controls("fgItens"), lotes As DataGridView = f.Controls("FGrade")
+                Assert.Equal(2, itens.Rows.Count)
+                ' 60 of the first item from lot A, 40 from lot B.
+                itens.CurrentCell = itens.Rows(0).Cells("Codigo")
+                For Each l In {({"A", "60"}), ({"B", "40"})}
+                    f.Controls("nLote").Text = p & l(0) : f.Controls("Qtde").Text = l(1)
+                    Assert.Empty(Mensagens(Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty)))
+                Next
+                Assert.Equal(100D, CDec(Consulta("Select Sum(Qtde) From PedidoLote Where Serie=1 And PedidoNr=@p0 And Item=1", nr)))
+                Assert.Equal(p & "B", lotes.Rows(1).Cells("nLote").Value)
+                ' One more unit would pass the item's quantity.
+                f.Controls("nLote").Text = p & "C" : f.Controls("Qtde").Text = "1"
+                Assert.Equal({"Somatória de Lotes > Qtde do Item."}, Mensagens(Sub() Chama(f, "cmdIns_Click", f.Controls("cmdIns"), EventArgs.Empty)))
+                ' Lot A deleted from the grid (Delete key, confirmed).
+                lotes.CurrentCell = lotes.Rows(0).Cells("nLote")
+                Assert.Equal({"Confirma exclusão do Lote?"}, Mensagens(Sub() Chama(f, "FGrade_KeyDown", lotes, New KeyEventArgs(Keys.Delete)), DialogResult.Yes))
+                Assert.Equal(p & "B", Consulta("Select nLote From PedidoLote Where Serie=1 And PedidoNr=@p0", nr))
+            End Using
+        Finally
+            LimpaPedido(nr)
             LimpaCadastros(p)
         End Try
     End Sub

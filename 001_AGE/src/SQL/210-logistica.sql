@@ -124,3 +124,32 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('PlanEntrega', 'BrwContrato', N'Contratos iniciados', N'Select C.ContratoNr,CL.Colaborador,C.Inicio From ContratoVenda C Inner Join Colaborador CL On CL.ColaboradorNr=C.ColaboradorNr Where C.Serie=:Serie: And C.Inicio Is Not Null And C.Termino Is Null Order By C.ContratoNr Desc', 'Serie'),
 ('PlanEntrega', 'Itens', N'Planejamento dos produtos do contrato', N'Select Codigo,Produto,ProdutoNr,Qtde,Saldo,ISaldo,Anterior,:ptCols:,0.0 Total From (Select PD.Codigo,PD.Produto,IT.ProdutoNr,IT.Qtde,IT.Qtde-IsNull((Select Sum(X.Qtde) From ContratoVPlan X Where X.Serie=IT.Serie And X.ContratoNr=IT.ContratoNr And X.ProdutoNr=IT.ProdutoNr And X.Dia>:Ate:),0) Saldo,0.0 ISaldo,IsNull((Select Sum(X.Qtde) From ContratoVPlan X Where X.Serie=IT.Serie And X.ContratoNr=IT.ContratoNr And X.ProdutoNr=IT.ProdutoNr And X.Dia<:De:),0) Anterior,CP.Dia,Case When CP.PedidoNr=-1 Then CP.Qtde Else -CP.Qtde End Qtd From ContratoVItem IT Inner Join Produto PD On PD.ProdutoNr=IT.ProdutoNr Left Join ContratoVPlan CP On CP.Serie=IT.Serie And CP.ContratoNr=IT.ContratoNr And CP.ProdutoNr=IT.ProdutoNr And CP.Dia Between :De: And :Ate: Where IT.Serie=:Serie: And IT.ContratoNr=:ContratoNr:) S PIVOT (Sum(Qtd) For Dia In (:ptCols:)) P Order By Codigo', 'Serie,ContratoNr,De,Ate')
 GO
+
+-- The stock lots of an order's items (PVLote; ReservaEstoque writes them with the reservation):
+-- how much of item Item leaves from lot nLote.
+CREATE TABLE PedidoLote (
+    PVendaNr int NOT NULL,
+    MovimentoNr int NOT NULL,
+    Serie smallint NOT NULL,
+    PedidoNr decimal(12, 2) NOT NULL,
+    Item int NOT NULL,
+    nLote nvarchar(30) NOT NULL,
+    Qtde decimal(18, 4) NOT NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_PedidoLote PRIMARY KEY (Serie, PedidoNr, Item, nLote)
+)
+GO
+
+-- PVLote (old-style): the order (shipped when it has a shipping date, reserved when its stock was
+-- reserved), its items, their lots, the lots of the item's product in stock at the order's company,
+-- and the open sale orders.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('PVLote', 'PedidoNr', N'Pedido de venda', N'Select PV.PVendaNr,PV.MovimentoNr,PV.ColaboradorNr,CL.Colaborador,Case When PV.DTEmbarque Is Null Then 0 Else 1 End Embarcado,IsNull(PV.Reservado,0) Reservado From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Where PV.Serie=:Serie: And PV.PedidoNr=:PedidoNr: And PV.MovimentoNr=1', 'Serie,PedidoNr'),
+('PVLote', 'BrwPedido', N'Pedidos de venda a embarcar', N'Select PV.PedidoNr,CL.Colaborador,PV.EmitidoEm From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Where PV.Serie=:Serie: And PV.MovimentoNr=1 And PV.DTEmbarque Is Null Order By PV.PedidoNr Desc', 'Serie'),
+('PVLote', 'Itens', N'Itens do pedido', N'Select IT.Item,PD.Codigo,PD.Produto,IT.Qtde,IT.ProdutoNr From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr=IT.ProdutoNr Where IT.Serie=:Serie: And IT.PedidoNr=:PedidoNr: Order By IT.Item', 'Serie,PedidoNr'),
+('PVLote', 'Lotes', N'Lotes dos itens do pedido', N'Select nLote,Qtde,Item From PedidoLote Where Serie=:Serie: And PedidoNr=:PedidoNr: Order By Item,nLote', 'Serie,PedidoNr'),
+('PVLote', 'BrwLote', N'Lotes do produto em estoque', N'Select E.nLote,EL.Local,E.EstoqueFisico-E.EstoqueReservado Disponivel,E.dVal From Estoque E Inner Join EstoqueLocal EL On EL.LocalNr=E.LocalNr Where E.PVendaNr=:PVendaNr: And E.Ano=0 And E.ProdutoNr=:ProdutoNr: And IsNull(E.nLote,'''')<>'''' And E.EstoqueFisico>E.EstoqueReservado Order By E.dVal,E.nLote', 'PVendaNr,ProdutoNr')
+GO
