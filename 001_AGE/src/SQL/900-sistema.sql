@@ -101,3 +101,6 @@ GO
 -- The return's report of Devolucao (R_Devolucao, R_Itens in 200-vendas.sql).
 INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('Devolucao', N'Devolução', 'Devolucao.rdlc', 'Devolucao;R_Devolucao;R_Itens')
 GO
+-- The supply contract's report (ContratoVenda's report button; R_Contrato/R_Itens in 210-logistica.sql).
+INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('ContratoVenda', N'Contrato de fornecimento', 'ContratoVenda.rdlc', 'ContratoVenda;R_Contrato;R_Itens')
+GO
