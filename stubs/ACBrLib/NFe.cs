@@ -105,7 +105,7 @@ namespace ACBrLib.NFe
         /// <summary>
         /// Sends the notes loaded: each is authorized (100, protocol, date) unless it lacks a field
         /// (225), its number is already authorized (204) or voided (206). Authorized notes become
-        /// nfeProc in the list.
+        /// nfeProc in the list, saved as &lt;key&gt;-nfe.xml in PathNFe when SalvarArq.
         /// </summary>
         public EnvioRetornoResposta Enviar(int aLote, bool imprimir = false, bool sincrono = false, bool zipado = false)
         {
@@ -147,6 +147,11 @@ namespace ACBrLib.NFe
                             new XElement(ns + "tpAmb", Sefaz.Valor(nota, "tpAmb")), new XElement(ns + "chNFe", chave), new XElement(ns + "dhRecbto", dh),
                             new XElement(ns + "nProt", item.nProt), new XElement(ns + "cStat", 100), new XElement(ns + "xMotivo", item.xMotivo))));
                     notas[i] = proc;
+                    if (Config.SalvarArq && !string.IsNullOrEmpty(Config.PathNFe))
+                    {
+                        Directory.CreateDirectory(Config.PathNFe);
+                        proc.Save(Path.Combine(Config.PathNFe, chave + "-nfe.xml"));
+                    }
                     XElement dest = Sefaz.Achar(nota, "dest");
                     Sefaz.Gravar(new XElement("registro", new XAttribute("chave", chave), new XAttribute("modelo", "55"), new XAttribute("emit", emit),
                         new XAttribute("dest", Sefaz.Digitos(Sefaz.Valor(dest, "CNPJ") + Sefaz.Valor(dest, "CPF"))), new XAttribute("serie", serie), new XAttribute("nNF", nNF),
@@ -282,8 +287,8 @@ namespace ACBrLib.NFe
             {
                 ResDFeResposta r = Resumo(reg);
                 r.XML = reg.Element("doc").Elements().First().ToString();
-                r.Arquivo = Path.Combine(string.IsNullOrEmpty(Config.Download.PathDownload) ? Path.GetTempPath() : Config.Download.PathDownload, r.chDFe + "-nfe.xml");
-                Directory.CreateDirectory(Path.GetDirectoryName(r.Arquivo));
+                // The file's name; the caller writes it in the folder of its choice.
+                r.Arquivo = r.chDFe + "-NFe.xml";
                 ret.ResDFeResposta.Add(r);
                 (ret.CStat, ret.XMotivo) = (138, "Documento localizado");
             }

@@ -62,7 +62,8 @@ Public Class FiscaldocTests
         End Sub
 
         Private Function NovoCliente(nome As String, codLog As Integer) As Integer
-            Dim nr = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, IERG, CodLogc, Numeroc, ContribuinteICMS, CRTNr, Emails) Values (@p0, N'Jurídica', '11444777000161', '999888777', @p1, '10', 1, 3, 'compras@cliente.example'); Select SCOPE_IDENTITY()", nome, codLog)
+            Dim nr = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, IERG, CodLogc, Numeroc, ContribuinteICMS, CRTNr, Emails) Values (@p0, N'Jurídica', @p2, '999888777', @p1, '10', 1, 3, 'compras@cliente.example'); Select SCOPE_IDENTITY()",
+                              nome, codLog, "8" & New Random().Next(100000000, 999999999).ToString & "0001")
             Consulta("Insert Into Cliente (ColaboradorNr) Values (@p0)", nr)
             Return nr
         End Function
@@ -282,6 +283,42 @@ Public Class FiscaldocTests
                 Assert.Equal({"Rejeição: Um número da faixa já foi utilizado"}, Mensagens(Sub() Chama(f, "InsDoc", f.Controls("cmdInutilizar"))))
                 Assert.Equal(0, CInt(Consulta("Select Count(*) From NFEInutilizada Where PVendaNr=1 And Serie=1 And NumIni=@p0", nf)))
             End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Sub ConsultaDFeBaixaANotaEmitidaParaAEmpresaManifestaEImprime()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 15D))
+            Fatura(p1)
+            Dim ch = Chave(p1)
+            ' The customer's company reads what the authority holds for its CNPJ, from NSU 0.
+            Consulta("Update PVenda Set CNPJCPF=(Select CNPJCPF From Colaborador Where ColaboradorNr=@p0) Where PVendaNr=1", c.ClienteYA)
+            Dim nsu = Consulta("Select Contador From Contadores Where PVendaNr=1 And Doc='NSU'"), pasta = Environment.CurrentDirectory
+            Try
+                Using f As New AGE.ConsultaDFe
+                    f.Show(MainWindow())
+                    Assert.Empty(Campo(f, "PVendaNr", "1"))
+                    f.Controls("NSU").Text = "0"
+                    Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", f.Controls("cmdPesquisar"))))
+                    Dim g = CType(f.Controls("dgDados"), DataGridView)
+                    Assert.Equal(ch, g.Rows.Cast(Of DataGridViewRow).Single.Cells("ComprovanteChave").Value)
+                    Assert.Equal(30D, CDec(Consulta("Select ValorNF From NFEntrada Where PVendaNr=1 And ComprovanteChave=@p0", ch)))
+                    g.CurrentCell = g.Rows(0).Cells("ComprovanteNr") : g.Rows(0).Selected = True
+                    Campo(f, "EventoNr", "2")
+                    Assert.Equal("Ciência da Emissão", f.Controls("Evento").Text)
+                    Assert.Empty(Mensagens(Sub() Chama(f, "Manifestar", f.Controls("cmdManifestar"))))
+                    Assert.Equal("2 135", Consulta("Select Concat(Manifesto, ' ', Status) From NFEntrada Where ComprovanteChave=@p0", ch))
+                    Assert.Equal({"1, DANFE(s) baixado(s)"}, Mensagens(Sub() Chama(f, "Downxml", f.Controls("cmdXML"))))
+                    Assert.Single(Directory.GetFiles(Path.Combine(c.Pasta, "Entrada", "XML", "1"), ch & "-NFe.xml", SearchOption.AllDirectories))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "ShowDANFE", f.Controls("cmdDANFE"))))
+                    Assert.Single(Directory.GetFiles(c.Pasta, ch & "-nfe.pdf", SearchOption.AllDirectories))
+                End Using
+            Finally
+                Environment.CurrentDirectory = pasta
+                Consulta("Delete From NFEntrada Where ComprovanteChave=@p0; Update Contadores Set Contador=@p1 Where PVendaNr=1 And Doc='NSU'", ch, nsu)
+            End Try
         End Using
     End Sub
 End Class

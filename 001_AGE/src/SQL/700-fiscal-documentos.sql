@@ -241,3 +241,40 @@ GO
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'InutilizaSeqNFe', N'1', N'Faixas inutilizadas da empresa', N'Select Serie, NumIni, NumFim, Justificativa, Modelo From NFEInutilizada Where PVendaNr = @PVendaNr Order By Cadastrado', N'PVendaNr')
 GO
+
+-- NF-e addressed to the company (ConsultaDFe): the last NSU read from the authority per company
+-- (document 'NSU'), the kinds of the recipient's manifest (1 confirmation, 2 awareness, 3 unknown
+-- operation, 4 operation not performed), the entries already downloaded.
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (1, 0, 'NSU', 0, N'Último NSU da distribuição de DF-e', N'Fiscal')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'ConsultaDFe', N'nsu', N'Último NSU da empresa', N'Select Contador From Contadores Where PVendaNr = @PVendaNr And Doc = ''NSU''', N'PVendaNr'),
+(N'ConsultaDFe', N'entradas', N'NF-e de interesse já baixadas (@ISerie, @TSerie, @INF, @TNF: posições da chave)', N'Select NE.PVendaNr, NE.ComprovanteChave, NE.ComprovanteSerie, NE.ComprovanteNr, NE.ComprovanteDT, NE.ValorNF, NE.Colaborador, NE.CNPJCPF, NE.ComprovanteProtocolo,
+ NE.PedidoSerie, NE.PedidoNr, TL.Evento Manifestado, NE.Manifesto, Cast(Null As nvarchar(255)) MSGEvento, NE.Status,
+ Case When NE.Status = @Vinculado Then N''Vinculado'' When NE.Status Is Null Then N'''' Else N''Rejeitado'' End StatusX
+ From NFEntrada NE Left Join (Select 1 EventoNr, N''Confirmação da Operação'' Evento Union All Select 2, N''Ciência da Emissão'' Union All Select 3, N''Desconhecimento da Operação'' Union All Select 4, N''Operação não Realizada'') TL On TL.EventoNr = NE.Manifesto
+ Where NE.PVendaNr = @PVendaNr Order By NE.ComprovanteDT', N'PVendaNr'),
+(N'ConsultaDFe', N'evento', N'Manifestação pelo número', N'Select Evento From (Select 1 EventoNr, N''Confirmação da Operação'' Evento Union All Select 2, N''Ciência da Emissão'' Union All Select 3, N''Desconhecimento da Operação'' Union All Select 4, N''Operação não Realizada'') X Where EventoNr = @EventoNr', N'EventoNr'),
+(N'ConsultaDFe', N'eventos', N'Manifestações', N'Select EventoNr, Evento From (Select 1 EventoNr, N''Confirmação da Operação'' Evento Union All Select 2, N''Ciência da Emissão'' Union All Select 3, N''Desconhecimento da Operação'' Union All Select 4, N''Operação não Realizada'') X Order By EventoNr', N'Evento')
+GO
+
+-- Borrowed until 300-compras.sql holds it: the NF-e received by a company (purchase entries), as
+-- the recipient's manifest downloads them from the authority.
+CREATE TABLE NFEntrada (
+    PVendaNr int NOT NULL,
+    ComprovanteChave nvarchar(44) NOT NULL,
+    ComprovanteSerie nvarchar(5) NULL,
+    ComprovanteNr decimal(12, 0) NULL,
+    ComprovanteDT datetime NULL,
+    ValorNF decimal(18, 2) NULL,
+    Colaborador nvarchar(100) NULL,
+    CNPJCPF nvarchar(20) NULL,
+    ComprovanteProtocolo nvarchar(30) NULL,
+    ComprovanteXML nvarchar(max) NULL,
+    PedidoSerie nvarchar(5) NULL,
+    PedidoNr decimal(12, 2) NULL,
+    Manifesto int NULL,
+    Status int NULL,
+    CONSTRAINT PK_NFEntrada PRIMARY KEY (ComprovanteChave)
+)
+GO
