@@ -2,7 +2,7 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' The finance screens through their own handlers: receivables (Receber) and their settlement
-''' (CRBaixa), payables (Pagar, CPBaixa), manual bank movements (BancoLanc), their reconciliation
+''' (CRBaixa), payables (Pagar, CPBaixa) and their desk (Pagadoria), manual bank movements (BancoLanc), their reconciliation
 ''' (Conciliacao) and closed bank periods (FechBancario), each test with registers of its own,
 ''' removed at its end.
 ''' </summary>
@@ -10,12 +10,17 @@ Public Class FinanceiroTests
     Private Class Cadastro
         Public Conta, Colaborador, CDC, Forma As Integer
         Public Plano, Marca As String
+        Public Empresa As New Dictionary(Of String, Object)
     End Class
+
+    ''' <summary>The columns of company 1 the tests set, restored at the end.</summary>
+    Private Shared ReadOnly ColunasEmpresa As String() = {"BancoContaNr", "CalendarioNr", "SMTP", "PortaSMTP", "Email", "SMTPAutent", "SMTPTLS"}
 
     ''' <summary>A bank account of company 1 (its receiving account), a customer, a 30/60 plan, a cost centre and a payment method.</summary>
     Private Function NovoCadastro() As Cadastro
         Dim c As New Cadastro With {.Marca = Guid.NewGuid.ToString("N").Substring(0, 8)}
         c.Plano = "P" & c.Marca
+        For Each col In ColunasEmpresa : c.Empresa(col) = Consulta($"Select {col} From PVenda Where PVendaNr=1") : Next
         Consulta("If Not Exists(Select 1 From Banco Where BancoNr=341) Insert Into Banco (BancoNr, Banco) Values (341, 'Banco Itaú')")
         c.Conta = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Cedente, CNPJCedente, Carteira, NossoNumA, Saldo, Vinculado, Emitidos, Credito, PrazoJurosMulta, JuroDia, Multa, Descontopg, DiasLimite, OperacaoTR)
             Values (341, 1, '1234', @p0, '0', 'Empresa Modelo Ltda', '12345678000195', '109', 1, 0, 0, 0, 0, 1, 0.0333, 2, 0, 0, 3); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
@@ -28,13 +33,13 @@ Public Class FinanceiroTests
     End Function
 
     Private Sub Remove(c As Cadastro)
+        For Each col In ColunasEmpresa : Consulta($"Update PVenda Set {col}=@p0 Where PVendaNr=1", c.Empresa(col)) : Next
         Consulta("Delete From BancoMV Where BancoContaNr=@p0; Delete From BancoConciliacao Where BancoContaNr=@p0", c.Conta)
         Consulta("Delete From RCTitulos Where ReceberNr In (Select ReceberNr From Receber Where ColaboradorNr=@p0); Delete From Receber Where ColaboradorNr=@p0", c.Colaborador)
         Consulta("Delete From BancoConta Where BancoContaNr=@p0; Delete From Colaborador Where ColaboradorNr=@p1; Delete From PlanoPagto Where Plano=@p2", c.Conta, c.Colaborador, c.Plano)
         Consulta("Delete From PGTitulos Where PagarNr In (Select PagarNr From Pagar Where ColaboradorNr=@p0); Delete From Pagar Where ColaboradorNr=@p0", c.Colaborador)
         Consulta("Delete From CDC Where CDCNr=@p0; Delete From FormaPagto Where FormaPagtoNr=@p1", c.CDC, c.Forma)
         Consulta("Delete From FeriadoItem Where CalendarioNr In (Select CalendarioNr From Feriado Where Calendario=@p0); Delete From Feriado Where Calendario=@p0", c.Marca)
-        Consulta("Update PVenda Set CalendarioNr=Null Where PVendaNr=1")
     End Sub
 
     ''' <summary>Types a value into a field and leaves it, as the user does (the field's lookup runs).</summary>
@@ -425,6 +430,290 @@ Public Class FinanceiroTests
             End Using
         Finally
             Remove(c)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub PagadoriaAprovaEPagaTitulo()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = CInt(Consulta("Select IsNull(Max(PagarNr),0)+1 From Pagar"))
+            Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVl, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, 250, 'Compra Pagadoria')", nr, c.Colaborador, c.Marca, Today.AddDays(-20))
+            Consulta("Insert Into PGTitulos (PagarNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, 1, 1, @p1, @p2, @p3, 250, 0, 0, 0, 0, @p4, @p5)", nr, c.Marca & "/1", Today.AddDays(-20), Today, c.Forma, c.Conta)
+            Using f As New AGE.Pagadoria
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim d = f.Controls("Dialog"), b = f.Controls("Result").Controls("Botoeira")
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdAbertos"))))
+                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Assert.Equal(1, g.Rows.Count)
+                g.ClearSelection()
+                g.Rows(0).Selected = True
+                Assert.Equal({"Um ou mais títulos selecionados não estão aprovados para pagamento!"}, Mensagens(Sub() Chama(f, "ShowBaixa", b.Controls("Baixar"))))
+                Assert.Equal({"Confirma aprovação dos título(s) selecionado(s)?", "1 pagamento(s) aprovado(s) com sucesso!"}, Mensagens(Sub() Chama(f, "ShowAprovar", b.Controls("Aprovar")), DialogResult.Yes))
+                Assert.Equal(1, CInt(Consulta("Select PagtoAprovado From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.Equal({"Confirma a baixa?"}, NoDialogo("CPBaixa", "Baixar", "BaixarLancamento", "MeClose:MeClose", Sub() Chama(f, "ShowBaixa", b.Controls("Baixar"))))
+                Assert.Equal(Today, CDate(Consulta("Select RecebidoEm From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.Equal(250D, CDec(Consulta("Select ValorRecebido From PGTitulos Where PagarNr=@p0", nr)))
+                Assert.Equal(-250D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=(Select OPBancariaNr From PGTitulos Where PagarNr=@p0)", nr)))
+                Assert.Equal(0, g.Rows.Count)
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>A receivable of two installments of 200 paid by boleto (c.Forma) into c.Conta, the
+    ''' account issuing boletos (wallet 109, nosso número from 100), company 1 mailing through the SMTP
+    ''' stand-in and Personal 4000 pointing to a folder of its own; returns the receivable's number.</summary>
+    Private Function Cobravel(c As Cadastro, pasta As String) As Integer
+        Consulta("Update BancoConta Set BOFormaPagtoNr=@p0, Cedente='Empresa Modelo Ltda', CNPJCedente='12345678000195', Carteira='109', NossoNumA=100 Where BancoContaNr=@p1", c.Forma, c.Conta)
+        Consulta("Update PVenda Set SMTP='127.0.0.1', PortaSMTP=@p0, Email='cobranca@empresa.example', SMTPAutent=0, SMTPTLS=0 Where PVendaNr=1", CInt(Environment.GetEnvironmentVariable("AGE_SMTP_PORT")))
+        IO.Directory.CreateDirectory(IO.Path.Combine(pasta, "CNABREM"))
+        Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", pasta)
+        Dim nr = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber"))
+        Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteNr, ComprovanteDT, ComprovanteVL, Referencia) Values (@p0, 1, @p1, 2, @p2, @p3, 400, 'Venda cobrança')", nr, c.Colaborador, c.Marca, Today.AddDays(-5))
+        For p = 1 To 2
+            Consulta("Insert Into RCTitulos (ReceberNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, @p1, 1, @p2, @p3, @p4, 200, 2, 0.0333, 0, 0, @p5, @p6)",
+                     nr, p, $"{c.Marca}/{p}", Today.AddDays(-5), Today.AddDays(30 * p), c.Forma, c.Conta)
+        Next
+        Return nr
+    End Function
+
+    ''' <summary>Runs Cobranca's settle button on the selected titles while a timer, in the CRBaixa dialog,
+    ''' runs each step (typing a field or pressing the button) and then closes the dialog if still open;
+    ''' every message box gets resposta.</summary>
+    Private Function NaBaixaCobranca(f As Form, resposta As DialogResult, ParamArray passos() As Action(Of Form)) As List(Of String)
+        Dim passo = 0, ocupado = False
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "CRBaixa" AndAlso x.Visible)
+                                   If d Is Nothing OrElse ocupado Then Return
+                                   ocupado = True
+                                   If passo < passos.Length Then passos(passo)(d) Else Chama(d, "lbClose_Click", d.Controls("lbClose"), EventArgs.Empty)
+                                   passo += 1
+                                   ocupado = False
+                               End Sub
+            t.Start()
+            Return Mensagens(Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), resposta)
+        End Using
+    End Function
+
+    Private Shared Function Tecla(campo As String, valor As String) As Action(Of Form)
+        Return Sub(d As Form)
+                   Dim x = d.Controls(campo)
+                   x.Focus()
+                   x.Text = valor
+                   d.SelectNextControl(x, True, True, False, True)
+               End Sub
+    End Function
+
+    Private Shared ReadOnly Baixa As Action(Of Form) = Sub(d) Chama(d, "cmdBaixar_Click", d.Controls("cmdBaixar"), EventArgs.Empty)
+
+    ''' <summary>Cobranca settles a title through CRBaixa: a receipt dated tomorrow is refused, one above
+    ''' the amount due asks to confirm the gain (answered No, nothing is posted), the amount due settles
+    ''' it with its bank movement in the account's pending balance.</summary>
+    <Fact>
+    Sub CobrancaBaixaTituloERecusaDataFuturaEValorAcima()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "baixa-" & c.Marca)
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim seleciona = Sub()
+                                    Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1)
+                                    g.ClearSelection()
+                                    g.CurrentCell = r.Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                                    r.Selected = True
+                                End Sub
+                seleciona()
+                Assert.Equal({"Data Recebimento não deve ser maior do que Hoje.", "Confirma baixa com ganho financeiro?"},
+                             NaBaixaCobranca(f, DialogResult.No, Tecla("RecebidoEm", Today.AddDays(1).ToString("dd/MM/yyyy")), Tecla("RecebidoEm", Today.ToString("dd/MM/yyyy")), Tecla("ValorRecebido", "250,00"), Baixa))
+                Assert.True(IsDBNull(Titulo(nr, 1, "RecebidoEm")))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From BancoMV Where BancoContaNr=@p0", c.Conta)))
+
+                seleciona()
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCobranca(f, DialogResult.Yes, Tecla("ValorRecebido", "200,00"), Baixa))
+                Assert.Equal(Today, CDate(Titulo(nr, 1, "RecebidoEm")))
+                Assert.Equal(200D, CDec(Titulo(nr, 1, "ValorRecebido")))
+                Assert.Equal(200D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+                Assert.Equal(200D, CDec(Consulta("Select Vinculado From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Assert.True(IsDBNull(Titulo(nr, 2, "RecebidoEm")))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca cancels an issued boleto (two confirmations; the title loses its nosso número),
+    ''' marks and unmarks it for protest and exports its search to a workbook.</summary>
+    <Fact>
+    Sub CobrancaCancelaBoletoProtestaEExportaExcel()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "cancela-" & c.Marca)
+        Dim boleto = CInt(Consulta("Select IsNull(Max(FormaPagtoNr),0) From FormaPagto Where FormaPagto='Boleto'"))
+        Dim criouBoleto = boleto = 0
+        Try
+            If criouBoleto Then boleto = CInt(Consulta("Insert Into FormaPagto (FormaPagto, ExigeDoc) Values ('Boleto', 0); Select SCOPE_IDENTITY()"))
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Update RCTitulos Set NossoNum=101, FormaPagtoDoc='101', FormaPagtoNr=@p1 Where ReceberNr=@p0 And Parcela=1", nr, boleto)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1)
+                g.CurrentCell = r.Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                Assert.Equal({"Confirma o cancelamento do Boleto?", "Tem certeza do cancelamento do Boleto?", "Se ainda não cancelou no Banco, não esqueça de cancelar."},
+                             Mensagens(Sub() Chama(f, "cmdCancelaBoleto_Click", f.Controls("cmdCancelaBoleto"), EventArgs.Empty), DialogResult.Yes))
+                Assert.True(IsDBNull(Titulo(nr, 1, "NossoNum")))
+                Assert.True(IsDBNull(Titulo(nr, 1, "FormaPagtoDoc")))
+                ' Protest marks the open title, and pressed again takes the mark off.
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdProtestar_Click", f.Controls("cmdProtestar"), EventArgs.Empty)))
+                Assert.True(CBool(Titulo(nr, 1, "EProtesto")))
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdProtestar_Click", f.Controls("cmdProtestar"), EventArgs.Empty)))
+                Assert.False(CBool(Titulo(nr, 1, "EProtesto")))
+
+                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdExportar_Click", f.Controls("cmdExportar"), EventArgs.Empty)))
+                Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+            If criouBoleto Then Consulta("Delete From FormaPagto Where FormaPagtoNr=@p0", boleto)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub CobrancaEnviaBoletosPorEmailEGeraRemessa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "boletos-" & c.Marca)
+        Dim dir = Environment.CurrentDirectory
+        Dim caixa = IO.Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Assert.Equal(2, g.Rows.Count)
+                Digita(f, "BancoNrb", "341")
+                Digita(f, "ContaBancariab", c.Marca.Substring(0, 6))
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+
+                Dim antes = If(IO.Directory.Exists(caixa), IO.Directory.GetFiles(caixa).Length, 0)
+                Assert.Equal({"Confirma o envio do(s) boleto(s) por e-mail?", "E-Mail(s) enviado(s)!"}, Mensagens(Sub() Chama(f, "prnEmail_Click", f.Controls("prnEmail"), EventArgs.Empty), DialogResult.Yes))
+                Assert.Equal(203D, CDec(Consulta("Select Sum(NossoNum) From RCTitulos Where ReceberNr=@p0 And NossoNum In (101, 102)", nr)))
+                Assert.Equal(103D, CDec(Consulta("Select NossoNumA From BancoConta Where BancoContaNr=@p0", c.Conta)))
+                Dim mails = IO.Directory.GetFiles(caixa).Select(Function(m) IO.File.ReadAllText(m)).Where(Function(m) m.Contains("To: cliente@example.com") AndAlso m.Contains("boleto.pdf")).ToList
+                Assert.True(mails.Count >= 2 AndAlso IO.Directory.GetFiles(caixa).Length - antes = 2)
+
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Dim msgs = Mensagens(Sub() Chama(f, "prnCnab_Click", f.Controls("prnCnab"), EventArgs.Empty), DialogResult.Yes)
+                Dim arquivo = IO.Path.Combine(pasta, "CNABREM", "341", c.Marca.Substring(0, 6), $"{Today.Year}-{Today.Month}", "00000001.txt")
+                Assert.Equal("Confirma geração do CNAB?", msgs(0))
+                Assert.StartsWith("CNAB gerado com sucesso.", msgs(1))
+                Dim linhas = IO.File.ReadAllLines(arquivo)
+                Assert.Equal(4, linhas.Length)
+                Assert.True(linhas.All(Function(l) l.Length = 400))
+                Dim nn2 = CInt(Consulta("Select NossoNum From RCTitulos Where ReceberNr=@p0 And Parcela=2", nr))
+                Dim detalhe = linhas.Single(Function(l) l.Substring(62, 8) = nn2.ToString("00000000"))
+                Assert.Equal(Today.AddDays(60).ToString("ddMMyy"), detalhe.Substring(120, 6))
+                Assert.Equal("0000000020000", detalhe.Substring(126, 13))
+            End Using
+        Finally
+            Environment.CurrentDirectory = dir
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>The boleto engine's typeable line for Itaú's published example (agency 1565, account
+    ''' 13877-4, wallet 175, nosso número 12345678, due 09/03/2011, R$ 2.952,95), and the due-date
+    ''' factor across its restart (9999 on 21/02/2025, 1000 again the next day).</summary>
+    <Fact>
+    Sub BoletoLinhaDigitavelDoExemploItau()
+        Dim b As New ACBrLib.Boleto.ACBrBoleto()
+        b.Config.Banco.Numero = "341"
+        b.Config.Cedente.Agencia = "1565"
+        b.Config.Cedente.Conta = "13877"
+        Dim t As New ACBrLib.Boleto.Titulo With {.Carteira = "175", .NossoNumero = "12345678", .Vencimento = New Date(2011, 3, 9), .ValorDocumento = 2952.95D}
+        b.IncluirTitulos({t})
+        Assert.Equal("34191.75124 34567.861561 51387.710000 3 49010000295295", b.RetornaLinhaDigitavel(0))
+        Assert.Equal(9999, ACBrLib.Boleto.ACBrBoleto.FatorVencimento(New Date(2025, 2, 21)))
+        Assert.Equal(1000, ACBrLib.Boleto.ACBrBoleto.FatorVencimento(New Date(2025, 2, 22)))
+    End Sub
+
+    ''' <summary>A return file line: the header (bank 341, agency and account) or a detail that
+    ''' settles nosso número nn on today with the paid value and the fee, in the CNAB 400 layout.</summary>
+    Private Shared Function LinhaRetorno(tipo As Char, agencia As String, conta As String, Optional nn As Integer = 0, Optional pago As Decimal = 0, Optional tarifa As Decimal = 0) As String
+        Dim l = New String(" "c, 400).ToCharArray
+        Dim poe = Sub(pos As Integer, s As String) s.CopyTo(0, l, pos - 1, s.Length)
+        poe(1, tipo)
+        If tipo = "0"c Then
+            poe(2, "2RETORNO01COBRANCA") : poe(27, agencia) : poe(33, conta) : poe(77, "341BANCO ITAU SA")
+        Else
+            poe(4, "12345678000195") : poe(18, agencia) : poe(24, conta) : poe(63, nn.ToString("00000000")) : poe(86, nn.ToString("00000000") & "0")
+            poe(109, "06") : poe(111, Today.ToString("ddMMyy")) : poe(117, "DOC") : poe(176, (tarifa * 100).ToString("0000000000000"))
+            poe(254, (pago * 100).ToString("0000000000000")) : poe(296, Today.ToString("ddMMyy"))
+        End If
+        Return New String(l)
+    End Function
+
+    <Fact>
+    Sub CNABRetornoBaixaTituloPagoELancaTarifa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "retorno-" & c.Marca)
+        Dim conta = (Math.Abs(c.Marca.GetHashCode()) Mod 90000 + 10000).ToString
+        Dim boleto = CInt(Consulta("Select FormaPagtoNr From FormaPagto Where FormaPagto='Boleto'"))
+        Dim criouBoleto = boleto = 0
+        Try
+            If criouBoleto Then boleto = CInt(Consulta("Insert Into FormaPagto (FormaPagto, ExigeDoc) Values ('Boleto', 0); Select SCOPE_IDENTITY()"))
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Update BancoConta Set ContaBancaria=@p0 Where BancoContaNr=@p1", conta, c.Conta)
+            Consulta("Update RCTitulos Set NossoNum=101, FormaPagtoNr=@p1 Where ReceberNr=@p0 And Parcela=1", nr, boleto)
+            IO.File.WriteAllLines(IO.Path.Combine(pasta, "RET1.ret"), {LinhaRetorno("0"c, "1234", conta), LinhaRetorno("1"c, "1234", conta, 101, 198.5D, 1.5D), LinhaRetorno("9"c, "", "")})
+            Using f As New AGE.CNABRetorno
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                f.Controls("DirArqRet").Text = pasta & IO.Path.DirectorySeparatorChar
+                f.Controls("ArqRet").Text = "RET1.ret"
+                Assert.Empty(Mensagens(Sub() Chama(f, "CarregaBoletos")))
+                Assert.Equal(conta, f.Controls("ContaBancaria").Text)
+                Assert.Equal("1", f.Controls("qTitulos").Text)
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Assert.Equal(nr, CInt(g.Rows(0).Cells("ReceberNr").Value))
+                Assert.Equal({"1 Título(s) baixado(s) com sucesso." & vbCr & "Deseja baixar outro arquivo retorno?"},
+                             Mensagens(Sub() Chama(f, "cmdBaixar_ClickButtonArea", f.Controls("cmdBaixar"), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)), DialogResult.Yes))
+            End Using
+            Assert.Equal(Today, CDate(Titulo(nr, 1, "RecebidoEm")))
+            Assert.Equal(200D, CDec(Titulo(nr, 1, "ValorRecebido")))
+            Assert.True(IsDBNull(Titulo(nr, 2, "RecebidoEm")))
+            Assert.Equal(200D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+            Assert.Equal(-1.5D, CDec(Consulta("Select Valor From BancoMV Where BancoContaNr=@p0 And OperacaoTP=3", c.Conta)))
+            Assert.Equal(198.5D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+            If criouBoleto Then Consulta("Delete From FormaPagto Where FormaPagtoNr=@p0", boleto)
         End Try
     End Sub
 End Class

@@ -325,13 +325,13 @@ Public Class FiscalcadTests
             Assert.Equal(4, CInt(Consulta("Select IndPres From IndPres Where TransacaoNr=@p0", nr)))
             ' Del on the list: refused while an order carries the indicator.
             Dim pedido = New Random().Next(100000000, 999999999)
-            Consulta("Insert Into PedidoCompra (Serie, PedidoNr, TransacaoNr) Values ('T', @p0, @p1)", pedido, nr)
+            Consulta("Insert Into PedidoCompra (Serie, PedidoNr, PVendaNr, MovimentoNr, TransacaoNr) Values (9, @p0, 1, 0, @p1)", pedido, nr)
             Try
-                Assert.Equal({"Confirma exclusão do Indicador de Presença?", $"Pedido de Compra T-{pedido}, contém este Indicador"},
+                Assert.Equal({"Confirma exclusão do Indicador de Presença?", $"Pedido de Compra 9-{pedido}.00, contém este Indicador"},
                              Mensagens(Sub() Chama(f, "RemoveRow", Linha(f, "dgdados", "Transacao", nome)), DialogResult.Yes))
                 Assert.NotNull(Consulta("Select TransacaoNr From IndPres Where TransacaoNr=@p0", nr))
             Finally
-                Consulta("Delete From PedidoCompra Where Serie='T' And PedidoNr=@p0", pedido)
+                Consulta("Delete From PedidoCompra Where Serie=9 And PedidoNr=@p0", pedido)
             End Try
             Mensagens(Sub() Chama(f, "RemoveRow", Linha(f, "dgdados", "Transacao", nome)), DialogResult.Yes)
             Assert.Null(Consulta("Select TransacaoNr From IndPres Where TransacaoNr=@p0", nr))
