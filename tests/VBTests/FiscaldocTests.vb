@@ -158,7 +158,7 @@ Public Class FiscaldocTests
         Return Campo(f, "PedidoNr", nr.ToString)
     End Function
 
-    Private Function Chave(nr As Decimal) As String
+    Private Function ChaveDe(nr As Decimal) As String
         Return Consulta("Select ComprovanteChave From PedidoVenda Where Serie=9 And PedidoNr=@p0", nr).ToString
     End Function
 
@@ -183,12 +183,12 @@ Public Class FiscaldocTests
                 ' Each order in two installments of the plan (30 and 60 days) in Receber.
                 Assert.Equal("4 276.25", Consulta("Select Concat(Count(*), ' ', Sum(T.Valor)) From RCTitulos T Inner Join Receber R On R.ReceberNr=T.ReceberNr Where R.PedidoSerie='9' And R.PedidoNr In (@p0, @p1)", p1, p2))
                 Assert.Empty(Escolhe(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdDanfe")), 0))
-                Assert.True({p1, p2}.All(Function(nr) Directory.GetFiles(c.Pasta, Chave(nr) & "-nfe.pdf", SearchOption.AllDirectories).Length = 1))
+                Assert.True({p1, p2}.All(Function(nr) Directory.GetFiles(c.Pasta, ChaveDe(nr) & "-nfe.pdf", SearchOption.AllDirectories).Length = 1))
                 Assert.Equal({"2 E-Mail(s) enviado(s)."}, Mensagens(Sub() Chama(f, "EDANFE", f.Controls("cmdEmail"))))
             End Using
             Dim mails = Directory.GetFiles(caixa).Except(antes).Select(Function(m) File.ReadAllText(m)).ToList
             For Each nr In {p1, p2}
-                Assert.Contains(mails, Function(m) m.Contains("To: compras@cliente.example") AndAlso m.Contains(Chave(nr) & "-nfe.xml") AndAlso m.Contains(Chave(nr) & "-nfe.pdf"))
+                Assert.Contains(mails, Function(m) m.Contains("To: compras@cliente.example") AndAlso m.Contains(ChaveDe(nr) & "-nfe.xml") AndAlso m.Contains(ChaveDe(nr) & "-nfe.pdf"))
             Next
         End Using
     End Sub
@@ -248,7 +248,7 @@ Public Class FiscaldocTests
                 ' The DANFE and the CC-e of the second note as PDF; its e-mail with the XML.
                 Assert.True(Chama(g, "IDANFE"))
                 Assert.True(Chama(g, "EventoPrint", 110110, ".cc."))
-                Dim chave2 = Chave(p2)
+                Dim chave2 = ChaveDe(p2)
                 Assert.Single(Directory.GetFiles(c.Pasta, chave2 & "-nfe.pdf", SearchOption.AllDirectories))
                 Assert.Single(Directory.GetFiles(c.Pasta, chave2 & "-110110-evento.pdf", SearchOption.AllDirectories))
                 Assert.Equal({"1 E-Mail(s) enviado(s)."}, Mensagens(Sub() Chama(g, "EDANFE", g.Controls.Find("EMail", True)(0))))
@@ -292,7 +292,7 @@ Public Class FiscaldocTests
         Using c As New Cenario
             Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 15D))
             Fatura(p1)
-            Dim ch = Chave(p1)
+            Dim ch = ChaveDe(p1)
             ' The customer's company reads what the authority holds for its CNPJ, from NSU 0.
             Consulta("Update PVenda Set CNPJCPF=(Select CNPJCPF From Colaborador Where ColaboradorNr=@p0) Where PVendaNr=1", c.ClienteYA)
             Dim nsu = Consulta("Select Contador From Contadores Where PVendaNr=1 And Doc='NSU'"), pasta = Environment.CurrentDirectory
@@ -319,6 +319,101 @@ Public Class FiscaldocTests
                 Environment.CurrentDirectory = pasta
                 Consulta("Delete From NFEntrada Where ComprovanteChave=@p0; Update Contadores Set Contador=@p1 Where PVendaNr=1 And Doc='NSU'", ch, nsu)
             End Try
+        End Using
+    End Sub
+
+    ''' <summary>The message the screen shows beside the field (its ErrorProvider).</summary>
+    Private Function Aviso(f As Form, campo As String) As String
+        Dim n = CType(f.GetType.GetField("Noticia", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f), ErrorProvider)
+        Return n.GetError(f.Controls(campo))
+    End Function
+
+    <Fact>
+    Sub FATVendasRecusaPedidoSemCFOP()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            ' No CFOP rule for interstate sales: the order to the customer in YB has none.
+            Consulta("Delete From CFOP Where OperacaoNr=@p0 And UsoNr=@p1 And DestinoNr=2", c.OperacaoNr, c.UsoNr)
+            Dim p1 = c.Pedido(c.ClienteYB, (c.Produtos(0), 1, 10D))
+            Using f = AbreFaturamento()
+                Assert.Empty(Adiciona(f, p1))
+                Assert.Equal(0, CType(f.Controls("dgdados"), DataGridView).Rows.Count)
+                Assert.StartsWith("CFOP não definido.", Aviso(f, "PedidoNr"))
+                Assert.Contains("Origem/Destino: Interestadual", Aviso(f, "PedidoNr"))
+                Assert.False(f.Controls("cmdValidar").Enabled)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Sub FATVendasMontaOsGruposDaNFeComICMSSTIPIETotais()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            ' Product B under ST in YA (MVA 40%): its rule gives CST 10.
+            Dim ncmB = Consulta("Select IPICodigo From Produto Where ProdutoNr=@p0", c.Produtos(1))
+            Consulta("Insert Into ICMSIncentivos (CRTNr, UFR, IPICodigo, UFA, MVA) Values (3, 'YA', @p0, 'YA', 40)", ncmB)
+            Consulta("Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, FabricadoPor, RST, Grupo, Codigo, CSTICMS, CSTIPI, CSTPIS, CSTCOFINS, DTICMS, DTIPI, DTST, DTPIS, DTCOFINS, APIS, ACOFINS) " &
+                     "Values (1, -1, -1, @p0, @p1, 1, -1, 1, 5, '405', '10', '50', '01', '01', 1, 1, 1, 1, 1, 1.65, 7.6)", c.OperacaoNr, c.UsoNr)
+            Try
+                Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(0), 10, 10D), (c.Produtos(1), 5, 20D))
+                Using f = AbreFaturamento()
+                    Assert.Empty(Adiciona(f, p1))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+                End Using
+                Dim ns As XNamespace = "http://www.portalfiscal.inf.br/nfe"
+                Dim nfe = XElement.Load(Directory.GetFiles(c.Pasta, p1.ToString & ".xml", SearchOption.AllDirectories).Single)
+                Dim det = nfe.Descendants(ns + "det").ToList
+                ' Item 1: 100,00 taxed in full (CST 00, 18%) with 5% IPI.
+                Dim icms1 = det(0).Element(ns + "imposto").Element(ns + "ICMS").Element(ns + "ICMS00")
+                Assert.Equal({"18.00", "18.00"}, {icms1.Element(ns + "pICMS").Value, icms1.Element(ns + "vICMS").Value})
+                Dim ipi1 = det(0).Descendants(ns + "IPITrib").Single
+                Assert.Equal({"100.00", "5.00", "5.00"}, {ipi1.Element(ns + "vBC").Value, ipi1.Element(ns + "pIPI").Value, ipi1.Element(ns + "vIPI").Value})
+                ' Item 2: 100,00 under ST (CST 10): base 140,00 at 18% = 25,20 less the own 18,00.
+                Dim icms2 = det(1).Element(ns + "imposto").Element(ns + "ICMS").Element(ns + "ICMS10")
+                Assert.Equal("5405", det(1).Element(ns + "prod").Element(ns + "CFOP").Value)
+                Assert.Equal({"40.00", "140.00", "7.20"}, {icms2.Element(ns + "pMVAST").Value, icms2.Element(ns + "vBCST").Value, icms2.Element(ns + "vICMSST").Value})
+                Dim tot = nfe.Descendants(ns + "ICMSTot").Single
+                Assert.Equal({"200.00", "36.00", "7.20", "5.00", "212.20"}, {"vProd", "vICMS", "vST", "vIPI", "vNF"}.Select(Function(n) tot.Element(ns + n).Value))
+                ' The key: its 43 digits give the check digit (module 11, weights 2 to 9 from the right).
+                Dim chave = ChaveDe(p1), soma = 0
+                For i = 0 To 42 : soma += CInt(chave(42 - i).ToString) * (2 + i Mod 8) : Next
+                Assert.Equal(If(11 - soma Mod 11 >= 10, 0, 11 - soma Mod 11), CInt(chave(43).ToString))
+                Assert.Equal("NFe" & chave, nfe.Element(ns + "infNFe").Attribute("Id").Value)
+            Finally
+                Consulta("Delete From ICMSIncentivos Where IPICodigo=@p0", ncmB)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Sub SEFAZRecusaNumeroJaAutorizadoECancelamentoDeChaveDesconhecida()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 1, 40D))
+            Dim p2 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 40D))
+            Fatura(p1)
+            ' The counter handed out again the number just authorized: the authority refuses it.
+            Dim nf = CDec(Consulta("Select ComprovanteNr From PedidoVenda Where Serie=9 And PedidoNr=@p0", p1))
+            Dim proximo = CDec(Consulta("Select Contador From Contadores Where PVendaNr=1 And Doc='nfe' And Serie=1"))
+            Consulta("Update Contadores Set Contador=@p0 Where PVendaNr=1 And Doc='nfe' And Serie=1", nf)
+            Try
+                Fatura(p2)
+                Assert.Equal("0 Rejeição: Duplicidade de NF-e", Consulta("Select Concat(ComprovanteStatus, ' ', MsgStatus) From PedidoVenda Where Serie=9 And PedidoNr=@p0", p2))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From Receber Where PedidoSerie='9' And PedidoNr=@p0", p2)))
+            Finally
+                Consulta("Update Contadores Set Contador=@p0 Where PVendaNr=1 And Doc='nfe' And Serie=1", proximo)
+            End Try
+            ' A note whose key the authority does not hold cannot be cancelled.
+            Dim chave = ChaveDe(p1)
+            Consulta("Update PedidoVenda Set ComprovanteChave=@p0 Where Serie=9 And PedidoNr=@p1", chave.Substring(0, 34) & "9" & chave.Substring(35), p1)
+            Using g = AbreGestao()
+                Seleciona(g, p1)
+                Chama(g, "ICancelar", g.Controls.Find("Cancelar", True)(0))
+                Dim cancela = g.Controls.Find("NFeCancelar", True)(0)
+                cancela.Controls("Motivo").Text = "Cliente desistiu da compra"
+                Assert.Equal({"Rejeição: Documento não consta na base de dados da SEFAZ"}, Mensagens(Sub() Chama(g, "AddCancelar", cancela.Controls("OKCancelar"))))
+                Assert.Equal(100, CInt(Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=9 And PedidoNr=@p0", p1)))
+            End Using
         End Using
     End Sub
 End Class
