@@ -416,4 +416,63 @@ Public Class FiscaldocTests
             End Using
         End Using
     End Sub
+    ''' <summary>An old-style field (FormControls): focused, typed and left with Enter; returns the messages shown.</summary>
+    Private Function Sai(f As Form, nome As String, valor As String) As List(Of String)
+        Dim c = f.Controls(nome)
+        f.ActiveControl = c
+        c.Text = valor
+        AGE.AGEDeclares.Mula.key = Keys.Enter
+        Try
+            Return Mensagens(Sub() f.SelectNextControl(c, True, True, False, True))
+        Finally
+            AGE.AGEDeclares.Mula.key = 0
+        End Try
+    End Function
+
+    <Fact>
+    Sub ConfigDFeMostraAsPastasDerivaXMLEWSDaSaidaRecusaPastaInexistenteEGrava()
+        Assert.True(Login("admin", "admin"))
+        Dim antes = DBSQL.Funcs.DTReturn(Nothing, "Select * From DocsEConfig", Nothing).Rows(0)
+        Dim pasta = Path.Combine(Path.GetTempPath(), "fiscaldoc-cfg-" & Guid.NewGuid.ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(pasta)
+        Try
+            Using f As New AGE.ConfigDFe
+                f.Show(MainWindow())
+                Assert.Equal(antes("PastaSaidaNFe").ToString, f.Controls("PastaSaidaNFe").Text)
+                Assert.Equal(antes("PastaSaidaNFe").ToString & "XML\", f.Controls("XMLNFe").Text)
+                Assert.Equal(CInt(antes("TentativasNFe")).ToString, f.Controls("TentativasNFe").Text)
+                Assert.Equal(CInt(antes("SalvarBDNFe")) <> 0, CType(f.Controls("SalvarBDNFe"), CheckBox).Checked)
+                ' A folder that does not exist is refused and the field keeps what it had.
+                Assert.Equal({"Pasta não encontrada."}, Sai(f, "PastaSaidaNFe", Path.Combine(pasta, "nenhuma")))
+                Assert.Equal(antes("PastaSaidaNFe").ToString, f.Controls("PastaSaidaNFe").Text)
+                ' The output folder gives the XML and web-service folders, with one trailing separator.
+                Assert.Empty(Sai(f, "PastaSaidaNFe", pasta & "\\"))
+                Assert.Equal(pasta & "\", f.Controls("PastaSaidaNFe").Text)
+                Assert.Equal(pasta & "\XML\", f.Controls("XMLNFe").Text)
+                Assert.Equal(pasta & "\WS\", f.Controls("WSNFe").Text)
+                Assert.Empty(Sai(f, "PastaSaidaMDFe", pasta))
+                Assert.Equal(pasta & "\WS\", f.Controls("WSMDFe").Text)
+                Sai(f, "TentativasNFe", "7")
+                CType(f.Controls("SalvarArqNFe"), CheckBox).Checked = Not CType(f.Controls("SalvarArqNFe"), CheckBox).Checked
+                Dim arq = CType(f.Controls("SalvarArqNFe"), CheckBox).Checked
+                Assert.Equal({"Configurações gravadas com sucesso."}, Mensagens(Sub() Chama(f, "TeclasAcao", Keys.F5)))
+                Dim depois = DBSQL.Funcs.DTReturn(Nothing, "Select * From DocsEConfig", Nothing)
+                Assert.Equal(1, depois.Rows.Count)
+                Assert.Equal(pasta & "\", depois.Rows(0)("PastaSaidaNFe").ToString)
+                Assert.Equal(pasta & "\", depois.Rows(0)("PastaSaidaMDFe").ToString)
+                Assert.Equal(7, CInt(depois.Rows(0)("TentativasNFe")))
+                Assert.Equal(If(arq, 1, 0), CInt(depois.Rows(0)("SalvarArqNFe")))
+                Assert.Equal(antes("PastaEntradaNFe").ToString, depois.Rows(0)("PastaEntradaNFe").ToString)
+                Assert.Equal(CInt(antes("PCorrecaoNFe")), CInt(depois.Rows(0)("PCorrecaoNFe")))
+            End Using
+        Finally
+            Using c As New SqlClient.SqlCommand("Update DocsEConfig Set PastaSaidaNFe=@p0, PastaSaidaMDFe=@p1, TentativasNFe=@p2, SalvarArqNFe=@p3", ETL.Global.SQLConnect)
+                c.Parameters.AddWithValue("@p0", antes("PastaSaidaNFe")) : c.Parameters.AddWithValue("@p1", antes("PastaSaidaMDFe"))
+                c.Parameters.AddWithValue("@p2", antes("TentativasNFe")) : c.Parameters.AddWithValue("@p3", antes("SalvarArqNFe"))
+                c.ExecuteNonQuery()
+            End Using
+            Directory.Delete(pasta, True)
+        End Try
+    End Sub
+
 End Class

@@ -278,3 +278,14 @@ CREATE TABLE NFEntrada (
     CONSTRAINT PK_NFEntrada PRIMARY KEY (ComprovanteChave)
 )
 GO
+
+-- ConfigDFe: the single DocsEConfig row on the screen; the XML and web-service folders follow the
+-- output folder (the engines write there).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'ConfigDFe', N'1', N'Configuração dos documentos fiscais eletrônicos', N'Select Top 1 PastaConfigNFe, PastaSaidaNFe, Concat(PastaSaidaNFe, ''XML\'') XMLNFe, Concat(PastaSaidaNFe, ''WS\'') WSNFe, PastaEntradaNFe, LogPathNFe,
+ VersaoLayoutNFe, NFeAmbiente, LogNivelNFe, TimeOutNFe, TentativasNFe, IntTentativasNFe, WaitConsultaRetNFe, PCancelamentoNFe, PCorrecaoNFe,
+ ValidarEsquemaNFe, ConexaoSeguraNFe, ViewWSNFe, SalvarWSNFe, SalvarArqNFe, SalvarBDNFe,
+ PastaSaidaMDFe, Concat(PastaSaidaMDFe, ''XML\'') XMLMDFe, Concat(PastaSaidaMDFe, ''WS\'') WSMDFe, LogPathMDFe, VersaoMDFe, VersaoManualMDFe,
+ LogNivelMDFe, TentativasMDFe, IntTentativasMDFe, WaitConsultaRetMDFe, ViewWSMDFe, SalvarWSMDFe, SalvarArqMDFe, SalvarBDMDFe,
+ TimeOut, ValidarEsquema, SSLType, SSLCryptLib, SSLHttpLib, SSLXmlSignLib From DocsEConfig', N'')
+GO
