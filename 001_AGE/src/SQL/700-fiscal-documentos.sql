@@ -65,7 +65,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'FATVendas', N'pedido', N'Pedido a faturar com cliente, entrega, transporte e plano de pagamento', N'Select PV.Serie, PV.PedidoNr, PV.PVendaNr, PV.MovimentoNr, IsNull(PV.FinalidadeNr, 1) FinalidadeNr, PV.OperacaoNr, PV.UsoNr,
  PV.ColaboradorNr, C.Colaborador, IsNull(C.NomeCurto, C.Colaborador) NomeCurto, Replace(Replace(Replace(C.CNPJCPF, ''.'', ''''), ''/'', ''''), ''-'', '''') DCNPJCPF,
  C.IERG, C.Emails EMails, Cast(C.ContribuinteICMS As int) Contribuinte, C.STProtocolo, 0 Suspenso, 0 UsaPrecoCusto, 0 EPedidoCliente,
- IsNull(M.UF, '''') UFA, IsNull(M.Pais, '''') Pais, C.CRTNr CRTANr, Case When IsNull(C.ZFMALC, '''') = '''' Then 0 Else 1 End ZF,
+ IsNull(M.UF, '''') UFA, IsNull(M.Pais, '''') Pais, C.CRTNr CRTANr, EP.CRTRNr, Case When IsNull(C.ZFMALC, '''') = '''' Then 0 Else 1 End ZF,
  RU.UFIBGE cUFR, R.MunIBGE cMunFG, Case When IsNull(M.Pais, '''') <> IsNull(R.Pais, '''') Then 3 When IsNull(M.UF, '''') = IsNull(R.UF, '''') Then 1 Else 2 End Destino,
  Case When C.ContribuinteICMS = 1 Then 0 Else 1 End indFinal,
  Concat(E.Logradouro, '' '', E.Endereco) DxLgr, C.Numeroc Dnro, C.Complementoc DxCpl, E.Bairro DxBairro, M.MunIBGE DcMun, M.Municipio DxMun, Format(E.CEP, ''00000000'') DCEP, C.Fone Dfone,
@@ -119,7 +119,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Cast(IT.ADesconto As decimal(9, 2)) ADesconto, Cast(IT.ADescontoNC As decimal(9, 2)) ADescontoNC, Cast(0 As decimal(18, 4)) VDesconto, Cast(0 As decimal(18, 4)) VDescontoNC, Cast(0 As decimal(18, 2)) tDesconto,
  Cast(IsNull(IT.Comissao, 0) As decimal(9, 2)) Comissao, Cast(IsNull(IT.Comissaog, 0) As decimal(9, 2)) Comissaog, Cast(IsNull(IT.Comissaop, 0) As decimal(9, 2)) Comissaop,
  IsNull(IT.IndTot, 1) IndTot, PD.Origem OrigemNr, IsNull(PE.Fabricadopor, 0) FabricadoPor, @UFA UFA,
- OP.OperacaoNr, OP.Operacao, US.UsoNr, US.Uso, CF.CFOP, Cast(Concat(CF.Grupo, CF.Codigo) As int) CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
+ OP.OperacaoNr, OP.Operacao, US.UsoNr, US.Uso, CF.CFOP, Cast(NullIf(Concat(CF.Grupo, CF.Codigo), '''') As int) CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
  IsNull(CF.DTICMS, 0) DTICMS, IsNull(CF.DTIPI, 0) DTIPI, IsNull(CF.DTST, 0) DTST, IsNull(CF.DTPIS, 0) DTPIS, IsNull(CF.DTCOFINS, 0) DTCOFINS, IsNull(CF.DTFCP, 0) DTFCP, IsNull(CF.DIFALTem, 0) DTDifal,
  IsNull(CF.ICMSIPI, 0) ICMSIPI, Cast(IsNull(CF.APIS, 0) As decimal(9, 4)) APIS, Cast(IsNull(CF.ACOFINS, 0) As decimal(9, 4)) ACOFINS,
  PD.IPICodigo, IsNull(PD.TPAIPI, IsNull(TX.TPAIPI, ''%'')) TPAIPI, Cast(IsNull(PD.IPI, IsNull(TX.AIPI, 0)) As decimal(9, 4)) AIPI,
@@ -240,4 +240,52 @@ CREATE TABLE NFEInutilizada (
 GO
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'InutilizaSeqNFe', N'1', N'Faixas inutilizadas da empresa', N'Select Serie, NumIni, NumFim, Justificativa, Modelo From NFEInutilizada Where PVendaNr = @PVendaNr Order By Cadastrado', N'PVendaNr')
+GO
+
+-- NF-e addressed to the company (ConsultaDFe): the last NSU read from the authority per company
+-- (document 'NSU'), the kinds of the recipient's manifest (1 confirmation, 2 awareness, 3 unknown
+-- operation, 4 operation not performed), the entries already downloaded.
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (1, 0, 'NSU', 0, N'Último NSU da distribuição de DF-e', N'Fiscal')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'ConsultaDFe', N'nsu', N'Último NSU da empresa', N'Select Contador From Contadores Where PVendaNr = @PVendaNr And Doc = ''NSU''', N'PVendaNr'),
+(N'ConsultaDFe', N'entradas', N'NF-e de interesse já baixadas (@ISerie, @TSerie, @INF, @TNF: posições da chave)', N'Select NE.PVendaNr, NE.ComprovanteChave, NE.ComprovanteSerie, NE.ComprovanteNr, NE.ComprovanteDT, NE.ValorNF, NE.Colaborador, NE.CNPJCPF, NE.ComprovanteProtocolo,
+ NE.PedidoSerie, NE.PedidoNr, TL.Evento Manifestado, NE.Manifesto, Cast(Null As nvarchar(255)) MSGEvento, NE.Status,
+ Case When NE.Status = @Vinculado Then N''Vinculado'' When NE.Status Is Null Then N'''' Else N''Rejeitado'' End StatusX
+ From NFEntrada NE Left Join (Select 1 EventoNr, N''Confirmação da Operação'' Evento Union All Select 2, N''Ciência da Emissão'' Union All Select 3, N''Desconhecimento da Operação'' Union All Select 4, N''Operação não Realizada'') TL On TL.EventoNr = NE.Manifesto
+ Where NE.PVendaNr = @PVendaNr Order By NE.ComprovanteDT', N'PVendaNr'),
+(N'ConsultaDFe', N'evento', N'Manifestação pelo número', N'Select Evento From (Select 1 EventoNr, N''Confirmação da Operação'' Evento Union All Select 2, N''Ciência da Emissão'' Union All Select 3, N''Desconhecimento da Operação'' Union All Select 4, N''Operação não Realizada'') X Where EventoNr = @EventoNr', N'EventoNr'),
+(N'ConsultaDFe', N'eventos', N'Manifestações', N'Select EventoNr, Evento From (Select 1 EventoNr, N''Confirmação da Operação'' Evento Union All Select 2, N''Ciência da Emissão'' Union All Select 3, N''Desconhecimento da Operação'' Union All Select 4, N''Operação não Realizada'') X Order By EventoNr', N'Evento')
+GO
+
+-- Borrowed until 300-compras.sql holds it: the NF-e received by a company (purchase entries), as
+-- the recipient's manifest downloads them from the authority.
+CREATE TABLE NFEntrada (
+    PVendaNr int NOT NULL,
+    ComprovanteChave nvarchar(44) NOT NULL,
+    ComprovanteSerie nvarchar(5) NULL,
+    ComprovanteNr decimal(12, 0) NULL,
+    ComprovanteDT datetime NULL,
+    ValorNF decimal(18, 2) NULL,
+    Colaborador nvarchar(100) NULL,
+    CNPJCPF nvarchar(20) NULL,
+    ComprovanteProtocolo nvarchar(30) NULL,
+    ComprovanteXML nvarchar(max) NULL,
+    PedidoSerie nvarchar(5) NULL,
+    PedidoNr decimal(12, 2) NULL,
+    Manifesto int NULL,
+    Status int NULL,
+    CONSTRAINT PK_NFEntrada PRIMARY KEY (ComprovanteChave)
+)
+GO
+
+-- ConfigDFe: the single DocsEConfig row on the screen; the XML and web-service folders follow the
+-- output folder (the engines write there).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'ConfigDFe', N'1', N'Configuração dos documentos fiscais eletrônicos', N'Select Top 1 PastaConfigNFe, PastaSaidaNFe, Concat(PastaSaidaNFe, ''XML\'') XMLNFe, Concat(PastaSaidaNFe, ''WS\'') WSNFe, PastaEntradaNFe, LogPathNFe,
+ VersaoLayoutNFe, NFeAmbiente, LogNivelNFe, TimeOutNFe, TentativasNFe, IntTentativasNFe, WaitConsultaRetNFe, PCancelamentoNFe, PCorrecaoNFe,
+ ValidarEsquemaNFe, ConexaoSeguraNFe, ViewWSNFe, SalvarWSNFe, SalvarArqNFe, SalvarBDNFe,
+ PastaSaidaMDFe, Concat(PastaSaidaMDFe, ''XML\'') XMLMDFe, Concat(PastaSaidaMDFe, ''WS\'') WSMDFe, LogPathMDFe, VersaoMDFe, VersaoManualMDFe,
+ LogNivelMDFe, TentativasMDFe, IntTentativasMDFe, WaitConsultaRetMDFe, ViewWSMDFe, SalvarWSMDFe, SalvarArqMDFe, SalvarBDMDFe,
+ TimeOut, ValidarEsquema, SSLType, SSLCryptLib, SSLHttpLib, SSLXmlSignLib From DocsEConfig', N'')
 GO
