@@ -33,6 +33,26 @@ Public Class IntegracoesTests
         End While
     End Sub
 
+    ''' <summary>As Mensagens, also answering the boxes a task shows on its own thread while the window's thread waits for it.</summary>
+    Private Shared Function MensagensDeTarefa(acao As Action) As List(Of String)
+        Dim vistas As New List(Of String), caixas As New HashSet(Of Form)
+        Dim campo = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Using t As New Threading.Timer(Sub()
+                                           For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType.Name = "MessageBoxForm").ToList()
+                                               SyncLock caixas
+                                                   If Not caixas.Add(f) Then Continue For
+                                               End SyncLock
+                                               f.BeginInvoke(New Action(Sub()
+                                                                            SyncLock vistas : vistas.Add(f.GetType.GetField("msgbox_text", campo).GetValue(f)) : End SyncLock
+                                                                            f.DialogResult = DialogResult.OK
+                                                                        End Sub))
+                                           Next
+                                       End Sub, Nothing, 100, 100)
+            acao()
+        End Using
+        Return vistas
+    End Function
+
     ''' <summary>A UF and municipality of the stand-ins' data, inserted when the database lacks them; gives back a clean-up.</summary>
     Private Shared Function Municipio(uf As String, nome As String) As Action
         Assert.True(Login("admin", "admin"))
@@ -357,6 +377,65 @@ Public Class IntegracoesTests
             Next
             Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0; Delete From Cliente Where ColaboradorNr=@p1; Delete From Colaborador Where ColaboradorNr=@p1", prod, colab)
             Consulta("Delete From TabelaPreco Where TabelaPrecoNr=@p0; Delete From CFOPUso Where UsoNr=@p1; Delete From IndPres Where TransacaoNr=@p2", tabela, uso, transacao)
+            limpa()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub IntMercosImportaVendedoresParaAEquipePeloEmail()
+        Dim limpa = AppMercos()
+        Dim email = Unico("v") & "@empresa.example"
+        Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa, EMailC, EhEquipe, Vender) Values (@p0, N'Física', @p0, 1, 1); Select SCOPE_IDENTITY()", email)
+        Dim vendedor = "{""id"": @id, ""nome"": ""Vendedora"", ""email"": ""{0}"", ""telefone"": null, ""administrador"": true, ""excluido"": false, ""ultima_alteracao"": ""2026-01-10 08:00:00""}"
+        Dim ids = {RegistroMercos("usuarios", vendedor.Replace("{0}", email)), RegistroMercos("usuarios", vendedor.Replace("{0}", "x" & email))}
+        Try
+            Using f = AbreMercos()
+                Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Mensagens(Sub()
+                              Chama(f, "GetVendedores", Botao(f, "cmdVendedores"))
+                              Espera(Function() grade.Rows.Count > 0)
+                          End Sub)
+                Assert.True(Botao(f, "cmdImportar").Visible)
+                Assert.Empty(Mensagens(Sub() Chama(f, Botao(f, "cmdImportar").OnClick, Botao(f, "cmdImportar"))))
+                Assert.Equal({ids(0), "True"}, {Consulta("Select EqIDWWW From Colaborador Where ColaboradorNr=@p0", colab).ToString, Consulta("Select EqAdmWWW From Colaborador Where ColaboradorNr=@p0", colab).ToString})
+                Dim linha = Function(id As String) grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("id").Value.ToString = id)
+                Assert.True(CBool(linha(ids(0)).Cells("Importado").Value))
+                Assert.Equal($"AGE - EMail x{email}, não encontrado.", linha(ids(1)).Cells("msg").Value)
+            End Using
+        Finally
+            For Each id In ids : File.Delete(Path.Combine(PastaMercos, "usuarios", id & ".json")) : Next
+            Consulta("Delete From Colaborador Where ColaboradorNr=@p0", colab)
+            limpa()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub IntMercosCriaOsCamposExtrasEOStatusIntegradoUmaVez()
+        Dim limpa = AppMercos()
+        Dim apaga = Sub()
+                        For Each recurso In {"campos_extras_pedido", "status_customizados"}
+                            For Each j In RegistrosMercos(recurso).Where(Function(x) {"PrevisaoEntrega", "PedidoCliente", "Integrado"}.Contains(x("nome").ToString))
+                                File.Delete(Path.Combine(PastaMercos, recurso, j("id").ToString & ".json"))
+                            Next
+                        Next
+                    End Sub
+        apaga()
+        Try
+            Using f = AbreMercos()
+                Assert.Equal({"Campo(s) inserido(s)" & vbCr & "PrevisaoEntrega,PedidoCliente"}, Mensagens(Sub() Chama(f, "CustomExtras", Botao(f, "cmdExtras"))))
+                Assert.Equal({"0", "1"}, RegistrosMercos("campos_extras_pedido").OrderBy(Function(j) j("nome").ToString, StringComparer.Ordinal).Select(Function(j) j("tipo").ToString))
+                Assert.Equal({"Campos já existem no Mercos"}, Mensagens(Sub() Chama(f, "CustomExtras", Botao(f, "cmdExtras"))))
+
+                Assert.Equal({"Status 'Integrado' gravado com sucesso", "Nenhum Status foi inserido"}, MensagensDeTarefa(Sub() Chama(f, "CustomIntegrado", Botao(f, "cmdIntegrado"))))
+                Dim status = RegistrosMercos("status_customizados").Single(Function(j) j("nome").ToString = "Integrado")
+                Assert.Equal(status("id").ToString, Consulta("Select Integrado From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'"))
+                Consulta("Update WebAPI Set Integrado=NULL Where PVendaNr=1 And Aplicacao='Mercos'")
+                Assert.Equal({"Status 'Integrado' gravado com sucesso", "Status atualizado no AGE"}, Mensagens(Sub() Chama(f, "CustomIntegrado", Botao(f, "cmdIntegrado"))))
+                Assert.Equal(status("id").ToString, Consulta("Select Integrado From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'"))
+                Assert.Single(RegistrosMercos("status_customizados").Where(Function(j) j("nome").ToString = "Integrado"))
+            End Using
+        Finally
+            apaga()
             limpa()
         End Try
     End Sub
