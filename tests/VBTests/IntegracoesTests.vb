@@ -439,4 +439,86 @@ Public Class IntegracoesTests
             limpa()
         End Try
     End Sub
+
+    ''' <summary>A web service answering each request with the next status of its list.</summary>
+    Private Class Respostas
+        Inherits Net.Http.HttpMessageHandler
+        Friend ReadOnly Pedidos As New List(Of String)
+        Private ReadOnly status As Queue(Of Integer)
+        Sub New(ParamArray s() As Integer)
+            status = New Queue(Of Integer)(s)
+        End Sub
+        Protected Overrides Function SendAsync(request As Net.Http.HttpRequestMessage, cancellationToken As Threading.CancellationToken) As Task(Of Net.Http.HttpResponseMessage)
+            Pedidos.Add(request.Method.Method & " " & request.Content.ReadAsStringAsync().Result)
+            Return Task.FromResult(New Net.Http.HttpResponseMessage(CType(status.Dequeue, Net.HttpStatusCode)))
+        End Function
+    End Class
+
+    <Fact>
+    Sub WebAPIRepeteOPedidoLimitadoOuSemRespostaENaoORecusado()
+        Dim servico As New Respostas(429, 504, 201)
+        Using c As New Net.Http.HttpClient(servico)
+            Dim r = Galdenix.WebAPI.SendAsync(c, "POST", "http://mercos.example/api/v1/produtos", "{""nome"":""X""}").Result
+            Assert.Equal(201, CInt(r.StatusCode))
+            Assert.Equal({"POST {""nome"":""X""}", "POST {""nome"":""X""}", "POST {""nome"":""X""}"}, servico.Pedidos)
+        End Using
+        servico = New Respostas(412, 201)
+        Using c As New Net.Http.HttpClient(servico)
+            Assert.Equal(412, CInt(Galdenix.WebAPI.SendAsync(c, "PUT", "http://mercos.example/api/v1/produtos/1", "{}").Result.StatusCode))
+            Assert.Single(servico.Pedidos)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub IntMercosExportaTabelaDePreco()
+        Dim limpa = AppMercos()
+        Dim nome = Unico("Tabela ")
+        Dim nr = Consulta("Insert Into TabelaPreco (Tabela) Values (@p0); Select SCOPE_IDENTITY()", nome)
+        Try
+            Using f = AbreMercos()
+                Assert.Empty(Exporta(f, "cmdTabelas", "nome", nome))
+                Dim t = RegistrosMercos("tabelas_preco").Single(Function(j) j("nome").ToString = nome)
+                Assert.Equal({"P", "0", "0", "False"}, {"tipo", "acrescimo", "desconto", "excluido"}.Select(Function(k) t(k).ToString))
+                Assert.Equal(t("id").ToString, Consulta("Select IDWWW From TabelaPreco Where TabelaPrecoNr=@p0", nr))
+            End Using
+        Finally
+            For Each j In RegistrosMercos("tabelas_preco").Where(Function(x) x("nome").ToString = nome)
+                File.Delete(Path.Combine(PastaMercos, "tabelas_preco", j("id").ToString & ".json"))
+            Next
+            Consulta("Delete From TabelaPreco Where TabelaPrecoNr=@p0", nr)
+            limpa()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub IntMercosExportaAImagemDoProdutoEAvisaOSemImagem()
+        Dim limpa = AppMercos()
+        Dim codigos = {Unico("MI"), Unico("MI")}
+        Dim nrs = codigos.Select(Function(c) Consulta("Insert Into Produto (Codigo, Produto) Values (@p0, @p0); Select SCOPE_IDENTITY()", c)).ToList
+        For i = 0 To 1 : Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, IDWWW) Values (1, @p0, @p1)", nrs(i), (700000 + i).ToString) : Next
+        ' The folder of parameter 5500 ("Imagens") under the folder the program runs in.
+        Dim imagem = Path.Combine(Environment.CurrentDirectory, "Imagens", codigos(0) & ".png")
+        Dim novaPasta = Not Directory.Exists(Path.GetDirectoryName(imagem))
+        Directory.CreateDirectory(Path.GetDirectoryName(imagem))
+        File.WriteAllBytes(imagem, {137, 80, 78, 71, 13, 10, 26, 10})
+        Try
+            Using f = AbreMercos()
+                Assert.Empty(Exporta(f, "cmdImagens", "codigo", codigos))
+                Dim img = RegistrosMercos("imagens_produto").Single(Function(j) j("produto_id").ToString = "700000")
+                Assert.Equal("iVBORw0KGgo=", img("imagem_base64").ToString)
+                Assert.Equal(img("id").ToString, Consulta("Select IDWWWImagem From ProdutoEmpresa Where PVendaNr=1 And ProdutoNr=@p0", nrs(0)))
+                Assert.False(RegistrosMercos("imagens_produto").Any(Function(j) j("produto_id").ToString = "700001"))
+                Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Assert.Equal("Sem Imagem (.jpg, .gif, .png)", grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("codigo").Value = codigos(1)).Cells("msg").Value)
+            End Using
+        Finally
+            File.Delete(imagem)
+            If novaPasta Then Directory.Delete(Path.GetDirectoryName(imagem))
+            For Each j In RegistrosMercos("imagens_produto").Where(Function(x) {"700000", "700001"}.Contains(x("produto_id").ToString))
+                File.Delete(Path.Combine(PastaMercos, "imagens_produto", j("id").ToString & ".json"))
+            Next
+            For Each nr In nrs : Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", nr) : Next
+            limpa()
+        End Try
+    End Sub
 End Class
