@@ -158,6 +158,7 @@ Public Class FincadTests
         tb.Text = texto
         AGE.AGEDeclares.Mula.key = Keys.Enter
         f.SelectNextControl(tb, True, True, False, True)
+        AGE.AGEDeclares.Mula.key = 0
         Return f.ActiveControl IsNot tb
     End Function
 
@@ -312,6 +313,134 @@ Public Class FincadTests
             For Each r As DataRow In antes.Rows
                 Consulta("Insert Into ContasPadrao (MovimentoNr, CTTransacaoNr, CTJuroMultaNr, CTDescontoNr, CTTaxaNr) Values (@p0, @p1, @p2, @p3, @p4)", r("MovimentoNr"), r("CTTransacaoNr"), r("CTJuroMultaNr"), r("CTDescontoNr"), r("CTTaxaNr"))
             Next
+        End Try
+    End Sub
+    Private Shared Function Celula(f As Form, linha As Integer, coluna As String, texto As String) As List(Of String)
+        Dim g As MeGrid.Grid = f.Controls.Find("dgdados", True).First
+        g.Focus()
+        g.CurrentCell = g(coluna, linha)
+        If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+        Assert.True(g.EditingControl IsNot Nothing, coluna)
+        g.EditingControl.Text = texto
+        Return Mensagens(Sub() OGrid.Funcs.ExecValidating(CType(g.EditingControl, DataGridViewTextBoxEditingControl), Keys.Tab))
+    End Function
+
+    <Fact>
+    Sub FeriadosCalendarioComDoisFeriadosEDuplicado()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("Cal"), copia = Unico("Cal")
+        Try
+            Using f = Abre(New AGE.Feriados)
+                Digita(f, "Calendario", nome)
+                Assert.Empty(Celula(f, 0, "Dia", "25122030"))
+                Assert.Empty(Celula(f, 0, "Feriado", "Natal"))
+                Assert.Equal({"Dia já informado"}, Celula(f, 1, "Dia", "25122030"))
+                Assert.Empty(Celula(f, 1, "Dia", "01012031"))
+                Assert.Empty(Celula(f, 1, "Feriado", "Ano Novo"))
+                Dim msgs = Mensagens(Sub() Chama(f, "UPDateForm"))
+                Dim nr = Consulta("Select CalendarioNr From Feriado Where Calendario=@p0", nome)
+                Assert.Equal({"Calendário gravado com o número " & nr & "."}, msgs)
+                Assert.Equal(New Date(2030, 12, 25), CDate(Consulta("Select Dia From FeriadoItem Where CalendarioNr=@p0 And Feriado='Natal'", nr)))
+                Assert.True(Digita(f, "CalendarioNr", nr.ToString))
+                Assert.Equal(nome, f.Controls("Calendario").Text)
+                Dim g As DataGridView = f.Controls("dgdados")
+                Assert.Equal({"25/12/2030", "01/01/2031", ""}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("Dia").FormattedValue.ToString).ToArray)
+                Using popup As New Form, confirma As New Galdenix.Button, novo As New TextBox With {.Name = "NewValue", .Text = copia}
+                    popup.Controls.AddRange({confirma, novo})
+                    Assert.Equal({"Calendário gravado com o número " & (CInt(nr) + 1) & "."}, Mensagens(Sub() Chama(f, "DuplicaCalendario", confirma)))
+                End Using
+            End Using
+            Assert.Equal(2, CInt(Consulta("Select Count(*) From FeriadoItem I Inner Join Feriado F On F.CalendarioNr=I.CalendarioNr Where F.Calendario=@p0", copia)))
+        Finally
+            Consulta("Delete I From FeriadoItem I Inner Join Feriado F On F.CalendarioNr=I.CalendarioNr Where F.Calendario In (@p0, @p1); Delete From Feriado Where Calendario In (@p0, @p1)", nome, copia)
+        End Try
+    End Sub
+
+    Private Shared ReadOnly PastaMercos As String = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mercos")
+
+    ''' <summary>A plan of three monthly instalments, the first 30 days after the document, a weekend
+    ''' due date moved to the Monday after, 30% and 30% on the first two: saved from the screen, it
+    ''' splits a document into 300, 300 and 400; edited to one instalment the split is locked; in use
+    ''' it is not deleted; its deletion reaches the company's Mercos.</summary>
+    <Fact>
+    Sub PlanoPagtoTresParcelasComRateioEmUsoNaoExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim plano = "T" & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpper
+        Dim nr = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber"))
+        Dim idMercos = New Random().Next(100000, 999999).ToString
+        Try
+            Using f = Abre(New AGE.PlanoPagto)
+                Dim grade = CType(f.Controls("FGrade"), DataGridView)
+                Valida(f, "Plano", plano)
+                Valida(f, "Descricao", "Três parcelas")
+                Valida(f, "Ocorrencias", "3")
+                Valida(f, "Qtde", "1")
+                Valida(f, "Unidade", "Mês")
+                Valida(f, "ParcelaP", "30")
+                Valida(f, "UnidadePP", "Dia")
+                Assert.True(Valida(f, "FDS", "1"))
+                Assert.Equal("Posterga", f.Controls("DFDS").Text)
+                Valida(f, "DiaSemana", "9")
+                Assert.Equal("", f.Controls("DiaSemana").Text)
+                Assert.Equal({"Rateio deve ser menor ou igual 100%."}, Mensagens(Sub() Valida(f, "Rateio", "50,50")))
+                Valida(f, "Rateio", "30,30")
+                f.ActiveControl = f.Controls("Juros")
+                Assert.True(Chama(f, "VDUPDate"))
+                Assert.Equal(1, Chama(f, "UPDateForm"))
+                Assert.Equal("", f.Controls("Descricao").Text)
+                Dim linha = grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("Plano").Value.ToString = plano)
+                Assert.Equal("Posterga", linha.Cells("DFDS").FormattedValue)
+
+                Dim dtPlano = New AGE.AGETables.GetTables().DTReturn("Select * From PlanoPagto Where Plano='" & plano & "'", Nothing, Nothing, False, False, True)
+                Assert.Equal("3|1|Mês|30|Dia|1|30,30", String.Join("|", {"Ocorrencias", "Qtde", "Unidade", "ParcelaP", "UnidadePP", "FDS", "Rateio"}.Select(Function(c) dtPlano.Rows(0)(c).ToString)))
+                Dim doc As New DataTable
+                doc.Columns.Add("ComprovanteVL", GetType(Decimal)) : doc.Columns.Add("ComprovanteDT", GetType(Date))
+                doc.Rows.Add(1000D, #1/6/2026#)
+                Dim parcelas As New DataTable
+                For Each c In {"Parcela", "Vencimento", "Valor"} : parcelas.Columns.Add(c) : Next
+                Call New AGE.Financeira.Parcelas().BoomParcelas(parcelas, doc.Rows(0), dtPlano.Rows(0))
+                Assert.Equal({"1 05/02/2026 300,00", "2 05/03/2026 300,00", "3 06/04/2026 400,00"},
+                             parcelas.Rows.Cast(Of DataRow).Select(Function(r) r("Parcela") & " " & CDate(r("Vencimento")).ToString("dd/MM/yyyy") & " " & CDec(r("Valor")).ToString("N2")).ToArray)
+
+                Valida(f, "Plano", plano)
+                Assert.Equal("Três parcelas", f.Controls("Descricao").Text)
+                Assert.Equal("30,30", f.Controls("Rateio").Text)
+                Valida(f, "Ocorrencias", "1")
+                Assert.True(CType(f.Controls("Rateio"), TextBox).ReadOnly)
+                Assert.Equal("", f.Controls("Rateio").Text)
+                f.ActiveControl = f.Controls("Juros")
+                Assert.Equal(1, Chama(f, "UPDateForm"))
+                Assert.Equal("1|", Consulta("Select Concat(Ocorrencias,'|',IsNull(Rateio,'')) From PlanoPagto Where Plano=@p0", plano))
+
+                Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, Plano) Values (@p0, 1, 1, @p1)", nr, plano)
+                grade.CurrentCell = grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("Plano").Value.ToString = plano).Cells("Plano")
+                Chama(f, "FGrade_DoubleClick", grade, EventArgs.Empty)
+                Assert.Equal({"Deseja realmente excluir o Plano?", "Plano usado na conta a receber nº " & nr & "."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Consulta("Delete From Receber Where ReceberNr=@p0", nr)
+            End Using
+            ' Exported to the company's Mercos (the integrations' stand-in), its deletion marks it deleted there.
+            MainWindow().Controls("CallFunctions").Text = "1"
+            Dim tokenApp = AGE.AUTIOSQL.Codpwds("app-teste")
+            MainWindow().Controls("CallFunctions").Text = "1"
+            Dim tokenEmpresa = AGE.AUTIOSQL.Codpwds("empresa-teste")
+            Consulta("Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'; Insert Into WebAPI (PVendaNr, Aplicacao, URL, AToken, CToken) Values (1, 'Mercos', @p0, @p1, @p2)", AGE.My.Settings.URLMercos, tokenApp, tokenEmpresa)
+            Directory.CreateDirectory(Path.Combine(PastaMercos, "condicoes_pagamento"))
+            File.WriteAllText(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json"), "{""id"": " & idMercos & ", ""nome"": """ & plano & """, ""excluido"": false}")
+            Consulta("Update PlanoPagto Set IDWWW=@p0 Where Plano=@p1", idMercos, plano)
+            Using f = Abre(New AGE.PlanoPagto)
+                Dim grade = CType(f.Controls("FGrade"), DataGridView)
+                grade.CurrentCell = grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("Plano").Value.ToString = plano).Cells("Plano")
+                Chama(f, "FGrade_DoubleClick", grade, EventArgs.Empty)
+                Assert.Equal({"Deseja realmente excluir o Plano?", "Plano excluído."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.DoesNotContain(grade.Rows.Cast(Of DataGridViewRow), Function(r) r.Cells("Plano").Value.ToString = plano)
+            End Using
+            Assert.Null(Consulta("Select Plano From PlanoPagto Where Plano=@p0", plano))
+            Dim registro = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json")))
+            Assert.True(CBool(registro("excluido")))
+            Assert.Equal(plano, registro("nome").ToString)
+        Finally
+            Consulta("Delete From Receber Where ReceberNr=@p0; Delete From PlanoPagto Where Plano=@p1; Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'", nr, plano)
+            File.Delete(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json"))
         End Try
     End Sub
 End Class

@@ -23,6 +23,8 @@ CREATE TABLE ProdutoEmpresa (
     NivelServico decimal(9, 4) NULL,
     TempoReposicao int NULL,
     TempoEReposicao int NULL,
+    -- Bought by the company (the purchase order's product look-up takes HCompra = 1).
+    HCompra int NOT NULL CONSTRAINT DF_ProdutoEmpresa_HCompra DEFAULT (1),
     CDC nvarchar(20) NULL,
     LocalNrE int NULL,
     LocalNrS int NULL,
@@ -31,6 +33,8 @@ CREATE TABLE ProdutoEmpresa (
     Suspenso bit NOT NULL CONSTRAINT DF_ProdutoEmpresa_Suspenso DEFAULT (0),
     -- Sold by the company (the sales order's product look-up takes HVenda = 1).
     HVenda int NOT NULL CONSTRAINT DF_ProdutoEmpresa_HVenda DEFAULT (1),
+    -- The markup table the product's price comes from (Markup, 200-vendas.sql; its delete checks it).
+    MarkupNr int NULL,
     IDWWW nvarchar(60) NULL,
     DTWWW datetime NULL,
     -- The product's image in the Mercos store (Integração Mercos, Exportar Imagens).
@@ -310,6 +314,10 @@ GO
 CREATE TABLE Rotas (
     RotaNr int IDENTITY(1,1) NOT NULL,
     Rota nvarchar(60) NOT NULL,
+    PontoPartida nvarchar(100) NULL,
+    URLRota nvarchar(500) NULL,
+    Percurso int NULL,
+    FreteMin decimal(18, 2) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
@@ -334,12 +342,6 @@ GO
 
 -- Borrowed until 210-logistica.sql holds it.
 CREATE TABLE ContratoVItem (Serie int NOT NULL, ContratoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
-GO
-
--- Borrowed until 300-compras.sql holds them (TabelaPrecoNr: the price table a purchase order uses, checked before a table is deleted).
-CREATE TABLE PedidoCompra (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, PVendaNr int NULL, ColaboradorNr int NULL, CompradorNr int NULL, cCodLog int NULL, eCodLog int NULL, rCodLog int NULL, CDCNr int NULL, FormaPagtoNr int NULL, TransacaoNr int NULL, DTRecebimento datetime NULL, TabelaPrecoNr int NULL, CONSTRAINT PK_PedidoCompra PRIMARY KEY CLUSTERED (Serie, PedidoNr))
-GO
-CREATE TABLE PedidoCItem (Serie nvarchar(10) NOT NULL, PedidoNr decimal(18, 0) NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL, Inspecao int NULL, Inspecionado int NULL)
 GO
 
 -- Stored queries of the Cadastros screens (Consulta = what the control's Get/Browse names as query,
@@ -463,4 +465,14 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Veiculo', 'colaboradores', N'Transportadoras', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', ''),
 ('Veiculo', 'chapaveiculo', N'Veículo da transportadora', N'Select UF, Renavam, TpRod, TpCar, Tara, CapKG, CapM3 From Veiculos Where ColaboradorNr=:ColaboradorNr: And ChapaVeiculo=:ChapaVeiculo:', 'ColaboradorNr,ChapaVeiculo'),
 ('Veiculo', 'veiculos', N'Veículos da transportadora', N'Select ChapaVeiculo, UF, Renavam From Veiculos Where ColaboradorNr=:ColaboradorNr: Order By ChapaVeiculo', 'ColaboradorNr')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Rota', 'rota', N'Rota', N'Select RotaNr, PontoPartida, URLRota, Percurso, FreteMin From Rotas Where Rota=:Rota:', 'Rota'),
+('Rota', 'rotas', N'Rotas', N'Select Rota, RotaNr From Rotas Where Rota Like :Rota:_% Order By Rota', 'Rota'),
+('Rota', 'pais', N'País com UFs', N'Select Top 1 Pais From UFS Where Pais=:Pais:', 'Pais'),
+('Rota', 'paises', N'Países das UFs', N'Select Distinct Pais From UFS Where Pais Like :Pais:_% Order By Pais', 'Pais'),
+('Rota', 'uf', N'UF do país', N'Select UF From UFS Where Pais=:Pais: And UF=:UF:', 'Pais,UF'),
+('Rota', 'ufs', N'UFs do país', N'Select UF, Descricao From UFS Where Pais=:Pais: And UF Like :UF:_% Order By UF', 'Pais,UF'),
+('Rota', 'municipio', N'Município da UF', N'Select MunicipioNr From Municipio Where Pais=:Pais: And UF=:UF: And Municipio=:Municipio:', 'Pais,UF,Municipio'),
+('Rota', 'municipios', N'Municípios da UF', N'Select Municipio, MunicipioNr From Municipio Where Pais=:Pais: And UF=:UF: And Municipio Like :Municipio:_% Order By Municipio', 'Pais,UF,Municipio')
 GO

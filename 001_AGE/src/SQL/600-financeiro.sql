@@ -308,6 +308,10 @@ CREATE TABLE Pagar (
     ContaContabilNr int NULL,
     EFiscal int NULL,
     Recorrente int NULL,
+    -- Purchasing (issue 15): the payable of a purchase order (FATCompras) notes its plan's number of
+    -- installments and that it settles no commission (TComissao 0).
+    Ocorrencias int NULL,
+    TComissao int NULL,
     Cancelado int NOT NULL CONSTRAINT DF_Pagar_Cancelado DEFAULT (0),
     UserCad int NULL,
     Cadastrado datetime NULL,
@@ -376,8 +380,8 @@ INSERT INTO Comprovantes (ComprovanteTP, Comprovante, apelido, TituloTP) VALUES 
 GO
 
 -- Numbers of receivables, payables and bank operations.
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao) VALUES (0, 0, 'Receber', 1, N'Contas a Receber'),
-    (0, 0, 'Pagar', 1, N'Contas a Pagar'), (0, 0, 'OPBancariaNr', 1, N'Operações Bancárias')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 0, 'Receber', 1, N'Contas a Receber', N'3'),
+    (0, 0, 'Pagar', 1, N'Contas a Pagar', N'3'), (0, 0, 'OPBancariaNr', 1, N'Operações Bancárias', N'3')
 GO
 -- Per-button rights the finance screens read (drAcesso(<button>)), given to the administrator.
 INSERT INTO Aplicacao (APL, Modulo, Rotina, Form, Button) VALUES ('AGE', N'Financeiro', N'Contas a Receber', N'Receber', N'cmdBaixarS'),
@@ -588,4 +592,98 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONPara
 ('Conciliacao', '15', N'Lançamentos compensados da conta de [De] a [Ate]', N'M.Lancamento>=@De And M.OPCompensacao>0', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
 ('Conciliacao', '23', N'Lançamentos a compensar da conta de [De] a [Ate]', N'M.Lancamento>=@De And M.OPCompensacao=0', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M'),
 ('Conciliacao', '31', N'Lançamentos todos da conta de [De] a [Ate]', N'M.Lancamento>=@De And 1=1', 'BancoContaNr,De,Ate', N'{"layout":"GRConciliacao","header":"Conciliação - [Banco] / [ContaBancaria] de [De] a [Ate]","fixedcol":"OPBancariaNr","rowtotal":1,"colresize":"Historico","xorder":",OPBancariaNr","botoeira":"Compensar,Estornar,Historico,Saldo,Fechar,Excel"}', 'M')
+GO
+
+-- Stored queries of the payables desk (Pagadoria): look-ups and the searches (Numero = sum of the filled filters'
+-- qnumber: company 1, supplier 2, from 4, until 8; then the view: A to pay, P paid) over the template T; [Periodo] is
+-- the date the search runs on (Vencimento or Emissao).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo) VALUES
+('Pagadoria', 'PVendaNr', N'Empresa', N'Select PVenda From PVenda Where PVendaNr=@PVendaNr', 'PVendaNr', NULL, NULL),
+('Pagadoria', 'BrwPVenda', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVenda', '', NULL, NULL),
+('Pagadoria', 'ColaboradorNr', N'Fornecedor', N'Select Colaborador From Colaborador Where ColaboradorNr=@ColaboradorNr', 'ColaboradorNr', NULL, NULL),
+('Pagadoria', 'BrwColaborador', N'Fornecedores', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', '', NULL, NULL),
+('Pagadoria', 'T', N'Títulos a pagar (modelo)', N'Select PT.PagarNr, PT.Parcela, PT.TituloNr, Concat(T.TituloAP, '' '', PT.TituloNr) Titulox, P.PVendaNr, P.Referencia, C.Colaborador, PT.Emissao, PT.Vencimento, PT.Valor, IsNull(PT.OutrosAcrescimos,0) OutrosAcrescimos, IsNull(PT.Abatimento,0) Abatimento, IsNull(PT.Multa,0) Multa, IsNull(PT.JuroDia,0) JuroDia, IsNull(PT.Descontopg,0) DescontoPG, IsNull(PT.DiasLimite,0) DiasLimite, PT.Valor+IsNull(PT.OutrosAcrescimos,0)-IsNull(PT.Abatimento,0) vlReceber, IsNull(PT.vMulta,0) vMulta, IsNull(PT.vJuroDia,0) vJuroDia, IsNull(PT.vDesconto,0) vDesconto, IsNull(PT.ValorRecebido,0) ValorRecebido, PT.RecebidoEm, Cast(IsNull(PT.PagtoAprovado,0) As bit) PagtoAprovado, U.Usuario AprovadoPor, PT.AprovadoEm, PT.FormaPagtoNr, FP.FormaPagto, PT.BancoContaNr, BC.ContaBancaria, PT.Complemento, Cast(IsNull(PT.EProtesto,0) As bit) EProtesto
+ From PGTitulos PT Inner Join Pagar P On P.PagarNr=PT.PagarNr Left Join Titulos T On T.TituloTP=PT.TituloTP Left Join Colaborador C On C.ColaboradorNr=P.ColaboradorNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr=PT.FormaPagtoNr Left Join BancoConta BC On BC.BancoContaNr=PT.BancoContaNr Left Join Usuarios U On U.UsuarioNr=PT.AprovadoPor
+ Where P.PVendaNr=@PVendaNr And IsNull(P.Cancelado,0)=0 And :Wherex: Order By PT.Vencimento, PT.PagarNr, PT.Parcela', '', NULL, NULL),
+('Pagadoria', '1_A', N'Títulos a pagar da empresa', N'PT.RecebidoEm Is Null', 'PVendaNr', N'{"layout":"GRPagadoria","header":"Títulos a pagar - [PVenda]","fixedcol":"Titulox","rowtotal":1,"colresize":"Colaborador","callfunction":"spancolumns","xorder":",PagarNr","botoeira":"Baixar,Aprovar,Reprovar,Excel"}', 'T'),
+('Pagadoria', '3_A', N'Títulos a pagar da empresa - [Colaborador]', N'PT.RecebidoEm Is Null And P.ColaboradorNr=@ColaboradorNr', 'PVendaNr,ColaboradorNr', N'{"layout":"GRPagadoria","header":"Títulos a pagar - [PVenda] - [Colaborador]","fixedcol":"Titulox","rowtotal":1,"colresize":"Colaborador","callfunction":"spancolumns","xorder":",PagarNr","botoeira":"Baixar,Aprovar,Reprovar,Excel"}', 'T'),
+('Pagadoria', '13_A', N'Títulos a pagar da empresa - [De] a [Ate]', N'PT.RecebidoEm Is Null And PT.[Periodo] Between @De And @Ate', 'PVendaNr,De,Ate', N'{"layout":"GRPagadoria","header":"Títulos a pagar - [PVenda] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"colresize":"Colaborador","callfunction":"spancolumns","xorder":",PagarNr","botoeira":"Baixar,Aprovar,Reprovar,Excel"}', 'T'),
+('Pagadoria', '15_A', N'Títulos a pagar da empresa - [Colaborador] - [De] a [Ate]', N'PT.RecebidoEm Is Null And P.ColaboradorNr=@ColaboradorNr And PT.[Periodo] Between @De And @Ate', 'PVendaNr,ColaboradorNr,De,Ate', N'{"layout":"GRPagadoria","header":"Títulos a pagar - [PVenda] - [Colaborador] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"colresize":"Colaborador","callfunction":"spancolumns","xorder":",PagarNr","botoeira":"Baixar,Aprovar,Reprovar,Excel"}', 'T'),
+('Pagadoria', '1_P', N'Títulos pagos da empresa', N'Not PT.RecebidoEm Is Null', 'PVendaNr', N'{"layout":"GRPagadoria","header":"Títulos pagos - [PVenda]","fixedcol":"Titulox","rowtotal":1,"colresize":"Colaborador","callfunction":"spancolumns","xorder":",PagarNr","botoeira":"Excel"}', 'T'),
+('Pagadoria', '3_P', N'Títulos pagos da empresa - [Colaborador]', N'Not PT.RecebidoEm Is Null And P.ColaboradorNr=@ColaboradorNr', 'PVendaNr,ColaboradorNr', N'{"layout":"GRPagadoria","header":"Títulos pagos - [PVenda] - [Colaborador]","fixedcol":"Titulox","rowtotal":1,"colresize":"Colaborador","callfunction":"spancolumns","xorder":",PagarNr","botoeira":"Excel"}', 'T'),
+('Pagadoria', '13_P', N'Títulos pagos da empresa - [De] a [Ate]', N'Not PT.RecebidoEm Is Null And PT.[Periodo] Between @De And @Ate', 'PVendaNr,De,Ate', N'{"layout":"GRPagadoria","header":"Títulos pagos - [PVenda] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"colresize":"Colaborador","callfunction":"spancolumns","xorder":",PagarNr","botoeira":"Excel"}', 'T'),
+('Pagadoria', '15_P', N'Títulos pagos da empresa - [Colaborador] - [De] a [Ate]', N'Not PT.RecebidoEm Is Null And P.ColaboradorNr=@ColaboradorNr And PT.[Periodo] Between @De And @Ate', 'PVendaNr,ColaboradorNr,De,Ate', N'{"layout":"GRPagadoria","header":"Títulos pagos - [PVenda] - [Colaborador] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"colresize":"Colaborador","callfunction":"spancolumns","xorder":",PagarNr","botoeira":"Excel"}', 'T')
+GO
+
+-- Stored queries of the collection desk (Cobranca): look-ups, the account a boleto is issued from with the engine's
+-- settings (ACBrBoleto.xml maps its columns), the title a boleto is built from, and the searches (Numero = sum of the
+-- filled filters' notify: company 1, customer 2, from 4, until 8; then the view: 1 to receive, 3 received, 7 all,
+-- 9 cancelled) over the template T. TituloNovo (Receber, Pagar) is the installment a settlement's balance copies.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo) VALUES
+('Cobranca', 'PVendaNr', N'Empresa', N'Select PVenda From PVenda Where PVendaNr=:PVendaNr:', 'PVendaNr', NULL, NULL),
+('Cobranca', 'BrwPVenda', N'Empresas', N'Select PVendaNr, PVenda From PVenda Order By PVenda', '', NULL, NULL),
+('Cobranca', 'ColaboradorNr', N'Cliente', N'Select Colaborador From Colaborador Where ColaboradorNr=:ColaboradorNr:', 'ColaboradorNr', NULL, NULL),
+('Cobranca', 'BrwColaborador', N'Clientes', N'Select ColaboradorNr, Colaborador From Colaborador Order By Colaborador', '', NULL, NULL),
+('Cobranca', 'BancoNrb', N'Banco do boleto', N'Select Banco Bancob From Banco Where BancoNr=:BancoNrb:', 'BancoNrb', NULL, NULL),
+('Cobranca', 'BrwBanco', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', '', NULL, NULL),
+('Cobranca', 'ContaBancariab', N'Conta do boleto e seus dados de cobrança', N'Select BC.BancoContaNr BancoContaNrb, IsNull(BC.BOFormaPagtoNr,-1) BOFormaPagtoNr, Right(Concat(''000'', BC.BancoNr),3) [Banco.Numero], BC.ContaBancaria [Conta.Conta], BC.Cedente [Cedente.Nome], BC.CNPJCedente [Cedente.CNPJCPF], BC.AgenciaNr [Cedente.Agencia], BC.AgenciaDV [Cedente.AgenciaDigito], BC.ContaBancaria [Cedente.Conta], BC.ContaDV [Cedente.ContaDigito], IsNull(BC.CodigoCedente, Concat(BC.AgenciaNr, BC.ContaBancaria)) [Cedente.CodigoCedente], BC.Convenio [Cedente.Convenio], BC.Carteira [Cedente.Carteira]
+ From BancoConta BC Where BC.BancoNr=:BancoNrb: And BC.ContaBancaria=:ContaBancariab:', 'BancoNrb,ContaBancariab', NULL, NULL),
+('Cobranca', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=:BancoNrb: Order By ContaBancaria', 'BancoNrb', NULL, NULL),
+('Cobranca', 'Boleto', N'Título e pagador de um boleto', N'Select RT.ReceberNr, RT.Parcela, R.PVendaNr, IsNull(BC.BancoNr,0) BancoNr, IsNull(RT.NossoNum,0) NossoNumero, IsNull(RT.Complemento, N''Não receber após 30 dias do vencimento.'') Mensagem, Concat(RT.ReceberNr, Right(Concat(''0000'', Cast(RT.Parcela*100 As int)),4)) nCodigoSeg, Concat(T.TituloAP, '' '', RT.TituloNr) [Titulo.NumeroDocumento], RT.Emissao [Titulo.DataDocumento], RT.Vencimento [Titulo.Vencimento], RT.Valor+IsNull(RT.OutrosAcrescimos,0)-IsNull(RT.Abatimento,0) [Titulo.ValorDocumento], Round(RT.Valor*IsNull(RT.JuroDia,0)/100,2) [Titulo.ValorMoraJuros], N''Pagável em qualquer banco até o vencimento'' [Titulo.LocalPagamento], C.Colaborador [Sacado.Nome], C.CNPJCPF [Sacado.CNPJCPF], C.EMailC [Sacado.Email], C.Numeroc [Sacado.Numero]
+ From RCTitulos RT Inner Join Receber R On R.ReceberNr=RT.ReceberNr Left Join BancoConta BC On BC.BancoContaNr=RT.BancoContaNr
+ Left Join Titulos T On T.TituloTP=RT.TituloTP Left Join Colaborador C On C.ColaboradorNr=R.ColaboradorNr
+ Where RT.ReceberNr=:ReceberNr: And RT.Parcela=:Parcela:', 'ReceberNr,Parcela', NULL, NULL),
+('Cobranca', 'T', N'Títulos a receber (modelo)', N'Select RT.ReceberNr, RT.Parcela, Concat(T.TituloAP, '' '', RT.TituloNr) Titulox, C.Colaborador, R.Referencia referencia, RT.Emissao, RT.Vencimento, RT.Valor, IsNull(RT.OutrosAcrescimos,0) OutrosAcrescimos, IsNull(RT.Abatimento,0) Abatimento, RT.Valor+IsNull(RT.OutrosAcrescimos,0)-IsNull(RT.Abatimento,0) vlReceber, FP.FormaPagto, RT.NossoNum, RT.RecebidoEm, IsNull(RT.ValorRecebido,0) ValorRecebido, R.PVendaNr, RT.FormaPagtoNr, BC.BancoNr, RT.BancoContaNr, BC.ContaBancaria, IsNull(C.EMailC,'''') EMails, IsNull(RT.Multa,0) Multa, IsNull(RT.JuroDia,0) JuroDia, IsNull(RT.Descontopg,0) DescontoPG, IsNull(RT.DiasLimite,0) DiasLimite, IsNull(RT.EProtesto,0) EProtesto, RT.OPBancariaNr
+ From RCTitulos RT Inner Join Receber R On R.ReceberNr=RT.ReceberNr Left Join Titulos T On T.TituloTP=RT.TituloTP Left Join Colaborador C On C.ColaboradorNr=R.ColaboradorNr
+ Left Join FormaPagto FP On FP.FormaPagtoNr=RT.FormaPagtoNr Left Join BancoConta BC On BC.BancoContaNr=RT.BancoContaNr
+ Where R.PVendaNr=:PVendaNr: And :Wherex: Order By :xorder:', '', NULL, NULL),
+('Cobranca', '1_1', N'Títulos a receber da empresa', N'RT.RecebidoEm Is Null And R.Cancelado=0', 'PVendaNr', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '3_1', N'Títulos a receber da empresa - [Colaborador]', N'RT.RecebidoEm Is Null And R.Cancelado=0 And R.ColaboradorNr=:ColaboradorNr:', 'PVendaNr,ColaboradorNr', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda] - [Colaborador]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '13_1', N'Títulos a receber da empresa - [De] a [Ate]', N'RT.RecebidoEm Is Null And R.Cancelado=0 And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '15_1', N'Títulos a receber da empresa - [Colaborador] - [De] a [Ate]', N'RT.RecebidoEm Is Null And R.Cancelado=0 And R.ColaboradorNr=:ColaboradorNr: And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,ColaboradorNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos a receber - [PVenda] - [Colaborador] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":true,"boleto":true,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '1_3', N'Títulos recebidos da empresa', N'Not RT.RecebidoEm Is Null', 'PVendaNr', N'{"layout":"CBAReceber","header":"Títulos recebidos - [PVenda]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.RecebidoEm, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '3_3', N'Títulos recebidos da empresa - [Colaborador]', N'Not RT.RecebidoEm Is Null And R.ColaboradorNr=:ColaboradorNr:', 'PVendaNr,ColaboradorNr', N'{"layout":"CBAReceber","header":"Títulos recebidos - [PVenda] - [Colaborador]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.RecebidoEm, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '13_3', N'Títulos recebidos da empresa - [De] a [Ate]', N'Not RT.RecebidoEm Is Null And RT.RecebidoEm Between :De: And :Ate:', 'PVendaNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos recebidos - [PVenda] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.RecebidoEm, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '15_3', N'Títulos recebidos da empresa - [Colaborador] - [De] a [Ate]', N'Not RT.RecebidoEm Is Null And R.ColaboradorNr=:ColaboradorNr: And RT.RecebidoEm Between :De: And :Ate:', 'PVendaNr,ColaboradorNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos recebidos - [PVenda] - [Colaborador] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.RecebidoEm, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '1_7', N'Títulos em geral da empresa', N'1=1', 'PVendaNr', N'{"layout":"CBAReceber","header":"Títulos em geral - [PVenda]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '3_7', N'Títulos em geral da empresa - [Colaborador]', N'1=1 And R.ColaboradorNr=:ColaboradorNr:', 'PVendaNr,ColaboradorNr', N'{"layout":"CBAReceber","header":"Títulos em geral - [PVenda] - [Colaborador]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '13_7', N'Títulos em geral da empresa - [De] a [Ate]', N'1=1 And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos em geral - [PVenda] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '15_7', N'Títulos em geral da empresa - [Colaborador] - [De] a [Ate]', N'1=1 And R.ColaboradorNr=:ColaboradorNr: And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,ColaboradorNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos em geral - [PVenda] - [Colaborador] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '1_9', N'Títulos cancelados da empresa', N'R.Cancelado<>0', 'PVendaNr', N'{"layout":"CBAReceber","header":"Títulos cancelados - [PVenda]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '3_9', N'Títulos cancelados da empresa - [Colaborador]', N'R.Cancelado<>0 And R.ColaboradorNr=:ColaboradorNr:', 'PVendaNr,ColaboradorNr', N'{"layout":"CBAReceber","header":"Títulos cancelados - [PVenda] - [Colaborador]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '13_9', N'Títulos cancelados da empresa - [De] a [Ate]', N'R.Cancelado<>0 And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos cancelados - [PVenda] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T'),
+('Cobranca', '15_9', N'Títulos cancelados da empresa - [Colaborador] - [De] a [Ate]', N'R.Cancelado<>0 And R.ColaboradorNr=:ColaboradorNr: And RT.Vencimento Between :De: And :Ate:', 'PVendaNr,ColaboradorNr,De,Ate', N'{"layout":"CBAReceber","header":"Títulos cancelados - [PVenda] - [Colaborador] - [De] a [Ate]","fixedcol":"Titulox","rowtotal":1,"baixa":false,"boleto":false,"acordo":false,"protesto":false,"report":"","xorder":"RT.Vencimento, RT.ReceberNr, RT.Parcela"}', 'T')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Receber', 'TituloNovo', N'Parcela que o saldo de uma baixa copia', N'Select * From RCTitulos Where ReceberNr=:ReceberNr: And Parcela=:Parcela:', 'ReceberNr,Parcela'),
+('Pagar', 'TituloNovo', N'Parcela que o saldo de uma baixa copia', N'Select * From PGTitulos Where PagarNr=:PagarNr: And Parcela=:Parcela:', 'PagarNr,Parcela')
+GO
+-- The folder of the boletos and CNAB files (4000): remittances go to <folder>\CNABREM\<bank>\<account>\<yyyy-m>.
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
+(4000, 0, '', N'Pasta dos boletos e arquivos CNAB', 'String', N'Financeiro')
+GO
+
+-- Stored queries of the bank return screen (CNABRetorno): look-ups, the title of a nosso número, the bank movement a
+-- receipt or fee posts and the account balances they change (a pending fee counts in Emitidos, as a debit); the
+-- statements break the line after their first word, as GetQuery hands out no text holding 'insert ' or 'update '.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('CNABRetorno', 'BancoNr', N'Banco', N'Select Banco From Banco Where BancoNr=:BancoNr:', 'BancoNr'),
+('CNABRetorno', 'BrwBanco', N'Bancos', N'Select BancoNr, Banco From Banco Order By BancoNr', ''),
+('CNABRetorno', 'ContaBancaria', N'Conta bancária, sua operação de tarifa e conta contábil',
+ N'Select BancoContaNr, OperacaoTR, ContaContabilNr From BancoConta Where BancoNr=:BancoNr: And ContaBancaria=:ContaBancaria:', 'BancoNr,ContaBancaria'),
+('CNABRetorno', 'BrwConta', N'Contas do banco', N'Select ContaBancaria, AgenciaNr, Tipo From BancoConta Where BancoNr=:BancoNr: Order By ContaBancaria', 'BancoNr'),
+('CNABRetorno', 'ACNossoNumero', N'Título do nosso número na conta', N'Select Concat(T.TituloAP, '' '', RT.TituloNr) Titulo, C.Colaborador, RT.Vencimento, RT.Valor, RT.Valor+IsNull(RT.OutrosAcrescimos,0)-IsNull(RT.Abatimento,0) ValorReceber, RT.ReceberNr, RT.Parcela, RT.Complemento complemento, R.PVendaNr, P.PVenda, RT.ArqRet, RT.RecebidoEm RecebidoEmx, R.Cancelado
+ From RCTitulos RT Inner Join Receber R On R.ReceberNr=RT.ReceberNr Left Join Titulos T On T.TituloTP=RT.TituloTP
+ Left Join Colaborador C On C.ColaboradorNr=R.ColaboradorNr Left Join PVenda P On P.PVendaNr=R.PVendaNr
+ Where RT.BancoContaNr=:BancoContaNr: And RT.NossoNum=:NossoNumero:', ''),
+('CNABRetorno', 'InsBancoMV', N'Lançamento bancário do recebimento ou da tarifa', N'Insert
+Into BancoMV (OPBancariaNr, OPOrigem, BancoContaNr, PVendaNr, OperacaoTP, DC, Valor, Lancamento, Vencimento, Compensacao, OPCompensacao, Favorecido, Historico, FormaPagtoNr, FormaPagtoDoc, ContaContabilNr, Cadastrado, UserCad)
+ Values (:OPBancariaNr:, :OPOrigem:, :BancoContaNr:, :PVendaNr:, :OperacaoTP:, :DC:, :Valor:, :Lancamento:, :Vencimento:, :Compensacao:, :OPCompensacao:, :Favorecido:, :Historico:, :FormaPagtoNr:, :FormaPagtoDoc:, :ContaContabilNr:, :StringAudit:)', ''),
+('BancoConta', 'UPEmitConta', N'Tarifa a compensar nos emitidos da conta', N'UPDate
+BancoConta Set Emitidos=IsNull(Emitidos,0)-(:valor:) Where BancoContaNr=:bancocontanr:', ''),
+('BancoConta', 'UPSaldoConta', N'Valor no saldo da conta', N'UPDate
+BancoConta Set Saldo=IsNull(Saldo,0)+(:valor:) Where BancoContaNr=:bancocontanr:', ''),
+('BancoConta', 'UPVincConta', N'Valor a compensar no vinculado da conta', N'UPDate
+BancoConta Set Vinculado=IsNull(Vinculado,0)+(:valor:) Where BancoContaNr=:bancocontanr:', '')
 GO

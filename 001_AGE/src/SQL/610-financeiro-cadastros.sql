@@ -81,6 +81,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('ContasPadrao', '16', 'Contas - Taxa', 'Select ContaContabil PCTaxa,Descricao PCTaxaD From PlanoConta Where Plano=''0'' And ContaContabil Like @PCTaxa Order By ContaContabil', 'PCTaxa'),
 ('ContasPadrao', '17', 'Contas padrão gravadas', 'Select RC.CTTransacaoNr RCTransacaoNr,RCTransacao.ContaContabil RCTransacao,RCTransacao.Descricao RCTransacaoD,RC.CTJuroMultaNr RCJuroMultaNr,RCJuroMulta.ContaContabil RCJuroMulta,RCJuroMulta.Descricao RCJuroMultaD,RC.CTDescontoNr RCDescontoNr,RCDesconto.ContaContabil RCDesconto,RCDesconto.Descricao RCDescontoD,RC.CTTaxaNr RCTaxaNr,RCTaxa.ContaContabil RCTaxa,RCTaxa.Descricao RCTaxaD,PC.CTTransacaoNr PCTransacaoNr,PCTransacao.ContaContabil PCTransacao,PCTransacao.Descricao PCTransacaoD,PC.CTJuroMultaNr PCJuroMultaNr,PCJuroMulta.ContaContabil PCJuroMulta,PCJuroMulta.Descricao PCJuroMultaD,PC.CTDescontoNr PCDescontoNr,PCDesconto.ContaContabil PCDesconto,PCDesconto.Descricao PCDescontoD,PC.CTTaxaNr PCTaxaNr,PCTaxa.ContaContabil PCTaxa,PCTaxa.Descricao PCTaxaD From (Select 1 Um) X Left Join ContasPadrao RC On RC.MovimentoNr=1 Left Join PlanoConta RCTransacao On RCTransacao.ContaContabilNr=RC.CTTransacaoNr Left Join PlanoConta RCJuroMulta On RCJuroMulta.ContaContabilNr=RC.CTJuroMultaNr Left Join PlanoConta RCDesconto On RCDesconto.ContaContabilNr=RC.CTDescontoNr Left Join PlanoConta RCTaxa On RCTaxa.ContaContabilNr=RC.CTTaxaNr Left Join ContasPadrao PC On PC.MovimentoNr=2 Left Join PlanoConta PCTransacao On PCTransacao.ContaContabilNr=PC.CTTransacaoNr Left Join PlanoConta PCJuroMulta On PCJuroMulta.ContaContabilNr=PC.CTJuroMultaNr Left Join PlanoConta PCDesconto On PCDesconto.ContaContabilNr=PC.CTDescontoNr Left Join PlanoConta PCTaxa On PCTaxa.ContaContabilNr=PC.CTTaxaNr', '')
 GO
+-- Feriados: the calendar by its number (get) and the list of calendars (browse).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Feriados', '1', 'Calendário', 'Select Calendario From Feriado Where CalendarioNr=@CalendarioNr', 'CalendarioNr'),
+('Feriados', '2', 'Calendários', 'Select CalendarioNr,Calendario From Feriado Order By Calendario', '')
+GO
 -- The annual budget of a company's accounts, by month (Budget screen, grbudget).
 CREATE TABLE Budget (
     PVendaNr int NOT NULL,
@@ -124,4 +129,21 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Projeto', '6', 'Centro de custo', 'Select CDCNr,DSCDC From CDC Where CDC=@CDC And Suspenso=0', 'CDC'),
 ('Projeto', '7', 'Lista de centros de custo', 'Select CDC,DSCDC From CDC Where CDC Like @CDC And Suspenso=0 Order By CDC', 'CDC'),
 ('Projeto', '8', 'Lista de usuários', 'Select UsuarioNr ResponsavelNr,Nome Responsavel From Usuarios Where Excluido=0 Order By Nome', '')
+GO
+
+-- PlanoPagto's lookups (1-3: the codes' descriptions, TableList DiaSemana, vencimentofds, skip), the
+-- time units (4: Unidade/UnidadePP; the instalment code reads the first letter: D day, S week,
+-- M month, A year), the code lists (5-7) and the checks before deleting a plan.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('PlanoPagto', '1', 'Dia da semana', 'Select Descricao DDiaSemana From TableList Where Nome=''DiaSemana'' And Codigo=@DiaSemana', 'DiaSemana'),
+('PlanoPagto', '2', 'Vencimento no fim de semana', 'Select Descricao DFDS From TableList Where Nome=''vencimentofds'' And Codigo=@FDS', 'FDS'),
+('PlanoPagto', '3', 'Contagem fora do período', 'Select Descricao DSkip From TableList Where Nome=''skip'' And Codigo=@Skip', 'Skip'),
+('PlanoPagto', '4', 'Unidades de tempo', 'Select Descricao Unidade,Codigo Valor From TableList Where Nome=''UnidadeTempo'' Order By Codigo', ''),
+('PlanoPagto', '5', 'Dias da semana', 'Select Cast(Codigo As Int) DiaSemana,Descricao DDiaSemana From TableList Where Nome=''DiaSemana'' Order By Codigo', ''),
+('PlanoPagto', '6', 'Vencimentos no fim de semana', 'Select Cast(Codigo As Int) FDS,Descricao DFDS From TableList Where Nome=''vencimentofds'' Order By Codigo', ''),
+('PlanoPagto', '7', 'Contagens fora do período', 'Select Cast(Codigo As Int) Skip,Descricao DSkip From TableList Where Nome=''skip'' Order By Codigo', ''),
+('PlanoPagto', 'Delete', 'Exclusão de plano de pagamento', CONCAT('Select Top 1 Cast(PedidoNr As Int) PedidoNr From PedidoVenda Where Plano=:parg:', CHAR(13), CHAR(10), 'Plano usado no pedido nº :PedidoNr:.', CHAR(13), CHAR(10),
+ 'Select Top 1 ReceberNr From Receber Where Plano=:parg:', CHAR(13), CHAR(10), 'Plano usado na conta a receber nº :ReceberNr:.', CHAR(13), CHAR(10),
+ 'Select Top 1 PagarNr From Pagar Where Plano=:parg:', CHAR(13), CHAR(10), 'Plano usado na conta a pagar nº :PagarNr:.', CHAR(13), CHAR(10),
+ 'Delete From PlanoPagto Where Plano=:pargdel:', CHAR(13), CHAR(10), 'Plano excluído.', CHAR(13), CHAR(10), 'Não foi possível excluir o plano.'), '')
 GO

@@ -304,8 +304,14 @@ CREATE TABLE DocsEConfig (
     TentativasNFe int NOT NULL CONSTRAINT DF_DocsEConfig_TentativasNFe DEFAULT (5),
     TentativasMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_TentativasMDFe DEFAULT (5),
     PCancelamentoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCancelamentoNFe DEFAULT (24),
-    PCorrecaoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCorrecaoNFe DEFAULT (720)
+    PCorrecaoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCorrecaoNFe DEFAULT (720),
+    -- The DF-e environment (issue 20): 1 production, 2 homologation.
+    NFeAmbiente int NOT NULL CONSTRAINT DF_DocsEConfig_NFeAmbiente DEFAULT (2)
 )
+GO
+-- The DF-e settings (issue 20): folders under the program folder, homologation environment.
+INSERT INTO DocsEConfig (PastaConfigNFe, PastaSaidaNFe, PastaEntradaNFe, LogPathNFe, PastaSaidaMDFe, LogPathMDFe, VersaoLayoutNFe, VersaoMDFe, VersaoManualMDFe)
+VALUES ('DFe\', 'DFe\NFe\', 'DFe\NFeEntrada\', 'DFe\Log\', 'DFe\MDFe\', 'DFe\Log\', '4.00', '3.00', '3.00')
 GO
 
 -- The states (UFS, 100-cadastros.sql).
@@ -342,6 +348,13 @@ INSERT INTO TableList (Nome, Codigo, Descricao) VALUES
 ('NFEventoAcao', '3', N'Encerrar documento'), ('NFEventoAcao', '4', N'Incluir condutor'), ('NFEventoAcao', '5', N'Manifestação do destinatário'),
 ('Recursos', '1', N'Máquina'), ('Recursos', '2', N'Mão de obra'),
 ('RespParalisacao', '1', 'Empresa'), ('RespParalisacao', '2', 'Cliente'), ('RespParalisacao', '3', 'Terceiros'),
+-- Payment plans (PlanoPagto): day of the week, a due date on a weekend (1 the Monday after, 2 the
+-- Friday before), the count starting after the week/fortnight/month, the time units (first letter read).
+('DiaSemana', '1', N'Domingo'), ('DiaSemana', '2', N'Segunda'), ('DiaSemana', '3', N'Terça'), ('DiaSemana', '4', N'Quarta'),
+('DiaSemana', '5', N'Quinta'), ('DiaSemana', '6', N'Sexta'), ('DiaSemana', '7', N'Sábado'),
+('vencimentofds', '1', N'Posterga'), ('vencimentofds', '2', N'Antecipa'),
+('skip', '1', N'Semana'), ('skip', '2', N'Quinzena'), ('skip', '3', N'Mês'),
+('UnidadeTempo', '1', N'Dia'), ('UnidadeTempo', '2', N'Semana'), ('UnidadeTempo', '3', N'Mês'), ('UnidadeTempo', '4', N'Ano'),
 -- Product groups (Produto.GrupoNr): 0 has no consumption unit, 3 is packaging weight in a
 -- structure, 9 (services) has no unit content.
 ('ProdGrupo', '0', N'Mercadoria para Revenda'), ('ProdGrupo', '1', N'Matéria-Prima'), ('ProdGrupo', '2', N'Produto Acabado'),
@@ -501,12 +514,4 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('SEFAZRetornos', 'evento', N'Documentos', N'Select Descricao Evento,Cast(Codigo As Int) EventoNr From TableList Where Nome=''DFeEvento'' Order By Codigo', 'Evento'),
 ('SEFAZRetornos', '1', N'Documento pelo número', N'Select Descricao Evento From TableList Where Nome=''DFeEvento'' And Codigo=:EventoNr:', 'EventoNr'),
 ('SEFAZRetornos', 'status', N'Situações da NF-e', N'Select Descricao Status,Cast(Codigo As Int) StatusNr From TableList Where Nome=''NFStatus'' Order By Cast(Codigo As Int)', 'Status')
-GO
--- Borrowed until 700-fiscal-documentos.sql holds it: the events documents registered.
-CREATE TABLE NFEventos (
-    PVendaNr int NOT NULL,
-    ComprovanteSerie nvarchar(10) NULL,
-    ComprovanteNr decimal(18, 0) NULL,
-    Evento nvarchar(10) NULL
-)
 GO
