@@ -521,4 +521,36 @@ Public Class IntegracoesTests
             limpa()
         End Try
     End Sub
+
+    <Fact>
+    Sub IntegracoesResumeOsDocumentosDoMovimentoPorOperacaoUsoEMes()
+        Assert.True(Login("admin", "admin"))
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", Unico("Uso "))
+        Dim nr = New Random().Next(100000, 900000)
+        Dim docs = {("2019-01-05", 100, 100D), ("2019-01-20", 150, 50D), ("2019-02-03", 100, 30D), ("2019-01-10", 101, 999D)}
+        For i = 0 To docs.Length - 1
+            Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, OperacaoNr, UsoNr, ComprovanteNr, ComprovanteStatus, ComprovanteDT, VMercadoria, VFiscal) Values (77, @p0, 1, 1, 1, @p1, @p0, @p2, @p3, @p4, @p4)",
+                     nr + i, uso, docs(i).Item2, CDate(docs(i).Item1), docs(i).Item3)
+        Next
+        Try
+            Using f = Abre(Of AGE.Integracoes)()
+                Assert.Equal({"Necessário informar 'Movimento'"}, Mensagens(Sub() Chama(f, "GetPesquisa", Botao(f, "cmdPesquisar"))))
+                Assert.True(Digita(f, "ES", "Sa"))
+                Assert.Equal("Saída", f.Controls.Find("ES", True)(0).Text)
+                Assert.True(Digita(f, "EmissaoDe", "01/01/2019"))
+                Assert.True(Digita(f, "EmissaoAte", "28/02/2019"))
+                CType(f.Controls.Find("agMes", True)(0), Galdenix.Check).Checked = True
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", Botao(f, "cmdPesquisar"))))
+                Assert.Equal("1000M", f.Controls.Find("PesquisaNr", True)(0).Text)
+                Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Dim linhas = grade.Rows.Cast(Of DataGridViewRow).Where(Function(r) r.Cells("Uso").Value.ToString.StartsWith("Uso ")).
+                    Select(Function(r) $"{r.Cells("Operacao").Value}|{r.Cells("Periodo").Value}|{r.Cells("Documentos").Value}|{CInt(r.Cells("VFiscal").Value)}").ToList
+                Assert.Equal({"Venda|2019-01|2|150", "Venda|2019-02|1|30"}, linhas)
+                Dim total = CType(f.Controls.Find("dgHeader", True)(0), DataGridView).Rows(0)
+                Assert.Equal({3D, 180D}, {CDec(total.Cells("Documentos").Value), CDec(total.Cells("VFiscal").Value)})
+            End Using
+        Finally
+            Consulta("Delete From PedidoVenda Where Serie=77 And PedidoNr Between @p0 And @p1; Delete From CFOPUso Where UsoNr=@p2", nr, nr + 10, uso)
+        End Try
+    End Sub
 End Class

@@ -65,3 +65,38 @@ GO
 INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo)
 SELECT 5500, 0, N'Imagens', N'Pasta das imagens dos produtos (<código>.jpg, .gif ou .png)', 'String', N'Integrações' WHERE NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 5500 AND PVendaNr = 0)
 GO
+
+-- Exportações e Importações (Integracoes): the movement and company look-ups and the summary of the
+-- movement's documents (invoiced sales and returns, purchase invoices) by operation and use, for a
+-- period, for the exchange with outside software. Its searches are stored under GestaoNF (the
+-- screen asks them so): the number is the sum of the notify weights of the filled filters
+-- (movement 1000, company 1) and the letter of the grouping (D day, W week, M month, A year).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'Integracoes', N'empresa', N'Empresa', N'Select PVenda From PVenda Where PVendaNr = @PVendaNr', N'PVendaNr'),
+(N'Integracoes', N'movimento', N'Movimento', N'Select Descricao ES, Cast(Codigo As int) MovimentoNr From TableList Where Nome = ''movimentos'' And Descricao Like Concat(@ES, ''%'') Order By Codigo', N'ES'),
+(N'Integracoes', N'movimentos', N'Movimentos', N'Select Descricao ES, Cast(Codigo As int) MovimentoNr From TableList Where Nome = ''movimentos'' Order By Codigo', N'')
+GO
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam)
+SELECT N'GestaoNF', Concat(1000 + E.b, G.s), Concat(N'Exportações e Importações: documentos por operação e uso', G.t),
+ Concat(N'Select D.Operacao, D.Uso, D.Periodo, Cast(Count(*) As int) Documentos, Sum(D.VMercadoria) VMercadoria, Sum(D.VICMS) VICMS, Sum(D.VIPI) VIPI, Sum(D.VFiscal) VFiscal
+ From (Select ', G.p, N' Periodo, X.* From (
+  Select PV.PVendaNr, PV.MovimentoNr, PV.ComprovanteDT, IsNull(OP.Operacao, N'''') Operacao, IsNull(U.Uso, N'''') Uso, IsNull(PV.VMercadoria, 0) VMercadoria, IsNull(PV.VICMS, 0) VICMS, IsNull(PV.VIPI, 0) VIPI, IsNull(PV.VFiscal, 0) VFiscal
+  From PedidoVenda PV Left Join OperacaoCVP OP On OP.MovimentoNr = PV.MovimentoNr And OP.OperacaoNr = PV.OperacaoNr Left Join CFOPUso U On U.UsoNr = PV.UsoNr
+  Where PV.ComprovanteNr Is Not Null And IsNull(PV.ComprovanteStatus, 0) In (100, 150)
+  Union All
+  Select PC.PVendaNr, PC.MovimentoNr, PC.ComprovanteDT, IsNull(OP.Operacao, N''''), IsNull(U.Uso, N''''), IsNull(PC.VMercadoria, 0), IsNull(PC.VICMS, 0), IsNull(PC.VIPI, 0), IsNull(PC.VFiscal, 0)
+  From PedidoCompra PC Left Join OperacaoCVP OP On OP.MovimentoNr = PC.MovimentoNr And OP.OperacaoNr = PC.OperacaoNr Left Join CFOPUso U On U.UsoNr = PC.UsoNr
+  Where PC.ComprovanteNr Is Not Null) X
+  Where X.MovimentoNr = @MovimentoNr', Case When E.b = 1 Then N' And X.PVendaNr = @PVendaNr' Else N'' End, N'
+   And (@EmissaoDe Is Null Or X.ComprovanteDT >= @EmissaoDe) And (@EmissaoAte Is Null Or X.ComprovanteDT < DateAdd(day, 1, @EmissaoAte))) D
+ Group By D.Operacao, D.Uso, D.Periodo Order By D.Operacao, D.Uso, D.Periodo'),
+ N'MovimentoNr,EmissaoDe,EmissaoAte,PVendaNr',
+ Concat(N'{"layout":"GRIntegracoes","header":"Documentos de [ES]', Case When E.b = 1 Then N' - [PVenda]' Else N'' End, G.t,
+  N'","fixedcol":"Operacao","colresize":"Operacao","rowtotal":1}')
+FROM (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (
+ SELECT N'' s, N'Cast(N'''' As nvarchar(10))' p, N'' t UNION ALL
+ SELECT N'D', N'Format(X.ComprovanteDT, ''yyyy-MM-dd'')', N' por dia' UNION ALL
+ SELECT N'W', N'Concat(Year(X.ComprovanteDT), ''-S'', Right(Concat(''0'', DatePart(week, X.ComprovanteDT)), 2))', N' por semana' UNION ALL
+ SELECT N'M', N'Format(X.ComprovanteDT, ''yyyy-MM'')', N' por mês' UNION ALL
+ SELECT N'A', N'Format(X.ComprovanteDT, ''yyyy'')', N' por ano') G
+GO
