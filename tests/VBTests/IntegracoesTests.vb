@@ -33,6 +33,26 @@ Public Class IntegracoesTests
         End While
     End Sub
 
+    ''' <summary>As Mensagens, also answering the boxes a task shows on its own thread while the window's thread waits for it.</summary>
+    Private Shared Function MensagensDeTarefa(acao As Action) As List(Of String)
+        Dim vistas As New List(Of String), caixas As New HashSet(Of Form)
+        Dim campo = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Using t As New Threading.Timer(Sub()
+                                           For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType.Name = "MessageBoxForm").ToList()
+                                               SyncLock caixas
+                                                   If Not caixas.Add(f) Then Continue For
+                                               End SyncLock
+                                               f.BeginInvoke(New Action(Sub()
+                                                                            SyncLock vistas : vistas.Add(f.GetType.GetField("msgbox_text", campo).GetValue(f)) : End SyncLock
+                                                                            f.DialogResult = DialogResult.OK
+                                                                        End Sub))
+                                           Next
+                                       End Sub, Nothing, 100, 100)
+            acao()
+        End Using
+        Return vistas
+    End Function
+
     ''' <summary>A UF and municipality of the stand-ins' data, inserted when the database lacks them; gives back a clean-up.</summary>
     Private Shared Function Municipio(uf As String, nome As String) As Action
         Assert.True(Login("admin", "admin"))
@@ -358,6 +378,179 @@ Public Class IntegracoesTests
             Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0; Delete From Cliente Where ColaboradorNr=@p1; Delete From Colaborador Where ColaboradorNr=@p1", prod, colab)
             Consulta("Delete From TabelaPreco Where TabelaPrecoNr=@p0; Delete From CFOPUso Where UsoNr=@p1; Delete From IndPres Where TransacaoNr=@p2", tabela, uso, transacao)
             limpa()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub IntMercosImportaVendedoresParaAEquipePeloEmail()
+        Dim limpa = AppMercos()
+        Dim email = Unico("v") & "@empresa.example"
+        Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa, EMailC, EhEquipe, Vender) Values (@p0, N'Física', @p0, 1, 1); Select SCOPE_IDENTITY()", email)
+        Dim vendedor = "{""id"": @id, ""nome"": ""Vendedora"", ""email"": ""{0}"", ""telefone"": null, ""administrador"": true, ""excluido"": false, ""ultima_alteracao"": ""2026-01-10 08:00:00""}"
+        Dim ids = {RegistroMercos("usuarios", vendedor.Replace("{0}", email)), RegistroMercos("usuarios", vendedor.Replace("{0}", "x" & email))}
+        Try
+            Using f = AbreMercos()
+                Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Mensagens(Sub()
+                              Chama(f, "GetVendedores", Botao(f, "cmdVendedores"))
+                              Espera(Function() grade.Rows.Count > 0)
+                          End Sub)
+                Assert.True(Botao(f, "cmdImportar").Visible)
+                Assert.Empty(Mensagens(Sub() Chama(f, Botao(f, "cmdImportar").OnClick, Botao(f, "cmdImportar"))))
+                Assert.Equal({ids(0), "True"}, {Consulta("Select EqIDWWW From Colaborador Where ColaboradorNr=@p0", colab).ToString, Consulta("Select EqAdmWWW From Colaborador Where ColaboradorNr=@p0", colab).ToString})
+                Dim linha = Function(id As String) grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("id").Value.ToString = id)
+                Assert.True(CBool(linha(ids(0)).Cells("Importado").Value))
+                Assert.Equal($"AGE - EMail x{email}, não encontrado.", linha(ids(1)).Cells("msg").Value)
+            End Using
+        Finally
+            For Each id In ids : File.Delete(Path.Combine(PastaMercos, "usuarios", id & ".json")) : Next
+            Consulta("Delete From Colaborador Where ColaboradorNr=@p0", colab)
+            limpa()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub IntMercosCriaOsCamposExtrasEOStatusIntegradoUmaVez()
+        Dim limpa = AppMercos()
+        Dim apaga = Sub()
+                        For Each recurso In {"campos_extras_pedido", "status_customizados"}
+                            For Each j In RegistrosMercos(recurso).Where(Function(x) {"PrevisaoEntrega", "PedidoCliente", "Integrado"}.Contains(x("nome").ToString))
+                                File.Delete(Path.Combine(PastaMercos, recurso, j("id").ToString & ".json"))
+                            Next
+                        Next
+                    End Sub
+        apaga()
+        Try
+            Using f = AbreMercos()
+                Assert.Equal({"Campo(s) inserido(s)" & vbCr & "PrevisaoEntrega,PedidoCliente"}, Mensagens(Sub() Chama(f, "CustomExtras", Botao(f, "cmdExtras"))))
+                Assert.Equal({"0", "1"}, RegistrosMercos("campos_extras_pedido").OrderBy(Function(j) j("nome").ToString, StringComparer.Ordinal).Select(Function(j) j("tipo").ToString))
+                Assert.Equal({"Campos já existem no Mercos"}, Mensagens(Sub() Chama(f, "CustomExtras", Botao(f, "cmdExtras"))))
+
+                Assert.Equal({"Status 'Integrado' gravado com sucesso", "Nenhum Status foi inserido"}, MensagensDeTarefa(Sub() Chama(f, "CustomIntegrado", Botao(f, "cmdIntegrado"))))
+                Dim status = RegistrosMercos("status_customizados").Single(Function(j) j("nome").ToString = "Integrado")
+                Assert.Equal(status("id").ToString, Consulta("Select Integrado From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'"))
+                Consulta("Update WebAPI Set Integrado=NULL Where PVendaNr=1 And Aplicacao='Mercos'")
+                Assert.Equal({"Status 'Integrado' gravado com sucesso", "Status atualizado no AGE"}, Mensagens(Sub() Chama(f, "CustomIntegrado", Botao(f, "cmdIntegrado"))))
+                Assert.Equal(status("id").ToString, Consulta("Select Integrado From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'"))
+                Assert.Single(RegistrosMercos("status_customizados").Where(Function(j) j("nome").ToString = "Integrado"))
+            End Using
+        Finally
+            apaga()
+            limpa()
+        End Try
+    End Sub
+
+    ''' <summary>A web service answering each request with the next status of its list.</summary>
+    Private Class Respostas
+        Inherits Net.Http.HttpMessageHandler
+        Friend ReadOnly Pedidos As New List(Of String)
+        Private ReadOnly status As Queue(Of Integer)
+        Sub New(ParamArray s() As Integer)
+            status = New Queue(Of Integer)(s)
+        End Sub
+        Protected Overrides Function SendAsync(request As Net.Http.HttpRequestMessage, cancellationToken As Threading.CancellationToken) As Task(Of Net.Http.HttpResponseMessage)
+            Pedidos.Add(request.Method.Method & " " & request.Content.ReadAsStringAsync().Result)
+            Return Task.FromResult(New Net.Http.HttpResponseMessage(CType(status.Dequeue, Net.HttpStatusCode)))
+        End Function
+    End Class
+
+    <Fact>
+    Sub WebAPIRepeteOPedidoLimitadoOuSemRespostaENaoORecusado()
+        Dim servico As New Respostas(429, 504, 201)
+        Using c As New Net.Http.HttpClient(servico)
+            Dim r = Galdenix.WebAPI.SendAsync(c, "POST", "http://mercos.example/api/v1/produtos", "{""nome"":""X""}").Result
+            Assert.Equal(201, CInt(r.StatusCode))
+            Assert.Equal({"POST {""nome"":""X""}", "POST {""nome"":""X""}", "POST {""nome"":""X""}"}, servico.Pedidos)
+        End Using
+        servico = New Respostas(412, 201)
+        Using c As New Net.Http.HttpClient(servico)
+            Assert.Equal(412, CInt(Galdenix.WebAPI.SendAsync(c, "PUT", "http://mercos.example/api/v1/produtos/1", "{}").Result.StatusCode))
+            Assert.Single(servico.Pedidos)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub IntMercosExportaTabelaDePreco()
+        Dim limpa = AppMercos()
+        Dim nome = Unico("Tabela ")
+        Dim nr = Consulta("Insert Into TabelaPreco (Tabela) Values (@p0); Select SCOPE_IDENTITY()", nome)
+        Try
+            Using f = AbreMercos()
+                Assert.Empty(Exporta(f, "cmdTabelas", "nome", nome))
+                Dim t = RegistrosMercos("tabelas_preco").Single(Function(j) j("nome").ToString = nome)
+                Assert.Equal({"P", "0", "0", "False"}, {"tipo", "acrescimo", "desconto", "excluido"}.Select(Function(k) t(k).ToString))
+                Assert.Equal(t("id").ToString, Consulta("Select IDWWW From TabelaPreco Where TabelaPrecoNr=@p0", nr))
+            End Using
+        Finally
+            For Each j In RegistrosMercos("tabelas_preco").Where(Function(x) x("nome").ToString = nome)
+                File.Delete(Path.Combine(PastaMercos, "tabelas_preco", j("id").ToString & ".json"))
+            Next
+            Consulta("Delete From TabelaPreco Where TabelaPrecoNr=@p0", nr)
+            limpa()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub IntMercosExportaAImagemDoProdutoEAvisaOSemImagem()
+        Dim limpa = AppMercos()
+        Dim codigos = {Unico("MI"), Unico("MI")}
+        Dim nrs = codigos.Select(Function(c) Consulta("Insert Into Produto (Codigo, Produto) Values (@p0, @p0); Select SCOPE_IDENTITY()", c)).ToList
+        For i = 0 To 1 : Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, IDWWW) Values (1, @p0, @p1)", nrs(i), (700000 + i).ToString) : Next
+        ' The folder of parameter 5500 ("Imagens") under the folder the program runs in.
+        Dim imagem = Path.Combine(Environment.CurrentDirectory, "Imagens", codigos(0) & ".png")
+        Dim novaPasta = Not Directory.Exists(Path.GetDirectoryName(imagem))
+        Directory.CreateDirectory(Path.GetDirectoryName(imagem))
+        File.WriteAllBytes(imagem, {137, 80, 78, 71, 13, 10, 26, 10})
+        Try
+            Using f = AbreMercos()
+                Assert.Empty(Exporta(f, "cmdImagens", "codigo", codigos))
+                Dim img = RegistrosMercos("imagens_produto").Single(Function(j) j("produto_id").ToString = "700000")
+                Assert.Equal("iVBORw0KGgo=", img("imagem_base64").ToString)
+                Assert.Equal(img("id").ToString, Consulta("Select IDWWWImagem From ProdutoEmpresa Where PVendaNr=1 And ProdutoNr=@p0", nrs(0)))
+                Assert.False(RegistrosMercos("imagens_produto").Any(Function(j) j("produto_id").ToString = "700001"))
+                Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Assert.Equal("Sem Imagem (.jpg, .gif, .png)", grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("codigo").Value = codigos(1)).Cells("msg").Value)
+            End Using
+        Finally
+            File.Delete(imagem)
+            If novaPasta Then Directory.Delete(Path.GetDirectoryName(imagem))
+            For Each j In RegistrosMercos("imagens_produto").Where(Function(x) {"700000", "700001"}.Contains(x("produto_id").ToString))
+                File.Delete(Path.Combine(PastaMercos, "imagens_produto", j("id").ToString & ".json"))
+            Next
+            For Each nr In nrs : Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", nr) : Next
+            limpa()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub IntegracoesResumeOsDocumentosDoMovimentoPorOperacaoUsoEMes()
+        Assert.True(Login("admin", "admin"))
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", Unico("Uso "))
+        Dim nr = New Random().Next(100000, 900000)
+        Dim docs = {("2019-01-05", 100, 100D), ("2019-01-20", 150, 50D), ("2019-02-03", 100, 30D), ("2019-01-10", 101, 999D)}
+        For i = 0 To docs.Length - 1
+            Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, OperacaoNr, UsoNr, ComprovanteNr, ComprovanteStatus, ComprovanteDT, VMercadoria, VFiscal) Values (77, @p0, 1, 1, 1, @p1, @p0, @p2, @p3, @p4, @p4)",
+                     nr + i, uso, docs(i).Item2, CDate(docs(i).Item1), docs(i).Item3)
+        Next
+        Try
+            Using f = Abre(Of AGE.Integracoes)()
+                Assert.Equal({"Necessário informar 'Movimento'"}, Mensagens(Sub() Chama(f, "GetPesquisa", Botao(f, "cmdPesquisar"))))
+                Assert.True(Digita(f, "ES", "Sa"))
+                Assert.Equal("Saída", f.Controls.Find("ES", True)(0).Text)
+                Assert.True(Digita(f, "EmissaoDe", "01/01/2019"))
+                Assert.True(Digita(f, "EmissaoAte", "28/02/2019"))
+                CType(f.Controls.Find("agMes", True)(0), Galdenix.Check).Checked = True
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", Botao(f, "cmdPesquisar"))))
+                Assert.Equal("1000M", f.Controls.Find("PesquisaNr", True)(0).Text)
+                Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Dim linhas = grade.Rows.Cast(Of DataGridViewRow).Where(Function(r) r.Cells("Uso").Value.ToString.StartsWith("Uso ")).
+                    Select(Function(r) $"{r.Cells("Operacao").Value}|{r.Cells("Periodo").Value}|{r.Cells("Documentos").Value}|{CInt(r.Cells("VFiscal").Value)}").ToList
+                Assert.Equal({"Venda|2019-01|2|150", "Venda|2019-02|1|30"}, linhas)
+                Dim total = CType(f.Controls.Find("dgHeader", True)(0), DataGridView).Rows(0)
+                Assert.Equal({3D, 180D}, {CDec(total.Cells("Documentos").Value), CDec(total.Cells("VFiscal").Value)})
+            End Using
+        Finally
+            Consulta("Delete From PedidoVenda Where Serie=77 And PedidoNr Between @p0 And @p1; Delete From CFOPUso Where UsoNr=@p2", nr, nr + 10, uso)
         End Try
     End Sub
 End Class
