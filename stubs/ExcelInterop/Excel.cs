@@ -47,7 +47,8 @@ namespace Microsoft.Office.Interop.Excel
         }
         public Workbook Open(string Filename)
         {
-            var b = new Workbook(new XLWorkbook(Filename), Path.GetFullPath(Filename));
+            // Read from a copy: a workbook ClosedXML opens by its path keeps the file, and saving it back there fails.
+            var b = new Workbook(new XLWorkbook(new MemoryStream(File.ReadAllBytes(Filename))), Path.GetFullPath(Filename));
             books.Add(b);
             return b;
         }
