@@ -553,4 +553,56 @@ Public Class IntegracoesTests
             Consulta("Delete From PedidoVenda Where Serie=77 And PedidoNr Between @p0 And @p1; Delete From CFOPUso Where UsoNr=@p2", nr, nr + 10, uso)
         End Try
     End Sub
+
+    <Fact>
+    Sub EmailSuporteLevaOAnexoAoSuporte()
+        Assert.True(Login("admin", "admin"))
+        Dim caixa = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Dim antes = Directory.GetFiles(caixa).ToList
+        Dim anexo = Path.Combine(Path.GetTempPath, Unico("AGELog") & ".xml")
+        File.WriteAllText(anexo, "<xml><row usuario=""admin"" form=""Teste"" erro=""falha"" /></xml>")
+        Try
+            Dim rc = 0
+            Assert.Empty(Mensagens(Sub() rc = AGE.Infra.EmailSuporte("Telemetria: AGE 3.1", "<p>Erros do dia</p>", "", anexo)))
+            Assert.Equal(1, rc)
+            Dim mensagem = File.ReadAllText(Directory.GetFiles(caixa).Except(antes).Single)
+            Assert.Contains("To: suporte@vendor.example", mensagem)
+            Assert.Contains("Subject: Telemetria: AGE 3.1", mensagem)
+            Assert.Contains(Path.GetFileName(anexo), mensagem)
+        Finally
+            File.Delete(anexo)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub ExpExcelPreencheAPlanilhaModeloDaPastaDoParametro()
+        Assert.True(Login("admin", "admin"))
+        Dim pasta = Consulta("Select Personalizacao From Personal Where PersonalNr=4100 And PVendaNr=0").ToString
+        Dim modelo = Path.Combine(Environment.CurrentDirectory, pasta, Unico("Modelo") & ".xlsx")
+        Dim novaPasta = Not Directory.Exists(Path.GetDirectoryName(modelo))
+        Directory.CreateDirectory(Path.GetDirectoryName(modelo))
+        Using wb As New ClosedXML.Excel.XLWorkbook
+            wb.AddWorksheet("Dados").Cell(1, 5).Value = "fixo"
+            wb.SaveAs(modelo)
+        End Using
+        Using f As New Form, g As New DataGridView With {.Dock = DockStyle.Fill}
+            f.Controls.Add(g) : f.Show()
+            g.Columns.Add("Codigo", "Código") : g.Columns.Add("Valor", "Valor")
+            g.Columns("Codigo").HeaderCell.Tag = "1" : g.Columns("Valor").HeaderCell.Tag = "2"
+            g.Columns("Valor").ValueType = GetType(Decimal) : g.Columns("Valor").DefaultCellStyle.Format = "N2"
+            g.Rows.Add("A1", 10.5D) : g.Rows.Add("B2", 1200D)
+            Try
+                Assert.Equal(1, AGE.AGEDocs.ExpExcel(Path.GetFileName(modelo) & ",Dados,0,$A$4,0,3,$A$1,$A$3:$B$3,0,$B$1", g, "0", "Vendas do mês" & vbTab & "Empresa" & vbTab & "Modelo", pasta, Nothing))
+                Using wb As New ClosedXML.Excel.XLWorkbook(modelo)
+                    Dim ws = wb.Worksheet("Dados")
+                    Assert.Equal({"Vendas do mês", "Empresa", "Modelo", "Código", "Valor", "A1", "B2", "fixo"},
+                                 {ws.Cell("A1"), ws.Cell("A2"), ws.Cell("B2"), ws.Cell("A3"), ws.Cell("B3"), ws.Cell("A4"), ws.Cell("A5"), ws.Cell("E1")}.Select(Function(c) c.GetString.TrimStart("'"c)))
+                    Assert.Equal({10.5, 1200.0}, {ws.Cell("B4").GetDouble, ws.Cell("B5").GetDouble})
+                End Using
+            Finally
+                File.Delete(modelo)
+                If novaPasta Then Directory.Delete(Path.GetDirectoryName(modelo))
+            End Try
+        End Using
+    End Sub
 End Class

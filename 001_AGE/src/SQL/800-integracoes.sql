@@ -100,3 +100,8 @@ FROM (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (
  SELECT N'M', N'Format(X.ComprovanteDT, ''yyyy-MM'')', N' por mês' UNION ALL
  SELECT N'A', N'Format(X.ComprovanteDT, ''yyyy'')', N' por ano') G
 GO
+-- The folder of the workbooks the searches' configured Excel exports fill (AGEDocs.ExpExcel), under
+-- the program folder.
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo)
+SELECT 4100, 0, N'Planilhas/', N'Pasta das planilhas modelo das exportações para o Excel', 'String', N'Integrações' WHERE NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 4100 AND PVendaNr = 0)
+GO
