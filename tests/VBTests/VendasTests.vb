@@ -494,4 +494,61 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+    ''' <summary>Runs acao, choosing the first line of the list it shows and closing the report it
+    ''' opens; the rows of the report's header and body.</summary>
+    Private Function Relatorio(acao As Action) As List(Of Integer)
+        Dim linhas As New List(Of Integer), escolheu = False
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim r = Application.OpenForms.OfType(Of AGE.FReport).FirstOrDefault(Function(x) x.Visible)
+                                   If r IsNot Nothing Then
+                                       linhas.AddRange({"Cabecalho", "Corpo"}.Select(Function(n) CType(r.Controls.Find(n, True).OfType(Of DataGridView).Single.DataSource, DataTable).Rows.Count))
+                                       r.Close()
+                                   End If
+                                   Dim b = Application.OpenForms.OfType(Of ETL.ETLBrowse).FirstOrDefault(Function(x) x.Visible)
+                                   If b Is Nothing OrElse escolheu OrElse CType(b.Controls("fgBrowse"), DataGridView).CurrentRow Is Nothing Then Return
+                                   escolheu = True
+                                   b.BeginInvoke(Sub() Chama(b, "Escolha"))
+                               End Sub
+            t.Start()
+            acao()
+        End Using
+        Return linhas
+    End Function
+
+    <Fact>
+    Sub DevolucaoRecusaDocumentoNaoFaturadoSemProdutosOuQuantidadeEAcimaDoDocumento()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim chave = PedidoFaturado(c, 9102)
+            PedidoFaturado(c, 9103)
+            ' An order not invoiced is no document to return against.
+            Dim aberta = PedidoFaturado(c, 9104)
+            Consulta("Update PedidoVenda Set ComprovanteStatus=-1 Where ComprovanteChave=@p0", aberta)
+            Using f = AbreDevolucao(c)
+                Dim g = CType(f.Controls("dgdados"), DataGridView)
+                Campo(f, "DocumentoNr", "1") : Campo(f, "DocNFe", "1")
+                Campo(f, "DocChave", aberta)
+                Assert.Equal("", f.Controls.Find("SeriePedido", True)(0).Text)
+                ' By key and, the second, by serie and number: the products of both, summed.
+                Assert.Empty(Documento(f, "1", chave))
+                Assert.Equal({"Necessário 'Carregar' produto(s)."}, Grava(f))
+                Assert.Empty(Documento(f, "2", "", "9103"))
+                Assert.Equal(2, CType(f.Controls.Find("fgDocs", True)(0), DataGridView).Rows.Count)
+                Chama(f, "AgrupaProduto", f.Controls("cmdAgrupa"))
+                Assert.Equal(8D, CDec(g("QTPedido", 1).Value))
+                Assert.Equal(12D, CDec(g("QTPedido", 2).Value))
+                Assert.Equal({"Nenhuma Qtde a Devolver"}, Grava(f))
+                ' More than the documents hold is refused.
+                Celula(f, 2, "Qtde", "13")
+                Assert.Equal(0D, CDec(g("Qtde", 2).Value))
+                ' All of it: 8 x 2,50 + 5% IPI and 12 x 1,20.
+                Chama(f, "PopularQtde", f.Controls("popqtde"))
+                Assert.Equal("35,40", f.Controls("VFiscal").Text)
+                Assert.Equal({1, 2}, Relatorio(Sub() Mensagens(Sub() Chama(f, "ShowReport", f.Controls("cmdReport")))))
+                Dim nr = CDec(f.Controls("PedidoNr").Text)
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0 And MovimentoNr=3", nr)))
+            End Using
+        End Using
+    End Sub
 End Class
