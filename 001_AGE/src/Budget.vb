@@ -216,6 +216,14 @@ Public Class Budget
     Private Sub FGrade_CellMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles FGrade.CellMouseClick
         FGrade_CellEnter(sender, New DataGridViewCellEventArgs(e.ColumnIndex, e.RowIndex))
     End Sub
+    Private Sub FGrade_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles FGrade.CellEndEdit
+        ' Mono keeps the editor's text as the value of a plain grid's cell: an amount goes back as Decimal,
+        ' so it shows in the column's format as the loaded ones.
+        Dim cell As DataGridViewCell = FGrade.Rows(e.RowIndex).Cells(e.ColumnIndex)
+        Dim v As Decimal
+        If TypeOf cell.Value Is String AndAlso Decimal.TryParse(CStr(cell.Value), v) Then cell.Value = v
+    End Sub
+
     Private Sub FGrade_DataError(sender As Object, e As DataGridViewDataErrorEventArgs) Handles FGrade.DataError
         e.Cancel = True
     End Sub
@@ -305,7 +313,8 @@ Public Class Budget
         With FGrade
             .Rows.Clear()
             .Columns.Clear()
-            .RowTemplate.ReadOnly = True
+            ' Rows stay editable: each cell entered is made read-only or not by LiberaCelula (Mono keeps a
+            ' read-only row's cells locked even when a cell is set editable, as .NET does not).
             .ColumnHeadersBorderStyle = DataGridViewHeaderBorderStyle.Single
 
             Dim Grade As XElement = New XElement(xmlgrade)
@@ -360,6 +369,39 @@ Public Class Budget
         Next
         Controls("cmdExportar").Visible = True
         Return bRet
+    End Function
+
+    ''' <summary>
+    ''' A month's amount accepted in the grid (the period columns' callfunction): it is kept in Budget for
+    ''' the company, year, account and month (an empty or zero amount removes it) and the account's total
+    ''' is recomputed with it.
+    ''' </summary>
+    Private Function PosValor(cell As DataGridViewCell, elem As XElement) As Boolean
+        If clsAcesso IsNot Nothing AndAlso clsAcesso.Gravar <> 1 Then
+            MessageBox.Show("Usuário sem permissão para gravar.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return False
+        End If
+        Dim vValor As Decimal = 0
+        Decimal.TryParse(FGrade.EditingControl.Text, vValor)
+        Dim sConta As String = CStr(FGrade.Rows(cell.RowIndex).Cells("ContaContabil").Value).Split(" "c)(0)
+        Using cmd As New SqlCommand("Delete From Budget Where PVendaNr=@PVendaNr And Ano=@Ano And Mes=@Mes And ContaContabilNr=(Select ContaContabilNr From PlanoConta Where Plano='0' And ContaContabil=@Conta);" &
+                                    "Insert Into Budget (PVendaNr, Ano, Mes, ContaContabilNr, Valor, UserCad, Cadastrado) Select @PVendaNr, @Ano, @Mes, ContaContabilNr, @Valor, @UserNr, GetDate() From PlanoConta Where Plano='0' And ContaContabil=@Conta And @Valor<>0", ETL.Global.SQLConnect)
+            cmd.Parameters.AddWithValue("@PVendaNr", CInt(Controls("PVendaNr").Text))
+            cmd.Parameters.AddWithValue("@Ano", CInt(Replace(Controls("Ano").Text, ".", "")))
+            cmd.Parameters.AddWithValue("@Mes", CInt(cell.OwningColumn.Name.Split("-"c)(0)))
+            cmd.Parameters.AddWithValue("@Conta", sConta)
+            cmd.Parameters.AddWithValue("@Valor", vValor)
+            cmd.Parameters.AddWithValue("@UserNr", EPC.UserNr)
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim nTotal As Decimal = 0
+        For c As Integer = nColPeriodo To FGrade.Columns.Count - 2
+            Dim v As Decimal = 0
+            If c = cell.ColumnIndex Then v = vValor Else Decimal.TryParse(CStr(FGrade.Rows(cell.RowIndex).Cells(c).FormattedValue), v)
+            nTotal += v
+        Next
+        FGrade.Rows(cell.RowIndex).Cells(FGrade.Columns.Count - 1).Value = nTotal
+        Return True
     End Function
 
     Private Sub SumColTotal(nRow As Integer)
@@ -429,7 +471,7 @@ Public Class Budget
     End Sub
 #End Region
     Private Sub cmdExportar_Click(sender As Object, e As EventArgs) Handles cmdExportar.Click
-        Dim sTitle As String = "Contrato " & Controls("Serie").Text & " - " & Controls("ContratoNr").Text & " | Planejamento de " & Controls("de").Text & " a " & Controls("ate").Text
+        Dim sTitle As String = "Orçamento " & Controls("Ano").Text & " - " & Controls("PVenda").Text
         ExpExcelFull(FGrade, sTitle, "", 0, Nothing)
     End Sub
 

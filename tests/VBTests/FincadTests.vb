@@ -546,4 +546,58 @@ Public Class FincadTests
             Consulta("Delete From PlanoConta Where Plano='0' And (ContaContabil Like @p0 Or ContaContabil Like @p1); Delete From Colaborador Where ColaboradorNr=@p2; Delete From UsuarioPVenda Where PVendaNr=@p3; Delete From PVenda Where PVendaNr=@p3", rc & "%", pg & "%", colab, emp)
         End Try
     End Sub
+
+    ''' <summary>The annual budget of a company for two accounts: amounts typed in the monthly columns are
+    ''' kept per account and month, each account's total follows them, a zero removes the month, and the
+    ''' year opens again with the amounts and totals.</summary>
+    <Fact>
+    Sub BudgetDeDuasContasPorMesComTotais()
+        Assert.True(Login("admin", "admin"))
+        Dim emp = CInt(Consulta("Insert Into PVenda (PVenda, NomeCurto) Values (@p0, @p0); Select SCOPE_IDENTITY()", Unico("Emp")))
+        Consulta("Insert Into UsuarioPVenda (UsuarioNr, PVendaNr) Values (1, @p0)", emp)
+        Dim digitos = Livres("Select Count(*) From PlanoConta Where Plano='0' And ContaContabil Like @p0")
+        Dim contas = {digitos(0) & ".01.001", digitos(1) & ".01.001"}
+        For Each c In contas
+            Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, @p1, '0')", c, "Conta " & c)
+        Next
+        Try
+            Using f = Abre(New AGE.Budget)
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Assert.True(Valida(f, "PVendaNr", emp.ToString))
+                Assert.StartsWith("Emp ", f.Controls("PVenda").Text)
+                Valida(f, "Ano", "2027")
+                Dim linha = Function(c As String) g.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("ContaContabil").Value).StartsWith(c & " "))
+                ' Typed as a user does: the cell is entered, edited and left (the column's callfunction keeps it).
+                Dim digita = Sub(c As String, mes As Integer, texto As String)
+                                 g.CurrentCell = linha(c).Cells.Item(mes & "-2027")
+                                 If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+                                 g.EditingControl.Text = texto
+                                 g.CurrentCell = linha(c).Cells.Item("Saldo")
+                             End Sub
+                digita(contas(0), 1, "1000")
+                digita(contas(0), 2, "1500,50")
+                digita(contas(1), 1, "800")
+                digita(contas(1), 12, "200")
+                Assert.Equal(2500.5D, CDec(linha(contas(0)).Cells.Item("Total").Value))
+                Assert.Equal(1000D, CDec(linha(contas(1)).Cells.Item("Total").Value))
+                g.CurrentCell = linha(contas(0)).Cells.Item("Total")
+                Assert.True(g.CurrentCell.ReadOnly)
+                Dim soma = Function(c As String) Consulta("Select Concat(Count(*),'|',Sum(Valor)) From Budget B Inner Join PlanoConta P On P.ContaContabilNr=B.ContaContabilNr Where B.PVendaNr=@p0 And B.Ano=2027 And P.ContaContabil=@p1", emp, c)
+                Assert.Equal("2|2500.50", soma(contas(0)))
+                Assert.Equal("2|1000.00", soma(contas(1)))
+                ' A zero takes the month out.
+                digita(contas(1), 12, "0")
+                Assert.Equal("1|800.00", soma(contas(1)))
+                Assert.Equal(800D, CDec(linha(contas(1)).Cells.Item("Total").Value))
+                ' The year again: the amounts and totals as kept.
+                Valida(f, "Ano", "2028")
+                Valida(f, "Ano", "2027")
+                Assert.Equal(1500.5D, CDec(linha(contas(0)).Cells.Item("2-2027").Value))
+                Assert.Equal(2500.5D, CDec(linha(contas(0)).Cells.Item("Total").Value))
+                Assert.Equal(800D, CDec(linha(contas(1)).Cells.Item("Total").Value))
+            End Using
+        Finally
+            Consulta("Delete From Budget Where PVendaNr=@p0; Delete From PlanoConta Where Plano='0' And ContaContabil In (@p1, @p2); Delete From UsuarioPVenda Where PVendaNr=@p0; Delete From PVenda Where PVendaNr=@p0", emp, contas(0), contas(1))
+        End Try
+    End Sub
 End Class

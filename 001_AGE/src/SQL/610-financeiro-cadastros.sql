@@ -293,3 +293,13 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, M
 (4061, 0, '1', N'Dias de atraso iniciais na taxa de inadimplência', 'Int32', N'Financeiro'),
 (4062, 0, '30', N'Dias de atraso finais na taxa de inadimplência', 'Int32', N'Financeiro')
 GO
+
+-- Budget (annual budget of a company by account and month): the analytic accounts of the chart (the
+-- mask's length) with the year's amounts in monthly columns (:ptCols: becomes [1-yyyy]..[12-yyyy]),
+-- the realized movement of the year (compensated bank movements) and the year's total; the company
+-- look-up and list.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Budget', '1', N'Orçamento da empresa no ano', N'Select Concat(P.ContaContabil,'' - '',P.Descricao) ContaContabil, IsNull(R.Realizado,0) Saldo, :ptCols:, IsNull(T.Total,0) Total From PlanoConta P Left Join (Select ContaContabilNr, :ptCols: From (Select ContaContabilNr, Valor, Concat(Mes,''-'',Ano) Periodo From Budget Where PVendaNr=:PVendaNr: And Ano=:Ano:) S PIVOT (Sum(Valor) For Periodo In (:ptCols:)) PV) B On B.ContaContabilNr=P.ContaContabilNr Left Join (Select ContaContabilNr, Sum(Valor) Total From Budget Where PVendaNr=:PVendaNr: And Ano=:Ano: Group By ContaContabilNr) T On T.ContaContabilNr=P.ContaContabilNr Left Join (Select M.ContaContabilNr, Sum(M.Valor) Realizado From BancoMV M Where M.OPCompensacao>0 And Year(M.Compensacao)=:Ano: And IsNull(M.PVendaNr,:PVendaNr:)=:PVendaNr: Group By M.ContaContabilNr) R On R.ContaContabilNr=P.ContaContabilNr Where P.Plano=''0'' And Len(P.ContaContabil)=(Select Len(Personalizacao) From Personal Where PersonalNr=2002 And PVendaNr=0) Order By P.ContaContabil', 'PVendaNr,Ano'),
+('Budget', '2', N'Empresa do usuário', N'Select PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where PV.PVendaNr=:PVendaNr: And UP.UsuarioNr=:UsuarioNr:', 'PVendaNr,UsuarioNr'),
+('Budget', '3', N'Empresas do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where UP.UsuarioNr=:UsuarioNr: Order By PV.PVendaNr', 'UsuarioNr')
+GO
