@@ -37,6 +37,9 @@ CREATE TABLE ProdutoEmpresa (
     MarkupNr int NULL,
     IDWWW nvarchar(60) NULL,
     DTWWW datetime NULL,
+    -- The product's image in the Mercos store (Integração Mercos, Exportar Imagens).
+    IDWWWImagem nvarchar(60) NULL,
+    DTWWWImagem datetime NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,
     UserAlt int NULL,
@@ -337,8 +340,6 @@ IF NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 50 AND PVendaNr = 0)
     INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES (50, 0, '0', N'Nome do produto composto pelo modelo (1) ou digitado (0)', 'Int32', N'Cadastros')
 GO
 
--- Borrowed until 210-logistica.sql holds it.
-CREATE TABLE ContratoVItem (Serie int NOT NULL, ContratoNr int NOT NULL, Item int NOT NULL, ProdutoNr int NOT NULL)
 GO
 
 -- Stored queries of the Cadastros screens (Consulta = what the control's Get/Browse names as query,
