@@ -372,7 +372,7 @@ and SC.LocalNr=@LocalNr order by Item"
             Next
 
             '--- Redimensiona as colunas para o preenchimento do grid, se necessário
-            Dim FlColau = dgDados.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim FlColau = dgDados.VisibleColumns.Last()
             ' The last visible column takes up the remaining width of the grid.
             FlColau.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 

@@ -293,7 +293,10 @@ Partial Public Class Romaneios
                          Controls = (From Ctr In DialogCtrl Where Val(OForm.XETag.Attribute(Ctr, "qnumber")) > 0).OrderBy(Function(Ctr) Ctr.TabIndex)
 
         Noticia.Clear()
+        ' The load's serie is kept: the queries of its orders and its release read it.
+        Dim serie As String = Me.Controls("Header").Controls("RomaneioSerie").Text
         OForm.ext.LoadMoment(Me, True)
+        Me.Controls("Header").Controls("RomaneioSerie").Text = serie
         ' dt must have at least one row; only the first row fills the header and footer.
         DROfControls(Controls, dt.Rows(0))
 
@@ -314,7 +317,7 @@ Partial Public Class Romaneios
         Status.Embarcado = dt.Rows(0)("DTEmbarque").ToString() <> ""
 
         Dim PFooter As Control = Me.Controls("PFooter")
-        OForm.XETag.SetAttribute(Me.Controls("ChapaVeiculo"), "nullvalue", PFooter.Controls("NExigePlaca").Text)
+        OForm.XETag.SetAttribute(PFooter.Controls("ChapaVeiculo"), "nullvalue", PFooter.Controls("NExigePlaca").Text)
         Return True
     End Function
 

@@ -61,9 +61,9 @@ Public Class LogisticaTests
     End Sub
 
 
-    ''' <summary>Runs acao; the support dialog (FApoio) it opens is filled by preenche, and every message box is
-    ''' answered Yes. Returns the messages.</summary>
-    Private Function ComApoio(acao As Action, preenche As Action(Of Form)) As List(Of String)
+    ''' <summary>Runs acao; the dialog of type T it opens (FApoio, the collector) is filled by preenche, and every
+    ''' message box is answered Yes. Returns the messages.</summary>
+    Private Function ComJanela(Of TJanela As Form)(acao As Action, preenche As Action(Of Form)) As List(Of String)
         Dim vistas As New List(Of String), feito = False
         Using t As New Timer With {.Interval = 100}
             AddHandler t.Tick, Sub()
@@ -71,7 +71,7 @@ Public Class LogisticaTests
                                        If f.GetType.Name = "MessageBoxForm" Then
                                            vistas.Add(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
                                            f.DialogResult = DialogResult.Yes
-                                       ElseIf TypeOf f Is AGE.FApoio AndAlso f.Visible AndAlso Not feito Then
+                                       ElseIf TypeOf f Is TJanela AndAlso f.Visible AndAlso Not feito Then
                                            feito = True
                                            preenche(f)
                                        End If
@@ -160,6 +160,49 @@ Public Class LogisticaTests
         Return f
     End Function
 
+    ''' <summary>A control of a screen built from its dictionary (inside its panels).</summary>
+    Private Function Ctl(f As Form, nome As String) As Control
+        Return f.Controls.Find(nome, True).First()
+    End Function
+
+    ''' <summary>Types into a field of a dictionary-built screen and leaves it (OForm's Enter, Validating and Validated).</summary>
+    Private Function Digita(f As Form, nome As String, texto As String) As Boolean
+        Dim c = Ctl(f, nome), e As New CancelEventArgs
+        OForm.Funcs.TextEnter(c, EventArgs.Empty)
+        c.Text = texto
+        Assert.Empty(Mensagens(Sub() OForm.Funcs.TextValidating(c, e)))
+        If Not e.Cancel Then OForm.Funcs.TextValidated(c, EventArgs.Empty)
+        Return Not e.Cancel
+    End Function
+
+    ''' <summary>Clicks a button of a dictionary-built screen (its OnClick handler), answering its message boxes; returns them.</summary>
+    Private Function Botao(f As Form, nome As String, Optional resposta As DialogResult = DialogResult.OK) As List(Of String)
+        Return Mensagens(Sub() Chama(Ctl(f, nome), "ExecuteMetodo"), resposta)
+    End Function
+
+    ''' <summary>Two orders of the use for two customers, their items at the stock location: 10 of p1 and 5 of p2; 4 of p1.</summary>
+    Private Function PedidosCarga(p As String, uso As Object, local As Object, p1 As Integer, p2 As Integer) As Decimal()
+        Dim n1 = Pedido(Cliente(p & " Cliente A"), p1, 10D, p2, 5D)
+        Dim n2 = Pedido(Cliente(p & " Cliente B"), p1, 4D)
+        Consulta("Update PedidoVenda Set UsoNr=@p0 Where Serie=1 And PedidoNr In (@p1, @p2);
+                  Update PedidoVItem Set LocalNr=@p3 Where Serie=1 And PedidoNr In (@p1, @p2)", uso, n1, n2, local)
+        Return {n1, n2}
+    End Function
+
+    ''' <summary>Removes the loads of the orders (with their picking), the orders, the location and the products.</summary>
+    Private Sub LimpaCarga(p As String, pedidos As Decimal())
+        Consulta("Delete From SepCarga Where Serie=1 And Romaneio In (Select Romaneio From PedidoVenda Where Serie=1 And PedidoNr In (@p0, @p1));
+                  Delete From Romaneio Where Serie=1 And Romaneio In (Select Romaneio From PedidoVenda Where Serie=1 And PedidoNr In (@p0, @p1))", pedidos(0), pedidos(1))
+        For Each nr In pedidos : LimpaPedido(nr) : Next
+        Consulta("Delete From EstoqueLocal Where Local Like @p0", p & "%")
+        LimpaCadastros(p)
+    End Sub
+
+    ''' <summary>The products of the load's view: code, quantity and quantity picked.</summary>
+    Private Function ProdutosCarga(f As Form) As IEnumerable(Of String)
+        Return CType(Ctl(f, "FGProduto"), DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) $"{r.Cells("Codigo").Value}:{CDec(r.Cells("Qtde").Value):0}:{CDec(r.Cells("Contagem").Value):0}").ToList()
+    End Function
+
     <Fact>
     Sub ContratoGravaDoisProdutosIniciaEEncerra()
         Assert.True(Login("admin", "admin"))
@@ -188,16 +231,16 @@ Public Class LogisticaTests
                 c.ClickBrowse(f.Controls("cmdReport"), EventArgs.Empty)
                 Assert.Equal({"Cabecalho:1", "Corpo:2"}, ComRelatorio(Sub() c.DGVNavKeyDown(f.Controls("fgBrowse"), New KeyEventArgs(Keys.Enter))))
                 Assert.True(f.Controls("cmdIniciar").Enabled)
-                Assert.Equal({"Confirma o Inicio do Contrato?", "Contrato iniciado!"}, ComApoio(Sub() Clica(f, "cmdIniciar"), DataApoio("Iniciar", Today)))
+                Assert.Equal({"Confirma o Inicio do Contrato?", "Contrato iniciado!"}, ComJanela(Of AGE.FApoio)(Sub() Clica(f, "cmdIniciar"), DataApoio("Iniciar", Today)))
                 Assert.Equal(Today, CDate(Consulta("Select Inicio From ContratoVenda Where Serie=1 And ContratoNr=@p0", nr)))
                 ' Loaded again (F3 clears the screen), a close before the start is refused; on the start day it
                 ' closes the contract.
                 Chama(f, "CancelInput")
                 Assert.True(Campo(f, "ContratoNr", nr.ToString))
                 Assert.True(f.Controls("cmdEncerrar").Enabled)
-                Assert.Equal({"Encerramento deve ser maior igual Inicio."}, ComApoio(Sub() Clica(f, "cmdEncerrar"), DataApoio("Encerrar", Today.AddDays(-1))))
+                Assert.Equal({"Encerramento deve ser maior igual Inicio."}, ComJanela(Of AGE.FApoio)(Sub() Clica(f, "cmdEncerrar"), DataApoio("Encerrar", Today.AddDays(-1))))
                 Assert.True(IsDBNull(Consulta("Select Termino From ContratoVenda Where Serie=1 And ContratoNr=@p0", nr)))
-                Assert.Equal({"Confirma o Encerramento do Contrato?", "Encerramento gravado."}, ComApoio(Sub() Clica(f, "cmdEncerrar"), DataApoio("Encerrar", Today)))
+                Assert.Equal({"Confirma o Encerramento do Contrato?", "Encerramento gravado."}, ComJanela(Of AGE.FApoio)(Sub() Clica(f, "cmdEncerrar"), DataApoio("Encerrar", Today)))
                 Assert.Equal(Today, CDate(Consulta("Select Termino From ContratoVenda Where Serie=1 And ContratoNr=@p0", nr)))
             End Using
         Finally
@@ -269,6 +312,99 @@ Public Class LogisticaTests
         Finally
             LimpaPedido(nr)
             LimpaCadastros(p)
+        End Try
+    End Sub
+    <Fact>
+    Sub RomaneioMontaDoisPedidosReordenaEFecha()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RM")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.Equal("1", Ctl(f, "RomaneioSerie").Text)
+                Assert.True(Digita(f, "PVendaNr", "1"))
+                ' The orders to ship of the company, of the use ticked.
+                Dim usos As CheckedListBox = Ctl(f, "Uso")
+                usos.SetItemChecked(Enumerable.Range(0, usos.Items.Count).First(Function(i) CStr(CType(usos.Items(i), DataRowView)("UsoNr")) = CInt(uso).ToString("000")), True)
+                Assert.Empty(Botao(f, "cmdPesquisar"))
+                Dim g As DataGridView = Ctl(f, "FGrade")
+                Assert.Equal({pv(0), pv(1)}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
+                ' The first order is delivered after the second.
+                g.CurrentCell = g.Rows(0).Cells("PedidoNr")
+                Assert.Empty(Botao(f, "cmdDesce"))
+                Assert.Equal(pv(1), CDec(g.Rows(0).Cells("PedidoNr").Value))
+                ' The delivery date and the load's freight rate are required.
+                Assert.Equal({"Necessário informar."}, Botao(f, "FecharCarga"))
+                Assert.True(Digita(f, "Previsao", Today.ToString("dd/MM/yyyy")))
+                Assert.Equal({"Necessário informar."}, Botao(f, "FecharCarga"))
+                ' 2% of the goods (100 each order) shared by the orders.
+                Assert.True(Digita(f, "aFreteR", "2"))
+                Assert.Equal("4,00", Ctl(f, "FreteCustoR").Text)
+                Dim msgs = Botao(f, "FecharCarga")
+                Dim nr = Consulta("Select Romaneio From PedidoVenda Where Serie=1 And PedidoNr=@p0", pv(0))
+                Assert.Equal({$"Gravado com a Série 1 e Número {nr}"}, msgs)
+                Assert.Equal(nr.ToString, Ctl(f, "Romaneio").Text)
+                Assert.Equal("20,0000:2,0000:4,00", Consulta("Select Concat(PesoBruto, ':', aFrete, ':', FreteCusto) From Romaneio Where Serie=1 And Romaneio=@p0", nr).ToString.Replace(".", ","))
+                Assert.Equal(4D, CDec(Consulta("Select Sum(FreteCusto) From PedidoVenda Where Serie=1 And Romaneio=@p0", nr)))
+                Assert.Equal(2, CInt(Consulta("Select RomaneioItem From PedidoVenda Where Serie=1 And PedidoNr=@p0", pv(0))))
+                Assert.Equal(1, CInt(Consulta("Select RomaneioItem From PedidoVenda Where Serie=1 And PedidoNr=@p0 And Romaneio=@p1", pv(1), nr)))
+                ' Its products at the location: 14 of the first, 5 of the second, none picked yet.
+                Assert.Empty(Botao(f, "cmdProdutos"))
+                Assert.Equal({p & "A:14:0", p & "B:5:0"}, ProdutosCarga(f))
+            End Using
+        Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+    <Fact>
+    Sub RomaneioSeparaNoColetorLiberaEReabre()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RC")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        ' A load of the two orders, saved earlier.
+        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
+        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto) Values (1, @p0, 1, @p1, 20);
+                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End Where Serie=1 And PedidoNr In (@p2, @p3)", nr, Today, pv(0), pv(1))
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                Assert.Equal(2, CType(Ctl(f, "FGrade"), DataGridView).Rows.Count)
+                ' Not picked yet: the release is refused.
+                Assert.Equal({$"Necessário realizar separação de carga.{vbCr}{vbCr}Existe(m) 2 produto(s) onde a separação é diferente do planejado para embarque."}, Botao(f, "LiberaCarga"))
+                Assert.Equal(0, CInt(Consulta("Select Liberado From Romaneio Where Serie=1 And Romaneio=@p0", nr)))
+                ' The collector opens at the orders' location: the first product is counted in two scans, the second
+                ' in one; an unknown code is not counted.
+                Dim lidos As New List(Of String)
+                Dim msgs = ComJanela(Of AGE.RomaneioColetor)(Sub() Chama(Ctl(f, "SeparaCarga"), "ExecuteMetodo"),
+                    Sub(d) d.BeginInvoke(Sub()
+                                             lidos.Add(Ctl(d, "Local").Text)
+                                             For Each leitura In {p & "A;;10", p & "A;;4", p & "X;;1", p & "B;;5"}
+                                                 Ctl(d, "Codigo").Text = leitura
+                                                 OForm.Funcs.TextValidating(Ctl(d, "Codigo"), New CancelEventArgs)
+                                             Next
+                                             lidos.Add(Ctl(d, "ItemContagem").Text)
+                                             lidos.Add(CType(Ctl(d, "dgdados"), DataGridView).Rows.Count.ToString)
+                                             Chama(d, "MeClose", Ctl(d, "MeClose"))
+                                         End Sub))
+                Assert.Empty(msgs)
+                Assert.Equal({p & " Doca", "4", "3"}, lidos)
+                Assert.Equal("3:4", Consulta("Select Concat(Count(*), ':', Max(Item)) From SepCarga Where Serie=1 And Romaneio=@p0", nr))
+                Assert.Equal({p & "A:14:14", p & "B:5:5"}, ProdutosCarga(f))
+                ' Picked as planned: released, then reopened.
+                Assert.Equal({$"Confirma liberação do Romaneio?{vbCr}{vbCr}Após liberação nenhuma edição poderá ser feita no Romaneio e Pedidos."}, Botao(f, "LiberaCarga", DialogResult.Yes))
+                Assert.Equal(1, CInt(Consulta("Select Liberado From Romaneio Where Serie=1 And Romaneio=@p0", nr)))
+                Assert.False(Ctl(f, "LiberaCarga").Enabled)
+                Assert.Equal({"Confirma reabertura do Romaneio?"}, Botao(f, "ReabreCarga", DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select Liberado From Romaneio Where Serie=1 And Romaneio=@p0", nr)))
+            End Using
+        Finally
+            LimpaCarga(p, pv)
         End Try
     End Sub
 End Class

@@ -76,7 +76,7 @@ GO
 CREATE INDEX IX_ContratoVPlan_Contrato ON ContratoVPlan (Serie, ContratoNr, ProdutoNr, Dia)
 GO
 
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'ContratoVenda', 1, N'Contrato de Fornecimento', N'Vendas')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'ContratoVenda', 1, N'Contrato de Fornecimento', N'0')
 GO
 
 -- ContratoVenda (old-style; :name: takes the control's or grid cell's value): company, contract,
@@ -152,4 +152,97 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('PVLote', 'Itens', N'Itens do pedido', N'Select IT.Item,PD.Codigo,PD.Produto,IT.Qtde,IT.ProdutoNr From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr=IT.ProdutoNr Where IT.Serie=:Serie: And IT.PedidoNr=:PedidoNr: Order By IT.Item', 'Serie,PedidoNr'),
 ('PVLote', 'Lotes', N'Lotes dos itens do pedido', N'Select nLote,Qtde,Item From PedidoLote Where Serie=:Serie: And PedidoNr=:PedidoNr: Order By Item,nLote', 'Serie,PedidoNr'),
 ('PVLote', 'BrwLote', N'Lotes do produto em estoque', N'Select E.nLote,EL.Local,E.EstoqueFisico-E.EstoqueReservado Disponivel,E.dVal From Estoque E Inner Join EstoqueLocal EL On EL.LocalNr=E.LocalNr Where E.PVendaNr=:PVendaNr: And E.Ano=0 And E.ProdutoNr=:ProdutoNr: And IsNull(E.nLote,'''')<>'''' And E.EstoqueFisico>E.EstoqueReservado Order By E.dVal,E.nLote', 'PVendaNr,ProdutoNr')
+GO
+
+-- A load (Romaneios screen): the orders of a company grouped for one delivery run, numbered per
+-- serie by the Contadores document 'Romaneio' of company 0; the orders point at it
+-- (PedidoVenda.SerieRomaneio/Romaneio) in their delivery order (RomaneioItem). Liberado once
+-- released for shipping; DTEmbarque/OEmbarque when shipped (Embarque).
+CREATE TABLE Romaneio (
+    Serie smallint NOT NULL,
+    Romaneio decimal(12, 0) NOT NULL,
+    PVendaNr int NOT NULL,
+    PrevisaoEntrega datetime NULL,
+    TransportadoraNr int NULL,
+    ChapaVeiculo nvarchar(10) NULL,
+    aFrete decimal(9, 4) NULL,
+    FreteCusto decimal(18, 2) NULL,
+    PesoBruto decimal(18, 4) NULL,
+    Liberado int NOT NULL DEFAULT 0,
+    LiberadoEm datetime NULL,
+    LiberadoPor int NULL,
+    ReabertoEm datetime NULL,
+    ReabertoPor int NULL,
+    DTEmbarque datetime NULL,
+    SerieOEmbarque smallint NULL,
+    OEmbarque decimal(12, 0) NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_Romaneio PRIMARY KEY (Serie, Romaneio)
+)
+GO
+-- The picking of a load (RomaneioColetor): each scan (Item, in scan order) of a product and lot
+-- counted at a stock location.
+CREATE TABLE SepCarga (
+    PVendaNr int NOT NULL,
+    Serie smallint NOT NULL,
+    Romaneio decimal(12, 0) NOT NULL,
+    Item int NOT NULL,
+    LocalNr int NOT NULL,
+    ProdutoNr int NOT NULL,
+    nLote nvarchar(30) NOT NULL DEFAULT '',
+    Qtde decimal(18, 4) NOT NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL,
+    CONSTRAINT PK_SepCarga PRIMARY KEY (Serie, Romaneio, Item)
+)
+GO
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'Romaneio', 1, N'Romaneio de Carga', N'0')
+GO
+-- 4101: a load is released only after its picking matches it (1) or whenever (0).
+INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
+(4101, 0, '1', N'Romaneio liberado somente com separação de carga conferida', 'Int32', N'Vendas')
+GO
+
+-- Romaneios (Gestão-style): a search's Numero is the sum of the qnumber of its filled fields
+-- (Romaneio 1, company 2, route 4, operations 8, uses 16) on the model P (:Wherex:, the row's own
+-- condition; JSONParam: the orders' layout GRRomaneio); Pedidos takes one order into a load
+-- (:WhereX:); the products of the searched orders ([#Temp]) with what was picked; the load, its
+-- series' loads, company (4101: picking required), route, carrier (a plate is required when it
+-- has vehicles), reports and the volume label of an order.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo) VALUES
+('Romaneio', 'P', N'Pedidos da pesquisa (modelo)', N'Select Row_Number() Over (Order By PV.RomaneioItem,PV.PrevisaoEntrega,PV.Serie,PV.PedidoNr) nRow,PV.PVendaNr,PV.Serie,PV.PedidoNr,PV.EmitidoEm,PV.PrevisaoEntrega,PV.ColaboradorNr,CL.Colaborador,MU.Municipio,MU.UF,IsNull(PV.VMercadoria,0) VMercadoria,IsNull(PV.VMercadoria,0) xMercadoria,IsNull(PV.PesoBruto,0) PesoBruto,IsNull(PV.Frete,0) FreteFechado,IsNull(PV.GeraFrete,1) GeraFrete,Case When IsNull(PV.VMercadoria,0)>0 Then Round(IsNull(PV.FreteCusto,0)*100/PV.VMercadoria,2) Else 0 End aFrete,IsNull(PV.FreteCusto,0) FreteCusto,IsNull(PV.ComprovanteStatus,0) ComprovanteStatus,PV.MovimentoNr,N''%'' ETQVenda From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Left Join Endereco ED On ED.CodLog=IsNull(PV.eCodLog,CL.CodLoge) Left Join Municipio MU On MU.MunicipioNr=ED.MunicipioNr Where PV.MovimentoNr=1 And :Wherex: Order By nRow', '', NULL, NULL),
+('Romaneio', 'Pedidos', N'Pedido disponível para o romaneio (pedido avulso)', N'Select Row_Number() Over (Order By PV.RomaneioItem,PV.PrevisaoEntrega,PV.Serie,PV.PedidoNr) nRow,PV.PVendaNr,PV.Serie,PV.PedidoNr,PV.EmitidoEm,PV.PrevisaoEntrega,PV.ColaboradorNr,CL.Colaborador,MU.Municipio,MU.UF,IsNull(PV.VMercadoria,0) VMercadoria,IsNull(PV.VMercadoria,0) xMercadoria,IsNull(PV.PesoBruto,0) PesoBruto,IsNull(PV.Frete,0) FreteFechado,IsNull(PV.GeraFrete,1) GeraFrete,Case When IsNull(PV.VMercadoria,0)>0 Then Round(IsNull(PV.FreteCusto,0)*100/PV.VMercadoria,2) Else 0 End aFrete,IsNull(PV.FreteCusto,0) FreteCusto,IsNull(PV.ComprovanteStatus,0) ComprovanteStatus,PV.MovimentoNr,N''%'' ETQVenda From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Left Join Endereco ED On ED.CodLog=IsNull(PV.eCodLog,CL.CodLoge) Left Join Municipio MU On MU.MunicipioNr=ED.MunicipioNr Where PV.MovimentoNr=1 And PV.Romaneio Is Null And PV.DTEmbarque Is Null And :WhereX: Order By nRow', '', NULL, NULL),
+('Romaneio', '3', N'Pedidos do romaneio', N'PV.PVendaNr=@PVendaNr And PV.SerieRomaneio=@RomaneioSerie And PV.Romaneio=@Romaneio', 'PVendaNr,RomaneioSerie,Romaneio', N'{"layout":"GRRomaneio","header":"Romaneio [RomaneioSerie]-[Romaneio] - [PVenda]","fixedcol":"PedidoNr","rowtotal":1,"colresize":"Colaborador","editrow":1}', N'P'),
+('Romaneio', '2', N'Pedidos a embarcar da empresa', N'PV.PVendaNr=@PVendaNr And PV.Romaneio Is Null And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus,0),''000''),@InStatus)>0', 'PVendaNr,InStatus', N'{"layout":"GRRomaneio","header":"Pedidos a embarcar - [PVenda] [HOperacao] [HUso]","fixedcol":"PedidoNr","rowtotal":1,"colresize":"Colaborador","editrow":1}', N'P'),
+('Romaneio', '18', N'Pedidos a embarcar da empresa, dos usos', N'PV.PVendaNr=@PVendaNr And PV.Romaneio Is Null And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus,0),''000''),@InStatus)>0 And CharIndex(Format(PV.UsoNr,''000''),@UsoNr)>0', 'PVendaNr,InStatus,UsoNr', N'{"layout":"GRRomaneio","header":"Pedidos a embarcar - [PVenda] [HOperacao] [HUso]","fixedcol":"PedidoNr","rowtotal":1,"colresize":"Colaborador","editrow":1}', N'P'),
+('Romaneio', '10', N'Pedidos a embarcar da empresa, das operações', N'PV.PVendaNr=@PVendaNr And PV.Romaneio Is Null And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus,0),''000''),@InStatus)>0 And CharIndex(Concat(Format(PV.MovimentoNr,''00''),Format(PV.OperacaoNr,''000'')),@OperacaoNr)>0', 'PVendaNr,InStatus,OperacaoNr', N'{"layout":"GRRomaneio","header":"Pedidos a embarcar - [PVenda] [HOperacao] [HUso]","fixedcol":"PedidoNr","rowtotal":1,"colresize":"Colaborador","editrow":1}', N'P'),
+('Romaneio', '26', N'Pedidos a embarcar da empresa, das operações, dos usos', N'PV.PVendaNr=@PVendaNr And PV.Romaneio Is Null And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus,0),''000''),@InStatus)>0 And CharIndex(Concat(Format(PV.MovimentoNr,''00''),Format(PV.OperacaoNr,''000'')),@OperacaoNr)>0 And CharIndex(Format(PV.UsoNr,''000''),@UsoNr)>0', 'PVendaNr,InStatus,OperacaoNr,UsoNr', N'{"layout":"GRRomaneio","header":"Pedidos a embarcar - [PVenda] [HOperacao] [HUso]","fixedcol":"PedidoNr","rowtotal":1,"colresize":"Colaborador","editrow":1}', N'P'),
+('Romaneio', '6', N'Pedidos a embarcar da empresa, da rota', N'PV.PVendaNr=@PVendaNr And PV.Romaneio Is Null And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus,0),''000''),@InStatus)>0 [wRota]', 'PVendaNr,InStatus', N'{"layout":"GRRomaneio","header":"Pedidos a embarcar - [PVenda] [HOperacao] [HUso]","fixedcol":"PedidoNr","rowtotal":1,"colresize":"Colaborador","editrow":1,"callfunction":"CargaRotaPedidos"}', N'P'),
+('Romaneio', '22', N'Pedidos a embarcar da empresa, da rota, dos usos', N'PV.PVendaNr=@PVendaNr And PV.Romaneio Is Null And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus,0),''000''),@InStatus)>0 And CharIndex(Format(PV.UsoNr,''000''),@UsoNr)>0 [wRota]', 'PVendaNr,InStatus,UsoNr', N'{"layout":"GRRomaneio","header":"Pedidos a embarcar - [PVenda] [HOperacao] [HUso]","fixedcol":"PedidoNr","rowtotal":1,"colresize":"Colaborador","editrow":1,"callfunction":"CargaRotaPedidos"}', N'P'),
+('Romaneio', '14', N'Pedidos a embarcar da empresa, da rota, das operações', N'PV.PVendaNr=@PVendaNr And PV.Romaneio Is Null And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus,0),''000''),@InStatus)>0 And CharIndex(Concat(Format(PV.MovimentoNr,''00''),Format(PV.OperacaoNr,''000'')),@OperacaoNr)>0 [wRota]', 'PVendaNr,InStatus,OperacaoNr', N'{"layout":"GRRomaneio","header":"Pedidos a embarcar - [PVenda] [HOperacao] [HUso]","fixedcol":"PedidoNr","rowtotal":1,"colresize":"Colaborador","editrow":1,"callfunction":"CargaRotaPedidos"}', N'P'),
+('Romaneio', '30', N'Pedidos a embarcar da empresa, da rota, das operações, dos usos', N'PV.PVendaNr=@PVendaNr And PV.Romaneio Is Null And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus,0),''000''),@InStatus)>0 And CharIndex(Concat(Format(PV.MovimentoNr,''00''),Format(PV.OperacaoNr,''000'')),@OperacaoNr)>0 And CharIndex(Format(PV.UsoNr,''000''),@UsoNr)>0 [wRota]', 'PVendaNr,InStatus,OperacaoNr,UsoNr', N'{"layout":"GRRomaneio","header":"Pedidos a embarcar - [PVenda] [HOperacao] [HUso]","fixedcol":"PedidoNr","rowtotal":1,"colresize":"Colaborador","editrow":1,"callfunction":"CargaRotaPedidos"}', N'P'),
+('Romaneio', 'Produtos', N'Produtos dos pedidos da pesquisa ([#Temp]) e sua separação', N'Select X.LocalNr,EL.Local,PD.Codigo,PD.Produto,X.ProdutoNr,X.nLote,Sum(X.Qtde) Qtde,IsNull((Select Sum(SC.Qtde) From SepCarga SC Where SC.Serie=@RomaneioSerie And SC.Romaneio=@Romaneio And SC.LocalNr=X.LocalNr And SC.ProdutoNr=X.ProdutoNr And SC.nLote=X.nLote),0) Contagem From (Select IsNull(IT.LocalNr,IsNull(PE.LocalNrS,0)) LocalNr,IT.ProdutoNr,IsNull(PL.nLote,IsNull(IT.nLote,'''')) nLote,IsNull(PL.Qtde,IT.Qtde) Qtde From [#Temp] T Inner Join PedidoVItem IT On IT.Serie=T.Serie And IT.PedidoNr=T.PedidoNr Left Join ProdutoEmpresa PE On PE.PVendaNr=T.PVendaNr And PE.ProdutoNr=IT.ProdutoNr Left Join PedidoLote PL On PL.Serie=IT.Serie And PL.PedidoNr=IT.PedidoNr And PL.Item=IT.Item) X Inner Join Produto PD On PD.ProdutoNr=X.ProdutoNr Left Join EstoqueLocal EL On EL.LocalNr=X.LocalNr Group By X.LocalNr,EL.Local,PD.Codigo,PD.Produto,X.ProdutoNr,X.nLote Order By EL.Local,PD.Codigo,X.nLote', 'RomaneioSerie,Romaneio', NULL, NULL),
+('Romaneio', 'Romaneio', N'Romaneio', N'Select R.Romaneio,R.PVendaNr,R.PrevisaoEntrega Previsao,R.TransportadoraNr,T.Colaborador Transportadora,Case When Exists(Select 1 From Veiculos V Where V.ColaboradorNr=R.TransportadoraNr) Then 0 Else 1 End NExigePlaca,R.ChapaVeiculo,R.aFrete aFreteR,R.FreteCusto FreteCustoR,R.Liberado,R.DTEmbarque From Romaneio R Left Join Colaborador T On T.ColaboradorNr=R.TransportadoraNr Where R.Serie=@RomaneioSerie And R.Romaneio=@Romaneio', 'RomaneioSerie,Romaneio', NULL, NULL),
+('Romaneio', 'Romaneios', N'Romaneios da série', N'Select R.Romaneio,R.PrevisaoEntrega,R.PesoBruto,Case When R.DTEmbarque Is Not Null Then N''Embarcado'' When R.Liberado=1 Then N''Liberado'' Else N''Montado'' End Situacao From Romaneio R Where R.Serie=@RomaneioSerie Order By R.Romaneio Desc', 'RomaneioSerie', NULL, NULL),
+('Romaneio', 'Empresa', N'Empresa do usuário', N'Select PV.NomeCurto PVenda,IsNull((Select Max(Personalizacao) From Personal Where PersonalNr=4101 And PVendaNr In (0,PV.PVendaNr)),''1'') SeparaCargaRO From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr And UP.UsuarioNr=@UsuarioNr Where PV.PVendaNr=@PVendaNr', 'PVendaNr,UsuarioNr', NULL, NULL),
+('Romaneio', 'PedidosLivres', N'Pedidos da empresa fora de romaneio', N'Select PV.Serie,PV.PedidoNr,CL.Colaborador,PV.PrevisaoEntrega From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Where PV.PVendaNr=@PVendaNr And PV.MovimentoNr=1 And PV.Romaneio Is Null And PV.DTEmbarque Is Null Order By PV.PedidoNr', 'PVendaNr', NULL, NULL),
+('Romaneio', 'Rota', N'Rota', N'Select Rota From Rotas Where RotaNr=@RotaNr', 'RotaNr', NULL, NULL),
+('Romaneio', 'Rotas', N'Rotas', N'Select RotaNr,Rota From Rotas Order By Rota', '', NULL, NULL),
+('Romaneio', 'Transportadora', N'Transportadora e se exige placa', N'Select Colaborador Transportadora,Case When Exists(Select 1 From Veiculos V Where V.ColaboradorNr=C.ColaboradorNr) Then 0 Else 1 End NExigePlaca From Colaborador C Where C.ColaboradorNr=@TransportadoraNr', 'TransportadoraNr', NULL, NULL),
+('Romaneio', 'Placas', N'Veículos da transportadora', N'Select ChapaVeiculo,UF From Veiculos Where ColaboradorNr=@TransportadoraNr Order By ChapaVeiculo', 'TransportadoraNr', NULL, NULL),
+('Romaneio', 'Relatorios', N'Relatórios do romaneio', N'Select Descricao,Report,Params From Relatorio Where Form=:Form: Order By Descricao', 'Form', NULL, NULL),
+('Romaneio', 'R_Romaneio', N'Romaneio (relatório)', N'Select R.Serie,R.Romaneio,R.PrevisaoEntrega,PV.NomeCurto PVenda,T.Colaborador Transportadora,R.ChapaVeiculo,R.PesoBruto,R.FreteCusto From Romaneio R Inner Join PVenda PV On PV.PVendaNr=R.PVendaNr Left Join Colaborador T On T.ColaboradorNr=R.TransportadoraNr Where R.Serie=:RomaneioSerie: And R.Romaneio=:Romaneio:', 'RomaneioSerie,Romaneio', NULL, NULL),
+('Romaneio', 'R_Pedidos', N'Pedidos do romaneio (relatório)', N'Select PV.RomaneioItem,PV.Serie,PV.PedidoNr,CL.Colaborador,MU.Municipio,MU.UF,PV.VMercadoria,PV.PesoBruto From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Left Join Endereco ED On ED.CodLog=IsNull(PV.eCodLog,CL.CodLoge) Left Join Municipio MU On MU.MunicipioNr=ED.MunicipioNr Where PV.SerieRomaneio=:RomaneioSerie: And PV.Romaneio=:Romaneio: Order By PV.RomaneioItem', 'RomaneioSerie,Romaneio', NULL, NULL),
+('Romaneio', 'Etiquetas', N'Etiquetas do pedido', N'Select EtiquetaNr,Etiqueta,N''Romaneio;ETQPedido'' Query From Etiqueta Where Etiqueta Like @ETQVenda Order By Etiqueta', 'ETQVenda', NULL, NULL),
+('Romaneio', 'ETQPedido', N'Etiqueta de volume do pedido', N'Select E.Contador+1 Contador,PV.Serie,PV.PedidoNr,CL.Colaborador,MU.Municipio,MU.UF,PV.SerieRomaneio,PV.Romaneio From PedidoVenda PV Inner Join Etiqueta E On E.EtiquetaNr=@EtiquetaNr Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Left Join Endereco ED On ED.CodLog=IsNull(PV.eCodLog,CL.CodLoge) Left Join Municipio MU On MU.MunicipioNr=ED.MunicipioNr Where PV.Serie=@Serie And PV.PedidoNr=Cast(Replace(''@PedidoNr'','','',''.'') As Decimal(12,2))', 'Serie,PedidoNr', NULL, NULL)
+GO
+
+-- RomaneioColetor: the stock location scanned (with the load's last scan number, from which the
+-- next scans count on) and the active locations.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('RomaneioColetor', 'Local', N'Local de estoque e a última leitura do romaneio', N'Select EL.LocalNr,EL.Local,IsNull((Select Max(SC.Item) From SepCarga SC Where SC.Serie=@Serie And SC.Romaneio=@Romaneio),0) ItemContagem From EstoqueLocal EL Where EL.LocalNr=@LocalNr And EL.Suspenso=0', 'LocalNr,Serie,Romaneio'),
+('RomaneioColetor', 'Locais', N'Locais de estoque', N'Select LocalNr,Local From EstoqueLocal Where Suspenso=0 Order By Local', '')
 GO

@@ -104,3 +104,6 @@ GO
 -- The supply contract's report (ContratoVenda's report button; R_Contrato/R_Itens in 210-logistica.sql).
 INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('ContratoVenda', N'Contrato de fornecimento', 'ContratoVenda.rdlc', 'ContratoVenda;R_Contrato;R_Itens')
 GO
+-- The load's report (Romaneios' report button; R_Romaneio/R_Pedidos in 210-logistica.sql).
+INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('Romaneios', N'Romaneio de carga', 'Romaneio.rdlc', 'Romaneio;R_Romaneio;R_Pedidos')
+GO
