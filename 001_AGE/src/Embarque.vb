@@ -145,6 +145,7 @@ Public Class Embarque
             dtPedido.Clear()
         End If
         If dtItens IsNot Nothing Then dtItens.Clear()
+        dtRom.Clear()
         FGrade.Visible = True : GRItens.Visible = False
         cmdEmbarcar.Enabled = True
         Me.Controls("MenorData").Text = "01/01/1900"
@@ -362,6 +363,8 @@ Public Class Embarque
                 Dim lastColnr As Integer = CInt(FGrade.Columns("NATOP").HeaderCell.Tag)
                 Dim ColNode As Xml.XmlNode = xmlGrade.ChildNodes(lastColnr)
                 ResetLastCol(FGrade, ColNode, "NATOP")
+                ' The load itself is marked shipped with its orders (cmdEmbarcar).
+                dtRom.LoadDataRow({dtTeclado.Rows(0)("SerieRomaneio"), dtTeclado.Rows(0)("Romaneio")}, True)
             Else
                 MessageBox.Show(String.Format("Romaneio possui {0} Pedido(s), pendente(s) de Faturamento.", results.Count), "Romaneio", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If

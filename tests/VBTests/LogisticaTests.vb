@@ -203,6 +203,15 @@ Public Class LogisticaTests
         Return CType(Ctl(f, "FGProduto"), DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) $"{r.Cells("Codigo").Value}:{CDec(r.Cells("Qtde").Value):0}:{CDec(r.Cells("Contagem").Value):0}").ToList()
     End Function
 
+    ''' <summary>Types into a field of a row-dictionary screen (RX): its focus handler, then its Validating one (lookup and callfunction).</summary>
+    Private Function CampoRX(f As Form, nome As String, texto As String) As Boolean
+        Dim c = f.Controls(nome), e As New CancelEventArgs
+        Chama(f, "TextFocusGot", c, EventArgs.Empty)
+        c.Text = texto
+        Assert.Empty(Mensagens(Sub() Chama(f, "ValidControl", c, e)))
+        Return Not e.Cancel
+    End Function
+
     <Fact>
     Sub ContratoGravaDoisProdutosIniciaEEncerra()
         Assert.True(Login("admin", "admin"))
@@ -404,6 +413,57 @@ Public Class LogisticaTests
                 Assert.Equal(0, CInt(Consulta("Select Liberado From Romaneio Where Serie=1 And Romaneio=@p0", nr)))
             End Using
         Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+    <Fact>
+    Sub EmbarqueDeRomaneioRecusaSemSaldoEBaixaOEstoque()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("EB")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        ' The two orders invoiced, in a released load; 20 of the first product in stock at the location, 3 of the second.
+        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
+        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto, Liberado) Values (1, @p0, 1, @p1, 20, 1);
+                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End, ComprovanteStatus=100, ComprovanteNr=Floor(PedidoNr), ComprovanteDT=@p1 Where Serie=1 And PedidoNr In (@p2, @p3);
+                  Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto) Values (1, 0, @p4, @p6, '', 20, 5), (1, 0, @p5, @p6, '', 3, 2)", nr, Today, pv(0), pv(1), p1, p2, local)
+        Try
+            Using f = Abre(New AGE.Embarque)
+                Assert.True(CampoRX(f, "PVendaNr", "1"))
+                Assert.True(CampoRX(f, "SerieRomaneio", "1"))
+                Assert.True(CampoRX(f, "Romaneio", nr.ToString))
+                Dim g As DataGridView = f.Controls("FGrade")
+                Assert.Equal({pv(0), pv(1)}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
+                Dim embarcar = Sub() Chama(f, "cmdEmbarcar_ClickButtonArea", f.Controls("cmdEmbarcar"), Nothing)
+                Dim validar = Sub() Chama(f, "cmdEstoque_ClickButtonArea", f.Controls("cmdEstoque"), Nothing)
+                ' Shipping needs the stock checked first.
+                Assert.Equal({"Necessário validar estoque."}, Mensagens(embarcar))
+                Assert.Empty(Mensagens(validar))
+                Dim itens As DataGridView = f.Controls("GRItens")
+                Dim linhas = Function() itens.Rows.Cast(Of DataGridViewRow).Select(Function(r) $"{r.Cells("Codigo").Value}:{CDec(r.Cells("Qtde").Value):0}:{CDec(r.Cells("Saldo").Value):0}").ToList()
+                Assert.Equal({p & "A:14:6", p & "B:5:-2"}, linhas())
+                ' Two short of the second product: refused, nothing moved.
+                f.Controls("DTEmbarque").Text = Today.ToString("dd/MM/yyyy")
+                Assert.Equal({"Um ou mais produtos não têm saldo suficiente em estoque para ser embarcado!"}, Mensagens(embarcar))
+                Assert.Equal(3D, CDec(Consulta("Select EstoqueFisico From Estoque Where ProdutoNr=@p0", p2)))
+                ' With the stock made up, checked again and shipped.
+                Consulta("Update Estoque Set EstoqueFisico=5 Where ProdutoNr=@p0", p2)
+                Assert.Empty(Mensagens(validar))
+                Assert.Equal({p & "A:14:6", p & "B:5:0"}, linhas())
+                Assert.Empty(Mensagens(embarcar))
+                Assert.Equal(0, g.Rows.Count)
+                Dim oc = Consulta("Select OcorrenciaNr From MVEstoqueItem Where ProdutoNr=@p0", p1)
+                Assert.Equal("7:-14:-5", Consulta("Select Concat(MV.OperacaoNr, ':', Floor((Select Sum(Qtde) From MVEstoqueItem Where OcorrenciaNr=@p0 And ProdutoNr=@p1)), ':', Floor((Select Sum(Qtde) From MVEstoqueItem Where OcorrenciaNr=@p0 And ProdutoNr=@p2))) From MVEstoque MV Where MV.OcorrenciaNr=@p0", oc, p1, p2))
+                Assert.Equal(6D, CDec(Consulta("Select EstoqueFisico From Estoque Where ProdutoNr=@p0", p1)))
+                Assert.Equal(0D, CDec(Consulta("Select EstoqueFisico From Estoque Where ProdutoNr=@p0", p2)))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr In (@p0, @p1) And DTEmbarque=@p2 And OEmbarque Is Not Null", pv(0), pv(1), Today)))
+                Assert.Equal(Today, CDate(Consulta("Select DTEmbarque From Romaneio Where Serie=1 And Romaneio=@p0", nr)))
+            End Using
+        Finally
+            Consulta("Delete From MVEstoque Where OcorrenciaNr In (Select OcorrenciaNr From MVEstoqueItem Where ProdutoNr In (@p0, @p1));
+                      Delete From MVEstoqueItem Where ProdutoNr In (@p0, @p1); Delete From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)
             LimpaCarga(p, pv)
         End Try
     End Sub

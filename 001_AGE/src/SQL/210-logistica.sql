@@ -246,3 +246,39 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('RomaneioColetor', 'Local', N'Local de estoque e a última leitura do romaneio', N'Select EL.LocalNr,EL.Local,IsNull((Select Max(SC.Item) From SepCarga SC Where SC.Serie=@Serie And SC.Romaneio=@Romaneio),0) ItemContagem From EstoqueLocal EL Where EL.LocalNr=@LocalNr And EL.Suspenso=0', 'LocalNr,Serie,Romaneio'),
 ('RomaneioColetor', 'Locais', N'Locais de estoque', N'Select LocalNr,Local From EstoqueLocal Where Suspenso=0 Order By Local', '')
 GO
+
+-- The stock reserved for an order (ReservaEstoque): a product's quantity held in a lot of a
+-- company's location for an order's item; Embarque deducts it from Estoque.EstoqueReservado when
+-- it ships the order and deletes it.
+CREATE TABLE PedidoReserva (
+    PVendaNr int NOT NULL,
+    Serie smallint NOT NULL,
+    PedidoNr decimal(12, 2) NOT NULL,
+    Item int NOT NULL,
+    ProdutoNr int NOT NULL,
+    LocalNr int NOT NULL,
+    nLote nvarchar(30) NOT NULL DEFAULT '',
+    Reserva decimal(18, 4) NOT NULL,
+    UserCad int NULL,
+    Cadastrado datetime NULL
+)
+GO
+CREATE INDEX IX_PedidoReserva_Pedido ON PedidoReserva (Serie, PedidoNr)
+GO
+-- Shipping orders (Embarque) are numbered by the document 'OEmbarque' of company 0.
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (0, 1, 'OEmbarque', 1, N'Ordem de Embarque', N'0')
+GO
+-- Embarque (RX): the company; an invoiced order to ship (its NF-e authorized: ComprovanteStatus in
+-- InStatus) or all the orders of a released load (Faturado marks the invoiced ones; the screen
+-- refuses a load with any other); the lists; getItens: the products of the orders ([#Temp]) per
+-- location and lot (the order's lots, else its item's location), with what is reserved for them,
+-- the stock and the balance left after shipping (negative: not enough).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+('Embarque', 'pvendanr', N'Empresa', N'Select NomeCurto PVenda From PVenda Where PVendaNr=:PVendaNr:', 'PVendaNr'),
+('Embarque', 'empresas', N'Empresas', N'Select PVendaNr, NomeCurto PVenda From PVenda Order By PVendaNr', ''),
+('Embarque', 'pedidonr', N'Pedido faturado a embarcar', N'Select PV.Serie, PV.PedidoNr, CL.Colaborador, PV.ComprovanteNr, IsNull(PV.ComprovanteDT, PV.EmitidoEm) ComprovanteDT, Cast(PV.SerieRomaneio As nvarchar(5)) SerieRomaneio, PV.Romaneio, IsNull(PV.PesoBruto, 0) PesoBruto, IsNull(PV.NatOp, OP.Operacao) NATOP, PV.PVendaNr, IsNull(PV.VMercadoria, 0) VMercadoria, IsNull(PV.Reservado, 0) Reservado, 1 Faturado From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Left Join OperacaoCVP OP On OP.MovimentoNr=PV.MovimentoNr And OP.OperacaoNr=PV.OperacaoNr Where PV.PVendaNr=:PVendaNr: And PV.Serie=:Serie: And PV.PedidoNr=:PedidoNr: And PV.MovimentoNr=1 And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus, 0), ''000''), :InStatus:)>0', 'PVendaNr,Serie,PedidoNr,InStatus'),
+('Embarque', 'pedidos', N'Pedidos faturados a embarcar', N'Select PV.Serie, PV.PedidoNr, CL.Colaborador, PV.ComprovanteNr From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Where PV.PVendaNr=:PVendaNr: And PV.MovimentoNr=1 And PV.DTEmbarque Is Null And CharIndex(Format(IsNull(PV.ComprovanteStatus, 0), ''000''), :InStatus:)>0 Order By PV.Serie, PV.PedidoNr', 'PVendaNr,InStatus'),
+('Embarque', 'romaneio', N'Pedidos de romaneio liberado', N'Select PV.Serie, PV.PedidoNr, CL.Colaborador, PV.ComprovanteNr, IsNull(PV.ComprovanteDT, PV.EmitidoEm) ComprovanteDT, Cast(PV.SerieRomaneio As nvarchar(5)) SerieRomaneio, PV.Romaneio, IsNull(PV.PesoBruto, 0) PesoBruto, IsNull(PV.NatOp, OP.Operacao) NATOP, PV.PVendaNr, IsNull(PV.VMercadoria, 0) VMercadoria, IsNull(PV.Reservado, 0) Reservado, Case When CharIndex(Format(IsNull(PV.ComprovanteStatus, 0), ''000''), :InStatus:)>0 Then 1 Else 0 End Faturado From PedidoVenda PV Inner Join Romaneio R On R.Serie=PV.SerieRomaneio And R.Romaneio=PV.Romaneio And R.Liberado=1 Inner Join Colaborador CL On CL.ColaboradorNr=PV.ColaboradorNr Left Join OperacaoCVP OP On OP.MovimentoNr=PV.MovimentoNr And OP.OperacaoNr=PV.OperacaoNr Where PV.PVendaNr=:PVendaNr: And PV.SerieRomaneio=:SerieRomaneio: And PV.Romaneio=:Romaneio: And PV.MovimentoNr=1 And PV.DTEmbarque Is Null Order By PV.RomaneioItem', 'PVendaNr,SerieRomaneio,Romaneio,InStatus'),
+('Embarque', 'romaneios', N'Romaneios liberados a embarcar', N'Select R.Serie SerieRomaneio, R.Romaneio, R.PrevisaoEntrega, R.PesoBruto From Romaneio R Where R.PVendaNr=:PVendaNr: And R.Liberado=1 And R.DTEmbarque Is Null Order By R.Romaneio', 'PVendaNr'),
+('Embarque', 'getItens', N'Produtos dos pedidos a embarcar ([#Temp]) por local e lote, com a reserva, o estoque e o saldo', N'Select Y.*, Y.EstoqueFisico-(Y.EstoqueReservado-Y.Reservado)-Y.Qtde Saldo, Round(Y.Qtde*Y.PrecoCusto, 2) CustoTotal, Y.Qtde*Y.PesoBruto PesoTotal, 0 OcorrenciaNr, 0 Item, N''Embarque'' Referencia From (Select X.ProdutoNr, PD.Codigo, PD.Produto, PD.UReduzida Unidade, X.LocalNr, EL.Local, X.nLote, Sum(X.Qtde) Qtde, IsNull((Select Sum(R.Reserva) From PedidoReserva R Inner Join [#Temp] T2 On T2.Serie=R.Serie And T2.PedidoNr=R.PedidoNr Where R.PVendaNr=@PVendaNr And R.ProdutoNr=X.ProdutoNr And R.LocalNr=X.LocalNr And R.nLote=X.nLote), 0) Reservado, IsNull(ET.EstoqueFisico, 0) EstoqueFisico, IsNull(ET.EstoqueReservado, 0) EstoqueReservado, IsNull(ET.PrecoCusto, IsNull(PE.PrecoCusto, 0)) PrecoCusto, IsNull(PE.PrecoVenda, 0) PrecoVenda, ET.dFab, ET.dVal, IsNull(PD.PesoBruto, 0) PesoBruto From (Select IT.ProdutoNr, IsNull(IT.LocalNr, IsNull(PE.LocalNrS, 0)) LocalNr, IsNull(PL.nLote, IsNull(IT.nLote, '''')) nLote, IsNull(PL.Qtde, IT.Qtde) Qtde From [#Temp] T Inner Join PedidoVItem IT On IT.Serie=T.Serie And IT.PedidoNr=T.PedidoNr Left Join ProdutoEmpresa PE On PE.PVendaNr=T.PVendaNr And PE.ProdutoNr=IT.ProdutoNr Left Join PedidoLote PL On PL.Serie=IT.Serie And PL.PedidoNr=IT.PedidoNr And PL.Item=IT.Item) X Inner Join Produto PD On PD.ProdutoNr=X.ProdutoNr Left Join ProdutoEmpresa PE On PE.PVendaNr=@PVendaNr And PE.ProdutoNr=X.ProdutoNr Left Join EstoqueLocal EL On EL.LocalNr=X.LocalNr Left Join Estoque ET On ET.PVendaNr=@PVendaNr And ET.Ano=0 And ET.ProdutoNr=X.ProdutoNr And ET.LocalNr=X.LocalNr And ET.nLote=X.nLote Group By X.ProdutoNr, PD.Codigo, PD.Produto, PD.UReduzida, X.LocalNr, EL.Local, X.nLote, ET.EstoqueFisico, ET.EstoqueReservado, ET.PrecoCusto, PE.PrecoCusto, PE.PrecoVenda, ET.dFab, ET.dVal, PD.PesoBruto) Y Order By Y.Codigo, Y.Local, Y.nLote', 'PVendaNr')
+GO

@@ -372,7 +372,7 @@ INSERT INTO OperacaoCVP (MovimentoNr, OperacaoNr, Operacao, Mov, DocsNr, comerci
 (1, -1, N'Todas', 0, NULL, 0), (1, 1, N'Venda', -1, NULL, 1),
 (-1, 1, N'Produção', 1, NULL, 0), (-1, 2, N'Montagem', 1, '93', 0), (-1, 3, N'Desmontagem', -1, '94', 0),
 (-1, 4, N'Inventário', 0, '92', 0), (-1, 5, N'Transferência de Local', 0, '91', 0), (-1, 6, N'Inspeção', 0, NULL, 0),
-(-1, 7, N'Embarque', -1, NULL, 0), (-1, 8, N'Entrada Manual', 1, '90', 0), (-1, 9, N'Saída Manual', -1, '90', 0),
+(-1, 7, N'Embarque', -1, '90', 0), (-1, 8, N'Entrada Manual', 1, '90', 0), (-1, 9, N'Saída Manual', -1, '90', 0),
 (-1, 10, N'Requisição de Material', -1, '95', 0), (-1, 11, N'Devolução de Material', 1, '95', 0)
 GO
 SET IDENTITY_INSERT CFOPUso ON
