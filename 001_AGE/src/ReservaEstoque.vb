@@ -204,7 +204,7 @@ Public Class ReservaEstoque
 
             .Columns("Codigo").Frozen = True
 
-            Dim LastCol = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim LastCol = .VisibleColumns.Last()
 
             LastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
@@ -224,7 +224,7 @@ Public Class ReservaEstoque
 
             .Columns("Codigo").Frozen = True
 
-            Dim LastCol = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim LastCol = .VisibleColumns.Last()
 
             LastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
@@ -243,7 +243,7 @@ Public Class ReservaEstoque
 
             .Columns("nLote").Frozen = True
 
-            Dim LastCol = .Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+            Dim LastCol = .VisibleColumns.Last()
 
             LastCol.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 

@@ -467,4 +467,60 @@ Public Class LogisticaTests
             LimpaCarga(p, pv)
         End Try
     End Sub
+    <Fact>
+    Sub ReservaDeLotesRecusaFaltaGravaERemove()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RS")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D), cl = Cliente(p & " Cliente")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim nr = Pedido(cl, p1, 10D, p2, 5D)
+        ' Lots in stock at the items' location: 6 of lot 1 (the earliest expiry) and 10 of lot 2 of the first
+        ' product, 3 of lot 3 of the second.
+        Consulta("Update PedidoVItem Set LocalNr=@p0 Where Serie=1 And PedidoNr=@p1;
+                  Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto, dVal) Values
+                  (1, 0, @p2, @p0, @p4, 6, 5, @p6), (1, 0, @p2, @p0, @p5, 10, 5, @p7), (1, 0, @p3, @p0, @p8, 3, 2, @p7)",
+                 local, nr, p1, p2, p & "1", p & "2", Today.AddDays(30), Today.AddDays(60), p & "3")
+        Try
+            Using g As New AGE.GestaoVendas
+                g.Show(MainWindow())
+                Dim dados As DataGridView = Ctl(g, "dgDados")
+                Ctl(g, "PVendaNr").Text = "1" : OForm.Funcs.VDActiveControl(Ctl(g, "PVendaNr"))
+                Ctl(g, "ColaboradorNr").Text = cl.ToString : OForm.Funcs.VDActiveControl(Ctl(g, "ColaboradorNr"))
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", Ctl(g, "GetPedidos"))))
+                Assert.Equal(nr, CDec(dados.Rows(0).Cells("PedidoNr").Value))
+                dados.Rows(0).Selected = True
+                Assert.True(Ctl(g, "cmdReserva").Visible)
+                Dim reserva = Function() Application.OpenForms.OfType(Of AGE.ReservaEstoque).FirstOrDefault()
+                Dim lotes = Function() CType(Ctl(reserva(), "dgItemLotes"), DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) $"{CDec(r.Cells("Item").Value):0.00}:{r.Cells("nLote").Value}:{CDec(r.Cells("Reserva").Value):0}").ToList()
+                ' The lots are taken by expiry: 6 of lot 1 and 4 of lot 2; the second product is 2 short, so the
+                ' reservation is refused.
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Assert.Equal({$"1,01:{p}1:6", $"1,02:{p}2:4", $"2,01:{p}3:3"}, lotes())
+                Assert.Equal({"Reserva Insuficiente"}, Mensagens(Sub() Chama(reserva(), "UPDateForm", True)))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoReserva Where Serie=1 And PedidoNr=@p0", nr)))
+                Chama(reserva(), "MeClose", Ctl(reserva(), "MeClose"))
+                ' With 5 of lot 3 the order is reserved: its lots, the stock held and the order marked.
+                Consulta("Update Estoque Set EstoqueFisico=5 Where ProdutoNr=@p0", p2)
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Assert.Empty(Mensagens(Sub() Chama(reserva(), "UPDateForm", True)))
+                Assert.Null(reserva())
+                Assert.Equal("6:4:5", Consulta("Select Concat(Sum(Case When nLote=@p1 Then Floor(Qtde) End), ':', Sum(Case When nLote=@p2 Then Floor(Qtde) End), ':', Sum(Case When nLote=@p3 Then Floor(Qtde) End)) From PedidoReserva Where Serie=1 And PedidoNr=@p0", nr, p & "1", p & "2", p & "3"))
+                Assert.Equal(3, CInt(Consulta("Select Count(*) From PedidoLote Where Serie=1 And PedidoNr=@p0", nr)))
+                Assert.Equal(15D, CDec(Consulta("Select Sum(EstoqueReservado) From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)))
+                Assert.Equal(1, CInt(Consulta("Select Reservado From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+                ' Opened again, the reservation is shown and removed.
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Assert.Equal({$"1,01:{p}1:6", $"1,02:{p}2:4", $"2,01:{p}3:5"}, lotes())
+                Assert.Equal({"Confirma a remoção da Reserva?"}, Mensagens(Sub() Chama(reserva(), "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoReserva Where Serie=1 And PedidoNr=@p0", nr)))
+                Assert.Equal(0D, CDec(Consulta("Select Sum(EstoqueReservado) From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)))
+                Assert.Equal(0, CInt(Consulta("Select Reservado From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+            End Using
+        Finally
+            If Application.OpenForms.OfType(Of AGE.ReservaEstoque).Any() Then Application.OpenForms.OfType(Of AGE.ReservaEstoque).First().Close()
+            Consulta("Delete From PedidoReserva Where Serie=1 And PedidoNr=@p0; Delete From Estoque Where ProdutoNr In (@p1, @p2); Delete From EstoqueLocal Where Local Like @p3", nr, p1, p2, p & "%")
+            LimpaPedido(nr)
+            LimpaCadastros(p)
+        End Try
+    End Sub
 End Class

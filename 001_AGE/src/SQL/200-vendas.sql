@@ -644,7 +644,8 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  OP.Operacao, PV.VMercadoria, PV.VFiscal, PV.VFiscal vFinanceiro, PV.ComprovanteStatus, Case PV.ComprovanteStatus When -2 Then N''Rascunho'' When -1 Then N''Carteira''
  When 0 Then N''Rejeitado'' When 1 Then N''Faturamento Pendente'' When 100 Then N''Faturado'' When 150 Then N''Faturado Fora Prazo'' When 101 Then N''Cancelado''
  When 151 Then N''Cancelado Fora Prazo'' When 105 Then N''Em Processamento'' Else N'''' End Situacao, PV.MovimentoNr, IsNull(PV.GeraFatura, 0) GeraFatura,
- IsNull(PV.GeraEstoque, 0) GeraEstoque, IsNull(PV.Reservado, 0) Reservado, 0 TemLotes, Cast(IsNull(PV.LiberadoRegras, 0) As bit) LiberadoRegras,
+ IsNull(PV.GeraEstoque, 0) GeraEstoque, IsNull(PV.Reservado, 0) Reservado, Case When Exists(Select 1 From PedidoLote PL Where PL.Serie = PV.Serie And PL.PedidoNr = PV.PedidoNr) Then 1 Else 0 End TemLotes,
+ C.NomeCurto, IsNull(PV.NatOp, OP.Operacao) NATOP, Cast(IsNull(PV.LiberadoRegras, 0) As bit) LiberadoRegras,
  Cast(IsNull(CL.ControlaCredito, 0) As int) ControlaCredito, IsNull(CL.LimiteCredito, 0) LimiteCredito,
  (Select Count(*) From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr Where RC.ColaboradorNr = PV.ColaboradorNr And IsNull(RC.Cancelado, 0) = 0
    And RT.RecebidoEm Is Null And RT.Vencimento < Cast(GetDate() As date)) Titulos
@@ -674,7 +675,7 @@ SELECT N'GestaoVendas', Concat(V.Visao, '_', E.b + C.b + D.b + O.b, S.Sufixo), C
   Case When D.b = 4 Then ' - [Vendedor]' Else '' End, Case When O.b = 8 Then ' - [HOperacao]' Else '' End, Case When S.Sufixo <> '' Then ' - [pdStatus]' Else '' End,
   '","fixedcol":"', V.Fixa, '","rowtotal":1,"xorder":",', V.Fixa, '","botoeira":"', V.Botoes, '","chart":"', V.Visao, '"}'),
  V.Visao
-FROM (SELECT 'PD' Visao, N'Pedidos de Venda' Titulo, 'GVPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdLiberaCarteira,cmdLiberaRegras,cmdCusto' Botoes
+FROM (SELECT 'PD' Visao, N'Pedidos de Venda' Titulo, 'GVPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdLiberaCarteira,cmdLiberaRegras,cmdCusto,cmdReserva' Botoes
       UNION ALL SELECT 'PR', N'Produtos Vendidos', 'GVProdutos', 'Produto', 'cmdExcel,cmdChart'
       UNION ALL SELECT 'CL', N'Vendas por Cliente', 'GVClientes', 'Colaborador', 'cmdExcel,cmdChart') V
  CROSS JOIN (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (SELECT 0 b UNION ALL SELECT 2) C
