@@ -55,6 +55,8 @@ Partial Public Class PedidoVenda
             FRow.Cells("Codigo").ToolTipText = ""
             FRow.Cells("Codigo").Style.ForeColor = FRow.DefaultCellStyle.ForeColor
 
+            ' GetCodigo reads the code from the row's cell, as EscProduto puts it there.
+            FGrade.Rows(rowIni).Cells("Codigo").Value = Codigo.Text
             bQ = GetCodigo(Codigo, FGrade.Rows(rowIni))
             ' rowIni advances only on success, so rejected products leave no gap in the grid.
             If bQ Then
@@ -63,6 +65,7 @@ Partial Public Class PedidoVenda
 
                 rowIni += 1
             Else
+                FGrade.Rows(rowIni).Cells("Codigo").Value = Nothing
                 FRow.Cells("Codigo").Style.ForeColor = Color.Red
                 FRow.Cells("Codigo").ToolTipText = "Não disponível para Venda"
                 erros += 1

@@ -291,6 +291,57 @@ Public Class LogisticaTests
         End Try
     End Sub
     <Fact>
+    Sub PlanoDeEntregaCriaOPedidoDoDia()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("PP")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        ' What the order's save reads: the company's and the customer's addresses (state XA), the operation's
+        ' events, CFOP and ICMS of the use, the payment form and plan the contract carries.
+        Dim mun = Consulta("Insert Into Municipio (Pais, UF, Municipio) Values (N'Brasil', 'XA', @p0); Select SCOPE_IDENTITY()", p)
+        Dim ender = Consulta("Insert Into Endereco (CEP, Endereco, MunicipioNr) Values (1000000, @p0, @p1); Select SCOPE_IDENTITY()", p, mun)
+        Dim codLog = Consulta("Select CodLogc From PVenda Where PVendaNr=1")
+        Dim cl = CInt(Consulta("Insert Into Colaborador (Colaborador, NomeCurto, Pessoa, CNPJCPF, CodLogc, ContribuinteICMS, CRTNr) Values (@p0, @p0, N'Jurídica', '11444777000161', @p1, 1, 3); Select SCOPE_IDENTITY()", p & " Cliente", ender))
+        Consulta("Insert Into Cliente (ColaboradorNr) Values (@p0)", cl)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim forma = Consulta("Insert Into FormaPagto (FormaPagto) Values (@p0); Select SCOPE_IDENTITY()", p)
+        Consulta("Update PVenda Set CodLogc=@p0, CRTRNr=3 Where PVendaNr=1;
+                  Insert Into OperacaoEvento (PVendaNr, MovimentoNr, OperacaoNr, UsoNr, GeraFinanceiro) Values (1, 1, 1, @p1, 1);
+                  Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, FabricadoPor, Grupo, Codigo, DTICMS, DTIPI, DTPIS, DTCOFINS) Values (1, -1, -1, 1, @p1, 1, -1, 5, '102', 1, 1, 1, 1);
+                  Insert Into ICMSUF (UFR, UFA, AICMSC, AICMSN) Values ('XA', 'XA', 18, 18)", ender, uso)
+        Dim plano = Consulta("Select Count(*) From PlanoPagto Where Plano='30'") = 0
+        If plano Then Consulta("Insert Into PlanoPagto (Plano, Descricao) Values ('30', N'30 dias')")
+        Dim nr = ContratoIniciado(cl, uso, p1, p2)
+        Consulta("Update ContratoVenda Set Plano='30', FormaPagtoNr=@p1 Where Serie=1 And ContratoNr=@p0", nr, forma)
+        Dim d1 = Today.AddDays(1).ToString("yyyyMMdd"), d2 = Today.AddDays(2).ToString("yyyyMMdd")
+        Dim pedido As Object = Nothing
+        Try
+            Using f = Abre(New AGE.PlanEntrega)
+                Assert.True(Campo(f, "ContratoNr", nr.ToString))
+                ' Two deliveries: 30 and 20 of the products tomorrow, 10 of the first the day after.
+                Assert.True(Celula(f, "FGrade", 0, d1, "30"))
+                Assert.True(Celula(f, "FGrade", 1, d1, "20"))
+                Assert.True(Celula(f, "FGrade", 0, d2, "10"))
+                ' The order of tomorrow's delivery, from its column.
+                Dim g As DataGridView = f.Controls("FGrade")
+                g.CurrentCell = g(d1, 0)
+                Dim msgs = Mensagens(Sub() Chama(f, "cmdCriarPedido_Click", f.Controls("cmdCriarPedido"), EventArgs.Empty))
+                pedido = Consulta("Select Max(PedidoNr) From ContratoVPlan Where Serie=1 And ContratoNr=@p0 And Dia=@p1", nr, Today.AddDays(1))
+                Assert.Equal({$"Pedido gerado com o nº 1-{CDec(pedido):0}"}, msgs)
+                Assert.Equal("30:20", Consulta("Select Group_Concat(Floor(Qtde) Order By Item Separator ':') From PedidoVItem Where Serie=1 And PedidoNr=@p0", pedido))
+                Assert.Equal(Today.AddDays(1), CDate(Consulta("Select PrevisaoEntrega From PedidoVenda Where Serie=1 And PedidoNr=@p0", pedido)))
+                Assert.Equal(-1D, CDec(Consulta("Select PedidoNr From ContratoVPlan Where Serie=1 And ContratoNr=@p0 And Dia=@p1", nr, Today.AddDays(2))))
+            End Using
+        Finally
+            For Each frm In Application.OpenForms.OfType(Of AGE.PedidoVenda).ToList() : frm.Close() : Next
+            If pedido IsNot Nothing AndAlso Not IsDBNull(pedido) Then LimpaPedido(pedido)
+            LimpaContrato(nr)
+            Consulta("Update PVenda Set CodLogc=@p0 Where PVendaNr=1; Delete From CFOP Where UsoNr=@p1; Delete From OperacaoEvento Where UsoNr=@p1; Delete From ICMSUF Where UFR='XA';
+                      Delete From FormaPagto Where FormaPagtoNr=@p2; Delete From Endereco Where CodLog=@p3; Delete From Municipio Where MunicipioNr=@p4", codLog, uso, forma, ender, mun)
+            If plano Then Consulta("Delete From PlanoPagto Where Plano='30'")
+            LimpaCadastros(p)
+        End Try
+    End Sub
+    <Fact>
     Sub PedidoLotesIncluiRecusaExcessoEExclui()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("LT")

@@ -525,7 +525,9 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Where PVendaNr = @PVendaNr And MovimentoNr = @MovimentoNr And Serie = @Serie And PedidoNr = @PedidoNr Order By DocumentoNr', N'PVendaNr,MovimentoNr,Serie,PedidoNr'),
 (N'PedidoVenda', N'26', N'Documento pela chave', N'Select Top 1 DocModelo, DocSerie, DocNumero, DocData From PedidoDocRef Where DocChave = @DocChave', N'DocChave'),
 (N'PedidoVenda', N'27', N'Títulos em aberto do cliente', N'Select RC.ReceberNr, RT.Parcela, RT.Vencimento, RT.Valor From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr
- Where RC.ColaboradorNr = @ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null Order By RT.Vencimento', N'ColaboradorNr')
+ Where RC.ColaboradorNr = @ColaboradorNr And RC.Cancelado = 0 And RT.RecebidoEm Is Null Order By RT.Vencimento', N'ColaboradorNr'),
+(N'PedidoVenda', N'28', N'Uso pelo número (pedido de um contrato)', N'Select UsoNr, Uso From CFOPUso Where UsoNr = @UsoNr', N'UsoNr'),
+(N'PedidoVenda', N'29', N'Indicador de presença pelo número (pedido de um contrato)', N'Select TransacaoNr From IndPres Where TransacaoNr = @TransacaoNr', N'TransacaoNr')
 GO
 
 -- Returns (Devolucao): a return (MovimentoNr 3, purpose 4) of goods of invoiced documents, a
