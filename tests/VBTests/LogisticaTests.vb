@@ -487,6 +487,13 @@ Public Class LogisticaTests
                 Assert.True(CampoRX(f, "Romaneio", nr.ToString))
                 Dim g As DataGridView = f.Controls("FGrade")
                 Assert.Equal({pv(0), pv(1)}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
+                ' The lots button opens PVLote on the order chosen, with its items.
+                g.CurrentCell = g.Rows(1).Cells.Cast(Of DataGridViewCell).First(Function(c) c.Visible)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdLote_ClickButtonArea", f.Controls("cmdLote"), Nothing)))
+                Dim lotes = Application.OpenForms.OfType(Of AGE.PVLote).Single()
+                Assert.Equal(pv(1), CDec(lotes.Controls("PedidoNr").Text))
+                Assert.Equal(1, CType(lotes.Controls("fgItens"), DataGridView).Rows.Count)
+                lotes.Close()
                 Dim embarcar = Sub() Chama(f, "cmdEmbarcar_ClickButtonArea", f.Controls("cmdEmbarcar"), Nothing)
                 Dim validar = Sub() Chama(f, "cmdEstoque_ClickButtonArea", f.Controls("cmdEstoque"), Nothing)
                 ' Shipping needs the stock checked first.
