@@ -50,6 +50,24 @@ Friend Module AGESession
         Return AGE.AGEDeclares.Mula.Sucesso
     End Function
 
+    ''' <summary>Shows a screen in the main window.</summary>
+    Friend Function Abre(f As Form) As Form
+        f.Show(MainWindow())
+        Return f
+    End Function
+
+    ''' <summary>Fills the fields (name, text) and presses the grid screen's save button.</summary>
+    Friend Function Grava(f As Form, ParamArray campos() As String) As List(Of String)
+        For i = 0 To campos.Length - 1 Step 2
+            f.Controls(campos(i)).Text = campos(i + 1)
+        Next
+        Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
+    End Function
+
+    Friend Function Linha(f As Form, coluna As String, valor As String) As DataGridViewRow
+        Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
+    End Function
+
     Friend Function Chama(obj As Object, metodo As String, ParamArray args() As Object) As Object
         Return obj.GetType().InvokeMember(metodo, BindingFlags.InvokeMethod Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase, Nothing, obj, args)
     End Function

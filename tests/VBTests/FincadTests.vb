@@ -3,25 +3,8 @@
 ''' project groups and stoppage reasons.
 ''' </summary>
 Public Class FincadTests
-    Private Function Abre(f As Form) As Form
-        f.Show(MainWindow())
-        Return f
-    End Function
-
     Private Function Unico(prefixo As String) As String
         Return prefixo & " " & Guid.NewGuid.ToString("N").Substring(0, 8)
-    End Function
-
-    ''' <summary>Fills the fields (name, text) and presses the grid screen's save button.</summary>
-    Private Function Grava(f As Form, ParamArray campos() As String) As List(Of String)
-        For i = 0 To campos.Length - 1 Step 2
-            f.Controls(campos(i)).Text = campos(i + 1)
-        Next
-        Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
-    End Function
-
-    Private Function Linha(f As Form, coluna As String, valor As String) As DataGridViewRow
-        Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
     End Function
 
     Private Function Exclui(f As Form, linha As DataGridViewRow) As List(Of String)

@@ -6,25 +6,8 @@ Imports System.ComponentModel
 ''' production and stoppage reporting, quality specifications and the production management searches.
 ''' </summary>
 Public Class ProducaoTests
-    Private Function Abre(f As Form) As Form
-        f.Show(MainWindow())
-        Return f
-    End Function
-
     Private Function Unico(prefixo As String) As String
         Return prefixo & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpper
-    End Function
-
-    ''' <summary>Fills the fields (name, text) and presses the grid screen's save button.</summary>
-    Private Function Grava(f As Form, ParamArray campos() As String) As List(Of String)
-        For i = 0 To campos.Length - 1 Step 2
-            f.Controls(campos(i)).Text = campos(i + 1)
-        Next
-        Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
-    End Function
-
-    Private Function Linha(f As Form, coluna As String, valor As String) As DataGridViewRow
-        Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
     End Function
 
     ''' <summary>Enters a field of an old-style screen (its Enter handler), types text and leaves it (Validating).</summary>
