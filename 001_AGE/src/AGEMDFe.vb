@@ -321,7 +321,7 @@ Public Class AGEMDFe
         With prodPred
             .tpCarga = tpCarga
             .xProd = DT.Rows(0)("xProd") 'Produto Mais Vendido (1ª Item)
-            .cEAN = DT.Rows(0)("cEAN") 'codigo de Barras
+            .cEAN = DT.Rows(0)("cEAN").ToString 'codigo de Barras
             .NCM = DT.Rows(0)("NCM") 'Unico para todos os Produtos
             ' Load and unload CEPs are set only for a single-document manifest when tpTransp is
             ' not 0.

@@ -60,8 +60,8 @@ Partial Public Class MDFe
                     ' taken. If none is left, the grid is full.
                     R = (From DR As DataGridViewRow In FGrid.Rows
                          Where
-                                    Nullable(Of Integer).Equals(DR.Cells(findrow(0)).Value, Nothing) And
-                                    Nullable(Of Integer).Equals(DR.Cells(findrow(1)).Value, Nothing) Select DR).FirstOrDefault
+                                    String.Concat(DR.Cells(findrow(0)).Value) = "" And
+                                    String.Concat(DR.Cells(findrow(1)).Value) = "" Select DR).FirstOrDefault
                     If Not R Is Nothing Then
                         Dim colcount As String = OForm.XETag.Attribute(FGrid, "colcount")
                         ' The next item number is one past the highest in the grid, e.g. items 1

@@ -320,6 +320,7 @@ Partial Public Class MDFe
             .Controls("Status").Text = nStatus
             .Controls("ChaveAcesso").Text = chaveDFE
             .Controls("Protocolo").Text = nProt
+            .Controls("XMLInBD").Text = Math.Abs(CInt(SaveBD))
         End With
 
         ToolsButtons()

@@ -475,4 +475,62 @@ Public Class FiscaldocTests
         End Try
     End Sub
 
+    <Fact>
+    Sub MDFeTransmiteEEncerraManifestoComUmaNFeERecusaSemCondutor()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p = c.Pedido(c.ClienteYB, (c.Produtos(0), 2, 100D))
+            Fatura(p)
+            Dim transp = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, IERG, CodLogc) Values (@p0, N'Jurídica', '77666555000144', '555444333', (Select CodLogc From PVenda Where PVendaNr=1)); Select SCOPE_IDENTITY()", "Transportes " & c.Tag))
+            Dim placa = "T" & c.Tag.Substring(0, 6).ToUpper
+            Consulta("Insert Into Veiculos (ColaboradorNr, ChapaVeiculo, UF, Renavam, TpRod, TpCar, Tara, CapKG, CapM3) Values (@p0, @p1, 'YA', '12345678901', '03', '02', 8000, 20000, 60)", transp, placa)
+            Dim mdfe As String = ""
+            Try
+                Using f As New AGE.MDFe
+                    Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                    Assert.Empty(Campo(f, "PVendaNr", "1"))
+                    Assert.NotEqual("", f.Controls("PVenda").Text)
+                    Campo(f, "UFDestino", "YB")
+                    Assert.Empty(Mensagens(Sub() Chama(f, "Pesquisar", f.Controls("cmdPesquisar"))))
+                    Assert.Equal(ChaveDe(p), CType(f.Controls.Find("FGrade", True)(0), DataGridView).Rows(0).Cells("ComprovanteChave").Value)
+                    Assert.Empty(Campo(f, "TransportadoraNr", transp.ToString))
+                    Assert.Empty(Campo(f, "ChapaVeiculo", placa))
+                    Dim transmite = Sub() Chama(f, "Transmitir", f.Controls("cmdTransmitir"))
+                    Assert.Equal({"Necessário informar ao menos um condutor."}, Mensagens(transmite))
+                    Dim condutores = f.Controls("dkCondutores")
+                    condutores.Controls("Condutor").Text = "Motorista " & c.Tag
+                    condutores.Controls("CPF").Text = "12345678909"
+                    Chama(f, "InsControlsGrid", condutores.Controls("addfgCondutores"))
+                    Dim msgs = Mensagens(transmite)
+                    Assert.True(msgs.Count = 1 AndAlso msgs(0).StartsWith("100 -"), String.Join("|", msgs))
+                    mdfe = f.Controls("MDFeNr").Text
+                    Assert.Equal("100 1 44", Consulta("Select Concat(Status, ' ', qDocs, ' ', Len(ChaveAcesso)) From MDFe Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe))
+                    Assert.Equal(-1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
+                    Dim chave = f.Controls("dkNFe").Controls("ChaveAcesso").Text
+                    Assert.Empty(Mensagens(Sub() Chama(f, "Imprimir", f.Controls("cmdImprimir"))))
+                    Assert.Single(Directory.GetFiles(c.Pasta, chave & "*.pdf", SearchOption.AllDirectories))
+                    ' A second driver joins the authorized manifest (event at the authority).
+                    Dim inclui = f.Controls("dkAddCondutor")
+                    inclui.Controls("AddCondutor").Text = "Segundo " & c.Tag
+                    inclui.Controls("AddCPF").Text = "98765432100"
+                    Mensagens(Sub() Chama(f, "InsAddCondutor", inclui.Controls("cmdAddCondutor")))
+                    Assert.Equal("2 110114", Consulta("Select Concat((Select Count(*) From MDFeCondutor Where PVendaNr=1 And Serie=1 And MDFeNr=@p0), ' ', Max(Evento)) From MDFeEventos Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe))
+                    ' The trip closed in the unloading town.
+                    Dim fim = f.Controls("dkFinalizar")
+                    fim.Controls("dtFimViagem").Text = Date.Today.ToString("dd/MM/yyyy")
+                    fim.Controls("MunFimViagem").Text = "Cidade " & c.Tag
+                    fim.Controls("cMunFimViagem").Text = "9600001"
+                    Mensagens(Sub() Assert.True(Chama(f, "FinalizaViagem", fim.Controls("cmdEncerrar"))))
+                    Assert.Equal("132 9600001", Consulta("Select Concat(Status, ' ', cMunFimViagem) From MDFe Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe))
+                    Assert.Equal(1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
+                End Using
+            Finally
+                For Each t In {"MDFeCondutor", "MDFeDocs", "MDFeEventos", "MDFeMunCarrega", "MDFeMunDescarga", "MDFeXML", "MDFeUnidTransp", "MDFeUnidCarga", "MDFe"}
+                    Consulta("Delete From " & t & " Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", If(mdfe = "", -1, CDec(mdfe)))
+                Next
+                Consulta("Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", transp)
+            End Try
+        End Using
+    End Sub
+
 End Class

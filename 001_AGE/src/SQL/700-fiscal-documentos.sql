@@ -29,7 +29,7 @@ GO
 -- Numbers of the NF-e (document 'nfe', serie 1) and of the lots sent to the authority (serie 0) of
 -- the company of the first start.
 INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES
-(1, 1, 'nfe', 1, N'Nota Fiscal Eletrônica', N'Fiscal'), (1, 0, 'NFELote', 1, N'Lote de NF-e', N'Fiscal')
+(1, 1, 'nfe', 1, N'Nota Fiscal Eletrônica', N'4'), (1, 0, 'NFELote', 1, N'Lote de NF-e', N'4')
 GO
 -- The folder of the boletos printed when invoicing (and by the collection screen).
 INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo)
@@ -245,7 +245,7 @@ GO
 -- NF-e addressed to the company (ConsultaDFe): the last NSU read from the authority per company
 -- (document 'NSU'), the kinds of the recipient's manifest (1 confirmation, 2 awareness, 3 unknown
 -- operation, 4 operation not performed), the entries already downloaded.
-INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (1, 0, 'NSU', 0, N'Último NSU da distribuição de DF-e', N'Fiscal')
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (1, 0, 'NSU', 0, N'Último NSU da distribuição de DF-e', N'4')
 GO
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'ConsultaDFe', N'nsu', N'Último NSU da empresa', N'Select Contador From Contadores Where PVendaNr = @PVendaNr And Doc = ''NSU''', N'PVendaNr'),
@@ -288,4 +288,150 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  PastaSaidaMDFe, Concat(PastaSaidaMDFe, ''XML\'') XMLMDFe, Concat(PastaSaidaMDFe, ''WS\'') WSMDFe, LogPathMDFe, VersaoMDFe, VersaoManualMDFe,
  LogNivelMDFe, TentativasMDFe, IntTentativasMDFe, WaitConsultaRetMDFe, ViewWSMDFe, SalvarWSMDFe, SalvarArqMDFe, SalvarBDMDFe,
  TimeOut, ValidarEsquema, SSLType, SSLCryptLib, SSLHttpLib, SSLXmlSignLib From DocsEConfig', N'')
+GO
+
+-- MDF-e (MDFe, GestaoMDFe): the manifest of a company (PVendaNr, Serie, MDFeNr), its documents
+-- (NF-e keys), their transport and load units, the towns of loading and unloading, the route's
+-- states, the contractors, CIOT, drivers, trailers, tolls, insurance and seals (the screen's
+-- grids name their tables), the events (cancellation, closing, driver) and the authorized XML.
+CREATE TABLE MDFe (
+    PVendaNr int NOT NULL,
+    Serie smallint NOT NULL,
+    MDFeNr decimal(12, 0) NOT NULL,
+    UFDestino nvarchar(2) NULL,
+    tpCarga nvarchar(2) NULL,
+    TransportadoraNr int NULL,
+    ChapaVeiculo nvarchar(8) NULL,
+    tpEmit int NULL,
+    Modal int NULL,
+    tpAmb int NULL,
+    tpTransp int NULL,
+    VersaoMDFe nvarchar(10) NULL,
+    dhEmi datetime NULL,
+    qDocs int NULL,
+    qCarga decimal(18, 4) NULL,
+    vCarga decimal(18, 2) NULL,
+    Notas nvarchar(max) NULL,
+    ChaveAcesso nvarchar(44) NULL,
+    Protocolo nvarchar(30) NULL,
+    Recibo nvarchar(30) NULL,
+    Status int NULL,
+    XMLInBD int NULL,
+    Justificativa nvarchar(255) NULL,
+    DTFimViagem datetime NULL,
+    cMunFimViagem nvarchar(7) NULL,
+    UserAlt int NULL,
+    Atualizado datetime NULL,
+    CONSTRAINT PK_MDFe PRIMARY KEY (PVendaNr, Serie, MDFeNr)
+)
+GO
+CREATE TABLE MDFeDocs (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, ChaveAcesso nvarchar(44) NULL, indReentrega int NULL,
+    CONSTRAINT PK_MDFeDocs PRIMARY KEY (PVendaNr, Serie, MDFeNr, Item))
+GO
+CREATE TABLE MDFeUnidTransp (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, ItemDoc int NOT NULL, Item int NOT NULL,
+    tpUnidTransp nvarchar(2) NULL, idUnidTransp nvarchar(20) NULL,
+    Lacre1 nvarchar(20) NULL, Lacre2 nvarchar(20) NULL, Lacre3 nvarchar(20) NULL, Lacre4 nvarchar(20) NULL, Lacre5 nvarchar(20) NULL,
+    Lacre6 nvarchar(20) NULL, Lacre7 nvarchar(20) NULL, Lacre8 nvarchar(20) NULL, Lacre9 nvarchar(20) NULL, Lacre10 nvarchar(20) NULL,
+    CONSTRAINT PK_MDFeUnidTransp PRIMARY KEY (PVendaNr, Serie, MDFeNr, ItemDoc, Item))
+GO
+CREATE TABLE MDFeUnidCarga (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, ItemDoc int NOT NULL, ItemTransp int NOT NULL, Item int NOT NULL,
+    tpUnidCarga nvarchar(2) NULL, idUnidCarga nvarchar(20) NULL,
+    Lacre1 nvarchar(20) NULL, Lacre2 nvarchar(20) NULL, Lacre3 nvarchar(20) NULL, Lacre4 nvarchar(20) NULL, Lacre5 nvarchar(20) NULL,
+    Lacre6 nvarchar(20) NULL, Lacre7 nvarchar(20) NULL, Lacre8 nvarchar(20) NULL, Lacre9 nvarchar(20) NULL, Lacre10 nvarchar(20) NULL,
+    CONSTRAINT PK_MDFeUnidCarga PRIMARY KEY (PVendaNr, Serie, MDFeNr, ItemDoc, ItemTransp, Item))
+GO
+CREATE TABLE MDFeMunCarrega (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, UFC nvarchar(2) NULL, Municipioc nvarchar(60) NULL, MUNIBGEC int NULL)
+GO
+CREATE TABLE MDFeMunDescarga (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, cMunDescarga nvarchar(7) NULL)
+GO
+CREATE TABLE MDFePercurso (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, UFPer nvarchar(2) NULL)
+GO
+CREATE TABLE MDFeContratante (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, Contratante nvarchar(60) NULL, CNPJCPFCT nvarchar(20) NULL)
+GO
+CREATE TABLE MDFeCIOT (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, CIOT nvarchar(12) NULL, CNPJCPFCIOT nvarchar(20) NULL)
+GO
+CREATE TABLE MDFeCondutor (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, Condutor nvarchar(60) NULL, CPF nvarchar(14) NULL)
+GO
+CREATE TABLE MDFeReboque (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, ChapaVeiculo nvarchar(8) NOT NULL, Renavam nvarchar(11) NULL,
+    Tara int NULL, CapKG int NULL, CapM3 int NULL, TpCar nvarchar(2) NULL, UF nvarchar(2) NULL)
+GO
+CREATE TABLE MDFeValePedagio (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, CNPJForn nvarchar(20) NULL, CNPJPg nvarchar(20) NULL,
+    nCompra nvarchar(20) NULL, vValePed decimal(18, 2) NULL)
+GO
+CREATE TABLE MDFeSeguro (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, CNPJCPFResp nvarchar(20) NULL, xSeg nvarchar(30) NULL,
+    CNPJSeg nvarchar(20) NULL, nApol nvarchar(20) NULL, nAver nvarchar(40) NULL)
+GO
+CREATE TABLE MDFeLacres (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Item int NOT NULL, Lacre nvarchar(20) NULL)
+GO
+CREATE TABLE MDFeEventos (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, Protocolo nvarchar(30) NULL, Evento nvarchar(10) NULL, Lote int NULL,
+    DhRecbto datetime NULL, CStatus nvarchar(5) NULL, Texto nvarchar(max) NULL)
+GO
+CREATE TABLE MDFeXML (PVendaNr int NOT NULL, Serie smallint NOT NULL, MDFeNr decimal(12, 0) NOT NULL, XML nvarchar(max) NULL,
+    CONSTRAINT PK_MDFeXML PRIMARY KEY (PVendaNr, Serie, MDFeNr))
+GO
+-- The MDF-e numbers of the company of the first start (document 'MDFeNr', serie 1).
+INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES (1, 1, 'MDFeNr', 1, N'Manifesto Eletrônico de Documentos Fiscais', N'4')
+GO
+-- The manifest screen's queries: the company with its certificate and address, the transport
+-- kinds, the carrier and its vehicles, the authorized NF-e of the company's orders for a state
+-- not yet in a manifest (pesquisa) or of one order (pedido) or in the manifest (documentos), the
+-- units and the grids of a saved manifest.
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
+(N'MDFe', N'empresa', N'Empresa emitente', N'Select PV.PVendaNr, PV.PVenda, PV.PVenda xNome, PV.NomeCurto, IsNull(PV.NomeCurto, PV.PVenda) xFant, Replace(Replace(Replace(PV.CNPJCPF, ''.'', ''''), ''/'', ''''), ''-'', '''') CNPJ,
+ Replace(Replace(PV.IERG, ''.'', ''''), ''-'', '''') IE, PV.NFePIN, PV.NFeCertificado, PV.CertDigital, PV.Logotipo LogoTipo, IsNull(PV.Email, '''') Email, '''' Telefones,
+ PV.SMTP, PV.PortaSMTP, PV.SMTPAutent, Concat(E.Logradouro, '' '', E.Endereco) xLgr, IsNull(PV.Numeroc, '''') Nro, IsNull(PV.Complementoc, '''') xCpl, IsNull(E.Bairro, '''') xBairro,
+ Cast(M.MunIBGE As nvarchar(7)) cMun, M.Municipio xMun, E.CEP, M.UF, M.UF UFC,
+ IsNull((Select Min(K.Serie) From Contadores K Where K.PVendaNr = PV.PVendaNr And K.Doc = ''MDFeNr''), 1) Serie
+ From PVenda PV Left Join Endereco E On E.CodLog = PV.CodLogc Left Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Where PV.PVendaNr = @PVendaNr', N'PVendaNr'),
+(N'MDFe', N'empresas', N'Empresas', N'Select PVendaNr, NomeCurto PVenda From PVenda Order By PVendaNr', N''),
+(N'MDFe', N'tpemit', N'Tipo de emitente', N'Select tpEmitD From (Select 1 tpEmit, N''Prestador de serviço de transporte'' tpEmitD Union All Select 2, N''Transportador de carga própria'') T Where T.tpEmit = @tpEmit', N'tpEmit'),
+(N'MDFe', N'modal', N'Modal', N'Select ModalD From (Select 1 Modal, N''Rodoviário'' ModalD Union All Select 2, N''Aéreo'' Union All Select 3, N''Aquaviário'' Union All Select 4, N''Ferroviário'') T Where T.Modal = @Modal', N'Modal'),
+(N'MDFe', N'transportadora', N'Transportadora', N'Select C.ColaboradorNr TransportadoraNr, C.Colaborador Transportadora, Replace(Replace(Replace(C.CNPJCPF, ''.'', ''''), ''/'', ''''), ''-'', '''') CNPJCPF,
+ Replace(Replace(C.IERG, ''.'', ''''), ''-'', '''') IERG, M.UF, Cast(Null As nvarchar(8)) ANTT, Case When Len(Replace(Replace(Replace(C.CNPJCPF, ''.'', ''''), ''/'', ''''), ''-'', '''')) = 14 Then 1 Else 2 End tpTransp
+ From Colaborador C Left Join Endereco E On E.CodLog = C.CodLogc Left Join Municipio M On M.MunicipioNr = E.MunicipioNr Where C.ColaboradorNr = @TransportadoraNr', N'TransportadoraNr'),
+(N'MDFe', N'transportadoras', N'Transportadoras', N'Select ColaboradorNr TransportadoraNr, Colaborador Transportadora From Colaborador Where ColaboradorNr In (Select ColaboradorNr From Veiculos) Order By Colaborador', N''),
+(N'MDFe', N'veiculo', N'Veículo', N'Select Top 1 V.ChapaVeiculo, Concat(V.ChapaVeiculo, '' - '', V.UF, '' RENAVAM '', V.Renavam) VeiculoD, V.UF, V.Renavam, V.TpRod, V.TpCar, IsNull(V.Tara, 0) Tara, IsNull(V.CapKG, 0) CapKG, IsNull(V.CapM3, 0) CapM3
+ From Veiculos V Where V.ChapaVeiculo = @ChapaVeiculo Order By Case When V.ColaboradorNr = @TransportadoraNr Then 0 Else 1 End', N'ChapaVeiculo,TransportadoraNr'),
+(N'MDFe', N'veiculos', N'Veículos', N'Select ChapaVeiculo, UF, Renavam From Veiculos Where ColaboradorNr = IsNull(@TransportadoraNr, ColaboradorNr) Order By ChapaVeiculo', N'TransportadoraNr'),
+(N'MDFe', N'pesquisa', N'NF-e autorizadas para a UF sem MDF-e', N'Select Row_Number() Over (Order By PV.ComprovanteSerie, PV.ComprovanteNr) ItemDoc, PV.Serie, PV.PedidoNr, PV.ComprovanteSerie, PV.ComprovanteNr, PV.ComprovanteChave, PV.ComprovanteDT,
+ CL.NomeCurto, CL.Colaborador, M.UF, Cast(M.MunIBGE As nvarchar(7)) cMunDescarga, M.Municipio xMunDescarga, IsNull(PV.VFiscal, 0) VMercadoria, IsNull(PV.PesoBruto, 0) PesoBruto, Cast(0 As bit) Entregue,
+ MC.UF UFC, MC.Municipio Municipioc, MC.MunIBGE MunIbgec
+ From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr = PV.ColaboradorNr Inner Join Endereco E On E.CodLog = PV.eCodLog Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Inner Join PVenda EP On EP.PVendaNr = PV.PVendaNr Left Join Endereco EC On EC.CodLog = EP.CodLogc Left Join Municipio MC On MC.MunicipioNr = EC.MunicipioNr
+ Where PV.PVendaNr = @PVendaNr And M.UF = @UFDestino And PV.ComprovanteStatus = 100 And PV.MDFeNr Is Null And PV.MovimentoNr = 1', N'PVendaNr,UFDestino'),
+(N'MDFe', N'pedido', N'NF-e autorizada do pedido', N'Select 0 ItemDoc, PV.Serie, PV.PedidoNr, PV.ComprovanteSerie, PV.ComprovanteNr, PV.ComprovanteChave, PV.ComprovanteDT,
+ CL.NomeCurto, CL.Colaborador, M.UF, Cast(M.MunIBGE As nvarchar(7)) cMunDescarga, M.Municipio xMunDescarga, IsNull(PV.VFiscal, 0) VMercadoria, IsNull(PV.PesoBruto, 0) PesoBruto, Cast(0 As bit) Entregue,
+ MC.UF UFC, MC.Municipio Municipioc, MC.MunIBGE MunIbgec
+ From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr = PV.ColaboradorNr Inner Join Endereco E On E.CodLog = PV.eCodLog Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Inner Join PVenda EP On EP.PVendaNr = PV.PVendaNr Left Join Endereco EC On EC.CodLog = EP.CodLogc Left Join Municipio MC On MC.MunicipioNr = EC.MunicipioNr
+ Where PV.PVendaNr = @PVendaNr And PV.Serie = @AddSerie And PV.PedidoNr = @AddPedidoNr And PV.ComprovanteStatus = 100 And PV.MDFeNr Is Null', N'PVendaNr,AddSerie,AddPedidoNr'),
+(N'MDFe', N'mdfe', N'MDF-e', N'Select MD.* From MDFe MD Where MD.PVendaNr = @PVendaNr And MD.Serie = @Serie And MD.MDFeNr = @MDFeNr', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'documentos', N'NF-e do MDF-e', N'Select D.Item ItemDoc, PV.Serie, PV.PedidoNr, PV.ComprovanteSerie, PV.ComprovanteNr, PV.ComprovanteChave, PV.ComprovanteDT,
+ CL.NomeCurto, CL.Colaborador, M.UF, Cast(M.MunIBGE As nvarchar(7)) cMunDescarga, M.Municipio xMunDescarga, IsNull(PV.VFiscal, 0) VMercadoria, IsNull(PV.PesoBruto, 0) PesoBruto, Cast(IsNull(D.indReentrega, 0) As bit) Entregue,
+ MC.UF UFC, MC.Municipio Municipioc, MC.MunIBGE MunIbgec
+ From MDFeDocs D Inner Join PedidoVenda PV On PV.ComprovanteChave = D.ChaveAcesso Inner Join Colaborador CL On CL.ColaboradorNr = PV.ColaboradorNr
+ Inner Join Endereco E On E.CodLog = PV.eCodLog Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr
+ Inner Join PVenda EP On EP.PVendaNr = PV.PVendaNr Left Join Endereco EC On EC.CodLog = EP.CodLogc Left Join Municipio MC On MC.MunicipioNr = EC.MunicipioNr
+ Where D.PVendaNr = @PVendaNr And D.Serie = @Serie And D.MDFeNr = @MDFeNr Order By D.Item', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'unidades', N'Unidades de transporte e de carga', N'Select ItemDoc, ITTrans, ITCarga, UnidTransp, tpUnidTransp, idUnidTransp, UnidCarga, tpUnidCarga, idUnidCarga,
+ Lacre1, Lacre2, Lacre3, Lacre4, Lacre5, Lacre6, Lacre7, Lacre8, Lacre9, Lacre10 From (
+ Select Item ItemDoc, Cast(Null As int) ITTrans, Cast(Null As int) ITCarga, N'''' UnidTransp, N'''' tpUnidTransp, N'''' idUnidTransp, N'''' UnidCarga, N'''' tpUnidCarga, N'''' idUnidCarga,
+ N'''' Lacre1, N'''' Lacre2, N'''' Lacre3, N'''' Lacre4, N'''' Lacre5, N'''' Lacre6, N'''' Lacre7, N'''' Lacre8, N'''' Lacre9, N'''' Lacre10 From MDFeDocs Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr
+ Union All Select ItemDoc, Item, Null, tpUnidTransp, tpUnidTransp, idUnidTransp, N'''', N'''', N'''', IsNull(Lacre1, N''''), IsNull(Lacre2, N''''), IsNull(Lacre3, N''''), IsNull(Lacre4, N''''), IsNull(Lacre5, N''''),
+ IsNull(Lacre6, N''''), IsNull(Lacre7, N''''), IsNull(Lacre8, N''''), IsNull(Lacre9, N''''), IsNull(Lacre10, N'''') From MDFeUnidTransp Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr
+ Union All Select ItemDoc, ItemTransp, Item, N'''', N'''', N'''', tpUnidCarga, tpUnidCarga, idUnidCarga, IsNull(Lacre1, N''''), IsNull(Lacre2, N''''), IsNull(Lacre3, N''''), IsNull(Lacre4, N''''), IsNull(Lacre5, N''''),
+ IsNull(Lacre6, N''''), IsNull(Lacre7, N''''), IsNull(Lacre8, N''''), IsNull(Lacre9, N''''), IsNull(Lacre10, N'''') From MDFeUnidCarga Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr) U
+ Order By ItemDoc, ITTrans, ITCarga', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'unidtransp', N'Tipo da unidade de transporte', N'Select Cast(@UnidTransp As nvarchar(2)) tpUnidTransp From (Select 1 X) T Where @UnidTransp Between 1 And 7', N'UnidTransp'),
+(N'MDFe', N'unidcarga', N'Tipo da unidade de carga', N'Select Cast(@UnidCarga As nvarchar(2)) tpUnidCarga From (Select 1 X) T Where @UnidCarga Between 1 And 4', N'UnidCarga'),
+(N'MDFe', N'carregamento', N'Municípios de carregamento', N'Select UFC, Municipioc, MUNIBGEC, Item From MDFeMunCarrega Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'percurso', N'UFs do percurso', N'Select UFPer, Item ITDescarrega From MDFePercurso Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'contratantes', N'Contratantes', N'Select Contratante, CNPJCPFCT, Item From MDFeContratante Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'ciot', N'CIOT', N'Select CIOT, CNPJCPFCIOT, Item ITCIOT From MDFeCIOT Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'condutores', N'Condutores', N'Select Condutor, CPF, Item From MDFeCondutor Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'reboques', N'Reboques', N'Select ChapaVeiculo ChapaReboque, Renavam, Tara, CapKG capKg, CapM3 capm3, TpCar tpCar, UF From MDFeReboque Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'pedagios', N'Vale-pedágio', N'Select CNPJForn, CNPJPg CNPJCPFPg, nCompra, vValePed, Item From MDFeValePedagio Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'seguros', N'Seguros', N'Select CNPJCPFResp, xSeg, CNPJSeg, nApol, nAver, Item From MDFeSeguro Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr'),
+(N'MDFe', N'lacres', N'Lacres', N'Select Lacre, Item From MDFeLacres Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr')
 GO
