@@ -533,4 +533,25 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    <Fact>
+    Sub GestaoMDFeEncontraOManifestoDaEmpresaERecusaPesquisaSemEmpresa()
+        Assert.True(Login("admin", "admin"))
+        Dim nr = 900000 + New Random().Next(1, 99999)
+        Consulta("Insert Into MDFe (PVendaNr, Serie, MDFeNr, UFDestino, dhEmi, qDocs, qCarga, vCarga, Status, ChaveAcesso) Values (1, 1, @p0, 'YB', GetDate(), 2, 150.5, 3200, 132, @p1)", nr, "9" & nr.ToString.PadLeft(43, "0"c))
+        Try
+            Using f As New AGE.GestaoMDFe
+                f.Show(MainWindow())
+                Dim pesquisa = Function() Mensagens(Sub() Chama(f, "ShowPesquisa", f.Controls.Find("cmdManifestos", True)(0)))
+                Assert.Equal({"Consulta Manifestos_0, não disponível."}, pesquisa())
+                Campo(f, "PVendaNr", "1")
+                Assert.Empty(pesquisa())
+                Dim r = CType(f.Controls.Find("dgDados", True)(0), DataGridView).Rows.Cast(Of DataGridViewRow).Single(Function(x) x.Cells("MDFeNr").Value IsNot Nothing AndAlso x.Cells("MDFeNr").Value IsNot DBNull.Value AndAlso CDec(x.Cells("MDFeNr").Value) = nr)
+                Assert.Equal({"YB", "Encerrado"}, {r.Cells("UFDestino").Value.ToString, r.Cells("Situacao").Value.ToString})
+                Assert.StartsWith("Manifestos - ", f.Controls.Find("HGrade", True)(0).Text)
+            End Using
+        Finally
+            Consulta("Delete From MDFe Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", nr)
+        End Try
+    End Sub
+
 End Class

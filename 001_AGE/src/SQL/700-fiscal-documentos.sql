@@ -435,3 +435,15 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'MDFe', N'seguros', N'Seguros', N'Select CNPJCPFResp, xSeg, CNPJSeg, nApol, nAver, Item From MDFeSeguro Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr'),
 (N'MDFe', N'lacres', N'Lacres', N'Select Lacre, Item From MDFeLacres Where PVendaNr = @PVendaNr And Serie = @Serie And MDFeNr = @MDFeNr Order By Item', N'PVendaNr,Serie,MDFeNr')
 GO
+-- GestaoMDFe (search screen): company (1, 2) look-ups and the charts of a view (20, none). A view's
+-- search is Consulta GestaoMDFe, Numero <view>_<sum of the filled filters' qnumber> (1 company),
+-- its Query the Where that replaces :Wherex: in its model (O_<view>).
+INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam, Modelo) VALUES
+('GestaoMDFe', '1', N'Empresa do usuário', N'Select PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where PV.PVendaNr=@PVendaNr And UP.UsuarioNr=@UsuarioNr', 'PVendaNr,UsuarioNr', NULL, NULL),
+('GestaoMDFe', '2', N'Empresas do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where UP.UsuarioNr=@UsuarioNr Order By PV.PVendaNr', 'UsuarioNr', NULL, NULL),
+('GestaoMDFe', '20', N'Gráficos da pesquisa', N'Select Grafico, XMLChart From (Select Cast(Null As nvarchar(60)) Grafico, Cast(Null As nvarchar(60)) XMLChart, Cast(Null As nvarchar(60)) Grupo) X Where Grupo=@ChartGroup', 'ChartGroup', NULL, NULL),
+('GestaoMDFe', 'O_Manifestos', N'Manifestos (modelo)', N'Select MD.Serie, MD.MDFeNr, MD.dhEmi, MD.UFDestino, TR.Colaborador Transportadora, MD.ChapaVeiculo, MD.qDocs, MD.qCarga, MD.vCarga, IsNull(TL.Descricao, N''Gravado'') Situacao, MD.ChaveAcesso
+ From MDFe MD Left Join Colaborador TR On TR.ColaboradorNr=MD.TransportadoraNr Left Join TableList TL On TL.Nome=''MDFeStatus'' And TL.Codigo=Cast(MD.Status As nvarchar(20))
+ Where (@De Is Null Or Cast(MD.dhEmi As date)>=@De) And (@Ate Is Null Or Cast(MD.dhEmi As date)<=@Ate) And :Wherex: Order By MD.Serie, MD.MDFeNr', '', NULL, NULL),
+('GestaoMDFe', 'Manifestos_1', N'Manifestos da empresa', N'MD.PVendaNr=@PVendaNr', 'PVendaNr,De,Ate', N'{"layout":"GRMDFeManifestos","header":"Manifestos - [PVenda] [De] a [Ate]","fixedcol":"MDFeNr","rowtotal":1,"colresize":"Transportadora","xorder":",MDFeNr","chart":"Manifestos","botoeira":"cmdNova,cmdExcel"}', N'O_Manifestos')
+GO
