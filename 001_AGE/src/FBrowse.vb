@@ -80,6 +80,8 @@ Public Class FBrowse
                 .DataSource = Nothing
                 .Rows.Clear()
                 .Columns.Clear()
+                ' Mono enters the first cell as the list binds (CellEnter reads the grid's Tag as XML).
+                .Tag = xml.ToString
                 .DataSource = TabFtr
                 For Each clm As DataGridViewColumn In .Columns
                     clm.Visible = False
@@ -115,7 +117,8 @@ Public Class FBrowse
                         End Select
                         wcol += wwidth
                         .HeaderText = waxlabs(wlar)
-                        .Width = wwidth
+                        ' Width 0 means hidden; a column cannot be narrower than its MinimumWidth.
+                        If wwidth > 0 Then .Width = wwidth
                         .Visible = wwidth > 0
                         If wwidth > 0 Then
                             whidxvis = .Index
