@@ -2059,10 +2059,8 @@ end", strUpdate, strRestricao)
             BrowseForm.ShowBrowse(sender, RF, RTable)
         End Using
 
-        ' The choice is read from this form's Tag, not from the sender's as in the other browse
-        ' dialogs.
-        Dim XE As New XElement(XElement.Parse(Tag.ToString))
-        Return XE.Attribute("choice").Value = "true"
+        Dim XE As New XElement(XElement.Parse(sender.Tag.ToString))
+        Return XE.Element("Browse").Attribute("choice").Value = "true"
     End Function
 
 #End Region

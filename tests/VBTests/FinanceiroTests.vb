@@ -1,4 +1,4 @@
-Imports System.ComponentModel
+﻿Imports System.ComponentModel
 
 ''' <summary>
 ''' The finance screens through their own handlers: receivables (Receber) and their settlement
@@ -482,9 +482,9 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Pagadoria withdraws an approval (refused on a title not approved), marks a title for
-    ''' protest and takes the mark off, and exports its search to a workbook.</summary>
+    ''' protest and takes the mark off, prints its search's report and exports it to a workbook.</summary>
     <Fact>
-    Sub PagadoriaReprovaProtestaEExportaExcel()
+    Sub PagadoriaReprovaProtestaRelatorioEExcel()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
         Try
@@ -510,6 +510,13 @@ Public Class FinanceiroTests
                 Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 IO.File.Delete(novos(0))
+
+                ' The report of the search: the supplier's title to pay.
+                Dim msgs As New List(Of String)
+                Dim rel = NoRelatorio(Sub() Chama(f, "ShowReport", b.Controls("Relatorio")), msgs)
+                Assert.Empty(msgs)
+                Assert.Equal(1, rel.Rows.Count)
+                Assert.Equal(250D, CDec(rel.Rows(0)("Valor")))
             End Using
         Finally
             Remove(c)
@@ -578,6 +585,33 @@ Public Class FinanceiroTests
             Consulta("Delete From PlanoConta Where ContaContabilNr=@p0; Delete From Projeto Where ProjetoNr=@p1", conta, projeto)
         End Try
     End Sub
+
+    ''' <summary>Runs acao (a report button) while a timer picks the first report of the list it shows
+    ''' and closes the report window, keeping the rows it showed; returns them.</summary>
+    Private Function NoRelatorio(acao As Action, vistas As List(Of String)) As DataTable
+        Dim linhas As DataTable = Nothing, escolhidas As New List(Of Form)
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   For Each w In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
+                                       If (w.GetType.Name = "ETLBrowse" OrElse w.Name = "FBrowse") AndAlso Not escolhidas.Contains(w) Then
+                                           escolhidas.Add(w)
+                                           ' Chosen from the message loop: the report it opens is modal.
+                                           Dim lista = w
+                                           w.BeginInvoke(Sub()
+                                                             Chama(lista, "Escolha")
+                                                             If lista.Name = "FBrowse" Then lista.Close()
+                                                         End Sub)
+                                       ElseIf w.Name = "FReport" Then
+                                           linhas = CType(w.Controls.Find("Cabecalho", True).OfType(Of DataGridView).Single.DataSource, DataTable)
+                                           w.Close()
+                                       End If
+                                   Next
+                               End Sub
+            t.Start()
+            vistas.AddRange(Mensagens(acao))
+        End Using
+        Return linhas
+    End Function
 
     ''' <summary>A receivable of two installments of 200 paid by boleto (c.Forma) into c.Conta, the
     ''' account issuing boletos (wallet 109, nosso número from 100), company 1 mailing through the SMTP
@@ -675,9 +709,9 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Cobranca cancels an issued boleto (two confirmations; the title loses its nosso número),
-    ''' marks and unmarks it for protest and exports its search to a workbook.</summary>
+    ''' marks and unmarks it for protest, exports its search to a workbook and prints its report.</summary>
     <Fact>
-    Sub CobrancaCancelaBoletoProtestaEExportaExcel()
+    Sub CobrancaCancelaBoletoProtestaExcelERelatorio()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
         Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "cancela-" & c.Marca)
@@ -711,6 +745,13 @@ Public Class FinanceiroTests
                 Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 IO.File.Delete(novos(0))
+
+                ' The report of the search: the customer's two titles to receive.
+                Assert.True(f.Controls("cmdReport").Enabled)
+                Dim msgs As New List(Of String)
+                Dim rel = NoRelatorio(Sub() CType(f.Controls("cmdReport"), Button).PerformClick(), msgs)
+                Assert.Empty(msgs)
+                Assert.Equal(400D, rel.Rows.Cast(Of DataRow).Sum(Function(x) CDec(x("Valor"))))
             End Using
         Finally
             Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")

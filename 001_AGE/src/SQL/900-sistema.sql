@@ -18,6 +18,13 @@ GO
 -- The purchase order's report (PedidoCompra: printed and mailed as PDF).
 INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('PedidoCompra', N'Pedido de Compra', 'PedidoCompra.rdlc', 'PedidoCompra;30;31')
 GO
+-- The reports of the payables and collection desks, offered on their searches to pay/receive and paid/received.
+INSERT INTO Relatorio (Form, Descricao, Report, Params, Path) VALUES
+('Pagadoria', N'Títulos a pagar', 'Pagadoria.rdlc', 'Pagadoria;R1', '1_A,3_A,13_A,15_A'),
+('Pagadoria', N'Títulos pagos', 'Pagadoria.rdlc', 'Pagadoria;R2', '1_P,3_P,13_P,15_P'),
+('Cobranca', N'Títulos a receber', 'Cobranca.rdlc', 'Cobranca;R1', '1_1,3_1,13_1,15_1'),
+('Cobranca', N'Títulos recebidos', 'Cobranca.rdlc', 'Cobranca;R2', '1_3,3_3,13_3,15_3')
+GO
 -- Dashboards (Dashboards): the chart file XML\<Dashboard>.xml and its period around today.
 CREATE TABLE Dashboard (
     DashboardNr int IDENTITY(1,1) NOT NULL,
