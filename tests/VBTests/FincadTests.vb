@@ -3,25 +3,8 @@
 ''' project groups and stoppage reasons.
 ''' </summary>
 Public Class FincadTests
-    Private Function Abre(f As Form) As Form
-        f.Show(MainWindow())
-        Return f
-    End Function
-
     Private Function Unico(prefixo As String) As String
         Return prefixo & " " & Guid.NewGuid.ToString("N").Substring(0, 8)
-    End Function
-
-    ''' <summary>Fills the fields (name, text) and presses the grid screen's save button.</summary>
-    Private Function Grava(f As Form, ParamArray campos() As String) As List(Of String)
-        For i = 0 To campos.Length - 1 Step 2
-            f.Controls(campos(i)).Text = campos(i + 1)
-        Next
-        Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
-    End Function
-
-    Private Function Linha(f As Form, coluna As String, valor As String) As DataGridViewRow
-        Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
     End Function
 
     Private Function Exclui(f As Form, linha As DataGridViewRow) As List(Of String)
@@ -353,6 +336,251 @@ Public Class FincadTests
             Assert.Equal(2, CInt(Consulta("Select Count(*) From FeriadoItem I Inner Join Feriado F On F.CalendarioNr=I.CalendarioNr Where F.Calendario=@p0", copia)))
         Finally
             Consulta("Delete I From FeriadoItem I Inner Join Feriado F On F.CalendarioNr=I.CalendarioNr Where F.Calendario In (@p0, @p1); Delete From Feriado Where Calendario In (@p0, @p1)", nome, copia)
+        End Try
+    End Sub
+
+    Private Shared ReadOnly PastaMercos As String = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mercos")
+
+    ''' <summary>A plan of three monthly instalments, the first 30 days after the document, a weekend
+    ''' due date moved to the Monday after, 30% and 30% on the first two: saved from the screen, it
+    ''' splits a document into 300, 300 and 400; edited to one instalment the split is locked; in use
+    ''' it is not deleted; its deletion reaches the company's Mercos.</summary>
+    <Fact>
+    Sub PlanoPagtoTresParcelasComRateioEmUsoNaoExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim plano = "T" & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpper
+        Dim nr = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber"))
+        Dim idMercos = New Random().Next(100000, 999999).ToString
+        Try
+            Using f = Abre(New AGE.PlanoPagto)
+                Dim grade = CType(f.Controls("FGrade"), DataGridView)
+                Valida(f, "Plano", plano)
+                Valida(f, "Descricao", "Três parcelas")
+                Valida(f, "Ocorrencias", "3")
+                Valida(f, "Qtde", "1")
+                Valida(f, "Unidade", "Mês")
+                Valida(f, "ParcelaP", "30")
+                Valida(f, "UnidadePP", "Dia")
+                Assert.True(Valida(f, "FDS", "1"))
+                Assert.Equal("Posterga", f.Controls("DFDS").Text)
+                Valida(f, "DiaSemana", "9")
+                Assert.Equal("", f.Controls("DiaSemana").Text)
+                Assert.Equal({"Rateio deve ser menor ou igual 100%."}, Mensagens(Sub() Valida(f, "Rateio", "50,50")))
+                Valida(f, "Rateio", "30,30")
+                f.ActiveControl = f.Controls("Juros")
+                Assert.True(Chama(f, "VDUPDate"))
+                Assert.Equal(1, Chama(f, "UPDateForm"))
+                Assert.Equal("", f.Controls("Descricao").Text)
+                Dim linha = grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("Plano").Value.ToString = plano)
+                Assert.Equal("Posterga", linha.Cells("DFDS").FormattedValue)
+
+                Dim dtPlano = New AGE.AGETables.GetTables().DTReturn("Select * From PlanoPagto Where Plano='" & plano & "'", Nothing, Nothing, False, False, True)
+                Assert.Equal("3|1|Mês|30|Dia|1|30,30", String.Join("|", {"Ocorrencias", "Qtde", "Unidade", "ParcelaP", "UnidadePP", "FDS", "Rateio"}.Select(Function(c) dtPlano.Rows(0)(c).ToString)))
+                Dim doc As New DataTable
+                doc.Columns.Add("ComprovanteVL", GetType(Decimal)) : doc.Columns.Add("ComprovanteDT", GetType(Date))
+                doc.Rows.Add(1000D, #1/6/2026#)
+                Dim parcelas As New DataTable
+                For Each c In {"Parcela", "Vencimento", "Valor"} : parcelas.Columns.Add(c) : Next
+                Call New AGE.Financeira.Parcelas().BoomParcelas(parcelas, doc.Rows(0), dtPlano.Rows(0))
+                Assert.Equal({"1 05/02/2026 300,00", "2 05/03/2026 300,00", "3 06/04/2026 400,00"},
+                             parcelas.Rows.Cast(Of DataRow).Select(Function(r) r("Parcela") & " " & CDate(r("Vencimento")).ToString("dd/MM/yyyy") & " " & CDec(r("Valor")).ToString("N2")).ToArray)
+
+                Valida(f, "Plano", plano)
+                Assert.Equal("Três parcelas", f.Controls("Descricao").Text)
+                Assert.Equal("30,30", f.Controls("Rateio").Text)
+                Valida(f, "Ocorrencias", "1")
+                Assert.True(CType(f.Controls("Rateio"), TextBox).ReadOnly)
+                Assert.Equal("", f.Controls("Rateio").Text)
+                f.ActiveControl = f.Controls("Juros")
+                Assert.Equal(1, Chama(f, "UPDateForm"))
+                Assert.Equal("1|", Consulta("Select Concat(Ocorrencias,'|',IsNull(Rateio,'')) From PlanoPagto Where Plano=@p0", plano))
+
+                Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, Plano) Values (@p0, 1, 1, @p1)", nr, plano)
+                grade.CurrentCell = grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("Plano").Value.ToString = plano).Cells("Plano")
+                Chama(f, "FGrade_DoubleClick", grade, EventArgs.Empty)
+                Assert.Equal({"Deseja realmente excluir o Plano?", "Plano usado na conta a receber nº " & nr & "."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Consulta("Delete From Receber Where ReceberNr=@p0", nr)
+            End Using
+            ' Exported to the company's Mercos (the integrations' stand-in), its deletion marks it deleted there.
+            MainWindow().Controls("CallFunctions").Text = "1"
+            Dim tokenApp = AGE.AUTIOSQL.Codpwds("app-teste")
+            MainWindow().Controls("CallFunctions").Text = "1"
+            Dim tokenEmpresa = AGE.AUTIOSQL.Codpwds("empresa-teste")
+            Consulta("Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'; Insert Into WebAPI (PVendaNr, Aplicacao, URL, AToken, CToken) Values (1, 'Mercos', @p0, @p1, @p2)", AGE.My.Settings.URLMercos, tokenApp, tokenEmpresa)
+            Directory.CreateDirectory(Path.Combine(PastaMercos, "condicoes_pagamento"))
+            File.WriteAllText(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json"), "{""id"": " & idMercos & ", ""nome"": """ & plano & """, ""excluido"": false}")
+            Consulta("Update PlanoPagto Set IDWWW=@p0 Where Plano=@p1", idMercos, plano)
+            Using f = Abre(New AGE.PlanoPagto)
+                Dim grade = CType(f.Controls("FGrade"), DataGridView)
+                grade.CurrentCell = grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("Plano").Value.ToString = plano).Cells("Plano")
+                Chama(f, "FGrade_DoubleClick", grade, EventArgs.Empty)
+                Assert.Equal({"Deseja realmente excluir o Plano?", "Plano excluído."}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.DoesNotContain(grade.Rows.Cast(Of DataGridViewRow), Function(r) r.Cells("Plano").Value.ToString = plano)
+            End Using
+            Assert.Null(Consulta("Select Plano From PlanoPagto Where Plano=@p0", plano))
+            Dim registro = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json")))
+            Assert.True(CBool(registro("excluido")))
+            Assert.Equal(plano, registro("nome").ToString)
+        Finally
+            Consulta("Delete From Receber Where ReceberNr=@p0; Delete From PlanoPagto Where Plano=@p1; Delete From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'", nr, plano)
+            File.Delete(Path.Combine(PastaMercos, "condicoes_pagamento", idMercos & ".json"))
+        End Try
+    End Sub
+
+    ''' <summary>The desks' titles in the cash flow of a company: open receivable instalments (300, 300, 400)
+    ''' and payable ones (250, 250) by month under their accounts, rolled up to the synthetic accounts, the
+    ''' period's movement (50, 50, 400) between the opening and closing balances, a cell's titles, the
+    ''' chart and the Excel copy; the realized flow from the compensated bank movements.</summary>
+    <Fact>
+    Sub GestaoFinanceiraFluxoDeCaixaComOsTitulosESeusTotais()
+        Assert.True(Login("admin", "admin"))
+        Dim emp = CInt(Consulta("Insert Into PVenda (PVenda, NomeCurto) Values (@p0, @p0); Select SCOPE_IDENTITY()", Unico("Emp")))
+        Consulta("Insert Into UsuarioPVenda (UsuarioNr, PVendaNr) Values (1, @p0)", emp)
+        Dim digitos = Livres("Select Count(*) From PlanoConta Where Plano='0' And ContaContabil Like @p0")
+        Dim rc = digitos(0), pg = digitos(1)
+        For Each c In {rc, rc & ".01", rc & ".01.001", pg, pg & ".01", pg & ".01.001"}
+            Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, @p1, '0')", c, "Conta " & c)
+        Next
+        Dim conta = Function(c As String) CInt(Consulta("Select ContaContabilNr From PlanoConta Where Plano='0' And ContaContabil=@p0", c))
+        Dim colab = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa) Values (@p0, 'Jurídica'); Select SCOPE_IDENTITY()", Unico("Cliente")))
+        Dim nrR = CInt(Consulta("Select IsNull(Max(ReceberNr),0)+1 From Receber")), nrP = CInt(Consulta("Select IsNull(Max(PagarNr),0)+1 From Pagar"))
+        Dim nrMV = CInt(Consulta("Select IsNull(Max(OPBancariaNr),0)+1 From BancoMV"))
+        Dim mes = New Date(Today.Year, Today.Month, 1).AddMonths(2)
+        Try
+            Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteDT, ComprovanteVL, ContaContabilNr) Values (@p0, @p1, @p2, @p3, 1000, @p4)", nrR, emp, colab, Today, conta(rc & ".01.001"))
+            For i = 0 To 2
+                Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor) Values (@p0, @p1, @p2, @p3)", nrR, i + 1, mes.AddMonths(i).AddDays(9), If(i = 2, 400D, 300D))
+            Next
+            Consulta("Insert Into Pagar (PagarNr, PVendaNr, ColaboradorNr, ComprovanteDT, ComprovanteVL, ContaContabilNr) Values (@p0, @p1, @p2, @p3, 500, @p4)", nrP, emp, colab, Today, conta(pg & ".01.001"))
+            For i = 0 To 1
+                Consulta("Insert Into PGTitulos (PagarNr, Parcela, Vencimento, Valor) Values (@p0, @p1, @p2, 250)", nrP, i + 1, mes.AddMonths(i).AddDays(19))
+            Next
+            Using f = Abre(New AGE.GestaoFinanceira)
+                Dim ctl = Function(n As String) f.Controls.Find(n, True)(0)
+                Dim grade = CType(ctl("FGrade"), DataGridView), cab = CType(ctl("dgHeader"), DataGridView)
+                ctl("PVendaNr").Text = emp.ToString
+                Dim marca = Sub(n As String, v As Boolean)
+                                CType(ctl(n), Galdenix.Check).Checked = v
+                                Chama(f, CType(ctl(n), Galdenix.Check).OnClick, ctl(n))
+                            End Sub
+                ' Projected flow (open titles by due date), monthly, with the bank balance: search 0_13M.
+                marca("cbProjetado", True)
+                Assert.True(CType(ctl("Mes"), Galdenix.Check).Checked)
+                CType(ctl("cbPTitulo"), Galdenix.Check).Checked = False
+                ctl("Ate").Text = mes.AddMonths(3).AddDays(-1).ToString("dd/MM/yyyy")
+                Assert.True(Chama(f, "GetFinanceiro", ctl("cmdFinanceiro")))
+                Assert.Equal("0_13M", ctl("PesquisaNr").Text)
+                Dim linha = Function(c As String) grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("ContaContabil").Value.ToString = c)
+                Dim periodos = Enumerable.Range(0, 3).Select(Function(i) mes.AddMonths(i).Month & "-" & mes.AddMonths(i).Year).ToArray
+                Dim valores = Function(r As DataGridViewRow) String.Join("|", periodos.Concat({"Total"}).Select(Function(p) If(IsDBNull(r.Cells(p).Value), "", CDec(r.Cells(p).Value).ToString("0.00"))))
+                For Each c In {rc, rc & ".01", rc & ".01.001"}
+                    Assert.Equal("300.00|300.00|400.00|1000.00".Replace(".", ","), valores(linha(c)))
+                Next
+                For Each c In {pg, pg & ".01", pg & ".01.001"}
+                    Assert.Equal("-250,00|-250,00||-500,00", valores(linha(c)))
+                Next
+                ' Header: opening balance, movement, closing balance; each opening is the previous closing.
+                Assert.Equal({"Saldo inicial", "Movimento do período", "Saldo final"}, cab.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Descricao").Value)).ToArray)
+                Assert.Equal("50,00|50,00|400,00|500,00", valores(cab.Rows(1)))
+                For i = 0 To 2
+                    Assert.Equal(CDec(cab.Rows(0).Cells(periodos(i)).Value) + CDec(cab.Rows(1).Cells(periodos(i)).Value), CDec(cab.Rows(2).Cells(periodos(i)).Value))
+                    If i > 0 Then Assert.Equal(CDec(cab.Rows(2).Cells(periodos(i - 1)).Value), CDec(cab.Rows(0).Cells(periodos(i)).Value))
+                Next
+                ' The titles behind a cell.
+                grade.CurrentCell = linha(pg & ".01.001").Cells.Item(periodos(1))
+                Dim detalhe As DataTable = Nothing
+                Using t As New Timer With {.Interval = 100}
+                    AddHandler t.Tick, Sub()
+                                           For Each b In Application.OpenForms.OfType(Of ETL.ETLBrowse).ToList
+                                               detalhe = CType(CType(b.Controls("fgBrowse"), DataGridView).DataSource, DataTable)
+                                               b.Close()
+                                           Next
+                                       End Sub
+                    t.Start()
+                    Chama(f, "DetCel", ctl("cmdDetalhe"))
+                End Using
+                Assert.Equal("Pagar " & nrP & "/2", detalhe.Rows.Cast(Of DataRow).Single()("Documento"))
+                Assert.Equal(-250D, CDec(detalhe.Rows(0)("Valor")))
+                ' Receipts and payments by month in the chart; the search to a workbook.
+                Assert.True(Chama(f, "IChart", ctl("cmdChart"), "CHGFFluxo"))
+                Assert.Equal(3, CType(ctl("ChartFluxo"), Object).Series("Entradas").Points.Count)
+                Chama(f, "ChartClose", ctl("cmdVoltar"))
+                Dim pasta = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Chama(f, "ExportExcel", ctl("cmdExcel"))
+                Dim novos = IO.Directory.GetFiles(pasta).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+                ' Realized flow: the company's compensated bank movements of the month (500 in, 120 out).
+                Consulta("Insert Into BancoMV (OPBancariaNr, BancoContaNr, PVendaNr, DC, Valor, Lancamento, Compensacao, OPCompensacao, ContaContabilNr) Values (@p0, 0, @p1, 0, 500, @p2, @p2, @p0, @p3), (@p0+1, 0, @p1, 1, -120, @p2, @p2, @p0+1, @p4)", nrMV, emp, Today, conta(rc & ".01.001"), conta(pg & ".01.001"))
+                marca("cbRealizado", True)
+                Assert.False(CType(ctl("cbProjetado"), Galdenix.Check).Checked)
+                ctl("De").Text = New Date(Today.Year, Today.Month, 1).ToString("dd/MM/yyyy")
+                Assert.True(Chama(f, "GetFinanceiro", ctl("cmdFinanceiro")))
+                Assert.Equal("0_11M", ctl("PesquisaNr").Text)
+                Dim atual = Today.Month & "-" & Today.Year
+                Assert.Equal(500D, CDec(linha(rc).Cells.Item(atual).Value))
+                Assert.Equal(-120D, CDec(linha(pg & ".01").Cells.Item(atual).Value))
+                Assert.Equal(380D, CDec(cab.Rows(1).Cells(atual).Value))
+                Assert.Equal(CDec(cab.Rows(0).Cells(atual).Value) + 380D, CDec(cab.Rows(2).Cells(atual).Value))
+            End Using
+        Finally
+            Consulta("Delete From BancoMV Where PVendaNr=@p0; Delete From RCTitulos Where ReceberNr=@p1; Delete From Receber Where ReceberNr=@p1; Delete From PGTitulos Where PagarNr=@p2; Delete From Pagar Where PagarNr=@p2", emp, nrR, nrP)
+            Consulta("Delete From PlanoConta Where Plano='0' And (ContaContabil Like @p0 Or ContaContabil Like @p1); Delete From Colaborador Where ColaboradorNr=@p2; Delete From UsuarioPVenda Where PVendaNr=@p3; Delete From PVenda Where PVendaNr=@p3", rc & "%", pg & "%", colab, emp)
+        End Try
+    End Sub
+
+    ''' <summary>The annual budget of a company for two accounts: amounts typed in the monthly columns are
+    ''' kept per account and month, each account's total follows them, a zero removes the month, and the
+    ''' year opens again with the amounts and totals.</summary>
+    <Fact>
+    Sub BudgetDeDuasContasPorMesComTotais()
+        Assert.True(Login("admin", "admin"))
+        Dim emp = CInt(Consulta("Insert Into PVenda (PVenda, NomeCurto) Values (@p0, @p0); Select SCOPE_IDENTITY()", Unico("Emp")))
+        Consulta("Insert Into UsuarioPVenda (UsuarioNr, PVendaNr) Values (1, @p0)", emp)
+        Dim digitos = Livres("Select Count(*) From PlanoConta Where Plano='0' And ContaContabil Like @p0")
+        Dim contas = {digitos(0) & ".01.001", digitos(1) & ".01.001"}
+        For Each c In contas
+            Consulta("Insert Into PlanoConta (ContaContabil, Descricao, Plano) Values (@p0, @p1, '0')", c, "Conta " & c)
+        Next
+        Try
+            Using f = Abre(New AGE.Budget)
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Assert.True(Valida(f, "PVendaNr", emp.ToString))
+                Assert.StartsWith("Emp ", f.Controls("PVenda").Text)
+                Valida(f, "Ano", "2027")
+                Dim linha = Function(c As String) g.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("ContaContabil").Value).StartsWith(c & " "))
+                ' Typed as a user does: the cell is entered, edited and left (the column's callfunction keeps it).
+                Dim digita = Sub(c As String, mes As Integer, texto As String)
+                                 g.CurrentCell = linha(c).Cells.Item(mes & "-2027")
+                                 If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+                                 g.EditingControl.Text = texto
+                                 g.CurrentCell = linha(c).Cells.Item("Saldo")
+                             End Sub
+                digita(contas(0), 1, "1000")
+                digita(contas(0), 2, "1500,50")
+                digita(contas(1), 1, "800")
+                digita(contas(1), 12, "200")
+                Assert.Equal(2500.5D, CDec(linha(contas(0)).Cells.Item("Total").Value))
+                Assert.Equal(1000D, CDec(linha(contas(1)).Cells.Item("Total").Value))
+                g.CurrentCell = linha(contas(0)).Cells.Item("Total")
+                Assert.True(g.CurrentCell.ReadOnly)
+                Dim soma = Function(c As String) Consulta("Select Concat(Count(*),'|',Sum(Valor)) From Budget B Inner Join PlanoConta P On P.ContaContabilNr=B.ContaContabilNr Where B.PVendaNr=@p0 And B.Ano=2027 And P.ContaContabil=@p1", emp, c)
+                Assert.Equal("2|2500.50", soma(contas(0)))
+                Assert.Equal("2|1000.00", soma(contas(1)))
+                ' A zero takes the month out.
+                digita(contas(1), 12, "0")
+                Assert.Equal("1|800.00", soma(contas(1)))
+                Assert.Equal(800D, CDec(linha(contas(1)).Cells.Item("Total").Value))
+                ' The year again: the amounts and totals as kept.
+                Valida(f, "Ano", "2028")
+                Valida(f, "Ano", "2027")
+                Assert.Equal(1500.5D, CDec(linha(contas(0)).Cells.Item("2-2027").Value))
+                Assert.Equal(2500.5D, CDec(linha(contas(0)).Cells.Item("Total").Value))
+                Assert.Equal(800D, CDec(linha(contas(1)).Cells.Item("Total").Value))
+            End Using
+        Finally
+            Consulta("Delete From Budget Where PVendaNr=@p0; Delete From PlanoConta Where Plano='0' And ContaContabil In (@p1, @p2); Delete From UsuarioPVenda Where PVendaNr=@p0; Delete From PVenda Where PVendaNr=@p0", emp, contas(0), contas(1))
         End Try
     End Sub
 End Class

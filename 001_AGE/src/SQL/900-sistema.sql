@@ -104,3 +104,13 @@ GO
 INSERT INTO Relatorio (Form, Descricao, Report, Params, Path)
 SELECT 'GestaoProducao', N'Ordens de produção', 'GestaoProducao.rdlc', 'GestaoProducao;R_Ordens', Numero FROM FormQuery WHERE Consulta='GestaoProducao' AND Numero LIKE 'Ordens%'
 GO
+
+-- The return's report of Devolucao (R_Devolucao, R_Itens in 200-vendas.sql).
+INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('Devolucao', N'Devolução', 'Devolucao.rdlc', 'Devolucao;R_Devolucao;R_Itens')
+GO
+-- The supply contract's report (ContratoVenda's report button; R_Contrato/R_Itens in 210-logistica.sql).
+INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('ContratoVenda', N'Contrato de fornecimento', 'ContratoVenda.rdlc', 'ContratoVenda;R_Contrato;R_Itens')
+GO
+-- The load's report (Romaneios' report button; R_Romaneio/R_Pedidos in 210-logistica.sql).
+INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('Romaneios', N'Romaneio de carga', 'Romaneio.rdlc', 'Romaneio;R_Romaneio;R_Pedidos')
+GO
