@@ -4,6 +4,9 @@ Partial Public Class Receber
 #Region "Form Functions"
     Private Function posComprovanteNr(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
         Dim bResult As Boolean = True
+        ' The document's row the ReceberNr look-up read: entering the grid below runs the look-ups of
+        ' the fields it filled, which replace dtTeclado.
+        Dim dtDocumento As DataTable = dtTeclado
         CalcTaxaDoc()
         InitGradeRows(302)
         cmdGerar.Enabled = False
@@ -33,16 +36,16 @@ Partial Public Class Receber
                      Select rw
         cmdTrocaPlano.Enabled = linhas.FirstOrDefault Is Nothing
 
-        If dtTeclado.Columns("Cancelado") IsNot Nothing Then
-            Select Case dtTeclado.Rows(0)("Cancelado")
+        If dtDocumento.Columns("Cancelado") IsNot Nothing Then
+            Select Case dtDocumento.Rows(0)("Cancelado")
                 Case 0
                     Controls("lbCancelado").Visible = False
                     TTipForm.SetToolTip(Controls("lbCancelado"), "")
                 Case 1
                     Controls("lbCancelado").Visible = True
                     TTipForm.SetToolTip(Controls("lbCancelado"), "Documento Cancelado em " &
-                                        dtTeclado.Rows(0)("Atualizado") & " por " &
-                                        dtTeclado.Rows(0)("UsuarioAlt"))
+                                        dtDocumento.Rows(0)("Atualizado") & " por " &
+                                        dtDocumento.Rows(0)("UsuarioAlt"))
                     cmdTrocaPlano.Enabled = False
             End Select
         Else
@@ -50,7 +53,7 @@ Partial Public Class Receber
             cmdTrocaPlano.Enabled = False
         End If
         FGrade.Columns("DTRecorrencia").Visible = IIf(CType(Controls("Recorrente"), CheckBox).Checked, True, False)
-        Controls("lbTitulosRef").Visible = (dtTeclado.Rows(0)("Comprovante") = "Acordo")
+        Controls("lbTitulosRef").Visible = (dtDocumento.Rows(0)("Comprovante") = "Acordo")
         PaintDestque()
         Return bResult
     End Function

@@ -180,6 +180,99 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Receber abates 120 off an open installment in the abatement panel (RCAbatimento.png): one
+    ''' above the installment's value is refused; the installment keeps 380 and a sub-installment 1.01 of
+    ''' title Abatimento, outside the total, holds the 120.</summary>
+    <Fact>
+    Sub ReceberAbateParcela()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(5))
+                Seleciona(f, nr, 1)
+                Assert.True(f.Controls("cmdabatimento").Enabled)
+                Assert.Empty(Mensagens(Sub() CType(f.Controls("cmdabatimento"), Button).PerformClick()))
+                Assert.True(f.Controls("DTAbater").Visible)
+                Assert.Equal({"Valor do abatimento deve ser menor igual a.: 500,00"}, Digita(f, "VLAbater", "600,00"))
+                Digita(f, "DTAbater", Today.ToString("dd/MM/yyyy"))
+                Digita(f, "VLAbater", "120,00")
+                Digita(f, "Complemento", "Desconto " & c.Marca)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAbater_Click", f.Controls("cmdAbater"), EventArgs.Empty)))
+                Assert.Equal(380D, CDec(Titulo(nr, 1, "Valor")))
+                Dim ab = Consulta("Select Concat(Valor, '|', TituloTP, '|', AcordoNr, '|', Complemento) From RCTitulos Where ReceberNr=@p0 And Parcela=1.01", nr)
+                Assert.Equal("120.00|3|-1|Desconto " & c.Marca, ab)
+                Assert.Equal(500D, CDec(Titulo(nr, 2, "Valor")))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Receber changes the plan of a receivable with nothing received: its two installments are
+    ''' replaced by the three of the new plan.</summary>
+    <Fact>
+    Sub ReceberTrocaPlano()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim plano3 = "Q" & c.Marca
+        Consulta("Insert Into PlanoPagto (Plano, Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP, Juros, Skip, FDS) Values (@p0, '3 vezes', 3, 30, 'D', 30, 'D', 0, 0, 0)", plano3)
+        Try
+            Dim nr As Integer
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(5))
+            End Using
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Seleciona(f, nr, 1)
+                Assert.True(f.Controls("cmdTrocaPlano").Enabled)
+                Chama(f, "cmdTrocaPlano_Click", f.Controls("cmdTrocaPlano"), EventArgs.Empty)
+                Assert.Equal("", f.Controls("Plano").Text)
+                Digita(f, "Plano", plano3)
+                Digita(f, "DTPrimeira", Today.AddDays(10).ToString("dd/MM/yyyy"))
+                Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(3, CInt(Consulta("Select Count(*) From RCTitulos Where ReceberNr=@p0", nr)))
+                Assert.Equal(plano3, Consulta("Select Plano From Receber Where ReceberNr=@p0", nr))
+                Assert.Equal(1000D, CDec(Consulta("Select Sum(Valor) From RCTitulos Where ReceberNr=@p0", nr)))
+                Assert.Equal(Today.AddDays(70), CDate(Titulo(nr, 3, "Vencimento")))
+            End Using
+        Finally
+            Remove(c)
+            Consulta("Delete From PlanoPagto Where Plano=@p0", plano3)
+        End Try
+    End Sub
+
+    ''' <summary>Receber cancels a receivable with nothing received and mails the company's alert
+    ''' addresses of process 2 (Infra.EmailAlerta, HTML\HAlerta.html) through the SMTP stand-in.</summary>
+    <Fact>
+    Sub ReceberCancelaEAvisaPorEmail()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim mail = IO.Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Consulta("Update PVenda Set SMTPA='127.0.0.1', PortaSMTPA=@p0, EMailA='age@empresa.example' Where PVendaNr=1;
+                  Delete From alerta Where ProcessoNr=2 And PVendaNr=1; Insert Into alerta (ProcessoNr, PVendaNr, email) Values (2, 1, 'financeiro@empresa.example')", Environment.GetEnvironmentVariable("AGE_SMTP_PORT"))
+        Dim antes = If(IO.Directory.Exists(mail), IO.Directory.GetFiles(mail).ToList, New List(Of String))
+        Try
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(5))
+                Assert.Empty(Digita(f, "ReceberNr", nr))
+                Assert.Equal({"Deseja realmente cancelar o recebimento?", "Recebimento cancelado com sucesso!"},
+                             Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(1, CInt(Consulta("Select Cancelado From Receber Where ReceberNr=@p0", nr)))
+                Dim novo = IO.Directory.GetFiles(mail).Except(antes).Select(Function(m) IO.File.ReadAllText(m)).ToList
+                Assert.Contains(novo, Function(m) m.Contains("To: financeiro@empresa.example") AndAlso
+                    Text.Encoding.UTF8.GetString(Convert.FromBase64String(Text.RegularExpressions.Regex.Split(m, "\r?\n\r?\n")(1))).Contains("Receber nº " & nr))
+            End Using
+        Finally
+            Consulta("Update PVenda Set SMTPA=Null, PortaSMTPA=Null, EMailA=Null Where PVendaNr=1; Delete From alerta Where ProcessoNr=2 And PVendaNr=1")
+            Remove(c)
+        End Try
+    End Sub
+
     Private Function Parcela(nr As Integer, p As Integer, coluna As String) As Object
         Return Consulta($"Select {coluna} From PGTitulos Where PagarNr=@p0 And Parcela=@p1", nr, p)
     End Function
