@@ -322,6 +322,50 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Pagar abates 120 off an open installment in the abatement panel: the installment keeps 380 and
+    ''' a sub-installment 1.01 of title Abatimento, outside the total, holds the 120.</summary>
+    <Fact>
+    Sub PagarAbateParcela()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.Pagar
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Digita(f, "ComprovanteTP", "2")
+                Digita(f, "ComprovanteSerie", "T")
+                Digita(f, "ComprovanteNr", c.Marca)
+                Digita(f, "ComprovanteDT", Today.AddDays(-10).ToString("dd/MM/yyyy"))
+                Digita(f, "ComprovanteVl", "1000,00")
+                Digita(f, "Referencia", "Compra " & c.Marca)
+                Digita(f, "Plano", c.Plano)
+                Digita(f, "CDCNr", c.CDC)
+                Digita(f, "FormaPagtoNr", c.Forma)
+                Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
+                Mensagens(Sub() Chama(f, "UPDateForm"))
+                Dim nr = CInt(Consulta("Select PagarNr From Pagar Where ComprovanteNr=@p0", c.Marca))
+
+                Digita(f, "PagarNr", nr)
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Index > 0 AndAlso Val(r.Cells("Parcela").FormattedValue) = 1).Cells("Parcela")
+                Assert.True(f.Controls("cmdabatimento").Enabled)
+                Assert.Empty(Mensagens(Sub() CType(f.Controls("cmdabatimento"), Button).PerformClick()))
+                Assert.True(f.Controls("DTAbater").Visible)
+                Digita(f, "DTAbater", Today.ToString("dd/MM/yyyy"))
+                Digita(f, "VLAbater", "120,00")
+                Digita(f, "Complemento", "Desconto " & c.Marca)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAbater_Click", f.Controls("cmdAbater"), EventArgs.Empty)))
+                Assert.Equal(380D, CDec(Parcela(nr, 1, "Valor")))
+                Dim ab = Consulta("Select Concat(Valor, '|', TituloTP, '|', AcordoNr, '|', Complemento) From PGTitulos Where PagarNr=@p0 And Parcela=1.01", nr)
+                Assert.Equal("120.00|3|-1|Desconto " & c.Marca, ab)
+                Assert.Equal(500D, CDec(Parcela(nr, 2, "Valor")))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
     ''' <summary>Fills BancoLanc up to the operation: account 341/conta of company 1, cost centre, operation.</summary>
     Private Sub Operacao(f As Form, c As Cadastro, conta As String, operacaoTP As Integer)
         Digita(f, "BancoNr", "341")
