@@ -514,6 +514,48 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Conciliacao edits the history of a movement (EDHistorico) and exports its search to a workbook.</summary>
+    <Fact>
+    Sub ConciliacaoEditaHistoricoEExportaExcel()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim conta = c.Marca.Substring(0, 6)
+        Try
+            Using f As New AGE.BancoLanc
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Operacao(f, c, conta, 1)
+                Digita(f, "Lancamento", Today.AddDays(-1).ToString("dd/MM/yyyy"))
+                Digita(f, "Valor", "70,00")
+                Digita(f, "FormaPagtoNr", c.Forma)
+                Assert.Equal({"Confirma lançamento não compensado?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
+            End Using
+
+            Using f As New AGE.Conciliacao
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim d = f.Controls("Dialog")
+                Dim b = f.Controls("Result").Controls("Botoeira")
+                Digita(f, "BancoNr", "341")
+                Digita(f, "ContaBancaria", conta)
+                Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdPesquisar"))))
+                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                g.Rows(0).Selected = True
+                Assert.Empty(NaEdicao("cmdGravar", "Historico", "Depósito " & c.Marca, Sub() Chama(f, "ShowEditControl", b.Controls("Historico"))))
+                Assert.Equal("Depósito " & c.Marca, Consulta("Select Historico From BancoMV Where BancoContaNr=@p0", c.Conta))
+                Assert.Equal("Depósito " & c.Marca, g.Rows(0).Cells("Historico").Value)
+
+                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))
+                Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
     <Fact>
     Sub ConciliacaoEstornaCompensacaoERecalculaSaldo()
         Assert.True(Login("admin", "admin"))
