@@ -514,9 +514,10 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
-    ''' <summary>Conciliacao edits the history of a movement (EDHistorico) and exports its search to a workbook.</summary>
+    ''' <summary>Conciliacao edits the history of a movement (EDHistorico), charts the account's credits and
+    ''' debits per day (CHConciliacao) and exports its search to a workbook.</summary>
     <Fact>
-    Sub ConciliacaoEditaHistoricoEExportaExcel()
+    Sub ConciliacaoEditaHistoricoGraficoEExcel()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
         Dim conta = c.Marca.Substring(0, 6)
@@ -543,6 +544,15 @@ Public Class FinanceiroTests
                 Assert.Empty(NaEdicao("cmdGravar", "Historico", "Depósito " & c.Marca, Sub() Chama(f, "ShowEditControl", b.Controls("Historico"))))
                 Assert.Equal("Depósito " & c.Marca, Consulta("Select Historico From BancoMV Where BancoContaNr=@p0", c.Conta))
                 Assert.Equal("Depósito " & c.Marca, g.Rows(0).Cells("Historico").Value)
+
+                Assert.True(b.Controls("Grafico").Enabled)
+                Assert.Empty(Mensagens(Sub() Chama(f, "IChart", b.Controls("Grafico"))))
+                Assert.True(f.Controls("PChart").Visible)
+                Dim grafico = CType(f.Controls("PChart").Controls("ChartMovimento"), Windows.Forms.DataVisualization.Charting.Chart)
+                Assert.Equal(70.0, grafico.Series("Creditos").Points.Single.YValues(0))
+                Assert.Equal(0.0, grafico.Series("Debitos").Points.Single.YValues(0))
+                Chama(f, "HClose", f.Controls("PChart").Controls("HClose"))
+                Assert.False(f.Controls("PChart").Visible)
 
                 Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
                 Dim antes = Now.AddSeconds(-1)
