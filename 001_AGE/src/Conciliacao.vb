@@ -2504,6 +2504,8 @@ Valor {.Cells("Valor").FormattedValue} Lançado {.Cells("Lancamento").FormattedV
     End Sub
 #Region "Relatórios por Pesquisa"
     Private Function ShowReport(sender As Button) As Boolean
+        ' The search's report, its layout and stored query the screen's own (Relatorios\Conciliacao.rdlc, Conciliacao R).
+        AGEDeclares.Mula.argReport = $"Conciliacao.rdlc{vbTab}Conciliacao;R{vbTab}{HGrade.Text}"
         FReport.MontarReport(Me.Controls, FGrade.CurrentRow, "", 1, "")
         AGEDeclares.Mula.argReport = ""
         FReport.Dispose()

@@ -515,9 +515,9 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Conciliacao edits the history of a movement (EDHistorico), charts the account's credits and
-    ''' debits per day (CHConciliacao) and exports its search to a workbook.</summary>
+    ''' debits per day (CHConciliacao), prints its report and exports its search to a workbook.</summary>
     <Fact>
-    Sub ConciliacaoEditaHistoricoGraficoEExcel()
+    Sub ConciliacaoEditaHistoricoGraficoRelatorioEExcel()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
         Dim conta = c.Marca.Substring(0, 6)
@@ -553,6 +553,11 @@ Public Class FinanceiroTests
                 Assert.Equal(0.0, grafico.Series("Debitos").Points.Single.YValues(0))
                 Chama(f, "HClose", f.Controls("PChart").Controls("HClose"))
                 Assert.False(f.Controls("PChart").Visible)
+
+                Dim msgs As New List(Of String)
+                Dim rel = NoRelatorio(Sub() Chama(f, "ShowReport", b.Controls("Relatorio")), msgs)
+                Assert.Empty(msgs)
+                Assert.Equal("Depósito " & c.Marca, rel.Rows.Cast(Of DataRow).Single()("Historico"))
 
                 Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
                 Dim antes = Now.AddSeconds(-1)
