@@ -583,8 +583,8 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONPara
 ('Conciliacao', 'ContaBancaria', N'Conta bancária e sua posição',
  N'Select BancoContaNr, ContaBancaria, Tipo, IsNull(Saldo,0) Saldo, IsNull(Credito,0) Credito, IsNull(Vinculado,0) Vinculado, IsNull(Emitidos,0) Emitidos From BancoConta Where BancoNr=@BancoNr And ContaBancaria=@ContaBancaria',
  'BancoNr,ContaBancaria', NULL, NULL),
-('Conciliacao', 'CHMovimento', N'Créditos e débitos da conta por dia até [Ate] (gráfico CHConciliacao)', N'Select Cast(Lancamento As date) Dia, Sum(Case When Valor>0 Then Valor Else 0 End) Creditos, Sum(Case When Valor<0 Then -Valor Else 0 End) Debitos
- From BancoMV Where BancoContaNr=@BancoContaNr And Lancamento<=@Ate Group By Cast(Lancamento As date) Order By Dia', 'BancoContaNr,Ate', NULL, NULL),
+('Conciliacao', 'CHMovimento', N'Créditos e débitos da conta por dia até [Ate] (gráfico CHConciliacao)', N'Select Concat(Right(Concat(''0'', Day(Lancamento)), 2), ''/'', Right(Concat(''0'', Month(Lancamento)), 2)) Dia, Sum(Case When Valor>0 Then Valor Else 0 End) Creditos, Sum(Case When Valor<0 Then -Valor Else 0 End) Debitos
+ From BancoMV Where BancoContaNr=@BancoContaNr And Lancamento<=@Ate Group By Lancamento Order By Lancamento', 'BancoContaNr,Ate', NULL, NULL),
 ('Conciliacao', 'R', N'Relatório dos lançamentos da conta até [Ate] (Relatorios\Conciliacao.rdlc)', N'Select MV.Lancamento, OB.Operacao, FP.FormaPagto, MV.Favorecido, MV.Historico, MV.Valor, MV.Compensacao
  From BancoMV MV Left Join OperacaoBancaria OB On OB.OperacaoTP=MV.OperacaoTP Left Join FormaPagto FP On FP.FormaPagtoNr=MV.FormaPagtoNr
  Where MV.BancoContaNr=@BancoContaNr And MV.Lancamento<=@Ate Order By MV.OPBancariaNr', 'BancoContaNr,Ate', NULL, NULL),
