@@ -276,6 +276,113 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+    ''' <summary>Opens GestaoVendas and searches the orders of the customer in company 1.</summary>
+    Private Function PedidosDoCliente(cliente As Integer) As Form
+        Dim g As New AGE.GestaoVendas
+        g.Show(MainWindow())
+        Campo(g, "PVendaNr", "1")
+        Campo(g, "ColaboradorNr", cliente.ToString)
+        Chama(g, "GetPedidos", g.Controls.Find("GetPedidos", True)(0))
+        Return g
+    End Function
+
+    <Fact>
+    Sub GestaoVendasAbreOPedidoSelecionadoNoPedidoVenda()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal
+            Using f = AbrePedido()
+                nr = PedidoGravado(f, c, c.ClienteXA)
+            End Using
+            Using g = PedidosDoCliente(c.ClienteXA)
+                Assert.True(g.Controls.Find("cmdOrigem", True)(0).Visible)
+                Chama(g, "GetOrigem", g.Controls.Find("cmdOrigem", True)(0))
+                Using p = Application.OpenForms.OfType(Of AGE.PedidoVenda).Single
+                    Assert.Equal(nr, CDec(p.Controls("PedidoNr").Text))
+                    Assert.Equal(c.ClienteXA.ToString, p.Controls("ColaboradorNr").Text)
+                    Assert.Equal(Codigo(c.Produtos(0)), CType(p.Controls("dgdados"), DataGridView)("Codigo", 1).Value)
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Sub GestaoVendasAtualizaOCustoDosItensSemLoteDosPedidosSelecionados()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim pedidos As New List(Of Decimal)
+            Using f = AbrePedido()
+                pedidos.Add(PedidoGravado(f, c, c.ClienteXA))
+                pedidos.Add(PedidoGravado(f, c, c.ClienteXA))
+            End Using
+            ' The product's cost changes after the orders; the second order's item has a lot.
+            Consulta("Update ProdutoEmpresa Set PrecoCusto=1.75 Where PVendaNr=1 And ProdutoNr=@p0", c.Produtos(0))
+            Consulta("Update PedidoVItem Set nLote='L1' Where Serie=1 And PedidoNr=@p0", pedidos(1))
+            Using g = PedidosDoCliente(c.ClienteXA)
+                Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                For Each r As DataGridViewRow In dados.Rows : r.Selected = True : Next
+                Dim info = ""
+                Using t As New Timer With {.Interval = 150}
+                    AddHandler t.Tick, Sub()
+                                           Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "EditControl" AndAlso x.Visible)
+                                           If d Is Nothing OrElse info <> "" Then Return
+                                           info = d.Controls.Find("lbPedidos", True)(0).Text
+                                           Dim b = d.Controls.Find("dkConfirma", True)(0)
+                                           d.BeginInvoke(Sub() Chama(d, "ExecuteCall", b))
+                                       End Sub
+                    t.Start()
+                    Assert.Equal({"1, Pedido(s) atualizado(s)"}, Mensagens(Sub() Chama(g, "ShowEditControl", g.Controls.Find("cmdCusto", True)(0))))
+                End Using
+                Assert.Equal("2, Pedido(s) selecionado(s)", info)
+            End Using
+            Assert.Equal(1.75D, CDec(Consulta("Select PrecoCusto From PedidoVItem Where Serie=1 And PedidoNr=@p0", pedidos(0))))
+            Assert.Equal(1D, CDec(Consulta("Select PrecoCusto From PedidoVItem Where Serie=1 And PedidoNr=@p0", pedidos(1))))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub GestaoVendasLevaOsItensDoPedidoAImpressaoDeEtiquetas()
+        Assert.True(Login("admin", "admin"))
+        Dim etiqueta = CInt(Consulta("Insert Into Etiqueta (Etiqueta, Contador) Values ('Produto', 40); Select SCOPE_IDENTITY()"))
+        Try
+            Using c As New Cenario
+                Using f = AbrePedido()
+                    Cabecalho(f, c, c.ClienteXA)
+                    Celula(f, 1, "Codigo", Codigo(c.Produtos(0))) : Celula(f, 1, "QtdeEmb", "4")
+                    Celula(f, 2, "Codigo", Codigo(c.Produtos(1))) : Celula(f, 2, "QtdeEmb", "6")
+                    Grava(f)
+                End Using
+                Using g = PedidosDoCliente(c.ClienteXA)
+                    Dim lidos = ""
+                    ' The label is chosen from the list; the printing screen opens with the order's two items.
+                    Using t As New Timer With {.Interval = 150}
+                        AddHandler t.Tick, Sub()
+                                               Dim p = Application.OpenForms.OfType(Of AGE.PrintETQ).FirstOrDefault(Function(x) x.Visible)
+                                               If p IsNot Nothing Then
+                                                   lidos = p.Controls("Etiqueta").Text & " " & p.Controls("Ate").Text
+                                                   p.Close()
+                                                   Return
+                                               End If
+                                               Dim b = Application.OpenForms.OfType(Of ETL.ETLBrowse).FirstOrDefault(Function(x) x.Visible)
+                                               If b Is Nothing OrElse lidos <> "" Then Return
+                                               Dim l = CType(b.Controls("fgBrowse"), DataGridView)
+                                               Dim r = l.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(x) CInt(x.Cells("EtiquetaNr").Value) = etiqueta)
+                                               If r Is Nothing Then Return
+                                               lidos = "-"
+                                               l.CurrentCell = r.Cells("Etiqueta")
+                                               b.BeginInvoke(Sub() Chama(b, "Escolha"))
+                                           End Sub
+                        t.Start()
+                        Mensagens(Sub() Chama(g, "ShowEtiqueta", g.Controls.Find("cmdEtiqueta", True)(0)))
+                    End Using
+                    Assert.Equal("Produto 2", lidos)
+                End Using
+                Assert.Equal(42D, CDec(Consulta("Select Contador From Etiqueta Where EtiquetaNr=@p0", etiqueta)))
+            End Using
+        Finally
+            Consulta("Delete From Etiqueta Where EtiquetaNr=@p0", etiqueta)
+        End Try
+    End Sub
     <Fact>
     Sub TabelaPrecoIncluiProdutosAjustaEOPedidoUsaOPreco()
         Assert.True(Login("admin", "admin"))

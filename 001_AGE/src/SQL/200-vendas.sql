@@ -630,7 +630,9 @@ GO
 -- customers), n the sum of the qnumber of the filled filters (company 1, customer 2, seller 4,
 -- operations 8) and the status typed (0 open, 1 pending, 2 dispatch, 5 concluded; its codes come in
 -- @InStatus). Each search row holds its filters' WHERE and names its view's model row (Modelo),
--- whose :Wherex: it fills; the period (De, Ate) is in every model.
+-- whose :Wherex: it fills; the period (De, Ate) is in every model. The label types (any, ETQVenda
+-- '%') name ETQPedido, the labels of the order's items: the screen writes the selected order's
+-- Serie and PedidoNr into it.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'GestaoVendas', N'Empresa', N'Empresa', N'Select PVenda From PVenda Where PVendaNr = @PVendaNr', N'PVendaNr'),
 (N'GestaoVendas', N'Cliente', N'Cliente', N'Select C.Colaborador From Colaborador C Inner Join Cliente CL On CL.ColaboradorNr = C.ColaboradorNr Where C.ColaboradorNr = @ColaboradorNr', N'ColaboradorNr'),
@@ -638,6 +640,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'GestaoVendas', N'Vendedor', N'Vendedor', N'Select Colaborador Vendedor From Colaborador Where ColaboradorNr = @VendedorNr And EhEquipe = 1 And Vender = 1', N'VendedorNr'),
 (N'GestaoVendas', N'Situacao', N'Situação dos pedidos', N'Select pdStatus From (Select 0 pdStatusNr, N''Abertos'' pdStatus Union All Select 1, N''Pendentes'' Union All Select 2, N''Expedição'' Union All Select 5, N''Concluídos'') S Where pdStatusNr = @pdStatusNr', N'pdStatusNr'),
 (N'GestaoVendas', N'Situacoes', N'Situações dos pedidos', N'Select 0 pdStatusNr, N''Abertos'' pdStatus Union All Select 1, N''Pendentes'' Union All Select 2, N''Expedição'' Union All Select 5, N''Concluídos''', N''),
+(N'GestaoVendas', N'Etiquetas', N'Etiquetas do pedido', N'Select EtiquetaNr, Etiqueta, N''GestaoVendas;ETQPedido'' Query From Etiqueta Where Etiqueta Like @ETQVenda Order By Etiqueta', N'ETQVenda'),
+(N'GestaoVendas', N'ETQPedido', N'Etiquetas dos itens do pedido', N'Select PD.Codigo, IsNull(PD.CodigoBarra, PD.Codigo) CodigoBarra, IsNull(IT.ITProduto, PD.Produto) Produto, IT.Qtde,
+ Cast(ET.Contador + Row_Number() Over (Order By IT.Item) As int) Contador
+ From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr Cross Join Etiqueta ET
+ Where ET.EtiquetaNr = @EtiquetaNr And IT.Serie = @Serie And IT.PedidoNr = Cast(Replace(''@PedidoNr'', '','', ''.'') As decimal(12, 2)) Order By IT.Item', N'Serie,PedidoNr'),
 (N'GestaoVendas', N'20', N'Gráficos da pesquisa', N'Select Grafico, XMLChart From (Select N''Valor por cliente'' Grafico, ''CHGVCliente'' XMLChart, ''PD'' Grupo Union All Select N''Valor por situação'', ''CHGVSituacao'', ''PD''
  Union All Select N''Valor por produto'', ''CHGVProduto'', ''PR'' Union All Select N''Valor por cliente'', ''CHGVCliente'', ''CL'') X Where Grupo = @ChartGroup', N'ChartGroup'),
 (N'GestaoVendas', N'PD', N'Pedidos de venda (modelo)', N'Select PV.Serie, PV.PedidoNr, PV.EmitidoEm, PV.PrevisaoEntrega, PV.PVendaNr, PV.ColaboradorNr, C.Colaborador, VD.Colaborador Vendedor,
@@ -647,7 +654,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  IsNull(PV.GeraEstoque, 0) GeraEstoque, IsNull(PV.Reservado, 0) Reservado, 0 TemLotes, Cast(IsNull(PV.LiberadoRegras, 0) As bit) LiberadoRegras,
  Cast(IsNull(CL.ControlaCredito, 0) As int) ControlaCredito, IsNull(CL.LimiteCredito, 0) LimiteCredito,
  (Select Count(*) From RCTitulos RT Inner Join Receber RC On RC.ReceberNr = RT.ReceberNr Where RC.ColaboradorNr = PV.ColaboradorNr And IsNull(RC.Cancelado, 0) = 0
-   And RT.RecebidoEm Is Null And RT.Vencimento < Cast(GetDate() As date)) Titulos
+   And RT.RecebidoEm Is Null And RT.Vencimento < Cast(GetDate() As date)) Titulos, N''%'' ETQVenda
  From PedidoVenda PV Inner Join Colaborador C On C.ColaboradorNr = PV.ColaboradorNr Left Join Cliente CL On CL.ColaboradorNr = PV.ColaboradorNr
  Left Join Colaborador VD On VD.ColaboradorNr = PV.VendedorNr Left Join OperacaoCVP OP On OP.MovimentoNr = PV.MovimentoNr And OP.OperacaoNr = PV.OperacaoNr
  Where PV.MovimentoNr = 1 And (@De Is Null Or PV.EmitidoEm >= @De) And (@Ate Is Null Or PV.EmitidoEm < DateAdd(day, 1, @Ate)) And :Wherex:
@@ -674,7 +681,7 @@ SELECT N'GestaoVendas', Concat(V.Visao, '_', E.b + C.b + D.b + O.b, S.Sufixo), C
   Case When D.b = 4 Then ' - [Vendedor]' Else '' End, Case When O.b = 8 Then ' - [HOperacao]' Else '' End, Case When S.Sufixo <> '' Then ' - [pdStatus]' Else '' End,
   '","fixedcol":"', V.Fixa, '","rowtotal":1,"xorder":",', V.Fixa, '","botoeira":"', V.Botoes, '","chart":"', V.Visao, '"}'),
  V.Visao
-FROM (SELECT 'PD' Visao, N'Pedidos de Venda' Titulo, 'GVPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdLiberaCarteira,cmdLiberaRegras,cmdCusto' Botoes
+FROM (SELECT 'PD' Visao, N'Pedidos de Venda' Titulo, 'GVPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdLiberaCarteira,cmdLiberaRegras,cmdCusto,cmdEtiqueta' Botoes
       UNION ALL SELECT 'PR', N'Produtos Vendidos', 'GVProdutos', 'Produto', 'cmdExcel,cmdChart'
       UNION ALL SELECT 'CL', N'Vendas por Cliente', 'GVClientes', 'Colaborador', 'cmdExcel,cmdChart') V
  CROSS JOIN (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (SELECT 0 b UNION ALL SELECT 2) C
