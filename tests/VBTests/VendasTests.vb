@@ -276,6 +276,32 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+    <Fact>
+    Sub GestaoVendasPesquisaPelaOperacaoMarcadaOsPedidosDosDoisClientes()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim pedidos As New List(Of Decimal)
+            Using f = AbrePedido()
+                pedidos.Add(PedidoGravado(f, c, c.ClienteXA))
+                pedidos.Add(PedidoGravado(f, c, c.ClienteXB))
+            End Using
+            Using g As New AGE.GestaoVendas
+                g.Show(MainWindow())
+                Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                Dim ops = CType(g.Controls.Find("Operacao", True)(0), CheckedListBox)
+                ' The operations listed are those sold; the scenario's one is checked.
+                ops.SetItemChecked(ops.Items.Cast(Of DataRowView).ToList.FindIndex(Function(x) CInt(x("OperacaoNr")) = c.OperacaoNr), True)
+                Campo(g, "PVendaNr", "1")
+                ' Company and operation (PD_9): the orders of both customers, and only theirs.
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", g.Controls.Find("GetPedidos", True)(0))))
+                Assert.Equal(pedidos, dados.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)).ToList)
+                Assert.EndsWith(" - " & c.Operacao, g.Controls.Find("HGrade", True)(0).Text)
+                ' Sales per customer with the same filters (CL_9): one line each.
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetClientes", g.Controls.Find("GetClientes", True)(0))))
+                Assert.Equal({"Cliente XA " & c.Tag, "Cliente XB " & c.Tag}, dados.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Colaborador").Value)).ToArray)
+            End Using
+        End Using
+    End Sub
     ''' <summary>Opens GestaoVendas and searches the orders of the customer in company 1.</summary>
     Private Function PedidosDoCliente(cliente As Integer) As Form
         Dim g As New AGE.GestaoVendas
