@@ -302,6 +302,48 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+    <Fact>
+    Sub GestaoVendasLiberaParaACarteiraSemPendenciaEDentroDoLimite()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal, receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            Using f = AbrePedido()
+                nr = PedidoGravado(f, c, c.ClienteXA)
+            End Using
+            ' Held as a draft (10,50: 4 x 2,50 with 5% IPI); the customer's credit is controlled, 10,00 of limit.
+            Consulta("Update PedidoVenda Set ComprovanteStatus=-2 Where Serie=1 And PedidoNr=@p0", nr)
+            Consulta("Update Cliente Set ControlaCredito=1, LimiteCredito=10 Where ColaboradorNr=@p0", c.ClienteXA)
+            Try
+                Using g As New AGE.GestaoVendas
+                    g.Show(MainWindow())
+                    Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                    Dim libera = Function() Mensagens(Sub()
+                                                          Chama(g, "GetPedidos", g.Controls.Find("GetPedidos", True)(0))
+                                                          dados.Rows(0).Selected = True
+                                                          Chama(g, "LiberaCarteira", g.Controls.Find("cmdLiberaCarteira", True)(0))
+                                                      End Sub, DialogResult.Yes)
+                    Campo(g, "PVendaNr", "1")
+                    Campo(g, "ColaboradorNr", c.ClienteXA.ToString)
+                    Campo(g, "pdStatusNr", "0")
+                    Assert.Equal({"Pedido com valor maior do que limite de crédito disponível."}, libera())
+                    ' An overdue title blocks it whatever the limit.
+                    Consulta("Update Cliente Set LimiteCredito=100 Where ColaboradorNr=@p0", c.ClienteXA)
+                    Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, 20, 0)", receber, c.ClienteXA)
+                    Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor) Values (@p0, 1, @p1, 20)", receber, Date.Today.AddDays(-5))
+                    Assert.Equal({"Cliente com pendência financeira."}, libera())
+                    Assert.Equal(-2, CInt(Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+                    ' Received, it is released to the portfolio and leaves the drafts.
+                    Consulta("Update RCTitulos Set RecebidoEm=@p1, ValorRecebido=20, Compensado=1 Where ReceberNr=@p0", receber, Date.Today)
+                    Assert.Equal({"O Status do pedido selecionado será alterado para 'Carteira'." & vbCr & vbCr & " Deseja Continuar?"}, libera())
+                    Assert.Equal(-1, CInt(Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+                    Assert.Equal(0, dados.Rows.Count)
+                End Using
+            Finally
+                Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>Opens GestaoVendas and searches the orders of the customer in company 1.</summary>
     Private Function PedidosDoCliente(cliente As Integer) As Form
         Dim g As New AGE.GestaoVendas
