@@ -299,7 +299,7 @@ CREATE TABLE Pagar (
     VLEntrada decimal(18, 2) NULL,
     PedidoSerie nvarchar(5) NULL,
     PedidoNr decimal(18, 0) NULL,
-    Referencia nvarchar(50) NULL,
+    Referencia nvarchar(60) NULL,
     Plano nvarchar(30) NULL,
     DTPrimeira date NULL,
     FormaPagtoNr int NULL,
