@@ -546,11 +546,18 @@ Public Class VendasTests
         End Try
     End Sub
     <Fact>
-    Sub ApuraComissaoCalculaAComissaoDosTitulosRecebidosDoVendedor()
+    Sub ApuraComissaoCalculaAComissaoDosTitulosRecebidosDoVendedorEGeraOPagar()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
             Dim vendedor = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Vender) Values (@p0, N'Física', '52998224725', 1, 1); Select SCOPE_IDENTITY()", "Vendedor " & c.Tag))
             Dim receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            Dim cdc = CInt(Consulta("Insert Into CDC (CDC, DSCDC) Values (@p0, 'Comercial'); Select SCOPE_IDENTITY()", "C" & c.Tag))
+            Consulta("Insert Into PlanoPagto (Plano, Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP, Juros, Skip, FDS) Values (@p0, '30 dias', 1, 30, 'D', 30, 'D', 0, 0, 0)", "C" & c.Tag)
+            ' The company's bank for payments, which the payable requires.
+            Dim banco = Consulta("Select BancoContaNr From PVenda Where PVendaNr=1")
+            Consulta("If Not Exists(Select 1 From Banco Where BancoNr=341) Insert Into Banco (BancoNr, Banco) Values (341, 'Banco')")
+            Dim conta = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, ContaBancaria, Saldo, Vinculado, Emitidos, OperacaoTR) Values (341, 1, @p0, 0, 0, 0, 3); Select SCOPE_IDENTITY()", c.Tag))
+            Consulta("Update PVenda Set BancoContaNr=@p0 Where PVendaNr=1", conta)
             Try
                 Dim nr As Decimal
                 Using f = AbrePedido()
@@ -578,9 +585,35 @@ Public Class VendasTests
                     Assert.Equal(11D, CDec(dados.Rows(0).Cells("BCComissao").Value))
                     Assert.Equal(0.55D, CDec(dados.Rows(0).Cells("VLComissao").Value))
                     Assert.Equal(0.55D, CDec(CType(g.Controls.Find("dgHeader", True)(0), DataGridView).Rows(0).Cells("VLComissao").Value))
+                    ' The payable screen opens with the seller and the total; given its document, plan, cost
+                    ' centre and payment form, it is saved and the title takes its number.
+                    Dim aberto = ""
+                    Using t As New Timer With {.Interval = 200}
+                        AddHandler t.Tick, Sub()
+                                               Dim p = Application.OpenForms.OfType(Of AGE.Pagar).FirstOrDefault(Function(x) x.Visible)
+                                               If p Is Nothing OrElse aberto <> "" Then Return
+                                               aberto = p.Controls("ColaboradorNr").Text & " " & p.Controls("ComprovanteVl").Text
+                                               For Each v In {("ComprovanteTP", "2"), ("ComprovanteSerie", "C"), ("ComprovanteNr", c.Tag), ("Plano", "C" & c.Tag), ("CDCNr", cdc.ToString), ("FormaPagtoNr", c.FormaPagtoNr.ToString)}
+                                                   Dim x = p.Controls.Find(v.Item1, True)(0)
+                                                   x.Focus() : x.Text = v.Item2
+                                                   x.Parent.SelectNextControl(x, True, True, False, True)
+                                               Next
+                                               Chama(p, "cmdGerar_Click", p.Controls("cmdGerar"), EventArgs.Empty)
+                                               Chama(p, "UPDateForm")
+                                               If Not p.IsDisposed Then p.Close()
+                                           End Sub
+                        t.Start()
+                        Assert.Empty(Mensagens(Sub() Chama(g, "ShowPagar", g.Controls.Find("cmdPagar", True)(0))))
+                    End Using
+                    Assert.Equal(vendedor & " 0,55", aberto)
+                    Assert.Equal(0.55D, CDec(Consulta("Select Sum(Valor) From PGTitulos Where PagarNr In (Select PagarNr From Pagar Where ColaboradorNr=@p0)", vendedor)))
+                    Assert.Equal(Consulta("Select PagarNr From Pagar Where ColaboradorNr=@p0", vendedor), Consulta("Select ComissaoPagarNr From RCTitulos Where ReceberNr=@p0", receber))
                 End Using
             Finally
                 Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
+                Consulta("Delete From PGTitulos Where PagarNr In (Select PagarNr From Pagar Where ColaboradorNr=@p0); Delete From Pagar Where ColaboradorNr=@p0", vendedor)
+                Consulta("Delete From CDC Where CDCNr=@p0; Delete From PlanoPagto Where Plano=@p1", cdc, "C" & c.Tag)
+                Consulta("Update PVenda Set BancoContaNr=@p0 Where PVendaNr=1; Delete From BancoConta Where BancoContaNr=@p1", banco, conta)
                 Consulta("Delete From Colaborador Where ColaboradorNr=@p0", vendedor)
             End Try
         End Using
