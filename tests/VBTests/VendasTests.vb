@@ -505,6 +505,65 @@ Public Class VendasTests
             End Try
         End Using
     End Sub
+    ''' <summary>Runs acao while a timer, in the EditControl dialog it opens, types valor in NewValue and
+    ''' presses dkConfirma (ExecuteCall), closing the dialog if it stays.</summary>
+    Private Function NoDialogo(valor As String, acao As Action) As List(Of String)
+        Dim feito = False
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "EditControl" AndAlso x.Visible)
+                                   If d Is Nothing OrElse feito Then Return
+                                   feito = True
+                                   d.Controls("NewValue").Text = valor
+                                   d.BeginInvoke(Sub()
+                                                     Chama(d, "ExecuteCall", d.Controls("dkConfirma"))
+                                                     If Not d.IsDisposed Then d.Close()
+                                                 End Sub)
+                               End Sub
+            t.Start()
+            Return Mensagens(acao, DialogResult.No)
+        End Using
+    End Function
+
+    <Fact>
+    Sub TabelaPrecoRemoveOAjusteEDuplicaComOutroNome()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Tabela " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Using c As New Cenario
+            Try
+                Using f As New AGE.TabelaPreco
+                    f.Show(MainWindow())
+                    Dim g = CType(f.Controls("dgDados"), DataGridView)
+                    Dim linha = Function(produto As Integer) g.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("ProdutoNr").Value IsNot Nothing AndAlso CInt(r.Cells("ProdutoNr").Value) = produto)
+                    Campo(f, "Tabela", nome)
+                    Campo(f, "PVendaNr", "1")
+                    Chama(f, "AddProdutos", f.Controls("cmdAddProds"))
+                    Dim nr = CInt(Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No).First.Split(" "c).Last.TrimEnd("."c))
+                    Campo(f, "TabelaPrecoNr", nr.ToString)
+                    Campo(f, "PVendaNr", "1")
+                    ' 10% on every product, then removed: the prices read are back.
+                    g.SelectAll()
+                    f.Controls("Ajuste").Text = "10"
+                    Chama(f, "AplicarAjuste", f.Controls("cmdAplicar"))
+                    Assert.Equal(2.75D, CDec(linha(c.Produtos(0)).Cells("PrecoVenda").Value))
+                    Chama(f, "RemoverAjuste", f.Controls("cmdRemover"))
+                    Assert.Equal(2.5D, CDec(linha(c.Produtos(0)).Cells("PrecoVenda").Value))
+                    Assert.Equal(1.2D, CDec(linha(c.Produtos(1)).Cells("PrecoVenda").Value))
+                    ' A copy under the same name is refused; under another, a new table with the products.
+                    Assert.True(f.Controls("Duplicar").Enabled)
+                    Assert.Equal({"Informar nome diferente da Tabela atual."}, NoDialogo(nome, Sub() Chama(f, "ShowEditControl", f.Controls("Duplicar"))))
+                    Dim msg = NoDialogo(nome & "B", Sub() Chama(f, "ShowEditControl", f.Controls("Duplicar")))
+                    Dim copia = CInt(Consulta("Select TabelaPrecoNr From TabelaPreco Where Tabela=@p0", nome & "B"))
+                    Assert.Equal({$"Tabela de Preço gravada com o número {copia}."}, msg)
+                    Assert.NotEqual(nr, copia)
+                    Assert.Equal(Consulta("Select Group_Concat(Concat(ProdutoNr, ':', PrecoVenda) Order By ProdutoNr) From TabelaPrecoItem Where TabelaPrecoNr=@p0", nr),
+                                 Consulta("Select Group_Concat(Concat(ProdutoNr, ':', PrecoVenda) Order By ProdutoNr) From TabelaPrecoItem Where TabelaPrecoNr=@p0", copia))
+                End Using
+            Finally
+                Consulta("Delete From TabelaPrecoItem Where TabelaPrecoNr In (Select TabelaPrecoNr From TabelaPreco Where Tabela In (@p0, @p1)); Delete From TabelaPreco Where Tabela In (@p0, @p1)", nome, nome & "B")
+            End Try
+        End Using
+    End Sub
     <Fact>
     Sub MarkupSomaOsPercentuaisGravaEditaERemoveItem()
         Assert.True(Login("admin", "admin"))
