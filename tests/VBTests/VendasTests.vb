@@ -605,6 +605,35 @@ Public Class VendasTests
         End Try
     End Sub
     <Fact>
+    Sub MarkupSuspendeEDuplicaComOsItens()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Markup " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Try
+            Using f As New AGE.Markup
+                f.Show(MainWindow())
+                Campo(f, "Markup", nome)
+                Celula(f, 0, "Descricao", "ICMS") : Celula(f, 0, "Aliquota", "18")
+                Celula(f, 1, "Descricao", "Margem") : Celula(f, 1, "Aliquota", "25")
+                Dim nr = CInt(Mensagens(Sub() Chama(f, "UPDateForm")).Single.Split(" "c).Last.TrimEnd("."c))
+                Campo(f, "MarkupNr", nr.ToString)
+                Dim suspenso = CType(f.Controls("Suspenso"), Galdenix.Check)
+                Assert.True(suspenso.Enabled)
+                suspenso.Checked = True
+                Assert.Equal({"Markup Suspenso com sucesso."}, Mensagens(Sub() Chama(f, "SuspendeMarkup", suspenso)))
+                Assert.Equal(1, CInt(Consulta("Select Suspenso From Markup Where MarkupNr=@p0", nr)))
+                ' The copy takes a new number with the same rates and multiplier.
+                Dim msg = NoDialogo(nome & "B", Sub() Chama(f, "ShowEditControl", f.Controls("Duplicar")))
+                Dim copia = CInt(Consulta("Select MarkupNr From Markup Where Markup=@p0", nome & "B"))
+                Assert.Equal({$"Markup gravado com o número {copia}."}, msg)
+                Assert.NotEqual(nr, copia)
+                Assert.Equal(1.43D, CDec(Consulta("Select Multiplicador From Markup Where MarkupNr=@p0", copia)))
+                Assert.Equal("1:ICMS:18.0000 2:Margem:25.0000", Consulta("Select Group_Concat(Concat(Item, ':', Descricao, ':', Aliquota) Order By Item Separator ' ') From MarkupItem Where MarkupNr=@p0", copia))
+            End Using
+        Finally
+            Consulta("Delete From MarkupItem Where MarkupNr In (Select MarkupNr From Markup Where Markup In (@p0, @p1)); Delete From Markup Where Markup In (@p0, @p1)", nome, nome & "B")
+        End Try
+    End Sub
+    <Fact>
     Sub ApuraComissaoCalculaAComissaoDosTitulosRecebidosDoVendedorEGeraOPagar()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
