@@ -207,6 +207,27 @@ Public Class VendasTests
         End Using
     End Sub
     <Fact>
+    Sub PedidoVendaAbreOsAnexosDoPedido()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim nr = PedidoGravado(f, c, c.ClienteXA)
+            Campo(f, "PedidoNr", nr.ToString)
+            Dim chave = ""
+            Using t As New Timer With {.Interval = 150}
+                AddHandler t.Tick, Sub()
+                                       Dim a = Application.OpenForms.OfType(Of AGE.Anexos).FirstOrDefault(Function(x) x.Visible)
+                                       If a Is Nothing OrElse chave <> "" Then Return
+                                       chave = String.Join(" ", a.Controls("Form").Text, a.Controls("ChaveSerie").Text, a.Controls("ChaveNr").Text)
+                                       a.Close()
+                                   End Sub
+                t.Start()
+                Chama(f, "ShowAnexos")
+            End Using
+            ' The attachments of the order: the screen, its serie and number.
+            Assert.Equal("PedidoVenda 1 " & nr, chave)
+        End Using
+    End Sub
+    <Fact>
     Sub PedidoVendaDuplicaEExclui()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
