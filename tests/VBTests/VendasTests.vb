@@ -154,6 +154,25 @@ Public Class VendasTests
     End Sub
 
     <Fact>
+    Sub PedidoVendaRateiaOFretePeloValorDosItens()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Cabecalho(f, c, c.ClienteXB)
+            Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+            Celula(f, 1, "QtdeEmb", "10")
+            Celula(f, 1, "PrecoEmb", "2,30")
+            Celula(f, 2, "Codigo", Codigo(c.Produtos(1)))
+            Celula(f, 2, "QtdeEmb", "20")
+            ' 10,00 of freight split by the items' value (Personal 5700 = 1): 23,00 and 24,00 of 47,00.
+            Campo(f, "Frete", "10,00")
+            Dim g = CType(f.Controls("dgdados"), DataGridView)
+            Assert.Equal({4.89D, 5.11D}, {CDec(g("vfFrete", 1).Value), CDec(g("vfFrete", 2).Value)})
+            Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+            Assert.Equal("4.89 5.11", Consulta("Select Group_Concat(vfFrete Order By Item Separator ' ') From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr))
+            Assert.Equal(CDec(Consulta("Select Sum(VMercadoria + vfFrete + VIPI) From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr)), CDec(Consulta("Select VFiscal From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+        End Using
+    End Sub
+    <Fact>
     Sub PedidoVendaSemClienteNaoGrava()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
