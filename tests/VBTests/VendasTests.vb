@@ -173,6 +173,32 @@ Public Class VendasTests
         End Using
     End Sub
     <Fact>
+    Sub PedidoVendaGravaOLocalDeEntregaEReabre()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim cep = 98000000 + New Random().Next(999999)
+            Dim municipio = Consulta("Select MunicipioNr From Municipio Where Municipio=@p0 And UF='XB'", "Cidade " & c.Tag)
+            Dim codLog = CInt(Consulta("Insert Into Endereco (CEP, Logradouro, Endereco, Bairro, MunicipioNr) Values (@p0, 'Rua', @p1, 'Centro', @p2); Select SCOPE_IDENTITY()", cep, "Entrega " & c.Tag, municipio))
+            Try
+                Cabecalho(f, c, c.ClienteXA)
+                Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+                Celula(f, 1, "QtdeEmb", "4")
+                ' The delivery address by its CEP, with its number.
+                Chama(f, "ShowEntrega", f.Controls("cmdRecebedor"))
+                Campo(f, "ECEP", cep.ToString)
+                Assert.Equal("Rua Entrega " & c.Tag & " XB", f.Controls.Find("EEndereco", True)(0).Text & " " & f.Controls.Find("EUF", True)(0).Text)
+                Campo(f, "ENumero", "12")
+                Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+                Assert.Equal($"{codLog} 12", Consulta("Select Concat(eCodLog, ' ', ENumero) From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr))
+                Campo(f, "PedidoNr", nr.ToString)
+                Assert.Equal("Rua Entrega " & c.Tag, f.Controls.Find("EEndereco", True)(0).Text)
+                Assert.Equal("12", f.Controls.Find("ENumero", True)(0).Text)
+            Finally
+                Consulta("Update PedidoVenda Set eCodLog=Null Where eCodLog=@p0; Delete From Endereco Where CodLog=@p0", codLog)
+            End Try
+        End Using
+    End Sub
+    <Fact>
     Sub PedidoVendaSemClienteNaoGrava()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
