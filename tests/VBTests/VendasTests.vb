@@ -154,6 +154,51 @@ Public Class VendasTests
     End Sub
 
     <Fact>
+    Sub PedidoVendaRateiaOFretePeloValorDosItens()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Cabecalho(f, c, c.ClienteXB)
+            Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+            Celula(f, 1, "QtdeEmb", "10")
+            Celula(f, 1, "PrecoEmb", "2,30")
+            Celula(f, 2, "Codigo", Codigo(c.Produtos(1)))
+            Celula(f, 2, "QtdeEmb", "20")
+            ' 10,00 of freight split by the items' value (Personal 5700 = 1): 23,00 and 24,00 of 47,00.
+            Campo(f, "Frete", "10,00")
+            Dim g = CType(f.Controls("dgdados"), DataGridView)
+            Assert.Equal({4.89D, 5.11D}, {CDec(g("vfFrete", 1).Value), CDec(g("vfFrete", 2).Value)})
+            Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+            Assert.Equal("4.89 5.11", Consulta("Select Group_Concat(vfFrete Order By Item Separator ' ') From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr))
+            Assert.Equal(CDec(Consulta("Select Sum(VMercadoria + vfFrete + VIPI) From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr)), CDec(Consulta("Select VFiscal From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+        End Using
+    End Sub
+    <Fact>
+    Sub PedidoVendaGravaOLocalDeEntregaEReabre()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim cep = 98000000 + New Random().Next(999999)
+            Dim municipio = Consulta("Select MunicipioNr From Municipio Where Municipio=@p0 And UF='XB'", "Cidade " & c.Tag)
+            Dim codLog = CInt(Consulta("Insert Into Endereco (CEP, Logradouro, Endereco, Bairro, MunicipioNr) Values (@p0, 'Rua', @p1, 'Centro', @p2); Select SCOPE_IDENTITY()", cep, "Entrega " & c.Tag, municipio))
+            Try
+                Cabecalho(f, c, c.ClienteXA)
+                Celula(f, 1, "Codigo", Codigo(c.Produtos(0)))
+                Celula(f, 1, "QtdeEmb", "4")
+                ' The delivery address by its CEP, with its number.
+                Chama(f, "ShowEntrega", f.Controls("cmdRecebedor"))
+                Campo(f, "ECEP", cep.ToString)
+                Assert.Equal("Rua Entrega " & c.Tag & " XB", f.Controls.Find("EEndereco", True)(0).Text & " " & f.Controls.Find("EUF", True)(0).Text)
+                Campo(f, "ENumero", "12")
+                Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+                Assert.Equal($"{codLog} 12", Consulta("Select Concat(eCodLog, ' ', ENumero) From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr))
+                Campo(f, "PedidoNr", nr.ToString)
+                Assert.Equal("Rua Entrega " & c.Tag, f.Controls.Find("EEndereco", True)(0).Text)
+                Assert.Equal("12", f.Controls.Find("ENumero", True)(0).Text)
+            Finally
+                Consulta("Update PedidoVenda Set eCodLog=Null Where eCodLog=@p0; Delete From Endereco Where CodLog=@p0", codLog)
+            End Try
+        End Using
+    End Sub
+    <Fact>
     Sub PedidoVendaSemClienteNaoGrava()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
@@ -204,6 +249,27 @@ Public Class VendasTests
             Assert.Equal({"Confirma a exclusão do Documento?"}, Mensagens(Sub() Chama(f, "RemoveDocRow", g.Rows(0)), DialogResult.Yes))
             Assert.Equal(0, g.Rows.Count)
             Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0", nr)))
+        End Using
+    End Sub
+    <Fact>
+    Sub PedidoVendaAbreOsAnexosDoPedido()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim nr = PedidoGravado(f, c, c.ClienteXA)
+            Campo(f, "PedidoNr", nr.ToString)
+            Dim chave = ""
+            Using t As New Timer With {.Interval = 150}
+                AddHandler t.Tick, Sub()
+                                       Dim a = Application.OpenForms.OfType(Of AGE.Anexos).FirstOrDefault(Function(x) x.Visible)
+                                       If a Is Nothing OrElse chave <> "" Then Return
+                                       chave = String.Join(" ", a.Controls("Form").Text, a.Controls("ChaveSerie").Text, a.Controls("ChaveNr").Text)
+                                       a.Close()
+                                   End Sub
+                t.Start()
+                Chama(f, "ShowAnexos")
+            End Using
+            ' The attachments of the order: the screen, its serie and number.
+            Assert.Equal("PedidoVenda 1 " & nr, chave)
         End Using
     End Sub
     <Fact>
@@ -277,6 +343,181 @@ Public Class VendasTests
         End Using
     End Sub
     <Fact>
+    Sub GestaoVendasPesquisaPelaOperacaoMarcadaOsPedidosDosDoisClientes()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim pedidos As New List(Of Decimal)
+            Using f = AbrePedido()
+                pedidos.Add(PedidoGravado(f, c, c.ClienteXA))
+                pedidos.Add(PedidoGravado(f, c, c.ClienteXB))
+            End Using
+            Using g As New AGE.GestaoVendas
+                g.Show(MainWindow())
+                Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                Dim ops = CType(g.Controls.Find("Operacao", True)(0), CheckedListBox)
+                ' The operations listed are those sold; the scenario's one is checked.
+                ops.SetItemChecked(ops.Items.Cast(Of DataRowView).ToList.FindIndex(Function(x) CInt(x("OperacaoNr")) = c.OperacaoNr), True)
+                Campo(g, "PVendaNr", "1")
+                ' Company and operation (PD_9): the orders of both customers, and only theirs.
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", g.Controls.Find("GetPedidos", True)(0))))
+                Assert.Equal(pedidos, dados.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)).ToList)
+                Assert.EndsWith(" - " & c.Operacao, g.Controls.Find("HGrade", True)(0).Text)
+                ' Sales per customer with the same filters (CL_9): one line each.
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetClientes", g.Controls.Find("GetClientes", True)(0))))
+                Assert.Equal({"Cliente XA " & c.Tag, "Cliente XB " & c.Tag}, dados.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Colaborador").Value)).ToArray)
+            End Using
+        End Using
+    End Sub
+    <Fact>
+    Sub GestaoVendasLiberaParaACarteiraSemPendenciaEDentroDoLimite()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal, receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            Using f = AbrePedido()
+                nr = PedidoGravado(f, c, c.ClienteXA)
+            End Using
+            ' Held as a draft (10,50: 4 x 2,50 with 5% IPI); the customer's credit is controlled, 10,00 of limit.
+            Consulta("Update PedidoVenda Set ComprovanteStatus=-2 Where Serie=1 And PedidoNr=@p0", nr)
+            Consulta("Update Cliente Set ControlaCredito=1, LimiteCredito=10 Where ColaboradorNr=@p0", c.ClienteXA)
+            Try
+                Using g As New AGE.GestaoVendas
+                    g.Show(MainWindow())
+                    Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                    Dim libera = Function() Mensagens(Sub()
+                                                          Chama(g, "GetPedidos", g.Controls.Find("GetPedidos", True)(0))
+                                                          dados.Rows(0).Selected = True
+                                                          Chama(g, "LiberaCarteira", g.Controls.Find("cmdLiberaCarteira", True)(0))
+                                                      End Sub, DialogResult.Yes)
+                    Campo(g, "PVendaNr", "1")
+                    Campo(g, "ColaboradorNr", c.ClienteXA.ToString)
+                    Campo(g, "pdStatusNr", "0")
+                    Assert.Equal({"Pedido com valor maior do que limite de crédito disponível."}, libera())
+                    ' An overdue title blocks it whatever the limit.
+                    Consulta("Update Cliente Set LimiteCredito=100 Where ColaboradorNr=@p0", c.ClienteXA)
+                    Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, 20, 0)", receber, c.ClienteXA)
+                    Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor) Values (@p0, 1, @p1, 20)", receber, Date.Today.AddDays(-5))
+                    Assert.Equal({"Cliente com pendência financeira."}, libera())
+                    Assert.Equal(-2, CInt(Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+                    ' Received, it is released to the portfolio and leaves the drafts.
+                    Consulta("Update RCTitulos Set RecebidoEm=@p1, ValorRecebido=20, Compensado=1 Where ReceberNr=@p0", receber, Date.Today)
+                    Assert.Equal({"O Status do pedido selecionado será alterado para 'Carteira'." & vbCr & vbCr & " Deseja Continuar?"}, libera())
+                    Assert.Equal(-1, CInt(Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+                    Assert.Equal(0, dados.Rows.Count)
+                End Using
+            Finally
+                Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Opens GestaoVendas and searches the orders of the customer in company 1.</summary>
+    Private Function PedidosDoCliente(cliente As Integer) As Form
+        Dim g As New AGE.GestaoVendas
+        g.Show(MainWindow())
+        Campo(g, "PVendaNr", "1")
+        Campo(g, "ColaboradorNr", cliente.ToString)
+        Chama(g, "GetPedidos", g.Controls.Find("GetPedidos", True)(0))
+        Return g
+    End Function
+
+    <Fact>
+    Sub GestaoVendasAbreOPedidoSelecionadoNoPedidoVenda()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal
+            Using f = AbrePedido()
+                nr = PedidoGravado(f, c, c.ClienteXA)
+            End Using
+            Using g = PedidosDoCliente(c.ClienteXA)
+                Assert.True(g.Controls.Find("cmdOrigem", True)(0).Visible)
+                Chama(g, "GetOrigem", g.Controls.Find("cmdOrigem", True)(0))
+                Using p = Application.OpenForms.OfType(Of AGE.PedidoVenda).Single
+                    Assert.Equal(nr, CDec(p.Controls("PedidoNr").Text))
+                    Assert.Equal(c.ClienteXA.ToString, p.Controls("ColaboradorNr").Text)
+                    Assert.Equal(Codigo(c.Produtos(0)), CType(p.Controls("dgdados"), DataGridView)("Codigo", 1).Value)
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Sub GestaoVendasAtualizaOCustoDosItensSemLoteDosPedidosSelecionados()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim pedidos As New List(Of Decimal)
+            Using f = AbrePedido()
+                pedidos.Add(PedidoGravado(f, c, c.ClienteXA))
+                pedidos.Add(PedidoGravado(f, c, c.ClienteXA))
+            End Using
+            ' The product's cost changes after the orders; the second order's item has a lot.
+            Consulta("Update ProdutoEmpresa Set PrecoCusto=1.75 Where PVendaNr=1 And ProdutoNr=@p0", c.Produtos(0))
+            Consulta("Update PedidoVItem Set nLote='L1' Where Serie=1 And PedidoNr=@p0", pedidos(1))
+            Using g = PedidosDoCliente(c.ClienteXA)
+                Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                For Each r As DataGridViewRow In dados.Rows : r.Selected = True : Next
+                Dim info = ""
+                Using t As New Timer With {.Interval = 150}
+                    AddHandler t.Tick, Sub()
+                                           Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "EditControl" AndAlso x.Visible)
+                                           If d Is Nothing OrElse info <> "" Then Return
+                                           info = d.Controls.Find("lbPedidos", True)(0).Text
+                                           Dim b = d.Controls.Find("dkConfirma", True)(0)
+                                           d.BeginInvoke(Sub() Chama(d, "ExecuteCall", b))
+                                       End Sub
+                    t.Start()
+                    Assert.Equal({"1, Pedido(s) atualizado(s)"}, Mensagens(Sub() Chama(g, "ShowEditControl", g.Controls.Find("cmdCusto", True)(0))))
+                End Using
+                Assert.Equal("2, Pedido(s) selecionado(s)", info)
+            End Using
+            Assert.Equal(1.75D, CDec(Consulta("Select PrecoCusto From PedidoVItem Where Serie=1 And PedidoNr=@p0", pedidos(0))))
+            Assert.Equal(1D, CDec(Consulta("Select PrecoCusto From PedidoVItem Where Serie=1 And PedidoNr=@p0", pedidos(1))))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub GestaoVendasLevaOsItensDoPedidoAImpressaoDeEtiquetas()
+        Assert.True(Login("admin", "admin"))
+        Dim etiqueta = CInt(Consulta("Insert Into Etiqueta (Etiqueta, Contador) Values ('Produto', 40); Select SCOPE_IDENTITY()"))
+        Try
+            Using c As New Cenario
+                Using f = AbrePedido()
+                    Cabecalho(f, c, c.ClienteXA)
+                    Celula(f, 1, "Codigo", Codigo(c.Produtos(0))) : Celula(f, 1, "QtdeEmb", "4")
+                    Celula(f, 2, "Codigo", Codigo(c.Produtos(1))) : Celula(f, 2, "QtdeEmb", "6")
+                    Grava(f)
+                End Using
+                Using g = PedidosDoCliente(c.ClienteXA)
+                    Dim lidos = ""
+                    ' The label is chosen from the list; the printing screen opens with the order's two items.
+                    Using t As New Timer With {.Interval = 150}
+                        AddHandler t.Tick, Sub()
+                                               Dim p = Application.OpenForms.OfType(Of AGE.PrintETQ).FirstOrDefault(Function(x) x.Visible)
+                                               If p IsNot Nothing Then
+                                                   lidos = p.Controls("Etiqueta").Text & " " & p.Controls("Ate").Text
+                                                   p.Close()
+                                                   Return
+                                               End If
+                                               Dim b = Application.OpenForms.OfType(Of ETL.ETLBrowse).FirstOrDefault(Function(x) x.Visible)
+                                               If b Is Nothing OrElse lidos <> "" Then Return
+                                               Dim l = CType(b.Controls("fgBrowse"), DataGridView)
+                                               Dim r = l.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(x) CInt(x.Cells("EtiquetaNr").Value) = etiqueta)
+                                               If r Is Nothing Then Return
+                                               lidos = "-"
+                                               l.CurrentCell = r.Cells("Etiqueta")
+                                               b.BeginInvoke(Sub() Chama(b, "Escolha"))
+                                           End Sub
+                        t.Start()
+                        Mensagens(Sub() Chama(g, "ShowEtiqueta", g.Controls.Find("cmdEtiqueta", True)(0)))
+                    End Using
+                    Assert.Equal("Produto 2", lidos)
+                End Using
+                Assert.Equal(42D, CDec(Consulta("Select Contador From Etiqueta Where EtiquetaNr=@p0", etiqueta)))
+            End Using
+        Finally
+            Consulta("Delete From Etiqueta Where EtiquetaNr=@p0", etiqueta)
+        End Try
+    End Sub
+    <Fact>
     Sub TabelaPrecoIncluiProdutosAjustaEOPedidoUsaOPreco()
         Assert.True(Login("admin", "admin"))
         Dim nome = "Tabela " & Guid.NewGuid.ToString("N").Substring(0, 6)
@@ -330,6 +571,65 @@ Public Class VendasTests
             End Try
         End Using
     End Sub
+    ''' <summary>Runs acao while a timer, in the EditControl dialog it opens, types valor in NewValue and
+    ''' presses dkConfirma (ExecuteCall), closing the dialog if it stays.</summary>
+    Private Function NoDialogo(valor As String, acao As Action) As List(Of String)
+        Dim feito = False
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "EditControl" AndAlso x.Visible)
+                                   If d Is Nothing OrElse feito Then Return
+                                   feito = True
+                                   d.Controls("NewValue").Text = valor
+                                   d.BeginInvoke(Sub()
+                                                     Chama(d, "ExecuteCall", d.Controls("dkConfirma"))
+                                                     If Not d.IsDisposed Then d.Close()
+                                                 End Sub)
+                               End Sub
+            t.Start()
+            Return Mensagens(acao, DialogResult.No)
+        End Using
+    End Function
+
+    <Fact>
+    Sub TabelaPrecoRemoveOAjusteEDuplicaComOutroNome()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Tabela " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Using c As New Cenario
+            Try
+                Using f As New AGE.TabelaPreco
+                    f.Show(MainWindow())
+                    Dim g = CType(f.Controls("dgDados"), DataGridView)
+                    Dim linha = Function(produto As Integer) g.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("ProdutoNr").Value IsNot Nothing AndAlso CInt(r.Cells("ProdutoNr").Value) = produto)
+                    Campo(f, "Tabela", nome)
+                    Campo(f, "PVendaNr", "1")
+                    Chama(f, "AddProdutos", f.Controls("cmdAddProds"))
+                    Dim nr = CInt(Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No).First.Split(" "c).Last.TrimEnd("."c))
+                    Campo(f, "TabelaPrecoNr", nr.ToString)
+                    Campo(f, "PVendaNr", "1")
+                    ' 10% on every product, then removed: the prices read are back.
+                    g.SelectAll()
+                    f.Controls("Ajuste").Text = "10"
+                    Chama(f, "AplicarAjuste", f.Controls("cmdAplicar"))
+                    Assert.Equal(2.75D, CDec(linha(c.Produtos(0)).Cells("PrecoVenda").Value))
+                    Chama(f, "RemoverAjuste", f.Controls("cmdRemover"))
+                    Assert.Equal(2.5D, CDec(linha(c.Produtos(0)).Cells("PrecoVenda").Value))
+                    Assert.Equal(1.2D, CDec(linha(c.Produtos(1)).Cells("PrecoVenda").Value))
+                    ' A copy under the same name is refused; under another, a new table with the products.
+                    Assert.True(f.Controls("Duplicar").Enabled)
+                    Assert.Equal({"Informar nome diferente da Tabela atual."}, NoDialogo(nome, Sub() Chama(f, "ShowEditControl", f.Controls("Duplicar"))))
+                    Dim msg = NoDialogo(nome & "B", Sub() Chama(f, "ShowEditControl", f.Controls("Duplicar")))
+                    Dim copia = CInt(Consulta("Select TabelaPrecoNr From TabelaPreco Where Tabela=@p0", nome & "B"))
+                    Assert.Equal({$"Tabela de Preço gravada com o número {copia}."}, msg)
+                    Assert.NotEqual(nr, copia)
+                    Assert.Equal(Consulta("Select Group_Concat(Concat(ProdutoNr, ':', PrecoVenda) Order By ProdutoNr) From TabelaPrecoItem Where TabelaPrecoNr=@p0", nr),
+                                 Consulta("Select Group_Concat(Concat(ProdutoNr, ':', PrecoVenda) Order By ProdutoNr) From TabelaPrecoItem Where TabelaPrecoNr=@p0", copia))
+                End Using
+            Finally
+                Consulta("Delete From TabelaPrecoItem Where TabelaPrecoNr In (Select TabelaPrecoNr From TabelaPreco Where Tabela In (@p0, @p1)); Delete From TabelaPreco Where Tabela In (@p0, @p1)", nome, nome & "B")
+            End Try
+        End Using
+    End Sub
     <Fact>
     Sub MarkupSomaOsPercentuaisGravaEditaERemoveItem()
         Assert.True(Login("admin", "admin"))
@@ -371,11 +671,47 @@ Public Class VendasTests
         End Try
     End Sub
     <Fact>
-    Sub ApuraComissaoCalculaAComissaoDosTitulosRecebidosDoVendedor()
+    Sub MarkupSuspendeEDuplicaComOsItens()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Markup " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Try
+            Using f As New AGE.Markup
+                f.Show(MainWindow())
+                Campo(f, "Markup", nome)
+                Celula(f, 0, "Descricao", "ICMS") : Celula(f, 0, "Aliquota", "18")
+                Celula(f, 1, "Descricao", "Margem") : Celula(f, 1, "Aliquota", "25")
+                Dim nr = CInt(Mensagens(Sub() Chama(f, "UPDateForm")).Single.Split(" "c).Last.TrimEnd("."c))
+                Campo(f, "MarkupNr", nr.ToString)
+                Dim suspenso = CType(f.Controls("Suspenso"), Galdenix.Check)
+                Assert.True(suspenso.Enabled)
+                suspenso.Checked = True
+                Assert.Equal({"Markup Suspenso com sucesso."}, Mensagens(Sub() Chama(f, "SuspendeMarkup", suspenso)))
+                Assert.Equal(1, CInt(Consulta("Select Suspenso From Markup Where MarkupNr=@p0", nr)))
+                ' The copy takes a new number with the same rates and multiplier.
+                Dim msg = NoDialogo(nome & "B", Sub() Chama(f, "ShowEditControl", f.Controls("Duplicar")))
+                Dim copia = CInt(Consulta("Select MarkupNr From Markup Where Markup=@p0", nome & "B"))
+                Assert.Equal({$"Markup gravado com o número {copia}."}, msg)
+                Assert.NotEqual(nr, copia)
+                Assert.Equal(1.43D, CDec(Consulta("Select Multiplicador From Markup Where MarkupNr=@p0", copia)))
+                Assert.Equal("1:ICMS:18.0000 2:Margem:25.0000", Consulta("Select Group_Concat(Concat(Item, ':', Descricao, ':', Aliquota) Order By Item Separator ' ') From MarkupItem Where MarkupNr=@p0", copia))
+            End Using
+        Finally
+            Consulta("Delete From MarkupItem Where MarkupNr In (Select MarkupNr From Markup Where Markup In (@p0, @p1)); Delete From Markup Where Markup In (@p0, @p1)", nome, nome & "B")
+        End Try
+    End Sub
+    <Fact>
+    Sub ApuraComissaoCalculaAComissaoDosTitulosRecebidosDoVendedorEGeraOPagar()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
             Dim vendedor = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Vender) Values (@p0, N'Física', '52998224725', 1, 1); Select SCOPE_IDENTITY()", "Vendedor " & c.Tag))
             Dim receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            Dim cdc = CInt(Consulta("Insert Into CDC (CDC, DSCDC) Values (@p0, 'Comercial'); Select SCOPE_IDENTITY()", "C" & c.Tag))
+            Consulta("Insert Into PlanoPagto (Plano, Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP, Juros, Skip, FDS) Values (@p0, '30 dias', 1, 30, 'D', 30, 'D', 0, 0, 0)", "C" & c.Tag)
+            ' The company's bank for payments, which the payable requires.
+            Dim banco = Consulta("Select BancoContaNr From PVenda Where PVendaNr=1")
+            Consulta("If Not Exists(Select 1 From Banco Where BancoNr=341) Insert Into Banco (BancoNr, Banco) Values (341, 'Banco')")
+            Dim conta = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, ContaBancaria, Saldo, Vinculado, Emitidos, OperacaoTR) Values (341, 1, @p0, 0, 0, 0, 3); Select SCOPE_IDENTITY()", c.Tag))
+            Consulta("Update PVenda Set BancoContaNr=@p0 Where PVendaNr=1", conta)
             Try
                 Dim nr As Decimal
                 Using f = AbrePedido()
@@ -403,9 +739,35 @@ Public Class VendasTests
                     Assert.Equal(11D, CDec(dados.Rows(0).Cells("BCComissao").Value))
                     Assert.Equal(0.55D, CDec(dados.Rows(0).Cells("VLComissao").Value))
                     Assert.Equal(0.55D, CDec(CType(g.Controls.Find("dgHeader", True)(0), DataGridView).Rows(0).Cells("VLComissao").Value))
+                    ' The payable screen opens with the seller and the total; given its document, plan, cost
+                    ' centre and payment form, it is saved and the title takes its number.
+                    Dim aberto = ""
+                    Using t As New Timer With {.Interval = 200}
+                        AddHandler t.Tick, Sub()
+                                               Dim p = Application.OpenForms.OfType(Of AGE.Pagar).FirstOrDefault(Function(x) x.Visible)
+                                               If p Is Nothing OrElse aberto <> "" Then Return
+                                               aberto = p.Controls("ColaboradorNr").Text & " " & p.Controls("ComprovanteVl").Text
+                                               For Each v In {("ComprovanteTP", "2"), ("ComprovanteSerie", "C"), ("ComprovanteNr", c.Tag), ("Plano", "C" & c.Tag), ("CDCNr", cdc.ToString), ("FormaPagtoNr", c.FormaPagtoNr.ToString)}
+                                                   Dim x = p.Controls.Find(v.Item1, True)(0)
+                                                   x.Focus() : x.Text = v.Item2
+                                                   x.Parent.SelectNextControl(x, True, True, False, True)
+                                               Next
+                                               Chama(p, "cmdGerar_Click", p.Controls("cmdGerar"), EventArgs.Empty)
+                                               Chama(p, "UPDateForm")
+                                               If Not p.IsDisposed Then p.Close()
+                                           End Sub
+                        t.Start()
+                        Assert.Empty(Mensagens(Sub() Chama(g, "ShowPagar", g.Controls.Find("cmdPagar", True)(0))))
+                    End Using
+                    Assert.Equal(vendedor & " 0,55", aberto)
+                    Assert.Equal(0.55D, CDec(Consulta("Select Sum(Valor) From PGTitulos Where PagarNr In (Select PagarNr From Pagar Where ColaboradorNr=@p0)", vendedor)))
+                    Assert.Equal(Consulta("Select PagarNr From Pagar Where ColaboradorNr=@p0", vendedor), Consulta("Select ComissaoPagarNr From RCTitulos Where ReceberNr=@p0", receber))
                 End Using
             Finally
                 Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
+                Consulta("Delete From PGTitulos Where PagarNr In (Select PagarNr From Pagar Where ColaboradorNr=@p0); Delete From Pagar Where ColaboradorNr=@p0", vendedor)
+                Consulta("Delete From CDC Where CDCNr=@p0; Delete From PlanoPagto Where Plano=@p1", cdc, "C" & c.Tag)
+                Consulta("Update PVenda Set BancoContaNr=@p0 Where PVendaNr=1; Delete From BancoConta Where BancoContaNr=@p1", banco, conta)
                 Consulta("Delete From Colaborador Where ColaboradorNr=@p0", vendedor)
             End Try
         End Using
