@@ -74,11 +74,12 @@ Friend Module AGESession
 
     ''' <summary>Runs acao, answering every message box it shows with resposta; returns their texts.</summary>
     Friend Function Mensagens(acao As Action, Optional resposta As DialogResult = DialogResult.OK) As List(Of String)
-        Dim vistas As New List(Of String)
+        Dim vistas As New List(Of String), lidas As New HashSet(Of Form)
         Using t As New Timer With {.Interval = 100}
             AddHandler t.Tick, Sub()
                                    For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType.Name = "MessageBoxForm").ToList()
-                                       vistas.Add(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
+                                       ' A box still open at the next tick (its modal loop had not begun) is answered again, not counted again.
+                                       If lidas.Add(f) Then vistas.Add(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
                                        f.DialogResult = resposta
                                    Next
                                End Sub
