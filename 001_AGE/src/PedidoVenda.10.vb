@@ -169,6 +169,8 @@ Partial Public Class PedidoVenda
             Dim orow = gradeOrigem.Rows(ro)
             Dim drow = FGrade.Rows(qtde)
             Codigo.Text = orow.Cells(ocodigo).Value
+            ' GetCodigo reads the code from the row's cell, as EscProduto puts it there.
+            drow.Cells("Codigo").Value = Codigo.Text
 
             If (GetCodigo(Codigo, drow)) Then
                 ' Item table rows sit nRowItens below their grid rows. This relies on GetCodigo
@@ -201,6 +203,7 @@ Partial Public Class PedidoVenda
                 CalcLinha(dtItens.Rows(y), FGrade.Rows(qtde), 0)
                 qtde += 1
             Else
+                drow.Cells("Codigo").Value = Nothing
                 orow.Cells(ocodigo).Style.ForeColor = Color.Red
                 orow.Cells(ocodigo).ToolTipText = "Produto não disponível para Venda"
                 erros += 1
