@@ -395,20 +395,20 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  From Veiculos V Where V.ChapaVeiculo = @ChapaVeiculo Order By Case When V.ColaboradorNr = @TransportadoraNr Then 0 Else 1 End', N'ChapaVeiculo,TransportadoraNr'),
 (N'MDFe', N'veiculos', N'Veículos', N'Select ChapaVeiculo, UF, Renavam From Veiculos Where ColaboradorNr = IsNull(@TransportadoraNr, ColaboradorNr) Order By ChapaVeiculo', N'TransportadoraNr'),
 (N'MDFe', N'pesquisa', N'NF-e autorizadas para a UF sem MDF-e', N'Select Row_Number() Over (Order By PV.ComprovanteSerie, PV.ComprovanteNr) ItemDoc, PV.Serie, PV.PedidoNr, PV.ComprovanteSerie, PV.ComprovanteNr, PV.ComprovanteChave, PV.ComprovanteDT,
- CL.NomeCurto, CL.Colaborador, M.UF, Cast(M.MunIBGE As nvarchar(7)) cMunDescarga, M.Municipio xMunDescarga, IsNull(PV.VFiscal, 0) VMercadoria, IsNull(PV.PesoBruto, 0) PesoBruto, Cast(0 As bit) Entregue,
+ IsNull(CL.NomeCurto, CL.Colaborador) NomeCurto, CL.Colaborador, M.UF, Cast(M.MunIBGE As nvarchar(7)) cMunDescarga, M.Municipio xMunDescarga, IsNull(PV.VFiscal, 0) VMercadoria, IsNull(PV.PesoBruto, 0) PesoBruto, Cast(0 As bit) Entregue,
  MC.UF UFC, MC.Municipio Municipioc, MC.MunIBGE MunIbgec
  From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr = PV.ColaboradorNr Inner Join Endereco E On E.CodLog = PV.eCodLog Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr
  Inner Join PVenda EP On EP.PVendaNr = PV.PVendaNr Left Join Endereco EC On EC.CodLog = EP.CodLogc Left Join Municipio MC On MC.MunicipioNr = EC.MunicipioNr
  Where PV.PVendaNr = @PVendaNr And M.UF = @UFDestino And PV.ComprovanteStatus = 100 And PV.MDFeNr Is Null And PV.MovimentoNr = 1', N'PVendaNr,UFDestino'),
 (N'MDFe', N'pedido', N'NF-e autorizada do pedido', N'Select 0 ItemDoc, PV.Serie, PV.PedidoNr, PV.ComprovanteSerie, PV.ComprovanteNr, PV.ComprovanteChave, PV.ComprovanteDT,
- CL.NomeCurto, CL.Colaborador, M.UF, Cast(M.MunIBGE As nvarchar(7)) cMunDescarga, M.Municipio xMunDescarga, IsNull(PV.VFiscal, 0) VMercadoria, IsNull(PV.PesoBruto, 0) PesoBruto, Cast(0 As bit) Entregue,
+ IsNull(CL.NomeCurto, CL.Colaborador) NomeCurto, CL.Colaborador, M.UF, Cast(M.MunIBGE As nvarchar(7)) cMunDescarga, M.Municipio xMunDescarga, IsNull(PV.VFiscal, 0) VMercadoria, IsNull(PV.PesoBruto, 0) PesoBruto, Cast(0 As bit) Entregue,
  MC.UF UFC, MC.Municipio Municipioc, MC.MunIBGE MunIbgec
  From PedidoVenda PV Inner Join Colaborador CL On CL.ColaboradorNr = PV.ColaboradorNr Inner Join Endereco E On E.CodLog = PV.eCodLog Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr
  Inner Join PVenda EP On EP.PVendaNr = PV.PVendaNr Left Join Endereco EC On EC.CodLog = EP.CodLogc Left Join Municipio MC On MC.MunicipioNr = EC.MunicipioNr
  Where PV.PVendaNr = @PVendaNr And PV.Serie = @AddSerie And PV.PedidoNr = @AddPedidoNr And PV.ComprovanteStatus = 100 And PV.MDFeNr Is Null', N'PVendaNr,AddSerie,AddPedidoNr'),
 (N'MDFe', N'mdfe', N'MDF-e', N'Select MD.* From MDFe MD Where MD.PVendaNr = @PVendaNr And MD.Serie = @Serie And MD.MDFeNr = @MDFeNr', N'PVendaNr,Serie,MDFeNr'),
 (N'MDFe', N'documentos', N'NF-e do MDF-e', N'Select D.Item ItemDoc, PV.Serie, PV.PedidoNr, PV.ComprovanteSerie, PV.ComprovanteNr, PV.ComprovanteChave, PV.ComprovanteDT,
- CL.NomeCurto, CL.Colaborador, M.UF, Cast(M.MunIBGE As nvarchar(7)) cMunDescarga, M.Municipio xMunDescarga, IsNull(PV.VFiscal, 0) VMercadoria, IsNull(PV.PesoBruto, 0) PesoBruto, Cast(IsNull(D.indReentrega, 0) As bit) Entregue,
+ IsNull(CL.NomeCurto, CL.Colaborador) NomeCurto, CL.Colaborador, M.UF, Cast(M.MunIBGE As nvarchar(7)) cMunDescarga, M.Municipio xMunDescarga, IsNull(PV.VFiscal, 0) VMercadoria, IsNull(PV.PesoBruto, 0) PesoBruto, Cast(IsNull(D.indReentrega, 0) As bit) Entregue,
  MC.UF UFC, MC.Municipio Municipioc, MC.MunIBGE MunIbgec
  From MDFeDocs D Inner Join PedidoVenda PV On PV.ComprovanteChave = D.ChaveAcesso Inner Join Colaborador CL On CL.ColaboradorNr = PV.ColaboradorNr
  Inner Join Endereco E On E.CodLog = PV.eCodLog Inner Join Municipio M On M.MunicipioNr = E.MunicipioNr
@@ -442,7 +442,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONPara
 ('GestaoMDFe', '1', N'Empresa do usuário', N'Select PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where PV.PVendaNr=@PVendaNr And UP.UsuarioNr=@UsuarioNr', 'PVendaNr,UsuarioNr', NULL, NULL),
 ('GestaoMDFe', '2', N'Empresas do usuário', N'Select PV.PVendaNr, PV.NomeCurto PVenda From PVenda PV Inner Join UsuarioPVenda UP On UP.PVendaNr=PV.PVendaNr Where UP.UsuarioNr=@UsuarioNr Order By PV.PVendaNr', 'UsuarioNr', NULL, NULL),
 ('GestaoMDFe', '20', N'Gráficos da pesquisa', N'Select Grafico, XMLChart From (Select Cast(Null As nvarchar(60)) Grafico, Cast(Null As nvarchar(60)) XMLChart, Cast(Null As nvarchar(60)) Grupo) X Where Grupo=@ChartGroup', 'ChartGroup', NULL, NULL),
-('GestaoMDFe', 'O_Manifestos', N'Manifestos (modelo)', N'Select MD.Serie, MD.MDFeNr, MD.dhEmi, MD.UFDestino, TR.Colaborador Transportadora, MD.ChapaVeiculo, MD.qDocs, MD.qCarga, MD.vCarga, IsNull(TL.Descricao, N''Gravado'') Situacao, MD.ChaveAcesso
+('GestaoMDFe', 'O_Manifestos', N'Manifestos (modelo)', N'Select MD.Serie, MD.MDFeNr, MD.dhEmi, MD.UFDestino, TR.Colaborador Transportadora, MD.ChapaVeiculo, MD.qDocs, MD.qCarga, MD.vCarga, Case When MD.Status = 135 Then N''Vinculado'' Else IsNull(TL.Descricao, N''Gravado'') End Situacao, MD.ChaveAcesso
  From MDFe MD Left Join Colaborador TR On TR.ColaboradorNr=MD.TransportadoraNr Left Join TableList TL On TL.Nome=''MDFeStatus'' And TL.Codigo=Cast(MD.Status As nvarchar(20))
  Where (@De Is Null Or Cast(MD.dhEmi As date)>=@De) And (@Ate Is Null Or Cast(MD.dhEmi As date)<=@Ate) And :Wherex: Order By MD.Serie, MD.MDFeNr', '', NULL, NULL),
 ('GestaoMDFe', 'Manifestos_1', N'Manifestos da empresa', N'MD.PVendaNr=@PVendaNr', 'PVendaNr,De,Ate', N'{"layout":"GRMDFeManifestos","header":"Manifestos - [PVenda] [De] a [Ate]","fixedcol":"MDFeNr","rowtotal":1,"colresize":"Transportadora","xorder":",MDFeNr","chart":"Manifestos","botoeira":"cmdNova,cmdExcel"}', N'O_Manifestos')
