@@ -501,11 +501,20 @@ Public Class FiscaldocTests
                     condutores.Controls("Condutor").Text = "Motorista " & c.Tag
                     condutores.Controls("CPF").Text = "12345678909"
                     Chama(f, "InsControlsGrid", condutores.Controls("addfgCondutores"))
+                    ' Its seal and cargo insurance.
+                    Dim lacres = f.Controls("dklacres"), seguros = f.Controls("dkSeguros")
+                    lacres.Controls("Lacre").Text = "L" & c.Tag
+                    Chama(f, "InsControlsGrid", lacres.Controls("addfgLacres"))
+                    For Each v In {("CNPJCPFResp", c.CNPJ), ("xSeg", "Seguradora " & c.Tag), ("CNPJSeg", "11222333000181"), ("nApol", "AP" & c.Tag), ("nAver", "AV" & c.Tag)}
+                        seguros.Controls(v.Item1).Text = v.Item2
+                    Next
+                    Chama(f, "InsControlsGrid", seguros.Controls("addfgSeguros"))
                     Dim msgs = Mensagens(transmite)
                     Assert.True(msgs.Count = 1 AndAlso msgs(0).StartsWith("100 -"), String.Join("|", msgs))
                     mdfe = f.Controls("MDFeNr").Text
                     Assert.Equal("100 1 44", Consulta("Select Concat(Status, ' ', qDocs, ' ', Len(ChaveAcesso)) From MDFe Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe))
                     Assert.Equal(-1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
+                    Assert.Equal("L" & c.Tag & " AP" & c.Tag, Consulta("Select Concat((Select Lacre From MDFeLacres Where PVendaNr=1 And Serie=1 And MDFeNr=@p0), ' ', (Select nApol From MDFeSeguro Where PVendaNr=1 And Serie=1 And MDFeNr=@p0))", mdfe))
                     Dim chave = f.Controls("dkNFe").Controls("ChaveAcesso").Text
                     Assert.Empty(Mensagens(Sub() Chama(f, "Imprimir", f.Controls("cmdImprimir"))))
                     Assert.Single(Directory.GetFiles(c.Pasta, chave & "*.pdf", SearchOption.AllDirectories))
@@ -525,7 +534,7 @@ Public Class FiscaldocTests
                     Assert.Equal(1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
                 End Using
             Finally
-                For Each t In {"MDFeCondutor", "MDFeDocs", "MDFeEventos", "MDFeMunCarrega", "MDFeMunDescarga", "MDFeXML", "MDFeUnidTransp", "MDFeUnidCarga", "MDFe"}
+                For Each t In {"MDFeCondutor", "MDFeLacres", "MDFeSeguro", "MDFeDocs", "MDFeEventos", "MDFeMunCarrega", "MDFeMunDescarga", "MDFeXML", "MDFeUnidTransp", "MDFeUnidCarga", "MDFe"}
                     Consulta("Delete From " & t & " Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", If(mdfe = "", -1, CDec(mdfe)))
                 Next
                 Consulta("Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", transp)
