@@ -1,4 +1,4 @@
-Imports System.ComponentModel
+﻿Imports System.ComponentModel
 
 ''' <summary>
 ''' The finance screens through their own handlers: receivables (Receber) and their settlement
@@ -180,6 +180,99 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Receber abates 120 off an open installment in the abatement panel (RCAbatimento.png): one
+    ''' above the installment's value is refused; the installment keeps 380 and a sub-installment 1.01 of
+    ''' title Abatimento, outside the total, holds the 120.</summary>
+    <Fact>
+    Sub ReceberAbateParcela()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(5))
+                Seleciona(f, nr, 1)
+                Assert.True(f.Controls("cmdabatimento").Enabled)
+                Assert.Empty(Mensagens(Sub() CType(f.Controls("cmdabatimento"), Button).PerformClick()))
+                Assert.True(f.Controls("DTAbater").Visible)
+                Assert.Equal({"Valor do abatimento deve ser menor igual a.: 500,00"}, Digita(f, "VLAbater", "600,00"))
+                Digita(f, "DTAbater", Today.ToString("dd/MM/yyyy"))
+                Digita(f, "VLAbater", "120,00")
+                Digita(f, "Complemento", "Desconto " & c.Marca)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAbater_Click", f.Controls("cmdAbater"), EventArgs.Empty)))
+                Assert.Equal(380D, CDec(Titulo(nr, 1, "Valor")))
+                Dim ab = Consulta("Select Concat(Valor, '|', TituloTP, '|', AcordoNr, '|', Complemento) From RCTitulos Where ReceberNr=@p0 And Parcela=1.01", nr)
+                Assert.Equal("120.00|3|-1|Desconto " & c.Marca, ab)
+                Assert.Equal(500D, CDec(Titulo(nr, 2, "Valor")))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Receber changes the plan of a receivable with nothing received: its two installments are
+    ''' replaced by the three of the new plan.</summary>
+    <Fact>
+    Sub ReceberTrocaPlano()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim plano3 = "Q" & c.Marca
+        Consulta("Insert Into PlanoPagto (Plano, Descricao, Ocorrencias, Qtde, Unidade, ParcelaP, UnidadePP, Juros, Skip, FDS) Values (@p0, '3 vezes', 3, 30, 'D', 30, 'D', 0, 0, 0)", plano3)
+        Try
+            Dim nr As Integer
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(5))
+            End Using
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Seleciona(f, nr, 1)
+                Assert.True(f.Controls("cmdTrocaPlano").Enabled)
+                Chama(f, "cmdTrocaPlano_Click", f.Controls("cmdTrocaPlano"), EventArgs.Empty)
+                Assert.Equal("", f.Controls("Plano").Text)
+                Digita(f, "Plano", plano3)
+                Digita(f, "DTPrimeira", Today.AddDays(10).ToString("dd/MM/yyyy"))
+                Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(3, CInt(Consulta("Select Count(*) From RCTitulos Where ReceberNr=@p0", nr)))
+                Assert.Equal(plano3, Consulta("Select Plano From Receber Where ReceberNr=@p0", nr))
+                Assert.Equal(1000D, CDec(Consulta("Select Sum(Valor) From RCTitulos Where ReceberNr=@p0", nr)))
+                Assert.Equal(Today.AddDays(70), CDate(Titulo(nr, 3, "Vencimento")))
+            End Using
+        Finally
+            Remove(c)
+            Consulta("Delete From PlanoPagto Where Plano=@p0", plano3)
+        End Try
+    End Sub
+
+    ''' <summary>Receber cancels a receivable with nothing received and mails the company's alert
+    ''' addresses of process 2 (Infra.EmailAlerta, HTML\HAlerta.html) through the SMTP stand-in.</summary>
+    <Fact>
+    Sub ReceberCancelaEAvisaPorEmail()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim mail = IO.Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Consulta("Update PVenda Set SMTPA='127.0.0.1', PortaSMTPA=@p0, EMailA='age@empresa.example' Where PVendaNr=1;
+                  Delete From alerta Where ProcessoNr=2 And PVendaNr=1; Insert Into alerta (ProcessoNr, PVendaNr, email) Values (2, 1, 'financeiro@empresa.example')", Environment.GetEnvironmentVariable("AGE_SMTP_PORT"))
+        Dim antes = If(IO.Directory.Exists(mail), IO.Directory.GetFiles(mail).ToList, New List(Of String))
+        Try
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(5))
+                Assert.Empty(Digita(f, "ReceberNr", nr))
+                Assert.Equal({"Deseja realmente cancelar o recebimento?", "Recebimento cancelado com sucesso!"},
+                             Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(1, CInt(Consulta("Select Cancelado From Receber Where ReceberNr=@p0", nr)))
+                Dim novo = IO.Directory.GetFiles(mail).Except(antes).Select(Function(m) IO.File.ReadAllText(m)).ToList
+                Assert.Contains(novo, Function(m) m.Contains("To: financeiro@empresa.example") AndAlso
+                    Text.Encoding.UTF8.GetString(Convert.FromBase64String(Text.RegularExpressions.Regex.Split(m, "\r?\n\r?\n")(1))).Contains("Receber nº " & nr))
+            End Using
+        Finally
+            Consulta("Update PVenda Set SMTPA=Null, PortaSMTPA=Null, EMailA=Null Where PVendaNr=1; Delete From alerta Where ProcessoNr=2 And PVendaNr=1")
+            Remove(c)
+        End Try
+    End Sub
+
     Private Function Parcela(nr As Integer, p As Integer, coluna As String) As Object
         Return Consulta($"Select {coluna} From PGTitulos Where PagarNr=@p0 And Parcela=@p1", nr, p)
     End Function
@@ -223,6 +316,50 @@ Public Class FinanceiroTests
                 Assert.Equal(500D, CDec(Parcela(nr, 1, "ValorRecebido")))
                 Assert.Equal(-500D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Parcela(nr, 1, "OPBancariaNr"))))
                 Assert.Equal(500D, CDec(Consulta("Select Emitidos From BancoConta Where BancoContaNr=@p0", c.Conta)))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Pagar abates 120 off an open installment in the abatement panel: the installment keeps 380 and
+    ''' a sub-installment 1.01 of title Abatimento, outside the total, holds the 120.</summary>
+    <Fact>
+    Sub PagarAbateParcela()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.Pagar
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Digita(f, "ComprovanteTP", "2")
+                Digita(f, "ComprovanteSerie", "T")
+                Digita(f, "ComprovanteNr", c.Marca)
+                Digita(f, "ComprovanteDT", Today.AddDays(-10).ToString("dd/MM/yyyy"))
+                Digita(f, "ComprovanteVl", "1000,00")
+                Digita(f, "Referencia", "Compra " & c.Marca)
+                Digita(f, "Plano", c.Plano)
+                Digita(f, "CDCNr", c.CDC)
+                Digita(f, "FormaPagtoNr", c.Forma)
+                Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
+                Mensagens(Sub() Chama(f, "UPDateForm"))
+                Dim nr = CInt(Consulta("Select PagarNr From Pagar Where ComprovanteNr=@p0", c.Marca))
+
+                Digita(f, "PagarNr", nr)
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Index > 0 AndAlso Val(r.Cells("Parcela").FormattedValue) = 1).Cells("Parcela")
+                Assert.True(f.Controls("cmdabatimento").Enabled)
+                Assert.Empty(Mensagens(Sub() CType(f.Controls("cmdabatimento"), Button).PerformClick()))
+                Assert.True(f.Controls("DTAbater").Visible)
+                Digita(f, "DTAbater", Today.ToString("dd/MM/yyyy"))
+                Digita(f, "VLAbater", "120,00")
+                Digita(f, "Complemento", "Desconto " & c.Marca)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAbater_Click", f.Controls("cmdAbater"), EventArgs.Empty)))
+                Assert.Equal(380D, CDec(Parcela(nr, 1, "Valor")))
+                Dim ab = Consulta("Select Concat(Valor, '|', TituloTP, '|', AcordoNr, '|', Complemento) From PGTitulos Where PagarNr=@p0 And Parcela=1.01", nr)
+                Assert.Equal("120.00|3|-1|Desconto " & c.Marca, ab)
+                Assert.Equal(500D, CDec(Parcela(nr, 2, "Valor")))
             End Using
         Finally
             Remove(c)
@@ -377,6 +514,63 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Conciliacao edits the history of a movement (EDHistorico), charts the account's credits and
+    ''' debits per day (CHConciliacao), prints its report and exports its search to a workbook.</summary>
+    <Fact>
+    Sub ConciliacaoEditaHistoricoGraficoRelatorioEExcel()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim conta = c.Marca.Substring(0, 6)
+        Try
+            Using f As New AGE.BancoLanc
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Operacao(f, c, conta, 1)
+                Digita(f, "Lancamento", Today.AddDays(-1).ToString("dd/MM/yyyy"))
+                Digita(f, "Valor", "70,00")
+                Digita(f, "FormaPagtoNr", c.Forma)
+                Assert.Equal({"Confirma lançamento não compensado?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
+            End Using
+
+            Using f As New AGE.Conciliacao
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim d = f.Controls("Dialog")
+                Dim b = f.Controls("Result").Controls("Botoeira")
+                Digita(f, "BancoNr", "341")
+                Digita(f, "ContaBancaria", conta)
+                Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdPesquisar"))))
+                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                g.Rows(0).Selected = True
+                Assert.Empty(NaEdicao("cmdGravar", "Historico", "Depósito " & c.Marca, Sub() Chama(f, "ShowEditControl", b.Controls("Historico"))))
+                Assert.Equal("Depósito " & c.Marca, Consulta("Select Historico From BancoMV Where BancoContaNr=@p0", c.Conta))
+                Assert.Equal("Depósito " & c.Marca, g.Rows(0).Cells("Historico").Value)
+
+                Assert.True(b.Controls("Grafico").Enabled)
+                Assert.Empty(Mensagens(Sub() Chama(f, "IChart", b.Controls("Grafico"))))
+                Assert.True(f.Controls("PChart").Visible)
+                Dim grafico = CType(f.Controls("PChart").Controls("ChartMovimento"), Windows.Forms.DataVisualization.Charting.Chart)
+                Assert.Equal(70.0, grafico.Series("Creditos").Points.Single.YValues(0))
+                Assert.Equal(0.0, grafico.Series("Debitos").Points.Single.YValues(0))
+                Chama(f, "HClose", f.Controls("PChart").Controls("HClose"))
+                Assert.False(f.Controls("PChart").Visible)
+
+                Dim msgs As New List(Of String)
+                Dim rel = NoRelatorio(Sub() Chama(f, "ShowReport", b.Controls("Relatorio")), msgs)
+                Assert.Empty(msgs)
+                Assert.Equal("Depósito " & c.Marca, rel.Rows.Cast(Of DataRow).Single()("Historico"))
+
+                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
+                Dim antes = Now.AddSeconds(-1)
+                Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))
+                Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Single(novos)
+                IO.File.Delete(novos(0))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
     <Fact>
     Sub ConciliacaoEstornaCompensacaoERecalculaSaldo()
         Assert.True(Login("admin", "admin"))
@@ -482,9 +676,9 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Pagadoria withdraws an approval (refused on a title not approved), marks a title for
-    ''' protest and takes the mark off, and exports its search to a workbook.</summary>
+    ''' protest and takes the mark off, prints its search's report and exports it to a workbook.</summary>
     <Fact>
-    Sub PagadoriaReprovaProtestaEExportaExcel()
+    Sub PagadoriaReprovaProtestaRelatorioEExcel()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
         Try
@@ -510,6 +704,13 @@ Public Class FinanceiroTests
                 Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 IO.File.Delete(novos(0))
+
+                ' The report of the search: the supplier's title to pay.
+                Dim msgs As New List(Of String)
+                Dim rel = NoRelatorio(Sub() Chama(f, "ShowReport", b.Controls("Relatorio")), msgs)
+                Assert.Empty(msgs)
+                Assert.Equal(1, rel.Rows.Count)
+                Assert.Equal(250D, CDec(rel.Rows(0)("Valor")))
             End Using
         Finally
             Remove(c)
@@ -578,6 +779,33 @@ Public Class FinanceiroTests
             Consulta("Delete From PlanoConta Where ContaContabilNr=@p0; Delete From Projeto Where ProjetoNr=@p1", conta, projeto)
         End Try
     End Sub
+
+    ''' <summary>Runs acao (a report button) while a timer picks the first report of the list it shows
+    ''' and closes the report window, keeping the rows it showed; returns them.</summary>
+    Private Function NoRelatorio(acao As Action, vistas As List(Of String)) As DataTable
+        Dim linhas As DataTable = Nothing, escolhidas As New List(Of Form)
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   For Each w In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
+                                       If (w.GetType.Name = "ETLBrowse" OrElse w.Name = "FBrowse") AndAlso Not escolhidas.Contains(w) Then
+                                           escolhidas.Add(w)
+                                           ' Chosen from the message loop: the report it opens is modal.
+                                           Dim lista = w
+                                           w.BeginInvoke(Sub()
+                                                             Chama(lista, "Escolha")
+                                                             If lista.Name = "FBrowse" Then lista.Close()
+                                                         End Sub)
+                                       ElseIf w.Name = "FReport" Then
+                                           linhas = CType(w.Controls.Find("Cabecalho", True).OfType(Of DataGridView).Single.DataSource, DataTable)
+                                           w.Close()
+                                       End If
+                                   Next
+                               End Sub
+            t.Start()
+            vistas.AddRange(Mensagens(acao))
+        End Using
+        Return linhas
+    End Function
 
     ''' <summary>A receivable of two installments of 200 paid by boleto (c.Forma) into c.Conta, the
     ''' account issuing boletos (wallet 109, nosso número from 100), company 1 mailing through the SMTP
@@ -675,9 +903,9 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Cobranca cancels an issued boleto (two confirmations; the title loses its nosso número),
-    ''' marks and unmarks it for protest and exports its search to a workbook.</summary>
+    ''' marks and unmarks it for protest, exports its search to a workbook and prints its report.</summary>
     <Fact>
-    Sub CobrancaCancelaBoletoProtestaEExportaExcel()
+    Sub CobrancaCancelaBoletoProtestaExcelERelatorio()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
         Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "cancela-" & c.Marca)
@@ -711,6 +939,13 @@ Public Class FinanceiroTests
                 Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 IO.File.Delete(novos(0))
+
+                ' The report of the search: the customer's two titles to receive.
+                Assert.True(f.Controls("cmdReport").Enabled)
+                Dim msgs As New List(Of String)
+                Dim rel = NoRelatorio(Sub() CType(f.Controls("cmdReport"), Button).PerformClick(), msgs)
+                Assert.Empty(msgs)
+                Assert.Equal(400D, rel.Rows.Cast(Of DataRow).Sum(Function(x) CDec(x("Valor"))))
             End Using
         Finally
             Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")

@@ -291,6 +291,57 @@ Public Class LogisticaTests
         End Try
     End Sub
     <Fact>
+    Sub PlanoDeEntregaCriaOPedidoDoDia()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("PP")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        ' What the order's save reads: the company's and the customer's addresses (state XA), the operation's
+        ' events, CFOP and ICMS of the use, the payment form and plan the contract carries.
+        Dim mun = Consulta("Insert Into Municipio (Pais, UF, Municipio) Values (N'Brasil', 'XA', @p0); Select SCOPE_IDENTITY()", p)
+        Dim ender = Consulta("Insert Into Endereco (CEP, Endereco, MunicipioNr) Values (1000000, @p0, @p1); Select SCOPE_IDENTITY()", p, mun)
+        Dim codLog = Consulta("Select CodLogc From PVenda Where PVendaNr=1")
+        Dim cl = CInt(Consulta("Insert Into Colaborador (Colaborador, NomeCurto, Pessoa, CNPJCPF, CodLogc, ContribuinteICMS, CRTNr) Values (@p0, @p0, N'Jurídica', '11444777000161', @p1, 1, 3); Select SCOPE_IDENTITY()", p & " Cliente", ender))
+        Consulta("Insert Into Cliente (ColaboradorNr) Values (@p0)", cl)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim forma = Consulta("Insert Into FormaPagto (FormaPagto) Values (@p0); Select SCOPE_IDENTITY()", p)
+        Consulta("Update PVenda Set CodLogc=@p0, CRTRNr=3 Where PVendaNr=1;
+                  Insert Into OperacaoEvento (PVendaNr, MovimentoNr, OperacaoNr, UsoNr, GeraFinanceiro) Values (1, 1, 1, @p1, 1);
+                  Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, FabricadoPor, Grupo, Codigo, DTICMS, DTIPI, DTPIS, DTCOFINS) Values (1, -1, -1, 1, @p1, 1, -1, 5, '102', 1, 1, 1, 1);
+                  Insert Into ICMSUF (UFR, UFA, AICMSC, AICMSN) Values ('XA', 'XA', 18, 18)", ender, uso)
+        Dim plano = Consulta("Select Count(*) From PlanoPagto Where Plano='30'") = 0
+        If plano Then Consulta("Insert Into PlanoPagto (Plano, Descricao) Values ('30', N'30 dias')")
+        Dim nr = ContratoIniciado(cl, uso, p1, p2)
+        Consulta("Update ContratoVenda Set Plano='30', FormaPagtoNr=@p1 Where Serie=1 And ContratoNr=@p0", nr, forma)
+        Dim d1 = Today.AddDays(1).ToString("yyyyMMdd"), d2 = Today.AddDays(2).ToString("yyyyMMdd")
+        Dim pedido As Object = Nothing
+        Try
+            Using f = Abre(New AGE.PlanEntrega)
+                Assert.True(Campo(f, "ContratoNr", nr.ToString))
+                ' Two deliveries: 30 and 20 of the products tomorrow, 10 of the first the day after.
+                Assert.True(Celula(f, "FGrade", 0, d1, "30"))
+                Assert.True(Celula(f, "FGrade", 1, d1, "20"))
+                Assert.True(Celula(f, "FGrade", 0, d2, "10"))
+                ' The order of tomorrow's delivery, from its column.
+                Dim g As DataGridView = f.Controls("FGrade")
+                g.CurrentCell = g(d1, 0)
+                Dim msgs = Mensagens(Sub() Chama(f, "cmdCriarPedido_Click", f.Controls("cmdCriarPedido"), EventArgs.Empty))
+                pedido = Consulta("Select Max(PedidoNr) From ContratoVPlan Where Serie=1 And ContratoNr=@p0 And Dia=@p1", nr, Today.AddDays(1))
+                Assert.Equal({$"Pedido gerado com o nº 1-{CDec(pedido):0}"}, msgs)
+                Assert.Equal("30:20", Consulta("Select Group_Concat(Floor(Qtde) Order By Item Separator ':') From PedidoVItem Where Serie=1 And PedidoNr=@p0", pedido))
+                Assert.Equal(Today.AddDays(1), CDate(Consulta("Select PrevisaoEntrega From PedidoVenda Where Serie=1 And PedidoNr=@p0", pedido)))
+                Assert.Equal(-1D, CDec(Consulta("Select PedidoNr From ContratoVPlan Where Serie=1 And ContratoNr=@p0 And Dia=@p1", nr, Today.AddDays(2))))
+            End Using
+        Finally
+            For Each frm In Application.OpenForms.OfType(Of AGE.PedidoVenda).ToList() : frm.Close() : Next
+            If pedido IsNot Nothing AndAlso Not IsDBNull(pedido) Then LimpaPedido(pedido)
+            LimpaContrato(nr)
+            Consulta("Update PVenda Set CodLogc=@p0 Where PVendaNr=1; Delete From CFOP Where UsoNr=@p1; Delete From OperacaoEvento Where UsoNr=@p1; Delete From ICMSUF Where UFR='XA';
+                      Delete From FormaPagto Where FormaPagtoNr=@p2; Delete From Endereco Where CodLog=@p3; Delete From Municipio Where MunicipioNr=@p4", codLog, uso, forma, ender, mun)
+            If plano Then Consulta("Delete From PlanoPagto Where Plano='30'")
+            LimpaCadastros(p)
+        End Try
+    End Sub
+    <Fact>
     Sub PedidoLotesIncluiRecusaExcessoEExclui()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("LT")
@@ -436,6 +487,13 @@ Public Class LogisticaTests
                 Assert.True(CampoRX(f, "Romaneio", nr.ToString))
                 Dim g As DataGridView = f.Controls("FGrade")
                 Assert.Equal({pv(0), pv(1)}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
+                ' The lots button opens PVLote on the order chosen, with its items.
+                g.CurrentCell = g.Rows(1).Cells.Cast(Of DataGridViewCell).First(Function(c) c.Visible)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdLote_ClickButtonArea", f.Controls("cmdLote"), Nothing)))
+                Dim lotes = Application.OpenForms.OfType(Of AGE.PVLote).Single()
+                Assert.Equal(pv(1), CDec(lotes.Controls("PedidoNr").Text))
+                Assert.Equal(1, CType(lotes.Controls("fgItens"), DataGridView).Rows.Count)
+                lotes.Close()
                 Dim embarcar = Sub() Chama(f, "cmdEmbarcar_ClickButtonArea", f.Controls("cmdEmbarcar"), Nothing)
                 Dim validar = Sub() Chama(f, "cmdEstoque_ClickButtonArea", f.Controls("cmdEstoque"), Nothing)
                 ' Shipping needs the stock checked first.
@@ -465,6 +523,62 @@ Public Class LogisticaTests
             Consulta("Delete From MVEstoque Where OcorrenciaNr In (Select OcorrenciaNr From MVEstoqueItem Where ProdutoNr In (@p0, @p1));
                       Delete From MVEstoqueItem Where ProdutoNr In (@p0, @p1); Delete From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)
             LimpaCarga(p, pv)
+        End Try
+    End Sub
+    <Fact>
+    Sub ReservaDeLotesRecusaFaltaGravaERemove()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RS")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D), cl = Cliente(p & " Cliente")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim nr = Pedido(cl, p1, 10D, p2, 5D)
+        ' Lots in stock at the items' location: 6 of lot 1 (the earliest expiry) and 10 of lot 2 of the first
+        ' product, 3 of lot 3 of the second.
+        Consulta("Update PedidoVItem Set LocalNr=@p0 Where Serie=1 And PedidoNr=@p1;
+                  Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto, dVal) Values
+                  (1, 0, @p2, @p0, @p4, 6, 5, @p6), (1, 0, @p2, @p0, @p5, 10, 5, @p7), (1, 0, @p3, @p0, @p8, 3, 2, @p7)",
+                 local, nr, p1, p2, p & "1", p & "2", Today.AddDays(30), Today.AddDays(60), p & "3")
+        Try
+            Using g As New AGE.GestaoVendas
+                g.Show(MainWindow())
+                Dim dados As DataGridView = Ctl(g, "dgDados")
+                Ctl(g, "PVendaNr").Text = "1" : OForm.Funcs.VDActiveControl(Ctl(g, "PVendaNr"))
+                Ctl(g, "ColaboradorNr").Text = cl.ToString : OForm.Funcs.VDActiveControl(Ctl(g, "ColaboradorNr"))
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", Ctl(g, "GetPedidos"))))
+                Assert.Equal(nr, CDec(dados.Rows(0).Cells("PedidoNr").Value))
+                dados.Rows(0).Selected = True
+                Assert.True(Ctl(g, "cmdReserva").Visible)
+                Dim reserva = Function() Application.OpenForms.OfType(Of AGE.ReservaEstoque).FirstOrDefault()
+                Dim lotes = Function() CType(Ctl(reserva(), "dgItemLotes"), DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) $"{CDec(r.Cells("Item").Value):0.00}:{r.Cells("nLote").Value}:{CDec(r.Cells("Reserva").Value):0}").ToList()
+                ' The lots are taken by expiry: 6 of lot 1 and 4 of lot 2; the second product is 2 short, so the
+                ' reservation is refused.
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Assert.Equal({$"1,01:{p}1:6", $"1,02:{p}2:4", $"2,01:{p}3:3"}, lotes())
+                Assert.Equal({"Reserva Insuficiente"}, Mensagens(Sub() Chama(reserva(), "UPDateForm", True)))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoReserva Where Serie=1 And PedidoNr=@p0", nr)))
+                Chama(reserva(), "MeClose", Ctl(reserva(), "MeClose"))
+                ' With 5 of lot 3 the order is reserved: its lots, the stock held and the order marked.
+                Consulta("Update Estoque Set EstoqueFisico=5 Where ProdutoNr=@p0", p2)
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Assert.Empty(Mensagens(Sub() Chama(reserva(), "UPDateForm", True)))
+                Assert.Null(reserva())
+                Assert.Equal("6:4:5", Consulta("Select Concat(Sum(Case When nLote=@p1 Then Floor(Qtde) End), ':', Sum(Case When nLote=@p2 Then Floor(Qtde) End), ':', Sum(Case When nLote=@p3 Then Floor(Qtde) End)) From PedidoReserva Where Serie=1 And PedidoNr=@p0", nr, p & "1", p & "2", p & "3"))
+                Assert.Equal(3, CInt(Consulta("Select Count(*) From PedidoLote Where Serie=1 And PedidoNr=@p0", nr)))
+                Assert.Equal(15D, CDec(Consulta("Select Sum(EstoqueReservado) From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)))
+                Assert.Equal(1, CInt(Consulta("Select Reservado From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+                ' Opened again, the reservation is shown and removed.
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Assert.Equal({$"1,01:{p}1:6", $"1,02:{p}2:4", $"2,01:{p}3:5"}, lotes())
+                Assert.Equal({"Confirma a remoção da Reserva?"}, Mensagens(Sub() Chama(reserva(), "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoReserva Where Serie=1 And PedidoNr=@p0", nr)))
+                Assert.Equal(0D, CDec(Consulta("Select Sum(EstoqueReservado) From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)))
+                Assert.Equal(0, CInt(Consulta("Select Reservado From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+            End Using
+        Finally
+            If Application.OpenForms.OfType(Of AGE.ReservaEstoque).Any() Then Application.OpenForms.OfType(Of AGE.ReservaEstoque).First().Close()
+            Consulta("Delete From PedidoReserva Where Serie=1 And PedidoNr=@p0; Delete From Estoque Where ProdutoNr In (@p1, @p2); Delete From EstoqueLocal Where Local Like @p3", nr, p1, p2, p & "%")
+            LimpaPedido(nr)
+            LimpaCadastros(p)
         End Try
     End Sub
 End Class
