@@ -199,6 +199,23 @@ Public Class VendasTests
         End Using
     End Sub
     <Fact>
+    Sub PedidoVendaRecebeOsProdutosSelecionadosNaGestao()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido(), tela As New Form, origem As New DataGridView With {.AllowUserToAddRows = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect}
+            Cabecalho(f, c, c.ClienteXA)
+            ' The products selected in a management screen's grid (GestaoCompras' PopPedidoVenda) go to the order's items.
+            origem.Columns.Add("Codigo", "Código") : origem.Columns.Add("Qtde", "Qtde")
+            origem.Rows.Add(Codigo(c.Produtos(0)), 3D) : origem.Rows.Add(Codigo(c.Produtos(1)), 4D)
+            tela.Controls.Add(origem) : tela.Show()
+            origem.SelectAll()
+            Assert.Empty(Mensagens(Sub() CType(f, AGE.PedidoVenda).InvokePopulateProdutos(origem, "Codigo", "Qtde", "")))
+            Dim g = CType(f.Controls("dgdados"), DataGridView)
+            Assert.Equal({Codigo(c.Produtos(0)), Codigo(c.Produtos(1))}, {g("Codigo", 1).Value.ToString, g("Codigo", 2).Value.ToString})
+            ' 3 x 2,50 + 4 x 1,20 = 12,30 of goods, with 5% IPI on the first: 12,68.
+            Assert.Equal("12,68", f.Controls("VFiscal").Text)
+        End Using
+    End Sub
+    <Fact>
     Sub PedidoVendaSemClienteNaoGrava()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
