@@ -367,6 +367,18 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Fills BancoLanc up to the operation: account 341/conta of company 1, cost centre, operation.</summary>
+    ''' <summary>Enters in BancoLanc a movement of the operation, day and value, not compensated yet.</summary>
+    Private Sub LancaNaoCompensado(c As Cadastro, conta As String, operacaoTP As Integer, dia As Date, valor As String)
+        Using f As New AGE.BancoLanc
+            Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+            Operacao(f, c, conta, operacaoTP)
+            Digita(f, "Lancamento", dia.ToString("dd/MM/yyyy"))
+            Digita(f, "Valor", valor)
+            Digita(f, "FormaPagtoNr", c.Forma)
+            Assert.Equal({"Confirma lançamento não compensado?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
+        End Using
+    End Sub
+
     Private Sub Operacao(f As Form, c As Cadastro, conta As String, operacaoTP As Integer)
         Digita(f, "BancoNr", "341")
         Digita(f, "ContaBancaria", conta)
@@ -470,14 +482,7 @@ Public Class FinanceiroTests
         Dim c = NovoCadastro()
         Dim conta = c.Marca.Substring(0, 6)
         Try
-            Using f As New AGE.BancoLanc
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Operacao(f, c, conta, 1)
-                Digita(f, "Lancamento", Today.AddDays(-1).ToString("dd/MM/yyyy"))
-                Digita(f, "Valor", "100,00")
-                Digita(f, "FormaPagtoNr", c.Forma)
-                Assert.Equal({"Confirma lançamento não compensado?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
-            End Using
+            LancaNaoCompensado(c, conta, 1, Today.AddDays(-1), "100,00")
             Assert.Equal(100D, CDec(Consulta("Select Vinculado From BancoConta Where BancoContaNr=@p0", c.Conta)))
 
             Using f As New AGE.Conciliacao
@@ -522,14 +527,7 @@ Public Class FinanceiroTests
         Dim c = NovoCadastro()
         Dim conta = c.Marca.Substring(0, 6)
         Try
-            Using f As New AGE.BancoLanc
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Operacao(f, c, conta, 1)
-                Digita(f, "Lancamento", Today.AddDays(-1).ToString("dd/MM/yyyy"))
-                Digita(f, "Valor", "70,00")
-                Digita(f, "FormaPagtoNr", c.Forma)
-                Assert.Equal({"Confirma lançamento não compensado?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
-            End Using
+            LancaNaoCompensado(c, conta, 1, Today.AddDays(-1), "70,00")
 
             Using f As New AGE.Conciliacao
                 Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
@@ -577,14 +575,7 @@ Public Class FinanceiroTests
         Dim c = NovoCadastro()
         Dim conta = c.Marca.Substring(0, 6)
         Try
-            Using f As New AGE.BancoLanc
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Operacao(f, c, conta, 2)
-                Digita(f, "Lancamento", Today.AddDays(-2).ToString("dd/MM/yyyy"))
-                Digita(f, "Valor", "40,00")
-                Digita(f, "FormaPagtoNr", c.Forma)
-                Assert.Equal({"Confirma lançamento não compensado?"}, Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes))
-            End Using
+            LancaNaoCompensado(c, conta, 2, Today.AddDays(-2), "40,00")
             Assert.Equal(40D, CDec(Consulta("Select Emitidos From BancoConta Where BancoContaNr=@p0", c.Conta)))
 
             Using f As New AGE.Conciliacao
