@@ -466,8 +466,7 @@ Public Class Conciliacao
             Dim HScroll As HScrollBar = FGrade.Controls.OfType(Of HScrollBar).SingleOrDefault
             If HScroll.Visible = False AndAlso FGrade.RowCount > 0 Then
 
-                ' Mono's Rows.GetLastRow(Displayed) gives the last row, displayed or not (or one past it).
-                Dim lRow As Integer = FGrade.FirstDisplayedScrollingRowIndex + FGrade.DisplayedRowCount(True) - 1
+                Dim lRow As Integer = MeGrid.Grid.LastDisplayedRowOf(FGrade)
                 Dim fRow As Rectangle = FGrade.GetRowDisplayRectangle(lRow, True)
                 Dim nHeight As Integer = fRow.Height
                 HVisible = HVisible - (FGrade.Rows(lRow).Height - nHeight)

@@ -218,9 +218,7 @@ Partial Public Class GestaoNF
         ' With no horizontal scrollbar, the panel shrinks by the hidden part of the last displayed
         ' row. For example, a 22-pixel row with 15 pixels showing takes 7 off the "defaultvalue"
         ' height.
-        ' Mono's Rows.GetLastRow(Displayed) gives the last row, displayed or not (or one past it),
-        ' so the last displayed row is counted from the first one.
-        Dim LastRow As Integer = FGrade.FirstDisplayedScrollingRowIndex + FGrade.DisplayedRowCount(True) - 1
+        Dim LastRow As Integer = MeGrid.Grid.LastDisplayedRowOf(FGrade)
         If ShowHScroll.Visible = False And LastRow > -1 Then
             Dim FillCelHeigth As Integer = FGrade.GetRowDisplayRectangle(LastRow, True).Height
             PanelHeight = PanelHeight - (FGrade.Rows(LastRow).Height - FillCelHeigth)

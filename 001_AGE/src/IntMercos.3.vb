@@ -245,9 +245,7 @@ Partial Public Class IntMercos
         ' With no horizontal bar, the hidden part of the last displayed row is taken off. For
         ' example, a 22 px row showing 15 px reduces defvl by 7.
         If Not HBar.Visible Then
-            ' Mono's Rows.GetLastRow(Displayed) gives the last row, displayed or not (or one past it),
-            ' so the last displayed row is counted from the first one.
-            Dim LastRow As Integer = FGrade.FirstDisplayedScrollingRowIndex + FGrade.DisplayedRowCount(True) - 1
+            Dim LastRow As Integer = MeGrid.Grid.LastDisplayedRowOf(FGrade)
             If LastRow > -1 Then
                 Dim YHight As Integer = FGrade.GetRowDisplayRectangle(LastRow, True).Height
                 defvl -= (FGrade.Rows(LastRow).Height - YHight)

@@ -389,9 +389,7 @@ Partial Public Class IntMercos
         ' 15 pixels shown lowers the height by 7.
         Dim hsb As HScrollBar = FGrade.Controls.OfType(Of HScrollBar).SingleOrDefault
         If hsb.Visible = False Then
-            ' Mono's Rows.GetLastRow(Displayed) gives the last row, displayed or not (or one past it),
-            ' so the last displayed row is counted from the first one.
-            Dim LastFG As Integer = FGrade.FirstDisplayedScrollingRowIndex + FGrade.DisplayedRowCount(True) - 1
+            Dim LastFG As Integer = MeGrid.Grid.LastDisplayedRowOf(FGrade)
             If LastFG > -1 Then
                 Dim lgt As Integer = FGrade.GetRowDisplayRectangle(LastFG, True).Height ' Nesta linha que o CurrentChanged, vai setar o comando
                 HH -= (FGrade.Rows(LastFG).Height - lgt)

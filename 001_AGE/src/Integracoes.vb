@@ -534,9 +534,7 @@ Public Class Integracoes
         ' displayed row. A 22-pixel row with 15 pixels visible takes 7 pixels off.
         Dim vBarHs As HScrollBar = FGrade.Controls.OfType(Of HScrollBar).SingleOrDefault
         If vBarHs.Visible = False And FGrade.RowCount > 0 Then
-            ' Mono's Rows.GetLastRow(Displayed) gives the last row, displayed or not (or one past it),
-            ' so the last displayed row is counted from the first one.
-            Dim iRow As Integer = FGrade.FirstDisplayedScrollingRowIndex + FGrade.DisplayedRowCount(True) - 1
+            Dim iRow As Integer = MeGrid.Grid.LastDisplayedRowOf(FGrade)
             Dim rect As Rectangle = FGrade.GetRowDisplayRectangle(iRow, True)
             Dim cutoffPixels As Integer = rect.Height
             defHight = defHight - (FGrade.Rows(iRow).Height - cutoffPixels)

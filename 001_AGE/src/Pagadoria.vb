@@ -1077,8 +1077,7 @@ end", strUpdate, strRestricao)
         Dim vAltura As Integer = Convert.ToInt32(OForm.XETag.Attribute(lblGrade, "defaultvalue"))
         Dim hs = FGrade.Controls.OfType(Of HScrollBar)().SingleOrDefault()
         If Not hs.Visible Then
-            ' Mono's Rows.GetLastRow(Displayed) gives the last row, displayed or not (or one past it).
-            Dim lastRow As Integer = FGrade.FirstDisplayedScrollingRowIndex + FGrade.DisplayedRowCount(True) - 1
+            Dim lastRow As Integer = MeGrid.Grid.LastDisplayedRowOf(FGrade)
             If lastRow > -1 Then
                 Dim nH As Integer = FGrade.GetRowDisplayRectangle(lastRow, True).Height
                 vAltura = vAltura - (FGrade.Rows(lastRow).Height - nH)

@@ -70,6 +70,11 @@ namespace MeGrid
             get { return FirstDisplayedCellOf(this); }
             set { base.FirstDisplayedCell = value; }
         }
+        /// <summary>
+        /// The last row shown, wholly or in part (below 0 when none is), counted from the first one;
+        /// Mono's Rows.GetLastRow(Displayed) gives the last row, displayed or not (or one past it).
+        /// </summary>
+        public static int LastDisplayedRowOf(DataGridView grid) => grid.FirstDisplayedScrollingRowIndex + grid.DisplayedRowCount(true) - 1;
         /// <summary>The same for any grid, plain DataGridViews included.</summary>
         public static DataGridViewCell FirstDisplayedCellOf(DataGridView grid)
         {
