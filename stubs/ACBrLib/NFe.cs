@@ -11,9 +11,6 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
-using System.Security.Cryptography;
-using System.Security.Cryptography.X509Certificates;
-using System.Text;
 using System.Xml.Linq;
 using ACBrLib.Core;
 using ACBrLib.Core.Config;
@@ -55,29 +52,7 @@ namespace ACBrLib.NFe
         }
 
         /// <summary>Signs each note with the certificate of Config.DFe (PFX data and PIN).</summary>
-        public void Assinar()
-        {
-            if (string.IsNullOrEmpty(Config.DFe.DadosPFX))
-            {
-                throw new InvalidOperationException("Certificado digital não informado.");
-            }
-            var cert = new X509Certificate2(Convert.FromBase64String(Config.DFe.DadosPFX), Config.DFe.Senha, X509KeyStorageFlags.Exportable);
-            foreach (XElement nota in notas.Where(n => Sefaz.Achar(n, "Signature") == null))
-            {
-                XElement inf = Sefaz.Achar(nota, "infNFe");
-                byte[] dados = Encoding.UTF8.GetBytes(inf.ToString(SaveOptions.DisableFormatting));
-                byte[] assinatura;
-                using (RSA rsa = cert.GetRSAPrivateKey())
-                {
-                    assinatura = rsa.SignData(dados, HashAlgorithmName.SHA1, RSASignaturePadding.Pkcs1);
-                }
-                XNamespace ds = "http://www.w3.org/2000/09/xmldsig#";
-                inf.Parent.Add(new XElement(ds + "Signature", new XElement(ds + "SignedInfo", new XElement(ds + "Reference", new XAttribute("URI", "#" + (string)inf.Attribute("Id")),
-                    new XElement(ds + "DigestValue", Convert.ToBase64String(SHA1.Create().ComputeHash(dados))))),
-                    new XElement(ds + "SignatureValue", Convert.ToBase64String(assinatura)),
-                    new XElement(ds + "KeyInfo", new XElement(ds + "X509Data", new XElement(ds + "X509Certificate", Convert.ToBase64String(cert.RawData))))));
-            }
-        }
+        public void Assinar() => Sefaz.Assinar(notas, "infNFe", Config.DFe);
 
         /// <summary>Throws with every field a note lacks (the schema's required fields of its groups).</summary>
         public void Validar()

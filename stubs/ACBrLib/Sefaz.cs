@@ -11,8 +11,11 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Net.Mail;
+using System.Security.Cryptography;
+using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Xml.Linq;
+using ACBrLib.Core.Config;
 
 namespace ACBrLib.Core
 {
@@ -40,6 +43,34 @@ namespace ACBrLib.Core
                 }
                 Directory.CreateDirectory(Path.Combine(p, "inut"));
                 return p;
+            }
+        }
+
+        /// <summary>
+        /// Signs each document not signed yet with the certificate (PFX data and PIN): its group inf
+        /// (infNFe, infMDFe) gets an enveloped Signature beside it.
+        /// </summary>
+        public static void Assinar(IEnumerable<XElement> documentos, string inf, CertificadoConfig certificado)
+        {
+            if (string.IsNullOrEmpty(certificado.DadosPFX))
+            {
+                throw new InvalidOperationException("Certificado digital não informado.");
+            }
+            var cert = new X509Certificate2(Convert.FromBase64String(certificado.DadosPFX), certificado.Senha, X509KeyStorageFlags.Exportable);
+            foreach (XElement doc in documentos.Where(n => Achar(n, "Signature") == null))
+            {
+                XElement grupo = Achar(doc, inf);
+                byte[] dados = Encoding.UTF8.GetBytes(grupo.ToString(SaveOptions.DisableFormatting));
+                byte[] assinatura;
+                using (RSA rsa = cert.GetRSAPrivateKey())
+                {
+                    assinatura = rsa.SignData(dados, HashAlgorithmName.SHA1, RSASignaturePadding.Pkcs1);
+                }
+                XNamespace ds = "http://www.w3.org/2000/09/xmldsig#";
+                grupo.Parent.Add(new XElement(ds + "Signature", new XElement(ds + "SignedInfo", new XElement(ds + "Reference", new XAttribute("URI", "#" + (string)grupo.Attribute("Id")),
+                    new XElement(ds + "DigestValue", Convert.ToBase64String(SHA1.Create().ComputeHash(dados))))),
+                    new XElement(ds + "SignatureValue", Convert.ToBase64String(assinatura)),
+                    new XElement(ds + "KeyInfo", new XElement(ds + "X509Data", new XElement(ds + "X509Certificate", Convert.ToBase64String(cert.RawData))))));
             }
         }
 
