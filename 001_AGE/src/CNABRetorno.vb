@@ -1,4 +1,4 @@
-﻿Imports Keyb
+Imports Keyb
 Imports ACBrLib.Boleto
 Imports System.IO
 Imports AGE.AGEForms
@@ -1069,13 +1069,13 @@ Public Class CNABRetorno
         Return nRet
     End Function
 
+    ' The bank-entry template of the file being posted, read once before its transaction.
+    Private InsBancoMVSql As String = ""
+
     ''' <summary>
     ''' Posts the bank fee of a row as a negative bank entry with its own operation number. It
     ''' returns 1 on success and 0 otherwise; a missing template returns 0 with no message.
     ''' </summary>
-    ' The bank-entry template of the file being posted, read once before its transaction.
-    Private InsBancoMVSql As String = ""
-
     Private Function LancarTarifa(ByVal Transaction As SqlTransaction, _
                                   ByVal nRow As Integer, _
                                   ByVal nCompensado As Integer) As Integer

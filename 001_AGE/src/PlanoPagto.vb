@@ -1,4 +1,4 @@
-﻿Imports System.Windows.Forms
+Imports System.Windows.Forms
 Imports sysGlobal = ETL.Global
 Imports System.Data.SqlClient
 Imports Newtonsoft
