@@ -68,6 +68,19 @@ Friend Module AGESession
         Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
     End Function
 
+    ''' <summary>Presses the grid screen's delete key on the row, answering Yes.</summary>
+    Friend Function Exclui(f As Form, linha As DataGridViewRow) As List(Of String)
+        f.ActiveControl = f.Controls("dgdados")
+        Return Mensagens(Sub() Chama(f, "RemoveRow", linha), DialogResult.Yes)
+    End Function
+
+    ''' <summary>Types the value and leaves the field as the user does: its Get or callfunction runs.</summary>
+    Friend Function Digita(f As Form, campo As String, valor As String) As Boolean
+        Dim c = f.Controls.Find(campo, True).First
+        c.Text = valor
+        Return OForm.Funcs.VDActiveControl(c)
+    End Function
+
     Friend Function Chama(obj As Object, metodo As String, ParamArray args() As Object) As Object
         Return obj.GetType().InvokeMember(metodo, BindingFlags.InvokeMethod Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase, Nothing, obj, args)
     End Function

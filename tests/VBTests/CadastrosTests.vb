@@ -16,30 +16,6 @@ Public Class CadastrosTests
         Return prefixo & " " & Guid.NewGuid.ToString("N").Substring(0, 8)
     End Function
 
-    ''' <summary>Fills the named fields and presses the grid screen's save button.</summary>
-    Private Shared Function Grava(f As Form, ParamArray campos() As String) As List(Of String)
-        For i = 0 To campos.Length - 1 Step 2
-            f.Controls(campos(i)).Text = campos(i + 1)
-        Next
-        Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
-    End Function
-
-    ''' <summary>Types the value and leaves the field as the user does: its Get or callfunction runs.</summary>
-    Private Shared Function Digita(f As Form, campo As String, valor As String) As Boolean
-        Dim c = f.Controls.Find(campo, True).First
-        c.Text = valor
-        Return OForm.Funcs.VDActiveControl(c)
-    End Function
-
-    Private Shared Function Linha(f As Form, coluna As String, valor As String) As DataGridViewRow
-        Return CType(f.Controls("dgdados"), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
-    End Function
-
-    Private Shared Function Exclui(f As Form, dgr As DataGridViewRow) As List(Of String)
-        f.ActiveControl = f.Controls("dgdados")
-        Return Mensagens(Sub() Chama(f, "RemoveRow", dgr), DialogResult.Yes)
-    End Function
-
     ''' <summary>
     ''' A register of one name column keyed by an identity: saves, refuses the same name, edits the
     ''' double-clicked row, refuses to delete while a row of tabela uses it and deletes when free.

@@ -7,11 +7,6 @@ Public Class FincadTests
         Return prefixo & " " & Guid.NewGuid.ToString("N").Substring(0, 8)
     End Function
 
-    Private Function Exclui(f As Form, linha As DataGridViewRow) As List(Of String)
-        f.ActiveControl = f.Controls("dgdados")
-        Return Mensagens(Sub() Chama(f, "RemoveRow", linha), DialogResult.Yes)
-    End Function
-
     ''' <summary>Types text into the field and leaves it, as the screen validates it (VDActiveControl).</summary>
     Private Function Digita(f As Form, campo As String, texto As String) As Boolean
         f.ActiveControl = f.Controls(campo)

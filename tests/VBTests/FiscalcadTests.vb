@@ -16,14 +16,6 @@ Public Class FiscalcadTests
         Return prefixo & " " & Guid.NewGuid.ToString("N").Substring(0, 8)
     End Function
 
-    ''' <summary>Fills the named fields and presses the grid screen's save button.</summary>
-    Private Shared Function Grava(f As Form, ParamArray campos() As String) As List(Of String)
-        For i = 0 To campos.Length - 1 Step 2
-            f.Controls(campos(i)).Text = campos(i + 1)
-        Next
-        Return Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns")))
-    End Function
-
     Private Shared Function Linha(f As Form, grade As String, coluna As String, valor As String) As DataGridViewRow
         Return CType(f.Controls(grade), DataGridView).Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells(coluna).FormattedValue.ToString = valor)
     End Function

@@ -17,13 +17,6 @@ Public Class IntegracoesTests
         Return prefixo & Guid.NewGuid.ToString("N").Substring(0, 8)
     End Function
 
-    ''' <summary>Types the value and leaves the field as the user does: its Get or callfunction runs.</summary>
-    Private Shared Function Digita(f As Form, campo As String, valor As String) As Boolean
-        Dim c = f.Controls.Find(campo, True).First
-        c.Text = valor
-        Return OForm.Funcs.VDActiveControl(c)
-    End Function
-
     ''' <summary>Keeps the window's messages going until pronto holds (work the code left running after an Await).</summary>
     Private Shared Sub Espera(pronto As Func(Of Boolean))
         Dim limite = Now.AddSeconds(30)
