@@ -5,7 +5,7 @@ Public Class Update
     Private Sub Update_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Show()
 
-        Dim PathTemp As String = Application.StartupPath & "\temp"
+        Dim PathTemp As String = Application.StartupPath & "\Temp"
         Dim FileName As String = ""
         Dim PathTarget As String = ""
         Dim App As String = ""

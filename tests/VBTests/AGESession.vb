@@ -34,7 +34,7 @@ Friend Module AGESession
         Return mdi
     End Function
 
-    Private Function Ambiente(nome As String, padrao As String) As String
+    Friend Function Ambiente(nome As String, padrao As String) As String
         Dim v = Environment.GetEnvironmentVariable(nome)
         Return If(String.IsNullOrEmpty(v), padrao, v)
     End Function

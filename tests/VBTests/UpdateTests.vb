@@ -21,4 +21,33 @@ Public Class UpdateTests
         Assert.Equal("novo", File.ReadAllText(Path.Combine(alvo, "dados.txt")))
         Assert.False(File.Exists(Path.Combine(d, "fora.txt")))
     End Sub
+
+    ''' <summary>
+    ''' The update as AGE starts it: AGEUpdate in the program folder, which holds Temp (AGE's build puts it
+    ''' there), downloads age3update.zip from the services' FTP server, unpacks it into the folder and starts
+    ''' AGE again. Like the updater, this ends a running AGE first.
+    ''' </summary>
+    <Fact>
+    Sub AtualizarDescompactaOPacoteNaPastaDoProgramaEReabreAGE()
+        Dim pasta = Application.StartupPath, leiame = Path.Combine(pasta, "LEIAME.txt")
+        Assert.True(Directory.Exists(Path.Combine(pasta, "Temp")))
+        File.Delete(leiame)
+        ' AGEUpdate's settings (AGEUpdate.exe.config, as ./age writes it) pointed at the services' FTP server.
+        Dim cfg As Configuration.ApplicationSettingsBase = GetType(AGEUpdate.Update).Assembly.GetType("AGEUpdate.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        cfg("FTPUrl") = "ftp://127.0.0.1:" & Ambiente("AGE_FTP_PORT", "12121")
+        cfg("FTPUser") = "update"
+        cfg("FTPSenha") = "update"
+        Dim vistas = Mensagens(Sub()
+                                   Using u As New AGEUpdate.Update
+                                       u.Show()
+                                   End Using
+                               End Sub)
+        Dim age = Process.GetProcesses().FirstOrDefault(Function(p) File.Exists($"/proc/{p.Id}/cmdline") AndAlso File.ReadAllText($"/proc/{p.Id}/cmdline").Contains(Path.Combine(pasta, "AGE.exe")))
+        age?.Kill()
+        Dim extraido = File.Exists(leiame)
+        File.Delete(leiame)
+        Assert.Equal({"Atualização Concluída."}, vistas)
+        Assert.True(extraido)
+        Assert.NotNull(age)
+    End Sub
 End Class
