@@ -81,6 +81,13 @@ Friend Module AGESession
         Return OForm.Funcs.VDActiveControl(c)
     End Function
 
+    ''' <summary>Presses the key on the control as the message loop does: its PreProcessMessage (ProcessCmdKey, the
+    ''' dialog keys), then, when none took it, its WndProc (KeyDown, the grid's key handling).</summary>
+    Friend Sub Tecla(c As Control, k As Keys)
+        Dim m = Message.Create(c.Handle, &H100, New IntPtr(CInt(k)), IntPtr.Zero)
+        If Not c.PreProcessMessage(m) Then Chama(c, "WndProc", m)
+    End Sub
+
     Friend Function Chama(obj As Object, metodo As String, ParamArray args() As Object) As Object
         Return obj.GetType().InvokeMember(metodo, BindingFlags.InvokeMethod Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase, Nothing, obj, args)
     End Function

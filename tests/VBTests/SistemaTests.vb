@@ -145,6 +145,25 @@ Public Class SistemaTests
             End Try
         End Using
     End Sub
+    <Fact>
+    Sub ParametrosGravaAoSairDaCelulaComReturnOuTab()
+        Assert.True(Login("admin", "admin"))
+        Dim pasta = Consulta("Select Personalizacao From Personal Where PersonalNr=4000"), meses = Consulta("Select Personalizacao From Personal Where PersonalNr=4060")
+        Using f = Abre(Of AGE.Parametros)()
+            Try
+                For Each c In {(4000, "Boletos", Keys.Return), (4060, "13", Keys.Tab)}
+                    Dim cell = Parametro(f, c.Item1), dg = cell.DataGridView
+                    dg.Focus() : dg.CurrentCell = cell : dg.BeginEdit(True)
+                    dg.EditingControl.Text = c.Item2
+                    Assert.Empty(Mensagens(Sub() Tecla(dg.EditingControl, c.Item3)))
+                    Assert.Equal(c.Item2, Consulta("Select Personalizacao From Personal Where PersonalNr=@p0", c.Item1))
+                Next
+            Finally
+                Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000; Update Personal Set Personalizacao=@p1 Where PersonalNr=4060", pasta, meses)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>Types a value into an old-style field and validates it with the handler the screen attached.</summary>
     Private Function Valida(f As Form, campo As String, valor As String) As List(Of String)
         Dim ctrl = f.Controls(campo)

@@ -465,13 +465,13 @@ namespace OGrid
 				sdr.Text = FragsComps.KeyBoard.ClearValue(sdr.Text, unformat);
 			}
 			Galdenix.Button btBrowse = (Galdenix.Button)dg.FindForm().Controls["Browse"];
-			// The Browse button stays visible only after a rejected value on a column that offers
-			// a browse list; this assumes the form has a Frags.Button named "Browse".
-			if (!e.Cancel)
+			// The Browse button, on the forms that have one, stays visible only after a rejected
+			// value on a column that offers a browse list.
+			if (btBrowse != null && !e.Cancel)
 			{
 				btBrowse.Visible = false;
 			}
-			else if (dgAtt.Element("Browse") != null)
+			else if (btBrowse != null && dgAtt.Element("Browse") != null)
 			{
 				btBrowse.Visible = true;
 			}
