@@ -134,6 +134,39 @@ Public Class EstoqueTests
     End Sub
 
     <Fact>
+    Sub MovimentoTabDepoisDaQuantidadeRecusadaSegueNaGrade()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Estoca(p(0).Nr, l(0), 5) : Estoca(p(1).Nr, l(0), 5)
+            Using f = Abre(Of AGE.MVEstoque)()
+                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Saída Manual")) : Campo(f, "LocalNr", l(0).ToString)
+                Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
+                Chama(f, "ShowItens", f.Controls("cmdItens"))
+                Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 1, "Codigo", p(1).Codigo) : Celula(f, 1, "Qtde", "2")
+                Dim g As MeGrid.Grid = f.Controls.Find("dgDados", True).First
+                g.CurrentCell = g("Qtde", 0) : g.BeginEdit(True)
+                g.EditingControl.Text = "11"
+                Assert.Equal({"Quantidade acima do estoque"}, Mensagens(Sub() Tecla(g.EditingControl, Keys.Tab)))
+                ' Tab on from the refused cell: past the row's last cell Mono leaves no current row.
+                For i = 1 To 20
+                    If g.CurrentCell Is Nothing Then Exit For
+                    Tecla(g, Keys.Tab)
+                Next
+                Assert.Null(g.CurrentRow)
+                Tecla(g, Keys.Tab)
+                Tecla(g, Keys.Return)
+                Assert.Empty(Celula(f, 0, "Qtde", "4"))
+                Assert.True(Chama(f, "UPDateForm", True))
+            End Using
+            Assert.Equal(1D, Saldo(p(0).Nr, l(0)))
+            Assert.Equal(3D, Saldo(p(1).Nr, l(0)))
+        Finally
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
     Sub TransferenciaMovePartesComLoteERecusaDestinoIgualEExcesso()
         Assert.True(Login("admin", "admin"))
         Dim p = Produtos(), l = Locais()

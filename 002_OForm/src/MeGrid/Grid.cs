@@ -88,7 +88,7 @@ namespace MeGrid
           
             // Return and Tab behave the same way. While editing they run the shared validation and
             // consume the key. Otherwise they jump to the next row only when its first visible
-            // cell is blank.
+            // cell is blank (Mono leaves no current row after a Tab past the row's last cell).
             if (keyData == Keys.Return)
             {
                 if (EditingControl != null && EditingControl.ContainsFocus)
@@ -97,7 +97,7 @@ namespace MeGrid
                    
                     return true;
                 }
-                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[VisibleColumns.FirstOrDefault().Name].FormattedValue.ToString() == "")
+                else if (CurrentRow != null && RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[VisibleColumns.FirstOrDefault().Name].FormattedValue.ToString() == "")
                 {
                     CurrentCell = this[VisibleColumns.FirstOrDefault().Name, CurrentRow.Index + 1];
                     return true;
@@ -111,7 +111,7 @@ namespace MeGrid
                     bool VRet = OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
                     return true;
                 }
-                else if (RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[VisibleColumns.FirstOrDefault().Name].FormattedValue.ToString() == "")
+                else if (CurrentRow != null && RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[VisibleColumns.FirstOrDefault().Name].FormattedValue.ToString() == "")
                 {
                     CurrentCell = this[VisibleColumns.FirstOrDefault().Name, CurrentRow.Index + 1];
                     return true;
