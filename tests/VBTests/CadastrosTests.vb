@@ -257,6 +257,29 @@ Public Class CadastrosTests
         End Using
     End Sub
 
+    <Fact>
+    Sub ProdutoEmbEditaACelulaDesdeAPrimeiraTecla()
+        Using f = Abre(Of AGE.Produto)()
+            Dim p = ProdutoGravado(f, "7891000315507")
+            Try
+                f.Tag = $"<row return='false' afterload='PopCadProduto' position='1' dx='0' dy='2' caller='{f.Controls("ProdutoEmb").Handle}' />"
+                Using pe As New AGE.ProdutoEmb
+                    pe.Show(f)
+                    Dim dg = CType(pe.Controls("dgdados"), MeGrid.Grid)
+                    dg.Focus() : dg.CurrentCell = dg("Embalagem", 0)
+                    Tecla(dg, Keys.C)
+                    Dim editor = CType(dg.EditingControl, TextBox)
+                    Assert.Equal(30, editor.MaxLength)
+                    editor.Text = "Caixa 12"
+                    Assert.Empty(Mensagens(Sub() Tecla(editor, Keys.Tab)))
+                    Assert.Equal("17891000315504", dg("DUN14", 0).Value)
+                End Using
+            Finally
+                ApagaProdutos(p.Codigo)
+            End Try
+        End Using
+    End Sub
+
     Private Shared Function PopUp(f As Form, modelo As String) As Form
         Dim ec As New AGE.EditControl
         OForm.Funcs.XESeletor(ec.Controls, modelo)
