@@ -213,6 +213,25 @@ Public Class LogisticaTests
     End Function
 
     <Fact>
+    Sub ContratoEscolheAOperacaoComDuploCliqueNaLista()
+        Assert.True(Login("admin", "admin"))
+        Using f = Abre(New AGE.ContratoVenda)
+            Chama(f.Controls("Operacao"), "OnClick", EventArgs.Empty)
+            Dim lista = CType(f.Controls("fgBrowse"), DataGridView)
+            Assert.True(lista.Visible)
+            Dim linha = lista.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Operacao").FormattedValue.ToString = "Venda")
+            Dim celula = lista.GetCellDisplayRectangle(lista.Columns("Operacao").Index, linha.Index, False)
+            Dim ponto = New IntPtr((celula.Top + celula.Height \ 2) << 16 Or (celula.Left + celula.Width \ 2))
+            ' The double click as the window gets it: down, up, double click, up.
+            For Each m In {&H201, &H202, &H203, &H202}
+                Chama(lista, "WndProc", Message.Create(lista.Handle, m, New IntPtr(If(m = &H202, 0, 1)), ponto))
+            Next
+            Assert.Equal("Venda", f.Controls("Operacao").Text)
+            Assert.Equal("1", f.Controls("OperacaoNr").Text)
+        End Using
+    End Sub
+
+    <Fact>
     Sub ContratoGravaDoisProdutosIniciaEEncerra()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("CT")

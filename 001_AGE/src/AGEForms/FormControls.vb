@@ -678,7 +678,8 @@ Public Class FormControls
                     If GridTop <= 0 Then GridTop = -ColFoco + GridTop + ChamadorHeight
                     .Location = New System.Drawing.Point(CInt(Chamador.Left + ChamadorEle.@brwleft), Chamador.Top + GridTop)
                     .Size = New System.Drawing.Size(ColFill, ColFoco)
-                    .Enabled = True : .Visible = True
+                    ' The list is read-only: Mono begins an edit on a click on the current cell whatever its EditMode.
+                    .Enabled = True : .Visible = True : .ReadOnly = True
                     .Columns(ColIndex).Width = ColFocoSize + vsB.Width * CInt(vsB.Visible) - 3
 
                     fgEle.@browse = ChamadorEle.@vbtype
@@ -839,7 +840,8 @@ Public Class FormControls
                 If ColTopEle < 0 Then ColTopEle = -ColFoco + ColTopEle
                 .Location = New Point(CInt(Chamador.Left + Elem.@brwleft), Chamador.Top + ColTopEle)
                 .Size = New Size(ColFill, ColFoco)
-                .Enabled = True : .Visible = True
+                ' The list is read-only: Mono begins an edit on a click on the current cell whatever its EditMode.
+                .Enabled = True : .Visible = True : .ReadOnly = True
                 .Columns(ColFocoIndex).Width = ColFocoSize + vsB.Width * CInt(vsB.Visible) - 3
                 fgEle.@browse = Elem.@vbtype
                 fgEle.@datafield = Chamador.Name
