@@ -58,7 +58,9 @@ Module DGCodes
                 Frm.SelectNextControl(Frm.Controls(Node.Attributes("focusfoundbw").InnerText), True, True, False, True)
             End If
         Else
-            Frm.SelectNextControl(obControl, True, True, False, True)
+            ' From the active control: a look-up list that made the pick sits right after the field
+            ' in the tab order (TabIndex + 1), so the next control after the field would be the list.
+            Frm.SelectNextControl(Frm.ActiveControl, True, True, False, True)
         End If
         Node.Attributes("focusfoundbw").Value = sNome
     End Sub

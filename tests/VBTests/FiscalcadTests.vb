@@ -360,6 +360,33 @@ Public Class FiscalcadTests
         End Try
     End Sub
 
+    ''' <summary>Opens the field's look-up list with Down and picks the row with Down and Return, keys through the screen's ProcessCmdKey and the list's own handler.</summary>
+    Private Shared Sub EscolheComTeclas(f As Form, campo As String, descidas As Integer)
+        Dim lista = f.Controls("fgBrowse")
+        f.Controls(campo).Focus()
+        Tecla(f.Controls(campo), Keys.Down)
+        Assert.True(lista.Visible)
+        For i = 1 To descidas : Tecla(lista, Keys.Down) : Next
+        Assert.Empty(Mensagens(Sub() Tecla(lista, Keys.Return)))
+        Assert.False(lista.Visible)
+    End Sub
+
+    <Fact>
+    Sub ListaDeEscolhaLevaAoCampoSeguinte()
+        Assert.True(Login("admin", "admin"))
+        Using f = Abre(Of AGE.OperacaoEventos)()
+            Tab(f, "PVendaNr", "1")
+            EscolheComTeclas(f, "Operacao", 0)
+            Assert.Equal("Uso", f.ActiveControl.Name)
+            Tecla(f.ActiveControl, Keys.Return)
+        End Using
+        Using f = Abre(Of AGE.Incentivos)()
+            EscolheComTeclas(f, "Regime", 2)
+            Assert.Equal("3", f.Controls("CRTNr").Text)
+            Assert.Equal("UFR", f.ActiveControl.Name)
+        End Using
+    End Sub
+
     <Fact>
     Sub OperacaoEventosGravaNaEmpresaEEmTodas()
         Assert.True(Login("admin", "admin"))
