@@ -159,6 +159,10 @@ Partial Public Class AGEMDI
                     ' mscorlib. An unknown name or a type that is not a Form ends in the catch and
                     ' shows "not found". The logo hides only after a form has been shown.
                     chld = TryCast(Activator.CreateInstance(Type.GetType(NSpace & ControlName)), Form)
+                    ' Under Mono a screen being disposed (after its FormClosed) leaves its owner as a control
+                    ' leaves its parent; without a BindingContext of its own its grids then re-bind, and their
+                    ' CellEnter/CellLeave run on what FormClosed released. With its own from the start they do not.
+                    chld.BindingContext = New BindingContext
                     chld.Show(Me)
                     Me.Controls("dkMDI").Controls("lbLogotipo").Visible = False
                 Catch ex As Exception
@@ -183,6 +187,8 @@ Partial Public Class AGEMDI
                 Dim chld As Form
                 Try
                     chld = TryCast(Activator.CreateInstance(Type.GetType(NSpace & ControlName)), Form)
+                    ' As in ShowMenuItem: the screen's grids do not re-bind as it is disposed.
+                    chld.BindingContext = New BindingContext
                     chld.Show(Me)
                     Me.Controls("dkMDI").Controls("lbLogotipo").Visible = False
                 Catch ex As Exception

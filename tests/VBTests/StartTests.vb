@@ -30,6 +30,17 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Sub TelaDoMenuFechaDepoisDeEntrarNaGrade()
+        Assert.True(Login("admin", "admin"))
+        Chama(MainWindow(), "ShowMenuItem", New ToolStripMenuItem With {.Tag = "UFICMS"}, EventArgs.Empty)
+        Dim f = Application.OpenForms.Cast(Of Form).Single(Function(x) x.Name = "UFICMS" And Not x.IsDisposed)
+        Dim g = CType(f.Controls("FGrade"), DataGridView)
+        g.CurrentCell = g.Rows(3).Cells("AICMSC")
+        f.Close()
+        Assert.True(f.IsDisposed)
+    End Sub
+
+    <Fact>
     Sub LimparDaBarraChegaATelaAtivaPelaJanelaDDE()
         Assert.True(Login("admin", "admin"))
         Dim mdi = MainWindow()
