@@ -217,7 +217,15 @@ namespace ACBrLib.Core
                 {
                     smtp.Credentials = new System.Net.NetworkCredential(cfg.Usuario, cfg.Senha);
                 }
-                smtp.Send(msg);
+                try
+                {
+                    smtp.Send(msg);
+                }
+                finally
+                {
+                    // The attachments hold their files open (Mono's MailMessage.Dispose does not release them).
+                    foreach (Attachment a in msg.Attachments) a.Dispose();
+                }
             }
         }
 

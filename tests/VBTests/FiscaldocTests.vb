@@ -185,6 +185,9 @@ Public Class FiscaldocTests
                 Assert.Empty(Escolhe(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdDanfe")), 0))
                 Assert.True({p1, p2}.All(Function(nr) Directory.GetFiles(c.Pasta, ChaveDe(nr) & "-nfe.pdf", SearchOption.AllDirectories).Length = 1))
                 Assert.Equal({"2 E-Mail(s) enviado(s)."}, Mensagens(Sub() Chama(f, "EDANFE", f.Controls("cmdEmail"))))
+                ' Printed again after the mail, the DANFE is written anew.
+                Assert.Empty(Escolhe(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdDanfe")), 0))
+                Assert.True({p1, p2}.All(Function(nr) New FileInfo(Directory.GetFiles(c.Pasta, ChaveDe(nr) & "-nfe.pdf", SearchOption.AllDirectories).Single).Length > 0))
             End Using
             Dim mails = Directory.GetFiles(caixa).Except(antes).Select(Function(m) File.ReadAllText(m)).ToList
             For Each nr In {p1, p2}
