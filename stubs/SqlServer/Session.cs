@@ -85,7 +85,7 @@ namespace SqlServerStandIn
         }
 
         // Functions the translation relies on (CAST(x AS BIT) → tsql_bit(x), typed as bit; CAST(x AS INT) → tsql_int(x),
-        // typed as int), created once per database.
+        // typed as int, an empty string 0 as in SQL Server), created once per database.
         void Helpers(string database)
         {
             if (HelpersReady.Add(database))
@@ -93,7 +93,8 @@ namespace SqlServerStandIn
                 {
                     Exec("CREATE FUNCTION IF NOT EXISTS tsql_bit(v VARCHAR(64)) RETURNS BOOLEAN DETERMINISTIC " +
                          "RETURN CASE WHEN v IS NULL THEN NULL WHEN v = 'true' THEN 1 WHEN v = 'false' THEN 0 ELSE v + 0 <> 0 END");
-                    Exec("CREATE FUNCTION IF NOT EXISTS tsql_int(v DECIMAL(38,10)) RETURNS INT DETERMINISTIC RETURN TRUNCATE(v, 0)");
+                    Exec("CREATE FUNCTION IF NOT EXISTS tsql_int(v VARCHAR(64)) RETURNS INT DETERMINISTIC " +
+                         "RETURN CASE WHEN v = '' THEN 0 ELSE TRUNCATE(CAST(v AS DECIMAL(38,10)), 0) END");
                 }
                 catch (MySqlException) { HelpersReady.Remove(database); }
         }

@@ -247,6 +247,19 @@ Public Class VendasTests
         Return CDec(msg.Single.Split(" "c).Last)
     End Function
 
+    ''' <summary>An order whose item has lost its CFOP rule opens with the item marked: the code's tooltip tells the missing rule.</summary>
+    <Fact>
+    Sub PedidoVendaAbrePedidoComItemSemRegraDeCFOPMarcado()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Consulta("Update Produto Set Origem=0 Where ProdutoNr=@p0", c.Produtos(0))
+            Dim nr = PedidoGravado(f, c, c.ClienteXB)
+            Consulta("Delete From CFOP Where OperacaoNr=@p0 And UsoNr=@p1 And DestinoNr=2", c.OperacaoNr, c.UsoNr)
+            Assert.Empty(Campo(f, "PedidoNr", nr.ToString))
+            Assert.StartsWith("CFOP não definido.", CType(f.Controls("dgdados"), DataGridView)("Codigo", 1).ToolTipText)
+        End Using
+    End Sub
+
     <Fact>
     Sub PedidoVendaDocumentoReferenciadoIncluiEExclui()
         Assert.True(Login("admin", "admin"))
