@@ -350,8 +350,12 @@ Partial Public Class GestaoNF
         ' The report, its parameters and the grid header are passed as one tab-separated string.
         AGEDeclares.Mula.argReport = String.Format("{0}{1}{2}{3}{4}", dgr.Cells("Report").FormattedValue, vbTab,
             dgr.Cells("Params").FormattedValue, vbTab, Me.Controls("Result").Controls("Tools").Controls("HGrade").Text)
+        ' "grid" makes the report take its values from the grid row first; the form's Tag comes
+        ' back afterwards, as ShowReport reads the list's choice there.
+        Dim FormTag = Me.Tag
         Me.Tag = "grid"
         My.Forms.FReport.MontarReport(Me.Controls, FGrade.CurrentRow, "", 1, "")
+        Me.Tag = FormTag
         ' The default instance is disposed, so the next use of My.Forms.FReport creates a new one.
         My.Forms.FReport.Dispose()
         Cursor = System.Windows.Forms.Cursors.Default

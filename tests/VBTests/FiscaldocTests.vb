@@ -214,6 +214,11 @@ Public Class FiscaldocTests
         Return g
     End Function
 
+    ''' <summary>The control seen at the middle of c: the topmost visible child of its parent there.</summary>
+    Private Function NoTopo(c As Control) As Control
+        Return c.Parent.GetChildAtPoint(New Drawing.Point(c.Left + c.Width \ 2, c.Top + c.Height \ 2), GetChildAtPointSkip.Invisible)
+    End Function
+
     ''' <summary>Makes the order's document the current and only selected row of the search.</summary>
     Private Function Seleciona(g As Form, nr As Decimal) As DataGridViewRow
         Dim grade = CType(g.Controls.Find("FGrade", True)(0), DataGridView)
@@ -236,6 +241,7 @@ Public Class FiscaldocTests
                 Dim cancela = g.Controls.Find("NFeCancelar", True)(0)
                 Assert.Empty(Mensagens(Sub() Chama(g, "ICancelar", g.Controls.Find("Cancelar", True)(0))))
                 Assert.True(cancela.Visible)
+                Assert.Same(cancela, NoTopo(cancela))
                 cancela.Controls("Motivo").Text = "Cliente desistiu da compra"
                 Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCancelar", cancela.Controls("OKCancelar"))))
                 Assert.Equal(101, CInt(Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=9 And PedidoNr=@p0", p1)))
@@ -243,6 +249,7 @@ Public Class FiscaldocTests
                 Dim r2 = Seleciona(g, p2)
                 Dim carta = g.Controls.Find("CartaCorrecao", True)(0)
                 Assert.Empty(Mensagens(Sub() Chama(g, "ICCe", g.Controls.Find("CCe", True)(0))))
+                Assert.Same(carta, NoTopo(carta))
                 Assert.Equal("1", carta.Controls("Sequencia").Text)
                 carta.Controls("Justifica").Text = "Corrige o endereço de entrega"
                 Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCCe", carta.Controls("OKCCe"))))
@@ -258,6 +265,8 @@ Public Class FiscaldocTests
                 ' The authority's answer for the cancelled key.
                 Seleciona(g, p1)
                 Assert.Equal({"Pedido atualizado com o Status Cancelado"}, Mensagens(Sub() Chama(g, "ConsultaSefaz", g.Controls.Find("Consulta", True)(0))))
+                ' The search's report: its documents.
+                Assert.Equal({CType(g.Controls.Find("FGrade", True)(0), DataGridView).Rows.Count}, Relatorio(Sub() Chama(g, "ShowReport", g.Controls.Find("cmdReport", True)(0))))
             End Using
         End Using
     End Sub

@@ -105,6 +105,11 @@ INSERT INTO Relatorio (Form, Descricao, Report, Params, Path)
 SELECT 'GestaoProducao', N'Ordens de produção', 'GestaoProducao.rdlc', 'GestaoProducao;R_Ordens', Numero FROM FormQuery WHERE Consulta='GestaoProducao' AND Numero LIKE 'Ordens%'
 GO
 
+-- The documents' report of GestaoNF's searches: each search's own query (Params "GestaoNF;number").
+INSERT INTO Relatorio (Form, Descricao, Report, Params, Path)
+SELECT 'GestaoNF', N'Documentos fiscais', 'GestaoNF.rdlc', Concat('GestaoNF;', Numero), Numero FROM FormQuery WHERE Consulta='GestaoNF' AND Modelo='NF'
+GO
+
 -- The return's report of Devolucao (R_Devolucao, R_Itens in 200-vendas.sql).
 INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('Devolucao', N'Devolução', 'Devolucao.rdlc', 'Devolucao;R_Devolucao;R_Itens')
 GO
