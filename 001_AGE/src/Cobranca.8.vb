@@ -233,7 +233,7 @@ Partial Public Class Cobranca
     Private Sub cmdOrderUp_Click(sender As Object, e As EventArgs) Handles cmdOrderUp.Click
         SortTable()
     End Sub
-    Private Sub cmdPrint_Click(sender As Object, e As EventArgs)
+    Private Sub cmdPrint_Click(sender As Object, e As EventArgs) Handles cmdPrint.Click
         If Not dtPesquisa Is Nothing Then
             ' Printing is skipped when there is no result table or it has no rows.
             If dtPesquisa.Rows.Count > 0 Then

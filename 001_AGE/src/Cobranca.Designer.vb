@@ -48,6 +48,7 @@ Partial Class Cobranca
         Me.cmdAReceber = New AGE.AGEForms.AGEButton()
         Me.cmdOrderUp = New AGE.AGEForms.AGEButton()
         Me.cmdExportar = New AGE.AGEForms.AGEButton()
+        Me.cmdPrint = New AGE.AGEForms.AGEButton()
         Me.cmdOperador = New AGE.AGEForms.AGEButton()
         Me.cmdOrder = New AGE.AGEForms.AGEButton()
         Me.cmdFiltro = New AGE.AGEForms.AGEButton()
@@ -624,6 +625,21 @@ Partial Class Cobranca
         Me.cmdExportar.TabIndex = 0
         Me.cmdExportar.UseVisualStyleBackColor = False
         '
+        'cmdPrint
+        '
+        Me.cmdPrint.BackColor = System.Drawing.Color.Transparent
+        Me.cmdPrint.Cursor = System.Windows.Forms.Cursors.Hand
+        Me.cmdPrint.Enabled = False
+        Me.cmdPrint.FlatAppearance.BorderColor = System.Drawing.SystemColors.Control
+        Me.cmdPrint.FlatAppearance.BorderSize = 0
+        Me.cmdPrint.FlatAppearance.MouseDownBackColor = System.Drawing.SystemColors.Control
+        Me.cmdPrint.FlatAppearance.MouseOverBackColor = System.Drawing.SystemColors.Control
+        Me.cmdPrint.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.cmdPrint.Name = "cmdPrint"
+        Me.cmdPrint.Size = New System.Drawing.Size(22, 23)
+        Me.cmdPrint.TabIndex = 0
+        Me.cmdPrint.UseVisualStyleBackColor = False
+        '
         'cmdOperador
         '
         Me.cmdOperador.BackColor = System.Drawing.Color.Transparent
@@ -699,6 +715,7 @@ Partial Class Cobranca
         Me.Controls.Add(Me.cmdAReceber)
         Me.Controls.Add(Me.cmdOrderUp)
         Me.Controls.Add(Me.cmdExportar)
+        Me.Controls.Add(Me.cmdPrint)
         Me.Controls.Add(Me.cmdOperador)
         Me.Controls.Add(Me.cmdOrder)
         Me.Controls.Add(Me.cmdFiltro)

@@ -43,6 +43,7 @@ Partial Public Class Cobranca
     Friend WithEvents dgHeader As DataGridView
     Friend WithEvents cmdOrderUp As AGEForms.AGEButton
     Friend WithEvents cmdExportar As AGEForms.AGEButton
+    Friend WithEvents cmdPrint As AGEForms.AGEButton
     Friend WithEvents cmdOperador As AGEForms.AGEButton
     Friend WithEvents cmdOrder As AGEForms.AGEButton
     Friend WithEvents cmdFiltro As AGEForms.AGEButton

@@ -124,6 +124,28 @@ Friend Module AGESession
         Return linhas
     End Function
 
+    ''' <summary>Runs acao, answering the printer dialog and the print preview it shows (the preview once its
+    ''' pages are made); the dialogs' type names and the preview's page count.</summary>
+    Friend Function Visualizacao(acao As Action) As (Dialogos As List(Of String), Paginas As Integer)
+        Dim dialogos As New List(Of String), paginas As Drawing.Printing.PreviewPageInfo() = Nothing
+        Using t As New Timer With {.Interval = 200}
+            AddHandler t.Tick, Sub()
+                                   ' The printer dialog and the preview (not the page generation's status window).
+                                   For Each d In Application.OpenForms.Cast(Of Form).Where(Function(x) TypeOf x Is PrintPreviewDialog OrElse x.GetType.Name = "DialogForm").ToList()
+                                       If TypeOf d Is PrintPreviewDialog Then
+                                           paginas = CType(d, PrintPreviewDialog).PrintPreviewControl.GetType.GetField("page_infos", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(CType(d, PrintPreviewDialog).PrintPreviewControl)
+                                           If paginas Is Nothing Then Continue For
+                                       End If
+                                       dialogos.Add(d.GetType.Name)
+                                       d.DialogResult = DialogResult.OK
+                                   Next
+                               End Sub
+            t.Start()
+            acao()
+        End Using
+        Return (dialogos, If(paginas Is Nothing, 0, paginas.Length))
+    End Function
+
     ''' <summary>Runs sql, its values given as @p0, @p1…; returns the first column of the first row.</summary>
     Friend Function Consulta(sql As String, ParamArray valores() As Object) As Object
         Using c As New SqlCommand(sql, ETL.Global.SQLConnect)

@@ -945,6 +945,30 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Cobranca's print button shows the result grid in the print preview (after the printer dialog).</summary>
+    <Fact>
+    Sub CobrancaMostraAGradeNaVisualizacaoDeImpressao()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "imprime-" & c.Marca)
+        Try
+            Cobravel(c, pasta)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim v As (Dialogos As List(Of String), Paginas As Integer)
+                Assert.Empty(Mensagens(Sub() v = Visualizacao(Sub() CType(f.Controls("cmdPrint"), Button).PerformClick())))
+                Assert.Equal({"DialogForm", "PrintPreviewDialog"}, v.Dialogos)
+                Assert.Equal(1, v.Paginas)
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
+        End Try
+    End Sub
+
     ''' <summary>Cobranca's agreement: the open titles selected are renegotiated as a new receivable
     ''' (document Acordo, their total), entered in the Receber dialog it opens (a document number in
     ''' use is refused); they carry its number and leave the open titles.</summary>

@@ -612,24 +612,9 @@ Public Class IntegracoesTests
             Dim layout As New Xml.XmlDocument
             layout.LoadXml("<x><row datafield=""Codigo"" top=""1"" left=""0"" notifybw=""0"" /><row datafield=""Nome"" top=""1"" left=""120"" notifybw=""0"" /></x>")
             Dim impressao As New AGE.AGEPrinter.AGEPrint With {.GridPrint = g, .xmlPrint = layout.DocumentElement.ChildNodes, .HeaderText = "Grade", .HPrint = "Teste", .ExitLoop = "Codigo"}
-            Dim dialogos As New List(Of String), paginas As Drawing.Printing.PreviewPageInfo() = Nothing
-            Using t As New Timer With {.Interval = 200}
-                AddHandler t.Tick, Sub()
-                                       ' The printer dialog and the preview (not the page generation's status window).
-                                       For Each d In Application.OpenForms.Cast(Of Form).Where(Function(x) TypeOf x Is PrintPreviewDialog OrElse x.GetType.Name = "DialogForm").ToList()
-                                           If TypeOf d Is PrintPreviewDialog Then
-                                               paginas = CType(d, PrintPreviewDialog).PrintPreviewControl.GetType.GetField("page_infos", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(CType(d, PrintPreviewDialog).PrintPreviewControl)
-                                               If paginas Is Nothing Then Continue For
-                                           End If
-                                           dialogos.Add(d.GetType.Name)
-                                           d.DialogResult = DialogResult.OK
-                                       Next
-                                   End Sub
-                t.Start()
-                impressao.InitPrint()
-            End Using
-            Assert.Equal({"DialogForm", "PrintPreviewDialog"}, dialogos)
-            Assert.Single(paginas)
+            Dim v = Visualizacao(Sub() impressao.InitPrint())
+            Assert.Equal({"DialogForm", "PrintPreviewDialog"}, v.Dialogos)
+            Assert.Equal(1, v.Paginas)
             Assert.Equal({"0:A1", "0:Primeiro", "1:B2", "1:Segundo"}, impressos.Where(Function(c) c.Length > 3).Distinct)
         End Using
     End Sub
