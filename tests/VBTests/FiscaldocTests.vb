@@ -196,6 +196,51 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>FATVendas: Alterar saves the transport of the selected order; once the two orders (paid by
+    ''' boleto) are invoiced, their boletos are printed from the company's account picked as the wallet:
+    ''' each installment takes its nosso número from the account's counter.</summary>
+    <Fact>
+    Sub FATVendasAlteraOTransporteEImprimeOsBoletosDosPedidosFaturados()
+        Assert.True(Login("admin", "admin"))
+        Dim pasta4000 = Consulta("Select Personalizacao From Personal Where PersonalNr=4000 And PVendaNr=0"), conta = 0
+        Using c As New Cenario
+            Try
+                Consulta("Update FormaPagto Set FormaPagto='Boleto' Where FormaPagtoNr=@p0", c.FormaPagtoNr)
+                Consulta("If Not Exists(Select 1 From Banco Where BancoNr=341) Insert Into Banco (BancoNr, Banco) Values (341, 'Banco Itaú')")
+                conta = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Cedente, CNPJCedente, Carteira, NossoNumA, BOFormaPagtoNr, Saldo, Vinculado, Emitidos, Credito)
+                    Values (341, 1, '1234', @p0, '0', 'Empresa Modelo Ltda', '12345678000195', '109', 100, @p1, 0, 0, 0, 0); Select SCOPE_IDENTITY()", c.Tag, c.FormaPagtoNr))
+                Directory.CreateDirectory(Path.Combine(c.Pasta, "Boletos", "CNABREM"))
+                Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000 And PVendaNr=0", Path.Combine(c.Pasta, "Boletos"))
+                Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 50D))
+                Dim p2 = c.Pedido(c.ClienteYB, (c.Produtos(1), 1, 80D))
+                Consulta("Update PedidoVenda Set Transporte=0 Where Serie=9 And PedidoNr In (@p0, @p1)", p1, p2)
+                Using f = AbreFaturamento()
+                    Assert.Empty(Adiciona(f, p1))
+                    Assert.Empty(Adiciona(f, p2))
+                    Dim g = CType(f.Controls("dgdados"), DataGridView)
+                    g.CurrentCell = g.Rows(0).Cells("PedidoNr")
+                    g.Rows(0).Selected = True
+                    f.Controls("Volume").Text = "3"
+                    f.Controls("Especie").Text = "Caixa"
+                    Assert.Empty(Mensagens(Sub() Chama(f, "EditarClick", f.Controls("cmdEditar"))))
+                    Assert.Equal("3 Caixa", Consulta("Select Concat(Cast(Volume As int), ' ', Especie) From PedidoVenda Where Serie=9 And PedidoNr=@p0", p1))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "FaturaClick", f.Controls("cmdFaturar"))))
+                    f.Controls("CarteiraNr").Text = conta.ToString
+                    Assert.Empty(Escolhe(Sub() OForm.Funcs.VDActiveControl(f.Controls("CarteiraNr")), 0))
+                    Assert.Equal("341", f.Controls("BancoNrb").Text)
+                    Assert.Equal({"Confirma impressão do(s) boleto(s)?"}, Mensagens(Sub() Chama(f, "BoletoClick", f.Controls("cmdBoleto")), DialogResult.Yes))
+                End Using
+                Assert.Equal("4 101 104", Consulta("Select Concat(Count(*), ' ', Min(T.NossoNum), ' ', Max(T.NossoNum)) From RCTitulos T Inner Join Receber R On R.ReceberNr=T.ReceberNr
+                    Where R.PedidoSerie='9' And R.PedidoNr In (@p0, @p1) And T.BancoContaNr=@p2", p1, p2, conta))
+                Assert.True(New FileInfo(Path.Combine(c.Pasta, "Boletos", "boletos.pdf")).Length > 0)
+            Finally
+                Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000 And PVendaNr=0", pasta4000)
+                Consulta("Update RCTitulos Set BancoContaNr=Null Where BancoContaNr=@p0; Delete From BancoConta Where BancoContaNr=@p0", conta)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>Invoices the orders in FATVendas (validate and transmit) and closes it.</summary>
     Private Sub Fatura(ParamArray pedidos() As Decimal)
         Using f = AbreFaturamento()

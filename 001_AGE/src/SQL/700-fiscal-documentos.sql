@@ -39,8 +39,9 @@ GO
 
 -- Invoicing (FATVendas): the document kinds, the company (with its certificate and the DF-e
 -- environment), the orders not yet invoiced (InStatus: the statuses left out), their items with
--- the taxes of their CFOP rules, the default receivable accounts, the DANFE kinds and the
--- documents an order refers to (DevCompra/GetDocs).
+-- the taxes of their CFOP rules, the default receivable accounts, the DANFE kinds, the company's
+-- accounts the boletos are issued from (carteiras; conta, its columns mapped by ACBrBoleto.xml),
+-- the installments of an order's boletos and the documents an order refers to (DevCompra/GetDocs).
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'FATVendas', N'comprovantes', N'Documentos fiscais', N'Select CP.ComprovanteTP, CP.Comprovante Comprovantex, Case When CP.apelido = ''nfe'' Then 1 Else 0 End EhNFe,
  CP.apelido ContadorE, CP.apelido ContadorS, 0 Seriee, 0 Series, CP.TituloTP TituloTp
@@ -167,6 +168,14 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr Inner Join Etiqueta E On E.EtiquetaNr = @EtiquetaNr
  Where IT.Serie = @Serie And IT.PedidoNr = Cast(Replace(''@PedidoNr'', '','', ''.'') As decimal(12, 2))', N'Serie,PedidoNr'),
 (N'FATVendas', N'danfes', N'Modelos de DANFE', N'Select 0 ImpressaoDANFE, N''Retrato'' DANFE Union All Select 1, N''Paisagem''', N'PVendaNr'),
+(N'FATVendas', N'carteiras', N'Contas da empresa que emitem os boletos', N'Select BC.BancoContaNr CarteiraNr, BC.BancoNr BancoNrb, BC.ContaBancaria ContaBancariab From BancoConta BC
+ Where BC.PVendaNr = @PVendaNr And (@CarteiraNr Is Null Or BC.BancoContaNr = @CarteiraNr) Order By BC.BancoNr, BC.ContaBancaria', N'PVendaNr,CarteiraNr'),
+(N'FATVendas', N'conta', N'Conta dos boletos e seus dados de cobrança', N'Select BC.BancoContaNr BancoContaNrb, IsNull(BC.BOFormaPagtoNr,-1) BOFormaPagtoNr, Right(Concat(''000'', BC.BancoNr),3) [Banco.Numero], BC.ContaBancaria [Conta.Conta], BC.Cedente [Cedente.Nome], BC.CNPJCedente [Cedente.CNPJCPF], BC.AgenciaNr [Cedente.Agencia], BC.AgenciaDV [Cedente.AgenciaDigito], BC.ContaBancaria [Cedente.Conta], BC.ContaDV [Cedente.ContaDigito], IsNull(BC.CodigoCedente, Concat(BC.AgenciaNr, BC.ContaBancaria)) [Cedente.CodigoCedente], BC.Convenio [Cedente.Convenio], BC.Carteira [Cedente.Carteira]
+ From BancoConta BC Where BC.BancoContaNr = @CarteiraNr', N'CarteiraNr'),
+(N'FATVendas', N'boleto', N'Parcelas e pagador dos boletos de um pedido (o código de segurança é o da mensagem da nota)', N'Select RT.ReceberNr, RT.Parcela, R.PVendaNr, IsNull(BC.BancoNr,0) BancoNr, IsNull(RT.NossoNum,0) NossoNumero, IsNull(RT.Complemento, N''Não receber após 30 dias do vencimento.'') Mensagem, (Cast(PV.ComprovanteNr As bigint) * PV.ColaboradorNr) % 99999999 + 65716931 nCodigoSeg, Concat(T.TituloAP, '' '', RT.TituloNr) [Titulo.NumeroDocumento], RT.Emissao [Titulo.DataDocumento], RT.Vencimento [Titulo.Vencimento], RT.Valor+IsNull(RT.OutrosAcrescimos,0)-IsNull(RT.Abatimento,0) [Titulo.ValorDocumento], Round(RT.Valor*IsNull(RT.JuroDia,0)/100,2) [Titulo.ValorMoraJuros], N''Pagável em qualquer banco até o vencimento'' [Titulo.LocalPagamento], C.Colaborador [Sacado.Nome], C.CNPJCPF [Sacado.CNPJCPF], C.EMailC [Sacado.Email], C.Numeroc [Sacado.Numero]
+ From PedidoVenda PV Inner Join Receber R On R.PedidoSerie = PV.Serie And R.PedidoNr = PV.PedidoNr Inner Join RCTitulos RT On RT.ReceberNr = R.ReceberNr Left Join BancoConta BC On BC.BancoContaNr = RT.BancoContaNr
+ Left Join Titulos T On T.TituloTP = RT.TituloTP Left Join Colaborador C On C.ColaboradorNr = R.ColaboradorNr
+ Where PV.Serie = @Serie And PV.PedidoNr = @PedidoNr Order By RT.ReceberNr, RT.Parcela', N'Serie,PedidoNr'),
 (N'DevCompra', N'GetDocs', N'Documentos referenciados do pedido', N'Select DocChave refNFe, DocModelo mod, DocSerie serie, DocNumero nNF From PedidoDocRef
  Where PVendaNr = @PVendaNr And Serie = @Serie And PedidoNr = @PedidoNr And MovimentoNr = @MovimentoNr Order By DocumentoNr', N'PVendaNr,Serie,PedidoNr,MovimentoNr')
 GO
