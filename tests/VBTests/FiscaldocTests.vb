@@ -185,11 +185,59 @@ Public Class FiscaldocTests
                 Assert.Empty(Escolhe(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdDanfe")), 0))
                 Assert.True({p1, p2}.All(Function(nr) Directory.GetFiles(c.Pasta, ChaveDe(nr) & "-nfe.pdf", SearchOption.AllDirectories).Length = 1))
                 Assert.Equal({"2 E-Mail(s) enviado(s)."}, Mensagens(Sub() Chama(f, "EDANFE", f.Controls("cmdEmail"))))
+                ' Printed again after the mail, the DANFE is written anew.
+                Assert.Empty(Escolhe(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdDanfe")), 0))
+                Assert.True({p1, p2}.All(Function(nr) New FileInfo(Directory.GetFiles(c.Pasta, ChaveDe(nr) & "-nfe.pdf", SearchOption.AllDirectories).Single).Length > 0))
             End Using
             Dim mails = Directory.GetFiles(caixa).Except(antes).Select(Function(m) File.ReadAllText(m)).ToList
             For Each nr In {p1, p2}
                 Assert.Contains(mails, Function(m) m.Contains("To: compras@cliente.example") AndAlso m.Contains(ChaveDe(nr) & "-nfe.xml") AndAlso m.Contains(ChaveDe(nr) & "-nfe.pdf"))
             Next
+        End Using
+    End Sub
+
+    ''' <summary>FATVendas: Alterar saves the transport of the selected order; once the two orders (paid by
+    ''' boleto) are invoiced, their boletos are printed from the company's account picked as the wallet:
+    ''' each installment takes its nosso número from the account's counter.</summary>
+    <Fact>
+    Sub FATVendasAlteraOTransporteEImprimeOsBoletosDosPedidosFaturados()
+        Assert.True(Login("admin", "admin"))
+        Dim pasta4000 = Consulta("Select Personalizacao From Personal Where PersonalNr=4000 And PVendaNr=0"), conta = 0
+        Using c As New Cenario
+            Try
+                Consulta("Update FormaPagto Set FormaPagto='Boleto' Where FormaPagtoNr=@p0", c.FormaPagtoNr)
+                Consulta("If Not Exists(Select 1 From Banco Where BancoNr=341) Insert Into Banco (BancoNr, Banco) Values (341, 'Banco Itaú')")
+                conta = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Cedente, CNPJCedente, Carteira, NossoNumA, BOFormaPagtoNr, Saldo, Vinculado, Emitidos, Credito)
+                    Values (341, 1, '1234', @p0, '0', 'Empresa Modelo Ltda', '12345678000195', '109', 100, @p1, 0, 0, 0, 0); Select SCOPE_IDENTITY()", c.Tag, c.FormaPagtoNr))
+                Directory.CreateDirectory(Path.Combine(c.Pasta, "Boletos", "CNABREM"))
+                Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000 And PVendaNr=0", Path.Combine(c.Pasta, "Boletos"))
+                Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 50D))
+                Dim p2 = c.Pedido(c.ClienteYB, (c.Produtos(1), 1, 80D))
+                Consulta("Update PedidoVenda Set Transporte=0 Where Serie=9 And PedidoNr In (@p0, @p1)", p1, p2)
+                Using f = AbreFaturamento()
+                    Assert.Empty(Adiciona(f, p1))
+                    Assert.Empty(Adiciona(f, p2))
+                    Dim g = CType(f.Controls("dgdados"), DataGridView)
+                    g.CurrentCell = g.Rows(0).Cells("PedidoNr")
+                    g.Rows(0).Selected = True
+                    f.Controls("Volume").Text = "3"
+                    f.Controls("Especie").Text = "Caixa"
+                    Assert.Empty(Mensagens(Sub() Chama(f, "EditarClick", f.Controls("cmdEditar"))))
+                    Assert.Equal("3 Caixa", Consulta("Select Concat(Cast(Volume As int), ' ', Especie) From PedidoVenda Where Serie=9 And PedidoNr=@p0", p1))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "FaturaClick", f.Controls("cmdFaturar"))))
+                    f.Controls("CarteiraNr").Text = conta.ToString
+                    Assert.Empty(Escolhe(Sub() OForm.Funcs.VDActiveControl(f.Controls("CarteiraNr")), 0))
+                    Assert.Equal("341", f.Controls("BancoNrb").Text)
+                    Assert.Equal({"Confirma impressão do(s) boleto(s)?"}, Mensagens(Sub() Chama(f, "BoletoClick", f.Controls("cmdBoleto")), DialogResult.Yes))
+                End Using
+                Assert.Equal("4 101 104", Consulta("Select Concat(Count(*), ' ', Min(T.NossoNum), ' ', Max(T.NossoNum)) From RCTitulos T Inner Join Receber R On R.ReceberNr=T.ReceberNr
+                    Where R.PedidoSerie='9' And R.PedidoNr In (@p0, @p1) And T.BancoContaNr=@p2", p1, p2, conta))
+                Assert.True(New FileInfo(Path.Combine(c.Pasta, "Boletos", "boletos.pdf")).Length > 0)
+            Finally
+                Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000 And PVendaNr=0", pasta4000)
+                Consulta("Update RCTitulos Set BancoContaNr=Null Where BancoContaNr=@p0; Delete From BancoConta Where BancoContaNr=@p0", conta)
+            End Try
         End Using
     End Sub
 
@@ -209,6 +257,11 @@ Public Class FiscaldocTests
         Campo(g, "PVendaNr", "1")
         Assert.Empty(Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdPesquisar", True)(0))))
         Return g
+    End Function
+
+    ''' <summary>The control seen at the middle of c: the topmost visible child of its parent there.</summary>
+    Private Function NoTopo(c As Control) As Control
+        Return c.Parent.GetChildAtPoint(New Drawing.Point(c.Left + c.Width \ 2, c.Top + c.Height \ 2), GetChildAtPointSkip.Invisible)
     End Function
 
     ''' <summary>Makes the order's document the current and only selected row of the search.</summary>
@@ -233,6 +286,7 @@ Public Class FiscaldocTests
                 Dim cancela = g.Controls.Find("NFeCancelar", True)(0)
                 Assert.Empty(Mensagens(Sub() Chama(g, "ICancelar", g.Controls.Find("Cancelar", True)(0))))
                 Assert.True(cancela.Visible)
+                Assert.Same(cancela, NoTopo(cancela))
                 cancela.Controls("Motivo").Text = "Cliente desistiu da compra"
                 Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCancelar", cancela.Controls("OKCancelar"))))
                 Assert.Equal(101, CInt(Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=9 And PedidoNr=@p0", p1)))
@@ -240,6 +294,7 @@ Public Class FiscaldocTests
                 Dim r2 = Seleciona(g, p2)
                 Dim carta = g.Controls.Find("CartaCorrecao", True)(0)
                 Assert.Empty(Mensagens(Sub() Chama(g, "ICCe", g.Controls.Find("CCe", True)(0))))
+                Assert.Same(carta, NoTopo(carta))
                 Assert.Equal("1", carta.Controls("Sequencia").Text)
                 carta.Controls("Justifica").Text = "Corrige o endereço de entrega"
                 Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCCe", carta.Controls("OKCCe"))))
@@ -255,6 +310,8 @@ Public Class FiscaldocTests
                 ' The authority's answer for the cancelled key.
                 Seleciona(g, p1)
                 Assert.Equal({"Pedido atualizado com o Status Cancelado"}, Mensagens(Sub() Chama(g, "ConsultaSefaz", g.Controls.Find("Consulta", True)(0))))
+                ' The search's report: its documents.
+                Assert.Equal({CType(g.Controls.Find("FGrade", True)(0), DataGridView).Rows.Count}, Relatorio(Sub() Chama(g, "ShowReport", g.Controls.Find("cmdReport", True)(0))))
             End Using
         End Using
     End Sub
