@@ -747,10 +747,13 @@ Public Class Endereco
                     Controls("Altura").Text = RetCorreio.[return].complemento2
                 End If
                 ' The lookup button is disabled and CodLog cleared, so saving goes through the
-                ' upsert by municipality and street.
+                ' upsert by municipality and street. The field the cursor leaves (CEP or UF) is
+                ' not validated again, which would clear what was filled after it.
                 Controls("CEPCorreio").Enabled = False
                 Controls("CodLog").Text = ""
+                Dim Ctrl As Control = CheckExitForm()
                 Controls("Endereco").Focus()
+                If Ctrl IsNot Nothing Then RestoreTextValidating(Ctrl)
             Else
                 ' A null answer clears CEP and CodLog without a message.
                 Controls("CEP").Text = ""

@@ -61,26 +61,37 @@ Public Class IntegracoesTests
                End Sub
     End Function
 
+    ''' <summary>Types the CEP and clicks Correios (the button's own click) with the cursor still in the CEP, as the user does; the messages shown.</summary>
+    Private Shared Function Correios(f As Form, cep As String) As List(Of String)
+        f.Controls("CEP").Focus()
+        f.Controls("CEP").Text = cep
+        Return Mensagens(Sub()
+                             Chama(f.Controls("CEPCorreio"), "OnClick", EventArgs.Empty)
+                             Application.DoEvents()
+                         End Sub)
+    End Function
+
     <Fact>
     Sub EnderecoPreencheDoCEPDosCorreiosERecusaCEPDesconhecido()
-        Dim limpa = Municipio("SC", "Florianópolis")
+        Dim limpa = {Municipio("SC", "Florianópolis"), Municipio("SP", "São Paulo")}
         Try
             Using f = Abre(Of AGE.Endereco)()
-                Assert.True(Digita(f, "Pais", "Brasil"))
-                Assert.True(Digita(f, "CEP", "88010001"))
-                Assert.Empty(Mensagens(Sub() Chama(f, "GetCEPCorreio", f.Controls("CEPCorreio"))))
-                Assert.Equal({"SC", "Florianópolis", "Rua", "Felipe Schmidt", "Centro", "- até 357/358"},
-                             {"UF", "Municipio", "Logradouro", "Endereco", "Bairro", "Altura"}.Select(Function(c) f.Controls(c).Text))
-                Assert.False(f.Controls("CEPCorreio").Enabled)
+                For Each e In {("88010001", {"SC", "Florianópolis", "Rua", "Felipe Schmidt", "Centro", "- até 357/358"}),
+                               ("01310100", {"SP", "São Paulo", "Avenida", "Paulista", "Bela Vista", "- de 612 a 1510 - lado par"})}
+                    Chama(f, "CancelInput", True)
+                    Assert.True(Digita(f, "Pais", "Brasil"))
+                    Assert.Empty(Correios(f, e.Item1))
+                    Assert.Equal(e.Item2, {"UF", "Municipio", "Logradouro", "Endereco", "Bairro", "Altura"}.Select(Function(c) f.Controls(c).Text))
+                    Assert.False(f.Controls("CEPCorreio").Enabled)
+                Next
 
                 Chama(f, "CancelInput", True)
                 Assert.True(Digita(f, "Pais", "Brasil"))
-                Assert.True(Digita(f, "CEP", "88010999"))
-                Assert.Equal({"Não foi possível localizar CEP."}, Mensagens(Sub() Chama(f, "GetCEPCorreio", f.Controls("CEPCorreio"))))
+                Assert.Equal({"Não foi possível localizar CEP."}, Correios(f, "88010999"))
                 Assert.Equal("", f.Controls("CEP").Text)
             End Using
         Finally
-            limpa()
+            For Each l In limpa : l() : Next
         End Try
     End Sub
 
