@@ -334,7 +334,16 @@ Public Class IntegracoesTests
         Dim prod = Consulta("Insert Into Produto (Codigo, Produto, UNCom) Values (@p0, 'Parafuso', 'UN'); Select SCOPE_IDENTITY()", codigo)
         Dim idProd = New Random().Next(100000, 999999), idCliente = idProd + 1, idTabela = idProd + 2
         Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, PrecoVenda, IDWWW) Values (1, @p0, 10, @p1)", prod, idProd.ToString)
-        Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa) Values (@p0, N'Jurídica'); Select SCOPE_IDENTITY()", cliente)
+        ' The customer at the company's address, the operation's events, its CFOP rule and the ICMS in the state, which Pedido de Venda needs for the orders.
+        Dim mun = Consulta("Insert Into Municipio (Pais, UF, Municipio) Values (N'Brasil', 'XM', @p0); Select SCOPE_IDENTITY()", cliente)
+        Dim codLog = Consulta("Insert Into Endereco (CEP, Endereco, MunicipioNr) Values (1000000, 'Rua', @p0); Select SCOPE_IDENTITY()", mun)
+        Dim codLogEmpresa = Consulta("Select CodLogc From PVenda Where PVendaNr=1")
+        Consulta("Update PVenda Set CodLogc=@p0 Where PVendaNr=1; Insert Into OperacaoEvento (PVendaNr, MovimentoNr, OperacaoNr, UsoNr) Values (1, 1, 1, @p1)
+                  Insert Into CFOP (MovimentoNr, CRTRNr, CRTANr, OperacaoNr, UsoNr, DestinoNr, FabricadoPor, Grupo, Codigo) Values (1, -1, -1, 1, @p1, 1, -1, 5, '102')
+                  Delete From ICMSUF Where UFR='XM'; Insert Into ICMSUF (UFR, UFA, AICMSC, AICMSN) Values ('XM', 'XM', 18, 18)", codLog, uso)
+        Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa, CodLogc) Values (@p0, N'Jurídica', @p1); Select SCOPE_IDENTITY()", cliente, codLog)
+        Dim forma = Consulta("Insert Into FormaPagto (FormaPagto) Values (@p0); Select SCOPE_IDENTITY()", Unico("Boleto "))
+        If Consulta("Select Count(*) From PlanoPagto Where Plano='30'") = 0 Then Consulta("Insert Into PlanoPagto (Plano, Descricao) Values ('30', N'30 dias')")
         Dim tabela = Consulta("Insert Into TabelaPreco (Tabela, IDWWW) Values (@p0, @p1); Select SCOPE_IDENTITY()", Unico("Tabela "), idTabela.ToString)
         Consulta("Insert Into Cliente (ColaboradorNr, IDWWW, TabelaPrecoNr) Values (@p0, @p1, @p2)", colab, idCliente.ToString, tabela)
         Dim pedido = "{""id"": @id, ""cliente_id"": " & idCliente & ", ""cliente_razao_social"": """ & cliente & """, ""criador_id"": null, ""data_emissao"": ""2026-01-10"", ""total"": 19.0, ""observacoes"": ""Entregar pela manhã""," &
@@ -374,13 +383,29 @@ Public Class IntegracoesTests
                                        End Sub))
                 Assert.Equal(2, CInt(Consulta("Select Count(*) From PedidoVenda Where IDWWW In (@p0, @p1)", ids(0), ids(1))))
             End Using
+            ' Each imported order opens in Pedido de Venda, its item as one typed there (packaging of the product's unit,
+            ' factor 1, quantity and price per package, the discount from the prices), and is saved with the payment and
+            ' freight the user gives it.
+            For Each id In ids
+                Dim pv = "Select {0} From PedidoVenda Where IDWWW=@p0"
+                Using p As New AGE.PedidoVenda
+                    p.Show(MainWindow())
+                    Assert.True(Digita(p, "Serie", Consulta(String.Format(pv, "Serie"), id).ToString))
+                    Assert.Empty(Mensagens(Sub() Digita(p, "PedidoNr", Consulta(String.Format(pv, "PedidoNr"), id).ToString)))
+                    Assert.Equal(codigo, CType(p.Controls("dgdados"), DataGridView)("Codigo", 1).Value)
+                    For Each c In {("Plano", "30"), ("FormaPagtoNr", forma.ToString), ("Transporte", "9")} : Assert.True(Digita(p, c.Item1, c.Item2)) : Next
+                    Assert.Empty(Mensagens(Sub() Chama(p, "UPDateForm", True)))
+                End Using
+                Assert.Equal("UN 1.000000 2.000 9.5000 5.00", Consulta("Select Concat(I.Embalagem, ' ', I.EmbFator, ' ', I.QtdeEmb, ' ', I.PrecoEmb, ' ', I.ADesconto) From PedidoVItem I Inner Join PedidoVenda P On P.Serie=I.Serie And P.PedidoNr=I.PedidoNr Where P.IDWWW=@p0", id))
+            Next
         Finally
             For Each id In ids
                 File.Delete(Path.Combine(PastaMercos, "pedidos", id & ".json"))
                 Consulta("Delete I From PedidoVItem I Inner Join PedidoVenda P On P.Serie=I.Serie And P.PedidoNr=I.PedidoNr Where P.IDWWW=@p0; Delete From PedidoVenda Where IDWWW=@p0", id)
             Next
             Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0; Delete From Cliente Where ColaboradorNr=@p1; Delete From Colaborador Where ColaboradorNr=@p1", prod, colab)
-            Consulta("Delete From TabelaPreco Where TabelaPrecoNr=@p0; Delete From CFOPUso Where UsoNr=@p1; Delete From IndPres Where TransacaoNr=@p2", tabela, uso, transacao)
+            Consulta("Delete From TabelaPreco Where TabelaPrecoNr=@p0; Delete From CFOP Where UsoNr=@p1; Delete From OperacaoEvento Where UsoNr=@p1; Delete From CFOPUso Where UsoNr=@p1; Delete From IndPres Where TransacaoNr=@p2; Delete From FormaPagto Where FormaPagtoNr=@p3", tabela, uso, transacao, forma)
+            Consulta("Update PVenda Set CodLogc=@p0 Where PVendaNr=1; Delete From ICMSUF Where UFR='XM'; Delete From Endereco Where CodLog=@p1; Delete From Municipio Where MunicipioNr=@p2", codLogEmpresa, codLog, mun)
             limpa()
         End Try
     End Sub

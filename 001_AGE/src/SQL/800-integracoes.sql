@@ -26,7 +26,8 @@ GO
 
 -- Integração Mercos (IntMercos): the company with its Mercos app, the operation and use given to the
 -- imported orders, the export views (FormQuery numbers 1-4, JSONParam naming their grid layout) and
--- the look-ups that turn a Mercos order's ids into AGE's (Pedido, PedidoItem).
+-- the look-ups that turn a Mercos order's ids into AGE's (Pedido, in the portfolio (-1) with the customer's discount;
+-- PedidoItem, with the packaging, quantity, price and discount an item typed in Pedido de Venda has).
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONParam) VALUES
 (N'IntMercos', N'Empresa', N'Empresa e sua aplicação Mercos', N'Select PV.PVendaNr, PV.PVenda, IsNull(WA.CToken, '''') CToken, IsNull(WA.AToken, '''') AToken, IsNull(IP.IndPres, 0) IndPres,
  IsNull(WA.TransacaoNr, 0) TransacaoNr, IsNull(WA.Integrado, ''0'') Integrado, IsNull(WA.URL, '''') URL, IsNull(WA.dtCliente, Cast(''2000-01-01'' As datetime)) dtCliente
@@ -56,10 +57,12 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONPara
  From ProdutoEmpresa PE Inner Join Produto P On P.ProdutoNr = PE.ProdutoNr Where PE.PVendaNr = @PVendaNr And Not PE.IDWWW Is Null Order By P.Codigo', N'PVendaNr',
  N'{"layout":"GRMEImagens","header":"Exportar Imagens - [PVenda]","fixedcol":"codigo","rowtotal":1,"colresize":"nome"}'),
 (N'IntMercos', N'Pedido', N'Cliente e vendedor do pedido Mercos', N'Select 1 MovimentoNr, CL.ColaboradorNr cliente_id,
- (Select Min(ColaboradorNr) From Colaborador Where EqIDWWW = @criador_id And EhEquipe = 1) criador_id
+ (Select Min(ColaboradorNr) From Colaborador Where EqIDWWW = @criador_id And EhEquipe = 1) criador_id, -1 ComprovanteStatus, Cast(IsNull(CL.DescontoNC, 0) As decimal(9, 2)) DescontoNC
  From Cliente CL Where CL.IDWWW = @cliente_id', N'cliente_id,criador_id,PVendaNr', NULL),
-(N'IntMercos', N'PedidoItem', N'Produto do item do pedido Mercos e a tabela de preço do cliente', N'Select PE.ProdutoNr produto_id, (Select TabelaPrecoNr From Cliente Where ColaboradorNr = @cliente_id) tabela_preco_id
- From (Select 1 Um) U Left Join ProdutoEmpresa PE On PE.PVendaNr = @PVendaNr And PE.IDWWW = @produto_id', N'produto_id,cliente_id,PVendaNr', NULL)
+(N'IntMercos', N'PedidoItem', N'Produto do item do pedido Mercos e a tabela de preço do cliente', N'Select PE.ProdutoNr produto_id, (Select TabelaPrecoNr From Cliente Where ColaboradorNr = @cliente_id) tabela_preco_id,
+ IsNull(PD.Embalagem, IsNull(PD.UNCom, PD.UReduzida)) Embalagem, Cast(1 As decimal(18, 6)) EmbFator, Cast(@quantidade As decimal(18, 3)) QtdeEmb, Cast(@preco_liquido As decimal(18, 4)) PrecoEmb,
+ Cast(Case When @preco_liquido < @preco_bruto Then Round(100 - @preco_liquido / @preco_bruto * 100, 2) Else 0 End As decimal(9, 2)) ADesconto
+ From (Select 1 Um) U Left Join ProdutoEmpresa PE On PE.PVendaNr = @PVendaNr And PE.IDWWW = @produto_id Left Join Produto PD On PD.ProdutoNr = PE.ProdutoNr', N'produto_id,cliente_id,PVendaNr,quantidade,preco_bruto,preco_liquido', NULL)
 GO
 -- The folder of the products' images (<código>.jpg, .gif or .png) under the program folder.
 INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo)
