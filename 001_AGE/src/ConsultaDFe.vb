@@ -760,6 +760,8 @@ Lote,Data,Hora,Cadastrado,UserCad) Values(@PVendaNr,@ComprovanteTP,@ComprovanteS
             Using Com As New SqlClient.SqlCommand With {.Connection = SQLConnect}
                 For Each Drv As DataGridViewRow In CType(FGrade, DataGridView).SelectedRows
                     Evento.chNFe = Drv.Cells("ComprovanteChave").FormattedValue
+                    ' Only this note's event is sent; the list keeps those already sent otherwise.
+                    ACNFe.LimparListaEventos()
                     ACNFe.CarregarEvento(Evento)
                     Dim Resposta As EventoResposta = ACNFe.EnviarEvento(1)
                     Select Case Resposta.CStat

@@ -287,12 +287,12 @@ Public Class FiscaldocTests
     End Sub
 
     <Fact>
-    Sub ConsultaDFeBaixaANotaEmitidaParaAEmpresaManifestaEImprime()
+    Sub ConsultaDFeBaixaAsNotasEmitidasParaAEmpresaManifestaCadaUmaEImprime()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
-            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 15D))
-            Fatura(p1)
-            Dim ch = ChaveDe(p1)
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 15D)), p2 = c.Pedido(c.ClienteYA, (c.Produtos(1), 1, 20D))
+            Fatura(p1, p2)
+            Dim chaves = {ChaveDe(p1), ChaveDe(p2)}
             ' The customer's company reads what the authority holds for its CNPJ, from NSU 0.
             Consulta("Update PVenda Set CNPJCPF=(Select CNPJCPF From Colaborador Where ColaboradorNr=@p0) Where PVendaNr=1", c.ClienteYA)
             Dim nsu = Consulta("Select Contador From Contadores Where PVendaNr=1 And Doc='NSU'"), pasta = Environment.CurrentDirectory
@@ -303,21 +303,26 @@ Public Class FiscaldocTests
                     f.Controls("NSU").Text = "0"
                     Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", f.Controls("cmdPesquisar"))))
                     Dim g = CType(f.Controls("dgDados"), DataGridView)
-                    Assert.Equal(ch, g.Rows.Cast(Of DataGridViewRow).Single.Cells("ComprovanteChave").Value)
-                    Assert.Equal(30D, CDec(Consulta("Select ValorNF From NFEntrada Where PVendaNr=1 And ComprovanteChave=@p0", ch)))
-                    g.CurrentCell = g.Rows(0).Cells("ComprovanteNr") : g.Rows(0).Selected = True
-                    Campo(f, "EventoNr", "2")
-                    Assert.Equal("Ciência da Emissão", f.Controls("Evento").Text)
-                    Assert.Empty(Mensagens(Sub() Chama(f, "Manifestar", f.Controls("cmdManifestar"))))
-                    Assert.Equal("2 135", Consulta("Select Concat(Manifesto, ' ', Status) From NFEntrada Where ComprovanteChave=@p0", ch))
+                    Assert.Equal(chaves.OrderBy(Function(x) x), g.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("ComprovanteChave").Value.ToString).OrderBy(Function(x) x))
+                    Assert.Equal(30D, CDec(Consulta("Select ValorNF From NFEntrada Where PVendaNr=1 And ComprovanteChave=@p0", chaves(0))))
+                    ' Each note manifested on its own, one after the other in the same session.
+                    For Each ch In chaves
+                        Dim r = g.Rows.Cast(Of DataGridViewRow).Single(Function(x) x.Cells("ComprovanteChave").Value.ToString = ch)
+                        g.ClearSelection()
+                        g.CurrentCell = r.Cells("ComprovanteNr") : r.Selected = True
+                        Campo(f, "EventoNr", "2")
+                        Assert.Equal("Ciência da Emissão", f.Controls("Evento").Text)
+                        Assert.Empty(Mensagens(Sub() Chama(f, "Manifestar", f.Controls("cmdManifestar"))))
+                        Assert.Equal("2 135", Consulta("Select Concat(Manifesto, ' ', Status) From NFEntrada Where ComprovanteChave=@p0", ch))
+                    Next
                     Assert.Equal({"1, DANFE(s) baixado(s)"}, Mensagens(Sub() Chama(f, "Downxml", f.Controls("cmdXML"))))
-                    Assert.Single(Directory.GetFiles(Path.Combine(c.Pasta, "Entrada", "XML", "1"), ch & "-NFe.xml", SearchOption.AllDirectories))
+                    Assert.Single(Directory.GetFiles(Path.Combine(c.Pasta, "Entrada", "XML", "1"), chaves(1) & "-NFe.xml", SearchOption.AllDirectories))
                     Assert.Empty(Mensagens(Sub() Chama(f, "ShowDANFE", f.Controls("cmdDANFE"))))
-                    Assert.Single(Directory.GetFiles(c.Pasta, ch & "-nfe.pdf", SearchOption.AllDirectories))
+                    Assert.Single(Directory.GetFiles(c.Pasta, chaves(1) & "-nfe.pdf", SearchOption.AllDirectories))
                 End Using
             Finally
                 Environment.CurrentDirectory = pasta
-                Consulta("Delete From NFEntrada Where ComprovanteChave=@p0; Update Contadores Set Contador=@p1 Where PVendaNr=1 And Doc='NSU'", ch, nsu)
+                Consulta("Delete From NFEntrada Where ComprovanteChave In (@p0, @p1); Update Contadores Set Contador=@p2 Where PVendaNr=1 And Doc='NSU'", chaves(0), chaves(1), nsu)
             End Try
         End Using
     End Sub
