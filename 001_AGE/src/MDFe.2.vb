@@ -171,7 +171,7 @@ Partial Public Class MDFe
             For Each dr As DataRow In dtGrade.Rows
                 For Each dc As DataColumn In dtGrade.Columns
                     Dim XEI As XElement = XElement.Parse(FG.Columns(dc.ColumnName).HeaderCell.Tag)
-                    FG.Rows(i).Cells(dc.ColumnName).Value = Aplicacao.FormataDados(dr(dc.Ordinal), XEI.@formato, XEI.@vbtype, 0)
+                    FG.Rows(i).Cells(dc.ColumnName).Value = Aplicacao.FormataDados(dr(dc.Ordinal).ToString, XEI.@formato, XEI.@vbtype, 0)
                 Next
                 i += 1
             Next

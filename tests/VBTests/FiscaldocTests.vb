@@ -138,6 +138,16 @@ Public Class FiscaldocTests
         End Using
     End Function
 
+    ''' <summary>Types the text key by key: each key goes through the box's KeyPress handlers and, unless they refuse it, into the box.</summary>
+    Private Sub Teclas(t As TextBox, texto As String)
+        t.Focus()
+        For Each ch In texto
+            Dim e As New KeyPressEventArgs(ch)
+            Chama(t, "OnKeyPress", e)
+            If Not e.Handled Then t.SelectedText = ch
+        Next
+    End Sub
+
     ''' <summary>FATVendas with the NF-e document, the company and today's dates typed.</summary>
     Private Function AbreFaturamento() As Form
         Dim f As New AGE.FATVendas
@@ -481,7 +491,7 @@ Public Class FiscaldocTests
     End Sub
 
     <Fact>
-    Sub MDFeTransmiteEEncerraManifestoComUmaNFeERecusaSemCondutor()
+    Sub MDFeTransmiteEncerraEReabreManifestoComUmaNFeERecusaSemCondutor()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
             Dim p = c.Pedido(c.ClienteYB, (c.Produtos(0), 2, 100D))
@@ -506,14 +516,19 @@ Public Class FiscaldocTests
                     condutores.Controls("Condutor").Text = "Motorista " & c.Tag
                     condutores.Controls("CPF").Text = "12345678909"
                     Chama(f, "InsControlsGrid", condutores.Controls("addfgCondutores"))
-                    ' Its seal and cargo insurance.
-                    Dim lacres = f.Controls("dklacres"), seguros = f.Controls("dkSeguros")
+                    ' Its seal, cargo insurance without averbação (optional) and a toll voucher, its value typed.
+                    Dim lacres = f.Controls("dklacres"), seguros = f.Controls("dkSeguros"), pedagios = f.Controls("dkPedagios")
                     lacres.Controls("Lacre").Text = "L" & c.Tag
                     Chama(f, "InsControlsGrid", lacres.Controls("addfgLacres"))
-                    For Each v In {("CNPJCPFResp", c.CNPJ), ("xSeg", "Seguradora " & c.Tag), ("CNPJSeg", "11222333000181"), ("nApol", "AP" & c.Tag), ("nAver", "AV" & c.Tag)}
+                    For Each v In {("CNPJCPFResp", c.CNPJ), ("xSeg", "Seguradora " & c.Tag), ("CNPJSeg", "11222333000181"), ("nApol", "AP" & c.Tag)}
                         seguros.Controls(v.Item1).Text = v.Item2
                     Next
                     Chama(f, "InsControlsGrid", seguros.Controls("addfgSeguros"))
+                    For Each v In {("CNPJForn", "11222333000181"), ("CNPJCPFPg", c.CNPJ), ("nCompra", "VP" & c.Tag)}
+                        pedagios.Controls(v.Item1).Text = v.Item2
+                    Next
+                    Teclas(pedagios.Controls("vValePed"), "35,50")
+                    Chama(f, "InsControlsGrid", pedagios.Controls("addfgPedagios"))
                     Dim msgs = Mensagens(transmite)
                     Assert.True(msgs.Count = 1 AndAlso msgs(0).StartsWith("100 -"), String.Join("|", msgs))
                     mdfe = f.Controls("MDFeNr").Text
@@ -537,9 +552,20 @@ Public Class FiscaldocTests
                     Mensagens(Sub() Assert.True(Chama(f, "FinalizaViagem", fim.Controls("cmdEncerrar"))))
                     Assert.Equal("132 9600001", Consulta("Select Concat(Status, ' ', cMunFimViagem) From MDFe Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe))
                     Assert.Equal(1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
+                    f.Close()
+                End Using
+                Assert.Equal(35.5D, CDec(Consulta("Select vValePed From MDFeValePedagio Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe)))
+                ' Reopened by its number, with the insurance and the voucher as saved, and closed.
+                Using f As New AGE.MDFe
+                    Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                    Assert.Empty(Campo(f, "PVendaNr", "1"))
+                    Assert.Empty(Campo(f, "MDFeNr", mdfe))
+                    Dim seguro = CType(f.Controls.Find("fgSeguros", True)(0), DataGridView).Rows(0), pedagio = CType(f.Controls.Find("fgPedagios", True)(0), DataGridView).Rows(0)
+                    Assert.Equal({"AP" & c.Tag, "", "35,50"}, {seguro.Cells("nApol").FormattedValue, seguro.Cells("nAver").FormattedValue, pedagio.Cells("vValePed").FormattedValue})
+                    f.Close()
                 End Using
             Finally
-                For Each t In {"MDFeCondutor", "MDFeLacres", "MDFeSeguro", "MDFeDocs", "MDFeEventos", "MDFeMunCarrega", "MDFeMunDescarga", "MDFeXML", "MDFeUnidTransp", "MDFeUnidCarga", "MDFe"}
+                For Each t In {"MDFeCondutor", "MDFeLacres", "MDFeSeguro", "MDFeValePedagio", "MDFeDocs", "MDFeEventos", "MDFeMunCarrega", "MDFeMunDescarga", "MDFeXML", "MDFeUnidTransp", "MDFeUnidCarga", "MDFe"}
                     Consulta("Delete From " & t & " Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", If(mdfe = "", -1, CDec(mdfe)))
                 Next
                 Consulta("Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", transp)
