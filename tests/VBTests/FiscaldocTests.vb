@@ -138,6 +138,16 @@ Public Class FiscaldocTests
         End Using
     End Function
 
+    ''' <summary>Types the text key by key: each key goes through the box's KeyPress handlers and, unless they refuse it, into the box.</summary>
+    Private Sub Teclas(t As TextBox, texto As String)
+        t.Focus()
+        For Each ch In texto
+            Dim e As New KeyPressEventArgs(ch)
+            Chama(t, "OnKeyPress", e)
+            If Not e.Handled Then t.SelectedText = ch
+        Next
+    End Sub
+
     ''' <summary>FATVendas with the NF-e document, the company and today's dates typed.</summary>
     Private Function AbreFaturamento() As Form
         Dim f As New AGE.FATVendas
@@ -344,12 +354,12 @@ Public Class FiscaldocTests
     End Sub
 
     <Fact>
-    Sub ConsultaDFeBaixaANotaEmitidaParaAEmpresaManifestaEImprime()
+    Sub ConsultaDFeBaixaAsNotasEmitidasParaAEmpresaManifestaCadaUmaEImprime()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
-            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 15D))
-            Fatura(p1)
-            Dim ch = ChaveDe(p1)
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 15D)), p2 = c.Pedido(c.ClienteYA, (c.Produtos(1), 1, 20D))
+            Fatura(p1, p2)
+            Dim chaves = {ChaveDe(p1), ChaveDe(p2)}
             ' The customer's company reads what the authority holds for its CNPJ, from NSU 0.
             Consulta("Update PVenda Set CNPJCPF=(Select CNPJCPF From Colaborador Where ColaboradorNr=@p0) Where PVendaNr=1", c.ClienteYA)
             Dim nsu = Consulta("Select Contador From Contadores Where PVendaNr=1 And Doc='NSU'"), pasta = Environment.CurrentDirectory
@@ -360,21 +370,26 @@ Public Class FiscaldocTests
                     f.Controls("NSU").Text = "0"
                     Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", f.Controls("cmdPesquisar"))))
                     Dim g = CType(f.Controls("dgDados"), DataGridView)
-                    Assert.Equal(ch, g.Rows.Cast(Of DataGridViewRow).Single.Cells("ComprovanteChave").Value)
-                    Assert.Equal(30D, CDec(Consulta("Select ValorNF From NFEntrada Where PVendaNr=1 And ComprovanteChave=@p0", ch)))
-                    g.CurrentCell = g.Rows(0).Cells("ComprovanteNr") : g.Rows(0).Selected = True
-                    Campo(f, "EventoNr", "2")
-                    Assert.Equal("Ciência da Emissão", f.Controls("Evento").Text)
-                    Assert.Empty(Mensagens(Sub() Chama(f, "Manifestar", f.Controls("cmdManifestar"))))
-                    Assert.Equal("2 135", Consulta("Select Concat(Manifesto, ' ', Status) From NFEntrada Where ComprovanteChave=@p0", ch))
+                    Assert.Equal(chaves.OrderBy(Function(x) x), g.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("ComprovanteChave").Value.ToString).OrderBy(Function(x) x))
+                    Assert.Equal(30D, CDec(Consulta("Select ValorNF From NFEntrada Where PVendaNr=1 And ComprovanteChave=@p0", chaves(0))))
+                    ' Each note manifested on its own, one after the other in the same session.
+                    For Each ch In chaves
+                        Dim r = g.Rows.Cast(Of DataGridViewRow).Single(Function(x) x.Cells("ComprovanteChave").Value.ToString = ch)
+                        g.ClearSelection()
+                        g.CurrentCell = r.Cells("ComprovanteNr") : r.Selected = True
+                        Campo(f, "EventoNr", "2")
+                        Assert.Equal("Ciência da Emissão", f.Controls("Evento").Text)
+                        Assert.Empty(Mensagens(Sub() Chama(f, "Manifestar", f.Controls("cmdManifestar"))))
+                        Assert.Equal("2 135", Consulta("Select Concat(Manifesto, ' ', Status) From NFEntrada Where ComprovanteChave=@p0", ch))
+                    Next
                     Assert.Equal({"1, DANFE(s) baixado(s)"}, Mensagens(Sub() Chama(f, "Downxml", f.Controls("cmdXML"))))
-                    Assert.Single(Directory.GetFiles(Path.Combine(c.Pasta, "Entrada", "XML", "1"), ch & "-NFe.xml", SearchOption.AllDirectories))
+                    Assert.Single(Directory.GetFiles(Path.Combine(c.Pasta, "Entrada", "XML", "1"), chaves(1) & "-NFe.xml", SearchOption.AllDirectories))
                     Assert.Empty(Mensagens(Sub() Chama(f, "ShowDANFE", f.Controls("cmdDANFE"))))
-                    Assert.Single(Directory.GetFiles(c.Pasta, ch & "-nfe.pdf", SearchOption.AllDirectories))
+                    Assert.Single(Directory.GetFiles(c.Pasta, chaves(1) & "-nfe.pdf", SearchOption.AllDirectories))
                 End Using
             Finally
                 Environment.CurrentDirectory = pasta
-                Consulta("Delete From NFEntrada Where ComprovanteChave=@p0; Update Contadores Set Contador=@p1 Where PVendaNr=1 And Doc='NSU'", ch, nsu)
+                Consulta("Delete From NFEntrada Where ComprovanteChave In (@p0, @p1); Update Contadores Set Contador=@p2 Where PVendaNr=1 And Doc='NSU'", chaves(0), chaves(1), nsu)
             End Try
         End Using
     End Sub
@@ -533,7 +548,7 @@ Public Class FiscaldocTests
     End Sub
 
     <Fact>
-    Sub MDFeTransmiteEEncerraManifestoComUmaNFeERecusaSemCondutor()
+    Sub MDFeTransmiteEncerraEReabreManifestoComUmaNFeERecusaSemCondutor()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
             Dim p = c.Pedido(c.ClienteYB, (c.Produtos(0), 2, 100D))
@@ -558,14 +573,19 @@ Public Class FiscaldocTests
                     condutores.Controls("Condutor").Text = "Motorista " & c.Tag
                     condutores.Controls("CPF").Text = "12345678909"
                     Chama(f, "InsControlsGrid", condutores.Controls("addfgCondutores"))
-                    ' Its seal and cargo insurance.
-                    Dim lacres = f.Controls("dklacres"), seguros = f.Controls("dkSeguros")
+                    ' Its seal, cargo insurance without averbação (optional) and a toll voucher, its value typed.
+                    Dim lacres = f.Controls("dklacres"), seguros = f.Controls("dkSeguros"), pedagios = f.Controls("dkPedagios")
                     lacres.Controls("Lacre").Text = "L" & c.Tag
                     Chama(f, "InsControlsGrid", lacres.Controls("addfgLacres"))
-                    For Each v In {("CNPJCPFResp", c.CNPJ), ("xSeg", "Seguradora " & c.Tag), ("CNPJSeg", "11222333000181"), ("nApol", "AP" & c.Tag), ("nAver", "AV" & c.Tag)}
+                    For Each v In {("CNPJCPFResp", c.CNPJ), ("xSeg", "Seguradora " & c.Tag), ("CNPJSeg", "11222333000181"), ("nApol", "AP" & c.Tag)}
                         seguros.Controls(v.Item1).Text = v.Item2
                     Next
                     Chama(f, "InsControlsGrid", seguros.Controls("addfgSeguros"))
+                    For Each v In {("CNPJForn", "11222333000181"), ("CNPJCPFPg", c.CNPJ), ("nCompra", "VP" & c.Tag)}
+                        pedagios.Controls(v.Item1).Text = v.Item2
+                    Next
+                    Teclas(pedagios.Controls("vValePed"), "35,50")
+                    Chama(f, "InsControlsGrid", pedagios.Controls("addfgPedagios"))
                     Dim msgs = Mensagens(transmite)
                     Assert.True(msgs.Count = 1 AndAlso msgs(0).StartsWith("100 -"), String.Join("|", msgs))
                     mdfe = f.Controls("MDFeNr").Text
@@ -589,9 +609,20 @@ Public Class FiscaldocTests
                     Mensagens(Sub() Assert.True(Chama(f, "FinalizaViagem", fim.Controls("cmdEncerrar"))))
                     Assert.Equal("132 9600001", Consulta("Select Concat(Status, ' ', cMunFimViagem) From MDFe Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe))
                     Assert.Equal(1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
+                    f.Close()
+                End Using
+                Assert.Equal(35.5D, CDec(Consulta("Select vValePed From MDFeValePedagio Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe)))
+                ' Reopened by its number, with the insurance and the voucher as saved, and closed.
+                Using f As New AGE.MDFe
+                    Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                    Assert.Empty(Campo(f, "PVendaNr", "1"))
+                    Assert.Empty(Campo(f, "MDFeNr", mdfe))
+                    Dim seguro = CType(f.Controls.Find("fgSeguros", True)(0), DataGridView).Rows(0), pedagio = CType(f.Controls.Find("fgPedagios", True)(0), DataGridView).Rows(0)
+                    Assert.Equal({"AP" & c.Tag, "", "35,50"}, {seguro.Cells("nApol").FormattedValue, seguro.Cells("nAver").FormattedValue, pedagio.Cells("vValePed").FormattedValue})
+                    f.Close()
                 End Using
             Finally
-                For Each t In {"MDFeCondutor", "MDFeLacres", "MDFeSeguro", "MDFeDocs", "MDFeEventos", "MDFeMunCarrega", "MDFeMunDescarga", "MDFeXML", "MDFeUnidTransp", "MDFeUnidCarga", "MDFe"}
+                For Each t In {"MDFeCondutor", "MDFeLacres", "MDFeSeguro", "MDFeValePedagio", "MDFeDocs", "MDFeEventos", "MDFeMunCarrega", "MDFeMunDescarga", "MDFeXML", "MDFeUnidTransp", "MDFeUnidCarga", "MDFe"}
                     Consulta("Delete From " & t & " Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", If(mdfe = "", -1, CDec(mdfe)))
                 Next
                 Consulta("Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", transp)
