@@ -42,7 +42,12 @@ Public Class UpdateTests
                                        u.Show()
                                    End Using
                                End Sub)
-        Dim age = Process.GetProcesses().FirstOrDefault(Function(p) File.Exists($"/proc/{p.Id}/cmdline") AndAlso File.ReadAllText($"/proc/{p.Id}/cmdline").Contains(Path.Combine(pasta, "AGE.exe")))
+        ' AGE started again (its command line is its own once the new process has run mono).
+        Dim age As Process = Nothing, ate = Now.AddSeconds(10)
+        Do While age Is Nothing AndAlso Now < ate
+            Threading.Thread.Sleep(100)
+            age = Process.GetProcesses().FirstOrDefault(Function(p) File.Exists($"/proc/{p.Id}/cmdline") AndAlso File.ReadAllText($"/proc/{p.Id}/cmdline").Contains(Path.Combine(pasta, "AGE.exe")))
+        Loop
         age?.Kill()
         Dim extraido = File.Exists(leiame)
         File.Delete(leiame)
