@@ -239,15 +239,14 @@ namespace MeGrid
         {
             base.OnCellContentClick(e);
             // Only checkbox columns whose header XML has a callout attribute reach the form. The
-            // pending edit is committed first, so the handler sees the new checked state.
+            // pending edit is ended first, so the handler sees the new checked state and a value
+            // it sets is shown (Mono's check box cell toggles in edit mode without marking the
+            // cell dirty, and its RefreshEdit throws while the cell is in edit mode).
             if (e.ColumnIndex >= 0 && e.RowIndex >= 0 && this.Columns[e.ColumnIndex] is DataGridViewCheckBoxColumn)
             {
                 var txmlCalback = XElement.Parse(Columns[e.ColumnIndex].HeaderCell.Tag.ToString());
                 if (txmlCalback.Attribute("callout") == null) return;
-                if (IsCurrentCellDirty)
-                {
-                    CommitEdit(DataGridViewDataErrorContexts.Commit);
-                }
+                EndEdit();
                 DataGridViewCheckBoxCell chk = (DataGridViewCheckBoxCell)this[e.ColumnIndex, e.RowIndex];
                 FindForm().GetType().InvokeMember(txmlCalback.Attribute("callout").Value, BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.IgnoreCase | BindingFlags.InvokeMethod, null, FindForm(), new object[] { chk, CurrentRow });
             }
@@ -409,6 +408,13 @@ namespace MeGrid
                 if (copyText != "") Clipboard.SetText(copyText);
                 return;
             }
+            else if (e.KeyData == Keys.Space && CurrentCell is DataGridViewCheckBoxCell)
+            {
+                // A check box is ticked when Space is released, as in .NET (OnKeyUp): Mono ticks it
+                // when Space is pressed, and the release then presses the default button of the
+                // confirmation that its callout shows.
+                return;
+            }
             else if (this.EditingControl == null)
             {
                 int ncol = this.CurrentCell.ColumnIndex;
@@ -439,6 +445,12 @@ namespace MeGrid
                 }
             }
             base.OnKeyDown(e);
+        }
+
+        protected override void OnKeyUp(KeyEventArgs e)
+        {
+            if (e.KeyData == Keys.Space && CurrentCell is DataGridViewCheckBoxCell) ProcessSpaceKey(e.KeyData);
+            base.OnKeyUp(e);
         }
 
         protected override void OnCellBeginEdit(DataGridViewCellCancelEventArgs e)
