@@ -251,6 +251,20 @@ namespace MeGrid
                 FindForm().GetType().InvokeMember(txmlCalback.Attribute("callout").Value, BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.IgnoreCase | BindingFlags.InvokeMethod, null, FindForm(), new object[] { chk, CurrentRow });
             }
         }
+        /// <summary>
+        /// A grid given columns again from none starts at its left edge, as in .NET: Mono keeps the
+        /// first column it had scrolled to (first_col_index) when the columns are cleared, and its
+        /// OnPaint then reads past the fewer columns that follow.
+        /// </summary>
+        protected override void OnColumnAdded(DataGridViewColumnEventArgs e)
+        {
+            if (Columns.Count == 1)
+            {
+                typeof(DataGridView).GetField("first_col_index", BindingFlags.NonPublic | BindingFlags.Instance)?.SetValue(this, 0);
+                HorizontalScrollBar.Value = 0;
+            }
+            base.OnColumnAdded(e);
+        }
         protected override void OnCellClick(DataGridViewCellEventArgs e)
         {
             
