@@ -167,16 +167,24 @@ namespace OForm
             return !(f.GetType().InvokeMember(name, Global.BindInvoke, null, f, args) is false);
         }
 
+        /// <summary>The field whose value is being validated or was refused (none once it is accepted).</summary>
+        static Control validating;
+
         /// <summary>
         /// Focus arrives: the text is shown without its format characters, kept in the "tag"
         /// attribute as the value to compare with on leaving, and the form's "callenter" method
-        /// runs.
+        /// runs. A field entered again because its value was refused (Mono enters it anew) keeps
+        /// the value it had, so the refused one is checked again.
         /// </summary>
         public static void TextEnter(object sender, EventArgs e)
         {
             Control tb = (Control)sender;
             tb.Text = KeyBoard.ClearValue(tb.Text, tb.Attribute("unformat"));
-            tb.SetAttribute("tag", tb.Text);
+            if (tb != validating)
+            {
+                tb.SetAttribute("tag", tb.Text);
+                validating = null;
+            }
             (tb as TextBox)?.SelectAll();
             CallForm(tb, tb.Attribute("callenter"), tb);
         }
@@ -189,7 +197,7 @@ namespace OForm
         /// </summary>
         public static void TextValidating(object sender, CancelEventArgs e)
         {
-            Control tb = (Control)sender;
+            Control tb = validating = (Control)sender;
             XElement xe = XElement.Parse(tb.Tag.ToString());
             string uf = (string)xe.Attribute("unformat") ?? "";
             tb.Text = tb.Text.Trim(' ', '\'');
@@ -217,6 +225,7 @@ namespace OForm
         /// </summary>
         public static void TextValidated(object sender, EventArgs e)
         {
+            validating = null;
             ((Control)sender).SetAttribute("tag", ((Control)sender).Text);
             CallForm((Control)sender, ((Control)sender).Attribute("calltrue"), sender);
             Global.KeyEnter = false;
