@@ -113,7 +113,9 @@ Public Class Produto
         SetUSer()
         TrueEmpresa(CType(Controls("PVendaNr"), TextBox))
         If tb IsNot Nothing Then RestoreTextValidating(CType(tb, TextBox))
-        If focus Then Me.Controls.OfType(Of TextBox).LastOrDefault(Function(c) c.Visible And c.Enabled And c.TabStop).Focus()
+        ' None is enabled while a pop-up of this screen is open (Mono disables its owner), as when
+        ' Duplicar's pop-up clears the screen; the pop-up closes then.
+        If focus Then Me.Controls.OfType(Of TextBox).LastOrDefault(Function(c) c.Visible And c.Enabled And c.TabStop)?.Focus()
     End Sub
     ''' <summary>
     ''' Works on tab-order ranges. Controls from Codigo up to the control named in Codigo's xenabled
