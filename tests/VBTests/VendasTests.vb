@@ -930,4 +930,34 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>An item's Excluir box of a saved markup, clicked (the grid's OnCellContentClick, where the
+    ''' click on the box lands) and answered No, stays; with Space (the grid's key handlers), asked when
+    ''' the key is released and answered Yes, the item goes and the multiplier is the one of the items left.</summary>
+    <Fact>
+    Sub MarkupExcluiOItemPeloExcluirComConfirmacao()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "MK " & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim nr = CInt(Consulta("Insert Into Markup (Markup, Multiplicador) Values (@p0, 1.15); Select SCOPE_IDENTITY()", nome))
+        Consulta("Insert Into MarkupItem (MarkupNr, Item, Descricao, Aliquota) Values (@p0, 1, 'Impostos', 10), (@p0, 2, 'Frete', 5)", nr)
+        Try
+            Using f As New AGE.Markup
+                f.Show(MainWindow())
+                Assert.True(Digita(f, "MarkupNr", nr.ToString))
+                Dim g = CType(f.Controls("dgdados"), DataGridView)
+                Assert.Equal("Frete", g("Descricao", 1).FormattedValue)
+                ' The button's press makes the box the current cell, its release clicks it.
+                g.CurrentCell = g("Exclui", 1)
+                Assert.Equal({"Confirma a exclusão do Item?"}, Mensagens(Sub() Chama(g, "OnCellContentClick", New DataGridViewCellEventArgs(g.CurrentCell.ColumnIndex, 1)), DialogResult.No))
+                Assert.False(CBool(g("Exclui", 1).Value))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From MarkupItem Where MarkupNr=@p0", nr)))
+                ' Space ticks it when released: a confirmation shown while it is held gets the release.
+                Assert.Empty(Mensagens(Sub() Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Space))))
+                Assert.Equal({"Confirma a exclusão do Item?"}, Mensagens(Sub() Chama(g, "OnKeyUp", New KeyEventArgs(Keys.Space)), DialogResult.Yes))
+                Assert.Equal("1 1.1000", Consulta("Select Concat(Count(*), ' ', Max(M.Multiplicador)) From MarkupItem I Inner Join Markup M On M.MarkupNr=I.MarkupNr Where I.MarkupNr=@p0", nr))
+            End Using
+        Finally
+            Consulta("Delete From MarkupItem Where MarkupNr=@p0; Delete From Markup Where MarkupNr=@p0", nr)
+        End Try
+    End Sub
 End Class
