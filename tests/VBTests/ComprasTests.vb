@@ -198,6 +198,30 @@ Public Class ComprasTests
         End Using
     End Sub
 
+    ''' <summary>A future Emissão refused on Tab stays refused: the field keeps the focus when the same date
+    ''' is typed and Tab pressed again, and F5 (the screen's ProcessCmdKey) while it is still in the field
+    ''' saves nothing.</summary>
+    <Fact>
+    Sub PedidoCompraEmissaoFuturaRecusadaNoTabNaoSeGravaComF5()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.PedidoCompra)()
+            Cabecalho(f, c)
+            Celula(f, 1, "Codigo", c.Codigo(0))
+            Celula(f, 1, "QtdeEmb", "10")
+            Dim contador = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoCompra' And Serie=1")
+            Dim emissao = f.Controls.Find("EmitidoEm", True)(0)
+            f.ActiveControl = emissao
+            For i = 1 To 2
+                emissao.Text = Date.Today.AddDays(1).ToString("ddMMyyyy")
+                f.SelectNextControl(emissao, True, True, False, True)
+                Assert.Same(emissao, f.ActiveControl)
+            Next
+            Mensagens(Sub() Chama(f, "ProcessCmdKey", New Message, Keys.F5))
+            Assert.Equal(contador, Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='PedidoCompra' And Serie=1"))
+            Assert.Equal(Date.Today.ToString("ddMMyyyy"), emissao.Text)
+        End Using
+    End Sub
+
     <Fact>
     Sub PedidoCompraGeraPedidoDeEntradaUmaVez()
         Assert.True(Login("admin", "admin"))
