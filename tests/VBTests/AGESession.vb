@@ -102,6 +102,29 @@ Friend Module AGESession
         Return vistas
     End Function
 
+    ''' <summary>Runs acao while a timer, in the EditControl dialog it opens, fills a field, leaves it
+    ''' for the button (as a click does) and presses the button (ExecuteCall).</summary>
+    Friend Function NaEdicao(botao As String, campo As String, valor As String, acao As Action) As List(Of String)
+        Dim passo = 0
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "EditControl" AndAlso x.Visible)
+                                   If d Is Nothing Then Return
+                                   passo += 1
+                                   If passo = 1 Then
+                                       If campo <> "" Then d.Controls(campo).Text = valor
+                                       d.Controls(botao).Focus()
+                                   ElseIf passo = 2 Then
+                                       Chama(d, "ExecuteCall", d.Controls(botao))
+                                   Else
+                                       d.Close()
+                                   End If
+                               End Sub
+            t.Start()
+            Return Mensagens(acao, DialogResult.Yes)
+        End Using
+    End Function
+
     ''' <summary>Runs sql, its values given as @p0, @p1…; returns the first column of the first row.</summary>
     Friend Function Consulta(sql As String, ParamArray valores() As Object) As Object
         Using c As New SqlCommand(sql, ETL.Global.SQLConnect)

@@ -334,6 +334,32 @@ Public Class FincadTests
         End Try
     End Sub
 
+    ''' <summary>A loaded calendar's Renomear and Duplicar, clicked, open their pop-ups (EditControl): the
+    ''' name confirmed renames it, and the copy is a new calendar with its holidays.</summary>
+    <Fact>
+    Sub FeriadosRenomeiaEDuplicaPelosPopUps()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("Cal"), novo = Unico("Cal"), copia = Unico("Cal")
+        Dim nr = Consulta("Insert Into Feriado (Calendario) Values (@p0); Select SCOPE_IDENTITY()", nome)
+        Consulta("Insert Into FeriadoItem (CalendarioNr, Dia, Feriado) Values (@p0, '2030-12-25', 'Natal')", nr)
+        Try
+            Using f = Abre(New AGE.Feriados)
+                Dim clica = Sub(botao As String)
+                                Assert.True(f.Controls(botao).Enabled, botao)
+                                Chama(f.Controls(botao), "OnClick", EventArgs.Empty)
+                            End Sub
+                Assert.True(Digita(f, "CalendarioNr", nr.ToString))
+                Assert.Empty(NaEdicao("dkConfirma", "NewValue", novo, Sub() clica("EDCalendario")))
+                Assert.Equal(novo, Consulta("Select Calendario From Feriado Where CalendarioNr=@p0", nr))
+                Dim proximo = CInt(Consulta("Select Max(CalendarioNr) From Feriado")) + 1
+                Assert.Equal({"Calendário gravado com o número " & proximo & "."}, NaEdicao("dkConfirma", "NewValue", copia, Sub() clica("DPCalendario")))
+                Assert.Equal("Natal", Consulta("Select I.Feriado From FeriadoItem I Inner Join Feriado F On F.CalendarioNr=I.CalendarioNr Where F.Calendario=@p0", copia))
+            End Using
+        Finally
+            Consulta("Delete I From FeriadoItem I Inner Join Feriado F On F.CalendarioNr=I.CalendarioNr Where F.Calendario In (@p0, @p1, @p2); Delete From Feriado Where Calendario In (@p0, @p1, @p2)", nome, novo, copia)
+        End Try
+    End Sub
+
     Private Shared ReadOnly PastaMercos As String = Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mercos")
 
     ''' <summary>A plan of three monthly instalments, the first 30 days after the document, a weekend
