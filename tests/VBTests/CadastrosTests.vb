@@ -263,6 +263,9 @@ Public Class CadastrosTests
         Return ec
     End Function
 
+    ''' <summary>Duplicar, clicked on a loaded product, opens its pop-up (EditControl): a code in use is
+    ''' refused, a new one gets the product with its company data and structure (the pop-up's preload
+    ''' ticks Copiar estrutura for a product that has one); the pop-up closes after either.</summary>
     <Fact>
     Sub ProdutoDuplicaEmpresasEEstruturaERecusaCodigoExistente()
         Using f = Abre(Of AGE.Produto)()
@@ -270,21 +273,14 @@ Public Class CadastrosTests
             Try
                 Consulta("Insert Into ProdutoEstru (ProdutoNr, VersaoNr, Item, ProdutoNre, Qtde) Values (@p0, 0, 1, @p1, 2)", a.Nr, b.Nr)
                 Chama(f, "CancelInput", True)
-                Assert.True(Digita(f, "Codigo", a.Codigo))
-                Assert.True(f.Controls("DPProduto").Enabled)
-                Using ec = PopUp(f, "DuplicaProduto")
-                    Chama(f, "PreLoadDuplicaProduto", ec)
-                    Assert.True(CType(ec.Controls("DEstrutura"), Galdenix.Check).Checked)
-                    ec.Controls("NewValue").Text = b.Codigo
-                    Assert.Equal({"Confirma a criação do produto " & b.Codigo & " baseado nas informações do produto " & a.Codigo & "?", "Produto já cadastrado com nº " & b.Nr.ToString},
-                                 Mensagens(Sub() Chama(f, "DuplicaProduto", ec.Controls("dkConfirma")), DialogResult.Yes))
-                End Using
-                Assert.True(Digita(f, "Codigo", a.Codigo))
-                Using ec = PopUp(f, "DuplicaProduto")
-                    Chama(f, "PreLoadDuplicaProduto", ec)
-                    ec.Controls("NewValue").Text = novo
-                    Assert.Single(Mensagens(Sub() Chama(f, "DuplicaProduto", ec.Controls("dkConfirma")), DialogResult.Yes))
-                End Using
+                Dim duplica = Function(codigo As String)
+                                  Assert.True(Digita(f, "Codigo", a.Codigo))
+                                  Assert.True(f.Controls("DPProduto").Enabled)
+                                  Return NaEdicao("dkConfirma", "NewValue", codigo, Sub() Chama(f.Controls("DPProduto"), "OnClick", EventArgs.Empty))
+                              End Function
+                Dim pergunta = "Confirma a criação do produto {0} baseado nas informações do produto " & a.Codigo & "?"
+                Assert.Equal({String.Format(pergunta, b.Codigo), "Produto já cadastrado com nº " & b.Nr.ToString}, duplica(b.Codigo))
+                Assert.Equal({String.Format(pergunta, novo)}, duplica(novo))
                 Dim nr = Consulta("Select ProdutoNr From Produto Where Codigo=@p0", novo)
                 Assert.Equal(10D, CDec(Consulta("Select PrecoCusto From ProdutoEmpresa Where ProdutoNr=@p0 And PVendaNr=1", nr)))
                 Assert.Equal(CInt(b.Nr), CInt(Consulta("Select ProdutoNre From ProdutoEstru Where ProdutoNr=@p0 And VersaoNr=0", nr)))
