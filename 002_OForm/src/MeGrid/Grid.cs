@@ -261,7 +261,7 @@ namespace MeGrid
             if (Columns.Count == 1)
             {
                 typeof(DataGridView).GetField("first_col_index", BindingFlags.NonPublic | BindingFlags.Instance)?.SetValue(this, 0);
-                HorizontalScrollBar.Value = 0;
+                HorizontalScrollBar.Value = HorizontalScrollingOffset = 0;
             }
             base.OnColumnAdded(e);
         }
