@@ -249,6 +249,31 @@ Public Class IntegracoesTests
         Return Directory.GetFiles(pasta, "*.json").Select(Function(a) Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(a))).ToList
     End Function
 
+    ''' <summary>The clients' view scrolled to its right end (its scroll bar), then the images' view, of
+    ''' fewer columns, clicked: the grid paints the new view from its left edge.</summary>
+    <Fact>
+    Sub IntMercosTrocaDeVisaoComAGradeRoladaADireita()
+        Dim limpa = AppMercos()
+        Try
+            Using f = AbreMercos()
+                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                Mensagens(Sub() Chama(Botao(f, "cmdClientes"), "OnClick", EventArgs.Empty))
+                Dim barra = g.Controls.OfType(Of HScrollBar).Single
+                Application.DoEvents() ' the view shown, its scroll bar laid out
+                Assert.True(barra.Visible)
+                barra.Value = barra.Maximum - barra.LargeChange + 1
+                Chama(barra, "OnScroll", New ScrollEventArgs(ScrollEventType.EndScroll, barra.Value))
+                Mensagens(Sub() Chama(Botao(f, "cmdImagens"), "OnClick", EventArgs.Empty))
+                Using bmp As New Drawing.Bitmap(g.Width, g.Height), gr = Drawing.Graphics.FromImage(bmp)
+                    Chama(g, "OnPaint", New PaintEventArgs(gr, g.ClientRectangle))
+                End Using
+                Assert.Equal(0, g.HorizontalScrollingOffset)
+            End Using
+        Finally
+            limpa()
+        End Try
+    End Sub
+
     <Fact>
     Sub IntMercosExportaProdutosEReenviaOAlterado()
         Dim limpa = AppMercos()
