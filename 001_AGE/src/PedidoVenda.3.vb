@@ -347,10 +347,10 @@ Partial Public Class PedidoVenda
                     ' EnterLeave is off during removal. Focus then returns to the same column on
                     ' the row that becomes current.
                     dgdados.EnterLeave = False
-                    Dim docurrentcell As DataGridViewCell = dgdados.CurrentCell
+                    Dim nColuna As Integer = dgdados.CurrentCell.ColumnIndex
                     DeleteRow(dgdados)
                     dgdados.EnterLeave = True
-                    dgdados.CurrentCell = dgdados(docurrentcell.ColumnIndex, dgdados.CurrentRow.Index)
+                    dgdados.CurrentCell = dgdados(nColuna, dgdados.CurrentRow.Index)
                 End If
         End Select
 

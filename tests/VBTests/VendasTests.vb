@@ -269,6 +269,33 @@ Public Class VendasTests
         End Using
     End Sub
     <Fact>
+    Sub PedidoVendaDeleteTiraOItemDoPedidoNovoEDoGravado()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Cabecalho(f, c, c.ClienteXA)
+            For Each i In {(1, 0, "4"), (2, 1, "6"), (3, 0, "2")}
+                Celula(f, i.Item1, "Codigo", Codigo(c.Produtos(i.Item2)))
+                Celula(f, i.Item1, "QtdeEmb", i.Item3)
+            Next
+            Dim g = CType(f.Controls("dgdados"), MeGrid.Grid)
+            Dim apaga = Sub(linha As Integer)
+                            g.CurrentCell = g("QtdeEmb", linha)
+                            Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Delete))
+                        End Sub
+            ' Delete on the second item: the third moves up and the cursor stays in the quantity column.
+            apaga(2)
+            Assert.Equal({Codigo(c.Produtos(0)), Codigo(c.Produtos(0))}, {g("Codigo", 1).Value, g("Codigo", 2).Value})
+            Assert.Equal("QtdeEmb", g.CurrentCell.OwningColumn.Name)
+            ' 4 and 2 x 2,50 with 5% IPI.
+            Assert.Equal("15,75", f.Controls("VFiscal").Text)
+            Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+            Campo(f, "PedidoNr", nr.ToString)
+            apaga(1)
+            Grava(f)
+            Assert.Equal("1 2.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr))
+        End Using
+    End Sub
+    <Fact>
     Sub PedidoVendaAbreOsAnexosDoPedido()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
