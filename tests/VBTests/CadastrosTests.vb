@@ -463,7 +463,7 @@ Public Class CadastrosTests
                 Assert.True(Digita(f, "ColaboradorNr", nrA.ToString))
                 Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, VendedorNr) Values (9, @p0, 1, 1, @p0)", nrA)
                 Try
-                    Assert.Equal({"Deseja realmente excluir o Colaborador?", $"Pedido de Venda 9-{nrA}.00, pertence este Vendedor"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                    Assert.Equal({"Deseja realmente excluir o Colaborador?", $"Pedido de Venda 9-{nrA}, pertence este Vendedor"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 Finally
                     Consulta("Delete From PedidoVenda Where Serie=9 And PedidoNr=@p0", nrA)
                 End Try
@@ -654,7 +654,7 @@ Public Class CadastrosTests
                 Assert.Equal(5500, CInt(Consulta("Select Tara From Veiculos Where ColaboradorNr=@p0 And ChapaVeiculo=@p1", colab, placa)))
                 Assert.True(Valida(f, "ChapaVeiculo", placa))
                 Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, ColaboradorNr, ChapaVeiculo) Values (8, -1, 1, 1, @p0, @p1)", colab, placa)
-                Assert.Equal({"Deseja realmente excluir o Veículo?", "Pedido de Venda 8--1.00, possue esta Transportadora/Placa"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                Assert.Equal({"Deseja realmente excluir o Veículo?", "Pedido de Venda 8--1, possue esta Transportadora/Placa"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 Consulta("Delete From PedidoVenda Where Serie=8 And PedidoNr=-1")
                 Assert.Equal({"Deseja realmente excluir o Veículo?"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 Assert.Equal(1, CInt(Consulta("Select Count(*) From Veiculos Where ColaboradorNr=@p0", colab)))

@@ -212,10 +212,10 @@ Public Class ComprasTests
             ' An entry order (movement 0) of the supplier, bought by the buyer, with the order's goods and
             ' items (its total is left to its invoicing); it neither bills nor moves stock itself, and
             ' the purchase order names it.
-            Assert.Equal(String.Join(" ", 0, c.Fornecedor, c.Comprador, -1, 0, 0, "49.00", "", 1, nr & ".00"),
+            Assert.Equal(String.Join(" ", 0, c.Fornecedor, c.Comprador, -1, 0, 0, "49.00", "", 1, nr),
                          Consulta("Select Concat(MovimentoNr, ' ', ColaboradorNr, ' ', VendedorNr, ' ', ComprovanteStatus, ' ', GeraFatura, ' ', GeraEstoque, ' ', VMercadoria, ' ', VFiscal, ' ', SerieC, ' ', PedidoNrC) From PedidoVenda Where Serie=1 And PedidoNr=@p0", entrada))
             Assert.Equal("2 49.00", Consulta("Select Concat(Count(*), ' ', Sum(VMercadoria)) From PedidoVItem Where Serie=1 And PedidoNr=@p0", entrada))
-            Assert.Equal("1 " & entrada & ".00", Consulta("Select Concat(SerieE, ' ', PedidoNrE) From PedidoCompra Where Serie=1 And PedidoNr=@p0", nr))
+            Assert.Equal("1 " & entrada, Consulta("Select Concat(SerieE, ' ', PedidoNrE) From PedidoCompra Where Serie=1 And PedidoNr=@p0", nr))
             Campo(f, "PedidoNr", nr.ToString)
             Assert.False(f.Controls("cmdNFEntrada").Enabled)
         End Using

@@ -319,7 +319,7 @@ Public Class FiscalcadTests
             Dim pedido = New Random().Next(100000000, 999999999)
             Consulta("Insert Into PedidoCompra (Serie, PedidoNr, PVendaNr, MovimentoNr, TransacaoNr) Values (9, @p0, 1, 0, @p1)", pedido, nr)
             Try
-                Assert.Equal({"Confirma exclusão do Indicador de Presença?", $"Pedido de Compra 9-{pedido}.00, contém este Indicador"},
+                Assert.Equal({"Confirma exclusão do Indicador de Presença?", $"Pedido de Compra 9-{pedido}, contém este Indicador"},
                              Mensagens(Sub() Chama(f, "RemoveRow", Linha(f, "dgdados", "Transacao", nome)), DialogResult.Yes))
                 Assert.NotNull(Consulta("Select TransacaoNr From IndPres Where TransacaoNr=@p0", nr))
             Finally

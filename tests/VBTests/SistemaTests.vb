@@ -133,7 +133,7 @@ Public Class SistemaTests
                 Assert.Empty(Muda(Parametro(f, 2000), "#..##"))
                 Assert.Equal(mascara, Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
                 Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, CDCNr) Values (1, @p0, 1, 1, 1)", pedido)
-                Assert.Equal({"Pedido de Venda " & pedido & ".00, contém centro de custo"}, Muda(Parametro(f, 2000), "#.##"))
+                Assert.Equal({"Pedido de Venda " & pedido & ", contém centro de custo"}, Muda(Parametro(f, 2000), "#.##"))
                 Assert.Equal(mascara, Consulta("Select Personalizacao From Personal Where PersonalNr=2000"))
                 Consulta("Delete From PedidoVenda Where PedidoNr=@p0", pedido)
                 Assert.Empty(Muda(Parametro(f, 2000), "##.##"))

@@ -454,6 +454,26 @@ Public Class VendasTests
         End Using
     End Sub
 
+    <Fact>
+    Sub GestaoVendasFiltraPeloNumeroDoPedido()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal
+            Using f = AbrePedido()
+                PedidoGravado(f, c, c.ClienteXA)
+                nr = PedidoGravado(f, c, c.ClienteXA)
+            End Using
+            Using g = PedidosDoCliente(c.ClienteXA)
+                Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                ' An order number is a whole number: its cell filters the search by it.
+                dados.CurrentCell = dados.Rows.Cast(Of DataGridViewRow).Single(Function(r) CDec(r.Cells("PedidoNr").Value) = nr).Cells("PedidoNr")
+                Assert.Empty(Mensagens(Sub() Chama(g, "FilterTable", g.Controls.Find("Filtrar", True)(0))))
+                Assert.EndsWith(" - Pedido = " & nr, g.Controls.Find("HGrade", True)(0).Text)
+                Assert.Equal({nr}, dados.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>Opens GestaoVendas and searches the orders of the customer in company 1.</summary>
     Private Function PedidosDoCliente(cliente As Integer) As Form
         Dim g As New AGE.GestaoVendas
@@ -607,7 +627,7 @@ Public Class VendasTests
                 Using f As New AGE.TabelaPreco
                     f.Show(MainWindow())
                     Campo(f, "TabelaPrecoNr", nr.ToString)
-                    Assert.Equal({"Confirma a exclusão da Tabela de Preço?", $"Pedido de Venda 1-{pedido}.00, possuí esta Tabela"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                    Assert.Equal({"Confirma a exclusão da Tabela de Preço?", $"Pedido de Venda 1-{pedido}, possuí esta Tabela"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 End Using
                 Assert.Equal(1, CInt(Consulta("Select Count(*) From TabelaPreco Where TabelaPrecoNr=@p0", nr)))
             Finally

@@ -4,9 +4,11 @@
 
 -- An order: a sale (MovimentoNr 1) or a return (2) of a company (PVendaNr) to a customer, numbered
 -- per serie from Contadores; a balance order takes a fraction of the original number (1520.01).
+-- Order numbers are float, like the counter they come from: a whole one reads 1520, as the code
+-- joins and compares it (Concat(Serie, PedidoNr), file names, filters), not 1520.00.
 CREATE TABLE PedidoVenda (
     Serie smallint NOT NULL,
-    PedidoNr decimal(12, 2) NOT NULL,
+    PedidoNr float NOT NULL,
     PVendaNr int NOT NULL,
     MovimentoNr int NOT NULL,
     FinalidadeNr int NULL,
@@ -90,7 +92,7 @@ CREATE TABLE PedidoVenda (
     ComprovanteTEmissao int NULL,
     MsgStatus nvarchar(max) NULL,
     NFESerie smallint NULL,
-    NFENr decimal(12, 2) NULL,
+    NFENr float NULL,
     NFEChave nvarchar(44) NULL,
     NFEMotivo nvarchar(255) NULL,
     Status int NULL,
@@ -117,7 +119,7 @@ CREATE TABLE PedidoVenda (
     -- Purchasing (issue 15): the purchase order an entry order was generated from (PedidoCompra's
     -- ShowNFEntrada) and whether its taxes are calculated by the program (CalcAut = 1).
     SerieC smallint NULL,
-    PedidoNrC decimal(12, 2) NULL,
+    PedidoNrC float NULL,
     CalcAut int NULL,
     -- Invoicing (FATVendas, issue 20): who invoiced the order and when, and whether its XML is in PedidoVXML.
     UserFat int NULL,
@@ -136,7 +138,7 @@ GO
 -- purchase order generates (ShowNFEntrada) takes its items' Inspecao too (inspected on receipt).
 CREATE TABLE PedidoVItem (
     Serie smallint NOT NULL,
-    PedidoNr decimal(12, 2) NOT NULL,
+    PedidoNr float NOT NULL,
     Item int NOT NULL,
     ProdutoNr int NOT NULL,
     ITProduto nvarchar(120) NULL,
@@ -199,7 +201,7 @@ CREATE TABLE PedidoDocRef (
     PVendaNr int NOT NULL,
     MovimentoNr int NOT NULL,
     Serie smallint NOT NULL,
-    PedidoNr decimal(12, 2) NOT NULL,
+    PedidoNr float NOT NULL,
     ColaboradorNr int NULL,
     DocumentoNr int NOT NULL,
     Doc nvarchar(60) NULL,
@@ -219,7 +221,7 @@ GO
 -- The NF-e XML of an invoiced order.
 CREATE TABLE PedidoVXML (
     Serie smallint NOT NULL,
-    PedidoNr decimal(12, 2) NOT NULL,
+    PedidoNr float NOT NULL,
     ComprovanteXML nvarchar(max) NULL,
     UserCad int NULL,
     Cadastrado datetime NULL,

@@ -4,11 +4,13 @@
 -- the stored queries of the purchasing screens (FormQuery).
 
 -- An order of a company (PVendaNr) to a supplier (ColaboradorNr), movement 0 (entry), numbered per
--- serie from Contadores; a balance order takes a fraction of the original number (1520.01). SerieE
--- and PedidoNrE name the entry order generated from it (ShowNFEntrada), DTRecebimento its receipt.
+-- serie from Contadores; a balance order takes a fraction of the original number (1520.01).
+-- Order numbers are float, like the counter they come from: a whole one reads 1520, as the code
+-- joins and compares it (Concat(Serie, PedidoNr), file names, filters), not 1520.00.
+-- SerieE and PedidoNrE name the entry order generated from it (ShowNFEntrada), DTRecebimento its receipt.
 CREATE TABLE PedidoCompra (
     Serie smallint NOT NULL,
-    PedidoNr decimal(12, 2) NOT NULL,
+    PedidoNr float NOT NULL,
     PVendaNr int NOT NULL,
     MovimentoNr int NOT NULL,
     FinalidadeNr int NULL,
@@ -76,7 +78,7 @@ CREATE TABLE PedidoCompra (
     FaturadoEm datetime NULL,
     UserFat int NULL,
     SerieE smallint NULL,
-    PedidoNrE decimal(12, 2) NULL,
+    PedidoNrE float NULL,
     DTRecebimento datetime NULL,
     TransacaoNr int NULL,
     LiberadoCEm datetime NULL,
@@ -97,7 +99,7 @@ GO
 -- (Inspecionado 1 released, 2 rejected; day, time as hhmm, inspector, stock occurrence).
 CREATE TABLE PedidoCItem (
     Serie smallint NOT NULL,
-    PedidoNr decimal(12, 2) NOT NULL,
+    PedidoNr float NOT NULL,
     Item int NOT NULL,
     ProdutoNr int NOT NULL,
     ITProduto nvarchar(120) NULL,

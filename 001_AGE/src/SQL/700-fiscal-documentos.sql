@@ -272,7 +272,7 @@ CREATE TABLE NFEntrada (
     ComprovanteProtocolo nvarchar(30) NULL,
     ComprovanteXML nvarchar(max) NULL,
     PedidoSerie nvarchar(5) NULL,
-    PedidoNr decimal(12, 2) NULL,
+    PedidoNr float NULL,
     Manifesto int NULL,
     Status int NULL,
     CONSTRAINT PK_NFEntrada PRIMARY KEY (ComprovanteChave)
