@@ -836,6 +836,43 @@ Public Class VendasTests
             End Try
         End Using
     End Sub
+    <Fact>
+    Sub ApuraComissaoDoGerenteDoVendedorDoPedido()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim gerente = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Vender) Values (@p0, N'Física', '52998224725', 1, 1); Select SCOPE_IDENTITY()", "Gerente " & c.Tag))
+            Dim vendedor = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Vender, GerenteNr) Values (@p0, N'Física', '52998224725', 1, 1, @p1); Select SCOPE_IDENTITY()", "Vendedor " & c.Tag, gerente))
+            Dim receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            ' The customer's seller, whose manager takes 2% of the product.
+            Consulta("Update Cliente Set VendedorNr=@p0 Where ColaboradorNr=@p1", vendedor, c.ClienteXA)
+            Consulta("Update ProdutoEmpresa Set ComissaoG=2 Where ProdutoNr=@p0", c.Produtos(0))
+            Try
+                Dim nr As Decimal
+                Using f = AbrePedido()
+                    nr = PedidoGravado(f, c, c.ClienteXA)
+                End Using
+                ' Invoiced, with its installment of 10,00 received.
+                Consulta("Update PedidoVenda Set ComprovanteStatus=100 Where Serie=1 And PedidoNr=@p0", nr)
+                Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, PedidoSerie, PedidoNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, '1', @p2, 10, 0)", receber, c.ClienteXA, nr)
+                Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor, RecebidoEm, ValorRecebido) Values (@p0, 1, @p1, 10, @p1, 10)", receber, Date.Today)
+                Using g As New AGE.ApuraComissao
+                    g.Show(MainWindow())
+                    Campo(g, "PVendaNr", "1")
+                    Campo(g, "De", Date.Today.AddDays(-1).ToString("ddMMyyyy"))
+                    Campo(g, "Ate", Date.Today.ToString("ddMMyyyy"))
+                    Campo(g, "GerenteNr", gerente.ToString)
+                    Assert.Empty(Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdApurar", True)(0))))
+                    Dim linha = CType(g.Controls.Find("dgDados", True)(0), DataGridView).Rows.Cast(Of DataGridViewRow).Single
+                    Assert.Equal(nr, CDec(linha.Cells("PedidoNr").Value))
+                    ' 2% of 10,00.
+                    Assert.Equal(0.2D, CDec(linha.Cells("VLComissao").Value))
+                End Using
+            Finally
+                Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
+                Consulta("Update Cliente Set VendedorNr=Null Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr In (@p1, @p2)", c.ClienteXA, vendedor, gerente)
+            End Try
+        End Using
+    End Sub
     ''' <summary>An order of the customer with both products (4 and 6), invoiced as FATVendas leaves it:
     ''' status 100 with its NF-e model, serie, number and key; the key.</summary>
     Private Function PedidoFaturado(c As Cenario, numero As Integer) As String

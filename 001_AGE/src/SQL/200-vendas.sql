@@ -394,7 +394,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'PedidoVenda', N'9', N'Eventos da operação', N'Select OE.*, OE.GeraFinanceiro GeraFatura, 0 UsaPrecoCusto, 0 CDPerfil, 0 FATLinha, 0 DestNatOP, OP.Operacao NatOp, N'''' CPFiscal
  From OperacaoEvento OE Inner Join OperacaoCVP OP On OP.MovimentoNr = Case When OE.MovimentoNr In (0, 3) Then 0 Else 1 End And OP.OperacaoNr = OE.OperacaoNr
  Where OE.PVendaNr = @PVendaNr And OE.MovimentoNr = @MovimentoNr And OE.OperacaoNr = @OperacaoNr And OE.UsoNr = @UsoNr', N'PVendaNr,MovimentoNr,OperacaoNr,UsoNr'),
-(N'PedidoVenda', N'10', N'Vendedor', N'Select ColaboradorNr VendedorNr, Colaborador Vendedor From Colaborador Where ColaboradorNr = @VendedorNr And EhEquipe = 1 And Vender = 1', N'VendedorNr'),
+(N'PedidoVenda', N'10', N'Vendedor', N'Select ColaboradorNr VendedorNr, Colaborador Vendedor, GerenteNr From Colaborador Where ColaboradorNr = @VendedorNr And EhEquipe = 1 And Vender = 1', N'VendedorNr'),
 (N'PedidoVenda', N'11', N'Tabela de preço', N'Select TabelaPrecoNr, Tabela From TabelaPreco Where TabelaPrecoNr = @TabelaPrecoNr And Suspensa = 0', N'TabelaPrecoNr'),
 (N'PedidoVenda', N'12', N'Tabelas de preço', N'Select TabelaPrecoNr, Tabela From TabelaPreco Where Suspensa = 0 Order By Tabela', N''),
 (N'PedidoVenda', N'13', N'Plano de pagamento', N'Select * From PlanoPagto Where Plano = @Plano', N'Plano'),
