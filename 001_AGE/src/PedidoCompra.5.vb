@@ -160,7 +160,9 @@ Partial Public Class PedidoCompra
 
     End Function
     Private Function EscDocChave(sender As TextBox) As Boolean
-        sender.Parent.Controls("DocData").Enabled = False
+        ' The date comes from the key only for an NF-e; without one, Tab passes through the disabled key
+        ' and the date EscDoc opened stays open.
+        If sender.Parent.Controls("DocNFe").Text = "1" Then sender.Parent.Controls("DocData").Enabled = False
         Return True
     End Function
     Private Function PosDocChave(sender As TextBox) As Boolean

@@ -296,6 +296,24 @@ Public Class VendasTests
         End Using
     End Sub
     <Fact>
+    Sub PedidoVendaDocumentoReferenciadoSemChaveTomaAEmissao()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim nr = PedidoGravado(f, c, c.ClienteXA)
+            Campo(f, "PedidoNr", nr.ToString)
+            Chama(f, "ShowDocs", f.Controls("cmdDocs"))
+            Campo(f, "DocumentoNr", "1")
+            ' NF-e 0 and Tab: the key is passed by, and the issue date of the paper invoice stays open.
+            Dim nfe = f.Controls.Find("DocNFe", True)(0)
+            nfe.Focus() : nfe.Text = "0"
+            nfe.Parent.SelectNextControl(nfe, True, True, False, True)
+            Assert.True(f.Controls.Find("DocData", True)(0).Enabled)
+            Campo(f, "DocModelo", "1") : Campo(f, "DocSerie", "1") : Campo(f, "DocNumero", "321") : Campo(f, "DocData", "01122026")
+            Assert.Empty(Mensagens(Sub() Chama(f, "InsertDoc", f.Controls.Find("InsDoc", True)(0))))
+            Assert.Equal("0 321", Consulta("Select Concat(DocNFe, ' ', DocNumero) From PedidoDocRef Where Serie=1 And PedidoNr=@p0", nr))
+        End Using
+    End Sub
+    <Fact>
     Sub PedidoVendaAbreOsAnexosDoPedido()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
