@@ -535,6 +535,8 @@ Partial Public Class Devolucao
     Private Function PosPedidoNr(sender As TextBox, dt As DataTable) As Boolean
         Noticia.Clear()
         OForm.ext.LoadMoment(Me, True)
+        ' LoadMoment cleared the user too, which the company look-up (PVendaNr) reads.
+        SetUSer()
         For Each pnl As Panel In Me.Controls.OfType(Of Panel)
             ClearControls(pnl.Controls.OfType(Of Control))
         Next

@@ -1032,4 +1032,35 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+    <Fact>
+    Sub DevolucaoTomaQuantidadeDepoisDeUmaRecusadaEFechaComADevolucaoLida()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim chave = PedidoFaturado(c, 9105)
+            Using f = AbreDevolucao(c)
+                Dim g = CType(f.Controls("dgdados"), MeGrid.Grid)
+                Assert.Empty(Documento(f, "1", chave))
+                Chama(f, "AgrupaProduto", f.Controls("cmdAgrupa"))
+                ' Typed in the cell and left with Tab (the grid's key): 5 of the 4 the document holds is refused,
+                ' and the grid keeps the cursor, so 2 of the other product is taken next.
+                Dim digita = Sub(linha As Integer, valor As String)
+                                 g.CurrentCell = g("Qtde", linha)
+                                 g.BeginEdit(True)
+                                 g.EditingControl.Text = valor
+                                 Chama(g, "ProcessCmdKey", New Message, Keys.Tab)
+                             End Sub
+                g.Focus()
+                digita(1, "5")
+                Assert.Equal(0D, CDec(g("Qtde", 1).Value))
+                Assert.True(g.Focused)
+                digita(2, "2")
+                Assert.Equal(2D, CDec(g("Qtde", 2).Value))
+                Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+                ' Read back, its X closes it.
+                Campo(f, "PedidoNr", nr.ToString)
+                Chama(f, "MeClose", f.Controls("MeClose"))
+                Assert.True(f.IsDisposed)
+            End Using
+        End Using
+    End Sub
 End Class

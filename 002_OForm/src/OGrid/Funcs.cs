@@ -525,7 +525,9 @@ namespace OGrid
 					else
 					{
 						T.Tag = tag;
-						T.Focus();
+						// Mono's CancelEdit ends the edit and takes the editor away: the grid keeps the focus
+						// on the refused cell then, so the next key or click edits a cell again.
+						if (cell.IsInEditMode) T.Focus(); else cell.DataGridView.Focus();
 					}
 				}
 			}
