@@ -342,7 +342,7 @@ Partial Public Class PedidoCompra
         Controls("cmdReport").Enabled = True
 
         ' Only entry orders that are not balance orders may change this field.
-        Controls("DPPedidoNr").Enabled = dtPedido.Rows(0)("MovimentoNr").ToString = "0" And Not clsPerson.PedidoSaldo
+        Controls("DPPedidoNr").Enabled = dtPedido.Rows.Count > 0 AndAlso dtPedido.Rows(0)("MovimentoNr").ToString = "0" And Not clsPerson.PedidoSaldo
 
         CheckTransporte()
         StatusSaldo(blError)
@@ -367,7 +367,7 @@ Partial Public Class PedidoCompra
         Controls("cmdNFEntrada").Enabled = blSerie
         ' ComprovanteStatus is padded to three digits before the search, so 5 is looked up as
         ' "005" in the InStatus text. A match disables the documents panel.
-        Controls("dkDocs").Enabled = Not Controls("InStatus").Text.Contains(String.Format("{0:000}", dtPedido.Rows(0)("ComprovanteStatus")))
+        Controls("dkDocs").Enabled = dtPedido.Rows.Count = 0 OrElse Not Controls("InStatus").Text.Contains(String.Format("{0:000}", dtPedido.Rows(0)("ComprovanteStatus")))
 
         Dim cslctd = FGrade.CurrentCell
         ' Row 0 is never selected. The cursor lands on row 1 or stays on the current row.

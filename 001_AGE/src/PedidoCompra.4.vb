@@ -45,7 +45,7 @@ Partial Public Class PedidoCompra
 
             ' A new balance can be started only with no pending notice, on a non-balance order
             ' with MovimentoNr 0 and an access flag of 1.
-            Dim Enabled As Boolean = (Not boNoticia And Not clsPerson.PedidoSaldo) And
+            Dim Enabled As Boolean = (Not boNoticia And Not clsPerson.PedidoSaldo) AndAlso dtPedido.Rows.Count > 0 AndAlso
             dtPedido.Rows(0)("MovimentoNr") = 0 And drAcesso("cmdSaldo") = 1
 
             Me.Controls("cmdSaldo").Enabled = Enabled

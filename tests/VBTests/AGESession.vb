@@ -109,4 +109,26 @@ Friend Module AGESession
             Return c.ExecuteScalar()
         End Using
     End Function
+
+    ''' <summary>Runs acao, choosing the first line of the list it shows and closing the report it
+    ''' opens; the rows of the report's header and body.</summary>
+    Friend Function Relatorio(acao As Action) As List(Of Integer)
+        Dim linhas As New List(Of Integer), escolheu = False
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim r = Application.OpenForms.OfType(Of AGE.FReport).FirstOrDefault(Function(x) x.Visible)
+                                   If r IsNot Nothing Then
+                                       linhas.AddRange({"Cabecalho", "Corpo"}.Select(Function(n) CType(r.Controls.Find(n, True).OfType(Of DataGridView).Single.DataSource, DataTable).Rows.Count))
+                                       r.Close()
+                                   End If
+                                   Dim b = Application.OpenForms.OfType(Of ETL.ETLBrowse).FirstOrDefault(Function(x) x.Visible)
+                                   If b Is Nothing OrElse escolheu OrElse CType(b.Controls("fgBrowse"), DataGridView).CurrentRow Is Nothing Then Return
+                                   escolheu = True
+                                   b.BeginInvoke(Sub() Chama(b, "Escolha"))
+                               End Sub
+            t.Start()
+            acao()
+        End Using
+        Return linhas
+    End Function
 End Module

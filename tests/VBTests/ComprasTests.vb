@@ -199,6 +199,33 @@ Public Class ComprasTests
     End Sub
 
     <Fact>
+    Sub PedidoCompraRecusaNumeroSemPedidoEMostraORelatorio()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.PedidoCompra)()
+            Dim numero = f.Controls("PedidoNr")
+            Dim tab = Sub() numero.Parent.SelectNextControl(numero, True, True, False, True)
+            ' Saved with F5, the order stays on the screen; Tab over its number keeps it there.
+            Cabecalho(f, c)
+            Celula(f, 1, "Codigo", c.Codigo(0))
+            Celula(f, 1, "QtdeEmb", "10")
+            Dim nr = CDec(Mensagens(Sub() Chama(f, "ProcessCmdKey", New Message, Keys.F5)).Single.Split(" "c).Last)
+            numero.Focus()
+            tab()
+            Assert.Equal(nr.ToString, numero.Text)
+            ' A number without an order is refused: after Tab and a click on the items the cursor is still in it.
+            numero.Focus() : numero.Text = (nr + 1000).ToString
+            tab()
+            f.Controls("dgdados").Focus()
+            Assert.True(numero.Focused)
+            ' The report of the order released to the portfolio: its header and its item.
+            Consulta("Update PedidoCompra Set ComprovanteStatus=-1 Where Serie=1 And PedidoNr=@p0", nr)
+            Chama(f, "CancelInput", False)
+            Campo(f, "PedidoNr", nr.ToString)
+            Assert.Equal({1, 1}, Relatorio(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdReport"))))
+        End Using
+    End Sub
+
+    <Fact>
     Sub PedidoCompraGeraPedidoDeEntradaUmaVez()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = Abre(Of AGE.PedidoCompra)()

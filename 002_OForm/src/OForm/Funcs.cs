@@ -176,7 +176,12 @@ namespace OForm
         {
             Control tb = (Control)sender;
             tb.Text = KeyBoard.ClearValue(tb.Text, tb.Attribute("unformat"));
-            tb.SetAttribute("tag", tb.Text);
+            // Mono enters the field again when its Validating refused the value: that value is not
+            // the one kept, so the next leave looks it up again instead of passing it unchanged.
+            if (tb.Text == "" || tb.Text != tb.Attribute("refused"))
+            {
+                tb.SetAttribute("tag", tb.Text);
+            }
             (tb as TextBox)?.SelectAll();
             CallForm(tb, tb.Attribute("callenter"), tb);
         }
@@ -209,6 +214,10 @@ namespace OForm
                 return;
             }
             e.Cancel = xe.Element("Get") != null ? !ReadTable(tb) : !CallForm(tb, (string)xe.Attribute("callfunction"), tb);
+            if (e.Cancel)
+            {
+                tb.SetAttribute("refused", KeyBoard.ClearValue(tb.Text, uf));
+            }
         }
 
         /// <summary>
