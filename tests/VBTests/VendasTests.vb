@@ -282,6 +282,51 @@ Public Class VendasTests
         End Using
     End Sub
     <Fact>
+    Sub PedidoVendaDeleteTiraOItemDoPedidoNovoEDoGravado()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Cabecalho(f, c, c.ClienteXA)
+            For Each i In {(1, 0, "4"), (2, 1, "6"), (3, 0, "2")}
+                Celula(f, i.Item1, "Codigo", Codigo(c.Produtos(i.Item2)))
+                Celula(f, i.Item1, "QtdeEmb", i.Item3)
+            Next
+            Dim g = CType(f.Controls("dgdados"), MeGrid.Grid)
+            Dim apaga = Sub(linha As Integer)
+                            g.CurrentCell = g("QtdeEmb", linha)
+                            Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Delete))
+                        End Sub
+            ' Delete on the second item: the third moves up and the cursor stays in the quantity column.
+            apaga(2)
+            Assert.Equal({Codigo(c.Produtos(0)), Codigo(c.Produtos(0))}, {g("Codigo", 1).Value, g("Codigo", 2).Value})
+            Assert.Equal("QtdeEmb", g.CurrentCell.OwningColumn.Name)
+            ' 4 and 2 x 2,50 with 5% IPI.
+            Assert.Equal("15,75", f.Controls("VFiscal").Text)
+            Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+            Campo(f, "PedidoNr", nr.ToString)
+            apaga(1)
+            Grava(f)
+            Assert.Equal("1 2.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr))
+        End Using
+    End Sub
+    <Fact>
+    Sub PedidoVendaDocumentoReferenciadoSemChaveTomaAEmissao()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Dim nr = PedidoGravado(f, c, c.ClienteXA)
+            Campo(f, "PedidoNr", nr.ToString)
+            Chama(f, "ShowDocs", f.Controls("cmdDocs"))
+            Campo(f, "DocumentoNr", "1")
+            ' NF-e 0 and Tab: the key is passed by, and the issue date of the paper invoice stays open.
+            Dim nfe = f.Controls.Find("DocNFe", True)(0)
+            nfe.Focus() : nfe.Text = "0"
+            nfe.Parent.SelectNextControl(nfe, True, True, False, True)
+            Assert.True(f.Controls.Find("DocData", True)(0).Enabled)
+            Campo(f, "DocModelo", "1") : Campo(f, "DocSerie", "1") : Campo(f, "DocNumero", "321") : Campo(f, "DocData", "01122026")
+            Assert.Empty(Mensagens(Sub() Chama(f, "InsertDoc", f.Controls.Find("InsDoc", True)(0))))
+            Assert.Equal("0 321", Consulta("Select Concat(DocNFe, ' ', DocNumero) From PedidoDocRef Where Serie=1 And PedidoNr=@p0", nr))
+        End Using
+    End Sub
+    <Fact>
     Sub PedidoVendaAbreOsAnexosDoPedido()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
@@ -440,6 +485,26 @@ Public Class VendasTests
         End Using
     End Sub
 
+    <Fact>
+    Sub GestaoVendasFiltraPeloNumeroDoPedido()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal
+            Using f = AbrePedido()
+                PedidoGravado(f, c, c.ClienteXA)
+                nr = PedidoGravado(f, c, c.ClienteXA)
+            End Using
+            Using g = PedidosDoCliente(c.ClienteXA)
+                Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                ' An order number is a whole number: its cell filters the search by it.
+                dados.CurrentCell = dados.Rows.Cast(Of DataGridViewRow).Single(Function(r) CDec(r.Cells("PedidoNr").Value) = nr).Cells("PedidoNr")
+                Assert.Empty(Mensagens(Sub() Chama(g, "FilterTable", g.Controls.Find("Filtrar", True)(0))))
+                Assert.EndsWith(" - Pedido = " & nr, g.Controls.Find("HGrade", True)(0).Text)
+                Assert.Equal({nr}, dados.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>Opens GestaoVendas and searches the orders of the customer in company 1.</summary>
     Private Function PedidosDoCliente(cliente As Integer) As Form
         Dim g As New AGE.GestaoVendas
@@ -593,7 +658,7 @@ Public Class VendasTests
                 Using f As New AGE.TabelaPreco
                     f.Show(MainWindow())
                     Campo(f, "TabelaPrecoNr", nr.ToString)
-                    Assert.Equal({"Confirma a exclusão da Tabela de Preço?", $"Pedido de Venda 1-{pedido}.00, possuí esta Tabela"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
+                    Assert.Equal({"Confirma a exclusão da Tabela de Preço?", $"Pedido de Venda 1-{pedido}, possuí esta Tabela"}, Mensagens(Sub() Chama(f, "DeleteForm"), DialogResult.Yes))
                 End Using
                 Assert.Equal(1, CInt(Consulta("Select Count(*) From TabelaPreco Where TabelaPrecoNr=@p0", nr)))
             Finally
@@ -802,6 +867,43 @@ Public Class VendasTests
             End Try
         End Using
     End Sub
+    <Fact>
+    Sub ApuraComissaoDoGerenteDoVendedorDoPedido()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim gerente = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Vender) Values (@p0, N'Física', '52998224725', 1, 1); Select SCOPE_IDENTITY()", "Gerente " & c.Tag))
+            Dim vendedor = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Vender, GerenteNr) Values (@p0, N'Física', '52998224725', 1, 1, @p1); Select SCOPE_IDENTITY()", "Vendedor " & c.Tag, gerente))
+            Dim receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            ' The customer's seller, whose manager takes 2% of the product.
+            Consulta("Update Cliente Set VendedorNr=@p0 Where ColaboradorNr=@p1", vendedor, c.ClienteXA)
+            Consulta("Update ProdutoEmpresa Set ComissaoG=2 Where ProdutoNr=@p0", c.Produtos(0))
+            Try
+                Dim nr As Decimal
+                Using f = AbrePedido()
+                    nr = PedidoGravado(f, c, c.ClienteXA)
+                End Using
+                ' Invoiced, with its installment of 10,00 received.
+                Consulta("Update PedidoVenda Set ComprovanteStatus=100 Where Serie=1 And PedidoNr=@p0", nr)
+                Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, PedidoSerie, PedidoNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, '1', @p2, 10, 0)", receber, c.ClienteXA, nr)
+                Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor, RecebidoEm, ValorRecebido) Values (@p0, 1, @p1, 10, @p1, 10)", receber, Date.Today)
+                Using g As New AGE.ApuraComissao
+                    g.Show(MainWindow())
+                    Campo(g, "PVendaNr", "1")
+                    Campo(g, "De", Date.Today.AddDays(-1).ToString("ddMMyyyy"))
+                    Campo(g, "Ate", Date.Today.ToString("ddMMyyyy"))
+                    Campo(g, "GerenteNr", gerente.ToString)
+                    Assert.Empty(Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdApurar", True)(0))))
+                    Dim linha = CType(g.Controls.Find("dgDados", True)(0), DataGridView).Rows.Cast(Of DataGridViewRow).Single
+                    Assert.Equal(nr, CDec(linha.Cells("PedidoNr").Value))
+                    ' 2% of 10,00.
+                    Assert.Equal(0.2D, CDec(linha.Cells("VLComissao").Value))
+                End Using
+            Finally
+                Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
+                Consulta("Update Cliente Set VendedorNr=Null Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr In (@p1, @p2)", c.ClienteXA, vendedor, gerente)
+            End Try
+        End Using
+    End Sub
     ''' <summary>An order of the customer with both products (4 and 6), invoiced as FATVendas leaves it:
     ''' status 100 with its NF-e model, serie, number and key; the key.</summary>
     Private Function PedidoFaturado(c As Cenario, numero As Integer) As String
@@ -951,5 +1053,37 @@ Public Class VendasTests
         Finally
             Consulta("Delete From MarkupItem Where MarkupNr=@p0; Delete From Markup Where MarkupNr=@p0", nr)
         End Try
+    End Sub
+
+    <Fact>
+    Sub DevolucaoTomaQuantidadeDepoisDeUmaRecusadaEFechaComADevolucaoLida()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim chave = PedidoFaturado(c, 9105)
+            Using f = AbreDevolucao(c)
+                Dim g = CType(f.Controls("dgdados"), MeGrid.Grid)
+                Assert.Empty(Documento(f, "1", chave))
+                Chama(f, "AgrupaProduto", f.Controls("cmdAgrupa"))
+                ' Typed in the cell and left with Tab (the grid's key): 5 of the 4 the document holds is refused,
+                ' and the grid keeps the cursor, so 2 of the other product is taken next.
+                Dim digita = Sub(linha As Integer, valor As String)
+                                 g.CurrentCell = g("Qtde", linha)
+                                 g.BeginEdit(True)
+                                 g.EditingControl.Text = valor
+                                 Chama(g, "ProcessCmdKey", New Message, Keys.Tab)
+                             End Sub
+                g.Focus()
+                digita(1, "5")
+                Assert.Equal(0D, CDec(g("Qtde", 1).Value))
+                Assert.True(g.Focused)
+                digita(2, "2")
+                Assert.Equal(2D, CDec(g("Qtde", 2).Value))
+                Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+                ' Read back, its X closes it.
+                Campo(f, "PedidoNr", nr.ToString)
+                Chama(f, "MeClose", f.Controls("MeClose"))
+                Assert.True(f.IsDisposed)
+            End Using
+        End Using
     End Sub
 End Class

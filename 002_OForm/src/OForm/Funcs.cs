@@ -167,23 +167,20 @@ namespace OForm
             return !(f.GetType().InvokeMember(name, Global.BindInvoke, null, f, args) is false);
         }
 
-        /// <summary>The field whose value is being validated or was refused (none once it is accepted).</summary>
-        static Control validating;
-
         /// <summary>
         /// Focus arrives: the text is shown without its format characters, kept in the "tag"
         /// attribute as the value to compare with on leaving, and the form's "callenter" method
-        /// runs. A field entered again because its value was refused (Mono enters it anew) keeps
-        /// the value it had, so the refused one is checked again.
+        /// runs.
         /// </summary>
         public static void TextEnter(object sender, EventArgs e)
         {
             Control tb = (Control)sender;
             tb.Text = KeyBoard.ClearValue(tb.Text, tb.Attribute("unformat"));
-            if (tb != validating)
+            // Mono enters the field again when its Validating refused the value: that value is not
+            // the one kept, so the next leave looks it up again instead of passing it unchanged.
+            if (tb.Text == "" || tb.Text != tb.Attribute("refused"))
             {
                 tb.SetAttribute("tag", tb.Text);
-                validating = null;
             }
             (tb as TextBox)?.SelectAll();
             CallForm(tb, tb.Attribute("callenter"), tb);
@@ -197,7 +194,7 @@ namespace OForm
         /// </summary>
         public static void TextValidating(object sender, CancelEventArgs e)
         {
-            Control tb = validating = (Control)sender;
+            Control tb = (Control)sender;
             XElement xe = XElement.Parse(tb.Tag.ToString());
             string uf = (string)xe.Attribute("unformat") ?? "";
             tb.Text = tb.Text.Trim(' ', '\'');
@@ -217,6 +214,10 @@ namespace OForm
                 return;
             }
             e.Cancel = xe.Element("Get") != null ? !ReadTable(tb) : !CallForm(tb, (string)xe.Attribute("callfunction"), tb);
+            if (e.Cancel)
+            {
+                tb.SetAttribute("refused", KeyBoard.ClearValue(tb.Text, uf));
+            }
         }
 
         /// <summary>
@@ -225,7 +226,6 @@ namespace OForm
         /// </summary>
         public static void TextValidated(object sender, EventArgs e)
         {
-            validating = null;
             ((Control)sender).SetAttribute("tag", ((Control)sender).Text);
             CallForm((Control)sender, ((Control)sender).Attribute("calltrue"), sender);
             Global.KeyEnter = false;
