@@ -380,8 +380,6 @@ Public Class CRBaixa
             vDesconto = Math.Round(vReajustado * VDescontoPG / 100, SDec.Total)
         End If
 
-        vReajustado = vReajustado + vMulta - vDesconto
-
         Me.Controls("ValorReajustado").Text =
            FormatNumber(vReajustado, SDec.Total, TriState.UseDefault, TriState.False, TriState.UseDefault)
 

@@ -157,6 +157,30 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Receber settles today an installment of 500 due 5 days ago (account: fine 2 %, 0,0333 % a
+    ''' day, one day of grace): 10,00 of fine and 0,67 of interest for 4 days, counted once, in the title
+    ''' and in its bank movement.</summary>
+    <Fact>
+    Sub ReceberBaixaComAtrasoCobraMultaEJurosUmaVez()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(-5))
+                Seleciona(f, nr, 1)
+                Assert.Equal({"Confirma a baixa?"}, NaJanela("CRBaixa", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), DialogResult.Yes,
+                                                            Tecla("RecebidoEm", Today.ToString("dd/MM/yyyy")), Baixa))
+                Assert.Equal(10D, CDec(Titulo(nr, 1, "vMulta")))
+                Assert.Equal(0.67D, CDec(Titulo(nr, 1, "vJuroDia")))
+                Assert.Equal(510.67D, CDec(Titulo(nr, 1, "ValorRecebido")))
+                Assert.Equal(510.67D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
     <Fact>
     Sub ReceberRecusaBaixaEmPeriodoFechado()
         Assert.True(Login("admin", "admin"))
