@@ -642,6 +642,56 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>A receipt settled in Receber (CRBaixa, credit) and a payment settled in Pagadoria (CPBaixa,
+    ''' debit), both not compensated: Recalcular Saldo counts them as pending credit and debit, and
+    ''' Conciliacao compensates each, marking its title compensated.</summary>
+    <Fact>
+    Sub ConciliacaoCompensaBaixasDoReceberEDoPagar()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim rc, pg As Integer
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                rc = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today)
+                Seleciona(f, rc, 1)
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCR(f))
+            End Using
+            pg = Pagavel(c, 1)
+            Using f As New AGE.Pagadoria
+                PagadoriaAbertos(f, c).Rows(0).Selected = True
+                Dim b = f.Controls("Result").Controls("Botoeira")
+                Mensagens(Sub() Chama(f, "ShowAprovar", b.Controls("Aprovar")), DialogResult.Yes)
+                Assert.Equal({"Confirma a baixa?"}, NoDialogo("CPBaixa", "Baixar", "BaixarLancamento", "MeClose:MeClose", Sub() Chama(f, "ShowBaixa", b.Controls("Baixar"))))
+            End Using
+            Dim conta = Function(col As String) CDec(Consulta($"Select {col} From BancoConta Where BancoContaNr=@p0", c.Conta))
+
+            Using f As New AGE.Conciliacao
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim d = f.Controls("Dialog"), b = f.Controls("Result").Controls("Botoeira")
+                Digita(f, "BancoNr", "341")
+                Digita(f, "ContaBancaria", c.Marca.Substring(0, 6))
+                Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdPesquisar"))))
+                Consulta("Update BancoConta Set Saldo=999, Emitidos=999, Vinculado=999 Where BancoContaNr=@p0", c.Conta)
+                Assert.Equal({"Confirma recálculo do Saldo?"}, Mensagens(Sub() Chama(f, "ShowSaldo", b.Controls("Saldo")), DialogResult.Yes))
+                Assert.Equal({0D, 500D, 250D}, {conta("Saldo"), conta("Vinculado"), conta("Emitidos")})
+
+                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                For Each op In {Titulo(rc, 1, "OPBancariaNr"), Parcela(pg, 1, "OPBancariaNr")}
+                    g.ClearSelection()
+                    g.Rows.Cast(Of DataGridViewRow).Single(Function(r) CDec(r.Cells("OPBancariaNr").Value) = CDec(op)).Selected = True
+                    Assert.Empty(NaEdicao("cmdCompensar", "", "", Sub() Chama(f, "ShowCompensar", b.Controls("Compensar"))))
+                Next
+                Assert.Equal({250D, 0D, 0D}, {conta("Saldo"), conta("Vinculado"), conta("Emitidos")})
+                Assert.True(CBool(Titulo(rc, 1, "Compensado")))
+                Assert.True(CBool(Parcela(pg, 1, "Compensado")))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
     ''' <summary>A payable of the supplier c.Colaborador issued 20 days ago with parcelas installments of 250
     ''' due today, then monthly, paid from c.Conta; returns its number.</summary>
     Private Function Pagavel(c As Cadastro, parcelas As Integer) As Integer
