@@ -454,6 +454,8 @@ Partial Public Class Receber
         Dim elem = XElement.Parse(sender.Tag)
         clsCtrls.EnabledControls(clsForm.SelectCtrls(Me.Controls, "notify", {elem.@relation}), True)
         clsCtrls.ClearCtrls(clsForm.SelectCtrls(Me.Controls, "notify", {elem.@relation}))
+        ' The company's receiving account and its fine and interest, which the new installments take.
+        clsCtrls.TextGetCodigo(CType(Me.Controls("PVendaNr"), TextBox), XElement.Parse(Me.Controls("PVendaNr").Tag))
 
         InitGradeRows(302)
         Me.Controls(elem.@focusfound).Focus()

@@ -235,7 +235,7 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Receber changes the plan of a receivable with nothing received: its two installments are
-    ''' replaced by the three of the new plan.</summary>
+    ''' replaced by the three of the new plan, with the company's receiving account and its fine.</summary>
     <Fact>
     Sub ReceberTrocaPlano()
         Assert.True(Login("admin", "admin"))
@@ -262,6 +262,8 @@ Public Class FinanceiroTests
                 Assert.Equal(plano3, Consulta("Select Plano From Receber Where ReceberNr=@p0", nr))
                 Assert.Equal(1000D, CDec(Consulta("Select Sum(Valor) From RCTitulos Where ReceberNr=@p0", nr)))
                 Assert.Equal(Today.AddDays(70), CDate(Titulo(nr, 3, "Vencimento")))
+                Assert.Equal({c.Conta, c.Conta, c.Conta}, {1, 2, 3}.Select(Function(p) CInt(Titulo(nr, p, "BancoContaNr"))))
+                Assert.Equal({2D, 0.0333D}, {CDec(Titulo(nr, 3, "Multa")), CDec(Titulo(nr, 3, "JuroDia"))})
             End Using
         Finally
             Remove(c)
