@@ -65,6 +65,7 @@ Partial Class FBrowse
         Me.fgBrowse.DefaultCellStyle = DataGridViewCellStyle12
         Me.fgBrowse.Dock = System.Windows.Forms.DockStyle.Fill
         Me.fgBrowse.EditMode = System.Windows.Forms.DataGridViewEditMode.EditProgrammatically
+        Me.fgBrowse.ReadOnly = True
         Me.fgBrowse.GridColor = System.Drawing.SystemColors.Control
         Me.fgBrowse.Location = New System.Drawing.Point(0, 0)
         Me.fgBrowse.Margin = New System.Windows.Forms.Padding(4)

@@ -22,6 +22,16 @@ Public Class FBrowse
 
     End Sub
 
+    ''' <summary>
+    ''' Return picks the row as in fgBrowse_KeyDown: Mono's grid takes Return as its own key (the next
+    ''' row) before KeyDown sees it.
+    ''' </summary>
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+        If keyData <> Keys.Return Then Return MyBase.ProcessCmdKey(msg, keyData)
+        fgBrowse_KeyDown(fgBrowse, New KeyEventArgs(keyData))
+        Return True
+    End Function
+
     Private Sub ResetCaller()
         Dim xml As XElement = XElement.Parse(fgBrowse.Tag.ToString)
 

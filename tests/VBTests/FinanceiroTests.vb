@@ -848,7 +848,8 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Runs acao (a report button) while a timer picks the first report of the list it shows
-    ''' and closes the report window, keeping the rows it showed; returns them.</summary>
+    ''' (Enter, through the list's ProcessCmdKey) and closes the report window, keeping the rows it
+    ''' showed; returns them.</summary>
     Private Function NoRelatorio(acao As Action, vistas As List(Of String)) As DataTable
         Dim linhas As DataTable = Nothing, escolhidas As New List(Of Form)
         Using t As New Timer With {.Interval = 150}
@@ -858,10 +859,7 @@ Public Class FinanceiroTests
                                            escolhidas.Add(w)
                                            ' Chosen from the message loop: the report it opens is modal.
                                            Dim lista = w
-                                           w.BeginInvoke(Sub()
-                                                             Chama(lista, "Escolha")
-                                                             If lista.Name = "FBrowse" Then lista.Close()
-                                                         End Sub)
+                                           w.BeginInvoke(Sub() Chama(lista, "ProcessCmdKey", New Message, Keys.Return))
                                        ElseIf w.Name = "FReport" Then
                                            linhas = CType(w.Controls.Find("Cabecalho", True).OfType(Of DataGridView).Single.DataSource, DataTable)
                                            w.Close()
@@ -1097,6 +1095,55 @@ Public Class FinanceiroTests
             Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
             Remove(c)
             Consulta("Delete From PlanoConta Where ContaContabilNr=@p0; Delete From Projeto Where ProjetoNr=@p1", conta, projeto)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca's titles picked as the user picks them: a click on the first and Shift+Down
+    ''' select two, whose boletos are e-mailed (two mails with the PDF); a title without bank account
+    ''' (BancoContaNr 0) clicked alone is settled, its account typed in CRBaixa.</summary>
+    <Fact>
+    Sub CobrancaEscolheTitulosComMouseEnviaEBaixaSemConta()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "escolhe-" & c.Marca)
+        Dim caixa = IO.Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Insert Into RCTitulos (ReceberNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, 3, 1, @p1, @p2, @p3, 200, 2, 0.0333, 0, 0, @p4, 0)",
+                     nr, c.Marca & "/3", Today.AddDays(-5), Today.AddDays(90), c.Forma)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim clica = Sub(parcela As Integer)
+                                Dim i = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = parcela).Index
+                                Dim r = g.GetCellDisplayRectangle(MeGrid.Grid.VisibleColumnsOf(g).First.Index, i, False)
+                                Dim m As New MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)
+                                Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m)
+                            End Sub
+                clica(1)
+                Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Shift Or Keys.Down))
+                Assert.Equal({1D, 2D}, g.SelectedRows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("Parcela").Value)).OrderBy(Function(p) p))
+
+                Digita(f, "BancoNrb", "341")
+                Digita(f, "ContaBancariab", c.Marca.Substring(0, 6))
+                Dim antes = If(IO.Directory.Exists(caixa), IO.Directory.GetFiles(caixa).ToList, New List(Of String))
+                Assert.Equal({"Confirma o envio do(s) boleto(s) por e-mail?", "E-Mail(s) enviado(s)!"}, Mensagens(Sub() Chama(f, "prnEmail_Click", f.Controls("prnEmail"), EventArgs.Empty), DialogResult.Yes))
+                Dim novos = IO.Directory.GetFiles(caixa).Except(antes).Select(Function(m) IO.File.ReadAllText(m)).ToList
+                Assert.Equal(2, novos.Count)
+                Assert.True(novos.All(Function(m) m.Contains("To: cliente@example.com") AndAlso m.Contains("boleto.pdf")))
+
+                clica(3)
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCobranca(f, DialogResult.Yes, Tecla("ContaBancaria", c.Marca.Substring(0, 6)), Baixa))
+                Assert.Equal(Today, CDate(Titulo(nr, 3, "RecebidoEm")))
+                Assert.Equal(c.Conta, CInt(Consulta("Select BancoContaNr From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 3, "OPBancariaNr"))))
+                Assert.True(IsDBNull(Titulo(nr, 1, "RecebidoEm")))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
         End Try
     End Sub
 
