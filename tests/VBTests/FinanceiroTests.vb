@@ -134,6 +134,30 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Receber settles today an installment of 500 due 5 days ago (account: fine 2 %, 0,0333 % a
+    ''' day, one day of grace): 10,00 of fine and 0,67 of interest for 4 days, counted once, in the title
+    ''' and in its bank movement.</summary>
+    <Fact>
+    Sub ReceberBaixaComAtrasoCobraMultaEJurosUmaVez()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(-5))
+                Seleciona(f, nr, 1)
+                Assert.Equal({"Confirma a baixa?"}, NaJanela("CRBaixa", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), DialogResult.Yes,
+                                                            Tecla("RecebidoEm", Today.ToString("dd/MM/yyyy")), Baixa))
+                Assert.Equal(10D, CDec(Titulo(nr, 1, "vMulta")))
+                Assert.Equal(0.67D, CDec(Titulo(nr, 1, "vJuroDia")))
+                Assert.Equal(510.67D, CDec(Titulo(nr, 1, "ValorRecebido")))
+                Assert.Equal(510.67D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
     <Fact>
     Sub ReceberRecusaBaixaEmPeriodoFechado()
         Assert.True(Login("admin", "admin"))
@@ -188,7 +212,7 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Receber changes the plan of a receivable with nothing received: its two installments are
-    ''' replaced by the three of the new plan.</summary>
+    ''' replaced by the three of the new plan, with the company's receiving account and its fine.</summary>
     <Fact>
     Sub ReceberTrocaPlano()
         Assert.True(Login("admin", "admin"))
@@ -215,6 +239,8 @@ Public Class FinanceiroTests
                 Assert.Equal(plano3, Consulta("Select Plano From Receber Where ReceberNr=@p0", nr))
                 Assert.Equal(1000D, CDec(Consulta("Select Sum(Valor) From RCTitulos Where ReceberNr=@p0", nr)))
                 Assert.Equal(Today.AddDays(70), CDate(Titulo(nr, 3, "Vencimento")))
+                Assert.Equal({c.Conta, c.Conta, c.Conta}, {1, 2, 3}.Select(Function(p) CInt(Titulo(nr, p, "BancoContaNr"))))
+                Assert.Equal({2D, 0.0333D}, {CDec(Titulo(nr, 3, "Multa")), CDec(Titulo(nr, 3, "JuroDia"))})
             End Using
         Finally
             Remove(c)
@@ -595,6 +621,56 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>A receipt settled in Receber (CRBaixa, credit) and a payment settled in Pagadoria (CPBaixa,
+    ''' debit), both not compensated: Recalcular Saldo counts them as pending credit and debit, and
+    ''' Conciliacao compensates each, marking its title compensated.</summary>
+    <Fact>
+    Sub ConciliacaoCompensaBaixasDoReceberEDoPagar()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim rc, pg As Integer
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                rc = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today)
+                Seleciona(f, rc, 1)
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCR(f))
+            End Using
+            pg = Pagavel(c, 1)
+            Using f As New AGE.Pagadoria
+                PagadoriaAbertos(f, c).Rows(0).Selected = True
+                Dim b = f.Controls("Result").Controls("Botoeira")
+                Mensagens(Sub() Chama(f, "ShowAprovar", b.Controls("Aprovar")), DialogResult.Yes)
+                Assert.Equal({"Confirma a baixa?"}, NoDialogo("CPBaixa", "Baixar", "BaixarLancamento", "MeClose:MeClose", Sub() Chama(f, "ShowBaixa", b.Controls("Baixar"))))
+            End Using
+            Dim conta = Function(col As String) CDec(Consulta($"Select {col} From BancoConta Where BancoContaNr=@p0", c.Conta))
+
+            Using f As New AGE.Conciliacao
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Dim d = f.Controls("Dialog"), b = f.Controls("Result").Controls("Botoeira")
+                Digita(f, "BancoNr", "341")
+                Digita(f, "ContaBancaria", c.Marca.Substring(0, 6))
+                Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdPesquisar"))))
+                Consulta("Update BancoConta Set Saldo=999, Emitidos=999, Vinculado=999 Where BancoContaNr=@p0", c.Conta)
+                Assert.Equal({"Confirma recálculo do Saldo?"}, Mensagens(Sub() Chama(f, "ShowSaldo", b.Controls("Saldo")), DialogResult.Yes))
+                Assert.Equal({0D, 500D, 250D}, {conta("Saldo"), conta("Vinculado"), conta("Emitidos")})
+
+                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+                For Each op In {Titulo(rc, 1, "OPBancariaNr"), Parcela(pg, 1, "OPBancariaNr")}
+                    g.ClearSelection()
+                    g.Rows.Cast(Of DataGridViewRow).Single(Function(r) CDec(r.Cells("OPBancariaNr").Value) = CDec(op)).Selected = True
+                    Assert.Empty(NaEdicao("cmdCompensar", "", "", Sub() Chama(f, "ShowCompensar", b.Controls("Compensar"))))
+                Next
+                Assert.Equal({250D, 0D, 0D}, {conta("Saldo"), conta("Vinculado"), conta("Emitidos")})
+                Assert.True(CBool(Titulo(rc, 1, "Compensado")))
+                Assert.True(CBool(Parcela(pg, 1, "Compensado")))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
     ''' <summary>A payable of the supplier c.Colaborador issued 20 days ago with parcelas installments of 250
     ''' due today, then monthly, paid from c.Conta; returns its number.</summary>
     Private Function Pagavel(c As Cadastro, parcelas As Integer) As Integer
@@ -749,7 +825,8 @@ Public Class FinanceiroTests
     End Sub
 
     ''' <summary>Runs acao (a report button) while a timer picks the first report of the list it shows
-    ''' and closes the report window, keeping the rows it showed; returns them.</summary>
+    ''' (Enter, through the list's ProcessCmdKey) and closes the report window, keeping the rows it
+    ''' showed; returns them.</summary>
     Private Function NoRelatorio(acao As Action, vistas As List(Of String)) As DataTable
         Dim linhas As DataTable = Nothing, escolhidas As New List(Of Form)
         Using t As New Timer With {.Interval = 150}
@@ -759,10 +836,7 @@ Public Class FinanceiroTests
                                            escolhidas.Add(w)
                                            ' Chosen from the message loop: the report it opens is modal.
                                            Dim lista = w
-                                           w.BeginInvoke(Sub()
-                                                             Chama(lista, "Escolha")
-                                                             If lista.Name = "FBrowse" Then lista.Close()
-                                                         End Sub)
+                                           w.BeginInvoke(Sub() Chama(lista, "ProcessCmdKey", New Message, Keys.Return))
                                        ElseIf w.Name = "FReport" Then
                                            linhas = CType(w.Controls.Find("Cabecalho", True).OfType(Of DataGridView).Single.DataSource, DataTable)
                                            w.Close()
@@ -1022,6 +1096,55 @@ Public Class FinanceiroTests
             Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
             Remove(c)
             Consulta("Delete From PlanoConta Where ContaContabilNr=@p0; Delete From Projeto Where ProjetoNr=@p1", conta, projeto)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca's titles picked as the user picks them: a click on the first and Shift+Down
+    ''' select two, whose boletos are e-mailed (two mails with the PDF); a title without bank account
+    ''' (BancoContaNr 0) clicked alone is settled, its account typed in CRBaixa.</summary>
+    <Fact>
+    Sub CobrancaEscolheTitulosComMouseEnviaEBaixaSemConta()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "escolhe-" & c.Marca)
+        Dim caixa = IO.Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Insert Into RCTitulos (ReceberNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, 3, 1, @p1, @p2, @p3, 200, 2, 0.0333, 0, 0, @p4, 0)",
+                     nr, c.Marca & "/3", Today.AddDays(-5), Today.AddDays(90), c.Forma)
+            Using f As New AGE.Cobranca
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Digita(f, "PVendaNr", "1")
+                Digita(f, "ColaboradorNr", c.Colaborador)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim clica = Sub(parcela As Integer)
+                                Dim i = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = parcela).Index
+                                Dim r = g.GetCellDisplayRectangle(MeGrid.Grid.VisibleColumnsOf(g).First.Index, i, False)
+                                Dim m As New MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)
+                                Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m)
+                            End Sub
+                clica(1)
+                Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Shift Or Keys.Down))
+                Assert.Equal({1D, 2D}, g.SelectedRows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("Parcela").Value)).OrderBy(Function(p) p))
+
+                Digita(f, "BancoNrb", "341")
+                Digita(f, "ContaBancariab", c.Marca.Substring(0, 6))
+                Dim antes = If(IO.Directory.Exists(caixa), IO.Directory.GetFiles(caixa).ToList, New List(Of String))
+                Assert.Equal({"Confirma o envio do(s) boleto(s) por e-mail?", "E-Mail(s) enviado(s)!"}, Mensagens(Sub() Chama(f, "prnEmail_Click", f.Controls("prnEmail"), EventArgs.Empty), DialogResult.Yes))
+                Dim novos = IO.Directory.GetFiles(caixa).Except(antes).Select(Function(m) IO.File.ReadAllText(m)).ToList
+                Assert.Equal(2, novos.Count)
+                Assert.True(novos.All(Function(m) m.Contains("To: cliente@example.com") AndAlso m.Contains("boleto.pdf")))
+
+                clica(3)
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCobranca(f, DialogResult.Yes, Tecla("ContaBancaria", c.Marca.Substring(0, 6)), Baixa))
+                Assert.Equal(Today, CDate(Titulo(nr, 3, "RecebidoEm")))
+                Assert.Equal(c.Conta, CInt(Consulta("Select BancoContaNr From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 3, "OPBancariaNr"))))
+                Assert.True(IsDBNull(Titulo(nr, 1, "RecebidoEm")))
+            End Using
+        Finally
+            Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
+            Remove(c)
         End Try
     End Sub
 
