@@ -1083,7 +1083,8 @@ Public Class ProdutoEstru
         Return nresult
     End Function
     Private Function PosQtdeR(CurCell As DataGridViewCell, Elem As XElement) As Boolean
-        Dim nqtdeR As Decimal = CurCell.EditedFormattedValue
+        Dim nqtdeR As Decimal
+        Decimal.TryParse(CurCell.EditedFormattedValue, nqtdeR)
         Dim dCusto, nCustoT As Decimal
         Dim boPar As Boolean = CBool(nqtdeR > 0)
         Dim Capa As Decimal = 1

@@ -202,6 +202,32 @@ Public Class ProducaoTests
     End Sub
 
     <Fact>
+    Sub EstruturaFixoMarcadoAntesDaQuantidade()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("PF")
+        Produto(p & "A", 0, 100) : Recurso(p & "R1", 200D) : Recurso(p & "R2", 45.5D)
+        Try
+            Using f = AbreEstrutura(p & "A")
+                Dim g As DataGridView = f.Controls("fgRecursos")
+                ' Fixo clicked (the grid's content click) on each resource before its quantity.
+                For i = 0 To 1
+                    Assert.True(Celula(f, "fgRecursos", i, "Recurso", p & "R" & (i + 1)))
+                    g.CurrentCell = g.Rows(i).Cells("Fixo")
+                    Dim clique As New DataGridViewCellEventArgs(g.Columns("Fixo").Index, i)
+                    Assert.Empty(Mensagens(Sub() Chama(g, "OnCellContentClick", clique)))
+                    Assert.True(CBool(g.Rows(i).Cells("Fixo").Value))
+                Next
+                Assert.True(Celula(f, "fgRecursos", 0, "Qtde", "1"))
+                Assert.True(Celula(f, "fgRecursos", 1, "Qtde", "2"))
+                ' Fixed: spread over the capacity 100: 200 / 100 × 1 + 45,50 / 100 × 2.
+                Assert.Equal({2D, 0.91D}, g.Rows.Cast(Of DataGridViewRow).Take(2).Select(Function(r) CDec(r.Cells("RTotal").Value)))
+            End Using
+        Finally
+            Limpa(p)
+        End Try
+    End Sub
+
+    <Fact>
     Sub EstruturaRecusaSemItensCodigoRepetidoEEmpresaSemProduto()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("PE")
