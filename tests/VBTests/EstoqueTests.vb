@@ -249,6 +249,43 @@ Public Class EstoqueTests
     End Sub
 
     <Fact>
+    Sub MontagemConsomeComponentesDosLotesEscolhidos()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Estrutura(), l = Locais()
+        Try
+            Estoca(p(1).Nr, l(0), 10, "L1", 2) : Estoca(p(2).Nr, l(0), 3, "L2", 5)
+            Using f = Abre(Of AGE.Montagem)()
+                Cabecalho(f, l(0), p(0).Codigo, "", "2")
+                Assert.True(Chama(f, "ShowItens", f.Controls("cmdItens")))
+                ' Each component's lot chosen in the Lote list of its row (Return on the list).
+                Dim g As DataGridView = f.Controls.Find("dgDados", True).First
+                For i = 0 To 1
+                    g.Focus()
+                    g.CurrentCell = g.Rows(i).Cells("nLote")
+                    g.BeginEdit(True)
+                    Using t As New Timer With {.Interval = 100}
+                        AddHandler t.Tick, Sub()
+                                               For Each b In Application.OpenForms.OfType(Of ETL.ETLBrowse).Where(Function(x) x.Visible).ToList()
+                                                   Chama(b, "ProcessCmdKey", New Message, Keys.Enter)
+                                               Next
+                                           End Sub
+                        t.Start()
+                        Assert.Empty(Mensagens(Sub() Chama(f, "ShowCellBrowse", g.EditingControl)))
+                    End Using
+                Next
+                Assert.Equal({"L1:10", "L2:3"}, g.Rows.Cast(Of DataGridViewRow).Take(2).Select(Function(r) $"{r.Cells("nLote").Value}:{CDec(r.Cells("EstoqueFisico").Value):0}").OrderBy(Function(x) x))
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(6D, Saldo(p(1).Nr, l(0), "L1"))
+            Assert.Equal(1D, Saldo(p(2).Nr, l(0), "L2"))
+            Assert.Equal(2D, Saldo(p(0).Nr, l(0)))
+        Finally
+            Consulta("Delete From ProdutoEstru Where ProdutoNr=@p0", p(0).Nr)
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
     Sub DesmontagemDevolveComponentesDoLoteERecusaAcimaDoEstoque()
         Assert.True(Login("admin", "admin"))
         Dim p = Estrutura(), l = Locais()

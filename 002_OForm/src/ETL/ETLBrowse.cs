@@ -34,7 +34,8 @@ namespace ETL
         /// children set the cell styles they are named after (DefaultCellStyle...). On a pick
         /// the Browse "callfound" method of the form runs with (sender, row), or with (sender)
         /// once the row was copied; without it the row is copied into the same-named controls
-        /// (a cell editor: into its grid row).
+        /// (a cell editor: into its grid row). A cell editor takes the chosen value of its column
+        /// before the callfound runs.
         /// The Browse element of the sender's Tag and the form's XML Tag get choice="true" or
         /// "false".
         /// </summary>
@@ -108,9 +109,12 @@ namespace ETL
             string callfound = (string)xbrowse?.Attribute("callfound") ?? "";
             MethodInfo m = callfound == "" ? null : fr.GetType().GetMethod(callfound, BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.IgnoreCase);
             bool two = m != null && m.GetParameters().Length > 1;
-            if (!two && caller is DataGridViewTextBoxEditingControl ed)
+            if (caller is DataGridViewTextBoxEditingControl ed)
             {
-                OGrid.Funcs.DGRowDGRow(row, ed.EditingControlDataGridView.CurrentRow);
+                if (!two)
+                {
+                    OGrid.Funcs.DGRowDGRow(row, ed.EditingControlDataGridView.CurrentRow);
+                }
                 ed.Text = fgBrowse.Columns.Contains(ed.Name) ? row.Cells[ed.Name].FormattedValue.ToString() : ed.Text;
             }
             else if (!two)
