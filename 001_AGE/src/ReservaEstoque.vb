@@ -1194,8 +1194,9 @@ Public Class ReservaEstoque
                         MsgBox.Item1 = cmdPVLote.ExecuteNonQuery
                         cmdPVLote.Parameters.Clear()
 
-                        ' Removal also aborts unless at least one PedidoLote row is deleted.
-                        If MsgBox.Item1 = 0 Then
+                        ' Removal also aborts unless at least one PedidoLote row is deleted, when a lot
+                        ' was reserved (the save writes PedidoLote rows for lots only).
+                        If MsgBox.Item1 = 0 And dtItemLotes.Select("nLote<>''").Length > 0 Then
                             Throw New AGEClass.DataException("Não foi possível Remover 'Pedido Lotes'")
                         End If
                     End Using
@@ -1256,6 +1257,14 @@ Public Class ReservaEstoque
             MsgBox.Item2 = "Ocorreu um problema de Conexão com o Servidor, favor verificar."
             MsgBox.Item3 = $"{Name}-InsertForm{Chr(13)}{ex.Message}"
         End Try
+
+        If MsgBox.Item2 <> "" Then
+            MessageBox.Show(MsgBox.Item2, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+        End If
+
+        If MsgBox.Item3 <> "" Then
+            AGESaveLog($"{Name} - DeleteForm", MsgBox.Item2, MsgBox.Item3)
+        End If
 
         If MsgBox.Item1 > 0 Then
             Dim OFo = CType((From x As Form In Application.OpenForms

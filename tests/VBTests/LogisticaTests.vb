@@ -581,4 +581,54 @@ Public Class LogisticaTests
             LimpaCadastros(p)
         End Try
     End Sub
+    <Fact>
+    Sub ReservaSemLoteGravaERemovePeloExcluir()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RN")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D), cl = Cliente(p & " Cliente")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim nr = Pedido(cl, p1, 10D, p2, 5D)
+        ' Stock without lot at the items' location: 12 of the first product, 5 of the second.
+        Consulta("Update PedidoVItem Set LocalNr=@p0 Where Serie=1 And PedidoNr=@p1;
+                  Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto) Values (1, 0, @p2, @p0, '', 12, 5), (1, 0, @p3, @p0, '', 5, 2)",
+                 local, nr, p1, p2)
+        Try
+            Using g As New AGE.GestaoVendas
+                g.Show(MainWindow())
+                Dim dados As DataGridView = Ctl(g, "dgDados")
+                Ctl(g, "PVendaNr").Text = "1" : OForm.Funcs.VDActiveControl(Ctl(g, "PVendaNr"))
+                Ctl(g, "ColaboradorNr").Text = cl.ToString : OForm.Funcs.VDActiveControl(Ctl(g, "ColaboradorNr"))
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", Ctl(g, "GetPedidos"))))
+                dados.Rows(0).Selected = True
+                Dim reserva = Function() Application.OpenForms.OfType(Of AGE.ReservaEstoque).FirstOrDefault()
+                ' The screen's buttons are the toolbar's, as its caption says.
+                Dim botao = Function(nome As String) Mensagens(Sub()
+                                                                   Chama(reserva(), "OnActivated", EventArgs.Empty)
+                                                                   Chama(Ctl(MainWindow(), nome), "ExecuteMetodo")
+                                                               End Sub, DialogResult.Yes)
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Assert.Equal(" Reserva de Estoque    (Gravar grava a reserva, Excluir remove a reserva gravada)", Ctl(reserva(), "Caption").Text)
+                Assert.Empty(botao("Inclui"))
+                Assert.Null(reserva())
+                Assert.Equal(15D, CDec(Consulta("Select Sum(EstoqueReservado) From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoLote Where Serie=1 And PedidoNr=@p0", nr)))
+                ' Opened again, the reservation is removed; while the second product's stock shows nothing held, the
+                ' removal is refused with its message.
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Consulta("Update Estoque Set EstoqueReservado=0 Where ProdutoNr=@p0", p2)
+                Assert.Equal({"Confirma a remoção da Reserva?", "Não foi possível atualizar Estoque"}, botao("Exclui"))
+                Consulta("Update Estoque Set EstoqueReservado=5 Where ProdutoNr=@p0", p2)
+                Assert.Equal({"Confirma a remoção da Reserva?"}, botao("Exclui"))
+                Assert.Null(reserva())
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoReserva Where Serie=1 And PedidoNr=@p0", nr)))
+                Assert.Equal(0D, CDec(Consulta("Select Sum(EstoqueReservado) From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)))
+                Assert.Equal(0, CInt(Consulta("Select Reservado From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+            End Using
+        Finally
+            If Application.OpenForms.OfType(Of AGE.ReservaEstoque).Any() Then Application.OpenForms.OfType(Of AGE.ReservaEstoque).First().Close()
+            Consulta("Delete From PedidoReserva Where Serie=1 And PedidoNr=@p0; Delete From Estoque Where ProdutoNr In (@p1, @p2); Delete From EstoqueLocal Where Local Like @p3", nr, p1, p2, p & "%")
+            LimpaPedido(nr)
+            LimpaCadastros(p)
+        End Try
+    End Sub
 End Class
