@@ -468,6 +468,44 @@ Public Class LogisticaTests
         End Try
     End Sub
     <Fact>
+    Sub ColetorSeparaLeiturasComLote()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RL")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
+        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto) Values (1, @p0, 1, @p1, 20);
+                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End Where Serie=1 And PedidoNr In (@p2, @p3)", nr, Today, pv(0), pv(1))
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                ' Each product scanned with its lot and quantity (code;lot;qty).
+                Dim lidos As New List(Of String)
+                Dim msgs = ComJanela(Of AGE.RomaneioColetor)(Sub() Chama(Ctl(f, "SeparaCarga"), "ExecuteMetodo"),
+                    Sub(d) d.BeginInvoke(Sub()
+                                             Try
+                                                 For Each leitura In {p & "A;" & p & "1;14", p & "B;" & p & "2;5"}
+                                                     Ctl(d, "Codigo").Text = leitura
+                                                     OForm.Funcs.TextValidating(Ctl(d, "Codigo"), New CancelEventArgs)
+                                                 Next
+                                                 lidos.Add(CType(Ctl(d, "dgdados"), DataGridView).Rows.Count.ToString)
+                                             Catch ex As Exception
+                                                 lidos.Add(ex.InnerException?.Message & ex.Message)
+                                             Finally
+                                                 Chama(d, "MeClose", Ctl(d, "MeClose"))
+                                             End Try
+                                         End Sub))
+                Assert.Empty(msgs)
+                Assert.Equal({"2"}, lidos)
+                Assert.Equal($"{p}1:14|{p}2:5", Consulta("Select Group_Concat(Concat(nLote, ':', Floor(Qtde)) Order By Item Separator '|') From SepCarga Where Serie=1 And Romaneio=@p0", nr))
+            End Using
+        Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+    <Fact>
     Sub EmbarqueDeRomaneioRecusaSemSaldoEBaixaOEstoque()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("EB")
