@@ -87,7 +87,7 @@ Partial Public Class Romaneios
             Case "cmdpedidos"
                 GridHeaderDetailExcell(dgHeader, FGrade, dtPedidos, xeExcel, HGrade.Text)
             Case "cmdprodutos"
-                GridHeaderDetailExcell(dgHeader, FGProduto, dtProdutos, xeExcel, HGrade.Text)
+                GridHeaderDetailExcell(HDGProduto, FGProduto, dtProdutos, xeExcel, HGrade.Text)
         End Select
         Me.Cursor = Cursors.Default
         Return False

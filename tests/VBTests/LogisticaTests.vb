@@ -506,6 +506,36 @@ Public Class LogisticaTests
         End Try
     End Sub
     <Fact>
+    Sub RomaneioExportaAVisaoPeloBotaoExcel()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RX")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
+        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto) Values (1, @p0, 1, @p1, 20);
+                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End Where Serie=1 And PedidoNr In (@p2, @p3)", nr, Today, pv(0), pv(1))
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                ' What lies under the middle of the Excel button is the button; its click writes the sheet of the
+                ' orders' view, then of the products' view.
+                Dim excel = Ctl(f, "cmdExcel")
+                Assert.Same(excel, excel.Parent.GetChildAtPoint(New Drawing.Point(excel.Left + excel.Width \ 2, excel.Top + excel.Height \ 2)))
+                Dim pasta = Path.Combine(Application.StartupPath, "Temp"), antes = Now.AddSeconds(-1)
+                Assert.Empty(Botao(f, "cmdExcel"))
+                Assert.Empty(Botao(f, "cmdProdutos"))
+                Assert.Empty(Botao(f, "cmdExcel"))
+                Dim novos = Directory.GetFiles(pasta).Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Equal(2, novos.Count)
+                novos.ForEach(AddressOf File.Delete)
+            End Using
+        Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+    <Fact>
     Sub EmbarqueDeRomaneioRecusaSemSaldoEBaixaOEstoque()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("EB")
