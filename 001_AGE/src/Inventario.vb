@@ -119,6 +119,7 @@ Partial Public Class Inventario
         For Each btn As Control In OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, {".lo.", ".rl.", ".cp.", ".ins."})
             btn.Enabled = True
         Next
+        Me.Controls("LocalNr").Focus()
         Return True
     End Function
     Private Function PosPVenda(sender As TextBox, dgr As DataGridViewRow) As Boolean

@@ -201,6 +201,27 @@ Public Class EstoqueTests
         End Try
     End Sub
 
+    <Fact>
+    Sub InventarioEmpresaETabLevaAoLocal()
+        Assert.True(Login("admin", "admin"))
+        Dim l = Locais()
+        Try
+            Using f = Abre(Of AGE.Inventario)()
+                ' The company typed and left with Tab (the form's dialog key), then the location.
+                f.ActiveControl = f.Controls("PVendaNr")
+                f.ActiveControl.Text = "1"
+                Assert.Empty(Mensagens(Sub() Chama(f, "ProcessDialogKey", Keys.Tab)))
+                Assert.Same(f.Controls("LocalNr"), f.ActiveControl)
+                f.ActiveControl.Text = l(0).ToString
+                Assert.Empty(Mensagens(Sub() Chama(f, "ProcessDialogKey", Keys.Tab)))
+                Assert.Same(f.Controls("Dia"), f.ActiveControl)
+                Assert.Equal(CStr(Consulta("Select Local From EstoqueLocal Where LocalNr=@p0", l(0))), f.Controls("Local").Text)
+            End Using
+        Finally
+            Limpa({}, l)
+        End Try
+    End Sub
+
     ''' <summary>A product made of 2 of the first component and 1 of the second; its number first.</summary>
     Private Shared Function Estrutura() As (Codigo As String, Nr As Integer)()
         Dim p = Produtos().Concat(Produtos()).ToArray
