@@ -487,6 +487,74 @@ Public Class LogisticaTests
         End Try
     End Sub
     <Fact>
+    Sub ColetorSeparaLeiturasComLote()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RL")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
+        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto) Values (1, @p0, 1, @p1, 20);
+                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End Where Serie=1 And PedidoNr In (@p2, @p3)", nr, Today, pv(0), pv(1))
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                ' Each product scanned with its lot and quantity (code;lot;qty).
+                Dim lidos As New List(Of String)
+                Dim msgs = ComJanela(Of AGE.RomaneioColetor)(Sub() Chama(Ctl(f, "SeparaCarga"), "ExecuteMetodo"),
+                    Sub(d) d.BeginInvoke(Sub()
+                                             Try
+                                                 For Each leitura In {p & "A;" & p & "1;14", p & "B;" & p & "2;5"}
+                                                     Ctl(d, "Codigo").Text = leitura
+                                                     OForm.Funcs.TextValidating(Ctl(d, "Codigo"), New CancelEventArgs)
+                                                 Next
+                                                 lidos.Add(CType(Ctl(d, "dgdados"), DataGridView).Rows.Count.ToString)
+                                             Catch ex As Exception
+                                                 lidos.Add(ex.InnerException?.Message & ex.Message)
+                                             Finally
+                                                 Chama(d, "MeClose", Ctl(d, "MeClose"))
+                                             End Try
+                                         End Sub))
+                Assert.Empty(msgs)
+                Assert.Equal({"2"}, lidos)
+                Assert.Equal($"{p}1:14|{p}2:5", Consulta("Select Group_Concat(Concat(nLote, ':', Floor(Qtde)) Order By Item Separator '|') From SepCarga Where Serie=1 And Romaneio=@p0", nr))
+            End Using
+        Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+    <Fact>
+    Sub RomaneioExportaAVisaoPeloBotaoExcel()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RX")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
+        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto) Values (1, @p0, 1, @p1, 20);
+                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End Where Serie=1 And PedidoNr In (@p2, @p3)", nr, Today, pv(0), pv(1))
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                ' What lies under the middle of the Excel button is the button; its click writes the sheet of the
+                ' orders' view, then of the products' view.
+                Dim excel = Ctl(f, "cmdExcel")
+                Assert.Same(excel, excel.Parent.GetChildAtPoint(New Drawing.Point(excel.Left + excel.Width \ 2, excel.Top + excel.Height \ 2)))
+                Dim pasta = Path.Combine(Application.StartupPath, "Temp"), antes = Now.AddSeconds(-1)
+                Assert.Empty(Botao(f, "cmdExcel"))
+                Assert.Empty(Botao(f, "cmdProdutos"))
+                Assert.Empty(Botao(f, "cmdExcel"))
+                Dim novos = Directory.GetFiles(pasta).Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
+                Assert.Equal(2, novos.Count)
+                novos.ForEach(AddressOf File.Delete)
+            End Using
+        Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+    <Fact>
     Sub EmbarqueDeRomaneioRecusaSemSaldoEBaixaOEstoque()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("EB")
@@ -589,6 +657,56 @@ Public Class LogisticaTests
                 Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
                 Assert.Equal({$"1,01:{p}1:6", $"1,02:{p}2:4", $"2,01:{p}3:5"}, lotes())
                 Assert.Equal({"Confirma a remoção da Reserva?"}, Mensagens(Sub() Chama(reserva(), "DeleteForm"), DialogResult.Yes))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoReserva Where Serie=1 And PedidoNr=@p0", nr)))
+                Assert.Equal(0D, CDec(Consulta("Select Sum(EstoqueReservado) From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)))
+                Assert.Equal(0, CInt(Consulta("Select Reservado From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
+            End Using
+        Finally
+            If Application.OpenForms.OfType(Of AGE.ReservaEstoque).Any() Then Application.OpenForms.OfType(Of AGE.ReservaEstoque).First().Close()
+            Consulta("Delete From PedidoReserva Where Serie=1 And PedidoNr=@p0; Delete From Estoque Where ProdutoNr In (@p1, @p2); Delete From EstoqueLocal Where Local Like @p3", nr, p1, p2, p & "%")
+            LimpaPedido(nr)
+            LimpaCadastros(p)
+        End Try
+    End Sub
+    <Fact>
+    Sub ReservaSemLoteGravaERemovePeloExcluir()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RN")
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D), cl = Cliente(p & " Cliente")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
+        Dim nr = Pedido(cl, p1, 10D, p2, 5D)
+        ' Stock without lot at the items' location: 12 of the first product, 5 of the second.
+        Consulta("Update PedidoVItem Set LocalNr=@p0 Where Serie=1 And PedidoNr=@p1;
+                  Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto) Values (1, 0, @p2, @p0, '', 12, 5), (1, 0, @p3, @p0, '', 5, 2)",
+                 local, nr, p1, p2)
+        Try
+            Using g As New AGE.GestaoVendas
+                g.Show(MainWindow())
+                Dim dados As DataGridView = Ctl(g, "dgDados")
+                Ctl(g, "PVendaNr").Text = "1" : OForm.Funcs.VDActiveControl(Ctl(g, "PVendaNr"))
+                Ctl(g, "ColaboradorNr").Text = cl.ToString : OForm.Funcs.VDActiveControl(Ctl(g, "ColaboradorNr"))
+                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", Ctl(g, "GetPedidos"))))
+                dados.Rows(0).Selected = True
+                Dim reserva = Function() Application.OpenForms.OfType(Of AGE.ReservaEstoque).FirstOrDefault()
+                ' The screen's buttons are the toolbar's, as its caption says.
+                Dim botao = Function(nome As String) Mensagens(Sub()
+                                                                   Chama(reserva(), "OnActivated", EventArgs.Empty)
+                                                                   Chama(Ctl(MainWindow(), nome), "ExecuteMetodo")
+                                                               End Sub, DialogResult.Yes)
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Assert.Equal(" Reserva de Estoque    (Gravar grava a reserva, Excluir remove a reserva gravada)", Ctl(reserva(), "Caption").Text)
+                Assert.Empty(botao("Inclui"))
+                Assert.Null(reserva())
+                Assert.Equal(15D, CDec(Consulta("Select Sum(EstoqueReservado) From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)))
+                Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoLote Where Serie=1 And PedidoNr=@p0", nr)))
+                ' Opened again, the reservation is removed; while the second product's stock shows nothing held, the
+                ' removal is refused with its message.
+                Assert.Empty(Mensagens(Sub() Chama(g, "ReservaPedido", Ctl(g, "cmdReserva"))))
+                Consulta("Update Estoque Set EstoqueReservado=0 Where ProdutoNr=@p0", p2)
+                Assert.Equal({"Confirma a remoção da Reserva?", "Não foi possível atualizar Estoque"}, botao("Exclui"))
+                Consulta("Update Estoque Set EstoqueReservado=5 Where ProdutoNr=@p0", p2)
+                Assert.Equal({"Confirma a remoção da Reserva?"}, botao("Exclui"))
+                Assert.Null(reserva())
                 Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoReserva Where Serie=1 And PedidoNr=@p0", nr)))
                 Assert.Equal(0D, CDec(Consulta("Select Sum(EstoqueReservado) From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)))
                 Assert.Equal(0, CInt(Consulta("Select Reservado From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
