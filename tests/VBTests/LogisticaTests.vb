@@ -180,13 +180,25 @@ Public Class LogisticaTests
         Return Mensagens(Sub() Chama(Ctl(f, nome), "ExecuteMetodo"), resposta)
     End Function
 
-    ''' <summary>Two orders of the use for two customers, their items at the stock location: 10 of p1 and 5 of p2; 4 of p1.</summary>
-    Private Function PedidosCarga(p As String, uso As Object, local As Object, p1 As Integer, p2 As Integer) As Decimal()
+    ''' <summary>Two products (codes p A and p B), a use and a stock location of the prefix, and two orders of the use
+    ''' for two customers, their items at the location: 10 of the first product and 5 of the second; 4 of the first.</summary>
+    Private Function PedidosCarga(p As String) As (P1 As Integer, P2 As Integer, Uso As Object, Local As Object, Pedidos As Decimal())
+        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
         Dim n1 = Pedido(Cliente(p & " Cliente A"), p1, 10D, p2, 5D)
         Dim n2 = Pedido(Cliente(p & " Cliente B"), p1, 4D)
         Consulta("Update PedidoVenda Set UsoNr=@p0 Where Serie=1 And PedidoNr In (@p1, @p2);
                   Update PedidoVItem Set LocalNr=@p3 Where Serie=1 And PedidoNr In (@p1, @p2)", uso, n1, n2, local)
-        Return {n1, n2}
+        Return (p1, p2, uso, local, {n1, n2})
+    End Function
+
+    ''' <summary>A load (serie 1) of the two orders, saved earlier; its number.</summary>
+    Private Function CargaGravada(pedidos As Decimal()) As Object
+        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
+        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto) Values (1, @p0, 1, @p1, 20);
+                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End Where Serie=1 And PedidoNr In (@p2, @p3)", nr, Today, pedidos(0), pedidos(1))
+        Return nr
     End Function
 
     ''' <summary>Removes the loads of the orders (with their picking), the orders, the location and the products.</summary>
@@ -397,17 +409,14 @@ Public Class LogisticaTests
     Sub RomaneioMontaDoisPedidosReordenaEFecha()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("RM")
-        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
-        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
-        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
-        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        Dim carga = PedidosCarga(p), pv = carga.Pedidos
         Try
             Using f = Abre(New AGE.Romaneios)
                 Assert.Equal("1", Ctl(f, "RomaneioSerie").Text)
                 Assert.True(Digita(f, "PVendaNr", "1"))
                 ' The orders to ship of the company, of the use ticked.
                 Dim usos As CheckedListBox = Ctl(f, "Uso")
-                usos.SetItemChecked(Enumerable.Range(0, usos.Items.Count).First(Function(i) CStr(CType(usos.Items(i), DataRowView)("UsoNr")) = CInt(uso).ToString("000")), True)
+                usos.SetItemChecked(Enumerable.Range(0, usos.Items.Count).First(Function(i) CStr(CType(usos.Items(i), DataRowView)("UsoNr")) = CInt(carga.Uso).ToString("000")), True)
                 Assert.Empty(Botao(f, "cmdPesquisar"))
                 Dim g As DataGridView = Ctl(f, "FGrade")
                 Assert.Equal({pv(0), pv(1)}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
@@ -442,14 +451,9 @@ Public Class LogisticaTests
     Sub RomaneioSeparaNoColetorLiberaEReabre()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("RC")
-        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
-        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
-        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
-        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        Dim pv = PedidosCarga(p).Pedidos
         ' A load of the two orders, saved earlier.
-        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
-        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto) Values (1, @p0, 1, @p1, 20);
-                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End Where Serie=1 And PedidoNr In (@p2, @p3)", nr, Today, pv(0), pv(1))
+        Dim nr = CargaGravada(pv)
         Try
             Using f = Abre(New AGE.Romaneios)
                 Assert.True(Digita(f, "Romaneio", nr.ToString))
@@ -490,13 +494,8 @@ Public Class LogisticaTests
     Sub ColetorSeparaLeiturasComLote()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("RL")
-        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
-        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
-        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
-        Dim pv = PedidosCarga(p, uso, local, p1, p2)
-        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
-        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto) Values (1, @p0, 1, @p1, 20);
-                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End Where Serie=1 And PedidoNr In (@p2, @p3)", nr, Today, pv(0), pv(1))
+        Dim pv = PedidosCarga(p).Pedidos
+        Dim nr = CargaGravada(pv)
         Try
             Using f = Abre(New AGE.Romaneios)
                 Assert.True(Digita(f, "Romaneio", nr.ToString))
@@ -528,13 +527,8 @@ Public Class LogisticaTests
     Sub RomaneioExportaAVisaoPeloBotaoExcel()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("RX")
-        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
-        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
-        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
-        Dim pv = PedidosCarga(p, uso, local, p1, p2)
-        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
-        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto) Values (1, @p0, 1, @p1, 20);
-                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End Where Serie=1 And PedidoNr In (@p2, @p3)", nr, Today, pv(0), pv(1))
+        Dim pv = PedidosCarga(p).Pedidos
+        Dim nr = CargaGravada(pv)
         Try
             Using f = Abre(New AGE.Romaneios)
                 Assert.True(Digita(f, "Romaneio", nr.ToString))
@@ -558,10 +552,7 @@ Public Class LogisticaTests
     Sub EmbarqueDeRomaneioRecusaSemSaldoEBaixaOEstoque()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("EB")
-        Dim p1 = Produto(p & "A", 10D), p2 = Produto(p & "B", 4.5D)
-        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
-        Dim local = Consulta("Insert Into EstoqueLocal (Local) Values (@p0); Select SCOPE_IDENTITY()", p & " Doca")
-        Dim pv = PedidosCarga(p, uso, local, p1, p2)
+        Dim carga = PedidosCarga(p), pv = carga.Pedidos, p1 = carga.P1, p2 = carga.P2, local = carga.Local
         ' The two orders invoiced, in a released load; 20 of the first product in stock at the location, 3 of the second.
         Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
         Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto, Liberado) Values (1, @p0, 1, @p1, 20, 1);
