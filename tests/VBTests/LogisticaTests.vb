@@ -215,6 +215,24 @@ Public Class LogisticaTests
         Return CType(Ctl(f, "FGProduto"), DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) $"{r.Cells("Codigo").Value}:{CDec(r.Cells("Qtde").Value):0}:{CDec(r.Cells("Contagem").Value):0}").ToList()
     End Function
 
+    ''' <summary>Shows GestaoVendas and searches the orders of the customer in company 1; returns its grid.</summary>
+    Private Function PedidosNaGestao(g As Form, cliente As Integer) As DataGridView
+        g.Show(MainWindow())
+        Ctl(g, "PVendaNr").Text = "1" : OForm.Funcs.VDActiveControl(Ctl(g, "PVendaNr"))
+        Ctl(g, "ColaboradorNr").Text = cliente.ToString : OForm.Funcs.VDActiveControl(Ctl(g, "ColaboradorNr"))
+        Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", Ctl(g, "GetPedidos"))))
+        Return Ctl(g, "dgDados")
+    End Function
+
+    ''' <summary>Closes the reservation screen left open and removes the order's reservation, the stock of its two
+    ''' products, the location, the order and the registers of the prefix.</summary>
+    Private Sub LimpaReserva(p As String, nr As Decimal, p1 As Integer, p2 As Integer)
+        If Application.OpenForms.OfType(Of AGE.ReservaEstoque).Any() Then Application.OpenForms.OfType(Of AGE.ReservaEstoque).First().Close()
+        Consulta("Delete From PedidoReserva Where Serie=1 And PedidoNr=@p0; Delete From Estoque Where ProdutoNr In (@p1, @p2); Delete From EstoqueLocal Where Local Like @p3", nr, p1, p2, p & "%")
+        LimpaPedido(nr)
+        LimpaCadastros(p)
+    End Sub
+
     ''' <summary>Types into a field of a row-dictionary screen (RX): its focus handler, then its Validating one (lookup and callfunction).</summary>
     Private Function CampoRX(f As Form, nome As String, texto As String) As Boolean
         Dim c = f.Controls(nome), e As New CancelEventArgs
@@ -618,11 +636,7 @@ Public Class LogisticaTests
                  local, nr, p1, p2, p & "1", p & "2", Today.AddDays(30), Today.AddDays(60), p & "3")
         Try
             Using g As New AGE.GestaoVendas
-                g.Show(MainWindow())
-                Dim dados As DataGridView = Ctl(g, "dgDados")
-                Ctl(g, "PVendaNr").Text = "1" : OForm.Funcs.VDActiveControl(Ctl(g, "PVendaNr"))
-                Ctl(g, "ColaboradorNr").Text = cl.ToString : OForm.Funcs.VDActiveControl(Ctl(g, "ColaboradorNr"))
-                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", Ctl(g, "GetPedidos"))))
+                Dim dados = PedidosNaGestao(g, cl)
                 Assert.Equal(nr, CDec(dados.Rows(0).Cells("PedidoNr").Value))
                 dados.Rows(0).Selected = True
                 Assert.True(Ctl(g, "cmdReserva").Visible)
@@ -653,10 +667,7 @@ Public Class LogisticaTests
                 Assert.Equal(0, CInt(Consulta("Select Reservado From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
             End Using
         Finally
-            If Application.OpenForms.OfType(Of AGE.ReservaEstoque).Any() Then Application.OpenForms.OfType(Of AGE.ReservaEstoque).First().Close()
-            Consulta("Delete From PedidoReserva Where Serie=1 And PedidoNr=@p0; Delete From Estoque Where ProdutoNr In (@p1, @p2); Delete From EstoqueLocal Where Local Like @p3", nr, p1, p2, p & "%")
-            LimpaPedido(nr)
-            LimpaCadastros(p)
+            LimpaReserva(p, nr, p1, p2)
         End Try
     End Sub
     <Fact>
@@ -672,11 +683,7 @@ Public Class LogisticaTests
                  local, nr, p1, p2)
         Try
             Using g As New AGE.GestaoVendas
-                g.Show(MainWindow())
-                Dim dados As DataGridView = Ctl(g, "dgDados")
-                Ctl(g, "PVendaNr").Text = "1" : OForm.Funcs.VDActiveControl(Ctl(g, "PVendaNr"))
-                Ctl(g, "ColaboradorNr").Text = cl.ToString : OForm.Funcs.VDActiveControl(Ctl(g, "ColaboradorNr"))
-                Assert.Empty(Mensagens(Sub() Chama(g, "GetPedidos", Ctl(g, "GetPedidos"))))
+                Dim dados = PedidosNaGestao(g, cl)
                 dados.Rows(0).Selected = True
                 Dim reserva = Function() Application.OpenForms.OfType(Of AGE.ReservaEstoque).FirstOrDefault()
                 ' The screen's buttons are the toolbar's, as its caption says.
@@ -703,10 +710,7 @@ Public Class LogisticaTests
                 Assert.Equal(0, CInt(Consulta("Select Reservado From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
             End Using
         Finally
-            If Application.OpenForms.OfType(Of AGE.ReservaEstoque).Any() Then Application.OpenForms.OfType(Of AGE.ReservaEstoque).First().Close()
-            Consulta("Delete From PedidoReserva Where Serie=1 And PedidoNr=@p0; Delete From Estoque Where ProdutoNr In (@p1, @p2); Delete From EstoqueLocal Where Local Like @p3", nr, p1, p2, p & "%")
-            LimpaPedido(nr)
-            LimpaCadastros(p)
+            LimpaReserva(p, nr, p1, p2)
         End Try
     End Sub
 End Class
