@@ -868,6 +868,15 @@ Public Class FinanceiroTests
         Return nr
     End Function
 
+    ''' <summary>Shows Cobranca and searches the customer's titles to receive in company 1; returns its grid.</summary>
+    Private Function CobrancaAReceber(f As Form, c As Cadastro) As DataGridView
+        Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+        Digita(f, "PVendaNr", "1")
+        Digita(f, "ColaboradorNr", c.Colaborador)
+        Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+        Return CType(f.Controls("FGrade"), DataGridView)
+    End Function
+
     ''' <summary>Runs acao while a timer, in the dialog nome it opens, runs each step (typing a field or
     ''' pressing a button) and then closes the dialog if still open; every message box gets resposta.</summary>
     Private Function NaJanela(nome As String, acao As Action, resposta As DialogResult, ParamArray passos() As Action(Of Form)) As List(Of String)
@@ -913,11 +922,7 @@ Public Class FinanceiroTests
         Try
             Dim nr = Cobravel(c, pasta)
             Using f As New AGE.Cobranca
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
-                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim g = CobrancaAReceber(f, c)
                 Dim seleciona = Sub()
                                     Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1)
                                     g.ClearSelection()
@@ -958,11 +963,7 @@ Public Class FinanceiroTests
             Dim nr = Cobravel(c, pasta)
             Consulta("Update RCTitulos Set NossoNum=101, FormaPagtoDoc='101', FormaPagtoNr=@p1 Where ReceberNr=@p0 And Parcela=1", nr, boleto)
             Using f As New AGE.Cobranca
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
-                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim g = CobrancaAReceber(f, c)
                 Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1)
                 g.CurrentCell = r.Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
                 Assert.Equal({"Confirma o cancelamento do Boleto?", "Tem certeza do cancelamento do Boleto?", "Se ainda não cancelou no Banco, não esqueça de cancelar."},
@@ -1005,10 +1006,7 @@ Public Class FinanceiroTests
         Try
             Cobravel(c, pasta)
             Using f As New AGE.Cobranca
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                CobrancaAReceber(f, c)
                 Dim v As (Dialogos As List(Of String), Paginas As Integer)
                 Assert.Empty(Mensagens(Sub() v = Visualizacao(Sub() CType(f.Controls("cmdPrint"), Button).PerformClick())))
                 Assert.Equal({"DialogForm", "PrintPreviewDialog"}, v.Dialogos)
@@ -1034,12 +1032,8 @@ Public Class FinanceiroTests
             Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ComprovanteTP, ComprovanteSerie, ComprovanteNr, ComprovanteDT, ComprovanteVL) Values (@p0, 1, @p1, 4, 'A', @p2, @p3, 1)", nr + 1, c.Colaborador, "X" & c.Marca, Today)
             Consulta("Update Contadores Set Contador=@p0 Where PVendaNr=0 And Doc='Receber' And Contador<=@p0", nr + 2)
             Using f As New AGE.Cobranca
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim g = CobrancaAReceber(f, c)
                 Assert.True(f.Controls("cmdAcordo").Enabled)
-                Dim g = CType(f.Controls("FGrade"), DataGridView)
                 For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
                 Dim vistos As New List(Of String)
                 Dim msgs = NaJanela("Receber", Sub() Chama(f, "cmdAcordo_Click", f.Controls("cmdAcordo"), EventArgs.Empty), DialogResult.Yes,
@@ -1076,11 +1070,7 @@ Public Class FinanceiroTests
         Try
             Dim nr = Cobravel(c, pasta)
             Using f As New AGE.Cobranca
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
-                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim g = CobrancaAReceber(f, c)
                 g.CurrentCell = g.Rows(0).Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
                 g.Rows(0).Selected = True
                 Assert.True(f.Controls("TrocaConta").Enabled AndAlso f.Controls("TrocaProjeto").Enabled AndAlso f.Controls("TrocaCDC").Enabled)
@@ -1113,11 +1103,7 @@ Public Class FinanceiroTests
             Consulta("Insert Into RCTitulos (ReceberNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, 3, 1, @p1, @p2, @p3, 200, 2, 0.0333, 0, 0, @p4, 0)",
                      nr, c.Marca & "/3", Today.AddDays(-5), Today.AddDays(90), c.Forma)
             Using f As New AGE.Cobranca
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
-                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim g = CobrancaAReceber(f, c)
                 Dim clica = Sub(parcela As Integer)
                                 Dim i = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = parcela).Index
                                 Dim r = g.GetCellDisplayRectangle(MeGrid.Grid.VisibleColumnsOf(g).First.Index, i, False)
@@ -1158,11 +1144,7 @@ Public Class FinanceiroTests
         Try
             Dim nr = Cobravel(c, pasta)
             Using f As New AGE.Cobranca
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
-                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                Dim g = CobrancaAReceber(f, c)
                 Assert.Equal(2, g.Rows.Count)
                 Digita(f, "BancoNrb", "341")
                 Digita(f, "ContaBancariab", c.Marca.Substring(0, 6))
