@@ -479,6 +479,16 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Shows Conciliacao and searches the movements of account 341/conta up to today; returns its grid.</summary>
+    Private Function ConciliacaoPesquisada(f As Form, conta As String) As DataGridView
+        Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+        Digita(f, "BancoNr", "341")
+        Digita(f, "ContaBancaria", conta)
+        Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
+        Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", f.Controls("Dialog").Controls("cmdPesquisar"))))
+        Return CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+    End Function
+
     <Fact>
     Sub ConciliacaoCompensaLancamentoEFechaPeriodo()
         Assert.True(Login("admin", "admin"))
@@ -533,14 +543,8 @@ Public Class FinanceiroTests
             LancaNaoCompensado(c, conta, 1, Today.AddDays(-1), "70,00")
 
             Using f As New AGE.Conciliacao
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Dim d = f.Controls("Dialog")
+                Dim g = ConciliacaoPesquisada(f, conta)
                 Dim b = f.Controls("Result").Controls("Botoeira")
-                Digita(f, "BancoNr", "341")
-                Digita(f, "ContaBancaria", conta)
-                Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
-                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdPesquisar"))))
-                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
                 g.Rows(0).Selected = True
                 Assert.Empty(NaEdicao("cmdGravar", "Historico", "Depósito " & c.Marca, Sub() Chama(f, "ShowEditControl", b.Controls("Historico"))))
                 Assert.Equal("Depósito " & c.Marca, Consulta("Select Historico From BancoMV Where BancoContaNr=@p0", c.Conta))
@@ -582,14 +586,8 @@ Public Class FinanceiroTests
             Assert.Equal(40D, CDec(Consulta("Select Emitidos From BancoConta Where BancoContaNr=@p0", c.Conta)))
 
             Using f As New AGE.Conciliacao
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Dim d = f.Controls("Dialog")
+                Dim g = ConciliacaoPesquisada(f, conta)
                 Dim b = f.Controls("Result").Controls("Botoeira")
-                Digita(f, "BancoNr", "341")
-                Digita(f, "ContaBancaria", conta)
-                Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
-                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdPesquisar"))))
-                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
                 g.Rows(0).Selected = True
                 Assert.Empty(NaEdicao("cmdCompensar", "DiaCorrente", Today.AddDays(-1).ToString("dd/MM/yyyy"), Sub() Chama(f, "ShowCompensar", b.Controls("Compensar"))))
                 Assert.Equal(-40D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
@@ -646,17 +644,11 @@ Public Class FinanceiroTests
             Dim conta = Function(col As String) CDec(Consulta($"Select {col} From BancoConta Where BancoContaNr=@p0", c.Conta))
 
             Using f As New AGE.Conciliacao
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Dim d = f.Controls("Dialog"), b = f.Controls("Result").Controls("Botoeira")
-                Digita(f, "BancoNr", "341")
-                Digita(f, "ContaBancaria", c.Marca.Substring(0, 6))
-                Digita(f, "Ate", Today.ToString("dd/MM/yyyy"))
-                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", d.Controls("cmdPesquisar"))))
+                Dim g = ConciliacaoPesquisada(f, c.Marca.Substring(0, 6)), b = f.Controls("Result").Controls("Botoeira")
                 Consulta("Update BancoConta Set Saldo=999, Emitidos=999, Vinculado=999 Where BancoContaNr=@p0", c.Conta)
                 Assert.Equal({"Confirma recálculo do Saldo?"}, Mensagens(Sub() Chama(f, "ShowSaldo", b.Controls("Saldo")), DialogResult.Yes))
                 Assert.Equal({0D, 500D, 250D}, {conta("Saldo"), conta("Vinculado"), conta("Emitidos")})
 
-                Dim g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
                 For Each op In {Titulo(rc, 1, "OPBancariaNr"), Parcela(pg, 1, "OPBancariaNr")}
                     g.ClearSelection()
                     g.Rows.Cast(Of DataGridViewRow).Single(Function(r) CDec(r.Cells("OPBancariaNr").Value) = CDec(op)).Selected = True
