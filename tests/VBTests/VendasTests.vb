@@ -247,6 +247,16 @@ Public Class VendasTests
         Return CDec(msg.Single.Split(" "c).Last)
     End Function
 
+    ''' <summary>Saves an order of the customer in XA, reads it back and opens its referenced documents on
+    ''' document 1; its number.</summary>
+    Private Function DocumentoDoPedido(f As Form, c As Cenario) As Decimal
+        Dim nr = PedidoGravado(f, c, c.ClienteXA)
+        Campo(f, "PedidoNr", nr.ToString)
+        Chama(f, "ShowDocs", f.Controls("cmdDocs"))
+        Campo(f, "DocumentoNr", "1")
+        Return nr
+    End Function
+
     ''' <summary>An order whose item has lost its CFOP rule opens with the item marked: the code's tooltip tells the missing rule.</summary>
     <Fact>
     Sub PedidoVendaAbrePedidoComItemSemRegraDeCFOPMarcado()
@@ -264,10 +274,7 @@ Public Class VendasTests
     Sub PedidoVendaDocumentoReferenciadoIncluiEExclui()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
-            Dim nr = PedidoGravado(f, c, c.ClienteXA)
-            Campo(f, "PedidoNr", nr.ToString)
-            Chama(f, "ShowDocs", f.Controls("cmdDocs"))
-            Campo(f, "DocumentoNr", "1")
+            Dim nr = DocumentoDoPedido(f, c)
             Campo(f, "DocNFe", "1")
             Campo(f, "DocChave", "35261211222333000181550010000001231000001239")
             Assert.Equal("123", f.Controls.Find("DocNumero", True)(0).Text)
@@ -312,10 +319,7 @@ Public Class VendasTests
     Sub PedidoVendaDocumentoReferenciadoSemChaveTomaAEmissao()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario, f = AbrePedido()
-            Dim nr = PedidoGravado(f, c, c.ClienteXA)
-            Campo(f, "PedidoNr", nr.ToString)
-            Chama(f, "ShowDocs", f.Controls("cmdDocs"))
-            Campo(f, "DocumentoNr", "1")
+            Dim nr = DocumentoDoPedido(f, c)
             ' NF-e 0 and Tab: the key is passed by, and the issue date of the paper invoice stays open.
             Dim nfe = f.Controls.Find("DocNFe", True)(0)
             nfe.Focus() : nfe.Text = "0"
