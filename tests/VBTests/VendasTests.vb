@@ -798,6 +798,16 @@ Public Class VendasTests
             Consulta("Delete From MarkupItem Where MarkupNr In (Select MarkupNr From Markup Where Markup In (@p0, @p1)); Delete From Markup Where Markup In (@p0, @p1)", nome, nome & "B")
         End Try
     End Sub
+    ''' <summary>Opens ApuraComissao with company 1 and the period from yesterday to today.</summary>
+    Private Function AbreApuracao() As Form
+        Dim g As New AGE.ApuraComissao
+        g.Show(MainWindow())
+        Campo(g, "PVendaNr", "1")
+        Campo(g, "De", Date.Today.AddDays(-1).ToString("ddMMyyyy"))
+        Campo(g, "Ate", Date.Today.ToString("ddMMyyyy"))
+        Return g
+    End Function
+
     <Fact>
     Sub ApuraComissaoCalculaAComissaoDosTitulosRecebidosDoVendedorEGeraOPagar()
         Assert.True(Login("admin", "admin"))
@@ -824,12 +834,8 @@ Public Class VendasTests
                 Consulta("Update PedidoVenda Set ComprovanteStatus=100 Where Serie=1 And PedidoNr=@p0", nr)
                 Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, PedidoSerie, PedidoNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, '1', @p2, 10, 0)", receber, c.ClienteXA, nr)
                 Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor, vMulta, RecebidoEm, ValorRecebido) Values (@p0, 1, @p1, 10, 1, @p1, 11)", receber, Date.Today)
-                Using g As New AGE.ApuraComissao
-                    g.Show(MainWindow())
+                Using g = AbreApuracao()
                     Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
-                    Campo(g, "PVendaNr", "1")
-                    Campo(g, "De", Date.Today.AddDays(-1).ToString("ddMMyyyy"))
-                    Campo(g, "Ate", Date.Today.ToString("ddMMyyyy"))
                     Assert.Equal({"Necessário informar" & vbCr & vbCr & "Gerente" & vbCr & "ou Vendedor" & vbCr & "ou Promotor"}, Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdApurar", True)(0))))
                     Campo(g, "VendedorNr", vendedor.ToString)
                     Assert.Empty(Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdApurar", True)(0))))
@@ -890,11 +896,7 @@ Public Class VendasTests
                 Consulta("Update PedidoVenda Set ComprovanteStatus=100 Where Serie=1 And PedidoNr=@p0", nr)
                 Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, PedidoSerie, PedidoNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, '1', @p2, 10, 0)", receber, c.ClienteXA, nr)
                 Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor, RecebidoEm, ValorRecebido) Values (@p0, 1, @p1, 10, @p1, 10)", receber, Date.Today)
-                Using g As New AGE.ApuraComissao
-                    g.Show(MainWindow())
-                    Campo(g, "PVendaNr", "1")
-                    Campo(g, "De", Date.Today.AddDays(-1).ToString("ddMMyyyy"))
-                    Campo(g, "Ate", Date.Today.ToString("ddMMyyyy"))
+                Using g = AbreApuracao()
                     Campo(g, "GerenteNr", gerente.ToString)
                     Assert.Empty(Mensagens(Sub() Chama(g, "GetPesquisa", g.Controls.Find("cmdApurar", True)(0))))
                     Dim linha = CType(g.Controls.Find("dgDados", True)(0), DataGridView).Rows.Cast(Of DataGridViewRow).Single
