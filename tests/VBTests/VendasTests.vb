@@ -247,6 +247,13 @@ Public Class VendasTests
         Return CDec(msg.Single.Split(" "c).Last)
     End Function
 
+    ''' <summary>Saves an order of the scenario's customer with one item in a screen of its own, then closed; its number.</summary>
+    Private Function PedidoGravado(c As Cenario, cliente As Integer) As Decimal
+        Using f = AbrePedido()
+            Return PedidoGravado(f, c, cliente)
+        End Using
+    End Function
+
     ''' <summary>Saves an order of the customer in XA, reads it back and opens its referenced documents on
     ''' document 1; its number.</summary>
     Private Function DocumentoDoPedido(f As Form, c As Cenario) As Decimal
@@ -451,10 +458,8 @@ Public Class VendasTests
     Sub GestaoVendasLiberaParaACarteiraSemPendenciaEDentroDoLimite()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
-            Dim nr As Decimal, receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
-            Using f = AbrePedido()
-                nr = PedidoGravado(f, c, c.ClienteXA)
-            End Using
+            Dim receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            Dim nr = PedidoGravado(c, c.ClienteXA)
             ' Held as a draft (10,50: 4 x 2,50 with 5% IPI); the customer's credit is controlled, 10,00 of limit.
             Consulta("Update PedidoVenda Set ComprovanteStatus=-2 Where Serie=1 And PedidoNr=@p0", nr)
             Consulta("Update Cliente Set ControlaCredito=1, LimiteCredito=10 Where ColaboradorNr=@p0", c.ClienteXA)
@@ -523,10 +528,7 @@ Public Class VendasTests
     Sub GestaoVendasAbreOPedidoSelecionadoNoPedidoVenda()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
-            Dim nr As Decimal
-            Using f = AbrePedido()
-                nr = PedidoGravado(f, c, c.ClienteXA)
-            End Using
+            Dim nr = PedidoGravado(c, c.ClienteXA)
             Using g = PedidosDoCliente(c.ClienteXA)
                 Assert.True(g.Controls.Find("cmdOrigem", True)(0).Visible)
                 Chama(g, "GetOrigem", g.Controls.Find("cmdOrigem", True)(0))
@@ -888,10 +890,7 @@ Public Class VendasTests
             Consulta("Update Cliente Set VendedorNr=@p0 Where ColaboradorNr=@p1", vendedor, c.ClienteXA)
             Consulta("Update ProdutoEmpresa Set ComissaoG=2 Where ProdutoNr=@p0", c.Produtos(0))
             Try
-                Dim nr As Decimal
-                Using f = AbrePedido()
-                    nr = PedidoGravado(f, c, c.ClienteXA)
-                End Using
+                Dim nr = PedidoGravado(c, c.ClienteXA)
                 ' Invoiced, with its installment of 10,00 received.
                 Consulta("Update PedidoVenda Set ComprovanteStatus=100 Where Serie=1 And PedidoNr=@p0", nr)
                 Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, PedidoSerie, PedidoNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, '1', @p2, 10, 0)", receber, c.ClienteXA, nr)
