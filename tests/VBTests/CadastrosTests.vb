@@ -229,14 +229,20 @@ Public Class CadastrosTests
         Next
     End Sub
 
+    ''' <summary>Opens ProdutoEmb over the product's screen with the row its ProdutoEmb button puts in Tag.</summary>
+    Private Shared Function Embalagens(f As Form) As Form
+        f.Tag = $"<row return='false' afterload='PopCadProduto' position='1' dx='0' dy='2' caller='{f.Controls("ProdutoEmb").Handle}' />"
+        Dim pe As New AGE.ProdutoEmb
+        pe.Show(f)
+        Return pe
+    End Function
+
     <Fact>
     Sub ProdutoEmbGeraODUN14DoGTINERecusaEmbalagemRepetida()
         Using f = Abre(Of AGE.Produto)()
             Dim p = ProdutoGravado(f, "7891000315507")
             Try
-                f.Tag = $"<row return='false' afterload='PopCadProduto' position='1' dx='0' dy='2' caller='{f.Controls("ProdutoEmb").Handle}' />"
-                Using pe As New AGE.ProdutoEmb
-                    pe.Show(f)
+                Using pe = Embalagens(f)
                     Assert.Equal(p.Nr.ToString, pe.Controls("ProdutoNr").Text)
                     Dim dg = CType(pe.Controls("dgdados"), MeGrid.Grid)
                     Dim linha0 = dg.Rows(0)
@@ -262,9 +268,7 @@ Public Class CadastrosTests
         Using f = Abre(Of AGE.Produto)()
             Dim p = ProdutoGravado(f, "7891000315507")
             Try
-                f.Tag = $"<row return='false' afterload='PopCadProduto' position='1' dx='0' dy='2' caller='{f.Controls("ProdutoEmb").Handle}' />"
-                Using pe As New AGE.ProdutoEmb
-                    pe.Show(f)
+                Using pe = Embalagens(f)
                     Dim dg = CType(pe.Controls("dgdados"), MeGrid.Grid)
                     dg.Focus() : dg.CurrentCell = dg("Embalagem", 0)
                     Tecla(dg, Keys.C)
