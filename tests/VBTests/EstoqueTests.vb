@@ -69,6 +69,13 @@ Public Class EstoqueTests
         Return Consulta("Select OperacaoNr From OperacaoCVP Where MovimentoNr=-1 And Operacao=@p0", nome).ToString
     End Function
 
+    ''' <summary>A movement's header (company 1, the stock operation of that name, the location and the day), then its items.</summary>
+    Private Shared Sub Movimento(f As Form, nome As String, local As Integer, dia As Date)
+        Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao(nome)) : Campo(f, "LocalNr", local.ToString)
+        Campo(f, "Dia", dia.ToString("dd/MM/yyyy"))
+        Chama(f, "ShowItens", f.Controls("cmdItens"))
+    End Sub
+
     Private Shared Function Saldo(produto As Integer, local As Integer, Optional lote As String = "") As Decimal
         Return Consulta("Select EstoqueFisico From Estoque Where Ano=0 And PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1 And nLote=@p2", produto, local, lote)
     End Function
@@ -118,9 +125,7 @@ Public Class EstoqueTests
             Assert.Equal(3D, Saldo(p(1).Nr, l(0), "L1"))
             Assert.Equal(12D, CDec(Consulta("Select Valor From MVEstoqueItem Where ProdutoNr=@p0", p(1).Nr)))
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Saída Manual")) : Campo(f, "LocalNr", l(0).ToString)
-                Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
-                Chama(f, "ShowItens", f.Controls("cmdItens"))
+                Movimento(f, "Saída Manual", l(0), Now)
                 Celula(f, 0, "Codigo", p(0).Codigo)
                 Assert.Equal({"Quantidade acima do estoque"}, Celula(f, 0, "Qtde", "11"))
                 Assert.Empty(Celula(f, 0, "Qtde", "4"))
@@ -140,9 +145,7 @@ Public Class EstoqueTests
         Try
             Estoca(p(0).Nr, l(0), 5) : Estoca(p(1).Nr, l(0), 5)
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Saída Manual")) : Campo(f, "LocalNr", l(0).ToString)
-                Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
-                Chama(f, "ShowItens", f.Controls("cmdItens"))
+                Movimento(f, "Saída Manual", l(0), Now)
                 Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 1, "Codigo", p(1).Codigo) : Celula(f, 1, "Qtde", "2")
                 Dim g As MeGrid.Grid = f.Controls.Find("dgDados", True).First
                 g.CurrentCell = g("Qtde", 0) : g.BeginEdit(True)
@@ -221,9 +224,7 @@ Public Class EstoqueTests
             Assert.Equal({-3D, 3D}, Consulta("Select Group_Concat(Qtde Order By ProdutoNr) From MVEstoqueItem Where ProdutoNr In (@p0, @p1)", p(0).Nr, p(1).Nr).ToString.Split(","c).Select(Function(x) Decimal.Parse(x, Globalization.CultureInfo.InvariantCulture)).ToArray)
             Assert.Equal(Now.Date, CDate(Consulta("Select UInventario From Estoque Where ProdutoNr=@p0", p(0).Nr)))
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Entrada Manual")) : Campo(f, "LocalNr", l(0).ToString)
-                Campo(f, "Dia", Now.AddDays(-1).ToString("dd/MM/yyyy"))
-                Chama(f, "ShowItens", f.Controls("cmdItens"))
+                Movimento(f, "Entrada Manual", l(0), Now.AddDays(-1))
                 Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "Qtde", "1")
                 Assert.Equal({$"Produto {p(0).Codigo} Lote , Lançamento deve ser maior que data de último Inventário({Now:dd/MM/yyyy})"},
                              Mensagens(Sub() Assert.False(Chama(f, "UPDateForm", True))))
@@ -506,9 +507,7 @@ Public Class EstoqueTests
         Dim p = Produtos(), l = Locais()
         Try
             Using f = Abre(Of AGE.MVEstoque)()
-                Campo(f, "PVendaNr", "1") : Campo(f, "OperacaoNr", Operacao("Entrada Manual")) : Campo(f, "LocalNr", l(0).ToString)
-                Campo(f, "Dia", Now.ToString("dd/MM/yyyy"))
-                Chama(f, "ShowItens", f.Controls("cmdItens"))
+                Movimento(f, "Entrada Manual", l(0), Now)
                 Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "PrecoCusto", "3") : Celula(f, 0, "Qtde", "10")
                 Assert.True(Chama(f, "UPDateForm", True))
             End Using
