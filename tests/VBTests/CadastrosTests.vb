@@ -280,6 +280,60 @@ Public Class CadastrosTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Opens Embalagens / DUN-14 with Produto's button (the dialog it shows), runs acao on the
+    ''' dialog's grid and closes it with its X; what acao threw is thrown here.
+    ''' </summary>
+    Private Shared Sub NasEmbalagens(f As Form, acao As Action(Of MeGrid.Grid))
+        Dim erro As Exception = Nothing
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   Dim pe = Application.OpenForms.OfType(Of AGE.ProdutoEmb).FirstOrDefault(Function(x) x.Visible)
+                                   If pe Is Nothing Then Return
+                                   t.Stop()
+                                   Try
+                                       acao(CType(pe.Controls("dgdados"), MeGrid.Grid))
+                                   Catch ex As Exception
+                                       erro = ex
+                                   End Try
+                                   Chama(pe, "MeClose", pe.Controls("MeClose"))
+                               End Sub
+            t.Start()
+            Chama(f, "CadProdutoEmb", f.Controls("ProdutoEmb"))
+        End Using
+        If erro IsNot Nothing Then Throw erro
+    End Sub
+
+    <Fact>
+    Sub ProdutoEmbGravaCadaLinhaDigitadaAoDeixaLa()
+        Using f = Abre(Of AGE.Produto)()
+            Dim p = ProdutoGravado(f, "7891000315507")
+            Try
+                ' Each row as the user types it: Tab from Excluir to Embalagem, then a key, the text
+                ' and Tab in each cell; the Tab after Altura leaves the row for the next one.
+                Dim msgs As New List(Of String)
+                NasEmbalagens(f, Sub(dg)
+                                     For Each valores In {({"Caixa 12", "12", "CX", "30", "20", "10"}), ({"Fardo 6", "6", "FD", "20", "15", "10"})}
+                                         Tecla(dg, Keys.Tab)
+                                         For Each v In valores
+                                             Tecla(dg, Keys.D1)
+                                             dg.EditingControl.Text = v
+                                             msgs.AddRange(Mensagens(Sub() Tecla(dg.EditingControl, Keys.Tab)))
+                                         Next
+                                     Next
+                                 End Sub)
+                Assert.Empty(msgs)
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From ProdutoEmb Where ProdutoNr=@p0", p.Nr)))
+                Assert.Equal(6D, CDec(Consulta("Select Qtde From ProdutoEmb Where ProdutoNr=@p0 And Embalagem='Fardo 6'", p.Nr)))
+                Dim vistas As New List(Of String)
+                NasEmbalagens(f, Sub(dg) vistas.AddRange(dg.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("Embalagem").FormattedValue.ToString).Where(Function(s) s <> "")))
+                Assert.Equal({"Caixa 12", "Fardo 6"}, vistas.OrderBy(Function(s) s))
+            Finally
+                ApagaProdutos(p.Codigo)
+            End Try
+        End Using
+    End Sub
+
     Private Shared Function PopUp(f As Form, modelo As String) As Form
         Dim ec As New AGE.EditControl
         OForm.Funcs.XESeletor(ec.Controls, modelo)

@@ -734,6 +734,28 @@ namespace MeGrid
             }
             base.OnCellValueChanged(e);
         }
+        /// <summary>
+        /// Raises RowValidating for the row being left, as .NET does here (Mono's DataGridView
+        /// never raises it); a cancel keeps the current cell. Mono's rebinding, as when the form
+        /// leaves its owner on being disposed, clears the current cell with no row left by the user.
+        /// </summary>
+        protected override bool SetCurrentCellAddressCore(int columnIndex, int rowIndex, bool setAnchorCellAddress, bool validateCurrentCell, bool throughMouseClick)
+        {
+            if (!rebinding && CurrentCell != null && rowIndex != CurrentCell.RowIndex)
+            {
+                var e = new DataGridViewCellCancelEventArgs(CurrentCell.ColumnIndex, CurrentCell.RowIndex);
+                OnRowValidating(e);
+                if (e.Cancel) return false;
+            }
+            return base.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick);
+        }
+        private bool rebinding;
+        protected override void OnBindingContextChanged(EventArgs e)
+        {
+            rebinding = true;
+            base.OnBindingContextChanged(e);
+            rebinding = false;
+        }
         protected override void OnRowValidating(DataGridViewCellCancelEventArgs e)
         {
             // A row with an edit that cannot be committed cannot be left.
