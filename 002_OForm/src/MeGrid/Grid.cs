@@ -764,6 +764,7 @@ namespace MeGrid
         /// Raises RowValidating for the row being left, as .NET does here (Mono's DataGridView
         /// never raises it); a cancel keeps the current cell. Mono's rebinding, as when the form
         /// leaves its owner on being disposed, clears the current cell with no row left by the user.
+        /// A runtime that raises it itself for the same move is not heard a second time.
         /// </summary>
         protected override bool SetCurrentCellAddressCore(int columnIndex, int rowIndex, bool setAnchorCellAddress, bool validateCurrentCell, bool throughMouseClick)
         {
@@ -772,10 +773,18 @@ namespace MeGrid
                 var e = new DataGridViewCellCancelEventArgs(CurrentCell.ColumnIndex, CurrentCell.RowIndex);
                 OnRowValidating(e);
                 if (e.Cancel) return false;
+                rowValidated = true;
             }
-            return base.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick);
+            try
+            {
+                return base.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick);
+            }
+            finally
+            {
+                rowValidated = false;
+            }
         }
-        private bool rebinding;
+        private bool rebinding, rowValidated;
         protected override void OnBindingContextChanged(EventArgs e)
         {
             rebinding = true;
@@ -784,6 +793,7 @@ namespace MeGrid
         }
         protected override void OnRowValidating(DataGridViewCellCancelEventArgs e)
         {
+            if (rowValidated) return;
             // A row with an edit that cannot be committed cannot be left.
             if (this.IsCurrentCellInEditMode && !this.EndEdit())
             {
