@@ -567,7 +567,7 @@ Public Class FinanceiroTests
                 Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
                 Dim antes = Now.AddSeconds(-1)
                 Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))
-                Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Dim novos = IO.Directory.GetFiles(temp, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 IO.File.Delete(novos(0))
             End Using
@@ -737,7 +737,7 @@ Public Class FinanceiroTests
                 Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
                 Dim antes = Now.AddSeconds(-1)
                 Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))
-                Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Dim novos = IO.Directory.GetFiles(temp, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 IO.File.Delete(novos(0))
 
@@ -971,7 +971,7 @@ Public Class FinanceiroTests
                 Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
                 Dim antes = Now.AddSeconds(-1)
                 Assert.Empty(Mensagens(Sub() Chama(f, "cmdExportar_Click", f.Controls("cmdExportar"), EventArgs.Empty)))
-                Dim novos = IO.Directory.GetFiles(temp).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Dim novos = IO.Directory.GetFiles(temp, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 IO.File.Delete(novos(0))
 

@@ -529,7 +529,7 @@ Public Class FincadTests
                 Dim pasta = IO.Path.Combine(Application.StartupPath, "Temp")
                 Dim antes = Now.AddSeconds(-1)
                 Chama(f, "ExportExcel", ctl("cmdExcel"))
-                Dim novos = IO.Directory.GetFiles(pasta).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Dim novos = IO.Directory.GetFiles(pasta, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 IO.File.Delete(novos(0))
                 ' Realized flow: the company's compensated bank movements of the month (500 in, 120 out).

@@ -558,7 +558,7 @@ Public Class LogisticaTests
                 Assert.Empty(Botao(f, "cmdExcel"))
                 Assert.Empty(Botao(f, "cmdProdutos"))
                 Assert.Empty(Botao(f, "cmdExcel"))
-                Dim novos = Directory.GetFiles(pasta).Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
+                Dim novos = Directory.GetFiles(pasta, "*.xlsx").Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Equal(2, novos.Count)
                 novos.ForEach(AddressOf File.Delete)
             End Using

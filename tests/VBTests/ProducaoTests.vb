@@ -493,7 +493,7 @@ Public Class ProducaoTests
                 Assert.StartsWith("Ordens de Produção - ", f.Controls.Find("HGrade", True)(0).Text)
                 Dim pasta = Path.Combine(Application.StartupPath, "Temp"), antes = Now.AddSeconds(-1)
                 Chama(f, "ExportExcel", f.Controls.Find("cmdExcel", True)(0))
-                Dim novos = Directory.GetFiles(pasta).Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
+                Dim novos = Directory.GetFiles(pasta, "*.xlsx").Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 File.Delete(novos(0))
                 Assert.True(Chama(f, "IChart", f.Controls.Find("cmdChart", True)(0), "CHProdOrdens"))

@@ -416,7 +416,7 @@ Public Class VendasTests
                 Dim pasta = IO.Path.Combine(Application.StartupPath, "Temp")
                 Dim antes = Now.AddSeconds(-1)
                 Chama(g, "ExportExcel", botao("cmdExcel"))
-                Dim novos = IO.Directory.GetFiles(pasta).Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
+                Dim novos = IO.Directory.GetFiles(pasta, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
                 Assert.Single(novos)
                 IO.File.Delete(novos(0))
                 ' The products sold to the customer, and their chart.
