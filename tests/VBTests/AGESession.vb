@@ -109,6 +109,16 @@ Friend Module AGESession
         Return vistas
     End Function
 
+    ''' <summary>Runs acao, an export of a search; the workbooks it wrote (the Excel stand-in writes each new one
+    ''' to Temp\ of the program's folder), removed once listed.</summary>
+    Friend Function Planilhas(acao As Action) As List(Of String)
+        Dim temp = Path.Combine(Application.StartupPath, "Temp"), antes = Now.AddSeconds(-1)
+        acao()
+        Dim novas = Directory.GetFiles(temp, "*.xlsx").Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
+        novas.ForEach(AddressOf File.Delete)
+        Return novas
+    End Function
+
     ''' <summary>Runs acao, choosing the first line of the list it shows and closing the report it
     ''' opens; the rows of the report's header and body (when it has one).</summary>
     Friend Function Relatorio(acao As Action) As List(Of Integer)

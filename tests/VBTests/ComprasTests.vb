@@ -454,11 +454,7 @@ Public Class ComprasTests
                     Assert.Equal("50,25", p.Controls("VFiscal").Text)
                 End Using
                 ' The search goes to a new workbook under Temp.
-                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
-                Dim antes = If(IO.Directory.Exists(temp), IO.Directory.GetFiles(temp, "*.xlsx"), {})
-                Chama(f, "ExportExcel", f.Controls.Find("cmdExcel", True)(0))
-                Dim planilha = IO.Directory.GetFiles(temp, "*.xlsx").Except(antes).Single
-                IO.File.Delete(planilha)
+                Assert.Single(Planilhas(Sub() Chama(f, "ExportExcel", f.Controls.Find("cmdExcel", True)(0))))
                 ' Requisitions are searched by company only: no search of a supplier's.
                 Assert.Equal({"Consulta não disponível."}, Mensagens(Sub() Chama(f, "GetProdutos", f.Controls.Find("GetRequisicoes", True)(0))))
             End Using

@@ -564,12 +564,7 @@ Public Class FinanceiroTests
                 Assert.Empty(msgs)
                 Assert.Equal("Depósito " & c.Marca, rel.Rows.Cast(Of DataRow).Single()("Historico"))
 
-                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
-                Dim antes = Now.AddSeconds(-1)
-                Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))
-                Dim novos = IO.Directory.GetFiles(temp, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
-                Assert.Single(novos)
-                IO.File.Delete(novos(0))
+                Assert.Single(Planilhas(Sub() Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))))
             End Using
         Finally
             Remove(c)
@@ -734,12 +729,7 @@ Public Class FinanceiroTests
                 Assert.Equal({"Confirma Remoção do Protesto do título selecionado?", "Remoção do Protesto efetuado com sucesso!"}, Mensagens(Sub() Chama(f, "ShowProtestar", b.Controls("Protestar")), DialogResult.Yes))
                 Assert.False(CBool(Consulta("Select EProtesto From PGTitulos Where PagarNr=@p0", nr)))
 
-                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
-                Dim antes = Now.AddSeconds(-1)
-                Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))
-                Dim novos = IO.Directory.GetFiles(temp, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
-                Assert.Single(novos)
-                IO.File.Delete(novos(0))
+                Assert.Single(Planilhas(Sub() Assert.Empty(Mensagens(Sub() Chama(f, "ExportExcel", b.Controls("Excel"))))))
 
                 ' The report of the search: the supplier's title to pay.
                 Dim msgs As New List(Of String)
@@ -968,12 +958,7 @@ Public Class FinanceiroTests
                 Assert.Empty(Mensagens(Sub() Chama(f, "cmdProtestar_Click", f.Controls("cmdProtestar"), EventArgs.Empty)))
                 Assert.False(CBool(Titulo(nr, 1, "EProtesto")))
 
-                Dim temp = IO.Path.Combine(Application.StartupPath, "Temp")
-                Dim antes = Now.AddSeconds(-1)
-                Assert.Empty(Mensagens(Sub() Chama(f, "cmdExportar_Click", f.Controls("cmdExportar"), EventArgs.Empty)))
-                Dim novos = IO.Directory.GetFiles(temp, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
-                Assert.Single(novos)
-                IO.File.Delete(novos(0))
+                Assert.Single(Planilhas(Sub() Assert.Empty(Mensagens(Sub() Chama(f, "cmdExportar_Click", f.Controls("cmdExportar"), EventArgs.Empty)))))
 
                 ' The report of the search: the customer's two titles to receive.
                 Assert.True(f.Controls("cmdReport").Enabled)

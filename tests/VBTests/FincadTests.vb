@@ -526,12 +526,7 @@ Public Class FincadTests
                 Assert.True(Chama(f, "IChart", ctl("cmdChart"), "CHGFFluxo"))
                 Assert.Equal(3, CType(ctl("ChartFluxo"), Object).Series("Entradas").Points.Count)
                 Chama(f, "ChartClose", ctl("cmdVoltar"))
-                Dim pasta = IO.Path.Combine(Application.StartupPath, "Temp")
-                Dim antes = Now.AddSeconds(-1)
-                Chama(f, "ExportExcel", ctl("cmdExcel"))
-                Dim novos = IO.Directory.GetFiles(pasta, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
-                Assert.Single(novos)
-                IO.File.Delete(novos(0))
+                Assert.Single(Planilhas(Sub() Chama(f, "ExportExcel", ctl("cmdExcel"))))
                 ' Realized flow: the company's compensated bank movements of the month (500 in, 120 out).
                 Consulta("Insert Into BancoMV (OPBancariaNr, BancoContaNr, PVendaNr, DC, Valor, Lancamento, Compensacao, OPCompensacao, ContaContabilNr) Values (@p0, 0, @p1, 0, 500, @p2, @p2, @p0, @p3), (@p0+1, 0, @p1, 1, -120, @p2, @p2, @p0+1, @p4)", nrMV, emp, Today, conta(rc & ".01.001"), conta(pg & ".01.001"))
                 marca("cbRealizado", True)

@@ -554,13 +554,11 @@ Public Class LogisticaTests
                 ' orders' view, then of the products' view.
                 Dim excel = Ctl(f, "cmdExcel")
                 Assert.Same(excel, excel.Parent.GetChildAtPoint(New Drawing.Point(excel.Left + excel.Width \ 2, excel.Top + excel.Height \ 2)))
-                Dim pasta = Path.Combine(Application.StartupPath, "Temp"), antes = Now.AddSeconds(-1)
-                Assert.Empty(Botao(f, "cmdExcel"))
-                Assert.Empty(Botao(f, "cmdProdutos"))
-                Assert.Empty(Botao(f, "cmdExcel"))
-                Dim novos = Directory.GetFiles(pasta, "*.xlsx").Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
-                Assert.Equal(2, novos.Count)
-                novos.ForEach(AddressOf File.Delete)
+                Assert.Equal(2, Planilhas(Sub()
+                                              Assert.Empty(Botao(f, "cmdExcel"))
+                                              Assert.Empty(Botao(f, "cmdProdutos"))
+                                              Assert.Empty(Botao(f, "cmdExcel"))
+                                          End Sub).Count)
             End Using
         Finally
             LimpaCarga(p, pv)

@@ -491,11 +491,7 @@ Public Class ProducaoTests
                 Assert.Equal(CDec(nr), CDec(dados.Rows(0).Cells("OPNr").Value))
                 Assert.Equal({60D, 2D, 40D}, {CDec(dados.Rows(0).Cells("Produzido").Value), CDec(dados.Rows(0).Cells("Refugo").Value), CDec(dados.Rows(0).Cells("Saldo").Value)})
                 Assert.StartsWith("Ordens de Produção - ", f.Controls.Find("HGrade", True)(0).Text)
-                Dim pasta = Path.Combine(Application.StartupPath, "Temp"), antes = Now.AddSeconds(-1)
-                Chama(f, "ExportExcel", f.Controls.Find("cmdExcel", True)(0))
-                Dim novos = Directory.GetFiles(pasta, "*.xlsx").Where(Function(x) File.GetLastWriteTime(x) >= antes).ToList
-                Assert.Single(novos)
-                File.Delete(novos(0))
+                Assert.Single(Planilhas(Sub() Chama(f, "ExportExcel", f.Controls.Find("cmdExcel", True)(0))))
                 Assert.True(Chama(f, "IChart", f.Controls.Find("cmdChart", True)(0), "CHProdOrdens"))
                 Dim chart As Object = f.Controls.Find("ChartProducao", True)(0)
                 Assert.Equal(1, chart.Series(0).Points.Count)

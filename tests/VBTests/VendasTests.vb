@@ -413,12 +413,7 @@ Public Class VendasTests
                 Assert.Equal(1, CInt(Consulta("Select LiberadoRegras From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)))
                 Assert.True(CBool(dados.Rows(0).Cells("LiberadoRegras").Value))
                 ' The search goes to a workbook (the Excel stand-in writes it to Temp\ of the program's folder).
-                Dim pasta = IO.Path.Combine(Application.StartupPath, "Temp")
-                Dim antes = Now.AddSeconds(-1)
-                Chama(g, "ExportExcel", botao("cmdExcel"))
-                Dim novos = IO.Directory.GetFiles(pasta, "*.xlsx").Where(Function(x) IO.File.GetLastWriteTime(x) >= antes).ToList
-                Assert.Single(novos)
-                IO.File.Delete(novos(0))
+                Assert.Single(Planilhas(Sub() Chama(g, "ExportExcel", botao("cmdExcel"))))
                 ' The products sold to the customer, and their chart.
                 Assert.Empty(Mensagens(Sub() Chama(g, "GetProdutos", botao("GetProdutos"))))
                 Assert.Equal(4D, CDec(dados.Rows(0).Cells("Qtde").Value))
