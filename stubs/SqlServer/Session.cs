@@ -164,6 +164,8 @@ namespace SqlServerStandIn
                 lastSql = null;
                 var toks = Translator.Lex(text);
                 var stmts = tr.Parse(toks);
+                var undeclared = tr.Undeclared(stmts, new HashSet<string>(tr.Params.Keys, StringComparer.OrdinalIgnoreCase));
+                if (undeclared != null) throw new TsqlError(137, 15, $"Must declare the scalar variable \"{undeclared}\".");
                 var vars = new HashSet<string>(StringComparer.OrdinalIgnoreCase); Translator.Vars(toks, vars);
                 var assigned = new HashSet<string>(outputs ?? Enumerable.Empty<string>(), StringComparer.OrdinalIgnoreCase); Translator.Assigned(toks, assigned);
                 var sets = vars.Where(v => !tr.Params.ContainsKey(v)).Select(v => v + " = NULL").ToList();
@@ -197,8 +199,8 @@ namespace SqlServerStandIn
             }
             catch (Exception ex)
             {
-                int num = ex is MySqlException me ? Map(me.Number) : 102;
-                w.Message(true, num, 16, ex.Message);
+                int num = ex is MySqlException me ? Map(me.Number) : ex is TsqlError te ? te.Number : 102;
+                w.Message(true, num, (ex as TsqlError)?.Class ?? 16, ex.Message);
                 w.Done(doneTok, 0x03, 0, 0);
                 Console.Error.WriteLine($"[{num}] {ex.Message}\n  T-SQL: {text}\n  ran: {lastSql}");
                 return false;

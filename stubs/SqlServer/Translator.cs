@@ -38,6 +38,9 @@ namespace SqlServerStandIn
 
     class ProcArg { public string Name, Expr, OutVar; }
 
+    /// <summary>An error SQL Server raises itself on a batch: its number, severity and message.</summary>
+    class TsqlError : Exception { public int Number, Class; public TsqlError(int number, int cls, string msg) : base(msg) { Number = number; Class = cls; } }
+
     class Translator
     {
         public Dictionary<string, object> Params = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
@@ -213,6 +216,36 @@ namespace SqlServerStandIn
                 if (t[i].Kind == K.Group) Assigned(t[i].Sub, into);
                 else if (t[i].Kind == K.Var && i + 1 < t.Count && ((t[i + 1].IsOp("=") && i > 0 && (t[i - 1].Is("SET", "SELECT", "DECLARE") || t[i - 1].IsOp(","))) || t[i + 1].Is("OUTPUT", "OUT")))
                     into.Add(t[i].S);
+        }
+
+        /// <summary>The first @variable the statements use that no DECLARE or routine parameter before it
+        /// declares and that is no parameter of the call (known): SQL Server refuses such a batch.</summary>
+        public string Undeclared(List<Stmt> stmts, HashSet<string> known)
+        {
+            foreach (var s in stmts)
+            {
+                string u = null;
+                if (s.Kind == "block") u = Undeclared(s.Body, known);
+                else if (s.Kind != "simple") u = Uses(s.Cond, known, false) ?? Undeclared(new[] { s.Then, s.Else }.Where(x => x != null).ToList(), known);
+                else if (s.T[0].Is("DECLARE"))
+                    foreach (var d in Split(s.T.Skip(1).ToList())) { if ((u = Uses(d.Skip(1).ToList(), known, false)) != null) break; known.Add(d[0].S); }
+                else if (s.T[0].Is("CREATE", "ALTER") && s.T.Skip(1).Take(3).Any(x => x.Is("PROC", "PROCEDURE", "FUNCTION", "TRIGGER", "VIEW")))
+                {   // a routine's parameters are the @names before its AS
+                    int i = Find(s.T, 1, "AS"); Vars(s.T.Take(i++).ToList(), known);
+                    u = Undeclared(ParseList(s.T, ref i, false), known);
+                }
+                else u = Uses(s.T, known, s.T[0].Is("EXEC", "EXECUTE"));
+                if (u != null) return u;
+            }
+            return null;
+        }
+        // In EXEC (exec) an @name followed by = after the procedure's name names one of its parameters.
+        static string Uses(List<N> t, HashSet<string> known, bool exec)
+        {
+            for (int i = 0; i < t.Count; i++)
+                if (t[i].Kind == K.Group) { var u = Uses(t[i].Sub, known, false); if (u != null) return u; }
+                else if (t[i].Kind == K.Var && !t[i].S.StartsWith("@@") && !known.Contains(t[i].S) && !(exec && i > 1 && i + 1 < t.Count && t[i + 1].IsOp("="))) return t[i].S;
+            return null;
         }
 
         /// <summary>Translates one top-level statement; control flow runs as a MariaDB compound block.</summary>

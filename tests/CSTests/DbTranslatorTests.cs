@@ -1,4 +1,4 @@
-using System;
+﻿using System;
 using System.Data;
 using System.Data.SqlClient;
 using System.Linq;
@@ -11,7 +11,7 @@ namespace CSTests
     public class DbTranslatorTests
     {
         public DbTranslatorTests() => DbTests.Open();
-        static object Scalar(string sql) => DbTests.Scalar(sql);
+        static object Scalar(string sql, params SqlParameter[] ps) => DbTests.Scalar(sql, ps);
 
         static DataTable Table(string sql)
         {
@@ -46,6 +46,17 @@ namespace CSTests
                 "(msdb.dbo.backupset.database_name LIKE  '" + Global.SQLConnect.Database + "')";
             Assert.Equal(-1, Convert.ToInt32(Scalar(q)));
             Assert.Contains("nosuchtable", Assert.Throws<SqlException>(() => Scalar("Select X From NoSuchTable")).Message.ToLower());
+        }
+
+        [Fact]
+        public void UndeclaredVariableRefusesTheBatch()
+        {
+            // Pagadoria's payment of several titles read @VLreceber, which it never supplied: SQL Server runs none of the batch.
+            string sql = "Declare @xDia as Date; Select Top 1 @xDia=Dia From BancoConciliacao Where BancoContaNr=@BancoContaNr " +
+                "if @xDia Is Null Begin Update PGTitulos Set ValorRecebido=@VLreceber Where PagarNr=@PagarNr Select @@ROWCOUNT ret End";
+            var ex = Assert.Throws<SqlException>(() => Scalar(sql, new SqlParameter("@BancoContaNr", 1), new SqlParameter("@PagarNr", -1)));
+            Assert.Equal((137, "Must declare the scalar variable \"@VLreceber\"."), (ex.Number, ex.Errors[0].Message));
+            Assert.Equal(0, Convert.ToInt32(Scalar(sql, new SqlParameter("@BancoContaNr", 1), new SqlParameter("@PagarNr", -1), new SqlParameter("@VLreceber", 1))));
         }
     }
 }
