@@ -1224,4 +1224,52 @@ Public Class FinanceiroTests
             If criouBoleto Then Consulta("Delete From FormaPagto Where FormaPagtoNr=@p0", boleto)
         End Try
     End Sub
+#Region "Pagadoria: several titles paid together, a fee"
+    ''' <summary>Approves the rows selected in Pagadoria, selects them again (approval leaves the first) and pays
+    ''' them: its Baixar opens CPBaixa, where the fee tarifa is typed and Baixar pressed (closed after a
+    ''' refusal); returns the messages shown.</summary>
+    Private Function PagaNaPagadoria(f As Form, tarifa As String) As List(Of String)
+        Dim b = f.Controls("Result").Controls("Botoeira"), g = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
+        Dim linhas = g.SelectedRows.Cast(Of DataGridViewRow).ToList
+        Mensagens(Sub() Chama(f, "ShowAprovar", b.Controls("Aprovar")), DialogResult.Yes)
+        linhas.ForEach(Sub(r) r.Selected = True)
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim d = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "CPBaixa" AndAlso x.Visible)
+                                   If d Is Nothing Then Return
+                                   t.Stop()
+                                   d.Controls("Tarifa").Text = tarifa
+                                   Chama(d, "BaixarLancamento", d.Controls("Baixar"))
+                                   If d.Visible Then Chama(d, "MeClose", d.Controls("MeClose"))
+                               End Sub
+            t.Start()
+            Return Mensagens(Sub() Chama(f, "ShowBaixa", b.Controls("Baixar")), DialogResult.Yes)
+        End Using
+    End Function
+
+    ''' <summary>Two titles paid together from Pagadoria: each gets the payment date, its amount and its fine,
+    ''' one bank movement of their sum is posted, and they leave the titles to pay.</summary>
+    <Fact>
+    Sub PagadoriaPagaDoisTitulosJuntos()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = Pagavel(c, 2)
+            Using f As New AGE.Pagadoria
+                Dim g = PagadoriaAbertos(f, c)
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Assert.Equal({"Confirma a baixa?"}, PagaNaPagadoria(f, "0,00"))
+                For p = 1 To 2
+                    Assert.Equal(Today, CDate(Consulta("Select RecebidoEm From PGTitulos Where PagarNr=@p0 And Parcela=@p1", nr, p)))
+                    Assert.Equal(250D, CDec(Consulta("Select ValorRecebido From PGTitulos Where PagarNr=@p0 And Parcela=@p1", nr, p)))
+                    Assert.Equal(0D, CDec(Consulta("Select vMulta From PGTitulos Where PagarNr=@p0 And Parcela=@p1", nr, p)))
+                Next
+                Assert.Equal(-500D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=(Select OPBancariaNr From PGTitulos Where PagarNr=@p0 And Parcela=1)", nr)))
+                Assert.Equal(0, g.Rows.Count)
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+#End Region
 End Class
