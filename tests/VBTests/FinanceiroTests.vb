@@ -1271,5 +1271,27 @@ Public Class FinanceiroTests
             Remove(c)
         End Try
     End Sub
+
+    ''' <summary>A title paid from Pagadoria with a fee: the fee is posted as a compensated movement of the
+    ''' account's fee operation and taken off the balance.</summary>
+    <Fact>
+    Sub PagadoriaPagaComTarifa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = Pagavel(c, 1)
+            Using f As New AGE.Pagadoria
+                PagadoriaAbertos(f, c).Rows(0).Selected = True
+                Assert.Equal({"Confirma a baixa?"}, PagaNaPagadoria(f, "3,50"))
+            End Using
+            Assert.Equal(250D, CDec(Consulta("Select ValorRecebido From PGTitulos Where PagarNr=@p0", nr)))
+            Dim tarifa = Function(col As String) Consulta($"Select {col} From BancoMV Where BancoContaNr=@p0 And OperacaoTP=3", c.Conta)
+            Assert.Equal({-3.5D, 1D}, {CDec(tarifa("Valor")), CDec(tarifa("DC"))})
+            Assert.Equal(Today, CDate(tarifa("Compensacao")))
+            Assert.Equal(-3.5D, CDec(Consulta("Select Saldo From BancoConta Where BancoContaNr=@p0", c.Conta)))
+        Finally
+            Remove(c)
+        End Try
+    End Sub
 #End Region
 End Class
