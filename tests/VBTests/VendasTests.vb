@@ -1086,4 +1086,33 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>The item grid's product look-up (Down in Código): the products the company sells to the
+    ''' customer, found by the code typed; the one picked fills the row.</summary>
+    <Fact>
+    Sub PedidoVendaEscolheProdutoNaPesquisa()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            Cabecalho(f, c, c.ClienteXB)
+            Dim g = CType(f.Controls("dgdados"), DataGridView), achados = -1
+            g.CurrentCell = g("Codigo", 1)
+            g.BeginEdit(False)
+            g.EditingControl.Text = "A" & c.Tag
+            Using t As New Timer With {.Interval = 100}
+                AddHandler t.Tick, Sub()
+                                       For Each b In Application.OpenForms.OfType(Of ETL.ETLBrowse).Where(Function(x) x.Visible).ToList()
+                                           Dim l = CType(b.Controls("fgBrowse"), DataGridView)
+                                           achados = l.Rows.Count
+                                           l.CurrentCell = l.Rows(0).Cells(l.Columns.Cast(Of DataGridViewColumn).First(Function(x) x.Visible).Index)
+                                           Chama(b, "Escolha")
+                                       Next
+                                   End Sub
+                t.Start()
+                Assert.Empty(Mensagens(Sub() Tecla(g.EditingControl, Keys.Down)))
+            End Using
+            Assert.Equal(1, achados)
+            Assert.Equal(Codigo(c.Produtos(0)), g("Codigo", 1).FormattedValue)
+            Assert.Equal(2.5D, CDec(g("PrecoEmb", 1).Value))
+        End Using
+    End Sub
 End Class
