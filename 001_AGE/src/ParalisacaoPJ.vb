@@ -76,9 +76,7 @@ Public Class ParalisacaoPJ
     Dim DeletaSQL As String = "Delete From ParalisacaoPJ Where ParalisacaoNr=@ParalisacaoNr"
     Dim SQLParamers As New List(Of SqlParameter)
     SQLParamers.Add(New SqlParameter("@ParalisacaoNr", CDec(Controls("ParalisacaoNr").Text)))
-    Dim Wheres As New ArrayList From {
-      "Select Top 1 Concat('Projeto ',Projeto,', esta cadastrado nesse grupo') ret From Projeto Where GrupoNr=@GrupoNr"
-    }
+    Dim Wheres As New ArrayList
     Dim ret As (Alerta As String, MsgErr As String) = ("", "")
     ret = DeleteRow(Wheres, DeletaSQL, SQLParamers)
     ' The grid row is removed only when there is neither an alert nor an error.

@@ -599,4 +599,16 @@ Public Class FincadTests
             Consulta("Delete From Budget Where PVendaNr=@p0; Delete From PlanoConta Where Plano='0' And ContaContabil In (@p1, @p2); Delete From UsuarioPVenda Where PVendaNr=@p0; Delete From PVenda Where PVendaNr=@p0", emp, contas(0), contas(1))
         End Try
     End Sub
+
+    ''' <summary>A stoppage reason is deleted from its grid (Delete on its row, confirmed).</summary>
+    <Fact>
+    Sub ParalisacaoPJExclui()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("PP")
+        Consulta("Insert Into ParalisacaoPJ (Paralisacao, ResponsabilidadeNr) Values (@p0, 1)", nome)
+        Using f = Abre(New AGE.ParalisacaoPJ)
+            Assert.Equal({"Confirma exclusão do Motivo?"}, Exclui(f, Linha(f, "Paralisacao", nome)))
+        End Using
+        Assert.Null(Consulta("Select ParalisacaoNr From ParalisacaoPJ Where Paralisacao=@p0", nome))
+    End Sub
 End Class
