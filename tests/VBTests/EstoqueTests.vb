@@ -169,6 +169,41 @@ Public Class EstoqueTests
         End Try
     End Sub
 
+    ''' <summary>The control with the focus, the one a key press goes to (Nothing when none has it).</summary>
+    Private Shared Function Focado(c As Control) As Control
+        If c.Focused Then Return c
+        Return c.Controls.Cast(Of Control).Select(Function(x) Focado(x)).FirstOrDefault(Function(x) x IsNot Nothing)
+    End Function
+
+    <Fact>
+    Sub MovimentoF5EF3NaGradeDepoisDaQuantidadeGravamELimpam()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Using f = Abre(Of AGE.MVEstoque)()
+                Dim g As MeGrid.Grid = f.Controls.Find("dgDados", True).First
+                For Each k In {Keys.F3, Keys.F5}
+                    Movimento(f, "Entrada Manual", l(0), Now)
+                    Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "Qtde", "2") : Celula(f, 1, "Codigo", p(1).Codigo)
+                    ' Qtde typed and left with Tab: the cursor goes on to Referência, scrolled into view.
+                    g.CurrentCell = g("Qtde", 1) : g.BeginEdit(True)
+                    g.EditingControl.Text = "3"
+                    Tecla(g.EditingControl, Keys.Tab)
+                    Dim foco = Focado(f)
+                    Assert.NotNull(foco)
+                    Assert.Empty(Mensagens(Sub() Tecla(foco, k)))
+                    Assert.Equal("", f.Controls("PVendaNr").Text)
+                    Assert.Equal("", g("Codigo", 0).FormattedValue)
+                Next
+            End Using
+            Assert.Equal(2D, Saldo(p(0).Nr, l(0)))
+            Assert.Equal(3D, Saldo(p(1).Nr, l(0)))
+            Assert.Equal(1, CInt(Consulta("Select Count(Distinct OcorrenciaNr) From MVEstoqueItem Where ProdutoNr=@p0", p(0).Nr)))
+        Finally
+            Limpa(p, l)
+        End Try
+    End Sub
+
     <Fact>
     Sub TransferenciaMovePartesComLoteERecusaDestinoIgualEExcesso()
         Assert.True(Login("admin", "admin"))

@@ -657,8 +657,13 @@ namespace MeGrid
             // mode it also moves to the next visible, non-read-only column.
             if (IsCurrentCellInEditMode)
             {
+                // The focus stays on the grid when the editor had it, as .NET's EndEdit keeps it: Mono's
+                // CancelEdit disposes the focused editor and leaves the focus nowhere, so keys (F5, F3)
+                // reach no control.
+                bool editorFocused = EditingControl != null && EditingControl.ContainsFocus;
                 CancelEdit();
                 EndEdit();
+                if (editorFocused) Focus();
                 if (EditMode == DataGridViewEditMode.EditOnEnter & hwnbrowse != IntPtr.Zero)
                 {
                     FromHandle(hwnbrowse).Visible = false;
