@@ -135,11 +135,12 @@ Public Class Parametros
             End Try
         End Using
 
-        ' On any failure the grid edit is dropped, so the cell does not keep a value that was
-        ' never saved.
+        ' On any failure the grid edit is dropped and the cell shows again the value it had before
+        ' the edit (the grid keeps it in the cell's Tag), so it does not keep a value that was never
+        ' saved; under Mono the edited value is still the typed text after CancelEdit.
         If Ret.result = 0 Then
             cell.DataGridView.CancelEdit()
-            cell.Value = cell.EditedFormattedValue
+            cell.Value = cell.Tag
             If Ret.msgErro <> "" Then
                 AGESaveLog($"{Name}-UpdRow", Ret.msgok, Ret.msgErro)
             End If
@@ -160,7 +161,7 @@ Public Class Parametros
                 ' Rejected input is discarded silently, with no message shown.
                 If Not OForm.Funcs.IsNumeric(sender.EditedFormattedValue) Then
                     sender.DataGridView.CancelEdit()
-                    sender.Value = sender.EditedFormattedValue
+                    sender.Value = sender.Tag
                 Else
                     UpdRow(sender)
                 End If
@@ -177,7 +178,7 @@ Public Class Parametros
                         Dim IsMatch = re.IsMatch(sender.EditedFormattedValue)
                         If Not IsMatch Then
                             sender.DataGridView.CancelEdit()
-                            sender.Value = sender.EditedFormattedValue
+                            sender.Value = sender.Tag
                         Else
                             ' The method name is built from PersonalNr, so each number in the Case
                             ' list above needs a private instance method named ExisteLancamento
@@ -193,7 +194,7 @@ Public Class Parametros
 
                             If Not VerEx Then
                                 sender.DataGridView.CancelEdit()
-                                sender.Value = sender.EditedFormattedValue
+                                sender.Value = sender.Tag
                             Else
                                 UpdRow(sender)
                             End If

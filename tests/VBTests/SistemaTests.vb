@@ -164,6 +164,21 @@ Public Class SistemaTests
         End Using
     End Sub
 
+    <Fact>
+    Sub ParametrosValorRecusadoVoltaAoGravado()
+        Assert.True(Login("admin", "admin"))
+        Using f = Abre(Of AGE.Parametros)()
+            For Each c In {(4062, "abc"), (2002, "#..##")}
+                Dim cell = Parametro(f, c.Item1), dg = cell.DataGridView, gravado = Consulta("Select Personalizacao From Personal Where PersonalNr=@p0", c.Item1)
+                dg.Focus() : dg.CurrentCell = cell : dg.BeginEdit(True)
+                dg.EditingControl.Text = c.Item2
+                Assert.Empty(Mensagens(Sub() Tecla(dg.EditingControl, Keys.Tab)))
+                Assert.Equal(gravado, Consulta("Select Personalizacao From Personal Where PersonalNr=@p0", c.Item1))
+                Assert.Equal(gravado, cell.FormattedValue)
+            Next
+        End Using
+    End Sub
+
     ''' <summary>Types a value into an old-style field and validates it with the handler the screen attached.</summary>
     Private Function Valida(f As Form, campo As String, valor As String) As List(Of String)
         Dim ctrl = f.Controls(campo)
