@@ -1086,4 +1086,26 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+
+    ' The management searches' reports, the commission grid's edits and an invoiced order read back.
+
+    <Fact>
+    Sub PedidoVendaFaturadoReabreComSituacaoETotais()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr = CDec(Consulta("Select PedidoNr From PedidoVenda Where ComprovanteChave=@p0", PedidoFaturado(c, 9133)))
+            Using f = AbrePedido()
+                Campo(f, "Serie", "1") : Campo(f, "PedidoNr", nr.ToString)
+                ' 4 x 2,50 with 5% IPI and 6 x 1,20, as saved; no balance of an invoiced order.
+                Assert.Equal("Faturado", f.Controls("DPedidoStatus").Text)
+                Assert.Equal("17,70", f.Controls("VFiscal").Text)
+                Assert.False(f.Controls("cmdSaldo").Enabled)
+                ' Delete on an item keeps it.
+                Dim g = CType(f.Controls("dgdados"), MeGrid.Grid)
+                g.CurrentCell = g("QtdeEmb", 1)
+                Mensagens(Sub() Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Delete)))
+                Assert.Equal({Codigo(c.Produtos(0)), Codigo(c.Produtos(1))}, {g("Codigo", 1).Value, g("Codigo", 2).Value})
+            End Using
+        End Using
+    End Sub
 End Class

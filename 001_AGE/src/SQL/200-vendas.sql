@@ -284,7 +284,8 @@ INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, M
 (6400, 0, '100', N'Percentual do DIFAL para o estado de destino', 'Int32', N'Vendas')
 GO
 
--- Stored queries of the order screen (PedidoVenda.xml names them by number).
+-- Stored queries of the order screen (PedidoVenda.xml names them by number). The items (23) carry
+-- the values saved with them: an invoiced order shows them (GetFaturado), an open one recalculates them.
 INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'PedidoVenda', N'1', N'Pedido de venda com empresa, cliente e entrega', N'Select PV.*, OP.Operacao, US.Uso, MF.DTransporte, VD.Colaborador Vendedor, TP.Tabela, PP.Descricao, FP.FormaPagto, TR.Colaborador Transportadora,
  Format(EE.CEP, ''00000-000'') ECEP, Concat(EE.Logradouro, '' '', EE.Endereco) EEndereco, EE.Bairro EBairro, EM.Municipio EMunicipio, EM.UF EUF,
@@ -472,10 +473,10 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Cast(IT.PrecoVenda As decimal(18, 4)) PrecoVenda, Cast(IT.PrecoVendido As decimal(18, 4)) PrecoVendido,
  Cast(IT.PrecoEmb As decimal(18, 4)) PrecoEmb, Cast(IsNull(PE.PrecoCusto, 0) As decimal(18, 4)) PrecoCusto,
  Cast(IT.ADesconto As decimal(9, 2)) ADesconto, Cast(IT.ADescontoNC As decimal(9, 2)) ADescontoNC,
- Cast(0 As decimal(18, 2)) VDesconto, Cast(0 As decimal(18, 2)) VDescontoNC, Cast(0 As decimal(18, 2)) tDesconto,
+ Cast(IsNull(IT.VDesconto, 0) As decimal(18, 2)) VDesconto, Cast(0 As decimal(18, 2)) VDescontoNC, Cast(0 As decimal(18, 2)) tDesconto,
  Cast(IsNull(TI.DescontoLimite, IsNull(PE.DescontoLimite, 100)) As decimal(9, 2)) DescontoLimite, Cast(0 As decimal(9, 4)) CoefReducao,
  Cast(IsNull(TI.Comissao, IsNull(PE.Comissao, 0)) As decimal(9, 2)) Comissao, Cast(IsNull(TI.ComissaoG, IsNull(PE.ComissaoG, 0)) As decimal(9, 2)) Comissaog, Cast(IsNull(TI.ComissaoP, IsNull(PE.ComissaoP, 0)) As decimal(9, 2)) Comissaop,
- Cast(0 As decimal(18, 2)) VComissao, Cast(0 As decimal(18, 2)) VComissaog, Cast(0 As decimal(18, 2)) VComissaop,
+ Cast(IsNull(IT.VComissao, 0) As decimal(18, 2)) VComissao, Cast(IsNull(IT.VComissaog, 0) As decimal(18, 2)) VComissaog, Cast(IsNull(IT.VComissaop, 0) As decimal(18, 2)) VComissaop,
  Cast(Null As nvarchar(60)) Especie, PD.Marca, Cast(0 As decimal(9, 2)) Frete, Cast(0 As decimal(18, 2)) VFrete, IsNull(IT.IndTot, 1) IndTot, Cast(PE.Suspenso As int) Suspenso, PD.Origem OrigemNr, IsNull(PE.Fabricadopor, 0) FabricadoPor,
  OP.OperacaoNr, OP.Operacao, US.UsoNr, US.Uso,
  CF.CFOP, Cast(Concat(CF.Grupo, CF.Codigo) As int) CDCFOP, CF.CSTICMS, CF.CSTIPI, CF.CSTPIS, CF.CSTCOFINS,
@@ -491,11 +492,11 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
  Cast(IsNull(CF.IPICRED, 0) As decimal(9, 4)) IPICRED, Cast(IsNull(CF.ICMSCRED, IsNull(IC.ICMSCRED, 0)) As decimal(9, 4)) ICMSCRED, Cast(IsNull(CF.PISCRED, 0) As decimal(9, 4)) PISCRED, Cast(IsNull(CF.COFINSCRED, 0) As decimal(9, 4)) COFINSCRED,
  Cast(IsNull(PD.ConteudoE, 1) As decimal(18, 6)) Conteudoe, Cast(IsNull(NullIf(PD.FatorUNTrib, 0), 1) As decimal(18, 6)) FatorUNTrib, Cast(0 As decimal(18, 4)) qTrib, Cast(0 As decimal(18, 4)) vUnTrib,
  Cast(IsNull(PD.PesoLiquido, 0) As decimal(18, 4)) PesoLiquido, Cast(IsNull(PD.PesoBruto, 0) As decimal(18, 4)) PesoBruto, Cast(0 As decimal(18, 4)) GPesoLiquido, Cast(0 As decimal(18, 4)) GPesoBruto, Cast(0 As decimal(18, 3)) Volume,
- Cast(0 As decimal(18, 2)) vOriginal, Cast(0 As decimal(18, 2)) VMercadoria, Cast(0 As decimal(18, 2)) BCIPI, Cast(0 As decimal(18, 2)) VIPI,
- Cast(0 As decimal(18, 2)) BCICMS, Cast(0 As decimal(18, 2)) VICMS, Cast(0 As decimal(18, 2)) BCICMSST, Cast(0 As decimal(18, 2)) VICMSST,
- Cast(0 As decimal(18, 2)) BCPIS, Cast(0 As decimal(18, 2)) VPIS, Cast(0 As decimal(18, 2)) VRetPIS, Cast(0 As decimal(18, 2)) BCCOFINS, Cast(0 As decimal(18, 2)) VCOFINS, Cast(0 As decimal(18, 2)) VRetCOFINS,
- Cast(0 As decimal(9, 2)) DIFALDestino, Cast(0 As decimal(9, 2)) DIFALOrigem, Cast(0 As decimal(18, 2)) VIBPTAX, Cast(0 As decimal(18, 2)) VDIFALDESTINO, Cast(0 As decimal(18, 2)) VDIFALORIGEM,
- Cast(0 As decimal(18, 2)) VFCP, Cast(0 As decimal(18, 2)) VFCPST, Cast(0 As decimal(18, 2)) VIPICRED, Cast(0 As decimal(18, 2)) VICMSCRED, Cast(0 As decimal(18, 2)) VPISCRED, Cast(0 As decimal(18, 2)) VCOFINSCRED,
+ Cast(IsNull(IT.vOriginal, 0) As decimal(18, 2)) vOriginal, Cast(IsNull(IT.VMercadoria, 0) As decimal(18, 2)) VMercadoria, Cast(IsNull(IT.BCIPI, 0) As decimal(18, 2)) BCIPI, Cast(IsNull(IT.VIPI, 0) As decimal(18, 2)) VIPI,
+ Cast(IsNull(IT.BCICMS, 0) As decimal(18, 2)) BCICMS, Cast(IsNull(IT.VICMS, 0) As decimal(18, 2)) VICMS, Cast(IsNull(IT.BCICMSST, 0) As decimal(18, 2)) BCICMSST, Cast(IsNull(IT.VICMSST, 0) As decimal(18, 2)) VICMSST,
+ Cast(IsNull(IT.BCPIS, 0) As decimal(18, 2)) BCPIS, Cast(IsNull(IT.VPIS, 0) As decimal(18, 2)) VPIS, Cast(0 As decimal(18, 2)) VRetPIS, Cast(IsNull(IT.BCCOFINS, 0) As decimal(18, 2)) BCCOFINS, Cast(IsNull(IT.VCOFINS, 0) As decimal(18, 2)) VCOFINS, Cast(0 As decimal(18, 2)) VRetCOFINS,
+ Cast(0 As decimal(9, 2)) DIFALDestino, Cast(0 As decimal(9, 2)) DIFALOrigem, Cast(0 As decimal(18, 2)) VIBPTAX, Cast(IsNull(IT.VDIFALDESTINO, 0) As decimal(18, 2)) VDIFALDESTINO, Cast(IsNull(IT.VDIFALORIGEM, 0) As decimal(18, 2)) VDIFALORIGEM,
+ Cast(IsNull(IT.VFCP, 0) As decimal(18, 2)) VFCP, Cast(IsNull(IT.VFCPST, 0) As decimal(18, 2)) VFCPST, Cast(0 As decimal(18, 2)) VIPICRED, Cast(0 As decimal(18, 2)) VICMSCRED, Cast(0 As decimal(18, 2)) VPISCRED, Cast(0 As decimal(18, 2)) VCOFINSCRED,
  Cast(IT.vfFrete As decimal(18, 2)) vfFrete, Cast(IT.vfSeguro As decimal(18, 2)) vfSeguro, Cast(IT.vfAcrescimos As decimal(18, 2)) vfAcrescimos,
  Cast(IT.LocalNr As int) LocalNr, Cast(Null As nvarchar(60)) Local, IT.PedidoCliente PedidoCliente, Cast(IT.nItemPed As int) nItemPed,
  IT.nLote, Cast(Null As date) dFab, Cast(Null As date) dVal
