@@ -310,7 +310,8 @@ Public Class GestaoCompras
         Dim sNomes As String = ""
         ' Sums the qnumber attribute of every filled TextBox/Label and checked Check. Example: two
         ' filled fields with qnumber 1 and 4 give "5". nAcao other than 0 returns the names
-        ' instead, comma-terminated, such as "De,Ate,".
+        ' instead, comma-terminated, such as "De,Ate,". The labels are the Windows Forms ones
+        ' (this file's Imports Galdenix makes Label the Galdenix one), as CtrlsParameters reads them.
         Dim objControles = OForm.XETag.ControlsEntry(Me.Controls.OfType(Of Control)(), New List(Of Control), {"TextBox", "Label", "Check"}, "qnumber", {""}, "<>")
         For Each Ctr As Control In objControles
             Dim Elem = XElement.Parse(Ctr.Tag)
@@ -320,7 +321,7 @@ Public Class GestaoCompras
                         nQnumber += Val(Elem.@qnumber)
                         sNomes &= Ctr.Name & ","
                     End If
-                Case TypeOf Ctr Is Label
+                Case TypeOf Ctr Is System.Windows.Forms.Label
                     If Ctr.Text <> "" Then
                         nQnumber += Val(Elem.@qnumber)
                         sNomes &= Ctr.Name & ","

@@ -601,4 +601,40 @@ Public Class ComprasTests
             End Try
         End Using
     End Sub
+
+    ' The quotation's referenced documents and the purchase search by operation and use.
+
+    <Fact>
+    Sub GestaoComprasPesquisaPelaOperacaoEPeloUsoMarcados()
+        Assert.True(Login("admin", "admin"))
+        Dim tag = Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim uso = CInt(Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", "Consumo " & tag))
+        Try
+            Using c As New Cenario
+                Dim pedidos As New List(Of Decimal)
+                Using p = Abre(Of AGE.PedidoCompra)()
+                    pedidos.Add(PedidoGravado(p, c))
+                    pedidos.Add(PedidoGravado(p, c))
+                End Using
+                ' The second is of the seeded operation 1 and another use.
+                Consulta("Update PedidoCompra Set OperacaoNr=1, UsoNr=@p1 Where Serie=1 And PedidoNr=@p0", pedidos(1), uso)
+                Using f = Abre(Of AGE.GestaoCompras)()
+                    Campo(f, "ColaboradorNr", c.Fornecedor.ToString)
+                    Dim marca = Sub(lista As String, nr As Integer, marcado As Boolean)
+                                    Dim l = CType(f.Controls.Find(lista, True)(0), CheckedListBox)
+                                    l.SetItemChecked(l.Items.Cast(Of DataRowView).ToList.FindIndex(Function(x) CInt(x(1)) = nr), marcado)
+                                End Sub
+                    Dim achados = Function() Pesquisa(f, "GetPedidos").Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)).ToList
+                    marca("Operacao", c.OperacaoNr, True)
+                    Assert.Equal({pedidos(0)}, achados())
+                    Assert.EndsWith(" - " & c.Operacao, f.Controls.Find("HGrade", True)(0).Text)
+                    marca("Operacao", c.OperacaoNr, False)
+                    marca("Uso", uso, True)
+                    Assert.Equal({pedidos(1)}, achados())
+                End Using
+            End Using
+        Finally
+            Consulta("Delete From CFOPUso Where UsoNr=@p0", uso)
+        End Try
+    End Sub
 End Class
