@@ -1090,6 +1090,45 @@ Public Class VendasTests
     ' The management searches' reports, the commission grid's edits and an invoiced order read back.
 
     <Fact>
+    Sub ApuraComissaoRecalculaAComissaoDaTaxaEDoValorMudadosNaGrade()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim vendedor = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, EhEquipe, Vender) Values (@p0, N'Física', '52998224725', 1, 1); Select SCOPE_IDENTITY()", "Vendedor " & c.Tag))
+            Dim receber = CInt(Consulta("Select IsNull(Max(ReceberNr), 0) + 1 From Receber"))
+            Consulta("Update Cliente Set VendedorNr=@p0 Where ColaboradorNr=@p1", vendedor, c.ClienteXA)
+            Try
+                ' Invoiced (10,00 at the product's 5%), in two installments of 5,25 received.
+                Dim nr = PedidoGravado(c, c.ClienteXA)
+                Consulta("Update PedidoVenda Set ComprovanteStatus=100 Where Serie=1 And PedidoNr=@p0", nr)
+                Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, PedidoSerie, PedidoNr, ComprovanteVL, Cancelado) Values (@p0, 1, @p1, '1', @p2, 10.5, 0)", receber, c.ClienteXA, nr)
+                Consulta("Insert Into RCTitulos (ReceberNr, Parcela, Vencimento, Valor, RecebidoEm, ValorRecebido) Values (@p0, 1, @p1, 5.25, @p1, 5.25), (@p0, 2, @p1, 5.25, @p1, 5.25)", receber, Date.Today)
+                Using f = AbreApuracao()
+                    Campo(f, "VendedorNr", vendedor.ToString)
+                    Assert.Empty(Mensagens(Sub() Chama(f.Controls.Find("cmdApurar", True)(0), "OnClick", EventArgs.Empty)))
+                    Dim g = CType(f.Controls.Find("dgDados", True)(0), MeGrid.Grid)
+                    Assert.Equal({0.26D, 0.26D}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("VLComissao").Value)))
+                    ' Typed in the cell and left with Tab: 10% of the first gives 0,53; 1,00 of the second is 19,05%.
+                    Dim digita = Sub(linha As Integer, coluna As String, valor As String)
+                                     g.CurrentCell = g(coluna, linha)
+                                     g.BeginEdit(True)
+                                     g.EditingControl.Text = valor
+                                     Chama(g, "ProcessCmdKey", New Message, Keys.Tab)
+                                 End Sub
+                    g.Focus()
+                    digita(0, "AComissao", "10")
+                    digita(1, "VLComissao", "1")
+                    Assert.Equal(0.53D, CDec(g("VLComissao", 0).Value))
+                    Assert.Equal(19.05D, CDec(g("AComissao", 1).Value))
+                    Assert.Equal(1.53D, CDec(CType(f.Controls.Find("dgHeader", True)(0), DataGridView)("VLComissao", 0).Value))
+                End Using
+            Finally
+                Consulta("Delete From RCTitulos Where ReceberNr=@p0; Delete From Receber Where ReceberNr=@p0", receber)
+                Consulta("Update Cliente Set VendedorNr=Null Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p1", c.ClienteXA, vendedor)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Sub PedidoVendaFaturadoReabreComSituacaoETotais()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
