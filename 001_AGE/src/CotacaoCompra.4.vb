@@ -91,7 +91,9 @@ Partial Public Class CotacaoCompra
     End Function
 
     Private Function EscDocChave(sender As TextBox) As Boolean
-        sender.Parent.Controls("DocData").Enabled = False
+        ' The date comes from the key only for an NF-e; without one, Tab passes through the disabled key
+        ' and the date EscDoc opened stays open.
+        If sender.Parent.Controls("DocNFe").Text = "1" Then sender.Parent.Controls("DocData").Enabled = False
         Return True
     End Function
 
@@ -196,14 +198,14 @@ Partial Public Class CotacaoCompra
         Dim pnBody As Control = Controls("dkDocs").Controls("Body")
         Dim dgr As DataGridViewRow = fgDocs.Rows.Cast(Of Object).
             Select(Function(r) CType(r, DataGridViewRow)).
-            Where(Function(r) (CType(pnBody.Controls("DocRel").Text, Integer) = r.Cells("DocRel").Value) _
+            Where(Function(r) (CType(pnBody.Controls("DocumentoNr").Text, Integer) = r.Cells("DocumentoNr").Value) _
             And (CType(pnBody.Controls("DocSerie").Text, Integer) = r.Cells("DocSerie").Value) _
             And (CType(pnBody.Controls("DocNumero").Text, Integer) = r.Cells("DocNumero").Value)).
             FirstOrDefault()
         Dim ctDocs As IEnumerable(Of Control) = pnBody.Controls.Cast(Of Object).
             Select(Function(C) CType(C, Control)).
             Where(Function(C) OForm.XETag.Attribute(C, "relation").Contains(".dc."))
-        ' The row is matched on DocRel, DocSerie and DocNumero, so re-entering an existing
+        ' The row is matched on DocumentoNr, DocSerie and DocNumero, so re-entering an existing
         ' document overwrites its row instead of adding a duplicate.
         If dgr Is Nothing Then
             fgDocs.Rows.Add()

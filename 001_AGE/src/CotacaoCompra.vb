@@ -342,6 +342,9 @@ Partial Class CotacaoCompra
 
         End With
 
+        OGrid.Funcs.XERowColumns(fgDocs, "grpcdocs", 1, 0)
+        ' The last visible document column fills the remaining width.
+        fgDocs.VisibleColumns.LastOrDefault.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
     End Sub
 
     Private Function PosPrecoEmb(sender As Control, dgr As DataGridViewRow) As Boolean

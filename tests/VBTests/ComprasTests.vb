@@ -605,6 +605,33 @@ Public Class ComprasTests
     ' The quotation's referenced documents and the purchase search by operation and use.
 
     <Fact>
+    Sub CotacaoCompraGravaOsDocumentosReferenciados()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.CotacaoCompra)()
+            Dim nr = PedidoGravado(f, c)
+            Chama(f, "CancelInput")
+            Campo(f, "CotacaoNr", nr.ToString)
+            ' Its Documentos button opens the referenced documents.
+            Chama(f.Controls("cmdDocs"), "OnClick", EventArgs.Empty)
+            Assert.True(f.Controls("dkDocs").Visible)
+            Dim inclui = Function() Mensagens(Sub() Chama(f.Controls.Find("InsDoc", True)(0), "OnClick", EventArgs.Empty))
+            ' A paper invoice, NF-e 0 and Tab past the key, and an NF-e by its key.
+            Campo(f, "DocumentoNr", "1")
+            Dim nfe = f.Controls.Find("DocNFe", True)(0)
+            nfe.Focus() : nfe.Text = "0"
+            nfe.Parent.SelectNextControl(nfe, True, True, False, True)
+            Campo(f, "DocModelo", "1") : Campo(f, "DocSerie", "1") : Campo(f, "DocNumero", "321") : Campo(f, "DocData", "01122026")
+            Assert.Empty(inclui())
+            Campo(f, "DocumentoNr", "2") : Campo(f, "DocNFe", "1")
+            Campo(f, "DocChave", "35261211222333000181550010000001231000001239")
+            Campo(f, "DocData", "01122026")
+            Assert.Empty(inclui())
+            Assert.Equal(2, CType(f.Controls.Find("fgDocs", True)(0), DataGridView).Rows.Count)
+            Assert.Equal("1:0:321 2:1:123", Consulta("Select Group_Concat(Concat(DocumentoNr, ':', DocNFe, ':', DocNumero) Order By DocumentoNr Separator ' ') From PedidoDocRef Where Serie=1 And PedidoNr=@p0 And ColaboradorNr=@p1", nr, c.Fornecedor))
+        End Using
+    End Sub
+
+    <Fact>
     Sub GestaoComprasPesquisaPelaOperacaoEPeloUsoMarcados()
         Assert.True(Login("admin", "admin"))
         Dim tag = Guid.NewGuid.ToString("N").Substring(0, 6)
