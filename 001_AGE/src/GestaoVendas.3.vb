@@ -291,8 +291,12 @@ Partial Public Class GestaoVendas
 
         'convert report newparam
         Mula.argReport = String.Format("{0}{1}{2}{3}{4}", dgr.Cells("Report").FormattedValue, vbTab, dgr.Cells("Params").FormattedValue, vbTab, Controls("Result").Controls("Tools").Controls("HGrade").Text)
+        ' "grid" makes the report take its values from the grid row first; the form's Tag comes
+        ' back afterwards, as ShowReport reads the list's choice there.
+        Dim FormTag = Tag
         Tag = "grid"
         FReport.MontarReport(Controls, FGrade.CurrentRow, "", 1, "")
+        Tag = FormTag
 
         FReport.Dispose()
         Cursor = Cursors.Default

@@ -584,4 +584,26 @@ Public Class EstoqueTests
             Limpa(p, {})
         End Try
     End Sub
+
+    ' The report of the stock management's balance search.
+
+    <Fact>
+    Sub GestaoEstoqueAbreORelatorioComOsSaldosDaPesquisa()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Estoca(p(0).Nr, l(0), 10) : Estoca(p(1).Nr, l(0), 5)
+            Using f = Abre(Of AGE.GestaoEstoque)()
+                Campo(f.Controls("Header"), "PVendaNr", "1") : Campo(f.Controls("Header"), "LocalNr", l(0).ToString)
+                Assert.Empty(Mensagens(Sub() Chama(f.Controls("Dialog").Controls("cmdSaldo"), "OnClick", EventArgs.Empty)))
+                Assert.Equal(2, CType(f.Controls.Find("dgDados", True).First, DataGridView).Rows.Count)
+                ' Its Relatório button lists the search's report; chosen, the viewer shows the two balances.
+                Dim linhas As New List(Of Integer)
+                Assert.Empty(Mensagens(Sub() linhas = Relatorio(Sub() Chama(f.Controls.Find("cmdReport", True).First, "OnClick", EventArgs.Empty))))
+                Assert.Equal({2}, linhas)
+            End Using
+        Finally
+            Limpa(p, l)
+        End Try
+    End Sub
 End Class

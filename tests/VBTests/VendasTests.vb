@@ -1090,6 +1090,25 @@ Public Class VendasTests
     ' The management searches' reports, the commission grid's edits and an invoiced order read back.
 
     <Fact>
+    Sub GestaoVendasAbreORelatorioComOsPedidosDaPesquisa()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Using f = AbrePedido()
+                PedidoGravado(f, c, c.ClienteXA)
+                PedidoGravado(f, c, c.ClienteXA)
+            End Using
+            Using g = PedidosDoCliente(c.ClienteXA)
+                Dim linhas As New List(Of Integer)
+                ' Its Relatório button lists the search's report; chosen, the viewer shows the two orders, and again.
+                For i = 1 To 2
+                    Assert.Empty(Mensagens(Sub() linhas = Relatorio(Sub() Chama(g.Controls.Find("cmdReport", True)(0), "OnClick", EventArgs.Empty))))
+                    Assert.Equal({2}, linhas)
+                Next
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Sub ApuraComissaoRecalculaAComissaoDaTaxaEDoValorMudadosNaGrade()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario

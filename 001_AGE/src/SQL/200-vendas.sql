@@ -687,7 +687,7 @@ SELECT N'GestaoVendas', Concat(V.Visao, '_', E.b + C.b + D.b + O.b, S.Sufixo), C
   Case When D.b = 4 Then ' - [Vendedor]' Else '' End, Case When O.b = 8 Then ' - [HOperacao]' Else '' End, Case When S.Sufixo <> '' Then ' - [pdStatus]' Else '' End,
   '","fixedcol":"', V.Fixa, '","rowtotal":1,"xorder":",', V.Fixa, '","botoeira":"', V.Botoes, '","chart":"', V.Visao, '"}'),
  V.Visao
-FROM (SELECT 'PD' Visao, N'Pedidos de Venda' Titulo, 'GVPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdLiberaCarteira,cmdLiberaRegras,cmdCusto,cmdReserva,cmdEtiqueta' Botoes
+FROM (SELECT 'PD' Visao, N'Pedidos de Venda' Titulo, 'GVPedidos' Layout, 'PedidoNr' Fixa, 'cmdOrigem,cmdExcel,cmdChart,cmdLiberaCarteira,cmdLiberaRegras,cmdCusto,cmdReserva,cmdEtiqueta,cmdReport' Botoes
       UNION ALL SELECT 'PR', N'Produtos Vendidos', 'GVProdutos', 'Produto', 'cmdExcel,cmdChart'
       UNION ALL SELECT 'CL', N'Vendas por Cliente', 'GVClientes', 'Colaborador', 'cmdExcel,cmdChart') V
  CROSS JOIN (SELECT 0 b UNION ALL SELECT 1) E CROSS JOIN (SELECT 0 b UNION ALL SELECT 2) C

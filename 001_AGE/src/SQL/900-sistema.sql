@@ -109,6 +109,12 @@ GO
 INSERT INTO Relatorio (Form, Descricao, Report, Params, Path)
 SELECT 'GestaoNF', N'Documentos fiscais', 'GestaoNF.rdlc', Concat('GestaoNF;', Numero), Numero FROM FormQuery WHERE Consulta='GestaoNF' AND Modelo='NF'
 GO
+-- The orders' report of GestaoVendas' order searches and the balances' report of GestaoEstoque's
+-- balance searches: each search's own query.
+INSERT INTO Relatorio (Form, Descricao, Report, Params, Path)
+SELECT 'GestaoVendas', N'Pedidos de venda', 'GestaoVendas.rdlc', Concat('GestaoVendas;', Numero), Numero FROM FormQuery WHERE Consulta='GestaoVendas' AND Modelo='PD'
+UNION ALL SELECT 'GestaoEstoque', N'Saldos de estoque', 'GestaoEstoque.rdlc', Concat('GestaoEstoque;', Numero), Numero FROM FormQuery WHERE Consulta='GestaoEstoque' AND Modelo='E_Saldo'
+GO
 
 -- The return's report of Devolucao (R_Devolucao, R_Itens in 200-vendas.sql).
 INSERT INTO Relatorio (Form, Descricao, Report, Params) VALUES ('Devolucao', N'Devolução', 'Devolucao.rdlc', 'Devolucao;R_Devolucao;R_Itens')
