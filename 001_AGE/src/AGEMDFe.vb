@@ -70,9 +70,10 @@ Public Class AGEMDFe
 
             Dim PathSchemas As String = Application.StartupPath.ToString & "\DFe\"
             ' TrimEnd followed by one backslash leaves exactly one trailing separator, whether the
-            ' stored path ends in "\" or not: "D:\Out" and "D:\Out\" both become "D:\Out\".
-            Dim PathSalvar As String = DTM.Rows(0)("PastaSaidaMDFe").ToString.TrimEnd("\") & "\"
-            Dim PathLog As String = DTM.Rows(0)("LogPathMDFe").ToString.TrimEnd("\") & "\"
+            ' stored path ends in "\" or not: "D:\Out" and "D:\Out\" both become "D:\Out\". A
+            ' relative folder (the seeded "DFe\MDFe\") is taken under the startup path.
+            Dim PathSalvar As String = IO.Path.Combine(Application.StartupPath, DTM.Rows(0)("PastaSaidaMDFe").ToString.TrimEnd("\") & "\")
+            Dim PathLog As String = IO.Path.Combine(Application.StartupPath, DTM.Rows(0)("LogPathMDFe").ToString.TrimEnd("\") & "\")
 
             ' The per-store, per-month XML folder. Store 3 with a March emission gives
             ' "D:\Out\XML\3\<year>-3". The month is not zero-padded.

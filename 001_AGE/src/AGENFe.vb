@@ -159,10 +159,11 @@ Public Class AGENFe
         aResult.Item2 = dtConfig.Rows(0)("SalvarBDNFe")
 
         ' This guarantees exactly one trailing backslash, so "C:\NFe\\" and "C:\NFe" both become
-        ' "C:\NFe\".
-        PastaSaidaNFe = PastaSaidaNFe.TrimEnd("\") & "\"
-        LogPathNFe = LogPathNFe.TrimEnd("\") & "\"
-        PastaEntradaNFe = PastaEntradaNFe.TrimEnd("\") & "\"
+        ' "C:\NFe\". A relative folder (the seeded "DFe\NFe\") is taken under the startup path, as
+        ' PastaConfigNFe is.
+        PastaSaidaNFe = Path.Combine(Application.StartupPath, PastaSaidaNFe.TrimEnd("\") & "\")
+        LogPathNFe = Path.Combine(Application.StartupPath, LogPathNFe.TrimEnd("\") & "\")
+        PastaEntradaNFe = Path.Combine(Application.StartupPath, PastaEntradaNFe.TrimEnd("\") & "\")
 
         ' The month is not zero-padded, so the folder ends in "-3" for March and "-10" for
         ' October.

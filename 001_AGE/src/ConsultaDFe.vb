@@ -296,8 +296,9 @@ Public Class ConsultaDFe
                 Case Else
                     ' A NULL column reads as "" and is reported as an undefined folder. The
                     ' trailing backslash is normalized, so "C:\NFe" and "C:\NFe\" both become
-                    ' "C:\NFe\".
-                    PastaXML = Tot.ToString.TrimEnd("\") & "\"
+                    ' "C:\NFe\"; a relative folder (the seeded "DFe\NFeEntrada\") is taken under
+                    ' the startup path.
+                    PastaXML = Path.Combine(Application.StartupPath, Tot.ToString.TrimEnd("\") & "\")
             End Select
         End Using
 

@@ -244,7 +244,8 @@ Partial Public Class FATVendas
             End If
         Next
         dtTitulos.Rows.Clear()
-        If IsDBNull(PVRow("DTPrimeira")) OrElse PVRow("DTPrimeira") < PVRow("ComprovanteDT") Then
+        ' The order gets its document date (ComprovanteDT) only when invoiced: the emission date.
+        If IsDBNull(PVRow("DTPrimeira")) OrElse PVRow("DTPrimeira") < CDate(Me.Controls("NFEmissao").Text) Then
             Dim Par As New Parcelas
             PVRow("DTPrimeira") = Par.DiaPrimeira(Me.Controls("NFEmissao").Text, PVRow("UnidadePP"), PVRow("ParcelaP"))
         End If

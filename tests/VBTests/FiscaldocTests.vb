@@ -206,6 +206,32 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>FATVendas with the DF-e folders as the seed sets them ("DFe\NFe\": relative, with backslashes): an
+    ''' order whose first instalment is set validates, and its pre-note and pre-DANFE are in the program folder's
+    ''' DFe\NFe\XML\1\&lt;year&gt;-&lt;month&gt;.</summary>
+    <Fact>
+    Sub FATVendasValidaEPreVisualizaNasPastasDFeDaCarga()
+        Assert.True(Login("admin", "admin"))
+        Dim saida = Path.Combine(Application.StartupPath, "DFe", "NFe")
+        Using c As New Cenario
+            Try
+                Consulta("Update DocsEConfig Set PastaSaidaNFe=N'DFe\NFe\', PastaEntradaNFe=N'DFe\NFeEntrada\', LogPathNFe=N'DFe\Log\'")
+                Dim nr = c.Pedido(c.ClienteYA, (c.Produtos(0), 10, 2.5D))
+                Consulta("Update PedidoVenda Set DTPrimeira=@p0 Where Serie=9 And PedidoNr=@p1", Date.Today.AddDays(20), nr)
+                Using f = AbreFaturamento()
+                    Assert.Empty(Adiciona(f, nr))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+                    Assert.Empty(Escolhe(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdPDANFE")), 0))
+                End Using
+                Dim mes = Path.Combine(saida, "XML", "1", Date.Today.Year & "-" & Date.Today.Month)
+                Assert.True(File.Exists(Path.Combine(mes, nr & ".xml")))
+                Assert.True(File.Exists(Path.Combine(mes, ChaveDe(nr) & "-nfe.pdf")))
+            Finally
+                If Directory.Exists(saida) Then Directory.Delete(saida, True)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>FATVendas: Alterar saves the transport of the selected order; once the two orders (paid by
     ''' boleto) are invoiced, their boletos are printed from the company's account picked as the wallet:
     ''' each installment takes its nosso número from the account's counter.</summary>
