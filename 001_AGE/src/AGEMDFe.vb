@@ -499,7 +499,7 @@ Public Class AGEMDFe
                 Dim Pedagio As New DispMDFe With {.CNPJForn = ClearString(row.Cells("CNPJForn").FormattedValue, ".-/ "),
                                               .CNPJPg = ClearString(row.Cells("CNPJCPFPg").FormattedValue, ".-/ "),
                                               .nCompra = row.Cells("nCompra").FormattedValue,
-                                              .vValePed = CType(row.Cells("vValePed").FormattedValue.Replace(".", "").Replace(",", "."), Decimal)}
+                                              .vValePed = Decimal.Parse(row.Cells("vValePed").FormattedValue.Replace(".", "").Replace(",", "."), Globalization.CultureInfo.InvariantCulture)}
                 .InfANTT.valePed.disp.Add(Pedagio)
             Next
 

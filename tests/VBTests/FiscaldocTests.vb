@@ -599,7 +599,7 @@ Public Class FiscaldocTests
                     condutores.Controls("Condutor").Text = "Motorista " & c.Tag
                     condutores.Controls("CPF").Text = "12345678909"
                     Chama(f, "InsControlsGrid", condutores.Controls("addfgCondutores"))
-                    ' Its seal, cargo insurance without averbação (optional) and a toll voucher, its value typed.
+                    ' Its seal, cargo insurance without averbação (optional) and two toll vouchers, their values typed.
                     Dim lacres = f.Controls("dklacres"), seguros = f.Controls("dkSeguros"), pedagios = f.Controls("dkPedagios")
                     lacres.Controls("Lacre").Text = "L" & c.Tag
                     Chama(f, "InsControlsGrid", lacres.Controls("addfgLacres"))
@@ -607,11 +607,13 @@ Public Class FiscaldocTests
                         seguros.Controls(v.Item1).Text = v.Item2
                     Next
                     Chama(f, "InsControlsGrid", seguros.Controls("addfgSeguros"))
-                    For Each v In {("CNPJForn", "11222333000181"), ("CNPJCPFPg", c.CNPJ), ("nCompra", "VP" & c.Tag)}
-                        pedagios.Controls(v.Item1).Text = v.Item2
+                    For Each vale In {("VP", "35,50"), ("VQ", "12,00")}
+                        For Each v In {("CNPJForn", "11222333000181"), ("CNPJCPFPg", c.CNPJ), ("nCompra", vale.Item1 & c.Tag)}
+                            pedagios.Controls(v.Item1).Text = v.Item2
+                        Next
+                        Teclas(pedagios.Controls("vValePed"), vale.Item2)
+                        Chama(f, "InsControlsGrid", pedagios.Controls("addfgPedagios"))
                     Next
-                    Teclas(pedagios.Controls("vValePed"), "35,50")
-                    Chama(f, "InsControlsGrid", pedagios.Controls("addfgPedagios"))
                     Dim msgs = Mensagens(transmite)
                     Assert.True(msgs.Count = 1 AndAlso msgs(0).StartsWith("100 -"), String.Join("|", msgs))
                     mdfe = f.Controls("MDFeNr").Text
@@ -619,6 +621,9 @@ Public Class FiscaldocTests
                     Assert.Equal(-1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
                     Assert.Equal("L" & c.Tag & " AP" & c.Tag, Consulta("Select Concat((Select Lacre From MDFeLacres Where PVendaNr=1 And Serie=1 And MDFeNr=@p0), ' ', (Select nApol From MDFeSeguro Where PVendaNr=1 And Serie=1 And MDFeNr=@p0))", mdfe))
                     Dim chave = f.Controls("dkNFe").Controls("ChaveAcesso").Text
+                    ' The manifest the authority received carries the vouchers' values.
+                    Dim ns As XNamespace = "http://www.portalfiscal.inf.br/mdfe"
+                    Assert.Equal({"35.50", "12.00"}, XElement.Load(Path.Combine(Environment.GetEnvironmentVariable("AGE_SEFAZ"), chave & ".xml")).Descendants(ns + "vValePed").Select(Function(v) v.Value))
                     Assert.Empty(Mensagens(Sub() Chama(f, "Imprimir", f.Controls("cmdImprimir"))))
                     Assert.Single(Directory.GetFiles(c.Pasta, chave & "*.pdf", SearchOption.AllDirectories))
                     ' A second driver joins the authorized manifest (event at the authority).
@@ -637,7 +642,7 @@ Public Class FiscaldocTests
                     Assert.Equal(1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
                     f.Close()
                 End Using
-                Assert.Equal(35.5D, CDec(Consulta("Select vValePed From MDFeValePedagio Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe)))
+                Assert.Equal(35.5D, CDec(Consulta("Select vValePed From MDFeValePedagio Where PVendaNr=1 And Serie=1 And MDFeNr=@p0 Order By Item", mdfe)))
                 ' Reopened by its number, with the insurance and the voucher as saved, and closed.
                 Using f As New AGE.MDFe
                     Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
