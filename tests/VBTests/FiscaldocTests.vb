@@ -277,6 +277,54 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>FATVendas → Etiquetas for an invoiced order of a product with a bar code and one without (its code
+    ''' stands for it, as in the sales and purchase managers): the label chosen prints both.</summary>
+    <Fact>
+    Sub FATVendasImprimeEtiquetasDeProdutosComESemCodigoDeBarras()
+        Assert.True(Login("admin", "admin"))
+        Dim etiqueta = CInt(Consulta("Insert Into Etiqueta (Etiqueta, Contador) Values ('Produto', 40); Select SCOPE_IDENTITY()"))
+        Dim arquivo = "ETQ" & Guid.NewGuid.ToString("N").Substring(0, 6) & ".prn", impressas As List(Of String) = Nothing
+        Using c As New Cenario
+            Try
+                Consulta("Update Produto Set CodigoBarra='7891234567895' Where ProdutoNr=@p0", c.Produtos(0))
+                Dim p = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 10D), (c.Produtos(1), 1, 10D))
+                Using f = AbreFaturamento()
+                    Assert.Empty(Adiciona(f, p))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "FaturaClick", f.Controls("cmdFaturar"))))
+                    ' The label is chosen from the list; the printing screen prints to a ZPL II printer that is a file.
+                    Using t As New Timer With {.Interval = 150}
+                        AddHandler t.Tick, Sub()
+                                               Dim e = Application.OpenForms.OfType(Of AGE.PrintETQ).FirstOrDefault(Function(x) x.Visible)
+                                               If e IsNot Nothing AndAlso impressas Is Nothing Then
+                                                   impressas = New List(Of String)
+                                                   e.Controls("Impressora").Text = "RAW:" & arquivo
+                                                   e.Controls("Modelo").Text = "ZPLII" : e.Controls("ModeloNr").Text = "3"
+                                                   impressas = Mensagens(Sub() Chama(e, "Print", e.Controls("cmdPrint")))
+                                                   e.Close()
+                                               End If
+                                               Dim b = Application.OpenForms.OfType(Of ETL.ETLBrowse).FirstOrDefault(Function(x) x.Visible)
+                                               If b Is Nothing OrElse e IsNot Nothing Then Return
+                                               Dim l = CType(b.Controls("fgBrowse"), DataGridView)
+                                               l.CurrentCell = l.Rows.Cast(Of DataGridViewRow).Single(Function(x) CInt(x.Cells("EtiquetaNr").Value) = etiqueta).Cells("Etiqueta")
+                                               b.BeginInvoke(Sub() Chama(b, "Escolha"))
+                                           End Sub
+                        t.Start()
+                        Assert.Empty(Mensagens(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdEtiqueta"))))
+                    End Using
+                End Using
+                Assert.Empty(impressas)
+                Dim saida = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, arquivo))
+                For Each codigo In {"7891234567895", Consulta("Select Codigo From Produto Where ProdutoNr=@p0", c.Produtos(1)).ToString}
+                    Assert.Contains($"^BEN,80,Y,N^FD{codigo}^FS", saida)
+                Next
+            Finally
+                File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, arquivo))
+                Consulta("Delete From Etiqueta Where EtiquetaNr=@p0", etiqueta)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>Invoices the orders in FATVendas (validate and transmit) and closes it.</summary>
     Private Sub Fatura(ParamArray pedidos() As Decimal)
         Using f = AbreFaturamento()

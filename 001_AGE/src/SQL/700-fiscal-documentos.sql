@@ -164,7 +164,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 (N'FATVendas', N'veiculo', N'Veículo da transportadora', N'Select ChapaVeiculo, UF UFChapa From Veiculos Where ColaboradorNr = @TransportadoraNr And ChapaVeiculo = @ChapaVeiculo', N'TransportadoraNr,ChapaVeiculo'),
 (N'FATVendas', N'romaneio', N'Romaneio da empresa', N'Select Top 1 SerieRomaneio Serier, Romaneio From PedidoVenda Where PVendaNr = @PVendaNr And SerieRomaneio = @Serier And Romaneio = @Romaneio', N'PVendaNr,Serier,Romaneio'),
 (N'FATVendas', N'etiquetas', N'Etiquetas', N'Select EtiquetaNr, Etiqueta, N''FATVendas;etqpedido'' Query From Etiqueta Order By Etiqueta', N'PVendaNr'),
-(N'FATVendas', N'etqpedido', N'Etiquetas dos itens do pedido (os valores entram no texto da consulta)', N'Select PD.Produto, PD.Codigo, PD.CodigoBarra, E.Contador + Row_Number() Over (Order By IT.Item) Contador
+(N'FATVendas', N'etqpedido', N'Etiquetas dos itens do pedido (os valores entram no texto da consulta)', N'Select PD.Produto, PD.Codigo, IsNull(PD.CodigoBarra, PD.Codigo) CodigoBarra, E.Contador + Row_Number() Over (Order By IT.Item) Contador
  From PedidoVItem IT Inner Join Produto PD On PD.ProdutoNr = IT.ProdutoNr Inner Join Etiqueta E On E.EtiquetaNr = @EtiquetaNr
  Where IT.Serie = @Serie And IT.PedidoNr = Cast(Replace(''@PedidoNr'', '','', ''.'') As decimal(12, 2))', N'Serie,PedidoNr'),
 (N'FATVendas', N'danfes', N'Modelos de DANFE', N'Select 0 ImpressaoDANFE, N''Retrato'' DANFE Union All Select 1, N''Paisagem''', N'PVendaNr'),
