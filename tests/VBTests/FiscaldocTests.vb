@@ -206,6 +206,32 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>FATVendas with the DF-e folders as the seed sets them ("DFe\NFe\": relative, with backslashes): an
+    ''' order whose first instalment is set validates, and its pre-note and pre-DANFE are in the program folder's
+    ''' DFe\NFe\XML\1\&lt;year&gt;-&lt;month&gt;.</summary>
+    <Fact>
+    Sub FATVendasValidaEPreVisualizaNasPastasDFeDaCarga()
+        Assert.True(Login("admin", "admin"))
+        Dim saida = Path.Combine(Application.StartupPath, "DFe", "NFe")
+        Using c As New Cenario
+            Try
+                Consulta("Update DocsEConfig Set PastaSaidaNFe=N'DFe\NFe\', PastaEntradaNFe=N'DFe\NFeEntrada\', LogPathNFe=N'DFe\Log\'")
+                Dim nr = c.Pedido(c.ClienteYA, (c.Produtos(0), 10, 2.5D))
+                Consulta("Update PedidoVenda Set DTPrimeira=@p0 Where Serie=9 And PedidoNr=@p1", Date.Today.AddDays(20), nr)
+                Using f = AbreFaturamento()
+                    Assert.Empty(Adiciona(f, nr))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+                    Assert.Empty(Escolhe(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdPDANFE")), 0))
+                End Using
+                Dim mes = Path.Combine(saida, "XML", "1", Date.Today.Year & "-" & Date.Today.Month)
+                Assert.True(File.Exists(Path.Combine(mes, nr & ".xml")))
+                Assert.True(File.Exists(Path.Combine(mes, ChaveDe(nr) & "-nfe.pdf")))
+            Finally
+                If Directory.Exists(saida) Then Directory.Delete(saida, True)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>FATVendas: Alterar saves the transport of the selected order; once the two orders (paid by
     ''' boleto) are invoiced, their boletos are printed from the company's account picked as the wallet:
     ''' each installment takes its nosso número from the account's counter.</summary>
@@ -247,6 +273,54 @@ Public Class FiscaldocTests
             Finally
                 Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000 And PVendaNr=0", pasta4000)
                 Consulta("Update RCTitulos Set BancoContaNr=Null Where BancoContaNr=@p0; Delete From BancoConta Where BancoContaNr=@p0", conta)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>FATVendas → Etiquetas for an invoiced order of a product with a bar code and one without (its code
+    ''' stands for it, as in the sales and purchase managers): the label chosen prints both.</summary>
+    <Fact>
+    Sub FATVendasImprimeEtiquetasDeProdutosComESemCodigoDeBarras()
+        Assert.True(Login("admin", "admin"))
+        Dim etiqueta = CInt(Consulta("Insert Into Etiqueta (Etiqueta, Contador) Values ('Produto', 40); Select SCOPE_IDENTITY()"))
+        Dim arquivo = "ETQ" & Guid.NewGuid.ToString("N").Substring(0, 6) & ".prn", impressas As List(Of String) = Nothing
+        Using c As New Cenario
+            Try
+                Consulta("Update Produto Set CodigoBarra='7891234567895' Where ProdutoNr=@p0", c.Produtos(0))
+                Dim p = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 10D), (c.Produtos(1), 1, 10D))
+                Using f = AbreFaturamento()
+                    Assert.Empty(Adiciona(f, p))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+                    Assert.Empty(Mensagens(Sub() Chama(f, "FaturaClick", f.Controls("cmdFaturar"))))
+                    ' The label is chosen from the list; the printing screen prints to a ZPL II printer that is a file.
+                    Using t As New Timer With {.Interval = 150}
+                        AddHandler t.Tick, Sub()
+                                               Dim e = Application.OpenForms.OfType(Of AGE.PrintETQ).FirstOrDefault(Function(x) x.Visible)
+                                               If e IsNot Nothing AndAlso impressas Is Nothing Then
+                                                   impressas = New List(Of String)
+                                                   e.Controls("Impressora").Text = "RAW:" & arquivo
+                                                   e.Controls("Modelo").Text = "ZPLII" : e.Controls("ModeloNr").Text = "3"
+                                                   impressas = Mensagens(Sub() Chama(e, "Print", e.Controls("cmdPrint")))
+                                                   e.Close()
+                                               End If
+                                               Dim b = Application.OpenForms.OfType(Of ETL.ETLBrowse).FirstOrDefault(Function(x) x.Visible)
+                                               If b Is Nothing OrElse e IsNot Nothing Then Return
+                                               Dim l = CType(b.Controls("fgBrowse"), DataGridView)
+                                               l.CurrentCell = l.Rows.Cast(Of DataGridViewRow).Single(Function(x) CInt(x.Cells("EtiquetaNr").Value) = etiqueta).Cells("Etiqueta")
+                                               b.BeginInvoke(Sub() Chama(b, "Escolha"))
+                                           End Sub
+                        t.Start()
+                        Assert.Empty(Mensagens(Sub() Chama(f, "ShowDTBrowse", f.Controls("cmdEtiqueta"))))
+                    End Using
+                End Using
+                Assert.Empty(impressas)
+                Dim saida = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, arquivo))
+                For Each codigo In {"7891234567895", Consulta("Select Codigo From Produto Where ProdutoNr=@p0", c.Produtos(1)).ToString}
+                    Assert.Contains($"^BEN,80,Y,N^FD{codigo}^FS", saida)
+                Next
+            Finally
+                File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, arquivo))
+                Consulta("Delete From Etiqueta Where EtiquetaNr=@p0", etiqueta)
             End Try
         End Using
     End Sub
@@ -573,7 +647,7 @@ Public Class FiscaldocTests
                     condutores.Controls("Condutor").Text = "Motorista " & c.Tag
                     condutores.Controls("CPF").Text = "12345678909"
                     Chama(f, "InsControlsGrid", condutores.Controls("addfgCondutores"))
-                    ' Its seal, cargo insurance without averbação (optional) and a toll voucher, its value typed.
+                    ' Its seal, cargo insurance without averbação (optional) and two toll vouchers, their values typed.
                     Dim lacres = f.Controls("dklacres"), seguros = f.Controls("dkSeguros"), pedagios = f.Controls("dkPedagios")
                     lacres.Controls("Lacre").Text = "L" & c.Tag
                     Chama(f, "InsControlsGrid", lacres.Controls("addfgLacres"))
@@ -581,11 +655,13 @@ Public Class FiscaldocTests
                         seguros.Controls(v.Item1).Text = v.Item2
                     Next
                     Chama(f, "InsControlsGrid", seguros.Controls("addfgSeguros"))
-                    For Each v In {("CNPJForn", "11222333000181"), ("CNPJCPFPg", c.CNPJ), ("nCompra", "VP" & c.Tag)}
-                        pedagios.Controls(v.Item1).Text = v.Item2
+                    For Each vale In {("VP", "35,50"), ("VQ", "12,00")}
+                        For Each v In {("CNPJForn", "11222333000181"), ("CNPJCPFPg", c.CNPJ), ("nCompra", vale.Item1 & c.Tag)}
+                            pedagios.Controls(v.Item1).Text = v.Item2
+                        Next
+                        Teclas(pedagios.Controls("vValePed"), vale.Item2)
+                        Chama(f, "InsControlsGrid", pedagios.Controls("addfgPedagios"))
                     Next
-                    Teclas(pedagios.Controls("vValePed"), "35,50")
-                    Chama(f, "InsControlsGrid", pedagios.Controls("addfgPedagios"))
                     Dim msgs = Mensagens(transmite)
                     Assert.True(msgs.Count = 1 AndAlso msgs(0).StartsWith("100 -"), String.Join("|", msgs))
                     mdfe = f.Controls("MDFeNr").Text
@@ -593,6 +669,9 @@ Public Class FiscaldocTests
                     Assert.Equal(-1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
                     Assert.Equal("L" & c.Tag & " AP" & c.Tag, Consulta("Select Concat((Select Lacre From MDFeLacres Where PVendaNr=1 And Serie=1 And MDFeNr=@p0), ' ', (Select nApol From MDFeSeguro Where PVendaNr=1 And Serie=1 And MDFeNr=@p0))", mdfe))
                     Dim chave = f.Controls("dkNFe").Controls("ChaveAcesso").Text
+                    ' The manifest the authority received carries the vouchers' values.
+                    Dim ns As XNamespace = "http://www.portalfiscal.inf.br/mdfe"
+                    Assert.Equal({"35.50", "12.00"}, XElement.Load(Path.Combine(Environment.GetEnvironmentVariable("AGE_SEFAZ"), chave & ".xml")).Descendants(ns + "vValePed").Select(Function(v) v.Value))
                     Assert.Empty(Mensagens(Sub() Chama(f, "Imprimir", f.Controls("cmdImprimir"))))
                     Assert.Single(Directory.GetFiles(c.Pasta, chave & "*.pdf", SearchOption.AllDirectories))
                     ' A second driver joins the authorized manifest (event at the authority).
@@ -611,7 +690,7 @@ Public Class FiscaldocTests
                     Assert.Equal(1, CInt(Consulta("Select Entregue From PedidoVenda Where Serie=9 And PedidoNr=@p0", p)))
                     f.Close()
                 End Using
-                Assert.Equal(35.5D, CDec(Consulta("Select vValePed From MDFeValePedagio Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe)))
+                Assert.Equal(35.5D, CDec(Consulta("Select vValePed From MDFeValePedagio Where PVendaNr=1 And Serie=1 And MDFeNr=@p0 Order By Item", mdfe)))
                 ' Reopened by its number, with the insurance and the voucher as saved, and closed.
                 Using f As New AGE.MDFe
                     Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
