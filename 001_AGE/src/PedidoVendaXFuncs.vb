@@ -98,12 +98,13 @@ Partial Public Class PedidoVenda
         For Each Ctrl In {"Seguro", "Acrescimos", "Frete", "VLEntrada"}
             ' The header values for the original order come from drSaldo, so drSaldo must already
             ' be loaded. InitPadroes sets it to Nothing.
-            Controls(Ctrl).Text = drSaldo(Ctrl)
+            Controls(Ctrl).Text = drSaldo(Ctrl).ToString
         Next
         For Each Item As DataRow In dtItens.Rows
-            ' The item is written back to the original order with the part that was not moved. For
-            ' example, QTPedido 10 and Qtde 4 store Qtde 6.
+            ' The item is written back to the original order with the part that was not moved, in
+            ' units and in packages. For example, QTPedido 10 and Qtde 4 store Qtde 6.
             Item("Qtde") = Item("QTPedido") - Item("Qtde")
+            Item("QtdeEmb") = Item("QTPedidoEmb") - Item("QtdeEmb")
             For Each Ctrl In {"vfSeguro", "vfAcrescimos", "vfFrete"}
                 Item(Ctrl) = 0.0
             Next

@@ -1086,4 +1086,31 @@ Public Class VendasTests
             End Using
         End Using
     End Sub
+
+    ' The balance order and the search's filter on a value with cents.
+    <Fact>
+    Sub PedidoVendaSaldoGravaEOsDoisPedidosReabremComSuasQuantidades()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = AbrePedido()
+            ' Saved on screen with freight, insurance, expenses and down payment left empty.
+            Cabecalho(f, c, c.ClienteXA)
+            Celula(f, 1, "Codigo", Codigo(c.Produtos(0))) : Celula(f, 1, "QtdeEmb", "10")
+            Celula(f, 2, "Codigo", Codigo(c.Produtos(1))) : Celula(f, 2, "QtdeEmb", "6")
+            Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
+            ' Its number typed and Tab; Saldo clicked, 4 and 2 of it go to the balance order (F5).
+            Dim pedido = f.Controls("PedidoNr")
+            pedido.Focus() : pedido.Text = nr.ToString
+            Mensagens(Sub() Tecla(pedido, Keys.Tab))
+            Dim saldo = CType(f.Controls("cmdSaldo"), Galdenix.Button)
+            saldo.Focus() : Chama(saldo, "ExecuteMetodo")
+            Celula(f, 1, "QtdeEmb", "4") : Celula(f, 2, "QtdeEmb", "2")
+            Assert.Equal({"Pedido Inserido: " & (nr + 0.01D)}, Mensagens(Sub() Tecla(f.ActiveControl, Keys.F5)))
+            Dim itens = Function(n As Decimal) Consulta("Select Group_Concat(Concat(Floor(Qtde), '/', Floor(QtdeEmb)) Order By Item Separator ' ') From PedidoVItem Where Serie=1 And PedidoNr=@p0", n)
+            Assert.Equal("6/6 4/4", itens(nr))
+            Assert.Equal("4/4 2/2", itens(nr + 0.01D))
+            Campo(f, "PedidoNr", nr.ToString)
+            Dim g = CType(f.Controls("dgdados"), DataGridView)
+            Assert.Equal({6D, 6D}, {CDec(g("QtdeEmb", 1).Value), CDec(g("Qtde", 1).Value)})
+        End Using
+    End Sub
 End Class
