@@ -163,7 +163,7 @@ Partial Public Class GestaoVendas
         Else
             bNumeric = Funcs.IsNumeric(cellValue)
             If bNumeric Then
-                sFiltro = $"{columnName} {operador} {cellValue}"
+                sFiltro = $"{columnName} {operador} {Aplicacao.DBNumber(cellValue)}"
             Else
                 sFiltro = $"{columnName} {operador} '{Replace(CStr(cellValue), "'", "''")}'"
             End If

@@ -1113,4 +1113,26 @@ Public Class VendasTests
             Assert.Equal({6D, 6D}, {CDec(g("QtdeEmb", 1).Value), CDec(g("Qtde", 1).Value)})
         End Using
     End Sub
+
+    <Fact>
+    Sub GestaoVendasFiltraPorUmValorComCentavos()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim nr As Decimal
+            Using f = AbrePedido()
+                nr = PedidoGravado(f, c, c.ClienteXA)
+                Cabecalho(f, c, c.ClienteXA)
+                Celula(f, 1, "Codigo", Codigo(c.Produtos(1))) : Celula(f, 1, "QtdeEmb", "3")
+                Grava(f)
+            End Using
+            Using g = PedidosDoCliente(c.ClienteXA)
+                Dim dados = CType(g.Controls.Find("dgDados", True)(0), DataGridView)
+                ' 4 x 2,50 of goods: the money cell filters the search by 10,00.
+                dados.CurrentCell = dados.Rows.Cast(Of DataGridViewRow).Single(Function(r) CDec(r.Cells("PedidoNr").Value) = nr).Cells("VMercadoria")
+                Assert.Empty(Mensagens(Sub() Chama(g.Controls.Find("Filtrar", True)(0), "ExecuteMetodo")))
+                Assert.EndsWith(" - Mercadoria R$ = 10,00", g.Controls.Find("HGrade", True)(0).Text)
+                Assert.Equal({nr}, dados.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
+            End Using
+        End Using
+    End Sub
 End Class
