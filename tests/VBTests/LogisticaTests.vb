@@ -711,4 +711,25 @@ Public Class LogisticaTests
             LimpaReserva(p, nr, p1, p2)
         End Try
     End Sub
+
+    ' Contract reopened, load's orders, shipping's stock movement.
+    <Fact>
+    Sub ContratoReabertoMostraAPrevisaoDeTermino()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("CP")
+        Dim nr = ContratoIniciado(Cliente(p & " Cliente"), 1, Produto(p & "A", 10D), Produto(p & "B", 4.5D))
+        Try
+            Using f = Abre(New AGE.ContratoVenda)
+                ' The number typed and Tab, as the user opens it: the emission date loaded on the way is no new one.
+                Dim contrato = f.Controls("ContratoNr")
+                contrato.Focus()
+                contrato.Text = nr.ToString
+                Assert.Empty(Mensagens(Sub() Tecla(contrato, Keys.Tab)))
+                Assert.Equal(Today.AddDays(60).ToString("dd/MM/yyyy"), f.Controls("TerminoP").Text)
+            End Using
+        Finally
+            LimpaContrato(nr)
+            LimpaCadastros(p)
+        End Try
+    End Sub
 End Class

@@ -492,6 +492,9 @@ Partial Public Class AGEForm
                     Case TypeOf Frm.Item(nField) Is TextBox
                         With DirectCast(Frm.Item(nField), TextBox)
                             .Text = Aplicacao.FormataDados(dr(nOrd).ToString, xEl.@formato, xEl.@vbtype, .MaxLength)
+                            ' The value read is the field's accepted one ('tag'): a validation Mono runs on a field
+                            ' the focus only passed by (ContratoVenda's emission date) finds it unchanged.
+                            xEl.SetAttributeValue("tag", .Text) : .Tag = xEl.ToString
                         End With
                     Case TypeOf Frm.Item(col.ColumnName) Is Label
                         With DirectCast(Frm.Item(nField), Label)
