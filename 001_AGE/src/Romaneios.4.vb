@@ -11,9 +11,6 @@ Partial Public Class Romaneios
 #Region "Manipulação Objetos DataGridView"
   Private Sub EDTPedido(curcel As DataGridViewCell)
     Dim curow As DataGridViewRow = FGrade.CurrentRow
-    ' Rows with an index up to rowtotal never open the order form. With a rowtotal of 2, rows 0 to
-    ' 2 are ignored.
-    If curow.Index < (clsPesquisa.rowtotal + 1) Then Exit Sub
     ' The grid may be sorted, so its row index can differ from the DataTable's. The row is mapped
     ' through its bound DataRowView.
     Dim RowX As Integer = CType(FGrade.DataSource, DataTable).Rows.IndexOf(CType(curow.DataBoundItem, DataRowView).Row)
@@ -22,7 +19,7 @@ Partial Public Class Romaneios
     ' than 1 while PVendaNr is filled.
     Select Case True
       Case AGENFe.CreateInStatus().Contains(String.Format("{0:000}", dtPedidos.Rows(RowX)("ComprovanteStatus")))
-      Case Controls("PVendaNr").Text <> "" And Not dtPedidos.Rows(RowX)("MovimentoNr") = 1
+      Case Controls("Header").Controls("PVendaNr").Text <> "" And Not dtPedidos.Rows(RowX)("MovimentoNr") = 1
       Case Not QSQL.UserApl.FormAcessos("PedidoVenda")
         MessageBox.Show("Acesso não autorizado", "Pedido de Venda", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
       Case Else

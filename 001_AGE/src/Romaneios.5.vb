@@ -259,7 +259,7 @@ Partial Public Class Romaneios
                     s.Parameters.AddRange(Params.ToArray)
                     s.Parameters.AddWithValue("@Serie", r("Serie"))
                     s.Parameters.AddWithValue("@PedidoNr", r("PedidoNr"))
-                    s.Parameters.AddWithValue("@RomaneioItem", r("nRow"))
+                    s.Parameters.AddWithValue("@RomaneioItem", dtPedidos.Rows.IndexOf(r) + 1)
                     s.Parameters.AddWithValue("@FreteCusto", r("FreteCusto"))
 
                     Result.Item1 = s.ExecuteNonQuery()

@@ -163,7 +163,7 @@ Friend Module AGESession
         Return (dialogos, If(paginas Is Nothing, 0, paginas.Length))
     End Function
 
-    ''' <summary>Runs acao while a timer, in the EditControl dialog it opens, fills a field, leaves it
+    ''' <summary>Runs acao while a timer, in the EditControl dialog it opens, fills a field (in its panels or not), leaves it
     ''' for the button (as a click does) and presses the button (ExecuteCall).</summary>
     Friend Function NaEdicao(botao As String, campo As String, valor As String, acao As Action) As List(Of String)
         Dim passo = 0
@@ -173,10 +173,10 @@ Friend Module AGESession
                                    If d Is Nothing Then Return
                                    passo += 1
                                    If passo = 1 Then
-                                       If campo <> "" Then d.Controls(campo).Text = valor
-                                       d.Controls(botao).Focus()
+                                       If campo <> "" Then d.Controls.Find(campo, True)(0).Text = valor
+                                       d.Controls.Find(botao, True)(0).Focus()
                                    ElseIf passo = 2 Then
-                                       Chama(d, "ExecuteCall", d.Controls(botao))
+                                       Chama(d, "ExecuteCall", d.Controls.Find(botao, True)(0))
                                    Else
                                        d.Close()
                                    End If

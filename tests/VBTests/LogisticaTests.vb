@@ -732,4 +732,48 @@ Public Class LogisticaTests
             LimpaCadastros(p)
         End Try
     End Sub
+
+    <Fact>
+    Sub RomaneioAbreOPedidoNoDuploCliqueEIncluiOPedidoNoFimDaCarga()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RD")
+        Dim carga = PedidosCarga(p)
+        ' A third order of the use; the use's sale events and the items' prices, which Pedido de Venda reads.
+        Dim pv = carga.Pedidos.Append(Pedido(Cliente(p & " Cliente C"), carga.P1, 2D)).ToArray
+        Consulta("Update PedidoVenda Set UsoNr=@p0 Where Serie=1 And PedidoNr=@p1;
+                  Update PedidoVItem Set PrecoVendido=PrecoVenda, ADesconto=0, ADescontoNC=0, EmbFator=1, QtdeEmb=Qtde, vfFrete=0, vfSeguro=0, vfAcrescimos=0 Where Serie=1 And PedidoNr In (@p1, @p2, @p3);
+                  Insert Into OperacaoEvento (PVendaNr, MovimentoNr, OperacaoNr, UsoNr) Values (1, 1, 1, @p0)", carga.Uso, pv(2), pv(0), pv(1))
+        Try
+            Dim nr As Object
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "PVendaNr", "1"))
+                Dim usos As CheckedListBox = Ctl(f, "Uso")
+                usos.SetItemChecked(Enumerable.Range(0, usos.Items.Count).First(Function(i) CStr(CType(usos.Items(i), DataRowView)("UsoNr")) = CInt(carga.Uso).ToString("000")), True)
+                Assert.Empty(Botao(f, "cmdPesquisar"))
+                ' The first order of the search, double clicked, opens in Pedido de Venda.
+                Dim g As MeGrid.Grid = Ctl(f, "FGrade")
+                g.CurrentCell = g.Rows(0).Cells("PedidoNr")
+                Assert.Empty(Mensagens(Sub() Chama(g, "OnCellDoubleClick", New DataGridViewCellEventArgs(g.CurrentCell.ColumnIndex, 0))))
+                Dim pedido = Application.OpenForms.OfType(Of AGE.PedidoVenda).Single()
+                Assert.Equal(pv(0), CDec(pedido.Controls("PedidoNr").Text))
+                pedido.Close()
+                ' Left out of the load (Delete), the load closed with the other two.
+                g.CurrentCell = g.Rows(0).Cells("PedidoNr")
+                Assert.Equal({"Confirma remoção do Pedido?"}, Mensagens(Sub() Tecla(g, Keys.Delete), DialogResult.Yes))
+                Assert.True(Digita(f, "Previsao", Today.ToString("dd/MM/yyyy")))
+                Assert.True(Digita(f, "aFreteR", "2"))
+                Botao(f, "FecharCarga")
+                nr = Consulta("Select Romaneio From PedidoVenda Where Serie=1 And PedidoNr=@p0", pv(1))
+            End Using
+            ' Reopened, the first order included is the load's third stop.
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                Assert.Equal({"Pedido inserido com sucesso."}, NaEdicao("dkConfirma", "PedidoNr", pv(0).ToString, Sub() Chama(Ctl(f, "PedidoAvulso"), "ExecuteMetodo")))
+            End Using
+            Assert.Equal($"{pv(1)} {pv(2)} {pv(0)}", Consulta("Select Group_Concat(PedidoNr + 0 Order By RomaneioItem, PedidoNr Separator ' ') From PedidoVenda Where Serie=1 And Romaneio=@p0", nr))
+        Finally
+            Consulta("Delete From OperacaoEvento Where UsoNr=@p0", carga.Uso)
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
 End Class
