@@ -700,9 +700,8 @@ Public Class Embarque
                                 .Cells("nLote").Value = Rowg.Cells("nLote").Value
                                 .Cells("dFab").Value = Rowg.Cells("dFab").Value
                                 .Cells("dVal").Value = Rowg.Cells("dVal").Value
-                                .Cells("Unidade").Value = Rowg.Cells("Unidade").Value
+                                .Cells("UReduzida").Value = Rowg.Cells("Unidade").Value
                                 .Cells("PrecoCusto").Value = Rowg.Cells("PrecoCusto").Value
-                                .Cells("PrecoVenda").Value = Rowg.Cells("PrecoVenda").Value
                                 .Cells("CustoTotal").Value = Rowg.Cells("CustoTotal").Value
                                 .Cells("EstoqueFisico").Value = Rowg.Cells("EstoqueFisico").Value
                                 .Cells("Saldo").Value = Rowg.Cells("Qtde").FormattedValue

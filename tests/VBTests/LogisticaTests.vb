@@ -776,4 +776,39 @@ Public Class LogisticaTests
             LimpaCarga(p, pv)
         End Try
     End Sub
+
+    <Fact>
+    Sub EmbarqueMovimentaOEstoqueQueFaltaAoEmbarque()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("EM")
+        Dim carga = PedidosCarga(p), pv = carga.Pedidos, p1 = carga.P1, p2 = carga.P2, local = carga.Local
+        ' A released load of the two orders, invoiced; 20 of the first product in stock, 3 of the second (5 sold).
+        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
+        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto, Liberado) Values (1, @p0, 1, @p1, 20, 1);
+                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End, ComprovanteStatus=100, ComprovanteNr=Floor(PedidoNr), ComprovanteDT=@p1 Where Serie=1 And PedidoNr In (@p2, @p3);
+                  Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto) Values (1, 0, @p4, @p6, '', 20, 5), (1, 0, @p5, @p6, '', 3, 2)", nr, Today, pv(0), pv(1), p1, p2, local)
+        Try
+            Using f = Abre(New AGE.Embarque), mv As New AGE.MVEstoque
+                Assert.True(CampoRX(f, "PVendaNr", "1"))
+                Assert.True(CampoRX(f, "SerieRomaneio", "1"))
+                Assert.True(CampoRX(f, "Romaneio", nr.ToString))
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdEstoque_ClickButtonArea", f.Controls("cmdEstoque"), Nothing)))
+                ' A stock entry at the location, its items opened, takes the two missing.
+                mv.Show(MainWindow())
+                For Each c In {("PVendaNr", "1"), ("OperacaoNr", Consulta("Select OperacaoNr From OperacaoCVP Where MovimentoNr=-1 And Operacao='Entrada Manual'").ToString), ("LocalNr", local.ToString), ("Dia", Today.ToString("dd/MM/yyyy"))}
+                    mv.Controls(c.Item1).Text = c.Item2
+                    Mensagens(Sub() OForm.Funcs.VDActiveControl(mv.Controls(c.Item1)))
+                Next
+                Assert.True(Chama(mv, "ShowItens", mv.Controls("cmdItens")))
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdEstoqueMV_ClickButtonArea", f.Controls("cmdEstoqueMV"), Nothing)))
+                Assert.Equal(5D, CDec(Consulta("Select EstoqueFisico From Estoque Where ProdutoNr=@p0", p2)))
+                Dim itens As DataGridView = f.Controls("GRItens")
+                Assert.Equal(0D, CDec(itens.Rows.Cast(Of DataGridViewRow).Single(Function(r) CInt(r.Cells("ProdutoNr").Value) = p2).Cells("Saldo").Value))
+            End Using
+        Finally
+            Consulta("Delete From MVEstoque Where OcorrenciaNr In (Select OcorrenciaNr From MVEstoqueItem Where ProdutoNr In (@p0, @p1));
+                      Delete From MVEstoqueItem Where ProdutoNr In (@p0, @p1); Delete From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
 End Class
