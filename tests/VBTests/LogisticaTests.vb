@@ -711,4 +711,104 @@ Public Class LogisticaTests
             LimpaReserva(p, nr, p1, p2)
         End Try
     End Sub
+
+    ' Contract reopened, load's orders, shipping's stock movement.
+    <Fact>
+    Sub ContratoReabertoMostraAPrevisaoDeTermino()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("CP")
+        Dim nr = ContratoIniciado(Cliente(p & " Cliente"), 1, Produto(p & "A", 10D), Produto(p & "B", 4.5D))
+        Try
+            Using f = Abre(New AGE.ContratoVenda)
+                ' The number typed and Tab, as the user opens it: the emission date loaded on the way is no new one.
+                Dim contrato = f.Controls("ContratoNr")
+                contrato.Focus()
+                contrato.Text = nr.ToString
+                Assert.Empty(Mensagens(Sub() Tecla(contrato, Keys.Tab)))
+                Assert.Equal(Today.AddDays(60).ToString("dd/MM/yyyy"), f.Controls("TerminoP").Text)
+            End Using
+        Finally
+            LimpaContrato(nr)
+            LimpaCadastros(p)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub RomaneioAbreOPedidoNoDuploCliqueEIncluiOPedidoNoFimDaCarga()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RD")
+        Dim carga = PedidosCarga(p)
+        ' A third order of the use; the use's sale events and the items' prices, which Pedido de Venda reads.
+        Dim pv = carga.Pedidos.Append(Pedido(Cliente(p & " Cliente C"), carga.P1, 2D)).ToArray
+        Consulta("Update PedidoVenda Set UsoNr=@p0 Where Serie=1 And PedidoNr=@p1;
+                  Update PedidoVItem Set PrecoVendido=PrecoVenda, ADesconto=0, ADescontoNC=0, EmbFator=1, QtdeEmb=Qtde, vfFrete=0, vfSeguro=0, vfAcrescimos=0 Where Serie=1 And PedidoNr In (@p1, @p2, @p3);
+                  Insert Into OperacaoEvento (PVendaNr, MovimentoNr, OperacaoNr, UsoNr) Values (1, 1, 1, @p0)", carga.Uso, pv(2), pv(0), pv(1))
+        Try
+            Dim nr As Object
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "PVendaNr", "1"))
+                Dim usos As CheckedListBox = Ctl(f, "Uso")
+                usos.SetItemChecked(Enumerable.Range(0, usos.Items.Count).First(Function(i) CStr(CType(usos.Items(i), DataRowView)("UsoNr")) = CInt(carga.Uso).ToString("000")), True)
+                Assert.Empty(Botao(f, "cmdPesquisar"))
+                ' The first order of the search, double clicked, opens in Pedido de Venda.
+                Dim g As MeGrid.Grid = Ctl(f, "FGrade")
+                g.CurrentCell = g.Rows(0).Cells("PedidoNr")
+                Assert.Empty(Mensagens(Sub() Chama(g, "OnCellDoubleClick", New DataGridViewCellEventArgs(g.CurrentCell.ColumnIndex, 0))))
+                Dim pedido = Application.OpenForms.OfType(Of AGE.PedidoVenda).Single()
+                Assert.Equal(pv(0), CDec(pedido.Controls("PedidoNr").Text))
+                pedido.Close()
+                ' Left out of the load (Delete), the load closed with the other two.
+                g.CurrentCell = g.Rows(0).Cells("PedidoNr")
+                Assert.Equal({"Confirma remoção do Pedido?"}, Mensagens(Sub() Tecla(g, Keys.Delete), DialogResult.Yes))
+                Assert.True(Digita(f, "Previsao", Today.ToString("dd/MM/yyyy")))
+                Assert.True(Digita(f, "aFreteR", "2"))
+                Botao(f, "FecharCarga")
+                nr = Consulta("Select Romaneio From PedidoVenda Where Serie=1 And PedidoNr=@p0", pv(1))
+            End Using
+            ' Reopened, the first order included is the load's third stop.
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                Assert.Equal({"Pedido inserido com sucesso."}, NaEdicao("dkConfirma", "PedidoNr", pv(0).ToString, Sub() Chama(Ctl(f, "PedidoAvulso"), "ExecuteMetodo")))
+            End Using
+            Assert.Equal($"{pv(1)} {pv(2)} {pv(0)}", Consulta("Select Group_Concat(PedidoNr + 0 Order By RomaneioItem, PedidoNr Separator ' ') From PedidoVenda Where Serie=1 And Romaneio=@p0", nr))
+        Finally
+            Consulta("Delete From OperacaoEvento Where UsoNr=@p0", carga.Uso)
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub EmbarqueMovimentaOEstoqueQueFaltaAoEmbarque()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("EM")
+        Dim carga = PedidosCarga(p), pv = carga.Pedidos, p1 = carga.P1, p2 = carga.P2, local = carga.Local
+        ' A released load of the two orders, invoiced; 20 of the first product in stock, 3 of the second (5 sold).
+        Dim nr = Consulta("Select IsNull(Max(Romaneio),0)+1000 From Romaneio Where Serie=1")
+        Consulta("Insert Into Romaneio (Serie, Romaneio, PVendaNr, PrevisaoEntrega, PesoBruto, Liberado) Values (1, @p0, 1, @p1, 20, 1);
+                  Update PedidoVenda Set SerieRomaneio=1, Romaneio=@p0, RomaneioItem=Case When PedidoNr=@p2 Then 1 Else 2 End, ComprovanteStatus=100, ComprovanteNr=Floor(PedidoNr), ComprovanteDT=@p1 Where Serie=1 And PedidoNr In (@p2, @p3);
+                  Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto) Values (1, 0, @p4, @p6, '', 20, 5), (1, 0, @p5, @p6, '', 3, 2)", nr, Today, pv(0), pv(1), p1, p2, local)
+        Try
+            Using f = Abre(New AGE.Embarque), mv As New AGE.MVEstoque
+                Assert.True(CampoRX(f, "PVendaNr", "1"))
+                Assert.True(CampoRX(f, "SerieRomaneio", "1"))
+                Assert.True(CampoRX(f, "Romaneio", nr.ToString))
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdEstoque_ClickButtonArea", f.Controls("cmdEstoque"), Nothing)))
+                ' A stock entry at the location, its items opened, takes the two missing.
+                mv.Show(MainWindow())
+                For Each c In {("PVendaNr", "1"), ("OperacaoNr", Consulta("Select OperacaoNr From OperacaoCVP Where MovimentoNr=-1 And Operacao='Entrada Manual'").ToString), ("LocalNr", local.ToString), ("Dia", Today.ToString("dd/MM/yyyy"))}
+                    mv.Controls(c.Item1).Text = c.Item2
+                    Mensagens(Sub() OForm.Funcs.VDActiveControl(mv.Controls(c.Item1)))
+                Next
+                Assert.True(Chama(mv, "ShowItens", mv.Controls("cmdItens")))
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdEstoqueMV_ClickButtonArea", f.Controls("cmdEstoqueMV"), Nothing)))
+                Assert.Equal(5D, CDec(Consulta("Select EstoqueFisico From Estoque Where ProdutoNr=@p0", p2)))
+                Dim itens As DataGridView = f.Controls("GRItens")
+                Assert.Equal(0D, CDec(itens.Rows.Cast(Of DataGridViewRow).Single(Function(r) CInt(r.Cells("ProdutoNr").Value) = p2).Cells("Saldo").Value))
+            End Using
+        Finally
+            Consulta("Delete From MVEstoque Where OcorrenciaNr In (Select OcorrenciaNr From MVEstoqueItem Where ProdutoNr In (@p0, @p1));
+                      Delete From MVEstoqueItem Where ProdutoNr In (@p0, @p1); Delete From Estoque Where ProdutoNr In (@p0, @p1)", p1, p2)
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
 End Class
