@@ -135,6 +135,7 @@ Partial Public Class Cobranca
             ' Controls tagged with relation "bo" start disabled.
             clsCtrls.EnabledControls(clsForm.SelectCtrls(Me.Controls, "relation", {"bo"}), False)
             AddHandler FGrade.CellDoubleClick, AddressOf clsDGV.CellDoubleClick
+            MeGrid.Grid.KeepSelectionOf(FGrade)
         End If
         Cursor.Current = Cursors.Default
 

@@ -255,23 +255,6 @@ Partial Public Class Cobranca
     End Sub
 
     ''' <summary>
-    ''' Mono's grid, bound to dtPesquisa, answers its own move of the current row (a click, an arrow
-    ''' key) by selecting that row alone before the click or key applies Ctrl or Shift, so Ctrl+click
-    ''' and Shift+Down left one row or none: the selection the click or key found is put back first.
-    ''' </summary>
-    Private SelAnterior As DataGridViewRow()
-    Private Sub FGrade_MouseDown(sender As Object, e As EventArgs) Handles FGrade.MouseDown, FGrade.KeyDown
-        SelAnterior = FGrade.SelectedRows.Cast(Of DataGridViewRow).ToArray
-    End Sub
-    Private Sub FGrade_CurrentCellChanged(sender As Object, e As EventArgs) Handles FGrade.CurrentCellChanged
-        If SelAnterior IsNot Nothing AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then
-            FGrade.ClearSelection()
-            For Each r In SelAnterior.Where(Function(x) x.DataGridView Is FGrade) : r.Selected = True : Next
-        End If
-        SelAnterior = Nothing
-    End Sub
-
-    ''' <summary>
     ''' Up on the first row moves to the same column in dgHeader, so both grids behave as one. The
     ''' header must have a column with the same name.
     ''' </summary>

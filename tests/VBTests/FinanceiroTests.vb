@@ -1154,6 +1154,29 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Pagadoria's titles picked as the user picks them: a click on the first and Shift+Down
+    ''' select two (Mono's grid, bound to the search, kept the second alone), and Aprovar approves both.</summary>
+    <Fact>
+    Sub PagadoriaEscolheTitulosComMouseEAprova()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = Pagavel(c, 2)
+            Using f As New AGE.Pagadoria
+                Dim g = PagadoriaAbertos(f, c)
+                Dim r = g.GetCellDisplayRectangle(MeGrid.Grid.VisibleColumnsOf(g).First.Index, 0, False)
+                Dim m As New MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)
+                Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m)
+                Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Shift Or Keys.Down))
+                Assert.Equal({"Confirma aprovação dos título(s) selecionado(s)?", "2 pagamento(s) aprovado(s) com sucesso!"},
+                             Mensagens(Sub() Chama(f, "ShowAprovar", f.Controls("Result").Controls("Botoeira").Controls("Aprovar")), DialogResult.Yes))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From PGTitulos Where PagarNr=@p0 And PagtoAprovado=1", nr)))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
     ''' <summary>The boleto engine's typeable line for Itaú's published example (agency 1565, account
     ''' 13877-4, wallet 175, nosso número 12345678, due 09/03/2011, R$ 2.952,95), and the due-date
     ''' factor across its restart (9999 on 21/02/2025, 1000 again the next day).</summary>

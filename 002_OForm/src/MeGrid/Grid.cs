@@ -39,6 +39,29 @@ namespace MeGrid
         public Grid()
         {
             OGrid.Funcs.DGInit(this);
+            KeepSelectionOf(this);
+        }
+        /// <summary>
+        /// Mono's grid, bound to a list, answers its own move of the current row (a click, an arrow
+        /// key) by selecting that row alone before the click or key applies Ctrl or Shift, so
+        /// Ctrl+click and Shift+Down left one row or none: the selection the click or key found is
+        /// put back first. Every Grid does it; a plain DataGridView is given it by this.
+        /// </summary>
+        public static void KeepSelectionOf(DataGridView grid)
+        {
+            if (Type.GetType("Mono.Runtime") == null) return;
+            DataGridViewRow[] before = null;
+            grid.MouseDown += (s, e) => before = grid.SelectedRows.Cast<DataGridViewRow>().ToArray();
+            grid.KeyDown += (s, e) => before = grid.SelectedRows.Cast<DataGridViewRow>().ToArray();
+            grid.CurrentCellChanged += (s, e) =>
+            {
+                if (before != null)
+                {
+                    grid.ClearSelection();
+                    foreach (DataGridViewRow r in before.Where(x => x.DataGridView == grid)) r.Selected = true;
+                }
+                before = null;
+            };
         }
         protected override bool ShowFocusCues => false;
         /// <summary>
