@@ -1177,6 +1177,36 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Cobranca settles a title 10 days late received yesterday (account: fine 2 %, 0,0333 % a
+    ''' day, one day of grace): changing Recebido em computes 4,00 of fine and 0,53 of interest for 8 days
+    ''' (CalcNMultas), kept in the title and its bank movement.</summary>
+    <Fact>
+    Sub CobrancaBaixaTituloAtrasadoComMultaEJuros()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "atraso-" & c.Marca), semente = Consulta("Select Personalizacao From Personal Where PersonalNr=4000")
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Update RCTitulos Set Emissao=@p1, Vencimento=@p2 Where ReceberNr=@p0 And Parcela=1", nr, Today.AddDays(-40), Today.AddDays(-10))
+            Using f As New AGE.Cobranca
+                Dim g = CobrancaAReceber(f, c)
+                Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1)
+                g.ClearSelection()
+                g.CurrentCell = r.Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                r.Selected = True
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCobranca(f, DialogResult.Yes, Tecla("RecebidoEm", Today.AddDays(-1).ToString("dd/MM/yyyy")), Baixa))
+            End Using
+            Assert.Equal(Today.AddDays(-1), CDate(Titulo(nr, 1, "RecebidoEm")))
+            Assert.Equal(4D, CDec(Titulo(nr, 1, "vMulta")))
+            Assert.Equal(0.53D, CDec(Titulo(nr, 1, "vJuroDia")))
+            Assert.Equal(204.53D, CDec(Titulo(nr, 1, "ValorRecebido")))
+            Assert.Equal(204.53D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+        Finally
+            Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", semente)
+            Remove(c)
+        End Try
+    End Sub
+
     ''' <summary>The boleto engine's typeable line for Itaú's published example (agency 1565, account
     ''' 13877-4, wallet 175, nosso número 12345678, due 09/03/2011, R$ 2.952,95), and the due-date
     ''' factor across its restart (9999 on 21/02/2025, 1000 again the next day).</summary>
