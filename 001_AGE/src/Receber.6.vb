@@ -224,7 +224,9 @@ Partial Public Class Receber
 
         With FGrade
             Call .Rows.Clear()
-            .RowTemplate.ReadOnly = True
+            ' CellEnter locks or unlocks each cell through LiberaCelula. Only the totals row starts
+            ' read-only (InitGradeRows): Mono keeps every cell of a read-only row read-only whatever the
+            ' cell says, so no installment could be typed or picked.
 
             With New AGEGrid.DGV
                 bofunc = .XmlDGV(FGrade, "GRCRComercial", 1, DataGridViewColumnSortMode.NotSortable, 0)
@@ -246,6 +248,7 @@ Partial Public Class Receber
             Call .Rows.Add(nRows)
 
             .Rows(0).Frozen = True
+            .Rows(0).ReadOnly = True
             .Columns("Parcela").Frozen = True
             Call .ClearSelection()
             .Rows(0).Selected = True

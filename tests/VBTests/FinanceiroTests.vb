@@ -1207,6 +1207,46 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Receber's installment takes another bank and account through the look-up icon of its
+    ''' Banco and Conta cells (VisualFind, view Cobrança): the bank picked clears the account, the account
+    ''' picked is the one saved.</summary>
+    <Fact>
+    Sub ReceberEscolheBancoDaParcelaPelaLupa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Consulta("If Not Exists(Select 1 From Banco Where BancoNr=1) Insert Into Banco (BancoNr, Banco) Values (1, 'Banco do Brasil')")
+        Dim outra = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Saldo, Vinculado, Emitidos, Credito, Tipo) Values (1, 1, '0001', @p0, '1', 0, 0, 0, 0, 'Corrente'); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
+        Try
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                ' The screen has its binding context before any look-up, as under the program's start (made
+                ' by the look-up's list, Mono rebinds the screen's grid and its current row goes back to the first).
+                Assert.NotNull(f.BindingContext)
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(10))
+                Seleciona(f, nr, 2)
+                Chama(f, "cmdCobranca_Click", f.Controls("cmdCobranca"), EventArgs.Empty)
+                Dim g = CType(f.Controls("FGrade"), DataGridView), lista = CType(f.Controls("fgBrowse"), DataGridView)
+                Dim escolhe = Sub(coluna As String, valor As String)
+                                  Dim rc = g.GetCellDisplayRectangle(g.Columns(coluna).Index, g.CurrentRow.Index, False)
+                                  Dim m As New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0)
+                                  Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m) : Chama(g, "OnMouseClick", m)
+                                  Assert.True(f.Controls("VisualFind").Visible)
+                                  Chama(f, "VisualFind_Click", f.Controls("VisualFind"), EventArgs.Empty)
+                                  lista.CurrentCell = lista.Rows.Cast(Of DataGridViewRow).First(Function(x) x.Cells(0).FormattedValue.ToString = valor).Cells(0)
+                                  Chama(f, "fgBrowse_DoubleClick", lista, EventArgs.Empty)
+                              End Sub
+                escolhe("BancoNr", "1")
+                Assert.Equal("", g.CurrentRow.Cells("ContaBancaria").FormattedValue)
+                escolhe("ContaBancaria", c.Marca.Substring(0, 6))
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(outra, CInt(Titulo(nr, 2, "BancoContaNr")))
+            End Using
+        Finally
+            Remove(c)
+            Consulta("Delete From BancoConta Where BancoContaNr=@p0", outra)
+        End Try
+    End Sub
+
     ''' <summary>The boleto engine's typeable line for Itaú's published example (agency 1565, account
     ''' 13877-4, wallet 175, nosso número 12345678, due 09/03/2011, R$ 2.952,95), and the due-date
     ''' factor across its restart (9999 on 21/02/2025, 1000 again the next day).</summary>
