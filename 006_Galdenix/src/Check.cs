@@ -87,6 +87,22 @@ namespace Galdenix
             }
         }
 
+        /// <summary>
+        /// Mono's container, when the field being left refuses its value as the focus passes into
+        /// the inner box, keeps that field as this control's active control; the next focus given
+        /// to this control then selects it here and throws "Cannot activate invisible or disabled
+        /// control". That field is no child of this control, so it is let go first.
+        /// </summary>
+        protected override void WndProc(ref Message m)
+        {
+            const int WM_SETFOCUS = 0x7;
+            if (m.Msg == WM_SETFOCUS && ActiveControl != null && !Contains(ActiveControl))
+            {
+                typeof(ContainerControl).GetField("active_control", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)?.SetValue(this, null);
+            }
+            base.WndProc(ref m);
+        }
+
         #endregion EVENTOS
 
         #region PROPIEDADES

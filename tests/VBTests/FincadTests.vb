@@ -97,6 +97,38 @@ Public Class FincadTests
         End Using
     End Sub
 
+    ''' <summary>Paralisação PJ edits a reason after a refused save: the responsibility 9 (none) is refused
+    ''' on Tab, Gravar asks for the reason, F3 clears, the row double-clicked takes another reason and
+    ''' responsibility, Tab goes on to Suspende (the check box kept the refused field as its active
+    ''' control and the program ended there) and Gravar saves it.</summary>
+    <Fact>
+    Sub ParalisacaoPJEditaDepoisDeGravarRecusado()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = Unico("PP")
+        Consulta("Insert Into ParalisacaoPJ (Paralisacao, ResponsabilidadeNr, Suspenso) Values (@p0, 1, 0)", nome)
+        Try
+            Using f = Abre(New AGE.ParalisacaoPJ)
+                Dim motivo = f.Controls("Paralisacao"), resp = f.Controls("ResponsabilidadeNr"), g = CType(f.Controls("dgdados"), DataGridView)
+                f.ActiveControl = resp
+                resp.Text = "9"
+                Tecla(resp, Keys.Tab)
+                Assert.Equal({"Necessário informar."}, Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns"))))
+                Tecla(f.ActiveControl, Keys.F3)
+                g.CurrentCell = Linha(f, "Paralisacao", nome).Cells("Paralisacao")
+                Chama(g, "OnDoubleClick", EventArgs.Empty)
+                f.ActiveControl = motivo
+                motivo.Text = nome & "B"
+                Tecla(motivo, Keys.Tab)
+                resp.Text = "3"
+                Tecla(resp, Keys.Tab)
+                Assert.Empty(Mensagens(Sub() Chama(f, "InsertGrid", f.Controls("GradeIns"))))
+            End Using
+            Assert.Equal(3, CInt(Consulta("Select ResponsabilidadeNr From ParalisacaoPJ Where Paralisacao=@p0", nome & "B")))
+        Finally
+            Consulta("Delete From ParalisacaoPJ Where Paralisacao In (@p0, @p1)", nome, nome & "B")
+        End Try
+    End Sub
+
     <Fact>
     Sub ProjetoIncluiEditaComGrupoECentroDeCusto()
         Assert.True(Login("admin", "admin"))
