@@ -1247,6 +1247,40 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Cobranca mails boletos and writes the remittance with the boleto folder the seed gives
+    ''' (Boletos\, read from the program's folder) and no CNABREM folder yet: it is made, and the remittance
+    ''' goes to Boletos\CNABREM\&lt;bank&gt;\&lt;account&gt;\&lt;yyyy-m&gt;.</summary>
+    <Fact>
+    Sub CobrancaEnviaBoletosNaPastaSemeada()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "semeada-" & c.Marca)
+        Dim dir = Environment.CurrentDirectory, semente = Consulta("Select Personalizacao From Personal Where PersonalNr=4000")
+        Dim caixa = IO.Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Try
+            Cobravel(c, pasta)
+            Consulta("Update Personal Set Personalizacao='Boletos\' Where PersonalNr=4000")
+            Environment.CurrentDirectory = pasta
+            Using f As New AGE.Cobranca
+                Dim g = CobrancaAReceber(f, c)
+                Digita(f, "BancoNrb", "341")
+                Digita(f, "ContaBancariab", c.Marca.Substring(0, 6))
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Dim antes = If(IO.Directory.Exists(caixa), IO.Directory.GetFiles(caixa).Length, 0)
+                Assert.Equal({"Confirma o envio do(s) boleto(s) por e-mail?", "E-Mail(s) enviado(s)!"}, Mensagens(Sub() Chama(f, "prnEmail_Click", f.Controls("prnEmail"), EventArgs.Empty), DialogResult.Yes))
+                Assert.Equal(2, IO.Directory.GetFiles(caixa).Length - antes)
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Assert.Equal("Confirma geração do CNAB?", Mensagens(Sub() Chama(f, "prnCnab_Click", f.Controls("prnCnab"), EventArgs.Empty), DialogResult.Yes)(0))
+            End Using
+            Assert.Equal(pasta, Environment.CurrentDirectory)
+            Assert.True(IO.File.Exists(IO.Path.Combine(pasta, "Boletos", "CNABREM", "341", c.Marca.Substring(0, 6), $"{Today.Year}-{Today.Month}", "00000001.txt")))
+        Finally
+            Environment.CurrentDirectory = dir
+            Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", semente)
+            Remove(c)
+        End Try
+    End Sub
+
     ''' <summary>The boleto engine's typeable line for Itaú's published example (agency 1565, account
     ''' 13877-4, wallet 175, nosso número 12345678, due 09/03/2011, R$ 2.952,95), and the due-date
     ''' factor across its restart (9999 on 21/02/2025, 1000 again the next day).</summary>

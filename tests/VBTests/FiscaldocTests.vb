@@ -219,7 +219,6 @@ Public Class FiscaldocTests
                 Consulta("If Not Exists(Select 1 From Banco Where BancoNr=341) Insert Into Banco (BancoNr, Banco) Values (341, 'Banco Itaú')")
                 conta = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Cedente, CNPJCedente, Carteira, NossoNumA, BOFormaPagtoNr, Saldo, Vinculado, Emitidos, Credito)
                     Values (341, 1, '1234', @p0, '0', 'Empresa Modelo Ltda', '12345678000195', '109', 100, @p1, 0, 0, 0, 0); Select SCOPE_IDENTITY()", c.Tag, c.FormaPagtoNr))
-                Directory.CreateDirectory(Path.Combine(c.Pasta, "Boletos", "CNABREM"))
                 Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000 And PVendaNr=0", Path.Combine(c.Pasta, "Boletos"))
                 Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 50D))
                 Dim p2 = c.Pedido(c.ClienteYB, (c.Produtos(1), 1, 80D))

@@ -17,12 +17,18 @@ Public Class ControlFile
         Return bReturn
     End Function
 
+    ''' <summary>
+    ''' True when a file can be written in the folder, made here when missing (the boletos' CNABREM
+    ''' is made by Bancos.InitPastaBoleto only after this test). The test file is written in the
+    ''' folder itself: the current directory, against which a relative folder (the seeded Boletos\)
+    ''' is read, stays where it was.
+    ''' </summary>
     Public Shared Function FolderAcess(ByVal Folder As String) As Boolean
         Dim bReturn As Boolean = True
         Try
-            FileIO.FileSystem.CurrentDirectory = Folder
-            FileIO.FileSystem.WriteAllText("Acesso.txt", "Teste Acesso Pasta.", False)
-            FileIO.FileSystem.DeleteFile("Acesso.txt")
+            FileIO.FileSystem.CreateDirectory(Folder)
+            FileIO.FileSystem.WriteAllText(Path.Combine(Folder, "Acesso.txt"), "Teste Acesso Pasta.", False)
+            FileIO.FileSystem.DeleteFile(Path.Combine(Folder, "Acesso.txt"))
         Catch ex As Exception
             MessageBox.Show(ex.Message.ToString, "Acesso a Pastas", MessageBoxButtons.OK, MessageBoxIcon.None)
             bReturn = False

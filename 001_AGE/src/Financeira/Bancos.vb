@@ -271,8 +271,11 @@ Public Class Bancos
         ' leading zero.
         Dim CaminhoPastaBoleto As String = "CNABREM\" & BancoNr & "\" & Conta & "\" & Year(Now.ToShortDateString) & "-" & Month(Now.ToShortDateString)
 
+        ' Made through the VB file system, which maps the path first: Mono's Directory.CreateDirectory
+        ' keeps a relative path's backslashes (the seeded Boletos\) in one folder's name, where the
+        ' remittance is then written through the mapped path.
         If System.IO.Directory.Exists(strEndereco & CaminhoPastaBoleto) = False Then
-            System.IO.Directory.CreateDirectory(strEndereco & CaminhoPastaBoleto)
+            FileIO.FileSystem.CreateDirectory(strEndereco & CaminhoPastaBoleto)
         End If
         Return strEndereco & CaminhoPastaBoleto
     End Function

@@ -720,7 +720,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 GO
 -- The folder of the boletos and CNAB files (4000): remittances go to <folder>\CNABREM\<bank>\<account>\<yyyy-m>.
 INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
-(4000, 0, '', N'Pasta dos boletos e arquivos CNAB', 'String', N'Financeiro')
+(4000, 0, 'Boletos\', N'Pasta dos boletos e arquivos CNAB', 'String', N'Financeiro')
 GO
 
 -- Stored queries of the bank return screen (CNABRetorno): look-ups, the title of a nosso número, the bank movement a

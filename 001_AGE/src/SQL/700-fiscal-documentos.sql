@@ -31,11 +31,6 @@ GO
 INSERT INTO Contadores (PVendaNr, Serie, Doc, Contador, Descricao, Grupo) VALUES
 (1, 1, 'nfe', 1, N'Nota Fiscal Eletrônica', N'4'), (1, 0, 'NFELote', 1, N'Lote de NF-e', N'4')
 GO
--- The folder of the boletos printed when invoicing (and by the collection screen).
-INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo)
-SELECT 4000, 0, 'Boletos\', N'Pasta dos boletos', 'String', N'Financeiro'
-WHERE NOT EXISTS (SELECT 1 FROM Personal WHERE PersonalNr = 4000 AND PVendaNr = 0)
-GO
 
 -- Invoicing (FATVendas): the document kinds, the company (with its certificate and the DF-e
 -- environment), the orders not yet invoiced (InStatus: the statuses left out), their items with

@@ -516,13 +516,18 @@ namespace OForm
         }
 
         /// <summary>
-        /// True when a file can be written in the folder; otherwise the user is told.
+        /// True when a file can be written in the folder, made here when missing (the boletos'
+        /// CNABREM is made by Bancos.InitPastaBoleto only after this test); otherwise the user is
+        /// told. The folder is taken by its full path: Mono's Directory.CreateDirectory and
+        /// File.Delete keep a relative path's backslashes (the seeded Boletos\) in one name.
         /// </summary>
         public static bool HasWritePermission(string path)
         {
             try
             {
-                string f = Path.Combine(path, Guid.NewGuid().ToString("N") + ".tmp");
+                string dir = Path.GetFullPath(path);
+                Directory.CreateDirectory(dir);
+                string f = Path.Combine(dir, Guid.NewGuid().ToString("N") + ".tmp");
                 File.WriteAllText(f, "");
                 File.Delete(f);
                 return true;
