@@ -1154,6 +1154,133 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Pagadoria's titles picked as the user picks them: a click on the first and Shift+Down
+    ''' select two (Mono's grid, bound to the search, kept the second alone), and Aprovar approves both.</summary>
+    <Fact>
+    Sub PagadoriaEscolheTitulosComMouseEAprova()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Try
+            Dim nr = Pagavel(c, 2)
+            Using f As New AGE.Pagadoria
+                Dim g = PagadoriaAbertos(f, c)
+                Dim r = g.GetCellDisplayRectangle(MeGrid.Grid.VisibleColumnsOf(g).First.Index, 0, False)
+                Dim m As New MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)
+                Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m)
+                Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Shift Or Keys.Down))
+                Assert.Equal({"Confirma aprovação dos título(s) selecionado(s)?", "2 pagamento(s) aprovado(s) com sucesso!"},
+                             Mensagens(Sub() Chama(f, "ShowAprovar", f.Controls("Result").Controls("Botoeira").Controls("Aprovar")), DialogResult.Yes))
+                Assert.Equal(2, CInt(Consulta("Select Count(*) From PGTitulos Where PagarNr=@p0 And PagtoAprovado=1", nr)))
+            End Using
+        Finally
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca settles a title 10 days late received yesterday (account: fine 2 %, 0,0333 % a
+    ''' day, one day of grace): changing Recebido em computes 4,00 of fine and 0,53 of interest for 8 days
+    ''' (CalcNMultas), kept in the title and its bank movement.</summary>
+    <Fact>
+    Sub CobrancaBaixaTituloAtrasadoComMultaEJuros()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "atraso-" & c.Marca), semente = Consulta("Select Personalizacao From Personal Where PersonalNr=4000")
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Update RCTitulos Set Emissao=@p1, Vencimento=@p2 Where ReceberNr=@p0 And Parcela=1", nr, Today.AddDays(-40), Today.AddDays(-10))
+            Using f As New AGE.Cobranca
+                Dim g = CobrancaAReceber(f, c)
+                Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1)
+                g.ClearSelection()
+                g.CurrentCell = r.Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                r.Selected = True
+                Assert.Equal({"Confirma a baixa?"}, NaBaixaCobranca(f, DialogResult.Yes, Tecla("RecebidoEm", Today.AddDays(-1).ToString("dd/MM/yyyy")), Baixa))
+            End Using
+            Assert.Equal(Today.AddDays(-1), CDate(Titulo(nr, 1, "RecebidoEm")))
+            Assert.Equal(4D, CDec(Titulo(nr, 1, "vMulta")))
+            Assert.Equal(0.53D, CDec(Titulo(nr, 1, "vJuroDia")))
+            Assert.Equal(204.53D, CDec(Titulo(nr, 1, "ValorRecebido")))
+            Assert.Equal(204.53D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+        Finally
+            Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", semente)
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Receber's installment takes another bank and account through the look-up icon of its
+    ''' Banco and Conta cells (VisualFind, view Cobrança): the bank picked clears the account, the account
+    ''' picked is the one saved.</summary>
+    <Fact>
+    Sub ReceberEscolheBancoDaParcelaPelaLupa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Consulta("If Not Exists(Select 1 From Banco Where BancoNr=1) Insert Into Banco (BancoNr, Banco) Values (1, 'Banco do Brasil')")
+        Dim outra = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Saldo, Vinculado, Emitidos, Credito, Tipo) Values (1, 1, '0001', @p0, '1', 0, 0, 0, 0, 'Corrente'); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
+        Try
+            Using f As New AGE.Receber
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                ' The screen has its binding context before any look-up, as under the program's start (made
+                ' by the look-up's list, Mono rebinds the screen's grid and its current row goes back to the first).
+                Assert.NotNull(f.BindingContext)
+                Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(10))
+                Seleciona(f, nr, 2)
+                Chama(f, "cmdCobranca_Click", f.Controls("cmdCobranca"), EventArgs.Empty)
+                Dim g = CType(f.Controls("FGrade"), DataGridView), lista = CType(f.Controls("fgBrowse"), DataGridView)
+                Dim escolhe = Sub(coluna As String, valor As String)
+                                  Dim rc = g.GetCellDisplayRectangle(g.Columns(coluna).Index, g.CurrentRow.Index, False)
+                                  Dim m As New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0)
+                                  Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m) : Chama(g, "OnMouseClick", m)
+                                  Assert.True(f.Controls("VisualFind").Visible)
+                                  Chama(f, "VisualFind_Click", f.Controls("VisualFind"), EventArgs.Empty)
+                                  lista.CurrentCell = lista.Rows.Cast(Of DataGridViewRow).First(Function(x) x.Cells(0).FormattedValue.ToString = valor).Cells(0)
+                                  Chama(f, "fgBrowse_DoubleClick", lista, EventArgs.Empty)
+                              End Sub
+                escolhe("BancoNr", "1")
+                Assert.Equal("", g.CurrentRow.Cells("ContaBancaria").FormattedValue)
+                escolhe("ContaBancaria", c.Marca.Substring(0, 6))
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(outra, CInt(Titulo(nr, 2, "BancoContaNr")))
+            End Using
+        Finally
+            Remove(c)
+            Consulta("Delete From BancoConta Where BancoContaNr=@p0", outra)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca mails boletos and writes the remittance with the boleto folder the seed gives
+    ''' (Boletos\, read from the program's folder) and no CNABREM folder yet: it is made, and the remittance
+    ''' goes to Boletos\CNABREM\&lt;bank&gt;\&lt;account&gt;\&lt;yyyy-m&gt;.</summary>
+    <Fact>
+    Sub CobrancaEnviaBoletosNaPastaSemeada()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "semeada-" & c.Marca)
+        Dim dir = Environment.CurrentDirectory, semente = Consulta("Select Personalizacao From Personal Where PersonalNr=4000")
+        Dim caixa = IO.Path.Combine(Environment.GetEnvironmentVariable("AGE_DATA"), "mail", "new")
+        Try
+            Cobravel(c, pasta)
+            Consulta("Update Personal Set Personalizacao='Boletos\' Where PersonalNr=4000")
+            Environment.CurrentDirectory = pasta
+            Using f As New AGE.Cobranca
+                Dim g = CobrancaAReceber(f, c)
+                Digita(f, "BancoNrb", "341")
+                Digita(f, "ContaBancariab", c.Marca.Substring(0, 6))
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Dim antes = If(IO.Directory.Exists(caixa), IO.Directory.GetFiles(caixa).Length, 0)
+                Assert.Equal({"Confirma o envio do(s) boleto(s) por e-mail?", "E-Mail(s) enviado(s)!"}, Mensagens(Sub() Chama(f, "prnEmail_Click", f.Controls("prnEmail"), EventArgs.Empty), DialogResult.Yes))
+                Assert.Equal(2, IO.Directory.GetFiles(caixa).Length - antes)
+                For Each r As DataGridViewRow In g.Rows : r.Selected = True : Next
+                Assert.Equal("Confirma geração do CNAB?", Mensagens(Sub() Chama(f, "prnCnab_Click", f.Controls("prnCnab"), EventArgs.Empty), DialogResult.Yes)(0))
+            End Using
+            Assert.Equal(pasta, Environment.CurrentDirectory)
+            Assert.True(IO.File.Exists(IO.Path.Combine(pasta, "Boletos", "CNABREM", "341", c.Marca.Substring(0, 6), $"{Today.Year}-{Today.Month}", "00000001.txt")))
+        Finally
+            Environment.CurrentDirectory = dir
+            Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", semente)
+            Remove(c)
+        End Try
+    End Sub
+
     ''' <summary>The boleto engine's typeable line for Itaú's published example (agency 1565, account
     ''' 13877-4, wallet 175, nosso número 12345678, due 09/03/2011, R$ 2.952,95), and the due-date
     ''' factor across its restart (9999 on 21/02/2025, 1000 again the next day).</summary>

@@ -417,6 +417,9 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 ('Receber', 'BrwProjeto', N'Projetos', N'Select ProjetoNr, Projeto, DSProjeto From Projeto Order By Projeto', ''),
 ('Receber', 'FormaPagtoNr', N'Forma de pagamento', N'Select FormaPagto From FormaPagto Where FormaPagtoNr=:FormaPagtoNr:', 'FormaPagtoNr'),
 ('Receber', 'BrwFormaPagto', N'Formas de pagamento', N'Select FormaPagtoNr, FormaPagto From FormaPagto Order By FormaPagto', ''),
+('Receber', 'BrwBanco', N'Bancos da parcela', N'Select BancoNr, Banco From Banco Order By BancoNr', ''),
+('Receber', 'BrwConta', N'Contas do banco da parcela', N'Select ContaBancaria, AgenciaNr, Tipo, BancoContaNr From BancoConta Where BancoNr=:BancoNr: Order By ContaBancaria', 'BancoNr'),
+('Receber', 'ContaBancaria', N'Conta bancária da parcela', N'Select BancoContaNr, Tipo From BancoConta Where BancoNr=:BancoNr: And ContaBancaria=:ContaBancaria:', 'BancoNr,ContaBancaria'),
 ('Receber', 'ContasPadrao', N'Contas padrão dos títulos a receber',
  N'Select CTTransacaoNr, CTJuroMultaNr, CTDescontoNr, CTTaxaNr From ContasPadrao Where MovimentoNr=:RecPag:', 'RecPag'),
 ('Receber', 'ReceberNr', N'Conta a receber pelo número',
@@ -651,7 +654,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes, JSONPara
  From RCTitulos RT Inner Join Receber R On R.ReceberNr=RT.ReceberNr Left Join BancoConta BC On BC.BancoContaNr=RT.BancoContaNr
  Left Join Titulos T On T.TituloTP=RT.TituloTP Left Join Colaborador C On C.ColaboradorNr=R.ColaboradorNr
  Where RT.ReceberNr=:ReceberNr: And RT.Parcela=:Parcela:', 'ReceberNr,Parcela', NULL, NULL),
-('Cobranca', 'T', N'Títulos a receber (modelo)', N'Select RT.ReceberNr, RT.Parcela, Concat(T.TituloAP, '' '', RT.TituloNr) Titulox, C.Colaborador, R.Referencia referencia, RT.Emissao, RT.Vencimento, RT.Valor, IsNull(RT.OutrosAcrescimos,0) OutrosAcrescimos, IsNull(RT.Abatimento,0) Abatimento, RT.Valor+IsNull(RT.OutrosAcrescimos,0)-IsNull(RT.Abatimento,0) vlReceber, FP.FormaPagto, RT.NossoNum, RT.RecebidoEm, IsNull(RT.ValorRecebido,0) ValorRecebido, R.PVendaNr, RT.FormaPagtoNr, BC.BancoNr, RT.BancoContaNr, BC.ContaBancaria, IsNull(C.EMailC,'''') EMails, IsNull(RT.Multa,0) Multa, IsNull(RT.JuroDia,0) JuroDia, IsNull(RT.Descontopg,0) DescontoPG, IsNull(RT.DiasLimite,0) DiasLimite, IsNull(RT.EProtesto,0) EProtesto, RT.OPBancariaNr, PC.ContaContabil CTTransacao, PJ.Projeto, R.CDCNr
+('Cobranca', 'T', N'Títulos a receber (modelo)', N'Select RT.ReceberNr, RT.Parcela, Concat(T.TituloAP, '' '', RT.TituloNr) Titulox, C.Colaborador, R.Referencia referencia, RT.Emissao, RT.Vencimento, RT.Valor, IsNull(RT.OutrosAcrescimos,0) OutrosAcrescimos, IsNull(RT.Abatimento,0) Abatimento, RT.Valor+IsNull(RT.OutrosAcrescimos,0)-IsNull(RT.Abatimento,0) vlReceber, FP.FormaPagto, RT.NossoNum, RT.RecebidoEm, IsNull(RT.ValorRecebido,0) ValorRecebido, R.PVendaNr, RT.FormaPagtoNr, BC.BancoNr, RT.BancoContaNr, BC.ContaBancaria, IsNull(C.EMailC,'''') EMails, IsNull(RT.Multa,0) Multa, IsNull(RT.JuroDia,0) JuroDia, IsNull(RT.Descontopg,0) DescontoPG, IsNull(RT.DiasLimite,0) DiasLimite, IsNull(RT.vJuroDia,0) vJuroDia, IsNull(RT.vMulta,0) vMulta, IsNull(RT.vDesconto,0) vDesconto, IsNull(RT.EProtesto,0) EProtesto, RT.OPBancariaNr, PC.ContaContabil CTTransacao, PJ.Projeto, R.CDCNr
  From RCTitulos RT Inner Join Receber R On R.ReceberNr=RT.ReceberNr Left Join Titulos T On T.TituloTP=RT.TituloTP Left Join Colaborador C On C.ColaboradorNr=R.ColaboradorNr
  Left Join FormaPagto FP On FP.FormaPagtoNr=RT.FormaPagtoNr Left Join BancoConta BC On BC.BancoContaNr=RT.BancoContaNr
  Left Join PlanoConta PC On PC.ContaContabilNr=RT.CTTransacaoNr Left Join Projeto PJ On PJ.ProjetoNr=R.ProjetoNr
@@ -717,7 +720,7 @@ INSERT INTO FormQuery (Consulta, Numero, Descricao, Query, Componentes) VALUES
 GO
 -- The folder of the boletos and CNAB files (4000): remittances go to <folder>\CNABREM\<bank>\<account>\<yyyy-m>.
 INSERT INTO Personal (PersonalNr, PVendaNr, Personalizacao, Descricao, kbtype, Modulo) VALUES
-(4000, 0, '', N'Pasta dos boletos e arquivos CNAB', 'String', N'Financeiro')
+(4000, 0, 'Boletos\', N'Pasta dos boletos e arquivos CNAB', 'String', N'Financeiro')
 GO
 
 -- Stored queries of the bank return screen (CNABRetorno): look-ups, the title of a nosso número, the bank movement a
