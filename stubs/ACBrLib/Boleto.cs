@@ -150,7 +150,9 @@ namespace ACBrLib.Boleto
                     + (linhas.Count + 1).ToString("000000"));
             }
             linhas.Add("9" + A("", 393) + (linhas.Count + 1).ToString("000000"));
-            Directory.CreateDirectory(eDir);
+            // The program's folders are Windows paths: under Mono a relative one keeps its backslashes in
+            // one folder's name when made, where the file is written through the mapped path.
+            Directory.CreateDirectory(eDir.Replace('\\', Path.DirectorySeparatorChar));
             File.WriteAllText(Path.Combine(eDir, eNomeArq), string.Join("\r\n", linhas) + "\r\n", Encoding.ASCII);
         }
 

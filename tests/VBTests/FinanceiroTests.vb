@@ -1249,7 +1249,7 @@ Public Class FinanceiroTests
 
     ''' <summary>Cobranca mails boletos and writes the remittance with the boleto folder the seed gives
     ''' (Boletos\, read from the program's folder) and no CNABREM folder yet: it is made, and the remittance
-    ''' goes to Boletos\CNABREM\&lt;bank&gt;\&lt;account&gt;\&lt;yyyy-m&gt;.</summary>
+    ''' goes to Boletos\CNABREM\&lt;bank&gt;\&lt;account&gt;\&lt;yyyy-m&gt;, with no folder named after that path.</summary>
     <Fact>
     Sub CobrancaEnviaBoletosNaPastaSemeada()
         Assert.True(Login("admin", "admin"))
@@ -1274,6 +1274,7 @@ Public Class FinanceiroTests
             End Using
             Assert.Equal(pasta, Environment.CurrentDirectory)
             Assert.True(IO.File.Exists(IO.Path.Combine(pasta, "Boletos", "CNABREM", "341", c.Marca.Substring(0, 6), $"{Today.Year}-{Today.Month}", "00000001.txt")))
+            Assert.DoesNotContain(IO.Directory.GetDirectories(pasta, "*", IO.SearchOption.AllDirectories), Function(d) d.Substring(pasta.Length).Contains("\"))
         Finally
             Environment.CurrentDirectory = dir
             Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", semente)
