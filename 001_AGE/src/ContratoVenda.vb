@@ -153,6 +153,14 @@ Public Class ContratoVenda
                         Dim curGrid As DataGridView = DirectCast(ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         clsDGV.CellBrowse(curGrid, New System.Windows.Forms.KeyEventArgs(keyData))
                         Return True
+                    Case Keys.Escape
+                        ' Escape drops the cell's edit and the grid keeps the focus, as on .NET: Mono's
+                        ' CancelEdit disposes the focused editor and leaves the focus on no control, so
+                        ' F5 and F3 reached nothing.
+                        Dim curGrid As DataGridView = DirectCast(ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
+                        curGrid.CancelEdit()
+                        curGrid.Focus()
+                        Return True
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(ctrl, TextBox), New System.Windows.Forms.KeyEventArgs(keyData))
                         Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))

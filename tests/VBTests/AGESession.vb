@@ -88,6 +88,12 @@ Friend Module AGESession
         If Not c.PreProcessMessage(m) Then Chama(c, "WndProc", m)
     End Sub
 
+    ''' <summary>The control with the focus, the one a key press goes to (Nothing when none has it).</summary>
+    Friend Function Focado(c As Control) As Control
+        If c.Focused Then Return c
+        Return c.Controls.Cast(Of Control).Select(Function(x) Focado(x)).FirstOrDefault(Function(x) x IsNot Nothing)
+    End Function
+
     Friend Function Chama(obj As Object, metodo As String, ParamArray args() As Object) As Object
         Return obj.GetType().InvokeMember(metodo, BindingFlags.InvokeMethod Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase, Nothing, obj, args)
     End Function

@@ -169,12 +169,6 @@ Public Class EstoqueTests
         End Try
     End Sub
 
-    ''' <summary>The control with the focus, the one a key press goes to (Nothing when none has it).</summary>
-    Private Shared Function Focado(c As Control) As Control
-        If c.Focused Then Return c
-        Return c.Controls.Cast(Of Control).Select(Function(x) Focado(x)).FirstOrDefault(Function(x) x IsNot Nothing)
-    End Function
-
     <Fact>
     Sub MovimentoF5EF3NaGradeDepoisDaQuantidadeGravamELimpam()
         Assert.True(Login("admin", "admin"))

@@ -306,6 +306,46 @@ Public Class LogisticaTests
             LimpaCadastros(p)
         End Try
     End Sub
+
+    <Fact>
+    Sub ContratoF5EF3NaGradeDepoisDoEscGravamELimpam()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("CT")
+        Produto(p & "A", 10D) : Produto(p & "B", 4.5D)
+        Dim cl = Cliente(p & " Cliente")
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Dim nr As Object = Nothing
+        Try
+            For Each k In {Keys.F3, Keys.F5}
+                Using f = AbreContrato(cl, uso)
+                    Dim g As DataGridView = f.Controls("FGrade")
+                    Assert.True(Celula(f, "FGrade", 2, "Codigo", p & "A")) : Assert.True(Celula(f, "FGrade", 2, "Qtde", "100"))
+                    Assert.True(Celula(f, "FGrade", 3, "Codigo", p & "B")) : Assert.True(Celula(f, "FGrade", 3, "Qtde", "50"))
+                    ' A code begun on the next row is dropped with Esc.
+                    g.CurrentCell = g("Codigo", 4)
+                    If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+                    g.EditingControl.Focus() : g.EditingControl.Text = p
+                    Tecla(g.EditingControl, Keys.Escape)
+                    Dim foco = Focado(f)
+                    Assert.NotNull(foco)
+                    Dim msgs = Mensagens(Sub() Tecla(foco, k))
+                    Assert.Equal("", f.Controls("ColaboradorNr").Text)
+                    If k = Keys.F5 Then
+                        nr = Consulta("Select Max(ContratoNr) From ContratoVenda Where ColaboradorNr=@p0", cl)
+                        Assert.Equal({"Contrato gravado com o Nº.: " & nr.ToString}, msgs)
+                    Else
+                        Assert.Empty(msgs)
+                    End If
+                End Using
+            Next
+            Assert.Equal(1, CInt(Consulta("Select Count(*) From ContratoVenda Where ColaboradorNr=@p0", cl)))
+            Assert.Equal(1225D, CDec(Consulta("Select VMercadoria From ContratoVenda Where Serie=1 And ContratoNr=@p0", nr)))
+        Finally
+            If nr IsNot Nothing Then LimpaContrato(nr)
+            LimpaCadastros(p)
+        End Try
+    End Sub
+
     <Fact>
     Sub PlanoDeEntregaPlanejaDoisDiasELimpa()
         Assert.True(Login("admin", "admin"))
