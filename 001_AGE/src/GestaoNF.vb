@@ -377,6 +377,10 @@ Partial Public Class GestaoNF
 
             If CType(True, Boolean) = (PastaXML = "") Then
                 errString = "Pasta XML da NFe,não definida."
+            Else
+                ' A relative folder (the seeded "DFe\NFe\") is taken under the startup path, as
+                ' AGENFe takes it.
+                PastaXML = IO.Path.Combine(Application.StartupPath, PastaXML)
             End If
         End If
         ' True only when no error message was set.

@@ -399,6 +399,45 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>Presses GestaoNF's Imprimir and clicks the item of the menu it opens.</summary>
+    Private Sub Imprime(g As Form, item As String)
+        Chama(g, "ShowPrint", g.Controls.Find("Imprimir", True)(0))
+        ' The menu is shown on its own, as no form's child: Mono's ToolStripManager holds every ToolStrip made.
+        Dim todas = CType(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), List(Of WeakReference))
+        Dim menu = todas.Select(Function(w) TryCast(w.Target, ContextMenuStrip)).Last(Function(m) m IsNot Nothing AndAlso m.Name = "menuPrint" AndAlso m.Visible)
+        menu.Items.Cast(Of ToolStripItem).Single(Function(i) i.Text = item).PerformClick()
+        menu.Close()
+    End Sub
+
+    ''' <summary>GestaoNF with the XML kept on disk (SalvarBDNFe 0) in the folders as the seed sets them ("DFe\NFe\"):
+    ''' two authorised notes each have their DANFE printed through Imprimir → DANFE, and both are mailed.</summary>
+    <Fact>
+    Sub GestaoNFImprimeEEnviaDANFEsComXMLNaPastaDFeDaCarga()
+        Assert.True(Login("admin", "admin"))
+        Dim saida = Path.Combine(Application.StartupPath, "DFe", "NFe"), bd = Consulta("Select SalvarBDNFe From DocsEConfig")
+        Using c As New Cenario
+            Try
+                Consulta("Update DocsEConfig Set PastaSaidaNFe=N'DFe\NFe\', PastaEntradaNFe=N'DFe\NFeEntrada\', LogPathNFe=N'DFe\Log\', SalvarBDNFe=0")
+                Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 50D)), p2 = c.Pedido(c.ClienteYB, (c.Produtos(1), 3, 20D))
+                Fatura(p1, p2)
+                Using g = AbreGestao()
+                    For Each nr In {p1, p2}
+                        Seleciona(g, nr)
+                        Assert.Empty(Mensagens(Sub() Imprime(g, "DANFE")))
+                        Assert.Single(Directory.GetFiles(saida, ChaveDe(nr) & "-nfe.pdf", SearchOption.AllDirectories))
+                    Next
+                    Dim r1 = Seleciona(g, p1)
+                    Seleciona(g, p2)
+                    r1.Selected = True
+                    Assert.Equal({"2 E-Mail(s) enviado(s)."}, Mensagens(Sub() Chama(g, "EDANFE", g.Controls.Find("EMail", True)(0))))
+                End Using
+            Finally
+                Consulta("Update DocsEConfig Set SalvarBDNFe=@p0", bd)
+                If Directory.Exists(saida) Then Directory.Delete(saida, True)
+            End Try
+        End Using
+    End Sub
+
     <Fact>
     Sub InutilizaSeqNFeInutilizaFaixaERecusaFaixaComNotaAutorizada()
         Assert.True(Login("admin", "admin"))
