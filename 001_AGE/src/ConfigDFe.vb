@@ -376,7 +376,9 @@ Public Class ConfigDFe
     Private Function PastaInfo(Pasta As String) As Boolean
         PastaInfo = True
 
-        Dim info As New System.IO.DirectoryInfo(Pasta)
+        ' A relative folder (the seeded "DFe\NFe\") is taken under the startup path, as the DF-e
+        ' engines (AGENFe, AGEMDFe) take it.
+        Dim info As New System.IO.DirectoryInfo(IO.Path.Combine(Application.StartupPath, Pasta))
         Try
             Select Case True
                 Case Not info.Exists

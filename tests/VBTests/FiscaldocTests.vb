@@ -659,6 +659,30 @@ Public Class FiscaldocTests
         End Try
     End Sub
 
+    ''' <summary>ConfigDFe takes a relative folder under the program folder, as the engines do: the seeded DFe\NFe
+    ''' typed again and another existing folder are saved with F5, a missing one is refused.</summary>
+    <Fact>
+    Sub ConfigDFeGravaPastasRelativasDaPastaDoProgramaERecusaInexistente()
+        Assert.True(Login("admin", "admin"))
+        Dim antes = Consulta("Select PastaSaidaNFe From DocsEConfig")
+        Dim nfe = Path.Combine(Application.StartupPath, "DFe", "NFe"), outra = Path.Combine(Application.StartupPath, "DFe2")
+        Directory.CreateDirectory(nfe) : Directory.CreateDirectory(Path.Combine(outra, "NFe"))
+        Try
+            Using f As New AGE.ConfigDFe
+                f.Show(MainWindow())
+                For Each relativa In {"DFe\NFe", "DFe2\NFe\"}
+                    Assert.Empty(Sai(f, "PastaSaidaNFe", relativa))
+                    Assert.Equal({"Configurações gravadas com sucesso."}, Mensagens(Sub() Tecla(f.Controls("PastaSaidaNFe"), Keys.F5)))
+                    Assert.Equal(relativa.TrimEnd("\"c) & "\", Consulta("Select PastaSaidaNFe From DocsEConfig"))
+                Next
+                Assert.Equal({"Pasta não encontrada."}, Sai(f, "PastaSaidaNFe", "DFe3\NFe"))
+            End Using
+        Finally
+            Consulta("Update DocsEConfig Set PastaSaidaNFe=@p0", antes)
+            Directory.Delete(nfe, True) : Directory.Delete(outra, True)
+        End Try
+    End Sub
+
     <Fact>
     Sub MDFeTransmiteEncerraEReabreManifestoComUmaNFeERecusaSemCondutor()
         Assert.True(Login("admin", "admin"))
