@@ -817,6 +817,50 @@ Public Class LogisticaTests
         End Try
     End Sub
 
+    ''' <summary>Incluir pedido of the load: the number typed into the dialog's field and left, then its Incluir; the messages.</summary>
+    Private Function IncluiPedido(f As Form, numero As String) As List(Of String)
+        Dim passo = 0
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim d = Application.OpenForms.OfType(Of AGE.EditControl).FirstOrDefault(Function(x) x.Visible)
+                                   If d Is Nothing Then Return
+                                   passo += 1
+                                   If passo = 1 Then
+                                       Digita(d, "PedidoNr", numero)
+                                   ElseIf passo = 2 Then
+                                       Chama(d, "ExecuteCall", Ctl(d, "dkConfirma"))
+                                   Else
+                                       d.Close()
+                                   End If
+                               End Sub
+            t.Start()
+            Return Mensagens(Sub() Chama(Ctl(f, "PedidoAvulso"), "ExecuteMetodo"), DialogResult.Yes)
+        End Using
+    End Function
+
+    <Fact>
+    Sub RomaneioIncluiPedidoDeSaldoEPedidoInteiroPeloNumero()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RS")
+        Dim carga = PedidosCarga(p)
+        ' An order outside the load and its balance order (the number's .01).
+        Dim inteiro = Pedido(Cliente(p & " Cliente C"), carga.P1, 2D), saldo = inteiro + 0.01D
+        Consulta("Update PedidoVenda Set PedidoNr=@p1 Where Serie=1 And PedidoNr=@p0; Update PedidoVItem Set PedidoNr=@p1 Where Serie=1 And PedidoNr=@p0", Pedido(Cliente(p & " Cliente D"), carga.P1, 1D), saldo)
+        Dim pv = carga.Pedidos.Concat({inteiro, saldo}).ToArray, nr = CargaGravada(pv)
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                ' The balance order typed with its decimals (4,01), then the whole one.
+                For Each n In {saldo, inteiro}
+                    Assert.Equal({"Pedido inserido com sucesso."}, IncluiPedido(f, n.ToString("0.##", New Globalization.CultureInfo("pt-BR"))))
+                Next
+            End Using
+            Assert.Equal("saldo inteiro", Consulta("Select Group_Concat(Case When PedidoNr=@p1 Then 'inteiro' Else 'saldo' End Order By RomaneioItem Separator ' ') From PedidoVenda Where Serie=1 And Romaneio=@p0 And PedidoNr In (@p1, @p2)", nr, inteiro, saldo))
+        Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+
     <Fact>
     Sub EmbarqueMovimentaOEstoqueQueFaltaAoEmbarque()
         Assert.True(Login("admin", "admin"))
