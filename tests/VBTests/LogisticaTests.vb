@@ -862,6 +862,34 @@ Public Class LogisticaTests
     End Sub
 
     <Fact>
+    Sub RomaneioRemoveOPrimeiroPedidoDaCargaGravadaEFecha()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RR")
+        Dim pv = PedidosCarga(p).Pedidos
+        Consulta("Update PedidoVenda Set VMercadoria=40 Where Serie=1 And PedidoNr=@p0", pv(1))
+        Dim nr = CargaGravada(pv)
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                Dim g As MeGrid.Grid = Ctl(f, "FGrade")
+                g.CurrentCell = g.Rows(0).Cells("PedidoNr")
+                Assert.Equal({"Confirma remoção do Pedido?"}, Mensagens(Sub() Tecla(g, Keys.Delete), DialogResult.Yes))
+                ' The second order is left and shown, the totals are its own and the removal is kept.
+                Assert.Equal({pv(1)}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
+                Assert.Equal("40,00", Ctl(f, "xMercadoria").Text)
+                Assert.Equal(40D, CDec(CType(Ctl(f, "dgHeader"), DataGridView).Rows(0).Cells("VMercadoria").Value))
+                Assert.Equal(DBNull.Value, Consulta("Select Romaneio From PedidoVenda Where Serie=1 And PedidoNr=@p0", pv(0)))
+                ' The load's rate applies to what is left; the screen closes.
+                Assert.True(Digita(f, "aFreteR", "2"))
+                Assert.Equal("0,80", Ctl(f, "FreteCustoR").Text)
+                f.Close()
+            End Using
+        Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+
+    <Fact>
     Sub EmbarqueMovimentaOEstoqueQueFaltaAoEmbarque()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("EM")

@@ -796,6 +796,16 @@ namespace MeGrid
         /// </summary>
         protected override bool SetCurrentCellAddressCore(int columnIndex, int rowIndex, bool setAnchorCellAddress, bool validateCurrentCell, bool throughMouseClick)
         {
+            // Mono moves the current cell of a bound grid while its list has already lost items its
+            // rows still show (a row being removed, a filter), so the row entered reads another item
+            // (or none). As .NET does, the current cell is left until the rows go, then set on the
+            // row taking the removed one's place.
+            if (rowIndex >= 0 && DataSource != null && BindingContext[DataSource, DataMember].Count < Rows.Count - (NewRowIndex >= 0 ? 1 : 0))
+            {
+                removedColumn = columnIndex;
+                SetCurrentCellAddressCore(-1, -1, setAnchorCellAddress, validateCurrentCell, throughMouseClick);
+                return false;
+            }
             if (!rebinding && CurrentCell != null && rowIndex != CurrentCell.RowIndex)
             {
                 var e = new DataGridViewCellCancelEventArgs(CurrentCell.ColumnIndex, CurrentCell.RowIndex);
@@ -813,6 +823,14 @@ namespace MeGrid
             }
         }
         private bool rebinding, rowValidated;
+        private int removedColumn = -1;
+        protected override void OnRowsRemoved(DataGridViewRowsRemovedEventArgs e)
+        {
+            base.OnRowsRemoved(e);
+            int column = removedColumn;
+            removedColumn = -1;
+            if (column >= 0 && RowCount > 0) CurrentCell = Rows[Math.Min(e.RowIndex, RowCount - 1)].Cells[column];
+        }
         protected override void OnBindingContextChanged(EventArgs e)
         {
             rebinding = true;
