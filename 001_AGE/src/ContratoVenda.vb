@@ -154,12 +154,10 @@ Public Class ContratoVenda
                         clsDGV.CellBrowse(curGrid, New System.Windows.Forms.KeyEventArgs(keyData))
                         Return True
                     Case Keys.Escape
-                        ' Escape drops the cell's edit and the grid keeps the focus, as on .NET: Mono's
-                        ' CancelEdit disposes the focused editor and leaves the focus on no control, so
-                        ' F5 and F3 reached nothing.
+                        ' Escape drops the cell's edit; the grid keeps the focus (MeGrid.Grid.KeepFocusOf,
+                        ' given to FGrade on load).
                         Dim curGrid As DataGridView = DirectCast(ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         curGrid.CancelEdit()
-                        curGrid.Focus()
                         Return True
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(ctrl, TextBox), New System.Windows.Forms.KeyEventArgs(keyData))
@@ -305,6 +303,7 @@ Public Class ContratoVenda
         GetParametros()
 
         Me.FGrade.BringToFront()
+        MeGrid.Grid.KeepFocusOf(FGrade)
         Me.VisualFind.BringToFront()
         Me.lbCaption.SendToBack()
 

@@ -199,6 +199,34 @@ Public Class EstoqueTests
     End Sub
 
     <Fact>
+    Sub MovimentoF5EF3DepoisDoEscNaCelulaGravamELimpam()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Using f = Abre(Of AGE.MVEstoque)()
+                Dim g As MeGrid.Grid = f.Controls.Find("dgDados", True).First
+                For Each k In {Keys.F3, Keys.F5}
+                    Movimento(f, "Entrada Manual", l(0), Now)
+                    Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "Qtde", "2")
+                    ' A code begun on the next row is dropped with Esc.
+                    g.CurrentCell = g("Codigo", 1)
+                    If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+                    g.EditingControl.Focus() : g.EditingControl.Text = p(1).Codigo
+                    Tecla(g.EditingControl, Keys.Escape)
+                    Dim foco = Focado(f)
+                    Assert.NotNull(foco)
+                    Assert.Empty(Mensagens(Sub() Tecla(foco, k)))
+                    Assert.Equal("", f.Controls("PVendaNr").Text)
+                Next
+            End Using
+            Assert.Equal(2D, Saldo(p(0).Nr, l(0)))
+            Assert.Null(Consulta("Select ProdutoNr From MVEstoqueItem Where ProdutoNr=@p0", p(1).Nr))
+        Finally
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
     Sub TransferenciaMovePartesComLoteERecusaDestinoIgualEExcesso()
         Assert.True(Login("admin", "admin"))
         Dim p = Produtos(), l = Locais()

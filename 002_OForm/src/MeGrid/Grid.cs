@@ -40,6 +40,7 @@ namespace MeGrid
         {
             OGrid.Funcs.DGInit(this);
             KeepSelectionOf(this);
+            KeepFocusOf(this);
         }
         /// <summary>
         /// Mono's grid, bound to a list, answers its own move of the current row (a click, an arrow
@@ -61,6 +62,19 @@ namespace MeGrid
                     foreach (DataGridViewRow r in before.Where(x => x.DataGridView == grid)) r.Selected = true;
                 }
                 before = null;
+            };
+        }
+        /// <summary>
+        /// The focus stays on the grid when the cell's editor that had it goes, as .NET keeps it: Mono's
+        /// CancelEdit (Esc in a cell, a scroll, a refused value) disposes the focused editor and leaves
+        /// the focus on no control, so keys (F5, F3) reached nothing. Every Grid does it; a plain
+        /// DataGridView is given it by this.
+        /// </summary>
+        public static void KeepFocusOf(DataGridView grid)
+        {
+            grid.ControlRemoved += (s, e) =>
+            {
+                if (e.Control == grid.EditingControl && e.Control.ContainsFocus) grid.Focus();
             };
         }
         protected override bool ShowFocusCues => false;
@@ -680,13 +694,8 @@ namespace MeGrid
             // mode it also moves to the next visible, non-read-only column.
             if (IsCurrentCellInEditMode)
             {
-                // The focus stays on the grid when the editor had it, as .NET's EndEdit keeps it: Mono's
-                // CancelEdit disposes the focused editor and leaves the focus nowhere, so keys (F5, F3)
-                // reach no control.
-                bool editorFocused = EditingControl != null && EditingControl.ContainsFocus;
                 CancelEdit();
                 EndEdit();
-                if (editorFocused) Focus();
                 if (EditMode == DataGridViewEditMode.EditOnEnter & hwnbrowse != IntPtr.Zero)
                 {
                     FromHandle(hwnbrowse).Visible = false;
