@@ -80,6 +80,23 @@ Public Class EstoqueTests
         Return Consulta("Select EstoqueFisico From Estoque Where Ano=0 And PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1 And nLote=@p2", produto, local, lote)
     End Function
 
+    ''' <summary>Runs acao while a timer, in the look-up list it opens (ETLBrowse), picks the row of the code
+    ''' with Enter or, with no code, presses Esc on the list; returns the messages shown.</summary>
+    Private Shared Function NaLista(codigo As String, acao As Action) As List(Of String)
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim b = Application.OpenForms.OfType(Of ETL.ETLBrowse).FirstOrDefault(Function(x) x.Visible)
+                                   If b Is Nothing Then Return
+                                   t.Stop()
+                                   Dim lista As DataGridView = b.Controls("fgBrowse")
+                                   If codigo IsNot Nothing Then lista.CurrentCell = lista.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Codigo").FormattedValue.ToString = codigo).Cells("Codigo")
+                                   b.BeginInvoke(Sub() Tecla(lista, If(codigo Is Nothing, Keys.Escape, Keys.Enter)))
+                               End Sub
+            t.Start()
+            Return Mensagens(acao)
+        End Using
+    End Function
+
     <Fact>
     Sub LocalIncluiRecusaVazioEDuplicadoENaoExcluiComSaldo()
         Assert.True(Login("admin", "admin"))
@@ -221,6 +238,32 @@ Public Class EstoqueTests
             End Using
             Assert.Equal(2D, Saldo(p(0).Nr, l(0)))
             Assert.Null(Consulta("Select ProdutoNr From MVEstoqueItem Where ProdutoNr=@p0", p(1).Nr))
+        Finally
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub MovimentoEscolheOsProdutosPelaLupaDaCelula()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Using f = Abre(Of AGE.MVEstoque)()
+                Movimento(f, "Entrada Manual", l(0), Now)
+                Dim g As MeGrid.Grid = f.Controls.Find("dgDados", True).First, lupa = f.Controls("Browse")
+                For i = 0 To 1
+                    g.CurrentCell = g("Codigo", i)
+                    If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+                    Assert.True(lupa.Visible)
+                    ' The icon on the cell clicked (its caption), the product picked in its list.
+                    Assert.Empty(NaLista(p(i).Codigo, Sub() Chama(lupa.Controls("BoxLabel"), "OnClick", EventArgs.Empty)))
+                    Assert.Equal("Produto " & p(i).Codigo, g("Produto", i).FormattedValue)
+                    Celula(f, i, "Qtde", (i + 2).ToString)
+                Next
+                Assert.Empty(Mensagens(Sub() Assert.True(Chama(f, "UPDateForm", True))))
+            End Using
+            Assert.Equal(2D, Saldo(p(0).Nr, l(0)))
+            Assert.Equal(3D, Saldo(p(1).Nr, l(0)))
         Finally
             Limpa(p, l)
         End Try

@@ -154,25 +154,33 @@ namespace MeGrid
                     return true;
                 }
             }
-            else if (keyData == Global.KeyBrowse && EditingControl != null && EditingControl.ContainsFocus && showbrowse)
+            else if (keyData == Global.KeyBrowse && EditingControl != null && EditingControl.ContainsFocus && showbrowse && CellBrowse())
             {
-               
-                try 
-                {
-                    var methodCallBrowse = FindForm().GetType().GetMethod("ShowCellBrowse", BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
-                    var x = (Func<DataGridViewTextBoxEditingControl, Boolean>)Delegate.CreateDelegate(typeof(Func<DataGridViewTextBoxEditingControl, Boolean>), FindForm(), methodCallBrowse);
-
-                    var retB = x((DataGridViewTextBoxEditingControl)EditingControl);
-                    
-                    return true;
-                }
-                catch (Exception E)
-                {
-                    MessageBox.Show(E.Message);
-                }
+                return true;
             }
 
             return base.ProcessCmdKey(ref msg, keyData);
+        }
+
+        /// <summary>
+        /// Runs the form's ShowCellBrowse with the cell's editor, for the browse key and the look-up
+        /// icon's click alike; false when it could not be run (the error is shown).
+        /// </summary>
+        bool CellBrowse()
+        {
+            try
+            {
+                var methodCallBrowse = FindForm().GetType().GetMethod("ShowCellBrowse", BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
+                var x = (Func<DataGridViewTextBoxEditingControl, Boolean>)Delegate.CreateDelegate(typeof(Func<DataGridViewTextBoxEditingControl, Boolean>), FindForm(), methodCallBrowse);
+
+                var retB = x((DataGridViewTextBoxEditingControl)EditingControl);
+                return true;
+            }
+            catch (Exception E)
+            {
+                MessageBox.Show(E.Message);
+                return false;
+            }
         }
 
         /// <summary>
@@ -654,12 +662,18 @@ namespace MeGrid
             {
                 btn = (Galdenix.Button)FindForm().Controls["Browse"];
                 hwnbrowse = btn.Handle;
+                // A click on the icon (its box or its caption) runs the look-up of the grid it stands on
+                // as the browse key does, with the cell's editor: the button's own OnClick would hand
+                // the method the button, which no ShowCellBrowse takes.
+                foreach (Control c in new Control[] { btn, btn.Controls["BoxLabel"] })
+                {
+                    c.Click += (s, e) => { if (showbrowse && EditingControl != null && OForm.XETag.Attribute(btn, "parent") == Name) CellBrowse(); };
+                }
             }
             else
             {
                 btn = (Galdenix.Button)FromHandle(hwnbrowse);
             }
-            btn.OnClick = xetag.Attribute("onclick").Value;
             btn.TipLabel = xetag.Attribute("tiplabel").Value;
             btn.BoxColor = back;
             btn.BackColor = back;
