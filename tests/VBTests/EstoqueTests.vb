@@ -270,6 +270,34 @@ Public Class EstoqueTests
     End Sub
 
     <Fact>
+    Sub MovimentoEscNaListaDeProdutosNadaDizEF5Grava()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Produtos(), l = Locais()
+        Try
+            Using f = Abre(Of AGE.MVEstoque)()
+                Movimento(f, "Entrada Manual", l(0), Now)
+                Celula(f, 0, "Codigo", p(0).Codigo) : Celula(f, 0, "Qtde", "2")
+                Dim g As MeGrid.Grid = f.Controls.Find("dgDados", True).First
+                g.CurrentCell = g("Codigo", 1)
+                If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+                g.EditingControl.Focus()
+                ' Down opens the products' list on the empty cell; Esc closes it.
+                Assert.Empty(NaLista(Nothing, Sub() Tecla(g.EditingControl, Keys.Down)))
+                Assert.Equal("", g("Codigo", 1).FormattedValue)
+                ' The list closed, the window manager gives the screen back its focus: its active control.
+                f.ActiveControl.Focus()
+                Dim foco = Focado(f)
+                Assert.NotNull(foco)
+                Assert.Empty(Mensagens(Sub() Tecla(foco, Keys.F5)))
+                Assert.Equal("", f.Controls("PVendaNr").Text)
+            End Using
+            Assert.Equal(2D, Saldo(p(0).Nr, l(0)))
+        Finally
+            Limpa(p, l)
+        End Try
+    End Sub
+
+    <Fact>
     Sub TransferenciaMovePartesComLoteERecusaDestinoIgualEExcesso()
         Assert.True(Login("admin", "admin"))
         Dim p = Produtos(), l = Locais()

@@ -347,6 +347,35 @@ Public Class LogisticaTests
     End Sub
 
     <Fact>
+    Sub ContratoEscNaListaDoCodigoVoltaACelula()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("CT")
+        Produto(p & "A", 10D)
+        Dim cl = Cliente(p & " Cliente")
+        Dim uso = Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Uso")
+        Try
+            Using f = AbreContrato(cl, uso)
+                Dim g As DataGridView = f.Controls("FGrade"), lista As DataGridView = f.Controls("fgBrowse")
+                ' The screen has its binding context before the list is filled, as under the program's start.
+                Assert.NotNull(f.BindingContext)
+                Assert.True(Celula(f, "FGrade", 2, "Codigo", p & "A"))
+                g.CurrentCell = g("Codigo", 2)
+                If Not g.IsCurrentCellInEditMode Then g.BeginEdit(True)
+                g.EditingControl.Focus()
+                ' F10 opens the products' list under the cell; Esc closes it and the cell is edited again.
+                Tecla(g.EditingControl, Keys.F10)
+                Assert.True(lista.Visible)
+                Tecla(lista, Keys.Escape)
+                Assert.Equal(p & "A", g("Codigo", 2).FormattedValue)
+                Assert.Same(g.EditingControl, Focado(f))
+                Assert.Equal(p & "A", g.EditingControl.Text)
+            End Using
+        Finally
+            LimpaCadastros(p)
+        End Try
+    End Sub
+
+    <Fact>
     Sub PlanoDeEntregaPlanejaDoisDiasELimpa()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("PL")

@@ -1065,6 +1065,8 @@ Public Class FormControls
                         ctrlTextBox.Focus()
                     Case TypeOf Chamador.Parent.Controls(ChamadorEle.@datafield) Is DataGridView
                         Dim ctrlDGV As DataGridView = DirectCast(Chamador.Parent.Controls(ChamadorEle.@datafield), DataGridView)
+                        ' Mono ends the cell's edit when the list takes the focus: the cell is edited again.
+                        If ctrlDGV.EditingControl Is Nothing Then ctrlDGV.BeginEdit(True)
                         ResetTextValue(DirectCast(ctrlDGV.EditingControl, TextBox), CStr(ctrlDGV.CurrentCell.FormattedValue))
                         ctrlDGV.EditingControl.Focus()
                     Case Else

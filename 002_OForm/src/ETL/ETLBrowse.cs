@@ -122,7 +122,8 @@ namespace ETL
                 OGrid.Funcs.DGRowControls(row, fr.Controls);
             }
             SetChoice(m == null || !(m.Invoke(fr, two ? new object[] { caller, row } : new object[] { caller }) is false));
-            Close();
+            // A row was picked (Esc closes the list with Cancel).
+            DialogResult = DialogResult.OK;
         }
 
         /// <summary>

@@ -1053,7 +1053,8 @@ namespace OGrid
 			else
 			{
 				sq.CancelEdit();
-				if (xcol.Attribute("msg") != null && xcol.Attribute("msg").Value != "")
+				// The column's message tells of a picked row the form refused; Esc picked none.
+				if (bw.DialogResult == DialogResult.OK && xcol.Attribute("msg") != null && xcol.Attribute("msg").Value != "")
 				{
 					MessageBox.Show(xcol.Attribute("msg").Value, sq.FindForm().Text, MessageBoxButtons.OK, MessageBoxIcon.None);
 					xcol.Attribute("msg").Value = "";
