@@ -40,6 +40,7 @@ namespace MeGrid
         {
             OGrid.Funcs.DGInit(this);
             KeepSelectionOf(this);
+            KeepFocusOf(this);
         }
         /// <summary>
         /// Mono's grid, bound to a list, answers its own move of the current row (a click, an arrow
@@ -61,6 +62,19 @@ namespace MeGrid
                     foreach (DataGridViewRow r in before.Where(x => x.DataGridView == grid)) r.Selected = true;
                 }
                 before = null;
+            };
+        }
+        /// <summary>
+        /// The focus stays on the grid when the cell's editor that had it goes, as .NET keeps it: Mono's
+        /// CancelEdit (Esc in a cell, a scroll, a refused value) disposes the focused editor and leaves
+        /// the focus on no control, so keys (F5, F3) reached nothing. Every Grid does it; a plain
+        /// DataGridView is given it by this.
+        /// </summary>
+        public static void KeepFocusOf(DataGridView grid)
+        {
+            grid.ControlRemoved += (s, e) =>
+            {
+                if (e.Control == grid.EditingControl && e.Control.ContainsFocus) grid.Focus();
             };
         }
         protected override bool ShowFocusCues => false;
@@ -140,25 +154,33 @@ namespace MeGrid
                     return true;
                 }
             }
-            else if (keyData == Global.KeyBrowse && EditingControl != null && EditingControl.ContainsFocus && showbrowse)
+            else if (keyData == Global.KeyBrowse && EditingControl != null && EditingControl.ContainsFocus && showbrowse && CellBrowse())
             {
-               
-                try 
-                {
-                    var methodCallBrowse = FindForm().GetType().GetMethod("ShowCellBrowse", BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
-                    var x = (Func<DataGridViewTextBoxEditingControl, Boolean>)Delegate.CreateDelegate(typeof(Func<DataGridViewTextBoxEditingControl, Boolean>), FindForm(), methodCallBrowse);
-
-                    var retB = x((DataGridViewTextBoxEditingControl)EditingControl);
-                    
-                    return true;
-                }
-                catch (Exception E)
-                {
-                    MessageBox.Show(E.Message);
-                }
+                return true;
             }
 
             return base.ProcessCmdKey(ref msg, keyData);
+        }
+
+        /// <summary>
+        /// Runs the form's ShowCellBrowse with the cell's editor, for the browse key and the look-up
+        /// icon's click alike; false when it could not be run (the error is shown).
+        /// </summary>
+        bool CellBrowse()
+        {
+            try
+            {
+                var methodCallBrowse = FindForm().GetType().GetMethod("ShowCellBrowse", BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
+                var x = (Func<DataGridViewTextBoxEditingControl, Boolean>)Delegate.CreateDelegate(typeof(Func<DataGridViewTextBoxEditingControl, Boolean>), FindForm(), methodCallBrowse);
+
+                var retB = x((DataGridViewTextBoxEditingControl)EditingControl);
+                return true;
+            }
+            catch (Exception E)
+            {
+                MessageBox.Show(E.Message);
+                return false;
+            }
         }
 
         /// <summary>
@@ -640,12 +662,18 @@ namespace MeGrid
             {
                 btn = (Galdenix.Button)FindForm().Controls["Browse"];
                 hwnbrowse = btn.Handle;
+                // A click on the icon (its box or its caption) runs the look-up of the grid it stands on
+                // as the browse key does, with the cell's editor: the button's own OnClick would hand
+                // the method the button, which no ShowCellBrowse takes.
+                foreach (Control c in new Control[] { btn, btn.Controls["BoxLabel"] })
+                {
+                    c.Click += (s, e) => { if (showbrowse && EditingControl != null && OForm.XETag.Attribute(btn, "parent") == Name) CellBrowse(); };
+                }
             }
             else
             {
                 btn = (Galdenix.Button)FromHandle(hwnbrowse);
             }
-            btn.OnClick = xetag.Attribute("onclick").Value;
             btn.TipLabel = xetag.Attribute("tiplabel").Value;
             btn.BoxColor = back;
             btn.BackColor = back;
@@ -680,13 +708,8 @@ namespace MeGrid
             // mode it also moves to the next visible, non-read-only column.
             if (IsCurrentCellInEditMode)
             {
-                // The focus stays on the grid when the editor had it, as .NET's EndEdit keeps it: Mono's
-                // CancelEdit disposes the focused editor and leaves the focus nowhere, so keys (F5, F3)
-                // reach no control.
-                bool editorFocused = EditingControl != null && EditingControl.ContainsFocus;
                 CancelEdit();
                 EndEdit();
-                if (editorFocused) Focus();
                 if (EditMode == DataGridViewEditMode.EditOnEnter & hwnbrowse != IntPtr.Zero)
                 {
                     FromHandle(hwnbrowse).Visible = false;
