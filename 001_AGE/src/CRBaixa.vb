@@ -202,8 +202,8 @@ Public Class CRBaixa
                     Me.Controls("Historico").Text = drCom!Historico
                 End If
 
-                ' With more than one title, controls from tab index 2 up to just before FormaPagto
-                ' tagged notify "9" are locked.
+                ' With more than one title, controls from tab index 2 up to just before FormaPagto are
+                ' locked, but those tagged notify "9" (the receipt date, fee and compensated).
                 If drCom!Titulos > 1 Then
                     clsCtrls.EnabledControls(clsForm.SelectControls(Controls, 2, Me.Controls("FormaPagto").TabIndex - 1, "notify", "9"), False)
                 End If

@@ -885,6 +885,7 @@ Public Class FinanceiroTests
     Private Shared Function Tecla(campo As String, valor As String) As Action(Of Form)
         Return Sub(d As Form)
                    Dim x = d.Controls(campo)
+                   If Not x.Enabled Then Return ' a disabled field takes no typing
                    x.Focus()
                    x.Text = valor
                    d.SelectNextControl(x, True, True, False, True)
@@ -1201,6 +1202,40 @@ Public Class FinanceiroTests
             Assert.Equal(0.53D, CDec(Titulo(nr, 1, "vJuroDia")))
             Assert.Equal(204.53D, CDec(Titulo(nr, 1, "ValorRecebido")))
             Assert.Equal(204.53D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+        Finally
+            Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", semente)
+            Remove(c)
+        End Try
+    End Sub
+
+    ''' <summary>Cobranca settles two late titles together (clicked and Shift+Down) with a fee of 2,50, received
+    ''' yesterday: each title gets the date, its fine (4,00), its interest (8 and 18 days) and its amount due
+    ''' (CalcNMultas' A receber), and leaves the titles to receive; one movement of the amount received and
+    ''' the fee's movement are posted.</summary>
+    <Fact>
+    Sub CobrancaBaixaDoisTitulosAtrasadosJuntosComTarifa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "juntos-" & c.Marca), semente = Consulta("Select Personalizacao From Personal Where PersonalNr=4000")
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Update RCTitulos Set Emissao=@p1, Vencimento=DateAdd(day, -10*Parcela, @p2) Where ReceberNr=@p0", nr, Today.AddDays(-40), Today)
+            Using f As New AGE.Cobranca
+                Dim g = CobrancaAReceber(f, c)
+                Dim rc = g.GetCellDisplayRectangle(MeGrid.Grid.VisibleColumnsOf(g).First.Index, 0, False)
+                Dim m As New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0)
+                Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m)
+                Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Shift Or Keys.Down))
+                Assert.Equal({"Confirma a baixa?", "Nenhum resultado encontrado!."}, NaBaixaCobranca(f, DialogResult.Yes, Tecla("RecebidoEm", Today.AddDays(-1).ToString("dd/MM/yyyy")), Tecla("Tarifa", "2,50"), Baixa))
+                Assert.Equal(0, g.Rows.Count)
+            End Using
+            For Each t In {(1, 0.53D), (2, 1.2D)}
+                Assert.Equal(Today.AddDays(-1), CDate(Titulo(nr, t.Item1, "RecebidoEm")))
+                Assert.Equal({4D, t.Item2, 204D}, {CDec(Titulo(nr, t.Item1, "vMulta")), CDec(Titulo(nr, t.Item1, "vJuroDia")), CDec(Titulo(nr, t.Item1, "ValorRecebido"))})
+            Next
+            Assert.Equal(Titulo(nr, 1, "OPBancariaNr"), Titulo(nr, 2, "OPBancariaNr"))
+            Assert.Equal(409.73D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+            Assert.Equal(-2.5D, CDec(Consulta("Select Valor From BancoMV Where BancoContaNr=@p0 And OperacaoTP=3", c.Conta)))
         Finally
             Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", semente)
             Remove(c)
