@@ -115,7 +115,9 @@ Partial Public Class Pagar
 
         With FGrade
             Call .Rows.Clear()
-            .RowTemplate.ReadOnly = True
+            ' CellEnter locks or unlocks each cell through LiberaCelula. Only the totals row starts
+            ' read-only (InitGradeRows): Mono keeps every cell of a read-only row read-only whatever the
+            ' cell says, so no installment could be typed or picked.
 
             With New AGEGrid.DGV
                 bofunc = .XmlDGV(FGrade, "GRCPComercial", 1, DataGridViewColumnSortMode.NotSortable, 0)
@@ -140,6 +142,7 @@ Partial Public Class Pagar
 
             ' Row 0 holds the column totals and stays in view while scrolling.
             .Rows(0).Frozen = True
+            .Rows(0).ReadOnly = True
             .Columns("Parcela").Frozen = True
             Call .ClearSelection()
             .Rows(0).Selected = True

@@ -325,6 +325,24 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Enters in Pagar a payable of 1000 of c's supplier issued 10 days ago (plan 30/60); returns its number.</summary>
+    Private Function NovoPagar(f As Form, c As Cadastro) As Integer
+        Digita(f, "PVendaNr", "1")
+        Digita(f, "ColaboradorNr", c.Colaborador)
+        Digita(f, "ComprovanteTP", "2")
+        Digita(f, "ComprovanteSerie", "T")
+        Digita(f, "ComprovanteNr", c.Marca)
+        Digita(f, "ComprovanteDT", Today.AddDays(-10).ToString("dd/MM/yyyy"))
+        Digita(f, "ComprovanteVl", "1000,00")
+        Digita(f, "Referencia", "Compra " & c.Marca)
+        Digita(f, "Plano", c.Plano)
+        Digita(f, "CDCNr", c.CDC)
+        Digita(f, "FormaPagtoNr", c.Forma)
+        Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
+        Mensagens(Sub() Chama(f, "UPDateForm"))
+        Return CInt(Consulta("Select PagarNr From Pagar Where ComprovanteNr=@p0", c.Marca))
+    End Function
+
     ''' <summary>Pagar abates 120 off an open installment in the abatement panel: the installment keeps 380 and
     ''' a sub-installment 1.01 of title Abatimento, outside the total, holds the 120.</summary>
     <Fact>
@@ -334,21 +352,7 @@ Public Class FinanceiroTests
         Try
             Using f As New AGE.Pagar
                 Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Digita(f, "ComprovanteTP", "2")
-                Digita(f, "ComprovanteSerie", "T")
-                Digita(f, "ComprovanteNr", c.Marca)
-                Digita(f, "ComprovanteDT", Today.AddDays(-10).ToString("dd/MM/yyyy"))
-                Digita(f, "ComprovanteVl", "1000,00")
-                Digita(f, "Referencia", "Compra " & c.Marca)
-                Digita(f, "Plano", c.Plano)
-                Digita(f, "CDCNr", c.CDC)
-                Digita(f, "FormaPagtoNr", c.Forma)
-                Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
-                Mensagens(Sub() Chama(f, "UPDateForm"))
-                Dim nr = CInt(Consulta("Select PagarNr From Pagar Where ComprovanteNr=@p0", c.Marca))
-
+                Dim nr = NovoPagar(f, c)
                 Digita(f, "PagarNr", nr)
                 Dim g = CType(f.Controls("FGrade"), DataGridView)
                 g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Index > 0 AndAlso Val(r.Cells("Parcela").FormattedValue) = 1).Cells("Parcela")
@@ -1260,21 +1264,57 @@ Public Class FinanceiroTests
                 Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(10))
                 Seleciona(f, nr, 2)
                 Chama(f, "cmdCobranca_Click", f.Controls("cmdCobranca"), EventArgs.Empty)
-                Dim g = CType(f.Controls("FGrade"), DataGridView), lista = CType(f.Controls("fgBrowse"), DataGridView)
-                Dim escolhe = Sub(coluna As String, valor As String)
-                                  Dim rc = g.GetCellDisplayRectangle(g.Columns(coluna).Index, g.CurrentRow.Index, False)
-                                  Dim m As New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0)
-                                  Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m) : Chama(g, "OnMouseClick", m)
-                                  Assert.True(f.Controls("VisualFind").Visible)
-                                  Chama(f, "VisualFind_Click", f.Controls("VisualFind"), EventArgs.Empty)
-                                  lista.CurrentCell = lista.Rows.Cast(Of DataGridViewRow).First(Function(x) x.Cells(0).FormattedValue.ToString = valor).Cells(0)
-                                  Chama(f, "fgBrowse_DoubleClick", lista, EventArgs.Empty)
-                              End Sub
-                escolhe("BancoNr", "1")
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                PelaLupa(f, "BancoNr", "1")
                 Assert.Equal("", g.CurrentRow.Cells("ContaBancaria").FormattedValue)
-                escolhe("ContaBancaria", c.Marca.Substring(0, 6))
+                PelaLupa(f, "ContaBancaria", c.Marca.Substring(0, 6))
                 Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
                 Assert.Equal(outra, CInt(Titulo(nr, 2, "BancoContaNr")))
+            End Using
+        Finally
+            Remove(c)
+            Consulta("Delete From BancoConta Where BancoContaNr=@p0", outra)
+        End Try
+    End Sub
+
+    ''' <summary>Clicks the grid's cell of coluna in the current row, its look-up icon (VisualFind), and
+    ''' double-clicks (as the window gets it: down, up, double click, up) the row of the list whose first cell shows valor.</summary>
+    Private Sub PelaLupa(f As Form, coluna As String, valor As String)
+        Dim g = CType(f.Controls("FGrade"), DataGridView), lista = CType(f.Controls("fgBrowse"), DataGridView)
+        Dim rc = g.GetCellDisplayRectangle(g.Columns(coluna).Index, g.CurrentRow.Index, False)
+        Dim m As New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0)
+        Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m) : Chama(g, "OnMouseClick", m)
+        Assert.True(f.Controls("VisualFind").Visible)
+        Chama(f, "VisualFind_Click", f.Controls("VisualFind"), EventArgs.Empty)
+        Dim celula = lista.GetCellDisplayRectangle(0, lista.Rows.Cast(Of DataGridViewRow).First(Function(x) x.Cells(0).FormattedValue.ToString = valor).Index, False)
+        Dim ponto = New IntPtr((celula.Top + celula.Height \ 2) << 16 Or (celula.Left + celula.Width \ 2))
+        For Each msg In {&H201, &H202, &H203, &H202}
+            Chama(lista, "WndProc", Message.Create(lista.Handle, msg, New IntPtr(If(msg = &H202, 0, 1)), ponto))
+        Next
+    End Sub
+
+    ''' <summary>Pagar's installment takes another bank and account through the look-up icon of its Banco and
+    ''' Conta cells (view Pagadoria): the bank picked clears the account, the account picked is the one saved.</summary>
+    <Fact>
+    Sub PagarEscolheBancoDaParcelaPelaLupa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Consulta("If Not Exists(Select 1 From Banco Where BancoNr=1) Insert Into Banco (BancoNr, Banco) Values (1, 'Banco do Brasil')")
+        Dim outra = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Saldo, Vinculado, Emitidos, Credito, Tipo) Values (1, 1, '0001', @p0, '1', 0, 0, 0, 0, 'Corrente'); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
+        Try
+            Using f As New AGE.Pagar
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Assert.NotNull(f.BindingContext) ' as in ReceberEscolheBancoDaParcelaPelaLupa
+                Dim nr = NovoPagar(f, c)
+                Assert.Empty(Digita(f, "PagarNr", nr))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Index > 0 AndAlso Val(r.Cells("Parcela").FormattedValue) = 2).Cells("Parcela")
+                Chama(f, "cmdPagadoria_Click", f.Controls("cmdPagadoria"), EventArgs.Empty)
+                PelaLupa(f, "BancoNr", "1")
+                Assert.Equal("", g.CurrentRow.Cells("ContaBancaria").FormattedValue)
+                PelaLupa(f, "ContaBancaria", c.Marca.Substring(0, 6))
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(outra, CInt(Parcela(nr, 2, "BancoContaNr")))
             End Using
         Finally
             Remove(c)

@@ -1142,7 +1142,8 @@ Public Class DGV
             End If
             .Location = New Point(sender.Left + cellRect.X + Elem.@brwleft, Top)
             .Size = New Size(dx, tam)
-            .Visible = True
+            ' The list is read-only: Mono begins an edit on a click on the current cell whatever its EditMode.
+            .Visible = True : .ReadOnly = True
             .Columns.Item(cx).Width = CV + (VSB.Width * -VSB.Visible) - 3
 
             EleBrw.@browse = Elem.@vbtype
