@@ -325,6 +325,24 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Enters in Pagar a payable of 1000 of c's supplier issued 10 days ago (plan 30/60); returns its number.</summary>
+    Private Function NovoPagar(f As Form, c As Cadastro) As Integer
+        Digita(f, "PVendaNr", "1")
+        Digita(f, "ColaboradorNr", c.Colaborador)
+        Digita(f, "ComprovanteTP", "2")
+        Digita(f, "ComprovanteSerie", "T")
+        Digita(f, "ComprovanteNr", c.Marca)
+        Digita(f, "ComprovanteDT", Today.AddDays(-10).ToString("dd/MM/yyyy"))
+        Digita(f, "ComprovanteVl", "1000,00")
+        Digita(f, "Referencia", "Compra " & c.Marca)
+        Digita(f, "Plano", c.Plano)
+        Digita(f, "CDCNr", c.CDC)
+        Digita(f, "FormaPagtoNr", c.Forma)
+        Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
+        Mensagens(Sub() Chama(f, "UPDateForm"))
+        Return CInt(Consulta("Select PagarNr From Pagar Where ComprovanteNr=@p0", c.Marca))
+    End Function
+
     ''' <summary>Pagar abates 120 off an open installment in the abatement panel: the installment keeps 380 and
     ''' a sub-installment 1.01 of title Abatimento, outside the total, holds the 120.</summary>
     <Fact>
@@ -334,21 +352,7 @@ Public Class FinanceiroTests
         Try
             Using f As New AGE.Pagar
                 Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Digita(f, "PVendaNr", "1")
-                Digita(f, "ColaboradorNr", c.Colaborador)
-                Digita(f, "ComprovanteTP", "2")
-                Digita(f, "ComprovanteSerie", "T")
-                Digita(f, "ComprovanteNr", c.Marca)
-                Digita(f, "ComprovanteDT", Today.AddDays(-10).ToString("dd/MM/yyyy"))
-                Digita(f, "ComprovanteVl", "1000,00")
-                Digita(f, "Referencia", "Compra " & c.Marca)
-                Digita(f, "Plano", c.Plano)
-                Digita(f, "CDCNr", c.CDC)
-                Digita(f, "FormaPagtoNr", c.Forma)
-                Chama(f, "cmdGerar_Click", f.Controls("cmdGerar"), EventArgs.Empty)
-                Mensagens(Sub() Chama(f, "UPDateForm"))
-                Dim nr = CInt(Consulta("Select PagarNr From Pagar Where ComprovanteNr=@p0", c.Marca))
-
+                Dim nr = NovoPagar(f, c)
                 Digita(f, "PagarNr", nr)
                 Dim g = CType(f.Controls("FGrade"), DataGridView)
                 g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Index > 0 AndAlso Val(r.Cells("Parcela").FormattedValue) = 1).Cells("Parcela")
@@ -885,6 +889,7 @@ Public Class FinanceiroTests
     Private Shared Function Tecla(campo As String, valor As String) As Action(Of Form)
         Return Sub(d As Form)
                    Dim x = d.Controls(campo)
+                   If Not x.Enabled Then Return ' a disabled field takes no typing
                    x.Focus()
                    x.Text = valor
                    d.SelectNextControl(x, True, True, False, True)
@@ -1207,6 +1212,40 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Cobranca settles two late titles together (clicked and Shift+Down) with a fee of 2,50, received
+    ''' yesterday: each title gets the date, its fine (4,00), its interest (8 and 18 days) and its amount due
+    ''' (CalcNMultas' A receber), and leaves the titles to receive; one movement of the amount received and
+    ''' the fee's movement are posted.</summary>
+    <Fact>
+    Sub CobrancaBaixaDoisTitulosAtrasadosJuntosComTarifa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim pasta = IO.Path.Combine(IO.Path.GetTempPath(), "juntos-" & c.Marca), semente = Consulta("Select Personalizacao From Personal Where PersonalNr=4000")
+        Try
+            Dim nr = Cobravel(c, pasta)
+            Consulta("Update RCTitulos Set Emissao=@p1, Vencimento=DateAdd(day, -10*Parcela, @p2) Where ReceberNr=@p0", nr, Today.AddDays(-40), Today)
+            Using f As New AGE.Cobranca
+                Dim g = CobrancaAReceber(f, c)
+                Dim rc = g.GetCellDisplayRectangle(MeGrid.Grid.VisibleColumnsOf(g).First.Index, 0, False)
+                Dim m As New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0)
+                Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m)
+                Chama(g, "OnKeyDown", New KeyEventArgs(Keys.Shift Or Keys.Down))
+                Assert.Equal({"Confirma a baixa?", "Nenhum resultado encontrado!."}, NaBaixaCobranca(f, DialogResult.Yes, Tecla("RecebidoEm", Today.AddDays(-1).ToString("dd/MM/yyyy")), Tecla("Tarifa", "2,50"), Baixa))
+                Assert.Equal(0, g.Rows.Count)
+            End Using
+            For Each t In {(1, 0.53D), (2, 1.2D)}
+                Assert.Equal(Today.AddDays(-1), CDate(Titulo(nr, t.Item1, "RecebidoEm")))
+                Assert.Equal({4D, t.Item2, 204D}, {CDec(Titulo(nr, t.Item1, "vMulta")), CDec(Titulo(nr, t.Item1, "vJuroDia")), CDec(Titulo(nr, t.Item1, "ValorRecebido"))})
+            Next
+            Assert.Equal(Titulo(nr, 1, "OPBancariaNr"), Titulo(nr, 2, "OPBancariaNr"))
+            Assert.Equal(409.73D, CDec(Consulta("Select Valor From BancoMV Where OPBancariaNr=@p0", Titulo(nr, 1, "OPBancariaNr"))))
+            Assert.Equal(-2.5D, CDec(Consulta("Select Valor From BancoMV Where BancoContaNr=@p0 And OperacaoTP=3", c.Conta)))
+        Finally
+            Consulta("Update Personal Set Personalizacao=@p0 Where PersonalNr=4000", semente)
+            Remove(c)
+        End Try
+    End Sub
+
     ''' <summary>Receber's installment takes another bank and account through the look-up icon of its
     ''' Banco and Conta cells (VisualFind, view Cobrança): the bank picked clears the account, the account
     ''' picked is the one saved.</summary>
@@ -1225,21 +1264,57 @@ Public Class FinanceiroTests
                 Dim nr = NovoReceber(f, c, c.Marca, Today.AddDays(-10), Today.AddDays(10))
                 Seleciona(f, nr, 2)
                 Chama(f, "cmdCobranca_Click", f.Controls("cmdCobranca"), EventArgs.Empty)
-                Dim g = CType(f.Controls("FGrade"), DataGridView), lista = CType(f.Controls("fgBrowse"), DataGridView)
-                Dim escolhe = Sub(coluna As String, valor As String)
-                                  Dim rc = g.GetCellDisplayRectangle(g.Columns(coluna).Index, g.CurrentRow.Index, False)
-                                  Dim m As New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0)
-                                  Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m) : Chama(g, "OnMouseClick", m)
-                                  Assert.True(f.Controls("VisualFind").Visible)
-                                  Chama(f, "VisualFind_Click", f.Controls("VisualFind"), EventArgs.Empty)
-                                  lista.CurrentCell = lista.Rows.Cast(Of DataGridViewRow).First(Function(x) x.Cells(0).FormattedValue.ToString = valor).Cells(0)
-                                  Chama(f, "fgBrowse_DoubleClick", lista, EventArgs.Empty)
-                              End Sub
-                escolhe("BancoNr", "1")
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                PelaLupa(f, "BancoNr", "1")
                 Assert.Equal("", g.CurrentRow.Cells("ContaBancaria").FormattedValue)
-                escolhe("ContaBancaria", c.Marca.Substring(0, 6))
+                PelaLupa(f, "ContaBancaria", c.Marca.Substring(0, 6))
                 Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
                 Assert.Equal(outra, CInt(Titulo(nr, 2, "BancoContaNr")))
+            End Using
+        Finally
+            Remove(c)
+            Consulta("Delete From BancoConta Where BancoContaNr=@p0", outra)
+        End Try
+    End Sub
+
+    ''' <summary>Clicks the grid's cell of coluna in the current row, its look-up icon (VisualFind), and
+    ''' double-clicks (as the window gets it: down, up, double click, up) the row of the list whose first cell shows valor.</summary>
+    Private Sub PelaLupa(f As Form, coluna As String, valor As String)
+        Dim g = CType(f.Controls("FGrade"), DataGridView), lista = CType(f.Controls("fgBrowse"), DataGridView)
+        Dim rc = g.GetCellDisplayRectangle(g.Columns(coluna).Index, g.CurrentRow.Index, False)
+        Dim m As New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0)
+        Chama(g, "OnMouseDown", m) : Chama(g, "OnMouseUp", m) : Chama(g, "OnMouseClick", m)
+        Assert.True(f.Controls("VisualFind").Visible)
+        Chama(f, "VisualFind_Click", f.Controls("VisualFind"), EventArgs.Empty)
+        Dim celula = lista.GetCellDisplayRectangle(0, lista.Rows.Cast(Of DataGridViewRow).First(Function(x) x.Cells(0).FormattedValue.ToString = valor).Index, False)
+        Dim ponto = New IntPtr((celula.Top + celula.Height \ 2) << 16 Or (celula.Left + celula.Width \ 2))
+        For Each msg In {&H201, &H202, &H203, &H202}
+            Chama(lista, "WndProc", Message.Create(lista.Handle, msg, New IntPtr(If(msg = &H202, 0, 1)), ponto))
+        Next
+    End Sub
+
+    ''' <summary>Pagar's installment takes another bank and account through the look-up icon of its Banco and
+    ''' Conta cells (view Pagadoria): the bank picked clears the account, the account picked is the one saved.</summary>
+    <Fact>
+    Sub PagarEscolheBancoDaParcelaPelaLupa()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Consulta("If Not Exists(Select 1 From Banco Where BancoNr=1) Insert Into Banco (BancoNr, Banco) Values (1, 'Banco do Brasil')")
+        Dim outra = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Saldo, Vinculado, Emitidos, Credito, Tipo) Values (1, 1, '0001', @p0, '1', 0, 0, 0, 0, 'Corrente'); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
+        Try
+            Using f As New AGE.Pagar
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Assert.NotNull(f.BindingContext) ' as in ReceberEscolheBancoDaParcelaPelaLupa
+                Dim nr = NovoPagar(f, c)
+                Assert.Empty(Digita(f, "PagarNr", nr))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Index > 0 AndAlso Val(r.Cells("Parcela").FormattedValue) = 2).Cells("Parcela")
+                Chama(f, "cmdPagadoria_Click", f.Controls("cmdPagadoria"), EventArgs.Empty)
+                PelaLupa(f, "BancoNr", "1")
+                Assert.Equal("", g.CurrentRow.Cells("ContaBancaria").FormattedValue)
+                PelaLupa(f, "ContaBancaria", c.Marca.Substring(0, 6))
+                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
+                Assert.Equal(outra, CInt(Parcela(nr, 2, "BancoContaNr")))
             End Using
         Finally
             Remove(c)
