@@ -1253,8 +1253,7 @@ Public Class FinanceiroTests
     Sub ReceberEscolheBancoDaParcelaPelaLupa()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
-        Consulta("If Not Exists(Select 1 From Banco Where BancoNr=1) Insert Into Banco (BancoNr, Banco) Values (1, 'Banco do Brasil')")
-        Dim outra = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Saldo, Vinculado, Emitidos, Credito, Tipo) Values (1, 1, '0001', @p0, '1', 0, 0, 0, 0, 'Corrente'); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
+        Dim outra = OutraConta(c)
         Try
             Using f As New AGE.Receber
                 Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
@@ -1276,6 +1275,12 @@ Public Class FinanceiroTests
             Consulta("Delete From BancoConta Where BancoContaNr=@p0", outra)
         End Try
     End Sub
+
+    ''' <summary>An account of bank 1 (made when missing) numbered after the register's mark; its BancoContaNr.</summary>
+    Private Function OutraConta(c As Cadastro) As Integer
+        Consulta("If Not Exists(Select 1 From Banco Where BancoNr=1) Insert Into Banco (BancoNr, Banco) Values (1, 'Banco do Brasil')")
+        Return CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Saldo, Vinculado, Emitidos, Credito, Tipo) Values (1, 1, '0001', @p0, '1', 0, 0, 0, 0, 'Corrente'); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
+    End Function
 
     ''' <summary>Clicks the grid's cell of coluna in the current row, its look-up icon (VisualFind), and
     ''' double-clicks (as the window gets it: down, up, double click, up) the row of the list whose first cell shows valor.</summary>
@@ -1299,8 +1304,7 @@ Public Class FinanceiroTests
     Sub PagarEscolheBancoDaParcelaPelaLupa()
         Assert.True(Login("admin", "admin"))
         Dim c = NovoCadastro()
-        Consulta("If Not Exists(Select 1 From Banco Where BancoNr=1) Insert Into Banco (BancoNr, Banco) Values (1, 'Banco do Brasil')")
-        Dim outra = CInt(Consulta("Insert Into BancoConta (BancoNr, PVendaNr, AgenciaNr, ContaBancaria, ContaDV, Saldo, Vinculado, Emitidos, Credito, Tipo) Values (1, 1, '0001', @p0, '1', 0, 0, 0, 0, 'Corrente'); Select SCOPE_IDENTITY()", c.Marca.Substring(0, 6)))
+        Dim outra = OutraConta(c)
         Try
             Using f As New AGE.Pagar
                 Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
