@@ -88,9 +88,9 @@ Partial Public Class Romaneios
             res.reg = 1
         End If
 
-        ' Totals are recomputed only when a row was actually removed.
+        ' Totals and the freight footer are recomputed only when a row was actually removed.
         If res.reg > 0 Then
-            OGrid.Funcs.SumRowsCols(dgHeader, dtPedidos, clsPesquisa.rowtotal - 1)
+            Call CalcFreteCusto()
         End If
     End Sub
 

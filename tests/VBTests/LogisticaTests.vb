@@ -895,7 +895,7 @@ Public Class LogisticaTests
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("RR")
         Dim pv = PedidosCarga(p).Pedidos
-        Consulta("Update PedidoVenda Set VMercadoria=40 Where Serie=1 And PedidoNr=@p0", pv(1))
+        Consulta("Update PedidoVenda Set VMercadoria=40, FreteCusto=2 Where Serie=1 And PedidoNr=@p0; Update PedidoVenda Set FreteCusto=3 Where Serie=1 And PedidoNr=@p1", pv(1), pv(0))
         Dim nr = CargaGravada(pv)
         Try
             Using f = Abre(New AGE.Romaneios)
@@ -908,6 +908,8 @@ Public Class LogisticaTests
                 Assert.Equal("40,00", Ctl(f, "xMercadoria").Text)
                 Assert.Equal(40D, CDec(CType(Ctl(f, "dgHeader"), DataGridView).Rows(0).Cells("VMercadoria").Value))
                 Assert.Equal(DBNull.Value, Consulta("Select Romaneio From PedidoVenda Where Serie=1 And PedidoNr=@p0", pv(0)))
+                ' The footer's freight is the second order's cost alone.
+                Assert.Equal({"2,00", "2,00"}, {Ctl(f, "FreteCustoR").Text, Ctl(f, "FreteTotal").Text})
                 ' The load's rate applies to what is left; the screen closes.
                 Assert.True(Digita(f, "aFreteR", "2"))
                 Assert.Equal("0,80", Ctl(f, "FreteCustoR").Text)
