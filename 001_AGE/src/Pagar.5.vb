@@ -290,6 +290,7 @@ end", szSQL, szWhere)
         ' chosen again for that bank.
         CurCell.Value = Me.fgBrowse.CurrentRow.Cells("BancoNr").Value
         Me.FGrade.Rows(nRow).Cells("ContaBancaria").Value = ""
+        Me.FGrade.Rows(nRow).Cells("BancoContaNr").Value = ""
     End Function
 
     Private Function GetCol(CurCell As DataGridViewCell, Elem As XElement) As Boolean

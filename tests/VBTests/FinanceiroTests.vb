@@ -1326,6 +1326,34 @@ Public Class FinanceiroTests
         End Try
     End Sub
 
+    ''' <summary>Pagar's installment given another bank through the look-up (view Pagadoria) and saved (F5) with
+    ''' the account left empty is saved with no account, and shows none when reopened.</summary>
+    <Fact>
+    Sub PagarTrocaBancoDaParcelaSemConta()
+        Assert.True(Login("admin", "admin"))
+        Dim c = NovoCadastro()
+        Dim outra = OutraConta(c)
+        Try
+            Using f As New AGE.Pagar
+                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                Assert.NotNull(f.BindingContext) ' as in ReceberEscolheBancoDaParcelaPelaLupa
+                Dim nr = NovoPagar(f, c)
+                Assert.Empty(Digita(f, "PagarNr", nr))
+                Dim g = CType(f.Controls("FGrade"), DataGridView)
+                g.CurrentCell = g.Rows(1).Cells("Parcela")
+                Chama(f, "cmdPagadoria_Click", f.Controls("cmdPagadoria"), EventArgs.Empty)
+                PelaLupa(f, "BancoNr", "1")
+                Assert.Empty(Mensagens(Sub() Chama(f, "ProcessCmdKey", New Message, Keys.F5)))
+                Assert.Equal(0, CInt(Parcela(nr, 1, "BancoContaNr")))
+                Assert.Empty(Digita(f, "PagarNr", nr))
+                Assert.Equal("", g.Rows(1).Cells("ContaBancaria").FormattedValue)
+            End Using
+        Finally
+            Remove(c)
+            Consulta("Delete From BancoConta Where BancoContaNr=@p0", outra)
+        End Try
+    End Sub
+
     ''' <summary>Cobranca mails boletos and writes the remittance with the boleto folder the seed gives
     ''' (Boletos\, read from the program's folder) and no CNABREM folder yet: it is made, and the remittance
     ''' goes to Boletos\CNABREM\&lt;bank&gt;\&lt;account&gt;\&lt;yyyy-m&gt;, with no folder named after that path.</summary>
