@@ -142,7 +142,6 @@ Partial Public Class Romaneios
     Frame = Controls("Dialog")
     MCRomaneio()
     ColsEdit = Enumerable.Empty(Of DataGridViewColumn)()
-    AgrupaCheckListInString()
     Frame.Controls("PesquisaNr").Text = nPesquisa
     Frame.Controls("InStatus").Text = AGENFe.RomaneioStatus()
     WColResize = 0

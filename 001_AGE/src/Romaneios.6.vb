@@ -199,6 +199,7 @@ Partial Public Class Romaneios
 
     Private Function Pesquisar(sender As Galdenix.Button) As Boolean
         'monta parametros para consulta 
+        AgrupaCheckListInString()
         nPesquisa = NumberQuery(0)
 
         'pesquisa os dados

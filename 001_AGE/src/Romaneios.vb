@@ -234,7 +234,7 @@ Partial Public Class Romaneios
                         n += Val(qnumber.@qnumber)
                         ctrName = ctrName & Ctr.Name & ","
                     End If
-                Case TypeOf Ctr Is Label
+                Case TypeOf Ctr Is System.Windows.Forms.Label
                     If Ctr.Text <> "" Then
                         n += Val(qnumber.@qnumber)
                         ctrName = ctrName & Ctr.Name & ","

@@ -921,6 +921,35 @@ Public Class LogisticaTests
     End Sub
 
     <Fact>
+    Sub RomaneioPesquisaSoOsPedidosDoUsoMarcadoNaLista()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RU")
+        Dim carga = PedidosCarga(p)
+        ' A third order, of another use.
+        Dim pv = carga.Pedidos.Append(Pedido(Cliente(p & " Cliente C"), carga.P1, 2D)).ToArray
+        Consulta("Update PedidoVenda Set UsoNr=@p0 Where Serie=1 And PedidoNr=@p1", Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Brinde"), pv(2))
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "PVendaNr", "1"))
+                Dim usos As CheckedListBox = Ctl(f, "Uso"), g As DataGridView = Ctl(f, "FGrade")
+                ' The user clicks the use in the list, which ticks or unticks it, then searches.
+                Dim achados = Function(nomes As String())
+                                  For Each nome In nomes
+                                      Dim r = usos.GetItemRectangle(usos.FindStringExact(nome)), e As New MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)
+                                      Chama(usos, "OnMouseDown", e) : Chama(usos, "OnMouseUp", e)
+                                  Next
+                                  Assert.Empty(Botao(f, "cmdPesquisar"))
+                                  Return g.Rows.Cast(Of DataGridViewRow).Select(Function(x) CDec(x.Cells("PedidoNr").Value)).ToArray
+                              End Function
+                Assert.Equal({pv(0), pv(1)}, achados({p & " Uso"}))
+                Assert.Equal({pv(2)}, achados({p & " Uso", p & " Brinde"}))
+            End Using
+        Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+
+    <Fact>
     Sub EmbarqueMovimentaOEstoqueQueFaltaAoEmbarque()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("EM")
