@@ -111,6 +111,7 @@ Partial Public Class FATVendas
          Select Case e.KeyCode
             Case Keys.Delete
                Dim rwActive As DataGridViewCell = .CurrentCell
+               Dim ColIdx = rwActive.ColumnIndex
                Dim rwPedido = .Rows(rwActive.RowIndex).DataBoundItem.Row
 
                ' The order's item rows, matched on Serie and PedidoNr, are removed before the
@@ -138,7 +139,7 @@ Partial Public Class FATVendas
 
                   ' After the removal, the current row index points at the next order, and the
                   ' column is kept.
-                  .CurrentCell = .Item(rwActive.ColumnIndex, .CurrentRow.Index)
+                  .CurrentCell = .Item(ColIdx, .CurrentRow.Index)
                   .CurrentCell.Selected = True
                End If
          End Select

@@ -273,7 +273,7 @@ Partial Public Class FATVendas
         Noticia.Clear()
         OForm.ext.LoadMoment(Me, True)
         InitComps()
-        dg.Columns("MSGStatus").Visible = False
+        dg.Columns("MsgStatus").Visible = False
         Me.Controls("Comprovantex").Text = ""
         ' Raises the enter logic directly, as if focus had just arrived on the empty field.
         OForm.Funcs.TextEnter(Me.Controls("Comprovantex"), New EventArgs)

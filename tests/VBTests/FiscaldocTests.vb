@@ -529,6 +529,47 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>FATVendas: Delete (the grid's key handling) on the middle order of three and then on the first removes
+    ''' each; the one left is validated and invoiced.</summary>
+    <Fact>
+    Sub FATVendasDeleteTiraPedidosDoLoteEFaturaORestante()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p = {c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 10D)), c.Pedido(c.ClienteYA, (c.Produtos(0), 2, 10D)), c.Pedido(c.ClienteYA, (c.Produtos(0), 3, 10D))}
+            Using f = AbreFaturamento()
+                For Each nr In p : Assert.Empty(Adiciona(f, nr)) : Next
+                Dim g = CType(f.Controls("dgdados"), DataGridView)
+                For Each r In {1, 0}
+                    g.CurrentCell = g.Rows(r).Cells("Colaborador")
+                    Assert.Empty(Mensagens(Sub() Tecla(g, Keys.Delete)))
+                Next
+                Assert.Equal({p(2)}, g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
+                Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+                Assert.Empty(Mensagens(Sub() Chama(f, "FaturaClick", f.Controls("cmdFaturar"))))
+            End Using
+            Assert.Equal({"-1", "-1", "100"}, p.Select(Function(nr) Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=9 And PedidoNr=@p0", nr).ToString))
+        End Using
+    End Sub
+
+    ''' <summary>FATVendas: Delete on the only order of the batch, and F3 with an order loaded, clear the screen.</summary>
+    <Fact>
+    Sub FATVendasDeleteNoUnicoPedidoEF3LimpamATela()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 10D))
+            For Each k In {Keys.Delete, Keys.F3}
+                Using f = AbreFaturamento()
+                    Assert.Empty(Adiciona(f, p))
+                    Dim g = CType(f.Controls("dgdados"), DataGridView)
+                    g.CurrentCell = g.Rows(0).Cells("Colaborador")
+                    Assert.Empty(Mensagens(Sub() Tecla(g, k)))
+                    Assert.Equal(0, g.Rows.Count)
+                    Assert.Equal("", f.Controls("Comprovantex").Text)
+                End Using
+            Next
+        End Using
+    End Sub
+
     <Fact>
     Sub FATVendasMontaOsGruposDaNFeComICMSSTIPIETotais()
         Assert.True(Login("admin", "admin"))
