@@ -351,7 +351,7 @@ Public Class ReqCompra
     Private Function EscProduto(sender As Control, dgr As DataGridViewRow) As Boolean
         ' Codigo is set to the chosen row's code so that ReadTable looks up that product. If the
         ' lookup fails, the previous code is put back and the function returns False.
-        Dim CurrenCod As String = dgDados.CurrentRow.Cells("Codigo").Value.ToString
+        Dim CurrenCod As String = dgDados.CurrentRow.Cells("Codigo").FormattedValue
         dgDados.CurrentRow.Cells("Codigo").Value = dgr.Cells("Codigo").Value
         Dim strTag As String = sender.Tag.ToString
         sender.Tag = RenameXElement("xGet", "Get", XElement.Parse(strTag)).ToString

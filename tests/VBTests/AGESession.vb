@@ -115,6 +115,28 @@ Friend Module AGESession
         Return vistas
     End Function
 
+    ''' <summary>Runs acao while a timer, in the look-up list it opens (ETLBrowse), picks the row of the code
+    ''' with Enter, or with a double click (as the window gets it: down, up, double click, up) when duplo, or, with
+    ''' no code, presses Esc on the list; returns the messages shown.</summary>
+    Friend Function NaLista(codigo As String, acao As Action, Optional duplo As Boolean = False) As List(Of String)
+        Dim escolheu = False
+        Using t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub()
+                                   Dim b = Application.OpenForms.OfType(Of ETL.ETLBrowse).FirstOrDefault(Function(x) x.Visible)
+                                   If b Is Nothing Then Return
+                                   ' A pick that failed in the screen leaves its list open: it is closed.
+                                   If escolheu Then b.Close() : Return
+                                   escolheu = True
+                                   Dim lista As DataGridView = b.Controls("fgBrowse")
+                                   If codigo IsNot Nothing Then lista.CurrentCell = lista.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Codigo").FormattedValue.ToString = codigo).Cells("Codigo")
+                                   Dim rc = lista.GetCellDisplayRectangle(0, lista.CurrentCell.RowIndex, False), ponto = New IntPtr((rc.Top + 5) << 16 Or (rc.Left + 5))
+                                   b.BeginInvoke(Sub() If duplo Then Array.ForEach({&H201, &H202, &H203, &H202}, Sub(m) Chama(lista, "WndProc", Message.Create(lista.Handle, m, New IntPtr(If(m = &H202, 0, 1)), ponto))) Else Tecla(lista, If(codigo Is Nothing, Keys.Escape, Keys.Enter)))
+                               End Sub
+            t.Start()
+            Return Mensagens(acao)
+        End Using
+    End Function
+
     ''' <summary>Runs acao, an export of a search; the workbooks it wrote (the Excel stand-in writes each new one
     ''' to Temp\ of the program's folder), removed once listed.</summary>
     Friend Function Planilhas(acao As Action) As List(Of String)

@@ -413,6 +413,37 @@ Public Class ComprasTests
         End Using
     End Sub
 
+    ''' <summary>A new requisition's first item picked in the products' list of the column (the cell's icon and a
+    ''' double click when duplo, else the Down key and Enter): the row takes the product, its quantity is typed and
+    ''' F5 saves it.</summary>
+    Private Sub ReqCompraPelaLista(coluna As String, duplo As Boolean)
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.ReqCompra)()
+            Campo(f, "PVendaNr", "1") : Campo(f, "Serie", "1")
+            Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy")) : Campo(f, "PrevisaoEntrega", Date.Today.AddDays(5).ToString("ddMMyyyy"))
+            Dim g As MeGrid.Grid = f.Controls.Find("dgdados", True)(0)
+            g.CurrentCell = g(coluna, 1)
+            g.BeginEdit(False)
+            g.EditingControl.Focus()
+            Assert.Empty(NaLista(c.Codigo(0), Sub() If duplo Then Chama(f.Controls("Browse").Controls("BoxLabel"), "OnClick", EventArgs.Empty) Else Tecla(g.EditingControl, Keys.Down), duplo))
+            Celula(f, 1, "Qtde", "3")
+            Dim nr = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='ReqCompra' And Serie=1")
+            Assert.Equal({"Requisição inserida com o número 1-" & nr}, Mensagens(Sub() Tecla(g, Keys.F5)))
+            Assert.Equal(c.Produtos(0) & " 3.000", Consulta("Select Concat(ProdutoNr, ' ', Qtde) From ReqCItem Where Serie=1 And RCNr=@p0", nr))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub ReqCompraEscolheOProdutoNaListaDoCodigo()
+        ReqCompraPelaLista("Codigo", True)
+    End Sub
+
+    ''' <summary>Código empty, the Produto cell opens for the product's name.</summary>
+    <Fact>
+    Sub ReqCompraEscolheOProdutoNaListaDoProdutoSemCodigo()
+        ReqCompraPelaLista("Produto", False)
+    End Sub
+
     ''' <summary>GestaoCompras searching the view of the given button, as its click runs, with the filters typed.</summary>
     Private Function Pesquisa(f As Form, botao As String, Optional metodo As String = "GetPedidos") As DataGridView
         Assert.Empty(Mensagens(Sub() Chama(f, metodo, f.Controls.Find(botao, True)(0))))

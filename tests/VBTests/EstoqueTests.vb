@@ -80,23 +80,6 @@ Public Class EstoqueTests
         Return Consulta("Select EstoqueFisico From Estoque Where Ano=0 And PVendaNr=1 And ProdutoNr=@p0 And LocalNr=@p1 And nLote=@p2", produto, local, lote)
     End Function
 
-    ''' <summary>Runs acao while a timer, in the look-up list it opens (ETLBrowse), picks the row of the code
-    ''' with Enter or, with no code, presses Esc on the list; returns the messages shown.</summary>
-    Private Shared Function NaLista(codigo As String, acao As Action) As List(Of String)
-        Using t As New Timer With {.Interval = 150}
-            AddHandler t.Tick, Sub()
-                                   Dim b = Application.OpenForms.OfType(Of ETL.ETLBrowse).FirstOrDefault(Function(x) x.Visible)
-                                   If b Is Nothing Then Return
-                                   t.Stop()
-                                   Dim lista As DataGridView = b.Controls("fgBrowse")
-                                   If codigo IsNot Nothing Then lista.CurrentCell = lista.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Codigo").FormattedValue.ToString = codigo).Cells("Codigo")
-                                   b.BeginInvoke(Sub() Tecla(lista, If(codigo Is Nothing, Keys.Escape, Keys.Enter)))
-                               End Sub
-            t.Start()
-            Return Mensagens(acao)
-        End Using
-    End Function
-
     <Fact>
     Sub LocalIncluiRecusaVazioEDuplicadoENaoExcluiComSaldo()
         Assert.True(Login("admin", "admin"))
