@@ -1298,8 +1298,9 @@ Public Class FinanceiroTests
         Next
     End Sub
 
-    ''' <summary>Pagar's installment takes another bank and account through the look-up icon of its Banco and
-    ''' Conta cells (view Pagadoria): the bank picked clears the account, the account picked is the one saved.</summary>
+    ''' <summary>Pagar's installments take another bank through the look-up icon of their Banco cell (view
+    ''' Pagadoria), which clears the account: saved (F5), installment 1, its account left empty, keeps none, and
+    ''' installment 2 the account then picked through its Conta cell.</summary>
     <Fact>
     Sub PagarEscolheBancoDaParcelaPelaLupa()
         Assert.True(Login("admin", "admin"))
@@ -1312,39 +1313,15 @@ Public Class FinanceiroTests
                 Dim nr = NovoPagar(f, c)
                 Assert.Empty(Digita(f, "PagarNr", nr))
                 Dim g = CType(f.Controls("FGrade"), DataGridView)
-                g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Index > 0 AndAlso Val(r.Cells("Parcela").FormattedValue) = 2).Cells("Parcela")
-                Chama(f, "cmdPagadoria_Click", f.Controls("cmdPagadoria"), EventArgs.Empty)
-                PelaLupa(f, "BancoNr", "1")
-                Assert.Equal("", g.CurrentRow.Cells("ContaBancaria").FormattedValue)
+                For Each p In {1, 2}
+                    g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Index > 0 AndAlso Val(r.Cells("Parcela").FormattedValue) = p).Cells("Parcela")
+                    Chama(f, "cmdPagadoria_Click", f.Controls("cmdPagadoria"), EventArgs.Empty)
+                    PelaLupa(f, "BancoNr", "1")
+                    Assert.Equal("", g.CurrentRow.Cells("ContaBancaria").FormattedValue)
+                Next
                 PelaLupa(f, "ContaBancaria", c.Marca.Substring(0, 6))
-                Assert.Empty(Mensagens(Sub() Chama(f, "UPDateForm")))
-                Assert.Equal(outra, CInt(Parcela(nr, 2, "BancoContaNr")))
-            End Using
-        Finally
-            Remove(c)
-            Consulta("Delete From BancoConta Where BancoContaNr=@p0", outra)
-        End Try
-    End Sub
-
-    ''' <summary>Pagar's installment given another bank through the look-up (view Pagadoria) and saved (F5) with
-    ''' the account left empty is saved with no account, and shows none when reopened.</summary>
-    <Fact>
-    Sub PagarTrocaBancoDaParcelaSemConta()
-        Assert.True(Login("admin", "admin"))
-        Dim c = NovoCadastro()
-        Dim outra = OutraConta(c)
-        Try
-            Using f As New AGE.Pagar
-                Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
-                Assert.NotNull(f.BindingContext) ' as in ReceberEscolheBancoDaParcelaPelaLupa
-                Dim nr = NovoPagar(f, c)
-                Assert.Empty(Digita(f, "PagarNr", nr))
-                Dim g = CType(f.Controls("FGrade"), DataGridView)
-                g.CurrentCell = g.Rows(1).Cells("Parcela")
-                Chama(f, "cmdPagadoria_Click", f.Controls("cmdPagadoria"), EventArgs.Empty)
-                PelaLupa(f, "BancoNr", "1")
                 Assert.Empty(Mensagens(Sub() Chama(f, "ProcessCmdKey", New Message, Keys.F5)))
-                Assert.Equal(0, CInt(Parcela(nr, 1, "BancoContaNr")))
+                Assert.Equal({0, outra}, {1, 2}.Select(Function(p) CInt(Parcela(nr, p, "BancoContaNr"))))
                 Assert.Empty(Digita(f, "PagarNr", nr))
                 Assert.Equal("", g.Rows(1).Cells("ContaBancaria").FormattedValue)
             End Using
