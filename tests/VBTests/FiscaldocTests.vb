@@ -152,6 +152,11 @@ Public Class FiscaldocTests
     Private Function AbreFaturamento() As Form
         Dim f As New AGE.FATVendas
         f.Show(MainWindow())
+        Return Inicia(f)
+    End Function
+
+    ''' <summary>Types the NF-e document, the company and today's dates into FATVendas.</summary>
+    Private Function Inicia(f As Form) As Form
         f.Controls("Comprovantex").Text = "Nota"
         Escolhe(Sub() OForm.Funcs.VDActiveControl(f.Controls("Comprovantex")), 0)
         Assert.Empty(Campo(f, "PVendaNr", "1"))
@@ -551,9 +556,10 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
-    ''' <summary>FATVendas: Delete on the only order of the batch, and F3 with an order loaded, clear the screen.</summary>
+    ''' <summary>FATVendas: Delete on the only order of the batch, and F3 with an order loaded, clear the screen; a new
+    ''' batch then starts in the same window (the company is found for the user and the order loads again).</summary>
     <Fact>
-    Sub FATVendasDeleteNoUnicoPedidoEF3LimpamATela()
+    Sub FATVendasDeleteNoUnicoPedidoEF3LimpamATelaParaUmNovoLote()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
             Dim p = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 10D))
@@ -565,6 +571,9 @@ Public Class FiscaldocTests
                     Assert.Empty(Mensagens(Sub() Tecla(g, k)))
                     Assert.Equal(0, g.Rows.Count)
                     Assert.Equal("", f.Controls("Comprovantex").Text)
+                    Inicia(f)
+                    Assert.Empty(Adiciona(f, p))
+                    Assert.Equal(1, g.Rows.Count)
                 End Using
             Next
         End Using
