@@ -349,13 +349,15 @@ Public Class ReqCompra
         Return boGet
     End Function
     Private Function EscProduto(sender As Control, dgr As DataGridViewRow) As Boolean
-        ' Codigo is set to the chosen row's code so that ReadTable looks up that product. If the
-        ' lookup fails, the previous code is put back and the function returns False.
+        ' Codigo is set to the chosen row's code so that ReadTable, given Código's Get (Produto's own
+        ' reads by name), looks up that product. If the lookup fails, the previous code is put back
+        ' and the function returns False.
         Dim CurrenCod As String = dgDados.CurrentRow.Cells("Codigo").FormattedValue
         dgDados.CurrentRow.Cells("Codigo").Value = dgr.Cells("Codigo").Value
         Dim strTag As String = sender.Tag.ToString
-        sender.Tag = RenameXElement("xGet", "Get", XElement.Parse(strTag)).ToString
+        sender.Tag = dgDados.Columns("Codigo").HeaderCell.Tag
         Dim boGet As Boolean = OGrid.Funcs.ReadTable(sender, dgDados)
+        sender.Tag = RenameXElement("xGet", "Get", XElement.Parse(strTag)).ToString
         If Not boGet Then
             dgDados.CurrentRow.Cells("Codigo").Value = CurrenCod
             Exit Function

@@ -444,6 +444,51 @@ Public Class ComprasTests
         ReqCompraPelaLista("Produto", False)
     End Sub
 
+    ''' <summary>Código empty, the products' names typed in Produto: each row takes its product (a name of no product is
+    ''' not taken, as a code of none is not), the quantities are typed and F5 saves both items.</summary>
+    <Fact>
+    Sub ReqCompraDigitaONomeDoProdutoSemCodigo()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.ReqCompra)()
+            Campo(f, "PVendaNr", "1") : Campo(f, "Serie", "1")
+            Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy")) : Campo(f, "PrevisaoEntrega", Date.Today.AddDays(5).ToString("ddMMyyyy"))
+            Dim g As MeGrid.Grid = f.Controls.Find("dgdados", True)(0)
+            Celula(f, 1, "Produto", "CA" & c.Tag)
+            Assert.Equal(c.Codigo(0) & " UN", g("Codigo", 1).FormattedValue & " " & g("UNCom", 1).FormattedValue)
+            Celula(f, 1, "Qtde", "3")
+            Assert.Empty(Celula(f, 2, "Produto", "X" & c.Tag))
+            Assert.Equal("", g("Produto", 2).FormattedValue & g("ProdutoNr", 2).FormattedValue)
+            Celula(f, 2, "Produto", "CB" & c.Tag)
+            Celula(f, 2, "Qtde", "5")
+            Dim nr = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='ReqCompra' And Serie=1")
+            Assert.Equal({"Requisição inserida com o número 1-" & nr}, Mensagens(Sub() Tecla(g, Keys.F5)))
+            Assert.Equal(c.Produtos(0) & " 3.000 " & c.Produtos(1) & " 5.000", Consulta("Select Group_Concat(Concat(ProdutoNr, ' ', Qtde) Order By Item Separator ' ') From ReqCItem Where Serie=1 And RCNr=@p0", nr))
+        End Using
+    End Sub
+
+    ''' <summary>A new requisition saved with F5 keeps who entered it (UserCad); opened again, changed and saved,
+    ''' who changed it (UserAlt).</summary>
+    <Fact>
+    Sub ReqCompraGravaQuemCadastraEQuemAltera()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.ReqCompra)()
+            Campo(f, "PVendaNr", "1") : Campo(f, "Serie", "1")
+            Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy")) : Campo(f, "PrevisaoEntrega", Date.Today.AddDays(5).ToString("ddMMyyyy"))
+            Dim g As MeGrid.Grid = f.Controls.Find("dgdados", True)(0)
+            Celula(f, 1, "Codigo", c.Codigo(0)) : Celula(f, 1, "Qtde", "3")
+            Dim nr = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='ReqCompra' And Serie=1")
+            Mensagens(Sub() Tecla(g, Keys.F5))
+            Assert.Equal("1", Consulta("Select Concat('', UserCad) From ReqCompra Where Serie=1 And RCNr=@p0", nr))
+            ' Reopened as the user does, each field typed and left with Tab.
+            For Each v In {("PVendaNr", "1"), ("Serie", "1"), ("RCNr", nr.ToString)}
+                Dim t = f.Controls.Find(v.Item1, True)(0) : t.Text = v.Item2 : Tecla(t, Keys.Tab)
+            Next
+            Celula(f, 1, "Qtde", "4")
+            Mensagens(Sub() Tecla(g, Keys.F5))
+            Assert.Equal("1 1 4.000", Consulta("Select Concat(R.UserCad, ' ', R.UserAlt, ' ', I.Qtde) From ReqCompra R Inner Join ReqCItem I On I.Serie=R.Serie And I.RCNr=R.RCNr Where R.Serie=1 And R.RCNr=@p0", nr))
+        End Using
+    End Sub
+
     ''' <summary>GestaoCompras searching the view of the given button, as its click runs, with the filters typed.</summary>
     Private Function Pesquisa(f As Form, botao As String, Optional metodo As String = "GetPedidos") As DataGridView
         Assert.Empty(Mensagens(Sub() Chama(f, metodo, f.Controls.Find(botao, True)(0))))
