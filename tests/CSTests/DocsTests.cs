@@ -13,8 +13,10 @@ namespace CSTests
         [Theory]
         [InlineData("CPF", "529.982.247-25", true)]
         [InlineData("CPF", "529.982.247-24", false)]
+        [InlineData("CPF", "529.982.24a-25", false)]
         [InlineData("CNPJ", "11.222.333/0001-81", true)]
         [InlineData("CNPJ", "11.222.333/0001-82", false)]
+        [InlineData("CNPJ", "11.222.33a/0001-81", false)]
         [InlineData("SP", "110.042.490.114", true)]
         [InlineData("SP", "110.042.490.115", false)]
         public void DocumentChecks(string kind, string doc, bool valid)

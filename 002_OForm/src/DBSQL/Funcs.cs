@@ -764,6 +764,10 @@ namespace DBSQL
                             retorno.Item1 = "Não foi possível excluir.";
                             retorno.Item2 = ex.Message;
                         }
+                        finally
+                        {
+                            DRT1.Parameters.Clear();
+                        }
                     }
                 }
             }
