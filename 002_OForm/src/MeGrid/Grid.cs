@@ -448,9 +448,12 @@ namespace MeGrid
                 {
                     Grid DGSyncUp = (Grid)FromHandle(ipsyncup);
                     int ILast = DGSyncUp.RowCount - 1;
-                    DGSyncUp.CurrentCell = DGSyncUp.Rows[ILast].Cells[this.CurrentCell.OwningColumn.Name];
-                    DGSyncUp.CurrentCell.Selected = true;
-                    DGSyncUp.Focus();
+                    if (ILast >= 0)
+                    {
+                        DGSyncUp.CurrentCell = DGSyncUp.Rows[ILast].Cells[this.CurrentCell.OwningColumn.Name];
+                        DGSyncUp.CurrentCell.Selected = true;
+                        DGSyncUp.Focus();
+                    }
                     return;
                 }
             }
