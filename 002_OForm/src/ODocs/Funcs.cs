@@ -32,13 +32,12 @@ namespace ODocs
             int soma;
             int resto;
             // Dots and hyphens are stripped, so both masked and bare input are accepted. Any other
-            // separator, such as a space inside the number, leaves the length wrong or makes
-            // int.Parse throw.
+            // separator, such as a space inside the number, leaves the length wrong or is
+            // rejected as a non-digit.
             cpf = cpf.Trim();
             cpf = cpf.Replace(".", "").Replace("-","");
-            // Only the length is checked here. A non-digit character among the first nine or ten
-            // positions makes int.Parse throw instead of returning false.
-            if (cpf.Length != 11)
+            // The length is checked here, and any non-digit character gives false.
+            if (cpf.Length != 11 || cpf.Any(c => c < '0' || c > '9'))
                 return false;
             tempCpf = cpf.Substring(0, 9);
             soma = 0;
@@ -89,7 +88,7 @@ namespace ODocs
             // The slash is stripped as well as dots and hyphens, so a masked value like
             // 00.000.000/0000-00 reduces to 14 digits.
             cnpj = cnpj.Replace(".", "").Replace("-", "").Replace("/", "");
-            if (cnpj.Length != 14)
+            if (cnpj.Length != 14 || cnpj.Any(c => c < '0' || c > '9'))
                 return false;
 
             int sum;
@@ -135,6 +134,7 @@ namespace ODocs
         public static object GetCertificado(string sCert)
         {
             X509Store store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
+            store.Open(OpenFlags.ReadOnly);
 
             X509Certificate2Collection collection = store.Certificates; // the list of certificates
             foreach (X509Certificate2 cert in collection)
