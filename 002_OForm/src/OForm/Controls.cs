@@ -618,8 +618,9 @@ namespace OForm
                         else
                         {
                             // This is a substring test against "DateTime.Date", so "DateTime",
-                            // "Date" and even an empty type all parse as dates.
-                            if ("DateTime.Date".Contains(xe.Attribute(patr).Value))
+                            // "Date" and even an empty type all parse as dates; "Time" is left
+                            // to its own branch below.
+                            if (xe.Attribute(patr).Value != "Time" && "DateTime.Date".Contains(xe.Attribute(patr).Value))
                             {
                                 return Convert.ToDateTime(obj.Text);
                             }
