@@ -276,7 +276,7 @@ namespace OPrint
                 float AlturaTotal = (float) (MarginTop + ((oldtop + ytop) * printFontDet.GetHeight(Relatorio.Graphics)) - 5);
 
                 //Se ultrapassar o limite da página, ele salva o break e o GridPrint total para a próxima página.
-                if (AlturaTotal > Relatorio.MarginBounds.Height)
+                if (AlturaTotal > Relatorio.MarginBounds.Bottom)
                 {
                     CurRow = i;
                     break;
@@ -290,7 +290,7 @@ namespace OPrint
                 float AlturaTotal = (float)(MarginTop + ((oldtop + ytop) * printFontDet.GetHeight(Relatorio.Graphics)) - 5);
                 // The footer is printed only if the last detail line still fits; otherwise it is
                 // dropped, since no further page is requested.
-                if (AlturaTotal <= Relatorio.MarginBounds.Height)
+                if (AlturaTotal <= Relatorio.MarginBounds.Bottom)
                 {
                     PrintHeader(Relatorio, xePrint.Element("Body").Element("Footer"), ytop + oldtop + skiprows);
                 }
