@@ -58,7 +58,7 @@ namespace Galdenix
 
         public Color BorderFocus
         {
-            get => (Color)clrfocus;
+            get => clrfocus ?? clrBorder;
             set => clrfocus = value;
         }
 
