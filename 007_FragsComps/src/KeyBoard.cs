@@ -28,7 +28,8 @@ namespace FragsComps
         public static bool KeybCopy(Control C)
         {
             Clipboard.Clear();
-            Clipboard.SetText(C.Text);
+            if (!string.IsNullOrEmpty(C.Text))
+                Clipboard.SetText(C.Text);
             return true;
         }
         public static bool KeybPaste(TextBox C)
@@ -216,7 +217,8 @@ namespace FragsComps
                 case "int64":
                      // Here UFormato is removed as a whole substring, unlike ClearValue which
                      // removes each character.
-                     Valor = Valor.Replace(UFormato, "");
+                     if (!string.IsNullOrEmpty(UFormato))
+                         Valor = Valor.Replace(UFormato, "");
                     try
                     {
                         // Parsing uses the current culture, so the decimal separator must match

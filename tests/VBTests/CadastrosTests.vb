@@ -671,6 +671,8 @@ Public Class CadastrosTests
             Dim colab = Consulta("Insert Into Colaborador (Colaborador, Pessoa) Values (@p0, 'Física'); Select SCOPE_IDENTITY()", nome)
             Dim prod = Consulta("Insert Into Produto (Codigo, Produto) Values (@p0, @p0); Select SCOPE_IDENTITY()", codigo)
             Try
+                ' Ctrl+C in the empty field copies nothing, and the screen goes on.
+                Tecla(f.Controls("ColaboradorNr"), Keys.Control Or Keys.C)
                 Assert.True(Digita(f, "ColaboradorNr", colab.ToString))
                 Assert.Equal(nome, f.Controls("Colaborador").Text)
                 Assert.False(Digita(f, "Codigo", codigo & "?"))
