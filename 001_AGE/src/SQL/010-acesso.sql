@@ -57,16 +57,16 @@ CREATE TABLE PVenda (
   NFeTCertificado NVARCHAR(1) NULL, NFeCertificado NVARCHAR(200) NULL, NFePIN NVARCHAR(200) NULL, CertDigital VARBINARY(MAX) NULL,
   CodLogc INT NULL, Numeroc NVARCHAR(10) NULL, Complementoc NVARCHAR(60) NULL, CodLoge INT NULL, Numeroe NVARCHAR(10) NULL, Complementoe NVARCHAR(60) NULL,
   UserCad INT NULL, Cadastrado DATETIME NULL, UserAlt INT NULL, Atualizado DATETIME NULL,
-  -- Finance (issue 19): the company's default receiving account (BancoConta) and holiday calendar (Feriado).
+  -- Finance: the company's default receiving account (BancoConta) and holiday calendar (Feriado).
   BancoContaNr INT NULL,
   CalendarioNr INT NULL,
-  -- Production (issue 17): the account that sends the change alerts (Infra.EmailAlerta).
+  -- Production: the account that sends the change alerts (Infra.EmailAlerta).
   SMTPA NVARCHAR(100) NULL,
   PortaSMTPA INT NULL,
   SMTPAutentA BIT NOT NULL DEFAULT 0,
   EMailA NVARCHAR(100) NULL,
   PWDEmailA NVARCHAR(200) NULL,
-  -- Sales orders (issue 13): tax regime (RegimeTributario), the
+  -- Sales orders: tax regime (RegimeTributario), the
   -- margin limit and financial rule the order checks, and whether freight/insurance/extras enter
   -- each tax base (FSDBC*: 1 = yes).
   CRTRNr INT NULL,

@@ -1,4 +1,4 @@
--- Sales (issue 13): orders (PedidoVenda, its items, referenced documents and XML), price tables,
+-- Sales: orders (PedidoVenda, its items, referenced documents and XML), price tables,
 -- markup tables, commissions and returns; the numbering of orders (Contadores) and the stored
 -- queries of the sales screens (FormQuery).
 
@@ -116,12 +116,12 @@ CREATE TABLE PedidoVenda (
     SerieMDFe smallint NULL,
     MDFeNr decimal(12, 0) NULL,
     IDWWW nvarchar(60) NULL,
-    -- Purchasing (issue 15): the purchase order an entry order was generated from (PedidoCompra's
+    -- Purchasing: the purchase order an entry order was generated from (PedidoCompra's
     -- ShowNFEntrada) and whether its taxes are calculated by the program (CalcAut = 1).
     SerieC smallint NULL,
     PedidoNrC float NULL,
     CalcAut int NULL,
-    -- Invoicing (FATVendas, issue 20): who invoiced the order and when, and whether its XML is in PedidoVXML.
+    -- Invoicing (FATVendas): who invoiced the order and when, and whether its XML is in PedidoVXML.
     UserFat int NULL,
     FaturadoEm datetime NULL,
     XMLInBD int NULL,

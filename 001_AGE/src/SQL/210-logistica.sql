@@ -1,4 +1,4 @@
--- Logistics (issue 14): supply contracts with their products and day-by-day delivery plan, the lots
+-- Logistics: supply contracts with their products and day-by-day delivery plan, the lots
 -- of an order, stock reserved for orders, loads (romaneios) and their picking; the counters, stored
 -- queries and settings of those screens.
 

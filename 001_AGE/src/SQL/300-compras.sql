@@ -1,4 +1,4 @@
--- Purchasing (issue 15): purchase orders (PedidoCompra and its items), saved by the order screen as
+-- Purchasing: purchase orders (PedidoCompra and its items), saved by the order screen as
 -- drafts (ComprovanteStatus -2) until GestaoCompras releases them (-1) and by the quotation screen
 -- straight into the portfolio (-1), requisitions (ReqCompra), the numbering of both (Contadores) and
 -- the stored queries of the purchasing screens (FormQuery).

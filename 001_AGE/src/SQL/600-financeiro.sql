@@ -308,7 +308,7 @@ CREATE TABLE Pagar (
     ContaContabilNr int NULL,
     EFiscal int NULL,
     Recorrente int NULL,
-    -- Purchasing (issue 15): the payable of a purchase order (FATCompras) notes its plan's number of
+    -- Purchasing: the payable of a purchase order (FATCompras) notes its plan's number of
     -- installments and that it settles no commission (TComissao 0).
     Ocorrencias int NULL,
     TComissao int NULL,

@@ -1,4 +1,4 @@
--- Finance registers (issue 18): bank instructions, default accounts, project groups and stoppage
+-- Finance registers: bank instructions, default accounts, project groups and stoppage
 -- reasons, the budget; the masks of the cost centres and of both charts of accounts.
 
 CREATE TABLE GrupoPJ (

@@ -1,4 +1,4 @@
--- Fiscal documents (issue 20): invoicing of sales orders into NF-e (FATVendas), the NF-e management
+-- Fiscal documents: invoicing of sales orders into NF-e (FATVendas), the NF-e management
 -- (GestaoNF), voided number ranges (InutilizaSeqNFe), the NF-e addressed to the company (ConsultaDFe)
 -- and the MDF-e; their events, counters, settings and stored queries. DocsEConfig (710) holds the
 -- DF-e settings; its row is seeded there.

@@ -305,11 +305,11 @@ CREATE TABLE DocsEConfig (
     TentativasMDFe int NOT NULL CONSTRAINT DF_DocsEConfig_TentativasMDFe DEFAULT (5),
     PCancelamentoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCancelamentoNFe DEFAULT (24),
     PCorrecaoNFe int NOT NULL CONSTRAINT DF_DocsEConfig_PCorrecaoNFe DEFAULT (720),
-    -- The DF-e environment (issue 20): 1 production, 2 homologation.
+    -- The DF-e environment: 1 production, 2 homologation.
     NFeAmbiente int NOT NULL CONSTRAINT DF_DocsEConfig_NFeAmbiente DEFAULT (2)
 )
 GO
--- The DF-e settings (issue 20): folders under the program folder, homologation environment.
+-- The DF-e settings: folders under the program folder, homologation environment.
 INSERT INTO DocsEConfig (PastaConfigNFe, PastaSaidaNFe, PastaEntradaNFe, LogPathNFe, PastaSaidaMDFe, LogPathMDFe, VersaoLayoutNFe, VersaoMDFe, VersaoManualMDFe)
 VALUES ('DFe\', 'DFe\NFe\', 'DFe\NFeEntrada\', 'DFe\Log\', 'DFe\MDFe\', 'DFe\Log\', '4.00', '3.00', '3.00')
 GO
