@@ -702,22 +702,22 @@ namespace DBSQL
             {
                 try
                 {
-                    using (SqlCommand IGT1 = new SqlCommand(aStrGet.ToString(), Global.SQLConnect))
+                    using (SqlCommand checkCommand = new SqlCommand(aStrGet.ToString(), Global.SQLConnect))
                     {
                         if (Pars.Count > 0)
                         {
-                            IGT1.Parameters.AddRange(Pars.ToArray());
+                            checkCommand.Parameters.AddRange(Pars.ToArray());
                         }
 
-                        object IGT2 = IGT1.ExecuteScalar();
-                        if (IGT2 != null)
+                        object blocker = checkCommand.ExecuteScalar();
+                        if (blocker != null)
                         {
-                            retorno.Item1 = IGT2.ToString();
+                            retorno.Item1 = blocker.ToString();
                         }
 
                         // The parameters are cleared so the same objects can be added to the next
                         // check and to the delete command.
-                        IGT1.Parameters.Clear();
+                        checkCommand.Parameters.Clear();
                     }
 
                     if (retorno.Item1 != "")
@@ -735,27 +735,27 @@ namespace DBSQL
 
             if (StrDel != "")
             {
-                using (SqlTransaction DRT = Global.SQLConnect.BeginTransaction())
+                using (SqlTransaction transaction = Global.SQLConnect.BeginTransaction())
                 {
-                    using (SqlCommand DRT1 = new SqlCommand(StrDel, Global.SQLConnect, DRT))
+                    using (SqlCommand deleteCommand = new SqlCommand(StrDel, Global.SQLConnect, transaction))
                     {
                         try
                         {
                             if (Pars.Count > 0)
                             {
-                                DRT1.Parameters.AddRange(Pars.ToArray());
+                                deleteCommand.Parameters.AddRange(Pars.ToArray());
                             }
 
-                            int DRT2 = DRT1.ExecuteNonQuery();
+                            int deleted = deleteCommand.ExecuteNonQuery();
                             // Commits only when at least one row was deleted. Zero rows rolls back
                             // and reports failure.
-                            if (DRT2 > 0)
+                            if (deleted > 0)
                             {
-                                DRT.Commit();
+                                transaction.Commit();
                             }
                             else
                             {
-                                DRT.Rollback();
+                                transaction.Rollback();
                                 retorno.Item1 = "Não foi possível excluir.";
                             }
                         }
@@ -766,7 +766,7 @@ namespace DBSQL
                         }
                         finally
                         {
-                            DRT1.Parameters.Clear();
+                            deleteCommand.Parameters.Clear();
                         }
                     }
                 }
