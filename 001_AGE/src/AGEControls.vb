@@ -87,6 +87,8 @@ Public Class AGEControls
                                 Value = CDate(Value).ToString(XE.@format, CultureInfo.InvariantCulture)
                             Case "Time"
                                 Value = CDec(Value).ToString(XE.@format, CultureInfo.InvariantCulture)
+                            Case Else
+                                Value = Value.Replace("'", "''")
                         End Select
                     End If
                     texto = texto.Replace(var.Value, Value)
@@ -401,8 +403,10 @@ Public Class AGEControls
             dgvrow.Selected = False
             idx += 1
         Next
-        Detail.Rows(0).Selected = True
-        Detail.FirstDisplayedScrollingRowIndex = 0
+        If Detail.RowCount > 0 Then
+            Detail.Rows(0).Selected = True
+            Detail.FirstDisplayedScrollingRowIndex = 0
+        End If
         'Export the table to an Excel range
         Dim startCell As Office.Interop.Excel.Range = xlSheet.Cells(countRow + 1, 1)
         Dim EndCell As Office.Interop.Excel.Range = xlSheet.Cells(countTotal + countRow + 1, Cols.Count)
@@ -448,12 +452,14 @@ Public Class AGEControls
             End If
             col += 1
         Next
-        Detail.Rows(0).Selected = True
-        Detail.FirstDisplayedScrollingRowIndex = 0
+        If Detail.RowCount > 0 Then
+            Detail.Rows(0).Selected = True
+            Detail.FirstDisplayedScrollingRowIndex = 0
+        End If
 
 
         xlDest = CType(xlSheet.Cells(countRow, Cols.Count), Office.Interop.Excel.Range)
-        xlSheet.Range(String.Format("$A$1:{0}", xlDest.AddressLocal)).Borders.Color = Detail.GridColor
+        xlSheet.Range(String.Format("$A$1:{0}", xlDest.AddressLocal)).Borders.Color = Drawing.ColorTranslator.ToOle(Detail.GridColor)
 
         If SC > 0 Then
             Dim xSpan As XElement = New XElement(xe.Element("SpanCol"))
@@ -517,7 +523,7 @@ Public Class AGEControls
             End If
         Next
 
-        If xlbook IsNot Nothing Then
+        If xlbook Is Nothing Then
             If xlApp Is Nothing Then
                 xlApp = New Office.Interop.Excel.Application
             End If
@@ -529,8 +535,8 @@ Public Class AGEControls
                     xlsheet = xlbook.Worksheets(ws)
                     retorno = 2
                 Catch ex As Exception
-                    Marshal.ReleaseComObject(xlsheet)
-                    Marshal.ReleaseComObject(xlbook)
+                    If xlsheet IsNot Nothing Then Marshal.ReleaseComObject(xlsheet)
+                    If xlbook IsNot Nothing Then Marshal.ReleaseComObject(xlbook)
                     xlsheet = Nothing
                     xlbook = Nothing
                     MessageBox.Show(String.Format("{0} - {1}, não encontrado.{2}{3}", wk, ws, Chr(13), ex.Message), "Excel")
@@ -744,9 +750,10 @@ Public Class AGEControls
                     Dim tempo As TimeSpan = New TimeSpan(0, 0, 0)
                     Dim aux As TimeSpan = New TimeSpan(0, 0, 0)
 
-                    For Each Row As DataRow In dtGrade.Rows
+                    For Each Row As DataRowView In dtGrade.DefaultView
                         Dim ValorCampo As String = Row.Item(CampoName).ToString()
                         Dim Pos As Integer = ValorCampo.IndexOf(":")
+                        If Pos < 0 Then Continue For
                         Dim Hora As Decimal = CDec(ValorCampo.Substring(0, Pos))
                         Dim Minutos As Decimal = CDec(ValorCampo.Substring(ValorCampo.Length - 2))
 
@@ -757,10 +764,10 @@ Public Class AGEControls
                     Soma = Int(tempo.TotalHours) & ":" & tempo.Minutes.ToString("00")
 
                 Case 6 'Contador Itens Marcados
-                    qryExistVazio = IIf(qryExistVazio = "", CampoName & "=1",
+                    Dim qryMarcados As String = IIf(qryExistVazio = "", CampoName & "=1",
                                         qryExistVazio & " And " & CampoName & "=1")
 
-                    Result = Decimal.Parse(dtGrade.Compute("Count([" & CampoName & "])", qryExistVazio).ToString)
+                    Result = Decimal.Parse(dtGrade.Compute("Count([" & CampoName & "])", qryMarcados).ToString)
                     Soma = ("" & Decimal.Round(Result, Casas, MidpointRounding.AwayFromZero))
                     If RowTotal Is Nothing Then
                         Soma = FormatNumber(Soma, Casas)
