@@ -24,6 +24,7 @@ Module AGEDocs
             s(i) = certificado.Subject.ToString
             i += 1
         Next
+        store.Close()
         Return s
 
     End Function
@@ -41,10 +42,12 @@ Module AGEDocs
         For Each certificado In certificados
 
             If sCert = certificado.Subject.ToString Then
+                store.Close()
                 Return certificado
             End If
 
         Next
+        store.Close()
         Return Nothing
 
     End Function
@@ -230,6 +233,7 @@ Module AGEDocs
                 ' the title cell in field 6.
                 _a = arrArg(7).Split(":")
 
+                If arrArg(6) = "" Then arrArg(6) = "$A$1"
                 xlWS.Range(arrArg(6) & ":" & _a(1)).ClearContents()
 
             End If
@@ -245,7 +249,7 @@ Module AGEDocs
 
         ' The cell count of field 7 sets how many columns are exported. "$A$5:$F$5" has 6 cells,
         ' which gives indexes 0 to 5, capped below at the number of visible columns.
-        iniCCColRow = xlWS.Range(arrArg(7)).CountLarge - 1
+        iniCCColRow = If(arrArg(7) = "", obGrade.Columns.Count, xlWS.Range(arrArg(7)).CountLarge) - 1
         cc = 0
         interLin = 0
 
@@ -520,8 +524,8 @@ Module AGEDocs
 
         For i = 1 To aHeader.Count - 1 Step 2
 
-            xlWS.Range(arrArg(6) & ":" & arrArg(9)).Offset(intIIBC).Value = aHeader(i)
-            xlWS.Range(arrArg(6) & ":" & arrArg(9)).Offset(intIIBC).Offset(, 1).Value = aHeader(i + 1)
+            xlWS.Range(arrArg(6)).Offset(intIIBC).Value = aHeader(i)
+            If i + 1 < aHeader.Count Then xlWS.Range(arrArg(6)).Offset(intIIBC).Offset(, 1).Value = aHeader(i + 1)
             intIIBC += 1
 
         Next
@@ -818,7 +822,7 @@ Module AGEDocs
         For i = 1 To aHeader.Count - 1 Step 2
 
             xlWS.Range("$A$1").Offset(n).Value = aHeader(i)
-            xlWS.Range("$A$1").Offset(n).Offset(, 1).Value = aHeader(i + 1)
+            If i + 1 < aHeader.Count Then xlWS.Range("$A$1").Offset(n).Offset(, 1).Value = aHeader(i + 1)
             n += 1
 
         Next
@@ -974,7 +978,7 @@ Module AGEDocs
         nTotal = Len(sArgAcentos)
 
         For i = 1 To nTotal
-            sArg = Replace(sArg, Mid(sArgAcentos, i, 1), Mid(sArgSemAcentos, i, 1), 1, -1, CompareMethod.Text)
+            sArg = Replace(sArg, Mid(sArgAcentos, i, 1), Mid(sArgSemAcentos, i, 1), 1, -1, CompareMethod.Binary)
         Next
 
         RetiraAcento = sArg
