@@ -94,6 +94,8 @@ Partial Public Class AGEForm
                     s = agevl.SelectValue(xEl.@datatype, CType(Ctr, Label).Text, xEl.@defaultvalue, xEl.@unformat)
                 Case GetType(CheckBox)
                     s = Math.Abs(CInt(CType(Ctr, CheckBox).Checked))
+                Case GetType(Galdenix.Check)
+                    s = Math.Abs(CInt(CType(Ctr, Galdenix.Check).Checked))
                 Case Else
 
             End Select
@@ -287,7 +289,7 @@ Partial Public Class AGEForm
     Private Function SelectDTValue(sType As String, sValue As String, sDef As String, ufmt As String) As String
         Select Case sType
             Case "double", "long", "decimal", "number", "integer"
-                sValue = sValue.Replace(ufmt, "")
+                If Not String.IsNullOrEmpty(ufmt) Then sValue = sValue.Replace(ufmt, "")
                 Select Case True
                     Case sValue <> ""
 
@@ -299,8 +301,16 @@ Partial Public Class AGEForm
                         sValue = "0"
                 End Select
             Case "float"
-                Dim sDc As Decimal = Decimal.Parse(sValue, System.Globalization.NumberStyles.AllowDecimalPoint Or System.Globalization.NumberStyles.AllowExponent)
-                sValue = Convert.ToString(Decimal.Parse(sDc, AGEDeclares.CultureUser), AGEDeclares.CultureBD)
+                If sValue <> "" Then
+                    Dim sDc As Decimal = Decimal.Parse(sValue, System.Globalization.NumberStyles.AllowLeadingSign Or System.Globalization.NumberStyles.AllowDecimalPoint Or System.Globalization.NumberStyles.AllowExponent)
+                    sValue = Convert.ToString(Decimal.Parse(sDc, AGEDeclares.CultureUser), AGEDeclares.CultureBD)
+                ElseIf sDef.ToLower = "null" Then
+                    sValue = "Null"
+                ElseIf sDef <> "" Then
+                    sValue = sDef
+                Else
+                    sValue = "0"
+                End If
             Case "date"
 
                 Select Case True
@@ -343,7 +353,7 @@ Partial Public Class AGEForm
                             Dim dataType As String = (.AutoCompleteCustomSource(acs.DataType).ToLower)
                             Dim unf As String = .AccessibleName
                             df = SelectDTValue(dataType, .Text, defValue, unf)
-                            dr(col.ColumnName) = df
+                            dr(col.ColumnName) = IIf(df = "Null", DBNull.Value, df)
                         End With
                     Case TypeOf Frm.Item(col.ColumnName) Is Label
                         With DirectCast(Frm.Item(col.ColumnName), Label)
