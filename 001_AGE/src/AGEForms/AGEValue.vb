@@ -33,8 +33,18 @@ Public Class AGEValue
                 End Select
 
             Case "float"
-                Dim dBDvalue As Decimal = Decimal.Parse(sValue, Globalization.NumberStyles.AllowDecimalPoint Or Globalization.NumberStyles.AllowExponent)
-                sValue = Convert.ToString(Decimal.Parse(dBDvalue, AGEDeclares.CultureUser), AGEDeclares.CultureBD)
+                sValue = Aplicacao.ClearString(sValue, ufmt)
+                Select Case True
+                    Case sValue <> ""
+                        Dim dBDvalue As Decimal = Decimal.Parse(sValue, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, AGEDeclares.CultureUser)
+                        sValue = Convert.ToString(dBDvalue, AGEDeclares.CultureBD)
+                    Case sDef.ToLower = "null"
+                        sValue = "Null"
+                    Case sDef <> ""
+                        sValue = Convert.ToString(Decimal.Parse(sDef, Globalization.NumberStyles.Float, AGEDeclares.CultureUser), AGEDeclares.CultureBD)
+                    Case Else
+                        sValue = "0"
+                End Select
 
             Case "date"
                 Select Case True
@@ -63,7 +73,7 @@ Public Class AGEValue
                             sValue = Entre + aFields(0) + " " + Now.ToString("HH:mm:ss") + Entre
                     End Select
                 Catch ex As Exception
-                    sValue = ""
+                    sValue = "Null"
                 End Try
 
             Case "checkbox" 'Não gravar
@@ -109,7 +119,7 @@ Public Class AGEValue
                         Dim sDataType As String = XElement.@datatype
                         Dim sUnformat As String = XElement.@unformat
                         Retorno = SelectValue(sDataType, Ctrl.Text, sDef, sUnformat)
-                        StrOriginal = System.Text.RegularExpressions.Regex.Replace(StrOriginal, ElementoName, Retorno, Text.RegularExpressions.RegexOptions.IgnoreCase)
+                        StrOriginal = System.Text.RegularExpressions.Regex.Replace(StrOriginal, ElementoName, Function(m) Retorno, Text.RegularExpressions.RegexOptions.IgnoreCase)
                     Case TypeOf Frm.Item(astrCtrl(i)) Is Label
                         Dim Ctrl As Label = Frm.Item(astrCtrl(i))
                         Dim XElement As XElement = XElement.Parse(Ctrl.Tag.ToString)
@@ -117,7 +127,7 @@ Public Class AGEValue
                         Dim sDataType As String = XElement.@datatype
                         Dim sUnformat As String = XElement.@unformat
                         Retorno = SelectValue(sDataType, Ctrl.Text, sDef, sUnformat)
-                        StrOriginal = System.Text.RegularExpressions.Regex.Replace(StrOriginal, ElementoName, Retorno, Text.RegularExpressions.RegexOptions.IgnoreCase)
+                        StrOriginal = System.Text.RegularExpressions.Regex.Replace(StrOriginal, ElementoName, Function(m) Retorno, Text.RegularExpressions.RegexOptions.IgnoreCase)
                     Case TypeOf Frm.Item(astrCtrl(i)) Is CheckBox
                         Dim Ctrl As CheckBox = Frm.Item(astrCtrl(i))
                         Retorno = Math.Abs(CInt(Ctrl.Checked))
