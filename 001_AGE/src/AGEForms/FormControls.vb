@@ -261,7 +261,7 @@ Public Class FormControls
         End If
         Textos.Tag = Ele.ToString
         Keyb.Num.Tipo = Ele.@vbtype.ToLower
-        Keyb.Num.Tam = CInt(Val(Ele.@tamanho))
+        Keyb.Num.Tam = Textos.MaxLength
         Keyb.Num.Dec = CInt(Val(Ele.@<decimal>))
         Keyb.Num.Brw = (Ele.@browse <> "")
         If AGEDeclares.Mula.prgActive = 1 Then
@@ -1067,8 +1067,12 @@ Public Class FormControls
                         Dim ctrlDGV As DataGridView = DirectCast(Chamador.Parent.Controls(ChamadorEle.@datafield), DataGridView)
                         ' Mono ends the cell's edit when the list takes the focus: the cell is edited again.
                         If ctrlDGV.EditingControl Is Nothing Then ctrlDGV.BeginEdit(True)
-                        ResetTextValue(DirectCast(ctrlDGV.EditingControl, TextBox), CStr(ctrlDGV.CurrentCell.FormattedValue))
-                        ctrlDGV.EditingControl.Focus()
+                        If ctrlDGV.EditingControl IsNot Nothing Then
+                            ResetTextValue(DirectCast(ctrlDGV.EditingControl, TextBox), CStr(ctrlDGV.CurrentCell.FormattedValue))
+                            ctrlDGV.EditingControl.Focus()
+                        Else
+                            ctrlDGV.Focus()
+                        End If
                     Case Else
                         Chamador.Parent.SelectNextControl(Chamador, True, True, False, True)
                 End Select
