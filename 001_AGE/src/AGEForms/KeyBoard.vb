@@ -85,7 +85,7 @@ Public Class KeyBoard
                         If virg = -1 And dec > 0 And Not isavirg Then
                             ' Reserves room for the comma and decimals, e.g. MaxLength 10, Dec 2
                             ' stops the integer part at 7.
-                            If sender.TextLength = sender.MaxLength - (dec + 1) Then
+                            If sender.TextLength = sender.MaxLength - (dec + 1) And sender.SelectionLength <> sender.TextLength Then
                                 hand = False
                                 Return hand
                             End If
