@@ -354,7 +354,7 @@ Public Class DGV
                             Case TypeOf (ctl) Is Label
                                 If AddCol = 1 Then .Columns.Add(ctl.Name, Elem.@caption)
                                 CType(.Columns.Item(cont), DataGridViewTextBoxColumn).MaxInputLength = 0
-                                txtAlign = CType(ctl, Label).TextAlign
+                                txtAlign = If(CType(ctl, Label).TextAlign = ContentAlignment.TopLeft, 16, CInt(CType(ctl, Label).TextAlign))
                                 .Columns.Item(cont).DefaultCellStyle.Format = Elem.@formato
                         End Select
                     Case Else
@@ -506,10 +506,12 @@ Public Class DGV
     End Function
     Function CellTabEnter(ByVal curCell As DataGridViewCell, ByVal e As KeyEventArgs) As Boolean
         CellTabEnter = False
+        Dim colIndex As Integer = -1
+        Dim OldEle As XElement = Nothing
         Try
             With curCell.DataGridView
-                Dim colIndex As Integer = .CurrentCell.ColumnIndex
-                Dim OldEle As XElement = XElement.Parse(.Columns(colIndex).HeaderCell.Tag)
+                colIndex = .CurrentCell.ColumnIndex
+                OldEle = XElement.Parse(.Columns(colIndex).HeaderCell.Tag)
                 Dim Constructor As Reflection.ConstructorInfo = GetType(DataGridViewCellValidatingEventArgs).GetConstructors(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)(0)
                 Dim Args As DataGridViewCellValidatingEventArgs = Constructor.Invoke(New Object() {colIndex, .CurrentRow.Index, .CurrentCell.Value})
                 CellValidating(curCell, Args)
@@ -520,7 +522,9 @@ Public Class DGV
                 .Columns(colIndex).HeaderCell.Tag = OldEle.ToString
             End With
         Catch ex As Exception
-            ex = Nothing
+            If OldEle IsNot Nothing Then curCell.DataGridView.Columns(colIndex).HeaderCell.Tag = OldEle.ToString
+            CellTabEnter = True
+            MessageBox.Show(ex.Message, "Validação de Dados", MessageBoxButtons.OK)
         End Try
     End Function
     ' Mono's EndEdit raises CellValidating again before it commits; .NET's does not come back here.
@@ -614,6 +618,7 @@ Public Class DGV
         Dim FocusTo As String = Elem.@focusfound
         If Not ecancel Then
             Dim ColNext As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(curcell.DataGridView).SkipWhile(Function(c) c.Index <> curcell.ColumnIndex).Skip(1).FirstOrDefault
+            If ColNext Is Nothing Then ColNext = MeGrid.Grid.VisibleColumnsOf(curcell.DataGridView).FirstOrDefault
             If FocusTo = "" Then FocusTo = ColNext.Name.ToLower
             Dim rowoff As Integer = IIf(FocusTo.ToLower = curcell.OwningColumn.Name.ToLower, curcell.RowIndex + 1, curcell.RowIndex)
             If rowoff = curcell.DataGridView.RowCount Then
@@ -1148,7 +1153,7 @@ Public Class DGV
 
             EleBrw.@browse = Elem.@vbtype
             EleBrw.@datafield = sender.Name
-            EleBrw.@tag = If(sender.CurrentCell.Value Is Nothing, CStr(sender.CurrentCell.Value), "")
+            EleBrw.@tag = If(sender.CurrentCell.Value Is Nothing, "", CStr(sender.CurrentCell.Value))
             EleBrw.@focusfoundbw = Elem.@focusfoundbw
             EleBrw.@focusnfoundbw = Elem.@focusnfoundbw
             .Tag = EleBrw.ToString
