@@ -256,9 +256,9 @@ Public Class AGENFe
                     Dim readBytes() As Byte = CType(drEmpresa("LogoTipo"), Byte())
                     Using memoryStream As New System.IO.MemoryStream(readBytes)
 
-                        Dim imageFile As Image = Image.FromStream(memoryStream)
+                        Using imageFile As Image = Image.FromStream(memoryStream)
 
-                        Dim copyToRecreateImage As New Bitmap(imageFile.Width, imageFile.Height)
+                        Using copyToRecreateImage As New Bitmap(imageFile.Width, imageFile.Height)
                         ' Cria ambiente para ajustes na imagem
                         Using DrawingEnvironment As Graphics = Graphics.FromImage(copyToRecreateImage)
                             DrawingEnvironment.Clear(Color.White)
@@ -276,6 +276,8 @@ Public Class AGENFe
 
                         Dim savedPath As String = Application.StartupPath.ToString & "\\Temp\\Logo" & drEmpresa("PVendaNr") & ".JPG"
                         copyToRecreateImage.Save(savedPath, jpegEncoder, encoderParameters)
+                        End Using
+                        End Using
                     End Using
 
                     ' This must name the same file saved just above.
@@ -298,7 +300,7 @@ Public Class AGENFe
     Shared Sub IDE(NFeIde As IdentificacaoNFe, ctrl As Forms.Control.ControlCollection, drEmpresa As DataRow, dhEmi As Date)
         With NFeIde
             .cNF = ""
-            .mod = CInt("58")
+            .mod = ModeloNFe.moNFe
             .Serie = ctrl("serie").Text
             .nNF = 1
             ' K appends the UTC offset for a local time, such as -03:00, "Z" for UTC, and nothing
@@ -545,9 +547,9 @@ Public Class AGENFe
             Dim xRetEvento = (From x In CancelConf Where x.Name.ToLower = NomeSecao).FirstOrDefault
             aStatus = (From Entry In xRetEvento Where Entry.Key.ToLower = "cstat" Select Entry.Value).FirstOrDefault
             stXMotivo = (From Entry In xRetEvento Where Entry.Key.ToLower = "xmotivo" Select Entry.Value).FirstOrDefault
-            ' The order is updated only for 135. Any other cStat leaves the database untouched and
+            ' The order is updated only for 135 and 155. Any other cStat leaves the database untouched and
             ' falls through to the message.
-            If aStatus = EventoRetorno.Evento_Registrado_e_Vinculado_NFe Then
+            If aStatus = EventoRetorno.Evento_Registrado_e_Vinculado_NFe OrElse aStatus = EventoRetorno.Cancelamento_homologado_fora_de_prazo Then
                 nProt = (From Entry In xRetEvento Where Entry.Key.ToLower = "nprot" Select Entry.Value).FirstOrDefault
                 nProt = nProt.Replace("'", "''")
                 dhRecbto = (From Entry In xRetEvento Where Entry.Key.ToLower = "dhrecbto" Select Entry.Value).FirstOrDefault
