@@ -138,7 +138,7 @@ Public Class AGEPrint
             ' next row sits one whole extra line lower.
             TopGrid = top + LinhaAtual * curGrid.Font.GetHeight(Relatorio.Graphics) + Salto
             For Each row As DataRow In dprint.Rows
-                coltop = Int(row("top") - row("top"))
+                coltop = Int(row("top") - dprint.Rows(0)("top"))
                 colwidth = row("Width")
                 Dim rec As New RectangleF(CSng(Int(row("left"))), CSng(TopGrid + coltop * curGrid.Font.GetHeight(Relatorio.Graphics)), colwidth, curGrid.Rows(RowTotalCab).Height)
                 ' Only MiddleRight and MiddleCenter are mapped. Any other alignment, including
@@ -164,6 +164,7 @@ Public Class AGEPrint
             ' 16-unit line and maxrow 41, row 34 gives 34 + Int(136 / 16) = 42 > 41, so about 34
             ' rows fit on a page.
             If Quebra + Int(Salto / curGrid.Font.GetHeight(Relatorio.Graphics)) > maxrow Then 'Verifica se quebra pagina e imprime
+                i += 1
                 CurRow = i 'linha atual a ser impressad proxima página
                 Exit For
             End If
@@ -183,7 +184,7 @@ Public Class AGEPrint
             Else
                 TopGrid = bottom 'título posicionado logo após o último registro.
             End If
-            Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), left, bottom, right, bottom)
+            Relatorio.Graphics.DrawLine(Pens.Black, left, bottom, right, bottom)
             Relatorio.Graphics.DrawString(DateTime.Now, fonteh, Brushes.Black, left, bottom, New StringFormat())
             ' The page number starts 50 units left of the right margin.
             Relatorio.Graphics.DrawString("Pag. " & PaginaAtual.ToString(), fonteh, Brushes.Black, right - 50, bottom, New StringFormat())
@@ -195,13 +196,17 @@ Public Class AGEPrint
             ' state.
             CurRow = IIf(RowTotal > 0, RowTotal + 1, 0)
         Else
-            Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, bottom, right, bottom)
+            Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, bottom, right, bottom)
             Relatorio.Graphics.DrawString(DateTime.Now, fonteh, Brushes.Black, Relatorio.MarginBounds.Left, bottom, New StringFormat())
             Relatorio.Graphics.DrawString("Pag. " & PaginaAtual.ToString(), fonteh, Brushes.Black, right - 50, bottom, New StringFormat())
             PaginaAtual += 1
             Relatorio.HasMorePages = True
         End If
         bottom -= 5
+        FormatPrint.Dispose()
+        fontev.Dispose()
+        fonteh.Dispose()
+        fonted.Dispose()
     End Sub
     ''' <summary>
     ''' Imprime cabeçalho do grid de acordo com definições do DataGridView em uso na impressão de dados
@@ -236,7 +241,7 @@ Public Class AGEPrint
         Dim RowTotalCab As Integer = IIf(RowTotal > 1, RowTotal + 1, 0) 'registro inicial do grid totais
         Dim Width As Integer = 0
         Dim curGrid As DataGridView = GridPrint
-        ' One heading line is drawn for i = 0, then RowTotal lines of values from GridPrint row 0.
+        ' One heading line is drawn for i = 0, then RowTotal lines of values from GridPrint rows 0 to RowTotal - 1.
         ' Each takes two line steps, with a rule between.
         For i = 0 To RowTotal
             left = Relatorio.MarginBounds.Left
@@ -264,7 +269,7 @@ Public Class AGEPrint
                     If i = 0 Then
                         Relatorio.Graphics.DrawString(curGrid.Columns(row("Col")).HeaderText, curGrid.Font, Brushes.Black, rec, FormatPrint)
                     Else
-                        Relatorio.Graphics.DrawString(curGrid.Rows(0).Cells(row("Col")).FormattedValue.ToString, curGrid.Font, Brushes.Black, rec, FormatPrint)
+                        Relatorio.Graphics.DrawString(curGrid.Rows(i - 1).Cells(row("Col")).FormattedValue.ToString, curGrid.Font, Brushes.Black, rec, FormatPrint)
                     End If
 
                     left += Width + CInt(curSize.Width)
