@@ -81,7 +81,7 @@ Public Class InitTables
                         DT.Columns.Add(ColName, GetType(String))
                 End Select
                 DT.Columns(ColName).AllowDBNull = Not CBool(Val(ExpElement.@nullvalue))
-                Select Case ExpElement.@defaultvalue.ToString.ToLower()
+                Select Case LCase(ExpElement.@defaultvalue)
                     Case ""
                     Case "null"
                         DT.Columns(ColName).DefaultValue = DBNull.Value
