@@ -144,13 +144,13 @@ Public Class PopTables
                 For Each value In uniqueValues
                     ' Each group holds a row count, stored as Decimal so the result has the same
                     ' shape as SomaGrupoColunasDistintas. "Soma" in Order sorts by this count.
-                    Dim countGrupo As Decimal = dt.Rows.Cast(Of DataRow)().Select(Function(row) row).Where(Function(row) row.Item(sumPair.Item1).Equals(value) AndAlso whereConditions.All(Function(cond) row(cond.Item1).Equals(cond.Item2))).Select(Function(row) Convert.ToDecimal(row.Item(sumPair.Item2))).Count
+                    Dim countGrupo As Decimal = dt.Rows.Cast(Of DataRow)().Select(Function(row) row).Where(Function(row) row.Item(sumPair.Item1).Equals(value) AndAlso whereConditions.All(Function(cond) row(cond.Item1).Equals(cond.Item2))).Count
                     countGrupos.Add((value, countGrupo))
                 Next
             Else
                 uniqueValues = dt.Rows.Cast(Of DataRow)().Select(Function(row) row).Select(Function(row) row.Item(sumPair.Item1)).Distinct().ToList()
                 For Each value In uniqueValues
-                    Dim countGrupo As Decimal = dt.Rows.Cast(Of DataRow)().Select(Function(row) row).Where(Function(row) row.Item(sumPair.Item1).Equals(value)).Select(Function(row) Convert.ToDecimal(row.Item(sumPair.Item2))).Count
+                    Dim countGrupo As Decimal = dt.Rows.Cast(Of DataRow)().Select(Function(row) row).Where(Function(row) row.Item(sumPair.Item1).Equals(value)).Count
                     countGrupos.Add((value, countGrupo))
                 Next
             End If
@@ -554,13 +554,13 @@ Public Class PopTables
         If typeMap.ContainsKey(dataType) Then
             If dataType Is GetType(Decimal) Then
                 ' Get the precision and scale from the ExtendedProperties if available
-                Dim precision As Integer = If(dataColumn.ExtendedProperties.ContainsKey("Precision"), CInt(dataColumn.ExtendedProperties("Precision")), 18)
-                Dim scale As Integer = If(dataColumn.ExtendedProperties.ContainsKey("Scale"), CInt(dataColumn.ExtendedProperties("Scale")), 0)
+                Dim precision As Integer = If(dataColumn.ExtendedProperties.ContainsKey("Precision"), CInt(dataColumn.ExtendedProperties("Precision")), If(dataColumn.ExtendedProperties.ContainsKey("NumericPrecision"), CInt(dataColumn.ExtendedProperties("NumericPrecision")), 18))
+                Dim scale As Integer = If(dataColumn.ExtendedProperties.ContainsKey("Scale"), CInt(dataColumn.ExtendedProperties("Scale")), If(dataColumn.ExtendedProperties.ContainsKey("NumericScale"), CInt(dataColumn.ExtendedProperties("NumericScale")), 0))
                 Return $"{typeMap(dataType)}({precision}, {scale})"
             ElseIf dataType Is GetType(String) Then
                 ' Get the maximum length from the MaxLength property if available
                 Dim maxLength As Integer = dataColumn.MaxLength
-                Return $"{typeMap(dataType)}({maxLength})"
+                Return $"{typeMap(dataType)}({If(maxLength > 0 AndAlso maxLength <= 4000, maxLength.ToString(), "MAX")})"
             Else
                 Return typeMap(dataType)
             End If
