@@ -22,6 +22,7 @@ Partial Module Aplicacao
         Else
             dX = sender.Location.X
             dY = sender.Location.Y
+            sBrowseXLeftName = sender.Name
             GoTo Continua
         End If
         If sBrowseXLeft.IndexOf("-") > -1 Then ' se achou, pois -1 não achou
@@ -265,9 +266,9 @@ Continua2:
                     PutFocus(hWOld)
                     Exit For
                 ElseIf ncOntnu = nLST Then
-                    hWOld = tbForms.Rows(ncOntnu - 1).Item(0)
+                    If ncOntnu > 0 Then hWOld = tbForms.Rows(ncOntnu - 1).Item(0)
                     tbForms.Rows(ncOntnu).Delete()
-                    PutFocus(hWOld)
+                    If ncOntnu > 0 Then PutFocus(hWOld)
                     Exit For
                 End If
             End If
