@@ -151,6 +151,7 @@ Public Partial Class APTParada
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim xElem As XElement = XElement.Parse(sender.tag)
         If TypeOf Me.Controls(xElem.@datafield) Is TextBox Then
+            RemoveHandler Me.Controls(xElem.@datafield).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Me.Controls(xElem.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End If
 
@@ -375,7 +376,7 @@ Public Partial Class APTParada
                 End If
 
             Else
-                Mula.validar = "Contador Apontamento" + vbCr + acResult
+                Mula.var = "Contador Apontamento" + vbCr + acResult
             End If
             If Mula.var = "" Then
                 tn.Commit()
