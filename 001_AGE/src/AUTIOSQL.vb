@@ -577,6 +577,7 @@ DDT3:               Select Case strval <> ""
             Try
                 DL = cGrv.ExecuteNonQuery()
             Catch ex As Exception
+                MessageBox.Show(ex.Message, "EXCLUSÃO", MessageBoxButtons.OK, MessageBoxIcon.None)
                 ex = Nothing
                 DL = 0
             Finally
@@ -873,7 +874,7 @@ DDT3:               Select Case strval <> ""
                                 dtRow(stre) = ct.Text
                             Else
                                 dtRow.Table.Columns(stre).AllowDBNull = True
-                                dtRow(ct.Name) = DBNull.Value
+                                dtRow(stre) = DBNull.Value
                             End If
                         Else
                             If ct.Text <> "" Then
@@ -1291,8 +1292,10 @@ DDT3:               Select Case strval <> ""
 
                             Case "date"
 
-                                If retorno <> "" Then
+                                If retorno.Length >= 8 Then
                                     retorno = "'" & retorno.Substring(4, 4) & retorno.Substring(2, 2) & retorno.Substring(0, 2) & "'"
+                                Else
+                                    retorno = "Null"
                                 End If
 
                             Case Else
@@ -1617,7 +1620,7 @@ DDT3:               Select Case strval <> ""
                 Select Case .Table.Columns.Item(col).DataType
                     Case GetType(Decimal), GetType(Double)
                         If val = "" Then
-                            If .Table.Columns.Item(i).AllowDBNull Then
+                            If .Table.Columns.Item(col).AllowDBNull Then
                                 val = "Null"
                             Else
                                 val = "0"
@@ -1627,7 +1630,7 @@ DDT3:               Select Case strval <> ""
                         End If
                     Case GetType(Short), GetType(Integer)
                         If val = "" Then
-                            val = CStr(IIf(.Table.Columns.Item(i).AllowDBNull, "Null", "0"))
+                            val = CStr(IIf(.Table.Columns.Item(col).AllowDBNull, "Null", "0"))
                         Else
                             val = val.Replace(".", "").Replace(",", ".")
                         End If
@@ -2078,6 +2081,7 @@ DDT3:               Select Case strval <> ""
                 MsgBox(ex.ToString)
                 ex = Nothing
                 DataT = Nothing
+                Exit For
             End Try
 
         Next
