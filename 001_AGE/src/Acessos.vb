@@ -130,7 +130,7 @@ Public Class Acessos
                 CancelInput()
 
             Case Keys.F5
-                UPDateForm()
+                If CBool(clsAcesso.Gravar) Then UPDateForm()
 
         End Select
     End Sub
