@@ -197,9 +197,8 @@ Public Class AjusteTributacao
     Private Function PosIPICodigo(sender As TextBox) As Boolean
         Select Case True
             Case True
-                ' CBool treats "0" as False and any other number as True. Text that is neither
-                ' numeric nor "True"/"False" throws.
-                DirectCast(Me.Controls("MVA"), TextBox).ReadOnly = CBool(sender.Text) Or Me.Controls("SobRegimeNr").Text <> "1"
+                ' MVA stays read-only while the code is empty or SobRegimeNr is not "1".
+                DirectCast(Me.Controls("MVA"), TextBox).ReadOnly = sender.Text = "" Or Me.Controls("SobRegimeNr").Text <> "1"
                 DirectCast(Me.Controls("BRICMS"), TextBox).ReadOnly = False
         End Select
         GETAjuste(sender)
