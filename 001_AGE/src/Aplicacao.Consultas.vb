@@ -198,9 +198,11 @@ Partial Module Aplicacao
         If sqlSecurity(ActSql) = 0 Then
             dt = RetDataTable(ActSql, Nothing, Nothing, 0, False, False)
 
-            For Each dr As DataRow In dt.Rows
-                lista.Add(GetItem(Of t)(dr))
-            Next
+            If Not dt Is Nothing Then
+                For Each dr As DataRow In dt.Rows
+                    lista.Add(GetItem(Of t)(dr))
+                Next
+            End If
             dt = Nothing
         Else
             Return lista
@@ -215,7 +217,7 @@ Partial Module Aplicacao
         Dim obj As t = Activator.CreateInstance(Of t)()
         For Each column As DataColumn In dr.Table.Columns
             For Each pro As Reflection.PropertyInfo In temp.GetProperties()
-                If pro.Name.ToLower = column.ColumnName.ToLower Then
+                If pro.Name.ToLower = column.ColumnName.ToLower AndAlso Not IsDBNull(dr(column.ColumnName)) Then
                     pro.SetValue(obj, dr(column.ColumnName), Nothing)
                 End If
             Next
