@@ -61,7 +61,8 @@ Partial Module Aplicacao
             Catch ex As Exception
                 ' Any failure for a node, such as a missing attribute, a missing control or a
                 ' failed conversion, skips only that node. The loop goes on, and the function
-                ' always returns True.
+                ' returns False.
+                bRet = False
                 ex = Nothing
             End Try
         Next
@@ -78,10 +79,10 @@ Partial Module Aplicacao
                 stColumAlias = IIf(xsubNode.Attributes("aliasins").InnerText = "", stColumName, xsubNode.Attributes("aliasins").InnerText)
                 Select Case xsubNode.Attributes("vbtype").InnerText.ToLower
                     Case "checkbox"
-                        ' Here both the control and the column are addressed by the alias.
-                        DirectCast(Container.Item(stColumAlias), CheckBox).Checked = CBool(drRow(stColumAlias))
+                        ' Here the control is addressed by the data field and the column by the alias.
+                        DirectCast(Container.Item(stColumName), CheckBox).Checked = CBool(drRow(stColumAlias))
                     Case Else
-                        Container.Item(stColumAlias).Text = FormataDados(drRow(stColumAlias).ToString, xsubNode.Attributes("formato").InnerText, xsubNode.Attributes("vbtype").InnerText, CType(xsubNode.Attributes("tamanho").InnerText, Integer))
+                        Container.Item(stColumName).Text = FormataDados(drRow(stColumAlias).ToString, xsubNode.Attributes("formato").InnerText, xsubNode.Attributes("vbtype").InnerText, CType(xsubNode.Attributes("tamanho").InnerText, Integer))
                 End Select
             Catch ex As Exception
                 ' A failed node is skipped, and the return value is always True.
