@@ -137,7 +137,7 @@ Partial Module Aplicacao
                                     ' when lbVisual is 1.
                                     Case (lbVisual = 1 Or node.Attributes("notifybw").InnerText.Contains("V"))
                                         tbChar.BackColor = tbString.BackColor
-                                        tbChar.Image = CType(Frm.Controls("VisualFind"), System.Windows.Forms.Label).Image
+                                        If Not Frm.Controls("VisualFind") Is Nothing Then tbChar.Image = CType(Frm.Controls("VisualFind"), System.Windows.Forms.Label).Image
                                     Case Else
                                         tbChar.BackColor = Color.Transparent
                                 End Select
@@ -408,7 +408,7 @@ Partial Module Aplicacao
                                 Frm.Size = New Point(Frm.BackgroundImage.Width, Frm.BackgroundImage.Height)
                             End If
                         Else
-                            If largura > 0 Then Frm.Size = New Point(CInt(largura), height)
+                            If CInt(largura) > 0 Then Frm.Size = New Point(CInt(largura), height)
                         End If
                         node.Attributes("datafield").Value = "lbClose"
                         If Not node.Attributes.GetNamedItem("backcolor") Is Nothing AndAlso node.Attributes("backcolor").InnerText <> "" Then
