@@ -64,6 +64,8 @@ Partial Module Aplicacao
     Dim Value As String = ""
     Dim sDefl As String = ""
     Wr = Split(whr, ",", -1, CompareMethod.Text)
+    sql = sql.Replace(" =", "=")
+    sql = sql.Replace("=Is Null", " Is Null")
     For w As Integer = 0 To Wr.Length - 1
       If Frm.Controls(Wr(w)) IsNot Nothing Then
         Ctrl = Frm.Controls(Wr(w))
@@ -116,6 +118,7 @@ Partial Module Aplicacao
                     Value = "''"
                 End Select
             End Select
+            If Value = "Is Null" Then sql = Replace(sql, "=:" & Ctrl.Name & ":", " Is Null", 1, -1, CompareMethod.Text)
             sql = Replace(sql, ":" & Ctrl.Name & ":", Value, 1, -1, CompareMethod.Text)
           Case TypeOf Ctrl Is CheckBox
             sql = Replace(sql, ":" & Ctrl.Name & ":", Math.Abs(CInt(CType(Ctrl, CheckBox).Checked)), 1, -1, CompareMethod.Text)
@@ -157,8 +160,6 @@ Partial Module Aplicacao
         End Select
       End If
     Next
-    sql = sql.Replace(" =", "=")
-    sql = sql.Replace("=Is Null", " Is Null")
     MeWhereReplace = sql
     Value = ""
   End Function
@@ -322,7 +323,7 @@ Partial Module Aplicacao
                 Dim dt As Control
                 dt = frm.GetNextControl(frm.Controls(sDt), True)
                 sDt = xnode.Attributes("focusfound").InnerText
-                If dt.TabIndex < frm.Controls(sDt).TabIndex Then
+                If dt IsNot Nothing AndAlso dt.TabIndex < frm.Controls(sDt).TabIndex Then
                   sDt = dt.Name
                 End If
               ElseIf xnode.Attributes("focusfound").InnerText <> "" Then
