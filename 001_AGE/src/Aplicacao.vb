@@ -129,7 +129,7 @@ Partial Module Aplicacao
             If sender.GetColumnDisplayRectangle(e.ColumnIndex, True).Width = 0 Or
                 Not sender.GetColumnDisplayRectangle(e.ColumnIndex, False).Width = sender.GetColumnDisplayRectangle(e.ColumnIndex, True).Width Then
 
-                sender.HorizontalScrollingOffset += sender.GetColumnDisplayRectangle(e.ColumnIndex, False).Width
+                sender.HorizontalScrollingOffset += sender.Columns(e.ColumnIndex).Width
             End If
 
             indicatorMinimum = .Controls.OfType(Of HScrollBar)().SingleOrDefault()
