@@ -78,6 +78,7 @@ Partial Public Class IntMercos
         End If
         HGrade.Text = "Sincronizar Clientes(s)"
         Dim uri As String = OForm.XETag.Attribute(sender, "uri")
+        Dim uriOriginal As String = uri
         ' The control text is parsed with the current culture and rewritten in a sortable format
         ' so the bracketed placeholder in the uri takes that format. It is then switched back to
         ' the day-first display.
@@ -90,7 +91,7 @@ Partial Public Class IntMercos
         OForm.XETag.SetAttribute(sender, "uri", uri)
         Dim Result As Task(Of Boolean) = WAImport(sender)
 
-        OForm.XETag.SetAttribute(sender, "uri", uri)
+        OForm.XETag.SetAttribute(sender, "uri", uriOriginal)
         dgHeader.LeaveCell = True
         Me.Cursor = Cursors.Default
         Return True
