@@ -28,7 +28,7 @@ Public Class Banco
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
         Dim FC As Control
         Select Case True
-            Case keyData > Keys.F1 And keyData < Keys.F10
+            Case keyData >= Keys.F1 And keyData < Keys.F10
                 TeclasAcao(keyData)
                 Return True
             Case keyData = Keys.Back
@@ -50,7 +50,7 @@ Public Class Banco
                                 Return True
                             Case Else
                                 Dim ok As Boolean = clsKeyb.KeybTxtBox(TB, New KeyEventArgs(keyData))
-                                Return IIf(ok, MyBase.ProcessCmdKey(msg, keyData), True)
+                                Return If(ok, MyBase.ProcessCmdKey(msg, keyData), True)
                         End Select
                     Case GetType(CheckBox)
                         If keyData = Keys.Enter Then
