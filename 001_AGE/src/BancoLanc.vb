@@ -386,7 +386,7 @@ Public Class BancoLanc
         If Not Focus Is Nothing Then
             If Not Focus.Visible Or Not Focus.Enabled Then
                 Dim nFocus As XElement = XElement.Parse(Focus.Tag)
-                nFocus.SetAttributeValue("focusfound", Focus.Name)
+                If nFocus.Attribute("focusfound") Is Nothing Then nFocus.SetAttributeValue("focusfound", Focus.Name)
                 Me.Controls(nFocus.Attribute("focusfound").Value).Focus()
             Else
                 Focus.Focus()
@@ -457,7 +457,7 @@ Public Class BancoLanc
 
         DC = Val(Me.Controls("DC").Text)
         Comp = CType(Me.Controls("Compensada"), CheckBox).Checked
-        Me.Controls("Tarifa").Text = "-" & Me.Controls("Tarifa").Text
+        If Not Me.Controls("Tarifa").Text.StartsWith("-") Then Me.Controls("Tarifa").Text = "-" & Me.Controls("Tarifa").Text
         Decimal.TryParse(Me.Controls("Tarifa").Text, Tarifa)
 
         WBC = " Where BancoContaNr=" & DBNumber(Me.Controls("BancoContaNr").Text)
@@ -625,6 +625,8 @@ end", lsCmd)
                 Contar.Item3 = ex.Message
             End Try
         End Using
+
+        If DC = 2 And Contar.Item1 = 0 Then Me.Controls("DC").Text = DC
 
         If Contar.Item3 <> "" Then
             AGESaveLog(String.Format("{0}-InserirForm", Me.Name), Contar.Item2, Contar.Item3)
