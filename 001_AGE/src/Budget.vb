@@ -76,7 +76,7 @@ Public Class Budget
                         End If
                     Case Else
                         bResult = clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData))
-                        Return IIf(bResult, MyBase.ProcessCmdKey(msg, keyData), True)
+                        Return If(bResult, MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
 
             Case Campo.GetType Is GetType(DataGridViewTextBoxEditingControl)
@@ -92,7 +92,7 @@ Public Class Budget
                         Return True
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(Campo, New KeyEventArgs(keyData))
-                        Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
 
             Case Campo.GetType Is GetType(DataGridView)
@@ -214,7 +214,7 @@ Public Class Budget
     End Sub
 
     Private Sub FGrade_CellMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles FGrade.CellMouseClick
-        FGrade_CellEnter(sender, New DataGridViewCellEventArgs(e.ColumnIndex, e.RowIndex))
+        If e.ColumnIndex > -1 Then FGrade_CellEnter(sender, New DataGridViewCellEventArgs(e.ColumnIndex, e.RowIndex))
     End Sub
     Private Sub FGrade_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles FGrade.CellEndEdit
         ' Mono keeps the editor's text as the value of a plain grid's cell: an amount goes back as Decimal,
