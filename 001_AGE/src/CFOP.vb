@@ -44,7 +44,7 @@ Partial Public Class CFOP
         ' Keys.Return while the Leave and Validating handlers run.
         Mula.key = 0
         ' Keys in this function-key range go to TeclasAcao and are swallowed.
-        Select Case (keyData > Keys.F1) And (keyData < Keys.F1 + 9)
+        Select Case (keyData >= Keys.F1) And (keyData < Keys.F1 + 9)
             Case True
                 Call TeclasAcao(CType(keyData, Keys))
                 Return True
@@ -702,8 +702,8 @@ Partial Public Class CFOP
             Case CStr(2)
                 ICMSDestino.Enabled = True : DIFALTem.Enabled = True
             Case CStr(3)
-                ICMSDestino.Enabled = True : ICMSDestino.Enabled = False
-                ICMSDestino.Checked = False
+                ICMSDestino.Enabled = True : DIFALTem.Enabled = False
+                ICMSDestino.Checked = False : DIFALTem.Checked = False
         End Select
     End Sub
 
