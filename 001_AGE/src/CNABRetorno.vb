@@ -92,7 +92,7 @@ Public Class CNABRetorno
                                 Case Else
                                     Dim Ret As Boolean = clsKeyb.KeybTxtBox(CType(Ctrl, TextBox), _
                                                                             New System.Windows.Forms.KeyEventArgs(keyData))
-                                    Return IIf(Ret = True, MyBase.ProcessCmdKey(msg, keyData), True)
+                                    Return If(Ret, MyBase.ProcessCmdKey(msg, keyData), True)
                             End Select
                         End With
                     Case GetType(DataGridViewTextBoxEditingControl)
@@ -251,22 +251,20 @@ Public Class CNABRetorno
                             ' directly. An empty value stays empty.
                             If strDirConf.Last <> "\" Then strDirConf += "\"
                         End If
-                        OperacaoTP.Text = EXECSQL("Select OperacaoTP From OperacaoBancaria Where Operacao='Depósito'", Nothing, "")
-                        If OperacaoTP.Text = "" Then
-                            MsgBox("Operação Bancária Depósito não localizada.", vbCritical, "CNAB Retorno")
-                            ' A missing deposit operation closes the form, because every receipt
-                            ' posting uses OperacaoTP.
-                            nRet = False
-                        End If
-                        nBoleto = EXECSQL("Select FormaPagtoNr From FormaPagto Where FormaPagto='Boleto'", Nothing, "")
-                        If Not IsNumeric(nBoleto) Then
-                            MessageBox.Show("Não encontrada Forma Pagamento Boleto.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                            nRet = False
-                        End If
                     Else
-                        ' nRet is left True here. The form still opens, with strDirConf and
-                        ' nBoleto empty.
                         MsgBox("Parametros Bancários de Busca, não definido.", vbCritical, "CNAB Retorno")
+                    End If
+                    OperacaoTP.Text = EXECSQL("Select OperacaoTP From OperacaoBancaria Where Operacao='Depósito'", Nothing, "")
+                    If OperacaoTP.Text = "" Then
+                        MsgBox("Operação Bancária Depósito não localizada.", vbCritical, "CNAB Retorno")
+                        ' A missing deposit operation closes the form, because every receipt
+                        ' posting uses OperacaoTP.
+                        nRet = False
+                    End If
+                    nBoleto = EXECSQL("Select FormaPagtoNr From FormaPagto Where FormaPagto='Boleto'", Nothing, "")
+                    If Not IsNumeric(nBoleto) Then
+                        MessageBox.Show("Não encontrada Forma Pagamento Boleto.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        nRet = False
                     End If
                     lbCaption.SendToBack()           'Posiciona a legenda no Back
                     FGrade.BringToFront()
@@ -485,7 +483,7 @@ Public Class CNABRetorno
         Select Case Me.Controls("BancoNr").Text
             ' For bank 21 the cedente code is the account number without leading zeros.
             Case "21"
-                Me.Controls("CDCedente").Text = nRet.Conta.Numero.TrimStart("0")
+                Me.Controls("CDCedente").Text = Me.Controls("ContaBancaria").Text
             Case Else
                 Me.Controls("CDCedente").Text = nRet.Cedente.CodigoCedente
         End Select
@@ -504,7 +502,7 @@ Public Class CNABRetorno
                             ' Bank 341 returns the nosso número with its check digit, which is cut
                             ' off, e.g. "123457" becomes "12345".
                             Case 341                                        'No caso buscando nosso numero com inclusao de DAC
-                                strNBoleto = strNBoleto.Substring(0, strNBoleto.Length - 1)
+                                If strNBoleto <> "" Then strNBoleto = strNBoleto.Substring(0, strNBoleto.Length - 1)
                             Case Else
                         End Select
                         ' Titles whose nosso número is empty after trimming get no row and are not
