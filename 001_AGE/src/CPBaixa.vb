@@ -499,6 +499,11 @@ Public Class CPBaixa
 
         ' The connection is checked before the owner method is invoked.
         If Not DBSQL.Funcs.CheckConnect Then
+            Me.Controls("Valor").Text = Me.Controls("ValorRecebido").Text
+            If Me.Controls("Tarifa").Text <> "" Then
+                Me.Controls("Tarifa").Text = Me.Controls("Tarifa").Text.TrimStart("-"c)
+            End If
+            CType(sender, Control).Enabled = True
             Return False
         End If
 
