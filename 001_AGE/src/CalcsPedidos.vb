@@ -58,6 +58,7 @@ Public Class CalcsPedidos : Implements ICalcs
         Select Case True
             Case Desconto = 0
                 dri("PrecoVendido") = dri("PrecoVenda")
+                ret.ok = True
             Case Desconto >= 100
                 ret.msg = "Desconto deve ser inferior a 100%"
             Case Else
@@ -74,7 +75,7 @@ Public Class CalcsPedidos : Implements ICalcs
                     ValorUnitario = Round(ValorUnitario * (100 - Limite) / 100, curDec.Unitario, MidpointRounding.AwayFromZero)
                     ret.msg = $"Desconto acima do permitido{Chr(13)}Preço Mínimo = R${FormatNumber(ValorUnitario, curDec.Unitario)}"
                 Else
-                    Dim nValTotal As Decimal = Round(ValorUnitario - (ValorUnitario * Desconto / 100), curDec.Total, MidpointRounding.AwayFromZero)
+                    Dim nValTotal As Decimal = Round(ValorUnitario - (ValorUnitario * Desconto / 100), curDec.Unitario, MidpointRounding.AwayFromZero)
                     dri("PrecoVendido") = nValTotal
                     ret.ok = True
                 End If
