@@ -263,7 +263,7 @@ Public Class CentroCusto
                 End If
             Next
             dtDados.Rows.Add(DRCOD)
-            rowindex = dtDados.Rows.IndexOf(DRCOD)
+            rowindex = dgDados.Rows.Cast(Of DataGridViewRow).First(Function(r) TypeOf r.DataBoundItem Is DataRowView AndAlso CType(r.DataBoundItem, DataRowView).Row Is DRCOD).Index
         Else
             For Each CT As Control In CTRLS
                 If TypeOf CT Is Galdenix.Check Then
@@ -276,7 +276,7 @@ Public Class CentroCusto
                     End If
                 End If
             Next
-            rowindex = dtDados.Rows.IndexOf(DRP)
+            rowindex = dgDados.Rows.Cast(Of DataGridViewRow).First(Function(r) TypeOf r.DataBoundItem Is DataRowView AndAlso CType(r.DataBoundItem, DataRowView).Row Is DRP).Index
         End If
         PaintRow(rowindex)
         ResizeCols()
