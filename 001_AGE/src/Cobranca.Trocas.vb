@@ -153,7 +153,11 @@ else Begin
                 ' database.
                 Trans.Commit()
 
-                ExitBaixa(FGrade.CurrentRow)
+                Try
+                    ExitBaixa(FGrade.CurrentRow)
+                Catch X As Exception
+                    Ret.Item3 = X.Message
+                End Try
 
             Catch X As AGEClass.DataException
                 Trans.Rollback()
@@ -420,7 +424,7 @@ else Begin
 
         ' When the reloaded list is shorter than the old position, the cursor moves to the last
         ' row.
-        If FGrade.Rows.Count < curIndex Then curIndex = FGrade.Rows.Count - 1
+        If FGrade.Rows.Count <= curIndex Then curIndex = FGrade.Rows.Count - 1
 
         clsCtrls.DGVActiveCell(FGrade, curIndex, "Parcelax")
 
