@@ -39,8 +39,8 @@ Partial Public Class Cobranca
             End If
         Finally
             Movimento.Dispose()
+            F.Controls.Item("Favorecido").Text = Beneficiario
         End Try
-        F.Controls.Item("Favorecido").Text = Beneficiario
         LancarTarifa = Retorno.nLanc
     End Function
     Private Function NumberQuery(ByVal Visao As String, Optional nAcao As Integer = 0) As String
@@ -100,7 +100,7 @@ Partial Public Class Cobranca
         SqlQuery = clsQuery.QueryModel
         SqlQuery = Replace(Replace(SqlQuery, ":Consulta:", "Cobranca"), ":Numero:", nPesquisa)
         dtTeclado = clsGetTable.DTReturn(SqlQuery, Nothing, ETL.Global.SQLConnect, True, True, Continuar)
-        If Not Continuar Or dtTeclado.Rows.Item(0).Item("Query").ToString = "" Then
+        If Not Continuar OrElse dtTeclado.Rows.Item(0).Item("Query").ToString = "" Then
             If EPC.UserNr = -1000 Then
                 MsgBox("Consulta (" & nPesquisa & ") não disponível.", MsgBoxStyle.Information, "Catálogo de " & "Consulta")
                 Clipboard.Clear()
@@ -129,9 +129,9 @@ Partial Public Class Cobranca
                 dtTeclado = Nothing
                 If EPC.UserNr = -1000 Then
                     TTForm.SetToolTip(Me.Controls.Item("HGrade"), clsPesquisa.layout & " - " & nPesquisa)
+                    Clipboard.Clear()
+                    Clipboard.SetText(clsPesquisa.layout & " - " & nPesquisa)
                 End If
-                Clipboard.Clear()
-                Clipboard.SetText(clsPesquisa.layout & " - " & nPesquisa)
                 For Each ctrPesquisa As Control In Me.Controls
                     clsPesquisa.header = Replace(clsPesquisa.header, "[" & ctrPesquisa.Name & "]", ctrPesquisa.Text, , , CompareMethod.Text)
                 Next
@@ -298,7 +298,7 @@ Partial Public Class Cobranca
         With FGrade
             VDEMail = 1
             For Each DrV As DataGridViewRow In .SelectedRows
-                If DrV.Cells.Item("EMails").Value = "" Then
+                If Convert.ToString(DrV.Cells.Item("EMails").Value) = "" Then
                     MsgBox("Colaborador.: " & DrV.Cells.Item("Colaborador").Value & Chr(13) & "Não possui e-mail " & "cadastrado.", MsgBoxStyle.Information, "BOLETOS")
                     VDEMail = 0
                     Exit For
