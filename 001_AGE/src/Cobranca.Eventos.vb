@@ -374,9 +374,10 @@ Partial Public Class Cobranca
         varPrint.RowTotal = 0
         varPrint.HeaderText = Me.Text
         varPrint.HPrint = Controls("HGrade").Text
-        ' Uses the column of the first visible cell, so a grid with no displayed cell would fail
-        ' here.
-        varPrint.ExitLoop = varCell.OwningColumn.Name
+        ' Uses the column of the first visible cell, or the first visible column when the grid
+        ' has no displayed cell.
+        Dim varCol As DataGridViewColumn = If(varCell IsNot Nothing, varCell.OwningColumn, MeGrid.Grid.VisibleColumnsOf(FGrade).FirstOrDefault)
+        If varCol IsNot Nothing Then varPrint.ExitLoop = varCol.Name
         varPrint.InitPrint()
     End Sub
 
