@@ -59,6 +59,8 @@ Partial Public Class Cobranca
 
                                     Dim imagePath As String = Application.StartupPath.ToString + "\\Temp\\Logo" & FGrade.SelectedRows(0).Cells("PVendaNr").Value & ".JPG"
                                     bmp.Save(imagePath, jpgEncoder, encoderParameters)
+                                    bmp.Dispose()
+                                    img.Dispose()
 
                                 End Using
                             End If
@@ -382,7 +384,7 @@ Partial Public Class Cobranca
                             ' Double and Decimal columns filter the same way.
                             cFilter = "Convert(" & dgOrder.CurrentCell.OwningColumn.Name & ",System.Decimal)" & Controls("Operador").Text & "Convert(" & Aplicacao.DBNumber(dgOrder.CurrentCell.FormattedValue) & ",System.Decimal)"
                         Case Else
-                            cFilter = dgOrder.CurrentCell.OwningColumn.Name & Controls("Operador").Text & "'" & dgOrder.CurrentCell.Value.ToString() & "'"
+                            cFilter = dgOrder.CurrentCell.OwningColumn.Name & Controls("Operador").Text & "'" & dgOrder.CurrentCell.Value.ToString().Replace("'", "''") & "'"
                     End Select
                     cFilter = cFilter
                 End If
