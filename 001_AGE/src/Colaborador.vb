@@ -667,7 +667,7 @@ Public Class Colaborador
                 Me.Controls("IM").Enabled = False
                 Me.Controls("ZFMALC").Enabled = False
                 Me.Controls("STProtocolo").Enabled = False
-                Contrib.Enabled = True
+                Contrib.Enabled = False
                 OForm.XETag.SetAttribute(Me.Controls.Item("CNPJCPF"), "format", "")
                 OForm.XETag.SetAttribute(Me.Controls.Item("CNPJCPF"), "unformat", "")
             Case Else
@@ -1230,7 +1230,7 @@ Public Class Colaborador
             Case MessageBox.Show("Deseja realmente excluir o Colaborador?", "Colaborador " & Me.Controls("Colaborador").Text,
                                  MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.No
                 Me.ActiveControl.Focus()
-                Exit Select
+                Return RetDelete
             Case Else
 
                 Dim QueryDel As String = "Delete From Colaborador Where ColaboradorNr=@ColaboradorNr"
@@ -1246,14 +1246,7 @@ Public Class Colaborador
                 data.Add("Select Top 1 'Colaborador possui títulos a receber, recebidos ou cancelados.' ret From Receber PE where PE.ColaboradorNr=@ColaboradorNr")
                 data.Add("Select Top 1 'Colaborador possui títulos a pagar, pagos ou cancelados.' ret From Pagar PE where PE.ColaboradorNr=@ColaboradorNr")
                 data.Add("Select Top 1 Concat('Pedido de Venda ',Serie,'-',PedidoNr,', pertence este Vendedor') ret From PedidoVenda Where VendedorNr=@ColaboradorNr")
-                With Me.Controls.Item("dkEquipe")
-                    ' The manager check runs only when GerenteNr is filled, and it matches orders
-                    ' on that number.
-                    If .Controls("GerenteNr").Text <> "" Then
-                        psDel.Add(New SqlParameter("@GerenteNr", CDec(.Controls("GerenteNr").Text)))
-                        data.Add("Select Top 1 Concat('Pedido de Venda ',Serie,'-',PedidoNr,', pertence este Gerente') ret From PedidoVenda Where GerenteNr=@GerenteNr")
-                    End If
-                End With
+                data.Add("Select Top 1 Concat('Pedido de Venda ',Serie,'-',PedidoNr,', pertence este Gerente') ret From PedidoVenda Where GerenteNr=@ColaboradorNr")
                 data.Add("Select Top 1 Concat('Pedido de Compra ',Serie,'-',PedidoNr,', pertence este Comprador') ret From PedidoCompra Where CompradorNr=@ColaboradorNr")
 
                 DeleteCtl = DBSQL.Funcs.DeleteRow(data, QueryDel, psDel)
