@@ -20,14 +20,14 @@ Partial Public Class LoteMinimo
             ' multiple of nLoteMultiplo, and a zero multiple throws.
             Case nQtde <> nLoteMinimo
                 If (nQtde / nLoteMultiplo) - Int(nQtde / nLoteMultiplo) > 0 Then
-                    ' Suggests the nearest multiple and the one above the truncated quotient.
+                    ' Suggests the multiple below and the one above the truncated quotient.
                     ' Quantity 14 with multiple 6 gives 12 and 18.
-                    tQtde = Convert.ToInt32(nQtde / nLoteMultiplo) * nLoteMultiplo
-                    ' Falls back to the minimum when rounding gives zero, and the minimum is then
+                    tQtde = Int(nQtde / nLoteMultiplo) * nLoteMultiplo
+                    ' Falls back to the minimum when truncation gives zero, and the minimum is then
                     ' not listed twice.
                     If tQtde = 0 Then tQtde = nLoteMinimo
                     MessageBox.Show("Qtdes sugeridas -: " & tQtde & " - " _
-                    & (Convert.ToInt32(nQtde / nLoteMultiplo) + 1) * nLoteMultiplo _
+                    & (Int(nQtde / nLoteMultiplo) + 1) * nLoteMultiplo _
                     & IIf(tQtde = nLoteMinimo, ControlChars.Cr, " - " & nLoteMinimo & vbCr) _
                     & "Lote Mínimo.: " & nLoteMinimo & ControlChars.Cr _
                     & "Lote Múltiplo.: " & nLoteMultiplo,
