@@ -846,7 +846,7 @@ Public Class Conciliacao
         If dsChart.Tables.Count > 0 Then
             Me.Controls("Result").Controls.Item("HResult").Visible = False
             Me.Controls("Result").Controls.Item("DTResult").Visible = False
-            Me.Controls("PChart").Controls("HChart").Text = Me.Controls("Result").Controls("HGrade").Text
+            Me.Controls("PChart").Controls("HChart").Text = HGrade.Text
             PChart.Visible = True
 
             Return True
@@ -1168,7 +1168,7 @@ Public Class Conciliacao
             .GridTotal = dgHeader
             .RowTotal = 0
             .HeaderText = Me.Text
-            .HPrint = Controls("HGrade").Text
+            .HPrint = HGrade.Text
             .ExitLoop = dgr.OwningColumn.Name
             .InitPrint()
         End With
@@ -1249,7 +1249,7 @@ Public Class Conciliacao
 
                     Case GetType(String)
                         If Controls("Operador").Text = "=" Or Controls("Operador").Text = "<>" Then
-                            sFilter = dg.CurrentCell.OwningColumn.Name & Controls("Operador").Text & "'" & dg.CurrentCell.Value.ToString & "'"
+                            sFilter = dg.CurrentCell.OwningColumn.Name & Controls("Operador").Text & "'" & dg.CurrentCell.Value.ToString.Replace("'", "''") & "'"
                         Else
                             Return False
                         End If
@@ -1496,13 +1496,13 @@ Public Class Conciliacao
             Case FGrade.SelectedRows.Count > 1
                 MessageBox.Show("Selecione apenas um lançamento para Estorno.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
 
-            Case FGrade.SelectedRows(0).Cells("OPCompensacao").Value = 0
-                MessageBox.Show("Necessário Compensar Operação Antes de Estornar", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
-
             Case FGrade.Columns("OPBancariaNr") Is Nothing
                 MessageBox.Show("Nº Operação Bancária, não disponível.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Case FGrade.Columns("OPCompensacao") Is Nothing
                 MessageBox.Show("Nº Operação Compensada, não disponível.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+
+            Case FGrade.SelectedRows(0).Cells("OPCompensacao").Value = 0
+                MessageBox.Show("Necessário Compensar Operação Antes de Estornar", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Case FGrade.SelectedRows(0).Cells("OPEstorno").Value > 0
                 MessageBox.Show("Operação Já Estornada.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
 
@@ -1880,7 +1880,7 @@ Valor { .Cells("Valor").FormattedValue} Compensado { .Cells("Compensacao").Forma
                             .Rows(0)("DC") = 1
                         Else
                             .Rows(0)("OperacaoTP") = EstornoTPD
-                            .Rows(0)("DC") = 2
+                            .Rows(0)("DC") = 0
                         End If
                         .Rows(0)("Valor") = .Rows(0)("Valor") * -1
                         .Rows(0)("Historico") = Motivo
@@ -1944,6 +1944,7 @@ Valor { .Cells("Valor").FormattedValue} Compensado { .Cells("Compensacao").Forma
         Dim aQuery As String() = DBSQL.Funcs.GetQuery(Me.Name, xeGrid.@query, xeGrid.@number)
 
         If aQuery(0) = "" Then
+            Cursor = Cursors.Default
             Return False
         End If
 
@@ -2071,8 +2072,7 @@ Valor { .Cells("Valor").FormattedValue} Compensado { .Cells("Compensacao").Forma
     ''' </summary>
     Private Function ClosePeriod(sender As Button) As Boolean
         Dim lastRow As Integer = dtPesquisa.Rows.Count - 1
-        Dim rowIndex As Integer = dtPesquisa.Rows.IndexOf(dtPesquisa.Rows(lastRow))
-        Dim dgRow As DataGridViewRow = FGrade.Rows(rowIndex)
+        Dim dgRow As DataRow = If(lastRow >= 0, dtPesquisa.Rows(lastRow), Nothing)
         With Me
             Select Case True
                 ' The closing date can't be later than now.
@@ -2084,7 +2084,7 @@ Valor { .Cells("Valor").FormattedValue} Compensado { .Cells("Compensacao").Forma
                 Case True = (DBSQL.Funcs.CheckConnect() = False)
                     MessageBox.Show("Conexão com o banco de dados perdida.", .Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
 
-                Case (MessageBox.Show($"Confirma o fechamento do período no banco {.Controls("Header").Controls("BancoNr").Text} - {vbCrLf}{.Controls("Header").Controls("Banco").Text} / Conta {.Controls("Header").Controls("ContaBancaria").Text} - {vbCrLf}{.Controls("Header").Controls("Tipo").Text} com data de {.Controls("Dialog").Controls("Ate").Text}?{vbCr}{vbCrLf}Posição:{vbCr}Saldo........: R$ {dgRow.Cells("SaldoDia").FormattedValue}{vbCr}Vinculado: R$ {dgRow.Cells("SaldoVinc").FormattedValue}{vbCrLf}Emitido....: R$ {dgRow.Cells("SaldoEmit").FormattedValue}", .Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No)
+                Case (MessageBox.Show($"Confirma o fechamento do período no banco {.Controls("Header").Controls("BancoNr").Text} - {vbCrLf}{.Controls("Header").Controls("Banco").Text} / Conta {.Controls("Header").Controls("ContaBancaria").Text} - {vbCrLf}{.Controls("Header").Controls("Tipo").Text} com data de {.Controls("Dialog").Controls("Ate").Text}?{vbCr}{vbCrLf}Posição:{vbCr}Saldo........: R$ {dgRow("SaldoDia"):N2}{vbCr}Vinculado: R$ {dgRow("SaldoVinc"):N2}{vbCrLf}Emitido....: R$ {dgRow("SaldoEmit"):N2}", .Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No)
 
                 Case Else
                     ' The batch refuses if a closing already exists on or after @Ate for the
@@ -2105,12 +2105,12 @@ else
     Select @@ROWCOUNT ret
 "
                     Dim lstP As New List(Of SqlParameter)
-                    lstP.Add(New SqlParameter("@OPBancariaNr", dgRow.Cells("OPBancariaNr").Value))
+                    lstP.Add(New SqlParameter("@OPBancariaNr", dgRow("OPBancariaNr")))
                     lstP.Add(New SqlParameter("@BancoContaNr", CDec(.Controls("Header").Controls("BancoContaNr").Text)))
                     lstP.Add(New SqlParameter("@Ate", CDate(.Controls("Dialog").Controls("Ate").Text)))
-                    lstP.Add(New SqlParameter("@Saldo", dgRow.Cells("SaldoDia").Value))
-                    lstP.Add(New SqlParameter("@Emitido", dgRow.Cells("SaldoEmit").Value))
-                    lstP.Add(New SqlParameter("@Vinculado", dgRow.Cells("SaldoVinc").Value))
+                    lstP.Add(New SqlParameter("@Saldo", dgRow("SaldoDia")))
+                    lstP.Add(New SqlParameter("@Emitido", dgRow("SaldoEmit")))
+                    lstP.Add(New SqlParameter("@Vinculado", dgRow("SaldoVinc")))
                     lstP.Add(New SqlParameter("@UserCad", ETL.Global.keyUserNr))
                     lstP.Add(New SqlParameter("@Cadastrado", CDate(Now.ToString("dd/MM/yyyy HH:mm:ss"))))
                     Dim Rects As (Nr As Integer, exec As String, log As String) = (0, "", "")
@@ -2496,7 +2496,8 @@ Valor {.Cells("Valor").FormattedValue} Lançado {.Cells("Lancamento").FormattedV
                     .Controls("Display").Text = $"Posição em {Now.ToShortDateString} {Now.ToShortTimeString}"
                     .Controls("Display").Visible = True
                 Catch ex As Exception
-                    ex = Nothing
+                    OForm.Controls.ClearControls(lb)
+                    MessageBox.Show("Não foi possível obter saldo da conta bancária.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 End Try
             End If
         End With
