@@ -77,13 +77,13 @@ Public Class ConfigDFe
 
                         Case Else
                             Dim retbase As Boolean = clsKeyb.KeybTxtBox(txt, New KeyEventArgs(keyData))
-                            Return IIf(retbase, MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(retbase, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
 
                 Case GetType(System.Windows.Forms.CheckBox)
                     Dim box As System.Windows.Forms.CheckBox = Sender
                     Dim retbase As Boolean = clsKeyb.KeybCheckBox(box, New KeyEventArgs(keyData))
-                    Return IIf(retbase, MyBase.ProcessCmdKey(msg, keyData), True)
+                    Return If(retbase, MyBase.ProcessCmdKey(msg, keyData), True)
 
             End Select
 
