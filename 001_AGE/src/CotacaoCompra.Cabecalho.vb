@@ -170,7 +170,7 @@ Partial Public Class CotacaoCompra
                 Val = False
             End If
         End With
-        Return True
+        Return Val
     End Function
 
     Private Sub TrueCotacaoNr(ByVal sender As TextBox)
