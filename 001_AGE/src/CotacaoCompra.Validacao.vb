@@ -58,13 +58,13 @@ Partial Public Class CotacaoCompra
                         ' swapped for a detailed CFOP description, and the variable is cleared
                         ' afterwards so the next item starts with no message.
                         If AGEDeclares.Mula.var.ToLower() = "cfop" Then AGEDeclares.Mula.var = Fiscal.DetalhaCFOP(Keys, Row, dtRemet.Rows(0), dtAdqui.Rows(0))
-                        .Rows(nRow).Cells("CDCFOP").Value = Nothing
                         .Rows(nRow).Cells("Codigo").ToolTipText = AGEDeclares.Mula.var
                         AGEDeclares.Mula.var = ""
                         .Rows(nRow).Cells("Codigo").Style.ForeColor = ColorStop
                         For Each GridCol As DataGridViewColumn In .Columns
                             .Rows(nRow).Cells(GridCol.Name).Value = Row(GridCol.Name)
                         Next
+                        .Rows(nRow).Cells("CDCFOP").Value = Nothing
                     Else
                         For Each GridCol As DataGridViewColumn In .Columns
                             .Rows(nRow).Cells(GridCol.Name).Value = Row(GridCol.Name)
