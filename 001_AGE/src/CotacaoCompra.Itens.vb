@@ -386,7 +386,7 @@ Partial Public Class CotacaoCompra
 
         'cotação
         If FirstRows = 0 Then
-            FirstRows = i - 1
+            FirstRows = i
             FGrade.Rows.Add(SelectionCount)
         Else
             ' Adds rows when too few remain below the first free row. For example, with 20 rows,
