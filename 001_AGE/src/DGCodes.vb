@@ -110,15 +110,16 @@ Module DGCodes
         Dim nCol As Integer = obGrade.CurrentCell.ColumnIndex
         If obGrade.Columns(nCol).ValueType Is GetType(String) Then
             If (e.KeyData >= Keys.A And e.KeyData <= Keys.Z) Or (e.KeyData >= Keys.NumPad0 And e.KeyData <= Keys.NumPad9) Or (e.KeyData >= Keys.D0 And e.KeyData <= Keys.D9) Then
+                Dim sKey As String = If(e.KeyCode >= Keys.NumPad0 And e.KeyCode <= Keys.NumPad9, Chr(CInt(e.KeyCode) - CInt(Keys.NumPad0) + AscW("0"c)), Chr(e.KeyCode))
                 Dim rows = (From r As DataGridViewRow In obGrade.Rows
-                           Where r.Index > obGrade.CurrentRow.Index And r.Cells(nCol).FormattedValue.ToString.StartsWith(Chr(e.KeyCode), True, CultureInfo.InvariantCulture)
+                           Where r.Index > obGrade.CurrentRow.Index And r.Cells(nCol).FormattedValue.ToString.StartsWith(sKey, True, CultureInfo.InvariantCulture)
                            Select r).ToList
                 If rows.Count > 0 Then
                     Dim match As DataGridViewCell = rows.First.Cells(nCol)
                     obGrade.CurrentCell = match
                 Else
                     rows = (From r As DataGridViewRow In obGrade.Rows
-                           Where r.Cells(nCol).FormattedValue.ToString.StartsWith(Chr(e.KeyCode), True, CultureInfo.InvariantCulture)
+                           Where r.Cells(nCol).FormattedValue.ToString.StartsWith(sKey, True, CultureInfo.InvariantCulture)
                            Select r).ToList
                     If rows.Count > 0 Then
                         Dim match As DataGridViewCell = rows.First.Cells(nCol)
@@ -1109,7 +1110,7 @@ Module DGCodes
             For Each row As DataRow In dtgets.Rows
                 For Each col As DataColumn In row.Table.Columns
                     sCol = row.Table.Columns(col.Ordinal).ColumnName
-                    If obGrade.Cells(sCol) IsNot Nothing Then
+                    If obGrade.DataGridView.Columns.Contains(sCol) Then
                         If Not IsDBNull(row(col.Ordinal)) Then
                             obGrade.Cells(sCol).Value = row(col.Ordinal)
                         Else
@@ -1123,7 +1124,7 @@ Module DGCodes
             If nClear = 1 Then
                 For Each col As DataColumn In dtgets.Columns
                     Dim sCol As String = col.ColumnName
-                    If obGrade.Cells(sCol) IsNot Nothing Then
+                    If obGrade.DataGridView.Columns.Contains(sCol) Then
                         obGrade.Cells(sCol).Value = DBNull.Value
                     End If
                 Next
@@ -1846,7 +1847,7 @@ Module DGCodes
                         Try
                             obGrade.Columns.Item(sCol).ValueType = GetType(String)
                             If Not String.IsNullOrEmpty(Nodes(nCount).Attributes("formato").InnerText) Then
-                                obGrade.Columns.Item(nCount).DefaultCellStyle.Format = Nodes(nCount).Attributes("formato").InnerText.ToString
+                                obGrade.Columns.Item(sCol).DefaultCellStyle.Format = Nodes(nCount).Attributes("formato").InnerText.ToString
                                 obGrade.Columns.Item(sCol).Tag = Nodes(nCount).Attributes("unformat").InnerText.ToString
                             End If
                         Catch ex As Exception
