@@ -431,13 +431,16 @@ Public Class Desmontagem
     '■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■■
     Private Function UPDateForm(Optional boCancel As Boolean = True) As Boolean
         Dim Registros As Integer = FGrade.Rows.Count
+        Do While Registros > 0 AndAlso FGrade.Rows.Item(Registros - 1).Cells("ProdutoNr").FormattedValue = ""
+            Registros -= 1
+        Loop
         Select Case True
             Case FGrade.IsCurrentCellDirty
                 MsgBox("Termine a edição da célula atual e solicite gravação.", MsgBoxStyle.Information, "Movimentação de Estoque")
                 Return False
 
-            ' Rows.Item(0) requires the grid to have at least one row.
-            Case Controls("OcorrenciaNr").Text = "" And FGrade.Rows.Item(0).Cells("ProdutoNr").FormattedValue = ""
+            ' An empty grid counts as having no item.
+            Case Controls("OcorrenciaNr").Text = "" AndAlso (FGrade.Rows.Count = 0 OrElse FGrade.Rows.Item(0).Cells("ProdutoNr").FormattedValue = "")
                 MsgBox("Necessário informar pelo menos um Item na Grade de Produtos.", MsgBoxStyle.Information, "Movimentação de Estoque")
                 Return False
 
@@ -774,9 +777,9 @@ Public Class Desmontagem
         dtItens.Rows.Add(dr1)
         '----------------------------------------------------------------------------------------
         For row As Integer = 0 To lastRow
-            ' Grid Item cells are renumbered 1..n here, replacing the fractional numbers such as
-            ' 3.01 that InsertLote gives to lot-split rows.
-            FGrade.Rows.Item(row).Cells("Item").Value = row + 1
+            ' Item values sent to dtItens are renumbered 1..n here; the grid keeps the fractional
+            ' numbers such as 3.01 that InsertLote gives to lot-split rows.
+            Dim nItem As Integer = row + 1
             Dim dr2 As DataRow = dtItens.NewRow
             '------------------linhas Filhas------------------------------------------
             For Each C As DataColumn In dtItens.Columns
@@ -787,6 +790,8 @@ Public Class Desmontagem
                         dr2.Item(C.ColumnName) = OGrid.XECol.DBCellValue(FGrade.Rows.Item(row).Cells("CustoTotal"))
                     Case "Qtde"
                         dr2.Item(C.ColumnName) = OGrid.XECol.DBCellValue(FGrade.Rows.Item(row).Cells("QtdeMov"))
+                    Case "Item"
+                        dr2.Item(C.ColumnName) = nItem
                     Case Else
                         dr2.Item(C.ColumnName) = OGrid.XECol.DBCellValue(FGrade.Rows.Item(row).Cells(C.ColumnName))
                 End Select
