@@ -123,7 +123,11 @@ Partial Public Class Devolucao
             Dim ConfigETD As XElement = New XElement(XElement.Parse(sender.Tag))
             ' The current time is written in the tag's format, with the "unformat" characters
             ' removed.
-            sender.Text = Now.ToString(ConfigETD.Attribute("format").Value).Replace(ConfigETD.Attribute("unformat").Value, "")
+            Dim cEmitido As String = Now.ToString(ConfigETD.Attribute("format").Value)
+            For Each cUnformat As Char In ConfigETD.Attribute("unformat").Value
+                cEmitido = cEmitido.Replace(cUnformat.ToString, "")
+            Next
+            sender.Text = cEmitido
         End If
         Return True
     End Function
