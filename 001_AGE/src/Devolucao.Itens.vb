@@ -35,7 +35,7 @@ Partial Public Class Devolucao
                     Dim arSQL() As String = DBSQL.Funcs.GetQuery(Name, xEGeti.@query, xEGeti.@number)
 
                     'Se não encontrou SQL... anula a pesquisa
-                    If arSQL(0) = "" Then Return
+                    If arSQL(0) = "" Then Cursor = Windows.Forms.Cursors.Default : Return
 
                     Dim arXTagValue() As String = {Controls("MovimentoNr").Text, Controls("Operacao").Text, Controls("Uso").Text}
 
@@ -150,11 +150,11 @@ Partial Public Class Devolucao
 
     Private Sub ResetRow(ByVal nRow As Integer)
         If Not dtItens Is Nothing Then
-            If dtItens.Rows.Count > nRow - 2 Then
+            If dtItens.Rows.Count > nRow - 1 Then
                 If Not String.IsNullOrEmpty(FGrade.Rows(nRow).Cells("ProdutoNr").Value) Then
-                    ' Grid row nRow maps to data row nRow - 2. A row with no product, or with no
+                    ' Grid row nRow maps to data row nRow - 1. A row with no product, or with no
                     ' matching data row, is cleared instead.
-                    Aplicacao.dtrowTodgrow(dtItens.Rows(nRow - 2), FGrade.Rows(nRow))
+                    Aplicacao.dtrowTodgrow(dtItens.Rows(nRow - 1), FGrade.Rows(nRow))
                 Else
                     DGRowClear(FGrade.CurrentRow, 0, 0)
                 End If
