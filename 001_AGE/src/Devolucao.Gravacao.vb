@@ -50,7 +50,7 @@ Partial Public Class Devolucao
             SqlUpd &= Chave & "=" & "@" & col.Name & ","
         Next
         '#Eventos
-        For Each nome In {"CDPerfil", "GeraFatura", "GeraEstoque", "NatOp"}
+        For Each nome In {"CDPerfil", "GeraFatura", "GeraEstoque", "GeraComissao", "GeraFrete", "DestNatOP", "NatOp"}
             Pars.Add(New SqlParameter("@" & nome, dtEventos.Rows(0)(nome)))
             SqlUpd &= nome & "=" & "@" & nome & ","
         Next
