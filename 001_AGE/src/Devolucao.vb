@@ -373,7 +373,7 @@ Partial Public Class Devolucao
             dgr.Cells("ADesconto").Value = dr("ADesconto")
             RecalLinha(dgr, 0)
             dgr.Cells("ADesconto").ToolTipText = ""
-            dgr.Cells("ADesconto").Style.ForeColor = dgr.Cells("ADesconto").Style.ForeColor
+            dgr.Cells("ADesconto").Style.ForeColor = dgr.DefaultCellStyle.ForeColor
         Else
             ' On rejection, the reason in Mula.var is stored in the cell's tag as the msg
             ' attribute.
@@ -438,9 +438,9 @@ Partial Public Class Devolucao
         If Not calRow Then
             ' When no product matches the code, the row's cells are refilled from the stored item
             ' values.
-            If dtItem.Rows.Count = 0 Then
+            If dtItem.Rows.Count = 0 AndAlso ida >= 1 AndAlso ida <= dtItens.Rows.Count Then
                 For Each col As DataGridViewColumn In dgr.DataGridView.Columns
-                    dgr.Cells(col.Name).Value = dtItens.Rows(ida)(col.Name)
+                    dgr.Cells(col.Name).Value = dtItens.Rows(ida - 1)(col.Name)
                 Next
             End If
             Return calRow
