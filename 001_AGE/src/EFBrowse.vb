@@ -137,7 +137,7 @@ Public Class EFBrowse
                 Case GetType(Integer), GetType(Double), GetType(Decimal)
                     jj.HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleRight
                     jj.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
-                    nWidth = CDec((Val(Caption(i + 1)) - vMax) * 10)
+                    nWidth = CDec(Math.Round((Val(Caption(i + 1)) - vMax) * 10))
                     jj.DefaultCellStyle.Format = "N" & Int(nWidth)
                     jj.ValueType = GetType(Decimal)
 
@@ -263,9 +263,7 @@ xExit:
             Using cmd As SqlCommand = New SqlCommand() With {.CommandText = qry(0), .Connection = ETL.[Global].SQLConnect, .Transaction = Nothing}
                 Try
                     cmd.Parameters.AddRange(sqlParams.ToArray)
-                    If cmd.Parameters.Count > 0 Then
-                        dt.Load(cmd.ExecuteReader)
-                    End If
+                    dt.Load(cmd.ExecuteReader)
                 Catch ex As Exception
                     DGCodes.AGESaveLog(ctrlcall.FindForm.Name, ex.Message, cmd.CommandText)
                 End Try
