@@ -870,7 +870,7 @@ Public Class Empresa
         Noticia.SetError(sender, "")
         ' A conflict is reported only when the registration belongs to a different, non-empty
         ' company number.
-        If (Not dt.Rows(0)("XPVendaNr") = CInt(Controls("PVendaNr").Text)) And (dt.Rows(0)("XPVendaNr").ToString <> "") Then
+        If dt.Rows(0)("XPVendaNr").ToString <> "" AndAlso (Controls("PVendaNr").Text = "" OrElse Not dt.Rows(0)("XPVendaNr") = CInt(Controls("PVendaNr").Text)) Then
             ShowNoticia(sender, $"Inscrição Municipal {sender.Text}, pertence a Empresa nº: {dt.Rows(0)("XPVendaNr").ToString}")
             vdok = False
         End If
@@ -895,10 +895,12 @@ Public Class Empresa
             MessageBox.Show("Necessário selecionar uma empresa.", "AGE", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Exit Sub
         End If
+        Dim mMensagem As System.Net.Mail.MailMessage = Nothing
+        Dim mSmtp As System.Net.Mail.SmtpClient = Nothing
         Try
             Cursor.Current = Cursors.WaitCursor
-            Dim mMensagem As System.Net.Mail.MailMessage = New System.Net.Mail.MailMessage
-            Dim mSmtp As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient
+            mMensagem = New System.Net.Mail.MailMessage
+            mSmtp = New System.Net.Mail.SmtpClient
 
             If Origem = 0 Then
                 EmailFrom = Controls("EmailDFe").Text
@@ -929,6 +931,8 @@ Public Class Empresa
             mSmtp.Dispose() : mSmtp = Nothing
         Catch ex As Exception
             result = False
+            If mMensagem IsNot Nothing Then mMensagem.Dispose() : mMensagem = Nothing
+            If mSmtp IsNot Nothing Then mSmtp.Dispose() : mSmtp = Nothing
 
             Cursor.Current = Cursors.Default
             MessageBox.Show("Erro: " & ex.Message, "AGE", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -1006,7 +1010,7 @@ Public Class Empresa
                 ex = Nothing : ect = 0
             Finally
                 ' The chosen image is shown even if the database update failed.
-                CType(Controls("lbLogotipo"), Label).BackgroundImage = Image.FromFile(fileinfo.FullName)
+                CType(Controls("lbLogotipo"), Label).BackgroundImage = CType(New ImageConverter().ConvertFrom(Logo), System.Drawing.Bitmap)
                 cmd.Dispose()
             End Try
         End Using
@@ -1023,6 +1027,7 @@ Public Class Empresa
             sender.Text = X509.Subject
             SelectNextControl(sender, True, True, True, True)
         Catch ex As Exception
+            pathcert = ""
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Try
     End Sub
