@@ -368,7 +368,7 @@ Public Class Endereco
         ' A CEP ending in 000 skips the uniqueness check because the query matches no row, so any
         ' number of addresses may share it. Any other code may belong to one address per
         ' municipality, and the error names the first match.
-        If Controls("CEP").Text.EndsWith("000") Then
+        If sender.ParentForm.Controls("NewValue").Text.EndsWith("000") Then
             CmdText = "Select Null ret Where 1=2"
         Else
             CmdText = "Select Top 1 Concat(Logradouro,' ',Endereco,IIF(Altura='','',concat(' - Altura ',Altura))) ret From Endereco Where MunicipioNr=@MunicipioNr and CEP=@CEP"
@@ -763,6 +763,12 @@ Public Class Endereco
             MessageBox.Show("Não foi possível localizar CEP.", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
             Controls("CEP").Text = ""
             Controls("CodLog").Text = ""
+        Finally
+            If dcorreio.State = System.ServiceModel.CommunicationState.Faulted Then
+                dcorreio.Abort()
+            Else
+                dcorreio.Close()
+            End If
         End Try
         Cursor.Current = Cursors.Default
         Return Correio
