@@ -60,7 +60,7 @@ Public Class EspQualidade
                                 Return MyBase.ProcessCmdKey(msg, keyData)
                             End If
                         Case Else
-                            Return IIf(clsKeyb.KeybTxtBox(sender, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(clsKeyb.KeybTxtBox(sender, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
                 End With
             Case GetType(System.Windows.Forms.CheckBox)
@@ -325,9 +325,11 @@ Public Class EspQualidade
                     Me.Controls("Especificacao").Focus()
                 Case Mula.Var = ""
                     tr.Rollback()
+                    Me.Controls("Item").Text = ""
                     MessageBox.Show("Não foi possível gravar Especificação.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                 Case Else
                     tr.Rollback()
+                    Me.Controls("Item").Text = ""
                     MessageBox.Show(Mula.Var, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                     Mula.Var = ""
             End Select
