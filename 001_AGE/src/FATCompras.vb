@@ -184,9 +184,10 @@ Public Class FATCompras
             Return False
         End If
         If dgr.Index = nRowItens Then
-            Return CDate(sender.Text) >= CDate(Me.Controls("DTPrimeira").Text)
-        End If
-        If CDate(sender.Text) < CDate(FGrade.Rows(dgr.Index - 1).Cells("Vencimento").FormattedValue) Then
+            If CDate(sender.Text) < CDate(Me.Controls("DTPrimeira").Text) Then
+                Return False
+            End If
+        ElseIf CDate(sender.Text) < CDate(FGrade.Rows(dgr.Index - 1).Cells("Vencimento").FormattedValue) Then
             Return False
         End If
         RwY = (From r As DataGridViewRow In FGrade.Rows
@@ -285,7 +286,7 @@ Public Class FATCompras
             Next
         End With
         Pedidos.SumRowsCols(FGrade, dtPagar)
-        OK = (nRows > 0)
+        OK = (dtPagar.Rows.Count > 0)
         Return OK
     End Function
     ''' <summary>
@@ -342,7 +343,7 @@ Public Class FATCompras
                         Dim dF As New DataTable
                         ' At most seven holidays on or after the candidate date are read. The date
                         ' goes into the SQL as yyyyMMdd.
-                        Dim SlqFeriado = String.Format("Select Top 7 Dia from FeriadoItem Where CalendarioNr={0} And Dia>='{1:yyyyMMdd}'",
+                        Dim SlqFeriado = String.Format("Select Top 7 Dia from FeriadoItem Where CalendarioNr={0} And Dia>='{1:yyyyMMdd}' Order By Dia",
                                                 CDec(Me.Controls("CalendarioNr").Text), BDiaPrimeira)
                         Using GetFeriados As New SqlClient.SqlDataAdapter(SlqFeriado, ETL.[Global].SQLConnect)
                             GetFeriados.Fill(dF)
@@ -778,7 +779,7 @@ Public Class FATCompras
         Dim vlAbater As Decimal = 0
         Dim taxa As Decimal = 0
 
-        Integer.TryParse(dtPlano.Rows(0)("Ocorrencias"), Rows)
+        If dtPlano.Rows.Count > 0 Then Integer.TryParse(dtPlano.Rows(0)("Ocorrencias"), Rows)
         Double.TryParse(Me.Controls("Juros").Text.ToString, nacresc)
         Double.TryParse(Me.Controls("ComprovanteVl").Text.ToString, documento)
         Double.TryParse(Me.Controls("VLEntrada").Text.ToString, vlEntrada)
@@ -905,7 +906,7 @@ Public Class FATCompras
         Next
         Me.Controls("Projeto").Enabled = True
         TTipForm.SetToolTip(Me.Controls("Projeto"), dtPedido.Rows(0).Item("DSProjeto").ToString)
-        TTipForm.SetToolTip(Me.Controls("CDC"), dtPedido.Rows(0).Item("DSCDC"))
+        TTipForm.SetToolTip(Me.Controls("CDC"), dtPedido.Rows(0).Item("DSCDC").ToString)
         Me.Controls("cmdgerar").Visible = True
         Me.Controls("cmdgerar").Enabled = True
         Me.Controls("NovoPlano").Visible = False
