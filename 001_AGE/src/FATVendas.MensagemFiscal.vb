@@ -231,7 +231,7 @@ Partial Public Class FATVendas
             Dim numeroColaborador As Integer = CInt(rowPedido("ColaboradorNr"))
             Dim chave As Integer = 65716931
             Dim codigoSeguranca As Integer
-            codigoSeguranca = (numeroDoc * numeroColaborador) Mod 99999999 + (chave) Mod 99999999
+            codigoSeguranca = CInt((CLng(numeroDoc) * numeroColaborador) Mod 99999999 + (chave) Mod 99999999)
             msgcolaborador.Append(" - CÓDIGO DE SEGURANÇA BOLETO: " & codigoSeguranca)
         End If
 
