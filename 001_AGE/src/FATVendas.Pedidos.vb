@@ -341,7 +341,7 @@ Partial Public Class FATVendas
     Private Sub PositionError(sender As Control)
         'Verifica se tem geterror
         Dim x As String = OForm.XETag.Attribute(sender, "error") & ",0,0"
-        Dim d() As String = x.Split(CChar(","))
+        Dim d() As String = x.TrimStart(CChar(",")).Split(CChar(","))
         'enderço da imagem no tipo de icone
         Noticia.SetIconAlignment(sender, CType(Convert.ToInt32(d(0)), ErrorIconAlignment))
         'distancia (x,y) da imagem do icone naquele ponto
