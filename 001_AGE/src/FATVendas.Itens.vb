@@ -309,16 +309,16 @@ Partial Public Class FATVendas
             Dim sbWhere As New StringBuilder("", 50)
             ' A null PedidoCliente becomes empty text here, in the Find key and in the stored
             ' value, so such rows all fall into one group.
-            sbWhere.Append("PedidoCliente='" & row("PedidoCliente").ToString & "' And ")
-            sbWhere.Append("LinhaNrx='" & row("LinhaNrx") & "' And ")
+            sbWhere.Append("IsNull(PedidoCliente,'')='" & row("PedidoCliente").ToString.Replace("'", "''") & "' And ")
+            sbWhere.Append("LinhaNrx='" & row("LinhaNrx").ToString.Replace("'", "''") & "' And ")
             sbWhere.Append("PrecoVendido=" & DBNumber(row("PrecoVendido")) & " And ")
             sbWhere.Append("CFOP=" & row("CFOP") & " And ")
-            sbWhere.Append("CSTIPI='" & row("CSTIPI") & "' And ")
-            sbWhere.Append("CSTICMS='" & row("CSTICMS") & "' And ")
-            sbWhere.Append("CSTPIS='" & row("CSTPIS") & "' And ")
-            sbWhere.Append("CSTCOFINS='" & row("CSTCOFINS") & "' And ")
-            sbWhere.Append("IPICodigo='" & row("IPICodigo") & "' And ")
-            sbWhere.Append("UReduzida='" & row("UReduzida") & "'")
+            sbWhere.Append("CSTIPI='" & row("CSTIPI").ToString.Replace("'", "''") & "' And ")
+            sbWhere.Append("CSTICMS='" & row("CSTICMS").ToString.Replace("'", "''") & "' And ")
+            sbWhere.Append("CSTPIS='" & row("CSTPIS").ToString.Replace("'", "''") & "' And ")
+            sbWhere.Append("CSTCOFINS='" & row("CSTCOFINS").ToString.Replace("'", "''") & "' And ")
+            sbWhere.Append("IPICodigo='" & row("IPICodigo").ToString.Replace("'", "''") & "' And ")
+            sbWhere.Append("UReduzida='" & row("UReduzida").ToString.Replace("'", "''") & "'")
             Dim nrows As DataRow() = dtProdutos.Select(sbWhere.ToString())
             If nrows Is Nothing OrElse nrows.Count <= 0 Then
                 Continue For
