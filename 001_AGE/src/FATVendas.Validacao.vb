@@ -98,7 +98,7 @@ Partial Public Class FATVendas
                                             ' ComprovanteNr is concatenated into the SQL directly.
                                             ' It already passed the IsNumeric check above.
                                             ContadorX2 = "UPDate PedidoVenda Set ComprovanteTP=" & dr("ComprovanteTP") & ",ComprovanteSerie=@ComprovanteSerie," &
-                                              "ComprovanteNr=" & ContadorX & ",ComprovanteChave=@ComprovanteChave,ComprovanteStatus=" & AGENFe.Retorno.Faturamento_Pendente & " Where Serie=@Serie And PedidoNr = " & DBNumber(dr.Item("PedidoNr"))
+                                              "ComprovanteNr=" & ContadorX & ",ComprovanteChave=@ComprovanteChave,ComprovanteStatus=" & AGENFe.Retorno.Faturamento_Pendente & " Where Serie=@Serie And PedidoNr = " & DBNumber(dr.Item("PedidoNr")) & " And ComprovanteNr Is Null"
 
                                             Using Cmd2 As New SqlCommand
                                                 With Cmd2
@@ -123,6 +123,7 @@ Partial Public Class FATVendas
                                                         Case Else
                                                             sqlTrans.Rollback()
                                                             dr("ComprovanteStatusX") = "Rejeitado" : dr("MsgStatus") = "Não foi possível atualizar Pedido de Venda."
+                                                            dr("ComprovanteNr") = DBNull.Value : dr("ComprovanteChave") = DBNull.Value
                                                             dg.Rows(RowIndex).Cells("PedidoNr").Style.ForeColor = System.Drawing.Color.Red
                                                             dg.Rows(RowIndex).Cells("Alerta").ToolTipText = dr("ComprovanteStatusX") : dg.Rows(RowIndex).Cells("Alerta").Value = True
                                                             DGCodes.AGESaveLog("FATVendas-NFeGerar", String.Format("Não foi possível atualizar Pedido de Venda: {0}", dg.Rows(RowIndex).Cells("PedidoNr").Value), ContadorX2)
