@@ -186,7 +186,7 @@ Partial Public Class FATVendas
             AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Transportador, DR, XNFe.Element("Frete"))
             ' The carrier block is added only when a carrier is set and its CNPJ/CPF is not the
             ' company's own. It refines the freight data mapped just above.
-            If Not IsDBNull(DR("TransportadoraNr")) And Not DR("TRCNPJCPF") = dtEmpresa.Rows(0)("CNPJ") Then
+            If Not IsDBNull(DR("TransportadoraNr")) AndAlso Not DR("TRCNPJCPF") = dtEmpresa.Rows(0)("CNPJ") Then
                 AGEForms.AGEForm.XEDRClass(ACNotaFiscal.Transportador, DR, XNFe.Element("Transportador"))
                 DETTransportador(DR)
             End If
