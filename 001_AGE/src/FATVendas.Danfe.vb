@@ -91,7 +91,7 @@ Partial Public Class FATVendas
 
       If ACNFe IsNot Nothing Then
          ACNFe.Config.DANFe.TipoDANFE = dgr.Cells("ImpressaoDANFE").FormattedValue
-         Call ACNFe.Imprimir(Preview:=True)
+         Call ACNFe.Imprimir(Preview:=False)
       Else
          MsgBox("Não existe nenhum documento para ser Impresso.", vbOKOnly + vbInformation, "Faturamento")
       End If
@@ -226,7 +226,8 @@ Partial Public Class FATVendas
          AGEDeclares.Mula.var = ""
          ' The window handle is passed to the owner form through its CallFunctions control.
          Owner.Controls("CallFunctions").Text = Handle
-         AGEDeclares.ACBoleto.Config.Email.Senha = ACNFe.Config.DFe.Senha = AUTIOSQL.DeCodpwds(dt.Rows(0)("PWDEmailDFe").ToString)
+         ACNFe.Config.Email.Senha = AUTIOSQL.DeCodpwds(dt.Rows(0)("PWDEmailDFe").ToString)
+         AGEDeclares.ACBoleto.Config.Email.Senha = ACNFe.Config.Email.Senha
          AGEDeclares.ACBoleto.Config.Email.IsHTML = True
          AGEDeclares.Mula.var = ""
          dt.Dispose()
@@ -383,7 +384,7 @@ Partial Public Class FATVendas
          dtx.DefaultView.Sort = "LinhaNrx,PrecoVendido,CFOP,CSTIPI,CSTICMS,CSTPIS,CSTCOFINS,IPICodigo ASC"
 
          Dim x As String = ""
-         For Each dr As DataRow In dtx.Rows
+         For Each dr As DataRowView In dtx.DefaultView
             Dim t As String = ""
             For Each C As String In "LinhaNrx,PrecoVendido,CFOP,CSTIPI,CSTICMS,CSTPIS,CSTCOFINS,IPICodigo".Split(",")
                t &= C & "=" & dr(C).ToString & " - "
