@@ -149,7 +149,7 @@ Public Class FBrowse
                                 Dim wcntrow As Integer = fgBrowse.Rows().OfType(Of DataGridViewRow).Select(Function(r) r.Cells(wformRu.Index).Value).Count
                                 wformRu.HeaderCell.ToolTipText = "Qtde.: " & wcntrow
                             Case "2"
-                                Dim wsumrow As Decimal = fgBrowse.Rows().OfType(Of DataGridViewRow)().Sum(Function(r) CDec(r.Cells(wformRu.Index).EditedFormattedValue))
+                                Dim wsumrow As Decimal = fgBrowse.Rows().OfType(Of DataGridViewRow)().Sum(Function(r) If(String.IsNullOrEmpty(CStr(r.Cells(wformRu.Index).EditedFormattedValue)), 0D, CDec(r.Cells(wformRu.Index).EditedFormattedValue)))
                                 wformRu.HeaderCell.ToolTipText = "Soma.: " & wsumrow
                             Case "3"
                                 Dim wdistrrow As Integer = fgBrowse.Rows().OfType(Of DataGridViewRow)().Select(Function(r) r.Cells(wformRu.Index).Value).Distinct.Count
@@ -304,6 +304,7 @@ Public Class FBrowse
                         DGRowToDGRow(DGView.CurrentRow, fgBrowse.CurrentRow)
                         Exit Select
                 End Select
+                If xml.@focusnfoundbw <> "" Then
                 Try
                     Dim wfoco As Boolean = DGView.Parent.[GetType]().InvokeMember(xml.@focusnfoundbw, System.Reflection.BindingFlags.InvokeMethod Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.NonPublic, Nothing, DGView.Parent, New Object() {DGView.CurrentCell, xml})
                     DGView.RefreshEdit()
@@ -313,6 +314,7 @@ Public Class FBrowse
                     MessageBox.Show(ex.Message, "Chamadas de Funções", MessageBoxButtons.OK, MessageBoxIcon.None)
                 Finally
                 End Try
+                End If
 
             Case Else
                 Dim fcnt As New AGEForms.FormControls
