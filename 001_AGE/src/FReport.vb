@@ -264,7 +264,7 @@ Public Class FReport
         Dim dtRepCabec As New DataTable
         Dim tabEtiquetas As New DataTable
         Using drCabec As New SqlDataAdapter(Strqry, SQLConnect)
-            If Pars.Count > 0 Then
+            If Pars IsNot Nothing AndAlso Pars.Count > 0 Then
                 drCabec.SelectCommand.Parameters.AddRange(Pars.ToArray)
             End If
             drCabec.Fill(tabEtiquetas)
@@ -338,7 +338,9 @@ Public Class FReport
     Private Sub lbCaption_DoubleClick(sender As Object, e As EventArgs) Handles lbCaption.DoubleClick
         Dim frmprint As New PrintDialog
         Dim result As DialogResult = frmprint.ShowDialog()
-        Report.PrinterSettings = frmprint.PrinterSettings
+        If result = DialogResult.OK Then
+            Report.PrinterSettings = frmprint.PrinterSettings
+        End If
         Dim m2 As Integer = 0
     End Sub
 
