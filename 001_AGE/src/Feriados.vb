@@ -436,6 +436,7 @@ Public Class Feriados
                             ' This message is set before the items are written. A failure in the
                             ' loop replaces it in the Catch.
                             rt.MsgRet = $"Calendário gravado com o número {NewDec.ToString}."
+                            rt.Retorno = 1
                             LisParameters2.Add(New SqlParameter("@CalendarioNr", CDec(NewDec)))
                             Dim oCmd2 As New SqlCommand With {
                             .CommandText = StrInsert2 & StrValues2,
