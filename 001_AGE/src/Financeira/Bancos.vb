@@ -181,8 +181,10 @@ Public Class Bancos
                         ' unparsable text sets the property to 0 or its equivalent rather than
                         ' leaving it.
                         Integer.TryParse(dr(DRName), PropValue)
-                    Case GetType(Decimal), GetType(Double)
+                    Case GetType(Decimal)
                         Decimal.TryParse(dr(DRName), NumberStyles.Number, NumberFormatInfo, PropValue)
+                    Case GetType(Double)
+                        Double.TryParse(dr(DRName), NumberStyles.Number, NumberFormatInfo, PropValue)
                     Case GetType(Date)
                         ' Only dd/MM/yyyy text is accepted.
                         Date.TryParseExact(dr(DRName), {"dd/MM/yyyy"}, Nothing, DateTimeStyles.AssumeLocal, PropValue)
@@ -193,7 +195,8 @@ Public Class Bancos
                             PropValue = dr(DRName).ToString.ToUpper
                         End If
                     Case GetType(Boolean)
-                        PropValue = Integer.TryParse(dr(DRName), PropValue)
+                        Dim BoolNum As Integer
+                        PropValue = Integer.TryParse(dr(DRName), BoolNum) AndAlso BoolNum <> 0
                     Case Else
                         Select Case True
                             Case Propert.PropertyType.BaseType Is GetType(System.Enum)
@@ -360,17 +363,23 @@ Public Class Bancos
                         DRDicToClass(drT, cTitulo.Sacado, XElementsBoleto.Element("Sacado"))
                         DRDicToClass(drT, cTitulo.Sacado.Avalista, XElementsBoleto.Element("Avalista"))
                         cTitulo.ArquivoLogoEmp = Application.StartupPath.ToString & "\Temp\Logo" & drT("PVendaNr").ToString & ".JPG"
-                        cTitulo.Mensagem.Add(drT("Mensagem"))
+                        cTitulo.Mensagem.Add(drT(If(drT.Table.Columns.Contains("Mensagem"), "Mensagem", "Titulo.Mensagem")))
                         cTitulo.Mensagem.Add($"CÓDIGO DE SEGURANÇA: {drT("nCodigoSeg")}")
-                        cTitulo.Detalhamento.Add(drT("Mensagem"))
+                        cTitulo.Detalhamento.Add(drT(If(drT.Table.Columns.Contains("Mensagem"), "Mensagem", "Titulo.Mensagem")))
                         cTitulo.Detalhamento.Add($"CÓDIGO DE SEGURANÇA: {drT("nCodigoSeg")} - Antes de efetuar o pagamento, faça a conferência do código de segurança informado anteriormente. Em caso de dúvida, entre em contato com Cedente")
                         NN_Retorno = drT("BancoNr").ToString.TrimStart(" ")
                         Try
                             ' Calls the bank-specific method, e.g. BancoNr "123" calls Detalhe123.
                             ' Banks without such a method are silently ignored.
                             CallByName(AGEBank, "Detalhe" & NN_Retorno, CallType.Method, cTitulo, drT)
-                        Catch ex As Exception
+                        Catch ex As MissingMemberException
 
+                        Catch ex As Exception
+                            DGVR.Cells(ElemCompromisso.@<focusfound>).ToolTipText = ex.Message
+                            DGVR.Cells(ElemCompromisso.@<focusfound>).Style.BackColor = Color.Red
+                            DGCodes.AGESaveLog("Financeira-ACInitBoleto", ex.Message)
+                            lTitulo_.Clear()
+                            Exit For
                         End Try
                         ' FormaPagtoDoc also receives the slip number. The row is identified by
                         ' ReceberNr and Parcela.
