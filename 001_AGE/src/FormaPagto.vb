@@ -257,9 +257,9 @@ Public Class FormaPagto
         For Each ctrName As String In {"UserCad", "UserAlt"}
             XETag.SetAttribute(Me.Controls.Item(ctrName), "defaultvalue", keyUserNr.ToString)
         Next
-        ' Both timestamps get the current time with milliseconds; PopGrid copies them into the
-        ' grid row.
-        Controls.Item("Cadastrado").Text = Now.ToString("dd/MM/yyyy HH:mm:ss.fff")
+        ' Atualizado gets the current time with milliseconds, and Cadastrado too for a new record;
+        ' PopGrid copies them into the grid row.
+        If Controls.Item("FormaPagtoNr").Text = "" Then Controls.Item("Cadastrado").Text = Now.ToString("dd/MM/yyyy HH:mm:ss.fff")
         Controls.Item("Atualizado").Text = Now.ToString("dd/MM/yyyy HH:mm:ss.fff")
     End Sub
     Private Function InsertGrid(sender As Galdenix.Button) As Boolean
