@@ -26,7 +26,7 @@ Namespace Frete
             Try
                 If pesoTotal = 0 Then pesoTotal = 1
                 If sDen = 0 Then sDen = 1
-                Dim ind As Integer = 0
+                Dim ind As Integer = -1
 
 
                 For Each dri As DataRow In dtItens.Rows
@@ -62,7 +62,7 @@ Namespace Frete
 
                 Next
 
-                If ind > 0 Then
+                If ind >= 0 Then
                     vfrt = (vFrete - val_rateio_frt)
                     dtItens.Rows(ind)("vffrete") = Math.Round(CDec(dtItens.Rows(ind)("vffrete") + vfrt), AGEDeclares.curDec.Total, MidpointRounding.AwayFromZero)
                     vfrs = (vSeguro - val_rateio_seg)
