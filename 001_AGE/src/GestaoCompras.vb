@@ -479,7 +479,7 @@ Public Class GestaoCompras
         dtTeclado = New DataTable
         dtTeclado = DBSQL.Funcs.DTReturn(New List(Of SqlParameter), Replace(Replace(clsQuery.QueryModel, ":Consulta:", Me.Name), ":Numero:", nPesquisa), Nothing)
         ' A missing row or an empty Query leaves the previous result on screen and returns False.
-        If dtTeclado.Rows.Count = 0 OrElse dtTeclado.Rows(0)("Query").ToString = "" Then
+        If dtTeclado Is Nothing OrElse dtTeclado.Rows.Count = 0 OrElse dtTeclado.Rows(0)("Query").ToString = "" Then
             MsgBox("Consulta não disponível.", vbOKOnly + vbInformation, "Consulta " & nPesquisa)
             Return False
         Else
@@ -520,11 +520,14 @@ Public Class GestaoCompras
             End If
             '02/04/2024
             dsChart = New DataSet
+            Dim dtAnterior As DataTable = dtPesquisa
             dtPesquisa = New DataTable
             Dim IParameters As New List(Of SqlParameter)
             DBSQL.Funcs.CtrlsParameters(IControles, IParameters, False)
             dtPesquisa = DBSQL.Funcs.DTReturn(IParameters, SQL, Nothing)
             If dtPesquisa Is Nothing Then
+                dtPesquisa = dtAnterior
+                Controls("Result").Controls("Header").Controls("Tools").Enabled = FGrade.DataSource IsNot Nothing
                 Return False
             Else
                 Controls("Result").Controls("Header").Controls("Tools").Enabled = False
@@ -984,8 +987,12 @@ Public Class GestaoCompras
             ' grid-colour border.
             e2.Width = (nWSpan * clsPesquisa.colspan) - 1
             Dim nrect = New Rectangle(e2.X, e2.Top, e2.Width + 1, e2.Height)
-            e.Graphics.FillRectangle(New SolidBrush(dgHeader.GridColor), nrect)
-            e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(nIndex).HeaderCell.Style.BackColor), e2)
+            Using brGrid As New SolidBrush(dgHeader.GridColor)
+                e.Graphics.FillRectangle(brGrid, nrect)
+            End Using
+            Using brBack As New SolidBrush(dgHeader.Columns(nIndex).HeaderCell.Style.BackColor)
+                e.Graphics.FillRectangle(brBack, e2)
+            End Using
             e2.Y += 1
             Dim flag As TextFormatFlags = TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak
             TextRenderer.DrawText(e.Graphics, dgHeader.Columns(nIndex).HeaderText, dgHeader.ColumnHeadersDefaultCellStyle.Font, e2, dgHeader.ColumnHeadersDefaultCellStyle.ForeColor, flag)
@@ -1207,6 +1214,8 @@ Public Class GestaoCompras
         Else
             elem.@xmlbrowse = elem.@defaultvalue
             sender.Tag = elem.ToString
+            Call New AGEForms.FormControls().ClickBrowse(sender, New EventArgs)
+            elem = XElement.Parse(sender.Tag.ToString)
             elem.@xmlbrowse = ""
             sender.Tag = elem.ToString
         End If
@@ -1375,11 +1384,10 @@ Public Class GestaoCompras
 
     Private Function VDStatus(sender As TextBox, elem As XElement) As Boolean
         Dim ValidStatus As Boolean = True
-        For i As Integer = 2 To dtPesquisa.Rows.Count - 1 Step 1
+        For i As Integer = 0 To dtPesquisa.Rows.Count - 1 Step 1
             Select Case True
                 ' Only the first matching case applies, so a row with status 1 and movement 2 ends
-                ' at 0, not negated. The loop starts at index 2, so the first two rows are never
-                ' changed.
+                ' at 0, not negated.
                 Case dtPesquisa.Rows(i)("ComprovanteStatus") = 1
                     dtPesquisa.Rows(i)("ValorPedido") = 0
                 Case dtPesquisa.Rows(i)("MovimentoNr") = 2
@@ -1518,7 +1526,7 @@ Public Class GestaoCompras
                     Select Case True
                         Case rType = GetType(String)
                             If Operador = "=" Or Operador = "<>" Then
-                                iFilterTable = .CurrentCell.OwningColumn.Name & Operador & "'' or " & .CurrentCell.OwningColumn.Name & " Is Null"
+                                iFilterTable = .CurrentCell.OwningColumn.Name & Operador & If(Operador = "=", "'' or ", "'' and Not ") & .CurrentCell.OwningColumn.Name & " Is Null"
                                 sColuna &= " - Vazio"
                             Else
                                 Return False
@@ -1652,8 +1660,8 @@ Public Class GestaoCompras
         Using browseclass = New ETL.ETLBrowse With {.ShowInTaskbar = False}
             browseclass.ShowBrowse(sender, XEGridStyle, dt)
         End Using
-        Dim xe = New XElement(XElement.Parse(Me.Tag.ToString))
-        Return xe.Attribute("choice").Value = "true"
+        Dim xe = New XElement(XElement.Parse(sender.Tag.ToString))
+        Return xe.Element("Browse").Attribute("choice").Value = "true"
     End Function
 
     Private Function EscIntegrar(sender As Control, dgr As DataGridViewRow) As Boolean
