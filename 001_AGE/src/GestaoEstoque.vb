@@ -372,6 +372,7 @@ Public Class GestaoEstoque
         ' Fim
         AGEControls.ReplacePartWithControlSqlValue(nQuery, "\[([^]]+)\]", nCodigo)
         dsChart = New DataSet
+        chartActive = ""
         dtPesquisa = New DataTable
         ' callfunction names a private instance method, matched case-insensitively, that takes
         ' (nQuery, lisParams) and fills dtPesquisa itself, as SinglePivot does. A method that
@@ -569,7 +570,7 @@ Public Class GestaoEstoque
                     Select Case .Columns(nCol).ValueType
                         Case GetType(String)
                             If qFilter = "=" Or qFilter = "<>" Then
-                                Expression = .CurrentCell.OwningColumn.Name & qFilter & "'' or " & .CurrentCell.OwningColumn.Name & " Is Null"
+                                Expression = If(qFilter = "=", .CurrentCell.OwningColumn.Name & "='' or " & .CurrentCell.OwningColumn.Name & " Is Null", .CurrentCell.OwningColumn.Name & "<>''")
                                 pSearch &= " - Vazio"
                             Else
                                 Return False
@@ -729,8 +730,9 @@ Public Class GestaoEstoque
         Dim Escolha As Boolean = dtBrw.Rows.Count > 0
         If Escolha Then
             Dim xeBrw As New XElement(XElement.Parse(CStr(CType(Controls("GridStyle"), System.Windows.Forms.Label).Tag)))
-            Dim Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
-            Browse.ShowBrowse(sender, xeBrw, dtBrw)
+            Using Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
+                Browse.ShowBrowse(sender, xeBrw, dtBrw)
+            End Using
             Dim xeForm As New XElement(XElement.Parse(sender.Tag.ToString))
             ' Here the outcome is read from the sender's own Browse element.
             Escolha = (xeForm.Element("Browse").Attribute("choice").Value = "true")
@@ -854,7 +856,7 @@ Public Class GestaoEstoque
                 Dim DPTables = CType(xe.@Table, String).Split(CChar("."))
                 Dim xeMethod As MethodInfo = CType(GetType(GestaoEstoque).GetMethod(DPTables(0), BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.IgnoreCase), MethodInfo)
                 If DPTables.Count = 1 Then
-                    xeMethod.Invoke(Me, CType(Nothing, Object()))
+                    dtPV = CType(xeMethod.Invoke(Me, CType(Nothing, Object())), DataTable)
                 Else
                     dtPV = CType(xeMethod.Invoke(Me, {DPTables(1)}), DataTable)
                 End If
@@ -1107,8 +1109,10 @@ Public Class GestaoEstoque
                 Dim fillRect As New Rectangle(rect.X, rect.Top, rect.Width + 1, rect.Height)
 
                 ' Preenche o fundo e borda
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.GridColor), fillRect)
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(j).HeaderCell.Style.BackColor), rect)
+                Using gridBrush As New SolidBrush(dgHeader.GridColor), backBrush As New SolidBrush(dgHeader.Columns(j).HeaderCell.Style.BackColor)
+                    e.Graphics.FillRectangle(gridBrush, fillRect)
+                    e.Graphics.FillRectangle(backBrush, rect)
+                End Using
                 ' Desenha o Texto
                 rect.Y += 1
                 Dim flg As TextFormatFlags = TextFormatFlags.WordBreak Or TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter
@@ -1468,7 +1472,7 @@ PVI.ProdutoNr=@ProdutoNr {qRecurso}"
                 For Each r As DataGridViewRow In FGrade.Rows
                     ' Only product rows marked Estrutura with no lot are recalculated, so expanded
                     ' lot rows are skipped.
-                    If r.Cells("Estrutura").Value And r.Cells("nLote").FormattedValue = "" Then
+                    If Not IsDBNull(r.Cells("Estrutura").Value) AndAlso CBool(r.Cells("Estrutura").Value) AndAlso r.Cells("nLote").FormattedValue = "" Then
                         Dim DR As DataRow = CType(r.DataBoundItem, DataRowView).Row
                         r.Selected = True
                         FGrade.FirstDisplayedScrollingRowIndex = r.Index
