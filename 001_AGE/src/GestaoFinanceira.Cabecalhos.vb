@@ -131,8 +131,12 @@ Partial Public Class GestaoFinanceira
             ' the border.
             r.Width = bw * clsPesquisa.colspan - 1
             Dim PaintRect = New Rectangle(r.X, r.Top, r.Width + 1, r.Height)
-            e.Graphics.FillRectangle(New SolidBrush(dgHeader.GridColor), PaintRect)
-            e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(nColIndex).HeaderCell.Style.BackColor), r)
+            Using gridBrush As New SolidBrush(dgHeader.GridColor)
+                e.Graphics.FillRectangle(gridBrush, PaintRect)
+            End Using
+            Using backBrush As New SolidBrush(dgHeader.Columns(nColIndex).HeaderCell.Style.BackColor)
+                e.Graphics.FillRectangle(backBrush, r)
+            End Using
             r.Y += 1
             Dim flags = TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak
             TextRenderer.DrawText(e.Graphics, dgHeader.Columns(nColIndex).HeaderText, dgHeader.ColumnHeadersDefaultCellStyle.Font, r, dgHeader.ColumnHeadersDefaultCellStyle.ForeColor, flags)
@@ -246,9 +250,9 @@ Partial Public Class GestaoFinanceira
                         Exit Sub
                     ' Children are the rows below whose code starts with this code. The next row's
                     ' visibility decides whether the group collapses or expands.
-                    Case .Rows(CurrentIndex + 1).Cells("ContaContabil").FormattedValue.ToString().Substring(0, tSubStr) = sConta And .Rows(CurrentIndex + 1).Visible
+                    Case .Rows(CurrentIndex + 1).Cells("ContaContabil").FormattedValue.ToString().StartsWith(sConta, StringComparison.Ordinal) And .Rows(CurrentIndex + 1).Visible
                         Visible = False
-                    Case .Rows(CurrentIndex + 1).Cells("ContaContabil").FormattedValue.ToString().Substring(0, tSubStr) = sConta And Not .Rows(CurrentIndex + 1).Visible
+                    Case .Rows(CurrentIndex + 1).Cells("ContaContabil").FormattedValue.ToString().StartsWith(sConta, StringComparison.Ordinal) And Not .Rows(CurrentIndex + 1).Visible
                         Visible = True
                     Case Else
                         Exit Sub
