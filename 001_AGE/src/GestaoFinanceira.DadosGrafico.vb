@@ -67,10 +67,13 @@ Partial Public Class GestaoFinanceira
         Qry(0) = Qry(0).Replace(":Wherex:", WhereModelo)
         Using sqlDT As New SqlDataAdapter(Qry(0), ETL.Global.SQLConnect)
             sqlDT.SelectCommand.Parameters.AddRange(ListParsPesquisa.ToArray)
-            sqlDT.Fill(dt)
-            ' Each SqlParameter can belong to only one command, so the shared search parameters
-            ' are detached here for the next query to reuse them.
-            sqlDT.SelectCommand.Parameters.Clear()
+            Try
+                sqlDT.Fill(dt)
+            Finally
+                ' Each SqlParameter can belong to only one command, so the shared search parameters
+                ' are detached here for the next query to reuse them.
+                sqlDT.SelectCommand.Parameters.Clear()
+            End Try
         End Using
     End Sub
     Private Function BindChartTable(BindChart As String(), ChartSerie As DataVisualization.Charting.Series) As Boolean
