@@ -155,10 +155,11 @@ Public Class GestaoMDFe
         dtEstados.DefaultView.Sort = "Status"
 
         Dim xeStyle As XElement = New XElement(XElement.Parse(CType(Me.Controls.Item("GridStyle"), System.Windows.Forms.Label).Tag))
-        Dim ShowF As New ETL.ETLBrowse()
-        ShowF.ShowInTaskbar = False
+        Using ShowF As New ETL.ETLBrowse()
+            ShowF.ShowInTaskbar = False
 
-        ShowF.ShowBrowse(sender, xeStyle, dtEstados)
+            ShowF.ShowBrowse(sender, xeStyle, dtEstados)
+        End Using
         dtEstados.Clear()
         dtEstados.Dispose()
 
@@ -278,7 +279,7 @@ Public Class GestaoMDFe
 
         ' The form name and the key are substituted as text into the model query. The row it
         ' returns must carry Query, WhereModelo, Componentes and JSONParam.
-        Using daQuery As New SqlDataAdapter(Replace(Replace((clsQuery.QueryModel & ",@FQQuery WhereModelo"), ":Consulta:", Me.Name), ":Numero:", nPesquisa), ETL.Global.SQLConnect)
+        Using daQuery As New SqlDataAdapter(Replace(Replace((clsQuery.QueryModel & ",@FQQuery WhereModelo"), ":Consulta:", Me.Name), ":Numero:", nPesquisa.Replace("'", "''")), ETL.Global.SQLConnect)
             daQuery.Fill(dtQuery)
         End Using
         If dtQuery.Rows.Count = 0 OrElse dtQuery.Rows(0)("Query").ToString = "" Then
@@ -394,13 +395,14 @@ Public Class GestaoMDFe
                 ' Comma-separated names of parameterless private methods, run in list order. When
                 ' this list is set, the default totals step below is skipped, so one of the
                 ' methods must fill the header totals. The first exception stops the remaining
-                ' calls without a message.
+                ' calls and its message is shown.
                 Dim arrCalls As String() = clsPesquisa.callpopafter.Split(",")
                 Try
                     For Each ArrR As String In arrCalls
                         Me.GetType().InvokeMember(ArrR, BindingFlags.InvokeMethod Or BindingFlags.NonPublic Or BindingFlags.IgnoreCase Or BindingFlags.Instance, Nothing, Me, {})
                     Next
                 Catch exc As Exception
+                    MessageBox.Show(If(exc.InnerException, exc).Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
             Else
                 If clsPesquisa.rowtotal > 0 Then
@@ -466,7 +468,9 @@ Public Class GestaoMDFe
             End If
             ' Records the column's width before any scrollbar adjustment. dgDadosColResize always
             ' subtracts from this base, so repeated calls never shrink the column twice.
-            clsPesquisa.wcolresize = FGrade.Columns.Item(clsPesquisa.colresize).Width
+            If Not String.IsNullOrEmpty(clsPesquisa.colresize) Then
+                clsPesquisa.wcolresize = FGrade.Columns.Item(clsPesquisa.colresize).Width
+            End If
             '
             ' Atualizado processos secundários (WhereModelo, Chart, etc...)
             '
@@ -566,7 +570,7 @@ Public Class GestaoMDFe
                         Select Case .Columns(dgCol).ValueType
                             Case GetType(String)
                                 If Operador = "=" Or Operador = "<>" Then
-                                    Filtro = .CurrentCell.OwningColumn.Name & Operador & "'' or " & .CurrentCell.OwningColumn.Name & " Is Null"
+                                    Filtro = .CurrentCell.OwningColumn.Name & Operador & "''" & IIf(Operador = "=", " or ", " and Not ") & .CurrentCell.OwningColumn.Name & " Is Null"
                                     Caption &= " - Vazio"
                                 Else
                                     Return False
@@ -716,8 +720,9 @@ Public Class GestaoMDFe
         Dim Retorno As Boolean = dt.Rows.Count > 0
         If Retorno Then
             Dim xeStyle As XElement = New XElement(XElement.Parse(CType(Me.Controls.Item("GridStyle"), System.Windows.Forms.Label).Tag))
-            Dim ShowF As New ETL.ETLBrowse() With {.ShowInTaskbar = False}
-            ShowF.ShowBrowse(sender, xeStyle, dt)
+            Using ShowF As New ETL.ETLBrowse() With {.ShowInTaskbar = False}
+                ShowF.ShowBrowse(sender, xeStyle, dt)
+            End Using
             Dim xeSender1 As XElement = New XElement(XElement.Parse(sender.Tag.ToString))
             Retorno = xeSender1.Element("Browse").Attribute("choice").Value = "true"
         End If
@@ -1126,8 +1131,10 @@ Public Class GestaoMDFe
 
                 'ILuminate Cell
                 Dim HBorder As Rectangle = New Rectangle(hRect.X, hRect.Top, hRect.Width + 1, hRect.Height)
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.GridColor), HBorder)
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(Initial).HeaderCell.Style.BackColor), hRect)
+                Using brGrid As New SolidBrush(dgHeader.GridColor), brBack As New SolidBrush(dgHeader.Columns(Initial).HeaderCell.Style.BackColor)
+                    e.Graphics.FillRectangle(brGrid, HBorder)
+                    e.Graphics.FillRectangle(brBack, hRect)
+                End Using
                 hRect.Y += 1
                 ' Set the default formatting flags to show the text correctly.
                 Dim format As TextFormatFlags = TextFormatFlags.HorizontalCenter Or _
@@ -1171,6 +1178,7 @@ Public Class GestaoMDFe
         dgDadosColResize()
     End Sub
     Private Sub dgDadosColResize()
+        If String.IsNullOrEmpty(clsPesquisa.colresize) Then Exit Sub
         Dim vScroll As VScrollBar = CType(FGrade, Control).Controls.OfType(Of VScrollBar).FirstOrDefault
         Dim visible As Boolean = vScroll.Visible
         Dim iVs As Integer = vScroll.Width
@@ -1214,6 +1222,9 @@ Public Class GestaoMDFe
             Case pnDialog.Controls.Item("De").Text = ""
                 MessageBox.Show("Necessário informar período inicial", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 handle = pnDialog.Controls.Item("De").Handle
+            Case pnDialog.Controls.Item("Ate").Text = ""
+                MessageBox.Show("Necessário informar período final", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                handle = pnDialog.Controls.Item("Ate").Handle
             Case DateDiff("d", CDate(pnDialog.Controls.Item("De").Text), CDate(pnDialog.Controls.Item("Ate").Text)) < 0
                 MessageBox.Show("Data Final dever maior ou igual a inicial.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 handle = pnDialog.Controls.Item("De").Handle
