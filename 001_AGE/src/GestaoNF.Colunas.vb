@@ -140,7 +140,7 @@ Partial Public Class GestaoNF
                 For k = ic To TCol
                     Dim colName As String = dtPesquisa.Columns(k).ColumnName
                     Dim Totalizador As Decimal = (From row In dtPesquisa
-                                                  Where row.Item(colName) = "T" Or row.Item(colName) = "P"
+                                                  Where row.Item(colName) = "T"
                                                   Select CDec(row.Item("Total"))).Sum()
                     dgh.Rows.Item(nrw).Cells.Item(k).Value = Totalizador
                 Next
