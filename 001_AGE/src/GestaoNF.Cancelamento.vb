@@ -99,8 +99,8 @@ Partial Public Class GestaoNF
                         Using SqlUpdate1 As New SqlCommand With {.CommandText = SqlUpdates(1), .Connection = SQLConnect, .Transaction = Transacao}
                             SqlUpdate1.Parameters.AddWithValue("@ContratoSerie", Convert.ToString(FGrade.CurrentRow.Cells("ContratoSerie").Value))
                             SqlUpdate1.Parameters.AddWithValue("@SeriePedido", Convert.ToString(FGrade.CurrentRow.Cells("Serie").Value))
-                            Res.affected = SqlUpdate1.ExecuteNonQuery
-                            ' Here the contract link delete must remove at least one row or the
+                            If FGrade.CurrentRow.Cells("ContratoNr").Value > 0 Then Res.affected = SqlUpdate1.ExecuteNonQuery
+                            ' When a contract is linked, its delete must remove at least one row or the
                             ' whole cancellation is rolled back.
                             If Res.affected = 0 Then
                                 Res.message = "Não foi possível Atualizar Contrato."
@@ -122,6 +122,7 @@ Partial Public Class GestaoNF
                     End If
                 Catch ex As Exception
                     Res.message = ex.Message
+                    Res.affected = 0
                 End Try
             End Using
         End Using
@@ -280,6 +281,7 @@ Partial Public Class GestaoNF
                                                 End If
                                             Catch ex As Exception
                                                 Res.message = ex.Message
+                                                Res.affected = 0
                                             End Try
                                         End Using
                                     End If
@@ -311,7 +313,7 @@ Partial Public Class GestaoNF
         Dim result As String = ""
         Dim Comprovante As Integer = IIf(Tempo >= 0, Retorno.Cancelado, Retorno.Cancelado_Fora_Prazo)
         With FGrade.CurrentRow
-            SqlUpdate = "Update PedidoCompra Set ComprovanteStatus=" & 101 & ",notas=concat('Cancelado: ',@Justifica),comprovanteserie=concat(comprovanteserie,'X')" & ",UserCancel=" & EPC.UserNr & ",CanceladoEm='" & Now.ToString("yyyyMMdd HH:mm:ss") & "' Where PVendaNr=" & Aplicacao.DBNumber(.Cells("PVendaNr").EditedFormattedValue) & " And PedidoNr=" & Aplicacao.DBNumber(.Cells("PedidoNr").EditedFormattedValue) & " And Serie=@Serie"
+            SqlUpdate = "Update PedidoCompra Set ComprovanteStatus=" & Comprovante & ",notas=concat('Cancelado: ',@Justifica),comprovanteserie=concat(comprovanteserie,'X')" & ",UserCancel=" & EPC.UserNr & ",CanceladoEm='" & Now.ToString("yyyyMMdd HH:mm:ss") & "' Where PVendaNr=" & Aplicacao.DBNumber(.Cells("PVendaNr").EditedFormattedValue) & " And PedidoNr=" & Aplicacao.DBNumber(.Cells("PedidoNr").EditedFormattedValue) & " And Serie=@Serie"
             Using CmdUpdate As New SqlCommand With {.CommandText = SqlUpdate, .Connection = SQLConnect, .Transaction = Trans}
                 Try
                     CmdUpdate.Parameters.AddWithValue("@Justifica", Justifica)
