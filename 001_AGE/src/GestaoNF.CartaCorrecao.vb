@@ -60,11 +60,12 @@ Partial Public Class GestaoNF
                             Reg = cmd2.ExecuteNonQuery()
                             If Reg > 0 Then
                                 ' This subtracts the quantities of the original occurrence, not
-                                ' the negated copy. Any row where stock would drop below zero is
-                                ' left unchanged. For example, EstoqueFisico 3 with Qtde 5 is
-                                ' skipped. A failure is reported only when no row at all was
-                                ' updated.
-                                sql = "UPDate Estoque SET Estoque.EstoqueFisico=Estoque.EstoqueFisico-MVI.Qtde " &
+                                ' the negated copy. If any row would drop below zero, no row is
+                                ' updated. For example, EstoqueFisico 3 with Qtde 5 blocks the
+                                ' whole update. A failure is reported when no row was updated.
+                                sql = "IF NOT EXISTS (Select 1 From MVEstoqueItem MVI Join Estoque On Estoque.ProdutoNr=MVI.ProdutoNr And Estoque.nLote=MVI.nLote And Estoque.LocalNr=MVI.LocalNr " &
+                                                "Where MVI.OcorrenciaNr=@OcorrenciaNr And Estoque.EstoqueFisico - MVI.Qtde < 0) " &
+                                                "UPDate Estoque SET Estoque.EstoqueFisico=Estoque.EstoqueFisico-MVI.Qtde " &
                                                 "From MVEstoqueItem MVI Join Estoque On Estoque.ProdutoNr=MVI.ProdutoNr And Estoque.nLote=MVI.nLote And Estoque.LocalNr=MVI.LocalNr " &
                                                 "Where MVI.OcorrenciaNr=@OcorrenciaNr And Estoque.EstoqueFisico - MVI.Qtde >= 0"
                                 Dim cmd3 As SqlCommand = New SqlCommand With {
@@ -75,7 +76,7 @@ Partial Public Class GestaoNF
                                 Using cmd3
                                     cmd3.Parameters.AddWithValue("@OcorrenciaNr", OcorrenciaNr)
                                     Reg = cmd3.ExecuteNonQuery()
-                                    If Reg = 0 Then
+                                    If Reg <= 0 Then
                                         msg = "Não foi possível atualizar Estoque."
                                     End If
                                 End Using
@@ -179,10 +180,13 @@ Partial Public Class GestaoNF
             Dim ACBrNFe As ACBrLib.NFe.ACBrNFe = NFeConfig(OK)
             If Not OK Then Return False
             ' Only the first returned event is printed.
-            ACBrNFe.ImprimirEvento("",
+            Try
+                ACBrNFe.ImprimirEvento("",
                                dtEvento.Rows(0)("XML").ToString)
-            ACBrNFe.Close()
-            ACBrNFe.Dispose()
+            Finally
+                ACBrNFe.Close()
+                ACBrNFe.Dispose()
+            End Try
 
         End If
         Return dtEvento.Rows.Count > 0
@@ -217,13 +221,14 @@ Partial Public Class GestaoNF
         Dim Seq As Integer = 0
         Dim SeqAnterior As Integer = 0
         Integer.TryParse(sender.Parent.Controls("Sequencia").Text, Seq)
-        Integer.TryParse(CStr(FGrade.CurrentRow.Cells("CCe").FormattedValue), SeqAnterior)
+        Dim rNFe As DataGridViewRow = FGrade.Rows(CInt(OForm.XETag.Attribute(sender.Parent, "rownfe")))
+        Integer.TryParse(CStr(rNFe.Cells("CCe").FormattedValue), SeqAnterior)
         Select Case True
             ' The minimum length of 18 is checked after the cleanup above.
             Case Justifica.Length < 18
                 MessageBox.Show("Justificativa de Correção deve ter pelo menos 18 caracteres.", Text, MessageBoxButtons.OK)
             Case Seq <= SeqAnterior
-                MessageBox.Show("Sequência deve ser maior que " & FGrade.CurrentRow.Cells("CCe").FormattedValue, Text, MessageBoxButtons.OK)
+                MessageBox.Show("Sequência deve ser maior que " & rNFe.Cells("CCe").FormattedValue, Text, MessageBoxButtons.OK)
             ' When the connection check fails, nothing is shown here and the result stays False.
             Case Not DBSQL.Funcs.CheckConnect()
             Case Else
