@@ -32,7 +32,7 @@ Partial Public Class GestaoNF
         'Atribuição da ordem de execução dos comandos SQL
         comand = _
             "UPDate Receber Set " &
-            "Cancelado=(select max(cancelado) from receber where recebernr=receber.ReceberNr)+1," &
+            "Cancelado=(select max(r2.cancelado) from receber r2 where r2.recebernr=receber.ReceberNr)+1," &
             "UserAlt=@UserAlt," &
             "Atualizado=@Atualizado " &
             "Where " &
@@ -205,6 +205,7 @@ Partial Public Class GestaoNF
             .BackColor = sender.Parent.BackColor
             .ShowCheckMargin = False
         End With
+        AddHandler MnContexto.Closed, Sub(s, e) BeginInvoke(New Action(AddressOf MnContexto.Dispose))
         Dim i As Integer = 1
         'Criation of new Item ToolStripMenuItem
         For Each Item In New String() {"DANFE", "Carta Correção", "Cancelamento"}
