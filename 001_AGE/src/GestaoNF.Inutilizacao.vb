@@ -124,8 +124,7 @@ Partial Public Class GestaoNF
                             Catch ex As Exception
                                 MessageBox.Show(ex.Message)
                                 ' The first failed send in the database branch ends the whole
-                                ' loop. The disk branch has no handler, so an exception there
-                                ' leaves EDANFE.
+                                ' loop. The disk branch does the same.
                                 Exit For
                             End Try
 
@@ -145,11 +144,16 @@ Partial Public Class GestaoNF
                                 XMLDoc.Append(read.ReadToEnd)
                             End Using
 
-                            ACNFe.CarregarXML(XMLDoc.ToString)
+                            Try
+                                ACNFe.CarregarXML(XMLDoc.ToString)
 
-                            ACNFe.EnviarEmail(dc.Item("Emails"), dc.Item("ComprovanteChave"), True, AssuntoEmail, mensagemHTML, Nothing, Nothing)
-                            XMLDoc.Clear()
-                            ContaEmail += 1
+                                ACNFe.EnviarEmail(dc.Item("Emails"), dc.Item("ComprovanteChave"), True, AssuntoEmail, mensagemHTML, Nothing, Nothing)
+                                XMLDoc.Clear()
+                                ContaEmail += 1
+                            Catch ex As Exception
+                                MessageBox.Show(ex.Message)
+                                Exit For
+                            End Try
                         Else
                             ' A missing file marks the row red and shows the path in the tooltip,
                             ' and the loop continues.
@@ -305,9 +309,8 @@ Partial Public Class GestaoNF
     ''' </summary>
     Private Function InutilizaSefaz(dr As DataRow) As (Retorno As Boolean, Mensagem As String)
 
-        Dim ACNFe As New ACBrNFe("", "")
         Dim Bugou As Boolean
-        NFeConfig(Bugou)
+        Dim ACNFe As ACBrNFe = NFeConfig(Bugou)
         If Not Bugou Then Return (False, "")
         Dim RetInutilizar As (Retorno As Integer, Mensagem As String) = (0, "")
 
