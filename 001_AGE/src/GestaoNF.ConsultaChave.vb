@@ -61,6 +61,10 @@ Partial Public Class GestaoNF
             MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return False
         End Try
+        ' The response is already held in RetAcbr, so the library can be released before the
+        ' order is updated and the events are stored.
+        AcbrNFeLib.Close()
+        AcbrNFeLib.Dispose()
         Call AGEDFe.VDTBSefazmsg(RetAcbr.CStat.ToString, RetAcbr.XMotivo, 1)
         ParamPed.Add(New SqlParameter("@ComprovanteStatus", RetAcbr.CStat))
         If Not RetAcbr.NProt Is Nothing Then
@@ -153,10 +157,6 @@ Partial Public Class GestaoNF
             End Using
         End If
 
-        ' The response is already held in RetAcbr, so the library can be released before the
-        ' events are stored.
-        AcbrNFeLib.Close()
-        AcbrNFeLib.Dispose()
         If BError <> "" Then
             DGCodes.AGESaveLog(Me.Name & "-ConsultaChave", RetPedido.Item2, BError)
 
@@ -201,23 +201,23 @@ Partial Public Class GestaoNF
                         Dim XEvento = (From iev In eventoAcbr.Descendants(xnfe + "evento").Descendants(xnfe + "infEvento").Descendants(xnfe + "detEvento")
                                        Select iev).FirstOrDefault
 
-                        Dim ResRetEvento = From iev In eventoAcbr.Descendants("retEvento").Descendants("infEvento")
+                        Dim ResRetEvento = From iev In eventoAcbr.Descendants(xnfe + "retEvento").Descendants(xnfe + "infEvento")
                                            Select iev
                         Dim XRetEvento = ResRetEvento.FirstOrDefault
 
                         With XRetEvento
-                            ParamEvt.Add(New SqlParameter("@ComprovanteProtocolo", .Element("nProt").Value))
-                            ParamEvt.Add(New SqlParameter("@Evento", .Element("tpEvento").Value))
-                            ParamEvt.Add(New SqlParameter("@Lote", .Element("nSeqEvento").Value))
+                            ParamEvt.Add(New SqlParameter("@ComprovanteProtocolo", .Element(xnfe + "nProt").Value))
+                            ParamEvt.Add(New SqlParameter("@Evento", .Element(xnfe + "tpEvento").Value))
+                            ParamEvt.Add(New SqlParameter("@Lote", .Element(xnfe + "nSeqEvento").Value))
                             ' Date as a culture short date string; time as four digits, e.g. 14:05
                             ' is stored as "1405".
-                            ParamEvt.Add(New SqlParameter("@Data", CDate(.Element("dhRegEvento").Value).ToShortDateString))
-                            ParamEvt.Add(New SqlParameter("@Hora", CDate(.Element("dhRegEvento").Value).ToString("HHmm")))
-                            ParamEvt.Add(New SqlParameter("@ComprovanteCStatus", .Element("cStat").Value))
+                            ParamEvt.Add(New SqlParameter("@Data", CDate(.Element(xnfe + "dhRegEvento").Value).ToShortDateString))
+                            ParamEvt.Add(New SqlParameter("@Hora", CDate(.Element(xnfe + "dhRegEvento").Value).ToString("HHmm")))
+                            ParamEvt.Add(New SqlParameter("@ComprovanteCStatus", .Element(xnfe + "cStat").Value))
                             Dim texto As String = ""
                             ' Only events 110110 and 110111 carry text (xCorrecao and xJust). Any
                             ' other event stores an empty string.
-                            Select Case .Element("tpEvento").Value
+                            Select Case .Element(xnfe + "tpEvento").Value
                                 Case 110110
                                     texto = XEvento.Element(xnfe + "xCorrecao").Value
                                 Case 110111
@@ -378,6 +378,7 @@ Partial Public Class GestaoNF
     Private Sub PrintGrade()
         ' FirstDisplayedCell is Nothing on an empty grid, so ExitLoop would throw.
         Dim currentcell As DataGridViewCell = FGrade.FirstDisplayedCell
+        If currentcell Is Nothing Then Return
         Dim Grd As New AGEPrinter.AGEPrint With {
             .GridPrint = FGrade,
             .GridTotal = dgHeader,
