@@ -16,6 +16,7 @@ Partial Public Class GestaoNF
         ' operator. With a filter, it clears it and returns to the row saved when the filter was
         ' applied.
         If dtPesquisa.DefaultView.RowFilter = "" Then
+            If dg.CurrentCell Is Nothing Then Return False
             Dim columnname As String = dg.Columns(dg.CurrentCell.ColumnIndex).HeaderText.Replace(vbCr, "") + Me.Controls("Operador").Text & dg.Rows(dg.CurrentCell.RowIndex).Cells(dg.CurrentCell.ColumnIndex).FormattedValue
             If dg.Rows(dg.CurrentCell.RowIndex).Cells(dg.CurrentCell.ColumnIndex).FormattedValue = "" Then
                 Dim mType As Type = dg.Columns(dg.CurrentCell.ColumnIndex).ValueType
@@ -50,7 +51,7 @@ Partial Public Class GestaoNF
                     Case GetType(String)
                         Select Case Me.Controls("Operador").Text
                             Case "=", "<>"
-                                ftr = dg.CurrentCell.OwningColumn.Name + Me.Controls("Operador").Text + "'" + dg.CurrentCell.Value.ToString + "'"
+                                ftr = dg.CurrentCell.OwningColumn.Name + Me.Controls("Operador").Text + "'" + dg.CurrentCell.Value.ToString.Replace("'", "''") + "'"
                             Case Else
                                 ' Text columns accept only = and <>.
                                 Return False
@@ -141,9 +142,9 @@ Partial Public Class GestaoNF
                     workpath = fdl.SelectedPath
                 End If
             End Using
-            If workpath = "" Then Return True
+            If workpath = "" Then Cursor = System.Windows.Forms.Cursors.Default : Return True
             Dim Qry As String = "Select ComprovanteXML,Serie,PedidoNr From PedidoVXML"
-            Dim Qwh As String = " Where Concat(Serie,PedidoNr) In ("
+            Dim Qwh As String = " Where Concat(Serie,'|',PedidoNr) In ("
             Dim vlrs01 As String = ""
             Dim Ros As New List(Of SqlClient.SqlParameter)
             Dim Params As Integer = 0
@@ -152,10 +153,10 @@ Partial Public Class GestaoNF
                 ' are requested.
                 If dgrow.Cells("EhNFe").Value = 1 And dgrow.Cells("XMLInBD").Value = 1 Then
                     vlrs01 = vlrs01 + String.Format("@p{0},", Params)
-                    ' The key is Serie and PedidoNr joined as text, to match
-                    ' Concat(Serie,PedidoNr) in the SQL. For example, Serie "1" and PedidoNr 234
-                    ' give "1234". Each key is its own parameter, @p0, @p1 and so on.
-                    Ros.Add(New SqlClient.SqlParameter(String.Format("@p{0}", Params), dgrow.Cells("Serie").Value.ToString + dgrow.Cells("PedidoNr").Value.ToString))
+                    ' The key is Serie and PedidoNr joined as text with "|" between them, to match
+                    ' Concat(Serie,'|',PedidoNr) in the SQL. For example, Serie "1" and PedidoNr 234
+                    ' give "1|234". Each key is its own parameter, @p0, @p1 and so on.
+                    Ros.Add(New SqlClient.SqlParameter(String.Format("@p{0}", Params), dgrow.Cells("Serie").Value.ToString + "|" + dgrow.Cells("PedidoNr").Value.ToString))
                     Params += 1
                 End If
             Next
