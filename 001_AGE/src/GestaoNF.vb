@@ -265,10 +265,9 @@ Partial Public Class GestaoNF
                 ' Example: with colspan 3 and a column 80 px wide, the width is 240 - 6 = 234.
                 ' This leaves 2 px per column for the grid lines.
                 headerCell.Width = ((columnWidth * clsPesquisa.colspan) - (clsPesquisa.colspan * 2))
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(index).HeaderCell.Style.BackColor), headerCell)
-                Dim sfAlign As New StringFormat
-                sfAlign.Alignment = StringAlignment.Center
-                sfAlign.LineAlignment = StringAlignment.Center
+                Using bgBrush As New SolidBrush(dgHeader.Columns(index).HeaderCell.Style.BackColor)
+                    e.Graphics.FillRectangle(bgBrush, headerCell)
+                End Using
                 headerCell.Y += 1
                 TextRenderer.DrawText(e.Graphics, dgHeader.Columns(index).HeaderText, dgHeader.ColumnHeadersDefaultCellStyle.Font, headerCell, dgHeader.ColumnHeadersDefaultCellStyle.ForeColor)
             Catch ex As Exception
