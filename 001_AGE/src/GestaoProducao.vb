@@ -290,6 +290,8 @@ Public Class GestaoProducao
 
         Dim ListPars As New List(Of SqlClient.SqlParameter)
         DBSQL.Funcs.CtrlsParameters(ctrParams, ListPars, False)
+        ListParsPesquisa.Clear()
+        DBSQL.Funcs.CtrlsParameters(ctrParams, ListParsPesquisa, False)
 
         ' The span painter is detached before the header columns are rebuilt. Otherwise it would
         ' paint with the previous search's colspan. It is attached again below only when colspan >
@@ -727,8 +729,9 @@ Public Class GestaoProducao
         If blnRet Then
             Dim XE As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag))
 
-            Dim clsBrowse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
-            clsBrowse.ShowBrowse(sender, XE, dtXE)
+            Using clsBrowse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
+                clsBrowse.ShowBrowse(sender, XE, dtXE)
+            End Using
             ' This browse reports its choice in the sender's Browse element, not in the form's
             ' Tag.
             Dim xeRet As New XElement(XElement.Parse(sender.Tag.ToString))
@@ -1181,8 +1184,10 @@ Public Class GestaoProducao
                 ' The border rectangle is one pixel wider than the caption fill, so the grid
                 ' colour shows as the separator at the span's right edge.
                 Dim rectBorder As New Rectangle(rect.X, rect.Top, rect.Width + 1, rect.Height)
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.GridColor), rectBorder)
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(ColIndex).HeaderCell.Style.BackColor), rect)
+                Using brBorder As New SolidBrush(dgHeader.GridColor), brFill As New SolidBrush(dgHeader.Columns(ColIndex).HeaderCell.Style.BackColor)
+                    e.Graphics.FillRectangle(brBorder, rectBorder)
+                    e.Graphics.FillRectangle(brFill, rect)
+                End Using
                 rect.Y += 1
                 Dim flags As TextFormatFlags = TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak
                 TextRenderer.DrawText(e.Graphics, dgHeader.Columns(ColIndex).HeaderText, dgHeader.ColumnHeadersDefaultCellStyle.Font, rect, dgHeader.Columns(e.ColumnIndex).HeaderCell.Style.ForeColor, flags)
