@@ -195,7 +195,8 @@ Partial Public Class GestaoVendas
                  {})
                 Next
             Catch ex As Exception
-
+                MessageBox.Show(If(ex.InnerException, ex).Message, "Chamadas de Funções",
+                                buttons:=MessageBoxButtons.OK, icon:=MessageBoxIcon.None)
             End Try
         Else
             If clsPesquisa.rowtotal > 0 Then
