@@ -68,8 +68,10 @@ Partial Public Class GestaoVendas
 
                     Dim cRecModificado As New Rectangle(rec.X, rec.Top, rec.Width + 1, rec.Height)
 
-                    e.Graphics.FillRectangle(New SolidBrush(.GridColor), cRecModificado)
-                    e.Graphics.FillRectangle(New SolidBrush(.Columns(ColIndex).HeaderCell.Style.BackColor), rec)
+                    Using brGrid As New SolidBrush(.GridColor), brBack As New SolidBrush(.Columns(ColIndex).HeaderCell.Style.BackColor)
+                        e.Graphics.FillRectangle(brGrid, cRecModificado)
+                        e.Graphics.FillRectangle(brBack, rec)
+                    End Using
 
                     rec.Y += 1
 
@@ -229,6 +231,9 @@ Partial Public Class GestaoVendas
             Case IDatas.Controls("De").Text = ""
                 MessageBox.Show("Necessário informar período inicial", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Focus = IDatas.Controls("De").Handle
+            Case IDatas.Controls("Ate").Text = ""
+                MessageBox.Show("Necessário informar período final", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Focus = IDatas.Controls("Ate").Handle
             Case DateDiff("d", CDate(IDatas.Controls("De").Text), CDate(IDatas.Controls("Ate").Text)) < 0
                 MessageBox.Show("Data Final dever maior ou igual a inicial.", Text, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                 Focus = IDatas.Controls("De").Handle
@@ -349,7 +354,7 @@ Partial Public Class GestaoVendas
     End Function
 
     Private Function ShowEtiqueta(sender As Galdenix.Button) As Boolean
-        If FGrade.SelectedRows.Count > 1 Then
+        If FGrade.SelectedRows.Count <> 1 Then
             Return False
         End If
 
