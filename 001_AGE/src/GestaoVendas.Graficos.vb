@@ -73,9 +73,9 @@ Partial Public Class GestaoVendas : Inherits System.Windows.Forms.Form
         End If
 
         dsChart = New DataSet
-        ' This holds four tables, and i advances only for chart definitions that have a Get
-        ' element.
-        Dim dt(3) As DataTable
+        ' This holds one table per chart definition, and i advances only for chart definitions
+        ' that have a Get element.
+        Dim dt(xeXMLChart.Elements.Count - 1) As DataTable
         Dim i As Integer = 0
 
         'Monta Charts
@@ -162,7 +162,7 @@ Partial Public Class GestaoVendas : Inherits System.Windows.Forms.Form
             Dim cBind() As String = xeBindsSeries.Attribute("SerieXY").Value.Split(",")
 
             'Classificar e Agrupar
-            Dim KeyGroup = dsChart.Tables(cBind(2)).AsEnumerable.GroupBy(Function(drw) drw.Field(Of String)(cBind(0)))
+            Dim KeyGroup = dsChart.Tables(cBind(2)).AsEnumerable.Where(Function(drw) Not drw.IsNull(cBind(0))).GroupBy(Function(drw) drw.Field(Of String)(cBind(0)))
 
             Dim Paleta = AGEControls.XEArrayColor(xeSerie.Element("Paleta"))
             Dim iColor As Integer = 0
@@ -179,8 +179,7 @@ Partial Public Class GestaoVendas : Inherits System.Windows.Forms.Form
                 serieC.Color = Paleta(iColor Mod Paleta.Length)
 
                 For Each dr As DataRow In itemKey
-                    ' Rows with a null X value add no point but still belong to their group's
-                    ' series.
+                    ' Rows with a null X value are left out before grouping and add no point.
                     If dr.IsNull(cBind(0)) = False Then serieC.Points.AddXY(dr(cBind(0)), dr(cBind(1)))
                 Next
 
