@@ -345,9 +345,9 @@ Partial Public Class GestaoVendas
             Browse.ShowBrowse(sender, BrowseStyle, dtOpcao)
         End Using
 
-        Dim CtrControl = New XElement(XElement.Parse(Tag.ToString))
+        Dim CtrControl = New XElement(XElement.Parse(sender.Tag.ToString))
 
-        Return CtrControl.Attribute("choice").Value = "true"
+        Return CtrControl.Element("Browse").Attribute("choice").Value = "true"
 
     End Function
 
