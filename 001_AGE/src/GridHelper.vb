@@ -65,9 +65,9 @@ Public Class GridHelper
             If cols.Contains(mt.Groups(1).Value) Then
                 Dim dgvcol = cols(mt.Groups(1).Value)
                 Dim xm = New XElement(XElement.Parse(dgvcol.HeaderCell.Tag.ToString))
-                Dim VrCol As String = dgr.Cells(dgvcol.Name).Value
+                Dim VrCol As String = Convert.ToString(dgr.Cells(dgvcol.Name).Value)
 
-                If xm.@type = "Boolean" Then
+                If xm.@type = "Boolean" AndAlso VrCol <> "" Then
                     texto = texto.Replace(mt.Value, VrCol)
                     Continue For
                 End If
