@@ -48,7 +48,7 @@ Partial Public Class IntMercos
                 If Not msgRow Then Throw New InvalidOperationException(row("msg").ToString)
                 Return msgRow
             ElseIf response.StatusCode = CType(429, HttpStatusCode) Or response.StatusCode = HttpStatusCode.GatewayTimeout Then
-                System.Threading.Thread.Sleep(5000)
+                Await Task.Delay(5000)
             Else
                 Exit Do
             End If
