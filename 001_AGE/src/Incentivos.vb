@@ -1079,17 +1079,24 @@ Public Class Incentivos
 
 
             Case Keys.Escape
-                ' Escape restores the previous value when a text box opened the browse, and
-                ' otherwise moves on to the next control.
+                ' Escape restores the previous value when a text box opened the browse, returns
+                ' to the calling grid when a grid opened it, and otherwise moves on to the next
+                ' control.
                 Select Case vtControlCall(0) <> ""
                     Case True
 
-                        Dim txt As TextBox = CType(Me.Controls(vtControlCall(0)), TextBox)
-                        vtControlCall(0) = ""
-                        If txt.Tag.ToString <> "" Then
-                            txt.Text = txt.Tag
+                        If TypeOf Me.Controls(vtControlCall(0)) Is TextBox Then
+                            Dim txt As TextBox = CType(Me.Controls(vtControlCall(0)), TextBox)
+                            vtControlCall(0) = ""
+                            If txt.Tag.ToString <> "" Then
+                                txt.Text = txt.Tag
+                            End If
+                            txt.Focus()
+                        Else
+                            Dim ctrlCall As Control = Me.Controls(vtControlCall(0))
+                            vtControlCall(0) = ""
+                            ctrlCall.Focus()
                         End If
-                        txt.Focus()
                     Case False
                         fgBrowse.SelectNextControl(fgBrowse, True, True, False, True)
                 End Select
@@ -1104,7 +1111,7 @@ Public Class Incentivos
     Private Sub fgBrowse_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) _
     Handles fgBrowse.LostFocus
         ' Leaving the browse without choosing puts back the value kept in the text box's Tag.
-        If vtControlCall(0) <> "" Then
+        If vtControlCall(0) <> "" AndAlso TypeOf Me.Controls(vtControlCall(0)) Is TextBox Then
             Dim txt As TextBox = CType(Me.Controls(vtControlCall(0)), TextBox)
             If txt.Tag.ToString <> "" Then
                 txt.Text = txt.Tag
