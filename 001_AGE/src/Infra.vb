@@ -12,6 +12,8 @@ Module Infra
     ''' </summary>
     Public Function DownFTP(ByVal URL As String, ByVal Arquivo As String, ByVal Destino As String, Optional msg As Integer = 1) As Integer
         Dim RC As Integer = 1
+        Dim down As FtpWebResponse = Nothing
+        Dim writer As FileStream = Nothing
 
 
         Try
@@ -25,10 +27,10 @@ Module Infra
             request.Credentials = New NetworkCredential(usr, pwd)
             request.UsePassive = True
 
-            Dim down As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
+            down = DirectCast(request.GetResponse(), FtpWebResponse)
 
             ' FileMode.Create overwrites an existing local file of the same name.
-            Dim writer As New FileStream(Path.Combine(Destino, Arquivo), FileMode.Create)
+            writer = New FileStream(Path.Combine(Destino, Arquivo), FileMode.Create)
 
             Dim Stream As Stream = down.GetResponseStream()
 
@@ -70,6 +72,13 @@ Module Infra
                 MessageBox.Show(ex.Message)
             End If
 
+        Finally
+            If writer IsNot Nothing Then
+                writer.Close()
+            End If
+            If down IsNot Nothing Then
+                down.Close()
+            End If
         End Try
         Return RC
     End Function
@@ -140,19 +149,21 @@ Module Infra
     ''' </summary>
     Public Function EmailSuporte(Assunto As String, Corpo As String, EmailCC As String, Anexo As String) As Integer
         Dim RC As Integer = 1
+        Dim m As MailMessage = Nothing
+        Dim s As SmtpClient = Nothing
         Try
             Cursor.Current = Cursors.WaitCursor
 
             Dim usr As String = "age@vendor.example"
             Dim pwd As String = "<SMTP_PASSWORD>"
 
-            Dim m As MailMessage = New MailMessage()
-            Dim s As SmtpClient = New SmtpClient()
+            m = New MailMessage()
+            s = New SmtpClient()
             s.Credentials = New System.Net.NetworkCredential(usr, pwd)
             s.Port = My.Settings.SMTPPorta
             s.Host = My.Settings.SMTPHost
             s.EnableSsl = My.Settings.SMTPSsl
-            s.Timeout = 50
+            s.Timeout = 50 * 1000
 
             m.From = New MailAddress(usr, "AGE - Fornecedor")
             m.To.Add(New MailAddress("suporte@vendor.example"))      'Email do Suporte
@@ -190,6 +201,13 @@ Module Infra
             RC = 0
             Cursor.Current = Cursors.Default
             MessageBox.Show("Erro : " & Ex.Message, "AGE", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            If m IsNot Nothing Then
+                m.Dispose()
+            End If
+            If s IsNot Nothing Then
+                s.Dispose()
+            End If
         End Try
         Cursor.Current = Cursors.Default
         Return RC
@@ -197,6 +215,8 @@ Module Infra
 
     Public Function SendEmail(PVendaNr As Integer, eMail As String, Assunto As String, Corpo As String, Anexo As String) As Integer
         Dim RC As Integer = 1
+        Dim m As MailMessage = Nothing
+        Dim s As SmtpClient = Nothing
         Try
 
             ' The outer apply keeps the PVenda row even when the current user has no usuarios row;
@@ -213,8 +233,8 @@ Module Infra
             Dim Par = Dados.Split(Chr(9))
 
 
-            Dim m As MailMessage = New MailMessage()
-            Dim s As SmtpClient = New SmtpClient()
+            m = New MailMessage()
+            s = New SmtpClient()
 
             AGEMDI.Controls.Item("CallFunctions").Text = "SendEmail"
 
@@ -224,7 +244,7 @@ Module Infra
             ' The text is converted implicitly to Boolean. A value that is neither True/False nor
             ' numeric throws and is reported by the Catch.
             s.EnableSsl = Par(2)
-            s.Timeout = 10
+            s.Timeout = 10 * 1000
 
             m.From = New MailAddress(Par(3), Par(5))
             ' Addresses are separated by ";". An empty piece, such as from a trailing ";", makes
@@ -267,6 +287,13 @@ Module Infra
         Catch Ex As Exception
             RC = 0
             MessageBox.Show("Erro : " & Ex.Message, "AGE", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            If m IsNot Nothing Then
+                m.Dispose()
+            End If
+            If s IsNot Nothing Then
+                s.Dispose()
+            End If
         End Try
         Return RC
 
@@ -277,6 +304,8 @@ Module Infra
     ''' order of the result matches SendEmail.
     ''' </summary>
     Public Sub EmailAlerta(Tabela As String, Registro As String, descricao As String, PVendaNr As Integer, destinatario As String)
+        Dim m As MailMessage = Nothing
+        Dim s As SmtpClient = Nothing
         Try
             Cursor.Current = Cursors.WaitCursor
 
@@ -286,14 +315,14 @@ Module Infra
                 Exit Sub
             End If
             Dim Par = Dados.Split(Chr(9))
-            Dim m As MailMessage = New MailMessage()
-            Dim s As SmtpClient = New SmtpClient()
+            m = New MailMessage()
+            s = New SmtpClient()
             AGEMDI.Controls.Item("CallFunctions").Text = "EmailAlerta"
             s.Credentials = New NetworkCredential(Par(3), DeCodpwds(Par(4)))
             s.Host = Par(0)
             s.Port = Par(1)
             s.EnableSsl = Par(2)
-            s.Timeout = 30
+            s.Timeout = 30 * 1000
             m.From = New MailAddress(Par(3), Par(5))
             Dim To1 = destinatario.Split(";")
             For I = 0 To To1.Length - 1
@@ -337,6 +366,13 @@ Module Infra
         Catch ex As Exception
             Cursor.Current = Cursors.Default
             MessageBox.Show("Erro : " & ex.Message, "AGE", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            If m IsNot Nothing Then
+                m.Dispose()
+            End If
+            If s IsNot Nothing Then
+                s.Dispose()
+            End If
         End Try
         Cursor.Current = Cursors.Default
     End Sub
@@ -358,8 +394,12 @@ Module Infra
             response = DirectCast(request.GetResponse(), FtpWebResponse)
         Catch ex As WebException
             response = DirectCast(ex.Response, FtpWebResponse)
-            If response.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable Then
+            If response IsNot Nothing AndAlso response.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable Then
                 Return False
+            End If
+        Finally
+            If response IsNot Nothing Then
+                response.Close()
             End If
         End Try
         Return True
