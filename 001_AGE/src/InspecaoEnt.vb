@@ -89,7 +89,7 @@ Public Class InspecaoEnt
                             Case Else
                                 ' KeybTxtBox returning True lets the key continue to default
                                 ' processing; False consumes it.
-                                Return IIf(clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
+                                Return If(clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
                         End Select
 
                     Case GetType(DataGridViewTextBoxEditingControl)
@@ -109,7 +109,7 @@ Public Class InspecaoEnt
                                 ' Here the result is negated: KeybTxtBox returning False consumes
                                 ' the key.
                                 Mula.Sucesso = Not clsKeyb.KeybTxtBox(CType(objCtrl, TextBox), New KeyEventArgs(keyData))
-                                Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                                Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                         End Select
 
                     Case GetType(DataGridView)
@@ -341,6 +341,7 @@ Public Class InspecaoEnt
     Private Sub FGrade_CellMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles FGrade.CellMouseClick
         ' A click re-runs the enter logic so that read-only state and the icon are refreshed even
         ' when the clicked cell is already current.
+        If e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Return
         FGrade_CellEnter(sender, New DataGridViewCellEventArgs(e.ColumnIndex, e.RowIndex))
     End Sub
 
@@ -560,8 +561,8 @@ Public Class InspecaoEnt
                 Dim tmpFont As Font
 
                 GradeStyle(FGrade, "Blue")
-                ' DGVBlue.Font is swapped for the form font only while FGrade is styled, then
-                ' restored for the other grids.
+                ' DGVBlue.Font is swapped for the form font only while fgBrowse and fgEspec are
+                ' styled, then restored for the other grids.
                 tmpFont = DGVBlue.Font
                 DGVBlue.Font = Me.Font
 
@@ -649,8 +650,8 @@ Public Class InspecaoEnt
         If PosPVenda Then
             Dim nReg As Integer = dtProdutos.Rows.Count
             Dim nRowsGDV As Integer = FGrade.Rows.Count
-            If nRowsGDV < nReg Then
-                FGrade.Rows.Add(nReg - nRowsGDV)
+            If nRowsGDV < nReg + nRowItens Then
+                FGrade.Rows.Add(nReg + nRowItens - nRowsGDV)
             End If
             Dim nRows As Integer = nRowItens
             For Each drProdut As DataRow In dtProdutos.Rows
