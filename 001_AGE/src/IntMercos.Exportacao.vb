@@ -62,6 +62,8 @@ Partial Public Class IntMercos
         ' The post runs on the thread pool and the UI thread blocks on Wait until it ends. A
         ' thrown exception reaches the caller wrapped in an AggregateException. That is why the
         ' callers log InnerException.Message when there is one.
+        Dim retId As Object = Nothing
+        Dim retMsg As String = ""
         Dim requestTask = Task.Run(Async Function()
                                        Dim content = New StringContent(jsonString, System.Text.Encoding.UTF8, "application/json")
                                        Dim result = Await client.PostAsync("https://app.mercos.com/api/v1/clientes/", content)
@@ -71,16 +73,20 @@ Partial Public Class IntMercos
                                            ' The row must have "IDWWW" and "msg" columns. A failed
                                            ' post writes the service message into "msg" and leaves
                                            ' "IDWWW" unchanged.
-                                           dgr.Cells("IDWWW").Value = response.id
-                                           dgr.Cells("msg").Value = "Exportado"
+                                           retId = response.id
+                                           retMsg = "Exportado"
                                            Return True
                                        Else
                                            Dim erro = MercosErrosGet(result)
-                                           dgr.Cells("msg").Value = erro.msg
+                                           retMsg = erro.msg
                                            Return False
                                        End If
                                    End Function)
         requestTask.Wait()
+        If requestTask.Result Then
+            dgr.Cells("IDWWW").Value = retId
+        End If
+        dgr.Cells("msg").Value = retMsg
         Return requestTask.Result
     End Function
     Private Function WAExport(sender As Galdenix.Button) As Boolean
