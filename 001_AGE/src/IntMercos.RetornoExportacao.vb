@@ -68,11 +68,13 @@ Partial Public Class IntMercos
         End Try
         Me.Controls("footer").Controls("Mensagem").Text = ""
         FGrade.ClearSelection()
-        ' This runs outside the Try, so an empty grid throws to the caller here.
-        FGrade.Rows.Item(0).Selected = True
-        FGrade.FirstDisplayedScrollingRowIndex = 0
+        ' This runs outside the Try, so row 0 is only touched when the grid holds rows.
+        If FGrade.Rows.Count > 0 Then
+            FGrade.Rows.Item(0).Selected = True
+            FGrade.FirstDisplayedScrollingRowIndex = 0
+        End If
         AddHandler FGrade.RowEnter, AddressOf DG_RowEnter
-        Call DG_RowEnter(FGrade, New DataGridViewCellEventArgs(0, 0))
+        If FGrade.Rows.Count > 0 Then Call DG_RowEnter(FGrade, New DataGridViewCellEventArgs(0, 0))
         Me.Cursor = Cursors.Default
         Return newRecord
     End Function
