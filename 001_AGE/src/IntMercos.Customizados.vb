@@ -72,8 +72,10 @@ Partial Public Class IntMercos
             dr.Selected = False
         Next
         FGrade.ClearSelection()
-        FGrade.Rows(0).Selected = True
-        FGrade.FirstDisplayedScrollingRowIndex = 0
+        If FGrade.Rows.Count > 0 Then
+            FGrade.Rows(0).Selected = True
+            FGrade.FirstDisplayedScrollingRowIndex = 0
+        End If
         Cursor.Current = Cursors.Default
         Return True
     End Function
@@ -333,6 +335,7 @@ Partial Public Class IntMercos
                     ' below.
                     If result Then
                         MessageBox.Show("Status atualizado no AGE", "Status Customizados", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        Cursor = Cursors.Default
                         Return True
                     End If
                 Case Else
@@ -343,6 +346,7 @@ Partial Public Class IntMercos
                     Dim taskNew As Task(Of Boolean) = Task.Run(Function() NovoCustomizadoHttpAsync(clientHttp, xurlIntegrado.Url, listCustons(0), xurlIntegrado.dico))
                     taskNew.Wait()
                     ret = taskNew.Result
+                    If ret Then listIntegradoAdd.Add("Integrado")
             End Select
         End Using
         Cursor = Cursors.Default

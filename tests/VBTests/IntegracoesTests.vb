@@ -480,7 +480,7 @@ Public Class IntegracoesTests
                 Assert.Equal({"0", "1"}, RegistrosMercos("campos_extras_pedido").OrderBy(Function(j) j("nome").ToString, StringComparer.Ordinal).Select(Function(j) j("tipo").ToString))
                 Assert.Equal({"Campos já existem no Mercos"}, Mensagens(Sub() Chama(f, "CustomExtras", Botao(f, "cmdExtras"))))
 
-                Assert.Equal({"Status 'Integrado' gravado com sucesso", "Nenhum Status foi inserido"}, MensagensDeTarefa(Sub() Chama(f, "CustomIntegrado", Botao(f, "cmdIntegrado"))))
+                Assert.Equal({"Status 'Integrado' gravado com sucesso", "Status 'Integrado' inserido" & vbCr & "Integrado"}, MensagensDeTarefa(Sub() Chama(f, "CustomIntegrado", Botao(f, "cmdIntegrado"))))
                 Dim status = RegistrosMercos("status_customizados").Single(Function(j) j("nome").ToString = "Integrado")
                 Assert.Equal(status("id").ToString, Consulta("Select Integrado From WebAPI Where PVendaNr=1 And Aplicacao='Mercos'"))
                 Consulta("Update WebAPI Set Integrado=NULL Where PVendaNr=1 And Aplicacao='Mercos'")
