@@ -43,18 +43,22 @@ Partial Public Class IntMercos
         ' 504 responses wait 5 seconds and try again.
         Do
             resp = Await client.PostAsync(uri, (New StringContent(jsonString, System.Text.Encoding.UTF8, "application/json")))
+            retr = resp.IsSuccessStatusCode
             Select Case True
                 Case resp.IsSuccessStatusCode
+                    resp.Dispose()
                     Exit Do
                 Case resp.StatusCode = CType(429, System.Net.HttpStatusCode) Or resp.StatusCode = System.Net.HttpStatusCode.GatewayTimeout
+                    resp.Dispose()
                     System.Threading.Thread.Sleep(5000)
                 Case Else
+                    resp.Dispose()
                     Exit Do
             End Select
             p += 1
         Loop Until p > 2
 
-        Return True
+        Return retr
     End Function
 
 #Region "WA"
@@ -144,7 +148,7 @@ Partial Public Class IntMercos
 
                     Return retr
                 Case resp.StatusCode = CType(429, System.Net.HttpStatusCode) Or resp.StatusCode = System.Net.HttpStatusCode.GatewayTimeout
-                    System.Threading.Thread.Sleep(5000)
+                    Await Task.Delay(5000)
                 Case Else
                     Exit Do
             End Select
