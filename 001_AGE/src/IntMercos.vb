@@ -559,7 +559,7 @@ Partial Public Class IntMercos
             If Not fileCusromers = "" Then
                 ' Only the last four characters are compared, so only .jpg, .gif and .png are
                 ' accepted. A .jpeg file is rejected.
-                If (".jpg.gif.png").Contains(fileCusromers.Substring(fileCusromers.Length - 4)) Then
+                If (".jpg.gif.png").Contains(fileCusromers.Substring(fileCusromers.Length - 4).ToLowerInvariant()) Then
                     dR("imagem_base64") = Convert.ToBase64String(IO.File.ReadAllBytes(PathImagem & fileCusromers))
                 Else
                     dR("msg") = "Sem Imagem (.jpg, .gif, .png)"

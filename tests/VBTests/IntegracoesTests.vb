@@ -547,14 +547,16 @@ Public Class IntegracoesTests
     <Fact>
     Sub IntMercosExportaAImagemDoProdutoEAvisaOSemImagem()
         Dim limpa = AppMercos()
-        Dim codigos = {Unico("MI"), Unico("MI")}
+        Dim codigos = {Unico("MI"), Unico("MI"), Unico("MI")}
         Dim nrs = codigos.Select(Function(c) Consulta("Insert Into Produto (Codigo, Produto) Values (@p0, @p0); Select SCOPE_IDENTITY()", c)).ToList
-        For i = 0 To 1 : Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, IDWWW) Values (1, @p0, @p1)", nrs(i), (700000 + i).ToString) : Next
+        For i = 0 To 2 : Consulta("Insert Into ProdutoEmpresa (PVendaNr, ProdutoNr, IDWWW) Values (1, @p0, @p1)", nrs(i), (700000 + i).ToString) : Next
         ' The folder of parameter 5500 ("Imagens") under the folder the program runs in.
         Dim imagem = Path.Combine(Environment.CurrentDirectory, "Imagens", codigos(0) & ".png")
         Dim novaPasta = Not Directory.Exists(Path.GetDirectoryName(imagem))
         Directory.CreateDirectory(Path.GetDirectoryName(imagem))
         File.WriteAllBytes(imagem, {137, 80, 78, 71, 13, 10, 26, 10})
+        Dim maiuscula = Path.Combine(Path.GetDirectoryName(imagem), codigos(2) & ".JPG")
+        File.WriteAllBytes(maiuscula, {255, 216, 255})
         Try
             Using f = AbreMercos()
                 Assert.Empty(Exporta(f, "cmdImagens", "codigo", codigos))
@@ -562,13 +564,15 @@ Public Class IntegracoesTests
                 Assert.Equal("iVBORw0KGgo=", img("imagem_base64").ToString)
                 Assert.Equal(img("id").ToString, Consulta("Select IDWWWImagem From ProdutoEmpresa Where PVendaNr=1 And ProdutoNr=@p0", nrs(0)))
                 Assert.False(RegistrosMercos("imagens_produto").Any(Function(j) j("produto_id").ToString = "700001"))
+                Assert.Equal("/9j/", RegistrosMercos("imagens_produto").Single(Function(j) j("produto_id").ToString = "700002")("imagem_base64").ToString)
                 Dim grade = CType(f.Controls.Find("FGrade", True)(0), DataGridView)
                 Assert.Equal("Sem Imagem (.jpg, .gif, .png)", grade.Rows.Cast(Of DataGridViewRow).Single(Function(r) r.Cells("codigo").Value = codigos(1)).Cells("msg").Value)
             End Using
         Finally
             File.Delete(imagem)
+            File.Delete(maiuscula)
             If novaPasta Then Directory.Delete(Path.GetDirectoryName(imagem))
-            For Each j In RegistrosMercos("imagens_produto").Where(Function(x) {"700000", "700001"}.Contains(x("produto_id").ToString))
+            For Each j In RegistrosMercos("imagens_produto").Where(Function(x) {"700000", "700001", "700002"}.Contains(x("produto_id").ToString))
                 File.Delete(Path.Combine(PastaMercos, "imagens_produto", j("id").ToString & ".json"))
             Next
             For Each nr In nrs : Consulta("Delete From ProdutoEmpresa Where ProdutoNr=@p0; Delete From Produto Where ProdutoNr=@p0", nr) : Next
