@@ -43,6 +43,7 @@ Module Integracao
                     If retmercos.IsSuccessStatusCode = False Then
                         Dim retorno As Integer = JsonConvert.DeserializeObject(retmercos.StatusCode)
                     End If
+                    retmercos.Dispose()
                 Catch ex As Exception
                     MessageBox.Show(ex.Message, "Atualização Mercos - Empresa.: " & row(0))
                     ' A failure for one company ends the loop, so companies after it in PVendaNr
@@ -58,6 +59,7 @@ Module Integracao
         MainString = ""
         tbl.Clear()
         tbl = Nothing
+        httpmer.Dispose()
         Cursor.Current = Cursors.Default
         ' Returns True on every path, including after a failed request or a lost connection, so
         ' the result says nothing about delivery.
@@ -98,9 +100,11 @@ Module Integracao
                     Dim MainRectanglesz2 = New Rectangle(SystemRectang.Left - 1, SystemRectang.Top - 1, _
                                                  SystemRectang.Width + 1, _
                                                  SystemRectang.Height + 1)
+                    KeyedBorderPen.Dispose()
                     KeyedBorderPen = New Pen(NodeColors(0), 1)
                     Dim newgray As New SolidBrush(NodeColors(1))
                     gfx.FillRectangle(newgray, SystemRectang)
+                    newgray.Dispose()
                     gfx.DrawRectangle(KeyedBorderPen, MainRectanglesz2)
                 Case "label"
                     ' Border 1 draws the outline only, with no fill; 0 or below draws nothing for
@@ -111,12 +115,14 @@ Module Integracao
                             Dim newrectangle = New System.Drawing.Rectangle(SystemRectang.Left - 1, SystemRectang.Top - 1, _
                                                  SystemRectang.Width + 1, _
                                                  SystemRectang.Height + 1)
+                            KeyedBorderPen.Dispose()
                             KeyedBorderPen = New Pen(NodeColors(0), 1)
                             gfx.DrawRectangle(KeyedBorderPen, newrectangle)
                         Case Is >= 2
                             NodeColors = GetColor(oNode, DefFore, DefBack, "foregradi")
                             ' An angle of 3 degrees makes the gradient run almost left to right,
                             ' from the foregradi colour to the backcolor value.
+                            linearGradientBC.Dispose()
                             linearGradientBC = New LinearGradientBrush(SystemRectang, NodeColors(0), NodeColors(1), 3, True)
                             gfx.FillRectangle(linearGradientBC, SystemRectang)
                             ' Labels with border 2 or more must carry a bordercolor attribute,
@@ -126,6 +132,7 @@ Module Integracao
                                 Dim MainRectanglesz2 = New Rectangle(SystemRectang.Left - 1, SystemRectang.Top - 1, _
                                                              SystemRectang.Width + 1, _
                                                              SystemRectang.Height + 1)
+                                KeyedBorderPen.Dispose()
                                 KeyedBorderPen = New Pen(NodeColors(0), 1)
                                 ' Border 2 gives a square frame. Any larger value becomes the
                                 ' corner diameter of a rounded frame, so 8 gives 8-pixel corners.
@@ -143,6 +150,7 @@ Module Integracao
                     Dim newrectangle = New System.Drawing.Rectangle(SystemRectang.Left + 1, SystemRectang.Top, _
                                          SystemRectang.Width + 1, _
                                          SystemRectang.Height + 1)
+                    KeyedBorderPen.Dispose()
                     KeyedBorderPen = New Pen(NodeColors(0), 1)
                     gfx.DrawRectangle(KeyedBorderPen, newrectangle)
                 ' "box" entries draw nothing, and any vbtype not listed is skipped the same way.
@@ -153,7 +161,9 @@ Module Integracao
         ' local reference.
         Nodes.Clear()
         Nodes = Nothing
-        IMG.Save("c:\temp\lucas")
+        linearGradientBC.Dispose()
+        KeyedBorderPen.Dispose()
+        gfx.Dispose()
         Return IMG
     End Function
     Public Function XML_BITMAP_BOX(ByVal Nodes As List(Of Xml.XmlNode), ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal DefFore As System.Drawing.Color, ByVal DefBack As System.Drawing.Color, ByVal nTop As Integer, ByVal nLeft As Integer, ByVal hHeader As Integer) As System.Drawing.Bitmap
@@ -192,9 +202,11 @@ Module Integracao
                     Dim MainRectanglesz2 = New Rectangle(SystemRectang.Left - 1, SystemRectang.Top - 1, _
                                                  SystemRectang.Width + 1, _
                                                  SystemRectang.Height + 1)
+                    KeyedBorderPen.Dispose()
                     KeyedBorderPen = New Pen(NodeColors(0), 1)
                     Dim newgray As New SolidBrush(NodeColors(1))
                     gfx.FillRectangle(newgray, SystemRectang)
+                    newgray.Dispose()
                     gfx.DrawRectangle(KeyedBorderPen, MainRectanglesz2)
                 Case "label"
                     SystemRectang = New System.Drawing.Rectangle(oNode.Attributes("left").Value - nLeft - 1, _
@@ -215,10 +227,12 @@ Module Integracao
                             Dim newrectangle = New System.Drawing.Rectangle(SystemRectang.Left - lAlign, SystemRectang.Top - tAlign, _
                                                  SystemRectang.Width + lWidth, _
                                                  SystemRectang.Height + tWidth)
+                            KeyedBorderPen.Dispose()
                             KeyedBorderPen = New Pen(NodeColors(0), 1)
                             gfx.DrawRectangle(KeyedBorderPen, newrectangle)
                         Case nborder >= 2
                             NodeColors = GetColor(oNode, DefFore, DefBack, "foregradi")
+                            If linearGradientBC IsNot Nothing Then linearGradientBC.Dispose()
                             linearGradientBC = New LinearGradientBrush(SystemRectang, NodeColors(0), NodeColors(1), 3, True)
                             gfx.FillRectangle(linearGradientBC, SystemRectang)
                             If oNode.Attributes("bordercolor").InnerText <> "" Then
@@ -226,6 +240,7 @@ Module Integracao
                                 Dim newrectangle = New System.Drawing.Rectangle(SystemRectang.Left - 1, SystemRectang.Top - 1, _
                                                      SystemRectang.Width + 1, _
                                                      SystemRectang.Height + 1)
+                                KeyedBorderPen.Dispose()
                                 KeyedBorderPen = New Pen(NodeColors(0), 1)
                                 If nborder = 2 Then
                                     gfx.DrawRectangle(KeyedBorderPen, newrectangle)
@@ -241,6 +256,7 @@ Module Integracao
                 ' A panel draws its own header band with the same hHeader height and double rule,
                 ' so hHeader must be positive here or the gradient brush throws.
                 Case "panel"
+                    KeyedBorderPen.Dispose()
                     KeyedBorderPen = New Pen(DefFore, 1)
                     SystemRectang = New System.Drawing.Rectangle(oNode.Attributes("left").Value - nLeft + 1, _
                                                                     CType(oNode.Attributes("top").Value, Double) - nTop + 1, _
@@ -253,6 +269,7 @@ Module Integracao
                     Dim linearG As New System.Drawing.Drawing2D.LinearGradientBrush(MainRectanglo, _
                                                                               DefBack, DefFore, Drawing2D.LinearGradientMode.Vertical)
                     gfx.FillRectangle(linearG, MainRectanglo)
+                    linearG.Dispose()
                     Dim textString As String = oNode.Attributes("caption").Value
                     Dim foregUnidadeColor As Color
                     If oNode.Attributes.GetNamedItem("foregradi") IsNot Nothing AndAlso oNode.Attributes("foregradi").InnerText <> "" Then
@@ -276,7 +293,11 @@ Module Integracao
                     Dim strFormatK As New StringFormat
                     strFormatK.LineAlignment = StringAlignment.Center
                     strFormatK.Alignment = StringAlignment.Center
-                    gfx.DrawString(textString, fntUnidadeCamp, Brushes.Black, RectNoFrame, strFormatK)
+                    Dim captionBrush As New SolidBrush(foregUnidadeColor)
+                    gfx.DrawString(textString, fntUnidadeCamp, captionBrush, RectNoFrame, strFormatK)
+                    captionBrush.Dispose()
+                    strFormatK.Dispose()
+                    fntUnidadeCamp.Dispose()
                 Case "treeview", "datagridview"
                     SystemRectang = New System.Drawing.Rectangle(oNode.Attributes("left").Value - nLeft - 1, _
                                                                  CType(oNode.Attributes("top").Value, Double) - nTop - 1, _
@@ -286,6 +307,7 @@ Module Integracao
                     Dim newrectangle = New System.Drawing.Rectangle(SystemRectang.Left + 1, SystemRectang.Top, _
                                          SystemRectang.Width + 1, _
                                          SystemRectang.Height + 1)
+                    KeyedBorderPen.Dispose()
                     KeyedBorderPen = New Pen(NodeColors(0), 1)
                     gfx.DrawRectangle(KeyedBorderPen, newrectangle)
                 Case "box"
@@ -294,7 +316,9 @@ Module Integracao
         ' As above, the caller's list comes back empty.
         Nodes.Clear()
         Nodes = Nothing
-        IMG.Save("c:\temp\lucas")
+        If linearGradientBC IsNot Nothing Then linearGradientBC.Dispose()
+        KeyedBorderPen.Dispose()
+        gfx.Dispose()
         Return IMG
     End Function
 
