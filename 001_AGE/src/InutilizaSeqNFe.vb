@@ -290,7 +290,7 @@ Public Class InutilizaSeqNFe
             Me.Cursor = Cursors.WaitCursor
 
 
-            Dim ACNFe As ACBrNFe = New ACBrNFe("", "")
+            Dim ACNFe As ACBrNFe = New ACBrNFe("[Memory]", "")
 
 
             Do While True
@@ -399,6 +399,7 @@ Public Class InutilizaSeqNFe
                     End If
 
                 Catch ex As Exception
+                    InsDoc = False
                     MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                 End Try
 
@@ -475,7 +476,7 @@ Public Class InutilizaSeqNFe
         Dim Agora As String = (DateAndTime.Now.ToShortDateString & " " & DateAndTime.Now.ToShortTimeString & ":00")
         Dim DataHora = CDate(Agora).ToString("yyyy-MM-ddTHH:mm:sszzz")
 
-        ACNFe = New ACBrNFe("[Memory]", "")
+        If ACNFe Is Nothing Then ACNFe = New ACBrNFe("[Memory]", "")
         AGENFe.Configuracao(ACNFe, dtEmpresa.Rows(0), DataHora, dtEmpresa.Rows(0).Item("NFeAmbiente"))
 
 
@@ -530,6 +531,10 @@ Public Class InutilizaSeqNFe
 
 
         NFeConfig = SEFAZStatus(ACNFe)
+        If Not NFeConfig Then
+            ACNFe.Close()
+            ACNFe.Dispose()
+        End If
 
 
     End Function
@@ -553,6 +558,7 @@ Public Class InutilizaSeqNFe
                         MessageBox.Show(StatSefaz.XMotivo, "Mensagem SEFAZ", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         ACNFe.LimparLista()
 
+                        SEFAZStatus = False
                         Return SEFAZStatus
 
                 End Select
