@@ -459,8 +459,9 @@ Partial Public Class Inventario
         Decimal.TryParse(dgr.Cells("ConteudoU").EditedFormattedValue, decConP)
         Decimal.TryParse(dgr.Cells("FatorConsumo").EditedFormattedValue, decFato)
 
-        ' An empty, non-numeric or zero FatorConsumo leaves decFato at 0, and Decimal division by
-        ' zero throws DivideByZeroException.
+        ' An empty, non-numeric or zero FatorConsumo leaves decFato at 0, which is treated as a
+        ' factor of 1 because Decimal division by zero throws DivideByZeroException.
+        If decFato = 0 Then decFato = 1
         decMCnt = decCont / decFato
         dgr.Cells("ContagemMov").Value = decMCnt
 
@@ -852,6 +853,7 @@ Partial Public Class Inventario
         End If
         Select Case Me.ActiveControl.GetType
             Case GetType(TextBox)
+                RemoveHandler Me.ActiveControl.Leave, AddressOf OForm.Funcs.TextLeave
                 RemoveHandler Me.ActiveControl.Validating, AddressOf OForm.Funcs.TextValidating
                 RemoveHandler Me.ActiveControl.Validated, AddressOf OForm.Funcs.TextValidated
                 Return Me.ActiveControl
