@@ -64,9 +64,9 @@ Public Class Keyb
             Dim ok As Boolean = True
 
             Select Case Node.Attributes("nullvalue").InnerText
-                Case 0, ""
+                Case "0", ""
                     If EditValue = "" Then ok = False
-                Case 1
+                Case "1"
                     Select Case Node.Attributes("defaultvalue").InnerText.ToLower
                         Case "null"
                         Case "empty" : EditValue = ""
