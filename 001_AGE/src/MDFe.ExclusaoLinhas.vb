@@ -102,11 +102,11 @@ Partial Public Class MDFe
                 Dim aNode As String
                 ' ItemDoc, ITTrans and ITCarga are always written first. They are not in the
                 ' notify list, so the ClearControls call below leaves them filled.
-                aNode = "<row ItemDoc='" & .Controls("ItemDoc").Text & "' " &
-                                "ITTrans='" & .Controls("ITTrans").Text & "' " &
-                                "ITCarga='" & .Controls("ITCarga").Text & "' "
+                aNode = "<row ItemDoc='" & System.Security.SecurityElement.Escape(.Controls("ItemDoc").Text) & "' " &
+                                "ITTrans='" & System.Security.SecurityElement.Escape(.Controls("ITTrans").Text) & "' " &
+                                "ITCarga='" & System.Security.SecurityElement.Escape(.Controls("ITCarga").Text) & "' "
                 For Each ctr As Control In xLst
-                    aNode = aNode & ctr.Name & "='" & ctr.Text & "' "
+                    aNode = aNode & ctr.Name & "='" & System.Security.SecurityElement.Escape(ctr.Text) & "' "
                 Next
                 aNode = aNode & "/>"
                 ' A level 1 node is an existing transport unit and is edited in place. Any other
@@ -145,11 +145,11 @@ Partial Public Class MDFe
 
                 Dim xLst As List(Of TextBox) = xct.ToList
                 Dim aNode As String
-                aNode = "<row ItemDoc='" & .Controls("ItemDoc").Text & "' " &
-                                "ITTrans='" & .Controls("ITTrans").Text & "' " &
-                                "ITCarga='" & .Controls("ITCarga").Text & "' "
+                aNode = "<row ItemDoc='" & System.Security.SecurityElement.Escape(.Controls("ItemDoc").Text) & "' " &
+                                "ITTrans='" & System.Security.SecurityElement.Escape(.Controls("ITTrans").Text) & "' " &
+                                "ITCarga='" & System.Security.SecurityElement.Escape(.Controls("ITCarga").Text) & "' "
                 For Each ctr As Control In xLst
-                    aNode = aNode & ctr.Name & "='" & ctr.Text & "' "
+                    aNode = aNode & ctr.Name & "='" & System.Security.SecurityElement.Escape(ctr.Text) & "' "
                 Next
                 aNode = aNode & "/>"
                 ' A level 2 node is an existing cargo unit and is edited in place. Otherwise the
