@@ -120,6 +120,7 @@ Partial Public Class MDFe
                         If metodo <> "" Then
                             Try
                                 retMsg = Me.GetType().InvokeMember(metodo, Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.IgnoreCase, Nothing, Me, New Object() {DirectCast(grid, DataGridView).Rows(R)})
+                                retZero.Mensagem = retMsg + Chr(13) + retZero.Mensagem
                             Catch IDBex As Exception
                                 retZero.Msg += IDBex.Message + Chr(13)
                             End Try
@@ -312,7 +313,7 @@ Partial Public Class MDFe
         Dim pPanel As Panel = sender.Parent
         Select Case True
             Case pPanel.Controls("Justificativa").Text = ""
-                MessageBox.Show("Necessário informar Justificativa.", Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Information)
+                MessageBox.Show("Necessário informar Justificativa.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 pPanel.Controls("Justificativa").Focus()
                 Return False
             Case Not AUTIOSQL.CheckBDConect()
