@@ -29,7 +29,7 @@ Partial Public Class MDFe
             If Not File.Exists(sPath + sFile) Then
                 MessageBox.Show("Não foi possivel localizar o arquivo:" + vbCr + sFile, "MDF-e", MessageBoxButtons.OK)
                 lRet = False
-                Return Not lRet
+                Return lRet
             End If
             If lRet Then
                 InitGrade()
