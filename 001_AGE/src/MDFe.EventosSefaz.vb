@@ -53,7 +53,7 @@ Partial Public Class MDFe
                 Next
 
                 Dim R = (From DR As DataGridViewRow In FGrid.Rows
-                         Where DR.Cells(findrow(0)).Value = err.ToString And DR.Cells(findrow(1)).Value = cpf Select DR).FirstOrDefault
+                         Where DR.Cells(findrow(0)).Value = cpf Select DR).FirstOrDefault
 
                 If R Is Nothing Then
                     ' No duplicate was found, so the first row whose two key cells are empty is
@@ -241,7 +241,7 @@ Partial Public Class MDFe
             Case Else
                 If Not AUTIOSQL.CheckBDConect Then Return False
 
-                Cursor.Current = Cursors.Hand
+                Cursor.Current = Cursors.WaitCursor
 
 
                 Dim dhEmi = Now
