@@ -182,7 +182,7 @@ Partial Public Class MDFe
         Dim cStat As Integer = 105
         Dim xMotivo As String = ""
         Dim nProt As String = ""
-        Dim nRecibo As String = Resposta.Envio.NRec
+        Dim nRecibo As String = Resposta?.Envio?.NRec
         Dim chaveDFE As String = ""
 
         Select Case True
@@ -190,7 +190,7 @@ Partial Public Class MDFe
                 xMotivo = "Aguardando resposta da SEFAZ."
                 nStatus = 0
             Case Resposta.Envio Is Nothing
-                xMotivo = Resposta.Envio.XMotivo
+                xMotivo = "Aguardando resposta da SEFAZ."
                 nStatus = 0
             ' The item response is read only when the lot CStat is 100. Any other lot code leaves
             ' nStatus at 0.
