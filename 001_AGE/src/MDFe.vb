@@ -598,12 +598,12 @@ Partial Public Class MDFe
                                       ToList
 
         ' Example with notify "A,B": <row ItemDoc='1' ITTrans='2' ITCarga='3' A='x' B='y' />.
-        ' Values are inserted unescaped, so they must not contain an apostrophe, "<" or "&" for
-        ' the tag to parse as XML. Every notify name must also be a column of dr.
-        Dim tagVal As String = "<row " & "ItemDoc='" & dr("ItemDoc") & "' " & "ITTrans='" & dr("ITTrans").ToString & "' " & "ITCarga='" & dr("ITCarga").ToString & "' "
+        ' Values are escaped as XML before they are inserted. Every notify name must also be a
+        ' column of dr.
+        Dim tagVal As String = "<row " & "ItemDoc='" & System.Security.SecurityElement.Escape(dr("ItemDoc").ToString) & "' " & "ITTrans='" & System.Security.SecurityElement.Escape(dr("ITTrans").ToString) & "' " & "ITCarga='" & System.Security.SecurityElement.Escape(dr("ITCarga").ToString) & "' "
 
         For Each T As Control In TBS
-            tagVal &= T.Name & "='" & dr(T.Name) & "' "
+            tagVal &= T.Name & "='" & System.Security.SecurityElement.Escape(dr(T.Name).ToString) & "' "
         Next
         tagVal &= "/>"
         Node.Tag = tagVal
