@@ -240,9 +240,9 @@ Partial Public Class MDFe
                     .AppendLine("Delete From MDFeUnidTransp Where PVendaNr=@PVendaNr And Serie=@Serie And MDFeNr=@MDFeNr;")
                     .AppendLine("Delete From MDFeValePedagio Where PVendaNr=@PVendaNr And Serie=@Serie And MDFeNr=@MDFeNr;")
                     .AppendLine("Delete From MDFe Where PVendaNr=@PVendaNr And Serie=@Serie And MDFeNr=@MDFeNr;")
-                    ' Sales orders are matched only by SerieMDFe and MDFeNr, not by PVendaNr. This
+                    ' Sales orders are matched by PVendaNr, SerieMDFe and MDFeNr. This
                     ' clears Entregue to 0, whereas deleting a single document sets it to NULL.
-                    .AppendLine("Update PedidoVenda set MDFeNr=NULL,SerieMDFe=NULL,Entregue=0 where SerieMDFe=@Serie and MDFeNr=@MDFeNr;")
+                    .AppendLine("Update PedidoVenda set MDFeNr=NULL,SerieMDFe=NULL,Entregue=0 where PVendaNr=@PVendaNr and SerieMDFe=@Serie and MDFeNr=@MDFeNr;")
                 End With
                 Try
                     ' The outer Try also catches a failure to begin the transaction, which is
