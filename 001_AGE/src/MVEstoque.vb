@@ -82,6 +82,7 @@ Public Class MVEstoque
         If boFocus Then Me.Controls("PVendaNr").Focus()
     End Sub
     Private Sub RestoreTextValidating(sender As TextBox)
+        RemoveHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Validating, AddressOf OForm.Funcs.TextValidating
         AddHandler sender.Validated, AddressOf OForm.Funcs.TextValidated
