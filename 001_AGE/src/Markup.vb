@@ -372,13 +372,13 @@ Public Class Markup
         SetUSer()
 
         ' LastRow is the index of the first row with an empty Descricao, normally the trailing
-        ' blank row. If no row matches, FirstOrDefault gives 0. Subtracting 1 passes the last
+        ' blank row. If no row matches, the row count is used. Subtracting 1 passes the last
         ' filled row. Example: rows 0 and 1 filled, row 2 blank → LastRow 2 → items 0..1 are
         ' saved.
         Dim LastRow As Integer = FGrade.Rows().Cast(Of DataGridViewRow).
                                               Select(Function(r As DataGridViewRow) r).
                                               Where(Function(r As DataGridViewRow) r.Cells("Descricao").FormattedValue = "").
-                                              Select(Function(r) r.Index).FirstOrDefault
+                                              Select(Function(r) r.Index).DefaultIfEmpty(FGrade.Rows.Count).First
 
         Select Case True
             ' A suspended markup is never saved here. Result.Item1 = 1 makes the form reset as
@@ -550,6 +550,8 @@ Public Class Markup
 
             End Try
         End Using
+
+        If Result.Item1 = 0 Then Controls("MarkupNr").Text = ""
 
         Return Result
 
