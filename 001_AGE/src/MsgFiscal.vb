@@ -73,7 +73,7 @@ Public Class MSGFiscal
                                         Return MyBase.ProcessCmdKey(msg, keyData)
                                     End If
                                 Case Else
-                                    Return CBool(IIf(clsKeyb.KeybTxtBox(CType(cControl, TextBox), New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True))
+                                    Return CBool(If(clsKeyb.KeybTxtBox(CType(cControl, TextBox), New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True))
                             End Select
                         End With
                         Return MyBase.ProcessCmdKey(msg, keyData)
