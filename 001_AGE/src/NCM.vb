@@ -90,7 +90,7 @@ Public Class NCM
             End Select
             ' A True result from KeybTextBox passes the key to the base handler. A False result
             ' swallows it.
-            Return IIf(KeybTextBox(TBox, New System.Windows.Forms.KeyEventArgs(keyData), xmlForm.ChildNodes(TBox.TabIndex - 1)), MyBase.ProcessCmdKey(msg, keyData), True)
+            Return If(KeybTextBox(TBox, New System.Windows.Forms.KeyEventArgs(keyData), xmlForm.ChildNodes(TBox.TabIndex - 1)), MyBase.ProcessCmdKey(msg, keyData), True)
           Case GetType(System.Windows.Forms.CheckBox), GetType(System.Windows.Forms.RadioButton)
             Select Case keyData
               Case Keys.Enter
