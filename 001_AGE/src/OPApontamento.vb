@@ -58,7 +58,7 @@ Public Class OPApontamento
                             Return True
                         End If
                     Case Else
-                        Return IIf(clsKeyb.KeybTxtBox(ctrlText, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
+                        Return If(clsKeyb.KeybTxtBox(ctrlText, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
             Case GetType(CheckBox)
                 If keyData = Keys.Enter Then
@@ -405,8 +405,8 @@ Public Class OPApontamento
         Dim Max As Double = 0
         Dim Item As Integer = 0
         Dim nD As Integer = 1
-        While Me.Controls("RefugoNr" & nD).Text <> ""
-            Item += 1
+        While Me.Controls.ContainsKey("RefugoNr" & nD)
+            If Me.Controls("RefugoNr" & nD).Text <> "" Then Item = nD
             nD += 1
             If nD > 4 Then Exit While
         End While
@@ -436,6 +436,7 @@ Public Class OPApontamento
                 If Ret > 0 Then
                     Dim cAno As Integer = 0
                     For cRef As Integer = 0 To Item 'Laço refugos em QtdeRx (inverter sinal em valor refugado)
+                        If cRef > 0 AndAlso Me.Controls("RefugoNr" & cRef).Text = "" Then Continue For
                         If cRef > 0 Then Me.Controls("QtdeR" & cRef).Text = "-" & Me.Controls("QtdeR" & cRef).Text
                         cAno += 1
                         Me.Controls("Item").Text = cAno
