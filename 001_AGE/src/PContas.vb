@@ -72,7 +72,7 @@ Public Class PContas
                                 Return MyBase.ProcessCmdKey(msg, keyData)
                             End If
                         Case Else
-                            Return IIf(Aplicacao.KeybTextBox(ctrText, New KeyEventArgs(keyData), Me.xmlForm.ChildNodes(CType(ctrText.TabIndex - 1, Integer))), MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(Aplicacao.KeybTextBox(ctrText, New KeyEventArgs(keyData), Me.xmlForm.ChildNodes(CType(ctrText.TabIndex - 1, Integer))), MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
                 Case GetType(CheckBox), GetType(RadioButton)
                     Dim ctrCheck As Control = CType(Ctr, Control)
@@ -148,7 +148,10 @@ Public Class PContas
         Me.Location = New Point(CInt(AGEDeclares.mdiRect.Width - Me.Width) / 2, CInt(AGEDeclares.mdiRect.Height - Me.Height) / 2)
         ' The plan starts at 0 for every save and lookup.
         Me.Controls("Plano").Text = "0"
-        GetParametros()
+        If Not GetParametros() Then
+            Me.Close()
+            Exit Sub
+        End If
         LoadContas()
         ' Each XML node names its control in datafield. A missing control makes CtrObj Nothing.
         For Each item As XmlNode In xmlForm
@@ -437,11 +440,11 @@ Public Class PContas
             ' Variavel vPos sai valendo o nivel da conta 
             For vPos = 0 To vLen
                 vSeqConta += vConta(vPos) + "."
-                vSeqMask += vNmask(vPos) + "."
+                If vPos < vNmask.Length Then vSeqMask += vNmask(vPos) + "."
             Next
             vSeqMask = vSeqMask.Substring(0, vSeqMask.Length - 1)
             vSeqConta = vSeqConta.Substring(0, vSeqConta.Length - 1)
-            If vSeqConta.Length = vSeqMask.Length Then
+            If vSeqConta.Length = vSeqMask.Length AndAlso vConta.Length <= vNmask.Length Then
                 If vPos > 1 Then
                     ' Parent code is the text minus its last segment and dot. With 1.01.003, 8 - 3
                     ' - 1 = 4 characters gives 1.01.
@@ -510,6 +513,7 @@ Public Class PContas
     End Sub
 
     Private Sub FGrade_DoubleClick(sender As Object, e As EventArgs) Handles FGrade.DoubleClick
+        If FGrade.CurrentRow Is Nothing Then Exit Sub
         DGCodes.XDGGradeToControls(Me, FGrade, FGrade.CurrentRow.Index)
         ContaContabil.Focus()
     End Sub
