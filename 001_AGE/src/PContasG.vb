@@ -72,7 +72,7 @@ Public Class PContasG
                         SELECT_S = KeybTextBox(Txb, New KeyEventArgs(keyData), xmlForm.ChildNodes(Txb.TabIndex - 1))
                         ' KeybTextBox decides whether the key keeps its default handling.
                         ' Otherwise the key is consumed.
-                        Return IIf(SELECT_S, MyBase.ProcessCmdKey(msg, keyData), True)
+                        Return If(SELECT_S, MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
             ElseIf CtrlType = GetType(CheckBox) OrElse CtrlType = GetType(RadioButton) Then
                 If keyData = Keys.Enter Then
