@@ -77,7 +77,7 @@ Public Class PVLote
                             Return MyBase.ProcessCmdKey(msg, keyData)
                         Case Else
                             Dim A = clsKeyb.KeybTxtBox(DirectCast(FocusControl, TextBox), New KeyEventArgs(keyData))
-                            Return IIf(A, MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(A, MyBase.ProcessCmdKey(msg, keyData), True)
 
                     End Select
                 End With
@@ -480,7 +480,7 @@ Public Class PVLote
     Private Sub FGrade_KeyDown(sender As Object, e As KeyEventArgs) Handles FGrade.KeyDown
         Dim k As Keys = e.KeyData
         Select Case k
-            Case Keys.Delete And CBool(clsAcesso.Excluir) And CInt(Controls("Embarcado").Text) + CInt(Controls("Reservado").Text) <= 0
+            Case Keys.Delete And CBool(clsAcesso.Excluir) And Val(Controls("Embarcado").Text) + Val(Controls("Reservado").Text) <= 0
                 If MessageBox.Show("Confirma exclusão do Lote?", Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                     clsCtrls.DGRowControls(Controls, FGrade.CurrentRow)
                     If Controls("nLote").Text = "" Then
