@@ -26,7 +26,7 @@ Partial Public Class Pagar
         Select Case test
             ' Any Shift, Ctrl or Alt modifier pushes keyData past this range, so modified function
             ' keys fall through.
-            Case (keyData > 112 And keyData < 121) 'Teclas de (F1 à F8)
+            Case (keyData >= 112 And keyData < 120) 'Teclas de (F1 à F8)
                 TeclasAcao(keyData)
                 Return True
             Case (keyData = Keys.Back) : Return MyBase.ProcessCmdKey(msg, keyData)
@@ -55,7 +55,7 @@ Partial Public Class Pagar
                                 Case Else
                                     ' A True result from KeybTxtBox lets the base class process
                                     ' the key. False swallows it.
-                                    Return IIf(clsKeyb.KeybTxtBox(CType(ctrl, TextBox), New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
+                                    Return If(clsKeyb.KeybTxtBox(CType(ctrl, TextBox), New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
                             End Select
                         End With
                     Case GetType(DataGridViewTextBoxEditingControl)
@@ -71,7 +71,7 @@ Partial Public Class Pagar
                                 ' The same rule as the TextBox branch, with the result inverted
                                 ' into Mula.Sucesso first.
                                 Mula.Sucesso = Not clsKeyb.KeybTxtBox(CType(ctrl, TextBox), New KeyEventArgs(keyData))
-                                Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                                Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                         End Select
                     Case GetType(DataGridView)
                         Select Case test
@@ -244,6 +244,7 @@ Partial Public Class Pagar
     Private Sub FGrade_CellMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles FGrade.CellMouseClick
         ' Clicking the cell that is already current raises no CellEnter, so lock and indicator are
         ' reapplied here.
+        If e.ColumnIndex < 0 Then Exit Sub
         Call FGrade_CellEnter(sender, New DataGridViewCellEventArgs(e.ColumnIndex, e.RowIndex))
     End Sub
     Private Sub FGrade_DataError(sender As Object, e As System.Windows.Forms.DataGridViewDataErrorEventArgs) Handles FGrade.DataError
