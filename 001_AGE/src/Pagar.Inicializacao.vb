@@ -37,7 +37,7 @@ Partial Public Class Pagar
                 ElseIf True = (e.RowIndex < nRowItens) Then
                 ElseIf True = (FGrade.Rows(e.RowIndex).Cells("Parcela").FormattedValue = "") Then 'Já foi Baixada
                 ElseIf True = (FGrade.Rows(e.RowIndex).Cells("AcordoNr").FormattedValue = "-1") Then 'Já foi Baixada
-                ElseIf True = ((CDec(FGrade.Rows(e.RowIndex).Cells("Parcela").FormattedValue) - CInt(FGrade.Rows(e.RowIndex).Cells("Parcela").FormattedValue)) > 0) Then
+                ElseIf True = ((CDec(FGrade.Rows(e.RowIndex).Cells("Parcela").FormattedValue) - CInt(FGrade.Rows(e.RowIndex).Cells("Parcela").FormattedValue)) <> 0) Then
                 ElseIf True = (FGrade.Rows(e.RowIndex).Cells("Recebidoem").FormattedValue = "") Then 'Já foi Baixada
                     boEnableBaixar = True
                 End If ' True = e.RowIndex < nRowItens Then
@@ -164,6 +164,7 @@ Partial Public Class Pagar
             Dim p2 As New Point(ogrid.Width - vscrollbar.Width, e.RowBounds.Bottom - 1)
             ' Draw the line  
             e.Graphics.DrawLine(linePen, p1, p2)
+            linePen.Dispose()
         End If
     End Sub
     Private Sub GetContasPadrao()
@@ -285,7 +286,7 @@ Partial Public Class Pagar
                     ' and up are summed. CDec turns a Nothing cell into 0.
                     nTotalCol = Aggregate row As DataGridViewRow In Me.FGrade.Rows Where row.Index > nRowItens - 1 Into Sum(CDec(row.Cells(oCol.Index).Value)) 'Conta Titulos completos
                 Case Else 'Totais de Titulos Gerados
-                    nTotalCol = Aggregate row As DataGridViewRow In Me.FGrade.Rows Where row.Index < nRowItens - 1 Into Sum(CDec(row.Cells(oCol.Index).Value))
+                    nTotalCol = Aggregate row As DataGridViewRow In Me.FGrade.Rows Where row.Index > 0 AndAlso row.Index < nRowItens Into Sum(CDec(row.Cells(oCol.Index).Value))
             End Select 'True = boIns 'Totais de Titulos Inseridos
             ' The total goes into row 0, the frozen totals row.
             Me.FGrade.Rows(0).Cells(oCol.Index).Value = nTotalCol
