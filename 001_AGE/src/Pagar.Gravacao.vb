@@ -117,7 +117,10 @@ Partial Public Class Pagar
                         End If
                     Catch ex As Exception
                         InserirForm = 0
-
+                        vError.vEMsg = ex.Message
+                        vError.vLogMsg = ex.ToString
+                        Me.Controls.Item("PagarNr").Text = ""
+                        Mula.var = ""
                     End Try
                 End If
             End If
