@@ -51,7 +51,7 @@ Partial Public Class Pagar
             Dim nLast As Decimal = 0.0
             ' Sub-installments of installment N are numbered N.01 to N.99, so the search range
             ' ends at N.99. For installment 3 the range is 3 to 3.99.
-            Dim sLast As String = CInt(.CurrentRow.Cells("Parcela").FormattedValue) & ".99"
+            Dim sLast As String = Int(CDec(.CurrentRow.Cells("Parcela").FormattedValue)) & ".99"
 
             'Determinar parcela corrente
             Dim sSql As String = "Select Parcela+0.01 Parcela From PGTitulos " &
@@ -312,11 +312,13 @@ from pgtitulos PGT Inner Join Pagar PG on PG.PagarNr=PGT.PagarNr where AcordoNr=
             Dim m As MethodInfo = F.GetType.GetMethod(dialogForms.CallBack, BindingFlags.InvokeMethod Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
 
             If m IsNot Nothing Then m.Invoke(F, New Object() {Me.Handle})
-            ' The caller fields are cleared only when no exception occurred first.
+        Catch ex As Exception
+            MessageBox.Show(If(ex.InnerException, ex).Message, "Pagar")
+        Finally
+            ' The caller fields are cleared whether or not an exception occurred.
             dialogForms.Hwnd = IntPtr.Zero
             dialogForms.CallBack = ""
             dialogForms.Nome = ""
-        Catch ex As Exception
         End Try
     End Sub
 
