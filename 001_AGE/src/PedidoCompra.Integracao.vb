@@ -129,9 +129,9 @@ Partial Public Class PedidoCompra
         ' "row 0".
         Dim dr = FGrade.Rows.Cast(Of DataGridViewRow).Where(Function(row As DataGridViewRow) row.Index >= nRowItens And row.Cells(ocodigo).FormattedValue = "").Select(Function(row) row.Index).FirstOrDefault
         Select Case True
-            ' No free row: start at the last grid row and append one row per selected product.
+            ' No free row: start at the first appended row and append one row per selected product.
             Case dr = 0
-                dr = ctr - 1
+                dr = ctr
                 FGrade.Rows.Add(cti)
             ' Too few rows below the free row for every selection, e.g. 10 rows, free row 8, 3
             ' selected: 2 < 4, so 3 rows are added.
