@@ -318,7 +318,7 @@ Partial Public Class PedidoCompra
             ClearPedido(sender)
             blRetorno = False
         End If
-        Return True
+        Return blRetorno
     End Function
 
     Private Sub TruePedidoNr(ByVal sender As TextBox)
