@@ -343,9 +343,9 @@ Partial Public Class PedidoCompra
             ' puts back the alias, "pv+" and "pv." so later saves of the order use the original
             ' tags.
             Using xTrans = ETL.Global.SQLConnect.BeginTransaction()
-                ' A False result rolls back everything InsertEntrada wrote. Only True commits.
-                Result = InsertEntrada(xTrans)
                 Try
+                    ' A False result rolls back everything InsertEntrada wrote. Only True commits.
+                    Result = InsertEntrada(xTrans)
                     If Result.Item1 Then
                         xTrans.Commit()
                     Else
