@@ -231,12 +231,12 @@ Partial Public Class PedidoCompra
             Not (dgrv.Cells("ProdutoNr").FormattedValue = "") Then
             ' Days are counted inclusively: issued on day 1 with delivery on day 5 gives 4 + 1 = 5
             ' days. A 7-day lead time is then flagged, and the best forecast shown is issue date +
-            ' 7, which is day 8.
+            ' 6, which is day 7.
             If DateDiff("d", CDate(Me.Controls("EmitidoEm").Text), CDate(Me.Controls("PrevisaoEntrega").Text)) + 1 < dr("TempoReposicao") Then
                 dgrc.Style.ForeColor = ColorStop
                 dgrc.ToolTipText = "Data Pedido: " & Me.Controls("EmitidoEm").Text &
                     vbCr & "Lead Time: " & dr("TempoReposicao") & " dia(s)" & vbCr &
-                    "Melhor Previsão: " & (DateAdd(DateInterval.Day, dr("TempoReposicao"), CDate(Me.Controls("EmitidoEm").Text)).ToShortDateString)
+                    "Melhor Previsão: " & (DateAdd(DateInterval.Day, dr("TempoReposicao") - 1, CDate(Me.Controls("EmitidoEm").Text)).ToShortDateString)
             End If
         End If
     End Sub
