@@ -374,6 +374,7 @@ Partial Public Class PedidoCompra
         Dim TableDocs As New DataTable
         ' EnterLeave is off while rows are added and switched back on at the end.
         fgDocs.EnterLeave = False
+        Try
         fgDocs.Rows.Clear()
         Dim AliasQuery = XElement.Parse(Me.Controls("cmdDocs").Tag).Element("Get")
         Dim QueryS = GetQuery(Me.Name, AliasQuery.@query, AliasQuery.@number)
@@ -386,7 +387,9 @@ Partial Public Class PedidoCompra
         For Each Row As DataRow In TableDocs.Rows
             fgDocs.Rows.Add(Row.ItemArray)
         Next
+        Finally
         fgDocs.EnterLeave = True
+        End Try
     End Sub
 #Region "Person"
 
