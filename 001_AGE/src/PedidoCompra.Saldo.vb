@@ -69,7 +69,8 @@ Partial Public Class PedidoCompra
             End Using
         Catch ex As Exception
             result.Item1 = 0
-            result.Item2 = "Não foi possível inserir Pedido: " & sFill
+            result.Item2 = "Não foi possível inserir Pedido: " & sFill & vbCr & ex.Message
+            Me.Controls("PedidoNr").Text = sAnt
         End Try
         If result.Item1 = 0 Then Me.Controls("ComprovanteStatus").Text = nAnt
         ' Returns success plus a message; the message holds the new number on success.
