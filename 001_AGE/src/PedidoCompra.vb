@@ -411,7 +411,7 @@ Partial Public Class PedidoCompra
             ' ADesconto is read back from the data row after the price has been accepted.
             dr("PrecoVendido") = PrecoVendido : dgr.Cells.Item("ADesconto").Value = dr("ADesconto")
             RecalLinha(dgr, 0) : dgr.Cells.Item("ADesconto").ToolTipText = ""
-            dgr.Cells("ADesconto").Style.ForeColor = dgr.Cells("ADesconto").Style.ForeColor
+            dgr.Cells("ADesconto").Style.ForeColor = dgr.DataGridView.RowsDefaultCellStyle.ForeColor
         ElseIf AGEDeclares.Mula.var <> "" Then
             Dim xD As New XElement(XElement.Parse(FGrade.Columns("PrecoEmb").HeaderCell.Tag.ToString))
             xD.SetAttributeValue("msg", AGEDeclares.Mula.var)
