@@ -144,10 +144,12 @@ namespace ODocs
                 // subject with different spacing or attribute order does not match.
                 if (sCert == cert.Subject.ToString())
                 {
+                    store.Close();
                     return cert;
                 }
             }
 
+            store.Close();
             return null;
         }
 
