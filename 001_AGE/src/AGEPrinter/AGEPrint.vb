@@ -230,12 +230,12 @@ Public Class AGEPrint
         Relatorio.Graphics.DrawString(Me.HeaderText & strHeader, fontetitulo, Brushes.Red, left, top, New StringFormat())
         ' The title rule is drawn 5 units above the subtitle line.
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) - 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         iTop += 5
         Relatorio.Graphics.DrawString(Me.HPrint, fontenormal, Brushes.Black, left, iTop, New StringFormat())
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics)
         Dim RowTotalCab As Integer = IIf(RowTotal > 1, RowTotal + 1, 0) 'registro inicial do grid totais
@@ -277,7 +277,7 @@ Public Class AGEPrint
             Next
             LinhaAtual += 1
             iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-            Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+            Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
             LinhaAtual += 1
         Next
         curGrid = Nothing
@@ -304,12 +304,12 @@ Public Class AGEPrint
         left = Relatorio.MarginBounds.Left
         Relatorio.Graphics.DrawString(Me.HeaderText & strHeader, fontetitulo, Brushes.Red, left, top, New StringFormat())
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) - 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         iTop += 5
         Relatorio.Graphics.DrawString(Me.HPrint, fontenormal, Brushes.Black, left, iTop, New StringFormat())
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics)
         Dim RowTotalCab As Integer = GridTotal.Rows.Count
@@ -340,7 +340,7 @@ Public Class AGEPrint
         Next
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         LinhaAtual += 1
         curGrid = Nothing
         ' iTop is not recomputed from LinhaAtual here, so the totals line sits 7.5 units below the
@@ -374,7 +374,7 @@ Public Class AGEPrint
         Next
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         LinhaAtual += 1
         curGrid2 = Nothing
         Return LinhaAtual
