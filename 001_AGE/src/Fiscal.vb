@@ -459,7 +459,7 @@ Module Fiscal
             End If
             ' The discount always applies to PrecoVenda, not to the current PrecoVendido, so
             ' repeated calls do not compound.
-            nVendido = Decimal.Round(nVenda - ((nVenda * nDesconto) / 100), curDec.Total, MidpointRounding.AwayFromZero)
+            nVendido = Decimal.Round(nVenda - ((nVenda * nDesconto) / 100), curDec.Unitario, MidpointRounding.AwayFromZero)
             .Item("PrecoVendido") = nVendido
             ret = 1
         End With
