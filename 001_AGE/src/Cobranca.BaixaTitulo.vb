@@ -191,7 +191,11 @@ else Begin
                     End If
                 End Using
                 Trans.Commit()
-                ExitBaixa(FGrade.CurrentRow)
+                Try
+                    ExitBaixa(FGrade.CurrentRow)
+                Catch eX As Exception
+                    Log.LogEX = eX.Message
+                End Try
             Catch eX As AGEClass.DataException
                 Trans.Rollback()
                 Log.nRet = 0
