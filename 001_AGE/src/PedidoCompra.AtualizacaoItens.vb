@@ -164,13 +164,13 @@ Partial Public Class PedidoCompra
                     drItemRefresh.AcceptChanges()
                     If Not Fiscal.TributacaoItemValida(drItemRefresh, dtRemet.Rows(0), dtAdqui.Rows(0), False, 0) Then
                         If AGEDeclares.Mula.var.ToLower = "cfop" Then AGEDeclares.Mula.var = Fiscal.DetalhaCFOP(xParamento, drItemRefresh, dtRemet.Rows(0), dtAdqui.Rows(0))
-                        .Rows(nRow).Cells("CDCFOP").Value = Nothing
                         .Rows(nRow).Cells("Codigo").ToolTipText = AGEDeclares.Mula.var
                         AGEDeclares.Mula.var = ""
                         .Rows(nRow).Cells("Codigo").Style.ForeColor = ColorStop
                         For Each Col As DataGridViewColumn In .Columns
                             .Rows(nRow).Cells(Col.Name).Value = drItemRefresh(Col.Name)
                         Next
+                        .Rows(nRow).Cells("CDCFOP").Value = Nothing
                         Return bLoop
                     Else
                         For Each col As DataGridViewColumn In .Columns
