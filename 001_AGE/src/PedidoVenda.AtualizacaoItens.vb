@@ -258,13 +258,13 @@ Partial Public Class PedidoVenda
                     If AGEDeclares.Mula.var.ToLower = "cfop" Then
                         AGEDeclares.Mula.var = Fiscal.DetalhaCFOP(xCFOP, xDRItens, dtRemet.Rows(0), dtAdqui.Rows(0))
                     End If
-                    .Rows(nRow).Cells("CDCFOP").Value = Nothing
                     .Rows(nRow).Cells("Codigo").ToolTipText = AGEDeclares.Mula.var
                     AGEDeclares.Mula.var = ""
                     .Rows(nRow).Cells("Codigo").Style.ForeColor = ColorTip
                     For Each xDC As DataGridViewColumn In .Columns
                         .Rows(nRow).Cells(xDC.Name).Value = xDRItens(xDC.Name)
                     Next
+                    .Rows(nRow).Cells("CDCFOP").Value = Nothing
                 Else
                     For Each xDC As DataGridViewColumn In .Columns
                         .Rows(nRow).Cells(xDC.Name).Value = xDRItens(xDC.Name)
