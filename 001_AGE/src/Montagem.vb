@@ -656,11 +656,11 @@ Public Class Montagem
         Dim RowCount As Integer = FGrade.Rows.Count
 
         ' The checks run in order: an unfinished cell edit, an empty grid, row alerts, then the
-        ' save. The grid must have at least one row.
+        ' save.
         Select Case True
             Case FGrade.IsCurrentCellDirty
                 MsgBox("Termine a edição da célula atual e solicite gravação.", MsgBoxStyle.Information, "Movimentação de Estoque")
-            Case Me.Controls("OcorrenciaNr").Text = "" And FGrade.Rows(0).Cells("ProdutoNr").FormattedValue = ""
+            Case Me.Controls("OcorrenciaNr").Text = "" AndAlso (RowCount = 0 OrElse FGrade.Rows(0).Cells("ProdutoNr").FormattedValue = "")
                 MsgBox("Necessário informar pelo menos um Item na Grade de Produtos.", MsgBoxStyle.Information, "Movimentação de Estoque")
             Case Not VDGrade(RowCount - 1)
                 FGrade.Focus()
@@ -981,9 +981,9 @@ Public Class Montagem
         For z As Integer = 0 To lastRow
             FGrade.Rows(z).Cells("PVendaNr").Value = CDec(Me.Controls("PVendaNr").Text)
             FGrade.Rows(z).Cells("LocalNr").Value = CDec(Me.Controls("LocalNr").Text)
-            ' Renumbers grid rows 1..n in order, replacing split suffixes such as 3.01 with whole
-            ' numbers.
-            FGrade.Rows(z).Cells("Item").Value = z + 1
+            ' Item values sent to dtItens are renumbered 1..n in order; the grid keeps split
+            ' suffixes such as 3.01.
+            Dim nItem As Integer = z + 1
 
             Dim dr As DataRow = dtItens.NewRow
             For Each col As DataColumn In dtItens.Columns
@@ -996,6 +996,8 @@ Public Class Montagem
                         ' Components leave stock, so the moved quantity is negated. Example:
                         ' QtdeMov 5 becomes -5 and is added to EstoqueFisico.
                         dr("Qtde") = dr("Qtde") * -1
+                    Case "Item"
+                        dr(col.ColumnName) = nItem
                     Case Else
                         dr(col.ColumnName) = OGrid.XECol.DBCellValue(FGrade.Rows(z).Cells(col.ColumnName))
                 End Select
