@@ -58,12 +58,12 @@ Partial Public Class Cobranca
                                 Dim fKeyd As Boolean = clsKeyb.KeybTxtBox(CType(Ctrl, TextBox), New KeyEventArgs(keyData))
                                 ' A True result from the helper passes the key on, and False means
                                 ' it was consumed.
-                                Return CBool(IIf(fKeyd, MyBase.ProcessCmdKey(msg, keyData), True))
+                                Return CBool(If(fKeyd, MyBase.ProcessCmdKey(msg, keyData), True))
                         End Select
                     End With
                 Case GetType(CheckBox)
                     Dim fKeyd As Boolean = clsKeyb.KeybCheckBox(CType(Ctrl, CheckBox), New KeyEventArgs(keyData))
-                    Return CBool(IIf(fKeyd, MyBase.ProcessCmdKey(msg, keyData), True))
+                    Return CBool(If(fKeyd, MyBase.ProcessCmdKey(msg, keyData), True))
             End Select
             Return MyBase.ProcessCmdKey(msg, keyData)
         End If
