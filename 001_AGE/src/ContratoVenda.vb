@@ -135,7 +135,7 @@ Public Class ContratoVenda
                     ' KeybTxtBox returning True lets the key through to the default handling;
                     ' False consumes it.
                     Dim bKeys As Boolean = clsKeyb.KeybTxtBox(tbctrl, New System.Windows.Forms.KeyEventArgs(keyData))
-                    Return IIf(bKeys, MyBase.ProcessCmdKey(msg, keyData), True)
+                    Return If(bKeys, MyBase.ProcessCmdKey(msg, keyData), True)
             End Select
         Else
             bTBFilhos = (curType = GetType(DataGridViewTextBoxEditingControl))
