@@ -65,7 +65,7 @@ Public Class Embarque
                             Return MyBase.ProcessCmdKey(msg, keyData)
                         End If
                     Case Else
-                        Return IIf(Aplicacao.KeybTextBox(Txb, New KeyEventArgs(keyData), xmlForm.ChildNodes(Txb.TabIndex - 1)), MyBase.ProcessCmdKey(msg, keyData), True)
+                        Return If(Aplicacao.KeybTextBox(Txb, New KeyEventArgs(keyData), xmlForm.ChildNodes(Txb.TabIndex - 1)), MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
             Case GetType(DataGridViewTextBoxEditingControl)
                 Mula.Sucesso = True
