@@ -58,10 +58,8 @@ Public Class FApoio
                                     Return True
                                 End If
                             Case Else
-                                ' IIf evaluates both arguments, so the base handler runs whatever
-                                ' KeybTxtBox returns. Only the result changes: False swallows the
-                                ' key.
-                                Return IIf(clsKeyb.KeybTxtBox(txb, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
+                                ' False from KeybTxtBox swallows the key.
+                                Return If(clsKeyb.KeybTxtBox(txb, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
                         End Select
                     Case GetType(DataGridView)
                         Select Case tfx
