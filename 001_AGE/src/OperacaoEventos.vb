@@ -81,7 +81,7 @@ Public Class OperacaoEventos
                                 End If
                             Case Else
                                 Dim tratatecla As Boolean = clsKeyb.KeybTxtBox(sender, New KeyEventArgs(keyData))
-                                Return IIf(tratatecla, MyBase.ProcessCmdKey(msg, keyData), True)
+                                Return If(tratatecla, MyBase.ProcessCmdKey(msg, keyData), True)
                         End Select
                     Case GetType(DataGridViewTextBoxEditingControl)
 
