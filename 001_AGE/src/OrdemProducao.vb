@@ -101,7 +101,7 @@ Public Class OrdemProducao
                         ' KeybTxtBox returns True when the key should get the default handling;
                         ' False consumes it.
                         Dim bError As Boolean = clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData))
-                        Return CType(IIf(bError, MyBase.ProcessCmdKey(msg, keyData), True), Boolean)
+                        Return CType(If(bError, MyBase.ProcessCmdKey(msg, keyData), True), Boolean)
                 End Select
                 '
             ElseIf tipoCtrl Is GetType(DataGridViewTextBoxEditingControl) Then
