@@ -95,7 +95,7 @@ Public Class PlanEntrega
                             Case Else
                                 '13 02 2022
                                 Dim Res As Boolean = clsKeyb.KeybTxtBox(TB, New KeyEventArgs(keyData)) 'trata teclas
-                                Return IIf(Res, MyBase.ProcessCmdKey(msg, keyData), True) 'Tratar
+                                Return If(Res, MyBase.ProcessCmdKey(msg, keyData), True) 'Tratar
                         End Select
                     Case Is = GetType(DataGridViewTextBoxEditingControl)
                         Select Case keyData
