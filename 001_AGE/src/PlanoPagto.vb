@@ -76,7 +76,7 @@ Public Class PlanoPagto
                             End If
                         Case Else
                             Dim Tab = clsKeyb.KeybTxtBox(txtctrl, New KeyEventArgs(keyData))
-                            Return IIf(Tab, MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(Tab, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
 
                 Case GetType(CheckBox)
