@@ -60,7 +60,7 @@ Public Class ProdutoEstru
                             Return MyBase.ProcessCmdKey(msg, keyData)
                         Case Else
                             Dim bokey As Boolean = Me.clsKeyb.KeybTxtBox(DirectCast(curCtrl, TextBox), New KeyEventArgs(keyData))
-                            Return IIf(bokey, MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(bokey, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
                 End With
 
