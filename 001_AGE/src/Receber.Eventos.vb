@@ -60,9 +60,8 @@ Partial Public Class Receber
                             End If
                         Case Else
                             Dim TF As Boolean = clsKeyb.KeybTxtBox(DirectCast(CT, TextBox), New KeyEventArgs(keyData))
-                            ' IIf evaluates both of its branches, so MyBase.ProcessCmdKey runs
-                            ' whatever TF is; TF only decides the returned value.
-                            Return IIf(TF, MyBase.ProcessCmdKey(msg, keyData), True)
+                            ' False from TF swallows the key.
+                            Return If(TF, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
                 Case GetType(DataGridViewTextBoxEditingControl)
                     Select Case keyData
