@@ -76,7 +76,7 @@ Public Class SEFAZEventos
                                 posso = AGE.Aplicacao.KeybTextBox(Current, New KeyEventArgs(keyData), xmlForm.ChildNodes.Item(Current.TabIndex - 1))
                                 ' When KeybTextBox returns False the key is swallowed: True means
                                 ' it was handled.
-                                Return IIf(posso, MyBase.ProcessCmdKey(msg, keyData), True)
+                                Return If(posso, MyBase.ProcessCmdKey(msg, keyData), True)
                         End Select
                     Case GetType(CheckBox)
                         If keyData = Keys.Enter Then
