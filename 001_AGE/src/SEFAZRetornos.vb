@@ -52,7 +52,7 @@ Public Class SEFAZRetornos
                                         Return MyBase.ProcessCmdKey(msg, keyData)
                                     End If
                                 Case Else
-                                    Return IIf(KeybTextBox(CType(ct, TextBox), New KeyEventArgs(keyData), xmlForm.ChildNodes(.TabIndex - 1)), MyBase.ProcessCmdKey(msg, keyData), True)
+                                    Return If(KeybTextBox(CType(ct, TextBox), New KeyEventArgs(keyData), xmlForm.ChildNodes(.TabIndex - 1)), MyBase.ProcessCmdKey(msg, keyData), True)
                             End Select
                         End With
                     Case GetType(CheckBox)
