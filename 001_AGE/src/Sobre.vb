@@ -69,7 +69,7 @@ Public Class Sobre
 						' Umas das teclas acima nao foi pressionada e foi executado browse.
 						' Uma das teclas foi pressionada e a validacao da tecla foi invalidada.
 						Dim blnRet As Boolean = clsKeyb.KeybTxtBox(txtConv, New KeyEventArgs(keyData))
-            Return IIf(blnRet, MyBase.ProcessCmdKey(msg, keyData), True)
+            Return If(blnRet, MyBase.ProcessCmdKey(msg, keyData), True)
         End Select
 
 			Case GetType(DataGridViewTextBoxEditingControl)
