@@ -87,7 +87,7 @@ Public Class UFICMS
 
                                 ' When KeybTxtBox returns True, the result of base processing is
                                 ' returned; when it returns False, the key is reported as handled.
-                                Return IIf(clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
+                                Return If(clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
 
                         End Select
 
