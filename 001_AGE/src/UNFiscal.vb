@@ -58,7 +58,7 @@ Public Class UNFiscal
                             Return MyBase.ProcessCmdKey(msg, keyData)
                         Case Else
                             Dim boBrowse As Boolean = KeybTextBox(CType(xctrl, TextBox), New KeyEventArgs(keyData), xmlForm.ChildNodes(.TabIndex - 1)) ' Tratamento dentro do Textbox, deve tratar os eventos keydown
-                            Return IIf(boBrowse, MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(boBrowse, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
                 End With
             Case GetType(DataGridViewTextBoxEditingControl)
