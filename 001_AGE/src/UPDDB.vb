@@ -60,7 +60,7 @@ Public Class UPDDB
                         Return MyBase.ProcessCmdKey(msg, keyData)
                     Case Else
                         Dim Bandeira = clsKeyb.KeybTxtBox(txtbox, New KeyEventArgs(keyData))
-                        Return IIf(Bandeira, MyBase.ProcessCmdKey(msg, keyData), True)
+                        Return If(Bandeira, MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
             ElseIf Valor = (ctrlType = GetType(CheckBox)) Then
                 If keyData = Keys.Enter Then
