@@ -60,7 +60,7 @@ Public Class UsersOn
                     Case Else
                         ' KeybTxtBox returning True hands the key to the base class. False marks
                         ' it as consumed.
-                        Return IIf(clsKeyb.KeybTxtBox(txt, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
+                        Return If(clsKeyb.KeybTxtBox(txt, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
             Case GetType(CheckBox)
                 If keyData = Keys.Enter Then
