@@ -58,7 +58,7 @@ Public Class Usuarios
                             Return MyBase.ProcessCmdKey(msg, keyData)
                         Case Else
                             Dim resultado As Boolean = clsKeyb.KeybTxtBox(clsTxt, New KeyEventArgs(keyData))
-                            Return IIf(resultado, MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(resultado, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
                 Else
                     If clsCltType Is GetType(CheckBox) Then
