@@ -73,7 +73,7 @@ Public Class Veiculo
                             bRet = clsKeyb.KeybTxtBox(Tb, New KeyEventArgs(keyData))
                             ' A False result from KeybTxtBox means the key was handled and is
                             ' swallowed.
-                            Return IIf(bRet, MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(bRet, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
             End Select
             Return MyBase.ProcessCmdKey(msg, keyData)
