@@ -79,7 +79,7 @@ Public Class q
                     Case Else
                         Dim bReturn = clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData))
                         ' When KeybTxtBox returns False the key is consumed.
-                        Return IIf(bReturn, MyBase.ProcessCmdKey(msg, keyData), True)
+                        Return If(bReturn, MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
 
             Case CtrlType = GetType(CheckBox)
