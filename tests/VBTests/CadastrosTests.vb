@@ -553,6 +553,27 @@ Public Class CadastrosTests
             End Try
         End Using
     End Sub
+    ''' <summary>F7 on a loaded team member: No keeps the record on screen; Yes deletes it, though its
+    ''' manager has orders as manager (those are the manager's, not the member's).</summary>
+    <Fact>
+    Sub ColaboradorF7RecusadoMantemORegistroEPedidoDoGerenteNaoBloqueiaOMembro()
+        Using f = Abre(Of AGE.Colaborador)()
+            Dim nome = Unico("Membro")
+            Dim gerente = Consulta("Insert Into Colaborador (Colaborador, Pessoa, EhEquipe) Values (@p0, 'Física', 1); Select SCOPE_IDENTITY()", Unico("Gerente"))
+            Dim membro = Consulta("Insert Into Colaborador (Colaborador, Pessoa, EhEquipe, GerenteNr) Values (@p0, 'Física', 1, @p1); Select SCOPE_IDENTITY()", nome, gerente)
+            Consulta("Insert Into PedidoVenda (Serie, PedidoNr, PVendaNr, MovimentoNr, GerenteNr) Values (9, @p0, 1, 1, @p0)", gerente)
+            Try
+                Assert.True(Digita(f, "ColaboradorNr", membro.ToString))
+                Assert.Equal({"Deseja realmente excluir o Colaborador?"}, Mensagens(Sub() Tecla(f.Controls("Colaborador"), Keys.F7), DialogResult.No))
+                Assert.Equal(nome, f.Controls("Colaborador").Text)
+                Assert.Equal({"Deseja realmente excluir o Colaborador?"}, Mensagens(Sub() Tecla(f.Controls("Colaborador"), Keys.F7), DialogResult.Yes))
+                Assert.Null(Consulta("Select ColaboradorNr From Colaborador Where ColaboradorNr=@p0", membro))
+            Finally
+                Consulta("Delete From PedidoVenda Where Serie=9 And PedidoNr=@p0", gerente)
+                ApagaColaboradores(gerente, membro)
+            End Try
+        End Using
+    End Sub
     Private Shared Function Altera(doc As String) As String
         Return doc.Substring(0, doc.Length - 1) & ((CInt(doc.Substring(doc.Length - 1)) + 1) Mod 10).ToString
     End Function
