@@ -1216,14 +1216,14 @@ Public Class Conciliacao
 
             sFilterHGrid = dg.Columns(dg.CurrentCell.ColumnIndex).HeaderText.Replace(vbCr, "") & Controls("Operador").Text & dg.Rows(dg.CurrentCell.RowIndex).Cells(dg.CurrentCell.ColumnIndex).FormattedValue
 
-            ' For an empty value, string columns accept only = or <> and also match Null. Other
+            ' For an empty value, string columns accept only = or <>, = also matching Null. Other
             ' types test for Null, with "<>" meaning not Null. Other operators on strings return
             ' without filtering.
             If dg.Rows(dg.CurrentCell.RowIndex).Cells(dg.CurrentCell.ColumnIndex).FormattedValue = "" Then
                 Select Case dg.Columns(dg.CurrentCell.ColumnIndex).ValueType
                     Case GetType(String)
                         If Controls("Operador").Text = "=" Or Controls("Operador").Text = "<>" Then
-                            sFilter = dg.CurrentCell.OwningColumn.Name & Controls("Operador").Text & "'' or " & dg.CurrentCell.OwningColumn.Name & " Is Null"
+                            sFilter = dg.CurrentCell.OwningColumn.Name & Controls("Operador").Text & If(Controls("Operador").Text = "=", "'' or ", "'' and Not ") & dg.CurrentCell.OwningColumn.Name & " Is Null"
                             sFilterHGrid &= " - Vazio"
                         Else
                             Return False
