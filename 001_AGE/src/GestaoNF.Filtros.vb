@@ -23,7 +23,7 @@ Partial Public Class GestaoNF
                 If mType = GetType(String) Then
                     Select Case Me.Controls("Operador").Text
                         Case "=", "<>"
-                            ftr = dg.CurrentCell.OwningColumn.Name + Me.Controls("Operador").Text + "'" + "'" + " or " + dg.CurrentCell.OwningColumn.Name + " Is Null"
+                            ftr = dg.CurrentCell.OwningColumn.Name + Me.Controls("Operador").Text + "'" + "'" + If(Me.Controls("Operador").Text = "=", " or ", " and Not ") + dg.CurrentCell.OwningColumn.Name + " Is Null"
                             columnname = columnname + " - Vazio"
                         Case Else
                             ' Operators other than = and <> have no meaning for an empty text
