@@ -1849,13 +1849,13 @@ end", strUpdate, strRestricao)
             Dim iCol As Integer = FGrade.CurrentCell.ColumnIndex
             If dtPesquisa.DefaultView.RowFilter = "" Then
                 Dim titleCol As String = String.Format("{0}{1}{2}", FGrade.Columns(iCol).HeaderText.Replace(Chr(13), ""), Comparacao, dgr.Cells(iCol).FormattedValue)
-                ' Null cells in string columns accept only = or <> and match both empty text and
-                ' Null. In other columns, <> means not Null and any other operator means Null.
+                ' Null cells in string columns accept only = or <>: = matches empty text and Null,
+                ' <> neither. In other columns, <> means not Null and any other operator means Null.
                 If IsDBNull(dgr.Cells(iCol).Value) Then
                     Select Case FGrade.Columns(iCol).ValueType
                         Case GetType(String)
                             If Comparacao = "=" Or Comparacao = "<>" Then
-                                dtFiltro = FGrade.CurrentCell.OwningColumn.Name & Comparacao & "'" & "" & "'" & " or " & FGrade.CurrentCell.OwningColumn.Name & " Is Null"
+                                dtFiltro = FGrade.CurrentCell.OwningColumn.Name & Comparacao & "'" & "" & "'" & If(Comparacao = "=", " or ", " and Not ") & FGrade.CurrentCell.OwningColumn.Name & " Is Null"
                                 titleCol = titleCol & " - Vazio"
                             Else
                                 Return False
