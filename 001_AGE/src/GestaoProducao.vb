@@ -529,14 +529,14 @@ Public Class GestaoProducao
             Dim col As Integer = FGrade.CurrentCell.ColumnIndex
             If dtPesquisa.DefaultView.RowFilter = "" Then
                 Dim CaptionHead As String = $"{FGrade.Columns(col).HeaderText.Replace(vbCr, "")}{tpFilter}{row.Cells(col).FormattedValue}"
-                ' For a null string cell, = and <> match both empty and null. Other operators are
+                ' For a null string cell, = matches empty and null, <> neither. Other operators are
                 ' refused. For a null cell of any other type, <> keeps non-null rows and every
                 ' other operator keeps null rows.
                 If IsDBNull(row.Cells(col).Value) Then
                     Select Case FGrade.Columns(col).ValueType
                         Case GetType(String)
                             If tpFilter = "=" Or tpFilter = "<>" Then
-                                strFilter = FGrade.CurrentCell.OwningColumn.Name + tpFilter + "'' or " + FGrade.CurrentCell.OwningColumn.Name + " Is Null"
+                                strFilter = FGrade.CurrentCell.OwningColumn.Name + tpFilter + If(tpFilter = "=", "'' or ", "'' and Not ") + FGrade.CurrentCell.OwningColumn.Name + " Is Null"
                                 CaptionHead += " - Vazio"
                             Else
                                 Return False
