@@ -82,9 +82,7 @@ Public Class Incentivos
                     End If
 
                 Case Else
-                    ' IIf evaluates both arguments, so MyBase.ProcessCmdKey runs before the choice
-                    ' is made. Only the returned Boolean depends on KeybTxtBox.
-                    Return CBool(IIf(clsKeyb.KeybTxtBox(CType(Control.FromHandle(msg.HWnd), TextBox), _
+                    Return CBool(If(clsKeyb.KeybTxtBox(CType(Control.FromHandle(msg.HWnd), TextBox), _
                                                  New KeyEventArgs(keyData)), _
                               MyBase.ProcessCmdKey(msg, keyData), _
                               True))
