@@ -55,7 +55,7 @@ Public Partial Class APTParada
                         Return MyBase.ProcessCmdKey(msg, keyData)
                     End If
                 Case Else
-                    Return IIf(clsKeyb.KeybTxtBox(xCell, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
+                    Return If(clsKeyb.KeybTxtBox(xCell, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
             End Select
         ElseIf xScan.GetType Is GetType(CheckBox) Then
             If keyData = Keys.Enter Then
