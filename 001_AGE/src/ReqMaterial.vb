@@ -100,7 +100,7 @@ Partial Public Class ReqMaterial
                     Case Else
                         ' KeybTxtBox returning True lets the key through to the base handler.
                         ' False consumes it.
-                        Return IIf(clsKeyb.KeybTxtBox(TBCtrl, New KeyEventArgs(keyData)),
+                        Return If(clsKeyb.KeybTxtBox(TBCtrl, New KeyEventArgs(keyData)),
                             MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
 
