@@ -52,12 +52,8 @@ Public Class CRBaixa
                                 clsCtrls.ClickBrowse(textCtrl, New System.EventArgs)
                                 Return True
                             Case Else
-                                ' IIf evaluates both branches, so the base handler runs for every
-                                ' key that reaches here. Its result is returned only when
-                                ' KeybTxtBox returns True; otherwise the key is reported as
-                                ' handled and goes no further.
                                 Return (
-                           IIf(clsKeyb.KeybTxtBox(textCtrl, New System.Windows.Forms.KeyEventArgs(keyData)),
+                           If(clsKeyb.KeybTxtBox(textCtrl, New System.Windows.Forms.KeyEventArgs(keyData)),
                            MyBase.ProcessCmdKey(msg, keyData), True))
                         End Select
 
