@@ -160,7 +160,9 @@ Public Class Integracoes
                 ' width. With W = 80 and colspan 3 the band is 3 * 80 - 6 = 234 pixels wide.
                 hColHeaders.Width = (W * clsPesquisa.colspan) - clsPesquisa.colspan * 2
                 'Pivota a altura a partir do ponto inicial
-                e.Graphics.FillRectangle(New SolidBrush(oHeader.Columns(hIndex).HeaderCell.Style.BackColor), hColHeaders)
+                Using brBack As New SolidBrush(oHeader.Columns(hIndex).HeaderCell.Style.BackColor)
+                    e.Graphics.FillRectangle(brBack, hColHeaders)
+                End Using
                 Dim sf As StringFormat = New StringFormat()
                 sf.Alignment = StringAlignment.Center
                 sf.LineAlignment = StringAlignment.Center
