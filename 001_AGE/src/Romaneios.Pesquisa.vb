@@ -126,8 +126,10 @@ Partial Public Class Romaneios
         ' in the grid colour.
         rect1.Width = rect2 * clsPesquisa.colspan - 1
         Dim borda As Rectangle = New Rectangle(rect1.X, rect1.Top, rect1.Width + 1, rect1.Height)
-        e.Graphics.FillRectangle(New SolidBrush(dgHeader.GridColor), borda)
-        e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(col1).HeaderCell.Style.BackColor), rect1)
+        Using brGrid As New SolidBrush(dgHeader.GridColor), brBack As New SolidBrush(dgHeader.Columns(col1).HeaderCell.Style.BackColor)
+            e.Graphics.FillRectangle(brGrid, borda)
+            e.Graphics.FillRectangle(brBack, rect1)
+        End Using
         rect1.Y += 1
         Dim formato As TextFormatFlags = TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak
         TextRenderer.DrawText(e.Graphics, dgHeader.Columns(col1).HeaderText, dgHeader.ColumnHeadersDefaultCellStyle.Font, rect1, dgHeader.ColumnHeadersDefaultCellStyle.ForeColor, formato)
