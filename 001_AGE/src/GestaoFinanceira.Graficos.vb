@@ -53,6 +53,8 @@ Partial Public Class GestaoFinanceira
         Else
             elem.@xmlbrowse = elem.@defaultvalue
             sender.Tag = elem.ToString
+            Call New AGEForms.FormControls().ClickBrowse(sender, New EventArgs)
+            elem = XElement.Parse(sender.Tag.ToString)
             elem.@xmlbrowse = ""
             sender.Tag = elem.ToString
         End If
