@@ -619,6 +619,24 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>FATVendas on an order invoiced by product line (FATLinha) whose items carry a customer's order
+    ''' number with an apostrophe: it validates, the two items of the line in one NF-e item.</summary>
+    <Fact>
+    Sub FATVendasAgrupaPorLinhaComApostrofoNoPedidoDoCliente()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(0), 10, 10D), (c.Produtos(0), 5, 10D))
+            Consulta("Update PedidoVenda Set FATLinha=1 Where Serie=9 And PedidoNr=@p0; Update PedidoVItem Set PedidoCliente=N'OC D''Avila' Where Serie=9 And PedidoNr=@p0", p1)
+            Using f = AbreFaturamento()
+                Assert.Empty(Adiciona(f, p1))
+                Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+            End Using
+            Dim ns As XNamespace = "http://www.portalfiscal.inf.br/nfe"
+            Dim nfe = XElement.Load(Directory.GetFiles(c.Pasta, p1.ToString & ".xml", SearchOption.AllDirectories).Single)
+            Assert.Equal("150.00", nfe.Descendants(ns + "det").Single.Element(ns + "prod").Element(ns + "vProd").Value)
+        End Using
+    End Sub
+
     <Fact>
     Sub SEFAZRecusaNumeroJaAutorizadoECancelamentoDeChaveDesconhecida()
         Assert.True(Login("admin", "admin"))
