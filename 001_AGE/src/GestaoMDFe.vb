@@ -961,8 +961,11 @@ Public Class GestaoMDFe
                 ' after Fill lets the same ListParsPesquisa objects be added again for the next
                 ' chart.
                 da.SelectCommand.Parameters.AddRange(ListParsPesquisa.ToArray)
-                da.Fill(dt)
-                da.SelectCommand.Parameters.Clear()
+                Try
+                    da.Fill(dt)
+                Finally
+                    da.SelectCommand.Parameters.Clear()
+                End Try
             End Using
         End If
     End Sub
