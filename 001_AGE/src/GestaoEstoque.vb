@@ -956,8 +956,11 @@ Public Class GestaoEstoque
             ' The parameters are cleared after Fill because an SqlParameter can belong to only one
             ' command at a time, and ListParsPesquisa is reused for every chart.
             da.SelectCommand.Parameters.AddRange(ListParsPesquisa.ToArray)
-            da.Fill(dt)
-            da.SelectCommand.Parameters.Clear()
+            Try
+                da.Fill(dt)
+            Finally
+                da.SelectCommand.Parameters.Clear()
+            End Try
         End Using
     End Sub
     Private Function CopyRowsTable(rows As Object) As DataTable
