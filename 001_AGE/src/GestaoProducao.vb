@@ -992,8 +992,11 @@ Public Class GestaoProducao
             ' An SqlParameter can belong to only one parameter collection at a time. Clearing the
             ' collection after Fill lets the same parameter objects be reused by a later command.
             da.SelectCommand.Parameters.AddRange(ListParsPesquisa.ToArray())
-            da.Fill(dt)
-            da.SelectCommand.Parameters.Clear()
+            Try
+                da.Fill(dt)
+            Finally
+                da.SelectCommand.Parameters.Clear()
+            End Try
         End Using
     End Sub
     Private Function CopyRowsTable(rows As Object) As DataTable
