@@ -352,10 +352,13 @@ Partial Public Class GestaoVendas : Inherits System.Windows.Forms.Form
         '-- Set DataAdapter
         Using da As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(Qry(0), ETL.Global.SQLConnect)
             da.SelectCommand.Parameters.AddRange(ListParsPesquisa.ToArray)
-            da.Fill(dt)
-            ' A SqlParameter can belong to only one parameter collection. Clearing here lets the
-            ' same ListParsPesquisa objects be attached to the next chart query.
-            da.SelectCommand.Parameters.Clear()
+            Try
+                da.Fill(dt)
+            Finally
+                ' A SqlParameter can belong to only one parameter collection. Clearing here lets the
+                ' same ListParsPesquisa objects be attached to the next chart query.
+                da.SelectCommand.Parameters.Clear()
+            End Try
         End Using
 
     End Sub
