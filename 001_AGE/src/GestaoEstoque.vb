@@ -1190,6 +1190,9 @@ Public Class GestaoEstoque
                 Case .Controls("De").Text = ""
                     MessageBox.Show("Necessário informar período inicial", Me.Text, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
                     hCtrl = .Controls("De").Handle
+                Case .Controls("Ate").Text = ""
+                    MessageBox.Show("Necessário informar período final", Me.Text, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+                    hCtrl = .Controls("Ate").Handle
                 Case DateDiff("d", CDate(.Controls("De").Text), CDate(.Controls("Ate").Text)) < 0 'Inicial maior Final
                     MessageBox.Show("Data Final dever maior ou igual a inicial.", Me.Text, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
                     hCtrl = .Controls("De").Handle
