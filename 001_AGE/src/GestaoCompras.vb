@@ -1164,6 +1164,9 @@ Public Class GestaoCompras
             Case IControles.Controls("De").Text = ""
                 MessageBox.Show("Necessário informar período inicial", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 nControl = IControles.Controls("De").Handle
+            Case IControles.Controls("Ate").Text = ""
+                MessageBox.Show("Necessário informar período final", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                nControl = IControles.Controls("Ate").Handle
             Case DateDiff("d", CDate(IControles.Controls("De").Text), CDate(IControles.Controls("Ate").Text)) < 0
                 MessageBox.Show("Data Final dever maior ou igual a inicial.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 nControl = IControles.Controls("De").Handle
