@@ -1277,6 +1277,9 @@ Public Class GestaoProducao
             Case SectionEsquerda.Controls("De").Text = ""
                 MessageBox.Show("Necessário informar período inicial", Me.Text, Windows.Forms.MessageBoxButtons.OK, MessageBoxIcon.Information)
                 nGoFocus = SectionEsquerda.Controls("De").Handle
+            Case SectionEsquerda.Controls("Ate").Text = ""
+                MessageBox.Show("Necessário informar período final", Me.Text, Windows.Forms.MessageBoxButtons.OK, MessageBoxIcon.Information)
+                nGoFocus = SectionEsquerda.Controls("Ate").Handle
             Case DateDiff("d", CDate(SectionEsquerda.Controls("De").Text), CDate(SectionEsquerda.Controls("Ate").Text)) < 0
                 MessageBox.Show("Data Final dever maior ou igual a inicial.", Me.Text, Windows.Forms.MessageBoxButtons.OK, MessageBoxIcon.Error)
                 nGoFocus = SectionEsquerda.Controls("De").Handle
