@@ -351,14 +351,14 @@ Partial Public Class Cobranca
                             & DirectCast(dgOrder.Rows(dgOrder.CurrentCell.RowIndex).Cells(dgOrder.CurrentCell.ColumnIndex), DataGridViewCell).FormattedValue
 
                 Controls("HGrade").Text = clsPesquisa.header & " - " & cMsg.Replace("True", "Sim").Replace("False", "Não")
-                ' A null cell in a text column matches both empty strings and nulls. Other column
-                ' types test Is Null, or Not Is Null for "<>" and "≠".
+                ' A null cell in a text column matches both empty strings and nulls, or neither for
+                ' "<>". Other column types test Is Null, or Not Is Null for "<>" and "≠".
                 If IsDBNull(DirectCast(dgOrder.Rows(dgOrder.CurrentCell.RowIndex).Cells(dgOrder.CurrentCell.ColumnIndex), DataGridViewCell).Value) Then
                     Select Case dgOrder.Columns(dgOrder.CurrentCell.ColumnIndex).ValueType
                         Case GetType(String)
                             cFilter = dgOrder.CurrentCell.OwningColumn.Name _
                                         & Controls("Operador").Text _
-                                        & "'' or " _
+                                        & If(Controls("Operador").Text = "<>", "'' and Not ", "'' or ") _
                                         & dgOrder.CurrentCell.OwningColumn.Name & " Is Null"
 
                             Controls("HGrade").Text = clsPesquisa.header & " - " & cMsg & "Vazio"
