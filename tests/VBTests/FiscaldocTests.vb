@@ -404,6 +404,33 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>The correction panel opened for one note checks its sequence against that note, not the row clicked meanwhile.</summary>
+    <Fact>
+    Sub GestaoNFCartaDeCorrecaoValeParaANotaDoPainelMesmoComOutraLinhaSelecionada()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 50D))
+            Dim p2 = c.Pedido(c.ClienteYB, (c.Produtos(1), 3, 20D))
+            Fatura(p1, p2)
+            Using g = AbreGestao()
+                Dim carta = g.Controls.Find("CartaCorrecao", True)(0)
+                Dim abre = Sub(nr As Decimal, texto As String)
+                               Seleciona(g, nr)
+                               Assert.Empty(Mensagens(Sub() Chama(g, "ICCe", g.Controls.Find("CCe", True)(0))))
+                               carta.Controls("Justifica").Text = texto
+                           End Sub
+                abre(p2, "Corrige o endereço de entrega")
+                Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCCe", carta.Controls("OKCCe"))))
+                abre(p1, "Corrige a quantidade de volumes")
+                Assert.Equal("1", carta.Controls("Sequencia").Text)
+                ' The user clicks the other note, which already has correction 1, and then sends.
+                Seleciona(g, p2)
+                Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCCe", carta.Controls("OKCCe"))))
+                Assert.Equal("Corrige a quantidade de volumes", Consulta("Select Texto From NFEventos Where PVendaNr=1 And Evento='teCCe' And ComprovanteNr=(Select ComprovanteNr From PedidoVenda Where Serie=9 And PedidoNr=@p0)", p1))
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>Presses GestaoNF's Imprimir and clicks the item of the menu it opens.</summary>
     Private Sub Imprime(g As Form, item As String)
         Chama(g, "ShowPrint", g.Controls.Find("Imprimir", True)(0))
