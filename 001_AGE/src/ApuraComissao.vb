@@ -424,7 +424,7 @@ Public Class ApuraComissao
         Next
 
         ' The callpopafter methods run in place of the default summing. The first one that throws
-        ' ends the loop silently, and the remaining ones are skipped.
+        ' ends the loop with a message, and the remaining ones are skipped.
         If Not clsPesquisa.callpopafter = "" Then
             Dim Chamadas() As String = clsPesquisa.callpopafter.Split(",")
             Try
@@ -433,7 +433,7 @@ Public Class ApuraComissao
                               Nothing, Me, New Object() {})
                 Next
             Catch ex As Exception
-
+                MessageBox.Show(If(ex.InnerException, ex).Message, "Chamadas de Funções", MessageBoxButtons.OK, MessageBoxIcon.None)
             End Try
         Else
             ' The totals go into the last of the rowtotal header rows.
