@@ -218,7 +218,7 @@ Partial Public Class Romaneios
         Next
         For cnt As Integer = 1 To clsPesquisa.rowtotal : dgHeader.Rows.Add() : Next
         ' These comma-separated methods replace the default totals. The first exception stops the
-        ' rest without notice.
+        ' rest with a message.
         If clsPesquisa.callpopafter <> "" Then
           Dim pops() As String = clsPesquisa.callpopafter.Split(","c)
           Try
@@ -226,6 +226,7 @@ Partial Public Class Romaneios
               Me.GetType().InvokeMember(pop, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.InvokeMethod Or BindingFlags.IgnoreCase, Nothing, Me, {})
             Next
           Catch ex As Exception
+            MessageBox.Show(If(ex.InnerException, ex).Message, "Chamadas de Funções", MessageBoxButtons.OK, MessageBoxIcon.None)
           End Try
         ElseIf clsPesquisa.rowtotal > 0 Then
           OGrid.Funcs.SumRowsCols(dgHeader, dtPedidos, clsPesquisa.rowtotal - 1)
