@@ -431,6 +431,24 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>GestaoNF's Filtrar on the customer's cell, the name with an apostrophe: the search keeps its document.</summary>
+    <Fact>
+    Sub GestaoNFFiltraPeloClienteComApostrofo()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 50D))
+            Dim nome = "Padaria D'Ávila " & c.Tag
+            Consulta("Update Colaborador Set Colaborador=@p0 Where ColaboradorNr=@p1", nome, c.ClienteYA)
+            Consulta("Update PedidoVenda Set ComprovanteSerie=9, ComprovanteNr=@p1, ComprovanteDT=GetDate(), ComprovanteStatus=100 Where Serie=9 And PedidoNr=@p0", p, 900000 + p)
+            Using g = AbreGestao()
+                Dim grade = CType(g.Controls.Find("FGrade", True)(0), DataGridView)
+                grade.CurrentCell = Seleciona(g, p).Cells("Colaborador")
+                Assert.Empty(Mensagens(Sub() Chama(g, "FilterTable", g.Controls.Find("Filtrar", True)(0))))
+                Assert.Equal({nome}, grade.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("Colaborador").Value.ToString).Distinct)
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>Presses GestaoNF's Imprimir and clicks the item of the menu it opens.</summary>
     Private Sub Imprime(g As Form, item As String)
         Chama(g, "ShowPrint", g.Controls.Find("Imprimir", True)(0))
