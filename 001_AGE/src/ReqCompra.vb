@@ -316,6 +316,7 @@ Public Class ReqCompra
     Private Sub RestoreTextValidating(sender As TextBox)
         ' AddHandler does not remove duplicates. If this is called on a control that still has
         ' these handlers, each one will run twice.
+        RemoveHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Validating, AddressOf OForm.Funcs.TextValidating
         AddHandler sender.Validated, AddressOf OForm.Funcs.TextValidated
