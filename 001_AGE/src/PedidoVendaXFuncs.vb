@@ -410,6 +410,7 @@ Partial Public Class PedidoVenda
     Private Sub RestoreTextValidating(sender As TextBox)        'Cancel, Novo e Inicializar
         ' AddHandler does not check for an existing subscription, so every call adds another one.
         ' These calls must pair with the removal made by CheckExitForm.
+        RemoveHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Validating, AddressOf OForm.Funcs.TextValidating
         AddHandler sender.Validated, AddressOf OForm.Funcs.TextValidated
