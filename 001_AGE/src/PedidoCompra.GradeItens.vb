@@ -419,6 +419,7 @@ Partial Public Class PedidoCompra
         If Not xCampo Is Nothing Then RestoreTextValidating(CType(xCampo, TextBox))
     End Sub
     Private Sub RestoreTextValidating(sender As TextBox)
+        RemoveHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Validating, AddressOf OForm.Funcs.TextValidating
         AddHandler sender.Validated, AddressOf OForm.Funcs.TextValidated
