@@ -475,6 +475,7 @@ Partial Public Class CotacaoCompra
 
         ' AddHandler does not check for an existing subscription, so each call adds one more
         ' handler.
+        RemoveHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Leave, AddressOf OForm.Funcs.TextLeave
         AddHandler sender.Validating, AddressOf OForm.Funcs.TextValidating
         AddHandler sender.Validated, AddressOf OForm.Funcs.TextValidated
