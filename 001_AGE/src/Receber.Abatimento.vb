@@ -224,10 +224,12 @@ Partial Public Class Receber
             ' only, and it receives this form's handle.
             Dim Method As MethodInfo = formCaller.GetType.GetMethod(dialogForms.CallBack, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.IgnoreCase Or BindingFlags.InvokeMethod)
             If Method IsNot Nothing Then Method.Invoke(formCaller, {Handle})
+        Catch ex As Exception
+            MessageBox.Show(If(ex.InnerException, ex).Message, Me.Text)
+        Finally
             dialogForms.Hwnd = Nothing
             dialogForms.CallBack = ""
             dialogForms.Titulo = ""
-        Catch ex As Exception
         End Try
     End Sub
     Private Function ShowAcordo(sender As Label, e As XElement) As Boolean
