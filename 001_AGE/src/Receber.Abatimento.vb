@@ -53,7 +53,7 @@ Partial Public Class Receber
             ' The search covers the current instalment up to its .99 sub-number, and the query
             ' returns the highest one plus 0.01. With only 3 saved this gives 3.01; with 3.05
             ' saved it gives 3.06.
-            Dim sParcelas As String = CInt(.CurrentRow.Cells("Parcela").FormattedValue) & ".99"
+            Dim sParcelas As String = Int(CDec(.CurrentRow.Cells("Parcela").FormattedValue)) & ".99"
             Dim sTitulos As String = "Select Parcela+0.01 Parcela From RCTitulos" &
                                      " Where ReceberNr =" & DBNumber(Controls("ReceberNr").Text) &
                                      " And Parcela Between " & DBNumber(.CurrentRow.Cells("Parcela").FormattedValue) & " And " & sParcelas &
