@@ -690,7 +690,7 @@ end", strUpdate, strRestricao)
         Dim rReturn As Integer = 0
         ' The upper bound is the whole part plus .99. For instalment 3 the search covers 3 to
         ' 3.99.
-        Dim Filtro As String = CType(dgr.Cells("Parcela").Value, Integer) & ".99"
+        Dim Filtro As String = Int(CDec(dgr.Cells("Parcela").Value)) & ".99"
         ' The highest existing number in the range plus 0.01 becomes the new number. With 3 and
         ' 3.01 present, the next is 3.02.
         Dim strQuery As String = "Select Parcela+0.01 Parcela From PGTitulos Where PagarNr=@PagarNr
