@@ -272,6 +272,7 @@ Public Class FincadTests
                 Assert.Empty(GravaConta(f, d & ".01", "Pessoal"))
                 Assert.Equal({"Conta não possui antecessora."}, Mensagens(Sub() Valida(f, "ContaContabil", semPai & ".01")))
                 Assert.Equal({"Conta não esta no formato definido."}, Mensagens(Sub() Valida(f, "ContaContabil", d & ".1")))
+                Assert.Equal({"Conta não esta no formato definido."}, Mensagens(Sub() Valida(f, "ContaContabil", d & ".1.1.1")))
                 Valida(f, "ContaContabil", d & ".01.001")
                 f.Controls("Descricao").Text = "Salários"
                 Assert.True(Valida(f, "ContaGerencial", d & ".01"))
