@@ -88,7 +88,7 @@ Partial Public Class CFOP
                     Case Else
                         ' KeybTextBox decides whether the key reaches the box; False swallows it.
                         Dim EntDigit As Boolean = KeybTextBox(txbl, New KeyEventArgs(keyData), xmlForm.ChildNodes(txbl.TabIndex - 1))
-                        Return IIf(EntDigit, MyBase.ProcessCmdKey(msg, keyData), True)
+                        Return If(EntDigit, MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
             Case Else
                 Select Case tipo1 = GetType(CheckBox) OrElse tipo1 = GetType(RadioButton)

@@ -161,7 +161,7 @@ Public Class ContratoVenda
                         Return True
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(ctrl, TextBox), New System.Windows.Forms.KeyEventArgs(keyData))
-                        Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
             Else
                 bTBFilhos = (curType = GetType(DataGridView))

@@ -76,7 +76,7 @@ Public Class Embarque
                     Case Else
                         Return MyBase.ProcessCmdKey(msg, keyData)
                 End Select
-                Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
             Case GetType(CheckBox)
                 Select Case keyData
                     Case Keys.Enter   ' Chk por ultimo. move para proximo controle(sort Z->A)

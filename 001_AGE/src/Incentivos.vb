@@ -101,7 +101,7 @@ Public Class Incentivos
             End Select
             ' FGrade_KeyDown leaves Sucesso True when it consumed the key. False hands the key
             ' back to default processing.
-            Return CBool(IIf(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
+            Return CBool(If(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
 
         ElseIf tipo Is GetType(System.Windows.Forms.DataGridView) Then
             '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -115,7 +115,7 @@ Public Class Incentivos
                 Case Else
                     Return MyBase.ProcessCmdKey(msg, keyData)
             End Select
-            Return CBool(IIf(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
+            Return CBool(If(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
         ElseIf tipo Is GetType(System.Windows.Forms.CheckBox) Then
             If keyData = Keys.Return Then
                 Control.FromHandle(msg.HWnd).Parent.SelectNextControl(Control.FromHandle(msg.HWnd), True, True, False, True)

@@ -120,7 +120,7 @@ Public Class OrdemProducao
                         Return True
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(CType(Ctrl, TextBox), New KeyEventArgs(keyData))
-                        Return CType(IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)), Boolean)
+                        Return CType(If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)), Boolean)
                 End Select
             ElseIf tipoCtrl Is GetType(DataGridView) Then
                 If nozz = (keyData = Keys.Enter) Then

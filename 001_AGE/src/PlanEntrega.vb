@@ -111,7 +111,7 @@ Public Class PlanEntrega
                             Case Else
                                 '13 02 2022 Sucesso retorna Falso para deixar digitar decimal
                                 Mula.Sucesso = Not clsKeyb.KeybTxtBox(CtlAtv, New KeyEventArgs(keyData)) 'Tratar Teclas
-                                Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)) 'Modo veio de ProcessCmdKey
+                                Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)) 'Modo veio de ProcessCmdKey
                         End Select
                     Case Is = GetType(DataGridView)
                         Select Case True

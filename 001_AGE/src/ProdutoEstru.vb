@@ -77,7 +77,7 @@ Public Class ProdutoEstru
                         Return True
                     Case Else
                         Mula.Sucesso = (Not Me.clsKeyb.KeybTxtBox(DirectCast(curCtrl, DataGridViewTextBoxEditingControl), New KeyEventArgs(keyData)))
-                        Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
 
             Case GetType(DataGridView)

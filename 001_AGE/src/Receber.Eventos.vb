@@ -77,9 +77,8 @@ Partial Public Class Receber
                         Case Else
                             'true para o Keyb Down processar F10, F11 -- traduzir Keyb int e outros Navegacao
                             Mula.Sucesso = Not clsKeyb.KeybTxtBox(CT, New KeyEventArgs(keyData))
-                            ' As above, IIf runs the base handler in every case; Mula.Sucesso only
-                            ' picks whether True is returned.
-                            Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                            ' True from Mula.Sucesso swallows the key.
+                            Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                     End Select
                 Case GetType(DataGridView)
                     ' Each Case is compared with nKeyb (True), so the first condition that holds

@@ -119,7 +119,7 @@ Partial Public Class ReqMaterial
 
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(Ctrl, Windows.Forms.TextBox), New KeyEventArgs(keyData))
-                        Return IIf(Mula.Sucesso = True, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Return If(Mula.Sucesso = True, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
 
             Case GetType(DataGridView)

@@ -86,7 +86,7 @@ Public Class Sobre
           Case Else
             ' Sucesso is True when KeybTxtBox rejects the key, and the key is then consumed.
             Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(CurCtrl, TextBox), New KeyEventArgs(keyData))
-            Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+            Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
         End Select
       Case GetType(DataGridView)
         Select Case True

@@ -111,7 +111,7 @@ Public Class UFICMS
 
                         End Select
 
-                        Return IIf(mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Return If(mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
 
                     Case GetType(CheckBox)
 

@@ -69,7 +69,7 @@ Public Class UNFiscal
                     Case Else
                         Return MyBase.ProcessCmdKey(msg, keyData)
                 End Select
-                Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
             Case GetType(CheckBox)
                 If keyData = Keys.Enter Then
                     xctrl.Parent.SelectNextControl(xctrl, True, True, False, True)
