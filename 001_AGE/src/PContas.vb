@@ -40,8 +40,8 @@ Public Class PContas
         ' Mula.key is reset on every key and set to Tab or Enter so other code can tell how focus
         ' moved.
         AGEDeclares.Mula.key = 0
-        ' Only F2 to F9 go to TeclasAcao. Every other key goes on to the branches below.
-        If keyData > Keys.F1 And keyData < Keys.F10 Then
+        ' Only F1 to F9 go to TeclasAcao. Every other key goes on to the branches below.
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
         ElseIf keyData = Keys.Delete Or keyData = Keys.Back Then

@@ -36,9 +36,9 @@ Public Class PContasG
         AGEDeclares.Mula.key = 0
         Dim activeCtr As Control
         Dim bLocal As Boolean = True
-        ' Only F2 to F9 are routed to TeclasAcao and swallowed. A modifier adds bits to keyData
+        ' Only F1 to F9 are routed to TeclasAcao and swallowed. A modifier adds bits to keyData
         ' and puts it outside this range.
-        If bLocal = (keyData > Keys.F1 And keyData < Keys.F10) Then
+        If bLocal = (keyData >= Keys.F1 And keyData < Keys.F10) Then
             TeclasAcao(keyData)
             Return True
         ElseIf bLocal = (keyData = Keys.Delete Or keyData = Keys.Back) Then

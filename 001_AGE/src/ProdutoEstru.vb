@@ -33,9 +33,9 @@ Public Class ProdutoEstru
         Dim curCtrl As Control
         Dim boPar As Boolean = True
 
-        ' Only F2 to F9 are routed here, since both bounds are exclusive. They are consumed and
+        ' Only F1 to F9 are routed here. They are consumed and
         ' never reach the control.
-        If CBool(boPar = (keyData > Keys.F1 And keyData < Keys.F10)) Then
+        If CBool(boPar = (keyData >= Keys.F1 And keyData < Keys.F10)) Then
             TeclasAcao(keyData)
             Return True
         End If

@@ -27,9 +27,9 @@ Partial Public Class Receber
         Dim CT As Control
         Dim nKeyb As Boolean = True
 
-        ' Only keys strictly between F1 and F10 (F2 to F9) go to TeclasAcao and are consumed. A
+        ' Only F1 to F9 go to TeclasAcao and are consumed. A
         ' key with Shift, Ctrl or Alt held has modifier bits that lift its value past this range.
-        If nKeyb = (keyData > Keys.F1 And keyData < Keys.F10) Then
+        If nKeyb = (keyData >= Keys.F1 And keyData < Keys.F10) Then
             TeclasAcao(keyData)
             Return True
             'Funções de acao
