@@ -887,7 +887,7 @@ Public Class ApuraComissao
         Return False
     End Function
 
-    Private Sub RefazPesquisa()
+    Private Sub RefazPesquisa(Hwnd As IntPtr)
         CancelInput()
     End Sub
 
