@@ -862,6 +862,8 @@ Public Class VendasTests
                         Assert.Empty(Mensagens(Sub() Chama(g, "ShowPagar", g.Controls.Find("cmdPagar", True)(0))))
                     End Using
                     Assert.Equal(vendedor & " 0,55", aberto)
+                    ' Pagar calls RefazPesquisa back after the save, which clears the apuration.
+                    Assert.Equal(0, dados.Rows.Count)
                     Assert.Equal(0.55D, CDec(Consulta("Select Sum(Valor) From PGTitulos Where PagarNr In (Select PagarNr From Pagar Where ColaboradorNr=@p0)", vendedor)))
                     Assert.Equal(Consulta("Select PagarNr From Pagar Where ColaboradorNr=@p0", vendedor), Consulta("Select ComissaoPagarNr From RCTitulos Where ReceberNr=@p0", receber))
                 End Using
