@@ -152,6 +152,7 @@ Public Class Banco
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim ele As XElement = XElement.Parse(sender.tag)
         If TypeOf Me.Controls(ele.@datafield) Is TextBox Then
+            RemoveHandler Me.Controls(ele.@datafield).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Me.Controls(ele.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub

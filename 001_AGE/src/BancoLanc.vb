@@ -183,6 +183,7 @@ Public Class BancoLanc
         Dim TagBrows As XElement = XElement.Parse(sender.tag)
         Select Case True
             Case TypeOf Me.Controls(TagBrows.Attribute("datafield").Value) Is TextBox
+                RemoveHandler Me.Controls(TagBrows.Attribute("datafield").Value).Leave, AddressOf clsCtrls.TxtLost
                 AddHandler Me.Controls(TagBrows.Attribute("datafield").Value).Leave, AddressOf clsCtrls.TxtLost
 
         End Select

@@ -233,7 +233,7 @@ Public Class Budget
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim Xctrl As XElement = XElement.Parse(sender.tag)
         If Controls(Xctrl.@datafield) IsNot Nothing Then
-            If TypeOf Controls(Xctrl.@datafield) Is TextBox Then AddHandler Controls(Xctrl.@datafield).Leave, AddressOf clsCtrls.TxtLost
+            If TypeOf Controls(Xctrl.@datafield) Is TextBox Then RemoveHandler Controls(Xctrl.@datafield).Leave, AddressOf clsCtrls.TxtLost : AddHandler Controls(Xctrl.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub
     Private Sub fgBrowse_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs) Handles fgBrowse.PreviewKeyDown

@@ -294,6 +294,7 @@ Public Class CNABRetorno
         ' The browse tag's datafield names the control it fills; TxtLost runs when that text box
         ' loses focus.
         If TypeOf Me.Controls(tElm.@datafield) Is TextBox Then             'PosTexto será executado
+            RemoveHandler Me.Controls(tElm.@datafield).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Me.Controls(tElm.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub

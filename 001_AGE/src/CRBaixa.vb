@@ -226,6 +226,7 @@ Public Class CRBaixa
         Dim xFrom As XElement = XElement.Parse(sender.tag)
         Select Case True
             Case TypeOf Me.Controls(xFrom.@datafield) Is TextBox
+                RemoveHandler Me.Controls(xFrom.@datafield).Leave, AddressOf clsCtrls.TxtLost
                 AddHandler Me.Controls(xFrom.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End Select
     End Sub

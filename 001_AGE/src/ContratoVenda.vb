@@ -615,6 +615,7 @@ Public Class ContratoVenda
 
         Dim eleState As XElement = XElement.Parse(sender.tag)
         If TypeOf (Me.Controls(eleState.AttributeValue("datafield"))) Is TextBox Then
+            RemoveHandler Me.Controls(eleState.AttributeValue("datafield")).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Me.Controls(eleState.AttributeValue("datafield")).Leave, AddressOf clsCtrls.TxtLost
         End If
 

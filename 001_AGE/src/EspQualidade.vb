@@ -154,6 +154,7 @@ Public Class EspQualidade
         Dim elem As XElement = XElement.Parse(sender.tag)
 
         If TypeOf Controls(elem.@datafield) Is TextBox Then
+            RemoveHandler Controls(elem.@datafield).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Controls(elem.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub

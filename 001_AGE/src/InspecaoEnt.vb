@@ -364,7 +364,7 @@ Public Class InspecaoEnt
 
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim elem As XElement = XElement.Parse(sender.tag)
-        If TypeOf Me.Controls(elem.@datafield) Is TextBox Then AddHandler Me.Controls(elem.@datafield).Leave, AddressOf clsCtrls.TxtLost
+        If TypeOf Me.Controls(elem.@datafield) Is TextBox Then RemoveHandler Me.Controls(elem.@datafield).Leave, AddressOf clsCtrls.TxtLost : AddHandler Me.Controls(elem.@datafield).Leave, AddressOf clsCtrls.TxtLost
     End Sub
 
     Private Sub fgBrowse_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs) Handles fgBrowse.PreviewKeyDown

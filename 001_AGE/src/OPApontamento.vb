@@ -133,7 +133,7 @@ Public Class OPApontamento
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim xElem As XElement = XElement.Parse(sender.tag)
         Dim cTrl As Control = Me.Controls(xElem.@datafield)
-        If TypeOf cTrl Is TextBox Then AddHandler cTrl.Leave, AddressOf clsCtrls.TxtLost
+        If TypeOf cTrl Is TextBox Then RemoveHandler cTrl.Leave, AddressOf clsCtrls.TxtLost : AddHandler cTrl.Leave, AddressOf clsCtrls.TxtLost
     End Sub
     Private Sub fgBrowse_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs) Handles fgBrowse.PreviewKeyDown
         Dim bFlag As Boolean = False

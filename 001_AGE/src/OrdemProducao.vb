@@ -667,6 +667,7 @@ Public Class OrdemProducao
         ' The browse list's Tag names the control it fills. When that is a TextBox, TxtLost is
         ' attached to its Leave event.
         If TypeOf Controls(elem.@datafield) Is TextBox Then
+            RemoveHandler Me.Controls(elem.@datafield).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Me.Controls(elem.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub

@@ -254,6 +254,7 @@ Partial Public Class Pagar
         elem = XElement.Parse(sender.tag)
 
         If TypeOf Me.Controls(elem.Attribute("datafield").Value) Is TextBox Then
+            RemoveHandler Me.Controls(elem.Attribute("datafield").Value).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Me.Controls(elem.Attribute("datafield").Value).Leave, AddressOf clsCtrls.TxtLost
         End If 'TypeOf Me.Controls('  
     End Sub

@@ -368,6 +368,7 @@ Public Class PlanEntrega
             Case Else
                 Exit Sub
         End Select
+        RemoveHandler CType(Controls(ElemBrowse.@datafield), TextBox).Leave, AddressOf clsCtrls.TxtLost
         AddHandler CType(Controls(ElemBrowse.@datafield), TextBox).Leave, AddressOf clsCtrls.TxtLost
     End Sub
 

@@ -500,6 +500,7 @@ Public Class PlanoPagto
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim grdEle As XElement = XElement.Parse(sender.tag)
         If TypeOf Me.Controls(grdEle.@datafield) Is TextBox Then
+            RemoveHandler DirectCast(Me.Controls(grdEle.@datafield), TextBox).Leave, AddressOf clsCtrls.TxtLost
             AddHandler DirectCast(Me.Controls(grdEle.@datafield), TextBox).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub

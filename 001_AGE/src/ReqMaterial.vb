@@ -383,6 +383,7 @@ Partial Public Class ReqMaterial
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim XEle As XElement = XElement.Parse(sender.tag)
         If Controls(XEle.@datafield).GetType Is GetType(TextBox) Then
+            RemoveHandler Controls(XEle.@datafield).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Controls(XEle.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub

@@ -130,7 +130,7 @@ Public Class Usuarios
 
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim elemento As XElement = XElement.Parse(sender.tag)
-        If TypeOf Me.Controls.Item(elemento.@datafield) Is TextBox Then AddHandler Me.Controls.Item(elemento.@datafield).Leave, AddressOf clsCtrls.TxtLost
+        If TypeOf Me.Controls.Item(elemento.@datafield) Is TextBox Then RemoveHandler Me.Controls.Item(elemento.@datafield).Leave, AddressOf clsCtrls.TxtLost : AddHandler Me.Controls.Item(elemento.@datafield).Leave, AddressOf clsCtrls.TxtLost
     End Sub
 
     Private Sub fgBrowse_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs) Handles fgBrowse.PreviewKeyDown
