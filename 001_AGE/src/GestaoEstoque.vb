@@ -417,8 +417,8 @@ Public Class GestaoEstoque
         For i = 1 To clsPesquisa.rowtotal
             dgHeader.Rows.Add()
         Next
-        ' callpopafter is a comma list of private methods called with no arguments. Exceptions
-        ' from them are swallowed. When it is set, the static totals below are skipped, so such a
+        ' callpopafter is a comma list of private methods called with no arguments. An exception
+        ' from them is shown. When it is set, the static totals below are skipped, so such a
         ' method must fill the header rows itself (LiberaCols does).
         If Not clsPesquisa.callpopafter = "" Then
             Dim arrF() As String = clsPesquisa.callpopafter.Split(",")
@@ -427,7 +427,7 @@ Public Class GestaoEstoque
                     GetType(GestaoEstoque).InvokeMember(sk, BindingFlags.IgnoreCase Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.InvokeMethod, Nothing, Me, {})
                 Next
             Catch ex As Exception
-
+                MessageBox.Show(If(ex.InnerException, ex).Message, "Chamadas de Funções", MessageBoxButtons.OK, MessageBoxIcon.None)
             End Try
         Else
             ' Cabeçalho estático

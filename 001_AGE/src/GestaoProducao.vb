@@ -354,8 +354,8 @@ Public Class GestaoProducao
             dgHeader.Rows.Add()
         Next
         ' callpopafter is a comma list of parameterless methods run in place of the default
-        ' totals. An exception ends the list silently, so the calls after a failing one do not
-        ' run.
+        ' totals. An exception ends the list with a message, so the calls after a failing one do
+        ' not run.
         If Not clsPesquisa.callpopafter = "" Then
             Dim arrCommand As String() = clsPesquisa.callpopafter.Split(",")
             Try
@@ -363,7 +363,7 @@ Public Class GestaoProducao
                     Me.GetType().InvokeMember(cCall, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.IgnoreCase, Nothing, Me, New Object() {})
                 Next
             Catch ex As Exception
-
+                MessageBox.Show(If(ex.InnerException, ex).Message, "Chamadas de Funções", MessageBoxButtons.OK, MessageBoxIcon.None)
             End Try
         Else
             If clsPesquisa.rowtotal > 0 Then
