@@ -141,6 +141,7 @@ Public Class Acessos
         Dim obGrid As ETLBrowse = New ETL.ETLBrowse()
         obGrid.ShowInTaskbar = False
         obGrid.ShowBrowse(sender, xeGrid, Nothing)
+        obGrid.Dispose()
 
         Dim xeCols As New XElement(XElement.Parse(sender.Tag.ToString))
 
