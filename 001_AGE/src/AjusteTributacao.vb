@@ -138,6 +138,7 @@ Public Class AjusteTributacao
         Dim xlb As New XElement(XElement.Parse(DirectCast(Me.Controls("GridStyle"), Label).Tag))
         Dim Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         Browse.ShowBrowse(sender, xlb, Nothing)
+        Browse.Dispose()
         Dim xn As New XElement(XElement.Parse(sender.Tag.ToString))
         ' The browse writes its result back into the sender's Tag. Only a "choice" of "true"
         ' counts as a selection.
