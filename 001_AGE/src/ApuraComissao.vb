@@ -130,6 +130,7 @@ Public Class ApuraComissao
         Dim pesquisa As New ETL.ETLBrowse
         CType(pesquisa, Form).ShowInTaskbar = False
         pesquisa.ShowBrowse(sender, xeSpan, Nothing)
+        pesquisa.Dispose()
         Dim xeButton = New XElement(XElement.Parse(sender.Tag.ToString))
         Return xeButton.Element("Browse").Attribute("choice").Value = "true"
     End Function
