@@ -552,6 +552,7 @@ Public Class CPBaixa
         Dim tagStyle As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag))
         Dim obj As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         obj.ShowBrowse(sender, tagStyle, Nothing)
+        obj.Dispose()
         Dim xE As New XElement(XElement.Parse(sender.Tag.ToString))
 
         ' True only when the browse wrote choice="true" into the sender's Tag.
