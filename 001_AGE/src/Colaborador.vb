@@ -216,6 +216,7 @@ Public Class Colaborador
         Dim browse As New ETL.ETLBrowse()
         browse.ShowInTaskbar = False
         browse.ShowBrowse(sender, xGridStyle, Nothing)
+        browse.Dispose()
         Dim XeleTag = New XElement(XElement.Parse(sender.Tag.ToString))
         ' The browse writes its outcome into the sender's Tag XML. Only the literal "true" in
         ' Browse/@choice counts as a choice.
@@ -228,6 +229,7 @@ Public Class Colaborador
         Dim browse As New ETL.ETLBrowse()
         browse.ShowInTaskbar = False
         browse.ShowBrowse(sender, xGridStyle, dt)
+        browse.Dispose()
         Dim XeleTag = New XElement(XElement.Parse(sender.Tag.ToString))
         Choice = XeleTag.Element("Browse").Attribute("choice").Value = "true"
         Return Choice
