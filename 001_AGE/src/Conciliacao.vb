@@ -154,6 +154,7 @@ Public Class Conciliacao
 
         Dim frm As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         frm.ShowBrowse(sender, xeGrid, Nothing)
+        frm.Dispose()
         Dim xeCtr As New XElement(XElement.Parse(sender.Tag.ToString))
         Return xeCtr.Element("Browse").Attribute("choice").Value = "true"
     End Function
@@ -1131,6 +1132,7 @@ Public Class Conciliacao
 
         Dim FBr As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         FBr.ShowBrowse(sender, xeGrid, dtCmp)
+        FBr.Dispose()
         dtCmp.Clear()
         dtCmp.Dispose()
 
@@ -1153,6 +1155,7 @@ Public Class Conciliacao
 
         Dim FBr As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         FBr.ShowBrowse(sender, xeGrid, dtAg)
+        FBr.Dispose()
         dtAg.Clear()
         dtAg.Dispose()
 
