@@ -250,6 +250,7 @@ Public Class ConsultaDFe
         Dim Brose As New ETL.ETLBrowse
         CType(Brose, Form).ShowInTaskbar = False
         Brose.ShowBrowse(sender, GridElx, Nothing)
+        Brose.Dispose()
 
         Dim el As New XElement(XElement.Parse(sender.Tag.ToString))
         Return el.Element("Browse").Attribute("choice").Value = "true"
