@@ -81,6 +81,7 @@ Public Class ContasPadrao
         Dim xBrowse As New XElement(XElement.Parse(DirectCast(Controls("GridStyle"), Label).Tag))
         Dim Browse As New ETL.ETLBrowse() With {.ShowInTaskbar = False}
         Browse.ShowBrowse(sender, xBrowse, Nothing)
+        Browse.Dispose()
         Dim XE As New XElement(XElement.Parse(sender.Tag.ToString))
         ' The browse result is read back from the sender's Tag; "true" in the "choice" attribute
         ' means a selection was made.
