@@ -2032,6 +2032,7 @@ Public Class ContratoVenda
             Dim elemStyle As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag))
             Dim frmBrw As New ETL.ETLBrowse With {.ShowInTaskbar = False}
             frmBrw.ShowBrowse(sender, elemStyle, sTable)
+            frmBrw.Dispose()
             Dim elemLeave As New XElement(XElement.Parse(sender.Tag.ToString))
             ' The result is the choice attribute of the Browse element in the sender's Tag after
             ' the browse closes. With no rows the function returns False.
