@@ -248,6 +248,7 @@ Partial Public Class CotacaoCompra
             Dim Browse = New ETL.ETLBrowse With {.ShowInTaskbar = False}
 
             Browse.ShowBrowse(sender, xStyle, dt)
+            Browse.Dispose()
             Dim xAnlise = New XElement(XElement.Parse(Tag.ToString))
             ' The browse reports its result through the "choice" attribute in this form's Tag.
             Ret = xAnlise.Attribute("choice").Value = "true"
@@ -274,6 +275,7 @@ Partial Public Class CotacaoCompra
 
         Dim Browse = New ETL.ETLBrowse With {.ShowInTaskbar = False}
         Browse.ShowBrowse(sender, xStyle, Nothing)
+        Browse.Dispose()
         Dim xAnlise = New XElement(XElement.Parse(Tag.ToString))
         Return xAnlise.Attribute("choice").Value = "true"
     End Function
