@@ -383,6 +383,7 @@ Partial Public Class Devolucao
             Dim XeBrowse = New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag))
             Dim BW As New ETL.ETLBrowse With {.ShowInTaskbar = False}
             BW.ShowBrowse(CType(sender, Control), XeBrowse, dt)
+            BW.Dispose()
             Dim XE = New XElement(XElement.Parse(Me.Tag.ToString))
             ' The browse result is read from the choice attribute of this form's Tag.
             Cancel = XE.Attribute("choice").Value = "true"
@@ -434,6 +435,7 @@ Partial Public Class Devolucao
         Dim XeBrowse = New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag))
         Dim BW As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         BW.ShowBrowse(sender, XeBrowse, Nothing)
+        BW.Dispose()
         Dim XE = New XElement(XElement.Parse(Me.Tag.ToString))
         Return XE.Attribute("choice").Value = "true"
 
