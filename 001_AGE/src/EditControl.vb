@@ -178,6 +178,7 @@ Public Class EditControl
         Dim stye As XElement = XElement.Parse(CType(Controls("GridStyle"), System.Windows.Forms.Label).Tag)
         Dim browse As New ETL.ETLBrowse() With {.ShowInTaskbar = False}
         browse.ShowBrowse(sender, stye, Nothing)
+        browse.Dispose()
         Dim xe = XElement.Parse(sender.Tag.ToString)
         ' The choice is read back from the sender's Tag after the browser returns.
         Return xe.Element("Browse").Attribute("choice").Value = "true"
