@@ -128,6 +128,7 @@ Public Class Empresa
         Dim XEBrw As XElement = XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag)
         Dim GrdBrw As ETL.ETLBrowse = New ETL.ETLBrowse With {.ShowInTaskbar = False}
         GrdBrw.ShowBrowse(sender, XEBrw, Nothing)
+        GrdBrw.Dispose()
         Dim xE As XElement = XElement.Parse(sender.Tag.ToString)
         ' The browse grid records the user's choice in the sender's tag, and "true" means a row
         ' was picked.
@@ -137,6 +138,7 @@ Public Class Empresa
         Dim XEBrw As XElement = XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag)
         Dim GrdBrw As ETL.ETLBrowse = New ETL.ETLBrowse With {.ShowInTaskbar = False}
         GrdBrw.ShowBrowse(sender, XEBrw, dt)
+        GrdBrw.Dispose()
         Dim xE As XElement = XElement.Parse(sender.Tag.ToString)
         Return xE.Element("Browse").Attribute("choice").Value = "true"
     End Function
