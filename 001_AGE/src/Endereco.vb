@@ -113,6 +113,7 @@ Public Class Endereco
         Dim element As New XElement(XElement.Parse(CType(Controls("GridStyle"), Windows.Forms.Label).Tag))
         Dim browns As New ETLBrowse With {.ShowInTaskbar = False}
         browns.ShowBrowse(sender, element, Nothing)
+        browns.Dispose()
         Dim elemtag As New XElement(XElement.Parse(sender.Tag.ToString))
         Dim choice = elemtag.Element("Browse").Attribute("choice").Value
         Return choice = "true"
