@@ -481,6 +481,7 @@ Public Class EstoqueLocal
         Dim xfrm As XElement = New XElement(XElement.Parse(DirectCast(Controls("GridStyle"), Label).Tag))
         Dim choiced As New ETLBrowse With {.ShowInTaskbar = False}
         choiced.ShowBrowse(sender, xfrm, Nothing)
+        choiced.Dispose()
 
         Dim sdr As XElement = New XElement(XElement.Parse(sender.Tag.ToString))
 
