@@ -150,6 +150,7 @@ Public Class FATCompras
         Dim Browse As New ETL.ETLBrowse
         Browse.ShowInTaskbar = False
         Call Browse.ShowBrowse(sender, xItem, Nothing)
+        Browse.Dispose()
 
         Dim BItem As XElement = New XElement(XElement.Parse(sender.Tag.ToString))
         ' The browse writes the user's choice back into the sender's Tag, and "true" means a row
