@@ -91,6 +91,7 @@ Partial Public Class FATVendas
             Dim FBrowse As New ETL.ETLBrowse
             FBrowse.ShowInTaskbar = False
             FBrowse.ShowBrowse(sender, GridXE, DT)
+            FBrowse.Dispose()
             With New XElement(XElement.Parse(sender.Tag.ToString))
                 boolReturn = .Element("Browse").Attribute("choice").Value = "true"
             End With
