@@ -202,6 +202,7 @@ Partial Public Class FATVendas
                 .ShowInTaskbar = False
             }
         browse.ShowBrowse(sender, xGridStyle, Nothing)
+        browse.Dispose()
         Dim xctrl As New XElement(XElement.Parse(sender.Tag.ToString))
         ' After browsing, the sender's Tag must contain a Browse element with a choice attribute.
         ' Only "true" counts as a selection.
