@@ -102,6 +102,7 @@ Public Class FechBancario
         Dim TAG As New XElement(XElement.Parse(Controls("GridStyle").Tag))
         Dim Brw As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         Brw.ShowBrowse(sender, TAG, Nothing)
+        Brw.Dispose()
 
         Dim tagName As New XElement(XElement.Parse(sender.Tag.ToString))
         Dim FindNewTable As String = tagName.Element("Browse").Attribute("choice").Value
