@@ -130,6 +130,7 @@ Public Class Feriados
         Dim Docx As New XElement(XElement.Parse(Controls("GridStyle").Tag))
         Dim B As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         B.ShowBrowse(sender, Docx, Nothing)
+        B.Dispose()
         ' The result is read back from the sender's Tag and is True only when its Browse element's
         ' choice attribute is "true".
         With New XElement(XElement.Parse(sender.Tag.ToString))
