@@ -112,6 +112,7 @@ Public Class GestaoCompras
         Dim browseclass As New ETL.ETLBrowse
         browseclass.ShowInTaskbar = False
         browseclass.ShowBrowse(sender, XEGridStyle, Nothing)
+        browseclass.Dispose()
         Dim xe = New XElement(XElement.Parse(sender.Tag.ToString))
         ' The browse writes its result into the caller's Tag as a choice attribute on Browse.
         Return xe.Element("Browse").Attribute("choice").Value = "true"
@@ -1298,6 +1299,7 @@ Public Class GestaoCompras
             Dim XEGridStyle = New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag))
             Dim browseclass = New ETL.ETLBrowse With {.ShowInTaskbar = False}
             browseclass.ShowBrowse(sender, XEGridStyle, dt)
+            browseclass.Dispose()
             xe = New XElement(XElement.Parse(sender.Tag.ToString))
             ShowDTBrowse = xe.Element("Browse").Attribute("choice").Value = "true"
         End If
@@ -1431,6 +1433,7 @@ Public Class GestaoCompras
         Dim XEGridStyle = New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag))
         Dim browseclass = New ETL.ETLBrowse With {.ShowInTaskbar = False}
         browseclass.ShowBrowse(sender, XEGridStyle, dtLista)
+        browseclass.Dispose()
         dtLista.Clear()
         dtLista.Dispose()
         Dim xe = New XElement(XElement.Parse(sender.Tag.ToString))
@@ -1502,6 +1505,7 @@ Public Class GestaoCompras
         Dim browseclass As New ETL.ETLBrowse
         browseclass.ShowInTaskbar = False
         browseclass.ShowBrowse(sender, XEGridStyle, dt)
+        browseclass.Dispose()
         dt.Clear()
         dt.Dispose()
         Dim xe = New XElement(XElement.Parse(sender.Tag.ToString))
