@@ -204,6 +204,7 @@ Partial Public Class GestaoFinanceira
         With New ETL.ETLBrowse
             .ShowInTaskbar = False
             .ShowBrowse(sender, x, dtPesquisaCel)
+            .Dispose()
         End With
         Dim elem = New XElement(XElement.Parse(sender.Tag.ToString))
         ' The result is the choice attribute read back from sender.Tag once the browse has closed.
