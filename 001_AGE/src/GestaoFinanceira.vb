@@ -161,6 +161,7 @@ Partial Public Class GestaoFinanceira
         Dim ETLBrowse As New ETL.ETLBrowse
         ETLBrowse.ShowInTaskbar = False
         ETLBrowse.ShowBrowse(sender, xNode, Nothing)
+        ETLBrowse.Dispose()
 
         Dim xeBrowse As New XElement(XElement.Parse(sender.Tag.ToString))
         ' The result is read back from the sender's Tag after the browse closes. If the Browse
@@ -173,6 +174,7 @@ Partial Public Class GestaoFinanceira
         Dim ETLBrowse As New ETL.ETLBrowse
         ETLBrowse.ShowInTaskbar = False
         ETLBrowse.ShowBrowse(Sender, xNode, dtSaldos)
+        ETLBrowse.Dispose()
 
         Dim xeBrowse As New XElement(XElement.Parse(Sender.Tag.ToString))
         Return xeBrowse.Element("Browse").Attribute("choice").Value = "true"
