@@ -189,6 +189,7 @@ Partial Public Class GestaoNF
         With fBrowse
             .ShowInTaskbar = False
             .ShowBrowse(sender, xeBrowse, Nothing)
+            .Dispose()
         End With
 
         Dim xeCTL As New XElement(XElement.Parse(sender.Tag.ToString))
@@ -216,6 +217,7 @@ Partial Public Class GestaoNF
         With fBrowse
             .ShowInTaskbar = False
             .ShowBrowse(sender, xeGridProp, dt)
+            .Dispose()
             ' The table is emptied right after ShowBrowse returns, so the browse must be finished
             ' with it by then.
             dt.Clear()
