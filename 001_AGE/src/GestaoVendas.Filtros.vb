@@ -26,6 +26,7 @@ Partial Public Class GestaoVendas
             .ShowInTaskbar = False
         }
         Browse.ShowBrowse(sender, BrowseStyle, dtAgrupa)
+        Browse.Dispose()
 
         dtAgrupa.Clear()
         dtAgrupa.Dispose()
@@ -130,6 +131,7 @@ Partial Public Class GestaoVendas
             .ShowInTaskbar = False
         }
         Browse.ShowBrowse(sender, BrowseStyle, dtCompara)
+        Browse.Dispose()
 
         dtCompara.Clear()
         dtCompara.Dispose()
