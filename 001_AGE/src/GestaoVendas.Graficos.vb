@@ -17,6 +17,7 @@ Partial Public Class GestaoVendas : Inherits System.Windows.Forms.Form
             Dim xeGrid As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), System.Windows.Forms.Label).Tag))
             Dim btb As New ETL.ETLBrowse With {.ShowInTaskbar = False}
             btb.ShowBrowse(sender, xeGrid, dtx)
+            btb.Dispose()
 
             Dim xe As XElement = New XElement(XElement.Parse(sender.Tag.ToString))
             ' The Tag is parsed again after ShowBrowse returns, so the choice attribute is read as
