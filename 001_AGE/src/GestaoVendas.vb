@@ -171,6 +171,7 @@ Partial Public Class GestaoVendas
         Dim nBrowse As ETL.ETLBrowse = New ETL.ETLBrowse()
         nBrowse.ShowInTaskbar = False
         nBrowse.ShowBrowse(sender, xeTitles, Nothing)
+        nBrowse.Dispose()
         ' The result is read back from the sender's Tag after the browse returns. Only
         ' choice="true" counts as a selection, and a missing Browse element or attribute throws.
         Dim xeBrowse As XElement = New XElement(XElement.Parse(sender.Tag.ToString()))
