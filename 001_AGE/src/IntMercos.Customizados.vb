@@ -186,6 +186,7 @@ Partial Public Class IntMercos
             .ShowInTaskbar = False
         }
         Call cbrowse.ShowBrowse(sender, tName, Nothing)
+        cbrowse.Dispose()
         Dim xtag As New XElement(XElement.Parse(sender.Tag.ToString()))
         ' True only when the browse marked the sender's tag with choice="true".
         Return (xtag.Element("Browse").Attribute("choice").Value = "true")
