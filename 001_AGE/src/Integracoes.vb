@@ -110,6 +110,7 @@ Public Class Integracoes
         Dim pBrowse As New ETL.ETLBrowse
         pBrowse.ShowInTaskbar = False
         pBrowse.ShowBrowse(sender, bX, Nothing)
+        pBrowse.Dispose()
         Dim sX As New XElement(XElement.Parse(sender.Tag.ToString))
         ' Returns True only when the browse left choice="true" in the sender's tag.
         Return sX.Element("Browse").Attribute("choice").Value = "true"
