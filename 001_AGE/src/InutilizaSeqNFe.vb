@@ -158,6 +158,7 @@ Public Class InutilizaSeqNFe
 
         Browse.ShowInTaskbar = False
         Browse.ShowBrowse(sender, elm, Nothing)
+        Browse.Dispose()
 
         Dim elem = New XElement(XElement.Parse(sender.Tag.ToString))
         ' ETLBrowse records the user's choice in the sender's Tag, and it is read back from there.
