@@ -234,6 +234,7 @@ Partial Public Class MDFe
         Dim ofrm As New ETL.ETLBrowse()
         ofrm.ShowInTaskbar = False
         ofrm.ShowBrowse(sender, xe, tbMunicipio)
+        ofrm.Dispose()
 
         Dim sele As New XElement(XElement.Parse(sender.Tag.ToString))
         ' The browse outcome is read back from the sender's Tag, element Browse, attribute choice.
@@ -414,6 +415,7 @@ Partial Public Class MDFe
         Dim ofrm As New ETL.ETLBrowse()
         ofrm.ShowInTaskbar = False
         ofrm.ShowBrowse(sender, xe, Nothing)
+        ofrm.Dispose()
 
         Dim sele As New XElement(XElement.Parse(sender.Tag.ToString))
         Return sele.Element("Browse").Attribute("choice").Value = "true"
