@@ -208,6 +208,7 @@ Public Class Markup
         Dim oItmBrowse As XElement = New XElement(XElement.Parse(Controls("GridStyle").Tag))
         Dim Browse As ETL.ETLBrowse = New ETL.ETLBrowse With {.ShowInTaskbar = False}
         Browse.ShowBrowse(sender, oItmBrowse, Nothing)
+        Browse.Dispose()
 
         Dim xe As XElement = New XElement(XElement.Parse(sender.Tag.ToString()))
 
