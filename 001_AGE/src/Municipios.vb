@@ -67,6 +67,7 @@ Public Class Municipios
         Dim etlb As New ETL.ETLBrowse
         etlb.ShowInTaskbar = False
         etlb.ShowBrowse(sender, gsty, Nothing)
+        etlb.Dispose()
         Dim xcd As New XElement(XElement.Parse(sender.Tag.ToString))
         ' The browse writes its outcome into the sender's Tag XML; choice="true" means an item was
         ' picked.
