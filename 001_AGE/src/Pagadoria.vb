@@ -908,6 +908,7 @@ end", strUpdate, strRestricao)
 
         With New ETL.ETLBrowse With {.ShowInTaskbar = False}
             .ShowBrowse(sender, RF, Nothing)
+            .Dispose()
         End With
 
         Dim XE As New XElement(XElement.Parse(sender.Tag.ToString))
@@ -1240,6 +1241,7 @@ end", strUpdate, strRestricao)
         Dim RF As New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag))
         With New ETL.ETLBrowse With {.ShowInTaskbar = False}
             .ShowBrowse(sender, RF, dtCampo)
+            .Dispose()
         End With
         dtCampo.Clear() : dtCampo.Dispose()
 
@@ -1285,6 +1287,7 @@ end", strUpdate, strRestricao)
         Dim RF As New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag))
         With New ETL.ETLBrowse With {.ShowInTaskbar = False}
             .ShowBrowse(sender, RF, dtAgrupar)
+            .Dispose()
         End With
         dtAgrupar.Clear() : dtAgrupar.Dispose()
 
@@ -1993,6 +1996,7 @@ end", strUpdate, strRestricao)
 
         With New ETL.ETLBrowse With {.ShowInTaskbar = False}
             .ShowBrowse(sender, RF, dtCompare)
+            .Dispose()
         End With
 
         dtCompare.Clear() : dtCompare.Dispose()
