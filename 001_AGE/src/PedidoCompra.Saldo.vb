@@ -245,6 +245,7 @@ Partial Public Class PedidoCompra
 
             Dim Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
             Browse.ShowBrowse(sender, xg, dtBrowse)
+            Browse.Dispose()
 
             ' para controlar Itens adicionados
             Dim XE As New XElement(XElement.Parse(Me.Tag.ToString))
@@ -414,6 +415,7 @@ Partial Public Class PedidoCompra
 
         Dim Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         Browse.ShowBrowse(sender, xg, Nothing)
+        Browse.Dispose()
 
         ' para controlar Itens adicionados
         Dim XE As New XElement(XElement.Parse(Me.Tag.ToString))
