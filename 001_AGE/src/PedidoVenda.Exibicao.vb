@@ -416,6 +416,7 @@ Partial Public Class PedidoVenda
         With ETLBrowse1
             .ShowInTaskbar = False
             .ShowBrowse(sender, xGStyle, Nothing)
+            .Dispose()
         End With
 
         Dim xTAG As XElement = New XElement(XElement.Parse(sender.Tag.ToString))
@@ -456,6 +457,7 @@ Partial Public Class PedidoVenda
             With ETLBrowse1
                 .ShowInTaskbar = False
                 .ShowBrowse(sender, xGStyle, dtList)
+                .Dispose()
             End With
             Dim xTAG As XElement = New XElement(XElement.Parse(Me.Tag.ToString))
             RS = xTAG.Attribute("choice").Value = "true"
@@ -525,6 +527,7 @@ Partial Public Class PedidoVenda
         With ETLBrowse1
             .ShowInTaskbar = False
             .ShowBrowse(sender, xGStyle, dtList)
+            .Dispose()
         End With
 
 
