@@ -114,6 +114,7 @@ Public Class PrintETQ
         Dim Est As New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag()))
         Dim Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         Browse.ShowBrowse(sender, Est, Dados)
+        Browse.Dispose()
         Dados.Clear()
         Dados.Dispose()
 
@@ -138,6 +139,7 @@ Public Class PrintETQ
         Dim Est As New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag()))
         Dim Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         Browse.ShowBrowse(sender, Est, Dados)
+        Browse.Dispose()
         Dados.Clear()
         Dados.Dispose()
 
@@ -163,6 +165,7 @@ Public Class PrintETQ
         Dim Est As New XElement(XElement.Parse(Controls("GridStyle").Tag()))
         Dim Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         Browse.ShowBrowse(sender, Est, Nothing)
+        Browse.Dispose()
 
         Dim xRet As New XElement(XElement.Parse(sender.Tag.ToString()))
         Return xRet.Element("Browse").Attribute("choice").Value = "true"
