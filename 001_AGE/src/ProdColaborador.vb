@@ -111,6 +111,7 @@ Public Class ProdColaborador
 
         Dim F As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         F.ShowBrowse(sender, xmlFind, Nothing)
+        F.Dispose()
 
         Dim xml As New XElement(XElement.Parse(sender.Tag.ToString))
         Return xml.Element("Browse").Attribute("choice").Value = "true"
