@@ -1175,7 +1175,7 @@ msg:
     ''' </summary>
     Private Function ShowBrowse(sender As Control) As Boolean
         Dim dxGrid As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag))
-        Dim flPesq As New ETL.ETLBrowse : flPesq.ShowInTaskbar = False : flPesq.ShowBrowse(sender, dxGrid, Nothing)
+        Dim flPesq As New ETL.ETLBrowse : flPesq.ShowInTaskbar = False : flPesq.ShowBrowse(sender, dxGrid, Nothing) : flPesq.Dispose()
         Dim xrGrid As New XElement(XElement.Parse(sender.Tag.ToString))
         Return xrGrid.Element("Browse").Attribute("choice").Value = "true"
     End Function
