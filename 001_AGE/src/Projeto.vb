@@ -104,6 +104,7 @@ Public Class Projeto
         Dim Browse As New ETLBrowse
         Browse.ShowInTaskbar = False
         Browse.ShowBrowse(sender, LabelGridStyle, Nothing)
+        Browse.Dispose()
         ' The result is read back from the sender's Tag XML after the browse, and it is true only
         ' when Browse has choice="true".
         Dim xe As XElement = XElement.Parse(sender.Tag.ToString)
