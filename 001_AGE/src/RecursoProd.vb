@@ -81,6 +81,7 @@ Public Class RecursoProd
         Dim FF As New ETLBrowse
         FF.ShowInTaskbar = False
         FF.ShowBrowse(sender, xstyle, Nothing)
+        FF.Dispose()
 
         ' Testo o choice 
         Dim xlstTest As XElement = XElement.Parse(sender.Tag.ToString)
