@@ -248,6 +248,7 @@ Partial Public Class Romaneios
         Dim dialog As New ETL.ETLBrowse
         dialog.ShowInTaskbar = False
         dialog.ShowBrowse(sender, style, Nothing)
+        dialog.Dispose()
 
         Dim xe As New XElement(XElement.Parse(sender.Tag.ToString))
         Dim bvalue As String = xe.Element("Browse").Attribute("choice").Value
@@ -329,6 +330,7 @@ Partial Public Class Romaneios
             Dim SelEQP As New ETL.ETLBrowse
             SelEQP.ShowInTaskbar = False
             SelEQP.ShowBrowse(sender, style, dtview)
+            SelEQP.Dispose()
             Dim cxe As New XElement(XElement.Parse(sender.Tag.ToString))
             ShowDTBrowse = cxe.Element("Browse").Attribute("choice").Value = "true"
         End If
