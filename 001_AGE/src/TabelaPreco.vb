@@ -247,6 +247,7 @@ Public Class TabelaPreco
         Dim xeGrid As XElement = New XElement(XElement.Parse(Controls("GridStyle").Tag))
         With New ETL.ETLBrowse() With {.ShowInTaskbar = False}
             .ShowBrowse(sender, xeGrid, Nothing)
+            .Dispose()
         End With
         Dim xeField As XElement = New XElement(XElement.Parse(sender.Tag.ToString))
         Return xeField.Element("Browse").Attribute("choice").Value = "true"
