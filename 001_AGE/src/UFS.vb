@@ -84,6 +84,7 @@ Public Class UFS
         Dim ibg As New ETL.ETLBrowse
         ibg.ShowInTaskbar = False
         ibg.ShowBrowse(sender, stStyle, Nothing)
+        ibg.Dispose()
         Dim xele = New XElement(XElement.Parse(sender.Tag.ToString))
         Return xele.Element("Browse").Attribute("choice").Value = "true"
     End Function
