@@ -1035,6 +1035,7 @@ namespace OGrid
 			xcol.Element("Browse").SetAttributeValue("choice", "false");
 			ETL.ETLBrowse bw = new ETL.ETLBrowse() { ShowInTaskbar = false };
 			bw.ShowBrowse(sender, xstyle, dtb);
+			bw.Dispose();
 			XElement rowtag = XElement.Parse(sq.FindForm().Tag.ToString());
 			Boolean rowbrowsechoice = (rowtag.Attribute("choice").Value == "true");
 			if (rowbrowsechoice)
