@@ -130,7 +130,7 @@ Public Class Acessos
                 CancelInput()
 
             Case Keys.F5
-                UPDateForm()
+                If CBool(clsAcesso.Gravar) Then UPDateForm()
 
         End Select
     End Sub
@@ -141,6 +141,7 @@ Public Class Acessos
         Dim obGrid As ETLBrowse = New ETL.ETLBrowse()
         obGrid.ShowInTaskbar = False
         obGrid.ShowBrowse(sender, xeGrid, Nothing)
+        obGrid.Dispose()
 
         Dim xeCols As New XElement(XElement.Parse(sender.Tag.ToString))
 

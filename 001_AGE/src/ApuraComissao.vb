@@ -130,6 +130,7 @@ Public Class ApuraComissao
         Dim pesquisa As New ETL.ETLBrowse
         CType(pesquisa, Form).ShowInTaskbar = False
         pesquisa.ShowBrowse(sender, xeSpan, Nothing)
+        pesquisa.Dispose()
         Dim xeButton = New XElement(XElement.Parse(sender.Tag.ToString))
         Return xeButton.Element("Browse").Attribute("choice").Value = "true"
     End Function
@@ -424,7 +425,7 @@ Public Class ApuraComissao
         Next
 
         ' The callpopafter methods run in place of the default summing. The first one that throws
-        ' ends the loop silently, and the remaining ones are skipped.
+        ' ends the loop with a message, and the remaining ones are skipped.
         If Not clsPesquisa.callpopafter = "" Then
             Dim Chamadas() As String = clsPesquisa.callpopafter.Split(",")
             Try
@@ -433,7 +434,7 @@ Public Class ApuraComissao
                               Nothing, Me, New Object() {})
                 Next
             Catch ex As Exception
-
+                MessageBox.Show(If(ex.InnerException, ex).Message, "Chamadas de Funções", MessageBoxButtons.OK, MessageBoxIcon.None)
             End Try
         Else
             ' The totals go into the last of the rowtotal header rows.
@@ -887,7 +888,7 @@ Public Class ApuraComissao
         Return False
     End Function
 
-    Private Sub RefazPesquisa()
+    Private Sub RefazPesquisa(Hwnd As IntPtr)
         CancelInput()
     End Sub
 

@@ -499,6 +499,11 @@ Public Class CPBaixa
 
         ' The connection is checked before the owner method is invoked.
         If Not DBSQL.Funcs.CheckConnect Then
+            Me.Controls("Valor").Text = Me.Controls("ValorRecebido").Text
+            If Me.Controls("Tarifa").Text <> "" Then
+                Me.Controls("Tarifa").Text = Me.Controls("Tarifa").Text.TrimStart("-"c)
+            End If
+            CType(sender, Control).Enabled = True
             Return False
         End If
 
@@ -547,6 +552,7 @@ Public Class CPBaixa
         Dim tagStyle As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag))
         Dim obj As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         obj.ShowBrowse(sender, tagStyle, Nothing)
+        obj.Dispose()
         Dim xE As New XElement(XElement.Parse(sender.Tag.ToString))
 
         ' True only when the browse wrote choice="true" into the sender's Tag.

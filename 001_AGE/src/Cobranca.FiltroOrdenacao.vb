@@ -59,6 +59,8 @@ Partial Public Class Cobranca
 
                                     Dim imagePath As String = Application.StartupPath.ToString + "\\Temp\\Logo" & FGrade.SelectedRows(0).Cells("PVendaNr").Value & ".JPG"
                                     bmp.Save(imagePath, jpgEncoder, encoderParameters)
+                                    bmp.Dispose()
+                                    img.Dispose()
 
                                 End Using
                             End If
@@ -349,14 +351,14 @@ Partial Public Class Cobranca
                             & DirectCast(dgOrder.Rows(dgOrder.CurrentCell.RowIndex).Cells(dgOrder.CurrentCell.ColumnIndex), DataGridViewCell).FormattedValue
 
                 Controls("HGrade").Text = clsPesquisa.header & " - " & cMsg.Replace("True", "Sim").Replace("False", "Não")
-                ' A null cell in a text column matches both empty strings and nulls. Other column
-                ' types test Is Null, or Not Is Null for "<>" and "≠".
+                ' A null cell in a text column matches both empty strings and nulls, or neither for
+                ' "<>". Other column types test Is Null, or Not Is Null for "<>" and "≠".
                 If IsDBNull(DirectCast(dgOrder.Rows(dgOrder.CurrentCell.RowIndex).Cells(dgOrder.CurrentCell.ColumnIndex), DataGridViewCell).Value) Then
                     Select Case dgOrder.Columns(dgOrder.CurrentCell.ColumnIndex).ValueType
                         Case GetType(String)
                             cFilter = dgOrder.CurrentCell.OwningColumn.Name _
                                         & Controls("Operador").Text _
-                                        & "'' or " _
+                                        & If(Controls("Operador").Text = "<>", "'' and Not ", "'' or ") _
                                         & dgOrder.CurrentCell.OwningColumn.Name & " Is Null"
 
                             Controls("HGrade").Text = clsPesquisa.header & " - " & cMsg & "Vazio"
@@ -382,7 +384,7 @@ Partial Public Class Cobranca
                             ' Double and Decimal columns filter the same way.
                             cFilter = "Convert(" & dgOrder.CurrentCell.OwningColumn.Name & ",System.Decimal)" & Controls("Operador").Text & "Convert(" & Aplicacao.DBNumber(dgOrder.CurrentCell.FormattedValue) & ",System.Decimal)"
                         Case Else
-                            cFilter = dgOrder.CurrentCell.OwningColumn.Name & Controls("Operador").Text & "'" & dgOrder.CurrentCell.Value.ToString() & "'"
+                            cFilter = dgOrder.CurrentCell.OwningColumn.Name & Controls("Operador").Text & "'" & dgOrder.CurrentCell.Value.ToString().Replace("'", "''") & "'"
                     End Select
                     cFilter = cFilter
                 End If

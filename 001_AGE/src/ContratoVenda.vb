@@ -135,7 +135,7 @@ Public Class ContratoVenda
                     ' KeybTxtBox returning True lets the key through to the default handling;
                     ' False consumes it.
                     Dim bKeys As Boolean = clsKeyb.KeybTxtBox(tbctrl, New System.Windows.Forms.KeyEventArgs(keyData))
-                    Return IIf(bKeys, MyBase.ProcessCmdKey(msg, keyData), True)
+                    Return If(bKeys, MyBase.ProcessCmdKey(msg, keyData), True)
             End Select
         Else
             bTBFilhos = (curType = GetType(DataGridViewTextBoxEditingControl))
@@ -161,7 +161,7 @@ Public Class ContratoVenda
                         Return True
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(ctrl, TextBox), New System.Windows.Forms.KeyEventArgs(keyData))
-                        Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
             Else
                 bTBFilhos = (curType = GetType(DataGridView))
@@ -615,6 +615,7 @@ Public Class ContratoVenda
 
         Dim eleState As XElement = XElement.Parse(sender.tag)
         If TypeOf (Me.Controls(eleState.AttributeValue("datafield"))) Is TextBox Then
+            RemoveHandler Me.Controls(eleState.AttributeValue("datafield")).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Me.Controls(eleState.AttributeValue("datafield")).Leave, AddressOf clsCtrls.TxtLost
         End If
 
@@ -2031,6 +2032,7 @@ Public Class ContratoVenda
             Dim elemStyle As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag))
             Dim frmBrw As New ETL.ETLBrowse With {.ShowInTaskbar = False}
             frmBrw.ShowBrowse(sender, elemStyle, sTable)
+            frmBrw.Dispose()
             Dim elemLeave As New XElement(XElement.Parse(sender.Tag.ToString))
             ' The result is the choice attribute of the Browse element in the sender's Tag after
             ' the browse closes. With no rows the function returns False.

@@ -65,7 +65,7 @@ Public Class Embarque
                             Return MyBase.ProcessCmdKey(msg, keyData)
                         End If
                     Case Else
-                        Return IIf(Aplicacao.KeybTextBox(Txb, New KeyEventArgs(keyData), xmlForm.ChildNodes(Txb.TabIndex - 1)), MyBase.ProcessCmdKey(msg, keyData), True)
+                        Return If(Aplicacao.KeybTextBox(Txb, New KeyEventArgs(keyData), xmlForm.ChildNodes(Txb.TabIndex - 1)), MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
             Case GetType(DataGridViewTextBoxEditingControl)
                 Mula.Sucesso = True
@@ -76,7 +76,7 @@ Public Class Embarque
                     Case Else
                         Return MyBase.ProcessCmdKey(msg, keyData)
                 End Select
-                Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
             Case GetType(CheckBox)
                 Select Case keyData
                     Case Keys.Enter   ' Chk por ultimo. move para proximo controle(sort Z->A)

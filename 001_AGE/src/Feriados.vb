@@ -130,6 +130,7 @@ Public Class Feriados
         Dim Docx As New XElement(XElement.Parse(Controls("GridStyle").Tag))
         Dim B As New ETL.ETLBrowse With {.ShowInTaskbar = False}
         B.ShowBrowse(sender, Docx, Nothing)
+        B.Dispose()
         ' The result is read back from the sender's Tag and is True only when its Browse element's
         ' choice attribute is "true".
         With New XElement(XElement.Parse(sender.Tag.ToString))
@@ -436,6 +437,7 @@ Public Class Feriados
                             ' This message is set before the items are written. A failure in the
                             ' loop replaces it in the Catch.
                             rt.MsgRet = $"Calendário gravado com o número {NewDec.ToString}."
+                            rt.Retorno = 1
                             LisParameters2.Add(New SqlParameter("@CalendarioNr", CDec(NewDec)))
                             Dim oCmd2 As New SqlCommand With {
                             .CommandText = StrInsert2 & StrValues2,

@@ -372,6 +372,7 @@ Public Class GestaoEstoque
         ' Fim
         AGEControls.ReplacePartWithControlSqlValue(nQuery, "\[([^]]+)\]", nCodigo)
         dsChart = New DataSet
+        chartActive = ""
         dtPesquisa = New DataTable
         ' callfunction names a private instance method, matched case-insensitively, that takes
         ' (nQuery, lisParams) and fills dtPesquisa itself, as SinglePivot does. A method that
@@ -416,8 +417,8 @@ Public Class GestaoEstoque
         For i = 1 To clsPesquisa.rowtotal
             dgHeader.Rows.Add()
         Next
-        ' callpopafter is a comma list of private methods called with no arguments. Exceptions
-        ' from them are swallowed. When it is set, the static totals below are skipped, so such a
+        ' callpopafter is a comma list of private methods called with no arguments. An exception
+        ' from them is shown. When it is set, the static totals below are skipped, so such a
         ' method must fill the header rows itself (LiberaCols does).
         If Not clsPesquisa.callpopafter = "" Then
             Dim arrF() As String = clsPesquisa.callpopafter.Split(",")
@@ -426,7 +427,7 @@ Public Class GestaoEstoque
                     GetType(GestaoEstoque).InvokeMember(sk, BindingFlags.IgnoreCase Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.InvokeMethod, Nothing, Me, {})
                 Next
             Catch ex As Exception
-
+                MessageBox.Show(If(ex.InnerException, ex).Message, "Chamadas de Funções", MessageBoxButtons.OK, MessageBoxIcon.None)
             End Try
         Else
             ' Cabeçalho estático
@@ -569,7 +570,7 @@ Public Class GestaoEstoque
                     Select Case .Columns(nCol).ValueType
                         Case GetType(String)
                             If qFilter = "=" Or qFilter = "<>" Then
-                                Expression = .CurrentCell.OwningColumn.Name & qFilter & "'' or " & .CurrentCell.OwningColumn.Name & " Is Null"
+                                Expression = If(qFilter = "=", .CurrentCell.OwningColumn.Name & "='' or " & .CurrentCell.OwningColumn.Name & " Is Null", .CurrentCell.OwningColumn.Name & "<>''")
                                 pSearch &= " - Vazio"
                             Else
                                 Return False
@@ -729,8 +730,9 @@ Public Class GestaoEstoque
         Dim Escolha As Boolean = dtBrw.Rows.Count > 0
         If Escolha Then
             Dim xeBrw As New XElement(XElement.Parse(CStr(CType(Controls("GridStyle"), System.Windows.Forms.Label).Tag)))
-            Dim Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
-            Browse.ShowBrowse(sender, xeBrw, dtBrw)
+            Using Browse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
+                Browse.ShowBrowse(sender, xeBrw, dtBrw)
+            End Using
             Dim xeForm As New XElement(XElement.Parse(sender.Tag.ToString))
             ' Here the outcome is read from the sender's own Browse element.
             Escolha = (xeForm.Element("Browse").Attribute("choice").Value = "true")
@@ -854,7 +856,7 @@ Public Class GestaoEstoque
                 Dim DPTables = CType(xe.@Table, String).Split(CChar("."))
                 Dim xeMethod As MethodInfo = CType(GetType(GestaoEstoque).GetMethod(DPTables(0), BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.IgnoreCase), MethodInfo)
                 If DPTables.Count = 1 Then
-                    xeMethod.Invoke(Me, CType(Nothing, Object()))
+                    dtPV = CType(xeMethod.Invoke(Me, CType(Nothing, Object())), DataTable)
                 Else
                     dtPV = CType(xeMethod.Invoke(Me, {DPTables(1)}), DataTable)
                 End If
@@ -954,8 +956,11 @@ Public Class GestaoEstoque
             ' The parameters are cleared after Fill because an SqlParameter can belong to only one
             ' command at a time, and ListParsPesquisa is reused for every chart.
             da.SelectCommand.Parameters.AddRange(ListParsPesquisa.ToArray)
-            da.Fill(dt)
-            da.SelectCommand.Parameters.Clear()
+            Try
+                da.Fill(dt)
+            Finally
+                da.SelectCommand.Parameters.Clear()
+            End Try
         End Using
     End Sub
     Private Function CopyRowsTable(rows As Object) As DataTable
@@ -1107,8 +1112,10 @@ Public Class GestaoEstoque
                 Dim fillRect As New Rectangle(rect.X, rect.Top, rect.Width + 1, rect.Height)
 
                 ' Preenche o fundo e borda
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.GridColor), fillRect)
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(j).HeaderCell.Style.BackColor), rect)
+                Using gridBrush As New SolidBrush(dgHeader.GridColor), backBrush As New SolidBrush(dgHeader.Columns(j).HeaderCell.Style.BackColor)
+                    e.Graphics.FillRectangle(gridBrush, fillRect)
+                    e.Graphics.FillRectangle(backBrush, rect)
+                End Using
                 ' Desenha o Texto
                 rect.Y += 1
                 Dim flg As TextFormatFlags = TextFormatFlags.WordBreak Or TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter
@@ -1183,6 +1190,9 @@ Public Class GestaoEstoque
                 Case .Controls("De").Text = ""
                     MessageBox.Show("Necessário informar período inicial", Me.Text, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
                     hCtrl = .Controls("De").Handle
+                Case .Controls("Ate").Text = ""
+                    MessageBox.Show("Necessário informar período final", Me.Text, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+                    hCtrl = .Controls("Ate").Handle
                 Case DateDiff("d", CDate(.Controls("De").Text), CDate(.Controls("Ate").Text)) < 0 'Inicial maior Final
                     MessageBox.Show("Data Final dever maior ou igual a inicial.", Me.Text, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
                     hCtrl = .Controls("De").Handle
@@ -1468,7 +1478,7 @@ PVI.ProdutoNr=@ProdutoNr {qRecurso}"
                 For Each r As DataGridViewRow In FGrade.Rows
                     ' Only product rows marked Estrutura with no lot are recalculated, so expanded
                     ' lot rows are skipped.
-                    If r.Cells("Estrutura").Value And r.Cells("nLote").FormattedValue = "" Then
+                    If Not IsDBNull(r.Cells("Estrutura").Value) AndAlso CBool(r.Cells("Estrutura").Value) AndAlso r.Cells("nLote").FormattedValue = "" Then
                         Dim DR As DataRow = CType(r.DataBoundItem, DataRowView).Row
                         r.Selected = True
                         FGrade.FirstDisplayedScrollingRowIndex = r.Index

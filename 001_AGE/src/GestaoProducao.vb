@@ -290,6 +290,8 @@ Public Class GestaoProducao
 
         Dim ListPars As New List(Of SqlClient.SqlParameter)
         DBSQL.Funcs.CtrlsParameters(ctrParams, ListPars, False)
+        ListParsPesquisa.Clear()
+        DBSQL.Funcs.CtrlsParameters(ctrParams, ListParsPesquisa, False)
 
         ' The span painter is detached before the header columns are rebuilt. Otherwise it would
         ' paint with the previous search's colspan. It is attached again below only when colspan >
@@ -352,8 +354,8 @@ Public Class GestaoProducao
             dgHeader.Rows.Add()
         Next
         ' callpopafter is a comma list of parameterless methods run in place of the default
-        ' totals. An exception ends the list silently, so the calls after a failing one do not
-        ' run.
+        ' totals. An exception ends the list with a message, so the calls after a failing one do
+        ' not run.
         If Not clsPesquisa.callpopafter = "" Then
             Dim arrCommand As String() = clsPesquisa.callpopafter.Split(",")
             Try
@@ -361,7 +363,7 @@ Public Class GestaoProducao
                     Me.GetType().InvokeMember(cCall, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.IgnoreCase, Nothing, Me, New Object() {})
                 Next
             Catch ex As Exception
-
+                MessageBox.Show(If(ex.InnerException, ex).Message, "Chamadas de Funções", MessageBoxButtons.OK, MessageBoxIcon.None)
             End Try
         Else
             If clsPesquisa.rowtotal > 0 Then
@@ -527,14 +529,14 @@ Public Class GestaoProducao
             Dim col As Integer = FGrade.CurrentCell.ColumnIndex
             If dtPesquisa.DefaultView.RowFilter = "" Then
                 Dim CaptionHead As String = $"{FGrade.Columns(col).HeaderText.Replace(vbCr, "")}{tpFilter}{row.Cells(col).FormattedValue}"
-                ' For a null string cell, = and <> match both empty and null. Other operators are
+                ' For a null string cell, = matches empty and null, <> neither. Other operators are
                 ' refused. For a null cell of any other type, <> keeps non-null rows and every
                 ' other operator keeps null rows.
                 If IsDBNull(row.Cells(col).Value) Then
                     Select Case FGrade.Columns(col).ValueType
                         Case GetType(String)
                             If tpFilter = "=" Or tpFilter = "<>" Then
-                                strFilter = FGrade.CurrentCell.OwningColumn.Name + tpFilter + "'' or " + FGrade.CurrentCell.OwningColumn.Name + " Is Null"
+                                strFilter = FGrade.CurrentCell.OwningColumn.Name + tpFilter + If(tpFilter = "=", "'' or ", "'' and Not ") + FGrade.CurrentCell.OwningColumn.Name + " Is Null"
                                 CaptionHead += " - Vazio"
                             Else
                                 Return False
@@ -727,8 +729,9 @@ Public Class GestaoProducao
         If blnRet Then
             Dim XE As New XElement(XElement.Parse(CType(Me.Controls("GridStyle"), Label).Tag))
 
-            Dim clsBrowse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
-            clsBrowse.ShowBrowse(sender, XE, dtXE)
+            Using clsBrowse As New ETL.ETLBrowse With {.ShowInTaskbar = False}
+                clsBrowse.ShowBrowse(sender, XE, dtXE)
+            End Using
             ' This browse reports its choice in the sender's Browse element, not in the form's
             ' Tag.
             Dim xeRet As New XElement(XElement.Parse(sender.Tag.ToString))
@@ -989,8 +992,11 @@ Public Class GestaoProducao
             ' An SqlParameter can belong to only one parameter collection at a time. Clearing the
             ' collection after Fill lets the same parameter objects be reused by a later command.
             da.SelectCommand.Parameters.AddRange(ListParsPesquisa.ToArray())
-            da.Fill(dt)
-            da.SelectCommand.Parameters.Clear()
+            Try
+                da.Fill(dt)
+            Finally
+                da.SelectCommand.Parameters.Clear()
+            End Try
         End Using
     End Sub
     Private Function CopyRowsTable(rows As Object) As DataTable
@@ -1181,8 +1187,10 @@ Public Class GestaoProducao
                 ' The border rectangle is one pixel wider than the caption fill, so the grid
                 ' colour shows as the separator at the span's right edge.
                 Dim rectBorder As New Rectangle(rect.X, rect.Top, rect.Width + 1, rect.Height)
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.GridColor), rectBorder)
-                e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(ColIndex).HeaderCell.Style.BackColor), rect)
+                Using brBorder As New SolidBrush(dgHeader.GridColor), brFill As New SolidBrush(dgHeader.Columns(ColIndex).HeaderCell.Style.BackColor)
+                    e.Graphics.FillRectangle(brBorder, rectBorder)
+                    e.Graphics.FillRectangle(brFill, rect)
+                End Using
                 rect.Y += 1
                 Dim flags As TextFormatFlags = TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak
                 TextRenderer.DrawText(e.Graphics, dgHeader.Columns(ColIndex).HeaderText, dgHeader.ColumnHeadersDefaultCellStyle.Font, rect, dgHeader.Columns(e.ColumnIndex).HeaderCell.Style.ForeColor, flags)
@@ -1269,6 +1277,9 @@ Public Class GestaoProducao
             Case SectionEsquerda.Controls("De").Text = ""
                 MessageBox.Show("Necessário informar período inicial", Me.Text, Windows.Forms.MessageBoxButtons.OK, MessageBoxIcon.Information)
                 nGoFocus = SectionEsquerda.Controls("De").Handle
+            Case SectionEsquerda.Controls("Ate").Text = ""
+                MessageBox.Show("Necessário informar período final", Me.Text, Windows.Forms.MessageBoxButtons.OK, MessageBoxIcon.Information)
+                nGoFocus = SectionEsquerda.Controls("Ate").Handle
             Case DateDiff("d", CDate(SectionEsquerda.Controls("De").Text), CDate(SectionEsquerda.Controls("Ate").Text)) < 0
                 MessageBox.Show("Data Final dever maior ou igual a inicial.", Me.Text, Windows.Forms.MessageBoxButtons.OK, MessageBoxIcon.Error)
                 nGoFocus = SectionEsquerda.Controls("De").Handle

@@ -26,6 +26,7 @@ Partial Public Class GestaoVendas
             .ShowInTaskbar = False
         }
         Browse.ShowBrowse(sender, BrowseStyle, dtAgrupa)
+        Browse.Dispose()
 
         dtAgrupa.Clear()
         dtAgrupa.Dispose()
@@ -130,6 +131,7 @@ Partial Public Class GestaoVendas
             .ShowInTaskbar = False
         }
         Browse.ShowBrowse(sender, BrowseStyle, dtCompara)
+        Browse.Dispose()
 
         dtCompara.Clear()
         dtCompara.Dispose()
@@ -345,9 +347,9 @@ Partial Public Class GestaoVendas
             Browse.ShowBrowse(sender, BrowseStyle, dtOpcao)
         End Using
 
-        Dim CtrControl = New XElement(XElement.Parse(Tag.ToString))
+        Dim CtrControl = New XElement(XElement.Parse(sender.Tag.ToString))
 
-        Return CtrControl.Attribute("choice").Value = "true"
+        Return CtrControl.Element("Browse").Attribute("choice").Value = "true"
 
     End Function
 

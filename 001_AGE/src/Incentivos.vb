@@ -82,9 +82,7 @@ Public Class Incentivos
                     End If
 
                 Case Else
-                    ' IIf evaluates both arguments, so MyBase.ProcessCmdKey runs before the choice
-                    ' is made. Only the returned Boolean depends on KeybTxtBox.
-                    Return CBool(IIf(clsKeyb.KeybTxtBox(CType(Control.FromHandle(msg.HWnd), TextBox), _
+                    Return CBool(If(clsKeyb.KeybTxtBox(CType(Control.FromHandle(msg.HWnd), TextBox), _
                                                  New KeyEventArgs(keyData)), _
                               MyBase.ProcessCmdKey(msg, keyData), _
                               True))
@@ -103,7 +101,7 @@ Public Class Incentivos
             End Select
             ' FGrade_KeyDown leaves Sucesso True when it consumed the key. False hands the key
             ' back to default processing.
-            Return CBool(IIf(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
+            Return CBool(If(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
 
         ElseIf tipo Is GetType(System.Windows.Forms.DataGridView) Then
             '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -117,7 +115,7 @@ Public Class Incentivos
                 Case Else
                     Return MyBase.ProcessCmdKey(msg, keyData)
             End Select
-            Return CBool(IIf(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
+            Return CBool(If(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
         ElseIf tipo Is GetType(System.Windows.Forms.CheckBox) Then
             If keyData = Keys.Return Then
                 Control.FromHandle(msg.HWnd).Parent.SelectNextControl(Control.FromHandle(msg.HWnd), True, True, False, True)
@@ -1079,17 +1077,24 @@ Public Class Incentivos
 
 
             Case Keys.Escape
-                ' Escape restores the previous value when a text box opened the browse, and
-                ' otherwise moves on to the next control.
+                ' Escape restores the previous value when a text box opened the browse, returns
+                ' to the calling grid when a grid opened it, and otherwise moves on to the next
+                ' control.
                 Select Case vtControlCall(0) <> ""
                     Case True
 
-                        Dim txt As TextBox = CType(Me.Controls(vtControlCall(0)), TextBox)
-                        vtControlCall(0) = ""
-                        If txt.Tag.ToString <> "" Then
-                            txt.Text = txt.Tag
+                        If TypeOf Me.Controls(vtControlCall(0)) Is TextBox Then
+                            Dim txt As TextBox = CType(Me.Controls(vtControlCall(0)), TextBox)
+                            vtControlCall(0) = ""
+                            If txt.Tag.ToString <> "" Then
+                                txt.Text = txt.Tag
+                            End If
+                            txt.Focus()
+                        Else
+                            Dim ctrlCall As Control = Me.Controls(vtControlCall(0))
+                            vtControlCall(0) = ""
+                            ctrlCall.Focus()
                         End If
-                        txt.Focus()
                     Case False
                         fgBrowse.SelectNextControl(fgBrowse, True, True, False, True)
                 End Select
@@ -1104,7 +1109,7 @@ Public Class Incentivos
     Private Sub fgBrowse_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) _
     Handles fgBrowse.LostFocus
         ' Leaving the browse without choosing puts back the value kept in the text box's Tag.
-        If vtControlCall(0) <> "" Then
+        If vtControlCall(0) <> "" AndAlso TypeOf Me.Controls(vtControlCall(0)) Is TextBox Then
             Dim txt As TextBox = CType(Me.Controls(vtControlCall(0)), TextBox)
             If txt.Tag.ToString <> "" Then
                 txt.Text = txt.Tag

@@ -72,8 +72,10 @@ Partial Public Class IntMercos
             dr.Selected = False
         Next
         FGrade.ClearSelection()
-        FGrade.Rows(0).Selected = True
-        FGrade.FirstDisplayedScrollingRowIndex = 0
+        If FGrade.Rows.Count > 0 Then
+            FGrade.Rows(0).Selected = True
+            FGrade.FirstDisplayedScrollingRowIndex = 0
+        End If
         Cursor.Current = Cursors.Default
         Return True
     End Function
@@ -184,6 +186,7 @@ Partial Public Class IntMercos
             .ShowInTaskbar = False
         }
         Call cbrowse.ShowBrowse(sender, tName, Nothing)
+        cbrowse.Dispose()
         Dim xtag As New XElement(XElement.Parse(sender.Tag.ToString()))
         ' True only when the browse marked the sender's tag with choice="true".
         Return (xtag.Element("Browse").Attribute("choice").Value = "true")
@@ -333,6 +336,7 @@ Partial Public Class IntMercos
                     ' below.
                     If result Then
                         MessageBox.Show("Status atualizado no AGE", "Status Customizados", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        Cursor = Cursors.Default
                         Return True
                     End If
                 Case Else
@@ -343,6 +347,7 @@ Partial Public Class IntMercos
                     Dim taskNew As Task(Of Boolean) = Task.Run(Function() NovoCustomizadoHttpAsync(clientHttp, xurlIntegrado.Url, listCustons(0), xurlIntegrado.dico))
                     taskNew.Wait()
                     ret = taskNew.Result
+                    If ret Then listIntegradoAdd.Add("Integrado")
             End Select
         End Using
         Cursor = Cursors.Default

@@ -101,7 +101,7 @@ Public Class OrdemProducao
                         ' KeybTxtBox returns True when the key should get the default handling;
                         ' False consumes it.
                         Dim bError As Boolean = clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData))
-                        Return CType(IIf(bError, MyBase.ProcessCmdKey(msg, keyData), True), Boolean)
+                        Return CType(If(bError, MyBase.ProcessCmdKey(msg, keyData), True), Boolean)
                 End Select
                 '
             ElseIf tipoCtrl Is GetType(DataGridViewTextBoxEditingControl) Then
@@ -120,7 +120,7 @@ Public Class OrdemProducao
                         Return True
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(CType(Ctrl, TextBox), New KeyEventArgs(keyData))
-                        Return CType(IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)), Boolean)
+                        Return CType(If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)), Boolean)
                 End Select
             ElseIf tipoCtrl Is GetType(DataGridView) Then
                 If nozz = (keyData = Keys.Enter) Then
@@ -667,6 +667,7 @@ Public Class OrdemProducao
         ' The browse list's Tag names the control it fills. When that is a TextBox, TxtLost is
         ' attached to its Leave event.
         If TypeOf Controls(elem.@datafield) Is TextBox Then
+            RemoveHandler Me.Controls(elem.@datafield).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Me.Controls(elem.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub

@@ -690,7 +690,7 @@ end", strUpdate, strRestricao)
         Dim rReturn As Integer = 0
         ' The upper bound is the whole part plus .99. For instalment 3 the search covers 3 to
         ' 3.99.
-        Dim Filtro As String = CType(dgr.Cells("Parcela").Value, Integer) & ".99"
+        Dim Filtro As String = Int(CDec(dgr.Cells("Parcela").Value)) & ".99"
         ' The highest existing number in the range plus 0.01 becomes the new number. With 3 and
         ' 3.01 present, the next is 3.02.
         Dim strQuery As String = "Select Parcela+0.01 Parcela From PGTitulos Where PagarNr=@PagarNr
@@ -908,6 +908,7 @@ end", strUpdate, strRestricao)
 
         With New ETL.ETLBrowse With {.ShowInTaskbar = False}
             .ShowBrowse(sender, RF, Nothing)
+            .Dispose()
         End With
 
         Dim XE As New XElement(XElement.Parse(sender.Tag.ToString))
@@ -1240,6 +1241,7 @@ end", strUpdate, strRestricao)
         Dim RF As New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag))
         With New ETL.ETLBrowse With {.ShowInTaskbar = False}
             .ShowBrowse(sender, RF, dtCampo)
+            .Dispose()
         End With
         dtCampo.Clear() : dtCampo.Dispose()
 
@@ -1285,6 +1287,7 @@ end", strUpdate, strRestricao)
         Dim RF As New XElement(XElement.Parse(CType(Controls("GridStyle"), Label).Tag))
         With New ETL.ETLBrowse With {.ShowInTaskbar = False}
             .ShowBrowse(sender, RF, dtAgrupar)
+            .Dispose()
         End With
         dtAgrupar.Clear() : dtAgrupar.Dispose()
 
@@ -1849,13 +1852,13 @@ end", strUpdate, strRestricao)
             Dim iCol As Integer = FGrade.CurrentCell.ColumnIndex
             If dtPesquisa.DefaultView.RowFilter = "" Then
                 Dim titleCol As String = String.Format("{0}{1}{2}", FGrade.Columns(iCol).HeaderText.Replace(Chr(13), ""), Comparacao, dgr.Cells(iCol).FormattedValue)
-                ' Null cells in string columns accept only = or <> and match both empty text and
-                ' Null. In other columns, <> means not Null and any other operator means Null.
+                ' Null cells in string columns accept only = or <>: = matches empty text and Null,
+                ' <> neither. In other columns, <> means not Null and any other operator means Null.
                 If IsDBNull(dgr.Cells(iCol).Value) Then
                     Select Case FGrade.Columns(iCol).ValueType
                         Case GetType(String)
                             If Comparacao = "=" Or Comparacao = "<>" Then
-                                dtFiltro = FGrade.CurrentCell.OwningColumn.Name & Comparacao & "'" & "" & "'" & " or " & FGrade.CurrentCell.OwningColumn.Name & " Is Null"
+                                dtFiltro = FGrade.CurrentCell.OwningColumn.Name & Comparacao & "'" & "" & "'" & If(Comparacao = "=", " or ", " and Not ") & FGrade.CurrentCell.OwningColumn.Name & " Is Null"
                                 titleCol = titleCol & " - Vazio"
                             Else
                                 Return False
@@ -1993,6 +1996,7 @@ end", strUpdate, strRestricao)
 
         With New ETL.ETLBrowse With {.ShowInTaskbar = False}
             .ShowBrowse(sender, RF, dtCompare)
+            .Dispose()
         End With
 
         dtCompare.Clear() : dtCompare.Dispose()

@@ -95,7 +95,7 @@ Public Class PlanEntrega
                             Case Else
                                 '13 02 2022
                                 Dim Res As Boolean = clsKeyb.KeybTxtBox(TB, New KeyEventArgs(keyData)) 'trata teclas
-                                Return IIf(Res, MyBase.ProcessCmdKey(msg, keyData), True) 'Tratar
+                                Return If(Res, MyBase.ProcessCmdKey(msg, keyData), True) 'Tratar
                         End Select
                     Case Is = GetType(DataGridViewTextBoxEditingControl)
                         Select Case keyData
@@ -111,7 +111,7 @@ Public Class PlanEntrega
                             Case Else
                                 '13 02 2022 Sucesso retorna Falso para deixar digitar decimal
                                 Mula.Sucesso = Not clsKeyb.KeybTxtBox(CtlAtv, New KeyEventArgs(keyData)) 'Tratar Teclas
-                                Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)) 'Modo veio de ProcessCmdKey
+                                Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)) 'Modo veio de ProcessCmdKey
                         End Select
                     Case Is = GetType(DataGridView)
                         Select Case True
@@ -368,6 +368,7 @@ Public Class PlanEntrega
             Case Else
                 Exit Sub
         End Select
+        RemoveHandler CType(Controls(ElemBrowse.@datafield), TextBox).Leave, AddressOf clsCtrls.TxtLost
         AddHandler CType(Controls(ElemBrowse.@datafield), TextBox).Leave, AddressOf clsCtrls.TxtLost
     End Sub
 

@@ -76,7 +76,7 @@ Public Class PlanoPagto
                             End If
                         Case Else
                             Dim Tab = clsKeyb.KeybTxtBox(txtctrl, New KeyEventArgs(keyData))
-                            Return IIf(Tab, MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(Tab, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
 
                 Case GetType(CheckBox)
@@ -500,6 +500,7 @@ Public Class PlanoPagto
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim grdEle As XElement = XElement.Parse(sender.tag)
         If TypeOf Me.Controls(grdEle.@datafield) Is TextBox Then
+            RemoveHandler DirectCast(Me.Controls(grdEle.@datafield), TextBox).Leave, AddressOf clsCtrls.TxtLost
             AddHandler DirectCast(Me.Controls(grdEle.@datafield), TextBox).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub

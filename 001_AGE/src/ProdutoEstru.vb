@@ -33,9 +33,9 @@ Public Class ProdutoEstru
         Dim curCtrl As Control
         Dim boPar As Boolean = True
 
-        ' Only F2 to F9 are routed here, since both bounds are exclusive. They are consumed and
+        ' Only F1 to F9 are routed here. They are consumed and
         ' never reach the control.
-        If CBool(boPar = (keyData > Keys.F1 And keyData < Keys.F10)) Then
+        If CBool(boPar = (keyData >= Keys.F1 And keyData < Keys.F10)) Then
             TeclasAcao(keyData)
             Return True
         End If
@@ -60,7 +60,7 @@ Public Class ProdutoEstru
                             Return MyBase.ProcessCmdKey(msg, keyData)
                         Case Else
                             Dim bokey As Boolean = Me.clsKeyb.KeybTxtBox(DirectCast(curCtrl, TextBox), New KeyEventArgs(keyData))
-                            Return IIf(bokey, MyBase.ProcessCmdKey(msg, keyData), True)
+                            Return If(bokey, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
                 End With
 
@@ -77,7 +77,7 @@ Public Class ProdutoEstru
                         Return True
                     Case Else
                         Mula.Sucesso = (Not Me.clsKeyb.KeybTxtBox(DirectCast(curCtrl, DataGridViewTextBoxEditingControl), New KeyEventArgs(keyData)))
-                        Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
 
             Case GetType(DataGridView)

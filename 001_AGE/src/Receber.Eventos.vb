@@ -27,9 +27,9 @@ Partial Public Class Receber
         Dim CT As Control
         Dim nKeyb As Boolean = True
 
-        ' Only keys strictly between F1 and F10 (F2 to F9) go to TeclasAcao and are consumed. A
+        ' Only F1 to F9 go to TeclasAcao and are consumed. A
         ' key with Shift, Ctrl or Alt held has modifier bits that lift its value past this range.
-        If nKeyb = (keyData > Keys.F1 And keyData < Keys.F10) Then
+        If nKeyb = (keyData >= Keys.F1 And keyData < Keys.F10) Then
             TeclasAcao(keyData)
             Return True
             'Funções de acao
@@ -60,9 +60,8 @@ Partial Public Class Receber
                             End If
                         Case Else
                             Dim TF As Boolean = clsKeyb.KeybTxtBox(DirectCast(CT, TextBox), New KeyEventArgs(keyData))
-                            ' IIf evaluates both of its branches, so MyBase.ProcessCmdKey runs
-                            ' whatever TF is; TF only decides the returned value.
-                            Return IIf(TF, MyBase.ProcessCmdKey(msg, keyData), True)
+                            ' False from TF swallows the key.
+                            Return If(TF, MyBase.ProcessCmdKey(msg, keyData), True)
                     End Select
                 Case GetType(DataGridViewTextBoxEditingControl)
                     Select Case keyData
@@ -78,9 +77,8 @@ Partial Public Class Receber
                         Case Else
                             'true para o Keyb Down processar F10, F11 -- traduzir Keyb int e outros Navegacao
                             Mula.Sucesso = Not clsKeyb.KeybTxtBox(CT, New KeyEventArgs(keyData))
-                            ' As above, IIf runs the base handler in every case; Mula.Sucesso only
-                            ' picks whether True is returned.
-                            Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                            ' True from Mula.Sucesso swallows the key.
+                            Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                     End Select
                 Case GetType(DataGridView)
                     ' Each Case is compared with nKeyb (True), so the first condition that holds

@@ -100,7 +100,7 @@ Partial Public Class ReqMaterial
                     Case Else
                         ' KeybTxtBox returning True lets the key through to the base handler.
                         ' False consumes it.
-                        Return IIf(clsKeyb.KeybTxtBox(TBCtrl, New KeyEventArgs(keyData)),
+                        Return If(clsKeyb.KeybTxtBox(TBCtrl, New KeyEventArgs(keyData)),
                             MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
 
@@ -119,7 +119,7 @@ Partial Public Class ReqMaterial
 
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(Ctrl, Windows.Forms.TextBox), New KeyEventArgs(keyData))
-                        Return IIf(Mula.Sucesso = True, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Return If(Mula.Sucesso = True, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
 
             Case GetType(DataGridView)
@@ -383,6 +383,7 @@ Partial Public Class ReqMaterial
     Private Sub fgBrowse_GotFocus(sender As Object, e As EventArgs) Handles fgBrowse.GotFocus
         Dim XEle As XElement = XElement.Parse(sender.tag)
         If Controls(XEle.@datafield).GetType Is GetType(TextBox) Then
+            RemoveHandler Controls(XEle.@datafield).Leave, AddressOf clsCtrls.TxtLost
             AddHandler Controls(XEle.@datafield).Leave, AddressOf clsCtrls.TxtLost
         End If
     End Sub

@@ -126,8 +126,10 @@ Partial Public Class Romaneios
         ' in the grid colour.
         rect1.Width = rect2 * clsPesquisa.colspan - 1
         Dim borda As Rectangle = New Rectangle(rect1.X, rect1.Top, rect1.Width + 1, rect1.Height)
-        e.Graphics.FillRectangle(New SolidBrush(dgHeader.GridColor), borda)
-        e.Graphics.FillRectangle(New SolidBrush(dgHeader.Columns(col1).HeaderCell.Style.BackColor), rect1)
+        Using brGrid As New SolidBrush(dgHeader.GridColor), brBack As New SolidBrush(dgHeader.Columns(col1).HeaderCell.Style.BackColor)
+            e.Graphics.FillRectangle(brGrid, borda)
+            e.Graphics.FillRectangle(brBack, rect1)
+        End Using
         rect1.Y += 1
         Dim formato As TextFormatFlags = TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak
         TextRenderer.DrawText(e.Graphics, dgHeader.Columns(col1).HeaderText, dgHeader.ColumnHeadersDefaultCellStyle.Font, rect1, dgHeader.ColumnHeadersDefaultCellStyle.ForeColor, formato)
@@ -216,7 +218,7 @@ Partial Public Class Romaneios
         Next
         For cnt As Integer = 1 To clsPesquisa.rowtotal : dgHeader.Rows.Add() : Next
         ' These comma-separated methods replace the default totals. The first exception stops the
-        ' rest without notice.
+        ' rest with a message.
         If clsPesquisa.callpopafter <> "" Then
           Dim pops() As String = clsPesquisa.callpopafter.Split(","c)
           Try
@@ -224,6 +226,7 @@ Partial Public Class Romaneios
               Me.GetType().InvokeMember(pop, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.InvokeMethod Or BindingFlags.IgnoreCase, Nothing, Me, {})
             Next
           Catch ex As Exception
+            MessageBox.Show(If(ex.InnerException, ex).Message, "Chamadas de Funções", MessageBoxButtons.OK, MessageBoxIcon.None)
           End Try
         ElseIf clsPesquisa.rowtotal > 0 Then
           OGrid.Funcs.SumRowsCols(dgHeader, dtPedidos, clsPesquisa.rowtotal - 1)

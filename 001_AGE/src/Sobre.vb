@@ -69,7 +69,7 @@ Public Class Sobre
 						' Umas das teclas acima nao foi pressionada e foi executado browse.
 						' Uma das teclas foi pressionada e a validacao da tecla foi invalidada.
 						Dim blnRet As Boolean = clsKeyb.KeybTxtBox(txtConv, New KeyEventArgs(keyData))
-            Return IIf(blnRet, MyBase.ProcessCmdKey(msg, keyData), True)
+            Return If(blnRet, MyBase.ProcessCmdKey(msg, keyData), True)
         End Select
 
 			Case GetType(DataGridViewTextBoxEditingControl)
@@ -86,7 +86,7 @@ Public Class Sobre
           Case Else
             ' Sucesso is True when KeybTxtBox rejects the key, and the key is then consumed.
             Mula.Sucesso = Not clsKeyb.KeybTxtBox(DirectCast(CurCtrl, TextBox), New KeyEventArgs(keyData))
-            Return IIf(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+            Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
         End Select
       Case GetType(DataGridView)
         Select Case True

@@ -87,7 +87,7 @@ Public Class UFICMS
 
                                 ' When KeybTxtBox returns True, the result of base processing is
                                 ' returned; when it returns False, the key is reported as handled.
-                                Return IIf(clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
+                                Return If(clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
 
                         End Select
 
@@ -111,7 +111,7 @@ Public Class UFICMS
 
                         End Select
 
-                        Return IIf(mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
+                        Return If(mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
 
                     Case GetType(CheckBox)
 

@@ -404,6 +404,51 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>The correction panel opened for one note checks its sequence against that note, not the row clicked meanwhile.</summary>
+    <Fact>
+    Sub GestaoNFCartaDeCorrecaoValeParaANotaDoPainelMesmoComOutraLinhaSelecionada()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 50D))
+            Dim p2 = c.Pedido(c.ClienteYB, (c.Produtos(1), 3, 20D))
+            Fatura(p1, p2)
+            Using g = AbreGestao()
+                Dim carta = g.Controls.Find("CartaCorrecao", True)(0)
+                Dim abre = Sub(nr As Decimal, texto As String)
+                               Seleciona(g, nr)
+                               Assert.Empty(Mensagens(Sub() Chama(g, "ICCe", g.Controls.Find("CCe", True)(0))))
+                               carta.Controls("Justifica").Text = texto
+                           End Sub
+                abre(p2, "Corrige o endereço de entrega")
+                Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCCe", carta.Controls("OKCCe"))))
+                abre(p1, "Corrige a quantidade de volumes")
+                Assert.Equal("1", carta.Controls("Sequencia").Text)
+                ' The user clicks the other note, which already has correction 1, and then sends.
+                Seleciona(g, p2)
+                Assert.Equal({"Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(g, "AddCCe", carta.Controls("OKCCe"))))
+                Assert.Equal("Corrige a quantidade de volumes", Consulta("Select Texto From NFEventos Where PVendaNr=1 And Evento='teCCe' And ComprovanteNr=(Select ComprovanteNr From PedidoVenda Where Serie=9 And PedidoNr=@p0)", p1))
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>GestaoNF's Filtrar on the customer's cell, the name with an apostrophe: the search keeps its document.</summary>
+    <Fact>
+    Sub GestaoNFFiltraPeloClienteComApostrofo()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p = c.Pedido(c.ClienteYA, (c.Produtos(0), 1, 50D))
+            Dim nome = "Padaria D'Ávila " & c.Tag
+            Consulta("Update Colaborador Set Colaborador=@p0 Where ColaboradorNr=@p1", nome, c.ClienteYA)
+            Consulta("Update PedidoVenda Set ComprovanteSerie=9, ComprovanteNr=@p1, ComprovanteDT=GetDate(), ComprovanteStatus=100 Where Serie=9 And PedidoNr=@p0", p, 900000 + p)
+            Using g = AbreGestao()
+                Dim grade = CType(g.Controls.Find("FGrade", True)(0), DataGridView)
+                grade.CurrentCell = Seleciona(g, p).Cells("Colaborador")
+                Assert.Empty(Mensagens(Sub() Chama(g, "FilterTable", g.Controls.Find("Filtrar", True)(0))))
+                Assert.Equal({nome}, grade.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("Colaborador").Value.ToString).Distinct)
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>Presses GestaoNF's Imprimir and clicks the item of the menu it opens.</summary>
     Private Sub Imprime(g As Form, item As String)
         Chama(g, "ShowPrint", g.Controls.Find("Imprimir", True)(0))
@@ -616,6 +661,24 @@ Public Class FiscaldocTests
             Finally
                 Consulta("Delete From ICMSIncentivos Where IPICodigo=@p0", ncmB)
             End Try
+        End Using
+    End Sub
+
+    ''' <summary>FATVendas on an order invoiced by product line (FATLinha) whose items carry a customer's order
+    ''' number with an apostrophe: it validates, the two items of the line in one NF-e item.</summary>
+    <Fact>
+    Sub FATVendasAgrupaPorLinhaComApostrofoNoPedidoDoCliente()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(0), 10, 10D), (c.Produtos(0), 5, 10D))
+            Consulta("Update PedidoVenda Set FATLinha=1 Where Serie=9 And PedidoNr=@p0; Update PedidoVItem Set PedidoCliente=N'OC D''Avila' Where Serie=9 And PedidoNr=@p0", p1)
+            Using f = AbreFaturamento()
+                Assert.Empty(Adiciona(f, p1))
+                Assert.Empty(Mensagens(Sub() Chama(f, "ValidarClick", f.Controls("cmdValidar"))))
+            End Using
+            Dim ns As XNamespace = "http://www.portalfiscal.inf.br/nfe"
+            Dim nfe = XElement.Load(Directory.GetFiles(c.Pasta, p1.ToString & ".xml", SearchOption.AllDirectories).Single)
+            Assert.Equal("150.00", nfe.Descendants(ns + "det").Single.Element(ns + "prod").Element(ns + "vProd").Value)
         End Using
     End Sub
 

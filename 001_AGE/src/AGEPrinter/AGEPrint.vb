@@ -138,7 +138,7 @@ Public Class AGEPrint
             ' next row sits one whole extra line lower.
             TopGrid = top + LinhaAtual * curGrid.Font.GetHeight(Relatorio.Graphics) + Salto
             For Each row As DataRow In dprint.Rows
-                coltop = Int(row("top") - row("top"))
+                coltop = Int(row("top") - dprint.Rows(0)("top"))
                 colwidth = row("Width")
                 Dim rec As New RectangleF(CSng(Int(row("left"))), CSng(TopGrid + coltop * curGrid.Font.GetHeight(Relatorio.Graphics)), colwidth, curGrid.Rows(RowTotalCab).Height)
                 ' Only MiddleRight and MiddleCenter are mapped. Any other alignment, including
@@ -164,6 +164,7 @@ Public Class AGEPrint
             ' 16-unit line and maxrow 41, row 34 gives 34 + Int(136 / 16) = 42 > 41, so about 34
             ' rows fit on a page.
             If Quebra + Int(Salto / curGrid.Font.GetHeight(Relatorio.Graphics)) > maxrow Then 'Verifica se quebra pagina e imprime
+                i += 1
                 CurRow = i 'linha atual a ser impressad proxima página
                 Exit For
             End If
@@ -183,7 +184,7 @@ Public Class AGEPrint
             Else
                 TopGrid = bottom 'título posicionado logo após o último registro.
             End If
-            Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), left, bottom, right, bottom)
+            Relatorio.Graphics.DrawLine(Pens.Black, left, bottom, right, bottom)
             Relatorio.Graphics.DrawString(DateTime.Now, fonteh, Brushes.Black, left, bottom, New StringFormat())
             ' The page number starts 50 units left of the right margin.
             Relatorio.Graphics.DrawString("Pag. " & PaginaAtual.ToString(), fonteh, Brushes.Black, right - 50, bottom, New StringFormat())
@@ -195,13 +196,17 @@ Public Class AGEPrint
             ' state.
             CurRow = IIf(RowTotal > 0, RowTotal + 1, 0)
         Else
-            Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, bottom, right, bottom)
+            Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, bottom, right, bottom)
             Relatorio.Graphics.DrawString(DateTime.Now, fonteh, Brushes.Black, Relatorio.MarginBounds.Left, bottom, New StringFormat())
             Relatorio.Graphics.DrawString("Pag. " & PaginaAtual.ToString(), fonteh, Brushes.Black, right - 50, bottom, New StringFormat())
             PaginaAtual += 1
             Relatorio.HasMorePages = True
         End If
         bottom -= 5
+        FormatPrint.Dispose()
+        fontev.Dispose()
+        fonteh.Dispose()
+        fonted.Dispose()
     End Sub
     ''' <summary>
     ''' Imprime cabeçalho do grid de acordo com definições do DataGridView em uso na impressão de dados
@@ -225,18 +230,18 @@ Public Class AGEPrint
         Relatorio.Graphics.DrawString(Me.HeaderText & strHeader, fontetitulo, Brushes.Red, left, top, New StringFormat())
         ' The title rule is drawn 5 units above the subtitle line.
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) - 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         iTop += 5
         Relatorio.Graphics.DrawString(Me.HPrint, fontenormal, Brushes.Black, left, iTop, New StringFormat())
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics)
         Dim RowTotalCab As Integer = IIf(RowTotal > 1, RowTotal + 1, 0) 'registro inicial do grid totais
         Dim Width As Integer = 0
         Dim curGrid As DataGridView = GridPrint
-        ' One heading line is drawn for i = 0, then RowTotal lines of values from GridPrint row 0.
+        ' One heading line is drawn for i = 0, then RowTotal lines of values from GridPrint rows 0 to RowTotal - 1.
         ' Each takes two line steps, with a rule between.
         For i = 0 To RowTotal
             left = Relatorio.MarginBounds.Left
@@ -264,7 +269,7 @@ Public Class AGEPrint
                     If i = 0 Then
                         Relatorio.Graphics.DrawString(curGrid.Columns(row("Col")).HeaderText, curGrid.Font, Brushes.Black, rec, FormatPrint)
                     Else
-                        Relatorio.Graphics.DrawString(curGrid.Rows(0).Cells(row("Col")).FormattedValue.ToString, curGrid.Font, Brushes.Black, rec, FormatPrint)
+                        Relatorio.Graphics.DrawString(curGrid.Rows(i - 1).Cells(row("Col")).FormattedValue.ToString, curGrid.Font, Brushes.Black, rec, FormatPrint)
                     End If
 
                     left += Width + CInt(curSize.Width)
@@ -272,7 +277,7 @@ Public Class AGEPrint
             Next
             LinhaAtual += 1
             iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-            Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+            Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
             LinhaAtual += 1
         Next
         curGrid = Nothing
@@ -299,12 +304,12 @@ Public Class AGEPrint
         left = Relatorio.MarginBounds.Left
         Relatorio.Graphics.DrawString(Me.HeaderText & strHeader, fontetitulo, Brushes.Red, left, top, New StringFormat())
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) - 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         iTop += 5
         Relatorio.Graphics.DrawString(Me.HPrint, fontenormal, Brushes.Black, left, iTop, New StringFormat())
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics)
         Dim RowTotalCab As Integer = GridTotal.Rows.Count
@@ -335,7 +340,7 @@ Public Class AGEPrint
         Next
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         LinhaAtual += 1
         curGrid = Nothing
         ' iTop is not recomputed from LinhaAtual here, so the totals line sits 7.5 units below the
@@ -369,7 +374,7 @@ Public Class AGEPrint
         Next
         LinhaAtual += 1
         iTop = top + LinhaAtual * fontenormal.GetHeight(Relatorio.Graphics) + 5
-        Relatorio.Graphics.DrawLine(New Pen(Color.Black, 1), Relatorio.MarginBounds.Left, iTop, right, iTop)
+        Relatorio.Graphics.DrawLine(Pens.Black, Relatorio.MarginBounds.Left, iTop, right, iTop)
         LinhaAtual += 1
         curGrid2 = Nothing
         Return LinhaAtual
