@@ -149,12 +149,12 @@ Partial Public Class PedidoVenda
         ' below as "no free row".
         qtde = (From row As DataGridViewRow In FGrade.Rows()
                 Where row.Index >= nRowItens And
-                      row.Cells(ocodigo).FormattedValue = ""
+                      row.Cells("Codigo").FormattedValue = ""
                 Select row.Index).FirstOrDefault
 
         If qtde = 0 Then
             'Adicionar ao final de tudo, acresentar linhas necessarias
-            qtde = nRowDestino - 1
+            qtde = nRowDestino
             FGrade.Rows.Add(nRowadd)
         ElseIf nRowDestino - qtde < nRowadd + 1 Then
             FGrade.Rows.Add(nRowadd)
