@@ -118,7 +118,7 @@ Partial Public Class PedidoVenda
                     ' A saved document copies its first row into the panel controls whose
                     ' names match the columns, and DocData stays locked.
                     Dim Crls = (From T In dta.Columns Select CType(T, DataColumn)).
-                                            Where(Function(C) C.ColumnMapping = True).
+                                            Where(Function(C) C.ColumnMapping = sysSD.MappingType.Element).
                                             Select(Function(F) CType(due.Controls.Find(F.ColumnName, True).FirstOrDefault, Control)).ToList
 
                     OForm.Funcs.DROfControls(Crls, dta.Rows(0))
