@@ -404,7 +404,7 @@ Partial Public Class PedidoVenda
                             FGrade.Rows(Total).Cells("PedidoCliente").Value = Me.Controls("PedidoCliente").Text
                             FGrade.Rows(Total).Cells("nItemPed").Value = Baixa
                         Else
-                            If FGrade.Rows(Total).Cells("nItemPed").Value = 0 Then
+                            If OGrid.XECol.CellValue(FGrade.Rows(Total).Cells("nItemPed")) = 0 Then
                                 '//nPedido não vem da NFe pois não tem referência
                                 FGrade.Rows(Total).Cells("nItemPed").Value = Baixa
                             End If
