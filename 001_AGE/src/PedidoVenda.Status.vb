@@ -151,13 +151,14 @@ Partial Public Class PedidoVenda
                 boReturn = False
             End If
         End If
-        Return True
+        Return boReturn
     End Function
     Private Sub StatusRetorno()
         Dim bol As Boolean = False
         Dim objNot As Boolean = True
-        ' Return stays disabled unless the status and shipment date are set, the movement is 1, an
-        ' NF-e number exists and the status is one of the two invoiced values.
+        ' Return stays disabled unless the status and shipment date are set, the movement is 1, no
+        ' return was made yet (InsertRetorno puts its number in NFENr) and the status is one of
+        ' the two invoiced values.
         If objNot = (dtPedido.Rows(0)("ComprovanteStatus") Is DBNull.Value Or dtPedido.Rows(0)("DTEmbarque") Is DBNull.Value) Then
         Else
             If objNot = Not (dtPedido.Rows(0)("MovimentoNr") = 1) Then
@@ -223,6 +224,7 @@ Partial Public Class PedidoVenda
         Dim xeDoc = XElement.Parse(Controls("cmdDocs").Tag.ToString).Element("Get")
         Dim strSQL() As String = GetQuery(Me.Name, xeDoc.@query, xeDoc.@number)
         If strSQL(0) = "" Then
+            fgDocs.EnterLeave = True
             Exit Sub
         End If
         Dim strParams As List(Of SqlParameter) = StringDataRowParameters(strSQL(1), New List(Of DataRow))
