@@ -17,7 +17,7 @@ Partial Public Class PedidoVenda
             ' Balance orders take a decimal suffix on the original number within the same series.
             ' For example, if 1500 and 1500.01 exist, this returns 1500.02. The range stops at
             ' +.99, so an order can hold at most 99 suffixes.
-            Dim sqlQry As String = "Select MAX(PedidoNr) + .01 From PedidoVenda Where Serie=@Serie And PedidoNr between @PedidoNr And @PedidoNr+.99"
+            Dim sqlQry As String = "Select MAX(PedidoNr) + .01 From PedidoVenda Where Serie=@Serie And PedidoNr between FLOOR(@PedidoNr) And FLOOR(@PedidoNr)+.99 Having MAX(PedidoNr) < FLOOR(@PedidoNr)+.99"
 
             Dim Cmd = New SqlClient.SqlCommand With {
             .CommandText = sqlQry,
@@ -229,7 +229,7 @@ Partial Public Class PedidoVenda
             ' Copies the original order's lots into the new return order under MovimentoNr 2. The
             ' numbers are placed into the SQL text through Aplicacao.DBNumber, and both series go
             ' in as parameters. The row count is not checked, so an order with no lots still
-            ' continues. This step has no Try, so an error here goes straight to the caller.
+            ' continues. An error here goes straight to the caller, after the tag is reset.
             Dim SqlCmd = "Insert Into PedidoLote(PVendaNr, MovimentoNr, Serie, PedidoNr, Item, nLote, Qtde) " + "Select PVendaNr,2 MovimentoNr,@Serie Serie," + Aplicacao.DBNumber(Controls("PedidoNr").Text) & " PedidoNr,Item,nLote,Qtde From PedidoLote " + "Where PVendaNr=" & Aplicacao.DBNumber(dtPedido.Rows(0)("PVendaNr")) & " And Serie=@WSerie" & " And PedidoNr=" & Aplicacao.DBNumber(dtPedido.Rows(0)("PedidoNr"))
 
             Dim Cmd As New SqlClient.SqlCommand With {
@@ -237,11 +237,17 @@ Partial Public Class PedidoVenda
             .Connection = ETL.[Global].SQLConnect,
             .Transaction = Trans
         }
-            Using _Cmd = Cmd
-                _Cmd.Parameters.AddWithValue("@Serie", Controls("Serie").Text)
-                _Cmd.Parameters.AddWithValue("@WSerie", dtPedido.Rows(0)("Serie"))
-                _Cmd.ExecuteNonQuery()
-            End Using
+            Try
+                Using _Cmd = Cmd
+                    _Cmd.Parameters.AddWithValue("@Serie", Controls("Serie").Text)
+                    _Cmd.Parameters.AddWithValue("@WSerie", dtPedido.Rows(0)("Serie"))
+                    _Cmd.ExecuteNonQuery()
+                End Using
+            Catch
+                xTag.SetAttributeValue("insert", "")
+                Controls("ComprovanteTP").Tag = xTag.ToString
+                Throw
+            End Try
 
             MyParms = New List(Of SqlClient.SqlParameter)
             Dim Qrys1 = PrepareQryDocInsert(MyParms)
