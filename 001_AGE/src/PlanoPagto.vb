@@ -325,6 +325,7 @@ Public Class PlanoPagto
 
         Select Case True
             Case Not clsCtrls.VDActiveCtrl(Me.ActiveControl)
+                lResult = False
             Case Not CheckBDConect()
                 lResult = False
             Case Else
@@ -456,7 +457,7 @@ Public Class PlanoPagto
                 If IDWW > 0 Then
                     Dim MEBody As New Mercos.MEPlanoPagto
                     With MEBody
-                        .nome = Me.Controls("Plano").Text.Replace("'", "''")
+                        .nome = Me.Controls("Plano").Text
                         .valor_minimo = 0
                         .excluido = True
                     End With
@@ -600,6 +601,7 @@ Public Class PlanoPagto
             End Select
             clsCtrls.BrowseList(brwctrl, xCmp, fgBrowse)
         Catch ex As Exception
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 End Class
