@@ -505,8 +505,8 @@ Public Class Produto
         DeleteForm = 0
         Dim pMsg As String : pMsg = "" : Dim ret As (msg As String, err As String) = ("", "")
         Select Case True
-            Case Not VDDelete()
-            Case MessageBox.Show("Deseja realmente excluir o Produto?", "Produto " & Controls("Produto").Text, MessageBoxButtons.YesNo) = DialogResult.No : Me.ActiveControl.Focus()
+            Case Not VDDelete() : Exit Function
+            Case MessageBox.Show("Deseja realmente excluir o Produto?", "Produto " & Controls("Produto").Text, MessageBoxButtons.YesNo) = DialogResult.No : Me.ActiveControl.Focus() : Exit Function
             Case Else
                 Dim sSQL As String = "Delete From ProdutoEmpresa Where ProdutoNr=@ProdutoNr" & vbCr & _
                     "Delete From Produto Where ProdutoNr=@ProdutoNr"
@@ -528,7 +528,7 @@ Public Class Produto
                 ret = DBSQL.Funcs.DeleteRow(aExistSQL, sSQL, Params)
         End Select
         ' ret.msg stays empty when VDDelete fails or the user answers No. In those cases
-        ' CancelInput runs as well and resets the form.
+        ' the function returns before this point and the form is kept.
         If ret.err <> "" Then DGCodes.AGESaveLog("Produto - Exclui Produto", ret.err, "")
         If ret.msg <> "" Then
             MessageBox.Show(ret.msg, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None) : Me.ActiveControl.Focus()
@@ -564,6 +564,7 @@ Public Class Produto
                 aExistSQL.Add("Select Top 1 Concat('Ordem de Produção  ',OPSerie,' - ',OPNr,' contém esse produto') ret From OrdemProducao where ProdutoNr=@ProdutoNr")
                 aExistSQL.Add("Select Top 1 Concat('Ordem de Produção  ',OPSerie,' - ',OPNr,' contém esse produto como insumo') ret From OPInsumo where ProdutoNr=@ProdutoNr")
                 ret = DBSQL.Funcs.DeleteRow(aExistSQL, sSQL, Params)
+                If ret.msg = "" And ret.err = "" Then lRet = 1
         End Select
         If ret.err <> "" Then DGCodes.AGESaveLog("Produto - Exclui Empresa", ret.err, "")
         If ret.msg <> "" Then
@@ -610,7 +611,7 @@ msg:
             If lRet < 1 Then
                 Me.Controls("Codigo").Text = XETag.Attribute(Me.Controls("Codigo"), "tag")
                 sender.GoFocus = "Codigo"
-            Else : sender.GoFocus = "Marca"
+            Else : XETag.SetAttribute(Me.Controls("Codigo"), "tag", Me.Controls("Codigo").Text) : sender.GoFocus = "Marca"
             End If
         End If
         Return True
@@ -1147,7 +1148,7 @@ msg:
                              vbTab & vbTab & "Inner join Produto PO on PO.ProdutoNr=PE.ProdutoNr" & vbNewLine & _
                              vbTab & vbTab & "Inner Join ProdutoEmpresa PEP on PEP.ProdutoNr=PD.ProdutoNr and PEP.PVendaNr=@PVendaNr" & vbNewLine & _
                              vbTab & vbTab & "where PE.ProdutoNr=@Produtonr and PE.VersaoNr=PO.VersaoNr" & vbNewLine & _
-                             vbTab & "Union" & vbNewLine & _
+                             vbTab & "Union All" & vbNewLine & _
                              vbTab & "select 1 tipo,PC.RecursoNr,'',0.0 Estrutura,iif(PC.Fixo=0,PC.Qtde*RC.Valor,RC.Valor/PE.Capacidade) Recurso" & vbNewLine & _
                              vbTab & vbTab & "from ProdutoCusto PC Inner Join Recursos RC on RC.RecursoNr=PC.RecursoNr " & vbNewLine & _
                              vbTab & vbTab & "Inner Join Produto PO on PO.ProdutoNr=PC.ProdutoNr" & vbNewLine & _
