@@ -70,6 +70,7 @@ Public Class ProdutoEmb
         Catch ex As Exception
             MessageBox.Show("Não encontrado.", $"Método {XEL.@afterload}", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Close()
+            Exit Sub
         End Try
 
         ' Configura grade...
@@ -170,9 +171,12 @@ Public Class ProdutoEmb
             If dgr.Cells("DUN14").FormattedValue = "" Then
                 Dim prefixo As Integer = RecuperaPrefixo()
                 If prefixo > 0 Then
-                    ' The DUN-14 is the one-digit prefix, then the first 12 barcode characters,
-                    ' then the check digit, giving 14 characters.
-                    Dim dun As String = $"{prefixo}{Me.Controls("CodigoBarra").Text.Substring(0, 12)}"
+                    ' The DUN-14 is the one-digit prefix, then the first 12 barcode characters
+                    ' (a shorter barcode is first zero-padded on the left to 13), then the check
+                    ' digit, giving 14 characters.
+                    Dim gtin As String = Me.Controls("CodigoBarra").Text
+                    If gtin.Length < 12 Then gtin = gtin.PadLeft(13, "0"c)
+                    Dim dun As String = $"{prefixo}{gtin.Substring(0, 12)}"
                     Dim dv As Integer = CalculateCheckDigit(dun)
                     dgr.Cells("DUN14").Value = $"{dun}{dv}"
                     dgr.Cells("Item").Value = prefixo
