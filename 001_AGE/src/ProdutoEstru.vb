@@ -876,11 +876,11 @@ Public Class ProdutoEstru
         Decimal.TryParse(Me.Controls("VariacaoPeso").Text, dVariacao)
         'Peso Líquido
         nPesoL = Aggregate row As DataGridViewRow In Me.fgProdutos.Rows.OfType(Of DataGridViewRow)().ToList _
-                     Where CBool(Not (row.Cells("produtoNr").FormattedValue = "")) And CBool((Not (row.Cells("gruponr").FormattedValue = "3"))) _
+                     Where CBool(Not (row.Cells("produtoNr").FormattedValue = "")) And CBool((Not (row.Cells("gruponr").FormattedValue = "3"))) And CBool(Not (row.Cells("Subestrutura").FormattedValue = "-")) _
                      Into Sum(CDec(row.Cells("PesoLiquidoIT").Value))
         'Peso Bruto
         nPesoB = Aggregate row As DataGridViewRow In Me.fgProdutos.Rows.OfType(Of DataGridViewRow)().ToList _
-                     Where CBool(Not (row.Cells("ProdutoNr").FormattedValue = "")) _
+                     Where CBool(Not (row.Cells("ProdutoNr").FormattedValue = "")) And CBool(Not (row.Cells("Subestrutura").FormattedValue = "-")) _
                      Into Sum(CDec(row.Cells("PesoBrutoIT").Value))
         'Verificação de Variação de peso menor que zero.
         If nPesoL + dVariacao < 0 Then
