@@ -102,7 +102,7 @@ else Begin
                 Ret.Item1 = 0
                 Ret.Item2 = ex.Message
             Catch ex As Exception
-                trans.Rollback()
+                If trans.Connection IsNot Nothing Then trans.Rollback()
                 Ret.Item1 = 0
                 Ret.Item2 = "Não foi possível atualizar Título."
                 Ret.Item3 = ex.Message
