@@ -89,7 +89,7 @@ Partial Public Class Receber
             If Not cVDCtrl Is Nothing Then
                 If Not cVDCtrl.Visible Or Not cVDCtrl.Enabled Then
                     Dim xeVDCtrl As XElement = XElement.Parse(CStr(cVDCtrl.Tag))
-                    xeVDCtrl.@focusfound = cVDCtrl.Name
+                    If String.IsNullOrEmpty(xeVDCtrl.@focusfound) Then xeVDCtrl.@focusfound = cVDCtrl.Name
                     .Controls(xeVDCtrl.@focusfound).Focus()
                 Else
                     cVDCtrl.Focus()
@@ -184,8 +184,11 @@ Partial Public Class Receber
                             nRetorno = 0
                         End If
                     Catch ex As Exception
-                        ' A failure inside the caller's method returns 0 with no message. The
+                        ' A failure inside the caller's method returns 0 and shows its message. The
                         ' uncommitted transaction is rolled back when disposed.
+                        MessageBox.Show(If(ex.InnerException, ex).Message, Text, MessageBoxButtons.OK)
+                        Me.Controls("ReceberNr").Text = ""
+                        Mula.var = ""
                         nRetorno = 0
                     End Try
                 End If
@@ -393,7 +396,7 @@ Partial Public Class Receber
         Dim DRow As DataRow = dtTeclado.NewRow()
         clsDGV.CellsDataRow(FGrade.Rows(nRow), cCols, DRow)
         DRow.Item("Favorecido") = Me.Controls("PVenda").Text
-        With FGrade.CurrentRow
+        With FGrade.Rows(nRow)
             DRow.Item("Historico") = .Cells("TituloAP").FormattedValue & " " & .Cells("TituloNr").FormattedValue & " - " & Me.Controls("Referencia").Text & " - " & .Cells("Complemento").FormattedValue
         End With
         DRow.Item("PVendaNr") = CDec(Me.Controls("PVendaNr").Text)
