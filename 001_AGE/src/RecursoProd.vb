@@ -93,7 +93,7 @@ Public Class RecursoProd
 
     Private Function Filtrar(sender As Galdenix.Button) As Boolean
         ' This requires a selected row.
-        dtDados.DefaultView.RowFilter = String.Format("Descricao='{0}'", dgDados.SelectedRows(0).Cells("Descricao").FormattedValue)
+        dtDados.DefaultView.RowFilter = String.Format("Descricao='{0}'", CStr(dgDados.SelectedRows(0).Cells("Descricao").FormattedValue).Replace("'", "''"))
         Me.Controls("NoFiltro").Visible = True
         CType(Me.Controls("NoFiltro"), Galdenix.Button).TipLabel = String.Format("Remover filtro {0}", dgDados.SelectedRows(0).Cells("Descricao").FormattedValue)
         Me.Controls("Filtro").Visible = False
@@ -338,10 +338,10 @@ Public Class RecursoProd
         strCmdUpdt = strCmdUpdt.TrimEnd(","c)
         ' This removes the final " And " (5 characters).
         strCmdWhere = strCmdWhere.Substring(0, strCmdWhere.Length - " And ".Length)
-        ' The duplicate check here matches on Recurso alone and skips the row being edited
+        ' The duplicate check here matches on Tipo and Recurso and skips the row being edited
         ' (@RecursoNr). A @@ROWCOUNT of 0 leaves retnr at 0, so InsertGrid rolls back without a
         ' message.
-        Dim strCmdUpdtRet As String = String.Format("Declare @ret as Decimal;{0} Select @ret=RecursoNr From Recursos Where Recurso=@Recurso And Not RecursoNr=@RecursoNr{1}
+        Dim strCmdUpdtRet As String = String.Format("Declare @ret as Decimal;{0} Select @ret=RecursoNr From Recursos Where Tipo=@Tipo And Recurso=@Recurso And Not RecursoNr=@RecursoNr{1}
  if @ret Is null begin {2}{3}{4}{5} SELECT @@ROWCOUNT ret end {6} else Select Concat('nº ',@ret) ret ",
         ControlChars.Cr, ControlChars.Cr, ControlChars.Cr, strCmdUpdt, strCmdWhere, ControlChars.Cr, ControlChars.Cr)
         Try
