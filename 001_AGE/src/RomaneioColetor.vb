@@ -151,8 +151,9 @@ Public Class RomaneioColetor
             fields(2) = 1
             fields(3) = 0
         Else
+            Dim temQtde = fields.Length > 2
             ReDim Preserve fields(3)
-            fields(3) = 1
+            fields(3) = If(temQtde, 1, 0)
         End If
         ' The header counter advances on every scan, before the lookup, so it also moves when the
         ' code is not found.
