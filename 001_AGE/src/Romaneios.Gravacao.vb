@@ -26,7 +26,7 @@ Partial Public Class Romaneios
                                 ' This search runs after the removal, so the deleted line is not
                                 ' counted among the lines that share its Descendente.
                                 Dim PrdMP = (From r As DataGridViewRow In FGProduto.Rows
-                                             Where CInt(r.Cells("Descendente").Value) = idDesc).ToList
+                                             Where r.Cells("Descendente").FormattedValue <> "" AndAlso CInt(r.Cells("Descendente").Value) = idDesc).ToList
 
                                 If PrdMP.Count > 0 Then
                                     Dim Cell As DataGridViewCell = PrdMP.First.Cells("RowItem")
@@ -334,7 +334,7 @@ Partial Public Class Romaneios
     End Function
 
     Private Sub RefreshFrete()
-        Dim aFrete As Decimal = Me.Controls("PFooter").Controls("aFreteR").Text
+        Dim aFrete As Decimal = 0 : Decimal.TryParse(Me.Controls("PFooter").Controls("aFreteR").Text, aFrete)
         For Each r As DataRow In dtPedidos.Rows
             ' Orders with closed freight keep their own values and are not recalculated.
             If r("FreteFechado") > 0 Then
@@ -380,7 +380,7 @@ Partial Public Class Romaneios
 
         With DirectCast(sender.Parent, Panel)
             Dim Mercadoria = CDbl(dgHeader.Rows(0).Cells("XMercadoria").FormattedValue)
-            Dim nFrete = CDbl(sender.Text)
+            Dim nFrete As Double = 0 : Double.TryParse(sender.Text, nFrete)
 
             ' Merchandise of zero or less yields a 0 rate instead of dividing by zero.
             Dim notFreteCarga As Double = IIf(Mercadoria > 0, Math.Round(nFrete / Mercadoria * 100, AGEDeclares.curDec.Frete), 0)
