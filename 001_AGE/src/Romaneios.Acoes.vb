@@ -18,6 +18,7 @@ Partial Public Class Romaneios
         FGrade.SuspendLayout()
         For Each dgr As DataGridViewRow In FGrade.Rows
             Dim cell As DataGridViewCell = dgr.Cells("PrevisaoEntrega")
+            If cell.Value Is Nothing OrElse IsDBNull(cell.Value) Then Continue For
             Dim days As Integer = DateDiff(DateInterval.Day, CDate(dgr.Cells("PrevisaoEntrega").Value), Now)
             If cell.Value < Now.ToShortDateString Then
                 cell.Style.ForeColor = Color.Red
@@ -298,7 +299,7 @@ Partial Public Class Romaneios
 
     Private Function ShowEtiqueta(sender As Galdenix.Button) As Boolean
         'seleção múltipla
-        If FGrade.SelectedRows.Count > 1 Then
+        If FGrade.SelectedRows.Count <> 1 Then
             Return False
         End If
 
