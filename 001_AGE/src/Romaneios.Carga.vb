@@ -123,7 +123,7 @@ Partial Public Class Romaneios
             Footer.Controls("FreteTotal").Text = FormatNumber(FreteC + FreteF, AGEDeclares.curDec.Total)
         Else
             Footer.Controls("aFreteR").Text = FormatNumber(0.0, AGEDeclares.curDec.Frete)
-            Footer.Controls("FreteTotal").Text = FormatNumber(FreteF, AGEDeclares.curDec.Total)
+            Footer.Controls("FreteTotal").Text = FormatNumber(FreteC + FreteF, AGEDeclares.curDec.Total)
         End If
 
         Footer = Nothing
