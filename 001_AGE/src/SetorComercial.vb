@@ -303,7 +303,7 @@ Public Class SetorComercial
                 If TypeOf c Is Galdenix.Check Then
                     nRow.Item(c.Name) = DirectCast(c, Galdenix.Check).Checked
                 ElseIf c.Text <> "" Then
-                    nRow.Item(c.Name) = OForm.XETag.Text(c)
+                    nRow.Item(c.Name) = OForm.XETag.DbValue(c)
                 Else
                     nRow.Item(c.Name) = DBNull.Value
                 End If
