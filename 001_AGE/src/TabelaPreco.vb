@@ -546,7 +546,7 @@ Public Class TabelaPreco
                         If Not CBool(dgr.Cells("ProdutoNr").FormattedValue = "") Then
                             If (dgr.Cells("Editou").FormattedValue = "1") Then
                                 For Each dc As DataGridViewColumn In lsCols
-                                    lsItemPar.Add(New SqlClient.SqlParameter("@" & dc.Name, dgr.Cells(dc.Name).Value))
+                                    lsItemPar.Add(New SqlClient.SqlParameter("@" & dc.Name, If(dgr.Cells(dc.Name).Value, DBNull.Value)))
                                 Next
                                 cmd.Parameters.AddRange(lsParams.Concat(lsItemPar).ToArray)
                                 vrSQL.Ret = cmd.ExecuteNonQuery
@@ -751,6 +751,8 @@ Public Class TabelaPreco
                             Throw New AGEClass.DataException("Não foi possível gravar Tabela de Preço(InsertForm).")
                     End Select
                     SQLTrans.Commit()
+                    Controls.Item("TabelaPrecoNr").Text = NewKey.ToString
+                    OForm.XETag.SetAttribute(Controls.Item("TabelaPrecoNr"), "tag", Controls.Item("TabelaPrecoNr").Text)
                 End Using
             Catch ex As AGEClass.DataException
                 'Exceção para Update, já que falta a opção if
@@ -804,7 +806,7 @@ Public Class TabelaPreco
         Else
             If Not Controls.Item("IDWWW").Text = "" Then
                 Dim vrTabela As New Mercos.METBPreco With {
-                    .nome = Controls.Item("Tabela").Text.Replace("'", "''"),
+                    .nome = Controls.Item("Tabela").Text,
                     .tipo = "P",
                     .acrescimo = 0,
                     .desconto = 0,
@@ -1105,6 +1107,7 @@ Public Class TabelaPreco
             ' lookup by key ignores case, so "AJuste" finds the same control.
             For Each dgr As DataGridViewRow In FGrade.SelectedRows
                 If Not CBool(dgr.Cells("ProdutoNr").FormattedValue = "") Then
+                    If CBool(dgr.Cells("PrecoOriginal").FormattedValue = "") Then dgr.Cells("PrecoOriginal").Value = dgr.Cells("PrecoVenda").Value
                     ' Adds a percentage, rounded to SDec.Unitario decimals with midpoints away
                     ' from zero. With 2 decimals: 10.00 at 5.5% gives 0.55, so 10.55; 19.99 at -3%
                     ' gives -0.5997, rounded to -0.60, so 19.39. Applying it twice compounds: 10
@@ -1123,9 +1126,11 @@ Public Class TabelaPreco
         FGrade.EnterLeave = False
         '
         For Each dgr As DataGridViewRow In FGrade.Rows
-            If Not CBool(dgr.Cells("ProdutoNr").FormattedValue = "") Then
+            If Not CBool(dgr.Cells("ProdutoNr").FormattedValue = "") And Not CBool(dgr.Cells("PrecoOriginal").FormattedValue = "") Then
                 dgr.Cells("PrecoVenda").Value = dgr.Cells("PrecoOriginal").Value
-                dgr.Cells("Editou").Value = 0
+                ' With the company's stored items (TabelaFound) the prices read are back; rows
+                ' of a new table or company are still to be saved.
+                dgr.Cells("Editou").Value = If(CType(Controls("TabelaFound"), Galdenix.Check).Checked, 0, 1)
             End If
         Next
         '
