@@ -91,6 +91,9 @@ Public Class TrocaSenha
             ElseIf pwd.Text = "" Then
                 MsgBox("Necessário informar Senha a ser trocada.", vbInformation, EPC.User)
                 pwd.Focus()
+            ElseIf newpwd.Text = "" Then
+                MsgBox("Necessário informar a nova senha.", vbInformation, "Alterar Senha")
+                newpwd.Focus()
             Else
                 If EditarForm() = 1 Then Me.Close() Else pwd.Focus() 'Erro: Retorna foco para o senha.
             End If
