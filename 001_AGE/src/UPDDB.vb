@@ -253,7 +253,7 @@ Public Class UPDDB
         Dim ConnectionName = xItens(0)
         Cursor.Current = Cursors.WaitCursor
 
-        If ConfigurationManager.ConnectionStrings(ConnectionName).ConnectionString Is Nothing Then
+        If ConfigurationManager.ConnectionStrings(ConnectionName) Is Nothing OrElse ConfigurationManager.ConnectionStrings(ConnectionName).ConnectionString Is Nothing Then
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
             MessageBox.Show("Configuração de acesso não definida.",
                             "Atualizar Banco de Dados", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
@@ -278,6 +278,7 @@ Public Class UPDDB
             Exit Sub
         End Try
 
+        Try
         Dim appName = ""
         Dim xRows = 0
         Dim dtUpdate As DataTable
@@ -365,7 +366,9 @@ Public Class UPDDB
 
         pbUpdate.Visible = False
         Me.Controls("lbUpdate").Text = ""
+        Finally
         cxDesenv.Close()
+        End Try
         cxDesenv = Nothing
         Cursor.Current = System.Windows.Forms.Cursors.Default
         MessageBox.Show("Atualização Finalizada!", "Atualizar Banco de Dados", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
@@ -401,6 +404,7 @@ Public Class UPDDB
                     Kill(IO.Path.Combine(strFolder, Knr & ".txt"))
                     moInsertSql("UPDate Personal Set Personalizacao='" & Knr & "' Where PersonalNr=-2000", Nothing, Nothing)
                     Me.Controls("vAtual").Text = Knr
+                    xAtual = Knr
                     nUp += 1
                     If nUp > 99999 Then Exit Do
                 Catch ex As Exception
