@@ -156,8 +156,7 @@ Public Class UsersOn
         FGrade.BringToFront()
         SetComps = InitGrade()
         If Not SetComps Then Exit Function
-        ' getUsers writes into rows that already exist and adds none, so the active-user count
-        ' must fit in these 17 rows.
+        ' getUsers fills these 17 rows first and adds a row for each active user beyond them.
         InitGradeRows(17)
         ' Needs a control named "usuarionr" whose Tag holds XML. XElement.Parse throws otherwise.
         SetComps = getUsers(Me.Controls("usuarionr"), XElement.Parse(Me.Controls("usuarionr").Tag))
@@ -198,6 +197,7 @@ Public Class UsersOn
         ' Filling starts at row nRowItens, which is 0.
         Dim nrow As Integer = nRowItens
         For Each dRow As DataRow In dt.Rows
+            If nrow >= FGrade.Rows.Count Then FGrade.Rows.Add()
             Aplicacao.dtrowTodgrow(dRow, FGrade.Rows(nrow))
             nrow += 1
         Next
