@@ -39,6 +39,11 @@ Public Class Update
                 MessageBox.Show("Não foi possível atualizar sistema.", "AGE Update", MessageBoxButtons.OK, MessageBoxIcon.None)
                 Me.Close()
             End If
+        Else
+            If myProcess.Length > 0 Then
+                Process.Start(IO.Path.Combine(Application.StartupPath, App))
+            End If
+            Me.Close()
         End If
     End Sub
 
@@ -68,10 +73,10 @@ Public Class Update
             ReqFTP.Credentials = New System.Net.NetworkCredential(user, senha)
             ReqFTP.UsePassive = True
 
-            Dim response As System.Net.FtpWebResponse = ReqFTP.GetResponse
-            Dim file As New System.IO.FileStream(System.IO.Path.Combine(Destino, Arquivo), IO.FileMode.Create)
+            Using response As System.Net.FtpWebResponse = ReqFTP.GetResponse
+            Using file As New System.IO.FileStream(System.IO.Path.Combine(Destino, Arquivo), IO.FileMode.Create)
 
-            Dim DownStream As System.IO.Stream = response.GetResponseStream()
+            Using DownStream As System.IO.Stream = response.GetResponseStream()
 
             Dim vTamanho As Long = response.ContentLength
             Dim vByteSize As Integer = 2048
@@ -89,6 +94,9 @@ Public Class Update
             file.Close()
 
             response.Close()
+            End Using
+            End Using
+            End Using
 
         Catch ex As Net.WebException
             DownFTP = 0
