@@ -127,7 +127,7 @@ Partial Public Class PedidoCompra
         Dim ctSF As Integer = 0
         ' FirstOrDefault yields 0 when no empty item row exists, so 0 means "no free row", not
         ' "row 0".
-        Dim dr = FGrade.Rows.Cast(Of DataGridViewRow).Where(Function(row As DataGridViewRow) row.Index >= nRowItens And row.Cells(ocodigo).FormattedValue = "").Select(Function(row) row.Index).FirstOrDefault
+        Dim dr = FGrade.Rows.Cast(Of DataGridViewRow).Where(Function(row As DataGridViewRow) row.Index >= nRowItens And row.Cells("Codigo").FormattedValue = "").Select(Function(row) row.Index).FirstOrDefault
         Select Case True
             ' No free row: start at the first appended row and append one row per selected product.
             Case dr = 0
