@@ -380,10 +380,9 @@ Partial Public Class CotacaoCompra
         Dim nItens As Integer = 0
 
         ' Index of the first grid row with an empty code cell. FirstOrDefault gives 0 when there
-        ' is none, which is then treated as "append after the last row". The source column name
-        ' must also exist in FGrade.
+        ' is none, which is then treated as "append after the last row".
         Dim FirstRows As Integer = (From row In FGrade.Rows.Cast(Of Object)().Select(Function(r) CType(r, DataGridViewRow))
-                                    Where row.Cells(ocodigo).Value Is Nothing
+                                    Where row.Cells("Codigo").Value Is Nothing
                                     Select row.Index).FirstOrDefault
 
         'cotação
