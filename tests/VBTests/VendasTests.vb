@@ -287,6 +287,9 @@ Public Class VendasTests
             Assert.Equal("123", f.Controls.Find("DocNumero", True)(0).Text)
             Campo(f, "DocData", "01122026")
             Assert.Empty(Mensagens(Sub() Chama(f, "InsertDoc", f.Controls.Find("InsDoc", True)(0))))
+            ' The saved key typed again: the saved document's date is shown, and locked.
+            Campo(f, "DocChave", "") : Campo(f, "DocChave", "35261211222333000181550010000001231000001239")
+            Assert.Equal({"01/12/2026", "False"}, {f.Controls.Find("DocData", True)(0).Text, f.Controls.Find("DocData", True)(0).Enabled.ToString})
             Dim g = CType(f.Controls.Find("fgDocs", True)(0), DataGridView)
             Assert.Equal(1, g.Rows.Count)
             Assert.Equal(1, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0 And DocNumero=123", nr)))
