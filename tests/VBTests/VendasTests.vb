@@ -1225,6 +1225,12 @@ Public Class VendasTests
             Campo(f, "PedidoNr", nr.ToString)
             Dim g = CType(f.Controls("dgdados"), DataGridView)
             Assert.Equal({6D, 6D}, {CDec(g("QtdeEmb", 1).Value), CDec(g("Qtde", 1).Value)})
+            ' With the last suffix (.99) taken, no further balance: it would take the next order's number.
+            Consulta("Update PedidoVenda Set PedidoNr=@p1 Where Serie=1 And PedidoNr=@p0; Update PedidoVItem Set PedidoNr=@p1 Where Serie=1 And PedidoNr=@p0", nr + 0.01D, nr + 0.99D)
+            saldo.Focus() : Chama(saldo, "ExecuteMetodo")
+            Celula(f, 1, "QtdeEmb", "1")
+            Assert.Equal({"Não foi possível Contar Pedido de Saldo."}, Mensagens(Sub() Tecla(f.ActiveControl, Keys.F5)))
+            Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr + 1)))
         End Using
     End Sub
 
