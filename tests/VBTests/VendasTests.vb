@@ -534,6 +534,10 @@ Public Class VendasTests
                     Assert.Equal(nr, CDec(p.Controls("PedidoNr").Text))
                     Assert.Equal(c.ClienteXA.ToString, p.Controls("ColaboradorNr").Text)
                     Assert.Equal(Codigo(c.Produtos(0)), CType(p.Controls("dgdados"), DataGridView)("Codigo", 1).Value)
+                    ' Changed and saved there as an order opened from the menu: the change is kept.
+                    Celula(p, 1, "QtdeEmb", "5")
+                    Grava(p)
+                    Assert.Equal(5, CInt(Consulta("Select Qtde From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr)))
                 End Using
             End Using
         End Using
