@@ -543,8 +543,8 @@ Public Class Produto
         Dim lRet As Integer = 0
         Dim pMsg As String : pMsg = "" : Dim ret As (msg As String, err As String) = ("", "")
         Select Case True
-            Case Not VDDelete()
-            Case MessageBox.Show("Deseja realmente excluir dados Empresa?", "Empresa " & Controls("PVendaNr").Text, MessageBoxButtons.YesNo) = DialogResult.No : Me.ActiveControl.Focus()
+            Case Not VDDelete() : Exit Function
+            Case MessageBox.Show("Deseja realmente excluir dados Empresa?", "Empresa " & Controls("PVendaNr").Text, MessageBoxButtons.YesNo) = DialogResult.No : Me.ActiveControl.Focus() : Exit Function
             Case Else
                 Dim sSQL As String = "Delete From ProdutoEmpresa Where PVendaNr=@PVendaNr And ProdutoNr=@ProdutoNr"
                 Dim Params As New List(Of SqlParameter)
