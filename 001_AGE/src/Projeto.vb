@@ -290,7 +290,7 @@ Public Class Projeto
         Select Case True
             ' An empty CodLog means no record is loaded, so only focus is restored.
             Case Controls("CodLog").Text = "" : ActiveControl.Focus()
-            Case MessageBox.Show("Deseja realmente excluir o Endereço?", Text, MessageBoxButtons.YesNo) = DialogResult.No : ActiveControl.Focus()
+            Case MessageBox.Show("Deseja realmente excluir o Endereço?", Text, MessageBoxButtons.YesNo) = DialogResult.No : ActiveControl.Focus() : Return 0
             Case Else
                 Dim sqlDelete As String = "Delete From Endereco Where CodLog=@CodLog"
                 Dim Param As New List(Of SqlParameter)
