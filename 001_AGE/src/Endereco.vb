@@ -621,12 +621,13 @@ Public Class Endereco
         msg.LogMsg = ""                 'Verde Erro de programação
         Dim bssw As Boolean = True                                  ''Switch
         Select Case True
-            ' With no CodLog, or when the user answers No, MagentaStr stays empty. These branches
-            ' also end in CancelInput and return 1.
+            ' With no CodLog, MagentaStr stays empty. This branch also ends in CancelInput and
+            ' returns 1. When the user answers No, the form is kept and 0 is returned.
             Case bssw = (Controls("CodLog").Text = "")
                 ActiveControl.Focus()
             Case bssw = (MessageBox.Show("Deseja realmente excluir o Endereço?", Text, MessageBoxButtons.YesNo) = DialogResult.No)
                 ActiveControl.Focus()
+                Return 0
             Case Else
                 Dim CommandText As String = "Delete From Endereco Where CodLog=@CodLog"
                 Dim Parameters As New List(Of SqlParameter)
