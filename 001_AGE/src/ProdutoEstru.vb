@@ -579,7 +579,7 @@ Public Class ProdutoEstru
 		        Inner join Produto PO on PO.ProdutoNr=PE.ProdutoNr
 		        Inner Join ProdutoEmpresa PEP on PEP.ProdutoNr=PD.ProdutoNr and PEP.PVendaNr=" & dtbrow("PVendaNr") & "
 		        where PE.ProdutoNr=" & Aplicacao.DBNumber(Me.Controls("ProdutoNr").Text) & " and PE.VersaoNr=PO.VersaoNr
-	        Union
+	        Union All
 	        select 1 tipo,PC.RecursoNr,'',0.0 Estrutura,iif(PC.Fixo=0,PC.Qtde*RC.Valor,RC.Valor/PE.Capacidade) Recurso
 		        from ProdutoCusto PC Inner Join Recursos RC on RC.RecursoNr=PC.RecursoNr 
 		        Inner Join Produto PO on PO.ProdutoNr=PC.ProdutoNr
