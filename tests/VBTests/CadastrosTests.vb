@@ -213,6 +213,23 @@ Public Class CadastrosTests
         End Using
     End Sub
 
+    ''' <summary>F7 on a loaded product answered No: the product stays on the screen and in the database.</summary>
+    <Fact>
+    Sub ProdutoF7RecusadoMantemOProduto()
+        Using f = Abre(Of AGE.Produto)()
+            Dim p = ProdutoGravado(f)
+            Try
+                Dim nome = f.Controls("Produto").Text
+                Assert.Equal({"Deseja realmente excluir o Produto?"}, Mensagens(Sub() Tecla(f.Controls("Produto"), Keys.F7), DialogResult.No))
+                Assert.Equal(p.Codigo, f.Controls("Codigo").Text)
+                Assert.Equal(nome, f.Controls("Produto").Text)
+                Assert.NotNull(Consulta("Select ProdutoNr From Produto Where ProdutoNr=@p0", p.Nr))
+            Finally
+                ApagaProdutos(p.Codigo)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>A saved product loaded on the screen; its code and number.</summary>
     Private Shared Function ProdutoGravado(f As Form, Optional gtin As String = "") As (Codigo As String, Nr As Object)
         Dim codigo = Unico("P")
