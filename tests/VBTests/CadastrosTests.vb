@@ -280,25 +280,28 @@ Public Class CadastrosTests
         End Using
     End Sub
 
+    ''' <summary>The DUN-14 from the first key in the cell; an 8-digit GTIN is zero-padded to 13 first.</summary>
     <Fact>
     Sub ProdutoEmbEditaACelulaDesdeAPrimeiraTecla()
-        Using f = Abre(Of AGE.Produto)()
-            Dim p = ProdutoGravado(f, "7891000315507")
-            Try
-                Using pe = Embalagens(f)
-                    Dim dg = CType(pe.Controls("dgdados"), MeGrid.Grid)
-                    dg.Focus() : dg.CurrentCell = dg("Embalagem", 0)
-                    Tecla(dg, Keys.C)
-                    Dim editor = CType(dg.EditingControl, TextBox)
-                    Assert.Equal(30, editor.MaxLength)
-                    editor.Text = "Caixa 12"
-                    Assert.Empty(Mensagens(Sub() Tecla(editor, Keys.Tab)))
-                    Assert.Equal("17891000315504", dg("DUN14", 0).Value)
-                End Using
-            Finally
-                ApagaProdutos(p.Codigo)
-            End Try
-        End Using
+        For Each caso In {({"7891000315507", "17891000315504"}), ({"96385074", "10000096385071"})}
+            Using f = Abre(Of AGE.Produto)()
+                Dim p = ProdutoGravado(f, caso(0))
+                Try
+                    Using pe = Embalagens(f)
+                        Dim dg = CType(pe.Controls("dgdados"), MeGrid.Grid)
+                        dg.Focus() : dg.CurrentCell = dg("Embalagem", 0)
+                        Tecla(dg, Keys.C)
+                        Dim editor = CType(dg.EditingControl, TextBox)
+                        Assert.Equal(30, editor.MaxLength)
+                        editor.Text = "Caixa 12"
+                        Assert.Empty(Mensagens(Sub() Tecla(editor, Keys.Tab)))
+                        Assert.Equal(caso(1), dg("DUN14", 0).Value)
+                    End Using
+                Finally
+                    ApagaProdutos(p.Codigo)
+                End Try
+            End Using
+        Next
     End Sub
 
     ''' <summary>
