@@ -365,6 +365,7 @@ Public Class UNFiscal
 #Region " Keydown Events "
 
     Private Sub FGrade_KeyDown(sender As Object, e As KeyEventArgs) Handles FGrade.KeyDown
+        If FGrade.CurrentCell Is Nothing Then Exit Sub
         If e.KeyCode = Keys.Delete And clsAcesso.Excluir = 1 Then
             FGrade_CellDoubleClick(Nothing, Nothing)
             DeleteForm()
