@@ -533,6 +533,7 @@ Public Class SEFAZEventos
     End Sub
 
     Private Sub FGrade_KeyDown(sender As Object, e As KeyEventArgs) Handles FGrade.KeyDown
+        If FGrade.CurrentCell Is Nothing Then Exit Sub
         ' Delete works only when Excluir is 1. The current row is first loaded into the controls
         ' so DeleteForm reads its Codigo.
         If (e.KeyCode = Keys.Delete And clsAcesso.Excluir = 1) Then
