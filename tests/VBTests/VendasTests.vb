@@ -707,6 +707,12 @@ Public Class VendasTests
                     Campo(f, "Tabela", nome)
                     Campo(f, "PVendaNr", "1")
                     Chama(f, "AddProdutos", f.Controls("cmdAddProds"))
+                    ' 10% on the products just added, then removed: their prices are back, still to be saved.
+                    g.SelectAll()
+                    f.Controls("Ajuste").Text = "10"
+                    Chama(f, "AplicarAjuste", f.Controls("cmdAplicar"))
+                    Chama(f, "RemoverAjuste", f.Controls("cmdRemover"))
+                    Assert.Equal(2.5D, CDec(linha(c.Produtos(0)).Cells("PrecoVenda").Value))
                     Dim nr = CInt(Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No).First.Split(" "c).Last.TrimEnd("."c))
                     Campo(f, "TabelaPrecoNr", nr.ToString)
                     Campo(f, "PVendaNr", "1")
@@ -730,6 +736,31 @@ Public Class VendasTests
                 End Using
             Finally
                 Consulta("Delete From TabelaPrecoItem Where TabelaPrecoNr In (Select TabelaPrecoNr From TabelaPreco Where Tabela In (@p0, @p1)); Delete From TabelaPreco Where Tabela In (@p0, @p1)", nome, nome & "B")
+            End Try
+        End Using
+    End Sub
+    <Fact>
+    Sub TabelaPrecoNovaLancadaParaOutraEmpresaFicaNaMesmaTabela()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Tabela " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim emp = CInt(Consulta("Insert Into PVenda (PVenda, NomeCurto) Values (@p0, @p0); Select SCOPE_IDENTITY()", nome))
+        Using c As New Cenario
+            Try
+                Using f As New AGE.TabelaPreco
+                    f.Show(MainWindow())
+                    Campo(f, "Tabela", nome)
+                    Campo(f, "PVendaNr", "1")
+                    Chama(f, "AddProdutos", f.Controls("cmdAddProds"))
+                    ' Saved, and yes to one more company: its products go into the same table.
+                    Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes)
+                    Campo(f, "PVendaNr", emp.ToString)
+                    Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No)
+                End Using
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From TabelaPreco Where Tabela=@p0", nome)))
+                Assert.Equal(2.5D, CDec(Consulta("Select I.PrecoVenda From TabelaPrecoItem I Inner Join TabelaPreco T On T.TabelaPrecoNr=I.TabelaPrecoNr Where T.Tabela=@p0 And I.PVendaNr=@p1 And I.ProdutoNr=@p2", nome, emp, c.Produtos(0))))
+            Finally
+                Consulta("Delete From TabelaPrecoItem Where TabelaPrecoNr In (Select TabelaPrecoNr From TabelaPreco Where Tabela=@p0); Delete From TabelaPreco Where Tabela=@p0", nome)
+                Consulta("Delete From PVenda Where PVendaNr=@p0", emp)
             End Try
         End Using
     End Sub
