@@ -96,6 +96,7 @@ Public Class FamiliaTests
                                 Return Mensagens(Sub() Chama(t, "cmdGravar_ClickButtonArea", t.cmdGravar, Nothing), DialogResult.Yes)
                             End Function
                 Assert.Contains("Senha não confere", troca("errada", "nova1"))
+                Assert.Contains("Necessário informar a nova senha.", troca("admin", ""))
                 Assert.Contains("Senha alterada com sucesso", troca("admin", "nova1"))
             End Using
             Assert.True(Login(usuario, "nova1"))
