@@ -244,10 +244,16 @@ Public Class SistemaTests
                 Assert.Equal(0, CInt(Consulta("Select Ativo From Usuarios Where UsuarioNr=@p0", nr)))
                 Assert.Null(linha(nr))
             End Using
+            ' More users on than the list's 17 first rows: each one is listed.
+            For i = 1 To 17 : Consulta("Insert Into Usuarios (Usuario, Nome, Ativo, Device) Values (@p0, @p0, 1, @p1)", nome & "x" & i, Net.Dns.GetHostName) : Next
+            Using f = Abre(Of AGE.UsersOn)()
+                Assert.Equal(17, CType(f.Controls("FGrade"), DataGridView).Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Cells("Usuario").FormattedValue.ToString.StartsWith(nome & "x")))
+            End Using
+            Consulta("Delete From Usuarios Where Usuario Like @p0", nome & "x%")
             ETL.Global.keyUserNr = nr
             Assert.Single(Mensagens(Sub() Assert.False(Chama(MainWindow(), "CheckUserOn"))))
         Finally
-            Consulta("Delete From Usuarios Where UsuarioNr=@p0", nr)
+            Consulta("Delete From Usuarios Where UsuarioNr=@p0 Or Usuario Like @p1", nr, nome & "x%")
             Assert.True(Login("admin", "admin"))
         End Try
     End Sub
