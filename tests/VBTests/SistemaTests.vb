@@ -285,6 +285,7 @@ Public Class SistemaTests
                 Marca(f, "upEstrutura")
                 Dim vistas = Mensagens(Sub() Chama(f, "cmdAtualizar_Click", f.Controls("cmdAtualizar"), EventArgs.Empty))
                 Assert.Single(vistas)
+                Assert.Equal((atual + 2).ToString("00000"), f.Controls("vAtual").Text)
             End Using
             Assert.Equal((atual + 2).ToString("00000"), Consulta("Select Personalizacao From Personal Where PersonalNr=-2000"))
             Assert.Equal(2, CInt(Consulta("Select Sum(Nr) From " & tabela)))
