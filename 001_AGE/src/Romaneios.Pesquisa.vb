@@ -29,7 +29,7 @@ Partial Public Class Romaneios
         Else
           PedidoVenda.Show(Owner)
         End If
-        FormsMetodo("CancelInput", PedidoVenda, {})
+        FormsMetodo("CancelInput", PedidoVenda, {False})
         PedidoVenda.Controls("Serie").Text = CStr(curow.Cells("Serie").FormattedValue)
         PedidoVenda.Controls("PedidoNr").Text = CStr(curow.Cells("PedidoNr").EditedFormattedValue)
         FormsMetodo("GetPedido", PedidoVenda, {Handle})
@@ -46,6 +46,7 @@ Partial Public Class Romaneios
       If X IsNot Nothing Then X.Invoke(F, obj)
     Catch ex As Exception
       Rt = False
+      MessageBox.Show(If(ex.InnerException, ex).Message, Metodo, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Try
     Return Rt
   End Function
