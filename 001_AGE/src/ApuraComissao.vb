@@ -910,6 +910,7 @@ Public Class ApuraComissao
             End If
         Catch ex As Exception
             FormsMetodo = False
+            MessageBox.Show(If(ex.InnerException, ex).Message, Metodo, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Function
