@@ -176,6 +176,7 @@ Partial Public Class Cobranca
             End If
         Catch ex As Exception
             ret = False
+            MessageBox.Show(If(ex.InnerException, ex).Message, Metodo, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         Return ret
     End Function
