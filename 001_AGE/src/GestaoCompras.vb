@@ -1787,6 +1787,7 @@ Public Class GestaoCompras
             End If
         Catch ex As Exception
             bCond = False
+            MessageBox.Show(If(ex.InnerException, ex).Message, Metodo, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         Return bCond
     End Function
