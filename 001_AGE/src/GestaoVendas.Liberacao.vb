@@ -159,6 +159,7 @@ Partial Public Class GestaoVendas
             End If
         Catch ex As Exception
             resp = False
+            MessageBox.Show(If(ex.InnerException, ex).Message, Metodo, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         Return resp
     End Function
