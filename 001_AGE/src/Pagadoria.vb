@@ -2146,6 +2146,7 @@ end", strUpdate, strRestricao)
             End If
         Catch ex As Exception
             MethodCall = False
+            MessageBox.Show(If(ex.InnerException, ex).Message, Metodo, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         Return MethodCall
     End Function
