@@ -346,7 +346,7 @@ Public Class Banco
         If focus IsNot Nothing Then
             If Not focus.Visible Or Not focus.Enabled Then
                 Dim eF As XElement = XElement.Parse(focus.Tag)
-                eF.@focusfound = focus.Name
+                If String.IsNullOrEmpty(eF.@focusfound) Then eF.@focusfound = focus.Name
                 Me.Controls(eF.@focusfound).Focus()
             Else
                 focus.Focus()
