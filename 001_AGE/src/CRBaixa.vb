@@ -620,7 +620,7 @@ Public Class CRBaixa
                 If cs IsNot Nothing Then
                     If Not cs.Visible Or Not cs.Enabled Then
                         Dim xElem As XElement = XElement.Parse(cs.Tag)
-                        xElem.@focusfound = cs.Name
+                        If String.IsNullOrEmpty(xElem.@focusfound) Then xElem.@focusfound = cs.Name
                         Me.Controls(xElem.@focusfound).Focus()
                     Else
                         cs.Focus()
