@@ -596,6 +596,43 @@ Public Class LogisticaTests
         End Try
     End Sub
     <Fact>
+    Sub ColetorEsperaAQuantidadeDeLeituraComLoteSemQuantidade()
+        Assert.True(Login("admin", "admin"))
+        Dim p = Unico("RQ")
+        Dim pv = PedidosCarga(p).Pedidos
+        Dim nr = CargaGravada(pv)
+        Try
+            Using f = Abre(New AGE.Romaneios)
+                Assert.True(Digita(f, "Romaneio", nr.ToString))
+                ' The code and lot scanned (code;lot); the quantity typed after.
+                Dim lidos As New List(Of String)
+                Dim msgs = ComJanela(Of AGE.RomaneioColetor)(Sub() Chama(Ctl(f, "SeparaCarga"), "ExecuteMetodo"),
+                    Sub(d) d.BeginInvoke(Sub()
+                                             Try
+                                                 Ctl(d, "Codigo").Text = p & "A;" & p & "1"
+                                                 OForm.Funcs.TextValidating(Ctl(d, "Codigo"), New CancelEventArgs)
+                                                 lidos.Add(CType(Ctl(d, "dgdados"), DataGridView).Rows.Count.ToString)
+                                                 ' A scan that waits for its quantity keeps the product found.
+                                                 If Ctl(d, "ProdutoNr").Text <> "" Then
+                                                     Ctl(d, "Qtde").Text = "14"
+                                                     OForm.Funcs.TextValidating(Ctl(d, "Qtde"), New CancelEventArgs)
+                                                     lidos.Add(CType(Ctl(d, "dgdados"), DataGridView).Rows.Count.ToString)
+                                                 End If
+                                             Catch ex As Exception
+                                                 lidos.Add(ex.InnerException?.Message & ex.Message)
+                                             Finally
+                                                 Chama(d, "MeClose", Ctl(d, "MeClose"))
+                                             End Try
+                                         End Sub))
+                Assert.Empty(msgs)
+                Assert.Equal({"0", "1"}, lidos)
+                Assert.Equal($"{p}1:14", Consulta("Select Group_Concat(Concat(nLote, ':', Floor(Qtde)) Order By Item Separator '|') From SepCarga Where Serie=1 And Romaneio=@p0", nr))
+            End Using
+        Finally
+            LimpaCarga(p, pv)
+        End Try
+    End Sub
+    <Fact>
     Sub ColetorSeparaLeiturasComLote()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("RL")
