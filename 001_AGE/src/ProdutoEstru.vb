@@ -579,7 +579,7 @@ Public Class ProdutoEstru
 		        Inner join Produto PO on PO.ProdutoNr=PE.ProdutoNr
 		        Inner Join ProdutoEmpresa PEP on PEP.ProdutoNr=PD.ProdutoNr and PEP.PVendaNr=" & dtbrow("PVendaNr") & "
 		        where PE.ProdutoNr=" & Aplicacao.DBNumber(Me.Controls("ProdutoNr").Text) & " and PE.VersaoNr=PO.VersaoNr
-	        Union
+	        Union All
 	        select 1 tipo,PC.RecursoNr,'',0.0 Estrutura,iif(PC.Fixo=0,PC.Qtde*RC.Valor,RC.Valor/PE.Capacidade) Recurso
 		        from ProdutoCusto PC Inner Join Recursos RC on RC.RecursoNr=PC.RecursoNr 
 		        Inner Join Produto PO on PO.ProdutoNr=PC.ProdutoNr
@@ -876,11 +876,11 @@ Public Class ProdutoEstru
         Decimal.TryParse(Me.Controls("VariacaoPeso").Text, dVariacao)
         'Peso Líquido
         nPesoL = Aggregate row As DataGridViewRow In Me.fgProdutos.Rows.OfType(Of DataGridViewRow)().ToList _
-                     Where CBool(Not (row.Cells("produtoNr").FormattedValue = "")) And CBool((Not (row.Cells("gruponr").FormattedValue = "3"))) _
+                     Where CBool(Not (row.Cells("produtoNr").FormattedValue = "")) And CBool((Not (row.Cells("gruponr").FormattedValue = "3"))) And CBool(Not (row.Cells("Subestrutura").FormattedValue = "-")) _
                      Into Sum(CDec(row.Cells("PesoLiquidoIT").Value))
         'Peso Bruto
         nPesoB = Aggregate row As DataGridViewRow In Me.fgProdutos.Rows.OfType(Of DataGridViewRow)().ToList _
-                     Where CBool(Not (row.Cells("ProdutoNr").FormattedValue = "")) _
+                     Where CBool(Not (row.Cells("ProdutoNr").FormattedValue = "")) And CBool(Not (row.Cells("Subestrutura").FormattedValue = "-")) _
                      Into Sum(CDec(row.Cells("PesoBrutoIT").Value))
         'Verificação de Variação de peso menor que zero.
         If nPesoL + dVariacao < 0 Then

@@ -213,6 +213,23 @@ Public Class CadastrosTests
         End Using
     End Sub
 
+    ''' <summary>F7 on a loaded product answered No: the product stays on the screen and in the database.</summary>
+    <Fact>
+    Sub ProdutoF7RecusadoMantemOProduto()
+        Using f = Abre(Of AGE.Produto)()
+            Dim p = ProdutoGravado(f)
+            Try
+                Dim nome = f.Controls("Produto").Text
+                Assert.Equal({"Deseja realmente excluir o Produto?"}, Mensagens(Sub() Tecla(f.Controls("Produto"), Keys.F7), DialogResult.No))
+                Assert.Equal(p.Codigo, f.Controls("Codigo").Text)
+                Assert.Equal(nome, f.Controls("Produto").Text)
+                Assert.NotNull(Consulta("Select ProdutoNr From Produto Where ProdutoNr=@p0", p.Nr))
+            Finally
+                ApagaProdutos(p.Codigo)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>A saved product loaded on the screen; its code and number.</summary>
     Private Shared Function ProdutoGravado(f As Form, Optional gtin As String = "") As (Codigo As String, Nr As Object)
         Dim codigo = Unico("P")
@@ -263,25 +280,28 @@ Public Class CadastrosTests
         End Using
     End Sub
 
+    ''' <summary>The DUN-14 from the first key in the cell; an 8-digit GTIN is zero-padded to 13 first.</summary>
     <Fact>
     Sub ProdutoEmbEditaACelulaDesdeAPrimeiraTecla()
-        Using f = Abre(Of AGE.Produto)()
-            Dim p = ProdutoGravado(f, "7891000315507")
-            Try
-                Using pe = Embalagens(f)
-                    Dim dg = CType(pe.Controls("dgdados"), MeGrid.Grid)
-                    dg.Focus() : dg.CurrentCell = dg("Embalagem", 0)
-                    Tecla(dg, Keys.C)
-                    Dim editor = CType(dg.EditingControl, TextBox)
-                    Assert.Equal(30, editor.MaxLength)
-                    editor.Text = "Caixa 12"
-                    Assert.Empty(Mensagens(Sub() Tecla(editor, Keys.Tab)))
-                    Assert.Equal("17891000315504", dg("DUN14", 0).Value)
-                End Using
-            Finally
-                ApagaProdutos(p.Codigo)
-            End Try
-        End Using
+        For Each caso In {({"7891000315507", "17891000315504"}), ({"96385074", "10000096385071"})}
+            Using f = Abre(Of AGE.Produto)()
+                Dim p = ProdutoGravado(f, caso(0))
+                Try
+                    Using pe = Embalagens(f)
+                        Dim dg = CType(pe.Controls("dgdados"), MeGrid.Grid)
+                        dg.Focus() : dg.CurrentCell = dg("Embalagem", 0)
+                        Tecla(dg, Keys.C)
+                        Dim editor = CType(dg.EditingControl, TextBox)
+                        Assert.Equal(30, editor.MaxLength)
+                        editor.Text = "Caixa 12"
+                        Assert.Empty(Mensagens(Sub() Tecla(editor, Keys.Tab)))
+                        Assert.Equal(caso(1), dg("DUN14", 0).Value)
+                    End Using
+                Finally
+                    ApagaProdutos(p.Codigo)
+                End Try
+            End Using
+        Next
     End Sub
 
     ''' <summary>

@@ -287,6 +287,9 @@ Public Class VendasTests
             Assert.Equal("123", f.Controls.Find("DocNumero", True)(0).Text)
             Campo(f, "DocData", "01122026")
             Assert.Empty(Mensagens(Sub() Chama(f, "InsertDoc", f.Controls.Find("InsDoc", True)(0))))
+            ' The saved key typed again: the saved document's date is shown, and locked.
+            Campo(f, "DocChave", "") : Campo(f, "DocChave", "35261211222333000181550010000001231000001239")
+            Assert.Equal({"01/12/2026", "False"}, {f.Controls.Find("DocData", True)(0).Text, f.Controls.Find("DocData", True)(0).Enabled.ToString})
             Dim g = CType(f.Controls.Find("fgDocs", True)(0), DataGridView)
             Assert.Equal(1, g.Rows.Count)
             Assert.Equal(1, CInt(Consulta("Select Count(*) From PedidoDocRef Where Serie=1 And PedidoNr=@p0 And DocNumero=123", nr)))
@@ -531,6 +534,10 @@ Public Class VendasTests
                     Assert.Equal(nr, CDec(p.Controls("PedidoNr").Text))
                     Assert.Equal(c.ClienteXA.ToString, p.Controls("ColaboradorNr").Text)
                     Assert.Equal(Codigo(c.Produtos(0)), CType(p.Controls("dgdados"), DataGridView)("Codigo", 1).Value)
+                    ' Changed and saved there as an order opened from the menu: the change is kept.
+                    Celula(p, 1, "QtdeEmb", "5")
+                    Grava(p)
+                    Assert.Equal(5, CInt(Consulta("Select Qtde From PedidoVItem Where Serie=1 And PedidoNr=@p0", nr)))
                 End Using
             End Using
         End Using
@@ -700,6 +707,12 @@ Public Class VendasTests
                     Campo(f, "Tabela", nome)
                     Campo(f, "PVendaNr", "1")
                     Chama(f, "AddProdutos", f.Controls("cmdAddProds"))
+                    ' 10% on the products just added, then removed: their prices are back, still to be saved.
+                    g.SelectAll()
+                    f.Controls("Ajuste").Text = "10"
+                    Chama(f, "AplicarAjuste", f.Controls("cmdAplicar"))
+                    Chama(f, "RemoverAjuste", f.Controls("cmdRemover"))
+                    Assert.Equal(2.5D, CDec(linha(c.Produtos(0)).Cells("PrecoVenda").Value))
                     Dim nr = CInt(Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No).First.Split(" "c).Last.TrimEnd("."c))
                     Campo(f, "TabelaPrecoNr", nr.ToString)
                     Campo(f, "PVendaNr", "1")
@@ -723,6 +736,31 @@ Public Class VendasTests
                 End Using
             Finally
                 Consulta("Delete From TabelaPrecoItem Where TabelaPrecoNr In (Select TabelaPrecoNr From TabelaPreco Where Tabela In (@p0, @p1)); Delete From TabelaPreco Where Tabela In (@p0, @p1)", nome, nome & "B")
+            End Try
+        End Using
+    End Sub
+    <Fact>
+    Sub TabelaPrecoNovaLancadaParaOutraEmpresaFicaNaMesmaTabela()
+        Assert.True(Login("admin", "admin"))
+        Dim nome = "Tabela " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim emp = CInt(Consulta("Insert Into PVenda (PVenda, NomeCurto) Values (@p0, @p0); Select SCOPE_IDENTITY()", nome))
+        Using c As New Cenario
+            Try
+                Using f As New AGE.TabelaPreco
+                    f.Show(MainWindow())
+                    Campo(f, "Tabela", nome)
+                    Campo(f, "PVendaNr", "1")
+                    Chama(f, "AddProdutos", f.Controls("cmdAddProds"))
+                    ' Saved, and yes to one more company: its products go into the same table.
+                    Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.Yes)
+                    Campo(f, "PVendaNr", emp.ToString)
+                    Mensagens(Sub() Chama(f, "UPDateForm"), DialogResult.No)
+                End Using
+                Assert.Equal(1, CInt(Consulta("Select Count(*) From TabelaPreco Where Tabela=@p0", nome)))
+                Assert.Equal(2.5D, CDec(Consulta("Select I.PrecoVenda From TabelaPrecoItem I Inner Join TabelaPreco T On T.TabelaPrecoNr=I.TabelaPrecoNr Where T.Tabela=@p0 And I.PVendaNr=@p1 And I.ProdutoNr=@p2", nome, emp, c.Produtos(0))))
+            Finally
+                Consulta("Delete From TabelaPrecoItem Where TabelaPrecoNr In (Select TabelaPrecoNr From TabelaPreco Where Tabela=@p0); Delete From TabelaPreco Where Tabela=@p0", nome)
+                Consulta("Delete From PVenda Where PVendaNr=@p0", emp)
             End Try
         End Using
     End Sub
@@ -1222,6 +1260,12 @@ Public Class VendasTests
             Campo(f, "PedidoNr", nr.ToString)
             Dim g = CType(f.Controls("dgdados"), DataGridView)
             Assert.Equal({6D, 6D}, {CDec(g("QtdeEmb", 1).Value), CDec(g("Qtde", 1).Value)})
+            ' With the last suffix (.99) taken, no further balance: it would take the next order's number.
+            Consulta("Update PedidoVenda Set PedidoNr=@p1 Where Serie=1 And PedidoNr=@p0; Update PedidoVItem Set PedidoNr=@p1 Where Serie=1 And PedidoNr=@p0", nr + 0.01D, nr + 0.99D)
+            saldo.Focus() : Chama(saldo, "ExecuteMetodo")
+            Celula(f, 1, "QtdeEmb", "1")
+            Assert.Equal({"Não foi possível Contar Pedido de Saldo."}, Mensagens(Sub() Tecla(f.ActiveControl, Keys.F5)))
+            Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr + 1)))
         End Using
     End Sub
 
