@@ -596,15 +596,16 @@ Public Class LogisticaTests
         End Try
     End Sub
     <Fact>
-    Sub ColetorEsperaAQuantidadeDeLeituraComLoteSemQuantidade()
+    Sub ColetorSeparaLeiturasComLote()
         Assert.True(Login("admin", "admin"))
-        Dim p = Unico("RQ")
+        Dim p = Unico("RL")
         Dim pv = PedidosCarga(p).Pedidos
         Dim nr = CargaGravada(pv)
         Try
             Using f = Abre(New AGE.Romaneios)
                 Assert.True(Digita(f, "Romaneio", nr.ToString))
-                ' The code and lot scanned (code;lot); the quantity typed after.
+                ' The first product scanned with its lot alone (code;lot) and its quantity typed after;
+                ' the second with its lot and quantity (code;lot;qty).
                 Dim lidos As New List(Of String)
                 Dim msgs = ComJanela(Of AGE.RomaneioColetor)(Sub() Chama(Ctl(f, "SeparaCarga"), "ExecuteMetodo"),
                     Sub(d) d.BeginInvoke(Sub()
@@ -616,40 +617,9 @@ Public Class LogisticaTests
                                                  If Ctl(d, "ProdutoNr").Text <> "" Then
                                                      Ctl(d, "Qtde").Text = "14"
                                                      OForm.Funcs.TextValidating(Ctl(d, "Qtde"), New CancelEventArgs)
-                                                     lidos.Add(CType(Ctl(d, "dgdados"), DataGridView).Rows.Count.ToString)
                                                  End If
-                                             Catch ex As Exception
-                                                 lidos.Add(ex.InnerException?.Message & ex.Message)
-                                             Finally
-                                                 Chama(d, "MeClose", Ctl(d, "MeClose"))
-                                             End Try
-                                         End Sub))
-                Assert.Empty(msgs)
-                Assert.Equal({"0", "1"}, lidos)
-                Assert.Equal($"{p}1:14", Consulta("Select Group_Concat(Concat(nLote, ':', Floor(Qtde)) Order By Item Separator '|') From SepCarga Where Serie=1 And Romaneio=@p0", nr))
-            End Using
-        Finally
-            LimpaCarga(p, pv)
-        End Try
-    End Sub
-    <Fact>
-    Sub ColetorSeparaLeiturasComLote()
-        Assert.True(Login("admin", "admin"))
-        Dim p = Unico("RL")
-        Dim pv = PedidosCarga(p).Pedidos
-        Dim nr = CargaGravada(pv)
-        Try
-            Using f = Abre(New AGE.Romaneios)
-                Assert.True(Digita(f, "Romaneio", nr.ToString))
-                ' Each product scanned with its lot and quantity (code;lot;qty).
-                Dim lidos As New List(Of String)
-                Dim msgs = ComJanela(Of AGE.RomaneioColetor)(Sub() Chama(Ctl(f, "SeparaCarga"), "ExecuteMetodo"),
-                    Sub(d) d.BeginInvoke(Sub()
-                                             Try
-                                                 For Each leitura In {p & "A;" & p & "1;14", p & "B;" & p & "2;5"}
-                                                     Ctl(d, "Codigo").Text = leitura
-                                                     OForm.Funcs.TextValidating(Ctl(d, "Codigo"), New CancelEventArgs)
-                                                 Next
+                                                 Ctl(d, "Codigo").Text = p & "B;" & p & "2;5"
+                                                 OForm.Funcs.TextValidating(Ctl(d, "Codigo"), New CancelEventArgs)
                                                  lidos.Add(CType(Ctl(d, "dgdados"), DataGridView).Rows.Count.ToString)
                                              Catch ex As Exception
                                                  lidos.Add(ex.InnerException?.Message & ex.Message)
@@ -658,7 +628,7 @@ Public Class LogisticaTests
                                              End Try
                                          End Sub))
                 Assert.Empty(msgs)
-                Assert.Equal({"2"}, lidos)
+                Assert.Equal({"0", "2"}, lidos)
                 Assert.Equal($"{p}1:14|{p}2:5", Consulta("Select Group_Concat(Concat(nLote, ':', Floor(Qtde)) Order By Item Separator '|') From SepCarga Where Serie=1 And Romaneio=@p0", nr))
             End Using
         Finally
