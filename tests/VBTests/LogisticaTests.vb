@@ -578,24 +578,6 @@ Public Class LogisticaTests
         End Try
     End Sub
     <Fact>
-    Sub RomaneioListaPedidoSemPrevisaoDeEntrega()
-        Assert.True(Login("admin", "admin"))
-        Dim p = Unico("RS")
-        Dim carga = PedidosCarga(p), pv = carga.Pedidos
-        Consulta("Update PedidoVenda Set PrevisaoEntrega=Null Where Serie=1 And PedidoNr=@p0", pv(0))
-        Try
-            Using f = Abre(New AGE.Romaneios)
-                Assert.True(Digita(f, "PVendaNr", "1"))
-                Dim usos As CheckedListBox = Ctl(f, "Uso")
-                usos.SetItemChecked(Enumerable.Range(0, usos.Items.Count).First(Function(i) CStr(CType(usos.Items(i), DataRowView)("UsoNr")) = CInt(carga.Uso).ToString("000")), True)
-                Assert.Empty(Botao(f, "cmdPesquisar"))
-                Assert.Equal({pv(0), pv(1)}, CType(Ctl(f, "FGrade"), DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) CDec(r.Cells("PedidoNr").Value)))
-            End Using
-        Finally
-            LimpaCarga(p, pv)
-        End Try
-    End Sub
-    <Fact>
     Sub ColetorSeparaLeiturasComLote()
         Assert.True(Login("admin", "admin"))
         Dim p = Unico("RL")
@@ -953,6 +935,8 @@ Public Class LogisticaTests
         ' A third order, of another use.
         Dim pv = carga.Pedidos.Append(Pedido(Cliente(p & " Cliente C"), carga.P1, 2D)).ToArray
         Consulta("Update PedidoVenda Set UsoNr=@p0 Where Serie=1 And PedidoNr=@p1", Consulta("Insert Into CFOPUso (Uso) Values (@p0); Select SCOPE_IDENTITY()", p & " Brinde"), pv(2))
+        ' The first order has no delivery forecast.
+        Consulta("Update PedidoVenda Set PrevisaoEntrega=Null Where Serie=1 And PedidoNr=@p0", pv(0))
         Try
             Using f = Abre(New AGE.Romaneios)
                 Assert.True(Digita(f, "PVendaNr", "1"))
