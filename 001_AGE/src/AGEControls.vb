@@ -961,9 +961,9 @@ Public Class AGEControls
             Dim Value As String = OForm.XETag.AliasIns(ctrl)
             wherelist.Add($"{Value}=@{ctrl.Name}")
         Next
-        Dim xpto1 As String = $"Update {Table} Set {String.Join(",", cmpList)}"
-        Dim xpto2 As String = $"{String.Join(" And ", wherelist)}"
-        Return $"{xpto1} Where {xpto2}"
+        Dim sUpdate As String = $"Update {Table} Set {String.Join(",", cmpList)}"
+        Dim sWhere As String = $"{String.Join(" And ", wherelist)}"
+        Return $"{sUpdate} Where {sWhere}"
     End Function
     Public Shared Function QryUpdateParts(Table As String,
                                           Ctrls As IEnumerable(Of IntPtr),
@@ -981,9 +981,9 @@ Public Class AGEControls
             Dim Value As String = OForm.XETag.AliasIns(ctrl)
             wherelist.Add($"{Value}=@{ctrl.Name}")
         Next
-        Dim xpto1 As String = $"Update {Table} Set {String.Join(",", cmpList)}"
-        Dim xpto2 As String = $"{String.Join(" And ", wherelist)}"
-        Return (xpto1, $" Where {xpto2}")
+        Dim sUpdate As String = $"Update {Table} Set {String.Join(",", cmpList)}"
+        Dim sWhere As String = $"{String.Join(" And ", wherelist)}"
+        Return (sUpdate, $" Where {sWhere}")
     End Function
     Public Shared Function GetKeysControls(Ctrls As IEnumerable(Of CtrlCtrl)) As Boolean
         Dim retorno As Boolean = True
