@@ -949,7 +949,6 @@ Public Class AGEControls
                                      Ctrls As IEnumerable(Of IntPtr),
                                      Wheres As IEnumerable(Of IntPtr)) As String
         Dim cmpList As New List(Of String)
-        Dim valueList As New List(Of String)
         Dim wherelist As New List(Of String)
         For Each handl In Ctrls
             Dim ctrl As CtrlCtrl = CtrlCtrl.FromHandle(handl)
@@ -969,7 +968,6 @@ Public Class AGEControls
                                           Ctrls As IEnumerable(Of IntPtr),
                                           Wheres As IEnumerable(Of IntPtr)) As (String, String)
         Dim cmpList As New List(Of String)
-        Dim valueList As New List(Of String)
         Dim wherelist As New List(Of String)
         For Each handl In Ctrls
             Dim ctrl As CtrlCtrl = CtrlCtrl.FromHandle(handl)
