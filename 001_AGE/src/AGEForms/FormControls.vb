@@ -1273,7 +1273,7 @@ Public Class FormControls
                             Txt.CharacterCasing = CharacterCasing.Normal
                     End Select
                     MCVE.Value = CStr(IIf(Txt.Visible, "V", " ") & IIf(Txt.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     Ele.SetAttributeValue("tag", "")
                     ElemRemoveAtrib(Ele)
                     Txt.Tag = Ele.ToString
@@ -1334,7 +1334,7 @@ Public Class FormControls
                     End Select
                     Lab.Enabled = (Ele.@lock = "0")
                     MCVE.Value = CStr(IIf(Lab.Visible, "V", " ") & IIf(Lab.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     ElemRemoveAtrib(Ele)
                     Select Case Lab.Name.ToLower
                         Case "usuarionr" : Lab.Text = CStr(AGEDeclares.EPC.UserNr)
@@ -1354,7 +1354,7 @@ Public Class FormControls
                         .Width = Convert.ToInt32(WidthA) : .Height = HeightA
                     End With
                     MCVE.Value = CStr(IIf(dgv.Visible, "V", " ") & IIf(dgv.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     AddHandler dgv.Enter, AddressOf Me.CtrlFocus
                     'LOCK 
                     Dim dgMod As Double = Val(Ele.@notifybw)
@@ -1397,7 +1397,7 @@ Public Class FormControls
                     If Ele.@callfunction <> "" Then _
                         AddHandler Checks.Click, AddressOf Me.ClickControl
                     MCVE.Value = CStr(IIf(Checks.Visible, "V", " ") & IIf(Checks.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     Select Case Ele.@alinha
                         Case "0", "" : Checks.CheckAlign = ContentAlignment.MiddleLeft
                         Case "1" : Checks.CheckAlign = ContentAlignment.MiddleRight
@@ -1413,7 +1413,7 @@ Public Class FormControls
                     Dim FragChk As Galdenix.Check = DirectCast(IIf(Exists, Frm(Ele.@datafield), New Galdenix.Check With {.Name = Ele.@datafield}), Galdenix.Check)
                     MCVE.Value = CStr(IIf(FragChk.Visible, "V", " ") & IIf(FragChk.Enabled, "E", " "))
                     Call OForm.Funcs.XEControlsProp(FragChk, Ele, True)
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     FragChk.Tag = Ele.ToString
                     RIdx += 1
                     FragChk.TabIndex = RIdx
@@ -1438,7 +1438,7 @@ Public Class FormControls
                     End With
                     ElemFontColors(AgeBut, Ele)
                     MCVE.Value = CStr(IIf(AgeBut.Visible, "V", " ") & IIf(AgeBut.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     ElemRemoveAtrib(Ele)
                     AgeBut.Tag = Ele.ToString
                     RIdx += 1
@@ -1473,7 +1473,7 @@ Public Class FormControls
                         End If
                     End With
                     MCVE.Value = CStr(IIf(AgeBut.Visible, "V", " ") & IIf(AgeBut.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     ElemRemoveAtrib(Ele)
                     AgeBut.Tag = Ele.ToString
                     RIdx += 1
@@ -1493,7 +1493,7 @@ Public Class FormControls
                     End With
                     ElemFontColors(controls, Ele)
                     MCVE.Value = CStr(IIf(controls.Visible, "V", " ") & IIf(controls.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     ElemRemoveXAtrib(Ele)
                     controls.Tag = Ele.ToString
                     RIdx += 1
