@@ -1549,7 +1549,7 @@ DDT3:               Select Case strval <> ""
             For Each key As String In aKeys
 
                 Dim Alw As Boolean = dtRow.Table.Columns(key).AllowDBNull
-                Dim riq As String = "="
+                Dim sOpr As String = "="
                 col = key
                 val = dtRow(key).ToString
 
@@ -1559,7 +1559,7 @@ DDT3:               Select Case strval <> ""
                     Select Case True
                         Case (val = "" And Alw)
                             val = "Is Null"
-                            riq = " "
+                            sOpr = " "
                         Case (val = "")
                             val = "0"
                         Case Else
@@ -1573,23 +1573,23 @@ DDT3:               Select Case strval <> ""
                         Case Else
                             If IsDBNull(dtRow(key)) Then
                                 val = "Is Null"
-                                riq = " "
+                                sOpr = " "
                             Else
                                 val = "''"
-                                riq = "="
+                                sOpr = "="
                             End If
                     End Select
                 Else
                     Select Case True
                         Case val = "" And Alw
                             val = "Is Null"
-                            riq = " "
+                            sOpr = " "
                         Case Else
                             val = "'" & val.Replace("'", "''") & "'"
                     End Select
                 End If
 
-                qry &= key & riq & val & " And "
+                qry &= key & sOpr & val & " And "
 
             Next
 
