@@ -361,10 +361,10 @@ Public Class BancoInstrucao
     Private Sub ShowNoticia(sender As Object, msg As Object)
         ' Defaults are appended. An empty attribute gives ",3,2" and then alignment 3, padding 2,
         ' while "1,5" gives alignment 1, padding 5.
-        Dim ive As String = OForm.XETag.Attribute(sender, "error") & ",3,2"
-        Dim ivx As String() = ive.TrimStart(",").Split(",")
-        Noticia.SetIconAlignment(sender, Convert.ToInt32(ivx(0)))
-        Noticia.SetIconPadding(sender, Convert.ToInt32(ivx(1)))
+        Dim sError As String = OForm.XETag.Attribute(sender, "error") & ",3,2"
+        Dim vError As String() = sError.TrimStart(",").Split(",")
+        Noticia.SetIconAlignment(sender, Convert.ToInt32(vError(0)))
+        Noticia.SetIconPadding(sender, Convert.ToInt32(vError(1)))
         Noticia.SetError(sender, msg)
     End Sub
 
