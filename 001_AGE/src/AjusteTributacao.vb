@@ -150,9 +150,9 @@ Public Class AjusteTributacao
         ' gives alignment 3 (MiddleRight) and padding 2. A value of "1,5" gives alignment 1 and
         ' padding 5.
         Dim Attr As String = XETag.Attribute(sender, "error") & ",3,2"
-        Dim Controls As String() = Attr.TrimStart(",").Split(",")
-        Noticia.SetIconAlignment(sender, Convert.ToInt32(Controls(0)))
-        Noticia.SetIconPadding(sender, Convert.ToInt32(Controls(1)))
+        Dim vError As String() = Attr.TrimStart(",").Split(",")
+        Noticia.SetIconAlignment(sender, Convert.ToInt32(vError(0)))
+        Noticia.SetIconPadding(sender, Convert.ToInt32(vError(1)))
         Noticia.SetError(sender, msg)
     End Sub
 
