@@ -384,8 +384,8 @@ Public Class CentroCusto
     Private Sub ShowNoticia(sender As Object, msg As Object)
         ' Defaults are appended after the tag value. With no "error" attribute the list is "3,2",
         ' giving alignment 3 and padding 2. With "1,4" the first two items, 1 and 4, are used.
-        Dim asc As String = OForm.XETag.Attribute(CType(sender, Control), "error") & ",3,2"
-        Dim itens As String() = asc.TrimStart(",").Split(",")
+        Dim sError As String = OForm.XETag.Attribute(CType(sender, Control), "error") & ",3,2"
+        Dim itens As String() = sError.TrimStart(",").Split(",")
         Noticia.SetIconAlignment(sender, Convert.ToInt32(itens(0)))
         Noticia.SetIconPadding(sender, Convert.ToInt32(itens(1)))
         Noticia.SetError(sender, CStr(msg))
