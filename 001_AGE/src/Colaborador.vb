@@ -343,7 +343,6 @@ Public Class Colaborador
 
         Do While Not Exists
             For Each Aw As String In {"dkComercial", "dkLogistica"}
-                Dim itenZ = OForm.XETag.ControlsEntry(Controls.Item("dkEndereco").Controls.Item(Aw).Controls.OfType(Of TextBox), New List(Of Control), {"TextBox"}, "nullvalue", {"0"}, "[")
                 Dim itenA = OForm.XETag.ControlsEntry(Controls.Item("dkEndereco").Controls.Item(Aw).Controls.OfType(Of TextBox), New List(Of Control), {"TextBox"}, "nullvalue", {"0"}, "[")
                 Item = itenA.Where(Function(X) X.Text = "").FirstOrDefault
                 Exists = Item IsNot Nothing
