@@ -649,7 +649,6 @@ Public Class DGV
             End If
             Dim HS As HScrollBar = .Controls.OfType(Of HScrollBar).SingleOrDefault
             Dim Coly As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(sender).FirstOrDefault
-            Dim Colz As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(sender).LastOrDefault
             Dim Coll As DataGridViewColumn = sender.Columns.GetFirstColumn(DataGridViewElementStates.Displayed, DataGridViewElementStates.None)
             Dim LastCol As Integer = Coly.Index
             If Coll IsNot Nothing Then LastCol = Coll.Index
