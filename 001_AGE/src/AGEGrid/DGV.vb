@@ -648,19 +648,19 @@ Public Class DGV
                 sender.HorizontalScrollingOffset = sender.HorizontalScrollingOffset + sender.Columns(e.ColumnIndex).Width
             End If
             Dim HS As HScrollBar = .Controls.OfType(Of HScrollBar).SingleOrDefault
-            Dim Coly As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(sender).FirstOrDefault
-            Dim Coll As DataGridViewColumn = sender.Columns.GetFirstColumn(DataGridViewElementStates.Displayed, DataGridViewElementStates.None)
-            Dim LastCol As Integer = Coly.Index
-            If Coll IsNot Nothing Then LastCol = Coll.Index
-            .Rows.Item(e.RowIndex).Cells(LastCol).Style.SelectionBackColor = .DefaultCellStyle.SelectionBackColor
-            .Rows.Item(e.RowIndex).Cells(LastCol).Style.SelectionForeColor = .DefaultCellStyle.SelectionForeColor
+            Dim FirstVisibleCol As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(sender).FirstOrDefault
+            Dim FirstDisplayedCol As DataGridViewColumn = sender.Columns.GetFirstColumn(DataGridViewElementStates.Displayed, DataGridViewElementStates.None)
+            Dim FirstColIndex As Integer = FirstVisibleCol.Index
+            If FirstDisplayedCol IsNot Nothing Then FirstColIndex = FirstDisplayedCol.Index
+            .Rows.Item(e.RowIndex).Cells(FirstColIndex).Style.SelectionBackColor = .DefaultCellStyle.SelectionBackColor
+            .Rows.Item(e.RowIndex).Cells(FirstColIndex).Style.SelectionForeColor = .DefaultCellStyle.SelectionForeColor
 
             .Rows.Item(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionBackColor = .AlternatingRowsDefaultCellStyle.SelectionBackColor
             .Rows.Item(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionForeColor = .AlternatingRowsDefaultCellStyle.SelectionForeColor
 
             Dim ElemFicha As XElement = XElement.Parse(CType(.Tag, String))
             Dim NomeCol As String = CType(sender, DataGridView).Columns.Item(e.ColumnIndex).Name.ToLower
-            If NomeCol = Coly.Name.ToLower Then .HorizontalScrollingOffset = HS.Minimum
+            If NomeCol = FirstVisibleCol.Name.ToLower Then .HorizontalScrollingOffset = HS.Minimum
             If Val(ElemFicha.@notifybw) = 1 Then
                 Dim ElemCol As XElement = XElement.Parse(CType(sender, DataGridView).Columns.Item(e.ColumnIndex).HeaderCell.Tag)
                 Keyb.Num.Tipo = ElemCol.@vbtype.ToLower
