@@ -345,7 +345,7 @@ Partial Module Aplicacao
     ''' accept everything except the clipboard shortcuts, which are handled here.
     ''' </summary>
     Public Function KeybTextBox(sender As TextBox, e As KeyEventArgs, xNode As XmlNode) As Boolean
-        Dim Stop2 As Boolean = False
+        Dim bAccept As Boolean = False
         Select Case e.KeyData
             Case Keys.End, Keys.Home, Keys.Left, Keys.Up, Keys.Right, Keys.Down
                 Return True
@@ -389,8 +389,8 @@ Partial Module Aplicacao
                         ' that is 7 digits. Any key but the comma is then refused.
                         If iXc = -1 And iXs > 0 And Not (e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.Decimal) Then
                             If sender.TextLength = (sender.MaxLength - (iXs + 1)) Then
-                                Stop2 = False
-                                Return Stop2
+                                bAccept = False
+                                Return bAccept
                             End If
                         End If
                         ' 48-57 are the top-row digits and 96-105 the numpad digits.
@@ -398,36 +398,36 @@ Partial Module Aplicacao
                             Dim xSelectAll = (sender.SelectionLength = sender.TextLength)
                             Select Case True
                                 Case (e.KeyCode = Keys.Oemcomma) And iXs = 0
-                                    Stop2 = False
+                                    bAccept = False
                                 Case (e.KeyCode = Keys.Oemcomma) And iXc > -1
-                                    Stop2 = xSelectAll
+                                    bAccept = xSelectAll
                                 Case (e.KeyCode = Keys.Decimal) And iXs = 0
-                                    Stop2 = False
+                                    bAccept = False
                                 Case (e.KeyCode = Keys.Decimal) And iXc > -1
-                                    Stop2 = xSelectAll
+                                    bAccept = xSelectAll
                                 ' Once all decimals are typed, further digits are refused unless
                                 ' the whole text is selected and will be replaced.
                                 Case (iXc >= iXs)
-                                    Stop2 = xSelectAll
+                                    bAccept = xSelectAll
                                 Case Not xSelectAll And sender.TextLength = sender.MaxLength
-                                    Stop2 = False
+                                    bAccept = False
                                 Case Else
-                                    Stop2 = True
+                                    bAccept = True
                             End Select
                         Else
                             ' For "number", a minus sign is allowed only as the first character.
                             ' All other non-digit keys are refused for numeric types.
                             If xNode.Attributes("vbtype").InnerText.ToLower = "number" Then
-                                Stop2 = (e.KeyCode = Keys.OemMinus Or e.KeyCode = Keys.Subtract) And (sender.Text = "")
+                                bAccept = (e.KeyCode = Keys.OemMinus Or e.KeyCode = Keys.Subtract) And (sender.Text = "")
                             End If
                         End If
                     Case "keyconta"
-                        Stop2 = Not KeyContas(sender, e)
+                        bAccept = Not KeyContas(sender, e)
                     Case Else
-                        Stop2 = True
+                        bAccept = True
                 End Select
         End Select
-        Return Stop2
+        Return bAccept
     End Function
     Public Function SetGetNode(Node As XmlNode, Optional tagGet As String = "get", Optional tagCodigo As String = "getcodigo") As Boolean
         Dim Retorno = True
