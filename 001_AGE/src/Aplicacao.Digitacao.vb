@@ -393,8 +393,8 @@ Partial Module Aplicacao
                                 Return bAccept
                             End If
                         End If
-                        ' 48-57 are the top-row digits and 96-105 the numpad digits.
-                        If ((e.KeyCode >= 48 And e.KeyCode <= 57) Or (e.KeyCode >= 96 And e.KeyCode <= 105)) Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.Decimal Then
+                        ' D0-D9 are the top-row digits and NumPad0-NumPad9 the numpad digits.
+                        If ((e.KeyCode >= Keys.D0 And e.KeyCode <= Keys.D9) Or (e.KeyCode >= Keys.NumPad0 And e.KeyCode <= Keys.NumPad9)) Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.Decimal Then
                             Dim xSelectAll = (sender.SelectionLength = sender.TextLength)
                             Select Case True
                                 Case (e.KeyCode = Keys.Oemcomma) And iXs = 0
