@@ -91,7 +91,7 @@ Public Class KeyBoard
                             End If
                         End If
                         ' Top-row and numeric-keypad digits, plus the comma keys.
-                        Dim isNumber As Boolean = ((e.KeyCode >= 48 And e.KeyCode <= 57) Or (e.KeyCode >= 96 And e.KeyCode <= 105)) Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.Decimal
+                        Dim isNumber As Boolean = ((e.KeyCode >= Keys.D0 And e.KeyCode <= Keys.D9) Or (e.KeyCode >= Keys.NumPad0 And e.KeyCode <= Keys.NumPad9)) Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.Decimal
                         If isNumber Then
                             Dim SelAll As Boolean = sender.SelectionLength = sender.TextLength
                             Dim onlyone As Boolean = True
@@ -118,7 +118,7 @@ Public Class KeyBoard
                             hand = ((e.KeyCode = Keys.OemMinus Or e.KeyCode = Keys.Subtract) And sender.Text = "" And Keyb.Num.Tipo = "number")
                         End If
                     Case "integer", "date"
-                        hand = ((e.KeyCode >= 48 And e.KeyCode <= 57) Or (e.KeyCode >= 96 And e.KeyCode <= 105))
+                        hand = ((e.KeyCode >= Keys.D0 And e.KeyCode <= Keys.D9) Or (e.KeyCode >= Keys.NumPad0 And e.KeyCode <= Keys.NumPad9))
 
                     Case "keyconta"
                         hand = Not Aplicacao.KeyContas(sender, e)
