@@ -94,10 +94,9 @@ Public Class KeyBoard
                         Dim isNumber As Boolean = ((e.KeyCode >= Keys.D0 And e.KeyCode <= Keys.D9) Or (e.KeyCode >= Keys.NumPad0 And e.KeyCode <= Keys.NumPad9)) Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.Decimal
                         If isNumber Then
                             Dim SelAll As Boolean = sender.SelectionLength = sender.TextLength
-                            Dim onlyone As Boolean = True
                             ' Select Case on True: the first matching condition wins, so order
                             ' matters.
-                            Select Case onlyone
+                            Select Case True
                                 Case e.KeyCode = Keys.Oemcomma And dec = 0
                                     hand = False
                                 Case e.KeyCode = Keys.Oemcomma And virg > -1
