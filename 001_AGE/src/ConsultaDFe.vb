@@ -36,8 +36,7 @@ Public Class ConsultaDFe
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim OK As Boolean = True
-        Select Case OK
+        Select Case True
             ' Shift+Enter matches here with no action. It then falls through to the base handling.
             Case keyData = (Keys.Shift Or Keys.Enter)
             Case keyData = Keys.Tab
@@ -139,8 +138,7 @@ Public Class ConsultaDFe
     End Sub
 
     Private Function AddVinculo(sender As Button) As Boolean
-        Dim OK As Boolean = True
-        Select Case OK
+        Select Case True
             Case Not Me.VDActiveControl
                 Return False
             Case Me.Controls("Serie").Text = ""
@@ -331,8 +329,7 @@ Public Class ConsultaDFe
     End Sub
 
     Private Function GetPesquisa(sender As Button) As Boolean
-        Dim OK As Boolean = True
-        Select Case OK
+        Select Case True
             ' The download runs only while cbNFManifesto is unchecked. The footer and link
             ' controls are enabled only when rows exist.
             Case Not CType(Me.Controls("cbNFManifesto"), Check).Checked
