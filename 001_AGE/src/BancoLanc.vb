@@ -15,10 +15,9 @@ Public Class BancoLanc
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
         Dim ActCtrl As Control
-        Const Ok As Boolean = True
 
         'Tecla de Função
-        Select Case Ok
+        Select Case True
             Case keyData >= Keys.F2 And keyData <= Keys.F10
                 TeclasAcao(keyData)
                 Return True
