@@ -269,10 +269,7 @@ Public Class ConsultaDFe
         ' UF, CNPJ and certificate.
         sender.Text = dt.Rows(0)("PVendaNr")
         Me.Controls("PVenda").Text = dt.Rows(0)("PVenda")
-        Dim Ok As Boolean = NFeConfig()
-
-
-        Return Ok
+        Return NFeConfig()
     End Function
 
     Private Sub CancelInput()
