@@ -273,7 +273,6 @@ Public Class ConsultaDFe
     End Function
 
     Private Sub CancelInput()
-        Dim Row As Integer = 0
         OForm.ext.LoadMoment(Me, True)
         dtNF.Rows.Clear()
         Me.Controls("PVendaNr").Focus()
