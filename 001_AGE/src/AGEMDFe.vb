@@ -43,8 +43,7 @@ Public Class AGEMDFe
         ' Spaces become underscores so a text like "Em Processamento" matches Em_Processamento.
         ' Enum.Parse is case-sensitive and throws on an unknown name. It also accepts a numeric
         ' string such as "100".
-        Dim Ret As Integer = [Enum].Parse(GetType(Retorno), Status.Replace(" ", "_"))
-        Return Ret
+        Return [Enum].Parse(GetType(Retorno), Status.Replace(" ", "_"))
     End Function
 
         ''' <summary>
