@@ -348,8 +348,7 @@ Continua2:
             Case Cont > 1 : sWHEREc = "In(" & sWHEREc & ")"
             Case Else : sWHEREc = ""
         End Select
-        Dim res As String() = {sWHEREc, sWHEREs}
-        Return res
+        Return {sWHEREc, sWHEREs}
     End Function
 
 End Module
