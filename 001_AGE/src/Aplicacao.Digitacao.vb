@@ -316,8 +316,7 @@ Partial Module Aplicacao
                 ' The result is the text between the end of Chave and the next "]". For "erro
                 ' [COD=12] x" with Chave "[COD=", ini=6 and fin=13, so Substring(10, 2) gives
                 ' "12". The key is matched ignoring case.
-                Dim ret As String = msg.Substring(ini + iChave - 1, fin - ini - iChave)
-                Return ret
+                Return msg.Substring(ini + iChave - 1, fin - ini - iChave)
             Else
                 Return ""
             End If
