@@ -181,8 +181,8 @@ Public Class Colaborador
         For Each AwX In tags
             ' Contains is a substring test: a token "ab" also hides a panel whose relation is
             ' "abc".
-            Dim Alphanumeric = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(AwX)
-            Dim list = Panel.Controls.OfType(Of Panel).Where(Alphanumeric).ToList
+            Dim InRelation = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(AwX)
+            Dim list = Panel.Controls.OfType(Of Panel).Where(InRelation).ToList
             For Each P As Panel In list
                 P.Visible = False
             Next
@@ -199,8 +199,8 @@ Public Class Colaborador
         Panel.Controls(OForm.XETag.Attribute(sender, "notify")).Visible = True
         Dim tags() As String = OForm.XETag.Attribute(sender, "bovisible").Split(",")
         For Each AwX In tags
-            Dim Alphanumeric = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(AwX)
-            Dim list = Panel.Controls.OfType(Of Panel).Where(Alphanumeric).ToList
+            Dim InRelation = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(AwX)
+            Dim list = Panel.Controls.OfType(Of Panel).Where(InRelation).ToList
             For Each P As Panel In list
                 P.Visible = False
             Next
@@ -727,16 +727,16 @@ Public Class Colaborador
         Dim Tags As String = OForm.XETag.Attribute(sender, "relation")
         ' Clears every sibling whose relation attribute contains the sender's relation, the sender
         ' included. This is how a change cascades down the address.
-        Dim Alphanumeric = Function(C As Control) OForm.XETag.Attribute(C, "relation").Contains(Tags)
-        Dim list = sender.Parent.Controls.OfType(Of Control).Where(Alphanumeric).ToList
+        Dim InRelation = Function(C As Control) OForm.XETag.Attribute(C, "relation").Contains(Tags)
+        Dim list = sender.Parent.Controls.OfType(Of Control).Where(InRelation).ToList
         OForm.Controls.ClearControls(list)
         sender.Parent.Controls("CEPC").Text = ""
         Return True
     End Function
     Private Function ClearLogistica(sender As Control) As Boolean
         Dim Tags As String = OForm.XETag.Attribute(sender, "relation")
-        Dim Alphanumeric = Function(C As Control) OForm.XETag.Attribute(C, "relation").Contains(Tags)
-        Dim list = sender.Parent.Controls.OfType(Of Control).Where(Alphanumeric).ToList
+        Dim InRelation = Function(C As Control) OForm.XETag.Attribute(C, "relation").Contains(Tags)
+        Dim list = sender.Parent.Controls.OfType(Of Control).Where(InRelation).ToList
         OForm.Controls.ClearControls(list)
         sender.Parent.Controls("CEPE").Text = ""
         Return True
