@@ -119,11 +119,11 @@ Public Class Colaborador
         ' The tabfocus and shiftfocus attributes name a target control. They are replaced by that
         ' control's handle, so every named target must exist on the form when it loads.
         Dim Events() As String = {"tabfocus", "shiftfocus"}
-        For Each awe As String In Events
-            Dim cItens = OForm.XETag.ControlsEntry(Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Button", "Check"}, awe, {""}, "<>")
+        For Each sAttrib As String In Events
+            Dim cItens = OForm.XETag.ControlsEntry(Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Button", "Check"}, sAttrib, {""}, "<>")
             For Each Item As Control In cItens
-                Dim Leb As Control = Controls.Find(OForm.XETag.Attribute(Item, awe), True).FirstOrDefault
-                OForm.XETag.SetAttribute(Item, awe, Leb.Handle)
+                Dim TargetCtrl As Control = Controls.Find(OForm.XETag.Attribute(Item, sAttrib), True).FirstOrDefault
+                OForm.XETag.SetAttribute(Item, sAttrib, TargetCtrl.Handle)
             Next
             cItens = Enumerable.Empty(Of Control)
         Next
@@ -178,10 +178,10 @@ Public Class Colaborador
             Item.Invalidate()
         Next
         Dim tags() As String = OForm.XETag.Attribute(sender, "bovisible").Split(",")
-        For Each AwX In tags
+        For Each sRelation In tags
             ' Contains is a substring test: a token "ab" also hides a panel whose relation is
             ' "abc".
-            Dim InRelation = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(AwX)
+            Dim InRelation = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(sRelation)
             Dim list = Panel.Controls.OfType(Of Panel).Where(InRelation).ToList
             For Each P As Panel In list
                 P.Visible = False
@@ -198,8 +198,8 @@ Public Class Colaborador
         Dim Panel As Panel = sender.Parent
         Panel.Controls(OForm.XETag.Attribute(sender, "notify")).Visible = True
         Dim tags() As String = OForm.XETag.Attribute(sender, "bovisible").Split(",")
-        For Each AwX In tags
-            Dim InRelation = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(AwX)
+        For Each sRelation In tags
+            Dim InRelation = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(sRelation)
             Dim list = Panel.Controls.OfType(Of Panel).Where(InRelation).ToList
             For Each P As Panel In list
                 P.Visible = False
@@ -342,8 +342,8 @@ Public Class Colaborador
         Exists = Item IsNot Nothing
 
         Do While Not Exists
-            For Each Aw As String In {"dkComercial", "dkLogistica"}
-                Dim itenA = OForm.XETag.ControlsEntry(Controls.Item("dkEndereco").Controls.Item(Aw).Controls.OfType(Of TextBox), New List(Of Control), {"TextBox"}, "nullvalue", {"0"}, "[")
+            For Each sPanel As String In {"dkComercial", "dkLogistica"}
+                Dim itenA = OForm.XETag.ControlsEntry(Controls.Item("dkEndereco").Controls.Item(sPanel).Controls.OfType(Of TextBox), New List(Of Control), {"TextBox"}, "nullvalue", {"0"}, "[")
                 Item = itenA.Where(Function(X) X.Text = "").FirstOrDefault
                 Exists = Item IsNot Nothing
                 If Exists Then
