@@ -536,14 +536,14 @@ Partial Public Class CFOP
         End If
 
         Dim xNode As List(Of Xml.XmlNode) = xmlForm.SelectNodes("//row[@insert='cfop']").Cast(Of Xml.XmlNode).ToList
-        Dim Vrw As String = VDUPDateForm(Me, xNode)
+        Dim ctName As String = VDUPDateForm(Me, xNode)
         xNode.Clear()
 
-        If Vrw <> "" Then
+        If ctName <> "" Then
             ' VDUPDateForm returns the name of the first control that fails. If that control
             ' cannot take focus, focus goes to the control named by its focusfound attribute.
-            If Not Me.Controls(Vrw).Enabled Or Not Me.Controls(Vrw).Visible Then Vrw = xmlForm.ChildNodes(Me.Controls(Vrw).TabIndex - 1).Attributes("focusfound").InnerText
-            Me.Controls(Vrw).Focus()
+            If Not Me.Controls(ctName).Enabled Or Not Me.Controls(ctName).Visible Then ctName = xmlForm.ChildNodes(Me.Controls(ctName).TabIndex - 1).Attributes("focusfound").InnerText
+            Me.Controls(ctName).Focus()
             VDUPDate = False : Exit Function
         End If
 
