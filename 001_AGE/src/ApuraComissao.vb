@@ -59,8 +59,8 @@ Public Class ApuraComissao
             Case Keys.F11
                 ' This branch runs only while a debugger is attached.
                 If System.Diagnostics.Debugger.IsAttached Then
-                    Dim WKDDE As New ETL.Programador
-                    CType(WKDDE, Control).Controls("DDE").Text = Me.Name & "," & Me.Name & ","
+                    Dim objProgramador As New ETL.Programador
+                    CType(objProgramador, Control).Controls("DDE").Text = Me.Name & "," & Me.Name & ","
                 End If
         End Select
 
