@@ -60,7 +60,7 @@ Public Class ApuraComissao
                 ' This branch runs only while a debugger is attached.
                 If System.Diagnostics.Debugger.IsAttached Then
                     Dim objProgramador As New ETL.Programador
-                    CType(objProgramador, Control).Controls("DDE").Text = Me.Name & "," & Me.Name & ","
+                    objProgramador.Controls("DDE").Text = Me.Name & "," & Me.Name & ","
                 End If
         End Select
 
