@@ -37,8 +37,8 @@ Public Class BancoInstrucao
             Case Keys.F11
 
                 If Debugger.IsAttached Then
-                    Dim dsg As ETL.Programador = New ETL.Programador
-                    dsg.Controls("DDE").Text = Name & "," & Name & ","
+                    Dim objProgramador As ETL.Programador = New ETL.Programador
+                    objProgramador.Controls("DDE").Text = Name & "," & Name & ","
                 End If
         End Select
 
