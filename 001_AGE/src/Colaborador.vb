@@ -72,8 +72,8 @@ Public Class Colaborador
             Case Keys.F11
                 ' Only with a debugger attached.
                 If Debugger.IsAttached Then
-                    Dim MF As New ETL.Programador
-                    MF.Controls.Item("DDE").Text = Me.Name & "," & Me.Name & ","
+                    Dim objProgramador As New ETL.Programador
+                    objProgramador.Controls.Item("DDE").Text = Me.Name & "," & Me.Name & ","
                 End If
             ' F4 and F6 are consumed with no action, since ProcessCmdKey returns True for F1 to
             ' F11.
