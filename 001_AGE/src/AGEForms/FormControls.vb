@@ -85,8 +85,8 @@ Public Class FormControls
     Public Sub MCControls(Container As IEnumerable(Of Control))
         For Each Ctr In Container
             Dim Ele As XElement = XElement.Parse(CStr(Ctr.Tag))
-            Ctr.Visible = CStr(Ele.@mcve).Contains("V") And Ctr.Width > 0
-            Ctr.Enabled = CStr(Ele.@mcve).Contains("E")
+            Ctr.Visible = Ele.@mcve.Contains("V") And Ctr.Width > 0
+            Ctr.Enabled = Ele.@mcve.Contains("E")
         Next
     End Sub
     Public Sub VisibleControls(Container As IEnumerable(Of Control), TF As Boolean)
@@ -112,7 +112,7 @@ Public Class FormControls
         TextNullValue = Nothing
         For Each Ctrl In Ctrls
             Dim Ele As XElement = XElement.Parse(CStr(Ctrl.Tag))
-            If Not String.IsNullOrEmpty(CStr(Ele.@defaultvalue)) And Ctrl.Text = "" Then
+            If Not String.IsNullOrEmpty(Ele.@defaultvalue) And Ctrl.Text = "" Then
                 Select Case Ele.@defaultvalue.ToLower
                     Case "null", "empty" : Ctrl.Text = ""
                     Case "now" : Ctrl.Text = Now.ToShortDateString
@@ -233,7 +233,7 @@ Public Class FormControls
                 Case "now" : Textos.Text = Now.ToShortDateString
             End Select
         End If
-        Textos.Text = ClearValue(Textos.Text, CStr(Ele.@unformat))
+        Textos.Text = ClearValue(Textos.Text, Ele.@unformat)
         Ele.SetAttributeValue("tag", Textos.Text)
         Textos.Select(0, Textos.TextLength)
         If Not Ele.Attribute("prevalidated") Is Nothing Then
@@ -288,7 +288,7 @@ Public Class FormControls
                 'Sim
                 Case True
                     'Situação 2 Se não foi modificado entao Foco Next
-                    Select Case ClearValue(.Text, CStr(Ele.@unformat)) = ClearValue(CStr(Ele.@tag), CStr(Ele.@unformat))
+                    Select Case ClearValue(.Text, Ele.@unformat) = ClearValue(Ele.@tag, Ele.@unformat)
                         Case True
                             Ele.SetAttributeValue("tag", "")
                             ' A validation Mono postponed runs when the field no longer has the focus; it
@@ -397,8 +397,8 @@ Public Class FormControls
             Textos.Parent.Controls("LineFocus").Visible = False
             If Textos.Text <> "" Then
                 Textos.Text = Aplicacao.FormataDados(Textos.Text,
-                                CStr(Ele.@formato),
-                                            CStr(Ele.@vbtype),
+                                Ele.@formato,
+                                            Ele.@vbtype,
                                                  Textos.MaxLength)
 
                 'Situação ENTER sem dados no Form XML
@@ -431,7 +431,7 @@ Public Class FormControls
                 AddHandler DirectCast(sender, TextBox).Validating, AddressOf Me.TextValidating
                 AddHandler DirectCast(sender, TextBox).Leave, AddressOf Me.TxtLost
                 sender.Focus()
-                sender.Text = CStr(ele.@tag)
+                sender.Text = ele.@tag
                 sender.Tag = ele.ToString
             End If
         End If
@@ -773,7 +773,7 @@ Public Class FormControls
                     Case Else
                         Dim EditGrid As DataGridView = CType(sender, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         EditGrid.ClearSelection()
-                        DGVActiveCell(EditGrid, EditGrid.CurrentRow.Index, CStr(FinalEle.@focusfoundbw))
+                        DGVActiveCell(EditGrid, EditGrid.CurrentRow.Index, FinalEle.@focusfoundbw)
                 End Select
             Case False
                 Select Case FinalEle.@focusfoundbw
@@ -987,12 +987,12 @@ Public Class FormControls
                                     ctrlDGV.RefreshEdit()
                             End Select
                             If Not Found Then
-                                DGVActiveCell(ctrlDGV, ctrlDGV.CurrentRow.Index, CStr(ColEle.@focusnfound))
+                                DGVActiveCell(ctrlDGV, ctrlDGV.CurrentRow.Index, ColEle.@focusnfound)
                             Else
                                 'Verificar FocusFoundBw Else Control.Next
                                 Select Case ColEle.@focusfoundbw <> ""
                                     Case True
-                                        DGVActiveCell(ctrlDGV, ctrlDGV.CurrentRow.Index, CStr(ColEle.@focusfoundbw))
+                                        DGVActiveCell(ctrlDGV, ctrlDGV.CurrentRow.Index, ColEle.@focusfoundbw)
                                     Case False
                                 End Select
                             End If
@@ -1061,7 +1061,7 @@ Public Class FormControls
                     Case TypeOf Chamador.Parent.Controls(ChamadorEle.@datafield) Is TextBox
                         Dim ctrlTextBox As TextBox = DirectCast(Chamador.Parent.Controls(ChamadorEle.@datafield), TextBox)
                         Dim ctrlEle As XElement = XElement.Parse(CStr(ctrlTextBox.Tag))
-                        ctrlTextBox.Text = CStr(ctrlEle.@tag)
+                        ctrlTextBox.Text = ctrlEle.@tag
                         ctrlTextBox.Focus()
                     Case TypeOf Chamador.Parent.Controls(ChamadorEle.@datafield) Is DataGridView
                         Dim ctrlDGV As DataGridView = DirectCast(Chamador.Parent.Controls(ChamadorEle.@datafield), DataGridView)
@@ -1128,16 +1128,16 @@ Public Class FormControls
                         Case TypeOf Ctrls.Item(ColName) Is TextBox
                             Dim TxtFill As TextBox = DirectCast(Ctrls.Item(ColName), TextBox)
                             TxtFill.Text = Aplicacao.FormataDados(ClearValue(CStr(Cell.FormattedValue),
-                            CStr(ele.@unformat)),
-                            CStr(ele.@formato),
-                            CStr(ele.@vbtype),
+                            ele.@unformat),
+                            ele.@formato,
+                            ele.@vbtype,
                             TxtFill.MaxLength)
                         Case TypeOf Ctrls.Item(ColName) Is Label
                             Dim LabFill As Label = DirectCast(Ctrls.Item(ColName), Label)
                             LabFill.Text = Aplicacao.FormataDados(ClearValue(CStr(Cell.FormattedValue),
-                                                                  CStr(ele.@unformat)),
-                                                                  CStr(ele.@formato),
-                                                                  CStr(ele.@vbtype),
+                                                                  ele.@unformat),
+                                                                  ele.@formato,
+                                                                  ele.@vbtype,
                                                                   CInt(ele.@tamanho))
                         Case TypeOf Ctrls.Item(ColName) Is CheckBox
                             Dim CheckFill As CheckBox = DirectCast(Ctrls.Item(ColName), CheckBox)
@@ -1432,7 +1432,7 @@ Public Class FormControls
                             .FlatAppearance.BorderColor = Frm.Item(0).Parent.BackColor
                             .FlatAppearance.MouseDownBackColor = Color.Transparent
                             .FlatAppearance.MouseOverBackColor = Color.Transparent
-                            .Text = CStr(Ele.@caption)
+                            .Text = Ele.@caption
                             .Cursor = Cursors.Hand
                         End If
                     End With
@@ -1534,7 +1534,7 @@ Public Class FormControls
         'Configuração VisualFont
         If Ele.Attributes("font") IsNot Nothing AndAlso Ele.@font <> "" Then
             Dim ctrfcn As New FontConverter()
-            ctr.Font = DirectCast(ctrfcn.ConvertFromString(CStr(Ele.@font)), Font)
+            ctr.Font = DirectCast(ctrfcn.ConvertFromString(Ele.@font), Font)
         ElseIf TypeOf ctr Is TextBox Then
             ctr.Font = Keyb.BoxText.Font
         ElseIf TypeOf ctr Is Label Then
