@@ -152,7 +152,7 @@ Public Class DGV
             Dim dlargura As Decimal = IIf(UseNotify = 0, ELe.@width, Val(ELe.@notifybw))
             X = New XAttribute("mcve", "")
             With obGrade
-                Select Case CStr(ELe.@vbtype).ToLower
+                Select Case ELe.@vbtype.ToLower
                     Case "checkbox"
                         Dim myColumn As New DataGridViewCheckBoxColumn
                         myColumn.Name = ELe.@datafield
@@ -162,7 +162,7 @@ Public Class DGV
                         CType(.Columns.Item(cont), DataGridViewTextBoxColumn).MaxInputLength = Val(ELe.@tamanho)
                         Dim nDec As Decimal = pNodes.GetNodeDecimal(Mov, ELe.@decimal)
                         ELe.@decimal = nDec
-                        Select Case CStr(ELe.@vbtype).ToLower
+                        Select Case ELe.@vbtype.ToLower
                             Case "double", "decimal", "number"
                                 .Columns.Item(cont).ValueType = GetType(Decimal)
                                 ELe.@formato = "N" & nDec
@@ -231,14 +231,14 @@ Public Class DGV
                 Dim X As XAttribute = New XAttribute("mcve", "")
                 With obGrade
                     cont = .Columns.Item(ELe.@datafield).Index
-                    Select Case CStr(ELe.@vbtype).ToLower
+                    Select Case ELe.@vbtype.ToLower
                         Case "checkbox"
                         Case Else
                             .Columns.Item(cont).HeaderText = ELe.@caption
                             CType(.Columns.Item(cont), DataGridViewTextBoxColumn).MaxInputLength = Val(ELe.@tamanho)
                             Dim nDec As Decimal = pNodes.GetNodeDecimal(Mov, ELe.@decimal)
                             ELe.@decimal = nDec
-                            Select Case CStr(ELe.@vbtype).ToLower
+                            Select Case ELe.@vbtype.ToLower
                                 Case "double", "decimal", "number"
                                     .Columns.Item(cont).ValueType = GetType(Decimal)
                                     ELe.@formato = "N" & nDec
@@ -330,7 +330,7 @@ Public Class DGV
                                 CType(.Columns.Item(cont), DataGridViewTextBoxColumn).MaxInputLength = CType(ctl, TextBox).MaxLength
                                 Dim nDec As Decimal = Elem.@decimal
                                 txtAlign = CInt(CType(ctl, TextBox).TextAlign)
-                                Select Case CStr(Elem.@vbtype).ToLower
+                                Select Case Elem.@vbtype.ToLower
                                     Case "double", "decimal", "float", "number"
                                         .Columns.Item(cont).ValueType = GetType(Decimal)
                                         Elem.@formato = "N" & nDec
@@ -406,7 +406,7 @@ Public Class DGV
                                 CType(.Columns.Item(ctlName), DataGridViewTextBoxColumn).MaxInputLength = CType(ctl, TextBox).MaxLength
                                 Dim nDec As Decimal = Elem.@decimal
                                 txtAlign = CInt(CType(ctl, TextBox).TextAlign)
-                                Select Case CStr(Elem.@vbtype).ToLower
+                                Select Case Elem.@vbtype.ToLower
                                     Case "double", "decimal", "float", "number"
                                         .Columns.Item(ctlName).ValueType = GetType(Decimal)
                                         Elem.@formato = "N" & nDec
@@ -475,7 +475,7 @@ Public Class DGV
     End Function
     Private Function VDCellValue(ByRef EditValue As String, ByVal OldValue As String, ByVal Ele As XElement) As Integer
         VDCellValue = 1
-        Select Case CStr(Ele.@vbtype).ToLower
+        Select Case Ele.@vbtype.ToLower
             Case "double", "decimal", "integer"
                 Dim oldDecimal As Decimal = 0D
                 Decimal.TryParse(OldValue, oldDecimal)
