@@ -574,9 +574,9 @@ Public Class AGEControls
                         For Each Letra As Char In agdc.@unformat
                             ObjValue = ObjValue.Replace(Letra, "")
                         Next
-                        strParDataType = "System." & CStr(agdc.@datatype)
+                        strParDataType = "System." & agdc.@datatype
                     End If
-                    dbNullable = CBool(Val(CStr(agdc.@nullvalue)))
+                    dbNullable = CBool(Val(agdc.@nullvalue))
                 Case Else
                     Continue For
             End Select
