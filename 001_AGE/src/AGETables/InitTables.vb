@@ -12,7 +12,7 @@ Public Class InitTables
             ExpElement = XDocument.Parse(Ctrl.Tag).Element("expression")
             ControlName = Ctrl.Name
             Try
-                Select Case (CStr(ExpElement.@datatype).ToLower())
+                Select Case (ExpElement.@datatype.ToLower())
                     Case "double", "decimal", "number"
                         DT.Columns.Add(ControlName, GetType(Decimal))
                     Case "integer", "keyconta"
@@ -27,7 +27,7 @@ Public Class InitTables
                 ' A nonzero number makes the column reject DBNull. For example, "1" gives
                 ' AllowDBNull False and "0" gives True.
                 DT.Columns(ControlName).AllowDBNull = Not CBool(Val(ExpElement.@nullvalue))
-                Select Case CStr(ExpElement.@defaultvalue).ToLower()
+                Select Case ExpElement.@defaultvalue.ToLower()
                     Case ""
                     Case "null"
                         DT.Columns(ControlName).DefaultValue = DBNull.Value
@@ -65,7 +65,7 @@ Public Class InitTables
             ExpElement = XDocument.Parse(Col.HeaderCell.Tag).Element("expression")
             ColName = Col.Name
             Try
-                Select Case (CStr(ExpElement.@datatype).ToLower())
+                Select Case (ExpElement.@datatype.ToLower())
                     ' Unlike DTInit, which uses Decimal, the grid maps "double" to Double.
                     Case "double"
                         DT.Columns.Add(ColName, GetType(Double))
