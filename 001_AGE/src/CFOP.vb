@@ -46,7 +46,7 @@ Partial Public Class CFOP
         ' Keys in this function-key range go to TeclasAcao and are swallowed.
         Select Case (keyData >= Keys.F1) And (keyData < Keys.F1 + 9)
             Case True
-                Call TeclasAcao(CType(keyData, Keys))
+                Call TeclasAcao(keyData)
                 Return True
         End Select
         ' Delete and Backspace skip the per-field filter below.
