@@ -44,7 +44,7 @@ Partial Public Class CFOP
         ' Keys.Return while the Leave and Validating handlers run.
         Mula.key = 0
         ' Keys in this function-key range go to TeclasAcao and are swallowed.
-        Select Case (keyData >= Keys.F1) And (keyData < Keys.F1 + 9)
+        Select Case (keyData >= Keys.F1) And (keyData < Keys.F10)
             Case True
                 Call TeclasAcao(keyData)
                 Return True
