@@ -82,7 +82,7 @@ Partial Public Class AGEForm
     Function ControlsWhere(Ctrls As IEnumerable(Of Control), Optional UseCtrl As Integer = 0) As String
         Dim s As String = ""
         Dim Dados As String = ""
-        Dim dtUp As String = ""
+        Dim sWhere As String = ""
         Dim agevl As New AGEValue
 
         For Each Ctr As Control In Ctrls
@@ -104,12 +104,12 @@ Partial Public Class AGEForm
             Else
                 Dados = Ctr.Name
             End If
-            dtUp &= "" & Dados & "=" & s & " And "
+            sWhere &= "" & Dados & "=" & s & " And "
         Next
 
-        dtUp = System.Text.RegularExpressions.Regex.Replace(dtUp, "=Null", " Is Null", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        sWhere = System.Text.RegularExpressions.Regex.Replace(sWhere, "=Null", " Is Null", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
-        Return dtUp.Substring(0, dtUp.Length - " And ".Length)
+        Return sWhere.Substring(0, sWhere.Length - " And ".Length)
     End Function
     Function ControlsInsert(Ctrls As IEnumerable(Of Control), Optional Audit As Integer = 0) As String()
         Dim s As String = ""
