@@ -450,7 +450,7 @@ Partial Public Class AGEMDI
                     Dim Bmp As Bitmap
                     Dim CCC As New ImageConverter
                     Dim Blob As Byte() = CType(Reader(0), Byte())
-                    Bmp = CCC.ConvertFrom(CType(Blob, Byte()))
+                    Bmp = CCC.ConvertFrom(Blob)
                     CType(Me.Controls("dkMDI").Controls("lbLogotipo"), Label).BackgroundImage = Bmp
                 End If
             End If
