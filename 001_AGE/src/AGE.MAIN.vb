@@ -448,9 +448,9 @@ Partial Public Class AGEMDI
                 ' A NULL logo gives "" through ToString, so no image is set.
                 If Reader(0).ToString <> "" Then
                     Dim Bmp As Bitmap
-                    Dim CCC As New ImageConverter
+                    Dim ImgConv As New ImageConverter
                     Dim Blob As Byte() = CType(Reader(0), Byte())
-                    Bmp = CCC.ConvertFrom(Blob)
+                    Bmp = ImgConv.ConvertFrom(Blob)
                     CType(Me.Controls("dkMDI").Controls("lbLogotipo"), Label).BackgroundImage = Bmp
                 End If
             End If
