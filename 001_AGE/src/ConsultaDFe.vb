@@ -722,9 +722,6 @@ Lote,Data,Hora,Cadastrado,UserCad) Values(@PVendaNr,@ComprovanteTP,@ComprovanteS
         Cursor.Current = Cursors.WaitCursor
 
         Dim DHEvento As String
-        Dim csoV As String
-        Dim UTCTime = TimeZone.CurrentTimeZone.GetUtcOffset(Now).ToString
-        csoV = UTCTime.Substring(0, 6)
         Dim dd As String = Now.ToString("yyyy-MM-ddTHH:mm:ss")
 
         DHEvento = dd
