@@ -717,7 +717,6 @@ DDT3:               Select Case strval <> ""
         dt = New SqlDataAdapter(cGrv)
 
         Dim TF As Integer = 0
-        Dim w As Integer
         Cursor.Current = Cursors.WaitCursor
 
         If rsreader IsNot Nothing Then If Not rsreader.IsClosed Then rsreader.Close()
