@@ -394,7 +394,6 @@ Public Class Acessos
 
 #Region "Post"
     Private Function UPDateForm() As Boolean
-        Dim BSQL, ValueList As String
         Dim lrtn As Boolean = True
         Dim cMsgErr As String = ""
         Dim nLine As Integer = 0
@@ -582,7 +581,6 @@ Public Class Acessos
 
     End Sub
     Private Function GetUserEmpresas(sender As TextBox) As Boolean
-        Dim vRow As DataGridViewRow
         CleardgEmpresa()
         Dim dt As New DataTable
         Dim Query As String = "Select PVendaNr From UsuarioPVenda Where UsuarioNr=" & FO.DBNumber(Me.Controls("UsuarioNr")) & " Order By PVendaNr"
@@ -612,7 +610,6 @@ Public Class Acessos
         Return True
     End Function
     Private Function GetUserCDC(sender As TextBox) As Boolean
-        Dim vRow As DataGridViewRow
         CleardgCDC()
         Dim dt As New DataTable
         Dim Query As String = "Select CDCNr From UsuarioCDC Where UsuarioNr=" & FO.DBNumber(Me.Controls("UsuarioNr")) & " Order By CDCNr"
@@ -642,7 +639,6 @@ Public Class Acessos
         Return True
     End Function
     Private Function GetUserProjeto(sender As TextBox) As Boolean
-        Dim vRow As DataGridViewRow
         CleardgProjeto()
         Dim dt As New DataTable
         Dim Query As String = "Select ProjetoNr From UsuarioProjeto Where UsuarioNr=" & FO.DBNumber(Me.Controls("UsuarioNr")) & " Order By ProjetoNr"
@@ -672,7 +668,6 @@ Public Class Acessos
         Return True
     End Function
     Private Function GetUserEstoque(sender As TextBox) As Boolean
-        Dim vRow As DataGridViewRow
         CleardgEstoque()
         Dim dt As New DataTable
         Dim Query As String = "Select LocalNr From UsuarioEstLocal Where UsuarioNr=" & FO.DBNumber(Me.Controls("UsuarioNr")) & " Order By LocalNr"
@@ -698,7 +693,6 @@ Public Class Acessos
     End Function
     Private Function GetEmpresas() As Boolean
         Dim lrtn As Boolean = True
-        Dim ValueList As String
         Dim BSQL As String
         ' Every point starts unchecked, and Acessa is the only column left editable.
         BSQL = "Select Cast(0 As BIT) Acessa,PVendaNr,PVenda From PVenda Order By PVendaNr"
@@ -731,7 +725,6 @@ Public Class Acessos
     End Function
     Private Function GetCDC() As Boolean
         Dim lrtn As Boolean = True
-        Dim ValueList As String
         Dim BSQL As String
         ' Each CDC is joined to its parent code, which is the text before the last dot, or the
         ' first character when the code has no dot or starts with one. Example: 'A.01.003' has its
@@ -767,7 +760,6 @@ Public Class Acessos
     End Function
     Private Function GetProjeto() As Boolean
         Dim lrtn As Boolean = True
-        Dim ValueList As String
         Dim BSQL As String
         ' ProjetoNr -1 is listed as 'Não informado' instead of its own description.
         BSQL = "Select Cast(0 As BIT) Acessa,Projeto,iif(ProjetoNr= -1,'Não informado',DSProjeto) DSProjeto,ProjetoNr From Projeto Order By Projeto"
@@ -795,7 +787,6 @@ Public Class Acessos
     End Function
     Private Function GetEstoque() As Boolean
         Dim lrtn As Boolean = True
-        Dim ValueList As String
         Dim BSQL As String
         BSQL = "Select Cast(0 As BIT) Acessa,LocalNr,Local From EstoqueLocal Order By LocalNr"
         Using da As New SqlDataAdapter(BSQL, ETL.Global.SQLConnect)
