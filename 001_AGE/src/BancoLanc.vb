@@ -208,7 +208,6 @@ Public Class BancoLanc
     End Function
 
     Private Sub posOperacao(sender As TextBox, Elem As XElement)
-        Const ok As Boolean = True
 
         If Me.Controls("PVendaNr").Text = "" Then
             MessageBox.Show("Necessário Informar Empresa.",Me.Text,MessageBoxButtons.OK,MessageBoxIcon.Exclamation)
@@ -276,7 +275,6 @@ Public Class BancoLanc
     End Sub
 
     Private Function PosLancamento(sender As TextBox, elem As XElement) As Boolean
-        Const ok As Boolean = True
 
 
         If CDate(sender.Text) > CDate(Now.ToShortDateString) Then
