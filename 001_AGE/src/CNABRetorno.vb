@@ -1085,7 +1085,6 @@ Public Class CNABRetorno
         Dim nDupli As Integer = 0                      'Flag vertendo registro duplicado
         Dim Parcelas As String = ""                    'Recebe as parcelas disponíveis baseadas na atual
         Dim SQL As String = ""                          'Query em uso
-        Dim strSql As String
         nRet = 0
         Dim aSql As String
         Dim nOPcomp As Double = 0
