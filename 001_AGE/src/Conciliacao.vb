@@ -265,7 +265,6 @@ Public Class Conciliacao
     Private Function GetPesquisa(sender As Button) As Boolean
         SetUSer()
 
-        Dim nRet As Boolean
         Dim sKey As String
         Dim sQuery As String
         Dim nOrigem As String = ""
