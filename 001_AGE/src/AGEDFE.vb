@@ -5,12 +5,11 @@ Public Class AGEDFe
         Dim Req = "If Not Exists(Select 1 From SEFAZMSG Where " & Where & ")"
         Req = Req & " Insert SEFAZMSG (Evento,Codigo,Mensagem) Values(@Evento"
         Req = Req & ",@Codigo,@Mensagem)"
-        Dim Mensagem = Msg
         Try
             Using cmd As New SqlClient.SqlCommand With {.CommandText = Req, .Connection = ETL.Global.SQLConnect}
                 cmd.Parameters.AddWithValue("@Evento", nEvento)
                 cmd.Parameters.AddWithValue("@Codigo", If(Codigo, ""))
-                cmd.Parameters.AddWithValue("@Mensagem", Mensagem)
+                cmd.Parameters.AddWithValue("@Mensagem", Msg)
                 cmd.ExecuteNonQuery()
             End Using
         Catch ex As Exception
