@@ -56,10 +56,10 @@ Partial Public Class GestaoNF
                     Return False
                 End Try
 
-                Dim Bugou As Boolean
-                Dim ACNFe As ACBrNFe = NFeConfig(Bugou)
+                Dim OK As Boolean
+                Dim ACNFe As ACBrNFe = NFeConfig(OK)
 
-                If Not Bugou Then Return False
+                If Not OK Then Return False
 
                 With ACNFe.Config.Email
                     .Nome = dtSMTP.Rows(0)("NomeCurto").ToString
@@ -309,9 +309,9 @@ Partial Public Class GestaoNF
     ''' </summary>
     Private Function InutilizaSefaz(dr As DataRow) As (Retorno As Boolean, Mensagem As String)
 
-        Dim Bugou As Boolean
-        Dim ACNFe As ACBrNFe = NFeConfig(Bugou)
-        If Not Bugou Then Return (False, "")
+        Dim OK As Boolean
+        Dim ACNFe As ACBrNFe = NFeConfig(OK)
+        If Not OK Then Return (False, "")
         Dim RetInutilizar As (Retorno As Integer, Mensagem As String) = (0, "")
 
         Dim MotivoInutiliza As String = "Inutilizacao devido rejeicao-" & dr("ComprovanteStatus").ToString
