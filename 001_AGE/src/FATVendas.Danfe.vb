@@ -101,10 +101,9 @@ Partial Public Class FATVendas
    End Function
 
    Private Sub FGrade_KeyDown(sender As System.Object, e As System.Windows.Forms.KeyEventArgs)
-      Dim MyTrue As Boolean = True
       ' Once cmdDanfe is enabled, rows can no longer be removed from the batch.
-      If MyTrue = Controls("cmdDanfe").Enabled Then Exit Sub
-      If MyTrue = (dtPedido.Rows.Count = 0) Then Exit Sub
+      If Controls("cmdDanfe").Enabled Then Exit Sub
+      If dtPedido.Rows.Count = 0 Then Exit Sub
 
       With dg
          AGEDeclares.Mula.Sucesso = False
@@ -148,19 +147,18 @@ Partial Public Class FATVendas
 
    Private Function VDBoleto() As Boolean
       Dim Result As Boolean = False
-      Dim MyTrue As Boolean = True
 
       ' The checks run in this order, so only the first missing field is reported. An empty
       ' PvendaNr returns False with no message.
-      If MyTrue = (Controls("CarteiraNr").Text = "") Then
+      If Controls("CarteiraNr").Text = "" Then
          MessageBox.Show("Necessário informar Carteira.", "Faturamento - Boleto", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-      ElseIf MyTrue = (Controls("BancoNrb").Text = "") Then
+      ElseIf Controls("BancoNrb").Text = "" Then
          MessageBox.Show("Necessário informar Banco.", "Faturamento - Boleto", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-      ElseIf MyTrue = (Controls("ContaBancariab").Text = "") Then
+      ElseIf Controls("ContaBancariab").Text = "" Then
          MessageBox.Show("Necessário informar Conta Bancária.", "Faturamento - Boleto", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-      ElseIf MyTrue = (Controls("PvendaNr").Text = "") Then
+      ElseIf Controls("PvendaNr").Text = "" Then
          Exit Function
-      ElseIf MyTrue = (dtPedido.Rows.Count = 0) Then
+      ElseIf dtPedido.Rows.Count = 0 Then
          MessageBox.Show("Necessário informar ao menos uma Nota Fiscal.", "Faturamento - Boleto", MessageBoxButtons.OK, MessageBoxIcon.Warning)
       Else
          Result = True
@@ -171,9 +169,8 @@ Partial Public Class FATVendas
 
    Private Function BoletoClick(ByVal Sender As Galdenix.Button) As Boolean
       Dim Result As Boolean = False
-      Dim MyTrue As Boolean = True
 
-      If MyTrue = Not VDBoleto() Then
+      If Not VDBoleto() Then
          Controls("BancoNrb").Focus()
       ElseIf MsgBox("Confirma impressão do(s) boleto(s)?", vbYesNo + vbQuestion + vbDefaultButton2, "BOLETOS") = vbYes Then
          Call ACExecuteBoleto("imprimir")
@@ -192,20 +189,18 @@ Partial Public Class FATVendas
          da.Fill(dt)
       End Using
 
-      Dim MyTrue As Boolean = True
-
       ' The SMTP server, port and sender address are all required. Only the first missing one is
       ' reported.
-      If MyTrue = (dt.Rows.Count = 0) Then
+      If dt.Rows.Count = 0 Then
          MessageBox.Show("Não foi possível obter dados de configuração do e-mail", "Faturamento", MessageBoxButtons.OK)
 
-      ElseIf MyTrue = (dt.Rows(0)("SMTPDFe").ToString = "") Then
+      ElseIf dt.Rows(0)("SMTPDFe").ToString = "" Then
          MessageBox.Show("Empresa sem SMTP cadastrado." & vbCr & vbCr & "Não será possível enviar e-mail(s).", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
 
-      ElseIf MyTrue = (dt.Rows(0)("PortaSMTPDFE").ToString = "") Then
+      ElseIf dt.Rows(0)("PortaSMTPDFE").ToString = "" Then
          MessageBox.Show("Empresa sem Porta SMTP cadastrada." & vbCr & vbCr & "Não será possível enviar e-mail(s).", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
 
-      ElseIf MyTrue = (dt.Rows(0)("EMailDFe").ToString = "") Then
+      ElseIf dt.Rows(0)("EMailDFe").ToString = "" Then
          MessageBox.Show("Empresa sem e-mail de envio cadastrado." & vbCr & vbCr & "Não será possível enviar e-mail(s).", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
       Else
          'INICIAR PROCESSO DE ENVIO DE E-MAIL
