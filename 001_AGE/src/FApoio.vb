@@ -145,7 +145,7 @@ Public Class FApoio
         Return tfx
     End Function
     Private Function VDNullValue() As Boolean
-        Dim tfx As Boolean = True
+        Dim Result As Boolean = True
         Dim texts = clsForm.SelectTexts(Me.Controls, "nullvalue", New String() {"0"})
         Dim ctrl As Control = clsCtrls.TextNullValue(texts)
         If ctrl IsNot Nothing Then
@@ -155,26 +155,26 @@ Public Class FApoio
             Else
                 ctrl.Focus()
             End If
-            tfx = False
+            Result = False
         End If
-        Return tfx
+        Return Result
     End Function
     ''' <summary>
     ''' Finds only non-public instance methods, ignoring case, and calls them with no arguments. Any
     ''' exception gives False. A Sub returns Nothing, which converts to False.
     ''' </summary>
     Private Function CallForm(nHandle As IntPtr, Metodo As String) As Boolean
-        Dim tfx As Boolean = True
+        Dim Result As Boolean = True
         Try
             Dim k As Control = Form.ActiveForm.FromHandle(nHandle)
             Dim MI As Reflection.MethodInfo = k.GetType.GetMethod(Metodo, Reflection.BindingFlags.IgnoreCase + Reflection.BindingFlags.NonPublic +
                     Reflection.BindingFlags.Instance + Reflection.BindingFlags.InvokeMethod)
 
-            tfx = MI.Invoke(k, Nothing)
+            Result = MI.Invoke(k, Nothing)
         Catch ex As Exception
-            tfx = False
+            Result = False
         End Try
-        Return tfx
+        Return Result
     End Function
     Public Sub BackDoor(hwnd As IntPtr, Ctrls As String, bkImage As Image, Optional Pos As String = "")
         Dim clsCtrls As New AGEForms.FormControls
