@@ -738,8 +738,8 @@ Public Class FATCompras
     Private Sub ShowNoticia(sender As Object, msg As Object)
         ' The ",3,2" defaults follow whatever the error attribute holds. An empty attribute gives
         ' alignment 3 and padding 2, while "1,4" gives 1 and 4.
-        Dim Nice As String = OForm.XETag.Attribute(sender, "error") & ",3,2"
-        Dim efp = Nice.TrimStart(",").Split(",")
+        Dim sErro As String = OForm.XETag.Attribute(sender, "error") & ",3,2"
+        Dim efp = sErro.TrimStart(",").Split(",")
         Noticia.SetIconAlignment(sender, Convert.ToInt32(efp(0)))
         Noticia.SetIconPadding(sender, Convert.ToInt32(efp(1)))
         Noticia.SetError(sender, msg)
