@@ -637,7 +637,7 @@ Public Class FATCompras
         ' Marks the order as billed. The .pd- controls only feed parameters, with the WHERE using
         ' Serie and PedidoNr; the .pd+ controls become SET columns.
         Dim Strs = "UPDate PedidoCompra Set ComprovanteStatus=@ComprovanteStatus,"
-        Dim conside = " Where Serie=@Serie And PedidoNr=@PedidoNr"
+        Dim sWhere = " Where Serie=@Serie And PedidoNr=@PedidoNr"
 
         Dim Ctr0 = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of TextBox), "insert", False, ".pd-")
         Dim Ctr1 = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of TextBox), "insert", False, ".pd+", ".u+")
@@ -648,7 +648,7 @@ Public Class FATCompras
             Strs &= Ctr.Name & "=@" & Ctr.Name & ","
         Next
 
-        Return Strs.TrimEnd(",") & conside
+        Return Strs.TrimEnd(",") & sWhere
     End Function
     Private Function SetComps() As Boolean
         'Estrutura Plano de contas
