@@ -146,7 +146,7 @@ Partial Public Class GestaoNF
             Dim Qry As String = "Select ComprovanteXML,Serie,PedidoNr From PedidoVXML"
             Dim Qwh As String = " Where Concat(Serie,'|',PedidoNr) In ("
             Dim vlrs01 As String = ""
-            Dim Ros As New List(Of SqlClient.SqlParameter)
+            Dim pars As New List(Of SqlClient.SqlParameter)
             Dim Params As Integer = 0
             For Each dgrow As DataGridViewRow In Me.FGrade.SelectedRows
                 ' Only rows that are electronic invoices and have their XML stored in the database
@@ -156,7 +156,7 @@ Partial Public Class GestaoNF
                     ' The key is Serie and PedidoNr joined as text with "|" between them, to match
                     ' Concat(Serie,'|',PedidoNr) in the SQL. For example, Serie "1" and PedidoNr 234
                     ' give "1|234". Each key is its own parameter, @p0, @p1 and so on.
-                    Ros.Add(New SqlClient.SqlParameter(String.Format("@p{0}", Params), dgrow.Cells("Serie").Value.ToString + "|" + dgrow.Cells("PedidoNr").Value.ToString))
+                    pars.Add(New SqlClient.SqlParameter(String.Format("@p{0}", Params), dgrow.Cells("Serie").Value.ToString + "|" + dgrow.Cells("PedidoNr").Value.ToString))
                     Params += 1
                 End If
             Next
@@ -166,7 +166,7 @@ Partial Public Class GestaoNF
                 vlrs01 = String.Format("{0})", vlrs01.TrimEnd(","c))
                 Dim dtXML As New DataTable
                 Using adx As New SqlClient.SqlDataAdapter(Qry + Qwh + vlrs01, ETL.Global.SQLConnect)
-                    adx.SelectCommand.Parameters.AddRange(Ros.ToArray)
+                    adx.SelectCommand.Parameters.AddRange(pars.ToArray)
                     adx.Fill(dtXML)
                 End Using
                 ' Rows.Find needs a primary key on the grid table. Setting it throws if two grid
@@ -368,12 +368,12 @@ Partial Public Class GestaoNF
         Dim qGet() As String = DBSQL.Funcs.GetQuery(Me.Name, xGet.@query, xGet.@number)
         ' When no query is found, dt is left with no rows.
         If qGet(0) = "" Then Exit Sub
-        Dim Ros As List(Of SqlClient.SqlParameter) = StringDataRowParameters(qGet(1), Rows)
+        Dim pars As List(Of SqlClient.SqlParameter) = StringDataRowParameters(qGet(1), Rows)
         ' When the parameter list is exactly "Form", the :Form: placeholder is replaced with the
         ' form name as a quoted literal.
         If qGet(1) = "Form" Then qGet(0) = qGet(0).Replace(":Form:", $"'{Me.Name}'")
         Using adp As New SqlClient.SqlDataAdapter(qGet(0), ETL.Global.SQLConnect)
-            adp.SelectCommand.Parameters.AddRange(Ros.ToArray)
+            adp.SelectCommand.Parameters.AddRange(pars.ToArray)
             adp.Fill(dt)
         End Using
     End Sub
@@ -381,13 +381,13 @@ Partial Public Class GestaoNF
         ' Qry is a comma-separated list of parameter names, such as "Serie,PedidoNr,UsuarioNr".
         ' Each name becomes the parameter @Name.
         Dim Camp() As String = Qry.Split(","c)
-        Dim Ros As New List(Of SqlClient.SqlParameter)
+        Dim pars As New List(Of SqlClient.SqlParameter)
         ' A name is taken from the first row that has that column and is then dropped from Camp,
         ' so later rows add no second parameter for it.
         For Each row As DataRow In Rows
             For Each cam As String In Camp
                 If row.Table.Columns.Contains(cam) Then
-                    Ros.Add(New SqlClient.SqlParameter($"@{cam}", row(cam)))
+                    pars.Add(New SqlClient.SqlParameter($"@{cam}", row(cam)))
                     Camp = Camp.Where(Function(w) w IsNot cam).ToArray
                 End If
             Next
@@ -402,11 +402,11 @@ Partial Public Class GestaoNF
                 Camp = Camp.Where(Function(w) w IsNot cao).ToArray
             End If
         Next
-        Call DBSQL.Funcs.CtrlsParameters(CompCamp, Ros, False)
+        Call DBSQL.Funcs.CtrlsParameters(CompCamp, pars, False)
         For Each cao As String In Camp
-            Ros.Add(New SqlClient.SqlParameter($"@{cao}", DBNull.Value))
+            pars.Add(New SqlClient.SqlParameter($"@{cao}", DBNull.Value))
         Next
-        Return Ros
+        Return pars
     End Function
     Private Function InsertEventos() As (Integer, String, String)
         Return (0, "", "")
