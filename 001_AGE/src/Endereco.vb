@@ -996,9 +996,9 @@ Public Class Endereco
                                         ' among those built from the controls, or the loop fails
                                         ' on the first entry.
                                         Dim pmun As SqlParameter = Parameters.Where(Function(a) a.ParameterName = "@Municipio").FirstOrDefault
-                                        Dim pubg As SqlParameter = Parameters.Where(Function(a) a.ParameterName = "@MUNIBGE").FirstOrDefault
+                                        Dim pibge As SqlParameter = Parameters.Where(Function(a) a.ParameterName = "@MUNIBGE").FirstOrDefault
                                         pmun.Value = dataList(ctrans).nome
-                                        pubg.Value = dataList(ctrans).id
+                                        pibge.Value = dataList(ctrans).id
                                         Command.ExecuteNonQuery()
                                         ' Each entry is shown in the fields as it is written. Both
                                         ' fields are cleared once the loop ends or fails.
