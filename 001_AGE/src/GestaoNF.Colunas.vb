@@ -193,15 +193,15 @@ Partial Public Class GestaoNF
             Next
             Dim xehsp As System.Xml.Linq.XElement = xClass.Element("HSpanCol")
             ' HSpanCol is read whenever SpanColor exists, so both must be present together.
-            Dim rqww As Integer = xehsp.Attribute("row").Value
+            Dim nRow As Integer = xehsp.Attribute("row").Value
             Dim jp As Integer = 0
             For i As Integer = ic To TCol - 1 Step clsPesquisa.colspan
                 jp = i
                 For Each xehd As System.Xml.Linq.XElement In xehsp.Elements
-                    Dim nCellStyle As New DataGridViewCellStyle(dgh.Rows(rqww).Cells(jp).Style)
+                    Dim nCellStyle As New DataGridViewCellStyle(dgh.Rows(nRow).Cells(jp).Style)
                     nCellStyle.Alignment = Convert.ToInt32(xehd.Attribute("Alignment").Value)
-                    dgh.Rows(rqww).Cells(jp).Value = xehd.Attribute("Text").Value
-                    dgh.Rows(rqww).Cells(jp).Style = New DataGridViewCellStyle(nCellStyle)
+                    dgh.Rows(nRow).Cells(jp).Value = xehd.Attribute("Text").Value
+                    dgh.Rows(nRow).Cells(jp).Style = New DataGridViewCellStyle(nCellStyle)
                     jp += 1
                 Next
             Next
