@@ -712,14 +712,14 @@ Public Class GestaoCompras
         Next
         Dim xborder As XElement = e.Element("HCorner")
         For Each col As XElement In xborder.Elements
-            Dim Hneme As String = col.Attribute("Name").Value
-            dgh.Columns(Hneme).HeaderText = col.Attribute("Text").Value
-            dgh.Columns(Hneme).HeaderCell.Style.Alignment = Convert.ToInt32(col.Attribute("Alignment").Value)
-            dgh.Columns(Hneme).DefaultCellStyle.Alignment = Convert.ToInt32(col.Attribute("Alignment").Value)
+            Dim ColName As String = col.Attribute("Name").Value
+            dgh.Columns(ColName).HeaderText = col.Attribute("Text").Value
+            dgh.Columns(ColName).HeaderCell.Style.Alignment = Convert.ToInt32(col.Attribute("Alignment").Value)
+            dgh.Columns(ColName).DefaultCellStyle.Alignment = Convert.ToInt32(col.Attribute("Alignment").Value)
             If col.Attribute("BackColor") IsNot Nothing Then
-                dgh.Columns(Hneme).HeaderCell.Style.BackColor = ColorTranslator.FromHtml(col.Attribute("BackColor").Value)
-                dgh.Columns(Hneme).HeaderCell.Style.SelectionBackColor = ColorTranslator.FromHtml(col.Attribute("BackColor").Value)
-                dgh.Columns(Hneme).HeaderCell.Style.ForeColor = ColorTranslator.FromHtml(col.Attribute("ForeColor").Value)
+                dgh.Columns(ColName).HeaderCell.Style.BackColor = ColorTranslator.FromHtml(col.Attribute("BackColor").Value)
+                dgh.Columns(ColName).HeaderCell.Style.SelectionBackColor = ColorTranslator.FromHtml(col.Attribute("BackColor").Value)
+                dgh.Columns(ColName).HeaderCell.Style.ForeColor = ColorTranslator.FromHtml(col.Attribute("ForeColor").Value)
             End If
         Next
         Dim xHData As XElement = e.Element("HData")
@@ -748,18 +748,18 @@ Public Class GestaoCompras
             Dim col As Integer = 0
             Dim LenEl As Integer = Htotal.Elements.Count
             dgh.Rows.Add(LenEl)
-            Dim neme As String
+            Dim ColName As String
             For Each el As XElement In Htotal.Elements
                 For Each hel As XElement In el.Elements
-                    neme = hel.Attribute("Name").Value
-                    dgh.Rows(col).Cells.Item(neme).Value = hel.Attribute("Text").Value
-                    dgh.Rows(col).Cells.Item(neme).Style.Alignment = Convert.ToInt32(hel.Attribute("Alignment").Value)
+                    ColName = hel.Attribute("Name").Value
+                    dgh.Rows(col).Cells.Item(ColName).Value = hel.Attribute("Text").Value
+                    dgh.Rows(col).Cells.Item(ColName).Style.Alignment = Convert.ToInt32(hel.Attribute("Alignment").Value)
                     Dim sTotalStyle As New DataGridViewCellStyle
                     sTotalStyle.BackColor = ColorTranslator.FromHtml(hel.Attribute("BackColor").Value)
                     sTotalStyle.ForeColor = ColorTranslator.FromHtml(hel.Attribute("ForeColor").Value)
                     sTotalStyle.SelectionBackColor = ColorTranslator.FromHtml(hel.Attribute("SelectionBackColor").Value)
                     sTotalStyle.SelectionForeColor = ColorTranslator.FromHtml(hel.Attribute("SelectionForeColor").Value)
-                    dgh.Rows(col).Cells.Item(neme).Style = New DataGridViewCellStyle(sTotalStyle)
+                    dgh.Rows(col).Cells.Item(ColName).Style = New DataGridViewCellStyle(sTotalStyle)
                 Next
                 col += 1
             Next
@@ -964,15 +964,15 @@ Public Class GestaoCompras
     Private Sub HeaderCellPaint(sender As Object, e As DataGridViewCellPaintingEventArgs)
         If clsPesquisa.colspan < 2 Then Exit Sub
         If e.ColumnIndex <= dgHeader.Columns.Item(clsPesquisa.fixedcol).Index Then Exit Sub
-        Dim hneme As String = dgHeader.Columns(e.ColumnIndex).Name.TrimEnd("_")
-        Dim nIndex As Integer = dgHeader.Columns(hneme).Index
+        Dim ColName As String = dgHeader.Columns(e.ColumnIndex).Name.TrimEnd("_")
+        Dim nIndex As Integer = dgHeader.Columns(ColName).Index
         Try
             Dim nWidth As Integer = dgHeader.GetColumnDisplayRectangle(e.ColumnIndex, True).Width
             ' A partly displayed column moves the header offset by its width, in the last scroll
             ' or key direction, so the spanned caption is not cut.
             If dgHeader.GetColumnDisplayRectangle(e.ColumnIndex, False).Width <> nWidth Then
                 dgHeader.HorizontalScrollingOffset = dgHeader.HorizontalScrollingOffset - nWidth
-            ElseIf Not dgHeader.Columns(hneme).Displayed Then
+            ElseIf Not dgHeader.Columns(ColName).Displayed Then
                 If keyDirection = Keys.Right Then
                     dgHeader.HorizontalScrollingOffset = dgHeader.HorizontalScrollingOffset + nWidth
                 ElseIf keyDirection = Keys.Left Then
