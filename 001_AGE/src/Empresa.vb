@@ -650,8 +650,7 @@ Public Class Empresa
                             ' upPars. The new id from the first statement is put into the SQL
                             ' text. If this insert affects no rows, the exception rolls back the
                             ' company insert too.
-                            Dim IsrTur = $"Insert Into UsuarioPVenda (UsuarioNr,PVendaNr,UserCad,Cadastrado) Values(@UserCad,{exsc},@UserCad,@Cadastrado)"
-                            cmd.CommandText = IsrTur
+                            cmd.CommandText = $"Insert Into UsuarioPVenda (UsuarioNr,PVendaNr,UserCad,Cadastrado) Values(@UserCad,{exsc},@UserCad,@Cadastrado)"
                             ins.rw = cmd.ExecuteNonQuery
                             If ins.rw = 0 Then Throw New AGEClass.DataException("Não foi possível atualizar Tabela de Empresa Usuário")
                             ins.msg = $"Empresa inserida com o nº {exsc}"
