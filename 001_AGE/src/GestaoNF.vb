@@ -376,7 +376,7 @@ Partial Public Class GestaoNF
             tbConfigNFe.Clear()
             tbConfigNFe = Nothing
 
-            If CType(True, Boolean) = (PastaXML = "") Then
+            If PastaXML = "" Then
                 errString = "Pasta XML da NFe,não definida."
             Else
                 ' A relative folder (the seeded "DFe\NFe\") is taken under the startup path, as
@@ -461,9 +461,9 @@ Partial Public Class GestaoNF
         Dim exists As Boolean = False
 
         ' Skips the header row, an empty result set and movement 0.
-        If CType(True, Boolean) = (e.RowIndex < 0) Then Exit Sub
-        If CType(True, Boolean) = (dtPesquisa Is Nothing OrElse dtPesquisa.Rows.Count = 0) Then Exit Sub
-        If CType(True, Boolean) = (CType(Me.Controls("Header").Controls("MovimentoNr").Text, Double) = 0) Then Exit Sub
+        If e.RowIndex < 0 Then Exit Sub
+        If dtPesquisa Is Nothing OrElse dtPesquisa.Rows.Count = 0 Then Exit Sub
+        If CType(Me.Controls("Header").Controls("MovimentoNr").Text, Double) = 0 Then Exit Sub
 
         exists = Aplicacao.ExistColTable(dtPesquisa.Columns, New String() {"ComprovanteRecibo", "ComprovanteProtocolo"})
 
@@ -484,7 +484,7 @@ Partial Public Class GestaoNF
             Dim c As XElement = XElement.Parse(Ctr.Tag)
             Select Case True
                 Case TypeOf Ctr Is TextBox
-                    If CType(Ctr.Text, String) <> "" Then
+                    If Ctr.Text <> "" Then
                         qnumber += Val(c.@qnumber)
                         If txtDecimal = c.@qnumber Then txtDecimal = 0
                         arrayQn &= Ctr.Name & ","
