@@ -432,10 +432,9 @@ Partial Class CotacaoCompra
 
         Dim vWhere As String = " Where PD.Codigo=@pCodigo And PE.HCompra=1 and PE.Suspenso=0"
 
-        Dim adWh As Boolean = True
-        ' The test reduces to the price table being neither empty nor "-1"; otherwise products
-        ' from every table are searched.
-        If adWh = (Controls("TabelaPrecoNr").Text <> "" And Controls("TabelaPrecoNr").Text <> "-1") Then
+        ' The price table filters the search only when it is neither empty nor "-1"; otherwise
+        ' products from every table are searched.
+        If Controls("TabelaPrecoNr").Text <> "" And Controls("TabelaPrecoNr").Text <> "-1" Then
             vWhere = vWhere & " And TI.TabelaPrecoNr=" & Aplicacao.DBNumber(Controls("TabelaPrecoNr").Text)
         Else
         End If
