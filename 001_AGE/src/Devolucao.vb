@@ -408,10 +408,9 @@ Partial Public Class Devolucao
         Dim xmlsel As XElement = New XElement(sell.Element("Geti"))
         Dim cSQL As String() = DBSQL.Funcs.GetQuery(Me.Name, xmlsel.@query, xmlsel.@number)
         If cSQL(0) = "" Then Return False
-        Dim bailed As Boolean = True
         ' The price-table filter is used only when TabelaPrecoNr is set and is not "-1". Otherwise
         ' the lookup is by Codigo alone.
-        If bailed = (Me.Controls("TabelaPrecoNr").Text <> "" And Me.Controls("TabelaPrecoNr").Text <> "-1") Then
+        If Me.Controls("TabelaPrecoNr").Text <> "" And Me.Controls("TabelaPrecoNr").Text <> "-1" Then
             Me.Controls("xWhere").Text = " Where PD.Codigo=@Codigo And TI.TabelaPrecoNr=@TabelaPrecoNr"
         Else
             Me.Controls("xWhere").Text = " Where PD.Codigo=@Codigo"
