@@ -460,16 +460,15 @@ Partial Public Class FATVendas
         Dim exError As String = ""
         Dim ImPV As String = "Pedido: " & drPedido.Item("PedidoNr").ToString
         Dim x As String
-        Dim PermiteFaturar As Boolean = True
-        If PermiteFaturar = (drPedido.Item("ComprovanteStatus").ToString = CInt(AGENFe.Retorno.Em_Processamento).ToString) Then
+        If drPedido.Item("ComprovanteStatus").ToString = CInt(AGENFe.Retorno.Em_Processamento).ToString Then
             exError = "Pedido pendente de Consulta Fiscal." & vbCr & "Menu Fiscal - Gestão de Documento Fiscal"
-        ElseIf PermiteFaturar = ((drPedido.Item("MovimentoNr") = 1) And (drPedido.Item("Suspenso") = 1)) Then
+        ElseIf (drPedido.Item("MovimentoNr") = 1) And (drPedido.Item("Suspenso") = 1) Then
             exError = "Colaborador Suspenso" & vbCr & drPedido.Item("ColaboradorNr").ToString & " - " & drPedido.Item("NomeCurto").ToString
-        ElseIf PermiteFaturar = ((drPedido.Item("ComprovanteTP") IsNot DBNull.Value) AndAlso (drPedido.Item("ComprovanteTP").ToString <> dtComprovante.Rows(0).Item("ComprovanteTP").ToString)) Then
+        ElseIf (drPedido.Item("ComprovanteTP") IsNot DBNull.Value) AndAlso (drPedido.Item("ComprovanteTP").ToString <> dtComprovante.Rows(0).Item("ComprovanteTP").ToString) Then
             'Documento já foi faturado
             exError = "Pedido com Documento Fiscal '" & drPedido.Item("Comprovante").ToString & "' pendente de faturamento." & vbCr &
                       "Para faturar como '" & dtComprovante.Rows(0).Item("Comprovantex").ToString & "', acesse Gestão de Documentos Fiscais e realize o cancelamento do documento original."
-        ElseIf PermiteFaturar = (Not VDContas(drPedido)) Then
+        ElseIf Not VDContas(drPedido) Then
             exError = "Perfil Financeiro - Contas Financeira não encontrada."
         End If
 
