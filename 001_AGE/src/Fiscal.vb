@@ -524,16 +524,15 @@ Module Fiscal
             'Operação
             ret += Chr(13) & "Operação.....: " & drItem.Item("Operacao") & "   -   Uso.: " & drItem.Item("Uso")
             'Origem/Destina
-            Dim lOk As Boolean = True
             Select Case True
                 ' Matches when the condition is True, checked in order. A different country is
                 ' reported as Internacional before the UF is compared, even when the UFs are
                 ' equal.
-                Case lOk = (Not (drRemet.Item("Paisr") = drAdqui.Item("Paisa")))
+                Case Not (drRemet.Item("Paisr") = drAdqui.Item("Paisa"))
                     ret += "   -   Origem/Destino.: Internacional"
-                Case lOk = (drRemet.Item("UFR") = drAdqui.Item("UFA"))
+                Case drRemet.Item("UFR") = drAdqui.Item("UFA")
                     ret += "   -   Origem/Destino.: Estadual"
-                Case lOk = (Not (drRemet.Item("UFR") = drAdqui.Item("UFA")))
+                Case Not (drRemet.Item("UFR") = drAdqui.Item("UFA"))
                     ret += "   -   Origem/Destino.: Interestadual"
             End Select
             'Zona Franca
