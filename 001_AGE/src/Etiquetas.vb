@@ -312,8 +312,8 @@ Public Class Etiquetas
     Private Function VDActiveControl() As Boolean
         Dim ret As Boolean = True
         ' With no active control there is nothing to validate, and the check passes.
-        If True = (Me.ActiveControl Is Nothing) Then
-        ElseIf True = (Me.ActiveControl.GetType = GetType(TextBox)) Then
+        If Me.ActiveControl Is Nothing Then
+        ElseIf Me.ActiveControl.GetType = GetType(TextBox) Then
             ret = OForm.Funcs.VDActiveControl(Me.ActiveControl)
             If ret Then
                 Noticia.SetError(Me.ActiveControl, "")
