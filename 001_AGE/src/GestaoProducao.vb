@@ -861,7 +861,7 @@ Public Class GestaoProducao
             Dim listAxis As New List(Of (String, String)) From {(sattr(0), sattr(1))}
             Dim listIntervals As New List(Of (String, Object))
             Dim sOrder As String
-            If True = (xe.Attribute("Order") Is Nothing) Then
+            If xe.Attribute("Order") Is Nothing Then
                 sOrder = "Agrupa.ASC"
             Else
                 sOrder = xe.@Order
@@ -927,7 +927,7 @@ Public Class GestaoProducao
             Dim listAxis As New List(Of (String, String)) From {(sattr(0), sattr(1))}
             Dim listIntervals As New List(Of (String, Object))
             Dim sOrder As String
-            If True = (BindSerie.Attribute("Order") Is Nothing) Then
+            If BindSerie.Attribute("Order") Is Nothing Then
                 sOrder = "Agrupa.ASC"
             Else
                 sOrder = BindSerie.@Order
