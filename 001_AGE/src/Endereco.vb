@@ -20,41 +20,40 @@ Public Class Endereco
     End Class
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
         'https://www.geeksforgeeks.org/vb-net-keys-enumeration/
-        Dim bssw As Boolean = True                                       ''Switch
         Select Case True
-            ' bssw is always True, so a Case is taken when its condition is True. Shift+Enter is
-            ' matched with no action and passes on to the base handler.
-            Case bssw = (keyData = (Keys.Shift + Keys.Enter))
-            Case bssw = (keyData = Keys.Tab)
+            ' A Case is taken when its condition is True. Shift+Enter is matched with no action and
+            ' passes on to the base handler.
+            Case keyData = (Keys.Shift + Keys.Enter)
+            Case keyData = Keys.Tab
                 ' Tab, Shift+Tab, Ctrl+V and Ctrl+C are taken over only inside a TextBox; in any
                 ' other control they fall through to the base handler.
                 Dim Ctrl As System.Windows.Forms.Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType = GetType(Windows.Forms.TextBox) Then
                     Return OForm.Funcs.TextTabEnter(Ctrl)
                 End If
-            Case bssw = (keyData = (Keys.Shift + Keys.Tab))
+            Case keyData = (Keys.Shift + Keys.Tab)
                 Dim Ctrl As System.Windows.Forms.Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType = GetType(Windows.Forms.TextBox) Then
                     Return OForm.Funcs.TextShiftTab(Ctrl)
                 End If
             ' The range compares the whole key value, so only F1 to F11 without modifiers land
             ' here. These keys are always reported as handled, even F4 and F6, which do nothing.
-            Case bssw = ((keyData >= Keys.F1 And keyData <= Keys.F11))
+            Case keyData >= Keys.F1 And keyData <= Keys.F11
                 TeclasAcao(keyData)
                 Return True
-            Case bssw = (keyData = (Keys.Control Or Keys.V))
+            Case keyData = (Keys.Control Or Keys.V)
                 Dim Ctrl As System.Windows.Forms.Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType = GetType(Windows.Forms.TextBox) Then
                     Return KeyBoard.KeybPaste(Ctrl)
                 End If
-            Case bssw = (keyData = (Keys.Control Or Keys.C))
+            Case keyData = (Keys.Control Or Keys.C)
                 Dim Ctrl As System.Windows.Forms.Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType = GetType(Windows.Forms.TextBox) Then
                     Return KeyBoard.KeybCopy(Ctrl)
                 End If
             ' Alt+F4 goes through MeClose so the focused TextBox's validation handlers are
             ' detached before closing.
-            Case bssw = (keyData = (Keys.Alt Or Keys.F4))
+            Case keyData = (Keys.Alt Or Keys.F4)
                 MeClose(Controls("MeClose"))
                 Return True
         End Select
@@ -164,10 +163,9 @@ Public Class Endereco
         Return CtrlRet
     End Function
     Private Sub FocusControl(sender As Control)
-        Dim bssw As Boolean = True                                       ''Switch
         Select Case True
             ' Focus is attempted only on a visible, enabled control.
-            Case bssw = (sender.Visible And sender.Enabled)
+            Case sender.Visible And sender.Enabled
                 sender.Focus()
         End Select
     End Sub
@@ -469,13 +467,12 @@ Public Class Endereco
         End If
     End Sub
     Private Function VDActiveControl() As Boolean
-        Dim bssw As Boolean = True                                  ''Switch
         Dim boolret = True
         Select Case True
-            Case bssw = (ActiveControl Is Nothing)
+            Case ActiveControl Is Nothing
             ' A TextBox that fails validation gets its text back from its "tag" attribute. Any
             ' other active control, or none, passes.
-            Case bssw = (ActiveControl.GetType = GetType(TextBox))
+            Case ActiveControl.GetType = GetType(TextBox)
                 boolret = OForm.Funcs.VDActiveControl(ActiveControl)
                 If boolret Then
                     Noticia.SetError(ActiveControl, "")
@@ -492,15 +489,14 @@ Public Class Endereco
     Private Function VDDataEntry() As Boolean
         If Not DBSQL.Funcs.CheckConnect() Then Return False
         Dim EntryOk As Boolean = False
-        Dim bssw As Boolean = True                                  ''Switch
         Select Case True
             ' The checks run in order and stop at the first failure: active-control validation,
             ' then empty required fields, then pending error icons. Each check shows its own
             ' message.
-            Case bssw = (Not VDActiveControl())
-            Case bssw = (ExistNullValue())
+            Case Not VDActiveControl()
+            Case ExistNullValue()
                 'mesagem ja exibida na function ExistNullValue
-            Case bssw = (ExistNoticia())
+            Case ExistNoticia()
                 'mensagem ja exibida na function ExistNoticia
             Case Else
                 EntryOk = True
@@ -619,13 +615,12 @@ Public Class Endereco
         Dim msg As (MagentaStr As String, LogMsg As String)
         msg.MagentaStr = ""             'Amarelo Mensagem Para o Usuario
         msg.LogMsg = ""                 'Verde Erro de programação
-        Dim bssw As Boolean = True                                  ''Switch
         Select Case True
             ' With no CodLog, MagentaStr stays empty. This branch also ends in CancelInput and
             ' returns 1. When the user answers No, the form is kept and 0 is returned.
-            Case bssw = (Controls("CodLog").Text = "")
+            Case Controls("CodLog").Text = ""
                 ActiveControl.Focus()
-            Case bssw = (MessageBox.Show("Deseja realmente excluir o Endereço?", Text, MessageBoxButtons.YesNo) = DialogResult.No)
+            Case MessageBox.Show("Deseja realmente excluir o Endereço?", Text, MessageBoxButtons.YesNo) = DialogResult.No
                 ActiveControl.Focus()
                 Return 0
             Case Else
@@ -686,17 +681,16 @@ Public Class Endereco
     End Sub
 
     Private Function GetCEPCorreio(sender As Control) As Boolean
-        Dim bssw As Boolean = True                                  ''Switch
         Select Case True
             ' Country and CEP are required, and a filled CodLog stops the lookup. These guard
             ' paths return True; every path after them returns False.
-            Case bssw = (Controls("Pais").Text = "")
+            Case Controls("Pais").Text = ""
                 MessageBox.Show("Necessário informar um Pais", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return True
-            Case bssw = (Controls("CEP").Text = "")
+            Case Controls("CEP").Text = ""
                 MessageBox.Show("Necessário informar um Código de endereçamento postal.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return True
-            Case bssw = (Controls("Codlog").Text <> "")
+            Case Controls("Codlog").Text <> ""
                 MessageBox.Show("CEP já cadastrado no AGE.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return True
         End Select
