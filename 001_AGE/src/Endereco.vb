@@ -663,9 +663,9 @@ Public Class Endereco
     End Function
     Private Function CheckExitForm() As Control
         If ActiveControl Is Nothing Then Return Nothing
-        Dim bssw As Type = ActiveControl.GetType                  'Switch
+        Dim CtrlType As Type = ActiveControl.GetType                 'Switch
         Select Case True
-            Case bssw = GetType(TextBox)
+            Case CtrlType = GetType(TextBox)
                 ' Removing the handlers keeps closing or reloading from validating the focused
                 ' TextBox. The control is returned so the caller can attach them again.
                 RemoveHandler ActiveControl.Validating, AddressOf OForm.Funcs.TextValidating
