@@ -20,19 +20,18 @@ Public Class FApoio
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
         Dim ctrl As Control
-        Dim tfx As Boolean = True
         ' Each Case compares True with its condition, so the first true condition wins.
         Select Case True
             ' Only unmodified F2 to F9 are swallowed. F1, F10 and keys with Shift, Ctrl or Alt
             ' fall through, since modifiers raise keyData above F10.
-            Case tfx = ((keyData > Keys.F1) And (keyData < Keys.F10))
+            Case (keyData > Keys.F1) And (keyData < Keys.F10)
                 Return True
             ' Back and Delete skip the per-textbox handling below.
-            Case tfx = (keyData = Keys.Back)
+            Case keyData = Keys.Back
                 Return MyBase.ProcessCmdKey(msg, keyData)
-            Case tfx = (keyData = Keys.Delete)
+            Case keyData = Keys.Delete
                 Return MyBase.ProcessCmdKey(msg, keyData)
-            Case tfx = (keyData = (Keys.X Or Keys.Alt))
+            Case keyData = (Keys.X Or Keys.Alt)
                 lbClose_Click(lbClose, New EventArgs)
                 Return True
             Case Else
@@ -62,7 +61,7 @@ Public Class FApoio
                                 Return If(clsKeyb.KeybTxtBox(txb, New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
                         End Select
                     Case GetType(DataGridView)
-                        Select Case tfx
+                        Select Case True
                             ' An Escape stored in Mula.key is consumed once, reset, and this key
                             ' is swallowed.
                             Case (Mula.key = Keys.Escape)
@@ -126,23 +125,23 @@ Public Class FApoio
     ''' fails VDActiveCtrl, or VDNullValue returns False.
     ''' </summary>
     Private Function VDClick(sender As Control, elem As XElement) As Boolean
-        Dim tfx As Boolean = True
+        Dim Result As Boolean = True
         Select Case True
-            Case tfx = (elem.@callfunctionx = "")
-                tfx = False
-            Case tfx = (ActiveControl IsNot Nothing AndAlso Not clsCtrls.VDActiveCtrl(ActiveControl))
+            Case elem.@callfunctionx = ""
+                Result = False
+            Case ActiveControl IsNot Nothing AndAlso Not clsCtrls.VDActiveCtrl(ActiveControl)
                 Dim z1 As XElement = XElement.Parse(ActiveControl.Tag)
                 z1.@tag = ""
                 ActiveControl.Tag = z1.ToString
                 elem.@focusnfound = ActiveControl.Name
-                tfx = False
-            Case tfx = (Not VDNullValue)
-                tfx = False
+                Result = False
+            Case Not VDNullValue
+                Result = False
             Case Else
-                tfx = CallForm(Me.Owner.Handle, elem.@callfunctionx)
-                If tfx And (elem.@get = "form" Or elem.@relation = "form") Then lbClose_Click(lbClose, New EventArgs)
+                Result = CallForm(Me.Owner.Handle, elem.@callfunctionx)
+                If Result And (elem.@get = "form" Or elem.@relation = "form") Then lbClose_Click(lbClose, New EventArgs)
         End Select
-        Return tfx
+        Return Result
     End Function
     Private Function VDNullValue() As Boolean
         Dim Result As Boolean = True
