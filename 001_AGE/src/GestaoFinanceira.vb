@@ -87,8 +87,7 @@ Partial Public Class GestaoFinanceira
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim Y As Boolean = True
-        Select Case Y
+        Select Case True
             ' Key codes 112 to 122 are F1 to F11 with no modifier, since Shift, Ctrl or Alt push
             ' the value above this range. All eleven keys are consumed here even when TeclasAcao
             ' does nothing with them, so they never reach the controls.
@@ -374,9 +373,8 @@ Partial Public Class GestaoFinanceira
         For Each C As Control In Ctrs
 
             Dim xeTag As XElement = XElement.Parse(C.Tag)
-            Dim X As Boolean = True
 
-            Select Case X
+            Select Case True
                 Case TypeOf C Is TextBox
                     If C.Text <> "" Then
                         ' The qnumber values of the filled or checked controls are summed. For
