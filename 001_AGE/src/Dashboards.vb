@@ -13,10 +13,9 @@ Public Class Dashboards
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
         Select Case True
-            ' Keys.F1 is 112 and Keys.F11 is 122. Any modifier raises the value above this range,
-            ' so only plain F1 to F11 land here. These keys are swallowed even when TeclasAcao has
-            ' no case for them.
-            Case CInt(keyData) >= 112 And CInt(keyData) <= 122
+            ' Any modifier raises the value above this range, so only plain F1 to F11 land here.
+            ' These keys are swallowed even when TeclasAcao has no case for them.
+            Case keyData >= Keys.F1 And keyData <= Keys.F11
                 TeclasAcao(keyData)
                 Return True
             ' Alt+F4 goes through MeClose, so closing follows the same path as the close button.
