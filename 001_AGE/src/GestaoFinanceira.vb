@@ -88,10 +88,10 @@ Partial Public Class GestaoFinanceira
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
         Select Case True
-            ' Key codes 112 to 122 are F1 to F11 with no modifier, since Shift, Ctrl or Alt push
-            ' the value above this range. All eleven keys are consumed here even when TeclasAcao
-            ' does nothing with them, so they never reach the controls.
-            Case CInt(keyData) >= 112 And CInt(keyData) <= 122
+            ' Only F1 to F11 with no modifier land here, since Shift, Ctrl or Alt push the value
+            ' above this range. All eleven keys are consumed here even when TeclasAcao does nothing
+            ' with them, so they never reach the controls.
+            Case keyData >= Keys.F1 And keyData <= Keys.F11
                 TeclasAcao(keyData)
                 Return True
             Case keyData = Keys.Back
