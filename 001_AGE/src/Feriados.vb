@@ -250,8 +250,7 @@ Public Class Feriados
     Private Function VDDataEntry() As Boolean
         If Not DBSQL.Funcs.CheckConnect() Then Return False
         Dim Ret As Boolean = False
-        Dim fl As Boolean = True
-        Select Case fl
+        Select Case True
             ' The checks stop at the first failure: the active control, then the required text
             ' boxes, then the first grid row, which must have both Dia and Feriado.
             Case Not VDActiveControl()
@@ -269,8 +268,7 @@ Public Class Feriados
         Dim nItens = (From x In FGrade.Rows
                       Let r = CType(x, DataGridViewRow)
                       Where r.Cells("Editou").FormattedValue = "1").Count
-        Dim fl As Boolean = True
-        Select Case fl
+        Select Case True
             ' When no row is marked Editou=1, nothing is written, but Retorno 1 still resets the
             ' screen through CancelInput. A new calendar is therefore created only if some row was
             ' edited.
@@ -485,8 +483,7 @@ Public Class Feriados
         Return rt
     End Function
     Private Sub DeleteForm()
-        Dim fl As Boolean = True
-        Select Case fl
+        Select Case True
             Case Controls("CalendarioNr").Text = ""
                 ActiveControl.Focus()
             Case MessageBox.Show("Confirma a exclusão do Calendário?", Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = vbNo
