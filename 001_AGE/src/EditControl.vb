@@ -87,11 +87,10 @@ Public Class EditControl
     Public Sub ShowForm(sender As Control, Optional xe As String = "")
 
         HwnCall = sender.Handle
-        Dim OPE As Boolean = True
 
         ' The first Case whose expression equals True wins. With an explicit xe, that name builds
         ' the fields, but xefile still comes from the tag's model.
-        Select Case OPE
+        Select Case True
             Case xe = ""
                 Dim xtag As XElement = XElement.Parse(sender.Tag)
                 Select Case True
