@@ -26,14 +26,13 @@ Public Class FechBancario
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim bAtalho As Boolean = True
         ' This range covers unmodified F1 to F11. All of them are consumed here, even keys
         ' TeclasAcao ignores.
-        If (bAtalho) = (keyData >= Keys.F1 And keyData < Keys.F12) Then
+        If keyData >= Keys.F1 And keyData < Keys.F12 Then
             TeclasAcao(keyData) : Return True
-        ElseIf (bAtalho) = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf (bAtalho) = (keyData = (Keys.F4 Or Keys.Alt)) Then
+        ElseIf keyData = (Keys.F4 Or Keys.Alt) Then
             ' Alt+F4 goes through MeClose so the focused box loses its validation handlers before
             ' the form closes.
             MeClose(Controls("MeClose")) : Return True   '<<< Bloqueia <Alt + F4> >>>
