@@ -9,14 +9,13 @@ Partial Public Class GestaoFinanceira
     Private Sub SaldoBancario(ByVal dgh As Grid, ByVal colInit As Integer, ByVal colstotal As Integer)
         Dim saldoBanco As Decimal = 0
         Dim tc = dgh.ColumnCount - 1
-        Dim incrementoZero As Boolean = True
 
         ' Projected is tested first, so it wins if both boxes are checked; with neither checked,
         ' the opening balance stays 0.
-        If incrementoZero = CType(Me.Controls("Dialog").Controls("cbProjetado"), Check).Checked Then
+        If CType(Me.Controls("Dialog").Controls("cbProjetado"), Check).Checked Then
             'pegando do fluxo em caixa
             saldoBanco = Me.Controls("Dialog").Controls("lSaldo").Text
-        ElseIf incrementoZero = CType(Me.Controls("Dialog").Controls("cbRealizado"), Check).Checked Then
+        ElseIf CType(Me.Controls("Dialog").Controls("cbRealizado"), Check).Checked Then
             Dim Query = DBSQL.Funcs.GetQuery(Me.Name, "GestaoFinanceira", "SaldoDia")
 
             ' With no query configured, the grid is left unchanged.
