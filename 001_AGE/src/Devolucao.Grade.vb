@@ -540,7 +540,6 @@ Partial Public Class Devolucao
         For Each pnl As Panel In Me.Controls.OfType(Of Panel)
             ClearControls(pnl.Controls.OfType(Of Control))
         Next
-        Dim llPedido As Boolean = True
         ' The method requires at least one row in dt. Only row 0 is used.
         Dim lnPedido As Decimal = dt.Rows(0)("PedidoNr")
 
