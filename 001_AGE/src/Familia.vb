@@ -14,9 +14,7 @@ Public Class Familia
     ''' to F11 press is consumed here, even keys TeclasAcao ignores.
     ''' </summary>
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As System.Windows.Forms.Keys) As Boolean
-        Dim ret As Boolean = True
-
-        Select Case ret
+        Select Case True
             Case keyData >= Keys.F1 And keyData <= Keys.F11
                 TeclasAcao(keyData)
                 Return True
