@@ -19,8 +19,7 @@ Public Class Feriados
         End Get
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim Ret As Boolean = True
-        Select Case Ret
+        Select Case True
             ' Keys with modifiers carry high flag bits and fall outside this range. Alt+F4 is
             ' 0x40073, above F11 (0x7A), so it reaches the Alt+F4 case below. The strict less-than
             ' leaves F12 out.
@@ -233,7 +232,7 @@ Public Class Feriados
     End Function
     Private Function VDActiveControl() As Boolean
         Dim Ret As Boolean = True
-        Select Case Ret
+        Select Case True
             Case Me.ActiveControl Is Nothing
             Case Me.ActiveControl.GetType Is GetType(TextBox)
                 Ret = OForm.Funcs.VDActiveControl(CType(Me.ActiveControl, TextBox))
