@@ -110,9 +110,9 @@ Public Class Endereco
         ' attribute of the Browse element in the sender's Tag, and only the exact text "true"
         ' counts.
         Dim element As New XElement(XElement.Parse(CType(Controls("GridStyle"), Windows.Forms.Label).Tag))
-        Dim browns As New ETLBrowse With {.ShowInTaskbar = False}
-        browns.ShowBrowse(sender, element, Nothing)
-        browns.Dispose()
+        Dim Browse As New ETLBrowse With {.ShowInTaskbar = False}
+        Browse.ShowBrowse(sender, element, Nothing)
+        Browse.Dispose()
         Dim elemtag As New XElement(XElement.Parse(sender.Tag.ToString))
         Dim choice = elemtag.Element("Browse").Attribute("choice").Value
         Return choice = "true"
