@@ -341,9 +341,9 @@ Partial Public Class GestaoNF
         ' spaces means CompareSymbol property A_B is looked up as AB on CompareQuery. If that
         ' property does not exist, GetProperty returns Nothing and the next call throws.
         Dim Symbol As String = dgr.Cells("Descricao").FormattedValue.ToString.Replace(" ", "")
-        Dim Lixo As New AGEClass.CompareQuery
-        Dim ClassType As Type = Lixo.GetType
-        Dim dv As Object = ClassType.GetProperty(Symbol).GetValue(Lixo, Nothing)
+        Dim Operadores As New AGEClass.CompareQuery
+        Dim ClassType As Type = Operadores.GetType
+        Dim dv As Object = ClassType.GetProperty(Symbol).GetValue(Operadores, Nothing)
         Me.Controls("Operador").Text = dv
 
         Return True
