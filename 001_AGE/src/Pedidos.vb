@@ -222,19 +222,19 @@ Public Class Pedidos
     End Function
     Public Shared Function CompareNFeData(Chave As String, DataCompare As Date) As (Boolean, String)
         Dim r As (Boolean, String) = (False, "")
-        ' Characters 2-3 of the key are compared as the two-digit year and 4-5 as the month. Here
-        ' mm holds the date's year and aa55 its month. For example, key "xx2403…" against a date
-        ' in March 2024 gives "03"&"24" on both sides, so the result is True.
-        Dim cc55 = Chave.Substring(2, 2)
-        Dim mm55 = Chave.Substring(4, 2)
-        ' aa is the four-digit year, parsed with CDate under the current culture. It is used only
-        ' in the message.
-        Dim aa = CDate("01/" & mm55 & "/" & cc55).ToString("yyyy")
-        Dim mm = DataCompare.ToString("yy")
-        Dim aa55 = DataCompare.ToString("MM")
-        r.Item1 = aa55 & mm = mm55 & cc55
+        ' Characters 2-3 of the key are compared as the two-digit year and 4-5 as the month. For
+        ' example, key "xx2403…" against a date in March 2024 gives "03"&"24" on both sides, so the
+        ' result is True.
+        Dim aaChave = Chave.Substring(2, 2)
+        Dim mmChave = Chave.Substring(4, 2)
+        ' aaaaChave is the four-digit year, parsed with CDate under the current culture. It is used
+        ' only in the message.
+        Dim aaaaChave = CDate("01/" & mmChave & "/" & aaChave).ToString("yyyy")
+        Dim aaData = DataCompare.ToString("yy")
+        Dim mmData = DataCompare.ToString("MM")
+        r.Item1 = mmData & aaData = mmChave & aaChave
         If r.Item1 = False Then
-            r.Item2 = $"Mês/Ano da Chave deve ser: {mm55}/{aa}"
+            r.Item2 = $"Mês/Ano da Chave deve ser: {mmChave}/{aaaaChave}"
         End If
         Return r
     End Function
