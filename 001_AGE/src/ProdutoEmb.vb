@@ -305,8 +305,7 @@ Public Class ProdutoEmb
             End If
         Next
         'Step 5 + 6
-        Dim cd As Integer = CInt(Math.Ceiling(sum / 10.0) * 10.0) - sum
-        Return cd
+        Return CInt(Math.Ceiling(sum / 10.0) * 10.0) - sum
     End Function
     Private Sub DataReload()
         ' Preenche Embalagens
