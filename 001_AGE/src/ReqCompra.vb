@@ -69,8 +69,7 @@ Public Class ReqCompra
         End Select
     End Sub
     Private Function DeleteForm() As Integer
-        Dim notaBene As Integer = 0
-        Return notaBene
+        Return 0
     End Function
     Private Function FormAcessos() As Boolean
         Dim qsUser As New QSQL.UserApl
