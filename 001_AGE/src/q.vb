@@ -294,8 +294,7 @@ Public Class q
     End Sub
 
     Private Function DeleteForm() As Integer
-        Dim iReturn As Integer = 0
-        Return iReturn
+        Return 0
     End Function
 
 #End Region
