@@ -146,8 +146,7 @@ Partial Public Class Receber
         If sGetQ(0) = "" Then Return Nothing
 
         Dim strSQL As String = clsValue.ReplaceCtrlString(Controls, sGetQ(0), sGetQ(1), 1, ":")
-        Dim dtT As DataTable = clsGetTable.DTReturn(strSQL, Nothing, SQLConnect, True, True, blOK)
-        Return dtT
+        Return clsGetTable.DTReturn(strSQL, Nothing, SQLConnect, True, True, blOK)
     End Function
     Private Function GetReceber(nReceber As Decimal, sParcela As Integer) As Boolean
         'rev. 06-2022
