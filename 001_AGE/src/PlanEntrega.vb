@@ -528,7 +528,7 @@ Public Class PlanEntrega
         Dim Elem As XElement = XElement.Parse(Controls("Serie").Tag)
         ' The Tag holds XML text, so the changed element is stored back as a string.
         Elem.@defaultvalue = EXECSQL("Select Serie From Contadores Where PVendaNr=0 And Doc='ContratoVenda'", Nothing, "")
-        Controls("Serie").Tag = CType(Elem, Object).ToString
+        Controls("Serie").Tag = Elem.ToString
     End Sub
 
     Private Sub ProcReport()
