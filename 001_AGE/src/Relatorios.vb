@@ -119,10 +119,10 @@ Public Class Relatorios
     Private Sub CancelInput()
         ' Validation handlers are detached before the inputs are reset and reattached afterwards.
         ' Otherwise clearing the active textbox would run its validation.
-        Dim triste = CheckExitForm()
+        Dim ActCtrl = CheckExitForm()
         Noticia.Clear()
         ext.LoadMoment(Me, True)
-        If triste IsNot Nothing Then RestoreTextValidating(triste)
+        If ActCtrl IsNot Nothing Then RestoreTextValidating(ActCtrl)
         ' Focus goes to the last visible, enabled textbox with a tab stop.
         Me.Controls.OfType(Of TextBox).LastOrDefault(Function(c) c.Visible = True And c.Enabled = True And c.TabStop = True).Focus()
     End Sub
