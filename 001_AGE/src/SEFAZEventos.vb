@@ -153,12 +153,12 @@ Public Class SEFAZEventos
     End Function
 
     Private Sub ClearForm(sender As Control, senderx As Control)
-        Dim emr = sender.TabIndex
-        Dim ems = senderx.TabIndex
+        Dim nIniTab = sender.TabIndex
+        Dim nEndTab = senderx.TabIndex
 
         ' Clears every non-grid control whose TabIndex lies from Codigo up to cmdIns. If cmdIns
         ' comes before Codigo, the range is empty and nothing is cleared.
-        Dim Ctrls = Me.Controls.OfType(Of Control).ToList.Where(Function(Ctr) Ctr.TabIndex >= emr And Ctr.TabIndex <= ems And
+        Dim Ctrls = Me.Controls.OfType(Of Control).ToList.Where(Function(Ctr) Ctr.TabIndex >= nIniTab And Ctr.TabIndex <= nEndTab And
                                                 (Not TypeOf Ctr Is DataGridView)).OrderBy(Function(Ctr) Ctr.TabIndex)
 
         clsCtrls.ClearControls(Ctrls)
