@@ -114,10 +114,10 @@ Public Class SEFAZRetornos
         Return 1
     End Function
     Private Sub ClearForm(sender As Control, senderx As Control)
-        Dim emx As Integer = sender.TabIndex
-        Dim emy As Integer = senderx.TabIndex 'cmdIns.TabIndex
+        Dim nIniTab As Integer = sender.TabIndex
+        Dim nEndTab As Integer = senderx.TabIndex 'cmdIns.TabIndex
         Dim Controles As IEnumerable(Of Control) = Me.Controls.OfType(Of Control).ToList() _
-        .Where(Function(Ctr) Ctr.TabIndex >= emx And Ctr.TabIndex <= emy And Not TypeOf Ctr Is DataGridView) _
+        .Where(Function(Ctr) Ctr.TabIndex >= nIniTab And Ctr.TabIndex <= nEndTab And Not TypeOf Ctr Is DataGridView) _
         .OrderBy(Function(Ctr) Ctr.TabIndex)
         clsCtrls.ClearControls(Controles)
     End Sub
