@@ -186,11 +186,11 @@ Public Class Veiculo
     End Function
 
     Private Sub ClearForm(sender As Control, senderx As Control)
-        Dim ets As Integer = sender.TabIndex, ett As Integer = senderx.TabIndex
+        Dim nIniTab As Integer = sender.TabIndex, nEndTab As Integer = senderx.TabIndex
         ' Clears every control whose TabIndex lies within the inclusive range, except the lookup
         ' grid, in tab order.
         Dim Ctrls = From Ctr In Me.Controls.OfType(Of Control).ToList
-                    Where Ctr.TabIndex >= ets And Ctr.TabIndex <= ett And Not TypeOf (Ctr) Is DataGridView
+                    Where Ctr.TabIndex >= nIniTab And Ctr.TabIndex <= nEndTab And Not TypeOf (Ctr) Is DataGridView
                     Order By Ctr.TabIndex
         clsCtrls.ClearControls(Ctrls)
     End Sub
