@@ -40,31 +40,31 @@ Public Class PrintETQ
         ' The EtiquetaNr Tag must be XML with a Get element carrying query and number attributes.
         Dim oEstru As XElement = XElement.Parse(Controls("EtiquetaNr").Tag).Element("Get")
         Dim query() As String = DBSQL.Funcs.GetQuery(Name, oEstru.Attribute("query").Value, oEstru.Attribute("number").Value)
-        Dim dwd As New DataTable
+        Dim dtEtiqueta As New DataTable
 
         If query(0) = "" Then Return False
 
-        Dim Ccoll1 As New List(Of TextBox)
-        Ccoll1.Add(DirectCast(Controls("EtiquetaNr"), TextBox))
-        Dim DtP1 As New List(Of SqlParameter)
-        DBSQL.Funcs.CtrlsParameters(Ccoll1, DtP1, False)
+        Dim lsCtrls As New List(Of TextBox)
+        lsCtrls.Add(DirectCast(Controls("EtiquetaNr"), TextBox))
+        Dim lsParams As New List(Of SqlParameter)
+        DBSQL.Funcs.CtrlsParameters(lsCtrls, lsParams, False)
         Using dad As New SqlDataAdapter(query(0), ETL.Global.SQLConnect)
-            dad.SelectCommand.Parameters.AddRange(DtP1.ToArray())
-            dad.Fill(dwd)
+            dad.SelectCommand.Parameters.AddRange(lsParams.ToArray())
+            dad.Fill(dtEtiqueta)
         End Using
 
-        If dwd.Rows.Count > 0 Then
+        If dtEtiqueta.Rows.Count > 0 Then
             'Preenche fields de formularios
             Dim ctrls = From Ctr In Controls.OfType(Of Control).ToList
-             Where dwd.Columns.Contains(Ctr.Name)
+             Where dtEtiqueta.Columns.Contains(Ctr.Name)
              Order By Ctr.TabIndex
-            OForm.Funcs.DROfControls(ctrls, dwd.Rows(0))
+            OForm.Funcs.DROfControls(ctrls, dtEtiqueta.Rows(0))
 
             'Preenche controles de impressora
             ctrls = OForm.Controls.SelectCtrls(Controls.OfType(Of Control), "relation", False, {".prt"})
             ' When the label has a fixed Impressora, the printer-selection controls are disabled.
             ' They are enabled only when that column is empty.
-            Dim Prt = dwd.Rows(0)("Impressora").ToString = ""
+            Dim Prt = dtEtiqueta.Rows(0)("Impressora").ToString = ""
             For Each Ctr In ctrls
                 Ctr.Enabled = Prt
             Next
@@ -73,17 +73,17 @@ Public Class PrintETQ
             ctrls = OForm.Controls.SelectCtrls(Controls.OfType(Of Control), "relation", False, {".p1"})
             ' The Enabled state set here decides later, in Print, which Personal fields are
             ' printed for TextoPersonal items.
-            Prt = dwd.Rows(0)("lPersonal1").ToString <> "Não definido"
+            Prt = dtEtiqueta.Rows(0)("lPersonal1").ToString <> "Não definido"
             For Each Ctr In ctrls
                 Ctr.Enabled = Prt
             Next
             ctrls = OForm.Controls.SelectCtrls(Controls.OfType(Of Control), "relation", False, {".p2"})
-            Prt = dwd.Rows(0)("lPersonal2").ToString <> "Não definido"
+            Prt = dtEtiqueta.Rows(0)("lPersonal2").ToString <> "Não definido"
             For Each Ctr In ctrls
                 Ctr.Enabled = Prt
             Next
             ctrls = OForm.Controls.SelectCtrls(Controls.OfType(Of Control), "relation", False, {".p3"})
-            Prt = dwd.Rows(0)("lPersonal3").ToString <> "Não definido"
+            Prt = dtEtiqueta.Rows(0)("lPersonal3").ToString <> "Não definido"
             For Each Ctr In ctrls
                 Ctr.Enabled = Prt
             Next
