@@ -424,8 +424,8 @@ Partial Public Class PedidoVenda
             If Me.Controls("PedidoNr").Text = "" Then Me.Controls("CPFiscal").Text = dtEventos.Rows(0)("CPFiscal").ToString
             StatusPagamentos()
         Else
-            Dim lal = "Movimento: " & IIf(Me.Controls("MovimentoNr").Text = "1", "Saída", "Retorno")
-            ShowNoticia(Me.Controls("Operacao"), lal & vbCr & "Operação.....: " & Me.Controls("Operacao").Text & " - Uso: " & Me.Controls("Uso").Text & vbCr & "Não definido em Operação Eventos")
+            Dim sMovimento = "Movimento: " & IIf(Me.Controls("MovimentoNr").Text = "1", "Saída", "Retorno")
+            ShowNoticia(Me.Controls("Operacao"), sMovimento & vbCr & "Operação.....: " & Me.Controls("Operacao").Text & " - Uso: " & Me.Controls("Uso").Text & vbCr & "Não definido em Operação Eventos")
             EventoProd = False
         End If
         Return EventoProd
