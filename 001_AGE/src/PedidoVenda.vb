@@ -478,8 +478,8 @@ Partial Public Class PedidoVenda
             Case clsPerson.ModoInsert = 1
                 OK = True
             Case Else
-                Dim lui As New XElement(XElement.Parse(Controls("brVisoes").Tag.ToString))
-                OK = (lui.Attribute("tag").Value.ToLower <> "cmdcomercial")
+                Dim xeVisoes As New XElement(XElement.Parse(Controls("brVisoes").Tag.ToString))
+                OK = (xeVisoes.Attribute("tag").Value.ToLower <> "cmdcomercial")
 
         End Select
         Return OK
