@@ -81,10 +81,10 @@ Public Class UFS
     End Sub
     Private Function ShowBrowse(sender As Control) As Boolean
         Dim stStyle = New XElement(XElement.Parse(CType(Controls("GridStyle"), Control).Tag))
-        Dim ibg As New ETL.ETLBrowse
-        ibg.ShowInTaskbar = False
-        ibg.ShowBrowse(sender, stStyle, Nothing)
-        ibg.Dispose()
+        Dim Browse As New ETL.ETLBrowse
+        Browse.ShowInTaskbar = False
+        Browse.ShowBrowse(sender, stStyle, Nothing)
+        Browse.Dispose()
         Dim xele = New XElement(XElement.Parse(sender.Tag.ToString))
         Return xele.Element("Browse").Attribute("choice").Value = "true"
     End Function
