@@ -546,8 +546,8 @@ Public Class PlanEntrega
         dtContrato = dtTeclado.Copy
         ' Planning starts today, or at the contract start when the expected end is already past.
         Controls("De").Text = Now.ToShortDateString
-        Dim ldo As Integer = DateDiff("d", CDate(Controls("De").Text), CDate(Controls("TerminoP").Text))
-        If ldo < 0 Then Controls("De").Text = Controls("Inicio").Text
+        Dim nDias As Integer = DateDiff("d", CDate(Controls("De").Text), CDate(Controls("TerminoP").Text))
+        If nDias < 0 Then Controls("De").Text = Controls("Inicio").Text
         ' The period ends at the expected end, or 365 days after the start when more than 366 days
         ' remain, which keeps it within the limit PosAte enforces.
         If DateDiff("d", CDate(Controls("De").Text), CDate(Controls("TerminoP").Text)) > 366 Then
