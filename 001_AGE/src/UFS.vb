@@ -182,8 +182,8 @@ Public Class UFS
         AddHandler sender.Validated, AddressOf OForm.Funcs.TextValidated
     End Sub
     Private Function FormAcessos() As Boolean
-        Dim qtz As New AGE.QSQL.UserApl
-        drAcesso = qtz.GetAcesso(APLcls.APLNr, Name, EPC.UserNr, clsAcesso)
+        Dim qsUser As New AGE.QSQL.UserApl
+        drAcesso = qsUser.GetAcesso(APLcls.APLNr, Name, EPC.UserNr, clsAcesso)
         ' Access needs both an access row and a Ler value above zero.
         Return drAcesso IsNot Nothing And clsAcesso.Ler > 0
     End Function
