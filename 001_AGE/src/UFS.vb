@@ -477,9 +477,9 @@ Public Class UFS
         ' A control tagged ".key." must exist, or ref.Name below throws.
         Dim ref = tbs.Where(Function(X) OForm.XETag.Attribute(X, "notify").Contains(".key.")).FirstOrDefault
 
-        Dim qtz = "Select UF,Descricao,Regiao,UFIBGE from UFS" &
+        Dim sSQL = "Select UF,Descricao,Regiao,UFIBGE from UFS" &
                    " where Pais=@Pais order by UF"
-        Using SQLAdapter As New SqlDataAdapter(qtz, ETL.GLOBAL.SQLConnect)
+        Using SQLAdapter As New SqlDataAdapter(sSQL, ETL.GLOBAL.SQLConnect)
             SQLAdapter.SelectCommand.Parameters.AddWithValue("@Pais", Controls("Pais").Text)
             SQLAdapter.Fill(dtDados)
         End Using
