@@ -86,8 +86,7 @@ Public Class UsersOn
         Dim nHwnd As IntPtr, clTitle As String
         ' A Nothing cell gives a zero handle.
         If tbForms.Rows(0).Item(0) Is Nothing Then
-            Dim npnt As New IntPtr(0)
-            nHwnd = npnt
+            nHwnd = New IntPtr(0)
         Else
             nHwnd = tbForms.Rows(0).Item(0)
         End If
