@@ -38,15 +38,15 @@ Public Class Veiculo
         ' Reset on every key so only the Tab/Enter (13) or Shift+Tab (9) values set below outlive
         ' this call.
         AGEDeclares.Mula.key = 0
-        Dim mesmo As Boolean = True, Ctrl As Control
+        Dim Ctrl As Control
         ' Only F2 to F9 with no modifier fall in this range, because a modifier adds its bit to
         ' keyData. All of them are consumed here, even those TeclasAcao ignores.
-        If mesmo = ((keyData) > System.Windows.Forms.Keys.F1 And (keyData) < System.Windows.Forms.Keys.F10) Then
+        If (keyData) > System.Windows.Forms.Keys.F1 And (keyData) < System.Windows.Forms.Keys.F10 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf mesmo = (keyData = System.Windows.Forms.Keys.Delete Or keyData = System.Windows.Forms.Keys.Back) Then
+        ElseIf keyData = System.Windows.Forms.Keys.Delete Or keyData = System.Windows.Forms.Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf mesmo = (keyData = (System.Windows.Forms.Keys.Shift Or System.Windows.Forms.Keys.Tab)) Then
+        ElseIf keyData = (System.Windows.Forms.Keys.Shift Or System.Windows.Forms.Keys.Tab) Then
             AGEDeclares.Mula.key = 9
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
