@@ -86,14 +86,13 @@ Partial Public Class PedidoCompra
     End Sub
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim AllControls As Boolean = True
         ' A modifier adds high bits to keyData, so Alt+F4 is larger than F10 and misses this
         ' F1..F9 test. It is picked up further down instead.
-        If AllControls = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData) : Return True
-        ElseIf AllControls = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf AllControls = (keyData = (Keys.F4 Or Keys.Alt)) Then
+        ElseIf keyData = (Keys.F4 Or Keys.Alt) Then
             MeClose(Controls.Item("MeClose")) : Return True
         Else
             Return MyBase.ProcessCmdKey(msg, keyData)
