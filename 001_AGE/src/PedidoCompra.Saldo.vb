@@ -231,9 +231,8 @@ Partial Public Class PedidoCompra
     End Function
 
     Private Function ShowDTBrowse(sender As Control) As Boolean
-        Dim BBrowse As Boolean = True
-        ' BBrowse is always True, so this returns False when there are no items.
-        If BBrowse = (dtItens.Rows.Count = 0) Then Return False
+        ' Returns False when there are no items.
+        If dtItens.Rows.Count = 0 Then Return False
         Dim dtBrowse As New DataTable
 
         GetTable(sender, dtBrowse, "Browse")
