@@ -129,11 +129,10 @@ Partial Public Class PedidoVenda
     Private Sub RefreshItens(nGrupo As String)
         Dim xErr As Boolean = False
         Dim xTitulo As Boolean
-        Dim cErr As Boolean = True
 
-        If cErr = Not GetEventoPronto() Then Exit Sub
-        If cErr = (dtEventos.Rows.Count = 0) Then Exit Sub
-        If cErr = (dtItens.Rows.Count = 0) Then Exit Sub
+        If Not GetEventoPronto() Then Exit Sub
+        If dtEventos.Rows.Count = 0 Then Exit Sub
+        If dtItens.Rows.Count = 0 Then Exit Sub
 
         Cursor.Current = Cursors.WaitCursor
         xTitulo = False
