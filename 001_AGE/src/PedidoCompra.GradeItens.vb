@@ -200,76 +200,69 @@ Partial Public Class PedidoCompra
     End Function
 
     ''' <summary>
-    ''' Returns True as soon as any condition holds, and False only when none does. Retorno is
-    ''' always True, so each test fires when its condition is true.
+    ''' Returns True as soon as any condition holds, and False only when none does.
     ''' </summary>
     Private Function ReleaseGrade(sender As DataGridViewRow) As Boolean
         Dim curCell As DataGridViewCell = sender.DataGridView.CurrentCell
         Dim rowData As Integer = curCell.RowIndex
-        Dim Retorno As Boolean = True
-        If Retorno = Controls("dkEntrega").Visible Then Return True
+        If Controls("dkEntrega").Visible Then Return True
         ' Row 0 is the frozen row, so only rows from 1 up hold items.
-        If Retorno = (rowData < 1) Then Return True
+        If rowData < 1 Then Return True
         ' Row 1 has no item row above it. A later row needs the row above to have a code.
-        If Retorno = ((rowData > 1) And (sender.DataGridView.Rows(rowData - 1).Cells("Codigo").Value Is Nothing)) Then Return True
-        If Retorno = (clsPerson.PedidoSaldo = True) Then Return True
-        If Retorno = (Not GetEventoPronto()) Then Return True
+        If (rowData > 1) And (sender.DataGridView.Rows(rowData - 1).Cells("Codigo").Value Is Nothing) Then Return True
+        If clsPerson.PedidoSaldo = True Then Return True
+        If Not GetEventoPronto() Then Return True
         ' The status is padded to three digits, so 5 becomes "005", before it is searched for in
         ' the status list.
-        If Retorno = CreateInStatus.Contains(String.Format("{0:000}", CDec(OForm.XETag.Text(Controls("ComprovanteStatus"))))) Then Return True
-        If Retorno = (clsPerson.ModoInsert = 2) Then Return True
-        If Retorno = (Not clsAcesso.Gravar = 1) Then Return True
-        If Retorno = ExistNoticia(False) Then Return True
-        If Retorno = (Me.Controls("MovimentoNr").Text = "3") Then Return True
+        If CreateInStatus.Contains(String.Format("{0:000}", CDec(OForm.XETag.Text(Controls("ComprovanteStatus"))))) Then Return True
+        If clsPerson.ModoInsert = 2 Then Return True
+        If Not clsAcesso.Gravar = 1 Then Return True
+        If ExistNoticia(False) Then Return True
+        If Me.Controls("MovimentoNr").Text = "3" Then Return True
         ' Any code cell painted ColorStop, meaning a failed tax check, blocks the whole grid.
-        If Retorno = (DGFindColColor(sender.DataGridView, sender.DataGridView.Columns("Codigo").Index, ColorStop) IsNot Nothing) Then Return True
+        If DGFindColColor(sender.DataGridView, sender.DataGridView.Columns("Codigo").Index, ColorStop) IsNot Nothing Then Return True
         Return False
     End Function
     Private Function ReleaseOpUso(sender As DataGridViewRow) As Boolean
         Dim curCell As DataGridViewCell = sender.DataGridView.CurrentCell
         Dim rowData As Integer = curCell.RowIndex
-        Dim Retorno As Boolean = True
-        If Retorno = Controls("dkEntrega").Visible Then Return True
-        If Retorno = (rowData < 1) Then Return True
-        If Retorno = ((rowData > 1) And (sender.DataGridView.Rows(rowData - 1).Cells("Codigo").Value Is Nothing)) Then Return True
-        If Retorno = (FGrade.Rows(rowData).Cells("ProdutoNr").Value Is Nothing) Then Return True
-        If Retorno = (clsPerson.PedidoSaldo = True) Then Return True
-        If Retorno = (Not GetEventoPronto()) Then Return True
-        If Retorno = CreateInStatus.Contains(String.Format("{0:000}", CDec(OForm.XETag.Text(Controls("ComprovanteStatus"))))) Then Return True
-        If Retorno = ((clsPerson.ModoInsert = 2) Or (Me.Controls("MovimentoNr").Text = "2")) Then Return True
-        If Retorno = (Not clsAcesso.Gravar = 1) Then Return True
-        If Retorno = ExistNoticia(False) Then Return True
+        If Controls("dkEntrega").Visible Then Return True
+        If rowData < 1 Then Return True
+        If (rowData > 1) And (sender.DataGridView.Rows(rowData - 1).Cells("Codigo").Value Is Nothing) Then Return True
+        If FGrade.Rows(rowData).Cells("ProdutoNr").Value Is Nothing Then Return True
+        If clsPerson.PedidoSaldo = True Then Return True
+        If Not GetEventoPronto() Then Return True
+        If CreateInStatus.Contains(String.Format("{0:000}", CDec(OForm.XETag.Text(Controls("ComprovanteStatus"))))) Then Return True
+        If (clsPerson.ModoInsert = 2) Or (Me.Controls("MovimentoNr").Text = "2") Then Return True
+        If Not clsAcesso.Gravar = 1 Then Return True
+        If ExistNoticia(False) Then Return True
         Return False
     End Function
     Private Function ReleaseCodigo(sender As DataGridViewRow) As Boolean
-        Dim Retorno As Boolean = True
-        If Retorno = ReleaseGrade(sender) Then Return True
-        If Retorno = (clsPerson.ModoInsert = 1) Then Return True
+        If ReleaseGrade(sender) Then Return True
+        If clsPerson.ModoInsert = 1 Then Return True
         Dim xTags As Xml.Linq.XElement = New Xml.Linq.XElement(Xml.Linq.XElement.Parse(Me.Controls("brVisoes").Tag.ToString))
         Return xTags.Attribute("tag").Value.ToLower <> "cmdcomercial"
     End Function
     Private Function ReleaseProduto(sender As DataGridViewRow) As Boolean
         Dim xTags As Xml.Linq.XElement = New Xml.Linq.XElement(Xml.Linq.XElement.Parse(Me.Controls("brVisoes").Tag.ToString))
-        Dim Retorno As Boolean = True
-        If Retorno = ReleaseGrade(sender) Then Return True
-        If Retorno = (clsPerson.ModoInsert = 1) Then Return True
-        If Retorno = (xTags.Attribute("tag").Value.ToLower <> "cmdcomercial") Then Return True
+        If ReleaseGrade(sender) Then Return True
+        If clsPerson.ModoInsert = 1 Then Return True
+        If xTags.Attribute("tag").Value.ToLower <> "cmdcomercial" Then Return True
         ' EditaDescr = 1 gives False even for a row with a code; otherwise a non-empty code gives
         ' True.
-        If Retorno = (sender.Cells("EditaDescr").Value = 1) Then Return False
+        If sender.Cells("EditaDescr").Value = 1 Then Return False
         Return Not sender.Cells("Codigo").FormattedValue = ""
     End Function
     Private Function ReleaseCells(sender As DataGridViewRow) As Boolean
-        Dim Retorno As Boolean = True
-        If Retorno = ReleaseGrade(sender) Then Return True
-        If Retorno = (clsPerson.ModoInsert = 1) Then Return True
+        If ReleaseGrade(sender) Then Return True
+        If clsPerson.ModoInsert = 1 Then Return True
         Return sender.Cells("ProdutoNr").Value Is Nothing
     End Function
     Private Function ReleaseQtde(sender As DataGridViewRow) As Boolean
-        Dim Retorno As Boolean = True
         ' ModoInsert 1 is tested before the grid checks, so in that mode those checks never apply.
-        If Retorno = (clsPerson.ModoInsert = 1) Then Return False
-        If Retorno = ReleaseGrade(sender) Then Return True
+        If clsPerson.ModoInsert = 1 Then Return False
+        If ReleaseGrade(sender) Then Return True
         Return sender.Cells("ProdutoNr").Value Is Nothing
     End Function
     Private Function PosQtdeEmb(ByVal sender As Control, dgr As DataGridViewRow) As Boolean
@@ -322,13 +315,12 @@ Partial Public Class PedidoCompra
     End Function
 
     Private Function ReleaseValor(sender As DataGridViewRow) As Boolean
-        Dim Retorno As Boolean = True
-        If Retorno = (clsPerson.ModoInsert = 1) Then Return True
-        If Retorno = CreateInStatus.Contains(String.Format("{0:000}", CDec(OForm.XETag.Text(Controls("ComprovanteStatus"))))) Then Return True
+        If clsPerson.ModoInsert = 1 Then Return True
+        If CreateInStatus.Contains(String.Format("{0:000}", CDec(OForm.XETag.Text(Controls("ComprovanteStatus"))))) Then Return True
         ' Order matters here: a balance order gets False before ReleaseGrade, which would give
         ' True for it.
-        If Retorno = clsPerson.PedidoSaldo Then Return False
-        If Retorno = ReleaseGrade(sender) Then Return True
+        If clsPerson.PedidoSaldo Then Return False
+        If ReleaseGrade(sender) Then Return True
         Return sender.Cells("ProdutoNr").Value Is Nothing
     End Function
 
