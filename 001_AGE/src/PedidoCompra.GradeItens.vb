@@ -16,10 +16,8 @@ Partial Public Class PedidoCompra
         Dim SQLWhere As String = " Where PD.Codigo='" & sender.Text.Replace("'", "''") & "' And PE.HCompra=1 and PE.Suspenso=0"
 
         Dim Table = "TabelaPrecoNr"
-        Dim FilterTP As Boolean = True
-        ' FilterTP is always True, so the price-table filter is added only when a table is chosen
-        ' and it is not "-1".
-        If FilterTP = ((Me.Controls(Table).Text <> "") And (Me.Controls(Table).Text <> "-1")) Then SQLWhere += " And TI." & Table & "=" & DBNumber(Me.Controls(Table).Text)
+        ' The price-table filter is added only when a table is chosen and it is not "-1".
+        If (Me.Controls(Table).Text <> "") And (Me.Controls(Table).Text <> "-1") Then SQLWhere += " And TI." & Table & "=" & DBNumber(Me.Controls(Table).Text)
         qryCodigo(0) = Replace(qryCodigo(0), "@xWhere", SQLWhere)
         Controls("xWhere").Text = ""
 
