@@ -187,14 +187,12 @@ Partial Public Class PedidoCompra
     End Sub
 
     Private Function SetComps() As Boolean
-        Dim Retorno As Boolean = True
-
         Controls("InStatus").Text = CreateInStatus()
         Controls("ChaveStatus").Text = StatusFaturado()
 
         GetParametros()
 
-        Return Retorno
+        Return True
     End Function
 
     ''' <summary>
