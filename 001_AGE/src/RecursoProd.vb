@@ -20,8 +20,7 @@ Public Class RecursoProd
 
     ' Processa as teclas de ação
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim blncmd As Boolean = True
-        Select Case blncmd
+        Select Case True
             ' Modifier bits are part of keyData, so Alt+F4 (Keys.Alt Or &H73) is larger than F11
             ' (&H7A) and falls through to the next case. Cases are tested in order.
             Case (keyData >= Keys.F1) And (keyData <= Keys.F11)
@@ -112,9 +111,8 @@ Public Class RecursoProd
     End Function
 
     Private Sub PreDescricao(sender As TextBox)
-        Dim blncmd As Boolean = True
         Dim rowcount As Boolean = dgDados.SelectedRows.Count > 0
-        Select Case blncmd
+        Select Case True
             ' While a filter is active, Filtro's Enabled state is left unchanged.
             Case Me.Controls("NoFiltro").Visible
             Case Else : Me.Controls("Filtro").Enabled = rowcount
@@ -235,8 +233,7 @@ Public Class RecursoProd
     End Sub
 
     Private Function CheckExitForm() As Control
-        Dim blncmd As Boolean = True
-        Select Case blncmd
+        Select Case True
             Case ActiveControl Is Nothing : Return Nothing
             ' Only controls of exactly the TextBox type match; derived types do not.
             Case ActiveControl.GetType Is GetType(TextBox)
