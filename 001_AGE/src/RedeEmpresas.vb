@@ -23,11 +23,10 @@ Public Class RedeEmpresas
 
 #Region "Teclas de Aplicação"
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-        Dim msgCond As Boolean = True
         ' Select Case True runs only the first branch whose test is True. Modifier keys add flag
         ' bits to keyData, so only unmodified F1–F11 fall in the range and Alt+F4 reaches the
         ' second branch.
-        Select Case msgCond
+        Select Case True
             Case keyData >= Keys.F1 And keyData <= Keys.F11
 
                 TeclasAcao(keyData)
@@ -99,8 +98,7 @@ Public Class RedeEmpresas
 
 #Region "Exclui o Registro"
     Private Sub RemoveRow(dgr As DataGridViewRow)
-        Dim msgCond As Boolean = True
-        Select Case msgCond
+        Select Case True
             ' Without delete rights the call ends silently, before any connection check or prompt.
             Case clsAcesso.Excluir = 0
                 Exit Sub
@@ -365,9 +363,8 @@ Public Class RedeEmpresas
 #End Region
 
     Private Function VDActiveControl() As Boolean
-        Dim msgCond As Boolean = True
         Dim retActive As Boolean = True
-        Select Case msgCond
+        Select Case True
             Case Me.ActiveControl Is Nothing
 
             Case Me.ActiveControl.GetType Is GetType(TextBox)
@@ -386,10 +383,9 @@ Public Class RedeEmpresas
 
     Private Function VDDataEntry() As Boolean
         Dim retorno As Boolean = False
-        Dim msgCond As Boolean = True
         ' The checks run in order and stop at the first one that fails; each failing check shows
         ' its own message.
-        Select Case msgCond
+        Select Case True
             Case Not CheckConnect()
 
             Case Not VDActiveControl()
@@ -446,8 +442,7 @@ Public Class RedeEmpresas
 
     Private Sub FocusControl(sender As Control)
         Dim condCtrl As Boolean = sender.GetType Is GetType(TextBox)
-        Dim condI As Boolean = True
-        Select Case condI
+        Select Case True
             ' AndAlso keeps DirectCast from running unless the control is a TextBox.
             Case condCtrl And sender.Visible And sender.Enabled AndAlso Not DirectCast(sender, TextBox).ReadOnly
                 sender.Focus()
