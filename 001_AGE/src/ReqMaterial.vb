@@ -418,12 +418,11 @@ Partial Public Class ReqMaterial
 
     'Return True = Sucesso
     Private Function VDUPDate() As Boolean
-        Dim clsBlock As Boolean = True
 
         With FGrade
             ' Checks run in order: requisitioner, pending cell edit, at least one item,
             ' connection. Only then are the series and required fields checked.
-            Select Case clsBlock
+            Select Case True
                 Case DirectCast(Controls("ExRequisitante"), CheckBox).Checked And Controls("ResponsavelNr").Text = ""
                     MessageBox.Show("Ordem de produção exige apontamento do requisitante.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Controls("ResponsavelNr").Focus()
@@ -1392,9 +1391,8 @@ Partial Public Class ReqMaterial
     End Sub
 
     Private Sub ReqMaterial_Deactivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Deactivate
-        Dim TF As Boolean = True
 
-        Select Case TF
+        Select Case True
             ' 116 is F5, the save in progress, and 13 is Enter or Tab navigation. clsCtrls is
             ' Nothing once FormClosed has run.
             Case Mula.key = 116 Or Mula.key = 13
