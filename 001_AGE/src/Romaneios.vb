@@ -89,8 +89,7 @@ Partial Public Class Romaneios
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim iTab As Boolean = True
-        Select Case iTab
+        Select Case True
             ' F1 to F11 are consumed here and never reach the focused control.
             Case (keyData >= Keys.F1) And (keyData <= Keys.F11)
                 TeclasAcao(keyData)
