@@ -15,8 +15,7 @@ Public Class Usos
         End Get
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-        Dim TeclasFuncao As Boolean = True
-        Select Case TeclasFuncao
+        Select Case True
             ' Select Case True takes the first case that is true. Alt+F4 is Keys.F4 (115) Or
             ' Keys.Alt (262144), which gives 262259. That is above F11 (122), so it skips this
             ' range and reaches the next case. Function keys pressed with Shift or Ctrl also fall
