@@ -28,8 +28,7 @@ Public Class Usuarios
 #Region "Functions"
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, keyData As System.Windows.Forms.Keys) As Boolean
         Dim host As Control
-        Dim FuncKey As Boolean = True
-        Select Case FuncKey
+        Select Case True
             Case CBool((keyData >= Keys.F1) And (keyData < Keys.F10))
                 TeclasAcao(keyData)
                 Return True
