@@ -18,7 +18,6 @@ Partial Public Class PedidoVenda
     ''' configured, and True when the query returns no rows.
     ''' </summary>
     Private Function GetItens(Optional First As Integer = 0) As Boolean
-        Dim RetFalse = True
         ' The status is padded to three digits before the lookup, so 5 becomes "005" and 100
         ' stays "100".
         Dim isFaturado As Boolean = AGE.AGENFe.CreateInStatus.Contains(String.Format("{0:000}", CDec(OForm.XETag.Text(Controls("ComprovanteStatus")))))
@@ -82,7 +81,7 @@ Partial Public Class PedidoVenda
             CalcValorPedido()
         End With
 
-        Return RetFalse
+        Return True
     End Function
     Private Function PosDocData(sender As TextBox) As Boolean
         With CType(sender.Parent, Panel)
@@ -192,12 +191,11 @@ Partial Public Class PedidoVenda
             Return False
         End If
 
-        Dim RetFalse As Boolean = True
         Dim xelx = New XElement(XElement.Parse(sender.Tag.ToString))
         Dim xe = XElement.Parse(FGrade.Columns("Codigo").HeaderCell.Tag.ToString).Element("Geti")
         Dim qry = DBSQL.Funcs.GetQuery(Name, xe.@query, xe.@number)
         ' Unlike GetItens, this returns True when no query is configured.
-        If qry(0) = "" Then Return RetFalse
+        If qry(0) = "" Then Return True
 
         ' The filter is put into the query text through the @xWhere placeholder, then the
         ' helper control is cleared so it does not carry into later queries.
@@ -240,7 +238,7 @@ Partial Public Class PedidoVenda
             CalcValorPedido()
         End With
 
-        Return RetFalse
+        Return True
     End Function
 
 #Region "Regras do Pedido"
