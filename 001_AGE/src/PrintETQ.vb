@@ -207,16 +207,15 @@ Public Class PrintETQ
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim Common As Boolean = True
         ' keyData includes modifiers, so Shift+F1 and similar combinations fall outside this
         ' range. F12 is excluded by the strict less-than.
-        If Common = ((keyData >= Keys.F1) And (keyData < Keys.F12)) Then
+        If (keyData >= Keys.F1) And (keyData < Keys.F12) Then
             TeclasAcao(keyData)
             Return True
         End If
-        If Common = (keyData = Keys.Back) Then Return MyBase.ProcessCmdKey(msg, keyData)
+        If keyData = Keys.Back Then Return MyBase.ProcessCmdKey(msg, keyData)
         ' Alt+F4 goes through MeClose so validation handlers are removed before closing.
-        If Common = (keyData = (Keys.Alt Or Keys.F4)) Then Return MeClose(Controls("MeClose"))
+        If keyData = (Keys.Alt Or Keys.F4) Then Return MeClose(Controls("MeClose"))
         Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
     Private Sub TeclasAcao(ByVal Tecla As Keys)
