@@ -15,20 +15,19 @@ Partial Public Class Receber
 
     Private Sub cmdAbater_Click(sender As Object, e As EventArgs) Handles cmdAbater.Click
         'rev 24-08-2023
-        Dim blERR As Boolean = True
         ' The date, value and complement fields are checked in that order, and focus goes to the
         ' first empty one.
-        If blERR = (Controls("DTAbater").Text = "") Then
+        If Controls("DTAbater").Text = "" Then
             Controls("DTAbater").Focus()
             Exit Sub
         End If
 
-        If blERR = (Controls("VLAbater").Text = "") Then
+        If Controls("VLAbater").Text = "" Then
             Controls("VLAbater").Focus()
             Exit Sub
         End If
 
-        If blERR = (Controls("Complemento").Text = "") Then
+        If Controls("Complemento").Text = "" Then
             Controls("Complemento").Focus()
             Exit Sub
         End If
