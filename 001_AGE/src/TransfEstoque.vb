@@ -26,15 +26,14 @@ Public Class TransfEstoque
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-        Dim bProcess As Boolean = True
 
         ' F1 through F11 go to TeclasAcao; F12 falls through to the base class.
-        If bProcess = (keyData >= Keys.F1 And keyData < Keys.F12) Then
+        If keyData >= Keys.F1 And keyData < Keys.F12 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf bProcess = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf bProcess = (keyData = (Keys.Alt Or Keys.F4)) Then
+        ElseIf keyData = (Keys.Alt Or Keys.F4) Then
             ' Alt+F4 goes through MeClose so the active TextBox loses its validation handlers
             ' before closing.
             MeClose(CType(Controls("MeClose"), Galdenix.Button))
