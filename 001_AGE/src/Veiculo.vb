@@ -367,8 +367,7 @@ Public Class Veiculo
                 End If
                 AddHandler tb.Validating, AddressOf ValidControl
             Case Keys.Escape
-                Dim bFgBrow As Boolean = True
-                If bFgBrow = (vtControlCall(0) <> "") Then
+                If vtControlCall(0) <> "" Then
                     Dim Tb As TextBox = Me.Controls.Item(vtControlCall(0))
                     vtControlCall(0) = ""
                     ' Tag holds the text from before the lookup, so Escape restores it.
