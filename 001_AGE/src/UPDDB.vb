@@ -179,10 +179,9 @@ Public Class UPDDB
     End Sub
 
     Private Sub UPDDB_Deactivate(sender As Object, e As EventArgs) Handles MyBase.Deactivate
-        Dim Valor As Boolean = True
-        If Valor = (Mula.key = Keys.F5 Or Mula.key = Keys.Enter) Then Exit Sub
-        If Valor = (Me.ActiveControl Is Nothing) Then Exit Sub
-        If Valor = (clsCtrls Is Nothing) Then Exit Sub
+        If Mula.key = Keys.F5 Or Mula.key = Keys.Enter Then Exit Sub
+        If Me.ActiveControl Is Nothing Then Exit Sub
+        If clsCtrls Is Nothing Then Exit Sub
         clsCtrls.VDActiveCtrl(Me.ActiveControl)
     End Sub
 
