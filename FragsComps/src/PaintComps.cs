@@ -7,19 +7,19 @@ namespace FragsComps
     public class PaintComps
     {
         /// <summary>
-        /// CurveAngle is the arc diameter, not a radius; 0 gives a plain rectangle.
+        /// CurveDiameter is the corner arcs' diameter, not a radius; 0 gives a plain rectangle.
         /// </summary>
-        static void RoundedCornerRectangle(RectangleF r, GraphicsPath pathRegion, int CurveAngle)
+        static void RoundedCornerRectangle(RectangleF r, GraphicsPath pathRegion, int CurveDiameter)
         {
             pathRegion.StartFigure();
-            if (CurveAngle == 0)
+            if (CurveDiameter == 0)
                 pathRegion.AddRectangle(r);
             else
             {
-                pathRegion.AddArc(r.X, r.Y, CurveAngle, CurveAngle, 180.0F, 90.0F);
-                pathRegion.AddArc(r.Right - CurveAngle, r.Y, CurveAngle, CurveAngle, 270.0F, 90.0F);
-                pathRegion.AddArc(r.Right - CurveAngle, r.Bottom - CurveAngle, CurveAngle, CurveAngle, 0.0F, 90.0F);
-                pathRegion.AddArc(r.X, r.Bottom - CurveAngle, CurveAngle, CurveAngle, 90.0F, 90.0F);
+                pathRegion.AddArc(r.X, r.Y, CurveDiameter, CurveDiameter, 180.0F, 90.0F);
+                pathRegion.AddArc(r.Right - CurveDiameter, r.Y, CurveDiameter, CurveDiameter, 270.0F, 90.0F);
+                pathRegion.AddArc(r.Right - CurveDiameter, r.Bottom - CurveDiameter, CurveDiameter, CurveDiameter, 0.0F, 90.0F);
+                pathRegion.AddArc(r.X, r.Bottom - CurveDiameter, CurveDiameter, CurveDiameter, 90.0F, 90.0F);
             }
             pathRegion.CloseFigure();
         }
