@@ -36,14 +36,14 @@ namespace FragsComps
                 // The scale shrinks the path by one pixel in each direction and the translation
                 // offsets by half the pen width, so the 1-pixel border stays inside the control;
                 // for a 100-wide region the scale is 0.99.
-                float width = 1.0F - 1.0F / rf.Width;
-                float height = 1.0F - 1.0F / rf.Height;
+                float scaleX = 1.0F - 1.0F / rf.Width;
+                float scaleY = 1.0F - 1.0F / rf.Height;
 
                 using (var pen = new Pen(ColorBorder, 1f))
                 {
                     using (Brush brush = new SolidBrush(ColorBack))
                     {
-                        using (var m = new Matrix(width, 0, 0, height, pen.Width / 2.0f, pen.Width / 2.0f))
+                        using (var m = new Matrix(scaleX, 0, 0, scaleY, pen.Width / 2.0f, pen.Width / 2.0f))
                         {
                             {
                                 // This replaces any transform already set on the Graphics and is
@@ -79,14 +79,14 @@ namespace FragsComps
                 {
                     end = new Point((int)rf.Width, 0);
                 }
-                float width = 1.0f - 1.0f / rf.Width;
-                float height = 1.0f - 1.0f / rf.Height;
+                float scaleX = 1.0f - 1.0f / rf.Width;
+                float scaleY = 1.0f - 1.0f / rf.Height;
 
                 using (var pen = new Pen(ColorBorder, 1f))
                 {
                     using (Brush brush = new LinearGradientBrush(start, end, Colors[0], Colors[1]))
                     {
-                        using (var m = new Matrix(width, 0, 0, height, pen.Width / 2.0f, pen.Width / 2.0f))
+                        using (var m = new Matrix(scaleX, 0, 0, scaleY, pen.Width / 2.0f, pen.Width / 2.0f))
                         {
                             e.Graphics.Transform = m;
                             e.Graphics.FillPath(brush, pathRegion);
