@@ -10,7 +10,7 @@ namespace Galdenix
 		public const int HT_CAPTION = 0x2;
 
 		private Color clrBorder;
-		private int CurveAngle;
+		private int radius;
 		private int movparent;
 		private int pleft = -1, ptop = -1;
 		ToolTip Tip = new ToolTip();
@@ -104,8 +104,8 @@ namespace Galdenix
 			set{ clrBorder = value; }
 		}
 		public int Radius{
-			get { return CurveAngle;}
-			set{CurveAngle=value;}
+			get { return radius;}
+			set{radius=value;}
 		}
 		public string TipLabel{set{Tip.SetToolTip(BoxLabel, value);}}
 
