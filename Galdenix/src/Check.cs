@@ -156,17 +156,17 @@ namespace Galdenix
             }
         }
 
-        private string vdout = "";
+        private string onclick = "";
 
         public string OnClick
         {
             get
             {
-                return this.vdout;
+                return this.onclick;
             }
             set
             {
-                this.vdout = value;
+                this.onclick = value;
             }
         }
 
@@ -252,7 +252,7 @@ namespace Galdenix
 
         private void BoxCheck_Click(object sender, EventArgs e)
         {
-            this.ExecuteMetodo(this.vdout);
+            this.ExecuteMetodo(this.onclick);
         }
 
         private void ExecuteMetodo(string Metodo)
@@ -325,7 +325,7 @@ namespace Galdenix
                     // Setting Checked does not raise the inner Click, so the handler is called
                     // directly.
                     this.Checked = !this.Checked;
-                    this.ExecuteMetodo(this.vdout);
+                    this.ExecuteMetodo(this.onclick);
                     return true;
             }
             return base.ProcessCmdKey(ref msg, keyData);
