@@ -80,7 +80,7 @@ namespace Galdenix
                     }
                     else if (this.Enabled == true && this.clrbox != null)
                     {
-                        PaintComps.BorderControl(e, (Color)colfocus, base.ClientRectangle, this.Radius, (Color)this.clrbox);
+                        PaintComps.BorderControl(e, colfocus, base.ClientRectangle, this.Radius, (Color)this.clrbox);
                     }
                     base.OnPaint(e);
                 }
