@@ -18,8 +18,7 @@ namespace FragsComps
         /// </summary>
         public static string ClearValue(string Text, string ufmt)
         {
-            string vUnFmt = ufmt;
-            foreach (char a in vUnFmt)
+            foreach (char a in ufmt)
             {
                 Text = Text.Replace(a.ToString(), "");
             }
