@@ -130,7 +130,7 @@ namespace FragsComps
                     string sep =  CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator;
                     if (isNumeric)
                     {
-                        int poss = Text.ToString().IndexOf(sep);
+                        int poss = Text.IndexOf(sep);
                         if (poss > -1)
                         {
                             // A digit typed before or at the separator is in the integer part and
@@ -139,7 +139,7 @@ namespace FragsComps
                                 return;
                             // Text.Length - poss counts the separator plus the decimals; with qdec
                             // 2, "1,23" gives 4 - 1 = 3, so a third decimal is refused.
-                            if ((Text.ToString().Length - poss) > qdec)
+                            if ((Text.Length - poss) > qdec)
                             {
                                 e.Handled = true;
                                 return;
@@ -240,7 +240,7 @@ namespace FragsComps
                     {
                         // The digits are parsed against the format stripped of its mask
                         // characters, so "dd/MM/yyyy" with unformat "/" expects "ddMMyyyy".
-                        Valor = Convert.ToDateTime(DateTime.ParseExact(Valor, vFmt, CultureInfo.CurrentCulture)).ToString(Formato, CultureInfo.CurrentCulture);
+                        Valor = DateTime.ParseExact(Valor, vFmt, CultureInfo.CurrentCulture).ToString(Formato, CultureInfo.CurrentCulture);
                     }
                     catch (Exception e)
                     {
