@@ -573,10 +573,10 @@ namespace MeGrid
 
                 txt.CharacterCasing = (CharacterCasing)x;
 
-                XAttribute attCaption = xeCol.Attributes().FirstOrDefault(a => a.Name.LocalName.Equals("MaxLength", StringComparison.OrdinalIgnoreCase));
+                XAttribute attMaxLength = xeCol.Attributes().FirstOrDefault(a => a.Name.LocalName.Equals("MaxLength", StringComparison.OrdinalIgnoreCase));
                 // Every text column needs a MaxLength attribute, matched ignoring case. A missing
-                // one makes attCaption null and throws. A length of 0 makes the editor read-only.
-                txt.MaxLength = Convert.ToInt32(attCaption.Value);
+                // one makes attMaxLength null and throws. A length of 0 makes the editor read-only.
+                txt.MaxLength = Convert.ToInt32(attMaxLength.Value);
                 // The controls are detached before attaching because the editing control is
                 // reused, and attaching alone would stack handlers.
                 txt.Leave -= TextBox_Leave;
