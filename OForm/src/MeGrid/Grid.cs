@@ -130,7 +130,7 @@ namespace MeGrid
             {
                 if (EditingControl != null && EditingControl.ContainsFocus)
                 {
-                    bool ValRet = OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
+                    OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
                    
                     return true;
                 }
@@ -145,7 +145,7 @@ namespace MeGrid
                 
                 if (EditingControl != null && EditingControl.ContainsFocus)
                 {
-                    bool VRet = OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
+                    OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
                     return true;
                 }
                 else if (CurrentRow != null && RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[VisibleColumns.FirstOrDefault().Name].FormattedValue.ToString() == "")
@@ -173,7 +173,7 @@ namespace MeGrid
                 var methodCallBrowse = FindForm().GetType().GetMethod("ShowCellBrowse", BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
                 var x = (Func<DataGridViewTextBoxEditingControl, Boolean>)Delegate.CreateDelegate(typeof(Func<DataGridViewTextBoxEditingControl, Boolean>), FindForm(), methodCallBrowse);
 
-                var retB = x((DataGridViewTextBoxEditingControl)EditingControl);
+                x((DataGridViewTextBoxEditingControl)EditingControl);
                 return true;
             }
             catch (Exception E)
