@@ -882,7 +882,6 @@ namespace MeGrid
                 var tag = new XElement(XElement.Parse(this.Tag.ToString()));
                 if (tag.Attribute("validating") != null)
                 {
-                    var cell = this.CurrentCell;
                     var methodCallValidating = FindForm().GetType().GetMethod(tag.Attribute("validating").Value, BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
                     var x = (Action<DataGridViewCellCancelEventArgs>)Delegate.CreateDelegate(typeof(Action<DataGridViewCellCancelEventArgs>), FindForm(), methodCallValidating);
                     x(e);
@@ -892,8 +891,6 @@ namespace MeGrid
                     }
                     else
                     {
-                        var ErrCell = cell;
-                        var FocCell = CurrentCell;
                         EditingControl?.Focus();
                     }
                 }
