@@ -485,7 +485,7 @@ namespace MeGrid
                     // The key codes cover A–Z, the numpad digits and the top-row digits. A key
                     // press jumps to the next row whose text starts with the key's name, ignoring
                     // case, and wraps to the first match from the top when none follows.
-                    if (((int)e.KeyData >= 65 && (int)e.KeyData <= 90) || (Int32)e.KeyData >= 96 && (Int32)e.KeyData <= 105 || (Int32)e.KeyData >= 48 && (Int32)e.KeyData <= 57)
+                    if ((e.KeyData >= Keys.A && e.KeyData <= Keys.Z) || e.KeyData >= Keys.NumPad0 && e.KeyData <= Keys.NumPad9 || e.KeyData >= Keys.D0 && e.KeyData <= Keys.D9)
                     {
                         KeysConverter kc = new KeysConverter();
                         List<DataGridViewRow> rows = Rows.Cast<DataGridViewRow>().Where(r => r.Index > this.CurrentRow.Index & r.Cells[ncol].FormattedValue.ToString().StartsWith(kc.ConvertToString(e.KeyCode), true, CultureInfo.InvariantCulture)).ToList();
