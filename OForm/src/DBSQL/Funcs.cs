@@ -227,7 +227,6 @@ namespace DBSQL
                     continue;
                 }
 
-                bool CampoFormat = true;
                 if (CampoText.ToString() != "")
                 {
                     switch (vtypekb)
@@ -376,7 +375,6 @@ namespace DBSQL
                     continue;
                 }
 
-                bool CampoFormat = true;
                 if (CampoText.ToString() != "")
                 {
                     switch (vtypekb)
