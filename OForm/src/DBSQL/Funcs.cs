@@ -236,8 +236,7 @@ namespace DBSQL
                         case "System.Date":
                             {
                                 string Format = KeyBoard.FormataDados(CampoText.ToString(), vformat, "Date", vunformat);
-                                DateTime valorh = Convert.ToDateTime(Format);
-                                p.Value = valorh;
+                                p.Value = Convert.ToDateTime(Format);
                                 break;
                             }
 
@@ -247,16 +246,14 @@ namespace DBSQL
                                 DateTime datilha = Convert.ToDateTime(CampoText.ToString());
                                 // Only hours, minutes and seconds are kept. For example,
                                 // 14:05:30.750 becomes 14:05:30.
-                                TimeSpan datilha1 = new TimeSpan(datilha.Hour, datilha.Minute, datilha.Second);
-                                p.Value = datilha1;
+                                p.Value = new TimeSpan(datilha.Hour, datilha.Minute, datilha.Second);
                                 break;
                             }
 
                         case "System.DateTime":
                             {
                                 CampoText = KeyBoard.FormataDados(CampoText.ToString(), vformat, "DateTime", vunformat);
-                                DateTime valorh = Convert.ToDateTime(CampoText.ToString());
-                                p.Value = valorh;
+                                p.Value = Convert.ToDateTime(CampoText.ToString());
                                 break;
                             }
 
@@ -382,8 +379,7 @@ namespace DBSQL
                         case "System.Date":
                             {
                                 string Format = KeyBoard.FormataDados(CampoText.ToString(), vformat, "Date", vunformat);
-                                DateTime valorh = Convert.ToDateTime(Format);
-                                p.Value = valorh;
+                                p.Value = Convert.ToDateTime(Format);
                                 break;
                             }
 
@@ -391,16 +387,14 @@ namespace DBSQL
                             {
                                 CampoText = KeyBoard.FormataDados(CampoText.ToString(), vformat, "Time", vunformat);
                                 DateTime datilha = Convert.ToDateTime(CampoText.ToString());
-                                TimeSpan datilha1 = new TimeSpan(datilha.Hour, datilha.Minute, datilha.Second);
-                                p.Value = datilha1;
+                                p.Value = new TimeSpan(datilha.Hour, datilha.Minute, datilha.Second);
                                 break;
                             }
 
                         case "System.DateTime":
                             {
                                 CampoText = KeyBoard.FormataDados(CampoText.ToString(), vformat, "DateTime", vunformat);
-                                DateTime valorh = Convert.ToDateTime(CampoText.ToString());
-                                p.Value = valorh;
+                                p.Value = Convert.ToDateTime(CampoText.ToString());
                                 break;
                             }
 
