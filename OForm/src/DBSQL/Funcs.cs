@@ -243,10 +243,10 @@ namespace DBSQL
                         case "System.Time":
                             {
                                 CampoText = KeyBoard.FormataDados(CampoText.ToString(), vformat, "Time", vunformat);
-                                DateTime datilha = Convert.ToDateTime(CampoText.ToString());
+                                DateTime hora = Convert.ToDateTime(CampoText.ToString());
                                 // Only hours, minutes and seconds are kept. For example,
                                 // 14:05:30.750 becomes 14:05:30.
-                                p.Value = new TimeSpan(datilha.Hour, datilha.Minute, datilha.Second);
+                                p.Value = new TimeSpan(hora.Hour, hora.Minute, hora.Second);
                                 break;
                             }
 
@@ -386,8 +386,8 @@ namespace DBSQL
                         case "System.Time":
                             {
                                 CampoText = KeyBoard.FormataDados(CampoText.ToString(), vformat, "Time", vunformat);
-                                DateTime datilha = Convert.ToDateTime(CampoText.ToString());
-                                p.Value = new TimeSpan(datilha.Hour, datilha.Minute, datilha.Second);
+                                DateTime hora = Convert.ToDateTime(CampoText.ToString());
+                                p.Value = new TimeSpan(hora.Hour, hora.Minute, hora.Second);
                                 break;
                             }
 
