@@ -565,14 +565,14 @@ namespace DBSQL
             string campo = "";
             try
             {
-                foreach (XElement campu in xTags.Elements())
+                foreach (XElement xeCampo in xTags.Elements())
                 {
                     // A non-empty dbtype wins over kbtype, which must then exist.
-                    campotype = string.IsNullOrEmpty(campu.Attribute("dbtype")?.Value) ? campu.Attribute("kbtype").Value : campu.Attribute("dbtype").Value;
-                    campo = campu.Attribute("Name").Value;
+                    campotype = string.IsNullOrEmpty(xeCampo.Attribute("dbtype")?.Value) ? xeCampo.Attribute("kbtype").Value : xeCampo.Attribute("dbtype").Value;
+                    campo = xeCampo.Attribute("Name").Value;
                     Type t = Type.GetType("System." + campotype);
                     dv.Columns.Add(campo, t);
-                    bool dbNullValue = campu.Attribute("nullvalue") != null && Convert.ToBoolean(Convert.ToInt32(campu.Attribute("nullvalue").Value));
+                    bool dbNullValue = xeCampo.Attribute("nullvalue") != null && Convert.ToBoolean(Convert.ToInt32(xeCampo.Attribute("nullvalue").Value));
                     // Columns always allow nulls, whatever nullvalue says. dbNullValue is not
                     // applied to the column.
                     dv.Columns[campo].AllowDBNull = true;
@@ -582,16 +582,16 @@ namespace DBSQL
                         
                         // String fields need a MaxLength attribute, matched case-insensitively.
                         // Without it, sz is null and the field fails.
-                        XAttribute sz = campu.Attributes().FirstOrDefault(at => at.Name.LocalName.Equals("MaxLength", StringComparison.OrdinalIgnoreCase));
+                        XAttribute sz = xeCampo.Attributes().FirstOrDefault(at => at.Name.LocalName.Equals("MaxLength", StringComparison.OrdinalIgnoreCase));
                         dv.Columns[campo].MaxLength = Convert.ToInt32(sz.Value);
                     }
                     else if (campotype == "Decimal")
                     {
-                        XAttribute szp = campu.Attributes().FirstOrDefault(at => at.Name.LocalName.Equals("MaxLength", StringComparison.OrdinalIgnoreCase));
+                        XAttribute szp = xeCampo.Attributes().FirstOrDefault(at => at.Name.LocalName.Equals("MaxLength", StringComparison.OrdinalIgnoreCase));
                         // For Decimal, MaxLength is reused as the precision.
                         dv.Columns[campo].ExtendedProperties["Precision"] = Convert.ToInt32(szp.Value);
                         int szs;
-                        var atSca = campu.Attribute("decimal");
+                        var atSca = xeCampo.Attribute("decimal");
                         if (atSca != null && !string.IsNullOrEmpty(atSca.Value))
                         {
                             if(OForm.Funcs.IsNumeric(atSca.Value))
@@ -614,9 +614,9 @@ namespace DBSQL
                         dv.Columns[campo].ExtendedProperties["Scale"] = szs;
                     }
 
-                    if (campu.Attribute("Expression") != null && campu.Attribute("Expression").Value != "")
+                    if (xeCampo.Attribute("Expression") != null && xeCampo.Attribute("Expression").Value != "")
                     {
-                        dv.Columns[campo].Expression = campu.Attribute("Expression").Value;
+                        dv.Columns[campo].Expression = xeCampo.Attribute("Expression").Value;
                     }
                 }
             }
