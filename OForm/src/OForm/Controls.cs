@@ -59,7 +59,7 @@ namespace OForm
                         clb.ClearSelected();
                         break;
                     case CheckBox chk:
-                        ((CheckBox)c).Checked = false;
+                        chk.Checked = false;
                         break;
                     case ComboBox cb:
                         c.Text = "";
