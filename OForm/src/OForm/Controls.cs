@@ -264,8 +264,7 @@ namespace OForm
             string a = (pasta != "") ? pasta + eName + ".xml" : eName;
             try
             {
-                XElement r = XElement.Load(a);
-                return r;
+                return XElement.Load(a);
             }
             catch (Exception ex)
             {
@@ -631,8 +630,7 @@ namespace OForm
                                     DateTime dt = Convert.ToDateTime(obj.Text);
                                     // Only hours, minutes and seconds are kept; milliseconds are
                                     // dropped.
-                                    TimeSpan ts = new TimeSpan(dt.Hour, dt.Minute, dt.Second);
-                                    return ts;
+                                    return new TimeSpan(dt.Hour, dt.Minute, dt.Second);
                                 }
                                 else
                                 {
