@@ -750,7 +750,7 @@ namespace OForm
                 // never searched.
                 if (Types.Any(c => c == control.GetType().Name))
                 {
-                    var ctrl = new System.Xml.Linq.XElement(System.Xml.Linq.XElement.Parse(control.Tag.ToString()));
+                    var xe = new System.Xml.Linq.XElement(System.Xml.Linq.XElement.Parse(control.Tag.ToString()));
                     switch (boContains)
                     {
                         // "[" keeps controls whose attribute contains any argument, and throws if
@@ -759,19 +759,19 @@ namespace OForm
                         // from the first argument. "]" keeps controls whose value contains none of
                         // the arguments. Any other mode adds nothing.
                         case "[":
-                            if (Arg == null ? ctrl.Attribute(Tag) != null : Arg.Any(X => ctrl.Attribute(Tag).Value.ToString().Contains(X)))
+                            if (Arg == null ? xe.Attribute(Tag) != null : Arg.Any(X => xe.Attribute(Tag).Value.ToString().Contains(X)))
                             {
                                 Ctrls.Add(control);
                             }
                             break;
                         case "<>":
-                            if (ctrl.Attribute(Tag) != null && ctrl.Attribute(Tag).Value.ToString() != Arg[0])
+                            if (xe.Attribute(Tag) != null && xe.Attribute(Tag).Value.ToString() != Arg[0])
                             {
                                 Ctrls.Add(control);
                             }
                             break;
                         case "]":
-                            if (ctrl.Attribute(Tag) != null && Arg.All(X => !ctrl.Attribute(Tag).Value.ToString().Contains(X)))
+                            if (xe.Attribute(Tag) != null && Arg.All(X => !xe.Attribute(Tag).Value.ToString().Contains(X)))
                             {
                                 Ctrls.Add(control);
                             }
