@@ -759,19 +759,19 @@ namespace OForm
                         // from the first argument. "]" keeps controls whose value contains none of
                         // the arguments. Any other mode adds nothing.
                         case "[":
-                            if (Arg == null ? xe.Attribute(Tag) != null : Arg.Any(X => xe.Attribute(Tag).Value.ToString().Contains(X)))
+                            if (Arg == null ? xe.Attribute(Tag) != null : Arg.Any(X => xe.Attribute(Tag).Value.Contains(X)))
                             {
                                 Ctrls.Add(control);
                             }
                             break;
                         case "<>":
-                            if (xe.Attribute(Tag) != null && xe.Attribute(Tag).Value.ToString() != Arg[0])
+                            if (xe.Attribute(Tag) != null && xe.Attribute(Tag).Value != Arg[0])
                             {
                                 Ctrls.Add(control);
                             }
                             break;
                         case "]":
-                            if (xe.Attribute(Tag) != null && Arg.All(X => !xe.Attribute(Tag).Value.ToString().Contains(X)))
+                            if (xe.Attribute(Tag) != null && Arg.All(X => !xe.Attribute(Tag).Value.Contains(X)))
                             {
                                 Ctrls.Add(control);
                             }
