@@ -310,12 +310,12 @@ namespace OForm
                 return;
             }
             string[] bds = bnd.Split(';');
-            foreach (var bdTitle in bds)
+            foreach (var bdEntry in bds)
             {
-                string[] bd = bdTitle.Split(':');
+                string[] bd = bdEntry.Split(':');
                 // An entry whose first part has no '.' throws at the second index.
-                string pp = bd[0].Split('.')[0];
-                string cpp = bd[0].Split('.')[1];
+                string propName = bd[0].Split('.')[0];
+                string attrName = bd[0].Split('.')[1];
                 for (int i = 1; i < bd.Length; i++)
                 {
                     string[] cds = bd[i].Split(',');
@@ -324,10 +324,10 @@ namespace OForm
                     bool value = Convert.ToBoolean(Convert.ToInt32(cds[0]));
                     // The search starts at the form that holds the sender, so a control that is
                     // not yet on a form throws here.
-                    var pBns = SelectCtrls(sender.FindForm().Controls.OfType<System.Windows.Forms.Control>(), cpp, false, string.Join(",", cds.Skip(1)).Split(','));
+                    var pBns = SelectCtrls(sender.FindForm().Controls.OfType<System.Windows.Forms.Control>(), attrName, false, string.Join(",", cds.Skip(1)).Split(','));
                     foreach (var pBn in pBns.OrderBy(x => x.TabIndex))
                     {
-                        PropertyInfo prop = pBn.GetType().GetProperty(pp);
+                        PropertyInfo prop = pBn.GetType().GetProperty(propName);
                         // A property name the control type lacks leaves prop null and throws.
                         prop.SetValue(pBn, value);
                     }
