@@ -154,13 +154,12 @@ namespace OForm
                             }
                             break;
                         case Galdenix.Check ck when control.GetType() == typeof(Galdenix.Check):
-                            ((Galdenix.Check)control).Checked = false;
+                            ck.Checked = false;
                             break;
                         case CheckedListBox clb when control.GetType() == typeof(CheckedListBox):
-                            CheckedListBox clbx = (CheckedListBox)control;
-                            for (int i = clbx.Items.Count, j = 0; j < i; j++)
+                            for (int i = clb.Items.Count, j = 0; j < i; j++)
                             {
-                                clbx.SetItemChecked(j, false);
+                                clb.SetItemChecked(j, false);
                             }
                             break;
                         default:
