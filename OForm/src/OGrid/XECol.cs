@@ -55,7 +55,7 @@ namespace OGrid
             xt = Type.GetType(cstype);
             // A Boolean column is stored as bool only when the target type is Boolean. Any other
             // dbtype, e.g. Int32, stores it as 0 or 1.
-            if (xel.Attribute("kbtype").Value.ToString() == "Boolean")
+            if (xel.Attribute("kbtype").Value == "Boolean")
             {
                 if (cstype == "System.Boolean")
                     return Convert.ToBoolean(obj.Value);
@@ -103,7 +103,7 @@ namespace OGrid
             try
             {
                 xt = Type.GetType(cstype);
-                if (xel.Attribute("kbtype").Value.ToString() == "Boolean")
+                if (xel.Attribute("kbtype").Value == "Boolean")
                 {
                     if (cstype == "System.Boolean")
                         return Convert.ToBoolean(obj.Value);
@@ -156,7 +156,7 @@ namespace OGrid
             try
             {
                 xt = Type.GetType(cstype);
-                if (xel.Attribute("kbtype").Value.ToString() == "Boolean")
+                if (xel.Attribute("kbtype").Value == "Boolean")
                 {
                     if (cstype == "System.Boolean")
                         return Convert.ToBoolean(obj.Value);
