@@ -502,15 +502,15 @@ namespace OGrid
 			CellValidating(T.EditingControlDataGridView, e);
 
 			string tag = T.Tag.ToString();
-			XElement sdr = new XElement(XElement.Parse(tag));
+			XElement dgAtt = new XElement(XElement.Parse(tag));
 
-			string callleave = sdr.Attribute("callleave")?.Value ?? string.Empty;
+			string callleave = dgAtt.Attribute("callleave")?.Value ?? string.Empty;
 			if (callleave != "")
 			{
 				// callleave is removed from the editor Tag so the empty-cell handler runs only
 				// once; on rejection without focusnfound the original Tag is put back.
-				sdr.Attribute("callleave").Remove();
-				T.Tag = sdr.ToString();
+				dgAtt.Attribute("callleave").Remove();
+				T.Tag = dgAtt.ToString();
 			}
 
 			if (e.Cancel)
@@ -518,9 +518,9 @@ namespace OGrid
 				// Focus moves only for Tab or Enter; other keys just validate.
 				if ((KeyValidating == Keys.Tab) | (KeyValidating == Keys.Return))
 				{
-					if (sdr.Attribute("focusnfound") != null && sdr.Attribute("focusnfound").Value != "")
+					if (dgAtt.Attribute("focusnfound") != null && dgAtt.Attribute("focusnfound").Value != "")
 					{
-						Funcs.SetGoFocus((Grid)cell.DataGridView, new int[] { cell.ColumnIndex, cell.RowIndex }, sdr.Attribute("focusnfound").Value);
+						Funcs.SetGoFocus((Grid)cell.DataGridView, new int[] { cell.ColumnIndex, cell.RowIndex }, dgAtt.Attribute("focusnfound").Value);
 					}
 					else
 					{
@@ -535,11 +535,11 @@ namespace OGrid
 			{
 				if ((KeyValidating == Keys.Tab) | (KeyValidating == Keys.Return))
 				{
-					if (sdr.Attribute("focusfound") != null && sdr.Attribute("focusfound").Value != "")
+					if (dgAtt.Attribute("focusfound") != null && dgAtt.Attribute("focusfound").Value != "")
 					{
 						try
 						{
-							Funcs.SetGoFocus((Grid)cell.DataGridView, new int[] { cell.ColumnIndex, cell.RowIndex }, sdr.Attribute("focusfound").Value);
+							Funcs.SetGoFocus((Grid)cell.DataGridView, new int[] { cell.ColumnIndex, cell.RowIndex }, dgAtt.Attribute("focusfound").Value);
 						}
 						catch
 						{
