@@ -275,7 +275,7 @@ namespace OGrid
 						dg.Columns[colName].HeaderCell.Style.Alignment = (DataGridViewContentAlignment)Convert.ToInt32(allcol.Attribute("TextAlign").Value);
 
 					if (allcol.Attribute("HeaderForeColor") != null)
-						dg.Columns[colName].HeaderCell.Style.ForeColor = ColorTranslator.FromHtml(allcol.Attribute("HeaderForeColor").Value.ToString());
+						dg.Columns[colName].HeaderCell.Style.ForeColor = ColorTranslator.FromHtml(allcol.Attribute("HeaderForeColor").Value);
 
 					if (allcol.Attribute("DividerWidth") != null)
 						dg.Columns[colName].DividerWidth = Convert.ToInt32(allcol.Attribute("DividerWidth").Value);
@@ -422,7 +422,7 @@ namespace OGrid
 					{
 						if (dgAtt.Attribute("msg") != null && dgAtt.Attribute("msg").Value != "")
 						{
-							MessageBox.Show(dgAtt.Attribute("msg").Value.ToString(), sdr.FindForm().Text, MessageBoxButtons.OK, MessageBoxIcon.None);
+							MessageBox.Show(dgAtt.Attribute("msg").Value, sdr.FindForm().Text, MessageBoxButtons.OK, MessageBoxIcon.None);
 							dgAtt.Attribute("msg").Value = "";
 							sdr.Tag = dgAtt.ToString();
 						}
@@ -451,7 +451,7 @@ namespace OGrid
 						var dgAttx = new XElement(XElement.Parse(sdr.Tag.ToString()));
 						if (dgAttx.Attribute("msg") != null && dgAttx.Attribute("msg").Value != "")
 						{
-							MessageBox.Show(dgAttx.Attribute("msg").Value.ToString(), sdr.FindForm().Text, MessageBoxButtons.OK, MessageBoxIcon.None);
+							MessageBox.Show(dgAttx.Attribute("msg").Value, sdr.FindForm().Text, MessageBoxButtons.OK, MessageBoxIcon.None);
 							dgAttx.Attribute("msg").Value = "";
 							sdr.Tag = dgAttx.ToString();
 						}
@@ -1195,7 +1195,7 @@ namespace OGrid
 					pr = new SqlParameter(fieldName, DBNull.Value);
 					Pars.Add(pr);
 				}
-				switch (dgAtt.Attribute("type").Value.ToString())
+				switch (dgAtt.Attribute("type").Value)
 				{
 					case "textbox":
 						pr.Value = XECol.DBCellValue(dgr.Cells[Col]);
