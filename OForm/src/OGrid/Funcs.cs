@@ -235,8 +235,7 @@ namespace OGrid
 						}
 						else
 						{
-							bool colfound = dg.Columns.Contains(colName);
-							if (colfound)
+							if (dg.Columns.Contains(colName))
 							{
 								dg.Columns[colName].HeaderText = allcol.Attribute("Text").Value;
 							}
@@ -994,7 +993,7 @@ namespace OGrid
 
 		public static IEnumerable<DataGridViewColumn> SelectCols(DataGridView obGrade, String Tag, params String[] Arg)
 		{
-			var Cols = (from Col in (from DataGridViewColumn Col in obGrade.Columns.OfType<DataGridViewColumn>().ToList()
+			return (from Col in (from DataGridViewColumn Col in obGrade.Columns.OfType<DataGridViewColumn>().ToList()
 									 where Col.HeaderCell.Tag != null &&
 									 (from Xs in Arg
 									  where XECol.Attribute(Col, Tag).ToLower().Contains(Xs.ToLower())
@@ -1002,7 +1001,6 @@ namespace OGrid
 									 select Col)
 						orderby Col.DisplayIndex
 						select Col);
-			return Cols;
 		}
 
 		public static void ShowBrowse(DataGridViewTextBoxEditingControl sender, XElement xstyle, DataTable dtbrowse = null)
@@ -1040,8 +1038,7 @@ namespace OGrid
 			Boolean rowbrowsechoice = (rowtag.Attribute("choice").Value == "true");
 			if (rowbrowsechoice)
 			{
-				DataGridViewCell col = sq.CurrentCell;
-				int[] cell = new int[] { col.ColumnIndex, sender.EditingControlRowIndex };
+				int[] cell = new int[] { sq.CurrentCell.ColumnIndex, sender.EditingControlRowIndex };
 				if (xcol.Attribute("focusfound") != null)
 				{
 					Funcs.SetGoFocus(sq, cell, xcol.Attribute("focusfound").Value);
