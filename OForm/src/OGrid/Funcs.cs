@@ -1093,7 +1093,7 @@ namespace OGrid
 				nVal = decimal.Zero;
 				if (Coldt.Any())
 				{
-					nVal = (decimal)Coldt.Count();
+					nVal = Coldt.Count();
 				}
 				obGrade.Rows[Row].Cells[Col.Name].Value = nVal;
 				obGrade.Rows[Row].Cells[Col.Name].Style.Format = "N0";
