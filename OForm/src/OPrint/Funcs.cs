@@ -135,9 +135,9 @@ namespace OPrint
 
             float MarginTop = Relatorio.MarginBounds.Top - 0; // 0 = Extra do Top;
 
-            Font printFontDet = (Font) converter.ConvertFromString(xePrint.Element("Body").Element("Detail").Attribute("Font").Value.ToString());
-            Color printColorDet = ColorTranslator.FromHtml(xePrint.Element("Body").Element("Detail").Attribute("ForeColor").Value.ToString());
-            Color printColorDetBak = ColorTranslator.FromHtml(xePrint.Element("Body").Element("Detail").Attribute("BackColor").Value.ToString());
+            Font printFontDet = (Font) converter.ConvertFromString(xePrint.Element("Body").Element("Detail").Attribute("Font").Value);
+            Color printColorDet = ColorTranslator.FromHtml(xePrint.Element("Body").Element("Detail").Attribute("ForeColor").Value);
+            Color printColorDetBak = ColorTranslator.FromHtml(xePrint.Element("Body").Element("Detail").Attribute("BackColor").Value);
             
             float skiprows = Convert.ToSingle(xePrint.Element("Body").Element("Detail").Attribute("Skip").Value);
 
@@ -152,7 +152,7 @@ namespace OPrint
                 	Font printFontDef = printFontDet;
                 	if (item.Attribute("Font") != null)
 		            {
-                		printFontDef = (Font) converter.ConvertFromString(item.Attribute("Font").Value.ToString());
+                		printFontDef = (Font) converter.ConvertFromString(item.Attribute("Font").Value);
             		}
 
                     SizeF tamanhoE = new SizeF(Relatorio.Graphics.MeasureString("H", printFontDef));
@@ -171,7 +171,7 @@ namespace OPrint
 					Color printColor = printColorDet;
                     if (item.Attribute("ForeColor") != null)
                     {
-                        printColor = ColorTranslator.FromHtml(item.Attribute("ForeColor").Value.ToString());
+                        printColor = ColorTranslator.FromHtml(item.Attribute("ForeColor").Value);
                     }
                     
                     int yleft = Convert.ToInt32(item.Attribute("Left").Value);
@@ -219,7 +219,7 @@ namespace OPrint
                         drawFormat = new StringFormat();
                         if (item.Attribute("TextAlign") != null)
                         {
-                            switch (item.Attribute("TextAlign").Value.ToString())
+                            switch (item.Attribute("TextAlign").Value)
                             {
                                 case "64": //Right
                                     drawFormat.Alignment = StringAlignment.Far; break;
@@ -240,7 +240,7 @@ namespace OPrint
 
                         if (item.Attribute("BackColor") != null)
                         {
-                            Color printBackColor = ColorTranslator.FromHtml(item.Attribute("BackColor").Value.ToString());
+                            Color printBackColor = ColorTranslator.FromHtml(item.Attribute("BackColor").Value);
                             // Odd rows use the Detail BackColor, even rows the element's own
                             // BackColor, giving alternating shading.
                             if (i % 2 != 0)
@@ -314,8 +314,8 @@ namespace OPrint
 		{
         	FontConverter converter = new FontConverter();
             
-           	Font printFont = (Font) converter.ConvertFromString(xeheader.Attribute("Font").Value.ToString());
-            Color printColor = ColorTranslator.FromHtml(xeheader.Attribute("ForeColor").Value.ToString());
+           	Font printFont = (Font) converter.ConvertFromString(xeheader.Attribute("Font").Value);
+            Color printColor = ColorTranslator.FromHtml(xeheader.Attribute("ForeColor").Value);
 
             StringFormat drawFormat = new StringFormat(StringFormatFlags.LineLimit);
 
@@ -332,7 +332,7 @@ namespace OPrint
             	Font printFontHeader = printFont;
             	if (item.Attribute("Font") != null)
 	            {
-                	printFontHeader = (Font) converter.ConvertFromString(item.Attribute("Font").Value.ToString());
+                	printFontHeader = (Font) converter.ConvertFromString(item.Attribute("Font").Value);
             	}
 
                 SizeF tamanhoE = new SizeF(Relatorio.Graphics.MeasureString("H", printFontHeader));
@@ -345,7 +345,7 @@ namespace OPrint
 				Color printColor2 = printColor;
                 if (item.Attribute("ForeColor") != null)
                 {
-                    printColor2 = ColorTranslator.FromHtml(item.Attribute("ForeColor").Value.ToString());
+                    printColor2 = ColorTranslator.FromHtml(item.Attribute("ForeColor").Value);
                 }
                 
                 int yleft = Convert.ToInt32(item.Attribute("Left").Value);
@@ -399,7 +399,7 @@ namespace OPrint
                     drawFormat = new StringFormat();
                     if (item.Attribute("TextAlign") != null)
                     {
-                        switch (item.Attribute("TextAlign").Value.ToString())
+                        switch (item.Attribute("TextAlign").Value)
                         {
                             case "64": //Right
                                 drawFormat.Alignment = StringAlignment.Far; break;
@@ -423,7 +423,7 @@ namespace OPrint
                     {
                     	if (item.Attribute("BackColor") != null)
                     	{
-                            Color printBackColor = ColorTranslator.FromHtml(item.Attribute("BackColor").Value.ToString());
+                            Color printBackColor = ColorTranslator.FromHtml(item.Attribute("BackColor").Value);
                             SolidBrush backgroundBrush = new SolidBrush(printBackColor);
                             Relatorio.Graphics.FillRectangle(backgroundBrush, drawRect);
                             drawRect.Y += Convert.ToInt32((drawRect.Height - tamanhoE.Height) / 2) + 1;
@@ -457,7 +457,7 @@ namespace OPrint
         private float CalcAltura(System.Drawing.Printing.PrintPageEventArgs Relatorio, XElement xe)
         {
             FontConverter converter = new FontConverter();
-            Font printFont = (Font) converter.ConvertFromString(xe.Attribute("Font").Value.ToString());
+            Font printFont = (Font) converter.ConvertFromString(xe.Attribute("Font").Value);
 
             StringFormat drawFormat = new StringFormat(StringFormatFlags.LineLimit);
 
@@ -470,7 +470,7 @@ namespace OPrint
             	Font printFontHeader = printFont;
             	if (item.Attribute("Font") != null)
 	            {
-                	printFontHeader = (Font) converter.ConvertFromString(item.Attribute("Font").Value.ToString());
+                	printFontHeader = (Font) converter.ConvertFromString(item.Attribute("Font").Value);
             	}
 
             	ytop = Convert.ToSingle(item.Attribute("Top").Value);
