@@ -145,8 +145,7 @@ namespace OPrint
             // that crossed the limit is drawn again at the top of the next page.
             for (i = CurRow; i < GridPrint.Rows.Count; i++)
             {
-                DataGridViewRow dr = new DataGridViewRow();
-                dr = GridPrint.Rows[i];
+                DataGridViewRow dr = GridPrint.Rows[i];
                 foreach (XElement item in xePrint.Element("Body").Element("Detail").Elements())
                 {
                 	Font printFontDef = printFontDet;
