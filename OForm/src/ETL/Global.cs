@@ -68,10 +68,10 @@ namespace ETL {
 		/// The folder paths are built once from the startup folder and always end with a backslash,
 		/// so callers append file names directly.
 		/// </summary>
-		public static string PathModels = Application.StartupPath.ToString() + @"\Models\";
-		public static string PathXML = Application.StartupPath.ToString() + @"\XML\";  // path
-		public static string PathRecursos = Application.StartupPath.ToString() + @"\Recursos\";  // path
-		public static string PathIcones = Application.StartupPath.ToString() + @"\Icones\";  // path
+		public static string PathModels = Application.StartupPath + @"\Models\";
+		public static string PathXML = Application.StartupPath + @"\XML\";  // path
+		public static string PathRecursos = Application.StartupPath + @"\Recursos\";  // path
+		public static string PathIcones = Application.StartupPath + @"\Icones\";  // path
 		public static IntPtr CurHnwd = new IntPtr(0);
 		/// <summary>
 		/// Flags for invoking non-public instance methods by name through reflection, with case
