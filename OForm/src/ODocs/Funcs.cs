@@ -448,9 +448,9 @@ namespace ODocs
             // character keeps the value a single character.
             string d2 = (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 12) + d2;
+            string ieCalculada = ieValidacao.Substring(0, 12) + d2;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -487,9 +487,9 @@ namespace ODocs
 
             string d2 = (resto == 10 ? "0" : Convert.ToString(resto)).Substring((resto == 10 ? "0" : Convert.ToString(resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d2;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d2;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -521,9 +521,9 @@ namespace ODocs
 
             string modulo = soma < 11 ? (11 - soma).ToString() : (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + modulo;
+            string ieCalculada = ieValidacao.Substring(0, 8) + modulo;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -559,9 +559,9 @@ namespace ODocs
             int sub = 11 - resto;
             string d2 = Convert.ToString(sub).Substring(Convert.ToString(sub).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d2;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d2;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -596,7 +596,7 @@ namespace ODocs
 
 
             string d2 = "";
-            string ieinformada = "";
+            string ieCalculada = "";
 
             if (ieValidacao.Length == 8)
             {
@@ -615,9 +615,9 @@ namespace ODocs
                     // Modulus 10: a remainder of 0 gives 0, otherwise 10 minus the remainder.
                     resto = soma % 10;
                     d1 = (resto == 0 ? "0" : Convert.ToString(10 - resto)).Substring((resto == 0 ? "0" : Convert.ToString(10 - resto)).Length - 1);
-                    ieinformada = ieValidacao.Substring(0, 7) + d1;
+                    ieCalculada = ieValidacao.Substring(0, 7) + d1;
 
-                    if (ieinformada == ie)
+                    if (ieCalculada == ie)
                     {
                         soma = 0;
                         peso = 0;
@@ -645,9 +645,9 @@ namespace ODocs
                         // The computed second digit goes in position seven and the last digit
                         // stays in position eight, matching the order in which the two digits were
                         // derived.
-                        ieinformada = ieValidacao.Substring(0, 6) + d2 + d1;
+                        ieCalculada = ieValidacao.Substring(0, 6) + d2 + d1;
 
-                        return ieinformada == ie;
+                        return ieCalculada == ie;
                     }
                     else
                         return false;
@@ -666,8 +666,8 @@ namespace ODocs
 
                     resto = soma % 11;
                     d1 = (resto == 0 ? "0" : Convert.ToString(11 - resto)).Substring((resto == 0 ? "0" : Convert.ToString(11 - resto)).Length - 1);
-                    ieinformada = ieValidacao.Substring(0, 7) + d1;
-                    if (ieinformada == ie)
+                    ieCalculada = ieValidacao.Substring(0, 7) + d1;
+                    if (ieCalculada == ie)
                     {
                         soma = 0;
                         peso = 0;
@@ -687,8 +687,8 @@ namespace ODocs
                         }
                         resto = soma % 11;
                         d2 = (resto == 0 ? "0" : Convert.ToString(11 - resto)).Substring((resto == 0 ? "0" : Convert.ToString(11 - resto)).Length - 1);
-                        ieinformada = ieValidacao.Substring(0, 6) + d2 + d1;
-                        return ieinformada == ie;
+                        ieCalculada = ieValidacao.Substring(0, 6) + d2 + d1;
+                        return ieCalculada == ie;
                     }
                     else
                     { return false; }
@@ -724,8 +724,8 @@ namespace ODocs
                     d1 = (resto == 0 ? "0" : Convert.ToString(modulo - resto)).Substring((resto == 0 ? "0" : Convert.ToString(modulo - resto)).Length - 1);
                 }
 
-                ieinformada = ieValidacao.Substring(0, 8) + d1;
-                if (ieinformada == ie)
+                ieCalculada = ieValidacao.Substring(0, 8) + d1;
+                if (ieCalculada == ie)
                 {
                     soma = 0;
                     peso = 0;
@@ -754,8 +754,8 @@ namespace ODocs
                     {
                         d2 = (resto == 0 ? "0" : Convert.ToString(modulo - resto)).Substring((resto == 0 ? "0" : Convert.ToString(modulo - resto)).Length - 1);
                     }
-                    ieinformada = ieValidacao.Substring(0, 7) + d2 + d1;
-                    return ieinformada == ie;
+                    ieCalculada = ieValidacao.Substring(0, 7) + d2 + d1;
+                    return ieCalculada == ie;
                 }
                 else
                 { return false; }
@@ -800,9 +800,9 @@ namespace ODocs
             }
             string digito = Convert.ToString(peso).Substring(Convert.ToString(peso).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + digito;
+            string ieCalculada = ieValidacao.Substring(0, 8) + digito;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -851,7 +851,7 @@ namespace ODocs
 
             // The first digit is computed but never compared directly. The second pass reads the
             // input's own twelfth digit, and only the final thirteen characters are compared.
-            string ieinformada = ieValidacao.Substring(0, 11) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 11) + d1;
 
             soma = 0;
             peso = 2;
@@ -871,8 +871,8 @@ namespace ODocs
 
             resto = soma % 11;
             string d2 = (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
-            ieinformada = ieValidacao.Substring(0, 12) + d2;
-            return ieinformada == ie;
+            ieCalculada = ieValidacao.Substring(0, 12) + d2;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -902,9 +902,9 @@ namespace ODocs
             int resto = soma % 11;
             string d1 = (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d1;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         private static bool IsIE_GO(string Ds_Inscricao_Estadual)
@@ -954,9 +954,9 @@ namespace ODocs
                     break;
             }
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d2;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d2;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -987,9 +987,9 @@ namespace ODocs
             int resto = soma % 11;
             string d1 = (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d1;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -1058,9 +1058,9 @@ namespace ODocs
 
             string d1 = (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d1;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
 
         }
 
@@ -1168,9 +1168,9 @@ namespace ODocs
 
             string d1 = (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d1;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -1204,9 +1204,9 @@ namespace ODocs
             }
 
             string d1 = Convert.ToString(peso).Substring(Convert.ToString(peso).Length - 1);
-            string ieinformada = ieValidacao.Substring(0, 8) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d1;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -1257,10 +1257,10 @@ namespace ODocs
             string d1 = Convert.ToString(modulo).Substring(Convert.ToString(modulo).Length - 1);
 
 
-            string ieinformada = ieValidacao.Substring(0, 7) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 7) + d1;
 
 
-            if (ieinformada != ie.Substring(0, 8))
+            if (ieCalculada != ie.Substring(0, 8))
             { return false; }
 
             soma = 0;
@@ -1314,9 +1314,9 @@ namespace ODocs
 
             string d1 = (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d1;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -1396,7 +1396,7 @@ namespace ODocs
             string ieValidacao = (ie.Trim() + "00000000").Substring(0, 8);
 
             string d1 = "";
-            string ieInformada = "";
+            string ieCalculada = "";
             int soma = 0;
 
             //Calcula o dígito verificador
@@ -1418,9 +1418,9 @@ namespace ODocs
 
             d1 = (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
 
-            ieInformada = ieValidacao.Substring(0, 7) + d1;
+            ieCalculada = ieValidacao.Substring(0, 7) + d1;
 
-            return ieInformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -1462,9 +1462,9 @@ namespace ODocs
 
                 string digitoRN = (resto > 9 ? "0" : Convert.ToString(resto)).Substring((resto > 9 ? "0" : Convert.ToString(resto)).Length - 1);
 
-                string ieinformada = ieValidacao.Substring(0, 8) + digitoRN;
+                string ieCalculada = ieValidacao.Substring(0, 8) + digitoRN;
 
-                return ieinformada == ie;
+                return ieCalculada == ie;
             }
             else if (ieValidacao.Length == 10)
             {
@@ -1481,9 +1481,9 @@ namespace ODocs
                 int resto = soma % 11;
                 string digitoRN = (resto > 10 ? "0" : Convert.ToString(resto)).Substring((resto > 10 ? "0" : Convert.ToString(resto)).Length - 1);
 
-                string ieinformada = ieValidacao.Substring(0, 9) + digitoRN;
+                string ieCalculada = ieValidacao.Substring(0, 9) + digitoRN;
 
-                return ieinformada == ie;
+                return ieCalculada == ie;
             }
 
             return false;
@@ -1569,9 +1569,9 @@ namespace ODocs
 
             string d1 = (Convert.ToString(resto)).Substring((Convert.ToString(resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d1;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -1615,9 +1615,9 @@ namespace ODocs
 
             string d1 = Convert.ToString(digito).Substring(Convert.ToString(digito).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 9) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 9) + d1;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -1647,9 +1647,9 @@ namespace ODocs
 
             string d1 = (resto < 2 ? "0" : Convert.ToString(11 - resto)).Substring((resto < 2 ? "0" : Convert.ToString(11 - resto)).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + d1;
+            string ieCalculada = ieValidacao.Substring(0, 8) + d1;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -1683,9 +1683,9 @@ namespace ODocs
 
             string digito = Convert.ToString(peso).Substring(Convert.ToString(peso).Length - 1);
 
-            string ieinformada = ieValidacao.Substring(0, 8) + digito;
+            string ieCalculada = ieValidacao.Substring(0, 8) + digito;
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
@@ -1697,7 +1697,7 @@ namespace ODocs
         {
             string ie = Ds_Inscricao_Estadual;
 
-            string ieValidacao; string ieinformada;
+            string ieValidacao; string ieCalculada;
 
             int soma; int peso;
 
@@ -1738,7 +1738,7 @@ namespace ODocs
 
 
 
-                ieinformada = ieValidacao.Substring(0, 9) + d1 + ieValidacao.Substring(10, 3);
+                ieCalculada = ieValidacao.Substring(0, 9) + d1 + ieValidacao.Substring(10, 3);
 
             }
             else
@@ -1773,7 +1773,7 @@ namespace ODocs
 
 
 
-                ieinformada = ieValidacao.Substring(0, 8) + d1 + ieValidacao.Substring(9, 2);
+                ieCalculada = ieValidacao.Substring(0, 8) + d1 + ieValidacao.Substring(9, 2);
 
                 soma = 0;
 
@@ -1796,11 +1796,11 @@ namespace ODocs
 
                 string d2 = Convert.ToString(resto).Substring(Convert.ToString(resto).Length - 1);
 
-                ieinformada += d2;
+                ieCalculada += d2;
 
             }
 
-            return ieinformada == ie;
+            return ieCalculada == ie;
         }
 
         /// <summary>
