@@ -78,12 +78,10 @@ Public Class Update
 
             Using DownStream As System.IO.Stream = response.GetResponseStream()
 
-            Dim vTamanho As Long = response.ContentLength
             Dim vByteSize As Integer = 2048
 
             Dim vBuffer As Byte() = New Byte((vByteSize) - 1) {}
             Dim vLidos As Integer = DownStream.Read(vBuffer, 0, vByteSize)
-            Dim vLidosTotal As Integer = 0
 
             While (vLidos > 0)
                 file.Write(vBuffer, 0, vLidos)
