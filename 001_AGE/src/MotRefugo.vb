@@ -532,9 +532,7 @@ Public Class MotRefugo
     ''' </summary>
     Private Function CheckExitForm() As Control
         Dim retvar As Control
-        Dim step1 As Boolean
-        step1 = 1
-        Select Case step1
+        Select Case True
             Case Me.ActiveControl Is Nothing
             Case Me.ActiveControl.GetType = GetType(TextBox)
                 RemoveHandler Me.ActiveControl.Validating, AddressOf OForm.Funcs.TextValidating
