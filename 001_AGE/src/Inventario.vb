@@ -63,13 +63,13 @@ Partial Public Class Inventario
         Using eTLB As New ETLBrowse With {.ShowInTaskbar = False}
             eTLB.ShowBrowse(sender, xeFind, Nothing)
         End Using
-        Dim xeChoice As XElement = New XElement(XElement.Parse(CStr(Me.Tag.ToString)))
+        Dim xeChoice As XElement = New XElement(XElement.Parse(Me.Tag.ToString))
         Return xeChoice.Attribute("choice").Value = "true"
     End Function
     Private Function ShowCellBrowse(sender As DataGridViewTextBoxEditingControl) As Boolean
         Dim xetran As XElement = New XElement(XElement.Parse(CStr(CType(Me.Controls("GridStyle"), Label).Tag)))
         OGrid.Funcs.ShowBrowse(sender, xetran, Nothing)
-        Dim xeChoice As XElement = XElement.Parse(CStr(Me.Tag.ToString))
+        Dim xeChoice As XElement = XElement.Parse(Me.Tag.ToString)
         Return xeChoice.Attribute("choice").Value = "true"
     End Function
     Private Sub SetUSer()
