@@ -707,17 +707,17 @@ Public Class Montagem
         Dim query As String = DBSQL.Funcs.BulkQueryContadores("@OcorrenciaNr", {"@Empresa", "@DocSerie", "@Doc", "@Contar"},
                                                            {0, SerieEstoque, "Estoque", 1}, lsData)
         Dim types As String() = {"TextBox", "Label", "Check"}
-        Dim afEtrys = OForm.XETag.ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), types, "insert", {""}, "<>")
+        Dim insertCtrls = OForm.XETag.ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), types, "insert", {""}, "<>")
 #Region "Moments"
 
         ' '.et-' header fields become the WHERE keys that locate the Estoque row.
-        Dim afEtim = From c In afEtrys Where XElement.Parse(c.Tag).Attribute("insert").Value.Contains(".et-")
+        Dim keyCtrls = From c In insertCtrls Where XElement.Parse(c.Tag).Attribute("insert").Value.Contains(".et-")
 
-        Dim afGtim = (From col As DataGridViewColumn In FGrade.Columns
+        Dim valueCols = (From col As DataGridViewColumn In FGrade.Columns
                       Where OGrid.XECol.Attribute(col, "insert").Contains(".et.")
                       Select col.Index).ToList
 
-        Dim afHtim = (From col As DataGridViewColumn In FGrade.Columns
+        Dim keyCols = (From col As DataGridViewColumn In FGrade.Columns
                       Where OGrid.XECol.Attribute(col, "insert").Contains(".et-")
                       Select col.Index).ToList
 
@@ -734,8 +734,8 @@ Public Class Montagem
         sqlUpdate.Append("Update Estoque Set EstoqueFisico=EstoqueFisico+@Qtde,")
         ' Needs at least one grid column tagged '.et.' in its insert attribute. Otherwise the SET
         ' list ends with a trailing comma.
-        sqlUpdate.Append(String.Join(",", From i As Integer In afGtim Select $"{OGrid.XECol.AliasIns(FGrade.Columns(i))}=@{FGrade.Columns(i).Name}"))
-        sqlUpdate.Append($" Where Ano=0 And {String.Join(" And ", From c As Control In afEtim Select $"{OForm.XETag.AliasIns(c)}=@{c.Name}")}")
+        sqlUpdate.Append(String.Join(",", From i As Integer In valueCols Select $"{OGrid.XECol.AliasIns(FGrade.Columns(i))}=@{FGrade.Columns(i).Name}"))
+        sqlUpdate.Append($" Where Ano=0 And {String.Join(" And ", From c As Control In keyCtrls Select $"{OForm.XETag.AliasIns(c)}=@{c.Name}")}")
 
         Dim sqlInsert As New System.Text.StringBuilder
 #Region "InsertQuery"
@@ -747,17 +747,17 @@ Public Class Montagem
             .Append("Insert Into Estoque(Ano,EstoqueFisico,EstoqueReservado,EstoqueTransf,")
             ' The '.et-' grid columns appear only in the insert, while the '.et.' columns are both
             ' set on update and inserted.
-            .Append($"{String.Join(",", From ie As Integer In afHtim Select $"{OGrid.XECol.AliasIns(FGrade.Columns(ie))}")}")
-            .Append($",{String.Join(",", From i As Integer In afGtim Select $"{OGrid.XECol.AliasIns(FGrade.Columns(i))}")})")
+            .Append($"{String.Join(",", From ie As Integer In keyCols Select $"{OGrid.XECol.AliasIns(FGrade.Columns(ie))}")}")
+            .Append($",{String.Join(",", From i As Integer In valueCols Select $"{OGrid.XECol.AliasIns(FGrade.Columns(i))}")})")
 
             .Append(" Values(0,@Qtde,0,0,")
-            .Append($"{String.Join(",", From ie As Integer In afHtim Select $"@{FGrade.Columns(ie).Name}")}")
-            .AppendLine($",{String.Join(",", From i As Integer In afGtim Select $"@{FGrade.Columns(i).Name}")})")
+            .Append($"{String.Join(",", From ie As Integer In keyCols Select $"@{FGrade.Columns(ie).Name}")}")
+            .AppendLine($",{String.Join(",", From i As Integer In valueCols Select $"@{FGrade.Columns(i).Name}")})")
             .Append("End")
         End With
 #End Region
 
-        Dim Parameters As List(Of IntPtr) = OForm.Controls.HandlesListControls(afEtrys, "insert", {".mv.", ".mv-", ".u-"})
+        Dim Parameters As List(Of IntPtr) = OForm.Controls.HandlesListControls(insertCtrls, "insert", {".mv.", ".mv-", ".u-"})
 
         DBSQL.Funcs.HandlesParameters(Parameters, lsData)
         Dim insertQry = AGEControls.QryInsert("MVEstoque", Parameters)
