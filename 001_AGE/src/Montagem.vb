@@ -170,8 +170,8 @@ Public Class Montagem
     End Function
 
     Private Function PosLocal(sender As TextBox) As Boolean
-        Dim aforcus = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, {".pd.", ".rl."})
-        For Each O As Control In aforcus
+        Dim ctrs = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, {".pd.", ".rl."})
+        For Each O As Control In ctrs
             O.Enabled = True
         Next
         Return True
@@ -387,11 +387,11 @@ Public Class Montagem
     Private Function LeaveLocal(sender As TextBox) As Boolean
         OForm.Funcs.ClearRelation(sender)
 
-        Dim aforcena = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, {".pd.", ".rl."})
+        Dim ctrs = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, {".pd.", ".rl."})
 
-        OForm.Controls.ClearControls(aforcena)
+        OForm.Controls.ClearControls(ctrs)
 
-        For Each O As Control In aforcena
+        For Each O As Control In ctrs
             O.Enabled = False
         Next
         Return True
@@ -448,12 +448,12 @@ Public Class Montagem
 
         If Not boExist Then
             ' Only controls named like grid columns are filled, in tab order.
-            Dim aforcena = From T As Control In sender.Parent.Controls.OfType(Of Control).ToList
+            Dim ctrls = From T As Control In sender.Parent.Controls.OfType(Of Control).ToList
                            Where dgr.DataGridView.Columns.Contains(T.Name)
                            Order By T.TabIndex Ascending
                            Select T
 
-            OGrid.Funcs.DGRowOfControls(dgr, aforcena)
+            OGrid.Funcs.DGRowOfControls(dgr, ctrls)
 
         End If
 
@@ -1127,10 +1127,10 @@ Public Class Montagem
             Case Else
                 ' Header fields before the grid in tab order are locked once the structure is
                 ' loaded.
-                Dim aforcena = From c As Control In Me.Controls
+                Dim ctrls = From c As Control In Me.Controls
                                Where c.TabIndex < FGrade.TabIndex
 
-                For Each O As Control In aforcena
+                For Each O As Control In ctrls
                     If TypeOf (O) Is TextBox Then
                         O.Enabled = False
                     ElseIf TypeOf (O) Is Galdenix.Button And O.Name = "cmdItens" Then
