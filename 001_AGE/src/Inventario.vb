@@ -565,11 +565,11 @@ Partial Public Class Inventario
                                                                                             Dim xeTag As XElement = XElement.Parse(CStr(c.Tag))
                                                                                             Return arrTypes.Contains(c.GetType) AndAlso Not String.IsNullOrEmpty(xeTag?.Attribute("insert")?.Value)
                                                                                         End Function)
-        Dim aets As IEnumerable(Of Control) = From c As Control In aControls Where XElement.Parse(CStr(c.Tag)).Attribute("insert").Value.Contains(".et-")
-        Dim [let] As List(Of Integer) = (From col As DataGridViewColumn In FGrade.Columns
+        Dim keyCtrls As IEnumerable(Of Control) = From c As Control In aControls Where XElement.Parse(CStr(c.Tag)).Attribute("insert").Value.Contains(".et-")
+        Dim valueCols As List(Of Integer) = (From col As DataGridViewColumn In FGrade.Columns
                    Where XECol.Attribute(col, "insert").Contains(".et.")
                    Select col.Index).ToList
-        Dim lIn As List(Of Integer) = (From col As DataGridViewColumn In FGrade.Columns
+        Dim keyCols As List(Of Integer) = (From col As DataGridViewColumn In FGrade.Columns
                    Where XECol.Attribute(col, "insert").Contains(".et-")
                    Select col.Index).ToList
 
@@ -578,20 +578,20 @@ Partial Public Class Inventario
             ' The balance is set, not added. EstoqueFisico becomes ContagemMov times Mov, and
             ' SetComps fixes Mov at 1. For example, Contagem 24 with FatorConsumo 12 stores 2.
             .Append("Update Estoque Set EstoqueFisico=@ContagemMov*@Mov,")
-            .Append(String.Join(",", From i As Integer In [let] Select (String.Format("{0}=@{1}", XECol.AliasIns(FGrade.Columns(i)), FGrade.Columns(i).Name))))
-            .Append(String.Format(" Where Ano=0 And {0} And ", String.Join(" And ", From c As Control In aets Select String.Format("{0}=@{1}", XETag.AliasIns(c), c.Name))))
-            .AppendLine(String.Format("{0}", String.Join(" And ", From i As Integer In lIn Select (String.Format("{0}=@{1}", XECol.AliasIns(FGrade.Columns(i)), FGrade.Columns(i).Name)))))
+            .Append(String.Join(",", From i As Integer In valueCols Select (String.Format("{0}=@{1}", XECol.AliasIns(FGrade.Columns(i)), FGrade.Columns(i).Name))))
+            .Append(String.Format(" Where Ano=0 And {0} And ", String.Join(" And ", From c As Control In keyCtrls Select String.Format("{0}=@{1}", XETag.AliasIns(c), c.Name))))
+            .AppendLine(String.Format("{0}", String.Join(" And ", From i As Integer In keyCols Select (String.Format("{0}=@{1}", XECol.AliasIns(FGrade.Columns(i)), FGrade.Columns(i).Name)))))
             ' When no balance row matches the header and row keys, a new one is inserted with Ano
             ' 0 and zero reserved and transfer amounts.
             .AppendLine("If @@ROWCOUNT=0 Begin")
             .Append(" Insert Into Estoque(Ano,EstoqueFisico,EstoqueReservado,EstoqueTransf,")
-            .Append(String.Join(",", From c As Control In aets Select String.Format("{0}", XETag.AliasIns(c))))
-            .Append(String.Format(",{0}", String.Join(",", From i As Integer In lIn Select (String.Format("{0}", XECol.AliasIns(FGrade.Columns(i)))))))
-            .Append(String.Format(",{0})", String.Join(",", From i As Integer In [let] Select (String.Format("{0}", XECol.AliasIns(FGrade.Columns(i)))))))
+            .Append(String.Join(",", From c As Control In keyCtrls Select String.Format("{0}", XETag.AliasIns(c))))
+            .Append(String.Format(",{0}", String.Join(",", From i As Integer In keyCols Select (String.Format("{0}", XECol.AliasIns(FGrade.Columns(i)))))))
+            .Append(String.Format(",{0})", String.Join(",", From i As Integer In valueCols Select (String.Format("{0}", XECol.AliasIns(FGrade.Columns(i)))))))
             .Append(" Values(0,@ContagemMov*@Mov,0,0,")
-            .Append(String.Join(",", From c As Control In aets Select String.Format("@{0}", c.Name)))
-            .Append(String.Format(",{0}", String.Join(",", From i As Integer In lIn Select (String.Format("@{0}", FGrade.Columns(i).Name)))))
-            .AppendLine(String.Format(",{0})", String.Join(",", From i As Integer In [let] Select (String.Format("@{0}", FGrade.Columns(i).Name)))))
+            .Append(String.Join(",", From c As Control In keyCtrls Select String.Format("@{0}", c.Name)))
+            .Append(String.Format(",{0}", String.Join(",", From i As Integer In keyCols Select (String.Format("@{0}", FGrade.Columns(i).Name)))))
+            .AppendLine(String.Format(",{0})", String.Join(",", From i As Integer In valueCols Select (String.Format("@{0}", FGrade.Columns(i).Name)))))
             .Append("End")
         End With
         Dim arrayHandles As List(Of IntPtr) = OForm.Controls.HandlesListControls(aControls, "insert", {".mv.", ".mv-", ".u-"})
@@ -642,14 +642,14 @@ Partial Public Class Inventario
                                 sqlCopy.WriteToServer(dtItens)
                             End Using
                             arrParameters.Clear()
-                            DBSQL.Funcs.HandlesParameters((From X In aets Select X.Handle), arrParameters)
+                            DBSQL.Funcs.HandlesParameters((From X In keyCtrls Select X.Handle), arrParameters)
                             arrParameters.Add(New System.Data.SqlClient.SqlParameter("@Mov", CInt(Me.Controls("Mov").Text)))
                             Using ct As New SqlCommand With {.CommandText = sbd.ToString, .Connection = SQLConnect, .Transaction = SqlTrans}
                                 ' Runs one balance update per grid row, from 0 through lastrow.
                                 ' Parameters are cleared after each run so the same objects can be
                                 ' added again for the next row.
                                 For iCnt As Integer = 0 To lastrow
-                                    OGrid.Funcs.ColsParameters(FGrade.Rows(iCnt), [let].Concat(lIn).ToList, arrParameters)
+                                    OGrid.Funcs.ColsParameters(FGrade.Rows(iCnt), valueCols.Concat(keyCols).ToList, arrParameters)
                                     ct.Parameters.AddRange(arrParameters.ToArray)
                                     ct.Parameters.AddWithValue("@ContagemMov", FGrade.Rows(iCnt).Cells("ContagemMov").Value)
                                     ' The count covers rows touched by either the update or the
