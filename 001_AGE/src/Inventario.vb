@@ -88,8 +88,7 @@ Partial Public Class Inventario
     ''' </summary>
     Private Sub ResetLastCol()
         Dim vsb As VScrollBar = FGrade.Controls.OfType(Of VScrollBar).SingleOrDefault
-        Dim Some As Integer = vsb.Width * CInt(vsb.Visible)
-        FGrade.Columns("Produto").Width = widthLastCol + Some
+        FGrade.Columns("Produto").Width = widthLastCol + vsb.Width * CInt(vsb.Visible)
     End Sub
     ''' <summary>
     ''' An empty code also clears the product name. Otherwise the row is recalculated, and leaving
