@@ -62,16 +62,15 @@ Public Class OrdemProducao
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim nozz As Boolean = True
         ' Only unmodified F1–F9 reach TeclasAcao, because modifier bits push Shift/Ctrl/Alt+F-key
         ' values above Keys.F10. Every key in this range is consumed, including the F-keys
         ' TeclasAcao does not handle.
-        If nozz = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf nozz = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf nozz = (keyData = Keys.Delete) Then
+        ElseIf keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
             ' The checks below compare exact types, so subclasses of TextBox or CheckBox fall
@@ -123,7 +122,7 @@ Public Class OrdemProducao
                         Return CType(If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)), Boolean)
                 End Select
             ElseIf tipoCtrl Is GetType(DataGridView) Then
-                If nozz = (keyData = Keys.Enter) Then
+                If keyData = Keys.Enter Then
                     ' The grid's Tag must hold an XML element at this point, since it is parsed on
                     ' every Enter.
                     Dim ele = XElement.Parse(Ctrl.Tag)
@@ -135,7 +134,7 @@ Public Class OrdemProducao
                             Return True
                         End If
                     End If
-                ElseIf nozz = (Mula.key = -27) Then
+                ElseIf Mula.key = -27 Then
                     Mula.key = 0
                     Return True
 
@@ -1945,17 +1944,15 @@ Public Class OrdemProducao
     End Sub
 
     Private Sub FOrdemProducao_Deactivate(sender As Object, e As System.EventArgs) Handles Me.Deactivate
-        Dim nozz As Boolean = True
-
         ' 116 is Keys.F5, stored by TeclasAcao for the length of a save, and 13 is set by the
         ' Tab/Enter handling. Those paths validate or move focus themselves, and a MessageBox
         ' shown during a save deactivates the form, so the active control is not validated again
         ' here.
-        If nozz = (Mula.key = 116 Or Mula.key = 13) Then
+        If Mula.key = 116 Or Mula.key = 13 Then
             Exit Sub
-        ElseIf nozz = (Me.ActiveControl Is Nothing) Then
+        ElseIf Me.ActiveControl Is Nothing Then
             Exit Sub
-        ElseIf nozz = (clsCtrls Is Nothing) Then
+        ElseIf clsCtrls Is Nothing Then
             Exit Sub
         End If
         Call clsCtrls.VDActiveCtrl(Me.ActiveControl)
