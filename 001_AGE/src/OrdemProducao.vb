@@ -1135,9 +1135,9 @@ Public Class OrdemProducao
         Dim ctrlsIns = clsForm.SelectCtrls(FApoio.Controls, "insert", "op")
 
 
-        Dim z1 = clsForm.ControlsWhere(ctrlsChk, 0)
-        Dim z2 = clsForm.ControlsUpdate(ctrlsIns, 1)
-        Dim Adendo As String = "UPDate OrdemProducao Set " + z2 + " Where " + z1
+        Dim sWhere = clsForm.ControlsWhere(ctrlsChk, 0)
+        Dim sUpdate = clsForm.ControlsUpdate(ctrlsIns, 1)
+        Dim Adendo As String = "UPDate OrdemProducao Set " + sUpdate + " Where " + sWhere
         Using Tran As SqlTransaction = SQLConnect.BeginTransaction
             ' Commits only when at least one OrdemProducao row was updated; 0 rows rolls back and
             ' returns False.
@@ -1470,9 +1470,9 @@ Public Class OrdemProducao
         Me.Controls("OPProdutoNr").Tag = Elem.ToString
         Dim ctrlsChk = clsForm.SelectCtrls(Controls, "insert", "op-")
         Dim ctrlsIns = clsForm.SelectCtrls(Controls, "insert", "op+")
-        Dim z1 = clsForm.ControlsWhere(ctrlsChk, 0)
-        Dim z2 = clsForm.ControlsUpdate(ctrlsIns, 1)
-        Dim Cmd As String = "UPDate OrdemProducao Set " + z2 + " Where " + z1
+        Dim sWhere = clsForm.ControlsWhere(ctrlsChk, 0)
+        Dim sUpdate = clsForm.ControlsUpdate(ctrlsIns, 1)
+        Dim Cmd As String = "UPDate OrdemProducao Set " + sUpdate + " Where " + sWhere
         Using Tran As SqlTransaction = SQLConnect.BeginTransaction
             EditForm = moInsertSql(Cmd, Tran, Nothing)
             If EditForm > 0 Then
