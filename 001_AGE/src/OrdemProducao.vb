@@ -542,7 +542,6 @@ Public Class OrdemProducao
         End If
 
         Cmd = clsDGV.ReplaceCellsString(FGrade.CurrentRow, Cmd, Args(1), 1, ":")
-        Dim nz As Integer = 0
         Dim nRow As Integer = FGrade.CurrentRow.Index
         Dim nRowi As Integer = nRow - 2
         Dim dt As DataTable = RetDataTable(Cmd, Nothing, Nothing, 0, False, False)
@@ -611,7 +610,6 @@ Public Class OrdemProducao
         End If
 
         Cmd = clsDGV.ReplaceCellsString(fgRecursos.CurrentRow, Cmd, Args(1), 1, ":")
-        Dim nz As Integer = 0
         Dim nRow As Integer = fgRecursos.CurrentRow.Index
         Dim nRowi As Integer = nRow - 2
         Dim dt As DataTable = RetDataTable(Cmd, Nothing, Nothing, 0, False, False)
