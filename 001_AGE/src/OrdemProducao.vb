@@ -999,8 +999,8 @@ Public Class OrdemProducao
                 ' Looks up a non-public instance method by name, ignoring case, and calls it with
                 ' no arguments. Its result is converted to Boolean. A missing method or any
                 ' exception from the call returns False.
-                Dim mTodo As MethodInfo = .GetMethod(Metodo, flagsExp)
-                CallMetodo = mTodo.Invoke(Me, New Object() {})
+                Dim mInfo As MethodInfo = .GetMethod(Metodo, flagsExp)
+                CallMetodo = mInfo.Invoke(Me, New Object() {})
             End With
         Catch ex As Exception
             CallMetodo = False
