@@ -92,14 +92,14 @@ Public Class Municipios
         ' Loads the row into the controls so MunicipioNr holds the key of the row being deleted.
         DG_DblClick(dgr)
         Dim sqlexc As String = "Delete From Municipio Where MunicipioNr=@MunicipioNr"
-        Dim sqkpar As New List(Of SqlClient.SqlParameter)
-        sqkpar.Add(New SqlClient.SqlParameter("@MunicipioNr", CType(Me.Controls("MunicipioNr").Text, Decimal)))
+        Dim sqlParams As New List(Of SqlClient.SqlParameter)
+        sqlParams.Add(New SqlClient.SqlParameter("@MunicipioNr", CType(Me.Controls("MunicipioNr").Text, Decimal)))
         Dim sqlchk As New ArrayList
         ' Any Endereco row still using this MunicipioNr produces a text naming its CEP, e.g.
         ' 12345678 shown as "CEP 12345-678".
         sqlchk.Add("Select Top 1 Concat('CEP ',format(CEP,'00000-000'),', esta cadastro nesse Município') ret From Endereco Where MunicipioNr=@MunicipioNr")
         Dim msg As (String, String) = ("", "")
-        msg = DBSQL.Funcs.DeleteRow(sqlchk, sqlexc, sqkpar)
+        msg = DBSQL.Funcs.DeleteRow(sqlchk, sqlexc, sqlParams)
         ' Both parts empty means the row was deleted. Item1 is for the user and Item2 is logged.
         Select Case msg.Item1 & msg.Item2
             Case ""
@@ -174,10 +174,10 @@ Public Class Municipios
     Private Function InsertForm(ByVal Trans As SqlClient.SqlTransaction) As (Values As Integer, Msg As String, ErrMsg As String)
         Dim myret As (Values As Integer, Msg As String, ErrMsg As String) = (0, "", "")
         Dim notkypar As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u-"})
-        Dim sqkpar As New List(Of SqlClient.SqlParameter)
-        DBSQL.Funcs.CtrlsParameters(notkypar, sqkpar, False)
-        sqkpar.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
-        sqkpar.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
+        Dim sqlParams As New List(Of SqlClient.SqlParameter)
+        DBSQL.Funcs.CtrlsParameters(notkypar, sqlParams, False)
+        sqlParams.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
+        sqlParams.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
         Dim sqlins As String = "Insert Into Municipio(Pais,UF,"
         Dim sqlvlu As String = ") Values(@Pais,@UF,"
         For Each c As Control In notkypar
@@ -200,7 +200,7 @@ Public Class Municipios
                 sqlcmd.CommandText = sqlexc
                 sqlcmd.Connection = ETL.Global.SQLConnect
                 sqlcmd.Transaction = Trans
-                sqlcmd.Parameters.AddRange(sqkpar.ToArray)
+                sqlcmd.Parameters.AddRange(sqlParams.ToArray)
                 Dim ret = sqlcmd.ExecuteScalar
                 Select Case True
                     ' A numeric result is the new identity or the row count; anything else is the
@@ -228,11 +228,11 @@ Public Class Municipios
         ' names are the control names.
         Dim notkypar As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb-"})
         Dim notkysrt As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u+"})
-        Dim sqkpar As New List(Of SqlClient.SqlParameter)
-        DBSQL.Funcs.CtrlsParameters(notkypar, sqkpar, False)
-        DBSQL.Funcs.CtrlsParameters(notkysrt, sqkpar, False)
-        sqkpar.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
-        sqkpar.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
+        Dim sqlParams As New List(Of SqlClient.SqlParameter)
+        DBSQL.Funcs.CtrlsParameters(notkypar, sqlParams, False)
+        DBSQL.Funcs.CtrlsParameters(notkysrt, sqlParams, False)
+        sqlParams.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
+        sqlParams.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
         Dim sqlupd As String = "UPDate Municipio Set "
         Dim sqlwhe As String = " Where "
         For Each c As Control In notkysrt
@@ -258,7 +258,7 @@ Public Class Municipios
                 sqlcmd.CommandText = sqlexc
                 sqlcmd.Connection = ETL.Global.SQLConnect
                 sqlcmd.Transaction = Trans
-                sqlcmd.Parameters.AddRange(sqkpar.ToArray)
+                sqlcmd.Parameters.AddRange(sqlParams.ToArray)
                 Dim ret = sqlcmd.ExecuteScalar
                 Select Case True
                     Case IsNumeric(ret)
