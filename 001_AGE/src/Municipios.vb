@@ -173,14 +173,14 @@ Public Class Municipios
     End Function
     Private Function InsertForm(ByVal Trans As SqlClient.SqlTransaction) As (Values As Integer, Msg As String, ErrMsg As String)
         Dim myret As (Values As Integer, Msg As String, ErrMsg As String) = (0, "", "")
-        Dim notkypar As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u-"})
+        Dim insCtrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u-"})
         Dim sqlParams As New List(Of SqlClient.SqlParameter)
-        DBSQL.Funcs.CtrlsParameters(notkypar, sqlParams, False)
+        DBSQL.Funcs.CtrlsParameters(insCtrls, sqlParams, False)
         sqlParams.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
         sqlParams.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
         Dim sqlins As String = "Insert Into Municipio(Pais,UF,"
         Dim sqlvlu As String = ") Values(@Pais,@UF,"
-        For Each c As Control In notkypar
+        For Each c As Control In insCtrls
             sqlins &= OForm.XETag.AliasIns(c) & ","
             sqlvlu &= "@" & c.Name & ","
         Next
@@ -226,19 +226,19 @@ Public Class Municipios
         Dim myret As (Values As Integer, Msg As String, ErrMsg As String) = (0, "", "")
         ' ".tb-" controls form the WHERE key; ".tb+"/"u+" controls form the SET list. Parameter
         ' names are the control names.
-        Dim notkypar As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb-"})
-        Dim notkysrt As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u+"})
+        Dim ctrlsWhere As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb-"})
+        Dim ctrlsUpdate As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u+"})
         Dim sqlParams As New List(Of SqlClient.SqlParameter)
-        DBSQL.Funcs.CtrlsParameters(notkypar, sqlParams, False)
-        DBSQL.Funcs.CtrlsParameters(notkysrt, sqlParams, False)
+        DBSQL.Funcs.CtrlsParameters(ctrlsWhere, sqlParams, False)
+        DBSQL.Funcs.CtrlsParameters(ctrlsUpdate, sqlParams, False)
         sqlParams.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
         sqlParams.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
         Dim sqlupd As String = "UPDate Municipio Set "
         Dim sqlwhe As String = " Where "
-        For Each c As Control In notkysrt
+        For Each c As Control In ctrlsUpdate
             sqlupd &= OForm.XETag.AliasIns(c) & "=@" & c.Name & ","
         Next
-        For Each c As Control In notkypar
+        For Each c As Control In ctrlsWhere
             sqlwhe &= OForm.XETag.AliasIns(c) & "=@" & c.Name & " And "
         Next
         sqlupd = sqlupd.TrimEnd(","c)
@@ -419,8 +419,8 @@ Public Class Municipios
         ExistNullValue = False
         ' TextBoxes whose "nullvalue" attribute is "0" must not be empty. The first empty one gets
         ' focus.
-        Dim notkysrt As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of TextBox), IEnumerable(Of Control)), "nullvalue", True, {"0"})
-        Dim ctrnul = CType(notkysrt.Where(Function(X) X.Text = "").FirstOrDefault, TextBox)
+        Dim requiredCtrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of TextBox), IEnumerable(Of Control)), "nullvalue", True, {"0"})
+        Dim ctrnul = CType(requiredCtrls.Where(Function(X) X.Text = "").FirstOrDefault, TextBox)
         If ctrnul IsNot Nothing Then
             MessageBox.Show("Necessário informar.", OForm.XETag.Caption(ctrnul), MessageBoxButtons.OK)
             FocusControl(ctrnul)
