@@ -166,8 +166,8 @@ Public Class Municipios
         AddHandler sender.Validated, AddressOf OForm.Funcs.TextValidated
     End Sub
     Private Function FormAcessos() As Boolean
-        Dim quac As New QSQL.UserApl
-        drAcesso = quac.GetAcesso(AGEClass.APLcls.APLNr, Me.Name, CInt(EPC.UserNr), clsAcesso)
+        Dim qUser As New QSQL.UserApl
+        drAcesso = qUser.GetAcesso(AGEClass.APLcls.APLNr, Me.Name, CInt(EPC.UserNr), clsAcesso)
         ' Both an access row and a positive Ler are required to open the screen.
         Return drAcesso IsNot Nothing And clsAcesso.Ler > 0
     End Function
