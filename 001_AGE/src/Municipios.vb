@@ -173,11 +173,11 @@ Public Class Municipios
     End Function
     Private Function InsertForm(ByVal Trans As SqlClient.SqlTransaction) As (Values As Integer, Msg As String, ErrMsg As String)
         Dim myret As (Values As Integer, Msg As String, ErrMsg As String) = (0, "", "")
-        Dim insCtrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u-"})
+        Dim insCtrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {".tb+", "u-"})
         Dim sqlParams As New List(Of SqlClient.SqlParameter)
         DBSQL.Funcs.CtrlsParameters(insCtrls, sqlParams, False)
-        sqlParams.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
-        sqlParams.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
+        sqlParams.Add(New SqlClient.SqlParameter("@Pais", Me.Controls("Pais").Text))
+        sqlParams.Add(New SqlClient.SqlParameter("@UF", Me.Controls("UF").Text))
         Dim sqlins As String = "Insert Into Municipio(Pais,UF,"
         Dim sqlvlu As String = ") Values(@Pais,@UF,"
         For Each c As Control In insCtrls
@@ -226,13 +226,13 @@ Public Class Municipios
         Dim myret As (Values As Integer, Msg As String, ErrMsg As String) = (0, "", "")
         ' ".tb-" controls form the WHERE key; ".tb+"/"u+" controls form the SET list. Parameter
         ' names are the control names.
-        Dim ctrlsWhere As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb-"})
-        Dim ctrlsUpdate As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u+"})
+        Dim ctrlsWhere As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {".tb-"})
+        Dim ctrlsUpdate As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {".tb+", "u+"})
         Dim sqlParams As New List(Of SqlClient.SqlParameter)
         DBSQL.Funcs.CtrlsParameters(ctrlsWhere, sqlParams, False)
         DBSQL.Funcs.CtrlsParameters(ctrlsUpdate, sqlParams, False)
-        sqlParams.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
-        sqlParams.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
+        sqlParams.Add(New SqlClient.SqlParameter("@Pais", Me.Controls("Pais").Text))
+        sqlParams.Add(New SqlClient.SqlParameter("@UF", Me.Controls("UF").Text))
         Dim sqlupd As String = "UPDate Municipio Set "
         Dim sqlwhe As String = " Where "
         For Each c As Control In ctrlsUpdate
@@ -275,7 +275,7 @@ Public Class Municipios
         Return myret
     End Function
     Private Sub PopGrid()
-        Dim notify As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb-", ".tb+"})
+        Dim notify As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {".tb-", ".tb+"})
         ' Rows.Find depends on the PrimaryKey set in InitGrid, and MunicipioNr must hold a number.
         Dim drw As DataRow = dtDados.Rows.Find(CType(Me.Controls("MunicipioNr").Text, Decimal))
         Select Case True
@@ -351,7 +351,7 @@ Public Class Municipios
                 End If
                 If result.Values > 0 Then
                     PopGrid()
-                    Dim notify As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "relation", False, ".mu.")
+                    Dim notify As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, ".mu.")
                     OForm.Controls.ClearControls(notify)
                     dtDados.DefaultView.Sort = "Municipio"
                 End If
@@ -394,7 +394,7 @@ Public Class Municipios
         End Select
     End Function
     Private Function ExistNoticia(Optional ByVal showmsg As Boolean = True) As Boolean
-        Dim errctl = (From X In OForm.XETag.ControlsEntry(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), New List(Of Control), {"TextBox", "Label"}, "nullvalue", {"0"}, "[") Where Noticia.GetError(X) <> "").FirstOrDefault
+        Dim errctl = (From X In OForm.XETag.ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Label"}, "nullvalue", {"0"}, "[") Where Noticia.GetError(X) <> "").FirstOrDefault
         Select Case True
             Case errctl IsNot Nothing And showmsg
                 MessageBox.Show(Noticia.GetError(errctl), OForm.XETag.Caption(errctl), MessageBoxButtons.OK, MessageBoxIcon.Information)
