@@ -92,8 +92,7 @@ Public Class MotRefugo
     '010 VERIFICAR CAMPO ATIVO 2024
     Private Function VDActiveControl() As Boolean
         Dim bRet As Boolean = True
-        Dim bstep As Boolean = True
-        Select Case bstep
+        Select Case True
             ' No active control counts as valid. Only a TextBox is checked.
             Case Me.ActiveControl Is Nothing
             Case Me.ActiveControl.GetType() = GetType(TextBox)
@@ -114,10 +113,9 @@ Public Class MotRefugo
     '050 VERIFICAR CAMPO NULO 2026
     Private Function VDDataEntry() As Boolean
         VDDataEntry = False
-        Dim bstep As Boolean = True
         ' Checks run in order and stop at the first that fails: the connection, then the active
         ' field, then empty required fields, then pending error marks.
-        Select Case bstep
+        Select Case True
             Case Not DBSQL.Funcs.CheckConnect()
             Case Not VDActiveControl()
             Case ExistNullValue()
@@ -182,9 +180,7 @@ Public Class MotRefugo
 
     '060 FOCUS ON FIELD 2024
     Private Sub FocusControl(sender As Control)
-        Dim bstep As Boolean
-        bstep = 1
-        Select Case bstep
+        Select Case True
             Case sender.GetType = GetType(TextBox) And sender.Visible And sender.Enabled AndAlso Not CType(sender, TextBox).ReadOnly
                 sender.Focus()
             Case Not sender.GetType = GetType(TextBox) And sender.Visible And sender.Enabled
@@ -227,9 +223,7 @@ Public Class MotRefugo
         ' parameters are built.
         SetUSer()
 
-        Dim bstep As Boolean
-        bstep = True
-        Select Case bstep
+        Select Case True
             Case Not VDDataEntry()
                 Return False
             Case Else
@@ -406,8 +400,7 @@ Public Class MotRefugo
 #Region "REMOVE ROW DB and GRID"
     Private Sub RemoveRow(dgr As DataGridViewRow)
 
-        Dim bstep = True
-        Select Case bstep
+        Select Case True
             ' A user without delete rights gets no prompt and nothing happens.
             Case clsAcesso.Excluir = 0
             Case Not DBSQL.Funcs.CheckConnect()
@@ -494,8 +487,7 @@ Public Class MotRefugo
 
     Private Sub MotRefugo_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
-        Dim bstep As Boolean = True
-        Select Case bstep
+        Select Case True
             Case Not FormAcessos()
                 Me.Close()
             Case Not OForm.Funcs.XESeletor(Controls, Name.ToString)
