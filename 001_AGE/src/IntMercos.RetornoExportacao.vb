@@ -91,10 +91,10 @@ Partial Public Class IntMercos
                 dr("msg") = "URL/URI não encontrada."
                 bresult = False
             Case 429
-                Dim virtud = JsonConvert.DeserializeObject(Of Mercos.MercosLimite)(strResult)
+                Dim resposta = JsonConvert.DeserializeObject(Of Mercos.MercosLimite)(strResult)
                 ' The cursor is reset first so the wait cursor is not shown behind the dialog.
                 Windows.Forms.Cursor.Current = Cursors.Default
-                MessageBox.Show($"Limite de envio atingido.{Chr(13)}Aguarde {virtud.tempo_ate_permitir_novamente} segundos e faça a integração novamente.", "Integração Mercos", MessageBoxButtons.OK, MessageBoxIcon.None)
+                MessageBox.Show($"Limite de envio atingido.{Chr(13)}Aguarde {resposta.tempo_ate_permitir_novamente} segundos e faça a integração novamente.", "Integração Mercos", MessageBoxButtons.OK, MessageBoxIcon.None)
                 bresult = False
             Case Else
                 ' Three body shapes are tried in turn. First "erros" as objects with
@@ -102,10 +102,10 @@ Partial Public Class IntMercos
                 ' mismatch or an empty body throws and falls through to the next try. Each result
                 ' is capped at 250 characters, e.g. "Invalid  'cnpj':required  ".
                 Try
-                    Dim virtud = JsonConvert.DeserializeObject(Of Mercos.MercosErro)(strResult)
-                    Dim betterMemo As String = virtud.mensagem & "  "
-                    If virtud.erros IsNot Nothing Then
-                        For Each Erro As Mercos.Erros In virtud.erros
+                    Dim resposta = JsonConvert.DeserializeObject(Of Mercos.MercosErro)(strResult)
+                    Dim betterMemo As String = resposta.mensagem & "  "
+                    If resposta.erros IsNot Nothing Then
+                        For Each Erro As Mercos.Erros In resposta.erros
                             betterMemo = betterMemo & $"'{Erro.campo}':{Erro.mensagem}  "
                         Next
                     End If
@@ -115,9 +115,9 @@ Partial Public Class IntMercos
                     dr("msg") = betterMemo
                 Catch ex As Exception
                     Try
-                        Dim virtud = JsonConvert.DeserializeObject(Of Mercos.MercosErros)(strResult)
-                        Dim betterMemo As String = virtud.mensagem & "  "
-                        For Each str As String In virtud.erros
+                        Dim resposta = JsonConvert.DeserializeObject(Of Mercos.MercosErros)(strResult)
+                        Dim betterMemo As String = resposta.mensagem & "  "
+                        For Each str As String In resposta.erros
                             betterMemo = betterMemo & $"{str}  "
                         Next
                         If betterMemo.Length > 250 Then
