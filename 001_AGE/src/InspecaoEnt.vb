@@ -42,11 +42,11 @@ Public Class InspecaoEnt
 
     Protected Overrides ReadOnly Property CreateParams() As System.Windows.Forms.CreateParams
         Get
-            Dim cp__1 As CreateParams = MyBase.CreateParams
+            Dim cp As CreateParams = MyBase.CreateParams
             ' Adds an extended window style bit to the styles the base form already set; the Or
             ' keeps those base styles.
-            cp__1.ExStyle = cp__1.ExStyle Or &H2000000
-            Return cp__1
+            cp.ExStyle = cp.ExStyle Or &H2000000
+            Return cp
         End Get
     End Property
 
