@@ -632,7 +632,7 @@ Public Class InspecaoEnt
         ClearDGV(fgEspec, 2, 0, 0, 0, 0)
 
         Dim selem As XElement = XElement.Parse(Me.Controls("FGrade").Tag)
-        Dim eels As XElement = XElement.Parse(Me.Controls("fgEspec").Tag)
+        Dim xeEspec As XElement = XElement.Parse(Me.Controls("fgEspec").Tag)
         Dim query As String() = clsGetTable.GetFormQuery(Me.Name, selem.@get, selem.@getcodigo)
 
         If query(0) = "" Then
@@ -662,7 +662,7 @@ Public Class InspecaoEnt
             ' 12 show 2 in row 0.
             FGrade.Rows(0).Cells("PedidoNr").Value = Decimal.Round(dtProdutos.DefaultView.ToTable(True, {"PedidoNr"}).AsEnumerable.Distinct.Count, 0, MidpointRounding.AwayFromZero)
 
-            query = clsGetTable.GetFormQuery(Me.Name, eels.@get, eels.@getcodigo)
+            query = clsGetTable.GetFormQuery(Me.Name, xeEspec.@get, xeEspec.@getcodigo)
             If query(0) = "" Then
                 Return PosPVenda
             End If
