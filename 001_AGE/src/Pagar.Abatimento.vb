@@ -189,12 +189,12 @@ Partial Public Class Pagar
         If (clsCtrls.TextGetCodigo(Controls("PagarNr"), XElement.Parse(Controls("PagarNr").Tag))) Then
             ' Only rows from nRowItens onward are searched. The match is against the whole
             ' installment number, so a row such as 3.01 never matches 3.
-            Dim erb = FGrade.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(R) R.Index >= nRowItens AndAlso CDec(R.Cells("Parcela").FormattedValue) = sParcela)
-            If erb IsNot Nothing Then
-                FGrade.Rows(erb.Index).Selected = True
-                FGrade.CurrentCell = FGrade(MeGrid.Grid.FirstDisplayedCellOf(FGrade).ColumnIndex, erb.Index)
+            Dim dgr = FGrade.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(R) R.Index >= nRowItens AndAlso CDec(R.Cells("Parcela").FormattedValue) = sParcela)
+            If dgr IsNot Nothing Then
+                FGrade.Rows(dgr.Index).Selected = True
+                FGrade.CurrentCell = FGrade(MeGrid.Grid.FirstDisplayedCellOf(FGrade).ColumnIndex, dgr.Index)
 
-                nRowChange = erb.Index
+                nRowChange = dgr.Index
             End If
         End If
 
