@@ -167,8 +167,8 @@ Partial Public Class MDFe
                     Dim PUp As New List(Of SqlParameter)
                     ' This runs after 81 has set the MDFeNr control, so the parameters built here
                     ' carry the new manifest number.
-                    Dim cIgn As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "notify", False, {".pv."})
-                    DBSQL.Funcs.CtrlsParameters(cIgn, PUp, False)
+                    Dim ctrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "notify", False, {".pv."})
+                    DBSQL.Funcs.CtrlsParameters(ctrls, PUp, False)
                     ' @Serie is the manifest series; the order's own series comes from the row as
                     ' @PedidoSerie, so the two names do not clash.
                     Dim SqlUPV As String = "UPDate PedidoVenda Set SerieMDFe=@Serie,MDFeNr=@MDFeNr,Entregue=-1,TransportadoraNr=@TransportadoraNr,ChapaVeiculo=@ChapaVeiculo Where PVendaNr=@PVendaNr And Serie=@PedidoSerie And PedidoNr=@PedidoNr"
@@ -227,9 +227,9 @@ Partial Public Class MDFe
     ''' </summary>
     Private Function InsertUnidades(Trans As SqlTransaction) As (Linhas As Integer, Erro As String, Log As String)
         Dim rCont As (Linhas As Integer, Erro As String, Log As String) = (0, "", "")
-        Dim cIgn As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {"g-"})
+        Dim ctrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {"g-"})
         Dim PComm As New List(Of SqlParameter)
-        DBSQL.Funcs.CtrlsParameters(cIgn, PComm, False)
+        DBSQL.Funcs.CtrlsParameters(ctrls, PComm, False)
         Dim SqlIuT As String = "Insert Into MDFeUnidTransp(PVendaNr,Serie,MDFeNr,ItemDoc,Item,tpUnidTransp,idUnidTransp,"
         Dim SqlSuT As String = "@PVendaNr,@Serie,@MDFeNr,@ItemDoc,@Item,@tpUnidTransp,@idUnidTransp,"
         Dim SqlIuC As String = "Insert Into MDFeUnidCarga(PVendaNr,Serie,MDFeNr,ItemDoc,ItemTransp,Item,tpUnidCarga,idUnidCarga,"
