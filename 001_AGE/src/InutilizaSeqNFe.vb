@@ -32,14 +32,12 @@ Public Class InutilizaSeqNFe
     Dim clsPerson As New PVPerson
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
 
-        Dim In1 As Boolean = True
-
         ' Keys F1 to F9 have consecutive values, so this range covers them and leaves F10 out.
         ' Returning True keeps the form's default handling from also acting on the key.
-        If ((keyData >= Keys.F1 And keyData < Keys.F10)) = In1 Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf (keyData = Keys.Back) = In1 Then
+        ElseIf keyData = Keys.Back Then
 
             Return MyBase.ProcessCmdKey(msg, keyData)
 
