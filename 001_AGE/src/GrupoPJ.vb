@@ -8,15 +8,14 @@ Public Class GrupoPJ
     Dim drAcesso As DataRow
     Dim clsAcesso As AGEClass.Acessocls = New AGEClass.Acessocls
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, keyData As Keys) As Boolean
-        Dim OK As Boolean = True
         ' Modifier keys set high bits, so only unmodified F1 to F11 fall in this range. All of
         ' them are consumed, even those with no action.
-        If OK = ((keyData >= Keys.F1) And (keyData <= Keys.F11)) Then
+        If (keyData >= Keys.F1) And (keyData <= Keys.F11) Then
             TeclasAcao(keyData) : Return True
         End If
         ' Closing goes through MeClose so the active TextBox's validation handlers are removed
         ' first.
-        If OK = (keyData = (Keys.Alt Or Keys.F4)) Then
+        If keyData = (Keys.Alt Or Keys.F4) Then
             MeClose(Controls.Item("MeClose")) : Return True
         End If
         Return MyBase.ProcessCmdKey(msg, keyData)
