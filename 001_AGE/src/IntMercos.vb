@@ -103,17 +103,15 @@ Partial Public Class IntMercos
 
         ' Se o KeyPreview continua falso, o evento de KeyDown ainda assim é disparado, bastando apenas que
         ' a propriedade "handled" da estrutura de evento seja igual a false, para que possa capturar o evento.
-        Dim KeyPreview As Boolean = True
 
-        ' KeyPreview is always True here, so each branch simply tests its own key condition. Keys
-        ' with Shift, Ctrl or Alt carry modifier bits and fall outside the F1 to F11 range.
-        If KeyPreview = (keyData >= Keys.F1 And keyData <= Keys.F11) Then ' Teclas de macro
+        ' Keys with Shift, Ctrl or Alt carry modifier bits and fall outside the F1 to F11 range.
+        If keyData >= Keys.F1 And keyData <= Keys.F11 Then ' Teclas de macro
             TeclasAcao(keyData)
             ' Returning True marks the macro key as handled, so no control receives it.
             Return True    ' Está tratado, não é preciso passar para os próximos eventos
-        ElseIf KeyPreview = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf KeyPreview = (keyData = Keys.Tab) Then
+        ElseIf keyData = Keys.Tab Then
             Dim ct As Control = Control.FromHandle(msg.HWnd)
             Dim t As Type = ct.GetType()
             If t Is GetType(Galdenix.Button) OrElse t Is GetType(TextBox) Then
