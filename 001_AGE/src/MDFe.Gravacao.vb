@@ -261,10 +261,8 @@ Partial Public Class MDFe
         sIsUnidC &= " else begin " & vbCr & SqlUuC & SqlSLU & SqlLP1 & SqlLP3T
         sIsUnidC &= vbCr & " Select @@ROWCOUNT ret end"
         For Each uUni As TreeNode In TVUnidades.Nodes
-            Dim isT As Boolean = True
-            ' isT is always True, so the test is simply "this document node has no descendants";
-            ' only nodes with children reach the saving branch.
-            If isT = (uUni.GetNodeCount(True) = 0) Then
+            ' Only nodes with children reach the saving branch.
+            If uUni.GetNodeCount(True) = 0 Then
                 Dim xUnid As New XElement(XElement.Parse(uUni.Tag))
                 Dim sDel = "Delete From MDFeUnidCarga" & SqlLP1 & " And ItemDoc=" & xUnid.Attribute("ItemDoc").Value & vbCr &
                     "Delete From MDFeUnidTransp" & SqlLP1 & " And ItemDoc=" & xUnid.Attribute("ItemDoc").Value
