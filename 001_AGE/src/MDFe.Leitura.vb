@@ -25,8 +25,7 @@ Partial Public Class MDFe
         ' key equals ItemDoc. Rows must come ordered document, then its transport units, then
         ' their cargo units, because each child attaches to the parent node set most recently.
         For Each rowUnidade As DataRow In dtUnidades.Rows
-            Dim vtipoUnidade As Boolean = True
-            Select Case vtipoUnidade
+            Select Case True
                 Case Not IsDBNull(rowUnidade("ITCarga"))
                     NodeCTE = NodeCarga.Nodes.Add(rowUnidade("UnidCarga") & " - " & rowUnidade("idUnidCarga"))
                     TVUSetNodeTag(NodeCTE, rowUnidade)
