@@ -108,11 +108,9 @@ Partial Public Class MDFe
     End Sub
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-        Dim boProcCmdKey As Boolean = True
-
         ' Select Case True: the first Case whose expression is True runs. Shift+Enter matches but
         ' does nothing, then falls through to the base handler.
-        Select Case boProcCmdKey
+        Select Case True
             Case keyData = Keys.Shift + Keys.Enter
 
             Case keyData = Keys.Tab
