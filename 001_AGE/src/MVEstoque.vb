@@ -749,9 +749,7 @@ Public Class MVEstoque
                         Dim oResult = objCmd.ExecuteScalar
                         objCmd.Parameters.Clear()
 
-                        Dim boResult As Boolean = True
-
-                        Select Case boResult
+                        Select Case True
                             ' ExecuteScalar gets either the new occurrence number or the text "Não
                             ' foi possível contar..." from the batch. Anything that is not numeric
                             ' is raised as DataException, so nothing is committed.
