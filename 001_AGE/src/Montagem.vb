@@ -28,10 +28,8 @@ Public Class Montagem
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
 
-        Dim t As Boolean = True
-
         ' Select Case True runs the first case whose condition holds.
-        Select Case t
+        Select Case True
             ' Returning True marks the key as handled, so F1 to F11 never reach the focused
             ' control. F12 is not in this range.
             Case keyData >= Keys.F1 And keyData < Keys.F12
