@@ -21,8 +21,7 @@ Public Class MotRefugo
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim b As Boolean = 1
-        Select Case b
+        Select Case True
             ' Keys with Shift, Ctrl or Alt carry high modifier bits and fall outside this range,
             ' so only bare F1 to F11 get here. Keys in the range that TeclasAcao does not handle
             ' are still consumed.
