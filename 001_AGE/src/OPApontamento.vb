@@ -31,13 +31,12 @@ Public Class OPApontamento
         End Get
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim F As Boolean = True
-        If F = ((keyData >= Keys.F1) And (keyData < Keys.F10)) Then
+        If (keyData >= Keys.F1) And (keyData < Keys.F10) Then
             TeclasAcao(keyData)
             Return True
-        ElseIf F = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf F = (keyData = Keys.Delete) Then
+        ElseIf keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         End If
         Dim cTrl As Control = Control.FromHandle(msg.HWnd)
