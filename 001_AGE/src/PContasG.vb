@@ -35,15 +35,14 @@ Public Class PContasG
         ' below.
         AGEDeclares.Mula.key = 0
         Dim activeCtr As Control
-        Dim bLocal As Boolean = True
         ' Only F1 to F9 are routed to TeclasAcao and swallowed. A modifier adds bits to keyData
         ' and puts it outside this range.
-        If bLocal = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf bLocal = (keyData = Keys.Delete Or keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Delete Or keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf bLocal = (keyData = (Keys.LButton Or Keys.Back Or Keys.Shift)) Then
+        ElseIf keyData = (Keys.LButton Or Keys.Back Or Keys.Shift) Then
             AGEDeclares.Mula.key = 9
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
