@@ -718,10 +718,9 @@ Sair:
         ' -------------------------------------------------------------------------
         If clsAcesso.Gravar <> 1 Then Exit Sub
         If Not CheckBDConect() Then Exit Sub
-        Dim bExit As Boolean = True
-        If bExit = (Me.ContaContabil.Text = "") Then
+        If Me.ContaContabil.Text = "" Then
             Me.ContaContabil.Focus()
-        ElseIf bExit = (Me.Controls("Descricao").Text = "") Then
+        ElseIf Me.Controls("Descricao").Text = "" Then
             Me.Controls("Descricao").Focus()
         Else
             Dim ClsRet As New ValueTuple(Of Integer, String, String)(0, "", "")
