@@ -203,12 +203,11 @@ Partial Public Class Pagar
     End Function
 
     Private Sub Pagar_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
-        Dim nTrue As Boolean = True
         ' Skips the check when the last key code is 116 or 13, or when there is no active control
         ' or no FormControls instance.
-        If (Mula.key = 116) = nTrue Or (Mula.key = 13) = nTrue Then Exit Sub
-        If Me.ActiveControl Is Nothing = nTrue Then Exit Sub
-        If clsCtrls Is Nothing = nTrue Then Exit Sub
+        If Mula.key = 116 Or Mula.key = 13 Then Exit Sub
+        If Me.ActiveControl Is Nothing Then Exit Sub
+        If clsCtrls Is Nothing Then Exit Sub
 
         clsCtrls.VDActiveCtrl(Me.ActiveControl)
     End Sub
