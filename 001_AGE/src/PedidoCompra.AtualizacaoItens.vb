@@ -8,13 +8,12 @@ Partial Public Class PedidoCompra
 
     Private Sub RefreshItens(ByVal nGrupo As String)
         Dim nControl = 0
-        Dim bLoop As Boolean = True
 
-        ' bLoop is always True, so each test exits when its condition holds: the event is not
-        ' ready, there are no events, or there are no items.
-        If bLoop = Not GetEventoPronto() Then Exit Sub
-        If bLoop = (dtEventos.Rows.Count = 0) Then Exit Sub
-        If bLoop = (dtItens.Rows.Count = 0) Then Exit Sub
+        ' Each test exits when its condition holds: the event is not ready, there are no events,
+        ' or there are no items.
+        If Not GetEventoPronto() Then Exit Sub
+        If dtEventos.Rows.Count = 0 Then Exit Sub
+        If dtItens.Rows.Count = 0 Then Exit Sub
         Windows.Forms.Cursor.Current = Windows.Forms.Cursors.WaitCursor
 
         Dim rRefresh As Boolean = False
