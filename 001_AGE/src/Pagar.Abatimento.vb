@@ -19,17 +19,16 @@ Partial Public Class Pagar
     Dim dialogForms As (Hwnd As IntPtr, Nome As String, CallBack As String)
 
     Private Sub cmdAbater_Click(sender As Object, e As EventArgs) Handles cmdAbater.Click
-        Dim nTrue As Boolean = True
 
         ' Focuses the first empty required field and stops. Nothing is changed until all three are
         ' filled.
-        If Controls("DTAbater").Text = "" = nTrue Then
+        If Controls("DTAbater").Text = "" Then
             Controls("DTAbater").Focus()
             Exit Sub
-        ElseIf Controls("VLAbater").Text = "" = nTrue Then
+        ElseIf Controls("VLAbater").Text = "" Then
             Controls("VLAbater").Focus()
             Exit Sub
-        ElseIf Controls("Complemento").Text = "" = nTrue Then
+        ElseIf Controls("Complemento").Text = "" Then
             Controls("Complemento").Focus()
             Exit Sub
         End If
