@@ -210,11 +210,11 @@ Partial Public Class GestaoVendas
         If clsPesquisa.changecols IsNot Nothing AndAlso
             clsPesquisa.changecols.Count > 0 Then
 
-            Dim varAx As Integer = 0
+            Dim nW As Integer = 0
             For rW = 0 To clsPesquisa.changecols.Count - 1 Step 2
-                varAx = clsPesquisa.changecols(rW + 1)
-                FGrade.Columns.Item(clsPesquisa.changecols(rW)).Width += varAx
-                dgHeader.Columns.Item(clsPesquisa.changecols(rW)).Width += varAx
+                nW = clsPesquisa.changecols(rW + 1)
+                FGrade.Columns.Item(clsPesquisa.changecols(rW)).Width += nW
+                dgHeader.Columns.Item(clsPesquisa.changecols(rW)).Width += nW
             Next
         End If
         '
