@@ -391,8 +391,8 @@ Partial Public Class GestaoVendas : Inherits System.Windows.Forms.Form
     ''' <param name="rows">Número de linhas</param>
     Private Function CopyRowsTable(rows) As DataTable
 
-        Dim dtzc As New DataTable
-        dtzc = dtPesquisa.Clone
+        Dim dtCopy As New DataTable
+        dtCopy = dtPesquisa.Clone
 
         If CInt(rows) >= dtPesquisa.Rows.Count Then
             rows = dtPesquisa.Rows.Count - 1
@@ -401,10 +401,10 @@ Partial Public Class GestaoVendas : Inherits System.Windows.Forms.Form
         ' The bound is inclusive, so this copies rows + 1 rows: rows = 5 on a 10-row table copies
         ' 6. On an empty table rows becomes -1 and an empty clone is returned.
         For i As Integer = 0 To rows
-            dtzc.ImportRow(dtPesquisa.Rows(i))
+            dtCopy.ImportRow(dtPesquisa.Rows(i))
         Next
 
-        Return dtzc
+        Return dtCopy
 
     End Function
 
