@@ -152,9 +152,9 @@ Partial Public Class GestaoVendas
     Private Function FormsMetodo(Metodo As String, F As Form, ParamArray obj As Object()) As Boolean
         Dim resp = True
         Try
-            Dim me1 = F.GetType().GetMethod(Metodo, System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.InvokeMethod)
-            If me1 IsNot Nothing Then
-                Dim rs = me1.Invoke(F, obj)
+            Dim mInfo = F.GetType().GetMethod(Metodo, System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.InvokeMethod)
+            If mInfo IsNot Nothing Then
+                Dim rs = mInfo.Invoke(F, obj)
                 If rs IsNot Nothing Then resp = Convert.ToBoolean(rs)
             End If
         Catch ex As Exception
