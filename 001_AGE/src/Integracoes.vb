@@ -609,9 +609,9 @@ Public Class Integracoes
     End Sub
     Private Sub SpanColumns(dg As MeGrid.Grid, dgh As MeGrid.Grid)
 
-        Dim jl As XElement = OForm.Controls.OpenXElement(clsPesquisa.layout, ETL.Global.PathXML)
+        Dim xeLayout As XElement = OForm.Controls.OpenXElement(clsPesquisa.layout, ETL.Global.PathXML)
         Dim iCols As Integer = dtPesquisa.Columns.Count - 1
-        Dim nCorner As XElement = jl.Element("Corner")
+        Dim nCorner As XElement = xeLayout.Element("Corner")
 
         Dim icCorner As Integer = nCorner.Elements.Count
 
@@ -629,7 +629,7 @@ Public Class Integracoes
         Dim WRelace As Integer = dg.Columns(clsPesquisa.colresize).Width
 
         'Data
-        Dim data As XElement = jl.Element("Data")
+        Dim data As XElement = xeLayout.Element("Data")
         ' Each group of colspan columns, including the total group, takes the Data settings in
         ' element order.
         For iSpan = icCorner To iCols Step clsPesquisa.colspan
@@ -671,7 +671,7 @@ Public Class Integracoes
         Next
 
         'Corner Titles
-        Dim htCorner As XElement = jl.Element("HCorner")
+        Dim htCorner As XElement = xeLayout.Element("HCorner")
         For Each ColC In htCorner.Elements
             Dim sName_ = ColC.Attribute("Name").Value
             dgh.Columns(sName_).HeaderText = ColC.Attribute("Text").Value
@@ -685,7 +685,7 @@ Public Class Integracoes
         Next
 
         'Data Header Born
-        Dim HData As XElement = jl.Element("HData")
+        Dim HData As XElement = xeLayout.Element("HData")
 
         Dim nSumPivot As Integer = 0
         If HData.Attribute("sumpivot") IsNot Nothing Then
@@ -711,8 +711,8 @@ Public Class Integracoes
         Loop
 
         'HTotal
-        If jl.Element("HTotal") IsNot Nothing Then
-            Dim Ht As XElement = jl.Element("HTotal")
+        If xeLayout.Element("HTotal") IsNot Nothing Then
+            Dim Ht As XElement = xeLayout.Element("HTotal")
             Dim iRow As Integer = Convert.ToInt32(Ht.Attribute("row").Value)
             Dim iRowH As Integer = 0
             Dim iCols_ = Ht.Elements.Count
@@ -799,7 +799,7 @@ Public Class Integracoes
             iSumTotal = dtPesquisa.Columns.Item(clsPesquisa.fixedcol).Ordinal + 1
 
         End If
-        If Not jl.Element("SpanColor") Is Nothing Then
+        If Not xeLayout.Element("SpanColor") Is Nothing Then
             Dim FixCol As Integer = 0
             Dim lCol As Integer = 0
 
@@ -807,7 +807,7 @@ Public Class Integracoes
             ' two SpanColor elements. SpanColor therefore needs at least two elements. The style
             ' is applied to the header cell and to every row cell of the group.
             For iSpan As Integer = icCorner To iCols - 1 Step clsPesquisa.colspan
-                Dim Color As XElement = jl.Element("SpanColor").Elements.ToArray()(FixCol)
+                Dim Color As XElement = xeLayout.Element("SpanColor").Elements.ToArray()(FixCol)
                 For iSpa As Integer = iSpan To iSpan + clsPesquisa.colspan - 1
                     dgh.Columns.Item(iSpa).HeaderCell.Style.BackColor = ColorTranslator.FromHtml(Color.Attribute("BackColor").Value)
                     dgh.Columns.Item(iSpa).HeaderCell.Style.SelectionBackColor = dgh.Columns.Item(iSpa).HeaderCell.Style.BackColor
@@ -829,7 +829,7 @@ Public Class Integracoes
                 End If
             Next
 
-            Dim HSpanCol As XElement = jl.Element("HSpanCol")
+            Dim HSpanCol As XElement = xeLayout.Element("HSpanCol")
             ' This must run after the colour loop. Each cell copies the style set there and
             ' changes only its alignment. The labels of HSpanCol fill row rIndex, one per column
             ' of each group.
