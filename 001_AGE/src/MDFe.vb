@@ -454,7 +454,7 @@ Partial Public Class MDFe
 
         dtCarga.Rows.Clear()
 
-        Dim fdschil As Array = {"fgcarregamento",
+        Dim grades As Array = {"fgcarregamento",
                                 "fgPercurso",
                                 "fgCondutores",
                                 "fgReboques",
@@ -463,7 +463,7 @@ Partial Public Class MDFe
                                 "fgPedagios",
                                 "fgSeguros",
                                 "fglacres"}
-        clearGrades(fdschil)
+        clearGrades(grades)
 
         TVUnidades.Nodes.Clear()
     End Sub
