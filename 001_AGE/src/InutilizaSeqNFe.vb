@@ -238,8 +238,8 @@ Public Class InutilizaSeqNFe
         ' loads don't accumulate scroll-bar adjustments.
         If dgDados.Columns.Count = 0 Then
             dgDados.DataSource = dtDados
-            Dim emWXElem = XElement.Parse(CType(dgDados.Tag, String)).Element("Columns")
-            XEColumns(dgDados, emWXElem)
+            Dim xeCols = XElement.Parse(CType(dgDados.Tag, String)).Element("Columns")
+            XEColumns(dgDados, xeCols)
             LastCol = dgDados.Columns("Justificativa").Width
         End If
 
