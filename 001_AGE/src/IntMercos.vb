@@ -270,9 +270,9 @@ Partial Public Class IntMercos
         SQL = dtTeclado.Rows.Item(0).Item("Query").ToString
 
         '****** Params Create
-        Dim Pagrms As List(Of Control)
-        Pagrms = New List(Of Control)
-        Pagrms = CreateListControl(dtTeclado.Rows.Item(0).Item("Componentes").ToString)
+        Dim ctrlsParams As List(Of Control)
+        ctrlsParams = New List(Of Control)
+        ctrlsParams = CreateListControl(dtTeclado.Rows.Item(0).Item("Componentes").ToString)
 
         ' Ignoring nulls keeps the defaults for any setting the stored JSON leaves null.
         clsPesquisa = JsonConvert.DeserializeObject(Of AGEClass.AGEPesquisa)(dtTeclado.Rows.Item(0).Item("JSONParam").ToString, New JsonSerializerSettings() With {.NullValueHandling = NullValueHandling.Ignore})
@@ -292,10 +292,10 @@ Partial Public Class IntMercos
 
         dtPesquisa = New DataTable
 
-        Dim rKArm As New List(Of System.Data.SqlClient.SqlParameter)()
-        DBSQL.Funcs.CtrlsParameters(Pagrms, rKArm, False)
+        Dim sqlParams As New List(Of System.Data.SqlClient.SqlParameter)()
+        DBSQL.Funcs.CtrlsParameters(ctrlsParams, sqlParams, False)
 
-        dtPesquisa = DBSQL.Funcs.DTReturn(rKArm, SQL, Nothing)
+        dtPesquisa = DBSQL.Funcs.DTReturn(sqlParams, SQL, Nothing)
         If dtPesquisa Is Nothing Then Return False
 
         FGrade.Parent.Visible = True
