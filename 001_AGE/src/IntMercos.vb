@@ -366,11 +366,11 @@ Partial Public Class IntMercos
         End If
 
         If Not String.IsNullOrEmpty(clsPesquisa.novisible) Then
-            Dim Colme As String() = clsPesquisa.novisible.Split(",")
+            Dim colsHidden As String() = clsPesquisa.novisible.Split(",")
 
-            For I As Integer = 0 To Colme.Count - 1
-                FGrade.Columns(Colme(I)).Visible = False
-                dgHeader.Columns(Colme(I)).Visible = False
+            For I As Integer = 0 To colsHidden.Count - 1
+                FGrade.Columns(colsHidden(I)).Visible = False
+                dgHeader.Columns(colsHidden(I)).Visible = False
             Next
 
         End If
