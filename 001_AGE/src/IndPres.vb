@@ -193,11 +193,11 @@ Public Class IndPres
         CMD.Transaction = Trans
         With CMD
           .Parameters.AddRange(esql.ToArray())
-          Dim Recose = .ExecuteScalar
-          If IsNumeric(Recose) Then
-            ret.Item1 = Recose
+          Dim retScalar = .ExecuteScalar
+          If IsNumeric(retScalar) Then
+            ret.Item1 = retScalar
           Else
-            ret.Item2 = "Transação já cadastrada com o " & Recose.ToString
+            ret.Item2 = "Transação já cadastrada com o " & retScalar.ToString
           End If
         End With
       End Using
