@@ -297,18 +297,18 @@ Partial Public Class PedidoCompra
         End If
 
 
-        Dim rtrSc = fgP.Controls.OfType(Of TextBox).Where(Function(item) {".nf.", ".nfe.", ".nf.nfe."}.Contains(OForm.XETag.Attribute(item, "notify"))).ToList
+        Dim txts = fgP.Controls.OfType(Of TextBox).Where(Function(item) {".nf.", ".nfe.", ".nf.nfe."}.Contains(OForm.XETag.Attribute(item, "notify"))).ToList
 
-        For Each Ctr In rtrSc
+        For Each Ctr In txts
             Ctr.Text = ""
             Ctr.Enabled = False
             OForm.XETag.SetAttribute(Ctr, "nullvalue", "1")
         Next
-        rtrSc.Clear()
+        txts.Clear()
         ' Fields tagged ".nf.nfe." contain both ".nf." and ".nfe.", so they are re-enabled and
         ' required for either document type. Fields for the other type stay disabled and optional.
-        rtrSc = fgP.Controls.OfType(Of TextBox).Where(Function(item) OForm.XETag.Attribute(item, "notify").Contains(findT)).ToList
-        For Each Ctr In rtrSc
+        txts = fgP.Controls.OfType(Of TextBox).Where(Function(item) OForm.XETag.Attribute(item, "notify").Contains(findT)).ToList
+        For Each Ctr In txts
             Ctr.Enabled = True
             OForm.XETag.SetAttribute(Ctr, "nullvalue", "0")
         Next
