@@ -70,12 +70,12 @@ Partial Public Class MDFe
             Dim StbGrid = OForm.XETag.Attribute(grid, "table")
             Dim Sql = "Insert Into " + StbGrid + "(PVendaNr,Serie,MDFeNr,"
             Dim SqlB = ") Values(@PVendaNr,@Serie,@MDFeNr,"
-            Dim aCZI = OForm.XETag.Attribute(grid, "findrow").Split(",")
+            Dim findCols = OForm.XETag.Attribute(grid, "findrow").Split(",")
 
             ' findrow names two columns whose values must match the text boxes of the same names
             ' beside the grid. The first matching row is the one being edited, and only the rows above it
             ' are saved.
-            Dim drwZero = (From drw As DataGridViewRow In grid.Rows Where DirectCast(drw, DataGridViewRow).Cells(aCZI(0)).FormattedValue = DirectCast(grid.Parent.Controls(aCZI(0)), TextBox).Text AndAlso DirectCast(drw, DataGridViewRow).Cells(aCZI(1)).FormattedValue = DirectCast(grid.Parent.Controls(aCZI(1)), TextBox).Text).FirstOrDefault
+            Dim drwZero = (From drw As DataGridViewRow In grid.Rows Where DirectCast(drw, DataGridViewRow).Cells(findCols(0)).FormattedValue = DirectCast(grid.Parent.Controls(findCols(0)), TextBox).Text AndAlso DirectCast(drw, DataGridViewRow).Cells(findCols(1)).FormattedValue = DirectCast(grid.Parent.Controls(findCols(1)), TextBox).Text).FirstOrDefault
             Dim compZero = drwZero IsNot Nothing
             ' With 5 rows and a match at index 3, rows 0 to 2 are inserted. A match at index 0
             ' gives -1, so nothing is inserted. With no match, every row is inserted.
