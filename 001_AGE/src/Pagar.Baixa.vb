@@ -357,15 +357,15 @@ end", szSQL, szWhere)
                 End If
                 .Cells("ValorReajustado").Value = .Cells("Valor").Value + .Cells("OutrosAcrescimos").Value - .Cells("Abatimento").Value
                 .Cells("VLReceber").Value = .Cells("ValorReajustado").Value
-                Dim Tdown = CDate(Now.ToShortDateString)
+                Dim hoje = CDate(Now.ToShortDateString)
                 ' Penalty, interest and discount are recalculated only while the installment is
                 ' unpaid. Once Recebidoem is filled, the stored values are kept.
                 If .Cells("Recebidoem").FormattedValue = "" Then
-                    If CDate(.Cells("Vencimento").FormattedValue) < Tdown Then
+                    If CDate(.Cells("Vencimento").FormattedValue) < hoje Then
                         ' A Multa of 2 on a VLReceber of 1000.00 gives 20.00. With a JuroDia of
                         ' 0.033 and 10 days late, the interest is 3.30.
                         .Cells("vMulta").Value = Math.Round(CDec((.Cells("VLReceber").Value * .Cells("Multa").Value) / 100), 2, MidpointRounding.AwayFromZero)
-                        .Cells("vJuroDia").Value = Math.Round(CDec(.Cells("VLReceber").Value * (.Cells("JuroDia").Value / 100) * DateDiff("d", .Cells("Vencimento").Value, Tdown)), 2, MidpointRounding.AwayFromZero)
+                        .Cells("vJuroDia").Value = Math.Round(CDec(.Cells("VLReceber").Value * (.Cells("JuroDia").Value / 100) * DateDiff("d", .Cells("Vencimento").Value, hoje)), 2, MidpointRounding.AwayFromZero)
                     Else
                         .Cells("vMulta").Value = "0,00"
                         .Cells("vJuroDia").Value = "0,00"
@@ -373,7 +373,7 @@ end", szSQL, szWhere)
                     ' The discount applies only when there are at least DiasLimite days left
                     ' before the due date. For example, with 5 days left, a limit of 3 and
                     ' Descontopg of 5 on 1000.00, the discount is 50.00.
-                    If DateDiff("d", Tdown, .Cells("Vencimento").Value) >= .Cells("DiasLimite").Value Then
+                    If DateDiff("d", hoje, .Cells("Vencimento").Value) >= .Cells("DiasLimite").Value Then
                         .Cells("vDesconto").Value = Math.Round(CDec((.Cells("VLReceber").Value * .Cells("Descontopg").Value) / 100), 2, MidpointRounding.AwayFromZero)
                     Else
                         .Cells("vDesconto").Value = "0,00"
