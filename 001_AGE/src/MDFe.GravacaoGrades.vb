@@ -75,7 +75,7 @@ Partial Public Class MDFe
             ' findrow names two columns whose values must match the text boxes of the same names
             ' beside the grid. The first matching row is the one being edited, and only the rows above it
             ' are saved.
-            Dim drwZero = (From drw As DataGridViewRow In grid.Rows Where DirectCast(drw, DataGridViewRow).Cells(findCols(0)).FormattedValue = DirectCast(grid.Parent.Controls(findCols(0)), TextBox).Text AndAlso DirectCast(drw, DataGridViewRow).Cells(findCols(1)).FormattedValue = DirectCast(grid.Parent.Controls(findCols(1)), TextBox).Text).FirstOrDefault
+            Dim drwZero = (From drw As DataGridViewRow In grid.Rows Where drw.Cells(findCols(0)).FormattedValue = DirectCast(grid.Parent.Controls(findCols(0)), TextBox).Text AndAlso drw.Cells(findCols(1)).FormattedValue = DirectCast(grid.Parent.Controls(findCols(1)), TextBox).Text).FirstOrDefault
             Dim compZero = drwZero IsNot Nothing
             ' With 5 rows and a match at index 3, rows 0 to 2 are inserted. A match at index 0
             ' gives -1, so nothing is inserted. With no match, every row is inserted.
