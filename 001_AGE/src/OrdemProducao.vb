@@ -86,7 +86,7 @@ Public Class OrdemProducao
                         ' is moving by keyboard.
                         If Not txtBox.Multiline Then
                             Mula.key = 13
-                            CType(Ctrl, Control).Parent.SelectNextControl(txtBox, True, True, False, True)
+                            Ctrl.Parent.SelectNextControl(txtBox, True, True, False, True)
                             Return True
                         End If
                     Case Keys.Down
@@ -100,7 +100,7 @@ Public Class OrdemProducao
                         ' KeybTxtBox returns True when the key should get the default handling;
                         ' False consumes it.
                         Dim bError As Boolean = clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData))
-                        Return CType(If(bError, MyBase.ProcessCmdKey(msg, keyData), True), Boolean)
+                        Return If(bError, MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
                 '
             ElseIf tipoCtrl Is GetType(DataGridViewTextBoxEditingControl) Then
@@ -119,7 +119,7 @@ Public Class OrdemProducao
                         Return True
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(CType(Ctrl, TextBox), New KeyEventArgs(keyData))
-                        Return CType(If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)), Boolean)
+                        Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
             ElseIf tipoCtrl Is GetType(DataGridView) Then
                 If keyData = Keys.Enter Then
@@ -142,7 +142,7 @@ Public Class OrdemProducao
 
             ElseIf tipoCtrl Is GetType(CheckBox) Then
                 If keyData = Keys.Enter Then
-                    CType(Ctrl, Control).Parent.SelectNextControl(Ctrl, True, True, False, True)
+                    Ctrl.Parent.SelectNextControl(Ctrl, True, True, False, True)
                     Return True
                 End If
             End If
