@@ -264,17 +264,17 @@ Partial Public Class GestaoVendas
             If CDbl(nTempo) = 1 Then
                 sql = Replace(sql, "@ptCols", QueryPivot.PTAnoMesDia(CDate(pn.Controls("De").Text), CDate(pn.Controls("Ate").Text)))
                 ' Counts both ends, e.g. De 01/03 and Ate 03/03 give 2 + 1 = 3 day columns.
-                spanCols = DateDiff("d", CStr(pn.Controls("De").Text), CStr(pn.Controls("Ate").Text)) + 1
+                spanCols = DateDiff("d", pn.Controls("De").Text, pn.Controls("Ate").Text) + 1
             ElseIf CDbl(nTempo) = 2 Then
                 sql = Replace(sql, "@ptCols", QueryPivot.PTSemana(CDate(pn.Controls("De").Text), CDate(pn.Controls("Ate").Text)))
-                spanCols = DateDiff("ww", CStr(pn.Controls("De").Text), CStr(pn.Controls("Ate").Text)) + 1
+                spanCols = DateDiff("ww", pn.Controls("De").Text, pn.Controls("Ate").Text) + 1
             Else
                 ' In this branch, when Mes is unchecked, @ptCols is left unreplaced in the query.
                 If CType(pn.Controls("Mes"), Galdenix.Check).Checked Then
-                    sql = Replace(sql, "@ptCols", QueryPivot.PTMes(CDate(Aplicacao.FormataDados(CStr(pn.Controls("De").Text), "dd/MM/yyyy", "date", 0)), CDate(Aplicacao.FormataDados(CStr(pn.Controls("Ate").Text), "dd/MM/yyyy", "date", 0))))
+                    sql = Replace(sql, "@ptCols", QueryPivot.PTMes(CDate(Aplicacao.FormataDados(pn.Controls("De").Text, "dd/MM/yyyy", "date", 0)), CDate(Aplicacao.FormataDados(pn.Controls("Ate").Text, "dd/MM/yyyy", "date", 0))))
                     ' Months are counted by calendar boundary, e.g. 15/01 to 10/03 gives 2 + 1 = 3
                     ' columns.
-                    spanCols = DateDiff("m", Aplicacao.FormataDados(CStr(pn.Controls("De").Text), "dd/MM/yyyy", "date", 0), Aplicacao.FormataDados(CStr(pn.Controls("Ate").Text), "dd/MM/yyyy", "date", 0)) + 1
+                    spanCols = DateDiff("m", Aplicacao.FormataDados(pn.Controls("De").Text, "dd/MM/yyyy", "date", 0), Aplicacao.FormataDados(pn.Controls("Ate").Text, "dd/MM/yyyy", "date", 0)) + 1
                 End If
             End If
         Else
