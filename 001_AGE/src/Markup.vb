@@ -1090,7 +1090,7 @@ delRow:
 
         Dim AliasHandleIns As List(Of SqlParameter) = New List(Of SqlParameter)
         ' The new name comes from the NewValue field of the dialog that owns the button.
-        AliasHandleIns.Add(New SqlParameter With {.ParameterName = "@Markup", .Value = CStr(FormedPendencia.Controls("NewValue").Text)})
+        AliasHandleIns.Add(New SqlParameter With {.ParameterName = "@Markup", .Value = FormedPendencia.Controls("NewValue").Text})
         AliasHandleIns.Add(New SqlParameter With {.ParameterName = "@MarkupNr", .Value = CDec(Controls("MarkupNr").Text)})
 
         Dim Parameters As List(Of SqlParameter) = AliasHandleIns
