@@ -604,7 +604,7 @@ Public Class PContas
     ''' </summary>
     Private Sub ClearForm(sender As Control)
         Dim vTIOrd = From Ctr As Control In Me.Controls.OfType(Of Control).ToList
-                     Where Ctr.TabIndex >= sender.TabIndex And Ctr.TabIndex <= CInt(Me.xmlForm.ChildNodes.Count) And
+                     Where Ctr.TabIndex >= sender.TabIndex And Ctr.TabIndex <= Me.xmlForm.ChildNodes.Count And
                                           Not TypeOf (Ctr) Is DataGridView Order By Ctr.TabIndex
         Me.clsForm.ClearControls(vTIOrd)
     End Sub
