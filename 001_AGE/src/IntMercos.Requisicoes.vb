@@ -104,15 +104,12 @@ Partial Public Class IntMercos
         ' with an id gets a PUT.
         If dgr.DataGridView.Columns.Contains("IDWWW") Then
             If dgr.Cells("IDWWW").FormattedValue.ToString = "" Then
-                Dim rt = Await PostUri(client, jsonString, dgr)
-                Return rt
+                Return Await PostUri(client, jsonString, dgr)
             Else
-                Dim rt = Await PutURI(client, jsonString, dgr)
-                Return rt
+                Return Await PutURI(client, jsonString, dgr)
             End If
         Else
-            Dim rt = Await PostUri(client, jsonString, dgr)
-            Return rt
+            Return Await PostUri(client, jsonString, dgr)
         End If
 
     End Function
