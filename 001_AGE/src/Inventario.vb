@@ -197,8 +197,7 @@ Partial Public Class Inventario
         End If
     End Sub
     Private Function ReleaseDel(sender As DataGridViewRow) As Boolean
-        Dim Released As Boolean = sender.Cells("ProdutoNr").FormattedValue = ""
-        Return Released
+        Return sender.Cells("ProdutoNr").FormattedValue = ""
     End Function
     Private Function ReleaseCodigo(sender As DataGridViewRow) As Boolean
         Dim Released As Boolean = Not sender.Cells("ProdutoNr").FormattedValue = ""
@@ -206,8 +205,7 @@ Partial Public Class Inventario
         Return Released
     End Function
     Private Function ReleaseProduto(sender As DataGridViewRow) As Boolean
-        Dim Released As Boolean = Not sender.Cells("ProdutoNr").FormattedValue = ""
-        Return Released
+        Return Not sender.Cells("ProdutoNr").FormattedValue = ""
     End Function
     ''' <summary>
     ''' After Contagem, focus goes to Referencia when there is no lot or the lot already exists.
