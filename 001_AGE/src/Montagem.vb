@@ -1307,7 +1307,7 @@ Public Class Montagem
             End If
         Next
 
-        cell.ToolTipText += $"{Chr(13)}{toolMsg}"
+        cell.ToolTipText += $"{vbCr}{toolMsg}"
         cell.ToolTipText = cell.ToolTipText.Trim(vbCr)
     End Sub
 
