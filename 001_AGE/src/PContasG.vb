@@ -42,7 +42,7 @@ Public Class PContasG
             Return True
         ElseIf keyData = Keys.Delete Or keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf keyData = (Keys.LButton Or Keys.Back Or Keys.Shift) Then
+        ElseIf keyData = (Keys.Shift Or Keys.Tab) Then
             AGEDeclares.Mula.key = 9
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
