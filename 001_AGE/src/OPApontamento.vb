@@ -139,7 +139,7 @@ Public Class OPApontamento
         Select Case e.KeyData
             Case Keys.Tab
                 bFlag = True
-            Case Keys.LButton Or Keys.Shift Or Keys.Back
+            Case Keys.Shift Or Keys.Tab
                 bFlag = True
         End Select
         If bFlag Then
