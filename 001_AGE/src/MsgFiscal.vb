@@ -46,9 +46,8 @@ Public Class MSGFiscal
                 Return True
             Case CBool(keyData = Keys.Delete Or keyData = Keys.Back) 'Delete Key
                 Return MyBase.ProcessCmdKey(msg, keyData)
-            ' Keys.Back (8) Or Keys.LButton (1) is 9, the value of Keys.Tab, so this case matches
-            ' Shift+Tab and sets Mula.key to 9 before normal tab handling.
-            Case CBool(keyData = (Keys.Back Or Keys.Shift Or Keys.LButton)) 'ShiftKey
+            ' This case matches Shift+Tab and sets Mula.key to 9 before normal tab handling.
+            Case CBool(keyData = (Keys.Shift Or Keys.Tab)) 'ShiftKey
                 Mula.key = 9
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case Else
