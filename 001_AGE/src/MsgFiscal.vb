@@ -41,13 +41,13 @@ Public Class MSGFiscal
         Select Case True
             ' Modifiers are part of keyData, so Shift+F5 or Ctrl+F5 is above Keys.F10 and falls
             ' through; every bare F1 to F9 is swallowed here, even keys TeclasAcao ignores.
-            Case CBool(keyData >= Keys.F1 And keyData < Keys.F10) 'Teclas de Funções (F1>F9)
+            Case keyData >= Keys.F1 And keyData < Keys.F10 'Teclas de Funções (F1>F9)
                 TeclasAcao(keyData)
                 Return True
-            Case CBool(keyData = Keys.Delete Or keyData = Keys.Back) 'Delete Key
+            Case keyData = Keys.Delete Or keyData = Keys.Back 'Delete Key
                 Return MyBase.ProcessCmdKey(msg, keyData)
             ' This case matches Shift+Tab and sets Mula.key to 9 before normal tab handling.
-            Case CBool(keyData = (Keys.Shift Or Keys.Tab)) 'ShiftKey
+            Case keyData = (Keys.Shift Or Keys.Tab) 'ShiftKey
                 Mula.key = 9
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case Else
@@ -72,7 +72,7 @@ Public Class MSGFiscal
                                         Return MyBase.ProcessCmdKey(msg, keyData)
                                     End If
                                 Case Else
-                                    Return CBool(If(clsKeyb.KeybTxtBox(CType(cControl, TextBox), New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True))
+                                    Return If(clsKeyb.KeybTxtBox(CType(cControl, TextBox), New KeyEventArgs(keyData)), MyBase.ProcessCmdKey(msg, keyData), True)
                             End Select
                         End With
                         Return MyBase.ProcessCmdKey(msg, keyData)
