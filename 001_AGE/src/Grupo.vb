@@ -21,16 +21,15 @@ Public Class Grupo
     Private drAcesso As DataRow
     Private clsAcesso As New Acessocls
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim Bl = True
         Select Case True
             ' Modifier bits raise keyData above Keys.F11, so Alt+F4 and Shift+F1 do not match this
             ' range. Returning True consumes the key so the form does not process it again.
-            Case Bl = CBool(keyData >= Keys.F1 And keyData <= Keys.F11)
+            Case keyData >= Keys.F1 And keyData <= Keys.F11
                 TeclasAcao(keyData)
                 Return True
             ' Alt+F4 goes through MeClose so the focused TextBox's validation handlers are removed
             ' before the form closes.
-            Case Bl = (keyData = (Keys.F4 Or Keys.Alt))
+            Case keyData = (Keys.F4 Or Keys.Alt)
                 MeClose(Controls.Item("MeClose"))
                 Return True
         End Select
