@@ -82,10 +82,10 @@ Public Class Incentivos
                     End If
 
                 Case Else
-                    Return CBool(If(clsKeyb.KeybTxtBox(CType(Control.FromHandle(msg.HWnd), TextBox), _
+                    Return If(clsKeyb.KeybTxtBox(CType(Control.FromHandle(msg.HWnd), TextBox), _
                                                  New KeyEventArgs(keyData)), _
                               MyBase.ProcessCmdKey(msg, keyData), _
-                              True))
+                              True)
             End Select
         ElseIf tipo Is GetType(System.Windows.Forms.DataGridViewTextBoxEditingControl) Then
             AGEDeclares.Mula.Sucesso = True
@@ -101,7 +101,7 @@ Public Class Incentivos
             End Select
             ' FGrade_KeyDown leaves Sucesso True when it consumed the key. False hands the key
             ' back to default processing.
-            Return CBool(If(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
+            Return If(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
 
         ElseIf tipo Is GetType(System.Windows.Forms.DataGridView) Then
             '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -115,7 +115,7 @@ Public Class Incentivos
                 Case Else
                     Return MyBase.ProcessCmdKey(msg, keyData)
             End Select
-            Return CBool(If(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)))
+            Return If(AGEDeclares.Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
         ElseIf tipo Is GetType(System.Windows.Forms.CheckBox) Then
             If keyData = Keys.Return Then
                 Control.FromHandle(msg.HWnd).Parent.SelectNextControl(Control.FromHandle(msg.HWnd), True, True, False, True)
