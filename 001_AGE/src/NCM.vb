@@ -36,16 +36,16 @@ Public Class NCM
     AGEDeclares.Mula.key = 0
     ' Only unmodified F2 to F9 land here, because a Shift, Ctrl or Alt bit pushes keyData above
     ' F10. All eight are swallowed, but only F3, F5 and F7 do anything.
-    Select Case CBool(keyData > Keys.F1 And keyData < Keys.F10)
+    Select Case keyData > Keys.F1 And keyData < Keys.F10
       Case True
         TeclasAcao(keyData)
         Return True
       Case Else
-        Select Case CBool(keyData = Keys.Delete Or keyData = Keys.Back)
+        Select Case keyData = Keys.Delete Or keyData = Keys.Back
           Case True
             Return MyBase.ProcessCmdKey(msg, keyData)
         End Select
-        Select Case CBool(keyData = (Keys.Shift Or Keys.Tab))
+        Select Case keyData = (Keys.Shift Or Keys.Tab)
           Case True
             AGEDeclares.Mula.key = 9
             Return MyBase.ProcessCmdKey(msg, keyData)
