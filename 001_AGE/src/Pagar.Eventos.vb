@@ -230,7 +230,7 @@ Partial Public Class Pagar
             nRowChange = e.RowIndex 'controla a acao das teclas cima, baixo AbrwAcity.
             ' Lock state is recomputed on every entry, since row contents may have changed.
             .CurrentCell.ReadOnly = LiberaCelula(e.RowIndex, e.ColumnIndex)
-            TFVisualFind(.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False), .Location, CBool(.CurrentCell.ReadOnly), .CurrentRow.DefaultCellStyle.BackColor)
+            TFVisualFind(.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False), .Location, .CurrentCell.ReadOnly, .CurrentRow.DefaultCellStyle.BackColor)
             Aplicacao.ElemColTag(.Columns(e.ColumnIndex))
             If .CurrentCell.ColumnIndex = MeGrid.Grid.VisibleColumnsOf(FGrade).Last.Index Then  'Autoscroll Grid quando a ultima coluna for visible False
                 ' Example: DisplayIndex 6 and width 90 give an offset of 540.
