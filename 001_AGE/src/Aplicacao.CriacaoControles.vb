@@ -433,7 +433,7 @@ Partial Module Aplicacao
                 End Select
                 ' This records the state as two digits, visible then enabled; "10" means shown but
                 ' disabled. The control is looked up by datafield after the Select, so for a form
-                ' node this reads lbClose (renamed at 346). Fragment nodes never get this
+                ' node this reads lbClose (renamed above). Fragment nodes never get this
                 ' attribute.
                 atr.Value = CStr(Math.Abs(CInt(CBool(Frm.Controls(node.Attributes("datafield").Value).Visible)))) & CStr(Math.Abs(CInt(CBool(Frm.Controls(node.Attributes("datafield").Value).Enabled))))
             End If

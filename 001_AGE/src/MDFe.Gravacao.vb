@@ -77,8 +77,8 @@ Partial Public Class MDFe
         'Criar Contador
         ct = Me.Controls("MDFeNr")
         Dim PCont As New List(Of SqlParameter)
-        ' The counter runs inside Trans at 80, so any rollback also undoes the increment;
-        ' @Contador is read back at 81 as the new manifest number.
+        ' The counter runs inside Trans below, so any rollback also undoes the increment;
+        ' @Contador is read back after it as the new manifest number.
         Dim sCont As String = DBSQL.Funcs.CreateParamContadores(
             {"@PVendaNr", "@Serie", "@Doc", "@Contar", "@Contador"},
             {OForm.Funcs.DBNumber(Me.Controls("PVendaNr")), Me.Controls("Serie").Text, "MDFeNr", 1, 0},
@@ -94,7 +94,7 @@ Partial Public Class MDFe
                     cmdCont.Parameters.AddRange(PCont.ToArray)
                     cmdCont.ExecuteNonQuery()
                     Me.Controls("MDFeNr").Text = cmdCont.Parameters("@Contador").Value.ToString
-                    ' PComm was filled at 62, before the counter ran, so @MDFeNr still holds the
+                    ' PComm was filled by InitInsert, before the counter ran, so @MDFeNr still holds the
                     ' old control value until it is overwritten here with the new number.
                     PComm.Select(Function(C) C).Where(Function(X) X.ParameterName = "@MDFeNr").FirstOrDefault.Value = OForm.Funcs.DBNumber(Me.Controls("MDFeNr"))
                     'MDFe
@@ -132,11 +132,11 @@ Partial Public Class MDFe
                                     PCommitN.Clear()
                                 End Using
                                 ' The first document that fails ends the loop; Linhas = 0 leads to
-                                ' the rollback at 174.
+                                ' the rollback below.
                                 If rCont.Linhas = 0 Then Exit For
                             Next
                             ' Each step below replaces rCont, so only the last step that runs
-                            ' decides whether 140 goes on to commit.
+                            ' decides whether the save goes on to commit.
                             If rCont.Linhas > 0 Then
                                 rCont = InsertUnidades(Trans)
                                 If rCont.Erro = "" Then
