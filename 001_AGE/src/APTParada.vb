@@ -24,15 +24,14 @@ Public Partial Class APTParada
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
         Dim xScan As Control
-        Const mTrue = True
 
-        If mTrue = (keyData >= Keys.F1 And keyData <= Keys.F9) Then
+        If keyData >= Keys.F1 And keyData <= Keys.F9 Then
             TeclasAcao(keyData)
             Return True
 
-        ElseIf mTrue = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf mTrue = (keyData = Keys.Delete) Then
+        ElseIf keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         End If
 
@@ -348,7 +347,6 @@ Public Partial Class APTParada
         PreSerie(Me.Controls("APTSerie"), XElement.Parse(Me.Controls("APTSerie").Tag))
     End Function
     Private Function InsertForm() As Integer
-        Const mTrue = True
         InsertForm = 0
 
         Dim FRow As DataGridViewRow = FGrade.Rows.Cast(Of Object) _
@@ -364,7 +362,7 @@ Public Partial Class APTParada
             Dim nSerie As Integer = Val(SerieAPT)
             acResult = AUTIOSQL.Contadores(fNresult, acTable, nSerie, 1, tn)
 
-            If mTrue = IsNumeric(acResult) Then
+            If IsNumeric(acResult) Then
                 Me.Controls("APTNr").Text = CType(acResult, Decimal)
                 Me.Controls("APTSerie").Text = SerieAPT
                 Dim retrn As String() = clsForm.ControlsInsert(SCtrls, 1)
@@ -510,11 +508,9 @@ Public Partial Class APTParada
     End Sub
 
 Private Sub APTParada_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
-    Const mTrue = True
-
-    If mTrue = (Mula.key = Keys.F5 Or Mula.key = Keys.Enter) Then Exit Sub
-    If mTrue = (Me.ActiveControl Is Nothing) Then Exit Sub
-    If mTrue = (clsCtrls Is Nothing) Then
+    If Mula.key = Keys.F5 Or Mula.key = Keys.Enter Then Exit Sub
+    If Me.ActiveControl Is Nothing Then Exit Sub
+    If clsCtrls Is Nothing Then
         Exit Sub
     End If
 
