@@ -103,19 +103,18 @@ Partial Public Class Cobranca
                             Using dadapter As New SqlDataAdapter(csql, ETL.[Global].SQLConnect)
                                 dadapter.Fill(dtPGrade)
                             End Using
-                            Dim tOn As Boolean = True
-                            ' tOn is always True, so each test means "field is blank". SMTP
-                            ' server, port and sender address are checked in that order. The first
-                            ' blank one aborts with the list cleared.
-                            If tOn = (dtPGrade.Rows(0)("SMTP").ToString = "") Then
+                            ' Each test means "field is blank". SMTP server, port and sender
+                            ' address are checked in that order. The first blank one aborts with
+                            ' the list cleared.
+                            If dtPGrade.Rows(0)("SMTP").ToString = "" Then
                                 MessageBox.Show("Empresa sem SMTP cadastrado." & vbCr & vbCr & "Não será possível enviar e-mail(s).", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                                 ACBoleto.LimparLista()
                                 Exit Sub
-                            ElseIf tOn = (dtPGrade.Rows(0)("PortaSMTP").ToString = "") Then
+                            ElseIf dtPGrade.Rows(0)("PortaSMTP").ToString = "" Then
                                 MessageBox.Show("Empresa sem Porta SMTP cadastrada." & vbCr & vbCr & "Não será possível enviar e-mail(s).", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                                 ACBoleto.LimparLista()
                                 Exit Sub
-                            ElseIf tOn = (dtPGrade.Rows(0)("EMail").ToString = "") Then
+                            ElseIf dtPGrade.Rows(0)("EMail").ToString = "" Then
                                 MessageBox.Show("Empresa sem e-mail de envio cadastrado." & vbCr & vbCr & "Não será possível enviar e-mail(s).", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                                 ACBoleto.LimparLista()
                                 Exit Sub
