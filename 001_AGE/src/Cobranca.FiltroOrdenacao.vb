@@ -434,7 +434,6 @@ Partial Public Class Cobranca
     ''' next call starts fresh.
     ''' </summary>
     Private Function ProcReport(sender As Control, elem As XElement) As Boolean
-        Dim mProc As Boolean = True
         With My.Forms.FBrowse.fgBrowse
             Select Case .CurrentRow.Cells("Report").FormattedValue
                 Case "CB-Recibo.rdl"
@@ -460,7 +459,7 @@ Partial Public Class Cobranca
         Mula.argReport = ""
         My.Forms.FReport.Dispose()
         Cursor = Cursors.Default
-        Return mProc
+        Return True
     End Function
 
 #End Region
