@@ -16,16 +16,14 @@ Partial Public Class Cobranca
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
         Dim Ctrl As Control
-        Dim IOk As Boolean = True
-        ' IOk is always True, so each branch tests its condition directly. Modifier bits push
-        ' keyData past F10, so only unmodified F1 to F9 reach TeclasAcao, and all of them are
-        ' consumed even when TeclasAcao ignores them.
-        If IOk = ((keyData >= Keys.F1) And (keyData < Keys.F10)) Then
+        ' Modifier bits push keyData past F10, so only unmodified F1 to F9 reach TeclasAcao, and
+        ' all of them are consumed even when TeclasAcao ignores them.
+        If (keyData >= Keys.F1) And (keyData < Keys.F10) Then
             TeclasAcao(keyData)
             Return True
-        ElseIf IOk = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf IOk = (keyData = Keys.Delete) Then
+        ElseIf keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else : Ctrl = Control.FromHandle(msg.HWnd)
             ' Matching is on the exact type, so subclasses of TextBox or CheckBox fall through to
