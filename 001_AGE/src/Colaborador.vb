@@ -20,37 +20,36 @@ Public Class Colaborador
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Const phys As Boolean = True
         Select Case True
             ' Shift+Enter is matched on purpose with no body, so none of the later cases take it;
             ' it falls through to the base handler.
-            Case phys = (keyData = (Keys.Shift Or Keys.Enter))
-            Case phys = (keyData = (Keys.Tab))
+            Case keyData = (Keys.Shift Or Keys.Enter)
+            Case keyData = (Keys.Tab)
                 Dim Ctrl As Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType Is GetType(TextBox) Then
                     Return OForm.Funcs.TextTabEnter(CType(Ctrl, TextBox))
                 End If
-            Case phys = (keyData = (Keys.Shift Or Keys.Tab))
+            Case keyData = (Keys.Shift Or Keys.Tab)
                 Dim Ctrl As Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType Is GetType(TextBox) Then
                     Return OForm.Funcs.TextShiftTab(CType(Ctrl, TextBox))
                 End If
             ' F1 to F11 are consecutive key codes. Any modifier sets high bits, so Shift+F5 or
             ' Ctrl+F5 falls outside this range and reaches the base handler.
-            Case phys = ((keyData >= Keys.F1) And (keyData <= Keys.F11))
+            Case (keyData >= Keys.F1) And (keyData <= Keys.F11)
                 TeclasAcao(keyData)
                 Return True
-            Case phys = (keyData = (Keys.Control Or Keys.V))
+            Case keyData = (Keys.Control Or Keys.V)
                 Dim Ctrl As Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType Is GetType(TextBox) Then
                     Return KeybPaste(CType(Ctrl, TextBox))
                 End If
-            Case phys = (keyData = (Keys.Control Or Keys.C))
+            Case keyData = (Keys.Control Or Keys.C)
                 Dim Ctrl As Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType Is GetType(TextBox) Then
                     Return KeybCopy(Ctrl)
                 End If
-            Case phys = (keyData = (Keys.Alt Or Keys.F4))
+            Case keyData = (Keys.Alt Or Keys.F4)
                 ' Returns True so Alt+F4 is not also handled by the default close.
                 MeClose(CType(Controls.Item("MeClose"), Galdenix.Button))
                 Return True
