@@ -455,12 +455,11 @@ Public Class Colaborador
         Return Result
     End Function
     Private Function PosxIERG(sender As TextBox, dt As DataTable) As Boolean
-        Dim Result As Boolean = True
         Dim Paisc As Control = Controls.Find("Paisc", True).FirstOrDefault
         Dim Ufc As Control = Controls.Find("UFC", True).FirstOrDefault
         Noticia.SetError(sender, "")
         If sender.Text = "" Then sender.Text = OForm.XETag.Attribute(sender, "defaultvalue")
-        Return Result
+        Return True
     End Function
     Private Function PosIM(sender As TextBox, dt As DataTable) As Boolean
         Dim Result As Boolean = True
@@ -1265,7 +1264,6 @@ Public Class Colaborador
         Return RetDelete
     End Function
     Private Function SetComps() As Boolean
-        Dim Result As Boolean = True
         ' Delays are in milliseconds.
         TTipForm = New ToolTip With {
             .AutoPopDelay = 5000,
@@ -1289,7 +1287,7 @@ Public Class Colaborador
             TTipForm.SetToolTip(.Controls("CodigoI"), "Seu código de cadastro na base de dados do Cliente")
         End With
 
-        Return Result
+        Return True
     End Function
 
     Private Function CheckExitForm() As Control
