@@ -37,17 +37,16 @@ Public Class ConfigDFe
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
         Dim Sender As Control
-        Dim tr As Boolean = True
 
         ' Modifier bits sit above the key code, so only bare F1 to F9 pass this test; Shift+F5,
         ' for example, falls through. All nine keys are consumed even though only F5 has an
         ' action.
-        If tr = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf tr = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf tr = (keyData = Keys.Delete) Then
+        ElseIf keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
             Sender = Control.FromHandle(msg.HWnd)
