@@ -80,25 +80,19 @@ Public Class ContratoVenda
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
 
-        ' These Booleans hold True (1). Each test compares True with a condition, so it passes
-        ' only when the condition holds.
-        Dim bTeclasAcao As Boolean = 1
-        Dim bBack As Boolean = 1
-        Dim bDelete As Boolean = 1
-
         ' F1 to F9 are handled by TeclasAcao and consumed. F10 is outside the range and reaches
         ' the browse handling below. Keys pressed with Shift, Ctrl or Alt carry modifier bits and
         ' also fall outside the range.
-        If bTeclasAcao = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
         End If
 
         'Isto impede o BackSpace no DataGridView
-        If bBack = (keyData = Keys.Back) Then
+        If keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         End If
-        If bDelete = (keyData = Keys.Delete) Then
+        If keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         End If
 
@@ -166,10 +160,7 @@ Public Class ContratoVenda
             Else
                 bTBFilhos = (curType = GetType(DataGridView))
                 If bTBFilhos Then
-                    Dim bEnter As Boolean = 1
-                    Dim bESC As Boolean = 1
-
-                    If bEnter = (keyData = Keys.Enter) Then
+                    If keyData = Keys.Enter Then
                         Dim elem As XElement = XElement.Parse(ctrl.Tag)
                         ' With notifybw="1", Enter on a checkbox cell runs the column's exit logic
                         ' rather than moving to the next row.
@@ -185,7 +176,7 @@ Public Class ContratoVenda
                         ' key is -27 only after fgBrowse_PreviewKeyDown returns focus to the cell
                         ' on Tab. The next key reaching the grid is swallowed once and the flag is
                         ' reset.
-                        If bESC = (Mula.key = -27) Then
+                        If Mula.key = -27 Then
                             Mula.key = 0
                             Return True
                         End If
