@@ -347,33 +347,31 @@ Public Class ContratoVenda
         LiberaCelula = bLibera
 
         'Os tres primeiros Verdadeiros quando a operação não é inclusão
-        Dim bTrue As Boolean = 1
         ' Locked cases: the totals and separator rows, columns tagged lock="1", a closed contract
         ' (Termino filled), and a header missing PVendaNr, ColaboradorNr, Operacao or Uso.
-        If bTrue = (nRow < nRowItens) Then
+        If nRow < nRowItens Then
             Exit Function
         End If
-        If bTrue = (eleCol.AttributeValue("lock") = "1") Then
+        If eleCol.AttributeValue("lock") = "1" Then
             Exit Function
         End If
-        If bTrue = (Me.Controls("Termino").Text <> "") Then
+        If Me.Controls("Termino").Text <> "" Then
             Exit Function
         End If
-        If bTrue = (Me.Controls("PVendaNr").Text = "" Or Me.Controls("ColaboradorNr").Text = "" Or Me.Controls("Operacao").Text = "" Or Me.Controls("Uso").Text = "") Then
+        If Me.Controls("PVendaNr").Text = "" Or Me.Controls("ColaboradorNr").Text = "" Or Me.Controls("Operacao").Text = "" Or Me.Controls("Uso").Text = "" Then
             Exit Function
         End If
 
         With FGrade
             ' From here the cell stays editable unless one of the rules below locks it.
             bLibera = False
-            bTrue = 1
             ' A row stays locked while the row above has no product. Items are entered without
             ' gaps, so the n - 2 mapping to dtItens holds.
-            If bTrue = (nRow > nRowItens AndAlso .Rows(nRow - 1).Cells("ProdutoNr").FormattedValue = "") Then
+            If nRow > nRowItens AndAlso .Rows(nRow - 1).Cells("ProdutoNr").FormattedValue = "" Then
                 bLibera = True
-            ElseIf bTrue = (.Columns(nCol).Name.ToLower = "produto" And Not (.Rows(nRow).Cells("codigo").EditedFormattedValue = "")) Then
+            ElseIf .Columns(nCol).Name.ToLower = "produto" And Not (.Rows(nRow).Cells("codigo").EditedFormattedValue = "") Then
                 bLibera = True
-            ElseIf bTrue = (Not ("codigo,produto,").Contains(.Columns(nCol).Name.ToLower) And .Rows(nRow).Cells("codigo").EditedFormattedValue = "") Then
+            ElseIf Not ("codigo,produto,").Contains(.Columns(nCol).Name.ToLower) And .Rows(nRow).Cells("codigo").EditedFormattedValue = "" Then
                 bLibera = True
             End If
         End With
