@@ -1903,10 +1903,9 @@ Public Class ContratoVenda
     Private Function VDIniciar() As Boolean
         'Verifica FGrade em busca de valor =""
         VDIniciar = True
-        Dim iAchou As Boolean = True
         With FGrade
             ' Starting requires a product in the first item row.
-            If iAchou = (.Rows(nRowItens).Cells("ProdutoNr").FormattedValue = "") Then
+            If .Rows(nRowItens).Cells("ProdutoNr").FormattedValue = "" Then
                 VDIniciar = False
             End If
         End With
