@@ -1920,10 +1920,9 @@ Public Class ContratoVenda
 
         FIniciar = True
 
-        Dim iTrue As Boolean = True
-        If iTrue = (FApoio.Controls("Iniciar").Text = "") Then
+        If FApoio.Controls("Iniciar").Text = "" Then
             FIniciar = False
-        ElseIf iTrue = (CDate(FApoio.Controls("Iniciar").Text) < CDate(Me.Controls("EmitidoEm").Text)) Then
+        ElseIf CDate(FApoio.Controls("Iniciar").Text) < CDate(Me.Controls("EmitidoEm").Text) Then
             MessageBox.Show("Inicio deve ser maior igual a Dia de Emissão.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             FIniciar = False
         ElseIf MessageBox.Show("Confirma o Inicio do Contrato?", Text, MessageBoxButtons.YesNo,
@@ -1964,10 +1963,9 @@ Public Class ContratoVenda
 
         FEncerrar = True
 
-        Dim iTrue As Boolean = True
-        If iTrue = (FApoio.Controls("Encerrar").Text = "") Then
+        If FApoio.Controls("Encerrar").Text = "" Then
             FEncerrar = False
-        ElseIf iTrue = (CDate(FApoio.Controls("Encerrar").Text) < CDate(Me.Controls("Inicio").Text)) Then
+        ElseIf CDate(FApoio.Controls("Encerrar").Text) < CDate(Me.Controls("Inicio").Text) Then
             MessageBox.Show("Encerramento deve ser maior igual Inicio.", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
             FEncerrar = False
         ElseIf MessageBox.Show("Confirma o Encerramento do Contrato?", Text, MessageBoxButtons.YesNo,
