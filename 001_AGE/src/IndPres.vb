@@ -23,8 +23,7 @@ Public Class IndPres
   End Property
 
   Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-    Const Think As Boolean = True
-    Select Case Think
+    Select Case True
       ' Modifier bits push Alt+F4 above Keys.F11, so it falls through to the next case. Every
       ' plain F1–F11 is consumed here, even keys TeclasAcao ignores, so none reach the focused
       ' control.
