@@ -150,13 +150,12 @@ Partial Public Class IntMercos
         End With
     End Sub
     Private Sub DGH_CellClick(sender As Object, e As DataGridViewCellEventArgs)
-        Const Confirm As Boolean = True
-        If Confirm = (e.RowIndex < 0) Then
+        If e.RowIndex < 0 Then
             Return
         End If
         ' Toggling the header Exportar applies to the selected rows when more than one is
         ' selected. Otherwise it applies to every row of dtPesquisa.
-        If Confirm = (dgHeader.Columns(e.ColumnIndex).Name = "Exportar") Then
+        If dgHeader.Columns(e.ColumnIndex).Name = "Exportar" Then
             dgHeader.CurrentCell.Value = Not dgHeader.CurrentCell.Value
             Dim id As Boolean = dgHeader.CurrentCell.Value
             If FGrade.SelectedRows.Count > 1 Then
@@ -172,11 +171,10 @@ Partial Public Class IntMercos
         End If
     End Sub
     Private Sub DG_CellClick(sender As Object, e As DataGridViewCellEventArgs)
-        Const Confirm As Boolean = True
-        If Confirm = (e.RowIndex < 0) Then
+        If e.RowIndex < 0 Then
             Return
         End If
-        If Confirm = (FGrade.Columns(e.ColumnIndex).Name = "Exportar") Then
+        If FGrade.Columns(e.ColumnIndex).Name = "Exportar" Then
             FGrade.CurrentCell.Value = Not FGrade.CurrentCell.Value
         End If
     End Sub
