@@ -155,11 +155,10 @@ Partial Public Class Inventario
         Return Not Found
     End Function
     Private Function PosxLote(CurCell As DataGridViewCell, Elem As XElement) As Boolean
-        Dim ret As Boolean = True
         With FGrade
             .EditingControl.Text = CStr(CurCell.Value)
         End With
-        Return ret
+        Return True
     End Function
     Private Sub PreSerie(sender As TextBox)
         If sender.Text = "" Then
@@ -359,39 +358,35 @@ Partial Public Class Inventario
     ''' validity date clears dVal instead of refusing the entry.
     ''' </summary>
     Private Function PosdFab(sender As Control, dgr As DataGridViewRow) As Boolean
-        Const ret = True
-        Const tr = True
         If sender.Text = "" Then
-            Return ret
+            Return True
         End If
         If CDate(sender.Text) > CDate(Now.ToShortDateString) Then
             Return False
         End If
-        If dgr.Cells("dVal").EditedFormattedValue = "" = tr Then
-            Return ret
+        If dgr.Cells("dVal").EditedFormattedValue = "" Then
+            Return True
         End If
         If CDate(sender.Text) > CDate(dgr.Cells("dVal").EditedFormattedValue) Then
             dgr.Cells("dVal").Value = ""
         End If
-        Return ret
+        Return True
     End Function
     ''' <summary>
     ''' A validity date earlier than the fabrication date is rejected. Either date left empty skips
     ''' the comparison.
     ''' </summary>
     Private Function PosdVal(sender As Control, dgr As DataGridViewRow) As Boolean
-        Const ret = True
-        Const tr = True
         If sender.Text = "" Then
-            Return ret
+            Return True
         End If
-        If dgr.Cells("dFab").EditedFormattedValue = "" = tr Then
-            Return ret
+        If dgr.Cells("dFab").EditedFormattedValue = "" Then
+            Return True
         End If
         If CDate(sender.Text) < CDate(dgr.Cells("dFab").EditedFormattedValue) Then
             Return False
         End If
-        Return ret
+        Return True
     End Function
     ''' <summary>
     ''' Compares edited values, so text still being typed counts. The current row always matches
@@ -872,18 +867,17 @@ Partial Public Class Inventario
     ''' routed through MeClose so pending validation is detached before closing.
     ''' </summary>
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, keyData As Keys) As Boolean
-        Const bNavKey As Boolean = True
-        Select Case bNavKey
+        Select Case True
             Case keyData >= Keys.F1 And keyData < Keys.F12
                 TeclasAcao(keyData)
-                Return bNavKey
+                Return True
         End Select
-        Select Case bNavKey
+        Select Case True
             Case keyData = Keys.Back
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case keyData = (Keys.Alt Or Keys.F4)
                 MeClose(CType(Me.Controls("MeClose"), Galdenix.Button))
-                Return bNavKey
+                Return True
         End Select
         Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
