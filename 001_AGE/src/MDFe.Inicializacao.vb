@@ -137,13 +137,12 @@ Partial Public Class MDFe
     End Function
     Private Function PosIniViagem(sender As Control) As Boolean
         Noticia.Clear()
-        Dim lRet As Boolean = True
         Dim NFSaida As Control = Controls.Find("NFSaida", True).FirstOrDefault
-        Select Case lRet
+        Select Case True
             Case NFSaida.Text = ""
 
         End Select
-        Return lRet
+        Return True
     End Function
     Private Function InsertPedido(sender As Galdenix.Button) As Boolean
         Dim lRet As Boolean = False
