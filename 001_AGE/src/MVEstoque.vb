@@ -26,9 +26,7 @@ Public Class MVEstoque
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Const boFound As Boolean = True
-
-        Select Case boFound
+        Select Case True
             ' Keys values 112 to 122 are F1 to F11 and are handled here. F12 and keys held with
             ' Alt fall through to the later cases.
             Case (keyData >= 112) And (keyData < 123)
@@ -481,14 +479,13 @@ Public Class MVEstoque
         ' Cases are tested in order and the first True one wins. This returns False only for a
         ' manufacture date after today. A manufacture date after the expiry date clears the expiry
         ' date instead of refusing.
-        Const Msg As Boolean = True
-        Select Case Msg
+        Select Case True
             Case sender.Text = "" 'Se estiver em branco não validamos tag Mandatory
             ' CDate(Now.ToShortDateString) is today at midnight, so today is accepted and only
             ' later dates are refused.
             Case CDate(sender.Text) > CDate(Now.ToShortDateString)
                 bError = False
-            Case Msg = (dgr.Cells("dVal").EditedFormattedValue = "")
+            Case dgr.Cells("dVal").EditedFormattedValue = ""
             Case CDate(sender.Text) > CDate(dgr.Cells("dVal").EditedFormattedValue)
                 dgr.Cells("dVal").Value = ""
         End Select
@@ -498,12 +495,11 @@ Public Class MVEstoque
 
     Private Function PosdVal(sender As Control, dgr As DataGridViewRow) As Boolean
         Dim bError As Boolean = True
-        Const Msg As Boolean = True
         ' Returns False only when the expiry date is before the manufacture date; the same day is
         ' accepted. A blank value on either side skips the check.
-        Select Case Msg
+        Select Case True
             Case sender.Text = "" 'Se estiver em branco não validamos tag Mandatory
-            Case Msg = (dgr.Cells("dFab").EditedFormattedValue = "")
+            Case dgr.Cells("dFab").EditedFormattedValue = ""
             Case CDate(sender.Text) < CDate(dgr.Cells("dFab").EditedFormattedValue)
                 bError = False
         End Select
@@ -583,9 +579,7 @@ Public Class MVEstoque
     End Function
 
     Private Function PosDia(sender As TextBox) As Boolean
-        Const boFound As Boolean = True
-
-        Select Case boFound
+        Select Case True
             ' A launch date of today is accepted; only days after today are refused.
             Case CDate(sender.Text) > CDate(Now.ToShortDateString)
                 MessageBox.Show("Data de Lançamento não deve ser maior que Hoje.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -597,8 +591,6 @@ Public Class MVEstoque
     End Function
 
     Private Function UPDateForm(Optional boCancel As Boolean = True) As Boolean
-        Const True_ As Boolean = True
-
         ' The grid always keeps a blank row at the end, so the first row with no ProdutoNr marks
         ' the end of the items and rowIndex - 1 is the last filled row. If there is no blank row,
         ' FirstOrDefault gives 0 and the loops that use -1 run no rows.
@@ -608,15 +600,15 @@ Public Class MVEstoque
 
         ' Checks run in order: a cell still being edited, then an empty grid on a new movement,
         ' then the per-row alerts. The first one that fails stops the save.
-        Select Case True_
+        Select Case True
             Case FGrade.IsCurrentCellDirty
                 MsgBox("Termine a edição da célula atual e solicite gravação.", MsgBoxStyle.Information, "Movimentação de Estoque")
                 FGrade.EditingControl.Focus()
                 Return False
-            Case True_ = (Me.Controls("OcorrenciaNr").Text = "" And FGrade.Rows(0).Cells("ProdutoNr").FormattedValue = "")
+            Case Me.Controls("OcorrenciaNr").Text = "" And FGrade.Rows(0).Cells("ProdutoNr").FormattedValue = ""
                 MsgBox("Necessário informar pelo menos um Item na Grade de Produtos.", MsgBoxStyle.Information, "Movimentação de Estoque")
                 Return False
-            Case True_ = Not (VDGrade(rowIndex - 1))
+            Case Not (VDGrade(rowIndex - 1))
                 FGrade.Focus()
 
                 If FGrade.EditingControl IsNot Nothing Then
