@@ -5,9 +5,6 @@ Partial Public Class Pagar
 
 
     Private Function preContas(sender As TextBox, elem As XElement) As Boolean
-        Dim vldMethode As Boolean
-        vldMethode = True
-
         ' Copies only when this field is empty and CTTransacao is filled. Source and target
         ' controls are paired by position, so both relation groups must have the same count and
         ' order.
@@ -19,7 +16,7 @@ Partial Public Class Pagar
                 ctrlstarget(n).Text = ctrlssource(n).Text
             Next
         End If
-        Return vldMethode
+        Return True
     End Function
 
     Private Sub CalcTaxaDoc()
@@ -56,11 +53,9 @@ Partial Public Class Pagar
     End Sub
 
     Private Function posColaboradorNr(sender As TextBox, elem As XElement) As Boolean
-        Dim vldMethode As Boolean
-        vldMethode = True
         Dim Ctrls = clsForm.SelectCtrls(Controls, "relation", "Doc")
         clsCtrls.ClearCtrls(Ctrls)
-        Return vldMethode
+        Return True
     End Function
     ''' <summary>
     ''' Clears the Doc fields like posColaboradorNr but returns False.
@@ -144,7 +139,6 @@ Partial Public Class Pagar
     End Function
 
     Private Function posPvendaNr(sender As TextBox, elem As XElement) As Boolean
-        Dim vldMethode As Boolean = True
         If Me.Controls("BancoContaNr").Text = "" Then
             ' Without a default bank account from the company record, the related fields are
             ' cleared and the entry is refused.
@@ -152,7 +146,7 @@ Partial Public Class Pagar
             clsCtrls.ClearCtrls(clsForm.SelectCtrls(Me.Controls, "relation", elem.@relation))
             Return False
         End If
-        Return vldMethode
+        Return True
     End Function
 
     Private Sub PaintDestque()
@@ -174,8 +168,6 @@ Partial Public Class Pagar
     End Sub
 
     Private Function posxComprovanteNr(sender As TextBox, elem As XElement) As Boolean
-        Dim vldMethode As Boolean
-        vldMethode = True
         'Limpar demais campos e grid
         clsCtrls.ClearCtrls(clsForm.SelectCtrls(Controls, "notify", elem.@relation))
         ResetContas()
@@ -184,7 +176,7 @@ Partial Public Class Pagar
         ' it.
         dtTeclado = Nothing
         Controls("UsuarioNr").Text = EPC.UserNr
-        Return vldMethode
+        Return True
     End Function
 
     Private Function PosComissao(sender As TextBox, elem As XElement) As Boolean
