@@ -80,7 +80,6 @@ Partial Public Class IntMercos
         Return True
     End Function
     Private Function UpClienteVendedor(result As HttpResponseMessage, dr As DataRow, tableInsert As String) As Boolean
-        Dim ret As Boolean = True
         ' The table name is formatted into the SQL because it cannot be a parameter. Only the
         ' values travel as parameters.
         Dim sqlUp As String = String.Format("Update {0} Set VendedorNrWWW=@usuario_id Where ColaboradorNr=@ColaboradorNr", tableInsert)
@@ -108,10 +107,9 @@ Partial Public Class IntMercos
         End Try
         ' The outcome is reported only through the row's msg column. Callers get True whether the
         ' update worked or not.
-        Return ret
+        Return True
     End Function
     Private Function UpClienteTabela(result As HttpResponseMessage, dr As DataRow, tableInsert As String) As Boolean
-        Dim ret As Boolean = True
         ' Same pattern as UpClienteVendedor, but this one writes the price table id.
         Dim sqlUp As String = String.Format("Update {0} Set TabelaPrecoWWW=@Tabela_ID Where ColaboradorNr=@ColaboradorNr", tableInsert)
         Dim listparam As New List(Of SqlParameter)
@@ -134,7 +132,7 @@ Partial Public Class IntMercos
             dr("msg") = String.Format("AGE - Tabela {0}, não atualizada.", dr("Tabela"))
             DGCodes.AGESaveLog(String.Format("{0}-UpClienteTabela", Name), dr("msg"), ex.Message)
         End Try
-        Return ret
+        Return True
     End Function
     Private Sub DG_LostFocus(sender As Object, e As EventArgs)
         DirectCast(sender, MeGrid.Grid).ClearSelection()
