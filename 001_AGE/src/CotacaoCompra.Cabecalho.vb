@@ -197,9 +197,8 @@ Partial Public Class CotacaoCompra
 
         Dim CanDelete As Boolean = False
         clsPerson.ModoInsert = 0
-        Dim XWhichInsert = True
         ' ModoInsert stays 0 when dtPedido has no rows and becomes 2 otherwise.
-        If XWhichInsert = (dtPedido.Rows.Count = 0) Then
+        If dtPedido.Rows.Count = 0 Then
         Else
             clsPerson.ModoInsert = 2 '-Insert
         End If
@@ -327,9 +326,8 @@ Partial Public Class CotacaoCompra
         Return True
     End Function
     Private Function PosPlano(ByVal sender As TextBox, ByVal dt As DataTable) As Boolean
-        Dim Val As Boolean = True
         dtPlano = dt.Copy
-        Return Val
+        Return True
     End Function
     Private Function PosDTPrimeira(ByVal sender As TextBox) As Boolean
         Dim Val As Boolean = True
@@ -363,7 +361,6 @@ Partial Public Class CotacaoCompra
         Return Val
     End Function
     Private Function PrePrevisaoEntrega(ByVal sender As TextBox) As Boolean
-        Dim Val As Boolean = True
         If Me.Controls("EmitidoEm").Text <> "" And sender.Text = "" Then
             Dim XEL As XElement = New XElement(XElement.Parse(CStr(sender.Tag)))
             ' Delivery defaults to the issue date plus clsPerson.DiasEntrega days; with 7 days, a
@@ -372,7 +369,7 @@ Partial Public Class CotacaoCompra
             XEL.@tag = sender.Text
             sender.Tag = XEL.ToString
         End If
-        Return Val
+        Return True
     End Function
     Private Function PosPrevisaoEntrega(ByVal sender As TextBox) As Boolean
         Noticia.SetError(sender, "")
