@@ -76,11 +76,10 @@ Partial Public Class CotacaoCompra
     End Function
 
     Private Function PosDocData(sender As TextBox) As Boolean
-        Dim IsOk As Boolean = True
         Dim pnDoc As Panel = sender.Parent
         Dim nNfe As String = pnDoc.Controls.Item("DocNFE").Text
 
-        If nNfe <> "1" Then Return IsOk
+        If nNfe <> "1" Then Return True
 
         ' Only NF-e documents (DocNFE "1") have their date checked against the access key. Other
         ' documents pass unchecked.
