@@ -988,13 +988,12 @@ Public Class Desmontagem
     End Function
 
     Private Function EDCPosQtde(sender As Control) As Boolean
-        Dim boRes = True
         ' The edited quantity may not exceed the current row's Qtde.
         If CDec(sender.Text) > CDec(FGrade.CurrentRow.Cells("Qtde").FormattedValue) Then
             MessageBox.Show(String.Format("Qtde não deve ser maior que Estrutura({0})", FGrade.CurrentRow.Cells.Item("Qtde").FormattedValue), Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return False
         End If
-        Return boRes
+        Return True
     End Function
 
     ''' <summary>
