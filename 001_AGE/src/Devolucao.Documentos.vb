@@ -160,10 +160,8 @@ Partial Public Class Devolucao
 
     Private Sub RemoveDocRow(dgr As DataGridViewRow)
 
-        Dim auth As Boolean = True
-
-        ' auth is always True, so removal goes ahead only when StatusNFe() returns False.
-        If auth = Not StatusNFe() Then
+        ' Removal goes ahead only when StatusNFe() returns False.
+        If Not StatusNFe() Then
 
             Dim dRow As Integer = dtItens.Rows.Count()
             Dim dMsg As String = ""
