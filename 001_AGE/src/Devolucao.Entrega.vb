@@ -98,12 +98,10 @@ Partial Public Class Devolucao
         Dim IsFaturados = AGENFe.CreateInStatus.Contains(String.Format("{0:000}", CDec(Controls("ComprovanteStatus").Text)))
         Dim SQL As String = ""
 
-        Dim IN_Faturado = True
-        ' IN_Faturado is always True, so invoiced returns use "GetFaturado" and all others use
-        ' "Get".
-        If IN_Faturado = Not IsFaturados Then
+        ' Invoiced returns use "GetFaturado" and all others use "Get".
+        If Not IsFaturados Then
             SQL = "Get"
-        ElseIf IN_Faturado = IsFaturados Then
+        ElseIf IsFaturados Then
             SQL = "GetFaturado"
         End If
 
