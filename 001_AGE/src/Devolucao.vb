@@ -100,17 +100,16 @@ Partial Public Class Devolucao
 
 #Region "FormAcoes"
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-        Dim owner = True
         ' Modifier keys are flag bits, so Alt+F4 has a value above F12 and skips this branch. Only
         ' bare F1 to F11 are handled here, and they are consumed.
-        If owner = (keyData >= Keys.F1 And keyData < Keys.F12) Then
+        If keyData >= Keys.F1 And keyData < Keys.F12 Then
             'Call back F1..F11 KeyEvents to All Forms
             TeclasAcao(keyData)
             Return True
-        ElseIf owner = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             'Call back Anything Object Not Focused
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf owner = (keyData = (Keys.F4 Or Keys.Alt)) Then
+        ElseIf keyData = (Keys.F4 Or Keys.Alt) Then
             MeClose(Me.Controls.Item("MeClose"))
             Return True
         Else
