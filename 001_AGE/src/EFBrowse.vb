@@ -480,8 +480,7 @@ xExit:
         If eAttr.@browse Is Nothing Then
             eAttr = eAttr.Element("Browse")
         End If
-        Const IN_GRID As Boolean = True
-        Select Case IN_GRID
+        Select Case True
             Case TypeOf hCall Is DataGridViewTextBoxEditingControl
                 Dim dg As DataGridView = CType(hCall, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                 Select Case eAttr.@focusnfoundbw
