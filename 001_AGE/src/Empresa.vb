@@ -434,7 +434,6 @@ Public Class Empresa
 #End Region
 #Region "Controles"
     Private Function SetComps() As Boolean
-        Dim SetOK As Boolean = True
         TTipForm = New ToolTip With {.AutoPopDelay = 5000, .InitialDelay = 1000, .ReshowDelay = 500,
                 .ShowAlways = True, .IsBalloon = True}
         TTipForm.SetToolTip(Controls("lbEmailTestDFe"), "Enviar e-mail de teste.")
@@ -443,7 +442,7 @@ Public Class Empresa
         CType(Controls("lbLogotipo"), Label).BackgroundImageLayout = ImageLayout.Stretch
         SetUSer()
 
-        Return SetOK
+        Return True
     End Function
     Private Function EscTipoCertificado(sender As TextBox) As Boolean
         ' Changing the certificate type clears the chosen certificate and its PIN.
