@@ -375,22 +375,19 @@ Module Fiscal
     End Function
 
     Public Sub ComissaoItemRegra(drItem As DataRow, drCliente As DataRow, drEventos As DataRow, ByRef nComissao As Decimal, ByRef nComissaog As Decimal, ByRef nComissaop As Decimal)
-        Dim GeraComCliente As Boolean = True
-        Dim GeraComGerente As Boolean = True
-        Dim GeraComPromotor As Boolean = True
         '
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++
-        If GeraComCliente = (Not IsDBNull(drCliente.Item("Comissao"))) Then
+        If Not IsDBNull(drCliente.Item("Comissao")) Then
             nComissao = drCliente.Item("Comissao")
         Else
             nComissao = drItem.Item("Comissao")
         End If
-        If GeraComGerente = (Not IsDBNull(drCliente.Item("ComissaoGerente"))) Then
+        If Not IsDBNull(drCliente.Item("ComissaoGerente")) Then
             nComissaog = drCliente.Item("ComissaoGerente")
         Else
             nComissaog = drItem.Item("Comissaog")
         End If
-        If GeraComPromotor = (Not IsDBNull(drCliente.Item("ComissaoPromotor"))) Then
+        If Not IsDBNull(drCliente.Item("ComissaoPromotor")) Then
             nComissaop = drCliente.Item("ComissaoPromotor")
         Else
             nComissaop = drItem.Item("Comissaop")
