@@ -93,7 +93,6 @@ Partial Public Class Devolucao
 
 #Region "Itens"
     Private Function GetItens(Optional First As Integer = 0) As Boolean
-        Dim Ret As Boolean = True
         ' The status is padded to three digits before the lookup, e.g. 5 becomes "005".
         Dim IsFaturados = AGENFe.CreateInStatus.Contains(String.Format("{0:000}", CDec(Controls("ComprovanteStatus").Text)))
         Dim SQL As String = ""
@@ -165,7 +164,7 @@ Partial Public Class Devolucao
 
         End With
 
-        Return Ret
+        Return True
     End Function
 
 #End Region
