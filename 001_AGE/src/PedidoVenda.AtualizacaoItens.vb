@@ -3,7 +3,6 @@
 Partial Public Class PedidoVenda
     Inherits System.Windows.Forms.Form
     Private Function EscEntrega(sender As Control, dgr As DataGridViewRow) As Boolean
-        Dim xErr As Boolean = True
 
         Dim xETagG As XElement = New XElement(XElement.Parse(dgr.DataGridView.Tag))
         Dim xChild As Control = Control.FromHandle(CType(CLng(xETagG.@chamador), IntPtr))
@@ -15,7 +14,7 @@ Partial Public Class PedidoVenda
         OGrid.Funcs.DGRowControls(dgr, Me.Controls)
         xPanel.SelectNextControl(xChild, True, True, False, True)
 
-        Return xErr
+        Return True
     End Function
 
     Private Function PosEntrega(sender As TextBox, dt As DataTable) As Boolean
@@ -216,7 +215,6 @@ Partial Public Class PedidoVenda
     End Sub
 
     Private Function RefreshGradeItem(nRow As Integer) As Boolean
-        Dim xErr As Boolean = True
         With Me.FGrade
             .ClearSelection()
             Dim xETgCol As XElement = XElement.Parse(.Columns("OperacaoNr").HeaderCell.Tag.ToString).Element("Get")
@@ -276,24 +274,22 @@ Partial Public Class PedidoVenda
                 .Rows(nRow).Cells("Codigo").Style.ForeColor = ColorTip
             End If
         End With
-        Return xErr
+        Return True
     End Function
 
     Private Sub SetStatus(cStat As Integer)
-        Dim xErr As Boolean
         If dtPedido.Rows(0)("DTEmbarque").ToString = "" Then
             Me.Controls("DPedidoStatus").Text = System.Enum.Parse(GetType(AGENFe.Retorno), cStat).ToString.Replace("_", " ")
         Else
             Me.Controls("DPedidoStatus").Text = System.Enum.Parse(GetType(AGENFe.Retorno), cStat).ToString.Replace("_", " ") & " / Embarcado"
         End If
 
-        xErr = True
-        If xErr = Me.Controls("InStatus").Text.Contains(String.Format("{0:000}", cStat)) Then
+        If Me.Controls("InStatus").Text.Contains(String.Format("{0:000}", cStat)) Then
             ShowNoticia(Me.Controls("PedidoNr"), "Status: " & Me.Controls("DPedidoStatus").Text)
-        ElseIf xErr = (cStat = -1) Then
+        ElseIf cStat = -1 Then
 
             Noticia.SetError(Me.Controls("PedidoNr"), "")
-        ElseIf xErr = (cStat = -2) Then
+        ElseIf cStat = -2 Then
 
             Noticia.SetError(Me.Controls("PedidoNr"), "")
         Else
@@ -306,7 +302,6 @@ Partial Public Class PedidoVenda
     Private Sub SetToolTips()
         clsPerson.ModoInsert = 0
         Controls("lbCaption").Text = "Saída - Pedido"
-        Dim xErr As Boolean
         Dim cErr As String
 
         Dim cStat As Integer = 0
@@ -318,12 +313,11 @@ Partial Public Class PedidoVenda
 
         cErr = Noticia.GetError(Me.Controls("PedidoNr"))
         If cErr = "" Then
-            xErr = True
-            If xErr = (Val(Me.Controls("Romaneio").Text) > 0) Then
+            If Val(Me.Controls("Romaneio").Text) > 0 Then
                 ShowNoticia(Me.Controls("PedidoNr"), "Pedido possuí Romaneio" & vbCr & "Edição bloqueada")
-            ElseIf xErr = (Not dtPedido.Rows(0)("PedidoNre") = "" And dtPedido.Rows(0)("MovimentoNr") = 1) Then
+            ElseIf Not dtPedido.Rows(0)("PedidoNre") = "" And dtPedido.Rows(0)("MovimentoNr") = 1 Then
                 ShowNoticia(Me.Controls("PedidoNr"), dtPedido.Rows(0)("PedidoNre").ToString & vbCr & "Edição bloqueada")
-            ElseIf xErr = (dtPedido.Rows(0)("QLotes") > 0) Then
+            ElseIf dtPedido.Rows(0)("QLotes") > 0 Then
                 ShowNoticia(Me.Controls("PedidoNr"), "Lote(s) definidos" & vbCr & "Edição bloqueada")
             Else
             End If
