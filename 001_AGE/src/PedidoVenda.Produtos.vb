@@ -26,10 +26,9 @@ Partial Public Class PedidoVenda
             Return ret
         End If
         Dim xWhere As String = " Where PD.Codigo=@CodigoPesquisa And PE.HVenda=1 And PE.Suspenso=0"
-        Dim ProdTabela As Boolean = True
-        ' ProdTabela is always True here, so the price-table filter is added only when the buyer
-        ' row has ProdTabela = 1 and a price table number has been entered.
-        If ProdTabela = (dtAdqui.Rows(0)!ProdTabela = 1 And Me.Controls("TabelaPrecoNr").Text <> "") Then
+        ' The price-table filter is added only when the buyer row has ProdTabela = 1 and a price
+        ' table number has been entered.
+        If dtAdqui.Rows(0)!ProdTabela = 1 And Me.Controls("TabelaPrecoNr").Text <> "" Then
             xWhere &= " And TI.TabelaPrecoNr=" & DBNumber(Me.Controls("TabelaPrecoNr").Text)
         End If
         ' The query text must contain the @xWhere placeholder, or the code and price-table filters
