@@ -155,15 +155,14 @@ Partial Public Class PedidoVenda
     End Function
     Private Sub StatusRetorno()
         Dim bol As Boolean = False
-        Dim objNot As Boolean = True
         ' Return stays disabled unless the status and shipment date are set, the movement is 1, no
         ' return was made yet (InsertRetorno puts its number in NFENr) and the status is one of
         ' the two invoiced values.
-        If objNot = (dtPedido.Rows(0)("ComprovanteStatus") Is DBNull.Value Or dtPedido.Rows(0)("DTEmbarque") Is DBNull.Value) Then
+        If dtPedido.Rows(0)("ComprovanteStatus") Is DBNull.Value Or dtPedido.Rows(0)("DTEmbarque") Is DBNull.Value Then
         Else
-            If objNot = Not (dtPedido.Rows(0)("MovimentoNr") = 1) Then
+            If Not (dtPedido.Rows(0)("MovimentoNr") = 1) Then
             Else
-                If objNot = Not (dtPedido.Rows(0)("NFENr") Is DBNull.Value) Then
+                If Not (dtPedido.Rows(0)("NFENr") Is DBNull.Value) Then
                 Else
                     bol = dtPedido.Rows(0)("ComprovanteStatus") = AGENFe.Retorno.Faturado Or dtPedido.Rows(0)("ComprovanteStatus") = AGENFe.Retorno.Faturado_Fora_Prazo
                 End If
@@ -285,7 +284,6 @@ Partial Public Class PedidoVenda
         Return True
     End Function
     Private Function PreSerie(sender As TextBox) As Boolean
-        Dim boPre As Boolean = True
         Dim xeSerie As XElement = XElement.Parse(Controls("Serie").Tag.ToString)
         ' The default series is read once and cached in the tag. Later calls reuse it without
         ' querying.
@@ -312,7 +310,7 @@ Partial Public Class PedidoVenda
         ' xeSerie is a parsed copy, so its changes persist only once written back to the Tag.
         Controls("Serie").Tag = xeSerie.ToString
 
-        Return boPre
+        Return True
     End Function
 
     Private Function PreRNumero(sender As TextBox) As Boolean
