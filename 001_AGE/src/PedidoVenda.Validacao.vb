@@ -73,14 +73,13 @@ Partial Public Class PedidoVenda
 
     Private Function DeleteForm() As Integer
         Dim Ret As Integer
-        Dim Erro As Boolean = True
 
-        ' Each check compares Erro (True) with the condition, so this is a plain "if condition,
-        ' return 0". A zero Excluir means the user may not delete.
-        If Erro = (clsAcesso.Excluir = 0) Then Return 0
-        If Erro = Not DBSQL.Funcs.CheckConnect Then Return 0
-        If Erro = Not VDActiveControl() Then Return 0
-        If Erro = ExistNoticia(True) Then Return 0
+        ' Each check returns 0 when its condition holds. A zero Excluir means the user may not
+        ' delete.
+        If clsAcesso.Excluir = 0 Then Return 0
+        If Not DBSQL.Funcs.CheckConnect Then Return 0
+        If Not VDActiveControl() Then Return 0
+        If ExistNoticia(True) Then Return 0
 
         Ret = 0
 
@@ -180,12 +179,11 @@ Partial Public Class PedidoVenda
 
     Private Function VDActiveControl() As Boolean
         Dim bRet As Boolean = True
-        Dim Erro As Boolean = True
 
         ' With no active control there is nothing to validate, so it passes.
-        If Erro = (ActiveControl Is Nothing) Then Return bRet
+        If ActiveControl Is Nothing Then Return bRet
 
-        If Erro = (ActiveControl.GetType = GetType(TextBox)) Then
+        If ActiveControl.GetType = GetType(TextBox) Then
 
             bRet = OForm.Funcs.VDActiveControl(ActiveControl)
 
@@ -225,18 +223,16 @@ Partial Public Class PedidoVenda
         bChk = msgNt <> ""
         OForm.XETag.SetAttribute(Controls("PedidoNr"), "callleave", "")
 
-        Dim Erro As Boolean = True
-
-        If Erro = Not (clsAcesso.Gravar = 1) Then
+        If Not (clsAcesso.Gravar = 1) Then
             MessageBox.Show("Usuário sem permissão de gravação.", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
             GoTo ExitFunction
         End If
 
-        If Erro = Not VDActiveControl() Then
+        If Not VDActiveControl() Then
             GoTo ExitFunction
         End If
 
-        If Erro = bChk Then
+        If bChk Then
             MessageBox.Show("Edição Bloqueada!" & Chr(13) & Chr(13) & msgNt, Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
 
             ShowNoticia(Controls("PedidoNr"), msgNt)
@@ -246,30 +242,30 @@ Partial Public Class PedidoVenda
         End If
 
         ' With no event rows loaded, validation fails without a message.
-        If Erro = (dtEventos.Rows.Count = 0) Then GoTo ExitFunction
+        If dtEventos.Rows.Count = 0 Then GoTo ExitFunction
 
         'Campos com seleção Nullvalue
-        If Erro = ExistNullValue() Then
+        If ExistNullValue() Then
             GoTo ExitFunction
         End If
 
-        If Erro = ExistNoticia(True) Then
+        If ExistNoticia(True) Then
             GoTo ExitFunction
 
         End If
 
-        If Erro = Not GetEventoPronto() Then
+        If Not GetEventoPronto() Then
             GoTo ExitFunction
         End If
 
-        If Erro = Not VDGrid() Then
+        If Not VDGrid() Then
             Controls("Operacao").Focus()
             GoTo ExitFunction
         End If
 
         ' With VMC = 1 the order margin must reach the company limit, e.g. MCPedido 12.5 against
         ' LimiteMC 15 blocks the save.
-        If Erro = (clsPerson.VMC = 1 And CDec(Controls("MCPedido").Text) < dtRemet.Rows(0)("LimiteMC")) Then
+        If clsPerson.VMC = 1 And CDec(Controls("MCPedido").Text) < dtRemet.Rows(0)("LimiteMC") Then
             MessageBox.Show("Margem de Contribuição Atual (" & Controls("MCPedido").Text & "%)" & vbCr &
                             "É menor que limite da Empresa (" & dtRemet.Rows(0)("LimiteMC") & "%)", Text & " - Validações", MessageBoxButtons.OK, MessageBoxIcon.None)
             GoTo ExitFunction
@@ -277,7 +273,7 @@ Partial Public Class PedidoVenda
 
         ' The ModoInsert 2 path always jumps out here. It returns True only when a motive is given
         ' and skips the credit check.
-        If Erro = (clsPerson.ModoInsert = 2) Then
+        If clsPerson.ModoInsert = 2 Then
 
             bVal = Controls("dkRetorno").Controls("NFEMotivo").Text <> ""
             If Not bVal Then
@@ -337,10 +333,8 @@ ExitFunction:
         Dim ltd = dtItens.AsEnumerable.Where(Function(dwr) dwr.Field(Of Integer)("OperacaoNr") = nOperacao And dwr.Field(Of Integer)("UsoNr") = nUso)
         nfe = ltd.Count()
 
-        Dim Erro As Boolean = True
-
         With FGrade
-            If Erro = (nfe = 0) Then
+            If nfe = 0 Then
                 MessageBox.Show("Grade pendente de Operação/Uso do Pedido", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
             Else
 
@@ -442,13 +436,11 @@ ExitFunction:
         newSaldo = CDec(OGrid.XECol.CellValue(FGrade.Rows(0).Cells("Qtde"))) = 0 Or
                    CDec(OGrid.XECol.CellValue(FGrade.Rows(0).Cells("Qtde"))) = CDec(OGrid.XECol.CellValue(FGrade.Rows(0).Cells("QTPedido")))
 
-        Dim Erro As Boolean = True
-
-        If Erro = Not VDDataEntry() Then
+        If Not VDDataEntry() Then
             Return False
         End If
 
-        If Erro = (clsPerson.ModoInsert = 1 And newSaldo) Then
+        If clsPerson.ModoInsert = 1 And newSaldo Then
             MessageBox.Show("Não existe Saldo a Gerar.", Me.Text & " - Validações", MessageBoxButtons.OK, MessageBoxIcon.None)
             GoTo ExitFunction
         End If
@@ -456,10 +448,9 @@ ExitFunction:
         PreSerie(Controls("Serie"))
 
         Using dbTrans As SqlTransaction = ETL.[Global].SQLConnect.BeginTransaction
-            ' Each Case compares Erro (True) with its boolean expression, so the first true case
-            ' wins: ModoInsert 1, then ModoInsert 2, then an empty PedidoNr means insert, else
-            ' edit.
-            Select Case Erro
+            ' The first Case whose expression is true wins: ModoInsert 1, then ModoInsert 2, then an
+            ' empty PedidoNr means insert, else edit.
+            Select Case True
                 Case clsPerson.ModoInsert = 1
                     Retorno = InsertSaldo(dbTrans)
 
