@@ -86,16 +86,15 @@ Partial Public Class PedidoVenda
     Dim fgDocs As MeGrid.Grid
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-        Dim OK = True
         ' The range test compares the whole keyData, modifier bits included, so only unmodified F1
         ' to F11 reach TeclasAcao; Alt+F4 has a larger value, fails this test and reaches the
         ' Alt+F4 branch below.
-        If OK = (keyData >= Keys.F1 And keyData < Keys.F12) Then
+        If keyData >= Keys.F1 And keyData < Keys.F12 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf OK = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf OK = (keyData = (Keys.F4 Or Keys.Alt)) Then
+        ElseIf keyData = (Keys.F4 Or Keys.Alt) Then
             ' Alt+F4 goes through MeClose so that CheckExitForm runs before the form closes.
             MeClose(Controls("MeClose"))
             Return True
@@ -346,7 +345,6 @@ Partial Public Class PedidoVenda
 #End Region
 
     Private Function VDVendedor(sender As TextBox) As Boolean
-        Dim OK As Boolean = True
         ' A logged-in salesperson (loginVendedor > 0) is filled in and cannot be changed; with 0
         ' the fields stay editable and keep their values.
         Controls("VendedorNr").Enabled = (loginVendedor = 0)
@@ -361,7 +359,7 @@ Partial Public Class PedidoVenda
         End If
         ' The default value is set even when loginVendedor is 0.
         OForm.XETag.SetAttribute(Controls("LogVendedor"), "defaultvalue", loginVendedor)
-        Return OK
+        Return True
     End Function
     Private Function CalCreditoCli(vLimite As Decimal) As Decimal
         Dim FindC As Boolean = False
