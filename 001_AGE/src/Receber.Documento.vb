@@ -58,14 +58,13 @@ Partial Public Class Receber
         Return bResult
     End Function
     Private Function posPvendaNr(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
-        Dim bResult As Boolean = True
         If Controls("BancoContaNr").Text = "" Then
             MessageBox.Show("Necessário informar banco padrão de recebimento no cadastro de empresa.", _
             "Receber", MessageBoxButtons.OK, MessageBoxIcon.Information)
             clsCtrls.ClearCtrls(clsForm.SelectCtrls(Controls, "relation", elem.@relation))
-            Return Not bResult
+            Return False
         End If
-        Return bResult
+        Return True
     End Function
     Private Sub PaintDestque()
         With FGrade
@@ -83,12 +82,11 @@ Partial Public Class Receber
         End With
     End Sub
     Private Function posxComprovanteNr(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
-        Dim bResult As Boolean = True
         clsCtrls.ClearCtrls(clsForm.SelectCtrls(Controls, "notify", elem.@relation))
         ResetContas()
         InitGradeRows(302)
         dtTeclado = Nothing
-        Return bResult
+        Return True
     End Function
     Private Function PosAcordoNr(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
         Dim bResult As Boolean = False
@@ -128,18 +126,17 @@ Partial Public Class Receber
         Return bResult
     End Function
     Private Function PosDTPrimeira(ByVal Ctrl As TextBox, ByVal elem As XElement) As Boolean
-        Dim bResult As Boolean = True
         Select Case True
             Case Ctrl.Text = ""
             Case Controls("ComprovanteDT").Text = ""
                 MessageBox.Show("Necessário informar data de emissão.", "Receber", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                Return Not bResult
+                Return False
             Case CDate(Ctrl.Text) < CDate(Controls("ComprovanteDT").Text)
                 MessageBox.Show("Data da primeira parcela não pode ser menor do que emissão do documento.",
                                 "Receber", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                Return Not bResult
+                Return False
         End Select
-        Return bResult
+        Return True
     End Function
     Private Function DeleteForm() As Boolean
         Dim bResult As Boolean = False
