@@ -25,17 +25,16 @@ Partial Public Class Receber
     'Tecla Esc saindo da edição da célula 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
         Dim CT As Control
-        Dim nKeyb As Boolean = True
 
         ' Only F1 to F9 go to TeclasAcao and are consumed. A
         ' key with Shift, Ctrl or Alt held has modifier bits that lift its value past this range.
-        If nKeyb = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
             'Funções de acao
-        ElseIf nKeyb = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf nKeyb = (keyData = Keys.Delete) Then
+        ElseIf keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
             CT = Control.FromHandle(msg.HWnd)
@@ -81,9 +80,8 @@ Partial Public Class Receber
                             Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                     End Select
                 Case GetType(DataGridView)
-                    ' Each Case is compared with nKeyb (True), so the first condition that holds
-                    ' is the one that runs.
-                    Select Case nKeyb
+                    ' The first Case whose condition holds is the one that runs.
+                    Select Case True
                         Case keyData = Keys.Return
                             ' The grid's Tag must hold XML, otherwise XElement.Parse throws. Only
                             ' checkbox cells in a grid tagged notifybw="1" take Return here; other
