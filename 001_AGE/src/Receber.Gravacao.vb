@@ -18,18 +18,16 @@ Partial Public Class Receber
 
         SetUSer()
 
-        Dim evalue = True
-
         With Me
             ' Each check exits when its condition is True, and UPDateForm then returns 0, meaning
             ' nothing was saved. A cancelled document is never saved.
-            If evalue = (Not Val(.Controls("cancelado").Text) = 0) Then Exit Function
+            If Not Val(.Controls("cancelado").Text) = 0 Then Exit Function
 
 
-            If evalue = (Not VDUPDate()) Then Exit Function
+            If Not VDUPDate() Then Exit Function
 
             ' Row 0 "Parcela" reads as 0 until an instalment plan has been generated.
-            If evalue = (Val(FGrade.Rows.Item(0).Cells("Parcela").FormattedValue) = 0) Then
+            If Val(FGrade.Rows.Item(0).Cells("Parcela").FormattedValue) = 0 Then
                 MessageBox.Show("Necessário gerar parcelas!", .Text, MessageBoxButtons.OK)
                 cmdGerar.Focus()
                 Exit Function
@@ -37,7 +35,7 @@ Partial Public Class Receber
 
             ' Only for a new document, and only as text: row 0 "Valor" must match the document
             ' value with the same formatting, so "100" and "100,00" differ.
-            If evalue = (.Controls("ReceberNr").Text = "" And Not FGrade.Rows(0).Cells("Valor").FormattedValue = .Controls("ComprovanteVl").Text) Then
+            If .Controls("ReceberNr").Text = "" And Not FGrade.Rows(0).Cells("Valor").FormattedValue = .Controls("ComprovanteVl").Text Then
                 MessageBox.Show("Total da coluna Valor Original deve ser igual ao valor do documento." _
                            + vbCr + vbCr + "Acerte o valor dos títulos antes de gravar!", .Text, MessageBoxButtons.OK)
                 Exit Function
@@ -68,15 +66,14 @@ Partial Public Class Receber
 
     Private Function VDUPDate() As Boolean
         Dim fRetorno As Boolean = False
-        Dim evalue = True
 
         With Me
             ' Any early exit returns False, so callers abort the save.
-            If evalue = (Not clsCtrls.VDActiveCtrl(.ActiveControl)) Then Exit Function
+            If Not clsCtrls.VDActiveCtrl(.ActiveControl) Then Exit Function
 
             ' A cell still being edited must be finished first, or its pending value would not be
             ' in the grid when the rows are read.
-            If evalue = FGrade.IsCurrentCellDirty Then
+            If FGrade.IsCurrentCellDirty Then
                 MessageBox.Show("Termine a edição da célula atual e solicite gravação.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
                 FGrade.EditingControl.Focus()
                 Exit Function
@@ -364,12 +361,11 @@ Partial Public Class Receber
 
         SetUSer()
 
-        Dim evalue = True
-        If evalue = (Not VDUPDate()) Then Exit Sub
+        If Not VDUPDate() Then Exit Sub
 
 
         ' A new document is saved first, so settlement always refers to a stored number.
-        If evalue = (Me.Controls("ReceberNr").Text = "") Then
+        If Me.Controls("ReceberNr").Text = "" Then
             If InserirForm(1) = 0 Then Exit Sub
         Else
         End If
@@ -437,8 +433,6 @@ Partial Public Class Receber
     End Function
 
     Private Function EAbatimento(ByVal sender As Object, ByVal elem As XElement) As Boolean
-        Dim nRetorno = True
-
         clsCtrls.ClearCtrls(clsForm.SelectCtrls(Me.Controls, "notify", {elem.@relation}))
         clsCtrls.VisibleControls(clsForm.SelectCtrls(Me.Controls, "notify", {elem.@relation}), True)
 
@@ -446,7 +440,7 @@ Partial Public Class Receber
             Me.Controls(elem.@focusfound).Focus()
         End If
 
-        Return nRetorno
+        Return True
     End Function
 
     Private Sub cmdTrocaPlano_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdTrocaPlano.Click
@@ -473,8 +467,7 @@ Partial Public Class Receber
 
     End Sub
     Private Sub cmdGerar_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdGerar.Click
-        Dim evalue = True
-        If evalue = (Not VDUPDate()) Then Exit Sub
+        If Not VDUPDate() Then Exit Sub
 
 
         clsCtrls.EnabledControls(clsForm.SelectControls(Me.Controls, "PVendaNr", "cmdGerar", "notify", "9"), False)
