@@ -146,8 +146,7 @@ Public Class RecursoProd
     End Sub
 
     Private Sub RemoveRow(ByVal dgr As DataGridViewRow)
-        Const blncmd As Boolean = True
-        Select Case blncmd
+        Select Case True
             ' Cases are tested in order: the confirmation dialog appears only when the user has
             ' delete rights and a connection exists.
             Case clsAcesso.Excluir = 0 : Exit Sub
@@ -200,8 +199,7 @@ Public Class RecursoProd
 
     Private Sub DG_RowEnter(sender As Object, e As DataGridViewCellEventArgs)
         If e.RowIndex > -1 Then
-            Const blncmd As Boolean = True
-            Select Case blncmd
+            Select Case True
                 ' While filtered, the Filtro tooltip is left unchanged.
                 Case Me.Controls("NoFiltro").Visible
                 Case Else : CType(Me.Controls("Filtro"), Galdenix.Button).TipLabel = String.Format("Filtrar {0}", dgDados.Rows(e.RowIndex).Cells("Descricao").FormattedValue)
@@ -411,17 +409,14 @@ Public Class RecursoProd
 
     Private Function InsertGrid(sender As Galdenix.Button) As Boolean
         Cursor.Current = Cursors.WaitCursor
-        Dim blncmd As Boolean
-
         Dim retvalue As (retnr As Integer, ctrlretorno As String, msgerro As String) = (0, "", "")
 
         ' User fields and timestamps are set before validation so they count as filled and reach
         ' the parameters.
         SetUSer()
         ' Checa os nullables
-        blncmd = True
         Select Case True
-            Case blncmd = Not VDDataEntry() : Return False
+            Case Not VDDataEntry() : Return False
         End Select
 
         Using Trans As SqlTransaction = SQLConnect.BeginTransaction
@@ -468,14 +463,13 @@ Public Class RecursoProd
     End Function
 
     Private Function VDActiveControl() As Boolean
-        Dim blncmd As Boolean = True
         Dim Verify As Boolean = True
 
-        Select Case blncmd
+        Select Case True
             ' With no active control, this empty case matches first and Verify stays True; the
             ' next case is then never evaluated on Nothing.
-            Case blncmd = (ActiveControl Is Nothing)
-            Case blncmd = (ActiveControl.GetType Is GetType(TextBox))
+            Case ActiveControl Is Nothing
+            Case ActiveControl.GetType Is GetType(TextBox)
                 Verify = Funcs.VDActiveControl(CType(ActiveControl, TextBox))
                 If Verify Then
                     Noticia.SetError(Me.ActiveControl, "")
@@ -553,12 +547,11 @@ Public Class RecursoProd
     ' Encaminha o focus para o ctrl atribuido no focusfound ou 1aba ou ctrl.focus
     Private Sub FocusControl(sender As Control)
         Dim TB As Boolean = sender.GetType Is GetType(TextBox)
-        Const blncmd As Boolean = True
-        Select Case blncmd
-            Case blncmd = (TB And sender.Visible And sender.Enabled AndAlso
-                Not CType(sender, TextBox).ReadOnly)
+        Select Case True
+            Case TB And sender.Visible And sender.Enabled AndAlso
+                Not CType(sender, TextBox).ReadOnly
                 sender.Focus()
-            Case blncmd = (Not TB And sender.Visible And sender.Enabled)
+            Case Not TB And sender.Visible And sender.Enabled
                 sender.Focus()
             Case Else
                 Dim strFocusFound As String = XETag.Attribute(sender, "focusfound")
