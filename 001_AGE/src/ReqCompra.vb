@@ -24,17 +24,14 @@ Public Class ReqCompra
     Private hwnRCNr As IntPtr
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim boReturn As Boolean = True
-        ' The "boReturn = (condition)" pattern used throughout this class only tests the
-        ' condition, because boReturn is always True. Plain F1 through F11 are routed to
-        ' TeclasAcao and swallowed. Alt+F4 carries the Alt bit, so its value is above Keys.F12 and
-        ' it falls through to the check below.
-        If boReturn = (keyData >= Keys.F1 And keyData < Keys.F12) Then
+        ' Plain F1 through F11 are routed to TeclasAcao and swallowed. Alt+F4 carries the Alt bit,
+        ' so its value is above Keys.F12 and it falls through to the check below.
+        If keyData >= Keys.F1 And keyData < Keys.F12 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf boReturn = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf boReturn = (keyData = (Keys.F4 Or Keys.Alt)) Then
+        ElseIf keyData = (Keys.F4 Or Keys.Alt) Then
             MeClose(Me.Controls("MeClose"))
             Return True
         Else
@@ -183,8 +180,6 @@ Public Class ReqCompra
         Return boLotMpl
     End Function
     Private Function SetComps() As Boolean
-        Dim boRetView As Boolean = True
-
 
         'Setting User
         SetUSer()
@@ -225,7 +220,7 @@ Public Class ReqCompra
         ' Status 1 is the only state where items can be edited or removed and where Iniciar is
         ' enabled.
         Controls("Footer").Controls("Status").Text = 1
-        Return boRetView
+        Return True
     End Function
     ''' <summary>
     ''' True means the cell stays closed. This happens when there is no sales order, when the row is
@@ -233,47 +228,42 @@ Public Class ReqCompra
     ''' last case forces items to be filled in order, without gaps.
     ''' </summary>
     Private Function ReleaseCells(sender As DataGridViewRow) As Boolean
-        Dim boReturn As Boolean = True
-        If boReturn = (Control.FromHandle(hwnPVendaNr).Text = "") Then
+        If Control.FromHandle(hwnPVendaNr).Text = "" Then
             Return True
         End If
         'Libera continuação 20200819
-        If boReturn = (sender.Index < nRowItens) Then
+        If sender.Index < nRowItens Then
             Return True
         End If
         'Libera continuação 20200819
-        If boReturn = (Not CInt(Controls("Footer").Controls("Status").Text) = 1) Then
+        If Not CInt(Controls("Footer").Controls("Status").Text) = 1 Then
             Return True
         End If
         '
         'Linhs Anteriores Preenchidas
         '
-        If boReturn = (sender.DataGridView.Rows(sender.Index - 1).Cells("Codigo").FormattedValue = "" And sender.Index > nRowItens) Then
+        If sender.DataGridView.Rows(sender.Index - 1).Cells("Codigo").FormattedValue = "" And sender.Index > nRowItens Then
             Return True
         End If
 
         Return False
     End Function
     Private Function ReleaseCodigo(sender As DataGridViewRow) As Boolean
-        Dim boEnableGet As Boolean = True
-
-        If boEnableGet = ReleaseCells(sender) Then
+        If ReleaseCells(sender) Then
             Return True
         End If
 
         Return False
     End Function
     Private Function ReleaseProduto(sender As DataGridViewRow) As Boolean
-        Dim boEnableGet As Boolean = True
-
-        If boEnableGet = ReleaseCells(sender) Then
+        If ReleaseCells(sender) Then
             Return True
         End If
 
         ' With no Codigo, the Produto header tag is switched back to "Get". When EditaDescr is 1
         ' it is switched to "xGet", and VDProduto then copies the typed Produto text into
         ' ITProduto.
-        If boEnableGet = (sender.Cells("Codigo").FormattedValue = "") Then
+        If sender.Cells("Codigo").FormattedValue = "" Then
             Dim boColumn As DataGridViewColumn = sender.Cells("Produto").OwningColumn
             boColumn.HeaderCell.Tag = RenameXElement("xGet", "Get", XElement.Parse(boColumn.HeaderCell.Tag.ToString)).ToString
             Return False
@@ -281,7 +271,7 @@ Public Class ReqCompra
         '
         'Item Inteiro
         '
-        If boEnableGet = (sender.Cells("EditaDescr").Value = 1) Then
+        If sender.Cells("EditaDescr").Value = 1 Then
             Dim boColumn As DataGridViewColumn = sender.Cells("Produto").OwningColumn
             boColumn.HeaderCell.Tag = RenameXElement("Get", "xGet", XElement.Parse(boColumn.HeaderCell.Tag.ToString)).ToString
             Return False
@@ -289,15 +279,13 @@ Public Class ReqCompra
         Return True
     End Function
     Private Function ReleaseQtde(sender As DataGridViewRow) As Boolean
-        Dim boEnableGet As Boolean = True
-
-        If boEnableGet = ReleaseCells(sender) Then
+        If ReleaseCells(sender) Then
             Return True
         End If
         '
         'Qtd Sem Produto
         '
-        If boEnableGet = (sender.Cells("ProdutoNr").FormattedValue = "") Then
+        If sender.Cells("ProdutoNr").FormattedValue = "" Then
             Return True
         End If
         Return False
@@ -539,20 +527,19 @@ Public Class ReqCompra
         Return True
     End Function
     Private Function PosEmitidoEm(sender As TextBox) As Boolean
-        Dim boReturn As Boolean = True
         ' An empty date is accepted. The issue date is checked against today, and against the
         ' delivery forecast only when one has been entered.
-        If boReturn = (sender.Text = "") Then
+        If sender.Text = "" Then
             Return True
         End If
-        If boReturn = ComparaData(sender.Text, Now.ToShortDateString, ">") Then
+        If ComparaData(sender.Text, Now.ToShortDateString, ">") Then
             MessageBox.Show(String.Format("Emissão não deve ser maior que Hoje({0})", Now.ToShortDateString), Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return False
         End If
-        If boReturn = (Controls("Dialog").Controls("PrevisaoEntrega").Text = "") Then
+        If Controls("Dialog").Controls("PrevisaoEntrega").Text = "" Then
             Return True
         End If
-        If boReturn = ComparaData(sender.Text, Controls("Dialog").Controls("PrevisaoEntrega").Text, ">") Then
+        If ComparaData(sender.Text, Controls("Dialog").Controls("PrevisaoEntrega").Text, ">") Then
             MessageBox.Show("Emissão não deve ser maior que Previsão Entrega", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return False
         End If
@@ -560,14 +547,13 @@ Public Class ReqCompra
         Return True
     End Function
     Private Function PosPrevisaoEntrega(sender As TextBox) As Boolean
-        Dim boReturn As Boolean = True
-        If boReturn = (sender.Text = "") Then
+        If sender.Text = "" Then
             Return True
         End If
-        If boReturn = (Controls("Dialog").Controls("EmitidoEm").Text = "") Then
+        If Controls("Dialog").Controls("EmitidoEm").Text = "" Then
             Return True
         End If
-        If boReturn = ComparaData(sender.Text, Controls("Dialog").Controls("EmitidoEm").Text, "<") Then
+        If ComparaData(sender.Text, Controls("Dialog").Controls("EmitidoEm").Text, "<") Then
             MessageBox.Show("Previsão Entrega não deve ser menor que Emissão ", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return False
         End If
@@ -582,15 +568,14 @@ Public Class ReqCompra
     Private Function UPDateForm(Optional boCancel As Boolean = True) As Boolean
         Me.Cursor = Cursors.WaitCursor
         Dim MexStr As ValueTuple(Of Boolean, String, String) = New ValueTuple(Of Boolean, String, String)(False, "", "")
-        Dim boReturn As Boolean = True
         ' VDDataEntry restores the cursor itself before returning.
-        If boReturn = Not VDDataEntry() Then
+        If Not VDDataEntry() Then
             Return False
         End If
 
         ' A requisition with no RCNr has never been saved, so it is inserted; otherwise it is
         ' updated.
-        If boReturn = (Control.FromHandle(hwnRCNr).Text = "") Then
+        If Control.FromHandle(hwnRCNr).Text = "" Then
             MexStr = InsertForm()
         Else
             MexStr = EditForm()
@@ -759,12 +744,11 @@ Public Class ReqCompra
     End Function
     Private Function VDActiveControl() As Boolean
         Dim boPass As Boolean = True
-        Dim boReturn As Boolean = True
-        If boReturn = (Me.ActiveControl Is Nothing) Then Return boPass
+        If Me.ActiveControl Is Nothing Then Return boPass
         '
         'TextBox
         '
-        If boReturn = (Me.ActiveControl.GetType Is GetType(TextBox)) Then
+        If Me.ActiveControl.GetType Is GetType(TextBox) Then
             boPass = OForm.Funcs.VDActiveControl(Me.ActiveControl)
             If boPass Then
                 Noticia.SetError(Me.ActiveControl, "")
@@ -792,15 +776,14 @@ Public Class ReqCompra
 
         Dim Mex As String = Noticia.GetError(Control.FromHandle(hwnRCNr))
 
-        Dim boPass As Boolean = True
         ' The checks run in order and stop at the first failure, and each check reports its own
         ' message. Only the first item row is tested for a product, which is consistent with items
         ' ending at the first gap.
-        If boPass = Not VDActiveControl() Then
-        ElseIf boPass = (Mex <> "") Then
+        If Not VDActiveControl() Then
+        ElseIf Mex <> "" Then
             MessageBox.Show(Mex, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
-        ElseIf boPass = ExistNullValue() Then
-        ElseIf boPass = (dgDados.Rows(nRowItens).Cells("ProdutoNr").FormattedValue = "") Then
+        ElseIf ExistNullValue() Then
+        ElseIf dgDados.Rows(nRowItens).Cells("ProdutoNr").FormattedValue = "" Then
             MessageBox.Show("Necessário informar ao menos 1 Produto", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             dgDados.Focus()
         Else
@@ -880,23 +863,22 @@ Public Class ReqCompra
         '
         'Linha em Branco
         '
-        Dim boReturn As Boolean = True
         ' Blank rows are ignored, and rows can only be removed while the status is 1.
-        If boReturn = (dgr.Cells("ProdutoNr").FormattedValue = "") Then
+        If dgr.Cells("ProdutoNr").FormattedValue = "" Then
             Exit Sub
         End If
         '
         'Linha cabeçalho não Inicializado
         '
-        If boReturn = (Not CInt(Controls("Footer").Controls("Status").Text) = 1) Then
+        If Not CInt(Controls("Footer").Controls("Status").Text) = 1 Then
             Exit Sub
         End If
         '
         'Confirm DELETE
         '
-        If boReturn = (MessageBox.Show($"Confirma exclusão do Código {dgr.Cells("Codigo").FormattedValue}{vbCr}Produto {dgr.Cells("Produto").FormattedValue}",
+        If MessageBox.Show($"Confirma exclusão do Código {dgr.Cells("Codigo").FormattedValue}{vbCr}Produto {dgr.Cells("Produto").FormattedValue}",
                                       Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question,
-                                      MessageBoxDefaultButton.Button2) = DialogResult.No) Then
+                                      MessageBoxDefaultButton.Button2) = DialogResult.No Then
             Exit Sub
         End If
         '
