@@ -54,11 +54,10 @@ Partial Public Class ReqMaterial
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim clsBlock As Boolean = True
         ' This is true only for F1 to F9 with no modifier, because Shift, Ctrl or Alt push keyData
         ' above F9. These keys go to TeclasAcao and are consumed.
         Select Case Not keyData < Keys.F1 AndAlso Not keyData > Keys.F9
-            Case clsBlock
+            Case True
                 TeclasAcao(keyData)
                 Return True
         End Select
@@ -123,7 +122,7 @@ Partial Public Class ReqMaterial
                 End Select
 
             Case GetType(DataGridView)
-                Select Case clsBlock
+                Select Case True
                     ' Select Case True with conditions: the first condition that holds is the one
                     ' that runs.
                     Case keyData = Keys.Return '13
@@ -453,8 +452,6 @@ Partial Public Class ReqMaterial
 
     'Return True = Sucesso
     Private Function VDNullValue() As Boolean
-        Dim clsBlock As Boolean = True
-
         Dim CTRLs As IEnumerable(Of Control) = clsForm.SelectTexts(Controls, "nullvalue", {"0"})
         Dim Ctrl As Control = clsCtrls.TextNullValue(CTRLs)
         If Ctrl IsNot Nothing Then
@@ -470,7 +467,7 @@ Partial Public Class ReqMaterial
             Return False
         End If
 
-        Return clsBlock
+        Return True
     End Function
 
     Private Sub CancelInput()
@@ -672,14 +669,12 @@ Partial Public Class ReqMaterial
     End Function
 
     Private Function PreSerie(ByVal sender As TextBox, ByVal Elem As XElement) As Boolean
-        Dim TF As Boolean = True
-
         ' Only an empty OPSerie is filled, so a series the user typed is kept.
         If Controls("OPSerie").Text = "" Then
             Controls("OPSerie").Text = Elem.@defaultvalue
         End If
 
-        Return TF
+        Return True
     End Function
 
     Private Function PosQtde(ByVal curCell As DataGridViewCell, ByVal elem As XElement) As Boolean
@@ -1228,8 +1223,6 @@ Partial Public Class ReqMaterial
     End Function
 
     Private Function PosOPNr(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
-        Dim TF As Boolean = True
-
         ClearDGV(FGrade, nRowItens, 0, 1, -1)
 
         cmdDupRow.Enabled = False
@@ -1249,7 +1242,7 @@ Partial Public Class ReqMaterial
             FGrade.Columns("QtdeReq").Visible = True
         End If
 
-        If strQuery(0) = "" Then Return TF
+        If strQuery(0) = "" Then Return True
 
         'Tratando formato de número enviado para constador   
         Dim _SQL As String = clsValue.ReplaceCtrlString(Controls, strQuery(0), strQuery(1), 1, ":")
@@ -1258,7 +1251,7 @@ Partial Public Class ReqMaterial
 
         ' With no materials for the order, the entry is rejected with False.
         If dtInsumos Is Nothing OrElse dtInsumos.Rows.Count = 0 Then
-            Return Not TF
+            Return False
         End If
 
         Dim n As Integer = nRowItens
@@ -1291,21 +1284,17 @@ Partial Public Class ReqMaterial
             cmdDupRow.Visible = True
         End If
 
-        Return TF
+        Return True
     End Function
 
     Private Function PosxOPNr(ByVal sender As Windows.Forms.TextBox, ByVal elem As XElement) As Boolean
-        Dim TF As Boolean = True
-
         CancelInput()
 
-        Return TF
+        Return True
     End Function
 
     Private Function PosDia(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
-        Dim clsBlock As Boolean = True
-
-        Select Case clsBlock
+        Select Case True
             ' When OPNr and dtInicio are both filled, only the start-date check runs. The
             ' future-date check runs only otherwise.
             Case Controls("OPNr").Text <> "" And Controls("dtInicio").Text <> ""
@@ -1327,13 +1316,11 @@ Partial Public Class ReqMaterial
 
         End Select
 
-        Return clsBlock
+        Return True
 
     End Function
 
     Private Function PosHorario(ByVal sender As TextBox, ByVal elem As XElement)
-        Dim empresa As Boolean = True
-
         Select Case Controls("Mov").Text
             Case "-1"
                 'DO NOTHING
@@ -1341,7 +1328,7 @@ Partial Public Class ReqMaterial
                 'DO NOTHING
         End Select
 
-        Return empresa
+        Return True
     End Function
 
     Private Sub lbCaption_DoubleClick(sender As Object, e As EventArgs) Handles lbCaption.DoubleClick
@@ -1426,14 +1413,13 @@ Partial Public Class ReqMaterial
     End Sub
 
     Private Function IDupRow() As Boolean
-        Dim clsBlock As Boolean = True
         Dim curRow As DataGridViewRow = FGrade.CurrentRow
 
         FApoio.lbCaption.Text = "Duplicar linha produto.: " & curRow.Cells("Codigo").FormattedValue
 
         curRow = Nothing
 
-        Return clsBlock
+        Return True
     End Function
 
     Private Function FDupRow() As Boolean
