@@ -20,11 +20,9 @@ Public Class RomaneioColetor
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
 
-        Const IsKeyDown As Boolean = True
-
         ' Select Case True picks the first matching case. Alt+F4 carries the Alt bit, so it falls
         ' outside the F1–F11 range. F2 and F4–F10 are still consumed here with no action.
-        Select Case IsKeyDown
+        Select Case True
             Case (keyData >= Keys.F1 And keyData <= Keys.F11)
                 TeclasAcao(keyData)
                 Return True
