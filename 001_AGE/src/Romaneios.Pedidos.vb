@@ -16,21 +16,19 @@ Partial Public Class Romaneios
     ''' must confirm before anything changes.
     ''' </summary>
     Private Sub RemoveRowPedido(dgr As DataGridViewRow)
-        Dim vModel = True
-
         If Not dtPedidos.Columns.Contains("PedidoNr") Then Return
 
-        If vModel = Status.Liberado Then
+        If Status.Liberado Then
             MessageBox.Show($"Romaneio com Liberação de Carga{vbCr}Remoção de Pedido Bloqueada", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
 
-        If vModel = (dtPedidos.Rows.Count = 1) Then
+        If dtPedidos.Rows.Count = 1 Then
             MessageBox.Show($"Romaneio possuí somente 1 Pedido{vbCr}Necessário excluir o Romaneio", "Remover Pedido de Romaneio", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
 
-        If vModel = (MessageBox.Show($"Confirma remoção do Pedido?", "Remover Pedido de Romaneio", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.No) Then Return
+        If MessageBox.Show($"Confirma remoção do Pedido?", "Remover Pedido de Romaneio", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.No Then Return
 
         Dim dr As DataRow = DirectCast(dgr.DataBoundItem, DataRowView).Row
 
