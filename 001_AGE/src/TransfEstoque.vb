@@ -245,11 +245,9 @@ Public Class TransfEstoque
     ''' Choosing an origin clears the destination so it must be picked again.
     ''' </summary>
     Private Function PosLocal(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
-        Dim boRes As Boolean = True
-
         Controls("LocalNrD").Text = ""
         Controls("LocalD").Text = ""
-        Return boRes
+        Return True
     End Function
     Private Sub GetSaldo(ByVal sender As Label, ByVal elem As XElement)
         Dim dgr As DataGridViewRow = FGrade.CurrentRow
@@ -539,18 +537,15 @@ Public Class TransfEstoque
 
         Dim boError As Boolean = False
 
-        Dim boOk As Boolean = True
-
-        ' boOk is True, so each "If boOk = X" test is just "If X".
-        If boOk = FGrade.IsCurrentCellDirty Then
+        If FGrade.IsCurrentCellDirty Then
             MsgBox("Termine a edição da célula atual e solicite gravação.", vbInformation, "Movimentação de Estoque")
             Exit Function
         End If
 
-        If boOk = ExistNullValue() Then Exit Function
-        If boOk = Not VDGrade(lastRow) Then Exit Function
+        If ExistNullValue() Then Exit Function
+        If Not VDGrade(lastRow) Then Exit Function
         ' Row 0 empty means the grid has no item at all.
-        If boOk = (FGrade.Rows.Item(0).Cells("ProdutoNr").FormattedValue = "") Then
+        If FGrade.Rows.Item(0).Cells("ProdutoNr").FormattedValue = "" Then
             MsgBox("Necessário informar pelo menos um Item na Grade de Produtos.", vbInformation, "Movimentação de Estoque")
             Exit Function
         End If
@@ -701,11 +696,8 @@ Public Class TransfEstoque
                         Dim res As Object = sqlCmdInsert.ExecuteScalar()
                         sqlCmdInsert.Parameters.Clear()
 
-                        Dim boError As Boolean = True
-
-                        ' boError is True here, so this branch runs exactly when the batch
-                        ' returned a numeric occurrence number.
-                        If boError = IsNumeric(res) Then
+                        ' This branch runs exactly when the batch returned a numeric occurrence number.
+                        If IsNumeric(res) Then
                             LError.Item1 = CDec(res)
                             Controls("OcorrenciaNr").Text = LError.Item1
                             Dim nameKeyId As String = OForm.XETag.AliasIns(Controls("OcorrenciaNr"))
