@@ -32,22 +32,21 @@ Public Class UPDDB
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-        Dim Valor As Boolean = True
-        If Valor = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf Valor = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf Valor = (keyData = Keys.Delete) Then
+        ElseIf keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
             Dim _ctrl As Control = FromHandle(msg.HWnd)
             Dim ctrlType As Type = _ctrl.GetType
-            If Valor = (ctrlType = GetType(TextBox)) Then
+            If ctrlType = GetType(TextBox) Then
                 Dim txtbox As TextBox = _ctrl
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
-                        If Valor = Not txtbox.Multiline Then
+                        If Not txtbox.Multiline Then
                             Mula.key = 13
                             _ctrl.Parent.SelectNextControl(txtbox, True, True, False, True)
                             Return True
@@ -62,7 +61,7 @@ Public Class UPDDB
                         Dim Bandeira = clsKeyb.KeybTxtBox(txtbox, New KeyEventArgs(keyData))
                         Return If(Bandeira, MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
-            ElseIf Valor = (ctrlType = GetType(CheckBox)) Then
+            ElseIf ctrlType = GetType(CheckBox) Then
                 If keyData = Keys.Enter Then
                     _ctrl.Parent.SelectNextControl(_ctrl, True, True, False, True)
                     Return True
