@@ -42,7 +42,7 @@ Public Partial Class APTParada
             Select Case keyData
                 Case Keys.Tab, Keys.Enter
                     If Not xCell.Multiline Then
-                        Mula.key = 13
+                        Mula.key = Keys.Enter
                         xScan.Parent.SelectNextControl(xCell, True, True, False, True)
                         Return True
                     End If

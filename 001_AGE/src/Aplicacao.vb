@@ -381,21 +381,21 @@ Partial Module Aplicacao
             If ctrl.Tag = "" And ctrl.Text = "" Then
                 TextBoxValidar = False
             ElseIf Not ctrl.Tag = "" And ctrl.Text = "" Then
-                ' A cleared field with an earlier value is flagged unless Mula.key is 13. Key -2
+                ' A cleared field with an earlier value is flagged unless Mula.key is Keys.Enter. Key -2
                 ' marks this case so its Tag is kept below and in CtrlFocusLost, and the erased
                 ' value still counts as a change next time.
-                If Not Mula.key = 13 Then
+                If Not Mula.key = Keys.Enter Then
                     TextBoxValidar = True
                     Mula.key = -2
                 Else
                     TextBoxValidar = False
                 End If
             ElseIf Not ctrl.Tag = "" And Not ctrl.Tag = ctrl.Text Then
-                If Not Mula.key = 13 Then
+                If Not Mula.key = Keys.Enter Then
                     TextBoxValidar = True
                 End If
             ElseIf ctrl.Tag = "" And ctrl.Text <> "" Then
-                If Not Mula.key = 13 Then
+                If Not Mula.key = Keys.Enter Then
                     TextBoxValidar = True
                 End If
             End If

@@ -42,7 +42,7 @@ Public Class Banco
                         Dim TB As TextBox = DirectCast(FC, TextBox)
                         Select Case keyData
                             Case Keys.Enter, Keys.Tab
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 FC.Parent.SelectNextControl(TB, True, True, False, True)
                                 Return True
                             Case Keys.Down And Keyb.Num.Brw

@@ -250,7 +250,7 @@ Public Class Budget
                 If TypeOf Controls(Xctrl.@datafield) Is DataGridView Then
                     Dim GridC As DataGridView = CType(Controls(Xctrl.@datafield), DataGridView)
                     GridC.EditingControl.Text = GridC.CurrentCell.Value
-                    Mula.key = 27
+                    Mula.key = Keys.Escape
                     If e.KeyData = Keys.Tab Then GridC.EditingControl.Focus() : Mula.key = -27
                 End If
             End If

@@ -78,7 +78,7 @@ Public Class CNABRetorno
                                     If Not .Multiline Then
                                         ' 13 marks an Enter/Tab move so other handlers can tell it
                                         ' apart. Deactivate returns early on it.
-                                        Mula.key = 13
+                                        Mula.key = Keys.Enter
                                         Ctrl.Parent.SelectNextControl(Ctrl, True, True, False, True)
                                         Return True
                                     End If
@@ -98,7 +98,7 @@ Public Class CNABRetorno
                     Case GetType(DataGridViewTextBoxEditingControl)
                         Select Case keyData
                             Case Keys.Tab, Keys.Enter
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 With CType(Ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                                     Mula.Sucesso = clsDGV.CellTabEnter(.CurrentCell, _
                                                      New KeyEventArgs(keyData))
@@ -316,7 +316,7 @@ Public Class CNABRetorno
                 DGV.EditingControl.Text = DGV.CurrentCell.Value             'Setando valor inicial da pesquisa
                 ' 27 is Escape. With Tab, focus goes back to the editor and -27 makes the grid
                 ' swallow the next key once.
-                Mula.key = 27
+                Mula.key = Keys.Escape
                 If e.KeyData = Keys.Tab Then
                     DGV.EditingControl.Focus()
                     Mula.key = -27

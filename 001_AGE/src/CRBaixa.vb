@@ -42,7 +42,7 @@ Public Class CRBaixa
                             ' handlers run. In a multiline box, these keys go to the base handler.
                             Case Keys.Enter, Keys.Tab
                                 If Not textCtrl.Multiline Then
-                                    AGEDeclares.Mula.key = 13
+                                    AGEDeclares.Mula.key = Keys.Enter
                                     parentCtrl.Parent.SelectNextControl(textCtrl, True, True, False, True)
                                     Return True
                                 End If

@@ -62,7 +62,7 @@ Public Class ConfigDFe
                             If Not txt.Multiline Then
                                 ' Tab also records key 13, so code reading Mula.key treats Tab
                                 ' like Enter.
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 Sender.Parent.SelectNextControl(txt, True, True, False, True)
                                 Return True
                             End If

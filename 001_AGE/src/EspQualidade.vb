@@ -48,7 +48,7 @@ Public Class EspQualidade
                     Select Case keyData
                         Case Keys.Enter, Keys.Tab
                             If Not CType(sender, TextBox).Multiline Then
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 sender.Parent.SelectNextControl(sender, True, True, False, True)
                                 Return True
                             End If
@@ -175,7 +175,7 @@ Public Class EspQualidade
             If TypeOf Controls(elem.@datafield) Is DataGridView Then
                 dgv = CType(Controls(elem.@datafield), DataGridView)
                 dgv.EditingControl.Text = dgv.CurrentCell.Value
-                Mula.key = 27
+                Mula.key = Keys.Escape
                 If e.KeyData = Keys.Tab Then
                     dgv.EditingControl.Focus()
                     Mula.key = -27
@@ -471,7 +471,7 @@ Public Class EspQualidade
 
 
     Private Sub EspQualidade_Deactivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Deactivate
-        If Mula.key = 116 Or Mula.key = 13 Then Exit Sub
+        If Mula.key = Keys.F5 Or Mula.key = Keys.Enter Then Exit Sub
         If Me.ActiveControl Is Nothing Then Exit Sub
         If clsCtrls Is Nothing Then Exit Sub
 

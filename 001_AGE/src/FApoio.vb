@@ -52,7 +52,7 @@ Public Class FApoio
                                 ' Multiline boxes keep Enter and Tab for their own text and reach
                                 ' the base handler at the end.
                                 If Not CType(ctrl, TextBox).Multiline Then
-                                    Mula.key = 13
+                                    Mula.key = Keys.Enter
                                     ctrl.Parent.SelectNextControl(ctrl, True, True, False, True)
                                     Return True
                                 End If

@@ -75,7 +75,7 @@ Public Class InspecaoEnt
                         Select Case keyData
                             Case Keys.Tab, Keys.Enter
                                 If txtBox.Multiline = False Then
-                                    Mula.key = 13
+                                    Mula.key = Keys.Enter
                                     objCtrl.Parent.SelectNextControl(txtBox, True, True, False, True)
                                     Return True
                                 End If
@@ -95,7 +95,7 @@ Public Class InspecaoEnt
                     Case GetType(DataGridViewTextBoxEditingControl)
                         Select Case keyData
                             Case Keys.Tab, Keys.Enter
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 Dim currentGrid As DataGridView = CType(objCtrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                                 Mula.Sucesso = clsDGV.CellTabEnter(currentGrid.CurrentCell, New KeyEventArgs(keyData))
 
@@ -385,7 +385,7 @@ Public Class InspecaoEnt
                 ' Tab or Shift+Tab leaves the browse list without choosing: the editing control
                 ' gets back the cell's stored value.
                 TmpCtrl.EditingControl.Text = TmpCtrl.CurrentCell.Value
-                Mula.key = 27
+                Mula.key = Keys.Escape
                 If e.KeyData = Keys.Tab Then
                     TmpCtrl.EditingControl.Focus()
                     ' Only Tab returns focus to the cell; Shift+Tab leaves Mula.key at 27.
@@ -1093,7 +1093,7 @@ Public Class InspecaoEnt
         Select Case True
             ' Validation is skipped while F5 (116) or Enter (13) is being handled, so it does not
             ' run a second time during those actions.
-            Case Mula.key = 116 Or Mula.key = 13
+            Case Mula.key = Keys.F5 Or Mula.key = Keys.Enter
             Case Me.ActiveControl Is Nothing
             Case clsCtrls Is Nothing
             Case Else

@@ -46,9 +46,9 @@ Public Class MSGFiscal
                 Return True
             Case keyData = Keys.Delete Or keyData = Keys.Back 'Delete Key
                 Return MyBase.ProcessCmdKey(msg, keyData)
-            ' This case matches Shift+Tab and sets Mula.key to 9 before normal tab handling.
+            ' This case matches Shift+Tab and sets Mula.key to Keys.Tab before normal tab handling.
             Case keyData = (Keys.Shift Or Keys.Tab) 'ShiftKey
-                Mula.key = 9
+                Mula.key = Keys.Tab
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case Else
                 cControl = Control.FromHandle(msg.HWnd)
@@ -58,7 +58,7 @@ Public Class MSGFiscal
                             Select Case keyData
                                 Case Keys.Return, Keys.Tab
                                     If Not .Multiline Then
-                                        Mula.key = 13
+                                        Mula.key = Keys.Enter
                                         cControl.Parent.SelectNextControl(CType(cControl, TextBox), True, True, False, True)
                                         Return True
                                     End If

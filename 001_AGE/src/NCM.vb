@@ -47,7 +47,7 @@ Public Class NCM
         End Select
         Select Case keyData = (Keys.Shift Or Keys.Tab)
           Case True
-            AGEDeclares.Mula.key = 9
+            AGEDeclares.Mula.key = Keys.Tab
             Return MyBase.ProcessCmdKey(msg, keyData)
         End Select
         CtlFocused = Control.FromHandle(msg.HWnd)
@@ -61,7 +61,7 @@ Public Class NCM
                   Case True
                     Return MyBase.ProcessCmdKey(msg, keyData)
                   Case False
-                    AGEDeclares.Mula.key = 13
+                    AGEDeclares.Mula.key = Keys.Enter
                     CtlFocused.Parent.SelectNextControl(TBox, True, True, False, True)
                     Return True
                 End Select

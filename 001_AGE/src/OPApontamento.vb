@@ -618,7 +618,7 @@ Public Class OPApontamento
 #End Region
     Private Sub OPApontamento_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
         Select Case True
-            Case Mula.key = 116 Or Mula.key = 13
+            Case Mula.key = Keys.F5 Or Mula.key = Keys.Enter
             Case Me.ActiveControl Is Nothing
             Case clsCtrls Is Nothing
             Case Else

@@ -82,10 +82,10 @@ Public Class OrdemProducao
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
                         ' Multiline boxes keep Enter and Tab; single-line boxes move to the next
-                        ' control, wrapping at the end. Mula.key = 13 tells Deactivate that focus
+                        ' control, wrapping at the end. Mula.key = Keys.Enter tells Deactivate that focus
                         ' is moving by keyboard.
                         If Not txtBox.Multiline Then
-                            Mula.key = 13
+                            Mula.key = Keys.Enter
                             Ctrl.Parent.SelectNextControl(txtBox, True, True, False, True)
                             Return True
                         End If
@@ -106,7 +106,7 @@ Public Class OrdemProducao
             ElseIf tipoCtrl Is GetType(DataGridViewTextBoxEditingControl) Then
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
-                        Mula.key = 13
+                        Mula.key = Keys.Enter
                         Dim dgv As DataGridView = CType(Ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         Mula.Sucesso = clsDGV.CellTabEnter(dgv.CurrentCell, New KeyEventArgs(keyData))
                         Return True
@@ -719,7 +719,7 @@ Public Class OrdemProducao
                 ' 27 marks that the browse list was left with Tab or Shift+Tab. Plain Tab then
                 ' switches to -27, and ProcessCmdKey swallows the next command key reaching the
                 ' grid once and resets the flag to 0.
-                Mula.key = 27
+                Mula.key = Keys.Escape
                 If e.KeyData = Keys.Tab Then
                     dgv.EditingControl.Focus()
                     Mula.key = -27
@@ -1946,7 +1946,7 @@ Public Class OrdemProducao
         ' Tab/Enter handling. Those paths validate or move focus themselves, and a MessageBox
         ' shown during a save deactivates the form, so the active control is not validated again
         ' here.
-        If Mula.key = 116 Or Mula.key = 13 Then
+        If Mula.key = Keys.F5 Or Mula.key = Keys.Enter Then
             Exit Sub
         ElseIf Me.ActiveControl Is Nothing Then
             Exit Sub

@@ -43,7 +43,7 @@ Public Class PContasG
         ElseIf keyData = Keys.Delete Or keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         ElseIf keyData = (Keys.Shift Or Keys.Tab) Then
-            AGEDeclares.Mula.key = 9
+            AGEDeclares.Mula.key = Keys.Tab
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
             activeCtr = FromHandle(msg.HWnd)
@@ -53,7 +53,7 @@ Public Class PContasG
                 Select Case keyData
                     Case Keys.Return, Keys.Tab
                         If Not Txb.Multiline Then
-                            AGEDeclares.Mula.key = 13
+                            AGEDeclares.Mula.key = Keys.Enter
                             activeCtr.Parent.SelectNextControl(Txb, True, True, False, True)
                             Return True
                         End If

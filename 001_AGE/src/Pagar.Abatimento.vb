@@ -204,7 +204,7 @@ Partial Public Class Pagar
     Private Sub Pagar_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
         ' Skips the check when the last key code is 116 or 13, or when there is no active control
         ' or no FormControls instance.
-        If Mula.key = 116 Or Mula.key = 13 Then Exit Sub
+        If Mula.key = Keys.F5 Or Mula.key = Keys.Enter Then Exit Sub
         If Me.ActiveControl Is Nothing Then Exit Sub
         If clsCtrls Is Nothing Then Exit Sub
 

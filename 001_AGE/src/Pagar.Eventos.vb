@@ -41,7 +41,7 @@ Partial Public Class Pagar
                                     If Not .Multiline Then
                                         ' Tab and Enter are both recorded as 13 before focus moves
                                         ' to the next tab stop, wrapping at the end.
-                                        Mula.key = 13
+                                        Mula.key = Keys.Enter
                                         ctrl.Parent.SelectNextControl(ctrl, True, True, False, True)
                                         Return True
                                     End If
@@ -61,7 +61,7 @@ Partial Public Class Pagar
                     Case GetType(DataGridViewTextBoxEditingControl)
                         Select Case keyData
                             Case Keys.Tab, Keys.Enter
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 Mula.Sucesso = clsDGV.CellTabEnter(CType(ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView.CurrentCell, New KeyEventArgs(keyData))
                                 Return True
                             Case (121 And Num.Brw) 'navegação do browse (121 = F10)

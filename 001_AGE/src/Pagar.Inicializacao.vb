@@ -383,7 +383,7 @@ Partial Public Class Pagar
             If TypeOf Me.Controls(elem.Attribute("datafield").Value) Is DataGridView Then
                 With CType(Me.Controls(elem.Attribute("datafield").Value), DataGridView)
                     .editingcontrol.text = .currentcell.value
-                    AGEDeclares.Mula.key = 27
+                    AGEDeclares.Mula.key = Keys.Escape
                     ' Shift+Tab leaves focus as it is. Plain Tab returns focus to the cell editor
                     ' and flags the key as negative.
                     If e.KeyData = Keys.Tab Then

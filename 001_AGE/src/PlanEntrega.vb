@@ -80,7 +80,7 @@ Public Class PlanEntrega
                             ' multiline boxes go on to the default processing.
                             Case Keys.Tab, Keys.Enter
                                 If Not TB.Multiline Then
-                                    Mula.key = 13
+                                    Mula.key = Keys.Enter
                                     CtlAtv.Parent.SelectNextControl _
                                     (TB, True, True, False, True)
                                     Return True
@@ -100,7 +100,7 @@ Public Class PlanEntrega
                     Case Is = GetType(DataGridViewTextBoxEditingControl)
                         Select Case keyData
                             Case Keys.Tab, Keys.Enter
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 Dim dgv As DataGridView = CType(CtlAtv, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                                 Mula.Sucesso = clsDGV.CellTabEnter(dgv.CurrentCell, New KeyEventArgs(keyData))
                                 Return True

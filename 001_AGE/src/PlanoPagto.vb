@@ -57,7 +57,7 @@ Public Class PlanoPagto
                     Dim txtctrl As TextBox = Ctrl
                     Select Case keyData
                         Case Keys.Tab, Keys.Enter
-                            Mula.key = 13
+                            Mula.key = Keys.Enter
                             Ctrl.Parent.SelectNextControl(txtctrl, True, True, False, True)
                             Return True
                         Case Keys.Down

@@ -49,7 +49,7 @@ Public Class ProdutoEstru
                 With DirectCast(curCtrl, TextBox)
                     Select Case keyData
                         Case Keys.Tab, Keys.Enter
-                            Mula.key = 13
+                            Mula.key = Keys.Enter
                             curCtrl.Parent.SelectNextControl(curCtrl, True, True, False, True)
                             Return True
                         Case Keys.Down
@@ -67,7 +67,7 @@ Public Class ProdutoEstru
             Case GetType(DataGridViewTextBoxEditingControl)
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
-                        Mula.key = 13
+                        Mula.key = Keys.Enter
                         Dim GradeEstr As DataGridView = DirectCast(curCtrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         Mula.Sucesso = Me.clsDGV.CellTabEnter(GradeEstr.CurrentCell, New KeyEventArgs(keyData))
                         Return True

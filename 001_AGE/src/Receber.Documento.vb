@@ -454,7 +454,7 @@ Partial Public Class Receber
             If TypeOf Me.Controls(elem.Attribute("datafield").Value) Is DataGridView Then
                 With CType(Me.Controls(elem.Attribute("datafield").Value), DataGridView)
                     .editingcontrol.text = .currentcell.value
-                    AGEDeclares.Mula.key = 27
+                    AGEDeclares.Mula.key = Keys.Escape
                     If e.KeyData = Keys.Tab Then
                         .editingcontrol.focus()
                         AGEDeclares.Mula.key = -27

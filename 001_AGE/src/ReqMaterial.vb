@@ -81,9 +81,9 @@ Partial Public Class ReqMaterial
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
                         If Not TBCtrl.Multiline Then
-                            ' key = 13 tells ReqMaterial_Deactivate to skip validation while focus
+                            ' key = Keys.Enter tells ReqMaterial_Deactivate to skip validation while focus
                             ' moves by Enter or Tab.
-                            Mula.key = 13
+                            Mula.key = Keys.Enter
                             Ctrl.Parent.SelectNextControl(TBCtrl, True, True, False, True)
                             Return True
                         End If
@@ -106,7 +106,7 @@ Partial Public Class ReqMaterial
             Case GetType(DataGridViewTextBoxEditingControl)
                 Select Case keyData
                     Case Keys.Enter, Keys.Tab
-                        Mula.key = 13
+                        Mula.key = Keys.Enter
                         Dim FG As DataGridView = DirectCast(Ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         Mula.Sucesso = clsDGV.CellTabEnter(FG.CurrentCell, New KeyEventArgs(keyData))
                         Return True
@@ -405,7 +405,7 @@ Partial Public Class ReqMaterial
                     ' Leaving the browse list puts the cell's committed value back into the
                     ' editor. Tab returns focus to the editor and sets key to -27.
                     .EditingControl.Text = .CurrentCell.Value
-                    Mula.key = 27
+                    Mula.key = Keys.Escape
                     If e.KeyData = Keys.Tab Then
                         .EditingControl.Focus()
                         Mula.key = -27
@@ -1382,7 +1382,7 @@ Partial Public Class ReqMaterial
         Select Case True
             ' 116 is F5, the save in progress, and 13 is Enter or Tab navigation. clsCtrls is
             ' Nothing once FormClosed has run.
-            Case Mula.key = 116 Or Mula.key = 13
+            Case Mula.key = Keys.F5 Or Mula.key = Keys.Enter
                 Exit Sub
             Case ActiveControl Is Nothing
                 Exit Sub

@@ -44,7 +44,7 @@ Public Class SEFAZEventos
             ' LButton (1) Or Back (8) is 9, the value of Keys.Tab, so this case matches Shift+Tab.
             ' Mula.key is set to 9 to match.
             Case (keyData = (Keys.LButton Or Keys.Back Or Keys.Shift))
-                AGEDeclares.Mula.key = 9
+                AGEDeclares.Mula.key = Keys.Tab
                 Return MyBase.ProcessCmdKey(msg, keyData)
 
             Case Else

@@ -31,7 +31,7 @@ Public Class SEFAZRetornos
             Case keyData = Keys.Delete Or keyData = Keys.Back
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case keyData = (Keys.Shift Or Keys.Tab)
-                Mula.key = 9
+                Mula.key = Keys.Tab
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case Else
                 ct = Control.FromHandle(msg.HWnd)
@@ -41,7 +41,7 @@ Public Class SEFAZRetornos
                             Select Case keyData
                                 Case Keys.Tab, Keys.Return
                                     If Not .Multiline Then
-                                        Mula.key = 13
+                                        Mula.key = Keys.Enter
                                         ct.Parent.SelectNextControl(CType(ct, TextBox), True, True, False, True)
                                         Return True
                                     End If

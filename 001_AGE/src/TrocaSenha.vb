@@ -19,7 +19,7 @@ Public Class TrocaSenha
             Dim oTxt As TextBox = DirectCast(oControl, TextBox)
             Select Case keyData
                 Case Keys.Enter, Keys.Tab
-                    Mula.key = 13
+                    Mula.key = Keys.Enter
                     ' Enter and Tab both move forward in tab order and wrap from the last control
                     ' to the first; returning True keeps the TextBox from handling the key.
                     oControl.Parent.SelectNextControl(DirectCast(oTxt, Control), True, True, False, True)

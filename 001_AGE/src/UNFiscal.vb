@@ -39,7 +39,7 @@ Public Class UNFiscal
             Case keyData = Keys.Delete Or keyData = Keys.Back ' Se o usuário apertar o KEY_DELETE não deixa apagar
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case keyData = (Keys.Back Or Keys.Shift Or Keys.LButton) ' Shift+Tab
-                Mula.key = 9
+                Mula.key = Keys.Tab
                 Return MyBase.ProcessCmdKey(msg, keyData)
         End Select
         ' Se não for teclas de função então tenta capturar o controle para ver se pode tratar o código
@@ -50,7 +50,7 @@ Public Class UNFiscal
                     Select Case keyData
                         Case Keys.Tab, Keys.Return
                             If Not .Multiline Then
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 xctrl.Parent.SelectNextControl(xctrl, True, True, False, True)
                                 Return True
                             End If

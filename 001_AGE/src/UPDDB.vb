@@ -47,7 +47,7 @@ Public Class UPDDB
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
                         If Not txtbox.Multiline Then
-                            Mula.key = 13
+                            Mula.key = Keys.Enter
                             _ctrl.Parent.SelectNextControl(txtbox, True, True, False, True)
                             Return True
                         End If

@@ -46,8 +46,8 @@ Public Class UsersOn
                     Case Keys.Enter, Keys.Tab
                         If txt.Multiline = False Then
                             ' The Deactivate handler skips active-control validation while
-                            ' Mula.key is 13 or 116.
-                            Mula.key = 13
+                            ' Mula.key is Keys.Enter or Keys.F5.
+                            Mula.key = Keys.Enter
                             ctrlFocus.Parent.SelectNextControl(txt, True, True, False, True)
                             Return True
                         End If
@@ -253,7 +253,7 @@ Public Class UsersOn
     End Sub
     Private Sub UsersOn_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
         Select Case True
-            Case Mula.key = 116 Or Mula.key = 13
+            Case Mula.key = Keys.F5 Or Mula.key = Keys.Enter
             Case Me.ActiveControl Is Nothing
             ' FormClosed sets clsCtrls to Nothing, so a later Deactivate must not call it.
             Case clsCtrls Is Nothing

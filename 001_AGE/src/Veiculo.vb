@@ -47,7 +47,7 @@ Public Class Veiculo
         ElseIf keyData = System.Windows.Forms.Keys.Delete Or keyData = System.Windows.Forms.Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         ElseIf keyData = (System.Windows.Forms.Keys.Shift Or System.Windows.Forms.Keys.Tab) Then
-            AGEDeclares.Mula.key = 9
+            AGEDeclares.Mula.key = Keys.Tab
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
             Ctrl = Control.FromHandle(msg.HWnd)
@@ -59,7 +59,7 @@ Public Class Veiculo
                         Case Keys.Tab, Keys.Enter
                             ' Multiline boxes keep Tab and Enter for themselves.
                             If Not Tb.Multiline Then
-                                AGEDeclares.Mula.key = 13
+                                AGEDeclares.Mula.key = Keys.Enter
                                 Ctrl.Parent.SelectNextControl(Tb, True, True, False, True)
                                 Return True
                             End If

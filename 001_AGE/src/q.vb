@@ -48,7 +48,7 @@ Public Class q
             Case (keyData = Keys.Delete Or keyData = Keys.Back)
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case (keyData = (Keys.Shift Or Keys.Tab))
-                Mula.key = 9
+                Mula.key = Keys.Tab
                 Return MyBase.ProcessCmdKey(msg, keyData)
         End Select
 
@@ -62,7 +62,7 @@ Public Class q
 
                     Case Keys.Enter, Keys.Tab
                         If txtBox.Multiline = False Then
-                            Mula.key = 13
+                            Mula.key = Keys.Enter
                             Ctr.Parent.SelectNextControl(txtBox, True, True, False, True)
                             Return True
                         End If

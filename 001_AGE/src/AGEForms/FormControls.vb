@@ -293,7 +293,7 @@ Public Class FormControls
                             Ele.SetAttributeValue("tag", "")
                             ' A validation Mono postponed runs when the field no longer has the focus; it
                             ' must not take the focus back from where the user went.
-                            Select Case AGEDeclares.Mula.key <> 13 OrElse Not .Focused
+                            Select Case AGEDeclares.Mula.key <> Keys.Enter OrElse Not .Focused
                                 Case True
                                 Case Else
                                     Select Case CurFocusFound <> ""
@@ -313,7 +313,7 @@ Public Class FormControls
                                 Dim Ele2 As XElement = XElement.Parse(TxtBox.Tag.ToString)
                                 Dim ss As String = CStr(IIf(Ele2.@focusfound = "",
                                                             CurFocusFound, Ele2.@focusfound))
-                                If ss <> "" And AGEDeclares.Mula.key = 13 Then
+                                If ss <> "" And AGEDeclares.Mula.key = Keys.Enter Then
                                     Dim ss2() As String = ss.Split(CChar("."))
                                     Select Case ss2.Length
                                         Case 1 : .Parent.Controls(ss).Focus()
@@ -351,9 +351,9 @@ Public Class FormControls
                                                     End If
                                                 Case Else
                                                     Select Case True
-                                                        Case AGEDeclares.Mula.key = 13 And CurFocusFound <> ""
+                                                        Case AGEDeclares.Mula.key = Keys.Enter And CurFocusFound <> ""
                                                             .Parent.Controls(CurFocusFound).Focus()
-                                                        Case AGEDeclares.Mula.key = 13 And CurFocusFound = ""
+                                                        Case AGEDeclares.Mula.key = Keys.Enter And CurFocusFound = ""
                                                             TxtBox.Parent.SelectNextControl(TxtBox, True, True, False, True)
                                                             ControlNext(TxtBox.FindForm.ActiveControl)
                                                         Case Else
@@ -368,7 +368,7 @@ Public Class FormControls
                             e.Cancel = Not TextXFunction(TxtBox, Ele)
                         Case (Ele.@callfunctionx <> "" And (Ele.@callfunctionx = Ele.@callfunction) And Ele.@nullvalue = "0")
                             e.Cancel = Not TextXFunction(TxtBox, Ele)
-                        Case (AGEDeclares.Mula.key = 13) ' Valor nulo
+                        Case (AGEDeclares.Mula.key = Keys.Enter) ' Valor nulo
                             TxtBox.Parent.SelectNextControl(TxtBox, True, True, False, True)
                             ControlNext(TxtBox.FindForm.ActiveControl)
                         Case Else
@@ -391,7 +391,7 @@ Public Class FormControls
     End Sub
     Public Sub TxtLost(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        If AGEDeclares.Mula.key <> 40 Then
+        If AGEDeclares.Mula.key <> Keys.Down Then
             Dim Textos As TextBox = CType(sender, TextBox)
             Dim Ele As XElement = XElement.Parse(Textos.Tag.ToString)
             Textos.Parent.Controls("LineFocus").Visible = False
@@ -402,7 +402,7 @@ Public Class FormControls
                                                  Textos.MaxLength)
 
                 'Situação ENTER sem dados no Form XML
-                If Textos.Text = "" And AGEDeclares.Mula.key = 13 Then
+                If Textos.Text = "" And AGEDeclares.Mula.key = Keys.Enter Then
                     sender.focus()
                     Exit Sub
                 End If
@@ -749,7 +749,7 @@ Public Class FormControls
         End Select
         ChamadorEle = XElement.Parse(CStr(Chamador.Tag))
         'Situação F4 - Se Chamador Texto
-        If Not Invert And TypeOf Chamador Is TextBox Then AGEDeclares.Mula.key = 40
+        If Not Invert And TypeOf Chamador Is TextBox Then AGEDeclares.Mula.key = Keys.Down
         Select Case True
             Case ChamadorEle.@brwcodigo <> ""
                 FBrowse.BackDoor(Chamador, ChamadorHandle)
@@ -907,7 +907,7 @@ Public Class FormControls
         Select Case e.KeyCode
             Case Keys.Enter
                 e.SuppressKeyPress = True
-                AGEDeclares.Mula.key = 13
+                AGEDeclares.Mula.key = Keys.Enter
                 Dim Chamador As Control = DirectCast(sender, Control)
                 Dim ChamadorEle As XElement = XElement.Parse(CStr(Chamador.Tag))
                 Select Case True
@@ -1056,7 +1056,7 @@ Public Class FormControls
             Case Keys.Escape
                 Dim Chamador As Control = DirectCast(sender, Control)
                 Dim ChamadorEle As XElement = XElement.Parse(CStr(Chamador.Tag))
-                AGEDeclares.Mula.key = 27
+                AGEDeclares.Mula.key = Keys.Escape
                 Select Case True
                     Case TypeOf Chamador.Parent.Controls(ChamadorEle.@datafield) Is TextBox
                         Dim ctrlTextBox As TextBox = DirectCast(Chamador.Parent.Controls(ChamadorEle.@datafield), TextBox)
@@ -1082,7 +1082,7 @@ Public Class FormControls
     End Sub
 
     Public Sub DGVNavLost(ByVal sender As Object, ByVal e As System.EventArgs)
-        If AGEDeclares.Mula.key <> 27 And AGEDeclares.Mula.key <> 13 Then
+        If AGEDeclares.Mula.key <> Keys.Escape And AGEDeclares.Mula.key <> Keys.Enter Then
             Dim Chamador As Control = DirectCast(sender, Control)
             Dim ChamadorEle As XElement = XElement.Parse(CStr(Chamador.Tag))
             Select Case True

@@ -530,7 +530,7 @@ Public Class DGV
     ' Mono's EndEdit raises CellValidating again before it commits; .NET's does not come back here.
     Private Shared EndEditing As Boolean
     Sub CellValidating(ByVal sender As Object, ByVal e As DataGridViewCellValidatingEventArgs)
-        If Mula.key = 40 Or EndEditing Then Exit Sub
+        If Mula.key = Keys.Down Or EndEditing Then Exit Sub
         Dim objGrade As DataGridView
         Select Case True
             Case TypeOf (sender) Is DataGridView
@@ -556,7 +556,7 @@ Public Class DGV
                                                                                 Or Reflection.BindingFlags.NonPublic _
                                                                                 Or Reflection.BindingFlags.InvokeMethod,
                                                                                 Nothing, objGrade.Parent, New Object() {.CurrentCell, Elem})
-                            If Mula.key = 13 Then .Columns(.CurrentCell.ColumnIndex).HeaderCell.Tag = Elem.ToString
+                            If Mula.key = Keys.Enter Then .Columns(.CurrentCell.ColumnIndex).HeaderCell.Tag = Elem.ToString
                             If Not e.Cancel Then
                                 Mula.key = IIf(Mula.key = -1, KeyAnt, 0)
                                 Exit Sub
