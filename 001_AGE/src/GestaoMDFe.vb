@@ -52,10 +52,10 @@ Public Class GestaoMDFe
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
         Select Case True
-            ' 112 to 122 are F1 to F11 with no modifier. Any modifier raises the value past this
+            ' F1 to F11 with no modifier land here. Any modifier raises the value past this
             ' range, so Alt+F4 reaches its own case below. F-keys with no action in TeclasAcao are
             ' still swallowed.
-            Case CInt(keyData) >= 112 And CInt(keyData) <= 122
+            Case keyData >= Keys.F1 And keyData <= Keys.F11
                 TeclasAcao(keyData)
                 Return True
             Case keyData = Keys.Back

@@ -55,10 +55,10 @@ Public Class InspecaoEnt
         Dim objCtrl As Control
 
         Select Case True
-            ' Keys.F1 through Keys.F8 (112 to 119) are handed to TeclasAcao and always consumed,
+            ' Keys.F1 through Keys.F9 are handed to TeclasAcao and always consumed,
             ' even without a matching case. With Shift, Ctrl or Alt the value falls outside the
             ' range, so those combinations take the other branches.
-            Case CInt(keyData) >= 112 And CInt(keyData) < 121
+            Case keyData >= Keys.F1 And keyData < Keys.F10
                 TeclasAcao(keyData)
                 Return True
             Case keyData = Keys.Back

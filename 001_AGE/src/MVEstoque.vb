@@ -27,9 +27,9 @@ Public Class MVEstoque
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
         Select Case True
-            ' Keys values 112 to 122 are F1 to F11 and are handled here. F12 and keys held with
+            ' F1 to F11 are handled here. F12 and keys held with
             ' Alt fall through to the later cases.
-            Case (keyData >= 112) And (keyData < 123)
+            Case (keyData >= Keys.F1) And (keyData < Keys.F12)
                 TeclasAcao(keyData)
                 Return True
             Case keyData = Keys.Back

@@ -26,7 +26,7 @@ Partial Public Class Pagar
         Select Case test
             ' Any Shift, Ctrl or Alt modifier pushes keyData past this range, so modified function
             ' keys fall through.
-            Case (keyData >= 112 And keyData < 120) 'Teclas de (F1 à F8)
+            Case (keyData >= Keys.F1 And keyData < Keys.F9) 'Teclas de (F1 à F8)
                 TeclasAcao(keyData)
                 Return True
             Case (keyData = Keys.Back) : Return MyBase.ProcessCmdKey(msg, keyData)

@@ -25,7 +25,7 @@ Public Class SEFAZRetornos
         Mula.key = 0
         Dim ct As Control
         Select Case True
-            Case keyData > 112 And keyData < 121
+            Case keyData > Keys.F1 And keyData < Keys.F10
                 TeclasAcao(keyData)
                 Return True
             Case keyData = Keys.Delete Or keyData = Keys.Back
