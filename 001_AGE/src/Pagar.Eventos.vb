@@ -22,8 +22,8 @@ Partial Public Class Pagar
         End Get
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim ctrl As Control, test As Boolean = True
-        Select Case test
+        Dim ctrl As Control
+        Select Case True
             ' Any Shift, Ctrl or Alt modifier pushes keyData past this range, so modified function
             ' keys fall through.
             Case (keyData >= Keys.F1 And keyData < Keys.F9) 'Teclas de (F1 à F8)
@@ -74,7 +74,7 @@ Partial Public Class Pagar
                                 Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                         End Select
                     Case GetType(DataGridView)
-                        Select Case test
+                        Select Case True
                             Case keyData = Keys.Enter
                                 ' The grid's Tag must hold parseable XML, or Enter throws here.
                                 If XElement.Parse(CType(ctrl.Tag, String)).@notifybw = "1" Then
