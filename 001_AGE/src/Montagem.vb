@@ -295,7 +295,7 @@ Public Class Montagem
     End Function
 
     Private Function PosGrQtde(sender As Control, dgr As DataGridViewRow) As Boolean
-        Dim blPos As Boolean = True, nRow As Integer = dgr.Index
+        Dim nRow As Integer = dgr.Index
         Dim nQtde As Decimal = 0
         Decimal.TryParse(sender.Text, nQtde)
 
