@@ -165,7 +165,7 @@ Partial Public Class MDFe
                 End Try
                 If rCont.Linhas > 0 Then
                     Dim PUp As New List(Of SqlParameter)
-                    ' This runs after 81 has set the MDFeNr control, so the parameters built here
+                    ' This runs after the counter has set the MDFeNr control, so the parameters built here
                     ' carry the new manifest number.
                     Dim ctrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "notify", False, {".pv."})
                     DBSQL.Funcs.CtrlsParameters(ctrls, PUp, False)
