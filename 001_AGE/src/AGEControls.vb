@@ -574,9 +574,9 @@ Public Class AGEControls
                         For Each Letra As Char In agdc.@unformat
                             ObjValue = ObjValue.Replace(Letra, "")
                         Next
-                        strParDataType = "System." & CStr(agdc.@datatype)
+                        strParDataType = "System." & agdc.@datatype
                     End If
-                    dbNullable = CBool(Val(CStr(agdc.@nullvalue)))
+                    dbNullable = CBool(Val(agdc.@nullvalue))
                 Case Else
                     Continue For
             End Select
@@ -949,7 +949,6 @@ Public Class AGEControls
                                      Ctrls As IEnumerable(Of IntPtr),
                                      Wheres As IEnumerable(Of IntPtr)) As String
         Dim cmpList As New List(Of String)
-        Dim valueList As New List(Of String)
         Dim wherelist As New List(Of String)
         For Each handl In Ctrls
             Dim ctrl As CtrlCtrl = CtrlCtrl.FromHandle(handl)
@@ -961,15 +960,14 @@ Public Class AGEControls
             Dim Value As String = OForm.XETag.AliasIns(ctrl)
             wherelist.Add($"{Value}=@{ctrl.Name}")
         Next
-        Dim xpto1 As String = $"Update {Table} Set {String.Join(",", cmpList)}"
-        Dim xpto2 As String = $"{String.Join(" And ", wherelist)}"
-        Return $"{xpto1} Where {xpto2}"
+        Dim sUpdate As String = $"Update {Table} Set {String.Join(",", cmpList)}"
+        Dim sWhere As String = $"{String.Join(" And ", wherelist)}"
+        Return $"{sUpdate} Where {sWhere}"
     End Function
     Public Shared Function QryUpdateParts(Table As String,
                                           Ctrls As IEnumerable(Of IntPtr),
                                           Wheres As IEnumerable(Of IntPtr)) As (String, String)
         Dim cmpList As New List(Of String)
-        Dim valueList As New List(Of String)
         Dim wherelist As New List(Of String)
         For Each handl In Ctrls
             Dim ctrl As CtrlCtrl = CtrlCtrl.FromHandle(handl)
@@ -981,9 +979,9 @@ Public Class AGEControls
             Dim Value As String = OForm.XETag.AliasIns(ctrl)
             wherelist.Add($"{Value}=@{ctrl.Name}")
         Next
-        Dim xpto1 As String = $"Update {Table} Set {String.Join(",", cmpList)}"
-        Dim xpto2 As String = $"{String.Join(" And ", wherelist)}"
-        Return (xpto1, $" Where {xpto2}")
+        Dim sUpdate As String = $"Update {Table} Set {String.Join(",", cmpList)}"
+        Dim sWhere As String = $"{String.Join(" And ", wherelist)}"
+        Return (sUpdate, $" Where {sWhere}")
     End Function
     Public Shared Function GetKeysControls(Ctrls As IEnumerable(Of CtrlCtrl)) As Boolean
         Dim retorno As Boolean = True

@@ -15,10 +15,9 @@ Public Class BancoLanc
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
         Dim ActCtrl As Control
-        Const Ok As Boolean = True
 
         'Tecla de Função
-        Select Case Ok
+        Select Case True
             Case keyData >= Keys.F2 And keyData <= Keys.F10
                 TeclasAcao(keyData)
                 Return True
@@ -209,7 +208,6 @@ Public Class BancoLanc
     End Function
 
     Private Sub posOperacao(sender As TextBox, Elem As XElement)
-        Const ok As Boolean = True
 
         If Me.Controls("PVendaNr").Text = "" Then
             MessageBox.Show("Necessário Informar Empresa.",Me.Text,MessageBoxButtons.OK,MessageBoxIcon.Exclamation)
@@ -277,7 +275,6 @@ Public Class BancoLanc
     End Sub
 
     Private Function PosLancamento(sender As TextBox, elem As XElement) As Boolean
-        Const ok As Boolean = True
 
 
         If CDate(sender.Text) > CDate(Now.ToShortDateString) Then

@@ -20,37 +20,36 @@ Public Class Colaborador
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Const phys As Boolean = True
         Select Case True
             ' Shift+Enter is matched on purpose with no body, so none of the later cases take it;
             ' it falls through to the base handler.
-            Case phys = (keyData = (Keys.Shift Or Keys.Enter))
-            Case phys = (keyData = (Keys.Tab))
+            Case keyData = (Keys.Shift Or Keys.Enter)
+            Case keyData = (Keys.Tab)
                 Dim Ctrl As Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType Is GetType(TextBox) Then
                     Return OForm.Funcs.TextTabEnter(CType(Ctrl, TextBox))
                 End If
-            Case phys = (keyData = (Keys.Shift Or Keys.Tab))
+            Case keyData = (Keys.Shift Or Keys.Tab)
                 Dim Ctrl As Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType Is GetType(TextBox) Then
                     Return OForm.Funcs.TextShiftTab(CType(Ctrl, TextBox))
                 End If
             ' F1 to F11 are consecutive key codes. Any modifier sets high bits, so Shift+F5 or
             ' Ctrl+F5 falls outside this range and reaches the base handler.
-            Case phys = ((keyData >= Keys.F1) And (keyData <= Keys.F11))
+            Case (keyData >= Keys.F1) And (keyData <= Keys.F11)
                 TeclasAcao(keyData)
                 Return True
-            Case phys = (keyData = (Keys.Control Or Keys.V))
+            Case keyData = (Keys.Control Or Keys.V)
                 Dim Ctrl As Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType Is GetType(TextBox) Then
                     Return KeybPaste(CType(Ctrl, TextBox))
                 End If
-            Case phys = (keyData = (Keys.Control Or Keys.C))
+            Case keyData = (Keys.Control Or Keys.C)
                 Dim Ctrl As Control = Control.FromHandle(msg.HWnd)
                 If Ctrl.GetType Is GetType(TextBox) Then
                     Return KeybCopy(Ctrl)
                 End If
-            Case phys = (keyData = (Keys.Alt Or Keys.F4))
+            Case keyData = (Keys.Alt Or Keys.F4)
                 ' Returns True so Alt+F4 is not also handled by the default close.
                 MeClose(CType(Controls.Item("MeClose"), Galdenix.Button))
                 Return True
@@ -72,8 +71,8 @@ Public Class Colaborador
             Case Keys.F11
                 ' Only with a debugger attached.
                 If Debugger.IsAttached Then
-                    Dim MF As New ETL.Programador
-                    MF.Controls.Item("DDE").Text = Me.Name & "," & Me.Name & ","
+                    Dim objProgramador As New ETL.Programador
+                    objProgramador.Controls.Item("DDE").Text = Me.Name & "," & Me.Name & ","
                 End If
             ' F4 and F6 are consumed with no action, since ProcessCmdKey returns True for F1 to
             ' F11.
@@ -119,11 +118,11 @@ Public Class Colaborador
         ' The tabfocus and shiftfocus attributes name a target control. They are replaced by that
         ' control's handle, so every named target must exist on the form when it loads.
         Dim Events() As String = {"tabfocus", "shiftfocus"}
-        For Each awe As String In Events
-            Dim cItens = OForm.XETag.ControlsEntry(Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Button", "Check"}, awe, {""}, "<>")
+        For Each sAttrib As String In Events
+            Dim cItens = OForm.XETag.ControlsEntry(Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Button", "Check"}, sAttrib, {""}, "<>")
             For Each Item As Control In cItens
-                Dim Leb As Control = Controls.Find(OForm.XETag.Attribute(Item, awe), True).FirstOrDefault
-                OForm.XETag.SetAttribute(Item, awe, Leb.Handle)
+                Dim TargetCtrl As Control = Controls.Find(OForm.XETag.Attribute(Item, sAttrib), True).FirstOrDefault
+                OForm.XETag.SetAttribute(Item, sAttrib, TargetCtrl.Handle)
             Next
             cItens = Enumerable.Empty(Of Control)
         Next
@@ -178,11 +177,11 @@ Public Class Colaborador
             Item.Invalidate()
         Next
         Dim tags() As String = OForm.XETag.Attribute(sender, "bovisible").Split(",")
-        For Each AwX In tags
+        For Each sRelation In tags
             ' Contains is a substring test: a token "ab" also hides a panel whose relation is
             ' "abc".
-            Dim Alphanumeric = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(AwX)
-            Dim list = Panel.Controls.OfType(Of Panel).Where(Alphanumeric).ToList
+            Dim InRelation = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(sRelation)
+            Dim list = Panel.Controls.OfType(Of Panel).Where(InRelation).ToList
             For Each P As Panel In list
                 P.Visible = False
             Next
@@ -198,9 +197,9 @@ Public Class Colaborador
         Dim Panel As Panel = sender.Parent
         Panel.Controls(OForm.XETag.Attribute(sender, "notify")).Visible = True
         Dim tags() As String = OForm.XETag.Attribute(sender, "bovisible").Split(",")
-        For Each AwX In tags
-            Dim Alphanumeric = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(AwX)
-            Dim list = Panel.Controls.OfType(Of Panel).Where(Alphanumeric).ToList
+        For Each sRelation In tags
+            Dim InRelation = Function(B As Panel) OForm.XETag.Attribute(B, "relation").Contains(sRelation)
+            Dim list = Panel.Controls.OfType(Of Panel).Where(InRelation).ToList
             For Each P As Panel In list
                 P.Visible = False
             Next
@@ -342,9 +341,8 @@ Public Class Colaborador
         Exists = Item IsNot Nothing
 
         Do While Not Exists
-            For Each Aw As String In {"dkComercial", "dkLogistica"}
-                Dim itenZ = OForm.XETag.ControlsEntry(Controls.Item("dkEndereco").Controls.Item(Aw).Controls.OfType(Of TextBox), New List(Of Control), {"TextBox"}, "nullvalue", {"0"}, "[")
-                Dim itenA = OForm.XETag.ControlsEntry(Controls.Item("dkEndereco").Controls.Item(Aw).Controls.OfType(Of TextBox), New List(Of Control), {"TextBox"}, "nullvalue", {"0"}, "[")
+            For Each sPanel As String In {"dkComercial", "dkLogistica"}
+                Dim itenA = OForm.XETag.ControlsEntry(Controls.Item("dkEndereco").Controls.Item(sPanel).Controls.OfType(Of TextBox), New List(Of Control), {"TextBox"}, "nullvalue", {"0"}, "[")
                 Item = itenA.Where(Function(X) X.Text = "").FirstOrDefault
                 Exists = Item IsNot Nothing
                 If Exists Then
@@ -457,12 +455,11 @@ Public Class Colaborador
         Return Result
     End Function
     Private Function PosxIERG(sender As TextBox, dt As DataTable) As Boolean
-        Dim Result As Boolean = True
         Dim Paisc As Control = Controls.Find("Paisc", True).FirstOrDefault
         Dim Ufc As Control = Controls.Find("UFC", True).FirstOrDefault
         Noticia.SetError(sender, "")
         If sender.Text = "" Then sender.Text = OForm.XETag.Attribute(sender, "defaultvalue")
-        Return Result
+        Return True
     End Function
     Private Function PosIM(sender As TextBox, dt As DataTable) As Boolean
         Dim Result As Boolean = True
@@ -728,16 +725,16 @@ Public Class Colaborador
         Dim Tags As String = OForm.XETag.Attribute(sender, "relation")
         ' Clears every sibling whose relation attribute contains the sender's relation, the sender
         ' included. This is how a change cascades down the address.
-        Dim Alphanumeric = Function(C As Control) OForm.XETag.Attribute(C, "relation").Contains(Tags)
-        Dim list = sender.Parent.Controls.OfType(Of Control).Where(Alphanumeric).ToList
+        Dim InRelation = Function(C As Control) OForm.XETag.Attribute(C, "relation").Contains(Tags)
+        Dim list = sender.Parent.Controls.OfType(Of Control).Where(InRelation).ToList
         OForm.Controls.ClearControls(list)
         sender.Parent.Controls("CEPC").Text = ""
         Return True
     End Function
     Private Function ClearLogistica(sender As Control) As Boolean
         Dim Tags As String = OForm.XETag.Attribute(sender, "relation")
-        Dim Alphanumeric = Function(C As Control) OForm.XETag.Attribute(C, "relation").Contains(Tags)
-        Dim list = sender.Parent.Controls.OfType(Of Control).Where(Alphanumeric).ToList
+        Dim InRelation = Function(C As Control) OForm.XETag.Attribute(C, "relation").Contains(Tags)
+        Dim list = sender.Parent.Controls.OfType(Of Control).Where(InRelation).ToList
         OForm.Controls.ClearControls(list)
         sender.Parent.Controls("CEPE").Text = ""
         Return True
@@ -1267,7 +1264,6 @@ Public Class Colaborador
         Return RetDelete
     End Function
     Private Function SetComps() As Boolean
-        Dim Result As Boolean = True
         ' Delays are in milliseconds.
         TTipForm = New ToolTip With {
             .AutoPopDelay = 5000,
@@ -1291,7 +1287,7 @@ Public Class Colaborador
             TTipForm.SetToolTip(.Controls("CodigoI"), "Seu código de cadastro na base de dados do Cliente")
         End With
 
-        Return Result
+        Return True
     End Function
 
     Private Function CheckExitForm() As Control

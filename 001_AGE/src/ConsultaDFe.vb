@@ -36,8 +36,7 @@ Public Class ConsultaDFe
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim OK As Boolean = True
-        Select Case OK
+        Select Case True
             ' Shift+Enter matches here with no action. It then falls through to the base handling.
             Case keyData = (Keys.Shift Or Keys.Enter)
             Case keyData = Keys.Tab
@@ -139,8 +138,7 @@ Public Class ConsultaDFe
     End Sub
 
     Private Function AddVinculo(sender As Button) As Boolean
-        Dim OK As Boolean = True
-        Select Case OK
+        Select Case True
             Case Not Me.VDActiveControl
                 Return False
             Case Me.Controls("Serie").Text = ""
@@ -271,14 +269,10 @@ Public Class ConsultaDFe
         ' UF, CNPJ and certificate.
         sender.Text = dt.Rows(0)("PVendaNr")
         Me.Controls("PVenda").Text = dt.Rows(0)("PVenda")
-        Dim Ok As Boolean = NFeConfig()
-
-
-        Return Ok
+        Return NFeConfig()
     End Function
 
     Private Sub CancelInput()
-        Dim Row As Integer = 0
         OForm.ext.LoadMoment(Me, True)
         dtNF.Rows.Clear()
         Me.Controls("PVendaNr").Focus()
@@ -331,8 +325,7 @@ Public Class ConsultaDFe
     End Sub
 
     Private Function GetPesquisa(sender As Button) As Boolean
-        Dim OK As Boolean = True
-        Select Case OK
+        Select Case True
             ' The download runs only while cbNFManifesto is unchecked. The footer and link
             ' controls are enabled only when rows exist.
             Case Not CType(Me.Controls("cbNFManifesto"), Check).Checked
@@ -729,9 +722,6 @@ Lote,Data,Hora,Cadastrado,UserCad) Values(@PVendaNr,@ComprovanteTP,@ComprovanteS
         Cursor.Current = Cursors.WaitCursor
 
         Dim DHEvento As String
-        Dim csoV As String
-        Dim UTCTime = TimeZone.CurrentTimeZone.GetUtcOffset(Now).ToString
-        csoV = UTCTime.Substring(0, 6)
         Dim dd As String = Now.ToString("yyyy-MM-ddTHH:mm:ss")
 
         DHEvento = dd

@@ -80,25 +80,19 @@ Public Class ContratoVenda
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
 
-        ' These Booleans hold True (1). Each test compares True with a condition, so it passes
-        ' only when the condition holds.
-        Dim bTeclasAcao As Boolean = 1
-        Dim bBack As Boolean = 1
-        Dim bDelete As Boolean = 1
-
         ' F1 to F9 are handled by TeclasAcao and consumed. F10 is outside the range and reaches
         ' the browse handling below. Keys pressed with Shift, Ctrl or Alt carry modifier bits and
         ' also fall outside the range.
-        If bTeclasAcao = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
         End If
 
         'Isto impede o BackSpace no DataGridView
-        If bBack = (keyData = Keys.Back) Then
+        If keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         End If
-        If bDelete = (keyData = Keys.Delete) Then
+        If keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         End If
 
@@ -166,10 +160,7 @@ Public Class ContratoVenda
             Else
                 bTBFilhos = (curType = GetType(DataGridView))
                 If bTBFilhos Then
-                    Dim bEnter As Boolean = 1
-                    Dim bESC As Boolean = 1
-
-                    If bEnter = (keyData = Keys.Enter) Then
+                    If keyData = Keys.Enter Then
                         Dim elem As XElement = XElement.Parse(ctrl.Tag)
                         ' With notifybw="1", Enter on a checkbox cell runs the column's exit logic
                         ' rather than moving to the next row.
@@ -185,7 +176,7 @@ Public Class ContratoVenda
                         ' key is -27 only after fgBrowse_PreviewKeyDown returns focus to the cell
                         ' on Tab. The next key reaching the grid is swallowed once and the flag is
                         ' reset.
-                        If bESC = (Mula.key = -27) Then
+                        If Mula.key = -27 Then
                             Mula.key = 0
                             Return True
                         End If
@@ -356,33 +347,31 @@ Public Class ContratoVenda
         LiberaCelula = bLibera
 
         'Os tres primeiros Verdadeiros quando a operação não é inclusão
-        Dim bTrue As Boolean = 1
         ' Locked cases: the totals and separator rows, columns tagged lock="1", a closed contract
         ' (Termino filled), and a header missing PVendaNr, ColaboradorNr, Operacao or Uso.
-        If bTrue = (nRow < nRowItens) Then
+        If nRow < nRowItens Then
             Exit Function
         End If
-        If bTrue = (eleCol.AttributeValue("lock") = "1") Then
+        If eleCol.AttributeValue("lock") = "1" Then
             Exit Function
         End If
-        If bTrue = (Me.Controls("Termino").Text <> "") Then
+        If Me.Controls("Termino").Text <> "" Then
             Exit Function
         End If
-        If bTrue = (Me.Controls("PVendaNr").Text = "" Or Me.Controls("ColaboradorNr").Text = "" Or Me.Controls("Operacao").Text = "" Or Me.Controls("Uso").Text = "") Then
+        If Me.Controls("PVendaNr").Text = "" Or Me.Controls("ColaboradorNr").Text = "" Or Me.Controls("Operacao").Text = "" Or Me.Controls("Uso").Text = "" Then
             Exit Function
         End If
 
         With FGrade
             ' From here the cell stays editable unless one of the rules below locks it.
             bLibera = False
-            bTrue = 1
             ' A row stays locked while the row above has no product. Items are entered without
             ' gaps, so the n - 2 mapping to dtItens holds.
-            If bTrue = (nRow > nRowItens AndAlso .Rows(nRow - 1).Cells("ProdutoNr").FormattedValue = "") Then
+            If nRow > nRowItens AndAlso .Rows(nRow - 1).Cells("ProdutoNr").FormattedValue = "" Then
                 bLibera = True
-            ElseIf bTrue = (.Columns(nCol).Name.ToLower = "produto" And Not (.Rows(nRow).Cells("codigo").EditedFormattedValue = "")) Then
+            ElseIf .Columns(nCol).Name.ToLower = "produto" And Not (.Rows(nRow).Cells("codigo").EditedFormattedValue = "") Then
                 bLibera = True
-            ElseIf bTrue = (Not ("codigo,produto,").Contains(.Columns(nCol).Name.ToLower) And .Rows(nRow).Cells("codigo").EditedFormattedValue = "") Then
+            ElseIf Not ("codigo,produto,").Contains(.Columns(nCol).Name.ToLower) And .Rows(nRow).Cells("codigo").EditedFormattedValue = "" Then
                 bLibera = True
             End If
         End With
@@ -1914,10 +1903,9 @@ Public Class ContratoVenda
     Private Function VDIniciar() As Boolean
         'Verifica FGrade em busca de valor =""
         VDIniciar = True
-        Dim iAchou As Boolean = True
         With FGrade
             ' Starting requires a product in the first item row.
-            If iAchou = (.Rows(nRowItens).Cells("ProdutoNr").FormattedValue = "") Then
+            If .Rows(nRowItens).Cells("ProdutoNr").FormattedValue = "" Then
                 VDIniciar = False
             End If
         End With
@@ -1932,10 +1920,9 @@ Public Class ContratoVenda
 
         FIniciar = True
 
-        Dim iTrue As Boolean = True
-        If iTrue = (FApoio.Controls("Iniciar").Text = "") Then
+        If FApoio.Controls("Iniciar").Text = "" Then
             FIniciar = False
-        ElseIf iTrue = (CDate(FApoio.Controls("Iniciar").Text) < CDate(Me.Controls("EmitidoEm").Text)) Then
+        ElseIf CDate(FApoio.Controls("Iniciar").Text) < CDate(Me.Controls("EmitidoEm").Text) Then
             MessageBox.Show("Inicio deve ser maior igual a Dia de Emissão.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             FIniciar = False
         ElseIf MessageBox.Show("Confirma o Inicio do Contrato?", Text, MessageBoxButtons.YesNo,
@@ -1976,10 +1963,9 @@ Public Class ContratoVenda
 
         FEncerrar = True
 
-        Dim iTrue As Boolean = True
-        If iTrue = (FApoio.Controls("Encerrar").Text = "") Then
+        If FApoio.Controls("Encerrar").Text = "" Then
             FEncerrar = False
-        ElseIf iTrue = (CDate(FApoio.Controls("Encerrar").Text) < CDate(Me.Controls("Inicio").Text)) Then
+        ElseIf CDate(FApoio.Controls("Encerrar").Text) < CDate(Me.Controls("Inicio").Text) Then
             MessageBox.Show("Encerramento deve ser maior igual Inicio.", Text, MessageBoxButtons.OK, MessageBoxIcon.None)
             FEncerrar = False
         ElseIf MessageBox.Show("Confirma o Encerramento do Contrato?", Text, MessageBoxButtons.YesNo,

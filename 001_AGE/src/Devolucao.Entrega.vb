@@ -93,17 +93,14 @@ Partial Public Class Devolucao
 
 #Region "Itens"
     Private Function GetItens(Optional First As Integer = 0) As Boolean
-        Dim Ret As Boolean = True
         ' The status is padded to three digits before the lookup, e.g. 5 becomes "005".
         Dim IsFaturados = AGENFe.CreateInStatus.Contains(String.Format("{0:000}", CDec(Controls("ComprovanteStatus").Text)))
         Dim SQL As String = ""
 
-        Dim IN_Faturado = True
-        ' IN_Faturado is always True, so invoiced returns use "GetFaturado" and all others use
-        ' "Get".
-        If IN_Faturado = Not IsFaturados Then
+        ' Invoiced returns use "GetFaturado" and all others use "Get".
+        If Not IsFaturados Then
             SQL = "Get"
-        ElseIf IN_Faturado = IsFaturados Then
+        ElseIf IsFaturados Then
             SQL = "GetFaturado"
         End If
 
@@ -167,7 +164,7 @@ Partial Public Class Devolucao
 
         End With
 
-        Return Ret
+        Return True
     End Function
 
 #End Region

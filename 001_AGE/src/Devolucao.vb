@@ -100,17 +100,16 @@ Partial Public Class Devolucao
 
 #Region "FormAcoes"
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-        Dim owner = True
         ' Modifier keys are flag bits, so Alt+F4 has a value above F12 and skips this branch. Only
         ' bare F1 to F11 are handled here, and they are consumed.
-        If owner = (keyData >= Keys.F1 And keyData < Keys.F12) Then
+        If keyData >= Keys.F1 And keyData < Keys.F12 Then
             'Call back F1..F11 KeyEvents to All Forms
             TeclasAcao(keyData)
             Return True
-        ElseIf owner = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             'Call back Anything Object Not Focused
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf owner = (keyData = (Keys.F4 Or Keys.Alt)) Then
+        ElseIf keyData = (Keys.F4 Or Keys.Alt) Then
             MeClose(Me.Controls.Item("MeClose"))
             Return True
         Else
@@ -408,10 +407,9 @@ Partial Public Class Devolucao
         Dim xmlsel As XElement = New XElement(sell.Element("Geti"))
         Dim cSQL As String() = DBSQL.Funcs.GetQuery(Me.Name, xmlsel.@query, xmlsel.@number)
         If cSQL(0) = "" Then Return False
-        Dim bailed As Boolean = True
         ' The price-table filter is used only when TabelaPrecoNr is set and is not "-1". Otherwise
         ' the lookup is by Codigo alone.
-        If bailed = (Me.Controls("TabelaPrecoNr").Text <> "" And Me.Controls("TabelaPrecoNr").Text <> "-1") Then
+        If Me.Controls("TabelaPrecoNr").Text <> "" And Me.Controls("TabelaPrecoNr").Text <> "-1" Then
             Me.Controls("xWhere").Text = " Where PD.Codigo=@Codigo And TI.TabelaPrecoNr=@TabelaPrecoNr"
         Else
             Me.Controls("xWhere").Text = " Where PD.Codigo=@Codigo"

@@ -434,7 +434,6 @@ Public Class Empresa
 #End Region
 #Region "Controles"
     Private Function SetComps() As Boolean
-        Dim SetOK As Boolean = True
         TTipForm = New ToolTip With {.AutoPopDelay = 5000, .InitialDelay = 1000, .ReshowDelay = 500,
                 .ShowAlways = True, .IsBalloon = True}
         TTipForm.SetToolTip(Controls("lbEmailTestDFe"), "Enviar e-mail de teste.")
@@ -443,7 +442,7 @@ Public Class Empresa
         CType(Controls("lbLogotipo"), Label).BackgroundImageLayout = ImageLayout.Stretch
         SetUSer()
 
-        Return SetOK
+        Return True
     End Function
     Private Function EscTipoCertificado(sender As TextBox) As Boolean
         ' Changing the certificate type clears the chosen certificate and its PIN.
@@ -650,8 +649,7 @@ Public Class Empresa
                             ' upPars. The new id from the first statement is put into the SQL
                             ' text. If this insert affects no rows, the exception rolls back the
                             ' company insert too.
-                            Dim IsrTur = $"Insert Into UsuarioPVenda (UsuarioNr,PVendaNr,UserCad,Cadastrado) Values(@UserCad,{exsc},@UserCad,@Cadastrado)"
-                            cmd.CommandText = IsrTur
+                            cmd.CommandText = $"Insert Into UsuarioPVenda (UsuarioNr,PVendaNr,UserCad,Cadastrado) Values(@UserCad,{exsc},@UserCad,@Cadastrado)"
                             ins.rw = cmd.ExecuteNonQuery
                             If ins.rw = 0 Then Throw New AGEClass.DataException("Não foi possível atualizar Tabela de Empresa Usuário")
                             ins.msg = $"Empresa inserida com o nº {exsc}"

@@ -637,7 +637,7 @@ Public Class FATCompras
         ' Marks the order as billed. The .pd- controls only feed parameters, with the WHERE using
         ' Serie and PedidoNr; the .pd+ controls become SET columns.
         Dim Strs = "UPDate PedidoCompra Set ComprovanteStatus=@ComprovanteStatus,"
-        Dim conside = " Where Serie=@Serie And PedidoNr=@PedidoNr"
+        Dim sWhere = " Where Serie=@Serie And PedidoNr=@PedidoNr"
 
         Dim Ctr0 = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of TextBox), "insert", False, ".pd-")
         Dim Ctr1 = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of TextBox), "insert", False, ".pd+", ".u+")
@@ -648,7 +648,7 @@ Public Class FATCompras
             Strs &= Ctr.Name & "=@" & Ctr.Name & ","
         Next
 
-        Return Strs.TrimEnd(",") & conside
+        Return Strs.TrimEnd(",") & sWhere
     End Function
     Private Function SetComps() As Boolean
         'Estrutura Plano de contas
@@ -738,8 +738,8 @@ Public Class FATCompras
     Private Sub ShowNoticia(sender As Object, msg As Object)
         ' The ",3,2" defaults follow whatever the error attribute holds. An empty attribute gives
         ' alignment 3 and padding 2, while "1,4" gives 1 and 4.
-        Dim Nice As String = OForm.XETag.Attribute(sender, "error") & ",3,2"
-        Dim efp = Nice.TrimStart(",").Split(",")
+        Dim sErro As String = OForm.XETag.Attribute(sender, "error") & ",3,2"
+        Dim efp = sErro.TrimStart(",").Split(",")
         Noticia.SetIconAlignment(sender, Convert.ToInt32(efp(0)))
         Noticia.SetIconPadding(sender, Convert.ToInt32(efp(1)))
         Noticia.SetError(sender, msg)

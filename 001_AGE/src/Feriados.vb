@@ -19,8 +19,7 @@ Public Class Feriados
         End Get
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim Ret As Boolean = True
-        Select Case Ret
+        Select Case True
             ' Keys with modifiers carry high flag bits and fall outside this range. Alt+F4 is
             ' 0x40073, above F11 (0x7A), so it reaches the Alt+F4 case below. The strict less-than
             ' leaves F12 out.
@@ -233,7 +232,7 @@ Public Class Feriados
     End Function
     Private Function VDActiveControl() As Boolean
         Dim Ret As Boolean = True
-        Select Case Ret
+        Select Case True
             Case Me.ActiveControl Is Nothing
             Case Me.ActiveControl.GetType Is GetType(TextBox)
                 Ret = OForm.Funcs.VDActiveControl(CType(Me.ActiveControl, TextBox))
@@ -250,8 +249,7 @@ Public Class Feriados
     Private Function VDDataEntry() As Boolean
         If Not DBSQL.Funcs.CheckConnect() Then Return False
         Dim Ret As Boolean = False
-        Dim fl As Boolean = True
-        Select Case fl
+        Select Case True
             ' The checks stop at the first failure: the active control, then the required text
             ' boxes, then the first grid row, which must have both Dia and Feriado.
             Case Not VDActiveControl()
@@ -269,8 +267,7 @@ Public Class Feriados
         Dim nItens = (From x In FGrade.Rows
                       Let r = CType(x, DataGridViewRow)
                       Where r.Cells("Editou").FormattedValue = "1").Count
-        Dim fl As Boolean = True
-        Select Case fl
+        Select Case True
             ' When no row is marked Editou=1, nothing is written, but Retorno 1 still resets the
             ' screen through CancelInput. A new calendar is therefore created only if some row was
             ' edited.
@@ -485,8 +482,7 @@ Public Class Feriados
         Return rt
     End Function
     Private Sub DeleteForm()
-        Dim fl As Boolean = True
-        Select Case fl
+        Select Case True
             Case Controls("CalendarioNr").Text = ""
                 ActiveControl.Focus()
             Case MessageBox.Show("Confirma a exclusão do Calendário?", Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = vbNo

@@ -375,22 +375,19 @@ Module Fiscal
     End Function
 
     Public Sub ComissaoItemRegra(drItem As DataRow, drCliente As DataRow, drEventos As DataRow, ByRef nComissao As Decimal, ByRef nComissaog As Decimal, ByRef nComissaop As Decimal)
-        Dim GeraComCliente As Boolean = True
-        Dim GeraComGerente As Boolean = True
-        Dim GeraComPromotor As Boolean = True
         '
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++
-        If GeraComCliente = (Not IsDBNull(drCliente.Item("Comissao"))) Then
+        If Not IsDBNull(drCliente.Item("Comissao")) Then
             nComissao = drCliente.Item("Comissao")
         Else
             nComissao = drItem.Item("Comissao")
         End If
-        If GeraComGerente = (Not IsDBNull(drCliente.Item("ComissaoGerente"))) Then
+        If Not IsDBNull(drCliente.Item("ComissaoGerente")) Then
             nComissaog = drCliente.Item("ComissaoGerente")
         Else
             nComissaog = drItem.Item("Comissaog")
         End If
-        If GeraComPromotor = (Not IsDBNull(drCliente.Item("ComissaoPromotor"))) Then
+        If Not IsDBNull(drCliente.Item("ComissaoPromotor")) Then
             nComissaop = drCliente.Item("ComissaoPromotor")
         Else
             nComissaop = drItem.Item("Comissaop")
@@ -524,16 +521,15 @@ Module Fiscal
             'Operação
             ret += Chr(13) & "Operação.....: " & drItem.Item("Operacao") & "   -   Uso.: " & drItem.Item("Uso")
             'Origem/Destina
-            Dim lOk As Boolean = True
             Select Case True
                 ' Matches when the condition is True, checked in order. A different country is
                 ' reported as Internacional before the UF is compared, even when the UFs are
                 ' equal.
-                Case lOk = (Not (drRemet.Item("Paisr") = drAdqui.Item("Paisa")))
+                Case Not (drRemet.Item("Paisr") = drAdqui.Item("Paisa"))
                     ret += "   -   Origem/Destino.: Internacional"
-                Case lOk = (drRemet.Item("UFR") = drAdqui.Item("UFA"))
+                Case drRemet.Item("UFR") = drAdqui.Item("UFA")
                     ret += "   -   Origem/Destino.: Estadual"
-                Case lOk = (Not (drRemet.Item("UFR") = drAdqui.Item("UFA")))
+                Case Not (drRemet.Item("UFR") = drAdqui.Item("UFA"))
                     ret += "   -   Origem/Destino.: Interestadual"
             End Select
             'Zona Franca

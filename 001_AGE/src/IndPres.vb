@@ -23,8 +23,7 @@ Public Class IndPres
   End Property
 
   Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
-    Const Think As Boolean = True
-    Select Case Think
+    Select Case True
       ' Modifier bits push Alt+F4 above Keys.F11, so it falls through to the next case. Every
       ' plain F1–F11 is consumed here, even keys TeclasAcao ignores, so none reach the focused
       ' control.
@@ -193,11 +192,11 @@ Public Class IndPres
         CMD.Transaction = Trans
         With CMD
           .Parameters.AddRange(esql.ToArray())
-          Dim Recose = .ExecuteScalar
-          If IsNumeric(Recose) Then
-            ret.Item1 = Recose
+          Dim retScalar = .ExecuteScalar
+          If IsNumeric(retScalar) Then
+            ret.Item1 = retScalar
           Else
-            ret.Item2 = "Transação já cadastrada com o " & Recose.ToString
+            ret.Item2 = "Transação já cadastrada com o " & retScalar.ToString
           End If
         End With
       End Using

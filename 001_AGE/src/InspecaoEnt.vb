@@ -42,11 +42,11 @@ Public Class InspecaoEnt
 
     Protected Overrides ReadOnly Property CreateParams() As System.Windows.Forms.CreateParams
         Get
-            Dim cp__1 As CreateParams = MyBase.CreateParams
+            Dim cp As CreateParams = MyBase.CreateParams
             ' Adds an extended window style bit to the styles the base form already set; the Or
             ' keeps those base styles.
-            cp__1.ExStyle = cp__1.ExStyle Or &H2000000
-            Return cp__1
+            cp.ExStyle = cp.ExStyle Or &H2000000
+            Return cp
         End Get
     End Property
 
@@ -55,10 +55,10 @@ Public Class InspecaoEnt
         Dim objCtrl As Control
 
         Select Case True
-            ' Keys.F1 through Keys.F8 (112 to 119) are handed to TeclasAcao and always consumed,
+            ' Keys.F1 through Keys.F9 are handed to TeclasAcao and always consumed,
             ' even without a matching case. With Shift, Ctrl or Alt the value falls outside the
             ' range, so those combinations take the other branches.
-            Case CInt(keyData) >= 112 And CInt(keyData) < 121
+            Case keyData >= Keys.F1 And keyData < Keys.F10
                 TeclasAcao(keyData)
                 Return True
             Case keyData = Keys.Back
@@ -75,7 +75,7 @@ Public Class InspecaoEnt
                         Select Case keyData
                             Case Keys.Tab, Keys.Enter
                                 If txtBox.Multiline = False Then
-                                    Mula.key = 13
+                                    Mula.key = Keys.Enter
                                     objCtrl.Parent.SelectNextControl(txtBox, True, True, False, True)
                                     Return True
                                 End If
@@ -95,7 +95,7 @@ Public Class InspecaoEnt
                     Case GetType(DataGridViewTextBoxEditingControl)
                         Select Case keyData
                             Case Keys.Tab, Keys.Enter
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 Dim currentGrid As DataGridView = CType(objCtrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                                 Mula.Sucesso = clsDGV.CellTabEnter(currentGrid.CurrentCell, New KeyEventArgs(keyData))
 
@@ -385,7 +385,7 @@ Public Class InspecaoEnt
                 ' Tab or Shift+Tab leaves the browse list without choosing: the editing control
                 ' gets back the cell's stored value.
                 TmpCtrl.EditingControl.Text = TmpCtrl.CurrentCell.Value
-                Mula.key = 27
+                Mula.key = Keys.Escape
                 If e.KeyData = Keys.Tab Then
                     TmpCtrl.EditingControl.Focus()
                     ' Only Tab returns focus to the cell; Shift+Tab leaves Mula.key at 27.
@@ -632,7 +632,7 @@ Public Class InspecaoEnt
         ClearDGV(fgEspec, 2, 0, 0, 0, 0)
 
         Dim selem As XElement = XElement.Parse(Me.Controls("FGrade").Tag)
-        Dim eels As XElement = XElement.Parse(Me.Controls("fgEspec").Tag)
+        Dim xeEspec As XElement = XElement.Parse(Me.Controls("fgEspec").Tag)
         Dim query As String() = clsGetTable.GetFormQuery(Me.Name, selem.@get, selem.@getcodigo)
 
         If query(0) = "" Then
@@ -662,7 +662,7 @@ Public Class InspecaoEnt
             ' 12 show 2 in row 0.
             FGrade.Rows(0).Cells("PedidoNr").Value = Decimal.Round(dtProdutos.DefaultView.ToTable(True, {"PedidoNr"}).AsEnumerable.Distinct.Count, 0, MidpointRounding.AwayFromZero)
 
-            query = clsGetTable.GetFormQuery(Me.Name, eels.@get, eels.@getcodigo)
+            query = clsGetTable.GetFormQuery(Me.Name, xeEspec.@get, xeEspec.@getcodigo)
             If query(0) = "" Then
                 Return PosPVenda
             End If
@@ -1093,7 +1093,7 @@ Public Class InspecaoEnt
         Select Case True
             ' Validation is skipped while F5 (116) or Enter (13) is being handled, so it does not
             ' run a second time during those actions.
-            Case Mula.key = 116 Or Mula.key = 13
+            Case Mula.key = Keys.F5 Or Mula.key = Keys.Enter
             Case Me.ActiveControl Is Nothing
             Case clsCtrls Is Nothing
             Case Else

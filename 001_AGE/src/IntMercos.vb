@@ -103,17 +103,15 @@ Partial Public Class IntMercos
 
         ' Se o KeyPreview continua falso, o evento de KeyDown ainda assim é disparado, bastando apenas que
         ' a propriedade "handled" da estrutura de evento seja igual a false, para que possa capturar o evento.
-        Dim KeyPreview As Boolean = True
 
-        ' KeyPreview is always True here, so each branch simply tests its own key condition. Keys
-        ' with Shift, Ctrl or Alt carry modifier bits and fall outside the F1 to F11 range.
-        If KeyPreview = (keyData >= Keys.F1 And keyData <= Keys.F11) Then ' Teclas de macro
+        ' Keys with Shift, Ctrl or Alt carry modifier bits and fall outside the F1 to F11 range.
+        If keyData >= Keys.F1 And keyData <= Keys.F11 Then ' Teclas de macro
             TeclasAcao(keyData)
             ' Returning True marks the macro key as handled, so no control receives it.
             Return True    ' Está tratado, não é preciso passar para os próximos eventos
-        ElseIf KeyPreview = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf KeyPreview = (keyData = Keys.Tab) Then
+        ElseIf keyData = Keys.Tab Then
             Dim ct As Control = Control.FromHandle(msg.HWnd)
             Dim t As Type = ct.GetType()
             If t Is GetType(Galdenix.Button) OrElse t Is GetType(TextBox) Then
@@ -272,9 +270,9 @@ Partial Public Class IntMercos
         SQL = dtTeclado.Rows.Item(0).Item("Query").ToString
 
         '****** Params Create
-        Dim Pagrms As List(Of Control)
-        Pagrms = New List(Of Control)
-        Pagrms = CreateListControl(dtTeclado.Rows.Item(0).Item("Componentes").ToString)
+        Dim ctrlsParams As List(Of Control)
+        ctrlsParams = New List(Of Control)
+        ctrlsParams = CreateListControl(dtTeclado.Rows.Item(0).Item("Componentes").ToString)
 
         ' Ignoring nulls keeps the defaults for any setting the stored JSON leaves null.
         clsPesquisa = JsonConvert.DeserializeObject(Of AGEClass.AGEPesquisa)(dtTeclado.Rows.Item(0).Item("JSONParam").ToString, New JsonSerializerSettings() With {.NullValueHandling = NullValueHandling.Ignore})
@@ -294,10 +292,10 @@ Partial Public Class IntMercos
 
         dtPesquisa = New DataTable
 
-        Dim rKArm As New List(Of System.Data.SqlClient.SqlParameter)()
-        DBSQL.Funcs.CtrlsParameters(Pagrms, rKArm, False)
+        Dim sqlParams As New List(Of System.Data.SqlClient.SqlParameter)()
+        DBSQL.Funcs.CtrlsParameters(ctrlsParams, sqlParams, False)
 
-        dtPesquisa = DBSQL.Funcs.DTReturn(rKArm, SQL, Nothing)
+        dtPesquisa = DBSQL.Funcs.DTReturn(sqlParams, SQL, Nothing)
         If dtPesquisa Is Nothing Then Return False
 
         FGrade.Parent.Visible = True
@@ -368,11 +366,11 @@ Partial Public Class IntMercos
         End If
 
         If Not String.IsNullOrEmpty(clsPesquisa.novisible) Then
-            Dim Colme As String() = clsPesquisa.novisible.Split(",")
+            Dim colsHidden As String() = clsPesquisa.novisible.Split(",")
 
-            For I As Integer = 0 To Colme.Count - 1
-                FGrade.Columns(Colme(I)).Visible = False
-                dgHeader.Columns(Colme(I)).Visible = False
+            For I As Integer = 0 To colsHidden.Count - 1
+                FGrade.Columns(colsHidden(I)).Visible = False
+                dgHeader.Columns(colsHidden(I)).Visible = False
             Next
 
         End If

@@ -63,13 +63,13 @@ Partial Public Class Inventario
         Using eTLB As New ETLBrowse With {.ShowInTaskbar = False}
             eTLB.ShowBrowse(sender, xeFind, Nothing)
         End Using
-        Dim xeChoice As XElement = New XElement(XElement.Parse(CStr(Me.Tag.ToString)))
+        Dim xeChoice As XElement = New XElement(XElement.Parse(Me.Tag.ToString))
         Return xeChoice.Attribute("choice").Value = "true"
     End Function
     Private Function ShowCellBrowse(sender As DataGridViewTextBoxEditingControl) As Boolean
         Dim xetran As XElement = New XElement(XElement.Parse(CStr(CType(Me.Controls("GridStyle"), Label).Tag)))
         OGrid.Funcs.ShowBrowse(sender, xetran, Nothing)
-        Dim xeChoice As XElement = XElement.Parse(CStr(Me.Tag.ToString))
+        Dim xeChoice As XElement = XElement.Parse(Me.Tag.ToString)
         Return xeChoice.Attribute("choice").Value = "true"
     End Function
     Private Sub SetUSer()
@@ -88,8 +88,7 @@ Partial Public Class Inventario
     ''' </summary>
     Private Sub ResetLastCol()
         Dim vsb As VScrollBar = FGrade.Controls.OfType(Of VScrollBar).SingleOrDefault
-        Dim Some As Integer = vsb.Width * CInt(vsb.Visible)
-        FGrade.Columns("Produto").Width = widthLastCol + Some
+        FGrade.Columns("Produto").Width = widthLastCol + vsb.Width * CInt(vsb.Visible)
     End Sub
     ''' <summary>
     ''' An empty code also clears the product name. Otherwise the row is recalculated, and leaving
@@ -156,11 +155,10 @@ Partial Public Class Inventario
         Return Not Found
     End Function
     Private Function PosxLote(CurCell As DataGridViewCell, Elem As XElement) As Boolean
-        Dim ret As Boolean = True
         With FGrade
             .EditingControl.Text = CStr(CurCell.Value)
         End With
-        Return ret
+        Return True
     End Function
     Private Sub PreSerie(sender As TextBox)
         If sender.Text = "" Then
@@ -198,8 +196,7 @@ Partial Public Class Inventario
         End If
     End Sub
     Private Function ReleaseDel(sender As DataGridViewRow) As Boolean
-        Dim Released As Boolean = sender.Cells("ProdutoNr").FormattedValue = ""
-        Return Released
+        Return sender.Cells("ProdutoNr").FormattedValue = ""
     End Function
     Private Function ReleaseCodigo(sender As DataGridViewRow) As Boolean
         Dim Released As Boolean = Not sender.Cells("ProdutoNr").FormattedValue = ""
@@ -207,8 +204,7 @@ Partial Public Class Inventario
         Return Released
     End Function
     Private Function ReleaseProduto(sender As DataGridViewRow) As Boolean
-        Dim Released As Boolean = Not sender.Cells("ProdutoNr").FormattedValue = ""
-        Return Released
+        Return Not sender.Cells("ProdutoNr").FormattedValue = ""
     End Function
     ''' <summary>
     ''' After Contagem, focus goes to Referencia when there is no lot or the lot already exists.
@@ -362,39 +358,35 @@ Partial Public Class Inventario
     ''' validity date clears dVal instead of refusing the entry.
     ''' </summary>
     Private Function PosdFab(sender As Control, dgr As DataGridViewRow) As Boolean
-        Const ret = True
-        Const tr = True
         If sender.Text = "" Then
-            Return ret
+            Return True
         End If
         If CDate(sender.Text) > CDate(Now.ToShortDateString) Then
             Return False
         End If
-        If dgr.Cells("dVal").EditedFormattedValue = "" = tr Then
-            Return ret
+        If dgr.Cells("dVal").EditedFormattedValue = "" Then
+            Return True
         End If
         If CDate(sender.Text) > CDate(dgr.Cells("dVal").EditedFormattedValue) Then
             dgr.Cells("dVal").Value = ""
         End If
-        Return ret
+        Return True
     End Function
     ''' <summary>
     ''' A validity date earlier than the fabrication date is rejected. Either date left empty skips
     ''' the comparison.
     ''' </summary>
     Private Function PosdVal(sender As Control, dgr As DataGridViewRow) As Boolean
-        Const ret = True
-        Const tr = True
         If sender.Text = "" Then
-            Return ret
+            Return True
         End If
-        If dgr.Cells("dFab").EditedFormattedValue = "" = tr Then
-            Return ret
+        If dgr.Cells("dFab").EditedFormattedValue = "" Then
+            Return True
         End If
         If CDate(sender.Text) < CDate(dgr.Cells("dFab").EditedFormattedValue) Then
             Return False
         End If
-        Return ret
+        Return True
     End Function
     ''' <summary>
     ''' Compares edited values, so text still being typed counts. The current row always matches
@@ -565,11 +557,11 @@ Partial Public Class Inventario
                                                                                             Dim xeTag As XElement = XElement.Parse(CStr(c.Tag))
                                                                                             Return arrTypes.Contains(c.GetType) AndAlso Not String.IsNullOrEmpty(xeTag?.Attribute("insert")?.Value)
                                                                                         End Function)
-        Dim aets As IEnumerable(Of Control) = From c As Control In aControls Where XElement.Parse(CStr(c.Tag)).Attribute("insert").Value.Contains(".et-")
-        Dim [let] As List(Of Integer) = (From col As DataGridViewColumn In FGrade.Columns
+        Dim keyCtrls As IEnumerable(Of Control) = From c As Control In aControls Where XElement.Parse(CStr(c.Tag)).Attribute("insert").Value.Contains(".et-")
+        Dim valueCols As List(Of Integer) = (From col As DataGridViewColumn In FGrade.Columns
                    Where XECol.Attribute(col, "insert").Contains(".et.")
                    Select col.Index).ToList
-        Dim lIn As List(Of Integer) = (From col As DataGridViewColumn In FGrade.Columns
+        Dim keyCols As List(Of Integer) = (From col As DataGridViewColumn In FGrade.Columns
                    Where XECol.Attribute(col, "insert").Contains(".et-")
                    Select col.Index).ToList
 
@@ -578,20 +570,20 @@ Partial Public Class Inventario
             ' The balance is set, not added. EstoqueFisico becomes ContagemMov times Mov, and
             ' SetComps fixes Mov at 1. For example, Contagem 24 with FatorConsumo 12 stores 2.
             .Append("Update Estoque Set EstoqueFisico=@ContagemMov*@Mov,")
-            .Append(String.Join(",", From i As Integer In [let] Select (String.Format("{0}=@{1}", XECol.AliasIns(FGrade.Columns(i)), FGrade.Columns(i).Name))))
-            .Append(String.Format(" Where Ano=0 And {0} And ", String.Join(" And ", From c As Control In aets Select String.Format("{0}=@{1}", XETag.AliasIns(c), c.Name))))
-            .AppendLine(String.Format("{0}", String.Join(" And ", From i As Integer In lIn Select (String.Format("{0}=@{1}", XECol.AliasIns(FGrade.Columns(i)), FGrade.Columns(i).Name)))))
+            .Append(String.Join(",", From i As Integer In valueCols Select (String.Format("{0}=@{1}", XECol.AliasIns(FGrade.Columns(i)), FGrade.Columns(i).Name))))
+            .Append(String.Format(" Where Ano=0 And {0} And ", String.Join(" And ", From c As Control In keyCtrls Select String.Format("{0}=@{1}", XETag.AliasIns(c), c.Name))))
+            .AppendLine(String.Format("{0}", String.Join(" And ", From i As Integer In keyCols Select (String.Format("{0}=@{1}", XECol.AliasIns(FGrade.Columns(i)), FGrade.Columns(i).Name)))))
             ' When no balance row matches the header and row keys, a new one is inserted with Ano
             ' 0 and zero reserved and transfer amounts.
             .AppendLine("If @@ROWCOUNT=0 Begin")
             .Append(" Insert Into Estoque(Ano,EstoqueFisico,EstoqueReservado,EstoqueTransf,")
-            .Append(String.Join(",", From c As Control In aets Select String.Format("{0}", XETag.AliasIns(c))))
-            .Append(String.Format(",{0}", String.Join(",", From i As Integer In lIn Select (String.Format("{0}", XECol.AliasIns(FGrade.Columns(i)))))))
-            .Append(String.Format(",{0})", String.Join(",", From i As Integer In [let] Select (String.Format("{0}", XECol.AliasIns(FGrade.Columns(i)))))))
+            .Append(String.Join(",", From c As Control In keyCtrls Select String.Format("{0}", XETag.AliasIns(c))))
+            .Append(String.Format(",{0}", String.Join(",", From i As Integer In keyCols Select (String.Format("{0}", XECol.AliasIns(FGrade.Columns(i)))))))
+            .Append(String.Format(",{0})", String.Join(",", From i As Integer In valueCols Select (String.Format("{0}", XECol.AliasIns(FGrade.Columns(i)))))))
             .Append(" Values(0,@ContagemMov*@Mov,0,0,")
-            .Append(String.Join(",", From c As Control In aets Select String.Format("@{0}", c.Name)))
-            .Append(String.Format(",{0}", String.Join(",", From i As Integer In lIn Select (String.Format("@{0}", FGrade.Columns(i).Name)))))
-            .AppendLine(String.Format(",{0})", String.Join(",", From i As Integer In [let] Select (String.Format("@{0}", FGrade.Columns(i).Name)))))
+            .Append(String.Join(",", From c As Control In keyCtrls Select String.Format("@{0}", c.Name)))
+            .Append(String.Format(",{0}", String.Join(",", From i As Integer In keyCols Select (String.Format("@{0}", FGrade.Columns(i).Name)))))
+            .AppendLine(String.Format(",{0})", String.Join(",", From i As Integer In valueCols Select (String.Format("@{0}", FGrade.Columns(i).Name)))))
             .Append("End")
         End With
         Dim arrayHandles As List(Of IntPtr) = OForm.Controls.HandlesListControls(aControls, "insert", {".mv.", ".mv-", ".u-"})
@@ -642,14 +634,14 @@ Partial Public Class Inventario
                                 sqlCopy.WriteToServer(dtItens)
                             End Using
                             arrParameters.Clear()
-                            DBSQL.Funcs.HandlesParameters((From X In aets Select X.Handle), arrParameters)
+                            DBSQL.Funcs.HandlesParameters((From X In keyCtrls Select X.Handle), arrParameters)
                             arrParameters.Add(New System.Data.SqlClient.SqlParameter("@Mov", CInt(Me.Controls("Mov").Text)))
                             Using ct As New SqlCommand With {.CommandText = sbd.ToString, .Connection = SQLConnect, .Transaction = SqlTrans}
                                 ' Runs one balance update per grid row, from 0 through lastrow.
                                 ' Parameters are cleared after each run so the same objects can be
                                 ' added again for the next row.
                                 For iCnt As Integer = 0 To lastrow
-                                    OGrid.Funcs.ColsParameters(FGrade.Rows(iCnt), [let].Concat(lIn).ToList, arrParameters)
+                                    OGrid.Funcs.ColsParameters(FGrade.Rows(iCnt), valueCols.Concat(keyCols).ToList, arrParameters)
                                     ct.Parameters.AddRange(arrParameters.ToArray)
                                     ct.Parameters.AddWithValue("@ContagemMov", FGrade.Rows(iCnt).Cells("ContagemMov").Value)
                                     ' The count covers rows touched by either the update or the
@@ -875,18 +867,17 @@ Partial Public Class Inventario
     ''' routed through MeClose so pending validation is detached before closing.
     ''' </summary>
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, keyData As Keys) As Boolean
-        Const bNavKey As Boolean = True
-        Select Case bNavKey
+        Select Case True
             Case keyData >= Keys.F1 And keyData < Keys.F12
                 TeclasAcao(keyData)
-                Return bNavKey
+                Return True
         End Select
-        Select Case bNavKey
+        Select Case True
             Case keyData = Keys.Back
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case keyData = (Keys.Alt Or Keys.F4)
                 MeClose(CType(Me.Controls("MeClose"), Galdenix.Button))
-                Return bNavKey
+                Return True
         End Select
         Return MyBase.ProcessCmdKey(msg, keyData)
     End Function

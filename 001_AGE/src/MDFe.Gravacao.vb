@@ -77,8 +77,8 @@ Partial Public Class MDFe
         'Criar Contador
         ct = Me.Controls("MDFeNr")
         Dim PCont As New List(Of SqlParameter)
-        ' The counter runs inside Trans at 80, so any rollback also undoes the increment;
-        ' @Contador is read back at 81 as the new manifest number.
+        ' The counter runs inside Trans below, so any rollback also undoes the increment;
+        ' @Contador is read back after it as the new manifest number.
         Dim sCont As String = DBSQL.Funcs.CreateParamContadores(
             {"@PVendaNr", "@Serie", "@Doc", "@Contar", "@Contador"},
             {OForm.Funcs.DBNumber(Me.Controls("PVendaNr")), Me.Controls("Serie").Text, "MDFeNr", 1, 0},
@@ -94,7 +94,7 @@ Partial Public Class MDFe
                     cmdCont.Parameters.AddRange(PCont.ToArray)
                     cmdCont.ExecuteNonQuery()
                     Me.Controls("MDFeNr").Text = cmdCont.Parameters("@Contador").Value.ToString
-                    ' PComm was filled at 62, before the counter ran, so @MDFeNr still holds the
+                    ' PComm was filled by InitInsert, before the counter ran, so @MDFeNr still holds the
                     ' old control value until it is overwritten here with the new number.
                     PComm.Select(Function(C) C).Where(Function(X) X.ParameterName = "@MDFeNr").FirstOrDefault.Value = OForm.Funcs.DBNumber(Me.Controls("MDFeNr"))
                     'MDFe
@@ -132,11 +132,11 @@ Partial Public Class MDFe
                                     PCommitN.Clear()
                                 End Using
                                 ' The first document that fails ends the loop; Linhas = 0 leads to
-                                ' the rollback at 174.
+                                ' the rollback below.
                                 If rCont.Linhas = 0 Then Exit For
                             Next
                             ' Each step below replaces rCont, so only the last step that runs
-                            ' decides whether 140 goes on to commit.
+                            ' decides whether the save goes on to commit.
                             If rCont.Linhas > 0 Then
                                 rCont = InsertUnidades(Trans)
                                 If rCont.Erro = "" Then
@@ -165,10 +165,10 @@ Partial Public Class MDFe
                 End Try
                 If rCont.Linhas > 0 Then
                     Dim PUp As New List(Of SqlParameter)
-                    ' This runs after 81 has set the MDFeNr control, so the parameters built here
+                    ' This runs after the counter has set the MDFeNr control, so the parameters built here
                     ' carry the new manifest number.
-                    Dim cIgn As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "notify", False, {".pv."})
-                    DBSQL.Funcs.CtrlsParameters(cIgn, PUp, False)
+                    Dim ctrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "notify", False, {".pv."})
+                    DBSQL.Funcs.CtrlsParameters(ctrls, PUp, False)
                     ' @Serie is the manifest series; the order's own series comes from the row as
                     ' @PedidoSerie, so the two names do not clash.
                     Dim SqlUPV As String = "UPDate PedidoVenda Set SerieMDFe=@Serie,MDFeNr=@MDFeNr,Entregue=-1,TransportadoraNr=@TransportadoraNr,ChapaVeiculo=@ChapaVeiculo Where PVendaNr=@PVendaNr And Serie=@PedidoSerie And PedidoNr=@PedidoNr"
@@ -227,9 +227,9 @@ Partial Public Class MDFe
     ''' </summary>
     Private Function InsertUnidades(Trans As SqlTransaction) As (Linhas As Integer, Erro As String, Log As String)
         Dim rCont As (Linhas As Integer, Erro As String, Log As String) = (0, "", "")
-        Dim cIgn As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {"g-"})
+        Dim ctrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {"g-"})
         Dim PComm As New List(Of SqlParameter)
-        DBSQL.Funcs.CtrlsParameters(cIgn, PComm, False)
+        DBSQL.Funcs.CtrlsParameters(ctrls, PComm, False)
         Dim SqlIuT As String = "Insert Into MDFeUnidTransp(PVendaNr,Serie,MDFeNr,ItemDoc,Item,tpUnidTransp,idUnidTransp,"
         Dim SqlSuT As String = "@PVendaNr,@Serie,@MDFeNr,@ItemDoc,@Item,@tpUnidTransp,@idUnidTransp,"
         Dim SqlIuC As String = "Insert Into MDFeUnidCarga(PVendaNr,Serie,MDFeNr,ItemDoc,ItemTransp,Item,tpUnidCarga,idUnidCarga,"
@@ -261,10 +261,8 @@ Partial Public Class MDFe
         sIsUnidC &= " else begin " & vbCr & SqlUuC & SqlSLU & SqlLP1 & SqlLP3T
         sIsUnidC &= vbCr & " Select @@ROWCOUNT ret end"
         For Each uUni As TreeNode In TVUnidades.Nodes
-            Dim isT As Boolean = True
-            ' isT is always True, so the test is simply "this document node has no descendants";
-            ' only nodes with children reach the saving branch.
-            If isT = (uUni.GetNodeCount(True) = 0) Then
+            ' Only nodes with children reach the saving branch.
+            If uUni.GetNodeCount(True) = 0 Then
                 Dim xUnid As New XElement(XElement.Parse(uUni.Tag))
                 Dim sDel = "Delete From MDFeUnidCarga" & SqlLP1 & " And ItemDoc=" & xUnid.Attribute("ItemDoc").Value & vbCr &
                     "Delete From MDFeUnidTransp" & SqlLP1 & " And ItemDoc=" & xUnid.Attribute("ItemDoc").Value

@@ -28,10 +28,8 @@ Public Class Montagem
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
 
-        Dim t As Boolean = True
-
         ' Select Case True runs the first case whose condition holds.
-        Select Case t
+        Select Case True
             ' Returning True marks the key as handled, so F1 to F11 never reach the focused
             ' control. F12 is not in this range.
             Case keyData >= Keys.F1 And keyData < Keys.F12
@@ -170,8 +168,8 @@ Public Class Montagem
     End Function
 
     Private Function PosLocal(sender As TextBox) As Boolean
-        Dim aforcus = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, {".pd.", ".rl."})
-        For Each O As Control In aforcus
+        Dim ctrs = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, {".pd.", ".rl."})
+        For Each O As Control In ctrs
             O.Enabled = True
         Next
         Return True
@@ -297,7 +295,7 @@ Public Class Montagem
     End Function
 
     Private Function PosGrQtde(sender As Control, dgr As DataGridViewRow) As Boolean
-        Dim blPos As Boolean = True, nRow As Integer = dgr.Index
+        Dim nRow As Integer = dgr.Index
         Dim nQtde As Decimal = 0
         Decimal.TryParse(sender.Text, nQtde)
 
@@ -387,11 +385,11 @@ Public Class Montagem
     Private Function LeaveLocal(sender As TextBox) As Boolean
         OForm.Funcs.ClearRelation(sender)
 
-        Dim aforcena = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, {".pd.", ".rl."})
+        Dim ctrs = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, {".pd.", ".rl."})
 
-        OForm.Controls.ClearControls(aforcena)
+        OForm.Controls.ClearControls(ctrs)
 
-        For Each O As Control In aforcena
+        For Each O As Control In ctrs
             O.Enabled = False
         Next
         Return True
@@ -448,12 +446,12 @@ Public Class Montagem
 
         If Not boExist Then
             ' Only controls named like grid columns are filled, in tab order.
-            Dim aforcena = From T As Control In sender.Parent.Controls.OfType(Of Control).ToList
+            Dim ctrls = From T As Control In sender.Parent.Controls.OfType(Of Control).ToList
                            Where dgr.DataGridView.Columns.Contains(T.Name)
                            Order By T.TabIndex Ascending
                            Select T
 
-            OGrid.Funcs.DGRowOfControls(dgr, aforcena)
+            OGrid.Funcs.DGRowOfControls(dgr, ctrls)
 
         End If
 
@@ -707,17 +705,17 @@ Public Class Montagem
         Dim query As String = DBSQL.Funcs.BulkQueryContadores("@OcorrenciaNr", {"@Empresa", "@DocSerie", "@Doc", "@Contar"},
                                                            {0, SerieEstoque, "Estoque", 1}, lsData)
         Dim types As String() = {"TextBox", "Label", "Check"}
-        Dim afEtrys = OForm.XETag.ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), types, "insert", {""}, "<>")
+        Dim insertCtrls = OForm.XETag.ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), types, "insert", {""}, "<>")
 #Region "Moments"
 
         ' '.et-' header fields become the WHERE keys that locate the Estoque row.
-        Dim afEtim = From c In afEtrys Where XElement.Parse(c.Tag).Attribute("insert").Value.Contains(".et-")
+        Dim keyCtrls = From c In insertCtrls Where XElement.Parse(c.Tag).Attribute("insert").Value.Contains(".et-")
 
-        Dim afGtim = (From col As DataGridViewColumn In FGrade.Columns
+        Dim valueCols = (From col As DataGridViewColumn In FGrade.Columns
                       Where OGrid.XECol.Attribute(col, "insert").Contains(".et.")
                       Select col.Index).ToList
 
-        Dim afHtim = (From col As DataGridViewColumn In FGrade.Columns
+        Dim keyCols = (From col As DataGridViewColumn In FGrade.Columns
                       Where OGrid.XECol.Attribute(col, "insert").Contains(".et-")
                       Select col.Index).ToList
 
@@ -734,8 +732,8 @@ Public Class Montagem
         sqlUpdate.Append("Update Estoque Set EstoqueFisico=EstoqueFisico+@Qtde,")
         ' Needs at least one grid column tagged '.et.' in its insert attribute. Otherwise the SET
         ' list ends with a trailing comma.
-        sqlUpdate.Append(String.Join(",", From i As Integer In afGtim Select $"{OGrid.XECol.AliasIns(FGrade.Columns(i))}=@{FGrade.Columns(i).Name}"))
-        sqlUpdate.Append($" Where Ano=0 And {String.Join(" And ", From c As Control In afEtim Select $"{OForm.XETag.AliasIns(c)}=@{c.Name}")}")
+        sqlUpdate.Append(String.Join(",", From i As Integer In valueCols Select $"{OGrid.XECol.AliasIns(FGrade.Columns(i))}=@{FGrade.Columns(i).Name}"))
+        sqlUpdate.Append($" Where Ano=0 And {String.Join(" And ", From c As Control In keyCtrls Select $"{OForm.XETag.AliasIns(c)}=@{c.Name}")}")
 
         Dim sqlInsert As New System.Text.StringBuilder
 #Region "InsertQuery"
@@ -747,17 +745,17 @@ Public Class Montagem
             .Append("Insert Into Estoque(Ano,EstoqueFisico,EstoqueReservado,EstoqueTransf,")
             ' The '.et-' grid columns appear only in the insert, while the '.et.' columns are both
             ' set on update and inserted.
-            .Append($"{String.Join(",", From ie As Integer In afHtim Select $"{OGrid.XECol.AliasIns(FGrade.Columns(ie))}")}")
-            .Append($",{String.Join(",", From i As Integer In afGtim Select $"{OGrid.XECol.AliasIns(FGrade.Columns(i))}")})")
+            .Append($"{String.Join(",", From ie As Integer In keyCols Select $"{OGrid.XECol.AliasIns(FGrade.Columns(ie))}")}")
+            .Append($",{String.Join(",", From i As Integer In valueCols Select $"{OGrid.XECol.AliasIns(FGrade.Columns(i))}")})")
 
             .Append(" Values(0,@Qtde,0,0,")
-            .Append($"{String.Join(",", From ie As Integer In afHtim Select $"@{FGrade.Columns(ie).Name}")}")
-            .AppendLine($",{String.Join(",", From i As Integer In afGtim Select $"@{FGrade.Columns(i).Name}")})")
+            .Append($"{String.Join(",", From ie As Integer In keyCols Select $"@{FGrade.Columns(ie).Name}")}")
+            .AppendLine($",{String.Join(",", From i As Integer In valueCols Select $"@{FGrade.Columns(i).Name}")})")
             .Append("End")
         End With
 #End Region
 
-        Dim Parameters As List(Of IntPtr) = OForm.Controls.HandlesListControls(afEtrys, "insert", {".mv.", ".mv-", ".u-"})
+        Dim Parameters As List(Of IntPtr) = OForm.Controls.HandlesListControls(insertCtrls, "insert", {".mv.", ".mv-", ".u-"})
 
         DBSQL.Funcs.HandlesParameters(Parameters, lsData)
         Dim insertQry = AGEControls.QryInsert("MVEstoque", Parameters)
@@ -1127,10 +1125,10 @@ Public Class Montagem
             Case Else
                 ' Header fields before the grid in tab order are locked once the structure is
                 ' loaded.
-                Dim aforcena = From c As Control In Me.Controls
+                Dim ctrls = From c As Control In Me.Controls
                                Where c.TabIndex < FGrade.TabIndex
 
-                For Each O As Control In aforcena
+                For Each O As Control In ctrls
                     If TypeOf (O) Is TextBox Then
                         O.Enabled = False
                     ElseIf TypeOf (O) Is Galdenix.Button And O.Name = "cmdItens" Then
@@ -1309,7 +1307,7 @@ Public Class Montagem
             End If
         Next
 
-        cell.ToolTipText += $"{Chr(13)}{toolMsg}"
+        cell.ToolTipText += $"{vbCr}{toolMsg}"
         cell.ToolTipText = cell.ToolTipText.Trim(vbCr)
     End Sub
 

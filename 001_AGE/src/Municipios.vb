@@ -92,14 +92,14 @@ Public Class Municipios
         ' Loads the row into the controls so MunicipioNr holds the key of the row being deleted.
         DG_DblClick(dgr)
         Dim sqlexc As String = "Delete From Municipio Where MunicipioNr=@MunicipioNr"
-        Dim sqkpar As New List(Of SqlClient.SqlParameter)
-        sqkpar.Add(New SqlClient.SqlParameter("@MunicipioNr", CType(Me.Controls("MunicipioNr").Text, Decimal)))
+        Dim sqlParams As New List(Of SqlClient.SqlParameter)
+        sqlParams.Add(New SqlClient.SqlParameter("@MunicipioNr", CType(Me.Controls("MunicipioNr").Text, Decimal)))
         Dim sqlchk As New ArrayList
         ' Any Endereco row still using this MunicipioNr produces a text naming its CEP, e.g.
         ' 12345678 shown as "CEP 12345-678".
         sqlchk.Add("Select Top 1 Concat('CEP ',format(CEP,'00000-000'),', esta cadastro nesse Município') ret From Endereco Where MunicipioNr=@MunicipioNr")
         Dim msg As (String, String) = ("", "")
-        msg = DBSQL.Funcs.DeleteRow(sqlchk, sqlexc, sqkpar)
+        msg = DBSQL.Funcs.DeleteRow(sqlchk, sqlexc, sqlParams)
         ' Both parts empty means the row was deleted. Item1 is for the user and Item2 is logged.
         Select Case msg.Item1 & msg.Item2
             Case ""
@@ -166,21 +166,21 @@ Public Class Municipios
         AddHandler sender.Validated, AddressOf OForm.Funcs.TextValidated
     End Sub
     Private Function FormAcessos() As Boolean
-        Dim quac As New QSQL.UserApl
-        drAcesso = quac.GetAcesso(AGEClass.APLcls.APLNr, Me.Name, CInt(EPC.UserNr), clsAcesso)
+        Dim qUser As New QSQL.UserApl
+        drAcesso = qUser.GetAcesso(AGEClass.APLcls.APLNr, Me.Name, CInt(EPC.UserNr), clsAcesso)
         ' Both an access row and a positive Ler are required to open the screen.
         Return drAcesso IsNot Nothing And clsAcesso.Ler > 0
     End Function
     Private Function InsertForm(ByVal Trans As SqlClient.SqlTransaction) As (Values As Integer, Msg As String, ErrMsg As String)
         Dim myret As (Values As Integer, Msg As String, ErrMsg As String) = (0, "", "")
-        Dim notkypar As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u-"})
-        Dim sqkpar As New List(Of SqlClient.SqlParameter)
-        DBSQL.Funcs.CtrlsParameters(notkypar, sqkpar, False)
-        sqkpar.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
-        sqkpar.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
+        Dim insCtrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {".tb+", "u-"})
+        Dim sqlParams As New List(Of SqlClient.SqlParameter)
+        DBSQL.Funcs.CtrlsParameters(insCtrls, sqlParams, False)
+        sqlParams.Add(New SqlClient.SqlParameter("@Pais", Me.Controls("Pais").Text))
+        sqlParams.Add(New SqlClient.SqlParameter("@UF", Me.Controls("UF").Text))
         Dim sqlins As String = "Insert Into Municipio(Pais,UF,"
         Dim sqlvlu As String = ") Values(@Pais,@UF,"
-        For Each c As Control In notkypar
+        For Each c As Control In insCtrls
             sqlins &= OForm.XETag.AliasIns(c) & ","
             sqlvlu &= "@" & c.Name & ","
         Next
@@ -200,7 +200,7 @@ Public Class Municipios
                 sqlcmd.CommandText = sqlexc
                 sqlcmd.Connection = ETL.Global.SQLConnect
                 sqlcmd.Transaction = Trans
-                sqlcmd.Parameters.AddRange(sqkpar.ToArray)
+                sqlcmd.Parameters.AddRange(sqlParams.ToArray)
                 Dim ret = sqlcmd.ExecuteScalar
                 Select Case True
                     ' A numeric result is the new identity or the row count; anything else is the
@@ -226,19 +226,19 @@ Public Class Municipios
         Dim myret As (Values As Integer, Msg As String, ErrMsg As String) = (0, "", "")
         ' ".tb-" controls form the WHERE key; ".tb+"/"u+" controls form the SET list. Parameter
         ' names are the control names.
-        Dim notkypar As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb-"})
-        Dim notkysrt As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb+", "u+"})
-        Dim sqkpar As New List(Of SqlClient.SqlParameter)
-        DBSQL.Funcs.CtrlsParameters(notkypar, sqkpar, False)
-        DBSQL.Funcs.CtrlsParameters(notkysrt, sqkpar, False)
-        sqkpar.Add(New SqlClient.SqlParameter("@Pais", CType(Me.Controls("Pais").Text, String)))
-        sqkpar.Add(New SqlClient.SqlParameter("@UF", CType(Me.Controls("UF").Text, String)))
+        Dim ctrlsWhere As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {".tb-"})
+        Dim ctrlsUpdate As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {".tb+", "u+"})
+        Dim sqlParams As New List(Of SqlClient.SqlParameter)
+        DBSQL.Funcs.CtrlsParameters(ctrlsWhere, sqlParams, False)
+        DBSQL.Funcs.CtrlsParameters(ctrlsUpdate, sqlParams, False)
+        sqlParams.Add(New SqlClient.SqlParameter("@Pais", Me.Controls("Pais").Text))
+        sqlParams.Add(New SqlClient.SqlParameter("@UF", Me.Controls("UF").Text))
         Dim sqlupd As String = "UPDate Municipio Set "
         Dim sqlwhe As String = " Where "
-        For Each c As Control In notkysrt
+        For Each c As Control In ctrlsUpdate
             sqlupd &= OForm.XETag.AliasIns(c) & "=@" & c.Name & ","
         Next
-        For Each c As Control In notkypar
+        For Each c As Control In ctrlsWhere
             sqlwhe &= OForm.XETag.AliasIns(c) & "=@" & c.Name & " And "
         Next
         sqlupd = sqlupd.TrimEnd(","c)
@@ -258,7 +258,7 @@ Public Class Municipios
                 sqlcmd.CommandText = sqlexc
                 sqlcmd.Connection = ETL.Global.SQLConnect
                 sqlcmd.Transaction = Trans
-                sqlcmd.Parameters.AddRange(sqkpar.ToArray)
+                sqlcmd.Parameters.AddRange(sqlParams.ToArray)
                 Dim ret = sqlcmd.ExecuteScalar
                 Select Case True
                     Case IsNumeric(ret)
@@ -275,7 +275,7 @@ Public Class Municipios
         Return myret
     End Function
     Private Sub PopGrid()
-        Dim notify As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "insert", False, {".tb-", ".tb+"})
+        Dim notify As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "insert", False, {".tb-", ".tb+"})
         ' Rows.Find depends on the PrimaryKey set in InitGrid, and MunicipioNr must hold a number.
         Dim drw As DataRow = dtDados.Rows.Find(CType(Me.Controls("MunicipioNr").Text, Decimal))
         Select Case True
@@ -351,7 +351,7 @@ Public Class Municipios
                 End If
                 If result.Values > 0 Then
                     PopGrid()
-                    Dim notify As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), "relation", False, ".mu.")
+                    Dim notify As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Me.Controls.OfType(Of Control), "relation", False, ".mu.")
                     OForm.Controls.ClearControls(notify)
                     dtDados.DefaultView.Sort = "Municipio"
                 End If
@@ -394,7 +394,7 @@ Public Class Municipios
         End Select
     End Function
     Private Function ExistNoticia(Optional ByVal showmsg As Boolean = True) As Boolean
-        Dim errctl = (From X In OForm.XETag.ControlsEntry(CType(Me.Controls.OfType(Of Control), IEnumerable(Of Control)), New List(Of Control), {"TextBox", "Label"}, "nullvalue", {"0"}, "[") Where Noticia.GetError(X) <> "").FirstOrDefault
+        Dim errctl = (From X In OForm.XETag.ControlsEntry(Me.Controls.OfType(Of Control), New List(Of Control), {"TextBox", "Label"}, "nullvalue", {"0"}, "[") Where Noticia.GetError(X) <> "").FirstOrDefault
         Select Case True
             Case errctl IsNot Nothing And showmsg
                 MessageBox.Show(Noticia.GetError(errctl), OForm.XETag.Caption(errctl), MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -419,8 +419,8 @@ Public Class Municipios
         ExistNullValue = False
         ' TextBoxes whose "nullvalue" attribute is "0" must not be empty. The first empty one gets
         ' focus.
-        Dim notkysrt As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of TextBox), IEnumerable(Of Control)), "nullvalue", True, {"0"})
-        Dim ctrnul = CType(notkysrt.Where(Function(X) X.Text = "").FirstOrDefault, TextBox)
+        Dim requiredCtrls As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(CType(Me.Controls.OfType(Of TextBox), IEnumerable(Of Control)), "nullvalue", True, {"0"})
+        Dim ctrnul = CType(requiredCtrls.Where(Function(X) X.Text = "").FirstOrDefault, TextBox)
         If ctrnul IsNot Nothing Then
             MessageBox.Show("Necessário informar.", OForm.XETag.Caption(ctrnul), MessageBoxButtons.OK)
             FocusControl(ctrnul)

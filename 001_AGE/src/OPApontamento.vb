@@ -31,13 +31,12 @@ Public Class OPApontamento
         End Get
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim F As Boolean = True
-        If F = ((keyData >= Keys.F1) And (keyData < Keys.F10)) Then
+        If (keyData >= Keys.F1) And (keyData < Keys.F10) Then
             TeclasAcao(keyData)
             Return True
-        ElseIf F = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf F = (keyData = Keys.Delete) Then
+        ElseIf keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         End If
         Dim cTrl As Control = Control.FromHandle(msg.HWnd)
@@ -140,7 +139,7 @@ Public Class OPApontamento
         Select Case e.KeyData
             Case Keys.Tab
                 bFlag = True
-            Case Keys.LButton Or Keys.Shift Or Keys.Back
+            Case Keys.Shift Or Keys.Tab
                 bFlag = True
         End Select
         If bFlag Then
@@ -619,7 +618,7 @@ Public Class OPApontamento
 #End Region
     Private Sub OPApontamento_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
         Select Case True
-            Case Mula.key = 116 Or Mula.key = 13
+            Case Mula.key = Keys.F5 Or Mula.key = Keys.Enter
             Case Me.ActiveControl Is Nothing
             Case clsCtrls Is Nothing
             Case Else

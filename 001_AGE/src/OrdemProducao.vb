@@ -62,16 +62,15 @@ Public Class OrdemProducao
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim nozz As Boolean = True
         ' Only unmodified F1–F9 reach TeclasAcao, because modifier bits push Shift/Ctrl/Alt+F-key
         ' values above Keys.F10. Every key in this range is consumed, including the F-keys
         ' TeclasAcao does not handle.
-        If nozz = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf nozz = (keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf nozz = (keyData = Keys.Delete) Then
+        ElseIf keyData = Keys.Delete Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
             ' The checks below compare exact types, so subclasses of TextBox or CheckBox fall
@@ -83,11 +82,11 @@ Public Class OrdemProducao
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
                         ' Multiline boxes keep Enter and Tab; single-line boxes move to the next
-                        ' control, wrapping at the end. Mula.key = 13 tells Deactivate that focus
+                        ' control, wrapping at the end. Mula.key = Keys.Enter tells Deactivate that focus
                         ' is moving by keyboard.
                         If Not txtBox.Multiline Then
-                            Mula.key = 13
-                            CType(Ctrl, Control).Parent.SelectNextControl(txtBox, True, True, False, True)
+                            Mula.key = Keys.Enter
+                            Ctrl.Parent.SelectNextControl(txtBox, True, True, False, True)
                             Return True
                         End If
                     Case Keys.Down
@@ -101,13 +100,13 @@ Public Class OrdemProducao
                         ' KeybTxtBox returns True when the key should get the default handling;
                         ' False consumes it.
                         Dim bError As Boolean = clsKeyb.KeybTxtBox(txtBox, New KeyEventArgs(keyData))
-                        Return CType(If(bError, MyBase.ProcessCmdKey(msg, keyData), True), Boolean)
+                        Return If(bError, MyBase.ProcessCmdKey(msg, keyData), True)
                 End Select
                 '
             ElseIf tipoCtrl Is GetType(DataGridViewTextBoxEditingControl) Then
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
-                        Mula.key = 13
+                        Mula.key = Keys.Enter
                         Dim dgv As DataGridView = CType(Ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         Mula.Sucesso = clsDGV.CellTabEnter(dgv.CurrentCell, New KeyEventArgs(keyData))
                         Return True
@@ -120,10 +119,10 @@ Public Class OrdemProducao
                         Return True
                     Case Else
                         Mula.Sucesso = Not clsKeyb.KeybTxtBox(CType(Ctrl, TextBox), New KeyEventArgs(keyData))
-                        Return CType(If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData)), Boolean)
+                        Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                 End Select
             ElseIf tipoCtrl Is GetType(DataGridView) Then
-                If nozz = (keyData = Keys.Enter) Then
+                If keyData = Keys.Enter Then
                     ' The grid's Tag must hold an XML element at this point, since it is parsed on
                     ' every Enter.
                     Dim ele = XElement.Parse(Ctrl.Tag)
@@ -135,7 +134,7 @@ Public Class OrdemProducao
                             Return True
                         End If
                     End If
-                ElseIf nozz = (Mula.key = -27) Then
+                ElseIf Mula.key = -27 Then
                     Mula.key = 0
                     Return True
 
@@ -143,7 +142,7 @@ Public Class OrdemProducao
 
             ElseIf tipoCtrl Is GetType(CheckBox) Then
                 If keyData = Keys.Enter Then
-                    CType(Ctrl, Control).Parent.SelectNextControl(Ctrl, True, True, False, True)
+                    Ctrl.Parent.SelectNextControl(Ctrl, True, True, False, True)
                     Return True
                 End If
             End If
@@ -543,7 +542,6 @@ Public Class OrdemProducao
         End If
 
         Cmd = clsDGV.ReplaceCellsString(FGrade.CurrentRow, Cmd, Args(1), 1, ":")
-        Dim nz As Integer = 0
         Dim nRow As Integer = FGrade.CurrentRow.Index
         Dim nRowi As Integer = nRow - 2
         Dim dt As DataTable = RetDataTable(Cmd, Nothing, Nothing, 0, False, False)
@@ -612,7 +610,6 @@ Public Class OrdemProducao
         End If
 
         Cmd = clsDGV.ReplaceCellsString(fgRecursos.CurrentRow, Cmd, Args(1), 1, ":")
-        Dim nz As Integer = 0
         Dim nRow As Integer = fgRecursos.CurrentRow.Index
         Dim nRowi As Integer = nRow - 2
         Dim dt As DataTable = RetDataTable(Cmd, Nothing, Nothing, 0, False, False)
@@ -722,7 +719,7 @@ Public Class OrdemProducao
                 ' 27 marks that the browse list was left with Tab or Shift+Tab. Plain Tab then
                 ' switches to -27, and ProcessCmdKey swallows the next command key reaching the
                 ' grid once and resets the flag to 0.
-                Mula.key = 27
+                Mula.key = Keys.Escape
                 If e.KeyData = Keys.Tab Then
                     dgv.EditingControl.Focus()
                     Mula.key = -27
@@ -1002,8 +999,8 @@ Public Class OrdemProducao
                 ' Looks up a non-public instance method by name, ignoring case, and calls it with
                 ' no arguments. Its result is converted to Boolean. A missing method or any
                 ' exception from the call returns False.
-                Dim mTodo As MethodInfo = .GetMethod(Metodo, flagsExp)
-                CallMetodo = mTodo.Invoke(Me, New Object() {})
+                Dim mInfo As MethodInfo = .GetMethod(Metodo, flagsExp)
+                CallMetodo = mInfo.Invoke(Me, New Object() {})
             End With
         Catch ex As Exception
             CallMetodo = False
@@ -1136,9 +1133,9 @@ Public Class OrdemProducao
         Dim ctrlsIns = clsForm.SelectCtrls(FApoio.Controls, "insert", "op")
 
 
-        Dim z1 = clsForm.ControlsWhere(ctrlsChk, 0)
-        Dim z2 = clsForm.ControlsUpdate(ctrlsIns, 1)
-        Dim Adendo As String = "UPDate OrdemProducao Set " + z2 + " Where " + z1
+        Dim sWhere = clsForm.ControlsWhere(ctrlsChk, 0)
+        Dim sUpdate = clsForm.ControlsUpdate(ctrlsIns, 1)
+        Dim Adendo As String = "UPDate OrdemProducao Set " + sUpdate + " Where " + sWhere
         Using Tran As SqlTransaction = SQLConnect.BeginTransaction
             ' Commits only when at least one OrdemProducao row was updated; 0 rows rolls back and
             ' returns False.
@@ -1471,9 +1468,9 @@ Public Class OrdemProducao
         Me.Controls("OPProdutoNr").Tag = Elem.ToString
         Dim ctrlsChk = clsForm.SelectCtrls(Controls, "insert", "op-")
         Dim ctrlsIns = clsForm.SelectCtrls(Controls, "insert", "op+")
-        Dim z1 = clsForm.ControlsWhere(ctrlsChk, 0)
-        Dim z2 = clsForm.ControlsUpdate(ctrlsIns, 1)
-        Dim Cmd As String = "UPDate OrdemProducao Set " + z2 + " Where " + z1
+        Dim sWhere = clsForm.ControlsWhere(ctrlsChk, 0)
+        Dim sUpdate = clsForm.ControlsUpdate(ctrlsIns, 1)
+        Dim Cmd As String = "UPDate OrdemProducao Set " + sUpdate + " Where " + sWhere
         Using Tran As SqlTransaction = SQLConnect.BeginTransaction
             EditForm = moInsertSql(Cmd, Tran, Nothing)
             If EditForm > 0 Then
@@ -1945,17 +1942,15 @@ Public Class OrdemProducao
     End Sub
 
     Private Sub FOrdemProducao_Deactivate(sender As Object, e As System.EventArgs) Handles Me.Deactivate
-        Dim nozz As Boolean = True
-
         ' 116 is Keys.F5, stored by TeclasAcao for the length of a save, and 13 is set by the
         ' Tab/Enter handling. Those paths validate or move focus themselves, and a MessageBox
         ' shown during a save deactivates the form, so the active control is not validated again
         ' here.
-        If nozz = (Mula.key = 116 Or Mula.key = 13) Then
+        If Mula.key = Keys.F5 Or Mula.key = Keys.Enter Then
             Exit Sub
-        ElseIf nozz = (Me.ActiveControl Is Nothing) Then
+        ElseIf Me.ActiveControl Is Nothing Then
             Exit Sub
-        ElseIf nozz = (clsCtrls Is Nothing) Then
+        ElseIf clsCtrls Is Nothing Then
             Exit Sub
         End If
         Call clsCtrls.VDActiveCtrl(Me.ActiveControl)

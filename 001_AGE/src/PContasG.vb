@@ -35,16 +35,15 @@ Public Class PContasG
         ' below.
         AGEDeclares.Mula.key = 0
         Dim activeCtr As Control
-        Dim bLocal As Boolean = True
         ' Only F1 to F9 are routed to TeclasAcao and swallowed. A modifier adds bits to keyData
         ' and puts it outside this range.
-        If bLocal = (keyData >= Keys.F1 And keyData < Keys.F10) Then
+        If keyData >= Keys.F1 And keyData < Keys.F10 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf bLocal = (keyData = Keys.Delete Or keyData = Keys.Back) Then
+        ElseIf keyData = Keys.Delete Or keyData = Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf bLocal = (keyData = (Keys.LButton Or Keys.Back Or Keys.Shift)) Then
-            AGEDeclares.Mula.key = 9
+        ElseIf keyData = (Keys.Shift Or Keys.Tab) Then
+            AGEDeclares.Mula.key = Keys.Tab
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
             activeCtr = FromHandle(msg.HWnd)
@@ -54,7 +53,7 @@ Public Class PContasG
                 Select Case keyData
                     Case Keys.Return, Keys.Tab
                         If Not Txb.Multiline Then
-                            AGEDeclares.Mula.key = 13
+                            AGEDeclares.Mula.key = Keys.Enter
                             activeCtr.Parent.SelectNextControl(Txb, True, True, False, True)
                             Return True
                         End If
@@ -719,10 +718,9 @@ Sair:
         ' -------------------------------------------------------------------------
         If clsAcesso.Gravar <> 1 Then Exit Sub
         If Not CheckBDConect() Then Exit Sub
-        Dim bExit As Boolean = True
-        If bExit = (Me.ContaContabil.Text = "") Then
+        If Me.ContaContabil.Text = "" Then
             Me.ContaContabil.Focus()
-        ElseIf bExit = (Me.Controls("Descricao").Text = "") Then
+        ElseIf Me.Controls("Descricao").Text = "" Then
             Me.Controls("Descricao").Focus()
         Else
             Dim ClsRet As New ValueTuple(Of Integer, String, String)(0, "", "")

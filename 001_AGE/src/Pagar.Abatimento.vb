@@ -19,17 +19,16 @@ Partial Public Class Pagar
     Dim dialogForms As (Hwnd As IntPtr, Nome As String, CallBack As String)
 
     Private Sub cmdAbater_Click(sender As Object, e As EventArgs) Handles cmdAbater.Click
-        Dim nTrue As Boolean = True
 
         ' Focuses the first empty required field and stops. Nothing is changed until all three are
         ' filled.
-        If Controls("DTAbater").Text = "" = nTrue Then
+        If Controls("DTAbater").Text = "" Then
             Controls("DTAbater").Focus()
             Exit Sub
-        ElseIf Controls("VLAbater").Text = "" = nTrue Then
+        ElseIf Controls("VLAbater").Text = "" Then
             Controls("VLAbater").Focus()
             Exit Sub
-        ElseIf Controls("Complemento").Text = "" = nTrue Then
+        ElseIf Controls("Complemento").Text = "" Then
             Controls("Complemento").Focus()
             Exit Sub
         End If
@@ -189,12 +188,12 @@ Partial Public Class Pagar
         If (clsCtrls.TextGetCodigo(Controls("PagarNr"), XElement.Parse(Controls("PagarNr").Tag))) Then
             ' Only rows from nRowItens onward are searched. The match is against the whole
             ' installment number, so a row such as 3.01 never matches 3.
-            Dim erb = FGrade.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(R) R.Index >= nRowItens AndAlso CDec(R.Cells("Parcela").FormattedValue) = sParcela)
-            If erb IsNot Nothing Then
-                FGrade.Rows(erb.Index).Selected = True
-                FGrade.CurrentCell = FGrade(MeGrid.Grid.FirstDisplayedCellOf(FGrade).ColumnIndex, erb.Index)
+            Dim dgr = FGrade.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(R) R.Index >= nRowItens AndAlso CDec(R.Cells("Parcela").FormattedValue) = sParcela)
+            If dgr IsNot Nothing Then
+                FGrade.Rows(dgr.Index).Selected = True
+                FGrade.CurrentCell = FGrade(MeGrid.Grid.FirstDisplayedCellOf(FGrade).ColumnIndex, dgr.Index)
 
-                nRowChange = erb.Index
+                nRowChange = dgr.Index
             End If
         End If
 
@@ -203,12 +202,11 @@ Partial Public Class Pagar
     End Function
 
     Private Sub Pagar_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
-        Dim nTrue As Boolean = True
         ' Skips the check when the last key code is 116 or 13, or when there is no active control
         ' or no FormControls instance.
-        If (Mula.key = 116) = nTrue Or (Mula.key = 13) = nTrue Then Exit Sub
-        If Me.ActiveControl Is Nothing = nTrue Then Exit Sub
-        If clsCtrls Is Nothing = nTrue Then Exit Sub
+        If Mula.key = Keys.F5 Or Mula.key = Keys.Enter Then Exit Sub
+        If Me.ActiveControl Is Nothing Then Exit Sub
+        If clsCtrls Is Nothing Then Exit Sub
 
         clsCtrls.VDActiveCtrl(Me.ActiveControl)
     End Sub

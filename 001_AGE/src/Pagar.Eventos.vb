@@ -22,11 +22,11 @@ Partial Public Class Pagar
         End Get
     End Property
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim ctrl As Control, test As Boolean = True
-        Select Case test
+        Dim ctrl As Control
+        Select Case True
             ' Any Shift, Ctrl or Alt modifier pushes keyData past this range, so modified function
             ' keys fall through.
-            Case (keyData >= 112 And keyData < 120) 'Teclas de (F1 à F8)
+            Case (keyData >= Keys.F1 And keyData < Keys.F9) 'Teclas de (F1 à F8)
                 TeclasAcao(keyData)
                 Return True
             Case (keyData = Keys.Back) : Return MyBase.ProcessCmdKey(msg, keyData)
@@ -41,7 +41,7 @@ Partial Public Class Pagar
                                     If Not .Multiline Then
                                         ' Tab and Enter are both recorded as 13 before focus moves
                                         ' to the next tab stop, wrapping at the end.
-                                        Mula.key = 13
+                                        Mula.key = Keys.Enter
                                         ctrl.Parent.SelectNextControl(ctrl, True, True, False, True)
                                         Return True
                                     End If
@@ -61,7 +61,7 @@ Partial Public Class Pagar
                     Case GetType(DataGridViewTextBoxEditingControl)
                         Select Case keyData
                             Case Keys.Tab, Keys.Enter
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 Mula.Sucesso = clsDGV.CellTabEnter(CType(ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView.CurrentCell, New KeyEventArgs(keyData))
                                 Return True
                             Case (121 And Num.Brw) 'navegação do browse (121 = F10)
@@ -74,7 +74,7 @@ Partial Public Class Pagar
                                 Return If(Mula.Sucesso, True, MyBase.ProcessCmdKey(msg, keyData))
                         End Select
                     Case GetType(DataGridView)
-                        Select Case test
+                        Select Case True
                             Case keyData = Keys.Enter
                                 ' The grid's Tag must hold parseable XML, or Enter throws here.
                                 If XElement.Parse(CType(ctrl.Tag, String)).@notifybw = "1" Then
@@ -230,7 +230,7 @@ Partial Public Class Pagar
             nRowChange = e.RowIndex 'controla a acao das teclas cima, baixo AbrwAcity.
             ' Lock state is recomputed on every entry, since row contents may have changed.
             .CurrentCell.ReadOnly = LiberaCelula(e.RowIndex, e.ColumnIndex)
-            TFVisualFind(.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False), .Location, CBool(.CurrentCell.ReadOnly), .CurrentRow.DefaultCellStyle.BackColor)
+            TFVisualFind(.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False), .Location, .CurrentCell.ReadOnly, .CurrentRow.DefaultCellStyle.BackColor)
             Aplicacao.ElemColTag(.Columns(e.ColumnIndex))
             If .CurrentCell.ColumnIndex = MeGrid.Grid.VisibleColumnsOf(FGrade).Last.Index Then  'Autoscroll Grid quando a ultima coluna for visible False
                 ' Example: DisplayIndex 6 and width 90 give an offset of 540.

@@ -26,10 +26,9 @@ Partial Public Class PedidoVenda
             Return ret
         End If
         Dim xWhere As String = " Where PD.Codigo=@CodigoPesquisa And PE.HVenda=1 And PE.Suspenso=0"
-        Dim ProdTabela As Boolean = True
-        ' ProdTabela is always True here, so the price-table filter is added only when the buyer
-        ' row has ProdTabela = 1 and a price table number has been entered.
-        If ProdTabela = (dtAdqui.Rows(0)!ProdTabela = 1 And Me.Controls("TabelaPrecoNr").Text <> "") Then
+        ' The price-table filter is added only when the buyer row has ProdTabela = 1 and a price
+        ' table number has been entered.
+        If dtAdqui.Rows(0)!ProdTabela = 1 And Me.Controls("TabelaPrecoNr").Text <> "" Then
             xWhere &= " And TI.TabelaPrecoNr=" & DBNumber(Me.Controls("TabelaPrecoNr").Text)
         End If
         ' The query text must contain the @xWhere placeholder, or the code and price-table filters
@@ -424,8 +423,8 @@ Partial Public Class PedidoVenda
             If Me.Controls("PedidoNr").Text = "" Then Me.Controls("CPFiscal").Text = dtEventos.Rows(0)("CPFiscal").ToString
             StatusPagamentos()
         Else
-            Dim lal = "Movimento: " & IIf(Me.Controls("MovimentoNr").Text = "1", "Saída", "Retorno")
-            ShowNoticia(Me.Controls("Operacao"), lal & vbCr & "Operação.....: " & Me.Controls("Operacao").Text & " - Uso: " & Me.Controls("Uso").Text & vbCr & "Não definido em Operação Eventos")
+            Dim sMovimento = "Movimento: " & IIf(Me.Controls("MovimentoNr").Text = "1", "Saída", "Retorno")
+            ShowNoticia(Me.Controls("Operacao"), sMovimento & vbCr & "Operação.....: " & Me.Controls("Operacao").Text & " - Uso: " & Me.Controls("Uso").Text & vbCr & "Não definido em Operação Eventos")
             EventoProd = False
         End If
         Return EventoProd

@@ -80,7 +80,7 @@ Public Class PlanEntrega
                             ' multiline boxes go on to the default processing.
                             Case Keys.Tab, Keys.Enter
                                 If Not TB.Multiline Then
-                                    Mula.key = 13
+                                    Mula.key = Keys.Enter
                                     CtlAtv.Parent.SelectNextControl _
                                     (TB, True, True, False, True)
                                     Return True
@@ -100,7 +100,7 @@ Public Class PlanEntrega
                     Case Is = GetType(DataGridViewTextBoxEditingControl)
                         Select Case keyData
                             Case Keys.Tab, Keys.Enter
-                                Mula.key = 13
+                                Mula.key = Keys.Enter
                                 Dim dgv As DataGridView = CType(CtlAtv, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                                 Mula.Sucesso = clsDGV.CellTabEnter(dgv.CurrentCell, New KeyEventArgs(keyData))
                                 Return True
@@ -528,7 +528,7 @@ Public Class PlanEntrega
         Dim Elem As XElement = XElement.Parse(Controls("Serie").Tag)
         ' The Tag holds XML text, so the changed element is stored back as a string.
         Elem.@defaultvalue = EXECSQL("Select Serie From Contadores Where PVendaNr=0 And Doc='ContratoVenda'", Nothing, "")
-        Controls("Serie").Tag = CType(Elem, Object).ToString
+        Controls("Serie").Tag = Elem.ToString
     End Sub
 
     Private Sub ProcReport()
@@ -546,8 +546,8 @@ Public Class PlanEntrega
         dtContrato = dtTeclado.Copy
         ' Planning starts today, or at the contract start when the expected end is already past.
         Controls("De").Text = Now.ToShortDateString
-        Dim ldo As Integer = DateDiff("d", CDate(Controls("De").Text), CDate(Controls("TerminoP").Text))
-        If ldo < 0 Then Controls("De").Text = Controls("Inicio").Text
+        Dim nDias As Integer = DateDiff("d", CDate(Controls("De").Text), CDate(Controls("TerminoP").Text))
+        If nDias < 0 Then Controls("De").Text = Controls("Inicio").Text
         ' The period ends at the expected end, or 365 days after the start when more than 366 days
         ' remain, which keeps it within the limit PosAte enforces.
         If DateDiff("d", CDate(Controls("De").Text), CDate(Controls("TerminoP").Text)) > 366 Then

@@ -15,20 +15,19 @@ Partial Public Class Receber
 
     Private Sub cmdAbater_Click(sender As Object, e As EventArgs) Handles cmdAbater.Click
         'rev 24-08-2023
-        Dim blERR As Boolean = True
         ' The date, value and complement fields are checked in that order, and focus goes to the
         ' first empty one.
-        If blERR = (Controls("DTAbater").Text = "") Then
+        If Controls("DTAbater").Text = "" Then
             Controls("DTAbater").Focus()
             Exit Sub
         End If
 
-        If blERR = (Controls("VLAbater").Text = "") Then
+        If Controls("VLAbater").Text = "" Then
             Controls("VLAbater").Focus()
             Exit Sub
         End If
 
-        If blERR = (Controls("Complemento").Text = "") Then
+        If Controls("Complemento").Text = "" Then
             Controls("Complemento").Focus()
             Exit Sub
         End If
@@ -146,8 +145,7 @@ Partial Public Class Receber
         If sGetQ(0) = "" Then Return Nothing
 
         Dim strSQL As String = clsValue.ReplaceCtrlString(Controls, sGetQ(0), sGetQ(1), 1, ":")
-        Dim dtT As DataTable = clsGetTable.DTReturn(strSQL, Nothing, SQLConnect, True, True, blOK)
-        Return dtT
+        Return clsGetTable.DTReturn(strSQL, Nothing, SQLConnect, True, True, blOK)
     End Function
     Private Function GetReceber(nReceber As Decimal, sParcela As Integer) As Boolean
         'rev. 06-2022

@@ -54,11 +54,10 @@ Partial Public Class ReqMaterial
     End Property
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim clsBlock As Boolean = True
         ' This is true only for F1 to F9 with no modifier, because Shift, Ctrl or Alt push keyData
         ' above F9. These keys go to TeclasAcao and are consumed.
         Select Case Not keyData < Keys.F1 AndAlso Not keyData > Keys.F9
-            Case clsBlock
+            Case True
                 TeclasAcao(keyData)
                 Return True
         End Select
@@ -82,9 +81,9 @@ Partial Public Class ReqMaterial
                 Select Case keyData
                     Case Keys.Tab, Keys.Enter
                         If Not TBCtrl.Multiline Then
-                            ' key = 13 tells ReqMaterial_Deactivate to skip validation while focus
+                            ' key = Keys.Enter tells ReqMaterial_Deactivate to skip validation while focus
                             ' moves by Enter or Tab.
-                            Mula.key = 13
+                            Mula.key = Keys.Enter
                             Ctrl.Parent.SelectNextControl(TBCtrl, True, True, False, True)
                             Return True
                         End If
@@ -107,7 +106,7 @@ Partial Public Class ReqMaterial
             Case GetType(DataGridViewTextBoxEditingControl)
                 Select Case keyData
                     Case Keys.Enter, Keys.Tab
-                        Mula.key = 13
+                        Mula.key = Keys.Enter
                         Dim FG As DataGridView = DirectCast(Ctrl, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         Mula.Sucesso = clsDGV.CellTabEnter(FG.CurrentCell, New KeyEventArgs(keyData))
                         Return True
@@ -123,7 +122,7 @@ Partial Public Class ReqMaterial
                 End Select
 
             Case GetType(DataGridView)
-                Select Case clsBlock
+                Select Case True
                     ' Select Case True with conditions: the first condition that holds is the one
                     ' that runs.
                     Case keyData = Keys.Return '13
@@ -406,7 +405,7 @@ Partial Public Class ReqMaterial
                     ' Leaving the browse list puts the cell's committed value back into the
                     ' editor. Tab returns focus to the editor and sets key to -27.
                     .EditingControl.Text = .CurrentCell.Value
-                    Mula.key = 27
+                    Mula.key = Keys.Escape
                     If e.KeyData = Keys.Tab Then
                         .EditingControl.Focus()
                         Mula.key = -27
@@ -418,12 +417,11 @@ Partial Public Class ReqMaterial
 
     'Return True = Sucesso
     Private Function VDUPDate() As Boolean
-        Dim clsBlock As Boolean = True
 
         With FGrade
             ' Checks run in order: requisitioner, pending cell edit, at least one item,
             ' connection. Only then are the series and required fields checked.
-            Select Case clsBlock
+            Select Case True
                 Case DirectCast(Controls("ExRequisitante"), CheckBox).Checked And Controls("ResponsavelNr").Text = ""
                     MessageBox.Show("Ordem de produção exige apontamento do requisitante.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Controls("ResponsavelNr").Focus()
@@ -454,8 +452,6 @@ Partial Public Class ReqMaterial
 
     'Return True = Sucesso
     Private Function VDNullValue() As Boolean
-        Dim clsBlock As Boolean = True
-
         Dim CTRLs As IEnumerable(Of Control) = clsForm.SelectTexts(Controls, "nullvalue", {"0"})
         Dim Ctrl As Control = clsCtrls.TextNullValue(CTRLs)
         If Ctrl IsNot Nothing Then
@@ -471,7 +467,7 @@ Partial Public Class ReqMaterial
             Return False
         End If
 
-        Return clsBlock
+        Return True
     End Function
 
     Private Sub CancelInput()
@@ -673,14 +669,12 @@ Partial Public Class ReqMaterial
     End Function
 
     Private Function PreSerie(ByVal sender As TextBox, ByVal Elem As XElement) As Boolean
-        Dim TF As Boolean = True
-
         ' Only an empty OPSerie is filled, so a series the user typed is kept.
         If Controls("OPSerie").Text = "" Then
             Controls("OPSerie").Text = Elem.@defaultvalue
         End If
 
-        Return TF
+        Return True
     End Function
 
     Private Function PosQtde(ByVal curCell As DataGridViewCell, ByVal elem As XElement) As Boolean
@@ -1229,8 +1223,6 @@ Partial Public Class ReqMaterial
     End Function
 
     Private Function PosOPNr(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
-        Dim TF As Boolean = True
-
         ClearDGV(FGrade, nRowItens, 0, 1, -1)
 
         cmdDupRow.Enabled = False
@@ -1250,7 +1242,7 @@ Partial Public Class ReqMaterial
             FGrade.Columns("QtdeReq").Visible = True
         End If
 
-        If strQuery(0) = "" Then Return TF
+        If strQuery(0) = "" Then Return True
 
         'Tratando formato de número enviado para constador   
         Dim _SQL As String = clsValue.ReplaceCtrlString(Controls, strQuery(0), strQuery(1), 1, ":")
@@ -1259,7 +1251,7 @@ Partial Public Class ReqMaterial
 
         ' With no materials for the order, the entry is rejected with False.
         If dtInsumos Is Nothing OrElse dtInsumos.Rows.Count = 0 Then
-            Return Not TF
+            Return False
         End If
 
         Dim n As Integer = nRowItens
@@ -1292,21 +1284,17 @@ Partial Public Class ReqMaterial
             cmdDupRow.Visible = True
         End If
 
-        Return TF
+        Return True
     End Function
 
     Private Function PosxOPNr(ByVal sender As Windows.Forms.TextBox, ByVal elem As XElement) As Boolean
-        Dim TF As Boolean = True
-
         CancelInput()
 
-        Return TF
+        Return True
     End Function
 
     Private Function PosDia(ByVal sender As TextBox, ByVal elem As XElement) As Boolean
-        Dim clsBlock As Boolean = True
-
-        Select Case clsBlock
+        Select Case True
             ' When OPNr and dtInicio are both filled, only the start-date check runs. The
             ' future-date check runs only otherwise.
             Case Controls("OPNr").Text <> "" And Controls("dtInicio").Text <> ""
@@ -1328,13 +1316,11 @@ Partial Public Class ReqMaterial
 
         End Select
 
-        Return clsBlock
+        Return True
 
     End Function
 
     Private Function PosHorario(ByVal sender As TextBox, ByVal elem As XElement)
-        Dim empresa As Boolean = True
-
         Select Case Controls("Mov").Text
             Case "-1"
                 'DO NOTHING
@@ -1342,7 +1328,7 @@ Partial Public Class ReqMaterial
                 'DO NOTHING
         End Select
 
-        Return empresa
+        Return True
     End Function
 
     Private Sub lbCaption_DoubleClick(sender As Object, e As EventArgs) Handles lbCaption.DoubleClick
@@ -1392,12 +1378,11 @@ Partial Public Class ReqMaterial
     End Sub
 
     Private Sub ReqMaterial_Deactivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Deactivate
-        Dim TF As Boolean = True
 
-        Select Case TF
+        Select Case True
             ' 116 is F5, the save in progress, and 13 is Enter or Tab navigation. clsCtrls is
             ' Nothing once FormClosed has run.
-            Case Mula.key = 116 Or Mula.key = 13
+            Case Mula.key = Keys.F5 Or Mula.key = Keys.Enter
                 Exit Sub
             Case ActiveControl Is Nothing
                 Exit Sub
@@ -1428,14 +1413,13 @@ Partial Public Class ReqMaterial
     End Sub
 
     Private Function IDupRow() As Boolean
-        Dim clsBlock As Boolean = True
         Dim curRow As DataGridViewRow = FGrade.CurrentRow
 
         FApoio.lbCaption.Text = "Duplicar linha produto.: " & curRow.Cells("Codigo").FormattedValue
 
         curRow = Nothing
 
-        Return clsBlock
+        Return True
     End Function
 
     Private Function FDupRow() As Boolean

@@ -25,13 +25,13 @@ Public Class SEFAZRetornos
         Mula.key = 0
         Dim ct As Control
         Select Case True
-            Case keyData > 112 And keyData < 121
+            Case keyData > Keys.F1 And keyData < Keys.F10
                 TeclasAcao(keyData)
                 Return True
             Case keyData = Keys.Delete Or keyData = Keys.Back
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case keyData = (Keys.Shift Or Keys.Tab)
-                Mula.key = 9
+                Mula.key = Keys.Tab
                 Return MyBase.ProcessCmdKey(msg, keyData)
             Case Else
                 ct = Control.FromHandle(msg.HWnd)
@@ -41,7 +41,7 @@ Public Class SEFAZRetornos
                             Select Case keyData
                                 Case Keys.Tab, Keys.Return
                                     If Not .Multiline Then
-                                        Mula.key = 13
+                                        Mula.key = Keys.Enter
                                         ct.Parent.SelectNextControl(CType(ct, TextBox), True, True, False, True)
                                         Return True
                                     End If
@@ -114,10 +114,10 @@ Public Class SEFAZRetornos
         Return 1
     End Function
     Private Sub ClearForm(sender As Control, senderx As Control)
-        Dim emx As Integer = sender.TabIndex
-        Dim emy As Integer = senderx.TabIndex 'cmdIns.TabIndex
+        Dim nIniTab As Integer = sender.TabIndex
+        Dim nEndTab As Integer = senderx.TabIndex 'cmdIns.TabIndex
         Dim Controles As IEnumerable(Of Control) = Me.Controls.OfType(Of Control).ToList() _
-        .Where(Function(Ctr) Ctr.TabIndex >= emx And Ctr.TabIndex <= emy And Not TypeOf Ctr Is DataGridView) _
+        .Where(Function(Ctr) Ctr.TabIndex >= nIniTab And Ctr.TabIndex <= nEndTab And Not TypeOf Ctr Is DataGridView) _
         .OrderBy(Function(Ctr) Ctr.TabIndex)
         clsCtrls.ClearControls(Controles)
     End Sub

@@ -81,10 +81,10 @@ Public Class UFS
     End Sub
     Private Function ShowBrowse(sender As Control) As Boolean
         Dim stStyle = New XElement(XElement.Parse(CType(Controls("GridStyle"), Control).Tag))
-        Dim ibg As New ETL.ETLBrowse
-        ibg.ShowInTaskbar = False
-        ibg.ShowBrowse(sender, stStyle, Nothing)
-        ibg.Dispose()
+        Dim Browse As New ETL.ETLBrowse
+        Browse.ShowInTaskbar = False
+        Browse.ShowBrowse(sender, stStyle, Nothing)
+        Browse.Dispose()
         Dim xele = New XElement(XElement.Parse(sender.Tag.ToString))
         Return xele.Element("Browse").Attribute("choice").Value = "true"
     End Function
@@ -182,8 +182,8 @@ Public Class UFS
         AddHandler sender.Validated, AddressOf OForm.Funcs.TextValidated
     End Sub
     Private Function FormAcessos() As Boolean
-        Dim qtz As New AGE.QSQL.UserApl
-        drAcesso = qtz.GetAcesso(APLcls.APLNr, Name, EPC.UserNr, clsAcesso)
+        Dim qsUser As New AGE.QSQL.UserApl
+        drAcesso = qsUser.GetAcesso(APLcls.APLNr, Name, EPC.UserNr, clsAcesso)
         ' Access needs both an access row and a Ler value above zero.
         Return drAcesso IsNot Nothing And clsAcesso.Ler > 0
     End Function
@@ -477,9 +477,9 @@ Public Class UFS
         ' A control tagged ".key." must exist, or ref.Name below throws.
         Dim ref = tbs.Where(Function(X) OForm.XETag.Attribute(X, "notify").Contains(".key.")).FirstOrDefault
 
-        Dim qtz = "Select UF,Descricao,Regiao,UFIBGE from UFS" &
+        Dim sSQL = "Select UF,Descricao,Regiao,UFIBGE from UFS" &
                    " where Pais=@Pais order by UF"
-        Using SQLAdapter As New SqlDataAdapter(qtz, ETL.GLOBAL.SQLConnect)
+        Using SQLAdapter As New SqlDataAdapter(sSQL, ETL.GLOBAL.SQLConnect)
             SQLAdapter.SelectCommand.Parameters.AddWithValue("@Pais", Controls("Pais").Text)
             SQLAdapter.Fill(dtDados)
         End Using

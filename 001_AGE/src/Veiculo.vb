@@ -38,16 +38,16 @@ Public Class Veiculo
         ' Reset on every key so only the Tab/Enter (13) or Shift+Tab (9) values set below outlive
         ' this call.
         AGEDeclares.Mula.key = 0
-        Dim mesmo As Boolean = True, Ctrl As Control
+        Dim Ctrl As Control
         ' Only F2 to F9 with no modifier fall in this range, because a modifier adds its bit to
         ' keyData. All of them are consumed here, even those TeclasAcao ignores.
-        If mesmo = ((keyData) > System.Windows.Forms.Keys.F1 And (keyData) < System.Windows.Forms.Keys.F10) Then
+        If (keyData) > System.Windows.Forms.Keys.F1 And (keyData) < System.Windows.Forms.Keys.F10 Then
             TeclasAcao(keyData)
             Return True
-        ElseIf mesmo = (keyData = System.Windows.Forms.Keys.Delete Or keyData = System.Windows.Forms.Keys.Back) Then
+        ElseIf keyData = System.Windows.Forms.Keys.Delete Or keyData = System.Windows.Forms.Keys.Back Then
             Return MyBase.ProcessCmdKey(msg, keyData)
-        ElseIf mesmo = (keyData = (System.Windows.Forms.Keys.Shift Or System.Windows.Forms.Keys.Tab)) Then
-            AGEDeclares.Mula.key = 9
+        ElseIf keyData = (System.Windows.Forms.Keys.Shift Or System.Windows.Forms.Keys.Tab) Then
+            AGEDeclares.Mula.key = Keys.Tab
             Return MyBase.ProcessCmdKey(msg, keyData)
         Else
             Ctrl = Control.FromHandle(msg.HWnd)
@@ -59,7 +59,7 @@ Public Class Veiculo
                         Case Keys.Tab, Keys.Enter
                             ' Multiline boxes keep Tab and Enter for themselves.
                             If Not Tb.Multiline Then
-                                AGEDeclares.Mula.key = 13
+                                AGEDeclares.Mula.key = Keys.Enter
                                 Ctrl.Parent.SelectNextControl(Tb, True, True, False, True)
                                 Return True
                             End If
@@ -186,11 +186,11 @@ Public Class Veiculo
     End Function
 
     Private Sub ClearForm(sender As Control, senderx As Control)
-        Dim ets As Integer = sender.TabIndex, ett As Integer = senderx.TabIndex
+        Dim nIniTab As Integer = sender.TabIndex, nEndTab As Integer = senderx.TabIndex
         ' Clears every control whose TabIndex lies within the inclusive range, except the lookup
         ' grid, in tab order.
         Dim Ctrls = From Ctr In Me.Controls.OfType(Of Control).ToList
-                    Where Ctr.TabIndex >= ets And Ctr.TabIndex <= ett And Not TypeOf (Ctr) Is DataGridView
+                    Where Ctr.TabIndex >= nIniTab And Ctr.TabIndex <= nEndTab And Not TypeOf (Ctr) Is DataGridView
                     Order By Ctr.TabIndex
         clsCtrls.ClearControls(Ctrls)
     End Sub
@@ -367,8 +367,7 @@ Public Class Veiculo
                 End If
                 AddHandler tb.Validating, AddressOf ValidControl
             Case Keys.Escape
-                Dim bFgBrow As Boolean = True
-                If bFgBrow = (vtControlCall(0) <> "") Then
+                If vtControlCall(0) <> "" Then
                     Dim Tb As TextBox = Me.Controls.Item(vtControlCall(0))
                     vtControlCall(0) = ""
                     ' Tag holds the text from before the lookup, so Escape restores it.

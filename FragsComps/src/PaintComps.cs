@@ -7,19 +7,19 @@ namespace FragsComps
     public class PaintComps
     {
         /// <summary>
-        /// CurveAngle is the arc diameter, not a radius; 0 gives a plain rectangle.
+        /// CurveDiameter is the corner arcs' diameter, not a radius; 0 gives a plain rectangle.
         /// </summary>
-        static void RoundedCornerRectangle(RectangleF r, GraphicsPath pathRegion, int CurveAngle)
+        static void RoundedCornerRectangle(RectangleF r, GraphicsPath pathRegion, int CurveDiameter)
         {
             pathRegion.StartFigure();
-            if (CurveAngle == 0)
+            if (CurveDiameter == 0)
                 pathRegion.AddRectangle(r);
             else
             {
-                pathRegion.AddArc(r.X, r.Y, CurveAngle, CurveAngle, 180.0F, 90.0F);
-                pathRegion.AddArc(r.Right - CurveAngle, r.Y, CurveAngle, CurveAngle, 270.0F, 90.0F);
-                pathRegion.AddArc(r.Right - CurveAngle, r.Bottom - CurveAngle, CurveAngle, CurveAngle, 0.0F, 90.0F);
-                pathRegion.AddArc(r.X, r.Bottom - CurveAngle, CurveAngle, CurveAngle, 90.0F, 90.0F);
+                pathRegion.AddArc(r.X, r.Y, CurveDiameter, CurveDiameter, 180.0F, 90.0F);
+                pathRegion.AddArc(r.Right - CurveDiameter, r.Y, CurveDiameter, CurveDiameter, 270.0F, 90.0F);
+                pathRegion.AddArc(r.Right - CurveDiameter, r.Bottom - CurveDiameter, CurveDiameter, CurveDiameter, 0.0F, 90.0F);
+                pathRegion.AddArc(r.X, r.Bottom - CurveDiameter, CurveDiameter, CurveDiameter, 90.0F, 90.0F);
             }
             pathRegion.CloseFigure();
         }
@@ -36,14 +36,14 @@ namespace FragsComps
                 // The scale shrinks the path by one pixel in each direction and the translation
                 // offsets by half the pen width, so the 1-pixel border stays inside the control;
                 // for a 100-wide region the scale is 0.99.
-                float width = 1.0F - 1.0F / rf.Width;
-                float height = 1.0F - 1.0F / rf.Height;
+                float scaleX = 1.0F - 1.0F / rf.Width;
+                float scaleY = 1.0F - 1.0F / rf.Height;
 
                 using (var pen = new Pen(ColorBorder, 1f))
                 {
                     using (Brush brush = new SolidBrush(ColorBack))
                     {
-                        using (var m = new Matrix(width, 0, 0, height, pen.Width / 2.0f, pen.Width / 2.0f))
+                        using (var m = new Matrix(scaleX, 0, 0, scaleY, pen.Width / 2.0f, pen.Width / 2.0f))
                         {
                             {
                                 // This replaces any transform already set on the Graphics and is
@@ -79,14 +79,14 @@ namespace FragsComps
                 {
                     end = new Point((int)rf.Width, 0);
                 }
-                float width = 1.0f - 1.0f / rf.Width;
-                float height = 1.0f - 1.0f / rf.Height;
+                float scaleX = 1.0f - 1.0f / rf.Width;
+                float scaleY = 1.0f - 1.0f / rf.Height;
 
                 using (var pen = new Pen(ColorBorder, 1f))
                 {
                     using (Brush brush = new LinearGradientBrush(start, end, Colors[0], Colors[1]))
                     {
-                        using (var m = new Matrix(width, 0, 0, height, pen.Width / 2.0f, pen.Width / 2.0f))
+                        using (var m = new Matrix(scaleX, 0, 0, scaleY, pen.Width / 2.0f, pen.Width / 2.0f))
                         {
                             e.Graphics.Transform = m;
                             e.Graphics.FillPath(brush, pathRegion);

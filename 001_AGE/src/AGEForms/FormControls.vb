@@ -85,8 +85,8 @@ Public Class FormControls
     Public Sub MCControls(Container As IEnumerable(Of Control))
         For Each Ctr In Container
             Dim Ele As XElement = XElement.Parse(CStr(Ctr.Tag))
-            Ctr.Visible = CStr(Ele.@mcve).Contains("V") And Ctr.Width > 0
-            Ctr.Enabled = CStr(Ele.@mcve).Contains("E")
+            Ctr.Visible = Ele.@mcve.Contains("V") And Ctr.Width > 0
+            Ctr.Enabled = Ele.@mcve.Contains("E")
         Next
     End Sub
     Public Sub VisibleControls(Container As IEnumerable(Of Control), TF As Boolean)
@@ -112,7 +112,7 @@ Public Class FormControls
         TextNullValue = Nothing
         For Each Ctrl In Ctrls
             Dim Ele As XElement = XElement.Parse(CStr(Ctrl.Tag))
-            If Not String.IsNullOrEmpty(CStr(Ele.@defaultvalue)) And Ctrl.Text = "" Then
+            If Not String.IsNullOrEmpty(Ele.@defaultvalue) And Ctrl.Text = "" Then
                 Select Case Ele.@defaultvalue.ToLower
                     Case "null", "empty" : Ctrl.Text = ""
                     Case "now" : Ctrl.Text = Now.ToShortDateString
@@ -233,7 +233,7 @@ Public Class FormControls
                 Case "now" : Textos.Text = Now.ToShortDateString
             End Select
         End If
-        Textos.Text = ClearValue(Textos.Text, CStr(Ele.@unformat))
+        Textos.Text = ClearValue(Textos.Text, Ele.@unformat)
         Ele.SetAttributeValue("tag", Textos.Text)
         Textos.Select(0, Textos.TextLength)
         If Not Ele.Attribute("prevalidated") Is Nothing Then
@@ -288,12 +288,12 @@ Public Class FormControls
                 'Sim
                 Case True
                     'Situação 2 Se não foi modificado entao Foco Next
-                    Select Case ClearValue(.Text, CStr(Ele.@unformat)) = ClearValue(CStr(Ele.@tag), CStr(Ele.@unformat))
+                    Select Case ClearValue(.Text, Ele.@unformat) = ClearValue(Ele.@tag, Ele.@unformat)
                         Case True
                             Ele.SetAttributeValue("tag", "")
                             ' A validation Mono postponed runs when the field no longer has the focus; it
                             ' must not take the focus back from where the user went.
-                            Select Case AGEDeclares.Mula.key <> 13 OrElse Not .Focused
+                            Select Case AGEDeclares.Mula.key <> Keys.Enter OrElse Not .Focused
                                 Case True
                                 Case Else
                                     Select Case CurFocusFound <> ""
@@ -313,7 +313,7 @@ Public Class FormControls
                                 Dim Ele2 As XElement = XElement.Parse(TxtBox.Tag.ToString)
                                 Dim ss As String = CStr(IIf(Ele2.@focusfound = "",
                                                             CurFocusFound, Ele2.@focusfound))
-                                If ss <> "" And AGEDeclares.Mula.key = 13 Then
+                                If ss <> "" And AGEDeclares.Mula.key = Keys.Enter Then
                                     Dim ss2() As String = ss.Split(CChar("."))
                                     Select Case ss2.Length
                                         Case 1 : .Parent.Controls(ss).Focus()
@@ -351,9 +351,9 @@ Public Class FormControls
                                                     End If
                                                 Case Else
                                                     Select Case True
-                                                        Case AGEDeclares.Mula.key = 13 And CurFocusFound <> ""
+                                                        Case AGEDeclares.Mula.key = Keys.Enter And CurFocusFound <> ""
                                                             .Parent.Controls(CurFocusFound).Focus()
-                                                        Case AGEDeclares.Mula.key = 13 And CurFocusFound = ""
+                                                        Case AGEDeclares.Mula.key = Keys.Enter And CurFocusFound = ""
                                                             TxtBox.Parent.SelectNextControl(TxtBox, True, True, False, True)
                                                             ControlNext(TxtBox.FindForm.ActiveControl)
                                                         Case Else
@@ -368,7 +368,7 @@ Public Class FormControls
                             e.Cancel = Not TextXFunction(TxtBox, Ele)
                         Case (Ele.@callfunctionx <> "" And (Ele.@callfunctionx = Ele.@callfunction) And Ele.@nullvalue = "0")
                             e.Cancel = Not TextXFunction(TxtBox, Ele)
-                        Case (AGEDeclares.Mula.key = 13) ' Valor nulo
+                        Case (AGEDeclares.Mula.key = Keys.Enter) ' Valor nulo
                             TxtBox.Parent.SelectNextControl(TxtBox, True, True, False, True)
                             ControlNext(TxtBox.FindForm.ActiveControl)
                         Case Else
@@ -391,18 +391,18 @@ Public Class FormControls
     End Sub
     Public Sub TxtLost(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        If AGEDeclares.Mula.key <> 40 Then
+        If AGEDeclares.Mula.key <> Keys.Down Then
             Dim Textos As TextBox = CType(sender, TextBox)
             Dim Ele As XElement = XElement.Parse(Textos.Tag.ToString)
             Textos.Parent.Controls("LineFocus").Visible = False
             If Textos.Text <> "" Then
                 Textos.Text = Aplicacao.FormataDados(Textos.Text,
-                                CStr(Ele.@formato),
-                                            CStr(Ele.@vbtype),
+                                Ele.@formato,
+                                            Ele.@vbtype,
                                                  Textos.MaxLength)
 
                 'Situação ENTER sem dados no Form XML
-                If Textos.Text = "" And AGEDeclares.Mula.key = 13 Then
+                If Textos.Text = "" And AGEDeclares.Mula.key = Keys.Enter Then
                     sender.focus()
                     Exit Sub
                 End If
@@ -431,7 +431,7 @@ Public Class FormControls
                 AddHandler DirectCast(sender, TextBox).Validating, AddressOf Me.TextValidating
                 AddHandler DirectCast(sender, TextBox).Leave, AddressOf Me.TxtLost
                 sender.Focus()
-                sender.Text = CStr(ele.@tag)
+                sender.Text = ele.@tag
                 sender.Tag = ele.ToString
             End If
         End If
@@ -749,7 +749,7 @@ Public Class FormControls
         End Select
         ChamadorEle = XElement.Parse(CStr(Chamador.Tag))
         'Situação F4 - Se Chamador Texto
-        If Not Invert And TypeOf Chamador Is TextBox Then AGEDeclares.Mula.key = 40
+        If Not Invert And TypeOf Chamador Is TextBox Then AGEDeclares.Mula.key = Keys.Down
         Select Case True
             Case ChamadorEle.@brwcodigo <> ""
                 FBrowse.BackDoor(Chamador, ChamadorHandle)
@@ -773,7 +773,7 @@ Public Class FormControls
                     Case Else
                         Dim EditGrid As DataGridView = CType(sender, DataGridViewTextBoxEditingControl).EditingControlDataGridView
                         EditGrid.ClearSelection()
-                        DGVActiveCell(EditGrid, EditGrid.CurrentRow.Index, CStr(FinalEle.@focusfoundbw))
+                        DGVActiveCell(EditGrid, EditGrid.CurrentRow.Index, FinalEle.@focusfoundbw)
                 End Select
             Case False
                 Select Case FinalEle.@focusfoundbw
@@ -907,7 +907,7 @@ Public Class FormControls
         Select Case e.KeyCode
             Case Keys.Enter
                 e.SuppressKeyPress = True
-                AGEDeclares.Mula.key = 13
+                AGEDeclares.Mula.key = Keys.Enter
                 Dim Chamador As Control = DirectCast(sender, Control)
                 Dim ChamadorEle As XElement = XElement.Parse(CStr(Chamador.Tag))
                 Select Case True
@@ -987,12 +987,12 @@ Public Class FormControls
                                     ctrlDGV.RefreshEdit()
                             End Select
                             If Not Found Then
-                                DGVActiveCell(ctrlDGV, ctrlDGV.CurrentRow.Index, CStr(ColEle.@focusnfound))
+                                DGVActiveCell(ctrlDGV, ctrlDGV.CurrentRow.Index, ColEle.@focusnfound)
                             Else
                                 'Verificar FocusFoundBw Else Control.Next
                                 Select Case ColEle.@focusfoundbw <> ""
                                     Case True
-                                        DGVActiveCell(ctrlDGV, ctrlDGV.CurrentRow.Index, CStr(ColEle.@focusfoundbw))
+                                        DGVActiveCell(ctrlDGV, ctrlDGV.CurrentRow.Index, ColEle.@focusfoundbw)
                                     Case False
                                 End Select
                             End If
@@ -1056,12 +1056,12 @@ Public Class FormControls
             Case Keys.Escape
                 Dim Chamador As Control = DirectCast(sender, Control)
                 Dim ChamadorEle As XElement = XElement.Parse(CStr(Chamador.Tag))
-                AGEDeclares.Mula.key = 27
+                AGEDeclares.Mula.key = Keys.Escape
                 Select Case True
                     Case TypeOf Chamador.Parent.Controls(ChamadorEle.@datafield) Is TextBox
                         Dim ctrlTextBox As TextBox = DirectCast(Chamador.Parent.Controls(ChamadorEle.@datafield), TextBox)
                         Dim ctrlEle As XElement = XElement.Parse(CStr(ctrlTextBox.Tag))
-                        ctrlTextBox.Text = CStr(ctrlEle.@tag)
+                        ctrlTextBox.Text = ctrlEle.@tag
                         ctrlTextBox.Focus()
                     Case TypeOf Chamador.Parent.Controls(ChamadorEle.@datafield) Is DataGridView
                         Dim ctrlDGV As DataGridView = DirectCast(Chamador.Parent.Controls(ChamadorEle.@datafield), DataGridView)
@@ -1082,7 +1082,7 @@ Public Class FormControls
     End Sub
 
     Public Sub DGVNavLost(ByVal sender As Object, ByVal e As System.EventArgs)
-        If AGEDeclares.Mula.key <> 27 And AGEDeclares.Mula.key <> 13 Then
+        If AGEDeclares.Mula.key <> Keys.Escape And AGEDeclares.Mula.key <> Keys.Enter Then
             Dim Chamador As Control = DirectCast(sender, Control)
             Dim ChamadorEle As XElement = XElement.Parse(CStr(Chamador.Tag))
             Select Case True
@@ -1128,16 +1128,16 @@ Public Class FormControls
                         Case TypeOf Ctrls.Item(ColName) Is TextBox
                             Dim TxtFill As TextBox = DirectCast(Ctrls.Item(ColName), TextBox)
                             TxtFill.Text = Aplicacao.FormataDados(ClearValue(CStr(Cell.FormattedValue),
-                            CStr(ele.@unformat)),
-                            CStr(ele.@formato),
-                            CStr(ele.@vbtype),
+                            ele.@unformat),
+                            ele.@formato,
+                            ele.@vbtype,
                             TxtFill.MaxLength)
                         Case TypeOf Ctrls.Item(ColName) Is Label
                             Dim LabFill As Label = DirectCast(Ctrls.Item(ColName), Label)
                             LabFill.Text = Aplicacao.FormataDados(ClearValue(CStr(Cell.FormattedValue),
-                                                                  CStr(ele.@unformat)),
-                                                                  CStr(ele.@formato),
-                                                                  CStr(ele.@vbtype),
+                                                                  ele.@unformat),
+                                                                  ele.@formato,
+                                                                  ele.@vbtype,
                                                                   CInt(ele.@tamanho))
                         Case TypeOf Ctrls.Item(ColName) Is CheckBox
                             Dim CheckFill As CheckBox = DirectCast(Ctrls.Item(ColName), CheckBox)
@@ -1273,7 +1273,7 @@ Public Class FormControls
                             Txt.CharacterCasing = CharacterCasing.Normal
                     End Select
                     MCVE.Value = CStr(IIf(Txt.Visible, "V", " ") & IIf(Txt.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     Ele.SetAttributeValue("tag", "")
                     ElemRemoveAtrib(Ele)
                     Txt.Tag = Ele.ToString
@@ -1334,7 +1334,7 @@ Public Class FormControls
                     End Select
                     Lab.Enabled = (Ele.@lock = "0")
                     MCVE.Value = CStr(IIf(Lab.Visible, "V", " ") & IIf(Lab.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     ElemRemoveAtrib(Ele)
                     Select Case Lab.Name.ToLower
                         Case "usuarionr" : Lab.Text = CStr(AGEDeclares.EPC.UserNr)
@@ -1354,7 +1354,7 @@ Public Class FormControls
                         .Width = Convert.ToInt32(WidthA) : .Height = HeightA
                     End With
                     MCVE.Value = CStr(IIf(dgv.Visible, "V", " ") & IIf(dgv.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     AddHandler dgv.Enter, AddressOf Me.CtrlFocus
                     'LOCK 
                     Dim dgMod As Double = Val(Ele.@notifybw)
@@ -1397,7 +1397,7 @@ Public Class FormControls
                     If Ele.@callfunction <> "" Then _
                         AddHandler Checks.Click, AddressOf Me.ClickControl
                     MCVE.Value = CStr(IIf(Checks.Visible, "V", " ") & IIf(Checks.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     Select Case Ele.@alinha
                         Case "0", "" : Checks.CheckAlign = ContentAlignment.MiddleLeft
                         Case "1" : Checks.CheckAlign = ContentAlignment.MiddleRight
@@ -1413,7 +1413,7 @@ Public Class FormControls
                     Dim FragChk As Galdenix.Check = DirectCast(IIf(Exists, Frm(Ele.@datafield), New Galdenix.Check With {.Name = Ele.@datafield}), Galdenix.Check)
                     MCVE.Value = CStr(IIf(FragChk.Visible, "V", " ") & IIf(FragChk.Enabled, "E", " "))
                     Call OForm.Funcs.XEControlsProp(FragChk, Ele, True)
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     FragChk.Tag = Ele.ToString
                     RIdx += 1
                     FragChk.TabIndex = RIdx
@@ -1432,13 +1432,13 @@ Public Class FormControls
                             .FlatAppearance.BorderColor = Frm.Item(0).Parent.BackColor
                             .FlatAppearance.MouseDownBackColor = Color.Transparent
                             .FlatAppearance.MouseOverBackColor = Color.Transparent
-                            .Text = CStr(Ele.@caption)
+                            .Text = Ele.@caption
                             .Cursor = Cursors.Hand
                         End If
                     End With
                     ElemFontColors(AgeBut, Ele)
                     MCVE.Value = CStr(IIf(AgeBut.Visible, "V", " ") & IIf(AgeBut.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     ElemRemoveAtrib(Ele)
                     AgeBut.Tag = Ele.ToString
                     RIdx += 1
@@ -1473,7 +1473,7 @@ Public Class FormControls
                         End If
                     End With
                     MCVE.Value = CStr(IIf(AgeBut.Visible, "V", " ") & IIf(AgeBut.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     ElemRemoveAtrib(Ele)
                     AgeBut.Tag = Ele.ToString
                     RIdx += 1
@@ -1493,7 +1493,7 @@ Public Class FormControls
                     End With
                     ElemFontColors(controls, Ele)
                     MCVE.Value = CStr(IIf(controls.Visible, "V", " ") & IIf(controls.Enabled, "E", " "))
-                    Ele.Add(DirectCast(MCVE, Object))
+                    Ele.Add(MCVE)
                     ElemRemoveXAtrib(Ele)
                     controls.Tag = Ele.ToString
                     RIdx += 1
@@ -1534,7 +1534,7 @@ Public Class FormControls
         'Configuração VisualFont
         If Ele.Attributes("font") IsNot Nothing AndAlso Ele.@font <> "" Then
             Dim ctrfcn As New FontConverter()
-            ctr.Font = DirectCast(ctrfcn.ConvertFromString(CStr(Ele.@font)), Font)
+            ctr.Font = DirectCast(ctrfcn.ConvertFromString(Ele.@font), Font)
         ElseIf TypeOf ctr Is TextBox Then
             ctr.Font = Keyb.BoxText.Font
         ElseIf TypeOf ctr Is Label Then

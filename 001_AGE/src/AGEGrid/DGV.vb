@@ -152,7 +152,7 @@ Public Class DGV
             Dim dlargura As Decimal = IIf(UseNotify = 0, ELe.@width, Val(ELe.@notifybw))
             X = New XAttribute("mcve", "")
             With obGrade
-                Select Case CStr(ELe.@vbtype).ToLower
+                Select Case ELe.@vbtype.ToLower
                     Case "checkbox"
                         Dim myColumn As New DataGridViewCheckBoxColumn
                         myColumn.Name = ELe.@datafield
@@ -162,7 +162,7 @@ Public Class DGV
                         CType(.Columns.Item(cont), DataGridViewTextBoxColumn).MaxInputLength = Val(ELe.@tamanho)
                         Dim nDec As Decimal = pNodes.GetNodeDecimal(Mov, ELe.@decimal)
                         ELe.@decimal = nDec
-                        Select Case CStr(ELe.@vbtype).ToLower
+                        Select Case ELe.@vbtype.ToLower
                             Case "double", "decimal", "number"
                                 .Columns.Item(cont).ValueType = GetType(Decimal)
                                 ELe.@formato = "N" & nDec
@@ -231,14 +231,14 @@ Public Class DGV
                 Dim X As XAttribute = New XAttribute("mcve", "")
                 With obGrade
                     cont = .Columns.Item(ELe.@datafield).Index
-                    Select Case CStr(ELe.@vbtype).ToLower
+                    Select Case ELe.@vbtype.ToLower
                         Case "checkbox"
                         Case Else
                             .Columns.Item(cont).HeaderText = ELe.@caption
                             CType(.Columns.Item(cont), DataGridViewTextBoxColumn).MaxInputLength = Val(ELe.@tamanho)
                             Dim nDec As Decimal = pNodes.GetNodeDecimal(Mov, ELe.@decimal)
                             ELe.@decimal = nDec
-                            Select Case CStr(ELe.@vbtype).ToLower
+                            Select Case ELe.@vbtype.ToLower
                                 Case "double", "decimal", "number"
                                     .Columns.Item(cont).ValueType = GetType(Decimal)
                                     ELe.@formato = "N" & nDec
@@ -330,7 +330,7 @@ Public Class DGV
                                 CType(.Columns.Item(cont), DataGridViewTextBoxColumn).MaxInputLength = CType(ctl, TextBox).MaxLength
                                 Dim nDec As Decimal = Elem.@decimal
                                 txtAlign = CInt(CType(ctl, TextBox).TextAlign)
-                                Select Case CStr(Elem.@vbtype).ToLower
+                                Select Case Elem.@vbtype.ToLower
                                     Case "double", "decimal", "float", "number"
                                         .Columns.Item(cont).ValueType = GetType(Decimal)
                                         Elem.@formato = "N" & nDec
@@ -406,7 +406,7 @@ Public Class DGV
                                 CType(.Columns.Item(ctlName), DataGridViewTextBoxColumn).MaxInputLength = CType(ctl, TextBox).MaxLength
                                 Dim nDec As Decimal = Elem.@decimal
                                 txtAlign = CInt(CType(ctl, TextBox).TextAlign)
-                                Select Case CStr(Elem.@vbtype).ToLower
+                                Select Case Elem.@vbtype.ToLower
                                     Case "double", "decimal", "float", "number"
                                         .Columns.Item(ctlName).ValueType = GetType(Decimal)
                                         Elem.@formato = "N" & nDec
@@ -475,7 +475,7 @@ Public Class DGV
     End Function
     Private Function VDCellValue(ByRef EditValue As String, ByVal OldValue As String, ByVal Ele As XElement) As Integer
         VDCellValue = 1
-        Select Case CStr(Ele.@vbtype).ToLower
+        Select Case Ele.@vbtype.ToLower
             Case "double", "decimal", "integer"
                 Dim oldDecimal As Decimal = 0D
                 Decimal.TryParse(OldValue, oldDecimal)
@@ -530,7 +530,7 @@ Public Class DGV
     ' Mono's EndEdit raises CellValidating again before it commits; .NET's does not come back here.
     Private Shared EndEditing As Boolean
     Sub CellValidating(ByVal sender As Object, ByVal e As DataGridViewCellValidatingEventArgs)
-        If Mula.key = 40 Or EndEditing Then Exit Sub
+        If Mula.key = Keys.Down Or EndEditing Then Exit Sub
         Dim objGrade As DataGridView
         Select Case True
             Case TypeOf (sender) Is DataGridView
@@ -556,7 +556,7 @@ Public Class DGV
                                                                                 Or Reflection.BindingFlags.NonPublic _
                                                                                 Or Reflection.BindingFlags.InvokeMethod,
                                                                                 Nothing, objGrade.Parent, New Object() {.CurrentCell, Elem})
-                            If Mula.key = 13 Then .Columns(.CurrentCell.ColumnIndex).HeaderCell.Tag = Elem.ToString
+                            If Mula.key = Keys.Enter Then .Columns(.CurrentCell.ColumnIndex).HeaderCell.Tag = Elem.ToString
                             If Not e.Cancel Then
                                 Mula.key = IIf(Mula.key = -1, KeyAnt, 0)
                                 Exit Sub
@@ -648,20 +648,19 @@ Public Class DGV
                 sender.HorizontalScrollingOffset = sender.HorizontalScrollingOffset + sender.Columns(e.ColumnIndex).Width
             End If
             Dim HS As HScrollBar = .Controls.OfType(Of HScrollBar).SingleOrDefault
-            Dim Coly As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(sender).FirstOrDefault
-            Dim Colz As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(sender).LastOrDefault
-            Dim Coll As DataGridViewColumn = sender.Columns.GetFirstColumn(DataGridViewElementStates.Displayed, DataGridViewElementStates.None)
-            Dim LastCol As Integer = Coly.Index
-            If Coll IsNot Nothing Then LastCol = Coll.Index
-            .Rows.Item(e.RowIndex).Cells(LastCol).Style.SelectionBackColor = .DefaultCellStyle.SelectionBackColor
-            .Rows.Item(e.RowIndex).Cells(LastCol).Style.SelectionForeColor = .DefaultCellStyle.SelectionForeColor
+            Dim FirstVisibleCol As DataGridViewColumn = MeGrid.Grid.VisibleColumnsOf(sender).FirstOrDefault
+            Dim FirstDisplayedCol As DataGridViewColumn = sender.Columns.GetFirstColumn(DataGridViewElementStates.Displayed, DataGridViewElementStates.None)
+            Dim FirstColIndex As Integer = FirstVisibleCol.Index
+            If FirstDisplayedCol IsNot Nothing Then FirstColIndex = FirstDisplayedCol.Index
+            .Rows.Item(e.RowIndex).Cells(FirstColIndex).Style.SelectionBackColor = .DefaultCellStyle.SelectionBackColor
+            .Rows.Item(e.RowIndex).Cells(FirstColIndex).Style.SelectionForeColor = .DefaultCellStyle.SelectionForeColor
 
             .Rows.Item(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionBackColor = .AlternatingRowsDefaultCellStyle.SelectionBackColor
             .Rows.Item(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionForeColor = .AlternatingRowsDefaultCellStyle.SelectionForeColor
 
             Dim ElemFicha As XElement = XElement.Parse(CType(.Tag, String))
             Dim NomeCol As String = CType(sender, DataGridView).Columns.Item(e.ColumnIndex).Name.ToLower
-            If NomeCol = Coly.Name.ToLower Then .HorizontalScrollingOffset = HS.Minimum
+            If NomeCol = FirstVisibleCol.Name.ToLower Then .HorizontalScrollingOffset = HS.Minimum
             If Val(ElemFicha.@notifybw) = 1 Then
                 Dim ElemCol As XElement = XElement.Parse(CType(sender, DataGridView).Columns.Item(e.ColumnIndex).HeaderCell.Tag)
                 Keyb.Num.Tipo = ElemCol.@vbtype.ToLower

@@ -130,7 +130,7 @@ namespace MeGrid
             {
                 if (EditingControl != null && EditingControl.ContainsFocus)
                 {
-                    bool ValRet = OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
+                    OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
                    
                     return true;
                 }
@@ -145,7 +145,7 @@ namespace MeGrid
                 
                 if (EditingControl != null && EditingControl.ContainsFocus)
                 {
-                    bool VRet = OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
+                    OGrid.Funcs.ExecValidating((DataGridViewTextBoxEditingControl)EditingControl, keyData);
                     return true;
                 }
                 else if (CurrentRow != null && RowCount - 1 > CurrentRow.Index && Rows[CurrentRow.Index + 1].Cells[VisibleColumns.FirstOrDefault().Name].FormattedValue.ToString() == "")
@@ -173,7 +173,7 @@ namespace MeGrid
                 var methodCallBrowse = FindForm().GetType().GetMethod("ShowCellBrowse", BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
                 var x = (Func<DataGridViewTextBoxEditingControl, Boolean>)Delegate.CreateDelegate(typeof(Func<DataGridViewTextBoxEditingControl, Boolean>), FindForm(), methodCallBrowse);
 
-                var retB = x((DataGridViewTextBoxEditingControl)EditingControl);
+                x((DataGridViewTextBoxEditingControl)EditingControl);
                 return true;
             }
             catch (Exception E)
@@ -485,7 +485,7 @@ namespace MeGrid
                     // The key codes cover A–Z, the numpad digits and the top-row digits. A key
                     // press jumps to the next row whose text starts with the key's name, ignoring
                     // case, and wraps to the first match from the top when none follows.
-                    if (((int)e.KeyData >= 65 && (int)e.KeyData <= 90) || (Int32)e.KeyData >= 96 && (Int32)e.KeyData <= 105 || (Int32)e.KeyData >= 48 && (Int32)e.KeyData <= 57)
+                    if ((e.KeyData >= Keys.A && e.KeyData <= Keys.Z) || e.KeyData >= Keys.NumPad0 && e.KeyData <= Keys.NumPad9 || e.KeyData >= Keys.D0 && e.KeyData <= Keys.D9)
                     {
                         KeysConverter kc = new KeysConverter();
                         List<DataGridViewRow> rows = Rows.Cast<DataGridViewRow>().Where(r => r.Index > this.CurrentRow.Index & r.Cells[ncol].FormattedValue.ToString().StartsWith(kc.ConvertToString(e.KeyCode), true, CultureInfo.InvariantCulture)).ToList();
@@ -573,10 +573,10 @@ namespace MeGrid
 
                 txt.CharacterCasing = (CharacterCasing)x;
 
-                XAttribute attCaption = xeCol.Attributes().FirstOrDefault(a => a.Name.LocalName.Equals("MaxLength", StringComparison.OrdinalIgnoreCase));
+                XAttribute attMaxLength = xeCol.Attributes().FirstOrDefault(a => a.Name.LocalName.Equals("MaxLength", StringComparison.OrdinalIgnoreCase));
                 // Every text column needs a MaxLength attribute, matched ignoring case. A missing
-                // one makes attCaption null and throws. A length of 0 makes the editor read-only.
-                txt.MaxLength = Convert.ToInt32(attCaption.Value);
+                // one makes attMaxLength null and throws. A length of 0 makes the editor read-only.
+                txt.MaxLength = Convert.ToInt32(attMaxLength.Value);
                 // The controls are detached before attaching because the editing control is
                 // reused, and attaching alone would stack handlers.
                 txt.Leave -= TextBox_Leave;
@@ -882,7 +882,6 @@ namespace MeGrid
                 var tag = new XElement(XElement.Parse(this.Tag.ToString()));
                 if (tag.Attribute("validating") != null)
                 {
-                    var cell = this.CurrentCell;
                     var methodCallValidating = FindForm().GetType().GetMethod(tag.Attribute("validating").Value, BindingFlags.IgnoreCase | BindingFlags.Instance | BindingFlags.NonPublic);
                     var x = (Action<DataGridViewCellCancelEventArgs>)Delegate.CreateDelegate(typeof(Action<DataGridViewCellCancelEventArgs>), FindForm(), methodCallValidating);
                     x(e);
@@ -892,8 +891,6 @@ namespace MeGrid
                     }
                     else
                     {
-                        var ErrCell = cell;
-                        var FocCell = CurrentCell;
                         EditingControl?.Focus();
                     }
                 }

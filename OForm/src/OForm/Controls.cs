@@ -59,7 +59,7 @@ namespace OForm
                         clb.ClearSelected();
                         break;
                     case CheckBox chk:
-                        ((CheckBox)c).Checked = false;
+                        chk.Checked = false;
                         break;
                     case ComboBox cb:
                         c.Text = "";
@@ -264,8 +264,7 @@ namespace OForm
             string a = (pasta != "") ? pasta + eName + ".xml" : eName;
             try
             {
-                XElement r = XElement.Load(a);
-                return r;
+                return XElement.Load(a);
             }
             catch (Exception ex)
             {
@@ -311,12 +310,12 @@ namespace OForm
                 return;
             }
             string[] bds = bnd.Split(';');
-            foreach (var bdTitle in bds)
+            foreach (var bdEntry in bds)
             {
-                string[] bd = bdTitle.Split(':');
+                string[] bd = bdEntry.Split(':');
                 // An entry whose first part has no '.' throws at the second index.
-                string pp = bd[0].Split('.')[0];
-                string cpp = bd[0].Split('.')[1];
+                string propName = bd[0].Split('.')[0];
+                string attrName = bd[0].Split('.')[1];
                 for (int i = 1; i < bd.Length; i++)
                 {
                     string[] cds = bd[i].Split(',');
@@ -325,10 +324,10 @@ namespace OForm
                     bool value = Convert.ToBoolean(Convert.ToInt32(cds[0]));
                     // The search starts at the form that holds the sender, so a control that is
                     // not yet on a form throws here.
-                    var pBns = SelectCtrls(sender.FindForm().Controls.OfType<System.Windows.Forms.Control>(), cpp, false, string.Join(",", cds.Skip(1)).Split(','));
+                    var pBns = SelectCtrls(sender.FindForm().Controls.OfType<System.Windows.Forms.Control>(), attrName, false, string.Join(",", cds.Skip(1)).Split(','));
                     foreach (var pBn in pBns.OrderBy(x => x.TabIndex))
                     {
-                        PropertyInfo prop = pBn.GetType().GetProperty(pp);
+                        PropertyInfo prop = pBn.GetType().GetProperty(propName);
                         // A property name the control type lacks leaves prop null and throws.
                         prop.SetValue(pBn, value);
                     }
@@ -631,8 +630,7 @@ namespace OForm
                                     DateTime dt = Convert.ToDateTime(obj.Text);
                                     // Only hours, minutes and seconds are kept; milliseconds are
                                     // dropped.
-                                    TimeSpan ts = new TimeSpan(dt.Hour, dt.Minute, dt.Second);
-                                    return ts;
+                                    return new TimeSpan(dt.Hour, dt.Minute, dt.Second);
                                 }
                                 else
                                 {
@@ -752,7 +750,7 @@ namespace OForm
                 // never searched.
                 if (Types.Any(c => c == control.GetType().Name))
                 {
-                    var ctrl = new System.Xml.Linq.XElement(System.Xml.Linq.XElement.Parse(control.Tag.ToString()));
+                    var xe = new System.Xml.Linq.XElement(System.Xml.Linq.XElement.Parse(control.Tag.ToString()));
                     switch (boContains)
                     {
                         // "[" keeps controls whose attribute contains any argument, and throws if
@@ -761,19 +759,19 @@ namespace OForm
                         // from the first argument. "]" keeps controls whose value contains none of
                         // the arguments. Any other mode adds nothing.
                         case "[":
-                            if (Arg == null ? ctrl.Attribute(Tag) != null : Arg.Any(X => ctrl.Attribute(Tag).Value.ToString().Contains(X)))
+                            if (Arg == null ? xe.Attribute(Tag) != null : Arg.Any(X => xe.Attribute(Tag).Value.Contains(X)))
                             {
                                 Ctrls.Add(control);
                             }
                             break;
                         case "<>":
-                            if (ctrl.Attribute(Tag) != null && ctrl.Attribute(Tag).Value.ToString() != Arg[0])
+                            if (xe.Attribute(Tag) != null && xe.Attribute(Tag).Value != Arg[0])
                             {
                                 Ctrls.Add(control);
                             }
                             break;
                         case "]":
-                            if (ctrl.Attribute(Tag) != null && Arg.All(X => !ctrl.Attribute(Tag).Value.ToString().Contains(X)))
+                            if (xe.Attribute(Tag) != null && Arg.All(X => !xe.Attribute(Tag).Value.Contains(X)))
                             {
                                 Ctrls.Add(control);
                             }

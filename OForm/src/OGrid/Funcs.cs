@@ -235,8 +235,7 @@ namespace OGrid
 						}
 						else
 						{
-							bool colfound = dg.Columns.Contains(colName);
-							if (colfound)
+							if (dg.Columns.Contains(colName))
 							{
 								dg.Columns[colName].HeaderText = allcol.Attribute("Text").Value;
 							}
@@ -275,7 +274,7 @@ namespace OGrid
 						dg.Columns[colName].HeaderCell.Style.Alignment = (DataGridViewContentAlignment)Convert.ToInt32(allcol.Attribute("TextAlign").Value);
 
 					if (allcol.Attribute("HeaderForeColor") != null)
-						dg.Columns[colName].HeaderCell.Style.ForeColor = ColorTranslator.FromHtml(allcol.Attribute("HeaderForeColor").Value.ToString());
+						dg.Columns[colName].HeaderCell.Style.ForeColor = ColorTranslator.FromHtml(allcol.Attribute("HeaderForeColor").Value);
 
 					if (allcol.Attribute("DividerWidth") != null)
 						dg.Columns[colName].DividerWidth = Convert.ToInt32(allcol.Attribute("DividerWidth").Value);
@@ -422,7 +421,7 @@ namespace OGrid
 					{
 						if (dgAtt.Attribute("msg") != null && dgAtt.Attribute("msg").Value != "")
 						{
-							MessageBox.Show(dgAtt.Attribute("msg").Value.ToString(), sdr.FindForm().Text, MessageBoxButtons.OK, MessageBoxIcon.None);
+							MessageBox.Show(dgAtt.Attribute("msg").Value, sdr.FindForm().Text, MessageBoxButtons.OK, MessageBoxIcon.None);
 							dgAtt.Attribute("msg").Value = "";
 							sdr.Tag = dgAtt.ToString();
 						}
@@ -451,7 +450,7 @@ namespace OGrid
 						var dgAttx = new XElement(XElement.Parse(sdr.Tag.ToString()));
 						if (dgAttx.Attribute("msg") != null && dgAttx.Attribute("msg").Value != "")
 						{
-							MessageBox.Show(dgAttx.Attribute("msg").Value.ToString(), sdr.FindForm().Text, MessageBoxButtons.OK, MessageBoxIcon.None);
+							MessageBox.Show(dgAttx.Attribute("msg").Value, sdr.FindForm().Text, MessageBoxButtons.OK, MessageBoxIcon.None);
 							dgAttx.Attribute("msg").Value = "";
 							sdr.Tag = dgAttx.ToString();
 						}
@@ -502,15 +501,15 @@ namespace OGrid
 			CellValidating(T.EditingControlDataGridView, e);
 
 			string tag = T.Tag.ToString();
-			XElement sdr = new XElement(XElement.Parse(tag));
+			XElement dgAtt = new XElement(XElement.Parse(tag));
 
-			string callleave = sdr.Attribute("callleave")?.Value ?? string.Empty;
+			string callleave = dgAtt.Attribute("callleave")?.Value ?? string.Empty;
 			if (callleave != "")
 			{
 				// callleave is removed from the editor Tag so the empty-cell handler runs only
 				// once; on rejection without focusnfound the original Tag is put back.
-				sdr.Attribute("callleave").Remove();
-				T.Tag = sdr.ToString();
+				dgAtt.Attribute("callleave").Remove();
+				T.Tag = dgAtt.ToString();
 			}
 
 			if (e.Cancel)
@@ -518,9 +517,9 @@ namespace OGrid
 				// Focus moves only for Tab or Enter; other keys just validate.
 				if ((KeyValidating == Keys.Tab) | (KeyValidating == Keys.Return))
 				{
-					if (sdr.Attribute("focusnfound") != null && sdr.Attribute("focusnfound").Value != "")
+					if (dgAtt.Attribute("focusnfound") != null && dgAtt.Attribute("focusnfound").Value != "")
 					{
-						Funcs.SetGoFocus((Grid)cell.DataGridView, new int[] { cell.ColumnIndex, cell.RowIndex }, sdr.Attribute("focusnfound").Value);
+						Funcs.SetGoFocus((Grid)cell.DataGridView, new int[] { cell.ColumnIndex, cell.RowIndex }, dgAtt.Attribute("focusnfound").Value);
 					}
 					else
 					{
@@ -535,11 +534,11 @@ namespace OGrid
 			{
 				if ((KeyValidating == Keys.Tab) | (KeyValidating == Keys.Return))
 				{
-					if (sdr.Attribute("focusfound") != null && sdr.Attribute("focusfound").Value != "")
+					if (dgAtt.Attribute("focusfound") != null && dgAtt.Attribute("focusfound").Value != "")
 					{
 						try
 						{
-							Funcs.SetGoFocus((Grid)cell.DataGridView, new int[] { cell.ColumnIndex, cell.RowIndex }, sdr.Attribute("focusfound").Value);
+							Funcs.SetGoFocus((Grid)cell.DataGridView, new int[] { cell.ColumnIndex, cell.RowIndex }, dgAtt.Attribute("focusfound").Value);
 						}
 						catch
 						{
@@ -994,7 +993,7 @@ namespace OGrid
 
 		public static IEnumerable<DataGridViewColumn> SelectCols(DataGridView obGrade, String Tag, params String[] Arg)
 		{
-			var Cols = (from Col in (from DataGridViewColumn Col in obGrade.Columns.OfType<DataGridViewColumn>().ToList()
+			return (from Col in (from DataGridViewColumn Col in obGrade.Columns.OfType<DataGridViewColumn>().ToList()
 									 where Col.HeaderCell.Tag != null &&
 									 (from Xs in Arg
 									  where XECol.Attribute(Col, Tag).ToLower().Contains(Xs.ToLower())
@@ -1002,7 +1001,6 @@ namespace OGrid
 									 select Col)
 						orderby Col.DisplayIndex
 						select Col);
-			return Cols;
 		}
 
 		public static void ShowBrowse(DataGridViewTextBoxEditingControl sender, XElement xstyle, DataTable dtbrowse = null)
@@ -1040,8 +1038,7 @@ namespace OGrid
 			Boolean rowbrowsechoice = (rowtag.Attribute("choice").Value == "true");
 			if (rowbrowsechoice)
 			{
-				DataGridViewCell col = sq.CurrentCell;
-				int[] cell = new int[] { col.ColumnIndex, sender.EditingControlRowIndex };
+				int[] cell = new int[] { sq.CurrentCell.ColumnIndex, sender.EditingControlRowIndex };
 				if (xcol.Attribute("focusfound") != null)
 				{
 					Funcs.SetGoFocus(sq, cell, xcol.Attribute("focusfound").Value);
@@ -1096,7 +1093,7 @@ namespace OGrid
 				nVal = decimal.Zero;
 				if (Coldt.Any())
 				{
-					nVal = (decimal)Coldt.Count();
+					nVal = Coldt.Count();
 				}
 				obGrade.Rows[Row].Cells[Col.Name].Value = nVal;
 				obGrade.Rows[Row].Cells[Col.Name].Style.Format = "N0";
@@ -1195,7 +1192,7 @@ namespace OGrid
 					pr = new SqlParameter(fieldName, DBNull.Value);
 					Pars.Add(pr);
 				}
-				switch (dgAtt.Attribute("type").Value.ToString())
+				switch (dgAtt.Attribute("type").Value)
 				{
 					case "textbox":
 						pr.Value = XECol.DBCellValue(dgr.Cells[Col]);
