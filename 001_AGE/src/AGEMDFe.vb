@@ -692,7 +692,7 @@ Public Class AGEMDFe
         Dim cStat As Integer = resp.CStat
         Dim xMotivo As String = resp.XMotivo
 
-        Dim AvStatus As Integer = cStat
+        Dim AvStatus As Integer = AGEMDFe.Retorno.Cancelado
         Dim nProt As String = ""
         Select Case True
             Case cStat = 135

@@ -884,6 +884,48 @@ Public Class FiscaldocTests
         End Using
     End Sub
 
+    ''' <summary>An authorized manifest cancelled through its Cancelar panel is stored as cancelled (101).</summary>
+    <Fact>
+    Sub MDFeCanceladoFicaComStatusCancelado()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario
+            Dim p = c.Pedido(c.ClienteYB, (c.Produtos(0), 1, 100D))
+            Fatura(p)
+            Dim transp = CInt(Consulta("Insert Into Colaborador (Colaborador, Pessoa, CNPJCPF, IERG, CodLogc) Values (@p0, N'Jurídica', '77666555000144', '555444333', (Select CodLogc From PVenda Where PVendaNr=1)); Select SCOPE_IDENTITY()", "Transportes " & c.Tag))
+            Dim placa = "C" & c.Tag.Substring(0, 6).ToUpper
+            Consulta("Insert Into Veiculos (ColaboradorNr, ChapaVeiculo, UF, Renavam, TpRod, TpCar, Tara, CapKG, CapM3) Values (@p0, @p1, 'YA', '12345678901', '03', '02', 8000, 20000, 60)", transp, placa)
+            Dim mdfe As String = ""
+            Try
+                Using f As New AGE.MDFe
+                    Assert.Empty(Mensagens(Sub() f.Show(MainWindow())))
+                    Assert.Empty(Campo(f, "PVendaNr", "1"))
+                    Campo(f, "UFDestino", "YB")
+                    Assert.Empty(Mensagens(Sub() Chama(f, "Pesquisar", f.Controls("cmdPesquisar"))))
+                    Assert.Empty(Campo(f, "TransportadoraNr", transp.ToString))
+                    Assert.Empty(Campo(f, "ChapaVeiculo", placa))
+                    Dim condutores = f.Controls("dkCondutores")
+                    condutores.Controls("Condutor").Text = "Motorista " & c.Tag
+                    condutores.Controls("CPF").Text = "12345678909"
+                    Chama(f, "InsControlsGrid", condutores.Controls("addfgCondutores"))
+                    Dim msgs = Mensagens(Sub() Chama(f, "Transmitir", f.Controls("cmdTransmitir")))
+                    Assert.True(msgs.Count = 1 AndAlso msgs(0).StartsWith("100 -"), String.Join("|", msgs))
+                    mdfe = f.Controls("MDFeNr").Text
+                    Chama(f, "ShowPanel", f.Controls.Find("sopCancelar", True)(0))
+                    Dim cancela = f.Controls("dkCancelar")
+                    cancela.Controls("Justificativa").Text = "Viagem desfeita pelo cliente"
+                    Assert.Equal({"135 - Evento registrado e vinculado ao documento"}, Mensagens(Sub() Chama(f, "MDFeCancela", cancela.Controls("cmdCancelar"))))
+                    Assert.Equal("101 110111", Consulta("Select Concat(Status, ' ', (Select Max(Evento) From MDFeEventos Where PVendaNr=1 And Serie=1 And MDFeNr=@p0)) From MDFe Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", mdfe))
+                    f.Close()
+                End Using
+            Finally
+                For Each t In {"MDFeCondutor", "MDFeDocs", "MDFeEventos", "MDFeMunCarrega", "MDFeMunDescarga", "MDFeXML", "MDFeUnidTransp", "MDFeUnidCarga", "MDFe"}
+                    Consulta("Delete From " & t & " Where PVendaNr=1 And Serie=1 And MDFeNr=@p0", If(mdfe = "", -1, CDec(mdfe)))
+                Next
+                Consulta("Delete From Veiculos Where ColaboradorNr=@p0; Delete From Colaborador Where ColaboradorNr=@p0", transp)
+            End Try
+        End Using
+    End Sub
+
     <Fact>
     Sub GestaoMDFeEncontraOManifestoDaEmpresaERecusaPesquisaSemEmpresa()
         Assert.True(Login("admin", "admin"))
