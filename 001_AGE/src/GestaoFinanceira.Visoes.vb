@@ -344,7 +344,7 @@ Partial Public Class GestaoFinanceira
 
     Private Sub brwLancamentos()
         ' Weekly columns have no period filter, so no drill-down opens for them.
-        If CType(Controls.Item("Semana"), Galdenix.Check).Checked Then Exit Sub
+        If CType(Controls.Item("Dialog").Controls.Item("Semana"), Galdenix.Check).Checked Then Exit Sub
         Dim nRow As Integer = FGrade.CurrentCell.RowIndex
         Dim nCol As Integer = FGrade.CurrentCell.ColumnIndex
 
@@ -354,10 +354,10 @@ Partial Public Class GestaoFinanceira
 
         Dim WherePeriodo As String = ""
         Select Case True
-            Case CType(Controls.Item("Mes"), Galdenix.Check).Checked
+            Case CType(Controls.Item("Dialog").Controls.Item("Mes"), Galdenix.Check).Checked
                 WherePeriodo = "concat(Month(BMV.Compensacao),Year(BMV.Compensacao))=" & Periodo
 
-            Case CType(Controls.Item("Dia"), Galdenix.Check).Checked
+            Case CType(Controls.Item("Dialog").Controls.Item("Dia"), Galdenix.Check).Checked
                 WherePeriodo = "BMV.Compensacao=" & Periodo
 
         End Select
