@@ -67,11 +67,25 @@ Partial Public Class PedidoVenda
                     Ret = InsItens(Trans)
                 End If
                 If Ret.Inst > 0 Then
+                    ' EditSaldo rewrites the header, the items and the grid for the original order;
+                    ' on a rollback they are put back as typed, so that a retry saves the same balance.
+                    Dim SaldoCtrls = {"Serie", "Seguro", "Acrescimos", "Frete", "VLEntrada", "EmitidoEm", "PrevisaoEntrega"}
+                    Dim SaldoTexts = SaldoCtrls.Select(Function(Ctrl) Controls(Ctrl).Text).ToArray
+                    Dim SaldoItens As DataTable = dtItens.Copy
                     Ret = EditSaldo(Trans)
                     If Ret.Inst > 0 Then
                         Ret.Msg = "Pedido Inserido: " & Msg
                     Else
                         Controls("PedidoNr").Text = wPedidoNr   'Recria Contador se rollback
+                        For i = 0 To SaldoCtrls.Length - 1
+                            Controls(SaldoCtrls(i)).Text = SaldoTexts(i)
+                        Next
+                        For Each Item As DataRow In dtItens.Rows
+                            Item.ItemArray = SaldoItens.Rows(dtItens.Rows.IndexOf(Item)).ItemArray
+                            UpRow(Item, FGrade.Rows(dtItens.Rows.IndexOf(Item) + 1))
+                        Next
+                        OGrid.Funcs.SumRowsCols(FGrade, dtItens, nRowItens - 1)
+                        CalcValorPedido()
                     End If
                 Else
                     Ret.Inst = 0
