@@ -44,7 +44,8 @@ Partial Public Class Nodes
     End Function
     ''' <summary>
     ''' Letter codes are checked in this fixed order and the first match wins, so "QT" gives
-    ''' quantity places. Matching is case-sensitive, and no match gives 0.
+    ''' quantity places. "T" alone, the tax key of drDecimal, gives tax places; "ST" or "ET" give
+    ''' total places. Matching is case-sensitive, and no match gives 0.
     ''' </summary>
     Public Function XGetNodeDecimal(ByVal Mov As Integer, ByVal ArgDec As String) As Integer
         XGetNodeDecimal = False
@@ -55,7 +56,7 @@ Partial Public Class Nodes
                 XGetNodeDecimal = IIf(Mov = 1, AGEDeclares.SDec.Peso, AGEDeclares.EDec.Peso)
             Case ArgDec.Contains("U")
                 XGetNodeDecimal = IIf(Mov = 1, AGEDeclares.SDec.Unitario, AGEDeclares.EDec.Unitario)
-            Case ArgDec.Contains("T")
+            Case ArgDec.Contains("T") And ArgDec <> "T"
                 XGetNodeDecimal = IIf(Mov = 1, AGEDeclares.SDec.Total, AGEDeclares.EDec.Total)
             ' R returns 9 places, the same as "decfator".
             Case ArgDec.Contains("R")
@@ -66,7 +67,7 @@ Partial Public Class Nodes
                 XGetNodeDecimal = IIf(Mov = 1, AGEDeclares.SDec.Comissao, AGEDeclares.EDec.Comissao)
             Case ArgDec.Contains("F")
                 XGetNodeDecimal = IIf(Mov = 1, AGEDeclares.SDec.Frete, AGEDeclares.EDec.Frete)
-            Case ArgDec.Contains("U")
+            Case ArgDec = "T"
                 XGetNodeDecimal = IIf(Mov = 1, AGEDeclares.SDec.Tributo, AGEDeclares.EDec.Tributo)
             Case Else
                 XGetNodeDecimal = 0
