@@ -395,12 +395,12 @@ Partial Public Class GestaoVendas : Inherits System.Windows.Forms.Form
         dtCopy = dtPesquisa.Clone
 
         If CInt(rows) >= dtPesquisa.Rows.Count Then
-            rows = dtPesquisa.Rows.Count - 1
+            rows = dtPesquisa.Rows.Count
         End If
 
-        ' The bound is inclusive, so this copies rows + 1 rows: rows = 5 on a 10-row table copies
-        ' 6. On an empty table rows becomes -1 and an empty clone is returned.
-        For i As Integer = 0 To rows
+        ' rows is a count, capped at the table's size: rows = 5 on a 10-row table copies 5. On an
+        ' empty table rows becomes 0 and an empty clone is returned.
+        For i As Integer = 0 To rows - 1
             dtCopy.ImportRow(dtPesquisa.Rows(i))
         Next
 
