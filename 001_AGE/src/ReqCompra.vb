@@ -495,7 +495,8 @@ Public Class ReqCompra
             Dim dgRows = dgDados.Rows
             Dim rows = rwsItens.Count
             Dim rowsdg = dgDados.Rows.Count
-            If rowsdg < rows Then dgDados.Rows.Add(rows - rowsdg)
+            ' Rows are added so that a blank row stays below the last item: the save stops at it.
+            If rowsdg <= nRowItens + rows Then dgDados.Rows.Add(nRowItens + rows + 1 - rowsdg)
             For Each rw As DataRow In rwsItens
                 For Each col As DataColumn In rwsCols
                     ' Every column returned by the query must exist as a grid column with the same

@@ -489,6 +489,27 @@ Public Class ComprasTests
         End Using
     End Sub
 
+    ''' <summary>A requisition of 25 items, one more than the grid's rows below its first, reopened by number: every
+    ''' item is shown, and F5 keeps all 25.</summary>
+    <Fact>
+    Sub ReqCompraReabreVinteECincoItensEGravaTodos()
+        Assert.True(Login("admin", "admin"))
+        Using c As New Cenario, f = Abre(Of AGE.ReqCompra)()
+            Dim rc = CInt(Consulta("Select IsNull(Max(RCNr), 0) + 1 From ReqCompra Where Serie=9"))
+            Consulta("Insert Into ReqCompra (Serie, RCNr, PVendaNr, UsuarioNr, EmitidoEm, PrevisaoEntrega, Status) Values (9, @p0, 1, 1, @p1, @p1, 1)", rc, Date.Today)
+            For i = 1 To 25
+                Consulta("Insert Into ReqCItem (Serie, RCNr, Item, ProdutoNr, Qtde) Values (9, @p0, @p1, @p2, @p1)", rc, i, c.Produtos(i Mod 2))
+            Next
+            For Each v In {("PVendaNr", "1"), ("Serie", "9"), ("RCNr", rc.ToString)}
+                Dim t = f.Controls.Find(v.Item1, True)(0) : t.Text = v.Item2 : Assert.Empty(Mensagens(Sub() Tecla(t, Keys.Tab)))
+            Next
+            Dim g As MeGrid.Grid = f.Controls.Find("dgdados", True)(0)
+            Assert.Equal("25", g("Item", 25).FormattedValue)
+            Mensagens(Sub() Tecla(g, Keys.F5))
+            Assert.Equal("25 325.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From ReqCItem Where Serie=9 And RCNr=@p0", rc))
+        End Using
+    End Sub
+
     ''' <summary>GestaoCompras searching the view of the given button, as its click runs, with the filters typed.</summary>
     Private Function Pesquisa(f As Form, botao As String, Optional metodo As String = "GetPedidos") As DataGridView
         Assert.Empty(Mensagens(Sub() Chama(f, metodo, f.Controls.Find(botao, True)(0))))
