@@ -288,28 +288,24 @@ Public Class Projeto
     Private Function DeleteForm() As Integer
         Dim Ret As (Msg As String, Log As String) = ("", "")
         Select Case True
-            ' An empty CodLog means no record is loaded, so only focus is restored.
-            Case Controls("CodLog").Text = "" : ActiveControl.Focus()
-            Case MessageBox.Show("Deseja realmente excluir o Endereço?", Text, MessageBoxButtons.YesNo) = DialogResult.No : ActiveControl.Focus() : Return 0
+            ' An empty Projeto means no record is loaded, so only focus is restored.
+            Case Controls("Projeto").Text = "" : ActiveControl.Focus()
+            Case MessageBox.Show("Deseja realmente excluir o Projeto?", Text, MessageBoxButtons.YesNo) = DialogResult.No : ActiveControl.Focus() : Return 0
             Case Else
-                Dim sqlDelete As String = "Delete From Endereco Where CodLog=@CodLog"
+                Dim sqlDelete As String = "Delete From Projeto Where Projeto=@Projeto"
                 Dim Param As New List(Of SqlParameter)
-                Param.Add(New SqlParameter("@CodLog", CType(Controls("CodLog").Text, Decimal)))
+                Param.Add(New SqlParameter("@Projeto", Controls("Projeto").Text))
                 Dim Validations As New Collections.ArrayList
-                ' Each query returns a message naming the first row that references @CodLog.
-                Validations.Add("Select Top 1 Concat('Colaborador ',Colaborador,'-',ColaboradorNr,', possuí este Endereco como Comercial') ret From Colaborador Where CodLogc=@CodLog")
-                Validations.Add("Select Top 1 Concat('Colaborador ',Colaborador,'-',ColaboradorNr,', possuí este Endereco como Logística') ret From Colaborador Where CodLoge=@CodLog")
-                Validations.Add("Select Top 1 Concat('Empresa ',PVenda,'-',PVendaNr,', possuí este Endereco como Comercial') ret From PVenda Where CodLogc=@CodLog")
-                Validations.Add("Select Top 1 Concat('Empresa ',PVenda,'-',PVendaNr,', possuí este Endereco como Logística') ret From PVenda Where CodLoge=@CodLog")
-                Validations.Add("Select Top 1 Concat('Pedido de Venda ',Serie,'-',PedidoNr,', possuí este Endereco como Comercial') ret From PedidoVenda Where cCodLog=@CodLog")
-                Validations.Add("Select Top 1 Concat('Pedido de Venda ',Serie,'-',PedidoNr,', possuí este Endereco como Entrega') ret From PedidoVenda Where eCodLog=@CodLog")
-                Validations.Add("Select Top 1 Concat('Pedido de Venda ',Serie,'-',PedidoNr,', possuí este Endereco como Retirada') ret From PedidoVenda Where rCodLog=@CodLog")
-                Validations.Add("Select Top 1 Concat('Pedido de Compra ',Serie,'-',PedidoNr,', possuí este Endereco como Comercial') ret From PedidoCompra Where cCodLog=@CodLog")
-                Validations.Add("Select Top 1 Concat('Pedido de Compra ',Serie,'-',PedidoNr,', possuí este Endereco como Entrega') ret From PedidoCompra Where eCodLog=@CodLog")
-                Validations.Add("Select Top 1 Concat('Pedido de Compra ',Serie,'-',PedidoNr,', possuí este Endereco como Retirada') ret From PedidoCompra Where rCodLog=@CodLog")
+                ' Each query returns a message naming the first row that references the project.
+                Validations.Add("Select Top 1 Concat('Pedido de Venda ',Serie,'-',PedidoNr,', contém este Projeto') ret From PedidoVenda Where ProjetoNr=(Select ProjetoNr From Projeto Where Projeto=@Projeto)")
+                Validations.Add("Select Top 1 Concat('Pedido de Compra ',Serie,'-',PedidoNr,', contém este Projeto') ret From PedidoCompra Where ProjetoNr=(Select ProjetoNr From Projeto Where Projeto=@Projeto)")
+                Validations.Add("Select Top 1 Concat('Requisição de Compra ',Serie,'-',RCNr,', contém este Projeto') ret From ReqCompra Where ProjetoNr=(Select ProjetoNr From Projeto Where Projeto=@Projeto)")
+                Validations.Add("Select Top 1 Concat('Receber nº ',ReceberNr,', contém este Projeto') ret From Receber Where ProjetoNr=(Select ProjetoNr From Projeto Where Projeto=@Projeto)")
+                Validations.Add("Select Top 1 Concat('Pagar nº ',PagarNr,', contém este Projeto') ret From Pagar Where ProjetoNr=(Select ProjetoNr From Projeto Where Projeto=@Projeto)")
+                Validations.Add("Select Top 1 Concat('Operação Bancária ',OPBancariaNr,', contém este Projeto') ret From BancoMV Where ProjetoNr=(Select ProjetoNr From Projeto Where Projeto=@Projeto)")
                 Ret = DBSQL.Funcs.DeleteRow(Validations, sqlDelete, Param)
         End Select
-        If Ret.Log <> "" Then DGCodes.AGESaveLog("Endereco-DeleteForm", Ret.Log, "")
+        If Ret.Log <> "" Then DGCodes.AGESaveLog("Projeto-DeleteForm", Ret.Log, "")
         If Ret.Msg <> "" Then
             MessageBox.Show(Ret.Msg, Text, MessageBoxButtons.OK, MessageBoxIcon.None)
             ActiveControl.Focus()

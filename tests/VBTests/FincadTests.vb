@@ -159,6 +159,27 @@ Public Class FincadTests
         End Try
     End Sub
 
+    ''' <summary>F7 on a loaded project, confirmed: refused while a Receber holds it, then deleted.</summary>
+    <Fact>
+    Sub ProjetoExcluiComF7()
+        Assert.True(Login("admin", "admin"))
+        Dim codigo = Unico("PJ").Replace(" ", "")
+        Dim nr = CInt(Consulta("Insert Into Projeto (Projeto, DSProjeto) Values (@p0, 'Obra'); Select SCOPE_IDENTITY()", codigo))
+        Consulta("Insert Into Receber (ReceberNr, PVendaNr, ColaboradorNr, ProjetoNr) Values (-@p0, 1, 0, @p0)", nr)
+        Try
+            Using f = Abre(New AGE.Projeto)
+                Assert.True(Digita(f, "Projeto", codigo))
+                Assert.Equal({"Deseja realmente excluir o Projeto?", "Receber nº -" & nr & ", contém este Projeto"}, Mensagens(Sub() Tecla(f.Controls("Projeto"), Keys.F7), DialogResult.Yes))
+                Consulta("Delete From Receber Where ReceberNr=-@p0", nr)
+                Assert.True(Digita(f, "Projeto", codigo))
+                Assert.Equal({"Deseja realmente excluir o Projeto?"}, Mensagens(Sub() Tecla(f.Controls("Projeto"), Keys.F7), DialogResult.Yes))
+            End Using
+            Assert.Null(Consulta("Select ProjetoNr From Projeto Where ProjetoNr=@p0", nr))
+        Finally
+            Consulta("Delete From Receber Where ReceberNr=-@p0; Delete From Projeto Where ProjetoNr=@p0", nr)
+        End Try
+    End Sub
+
     ''' <summary>Old-style field: the user enters it, types the text and leaves it with Tab (the screens'
     ''' ProcessCmdKey: Mula.key = Enter, next control), so the screen validates it (get, callfunction);
     ''' True when the focus could leave.</summary>
