@@ -252,9 +252,10 @@ Public Class UFS
         Dim sqlParam As List(Of SqlParameter) = New List(Of SqlParameter)()
         DBSQL.Funcs.CtrlsParameters(tbs, sqlParam, False)
         DBSQL.Funcs.CtrlsParameters(ups, sqlParam, False)
+        sqlParam.Add(New SqlParameter("@Pais", Controls("Pais").Text))
 
-        Dim qryUpdate = "UPDate Linha Set "
-        Dim qryWhere = " Where "
+        Dim qryUpdate = "UPDate UFS Set "
+        Dim qryWhere = " Where Pais=@Pais And "
 
         For Each up In ups
             qryUpdate &= OForm.XETag.AliasIns(up) & "=@" & up.Name & ","
@@ -265,11 +266,10 @@ Public Class UFS
         qryUpdate = qryUpdate.TrimEnd(",")
         qryWhere = qryWhere.Substring(0, qryWhere.Length - " And ".Length)
 
-        Dim qryExe = "Declare @ret as Decimal;" & vbCr
-        qryExe &= "Select @ret=LinhaNr From Linha Where Linha=@Linha And Not LinhaNr=@LinhaNr " & vbCr
-        qryExe &= "if @ret Is null begin " & vbCr & qryUpdate & qryWhere & vbCr
-        qryExe &= "  SELECT @@ROWCOUNT ret end " & vbCr
-        qryExe &= " else Select Concat('nº ',@ret) ret "
+        ' The Where holds the whole key (Pais and UF), which the edit leaves as it is, so no other
+        ' row can clash with the edited one.
+        Dim qryExe = qryUpdate & qryWhere & vbCr
+        qryExe &= "SELECT @@ROWCOUNT ret "
 
         Try
             Using cmd As New SqlCommand() With {
@@ -283,12 +283,12 @@ Public Class UFS
                     Case IsNumeric(ret)
                         resultado.Item1 = ret
                     Case Else
-                        resultado.Item2 = "Linha já cadastrada com o " & ret.ToString
+                        resultado.Item2 = "Não foi possível Editar UF."
                 End Select
             End Using
         Catch ex As Exception
             resultado.Item1 = False
-            resultado.Item2 = "Não foi possível Editar Linha."
+            resultado.Item2 = "Não foi possível Editar UF."
             resultado.Item3 = ex.Message
         End Try
         Return resultado
