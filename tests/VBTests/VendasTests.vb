@@ -1253,6 +1253,11 @@ Public Class VendasTests
             Dim saldo = CType(f.Controls("cmdSaldo"), Galdenix.Button)
             saldo.Focus() : Chama(saldo, "ExecuteMetodo")
             Celula(f, 1, "QtdeEmb", "4") : Celula(f, 2, "QtdeEmb", "2")
+            ' The original order is being invoiced (105) at the first F5, so its update is refused; back from the authority, F5 again.
+            Dim status = Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)
+            Consulta("Update PedidoVenda Set ComprovanteStatus=105 Where Serie=1 And PedidoNr=@p0", nr)
+            Assert.Equal({"Não foi possível Editar Pedido."}, Mensagens(Sub() Tecla(f.ActiveControl, Keys.F5)))
+            Consulta("Update PedidoVenda Set ComprovanteStatus=@p1 Where Serie=1 And PedidoNr=@p0", nr, status)
             Assert.Equal({"Pedido Inserido: " & (nr + 0.01D)}, Mensagens(Sub() Tecla(f.ActiveControl, Keys.F5)))
             Dim itens = Function(n As Decimal) Consulta("Select Group_Concat(Concat(Floor(Qtde), '/', Floor(QtdeEmb)) Order By Item Separator ' ') From PedidoVItem Where Serie=1 And PedidoNr=@p0", n)
             Assert.Equal("6/6 4/4", itens(nr))
@@ -1266,32 +1271,6 @@ Public Class VendasTests
             Celula(f, 1, "QtdeEmb", "1")
             Assert.Equal({"Não foi possível Contar Pedido de Saldo."}, Mensagens(Sub() Tecla(f.ActiveControl, Keys.F5)))
             Assert.Equal(0, CInt(Consulta("Select Count(*) From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr + 1)))
-        End Using
-    End Sub
-
-    <Fact>
-    Sub PedidoVendaSaldoRecusadoGravaDepoisComAsQuantidadesDigitadas()
-        Assert.True(Login("admin", "admin"))
-        Using c As New Cenario, f = AbrePedido()
-            Cabecalho(f, c, c.ClienteXA)
-            Celula(f, 1, "Codigo", Codigo(c.Produtos(0))) : Celula(f, 1, "QtdeEmb", "10")
-            Celula(f, 2, "Codigo", Codigo(c.Produtos(1))) : Celula(f, 2, "QtdeEmb", "6")
-            Dim nr = CDec(Grava(f).Single.Split(" "c).Last)
-            Dim pedido = f.Controls("PedidoNr")
-            pedido.Focus() : pedido.Text = nr.ToString
-            Mensagens(Sub() Tecla(pedido, Keys.Tab))
-            Dim saldo = CType(f.Controls("cmdSaldo"), Galdenix.Button)
-            saldo.Focus() : Chama(saldo, "ExecuteMetodo")
-            Celula(f, 1, "QtdeEmb", "4") : Celula(f, 2, "QtdeEmb", "2")
-            ' The original order is being invoiced (105) at F5, so its update is refused; back from the authority, F5 again.
-            Dim status = Consulta("Select ComprovanteStatus From PedidoVenda Where Serie=1 And PedidoNr=@p0", nr)
-            Consulta("Update PedidoVenda Set ComprovanteStatus=105 Where Serie=1 And PedidoNr=@p0", nr)
-            Assert.Equal({"Não foi possível Editar Pedido."}, Mensagens(Sub() Tecla(f.ActiveControl, Keys.F5)))
-            Consulta("Update PedidoVenda Set ComprovanteStatus=@p1 Where Serie=1 And PedidoNr=@p0", nr, status)
-            Assert.Equal({"Pedido Inserido: " & (nr + 0.01D)}, Mensagens(Sub() Tecla(f.ActiveControl, Keys.F5)))
-            Dim itens = Function(n As Decimal) Consulta("Select Group_Concat(Concat(Floor(Qtde), '/', Floor(QtdeEmb)) Order By Item Separator ' ') From PedidoVItem Where Serie=1 And PedidoNr=@p0", n)
-            Assert.Equal("6/6 4/4", itens(nr))
-            Assert.Equal("4/4 2/2", itens(nr + 0.01D))
         End Using
     End Sub
 
