@@ -80,9 +80,9 @@ Partial Public Class PedidoVenda
                         For i = 0 To SaldoCtrls.Length - 1
                             Controls(SaldoCtrls(i)).Text = SaldoTexts(i)
                         Next
-                        For Each Item As DataRow In dtItens.Rows
-                            Item.ItemArray = SaldoItens.Rows(dtItens.Rows.IndexOf(Item)).ItemArray
-                            UpRow(Item, FGrade.Rows(dtItens.Rows.IndexOf(Item) + 1))
+                        For i = 0 To dtItens.Rows.Count - 1
+                            dtItens.Rows(i).ItemArray = SaldoItens.Rows(i).ItemArray
+                            UpRow(dtItens.Rows(i), FGrade.Rows(nRowItens + i))
                         Next
                         OGrid.Funcs.SumRowsCols(FGrade, dtItens, nRowItens - 1)
                         CalcValorPedido()
