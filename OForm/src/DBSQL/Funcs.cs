@@ -853,7 +853,7 @@ namespace DBSQL
             string vSql = "SET NOCOUNT ON" + Environment.NewLine;
             vSql = vSql + "SELECT @Contador=Contador From Prefixo (updlock) Where PrefixoNr=@PrefixoNr" + Environment.NewLine;
             vSql = vSql + " UPDate Prefixo Set Contador=@Contador+@Contar Where PrefixoNr=@PrefixoNr" + Environment.NewLine;
-            vSql = vSql + " Select @Contador\u00A0as\u00A0Contador";
+            vSql = vSql + " Select @Contador as Contador";
 
             int i = 0;
             foreach (string item in WFilds)
