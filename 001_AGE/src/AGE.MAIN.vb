@@ -196,7 +196,7 @@ Partial Public Class AGEMDI
                 End Try
             End If
         Else
-            LocalMetodo(ControlName)
+            LocalMetodo(sender.Name)
         End If
         Return True
     End Function

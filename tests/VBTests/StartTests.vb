@@ -27,6 +27,14 @@ Public Class StartTests
         f.Close()
         item.Tag = "NaoExiste"
         Assert.Contains("Formulário não encontrado.", Mensagens(Sub() Chama(mdi, "ShowMenuItem", item, EventArgs.Empty)))
+        ' A header button whose form is "me" runs the main window's method named after the button.
+        Dim botao As New Galdenix.Button With {.Name = "UpdateAGE", .OnClick = "ShowForm", .Tag = "<row form='me'/>"}
+        mdi.Controls("Header").Controls.Add(botao)
+        Try
+            Assert.Equal({"O sistema será encerrado automaticamente." & vbCr & vbCr & "Confirma a atualização?"}, Mensagens(Sub() Chama(botao.Controls("BoxLabel"), "OnClick", EventArgs.Empty), DialogResult.No))
+        Finally
+            botao.Dispose()
+        End Try
     End Sub
 
     <Fact>
