@@ -60,14 +60,12 @@ namespace Galdenix
                     colfocus = (Color)this.clrfocus;
                 }
                 // A negative Radius switches to a circular frame whose radius is its absolute
-                // value. With Width 70 and Radius -8, the centre is (35,35) and the radius is 8.
+                // value. With the size 70 by 20 and Radius -8, the centre is (35,10) and the radius is 8.
                 if (this.radius < 0)
                 {
                     Rectangle myrect = base.ClientRectangle;
                     Color[] colors = { (Color)this.clrbox, colfocus };
-                    // Both centre coordinates come from Width, so the circle's height position
-                    // follows the width rather than the height.
-                    PaintComps.DrawCutCircle(e.Graphics, new Point(myrect.Width / 2, myrect.Width / 2), Math.Abs(this.radius), 0, colors);
+                    PaintComps.DrawCutCircle(e.Graphics, new Point(myrect.Width / 2, myrect.Height / 2), Math.Abs(this.radius), 0, colors);
                 }
                 else
                 {

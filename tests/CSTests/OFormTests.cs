@@ -79,6 +79,15 @@ namespace CSTests
             Assert.Equal(12, qtde.MaxLength);
             Assert.Equal("N2", OForm.XETag.Attribute(qtde, "format"));
             Assert.Equal("false", OForm.XETag.Attribute(f.Controls["Ativo"], "e"));
+            // A negative Radius paints a circle of that radius in the middle of the box.
+            var ativo = (Galdenix.Check)f.Controls["Ativo"];
+            ativo.BoxColor = ativo.BorderColor = ativo.BorderFocus = System.Drawing.Color.Red;
+            ativo.Radius = -8;
+            using (var bmp = new System.Drawing.Bitmap(ativo.Width, ativo.Height))
+            {
+                ativo.DrawToBitmap(bmp, ativo.ClientRectangle);
+                Assert.Equal(System.Drawing.Color.Red.ToArgb(), bmp.GetPixel(ativo.Width / 2, ativo.Height / 2).ToArgb());
+            }
             Assert.IsType<MeGrid.Grid>(f.Controls["dgdados"]);
 
             Click(btn.Controls["BoxLabel"]);
