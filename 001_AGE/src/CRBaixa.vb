@@ -677,7 +677,8 @@ Public Class CRBaixa
             End Select
 
             Me.Controls("Valor").Text = Me.Controls("ValorRecebido").Text
-            ' The fee is handed over as a negative amount, since it is deducted from the receipt.
+            ' The fee is handed over as a negative amount, since it is deducted from the receipt,
+            ' and restored below if the owner refuses, so a retry starts from the fee as typed.
             If Me.Controls("Tarifa").Text <> "" Then
                 Me.Controls("Tarifa").Text = "-" & Me.Controls("Tarifa").Text
             End If
@@ -706,6 +707,7 @@ Public Class CRBaixa
 
             func = DirectCast([Delegate].CreateDelegate(GetType(Func(Of Form, Boolean)), Owner, FunctionTest), Func(Of Form, Boolean))
             retIf = func.Invoke(Me)
+            If Not retIf Then Me.Controls("Tarifa").Text = Me.Controls("Tarifa").Text.TrimStart("-"c)
         End If
 
         ' The form stays open unless the owner method reports success.

@@ -175,6 +175,13 @@ Public Class FinanceiroTests
                 Seleciona(f, nr, 2)
                 Assert.Equal({"Confirma a baixa?"}, NaBaixaCR(f))
                 Assert.Equal(Today, CDate(Titulo(nr, 2, "RecebidoEm")))
+                ' Refused with a fee of 2,50, then received today in the same dialog: the fee is posted once negative.
+                Seleciona(f, nr, 1)
+                Assert.Equal({"Confirma a baixa?", "Período fechado! Não são permitidos novos lançamentos com data inferior ou igual a " & Today.AddDays(-1).ToString("dd/MM/yyyy"), "Confirma a baixa?"},
+                             NaJanela("CRBaixa", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), DialogResult.Yes,
+                                      Tecla("Tarifa", "2,50"), Baixa, Tecla("RecebidoEm", Today.ToString("dd/MM/yyyy")), Baixa))
+                Assert.Equal(Today, CDate(Titulo(nr, 1, "RecebidoEm")))
+                Assert.Equal(-2.5D, CDec(Consulta("Select Valor From BancoMV Where BancoContaNr=@p0 And OperacaoTP=3", c.Conta)))
             End Using
         Finally
             Remove(c)
