@@ -20,7 +20,7 @@ Public Class Pagadoria
     ''' <summary>
     ''' Key and column of the current instalment, used to find it again after the search is rebuilt.
     ''' </summary>
-    Private Compromisso As (Nr As Decimal, Seq As Integer, Title As String)
+    Private Compromisso As (Nr As Decimal, Seq As Decimal, Title As String)
     ''' <summary>
     ''' Row remembered when a filter is applied and restored when it is cleared.
     ''' </summary>
@@ -2097,7 +2097,7 @@ end", strUpdate, strRestricao)
                 If dtPesquisa.Columns.Contains("PagarNr") Then
 
                     Dim newRow As DataRow = dtPesquisa _
-                                        .Select($"PagarNr={Compromisso.Nr} And Parcela={Compromisso.Seq}") _
+                                        .Select($"PagarNr={Compromisso.Nr} And Parcela={Aplicacao.DBNumber(Compromisso.Seq)}") _
                                         .FirstOrDefault
 
                     ' The table index equals the grid index here only because GetPesquisa has just

@@ -183,7 +183,7 @@ Partial Public Class Pagar
 
     End Function
 
-    Private Function GetPagar(nPagar As Decimal, sParcela As Integer) As Boolean
+    Private Function GetPagar(nPagar As Decimal, sParcela As Decimal) As Boolean
         Controls("PagarNr").Text = nPagar
         If (clsCtrls.TextGetCodigo(Controls("PagarNr"), XElement.Parse(Controls("PagarNr").Tag))) Then
             ' Only rows from nRowItens onward are searched. The match is against the whole

@@ -748,6 +748,29 @@ Public Class FinanceiroTests
                 Assert.Empty(msgs)
                 Assert.Equal(1, rel.Rows.Count)
                 Assert.Equal(250D, CDec(rel.Rows(0)("Valor")))
+
+                ' A leftover instalment (1.01, approved) stays the current one: in Pagar opened by Conta a
+                ' Pagar, and in the desk rebuilt after the payment dialog is closed.
+                Consulta("Insert Into PGTitulos (PagarNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr, PagtoAprovado) Values (@p0, 1.01, 1, @p1, @p2, @p3, 50, 0, 0, 0, 0, @p4, @p5, 1)",
+                         nr, c.Marca & "/1.01", Today.AddDays(-20), Today.AddDays(5), c.Forma, c.Conta)
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", f.Controls("Dialog").Controls("cmdAbertos"))))
+                Dim sobra = Sub()
+                                Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1.01D)
+                                g.ClearSelection()
+                                g.CurrentCell = r.Cells("Titulox")
+                                r.Selected = True
+                            End Sub
+                sobra()
+                Assert.Empty(Mensagens(Sub() Chama(f, "ShowOrigem", b.Controls("Origem"))))
+                Dim p = Application.OpenForms.Cast(Of Form).First(Function(x) x.Name = "Pagar")
+                Try
+                    Assert.Equal(1.01D, CDec(CType(p.Controls.Find("FGrade", True)(0), DataGridView).CurrentRow.Cells("Parcela").Value))
+                Finally
+                    p.Close()
+                End Try
+                sobra()
+                NoDialogo("CPBaixa", "MeClose", "MeClose", "MeClose:MeClose", Sub() Chama(f, "ShowBaixa", b.Controls("Baixar")))
+                Assert.Equal(1.01D, CDec(g.CurrentRow.Cells("Parcela").Value))
             End Using
         Finally
             Remove(c)
