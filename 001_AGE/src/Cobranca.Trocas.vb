@@ -14,7 +14,7 @@ Imports ETL
 Partial Public Class Cobranca
     Inherits System.Windows.Forms.Form
 
-    Private Compromisso As (Valor As Decimal, Parcela As Integer, Campo As String)
+    Private Compromisso As (Valor As Decimal, Parcela As Decimal, Campo As String)
 
     Private Function BaixarNTitulos(F As Form) As Boolean
 
@@ -264,7 +264,7 @@ else Begin
         If Ret.Rows > 0 Then
             ' getPesquisa reloads the grid, so the captured bill is saved and restored here for
             ' RowVisaoFind to reselect it.
-            Dim CurRow As (Valor As Decimal, Parcela As Integer, Campo As String) = Compromisso
+            Dim CurRow As (Valor As Decimal, Parcela As Decimal, Campo As String) = Compromisso
             getPesquisa(curVisao)
             Compromisso = CurRow
             RowVisaoFind()
@@ -341,7 +341,7 @@ else Begin
         End Using
 
         If Ret.Rows > 0 Then
-            Dim CurRow As (Valor As Decimal, Parcela As Integer, Campo As String) = Compromisso
+            Dim CurRow As (Valor As Decimal, Parcela As Decimal, Campo As String) = Compromisso
             getPesquisa(curVisao)
             Compromisso = CurRow
             RowVisaoFind()
@@ -371,7 +371,7 @@ else Begin
 
             If Compromisso.Valor > 0 Then
 
-                Dim dr As DataRow = dtPesquisa.Select($"ReceberNr={Compromisso.Valor} And Parcela={Compromisso.Parcela}").FirstOrDefault
+                Dim dr As DataRow = dtPesquisa.Select($"ReceberNr={Compromisso.Valor} And Parcela={Aplicacao.DBNumber(Compromisso.Parcela)}").FirstOrDefault
 
                 If dr IsNot Nothing Then
 

@@ -147,7 +147,7 @@ Partial Public Class Receber
         Dim strSQL As String = clsValue.ReplaceCtrlString(Controls, sGetQ(0), sGetQ(1), 1, ":")
         Return clsGetTable.DTReturn(strSQL, Nothing, SQLConnect, True, True, blOK)
     End Function
-    Private Function GetReceber(nReceber As Decimal, sParcela As Integer) As Boolean
+    Private Function GetReceber(nReceber As Decimal, sParcela As Decimal) As Boolean
         'rev. 06-2022
         Controls("ReceberNr").Text = nReceber
         If clsCtrls.TextGetCodigo(CType(Controls("ReceberNr"), TextBox), XElement.Parse(Controls("ReceberNr").Tag)) Then

@@ -1093,6 +1093,25 @@ Public Class FinanceiroTests
                 Assert.Equal(projeto, CInt(Consulta("Select ProjetoNr From Receber Where ReceberNr=@p0", nr)))
                 Assert.Single(NaEdicao("cmdTrocar", "CDCNr", c.CDC, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaCDC"))))
                 Assert.Equal(c.CDC, CInt(Consulta("Select CDCNr From Receber Where ReceberNr=@p0", nr)))
+
+                ' A leftover instalment (1.01) stays the current one: in the search rebuilt after an account
+                ' swap, and in Receber opened by the Título button.
+                Consulta("Insert Into RCTitulos (ReceberNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, 1.01, 1, @p1, @p2, @p3, 50, 2, 0.0333, 0, 0, @p4, @p5)",
+                         nr, c.Marca & "/1.01", Today.AddDays(-5), Today.AddDays(35), c.Forma, c.Conta)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim sobra = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1.01D)
+                g.ClearSelection()
+                g.CurrentCell = sobra.Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                sobra.Selected = True
+                Assert.Equal({"Conta(s) trocada(s) com sucesso."}, NaEdicao("cmdTrocar", "CTTransacaoNr", conta, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaConta"))))
+                Assert.Equal(1.01D, CDec(g.CurrentRow.Cells("Parcela").Value))
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdReceber_Click", f.Controls("cmdReceber"), EventArgs.Empty)))
+                Dim rc = Application.OpenForms.Cast(Of Form).First(Function(x) x.Name = "Receber")
+                Try
+                    Assert.Equal(1.01D, CDec(CType(rc.Controls.Find("FGrade", True)(0), DataGridView).CurrentRow.Cells("Parcela").Value))
+                Finally
+                    rc.Close()
+                End Try
             End Using
         Finally
             Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
