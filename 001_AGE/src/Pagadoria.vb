@@ -565,7 +565,7 @@ end", strUpdate, strRestricao)
         Dim pcGRID As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Controls.OfType(Of Control), "insert", False, {".u+"})
         Dim gridColumns As IEnumerable(Of DataGridViewColumn) = OGrid.Funcs.SelectCols(FGrade, "insert", {"RTS."})
 
-        Dim strUpdate As String = "UPDate PGTitulos Set OPBancariaNr=@OPBancariaNr,ValorRecebido=@VLreceber,vJuroDia=@vJuroDia,vMulta=@vMulta,vDesconto=vDesconto"
+        Dim strUpdate As String = "UPDate PGTitulos Set OPBancariaNr=@OPBancariaNr,ValorRecebido=@VLreceber,vJuroDia=@vJuroDia,vMulta=@vMulta,vDesconto=@vDesconto"
         Dim dgParameters As New List(Of SqlClient.SqlParameter)
         DBSQL.Funcs.CtrlsParameters(IpGRID.Concat(pcGRID), dgParameters, False)
         For Each ctrl As Control In IpGRID.Concat(pcGRID)
