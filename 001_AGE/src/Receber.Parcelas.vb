@@ -96,7 +96,11 @@ else Begin
                     End With
                 End Using
                 trans.Commit()
-                ExitBaixa(FGrade.CurrentRow)
+                Try
+                    ExitBaixa(FGrade.CurrentRow)
+                Catch ex As Exception
+                    Ret.Item3 = ex.Message
+                End Try
             Catch ex As AGEClass.DataException
                 trans.Rollback()
                 Ret.Item1 = 0
