@@ -113,7 +113,10 @@ Public Class ConsultaDFe
             Exit Sub
         End If
 
-        SetComps()
+        If Not SetComps() Then
+            Close()
+            Exit Sub
+        End If
 
 
         'Set Entry
@@ -1128,7 +1131,7 @@ Lote,Data,Hora,Cadastrado,UserCad) Values(@PVendaNr,@ComprovanteTP,@ComprovanteS
         Dim Cancel As Boolean = False
         AUTIOSQL.SetDecimais()
 
-        ' With missing folder settings the grid is never bound, and FGrade stays unset.
+        ' With missing folder settings the grid is never bound, and the form closes.
         If Not GetParametros() Then Return Cancel
 
         FGrade = CType(Me.Controls.Find("dgDados", True).FirstOrDefault, Grid)
@@ -1143,7 +1146,7 @@ Lote,Data,Hora,Cadastrado,UserCad) Values(@PVendaNr,@ComprovanteTP,@ComprovanteS
         ' ComprovanteTP is later sent with every NFEventos insert.
         Me.Controls("ComprovanteTP").Text = AUTIOSQL.EXECSQL("select top 1 ComprovanteTP from comprovantes where apelido ='nfe'", Nothing, "")
         SetUSer()
-        Return Cancel
+        Return True
     End Function
 
     Private Function CheckExitForm() As Control

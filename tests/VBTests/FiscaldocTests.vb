@@ -519,6 +519,13 @@ Public Class FiscaldocTests
     Sub ConsultaDFeBaixaAsNotasEmitidasParaAEmpresaManifestaCadaUmaEImprime()
         Assert.True(Login("admin", "admin"))
         Using c As New Cenario
+            ' Without the folder of the downloaded XML the screen says so and closes, and the session goes on.
+            Consulta("Update DocsEConfig Set PastaEntradaNFe=''")
+            Using f As New AGE.ConsultaDFe
+                Assert.Equal({"Pasta download de XML da NFe não definida."}, Mensagens(Sub() f.Show(MainWindow())))
+                Assert.True(f.IsDisposed)
+            End Using
+            Consulta("Update DocsEConfig Set PastaEntradaNFe=@p0", Path.Combine(c.Pasta, "Entrada"))
             Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 15D)), p2 = c.Pedido(c.ClienteYA, (c.Produtos(1), 1, 20D))
             Fatura(p1, p2)
             Dim chaves = {ChaveDe(p1), ChaveDe(p2)}
