@@ -835,15 +835,17 @@ Lote,Data,Hora,Cadastrado,UserCad) Values(@PVendaNr,@ComprovanteTP,@ComprovanteS
                 MessageBox.Show("Não foi possível excluir o Comprovante.",
               Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Else
-                Dim drv2 As DataGridViewRow = CType(FGrade, DataGridView).CurrentRow
-
                 ' The bound DataRow is taken before it is removed from dtNF.
                 Dim GRRow As DataRow = CType(FGrade, DataGridView).CurrentRow.DataBoundItem.Row
                 Me.dtNF.Rows.Remove(GRRow)
 
-                CType(FGrade, DataGridView).CurrentCell = CType(FGrade, DataGridView).Item(drv2.Cells("PedidoNr").OwningColumn.Index, drv2.Index)
+                ' The row that is current after the removal is shown; none is left when the grid empties.
+                Dim drv2 As DataGridViewRow = CType(FGrade, DataGridView).CurrentRow
+                If drv2 IsNot Nothing Then
+                    CType(FGrade, DataGridView).CurrentCell = CType(FGrade, DataGridView).Item(drv2.Cells("PedidoNr").OwningColumn.Index, drv2.Index)
 
-                FGrade_RowEnter(FGrade, New DataGridViewCellEventArgs(drv2.Cells("PedidoNr").OwningColumn.Index, drv2.Index))
+                    FGrade_RowEnter(FGrade, New DataGridViewCellEventArgs(drv2.Cells("PedidoNr").OwningColumn.Index, drv2.Index))
+                End If
                 drv2 = Nothing
             End If
         End Using

@@ -527,6 +527,7 @@ Public Class FiscaldocTests
             End Using
             Consulta("Update DocsEConfig Set PastaEntradaNFe=@p0", Path.Combine(c.Pasta, "Entrada"))
             Dim p1 = c.Pedido(c.ClienteYA, (c.Produtos(1), 2, 15D)), p2 = c.Pedido(c.ClienteYA, (c.Produtos(1), 1, 20D))
+            Dim p3 = c.Pedido(c.ClienteYA, (c.Produtos(1), 3, 10D))
             Fatura(p1, p2)
             Dim chaves = {ChaveDe(p1), ChaveDe(p2)}
             ' The customer's company reads what the authority holds for its CNPJ, from NSU 0.
@@ -555,10 +556,18 @@ Public Class FiscaldocTests
                     Assert.Single(Directory.GetFiles(Path.Combine(c.Pasta, "Entrada", "XML", "1"), chaves(1) & "-NFe.xml", SearchOption.AllDirectories))
                     Assert.Empty(Mensagens(Sub() Chama(f, "ShowDANFE", f.Controls("cmdDANFE"))))
                     Assert.Single(Directory.GetFiles(c.Pasta, chaves(1) & "-nfe.pdf", SearchOption.AllDirectories))
+                    ' A later note, not manifested, is deleted with Excluir; the grid goes on with the others.
+                    Fatura(p3)
+                    f.Controls("NSU").Text = ""
+                    Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", f.Controls("cmdPesquisar"))))
+                    g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).Single(Function(x) x.Cells("ComprovanteChave").Value.ToString = ChaveDe(p3)).Cells("ComprovanteNr")
+                    Assert.Empty(Mensagens(Sub() Tecla(f.Controls("cmdNaoManifestar"), Keys.Enter)))
+                    Assert.Null(Consulta("Select ComprovanteChave From NFEntrada Where ComprovanteChave=@p0", ChaveDe(p3)))
+                    Assert.Equal(chaves.OrderBy(Function(x) x), g.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("ComprovanteChave").Value.ToString).OrderBy(Function(x) x))
                 End Using
             Finally
                 Environment.CurrentDirectory = pasta
-                Consulta("Delete From NFEntrada Where ComprovanteChave In (@p0, @p1); Update Contadores Set Contador=@p2 Where PVendaNr=1 And Doc='NSU'", chaves(0), chaves(1), nsu)
+                Consulta("Delete From NFEntrada Where ComprovanteChave In (@p0, @p1, @p3); Update Contadores Set Contador=@p2 Where PVendaNr=1 And Doc='NSU'", chaves(0), chaves(1), nsu, ChaveDe(p3))
             End Try
         End Using
     End Sub
