@@ -613,12 +613,12 @@ Public Class ReqCompra
         clause_set_Ctls_Tag.Clear()
         dialog_Ctls_Tag.Clear()
         footer_Ctls_Tag.Clear()
-        ' Items end at the first row at or after nRowItens with no ProdutoNr; rows after a gap are
-        ' not saved. Example: items in rows 1 to 3 and row 4 blank give xRow = 4. PopdtItens(3)
-        ' then numbers Items 1 to 3, and the DELETE removes Item >= 4, which drops lines left over
-        ' from a longer earlier version.
+        ' Items end at the first row at or after nRowItens with no ProdutoNr, or at the grid's end
+        ' when every row has one; rows after a gap are not saved. Example: items in rows 1 to 3 and
+        ' row 4 blank give xRow = 4. PopdtItens(3) then numbers Items 1 to 3, and the DELETE removes
+        ' Item >= 4, which drops lines left over from a longer earlier version.
         Dim xRow = (From r As DataGridViewRow In dgDados.Rows.Cast(Of Object).Select(Function(r) CType(r, DataGridViewRow))
-                    Where r.Index >= nRowItens And r.Cells("ProdutoNr").FormattedValue = "" Select r.Index).FirstOrDefault
+                    Where r.Index >= nRowItens And r.Cells("ProdutoNr").FormattedValue = "" Select r.Index).DefaultIfEmpty(dgDados.Rows.Count).First
         PopdtItens(xRow - 1)
 
         ls_Parametros.Add(New SqlClient.SqlParameter("@XmlData", SqlDbType.Xml))

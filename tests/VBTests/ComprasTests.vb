@@ -490,7 +490,8 @@ Public Class ComprasTests
     End Sub
 
     ''' <summary>A requisition of 25 items, one more than the grid's rows below its first, reopened by number: every
-    ''' item is shown, and F5 keeps all 25.</summary>
+    ''' item is shown, and F5 keeps all 25. One of 23 items reopened takes a 24th, its product's name typed in the
+    ''' grid's last row, and F5 keeps all 24.</summary>
     <Fact>
     Sub ReqCompraReabreVinteECincoItensEGravaTodos()
         Assert.True(Login("admin", "admin"))
@@ -507,6 +508,18 @@ Public Class ComprasTests
             Assert.Equal("25", g("Item", 25).FormattedValue)
             Mensagens(Sub() Tecla(g, Keys.F5))
             Assert.Equal("25 325.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From ReqCItem Where Serie=9 And RCNr=@p0", rc))
+            Consulta("Insert Into ReqCompra (Serie, RCNr, PVendaNr, UsuarioNr, EmitidoEm, PrevisaoEntrega, Status) Values (9, @p0, 1, 1, @p1, @p1, 1)", rc + 1, Date.Today)
+            For i = 1 To 23
+                Consulta("Insert Into ReqCItem (Serie, RCNr, Item, ProdutoNr, Qtde) Values (9, @p0, @p1, @p2, @p1)", rc + 1, i, c.Produtos(0))
+            Next
+            For Each v In {("PVendaNr", "1"), ("Serie", "9"), ("RCNr", (rc + 1).ToString)}
+                Dim t = f.Controls.Find(v.Item1, True)(0) : t.Text = v.Item2 : Assert.Empty(Mensagens(Sub() Tecla(t, Keys.Tab)))
+            Next
+            Celula(f, 24, "Produto", "CB" & c.Tag)
+            Celula(f, 24, "Qtde", "7")
+            Assert.Equal(25, g.Rows.Count)
+            Mensagens(Sub() Tecla(g, Keys.F5))
+            Assert.Equal("24 283.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From ReqCItem Where Serie=9 And RCNr=@p0", rc + 1))
         End Using
     End Sub
 
