@@ -657,7 +657,7 @@ Public Class ReqCompra
         clause_set_Ctls_Tag.Clear()
         footer_Ctls_Tag.Clear()
         Dim xRow = (From r As DataGridViewRow In dgDados.Rows.Cast(Of Object).Select(Function(r) CType(r, DataGridViewRow))
-                    Where r.Index >= nRowItens And r.Cells("ProdutoNr").FormattedValue = "" Select r.Index).FirstOrDefault
+                    Where r.Index >= nRowItens And r.Cells("ProdutoNr").FormattedValue = "" Select r.Index).DefaultIfEmpty(dgDados.Rows.Count).First
         PopdtItens(xRow - 1)
 
         Dim strSql As New System.Text.StringBuilder(1024)

@@ -445,7 +445,8 @@ Public Class ComprasTests
     End Sub
 
     ''' <summary>Código empty, the products' names typed in Produto: each row takes its product (a name of no product is
-    ''' not taken, as a code of none is not), the quantities are typed and F5 saves both items.</summary>
+    ''' not taken, as a code of none is not), the quantities are typed and F5 saves both items. A new requisition of
+    ''' 23 items typed by code takes a 24th by its name in the grid's last row, and F5 saves all 24.</summary>
     <Fact>
     Sub ReqCompraDigitaONomeDoProdutoSemCodigo()
         Assert.True(Login("admin", "admin"))
@@ -463,6 +464,17 @@ Public Class ComprasTests
             Dim nr = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='ReqCompra' And Serie=1")
             Assert.Equal({"Requisição inserida com o número 1-" & nr}, Mensagens(Sub() Tecla(g, Keys.F5)))
             Assert.Equal(c.Produtos(0) & " 3.000 " & c.Produtos(1) & " 5.000", Consulta("Select Group_Concat(Concat(ProdutoNr, ' ', Qtde) Order By Item Separator ' ') From ReqCItem Where Serie=1 And RCNr=@p0", nr))
+            Campo(f, "PVendaNr", "1") : Campo(f, "Serie", "1")
+            Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy")) : Campo(f, "PrevisaoEntrega", Date.Today.AddDays(5).ToString("ddMMyyyy"))
+            For i = 1 To 23
+                Celula(f, i, "Codigo", c.Codigo(0)) : Celula(f, i, "Qtde", i.ToString)
+            Next
+            Celula(f, 24, "Produto", "CB" & c.Tag)
+            Celula(f, 24, "Qtde", "7")
+            Assert.Equal(25, g.Rows.Count)
+            nr = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='ReqCompra' And Serie=1")
+            Assert.Equal({"Requisição inserida com o número 1-" & nr}, Mensagens(Sub() Tecla(g, Keys.F5)))
+            Assert.Equal("24 283.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From ReqCItem Where Serie=1 And RCNr=@p0", nr))
         End Using
     End Sub
 
