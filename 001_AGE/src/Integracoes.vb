@@ -498,8 +498,8 @@ Public Class Integracoes
         End Select
 
         ' The base width is captured before ResizeCol subtracts the scrollbar width, so repeated
-        ' resizes start from the same value.
-        WColResize = FGrade.Columns(clsPesquisa.colresize).Width
+        ' resizes start from the same value. SpanColumns captures it itself, before its own ResizeCol.
+        If clsPesquisa.callfunction <> "spancolumns" Then WColResize = FGrade.Columns(clsPesquisa.colresize).Width
         dgHeader.Columns(clsPesquisa.fixedcol).Frozen = True
         FGrade.Columns(clsPesquisa.fixedcol).Frozen = True
 
@@ -626,7 +626,7 @@ Public Class Integracoes
         Next
 
 
-        Dim WRelace As Integer = dg.Columns(clsPesquisa.colresize).Width
+        WColResize = dg.Columns(clsPesquisa.colresize).Width
 
         'Data
         Dim data As XElement = xeLayout.Element("Data")
