@@ -746,14 +746,13 @@ Public Class OrdemProducao
                     Me.FGrade.EditingControl.Focus()
                     VDUPDate = False
 
-                Case .Rows(nRowItens).Cells("ProdutoNr").FormattedValue = ""
-                    If MessageBox.Show($"Nenhum insumo informado.{ControlChars.Cr}{ControlChars.Cr}Confirma a criação da Ordem de Produção sem insumos?", Me.Text,
+                Case .Rows(nRowItens).Cells("ProdutoNr").FormattedValue = "" AndAlso
+                     MessageBox.Show($"Nenhum insumo informado.{ControlChars.Cr}{ControlChars.Cr}Confirma a criação da Ordem de Produção sem insumos?", Me.Text,
                                        MessageBoxButtons.YesNo,
-                                       MessageBoxIcon.Question) = Windows.Forms.DialogResult.No Then
-                        .CurrentCell = Nothing
-                        clsDGV.ActiveCell(FGrade, nRowItens, "Codigo")
-                        VDUPDate = False
-                    End If
+                                       MessageBoxIcon.Question) = Windows.Forms.DialogResult.No
+                    .CurrentCell = Nothing
+                    clsDGV.ActiveCell(FGrade, nRowItens, "Codigo")
+                    VDUPDate = False
 
                 Case Not CheckBDConect()
                     VDUPDate = False

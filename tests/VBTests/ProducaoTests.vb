@@ -304,8 +304,15 @@ Public Class ProducaoTests
                 Assert.Equal({"Quantidade é maior do que capacidade produtiva." & vbCr & vbCr & "Confirma quantidade?"}, Mensagens(Sub() Assert.False(Campo(f, "Qtde", "150")), DialogResult.No))
                 Assert.Equal({"Necessário informar.: Local de entrada"}, Mensagens(Sub() Chama(f, "cmdExplodir_Click", f.Controls("cmdExplodir"), EventArgs.Empty)))
                 Assert.Equal("", CType(f.Controls("FGrade"), DataGridView).Rows(2).Cells("Codigo").FormattedValue)
+                ' F5 with no inputs, the order confirmed without them: the empty field still stops the save.
+                Chama(f, "OnActivated", EventArgs.Empty) : f.ActiveControl = f.Controls("Codigo")
+                Assert.Equal({"Nenhum insumo informado." & vbCr & vbCr & "Confirma a criação da Ordem de Produção sem insumos?", "Necessário informar.: Local de entrada"},
+                             Mensagens(Sub() Chama(f, "ProcessCmdKey", New Message, Keys.F5), DialogResult.Yes))
+                Assert.Equal("", f.Controls("OPNr").Text)
             End Using
+            Assert.Equal(0, CInt(Consulta("Select Count(*) From OrdemProducao Where ProdutoNr=@p0", pa)))
         Finally
+            Consulta("Delete From OrdemProducao Where ProdutoNr=@p0", pa)
             Limpa(p)
         End Try
     End Sub
