@@ -1323,7 +1323,7 @@ Public Class OrdemProducao
         Dim Termino As Boolean = Not Me.Controls("DTTermino").Text = ""
         Select Case True
             Case Termino
-                clsCtrls.EnabledControls(clsForm.SelectCtrls(Me.Controls, "notify", "EC"), Termino)
+                clsCtrls.EnabledControls(clsForm.SelectCtrls(Me.Controls, "notify", "EC"), Not Termino)
             Case Inicio
                 clsCtrls.EnabledControls(clsForm.SelectCtrls(Me.Controls, "notify", "CT"), Not Inicio)
                 clsCtrls.EnabledControls(clsForm.SelectCtrls(Me.Controls, "notify", "IN"), Inicio)
