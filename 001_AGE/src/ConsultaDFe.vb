@@ -113,7 +113,10 @@ Public Class ConsultaDFe
             Exit Sub
         End If
 
-        SetComps()
+        If Not SetComps() Then
+            Close()
+            Exit Sub
+        End If
 
 
         'Set Entry
@@ -832,15 +835,17 @@ Lote,Data,Hora,Cadastrado,UserCad) Values(@PVendaNr,@ComprovanteTP,@ComprovanteS
                 MessageBox.Show("Não foi possível excluir o Comprovante.",
               Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Else
-                Dim drv2 As DataGridViewRow = CType(FGrade, DataGridView).CurrentRow
-
                 ' The bound DataRow is taken before it is removed from dtNF.
                 Dim GRRow As DataRow = CType(FGrade, DataGridView).CurrentRow.DataBoundItem.Row
                 Me.dtNF.Rows.Remove(GRRow)
 
-                CType(FGrade, DataGridView).CurrentCell = CType(FGrade, DataGridView).Item(drv2.Cells("PedidoNr").OwningColumn.Index, drv2.Index)
+                ' The row that is current after the removal is shown; none is left when the grid empties.
+                Dim drv2 As DataGridViewRow = CType(FGrade, DataGridView).CurrentRow
+                If drv2 IsNot Nothing Then
+                    CType(FGrade, DataGridView).CurrentCell = CType(FGrade, DataGridView).Item(drv2.Cells("PedidoNr").OwningColumn.Index, drv2.Index)
 
-                FGrade_RowEnter(FGrade, New DataGridViewCellEventArgs(drv2.Cells("PedidoNr").OwningColumn.Index, drv2.Index))
+                    FGrade_RowEnter(FGrade, New DataGridViewCellEventArgs(drv2.Cells("PedidoNr").OwningColumn.Index, drv2.Index))
+                End If
                 drv2 = Nothing
             End If
         End Using
@@ -1128,7 +1133,7 @@ Lote,Data,Hora,Cadastrado,UserCad) Values(@PVendaNr,@ComprovanteTP,@ComprovanteS
         Dim Cancel As Boolean = False
         AUTIOSQL.SetDecimais()
 
-        ' With missing folder settings the grid is never bound, and FGrade stays unset.
+        ' With missing folder settings the grid is never bound, and the form closes.
         If Not GetParametros() Then Return Cancel
 
         FGrade = CType(Me.Controls.Find("dgDados", True).FirstOrDefault, Grid)
@@ -1143,7 +1148,7 @@ Lote,Data,Hora,Cadastrado,UserCad) Values(@PVendaNr,@ComprovanteTP,@ComprovanteS
         ' ComprovanteTP is later sent with every NFEventos insert.
         Me.Controls("ComprovanteTP").Text = AUTIOSQL.EXECSQL("select top 1 ComprovanteTP from comprovantes where apelido ='nfe'", Nothing, "")
         SetUSer()
-        Return Cancel
+        Return True
     End Function
 
     Private Function CheckExitForm() As Control

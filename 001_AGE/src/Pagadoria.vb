@@ -20,7 +20,7 @@ Public Class Pagadoria
     ''' <summary>
     ''' Key and column of the current instalment, used to find it again after the search is rebuilt.
     ''' </summary>
-    Private Compromisso As (Nr As Decimal, Seq As Integer, Title As String)
+    Private Compromisso As (Nr As Decimal, Seq As Decimal, Title As String)
     ''' <summary>
     ''' Row remembered when a filter is applied and restored when it is cleared.
     ''' </summary>
@@ -565,7 +565,7 @@ end", strUpdate, strRestricao)
         Dim pcGRID As IEnumerable(Of Control) = OForm.Controls.SelectCtrls(Controls.OfType(Of Control), "insert", False, {".u+"})
         Dim gridColumns As IEnumerable(Of DataGridViewColumn) = OGrid.Funcs.SelectCols(FGrade, "insert", {"RTS."})
 
-        Dim strUpdate As String = "UPDate PGTitulos Set OPBancariaNr=@OPBancariaNr,ValorRecebido=@VLreceber,vJuroDia=@vJuroDia,vMulta=@vMulta,vDesconto=vDesconto"
+        Dim strUpdate As String = "UPDate PGTitulos Set OPBancariaNr=@OPBancariaNr,ValorRecebido=@VLreceber,vJuroDia=@vJuroDia,vMulta=@vMulta,vDesconto=@vDesconto"
         Dim dgParameters As New List(Of SqlClient.SqlParameter)
         DBSQL.Funcs.CtrlsParameters(IpGRID.Concat(pcGRID), dgParameters, False)
         For Each ctrl As Control In IpGRID.Concat(pcGRID)
@@ -2097,7 +2097,7 @@ end", strUpdate, strRestricao)
                 If dtPesquisa.Columns.Contains("PagarNr") Then
 
                     Dim newRow As DataRow = dtPesquisa _
-                                        .Select($"PagarNr={Compromisso.Nr} And Parcela={Compromisso.Seq}") _
+                                        .Select($"PagarNr={Compromisso.Nr} And Parcela={Aplicacao.DBNumber(Compromisso.Seq)}") _
                                         .FirstOrDefault
 
                     ' The table index equals the grid index here only because GetPesquisa has just

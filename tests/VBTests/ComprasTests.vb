@@ -445,7 +445,8 @@ Public Class ComprasTests
     End Sub
 
     ''' <summary>Código empty, the products' names typed in Produto: each row takes its product (a name of no product is
-    ''' not taken, as a code of none is not), the quantities are typed and F5 saves both items.</summary>
+    ''' not taken, as a code of none is not), the quantities are typed and F5 saves both items. A new requisition of
+    ''' 23 items typed by code takes a 24th by its name in the grid's last row, and F5 saves all 24.</summary>
     <Fact>
     Sub ReqCompraDigitaONomeDoProdutoSemCodigo()
         Assert.True(Login("admin", "admin"))
@@ -463,6 +464,17 @@ Public Class ComprasTests
             Dim nr = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='ReqCompra' And Serie=1")
             Assert.Equal({"Requisição inserida com o número 1-" & nr}, Mensagens(Sub() Tecla(g, Keys.F5)))
             Assert.Equal(c.Produtos(0) & " 3.000 " & c.Produtos(1) & " 5.000", Consulta("Select Group_Concat(Concat(ProdutoNr, ' ', Qtde) Order By Item Separator ' ') From ReqCItem Where Serie=1 And RCNr=@p0", nr))
+            Campo(f, "PVendaNr", "1") : Campo(f, "Serie", "1")
+            Campo(f, "EmitidoEm", Date.Today.ToString("ddMMyyyy")) : Campo(f, "PrevisaoEntrega", Date.Today.AddDays(5).ToString("ddMMyyyy"))
+            For i = 1 To 23
+                Celula(f, i, "Codigo", c.Codigo(0)) : Celula(f, i, "Qtde", i.ToString)
+            Next
+            Celula(f, 24, "Produto", "CB" & c.Tag)
+            Celula(f, 24, "Qtde", "7")
+            Assert.Equal(25, g.Rows.Count)
+            nr = Consulta("Select Contador From Contadores Where PVendaNr=0 And Doc='ReqCompra' And Serie=1")
+            Assert.Equal({"Requisição inserida com o número 1-" & nr}, Mensagens(Sub() Tecla(g, Keys.F5)))
+            Assert.Equal("24 283.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From ReqCItem Where Serie=1 And RCNr=@p0", nr))
         End Using
     End Sub
 
@@ -490,7 +502,8 @@ Public Class ComprasTests
     End Sub
 
     ''' <summary>A requisition of 25 items, one more than the grid's rows below its first, reopened by number: every
-    ''' item is shown, and F5 keeps all 25.</summary>
+    ''' item is shown, and F5 keeps all 25. One of 23 items reopened takes a 24th, its product's name typed in the
+    ''' grid's last row, and F5 keeps all 24.</summary>
     <Fact>
     Sub ReqCompraReabreVinteECincoItensEGravaTodos()
         Assert.True(Login("admin", "admin"))
@@ -507,6 +520,18 @@ Public Class ComprasTests
             Assert.Equal("25", g("Item", 25).FormattedValue)
             Mensagens(Sub() Tecla(g, Keys.F5))
             Assert.Equal("25 325.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From ReqCItem Where Serie=9 And RCNr=@p0", rc))
+            Consulta("Insert Into ReqCompra (Serie, RCNr, PVendaNr, UsuarioNr, EmitidoEm, PrevisaoEntrega, Status) Values (9, @p0, 1, 1, @p1, @p1, 1)", rc + 1, Date.Today)
+            For i = 1 To 23
+                Consulta("Insert Into ReqCItem (Serie, RCNr, Item, ProdutoNr, Qtde) Values (9, @p0, @p1, @p2, @p1)", rc + 1, i, c.Produtos(0))
+            Next
+            For Each v In {("PVendaNr", "1"), ("Serie", "9"), ("RCNr", (rc + 1).ToString)}
+                Dim t = f.Controls.Find(v.Item1, True)(0) : t.Text = v.Item2 : Assert.Empty(Mensagens(Sub() Tecla(t, Keys.Tab)))
+            Next
+            Celula(f, 24, "Produto", "CB" & c.Tag)
+            Celula(f, 24, "Qtde", "7")
+            Assert.Equal(25, g.Rows.Count)
+            Mensagens(Sub() Tecla(g, Keys.F5))
+            Assert.Equal("24 283.000", Consulta("Select Concat(Count(*), ' ', Sum(Qtde)) From ReqCItem Where Serie=9 And RCNr=@p0", rc + 1))
         End Using
     End Sub
 

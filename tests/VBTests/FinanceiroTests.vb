@@ -175,6 +175,13 @@ Public Class FinanceiroTests
                 Seleciona(f, nr, 2)
                 Assert.Equal({"Confirma a baixa?"}, NaBaixaCR(f))
                 Assert.Equal(Today, CDate(Titulo(nr, 2, "RecebidoEm")))
+                ' Refused with a fee of 2,50, then received today in the same dialog: the fee is posted once negative.
+                Seleciona(f, nr, 1)
+                Assert.Equal({"Confirma a baixa?", "Período fechado! Não são permitidos novos lançamentos com data inferior ou igual a " & Today.AddDays(-1).ToString("dd/MM/yyyy"), "Confirma a baixa?"},
+                             NaJanela("CRBaixa", Sub() Chama(f, "cmdBaixarS_Click", f.Controls("cmdBaixarS"), EventArgs.Empty), DialogResult.Yes,
+                                      Tecla("Tarifa", "2,50"), Baixa, Tecla("RecebidoEm", Today.ToString("dd/MM/yyyy")), Baixa))
+                Assert.Equal(Today, CDate(Titulo(nr, 1, "RecebidoEm")))
+                Assert.Equal(-2.5D, CDec(Consulta("Select Valor From BancoMV Where BancoContaNr=@p0 And OperacaoTP=3", c.Conta)))
             End Using
         Finally
             Remove(c)
@@ -741,6 +748,29 @@ Public Class FinanceiroTests
                 Assert.Empty(msgs)
                 Assert.Equal(1, rel.Rows.Count)
                 Assert.Equal(250D, CDec(rel.Rows(0)("Valor")))
+
+                ' A leftover instalment (1.01, approved) stays the current one: in Pagar opened by Conta a
+                ' Pagar, and in the desk rebuilt after the payment dialog is closed.
+                Consulta("Insert Into PGTitulos (PagarNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr, PagtoAprovado) Values (@p0, 1.01, 1, @p1, @p2, @p3, 50, 0, 0, 0, 0, @p4, @p5, 1)",
+                         nr, c.Marca & "/1.01", Today.AddDays(-20), Today.AddDays(5), c.Forma, c.Conta)
+                Assert.Empty(Mensagens(Sub() Chama(f, "GetPesquisa", f.Controls("Dialog").Controls("cmdAbertos"))))
+                Dim sobra = Sub()
+                                Dim r = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1.01D)
+                                g.ClearSelection()
+                                g.CurrentCell = r.Cells("Titulox")
+                                r.Selected = True
+                            End Sub
+                sobra()
+                Assert.Empty(Mensagens(Sub() Chama(f, "ShowOrigem", b.Controls("Origem"))))
+                Dim p = Application.OpenForms.Cast(Of Form).First(Function(x) x.Name = "Pagar")
+                Try
+                    Assert.Equal(1.01D, CDec(CType(p.Controls.Find("FGrade", True)(0), DataGridView).CurrentRow.Cells("Parcela").Value))
+                Finally
+                    p.Close()
+                End Try
+                sobra()
+                NoDialogo("CPBaixa", "MeClose", "MeClose", "MeClose:MeClose", Sub() Chama(f, "ShowBaixa", b.Controls("Baixar")))
+                Assert.Equal(1.01D, CDec(g.CurrentRow.Cells("Parcela").Value))
             End Using
         Finally
             Remove(c)
@@ -1063,6 +1093,25 @@ Public Class FinanceiroTests
                 Assert.Equal(projeto, CInt(Consulta("Select ProjetoNr From Receber Where ReceberNr=@p0", nr)))
                 Assert.Single(NaEdicao("cmdTrocar", "CDCNr", c.CDC, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaCDC"))))
                 Assert.Equal(c.CDC, CInt(Consulta("Select CDCNr From Receber Where ReceberNr=@p0", nr)))
+
+                ' A leftover instalment (1.01) stays the current one: in the search rebuilt after an account
+                ' swap, and in Receber opened by the Título button.
+                Consulta("Insert Into RCTitulos (ReceberNr, Parcela, TituloTP, TituloNr, Emissao, Vencimento, Valor, Multa, JuroDia, Descontopg, DiasLimite, FormaPagtoNr, BancoContaNr) Values (@p0, 1.01, 1, @p1, @p2, @p3, 50, 2, 0.0333, 0, 0, @p4, @p5)",
+                         nr, c.Marca & "/1.01", Today.AddDays(-5), Today.AddDays(35), c.Forma, c.Conta)
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdAReceber_Click", f.Controls("cmdAReceber"), EventArgs.Empty)))
+                Dim sobra = g.Rows.Cast(Of DataGridViewRow).First(Function(x) CDec(x.Cells("Parcela").Value) = 1.01D)
+                g.ClearSelection()
+                g.CurrentCell = sobra.Cells.Cast(Of DataGridViewCell).First(Function(x) x.Visible)
+                sobra.Selected = True
+                Assert.Equal({"Conta(s) trocada(s) com sucesso."}, NaEdicao("cmdTrocar", "CTTransacaoNr", conta, Sub() Chama(f, "ShowEditControl", f.Controls("TrocaConta"))))
+                Assert.Equal(1.01D, CDec(g.CurrentRow.Cells("Parcela").Value))
+                Assert.Empty(Mensagens(Sub() Chama(f, "cmdReceber_Click", f.Controls("cmdReceber"), EventArgs.Empty)))
+                Dim rc = Application.OpenForms.Cast(Of Form).First(Function(x) x.Name = "Receber")
+                Try
+                    Assert.Equal(1.01D, CDec(CType(rc.Controls.Find("FGrade", True)(0), DataGridView).CurrentRow.Cells("Parcela").Value))
+                Finally
+                    rc.Close()
+                End Try
             End Using
         Finally
             Consulta("Update Personal Set Personalizacao='' Where PersonalNr=4000")
