@@ -338,6 +338,7 @@ Public Class Embarque
         Dim results() As DataRow = dtPedido.Select(strFilter)
         If results.Count = 0 Then
             dtPedido.LoadDataRow(dtTeclado.Rows(0).ItemArray, True)
+            If dtItens IsNot Nothing Then dtItens.Clear()
             Me.Controls("MenorData").Text = IIf(CDate(Me.Controls("MenorData").Text) < dtTeclado.Rows(0)("ComprovanteDT"), dtTeclado.Rows(0)("ComprovanteDT"), CDate(Me.Controls("MenorData").Text))
             Dim lastColnr As Integer = CInt(FGrade.Columns("NATOP").HeaderCell.Tag)
             Dim ColNode As Xml.XmlNode = xmlGrade.ChildNodes(lastColnr)
@@ -365,6 +366,7 @@ Public Class Embarque
                 ResetLastCol(FGrade, ColNode, "NATOP")
                 ' The load itself is marked shipped with its orders (cmdEmbarcar).
                 dtRom.LoadDataRow({dtTeclado.Rows(0)("SerieRomaneio"), dtTeclado.Rows(0)("Romaneio")}, True)
+                If dtItens IsNot Nothing Then dtItens.Clear()
             Else
                 MessageBox.Show(String.Format("Romaneio possui {0} Pedido(s), pendente(s) de Faturamento.", results.Count), "Romaneio", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If

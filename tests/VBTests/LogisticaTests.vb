@@ -652,7 +652,18 @@ Public Class LogisticaTests
                   Insert Into Estoque (PVendaNr, Ano, ProdutoNr, LocalNr, nLote, EstoqueFisico, PrecoCusto) Values (1, 0, @p4, @p6, '', 20, 5), (1, 0, @p5, @p6, '', 3, 2)", nr, Today, pv(0), pv(1), p1, p2, local)
         Try
             Using f = Abre(New AGE.Embarque)
+                Dim embarcar = Sub() Chama(f, "cmdEmbarcar_ClickButtonArea", f.Controls("cmdEmbarcar"), Nothing)
+                Dim validar = Sub() Chama(f, "cmdEstoque_ClickButtonArea", f.Controls("cmdEstoque"), Nothing)
                 Assert.True(CampoRX(f, "PVendaNr", "1"))
+                ' An order added after the stock check needs the stock checked again.
+                For Each n In pv
+                    Assert.True(CampoRX(f, "Serie", "1"))
+                    Assert.True(CampoRX(f, "PedidoNr", n.ToString))
+                    If n = pv(0) Then Assert.Empty(Mensagens(validar))
+                Next
+                f.Controls("DTEmbarque").Text = Today.ToString("dd/MM/yyyy")
+                Assert.Equal({"Necessário validar estoque."}, Mensagens(embarcar))
+                Chama(f, "CancelInput")
                 Assert.True(CampoRX(f, "SerieRomaneio", "1"))
                 Assert.True(CampoRX(f, "Romaneio", nr.ToString))
                 Dim g As DataGridView = f.Controls("FGrade")
@@ -664,8 +675,6 @@ Public Class LogisticaTests
                 Assert.Equal(pv(1), CDec(lotes.Controls("PedidoNr").Text))
                 Assert.Equal(1, CType(lotes.Controls("fgItens"), DataGridView).Rows.Count)
                 lotes.Close()
-                Dim embarcar = Sub() Chama(f, "cmdEmbarcar_ClickButtonArea", f.Controls("cmdEmbarcar"), Nothing)
-                Dim validar = Sub() Chama(f, "cmdEstoque_ClickButtonArea", f.Controls("cmdEstoque"), Nothing)
                 ' Shipping needs the stock checked first.
                 Assert.Equal({"Necessário validar estoque."}, Mensagens(embarcar))
                 Assert.Empty(Mensagens(validar))
