@@ -14,6 +14,7 @@ Module Integracao
         Dim tbl As DataTable
         Dim cMens As String = ""
         Dim MainString As String = ""
+        Dim Entregue As Boolean = True
 
         ' Only companies whose Mercos app (IntAPI, WebAPI) has both tokens and the URL take part.
         ' Columns are read by position below: 0 number, 1 company token, 2 application token, 3 base URL.
@@ -42,10 +43,13 @@ Module Integracao
                     retmercos = httpmer.PutAsync(row(3) & finalurl, New StringContent(JSon, Encoding.UTF8, "application/json")).Result
                     If retmercos.IsSuccessStatusCode = False Then
                         Dim retorno As Integer = JsonConvert.DeserializeObject(retmercos.StatusCode)
+                        MessageBox.Show(String.Format("{0} - {1}", retorno, retmercos.ReasonPhrase), "Atualização Mercos - Empresa.: " & row(0))
+                        Entregue = False
                     End If
                     retmercos.Dispose()
                 Catch ex As Exception
                     MessageBox.Show(ex.Message, "Atualização Mercos - Empresa.: " & row(0))
+                    Entregue = False
                     ' A failure for one company ends the loop, so companies after it in PVendaNr
                     ' order get no update in this run.
                     Exit For
@@ -53,6 +57,7 @@ Module Integracao
             Else
                 ' With no web connection the loop ends at once rather than trying the remaining
                 ' companies.
+                Entregue = False
                 Exit For
             End If
         Next
@@ -61,9 +66,8 @@ Module Integracao
         tbl = Nothing
         httpmer.Dispose()
         Cursor.Current = Cursors.Default
-        ' Returns True on every path, including after a failed request or a lost connection, so
-        ' the result says nothing about delivery.
-        Return True
+        ' Returns False after a refused or failed request or a lost connection.
+        Return Entregue
     End Function
     Public Function XML_BITMAP(ByVal Nodes As List(Of Xml.XmlNode), ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal DefFore As System.Drawing.Color, ByVal DefBack As System.Drawing.Color, ByVal HHeader As Integer) As System.Drawing.Bitmap
         Dim IMG As New Bitmap(nWidth, nHeight, System.Drawing.Imaging.PixelFormat.Format32bppArgb)

@@ -226,6 +226,10 @@ Public Class IntegracoesTests
             Dim json = Newtonsoft.Json.JsonConvert.SerializeObject(New AGE.Mercos.MEPlanoPagto With {.nome = "30/60", .valor_minimo = 0, .excluido = True})
             Assert.True(AGE.Integracao.MEDelClasses("condicoes_pagamento/" & id, json))
             Assert.True(CBool(LeMercos("condicoes_pagamento", id)("excluido")))
+            ' A plan the platform doesn't hold: its refusal is shown and the delivery is not reported done.
+            Dim entregue = True
+            Assert.Equal({"404 - Not Found"}, Mensagens(Sub() entregue = AGE.Integracao.MEDelClasses("condicoes_pagamento/0", json)))
+            Assert.False(entregue)
         Finally
             File.Delete(Path.Combine(PastaMercos, "condicoes_pagamento", id & ".json"))
             limpa()
