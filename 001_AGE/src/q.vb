@@ -539,8 +539,9 @@ Public Class q
 
     ''' <summary>
     ''' Looks only at the selected node and the siblings after it, or at the first root and its
-    ''' siblings when nothing is selected. Children and earlier siblings are not searched. A match
-    ''' needs both text and level. Returns Nothing on an empty tree or when nothing matches.
+    ''' siblings when nothing is selected; a selected node above the level sought is searched
+    ''' from its first child. Earlier siblings are not searched. A match needs both text and
+    ''' level. Returns Nothing on an empty tree or when nothing matches.
     ''' </summary>
     Private Function GetNivel(nNivel As Integer, Valor As String) As TreeNode
         Dim vtreeNode As TreeNode = Nothing
@@ -555,6 +556,7 @@ Public Class q
                 Case Else
                     tvNode = .SelectedNode
             End Select
+            If tvNode.Level < nNivel AndAlso tvNode.Nodes.Count > 0 Then tvNode = tvNode.Nodes(0)
             Do
                 If tvNode.Text = Valor And tvNode.Level = nNivel Then
                     vtreeNode = tvNode

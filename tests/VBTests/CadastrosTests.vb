@@ -803,6 +803,9 @@ Public Class CadastrosTests
                 Assert.True(Valida(f, "Rota", nome))
                 Assert.True(Valida(f, "Pais", pais))
                 Assert.True(Valida(f, "UF", "SP"))
+                ' The state entered again is found under its country, not added twice.
+                Assert.True(Valida(f, "UF", "SP"))
+                Assert.Equal(1, tv.Nodes(0).Nodes.Count)
                 tv.SelectedNode = tv.Nodes(0).Nodes(0)
                 For Each m In {"Alfa", "Beta", "Gama"}
                     AGE.AGEDeclares.Mula.key = Keys.Enter
