@@ -968,8 +968,8 @@ Partial Public Class ReqMaterial
 
         For Each dgRow As DataGridViewRow In fgBrowse.Rows
 
-            ' Each copied row is queried by its Codigo and nLote. Only the first result row is
-            ' written back, from row 0 downwards.
+            ' Each copied row is queried by its Codigo and nLote. Only the first result row, when
+            ' there is one, is written back, from row 0 downwards.
             Dim SQLRow As String = clsDGV.ReplaceCellsString(dgRow, _SQL, "Codigo,nLote", 1, ":")
 
             Dim DtQuery As DataTable = RetDataTable(SQLRow, Nothing, Nothing, 0, False, False)
@@ -982,7 +982,7 @@ Partial Public Class ReqMaterial
                 If tnRowItens > cItems Then
                     FGrade.Rows.Add(tnRowItens - cItems)
                 End If
-                Aplicacao.dtrowTodgrow(DtQuery.Rows(0), FGrade.Rows(n))
+                If nLinhas > 0 Then Aplicacao.dtrowTodgrow(DtQuery.Rows(0), FGrade.Rows(n))
                 DGCodes.DGRowToDGRow(FGrade.Rows(n), dgRow)
 
                 CalcLinha(n)
